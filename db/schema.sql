@@ -2137,6 +2137,9 @@ CREATE TABLE IF NOT EXISTS tdAttributeValuesOld (EntityID integer, RecordID inte
 -- A text column retyped to a number is first cut to whole numbers (FLOOR of its text, which SQL
 -- Server converts).
 CREATE OR REPLACE FUNCTION floor(character varying) RETURNS numeric LANGUAGE sql IMMUTABLE AS $$ SELECT floor($1::numeric) $$;
+-- This database is made in the new layout (the attribute columns of tdAttributeValues), so it has
+-- no values of the older layout to move: the workplace start's migration stands as done.
+INSERT INTO tdGeneralProperties (PropertyName, PropertyValue) VALUES ('UpdateAttributes', '2') ON CONFLICT DO NOTHING;
 INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
   ('Workplace', 'WorkplaceStart', 1, 88, 3, 'dorrador.BusinessTasks.Base.Attributes', 'dorrador.BusinessTasks.Base.Attributes.UpdateAttributes'),
   ('EntityDelete', 'Attributes', 1, 1, 3, 'dorrador.BusinessTasks.Base.Attributes', 'dorrador.BusinessTasks.Base.Attributes.DeleteAttribute');
@@ -5462,10 +5465,10 @@ INSERT INTO tdAddresses (AddressID, AddressNumber, Name1, Country) VALUES (1401,
 INSERT INTO tdCustomers (CustomerID, AddressID, CustomerNumber, CurrencyUnit, PriceType, Taxation, TaxEUCountry, PricelistID, PaymentConditions) VALUES (1401, 1401, 'K-1401', 'EUR', 0, 1, 'DE', 1401, 1401) ON CONFLICT DO NOTHING;
 INSERT INTO tdGeneralProperties (PropertyName, PropertyValue) VALUES ('Template_WebShopCustomer', '1401') ON CONFLICT DO NOTHING;
 -- The server process that writes a price list's prices into a product attribute of each shop
--- product (attribute Webpreis30, decimal: 088's type 2, which the workplace start keeps; issue 30's tries).
+-- product (attribute Webpreis30, decimal, issue 30's tries).
 INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES
   ('CreateAttibutePrice', 'dorrador.FrontendApp.Webshop.ASPWebshop', 'dorrador.FrontendApp.Webshop.ASPWebshop.CreateAttibutePrice', 50) ON CONFLICT DO NOTHING;
-INSERT INTO tdAttributes (AttributeName, AttributeDesc, AttributeType) VALUES ('Webpreis30', 'Webpreis', 2) ON CONFLICT DO NOTHING;
+INSERT INTO tdAttributes (AttributeName, AttributeDesc, AttributeType) VALUES ('Webpreis30', 'Webpreis', 1) ON CONFLICT DO NOTHING;
 ALTER TABLE tdAttributeValues ADD COLUMN IF NOT EXISTS Attr_Webpreis30 numeric(19,4);
 -- The prices of the CMS shop's products 3000001 and 3000002 (029) for buyers copied from it.
 INSERT INTO tdPriceListProducts (PriceListID, ProductID, VariantID, Quantity, Price) VALUES (1401, 3000001, 0, 0, 4.5), (1401, 3000002, 0, 0, 7) ON CONFLICT DO NOTHING;

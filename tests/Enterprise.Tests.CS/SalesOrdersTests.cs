@@ -12,7 +12,7 @@ public class SalesOrdersTests
 {
     const string ClientID = "wf00000000-0000-0000-0000-000000000001";
 
-    static SalesOrder goNewOrder(ClientInfo oClientInfo, int lOrderType, decimal cQuantity)
+    internal static SalesOrder goNewOrder(ClientInfo oClientInfo, int lOrderType, decimal cQuantity)
     {
         // The seeded tax matrix row of customer and product (tax group 1, 19 %): the tax matrix
         // dialog's test (BaseAccountingTests.vb) saves a matrix without it.

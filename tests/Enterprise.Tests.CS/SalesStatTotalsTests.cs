@@ -11,13 +11,7 @@ public class SalesStatTotalsTests
 {
     static int glSaveFinal(ClientInfo oClientInfo, int lOrderType, decimal cQuantity)
     {
-        SalesOrder oOrder = SalesOrderMethods2.goCreateSalesOrder(oClientInfo, lOrderType, "", 9470);
-        var oPos = new SalesOrderPos();
-        Assert.True(oPos.gbNew(oClientInfo, dorrador.BusinessTasks.Sales.Orders.PublicEnums.wfEnumSalesPosTypes.wfSalesPosTypeProduct));
-        Assert.True(SalesOrderPosMethods.gbSetProduct(oClientInfo, oOrder, oPos, 9471, true));
-        oPos.oMember.set_Prop("Quantity", cQuantity);
-        oOrder.Positions.bAdd(oPos, -1);
-        Assert.True(SalesOrderMethods.gbRecalcOrder(oClientInfo, oOrder));
+        SalesOrder oOrder = SalesOrdersTests.goNewOrder(oClientInfo, lOrderType, cQuantity);
         int lOrderID = SalesOrderMethodsT.glSaveSalesOrder(oClientInfo, oOrder, true);
         Assert.True(lOrderID > 0, oClientInfo.oErrors.sErrText() + oOrder.oMember.get_sProp("Message", ""));
         return lOrderID;
@@ -45,8 +39,6 @@ public class SalesStatTotalsTests
         var alOrders = new System.Collections.Generic.List<int>();
         DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdSalesOrderTypes WHERE OrderType=37061");
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdSalesOrderTypes (OrderType, TypeDesc, TypeInitials, NumberRange, RevenueStat, QuantityStat) VALUES (37061, 'Rechnung 37', 'R37', 'SalesInvoice', 1, 1)");
-        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdTaxMatrix (TaxProduct,TaxBusinessPartner,SalesTax,TaxGroup,TaxGroupThreshold) " +
-            "SELECT 1,1,-1,1,1 WHERE NOT EXISTS (SELECT 1 FROM tdTaxMatrix WHERE TaxProduct=1 AND TaxBusinessPartner=1 AND SalesTax=-1)");
         try
         {
             int lPeriod = oClientInfo.oClientProperties.lCurrentPeriod;

@@ -6,7 +6,8 @@ using Xunit;
 using PublicEnums = dorrador.Sys.Data.PublicEnums;
 
 // 158 login behind the licence (as FrameworkTests starts it): the new session's workplace start
-// (Workplace/WorkplaceStart) runs its handlers once: 088 moves an attribute of type 1 to its int
+// (Workplace/WorkplaceStart) runs its handlers once: 088, in a database of the older layout
+// (general property UpdateAttributes 0; the schema's stands at 2), moves an attribute of type 1 to its int
 // column (ALTER COLUMN through the stand-in, the values that are no number dropped), 143 numbers
 // the eBay listings still without an ID; a refused login starts nothing.
 public class WorkplaceStartTests
@@ -59,6 +60,9 @@ public class WorkplaceStartTests
         }
         finally
         {
+            // The migration retypes every attribute by its definition: the seeded shop attribute
+            // (type 1, 014's decimal) gets back the column it had.
+            DataMethods2.glDBExecute(oAdmin, "ALTER TABLE tdAttributeValues ALTER COLUMN Attr_Webpreis30 decimal(19,4) NULL");
             mRemove(oAdmin);
             if (sUpdateAttributes != "$none$") GeneralProperties.gbSetGeneralProperty(oAdmin, "UpdateAttributes", sUpdateAttributes, 0, 0);
             if (sUpdateEbay != "$none$") GeneralProperties.gbSetGeneralProperty(oAdmin, "UpdateEbayAuction", sUpdateEbay, 0, 0);
