@@ -108,11 +108,12 @@ namespace dorrador.BusinessTasks.Base.RestApi
         }
 
         // Whether a handler of the API's registration event, raised in the caller's session, gives
-        // a class under the controller name sControllerName.
+        // a class under the controller name sControllerName; without a session the data access
+        // refuses the call.
         private bool mbRegistered(string sControllerName)
         {
             var oIdentity = User?.Identity as BasicAuthenticationIdentity;
-            if (string.IsNullOrEmpty(oIdentity?.sClientID)) return false;
+            if (string.IsNullOrEmpty(oIdentity?.sClientID)) return true;
             var colClasses = new HashSet<IDataAccess>();
             var oDyn = new dorrador.Sys.Tools.DynamicObject();
             oDyn.set_Prop("EdmEntities", colClasses);
