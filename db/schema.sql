@@ -2080,6 +2080,10 @@ CREATE TABLE IF NOT EXISTS tdSmartReportSQLDataSource (SourceName varchar(100) P
   UseForApi smallint NOT NULL DEFAULT 0, SQLFields text, SQLTables text, SQLClause text, SQLOrderBy text, SQLGroupBy text);
 CREATE TABLE IF NOT EXISTS tdSmartReportSQLDataSourceParams (SourceName varchar(100), ParamName varchar(100), CtlType varchar(50), AddClause text,
   PRIMARY KEY (SourceName, ParamName));
+-- The SQL sources marked UseForApi that the API serves as entity sets SmartReportDataClass_<name>:
+-- registered by the handler of WebApiConfig/GetRegisteredClasses (after).
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('WebApiConfig', 'GetRegisteredClasses', 2, 93, 4, 'dorrador.BusinessTasks.Base.RestApi', 'dorrador.BusinessTasks.Base.RestApi.SmartReportSourcesEvent') ON CONFLICT DO NOTHING;
 -- The web-shop products entity set (Webshopartikel) and the API connection dialog, whose save
 -- checks login and password, gives the database its API key and hashes the passwords (APIUpdate).
 ALTER TABLE tdWebShopProducts ADD COLUMN IF NOT EXISTS WebShopID integer NOT NULL DEFAULT 0;
@@ -2191,6 +2195,12 @@ CREATE TABLE IF NOT EXISTS tdAttributesLists (AttributeName varchar(100), ListVa
 ALTER TABLE tdAttributes ADD COLUMN IF NOT EXISTS DeleteLock smallint NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS tdAttributeValuesOld (EntityID integer, RecordID integer, AttributeName varchar(100), AttributeValue varchar(255),
   UpdateState integer NOT NULL DEFAULT 0);
+-- A text column retyped to a number is first cut to whole numbers (FLOOR of its text, which SQL
+-- Server converts).
+CREATE OR REPLACE FUNCTION floor(character varying) RETURNS numeric LANGUAGE sql IMMUTABLE AS $$ SELECT floor($1::numeric) $$;
+-- This database is made in the new layout (the attribute columns of tdAttributeValues), so it has
+-- no values of the older layout to move: the workplace start's migration stands as done.
+INSERT INTO tdGeneralProperties (PropertyName, PropertyValue) VALUES ('UpdateAttributes', '2') ON CONFLICT DO NOTHING;
 INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
   ('Workplace', 'WorkplaceStart', 1, 88, 3, 'dorrador.BusinessTasks.Base.Attributes', 'dorrador.BusinessTasks.Base.Attributes.UpdateAttributes'),
   ('EntityDelete', 'Attributes', 1, 1, 3, 'dorrador.BusinessTasks.Base.Attributes', 'dorrador.BusinessTasks.Base.Attributes.DeleteAttribute');
@@ -3407,6 +3417,19 @@ CREATE TABLE IF NOT EXISTS tdPurchaseProposals (ProposalID integer PRIMARY KEY, 
   BaseQuantityNeeded numeric(19,4) NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0, QuantityNeeded numeric(19,4) NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdPurchaseProposalVariants (ProposalID integer, VariantID integer NOT NULL DEFAULT 0, BaseQuantity numeric(19,4) NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdPurchaseProposalReferences (ProposalID integer, ReferenceType integer NOT NULL DEFAULT 0, ReferenceID integer NOT NULL DEFAULT 0);
+-- 120's proposal run (its result in the client value CreatePurchaseProposalsResult): a batch of the
+-- purchase proposals of the products that need buying.
+INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES
+  ('CreatePurchaseProposals', 'dorrador.BusinessTasks.Purchase.Proposals', 'dorrador.BusinessTasks.Purchase.Proposals.ServerProcess', 50) ON CONFLICT DO NOTHING;
+-- What the run reads of a product (its proposal type, factor and whether it is proposed as a
+-- product), of its type (bought at all), state (purchase lock) and reorder levels, and what it
+-- writes of a supplier's minimum order value still open.
+ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS PurchaseProposalType integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS ProposeAsProduct smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ProposalFactor numeric(19,4) NOT NULL DEFAULT 0;
+ALTER TABLE tdProductTypes ADD COLUMN IF NOT EXISTS IsPurchase smallint NOT NULL DEFAULT -1;
+ALTER TABLE tdProductStates ADD COLUMN IF NOT EXISTS PurchaseOrderLock smallint NOT NULL DEFAULT 0;
+ALTER TABLE tdProductStockNotifications ADD COLUMN IF NOT EXISTS NoStockNotification smallint NOT NULL DEFAULT 0;
+ALTER TABLE tdPurchaseProposals ADD COLUMN IF NOT EXISTS DifferenceMinOrderValue numeric(19,4);
 -- CreationDate is text: the proposal run writes it as a T-SQL date string in an INSERT ... SELECT
 -- DISTINCT, where PostgreSQL types the literal as text (SQL Server converts it).
 CREATE TABLE IF NOT EXISTS tdPurchaseProposalOrders (BatchID integer, OrderID integer, CreationDate varchar(30), UserName varchar(50), OrderBatchID integer);
@@ -4634,6 +4657,11 @@ ALTER TABLE tdPurchaseOrderPos ADD COLUMN IF NOT EXISTS Turnover numeric(19,4) N
 -- geocoding stand-in (stubs/Geocoder, the general property GeocoderURL when set).
 -- ---------------------------------------------------------------------------------------------
 ALTER TABLE tdAddresses ADD COLUMN IF NOT EXISTS MapLat numeric(12,6), ADD COLUMN IF NOT EXISTS MapLng numeric(12,6);
+-- The distance in metres between two points (latitude, longitude) on the earth's mean sphere, for
+-- SQL Server's geography::Point(...).STDistance(...), which 104's GeodataDistance target group asks.
+CREATE OR REPLACE FUNCTION geo_distance(lat1 double precision, lng1 double precision, lat2 double precision, lng2 double precision)
+RETURNS double precision LANGUAGE sql IMMUTABLE AS $$ SELECT 2 * 6371008.8 * asin(sqrt(sin(radians(lat2 - lat1) / 2) ^ 2
+  + cos(radians(lat1)) * cos(radians(lat2)) * sin(radians(lng2 - lng1) / 2) ^ 2)) $$;
 ALTER TABLE tdCountries ADD COLUMN IF NOT EXISTS CountryDesc varchar(100);
 INSERT INTO tdCountries (CountryID, CountryDesc) VALUES ('DE', 'Deutschland') ON CONFLICT (CountryID) DO UPDATE SET CountryDesc = 'Deutschland';
 CREATE TABLE IF NOT EXISTS tdMapCoordinatesRequestLog (MapRequestID integer PRIMARY KEY, AddressID integer, RequestURL text,
@@ -5510,6 +5538,9 @@ CREATE TABLE IF NOT EXISTS tdebayListingDurationCategories (SiteID integer NOT N
   DurationSetID integer, VariationsEnabled smallint NOT NULL DEFAULT 0);
 INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
   ('TimerService', 'Timer', 1, 143, 3, 'dorrador.BusinessTasks.Sales.Ebay', 'dorrador.BusinessTasks.Sales.Ebay.TimerUpdate') ON CONFLICT DO NOTHING;
+-- The workplace start (before) numbers the listings still without an ID, once (general property UpdateEbayAuction 1 marks it done).
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('Workplace', 'WorkplaceStart', 1, 143, 3, 'dorrador.BusinessTasks.Sales.Ebay', 'dorrador.BusinessTasks.Sales.Ebay.UpdateInfo') ON CONFLICT DO NOTHING;
 INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES
   ('ebayResetProductAvailable', 'dorrador.BusinessTasks.Sales.Ebay', 'dorrador.BusinessTasks.Sales.Ebay.ProcessResetProductAvailable', 50)
 ON CONFLICT DO NOTHING;
@@ -5794,7 +5825,16 @@ INSERT INTO tsDynamicTargetGroups (DynamicGroupName, BusinessComponent, Business
   ('ContactNewsletter', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.ContactNewsletter'),
   ('CustomersByPriceList', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.CustomersByPriceList'),
   ('SalesProductGroups', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.SalesProductGroups'),
-  ('SalesTurnover', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.SalesTurnover')
+  ('SalesTurnover', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.SalesTurnover'),
+  ('SalesCharges', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.SalesCharges'),
+  ('SalesProducts', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.SalesProducts'),
+  ('SalesSerialNumbers', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.SalesSerialNumbers'),
+  ('SalesContacts', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.SalesContacts'),
+  ('SalesContracts', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.SalesContracts'),
+  ('MarketingGroups', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.MarketingGroups'),
+  ('PaymentCondition', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.PaymentCondition'),
+  ('Representative', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.Representative'),
+  ('GeodataDistance', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.GeodataDistance')
   ON CONFLICT DO NOTHING;
 INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
   ('MailTools', 'AddContact', 2, 104, 4, 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.EventMailTools'),
@@ -5856,6 +5896,11 @@ CREATE TABLE IF NOT EXISTS tdProductSupplierDiscounts (DiscountID integer PRIMAR
 INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
   ('BusinessLink2', 'TransferProducts', 1, 1, 4, 'dorrador.FrontendApp.AspBusinessLinks', 'dorrador.FrontendApp.AspBusinessLinks.TransferProducts');
 INSERT INTO tsBusinessLinkMethods (MethodName, MethodDesc) VALUES ('TransferProducts', 'Artikel eines Lieferanten') ON CONFLICT DO NOTHING;
+-- The other side: a customer's system asks this one (as its supplier) for a product with the
+-- customer's price and discount list rows (GetTransferProducts, what 010's TransferProducts imports).
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('BusinessLink2', 'GetTransferProducts', 1, 1, 4, 'dorrador.FrontendApp.AspBusinessLinks', 'dorrador.FrontendApp.AspBusinessLinks.GetTransferProducts');
+INSERT INTO tsBusinessLinkMethods (MethodName, MethodDesc) VALUES ('GetTransferProducts', 'Artikel an einen Kunden') ON CONFLICT DO NOTHING;
 INSERT INTO tdBusinessLinkAccess (RecordID, EntityID, MethodName, PermissionName, Accept, Process) VALUES (0, 0, 'TransferProducts', '*', -1, -1) ON CONFLICT DO NOTHING;
 -- 010's other partner methods by the names their code checks (BusinessLink, ISysEvents: the open
 -- inventories with their warehouses, an inventory's positions of a warehouse, the counted
@@ -6074,6 +6119,13 @@ ALTER TABLE tdSmartReports ADD COLUMN IF NOT EXISTS PDFBackGroundDoc integer NOT
   ADD COLUMN IF NOT EXISTS PDFAppendDoc integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS PDFBackGroundDocFirstPage integer NOT NULL DEFAULT 0;
 INSERT INTO tdSmartReportFieldTypes (TypeID, TypeDesc, BusinessComponent, BusinessTaskFullName) VALUES
   (5, 'Image', 'dorrador.FrontendSystem.AspReportFieldTypes', 'dorrador.FrontendSystem.AspReportFieldTypes.Image') ON CONFLICT DO NOTHING;
+-- 070's field types that show a record's description (EntityDesc: an entity fixed or read from the
+-- row, the record's ID from the row) and a data code's value (DataCode).
+INSERT INTO tdSmartReportFieldTypes (TypeID, TypeDesc, BusinessComponent, BusinessTaskFullName) VALUES
+  (6, 'DataCode', 'dorrador.FrontendSystem.AspReportFieldTypes', 'dorrador.FrontendSystem.AspReportFieldTypes.DataCode'),
+  (7, 'EntityDesc', 'dorrador.FrontendSystem.AspReportFieldTypes', 'dorrador.FrontendSystem.AspReportFieldTypes.EntityDesc') ON CONFLICT DO NOTHING;
+-- An address is described by its matchcode (158 Entities.gsGetEntityDesc).
+UPDATE tsEntities SET DescriptionField = 'Matchcode' WHERE EntityName = 'Addresses' AND COALESCE(DescriptionField, '') = '';
 INSERT INTO tdSmartReportFields (FieldID, SectionID, FieldType, FieldTop, FieldLeft, FieldWidth, FieldHeight, FieldDesc) VALUES
   (9205, 9101, 5, 0, 150, 40, 10, 'Logo') ON CONFLICT DO NOTHING;
 INSERT INTO tdSmartReportFieldProperties (FieldID, PropertyName, PropertyValue) SELECT 9205, 'DocumentID', '8001'
@@ -6345,6 +6397,8 @@ CREATE TABLE IF NOT EXISTS tdSalesContactProducts (SalesContactID integer, Produ
 CREATE TABLE IF NOT EXISTS tdProjects (ProjectID integer PRIMARY KEY, ProjectNumber varchar(50), Matchcode varchar(100), CustomerID integer,
   DivisionNr integer NOT NULL DEFAULT 1, ProjectGroup varchar(50), ProjectState varchar(50), ProjectManager varchar(50), StartDate timestamp,
   EndDate timestamp, IsCompleted smallint NOT NULL DEFAULT 0, InActive smallint NOT NULL DEFAULT 0, Memo text, MemoText text);
+-- 120's proposal run for a project takes the stock of the project's warehouse.
+ALTER TABLE tdProjects ADD COLUMN IF NOT EXISTS DefaultWarehouse integer NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS tdProjectGroups (ProjectGroupName varchar(50) PRIMARY KEY, ProjectGroupDesc varchar(100), ProjectGroupTree varchar(255));
 CREATE TABLE IF NOT EXISTS tdProjectStates (ProjectStateName varchar(50) PRIMARY KEY, ProjectStateDesc varchar(100));
 CREATE TABLE IF NOT EXISTS tdProjectOrderPos (ProjectID integer, OrderID integer, ProductID integer, Quantity numeric(19,4) NOT NULL DEFAULT 0,

@@ -2,11 +2,12 @@
 // of parenthesised groups, and each statement is written out again with the T-SQL forms turned
 // into their PostgreSQL equivalents (TOP n, ISNULL, GETDATE(), table hints, [names], + on
 // strings, CONVERT, CAST types, DATEADD/DATEDIFF/DATEPART, LEN, ISNUMERIC, STR, IIF, @@IDENTITY, @@DATEFIRST (7: DATEPART's
-// weekdays count from Sunday), N'...', DELETE t, INSERT t, db..name,
+// weekdays count from Sunday), N'...', DELETE t, INSERT t, db..name (master's or this database's),
 // UPDATE t ... FROM joins holding t (first or joined), name = expression in a select list, COLLATE, INSERT t(t.a), SET t.a,
 // ORDER BY t.a of a UNION,
 // IF EXISTS ... BEGIN ... END ELSE BEGIN ... END, LIKE '[_]',
-// CASE ... THEN '' ELSE <int> END).
+// CASE ... THEN '' ELSE <int> END, ALTER TABLE ... ALTER COLUMN / ADD with a T-SQL type,
+// geography::Point(...).STDistance(geography::Point(...))).
 // Unquoted names are folded to lower case by PostgreSQL, as T-SQL ignores their case; [Name]
 // becomes "name" to match.
 using System;
@@ -82,6 +83,26 @@ namespace SqlServer
                     nodes = new List<N> { W("SELECT"), new N { K = 'o', S = "*" }, W("FROM"), G(nodes.GetRange(4, e1 - 4)), W("tsql_a"), W("WHERE"), W("EXISTS"), q,
                         W("UNION"), W("ALL"), W("SELECT"), new N { K = 'o', S = "*" }, W("FROM"), G(nodes.GetRange(e1 + 3, nodes.Count - e1 - 4)), W("tsql_b"),
                         W("WHERE"), W("NOT"), W("EXISTS"), q };
+                }
+            }
+            // ALTER TABLE t ALTER COLUMN c <type> [NOT] NULL (088 retypes an attribute's column):
+            // ALTER COLUMN c TYPE <type> USING CAST(c AS <type>), then DROP or SET NOT NULL;
+            // ALTER TABLE t ADD c <type> ...: the type by its PostgreSQL name.
+            if (nodes.Count > 5 && Is(nodes[0], "ALTER") && Is(nodes[1], "TABLE"))
+            {
+                if (nodes.Count > 6 && Is(nodes[3], "ALTER") && Is(nodes[4], "COLUMN"))
+                {
+                    int n = Is(nodes[nodes.Count - 1], "NULL") ? (Is(nodes[nodes.Count - 2], "NOT") ? 2 : 1) : 0;
+                    string c = R(nodes.GetRange(5, 1)), t = Type(nodes.GetRange(6, nodes.Count - 6 - n));
+                    Collect(nodes, names);
+                    return "ALTER TABLE " + R(nodes.GetRange(2, 1)) + " ALTER COLUMN " + c + " TYPE " + t + " USING CAST(" + c + " AS " + t + ")" +
+                        (n == 0 ? "" : ", ALTER COLUMN " + c + (n == 2 ? " SET" : " DROP") + " NOT NULL");
+                }
+                if (Is(nodes[3], "ADD") && Types.ContainsKey(nodes[5].S))
+                {
+                    int k = nodes.Count > 6 && nodes[6].K == 'g' ? 2 : 1;
+                    nodes[5] = new N { K = 'w', S = Type(nodes.GetRange(5, k)) };
+                    if (k == 2) nodes.RemoveAt(6);
                 }
             }
             // UPDATE t SET ... FROM t INNER JOIN x ON c [WHERE w]: the rows of t itself, so
@@ -281,10 +302,16 @@ namespace SqlServer
                     Add(sb, R(L.GetRange(i + 2, e - i - 2)) + " AS " + n.S); i = e - 1; continue;
                 }
                 if (IsHints(n)) continue;                                                    // t (NOLOCK)
+                if (Is(n, "geography") && nx?.S == "::" && i + 6 < L.Count && Is(L[i + 5], "STDistance") && L[i + 6].K == 'g' && L[i + 6].Kids.Count == 4)
+                {   // geography::Point(lat, lng, srid).STDistance(geography::Point(...)): metres (the schema's geo_distance)
+                    var p = Args(L[i + 3].Kids); var q = Args(L[i + 6].Kids[3].Kids);
+                    Add(sb, "geo_distance(" + R(p[0]) + ", " + R(p[1]) + ", " + R(q[0]) + ", " + R(q[1]) + ")"); i += 6; continue;
+                }
                 if (Is(n, "COLLATE") && nx?.K == 'w')                                        // a case-sensitive collation -> "C"
                 { if (nx.S.IndexOf("_CS", StringComparison.OrdinalIgnoreCase) >= 0) Add(sb, "COLLATE \"C\""); i++; continue; }
                 if ((Is(n, "WITH") && IsHints(nx)) || (Is(n, "OPTION") && nx?.K == 'g') || (Is(n, "dbo") && nx?.S == ".")) { i++; continue; }
-                if (n.S == "." && nx?.S == ".") continue;                                     // db..name -> db.name (a schema here)
+                if (n.S == "." && nx?.S == ".")                                              // master..name -> master.name (a schema here),
+                { if (i > 0 && !Is(L[i - 1], "master")) Add(sb, ".public"); continue; }      // db..name -> db.public.name (db: this database)
                 if (Is(n, "INSERT") && !Is(nx, "INTO")) { Add(sb, n.S + " INTO"); continue; }   // INSERT t(...) -> INSERT INTO t(...)
                 if (Is(n, "TOP") && nx != null)                                              // TOP n -> LIMIT n at the end
                 {
