@@ -356,6 +356,10 @@ ALTER TABLE tsEntities ADD COLUMN IF NOT EXISTS EntityID integer NOT NULL DEFAUL
   ADD COLUMN IF NOT EXISTS DBOwnerField varchar(100);
 INSERT INTO tsEntities (EntityName, EntityID, DBTableName, DBIndexField, DBIndexFieldType, DBOwnerField)
 VALUES ('Documents', 30, 'tdDocuments', 'DocumentID', 1, 'UserName') ON CONFLICT DO NOTHING;
+-- A user's personal document folders, owned by their UserInitials (DocPermissions' folder checks);
+-- the entity's number is chosen.
+INSERT INTO tsEntities (EntityName, EntityID, DBTableName, DBIndexField, DBIndexFieldType, DBOwnerField)
+VALUES ('DocumentGroupsPersonal', 6010, 'tdDocumentGroupsPersonal', 'GroupID', 1, 'UserInitials') ON CONFLICT DO NOTHING;
 CREATE TABLE IF NOT EXISTS tsSecItemApprovals (
   ItemID     integer,
   EntityID   integer,
@@ -1953,6 +1957,9 @@ CREATE TABLE IF NOT EXISTS tdLeadTransfers (LeadID integer, PartnerID integer, T
 CREATE TABLE IF NOT EXISTS tdSalesOpportunities (OpportunityID integer PRIMARY KEY, OpportunityDesc varchar(255), OpportunityDescText text,
   AccessFlag integer NOT NULL DEFAULT 0, ChangeDate timestamp, Completed smallint NOT NULL DEFAULT 0, CRMProjectID integer, ProjectID integer,
   LossReason varchar(50), LossReasonText text, OrderID integer, SalesPhaseID integer);
+-- The opportunity entity (105's offer delete deletes through it), numbered as its attribute values (7000).
+INSERT INTO tsEntities (EntityName, EntityID, DBTableName, DBIndexField, DBIndexFieldType, DescriptionField)
+VALUES ('SalesOpportunities', 7000, 'tdSalesOpportunities', 'OpportunityID', 1, 'OpportunityDesc') ON CONFLICT DO NOTHING;
 INSERT INTO tdAddresses (AddressID, Matchcode, AddressNumber) VALUES (12401, 'Kunde A', '12401'), (12402, 'Kunde B', '12402'),
   (12403, 'Vertreter V', '12403'), (12404, 'Partner P', '12404') ON CONFLICT DO NOTHING;
 INSERT INTO tdLeadSources VALUES (1, 'Messe') ON CONFLICT DO NOTHING;
@@ -2493,6 +2500,16 @@ CREATE TABLE IF NOT EXISTS tdWorkflowRules (RuleID integer PRIMARY KEY, EventID 
 CREATE TABLE IF NOT EXISTS tdWorkflowRuleConditions (ConditionID integer PRIMARY KEY, RuleID integer, ParamName varchar(50), Operator integer, ParamValue varchar(255), AndCondition smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tsWorkflowActionTypes (TypeID integer PRIMARY KEY, MainTypeID integer);
 CREATE TABLE IF NOT EXISTS tsWorkflowEventParams (EventID integer, ParamName varchar(50), ParamType integer);
+-- The number, amount and date parameters of the workflow events the program raises (a parameter
+-- without a row is text): 100 sales order saved (144), 300/350 product new/changed (100), 400/450
+-- customer, 500/550 address, 600/650 supplier new/changed (095), 112 prepayment item left open (112).
+INSERT INTO tsWorkflowEventParams (EventID, ParamName, ParamType) VALUES (100, 'RecordID', 1), (100, 'OrderSum', 2),
+  (100, 'OrderSumGross', 2), (100, 'OrderDate', 3), (100, 'EmployeeID', 1), (100, 'RepresentativeID', 1), (100, 'SalesDistrictID', 1),
+  (100, 'DivisionNr', 1), (100, 'CentralTransactor', 1), (100, 'PrintGroupID', 1), (300, 'RecordID', 1), (300, 'ProductState', 1),
+  (300, 'ManufacturerID', 1), (350, 'RecordID', 1), (350, 'ProductState', 1), (350, 'ManufacturerID', 1), (350, 'ProductStateOld', 1),
+  (400, 'RecordID', 1), (450, 'RecordID', 1), (500, 'RecordID', 1), (550, 'RecordID', 1), (600, 'RecordID', 1), (600, 'PaymentConditions', 1),
+  (650, 'RecordID', 1), (650, 'PaymentConditions', 1), (650, 'PaymentConditionsOld', 1), (112, 'RecordID', 1), (112, 'CustomerID', 1),
+  (112, 'RepresentativeID', 1);
 ALTER TABLE tsTasks ADD COLUMN IF NOT EXISTS TaskDesc varchar(200), ADD COLUMN IF NOT EXISTS CreatorName varchar(50), ADD COLUMN IF NOT EXISTS TaskDate timestamp, ADD COLUMN IF NOT EXISTS TaskText text, ADD COLUMN IF NOT EXISTS CreationDate timestamp, ADD COLUMN IF NOT EXISTS Importance integer, ADD COLUMN IF NOT EXISTS TaskGroupName varchar(100), ADD COLUMN IF NOT EXISTS TaskType integer, ADD COLUMN IF NOT EXISTS TaskCommand varchar(255);
 INSERT INTO tsWorkflowActionTypes (TypeID, MainTypeID) VALUES (1, 0), (2, 1), (3, 2) ON CONFLICT DO NOTHING;
 
@@ -6149,6 +6166,9 @@ CREATE TABLE IF NOT EXISTS tdSalesContactProducts (SalesContactID integer, Produ
 CREATE TABLE IF NOT EXISTS tdProjects (ProjectID integer PRIMARY KEY, ProjectNumber varchar(50), Matchcode varchar(100), CustomerID integer,
   DivisionNr integer NOT NULL DEFAULT 1, ProjectGroup varchar(50), ProjectState varchar(50), ProjectManager varchar(50), StartDate timestamp,
   EndDate timestamp, IsCompleted smallint NOT NULL DEFAULT 0, InActive smallint NOT NULL DEFAULT 0, Memo text, MemoText text);
+-- The project entity (the reports' project descriptions), numbered as its attribute values (6100).
+INSERT INTO tsEntities (EntityName, EntityID, DBTableName, DBIndexField, DBIndexFieldType, DescriptionField)
+VALUES ('Projects', 6100, 'tdProjects', 'ProjectID', 1, 'Matchcode') ON CONFLICT DO NOTHING;
 CREATE TABLE IF NOT EXISTS tdProjectGroups (ProjectGroupName varchar(50) PRIMARY KEY, ProjectGroupDesc varchar(100), ProjectGroupTree varchar(255));
 CREATE TABLE IF NOT EXISTS tdProjectStates (ProjectStateName varchar(50) PRIMARY KEY, ProjectStateDesc varchar(100));
 CREATE TABLE IF NOT EXISTS tdProjectOrderPos (ProjectID integer, OrderID integer, ProductID integer, Quantity numeric(19,4) NOT NULL DEFAULT 0,

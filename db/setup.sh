@@ -3,7 +3,8 @@
 # PostgreSQL, creates the role and the database "enterprise" anew, loads db/schema.sql, and
 # writes the settings that RegistryFunctions reads (LocalMachine\Software\dorrador\3.0\Options)
 # into Mono's registry store, pointing at PostgreSQL on 127.0.0.1 through the SQL Server
-# stand-in ("pgsql:" in the server name), and prepares the database's document folders as an
+# stand-in ("pgsql:" in the server name) and naming the web start's address as the web root
+# (WebRootName, web/start.sh hands on its port), and prepares the database's document folders as an
 # installation does. Safe to run again: it starts from a clean state.
 set -euo pipefail
 cd "$(dirname "$0")"
@@ -44,6 +45,7 @@ cat > "$reg/values.xml" <<EOF
 <value name="SysUser" type="string">$(encode $name)</value>
 <value name="SysPwd" type="string">$(encode $name)</value>
 <value name="MaxPoolSize" type="int">50</value>
+<value name="WebRootName" type="string">${WEB_ROOT_NAME:-127.0.0.1:8080}</value>
 </values>
 EOF
 # The database's document folders, named after its encoded name (sCurrentDatabase(True)): under

@@ -10,4 +10,12 @@ void Application_Start(object sender, EventArgs e)
     Application["WebPageRoot"] = HttpRuntime.AppDomainAppVirtualPath.TrimEnd('/');
     Application["AppPath"] = HttpRuntime.AppDomainAppPath.TrimEnd('/', '\\');
 }
+
+// The portal's document links (/webportal/<portal>/documents/<id>/<file>, 080
+// Toolfunctions.gsGetDocumentPortalPath) lead to the portal's document page.
+void Application_BeginRequest(object sender, EventArgs e)
+{
+    var m = System.Text.RegularExpressions.Regex.Match(Request.AppRelativeCurrentExecutionFilePath, "^~/webportal/[^/]+/documents/([0-9]+)/[^/]*$", System.Text.RegularExpressions.RegexOptions.IgnoreCase);
+    if (m.Success) Context.RewritePath("~/webportal/Document.aspx", "", "DocumentID=" + m.Groups[1].Value + "&" + Request.QueryString, false);
+}
 </script>

@@ -6,6 +6,10 @@
 // (SmartReportTools.goGenerateReportPageObject) once its row is found, with the report dialog's
 // values (Params, <DlgParams>...): its caption, header, the rows of every page and its footer as
 // an HTML table; columns named RptGroup..., Hidden... and Entity... are not shown, as in 071.
+// As the print engine (066) reads a report: where the first RptGroup column's value changes, the
+// group's title (gsGetRptInfoString wfRptInfoGroupTitle, <RptGroupValue> added to the values);
+// after a group's last row, its footer (goGetRptGroupFooter); the report's footers as long as the
+// report names a next one (sRepeatParam); with no rows, the report's hint (wfRptInfoNoData).
 string msReport()
 {
     string sParams = Request["Params"] ?? "<DlgParams></DlgParams>", sInfo = "", sRepeat = "";
@@ -20,29 +24,52 @@ string msReport()
     if (oHeader != null) foreach (clsRptHeaderItem oItem in oHeader.gcolGetItems()) sb.Append("<th>" + HttpUtility.HtmlEncode(oItem.sDesc) + "</th>");
     sb.Append("</tr>\n");
     int lPages = oRpt.glGetRptPageCount(oClientInfo, sParams, ref sInfo);
+    var lRows = new System.Collections.Generic.List<string[]>();
+    string sGroupField = null;
     for (int lPage = 1; lPage <= lPages; lPage++)
     {
         var rs = oRpt.grsGetRptBody(oClientInfo, sParams, lPage);
         if (rs != null) rs.MoveFirst(); // as 071's engine does: a body may come back at its end
         for (; rs != null && !rs.EOF; rs.MoveNext())
         {
-            sb.Append("<tr>");
+            var sbRow = new StringBuilder("<tr>");
+            string sGroup = "";
             for (int i = 0; i < rs.Fields.Count(); i++)
             {
                 string sName = (rs.get_Fields(i).Name ?? "").ToLower();
-                if (!sName.StartsWith("rptgroup") && !sName.StartsWith("hidden") && !sName.StartsWith("entity")) sb.Append("<td>" + HttpUtility.HtmlEncode(rs.get_Fields(i).sValue) + "</td>");
+                if (sName.Contains("rptgroup") && (sGroupField ?? sName) == sName) { sGroupField = sName; sGroup = rs.get_Fields(i).sValue; }
+                if (!sName.StartsWith("rptgroup") && !sName.StartsWith("hidden") && !sName.StartsWith("entity")) sbRow.Append("<td>" + HttpUtility.HtmlEncode(rs.get_Fields(i).sValue) + "</td>");
             }
-            sb.Append("</tr>\n");
+            lRows.Add(new[] { sbRow.Append("</tr>\n").ToString(), sGroup });
         }
     }
-    clsRptFooter oFooter = oRpt.goGetRptFooter(oClientInfo, sParams, ref sRepeat);
-    if (oFooter != null)
+    for (int i = 0; i < lRows.Count; i++)
     {
-        sb.Append("<tr>");
-        foreach (clsRptFooterItem oItem in oFooter.gcolGetItems()) sb.Append("<td>" + HttpUtility.HtmlEncode(oItem.sDesc) + "</td>");
-        sb.Append("</tr>\n");
+        string sGroup = lRows[i][1], sGroupParams = sParams.Replace("</DlgParams>", "<RptGroupValue>" + System.Security.SecurityElement.Escape(sGroup) + "</RptGroupValue></DlgParams>");
+        if (sGroup != (i == 0 ? "" : lRows[i - 1][1]))
+            sb.Append("<tr class=\"RptGroup\"><td colspan=\"99\">" + msText(oRpt.gsGetRptInfoString(oClientInfo, sGroupParams, PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)) + "</td></tr>\n");
+        sb.Append(lRows[i][0]);
+        if (sGroupField != null && (i == lRows.Count - 1 || lRows[i + 1][1] != sGroup))
+            mAppendFooter(sb, oRpt.goGetRptGroupFooter(oClientInfo, sGroupParams, sGroup), "RptGroupFooter");
     }
-    return sb.Append("</table>\n<p>" + HttpUtility.HtmlEncode(sInfo) + "</p>").ToString();
+    do mAppendFooter(sb, oRpt.goGetRptFooter(oClientInfo, sParams, ref sRepeat), "RptFooter");
+    while (!string.IsNullOrEmpty(sRepeat));
+    if (lRows.Count == 0) sInfo = (sInfo + " " + oRpt.gsGetRptInfoString(oClientInfo, sParams, PublicEnums.wfEnumRptInfoStrings.wfRptInfoNoData)).Trim();
+    return sb.Append("</table>\n<p>" + msText(sInfo) + "</p>").ToString();
+}
+
+void mAppendFooter(StringBuilder sb, clsRptFooter oFooter, string sClass)
+{
+    if (oFooter == null) return;
+    sb.Append("<tr class=\"" + sClass + "\">");
+    foreach (clsRptFooterItem oItem in oFooter.gcolGetItems()) sb.Append("<td>" + HttpUtility.HtmlEncode(oItem.sDesc) + "</td>");
+    sb.Append("</tr>\n");
+}
+
+// A report's text without the marks the print engine takes out ($entity<Name>$, $PageBreak$).
+static string msText(string sText)
+{
+    return HttpUtility.HtmlEncode(System.Text.RegularExpressions.Regex.Replace(sText ?? "", @"(?i)\$(entity\w*|PageBreak)\$", ""));
 }
 </script>
 <html>

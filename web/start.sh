@@ -1,13 +1,17 @@
 #!/usr/bin/env bash
 # The program's start: build, put the built parts into web/bin, prepare the database and its
-# document folders (db/setup.sh), and run the web application through web/host on 127.0.0.1.
+# document folders (db/setup.sh), and run the web application through web/host on 127.0.0.1, with
+# the program's event log in /var/lib/dorrador/eventlog and a virtual X display (Xvfb) for the
+# Windows Forms calls of the framework (003 BasicFunctions.DoEvents, as a lock wait calls it).
 #   Usage: web/start.sh [port]   (port 8080 if none)
 set -euo pipefail
 cd "$(dirname "$0")/.."
 export MONO_IOMAP=all
+export MONO_EVENTLOG_TYPE=local:/var/lib/dorrador/eventlog
+command -v xvfb-run >/dev/null || { apt-get update -qq; DEBIAN_FRONTEND=noninteractive apt-get install -y -qq xvfb xauth; }
 dotnet build Enterprise.sln
 dotnet build web/host/host.csproj   # also copies host.exe into web/bin
 shopt -s nullglob
 for f in [0-9]*/*/bin/Debug/*.dll stubs/*/bin/Debug/*.dll; do cp -f "$f" web/bin/; done
-if [ -x db/setup.sh ]; then db/setup.sh; fi
-cd web && exec mono bin/host.exe --port "${1:-8080}"
+if [ -x db/setup.sh ]; then WEB_ROOT_NAME="127.0.0.1:${1:-8080}" db/setup.sh; fi
+cd web && exec xvfb-run -a mono bin/host.exe --port "${1:-8080}"
