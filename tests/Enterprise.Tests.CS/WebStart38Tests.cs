@@ -159,7 +159,7 @@ public class LockWait38Tests : IClassFixture<LockWait38Tests.DisplayWebApp>
     public void HeldLockIsRefusedAfterTheWaitAndLeavesNoLockBehind()
     {
         var oClientInfo = goSession();
-        string sOther = "ClientID='wf38-other'", sOwn = "ClientID='" + ClientID + "' AND LockName='ServerProcess'";
+        string sOther = "ClientID='wf38-other'", sOwn = "ClientID='" + ClientID + "' AND LockName='ServerProcess' AND LockObjectID IN ('SalesContracts', 'StockCheck')";
         DataMethods2.glDBDelete(oClientInfo, "tsClientSysLocks", sOther);
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tsClientSysLocks (ClientID, DatabaseName, LockName, LockObjectID, UserName, LockType, LockCount) VALUES " +
             "('wf38-other', 'enterprise', 'SalesContractsCreate', '*', 'XYZ', 1, 1), ('wf38-other', 'enterprise', 'ServerProcess', 'StockCheck', 'XYZ', 1, 1)");
