@@ -8,10 +8,16 @@ set -euo pipefail
 cd "$(dirname "$0")/.."
 export MONO_IOMAP=all
 export MONO_EVENTLOG_TYPE=local:/var/lib/dorrador/eventlog
-command -v xvfb-run >/dev/null || { apt-get update -qq; DEBIAN_FRONTEND=noninteractive apt-get install -y -qq xvfb xauth; }
+command -v Xvfb >/dev/null || { apt-get update -qq; DEBIAN_FRONTEND=noninteractive apt-get install -y -qq xvfb; }
 dotnet build Enterprise.sln
 dotnet build web/host/host.csproj   # also copies host.exe into web/bin
 shopt -s nullglob
 for f in [0-9]*/*/bin/Debug/*.dll stubs/*/bin/Debug/*.dll; do cp -f "$f" web/bin/; done
 if [ -x db/setup.sh ]; then WEB_ROOT_NAME="127.0.0.1:${1:-8080}" db/setup.sh; fi
-cd web && exec xvfb-run -a mono bin/host.exe --port "${1:-8080}"
+# The X display on a free number; it ends with the host.
+display=$(mktemp)
+Xvfb -displayfd 1 -nolisten tcp >"$display" 2>/dev/null & xvfb=$!
+trap 'kill $xvfb; rm -f "$display"' EXIT
+until [ -s "$display" ]; do sleep 0.2; done
+export DISPLAY=":$(cat "$display")"
+cd web && mono bin/host.exe --port "${1:-8080}"
