@@ -355,7 +355,7 @@ CREATE VIEW master.sysdatabases AS SELECT datname::text COLLATE nocase AS name F
 ALTER TABLE tsEntities ADD COLUMN IF NOT EXISTS EntityID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS DBIndexFieldType integer NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS DBOwnerField varchar(100);
 INSERT INTO tsEntities (EntityName, EntityID, DBTableName, DBIndexField, DBIndexFieldType, DBOwnerField)
-VALUES ('Documents', 30, 'tdDocuments', 'DocumentID', 1, 'UserName') ON CONFLICT DO NOTHING;
+VALUES ('Documents', 6000, 'tdDocuments', 'DocumentID', 1, 'UserName') ON CONFLICT DO NOTHING;
 -- A user's personal document folders, owned by their UserInitials (DocPermissions' folder checks);
 -- the entity's number is chosen.
 INSERT INTO tsEntities (EntityName, EntityID, DBTableName, DBIndexField, DBIndexFieldType, DBOwnerField)
@@ -3628,6 +3628,8 @@ ALTER TABLE tdDocumentReferences ADD COLUMN IF NOT EXISTS IsMainPicture smallint
 CREATE TABLE IF NOT EXISTS tsDocumentReferenceTypes (TypeID integer PRIMARY KEY, EntityName varchar(100));
 ALTER TABLE tdDocuments ADD COLUMN IF NOT EXISTS DocumentGroup varchar(100);
 CREATE TABLE IF NOT EXISTS tdDocumentGroups (DocumentGroupName varchar(100) PRIMARY KEY, AddSalesOrderReference smallint NOT NULL DEFAULT 0);
+-- A document group's number, by which 009 DocPermissions checks its approvals.
+ALTER TABLE tdDocumentGroups ADD COLUMN IF NOT EXISTS GroupID integer;
 CREATE TABLE IF NOT EXISTS tdDocumentGroupsOrderConfig (ConfigID integer PRIMARY KEY, DocumentGroup varchar(100), OrderVariant integer NOT NULL DEFAULT 0, OrderType integer);
 ALTER TABLE tdProductCustomers ADD COLUMN IF NOT EXISTS Name1 varchar(255), ADD COLUMN IF NOT EXISTS Name2 varchar(255),
   ADD COLUMN IF NOT EXISTS ReferenceNumber varchar(100), ADD COLUMN IF NOT EXISTS DescriptionText text;
@@ -6143,6 +6145,45 @@ INSERT INTO tdSmartReportFieldTypes (TypeID, TypeDesc, BusinessComponent, Busine
   (7, 'EntityDesc', 'dorrador.FrontendSystem.AspReportFieldTypes', 'dorrador.FrontendSystem.AspReportFieldTypes.EntityDesc') ON CONFLICT DO NOTHING;
 -- An address is described by its matchcode (158 Entities.gsGetEntityDesc).
 UPDATE tsEntities SET DescriptionField = 'Matchcode' WHERE EntityName = 'Addresses' AND COALESCE(DescriptionField, '') = '';
+-- The entities the code names (158 Entities, 159 ItemApprovals, 088 attributes, 008 permissions): table,
+-- key, description, owner; a description kept in another table is read through DescriptionTable and
+-- DescriptionClause (108 ReportingTools). Numbered where the code numbers them (attribute values,
+-- hiring times, ratings, resources, the Exchange add-on's entities), else left at 0.
+ALTER TABLE tsEntities ADD COLUMN IF NOT EXISTS DescriptionTable varchar(100), ADD COLUMN IF NOT EXISTS DescriptionClause varchar(255);
+INSERT INTO tsEntities (EntityName, EntityID, DBTableName, DBIndexField, DBIndexFieldType, DescriptionField, DescriptionTable, DescriptionClause, DBOwnerField) VALUES
+  ('Employees', 1300, 'tdEmployees', 'EmployeeID', 1, 'Matchcode', 'tdAddresses', 'tdAddresses.AddressID=tdEmployees.AddressID', NULL),
+  ('Representatives', 1500, 'tdRepresentatives', 'RepresentativeID', 1, 'Matchcode', 'tdAddresses', 'tdAddresses.AddressID=tdRepresentatives.AddressID', NULL),
+  ('Suppliers', 1200, 'tdSuppliers', 'SupplierID', 1, 'Matchcode', 'tdAddresses', 'tdAddresses.AddressID=tdSuppliers.AddressID', NULL),
+  ('Partners', 0, 'tdPartners', 'PartnerID', 1, 'Matchcode', 'tdAddresses', 'tdAddresses.AddressID=tdPartners.AddressID', NULL),
+  ('Prospects', 0, 'tdProspects', 'ProspectID', 1, 'Matchcode', 'tdAddresses', 'tdAddresses.AddressID=tdProspects.AddressID', NULL),
+  ('Competitors', 0, 'tdCompetitors', 'CompetitorID', 1, 'Matchcode', 'tdAddresses', 'tdAddresses.AddressID=tdCompetitors.AddressID', NULL),
+  ('Contacts', 1050, 'tdContacts', 'ContactID', 1, 'Matchcode', NULL, NULL, NULL),
+  ('SalesOrders', 3000, 'tdSalesOrders', 'OrderID', 1, 'OrderNumber', NULL, NULL, NULL),
+  ('ProductionOrders', 0, 'tdProductionOrders', 'ProductionOrderID', 1, 'OrderNumber', NULL, NULL, NULL),
+  ('ProductionOrderPositions', 0, 'tdProductionOrderPositions', 'ProductionOrderPosID', 1, 'DescriptionText', NULL, NULL, NULL),
+  ('PPSOrderPositions', 0, 'tdPPSOrderPositions', 'PPSOrderPosID', 1, 'DescriptionText', NULL, NULL, NULL),
+  ('WorkProcesses', 0, 'tdWorkProcesses', 'WorkProcessID', 1, 'Name1', NULL, NULL, NULL),
+  ('Resources', 9500, 'tdResources', 'ResourceID', 1, 'ResourceDesc', NULL, NULL, 'UserInitials'),
+  ('CostCenter', 0, 'tdCostCenter', 'CostCenterID', 1, 'CostCenterDesc', NULL, NULL, NULL),
+  ('CostObjectives', 0, 'tdCostObjectives', 'CostObjectiveID', 1, 'CostObjectiveDesc', NULL, NULL, NULL),
+  ('CostTypes', 0, 'tdCostTypes', 'CostTypeID', 1, 'CostTypeDesc', NULL, NULL, NULL),
+  ('CalculationPos', 0, 'tdCalculationDefinition', 'PosID', 1, 'PosDesc', NULL, NULL, NULL),
+  ('ImpersonalAccounts', 0, 'tdImpersonalAccounts', 'AccountID', 1, 'AccountDesc', NULL, NULL, NULL),
+  ('CashBooks', 0, 'tdCashBooks', 'CashBookID', 1, 'AccountDesc', 'tdImpersonalAccounts', 'tdImpersonalAccounts.AccountID=tdCashBooks.AccountID', NULL),
+  ('Coupons', 0, 'tdCoupons', 'CouponID', 1, 'CouponDesc', NULL, NULL, NULL),
+  ('Divisions', 0, 'tdDivisions', 'DivisionID', 1, 'DivisionDesc', NULL, NULL, NULL),
+  ('LeadStates', 0, 'tdLeadStates', 'StateID', 1, 'StateDesc', NULL, NULL, NULL),
+  ('StockMovementTypes', 0, 'tdStockMovementTypes', 'MovementID', 1, 'MovementDesc', NULL, NULL, NULL),
+  ('Contracts', 0, 'tdSalesOrderContracts', 'ContractID', 1, 'ContractDesc', NULL, NULL, NULL),
+  ('WPTexts', 5700, 'tdWPTexts', 'TextID', 1, 'TextDesc', NULL, NULL, NULL),
+  ('SupportCases', 7600, 'tdSupportCases', 'CaseID', 1, 'CaseDesc', NULL, NULL, NULL),
+  ('Tasks', 6600, 'tsTasks', 'TaskID', 1, 'TaskDesc', NULL, NULL, NULL),
+  ('CustomReports', 0, 'tdCustomReports', 'ReportID', 1, 'ReportDesc', NULL, NULL, NULL),
+  ('DocumentGroups', 0, 'tdDocumentGroups', 'GroupID', 1, 'DocumentGroupName', NULL, NULL, NULL)
+ON CONFLICT (EntityName) DO NOTHING;
+UPDATE tsEntities SET DescriptionField = 'Matchcode', DescriptionTable = 'tdAddresses', DescriptionClause = 'tdAddresses.AddressID=tdCustomers.AddressID'
+  WHERE EntityName = 'Customers' AND COALESCE(DescriptionField, '') = '';
+UPDATE tsEntities SET DescriptionField = 'Matchcode' WHERE EntityName = 'Products' AND COALESCE(DescriptionField, '') = '';
 INSERT INTO tdSmartReportFields (FieldID, SectionID, FieldType, FieldTop, FieldLeft, FieldWidth, FieldHeight, FieldDesc) VALUES
   (9205, 9101, 5, 0, 150, 40, 10, 'Logo') ON CONFLICT DO NOTHING;
 INSERT INTO tdSmartReportFieldProperties (FieldID, PropertyName, PropertyValue) SELECT 9205, 'DocumentID', '8001'

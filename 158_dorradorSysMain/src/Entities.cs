@@ -9,7 +9,7 @@ namespace dorrador.Sys.Main
     /// <summary>
     /// The program's entities (Customers, Products, SalesOrders ...) as tsEntities describes them:
     /// EntityID, EntityName, DBTableName, DBIndexField, DBIndexFieldType (0 and 3: text key),
-    /// DescriptionField, UniqueField, ExternalIndexField.
+    /// DescriptionField (with DescriptionTable, DescriptionClause), UniqueField, ExternalIndexField.
     /// </summary>
     public class Entities
     {
@@ -61,14 +61,19 @@ namespace dorrador.Sys.Main
         }
 
         /// <summary>
-        /// The description (DescriptionField) of one record of the entity. The description type
-        /// of the callers is accepted; every type gives that field.
+        /// The description (DescriptionField) of one record of the entity, read from the
+        /// DescriptionTable row that DescriptionClause ties to it where the entity names one (as
+        /// 108's report columns read it). The description type of the callers is accepted; every
+        /// type gives that field.
         /// </summary>
         public static string gsGetEntityDesc(ClientInfo oClientInfo, string sEntity, object vntRecordID, object nDescType = null)
         {
             Recordset rs = mrsEntity(oClientInfo, sEntity);
             if (rs.EOF || string.IsNullOrEmpty(rs["DescriptionField"].sValue)) return "";
-            return DataMethods.gsGetDBValue(oClientInfo, rs["DescriptionField"].sValue, rs["DBTableName"].sValue, msClause(rs, vntRecordID));
+            string sField = rs["DescriptionField"].sValue;
+            if (!string.IsNullOrEmpty(rs["DescriptionTable"].sValue))
+                sField = "(SELECT " + sField + " FROM " + rs["DescriptionTable"].sValue + " WHERE " + rs["DescriptionClause"].sValue + ")";
+            return DataMethods.gsGetDBValue(oClientInfo, sField, rs["DBTableName"].sValue, msClause(rs, vntRecordID));
         }
 
         /// <summary>
