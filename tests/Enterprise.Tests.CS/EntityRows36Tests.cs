@@ -1,9 +1,7 @@
 using static TestSession;
-using dorrador.BusinessTasks.Reporting.wfIRptInterface;
 using dorrador.FrontendApp.Print;
 using dorrador.Sys.Data;
 using dorrador.Sys.Document;
-using dorrador.Sys.Tools;
 using Xunit;
 
 // Issue 36's tsEntities rows as the code reads them: reports created from their tsReportingPage rows
@@ -12,13 +10,6 @@ using Xunit;
 // 6000) is open to that group's member through 009 DocPermissions (the Documents entity's number).
 public class EntityRows36Tests
 {
-    static IRptInterface goReport(ClientInfo oClientInfo, string sReportingName)
-    {
-        string sClause = "ReportingName=" + DataTools.gsStr2Sql(sReportingName);
-        return (IRptInterface)BasicFunctions.CreateObject(DataMethods.gsGetDBValue(oClientInfo, "BusinessComponent", "tsReportingPage", sClause),
-            DataMethods.gsGetDBValue(oClientInfo, "BusinessTaskFullName", "tsReportingPage", sClause));
-    }
-
     [Fact]
     public void ReportsDescribeTheirEntitiesAndDocumentApprovalsMeetTheirChecks()
     {
