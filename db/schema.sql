@@ -3530,6 +3530,8 @@ CREATE TABLE IF NOT EXISTS tdSalesOrderContractBatches (ContractBatchID integer 
   DueDate timestamp, DivisionNr integer NOT NULL DEFAULT 0, BatchDesc varchar(255));
 CREATE TABLE IF NOT EXISTS tdSalesOrderContractResults (ContractResultsID integer PRIMARY KEY, ContractBatchID integer NOT NULL DEFAULT 0,
   ContractID integer NOT NULL DEFAULT 0, OrderID integer NOT NULL DEFAULT 0, StartDate timestamp, EndDate timestamp, ErrorText text);
+-- The contracts' sales values per period of a year (SalesContractsSalesValues).
+CREATE TABLE IF NOT EXISTS tsTempSalesContractValues (SalesPeriod integer NOT NULL DEFAULT 0, ContractID integer NOT NULL DEFAULT 0, SalesValue numeric(19,4) NOT NULL DEFAULT 0);
 -- The contract run (its orders per period), the next cancel dates, the contracts' sales values,
 -- the correction wizard and the price change, each a server process.
 INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES

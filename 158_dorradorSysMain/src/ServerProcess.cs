@@ -96,9 +96,8 @@ namespace dorrador.Sys.Main
             ClientValues.gbSetClientValue(oClientInfo, "ServerProcess_" + sProcessName + "_Params", sParams);
             ClientValues.gbSetClientValue(oClientInfo, "ServerProcess_" + sProcessName + "_IDs", sItemIDs);
             ClientValues.gbSetClientValue(oClientInfo, "ServerProcess_" + sProcessName + "_Batch", 0);
-            // An empty ID list still counts as one item, because splitting an empty string yields
-            // one element.
-            lItemCount = StringFunctions.Split(sItemIDs, ";").GetUpperBound(0) + 1;
+            // An empty ID list holds no item (splitting an empty string yields one empty element).
+            lItemCount = Extensions.bIsNullOrEmpty(sItemIDs) ? 0 : StringFunctions.Split(sItemIDs, ";").GetUpperBound(0) + 1;
             return true;
         }
 #pragma warning disable CS0168 // Die Variable ist deklariert, wird aber nie verwendet.
@@ -137,7 +136,7 @@ namespace dorrador.Sys.Main
                 return false;
             }
             bool bSucceeded = true;
-            string[] sItemIDList = StringFunctions.Split(sItemIDs, ";");
+            string[] sItemIDList = Extensions.bIsNullOrEmpty(sItemIDs) ? new string[0] : StringFunctions.Split(sItemIDs, ";");
             if (lBatchEnd > sItemIDList.GetUpperBound(0))
             {
                 lBatchEnd = sItemIDList.GetUpperBound(0);
