@@ -2601,8 +2601,10 @@ CREATE TABLE IF NOT EXISTS tdBookingSessionPos (PosID integer PRIMARY KEY, Sessi
   TemplateID integer NOT NULL DEFAULT 0, CancelPosID integer NOT NULL DEFAULT 0, UserName varchar(50));
 CREATE TABLE IF NOT EXISTS tdBookingSessionPosSplit (SplitPosID integer PRIMARY KEY, SessionPosID integer, AccountType integer, Account integer,
   BookingAmount numeric(19,4) NOT NULL DEFAULT 0, BookingAmountInternal numeric(19,4) NOT NULL DEFAULT 0, BookingText varchar(255));
-CREATE TABLE IF NOT EXISTS tdBookingSessionPosCostAcc (PosID integer PRIMARY KEY, SessionPosID integer, CostCenterID integer NOT NULL DEFAULT 0,
-  CostObjectiveID integer NOT NULL DEFAULT 0, ProjectID integer NOT NULL DEFAULT 0, Amount numeric(19,4) NOT NULL DEFAULT 0, Percentage numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdBookingSessionPosCostAcc (PosID integer PRIMARY KEY, SessionPosID integer, CostCenter integer NOT NULL DEFAULT 0,
+  CostObjective integer NOT NULL DEFAULT 0, ProjectID integer NOT NULL DEFAULT 0, Amount numeric(19,4) NOT NULL DEFAULT 0, Percentage numeric(19,4) NOT NULL DEFAULT 0,
+  DebitAmount numeric(19,4) NOT NULL DEFAULT 0, CreditAmount numeric(19,4) NOT NULL DEFAULT 0, DebitAmountInternal numeric(19,4) NOT NULL DEFAULT 0,
+  CreditAmountInternal numeric(19,4) NOT NULL DEFAULT 0, CurrUnit varchar(10));
 CREATE TABLE IF NOT EXISTS tdBookingSessionPosOpenItems (PosID integer PRIMARY KEY, SessionPosID integer, OpenItemID integer NOT NULL DEFAULT 0,
   OpenItemNumber varchar(50), Amount numeric(19,4) NOT NULL DEFAULT 0, AmountInternal numeric(19,4) NOT NULL DEFAULT 0, CurrUnit varchar(10),
   OpenItemDate timestamp, DueDate timestamp, DivisionNr integer, PaymentCondition integer NOT NULL DEFAULT 0, SetCompleted smallint NOT NULL DEFAULT 0);
@@ -2617,8 +2619,7 @@ ALTER TABLE tdBookingSessionPosSplit ADD COLUMN IF NOT EXISTS SplitBookingText v
   ADD COLUMN IF NOT EXISTS TaxAmountInternal numeric(19,4) NOT NULL DEFAULT 0;
 ALTER TABLE tdBookingSessionPos ADD COLUMN IF NOT EXISTS TaxAmountInternal numeric(19,4) NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS BookingSplitNet smallint NOT NULL DEFAULT 0;
-ALTER TABLE tdImpersonalAccounts ADD COLUMN IF NOT EXISTS TaxKey integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CostAccounting smallint NOT NULL DEFAULT 0,
-  ADD COLUMN IF NOT EXISTS DefaultCostCenterID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS DefaultCostObjectiveID integer NOT NULL DEFAULT 0;
+ALTER TABLE tdImpersonalAccounts ADD COLUMN IF NOT EXISTS TaxKey integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CostAccounting smallint NOT NULL DEFAULT 0;
 -- 058 periodic bookings: the templates (IntervalType 0 monthly, 1 every two months, 2 quarterly, 3 half-yearly,
 -- 4 yearly, from StartPeriod to EndPeriod), their splits and cost allocations (SessionPosID: the template's
 -- PosID), and the journal of the positions made from them, one per template and period.
@@ -2634,8 +2635,8 @@ CREATE TABLE IF NOT EXISTS tdPeriodicBookingPos (PosID integer PRIMARY KEY, Peri
 CREATE TABLE IF NOT EXISTS tdPeriodicBookingPosSplit (SplitPosID integer PRIMARY KEY, SessionPosID integer, AccountType integer, Account integer,
   BookingAmount numeric(19,4) NOT NULL DEFAULT 0, BookingAmountInternal numeric(19,4) NOT NULL DEFAULT 0, BookingText varchar(255),
   TaxKey integer NOT NULL DEFAULT 0);
-CREATE TABLE IF NOT EXISTS tdPeriodicBookingPosCostAcc (PosID integer PRIMARY KEY, SessionPosID integer, CostCenterID integer NOT NULL DEFAULT 0,
-  CostObjectiveID integer NOT NULL DEFAULT 0, ProjectID integer NOT NULL DEFAULT 0, Amount numeric(19,4) NOT NULL DEFAULT 0, Percentage numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdPeriodicBookingPosCostAcc (PosID integer PRIMARY KEY, SessionPosID integer, CostCenter integer NOT NULL DEFAULT 0,
+  CostObjective integer NOT NULL DEFAULT 0, ProjectID integer NOT NULL DEFAULT 0, Amount numeric(19,4) NOT NULL DEFAULT 0, Percentage numeric(19,4) NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdPeriodicBookingJournal (PosID integer, SessionPosID integer, Period integer, PosIndex integer, PRIMARY KEY (PosID, Period));
 -- 058 GDPdU export: the tables of an export group (period, division and filter columns), their columns,
 -- the relations between columns, and the archives made (the zip in ExportFile).

@@ -38,7 +38,7 @@ public class LedgerJobs36Tests
             "DELETE FROM tdOpenItemsDebtSub WHERE OpenItemID IN (447111, 447112)", "DELETE FROM tdOpenItemsDebtMain WHERE OpenItemID IN (447111, 447112)",
             "DELETE FROM tdAdjustmentBookingSubPos WHERE MainPosID IN (SELECT PosID FROM tdAdjustmentBookingMainPos WHERE SrcSessionPosID BETWEEN 447131 AND 447139)",
             "DELETE FROM tdAdjustmentBookingMainPos WHERE SrcSessionPosID BETWEEN 447131 AND 447139", "DELETE FROM tdAdjustmentBookingBatches WHERE BasePeriod=2041003",
-            "DELETE FROM tdBookingSessionPosOpenItems WHERE SessionPosID IN " + sPos, "DELETE FROM tdBookingSessionPos WHERE SessionID IN (SELECT SessionID FROM tdBookingSessions WHERE BookingJournalID=4471)",
+            "DELETE FROM tdBookingSessionPosOpenItems WHERE SessionPosID IN " + sPos, "DELETE FROM tdBookingSessionPosCostAcc WHERE SessionPosID IN " + sPos + " OR SessionPosID BETWEEN 447131 AND 447139", "DELETE FROM tdBookingSessionPos WHERE SessionID IN (SELECT SessionID FROM tdBookingSessions WHERE BookingJournalID=4471)",
             "DELETE FROM tdBookingSessions WHERE BookingJournalID=4471", "DELETE FROM tdBookingSessionPos WHERE PosID BETWEEN 447131 AND 447139",
             "DELETE FROM tdCashBookPos WHERE CashBookID=4471", "DELETE FROM tdCashBooks WHERE CashBookID=4471", "DELETE FROM tdCashBookTemplates WHERE TemplateID=4471",
             "DELETE FROM tdCustomers WHERE CustomerID=447111", "DELETE FROM tdImpersonalAccounts WHERE AccountID BETWEEN 447101 AND 447129",
@@ -169,15 +169,19 @@ public class LedgerJobs36Tests
         mSetUp(oClientInfo);
         try
         {
-            Exec(oClientInfo, "INSERT INTO tdCashBookTemplates (TemplateID, TemplateDesc) VALUES (4471, 'Barbeleg')",
+            // The first entry names its cost center and objective, the second takes the template's cost center.
+            Exec(oClientInfo, "INSERT INTO tdCashBookTemplates (TemplateID, TemplateDesc, CostCenter) VALUES (4471, 'Barbeleg', 447103)",
                 "INSERT INTO tdGeneralProperties (PropertyName, DivisionNr, PropertyValue) VALUES ('BookingJournalIDCashBooks', 0, '4471')",
-                "INSERT INTO tdCashBookPos (PosID, CashBookID, BookingPeriod, PosNumber, BookingDate, UserName, TemplateID, BookingDirection, BookingAmount, ContraAccountID, BookingText) VALUES " +
-                "(447101, 4471, 2041003, '1', '2041-03-03', 'ADM', 4471, 0, 11.90, 447102, 'Papier'), (447102, 4471, 2041003, '2', '2041-03-04', 'ADM', 4471, 1, 50, 447103, 'Verkauf')");
+                "INSERT INTO tdCashBookPos (PosID, CashBookID, BookingPeriod, PosNumber, BookingDate, UserName, TemplateID, BookingDirection, BookingAmount, TaxAmount, ContraAccountID, CostCenterID, CostObjectiveID, BookingText) VALUES " +
+                "(447101, 4471, 2041003, '1', '2041-03-03', 'ADM', 4471, 0, 11.90, 1.90, 447102, 447101, 447102, 'Papier'), (447102, 4471, 2041003, '2', '2041-03-04', 'ADM', 4471, 1, 50, 0, 447103, 0, 0, 'Verkauf')");
             Assert.True(mbRun(oClientInfo, "CashBookTransfer", "4471;2041003"), oClientInfo.oErrors.sErrText());
             Assert.Contains("2 Buchungen übertragen", ClientValues.gsGetClientValue(oClientInfo, "CashBookTransferInfo"));
             int lPosID = DataMethods.glGetDBValue(oClientInfo, "BookingPosID", "tdCashBookPos", "PosID=447102");
             Assert.Equal("KB2041003_2", DataMethods.gsGetDBValue(oClientInfo, "DocumentNumber", "tdBookingSessionPos", "PosID=" + lPosID + " AND PosState=1"));
             Assert.Equal(50m, DataMethods.gcGetDBValue(oClientInfo, "DebitAmountInternal", "tdBookingJournalPos", "AccountID=447101 AND SessionPosID=" + lPosID));
+            const string sCash = "CostCenter,CostObjective,DebitAmount,CreditAmount";
+            Assert.Equal("447101/447102/10/0", msCostAcc(oClientInfo, DataMethods.glGetDBValue(oClientInfo, "BookingPosID", "tdCashBookPos", "PosID=447101"), sCash));
+            Assert.Equal("447103/0/0/50", msCostAcc(oClientInfo, lPosID, sCash));
 
             Assert.True(mbRun(oClientInfo, "CashBookTransferUndo", "4471;2041003"), oClientInfo.oErrors.sErrText());
             Assert.False(DataMethods.gbDBExists(oClientInfo, "PosID", "tdCashBookPos", "CashBookID=4471 AND BookingPosID IS NOT NULL"));
@@ -199,8 +203,10 @@ public class LedgerJobs36Tests
         mSetUp(oClientInfo);
         try
         {
-            Exec(oClientInfo, "INSERT INTO tdImpersonalAccounts (AccountID, AccountNumber, AccountDesc, PeriodAdjustmentAccountID) VALUES (447121, '4360', 'Versicherungen', 447122), " +
-                "(447122, '4361', 'Versicherungen abgegrenzt', 0), (447123, '0980', 'Aktive Rechnungsabgrenzung', 0)",
+            // The first position carries a cost allocation, the second none: its main booking takes the cost account's.
+            Exec(oClientInfo, "INSERT INTO tdImpersonalAccounts (AccountID, AccountNumber, AccountDesc, PeriodAdjustmentAccountID, CostAccounting, CostCenter, CostObjective) VALUES " +
+                "(447121, '4360', 'Versicherungen', 447122, 0, 0, 0), (447122, '4361', 'Versicherungen abgegrenzt', 0, 1, 447103, 447104), (447123, '0980', 'Aktive Rechnungsabgrenzung', 0, 0, 0, 0)",
+                "INSERT INTO tdBookingSessionPosCostAcc (PosID, SessionPosID, CostCenter, CostObjective, DebitAmountInternal) VALUES (447131, 447131, 447101, 447102, 300)",
                 "INSERT INTO tdBookingAccounts (AccountName, DivisionNr, ImpersonalAccountID) VALUES ('ARAP', 1, 447123)",
                 "INSERT INTO tdGeneralProperties (PropertyName, DivisionNr, PropertyValue) VALUES ('AdjustmentBookingBookingJournal', 1, '4471')",
                 "INSERT INTO tdBookingSessionPos (PosID, SessionID, DivisionNr, BookingDate, BookingPeriod, DocumentNumber, DebitAccountType, DebitAccount, CreditAccountType, CreditAccount," +
@@ -216,6 +222,10 @@ public class LedgerJobs36Tests
             Assert.Equal("2041004;2041005", string.Join(";", mValues(oClientInfo, "s.SubPeriod", 447132)));
             int lMainPos = DataMethods.glGetDBValue(oClientInfo, "MainSessionPosID", "tdAdjustmentBookingMainPos", "SrcSessionPosID=447131");
             Assert.Equal(300m, DataMethods.gcGetDBValue(oClientInfo, "DebitAmountInternal", "tdBookingJournalPos", "AccountID=447123 AND SessionPosID=" + lMainPos));
+            Assert.Equal("447101/447102/0/300", msCostAcc(oClientInfo, lMainPos, "CostCenter,CostObjective,DebitAmountInternal,CreditAmountInternal"));
+            Assert.Equal("447101/447102;447101/447102;447101/447102", string.Join(";", mValues(oClientInfo, "s.SubSessionPosID", 447131)
+                .ConvertAll(sID => msCostAcc(oClientInfo, int.Parse(sID), "CostCenter,CostObjective"))));
+            Assert.Equal("447103/447104", msCostAcc(oClientInfo, DataMethods.glGetDBValue(oClientInfo, "MainSessionPosID", "tdAdjustmentBookingMainPos", "SrcSessionPosID=447132"), "CostCenter,CostObjective"));
 
             // Booked positions are not marked again; a position into periods not yet created is refused.
             Exec(oClientInfo, "UPDATE tdBookingSessionPos SET PeriodAdjustmentTo=2041009 WHERE PosID=447132",
@@ -230,6 +240,20 @@ public class LedgerJobs36Tests
             Assert.False(DataMethods.gbDBExists(oClientInfo, "PosID", "tdAdjustmentBookingMainPos", "SrcSessionPosID=447133"));
         }
         finally { mClean(oClientInfo); }
+    }
+
+    /// <summary>The cost allocations of a session position, their fields joined by "/".</summary>
+    static string msCostAcc(ClientInfo oClientInfo, int lSessionPosID, string sFields)
+    {
+        var asRows = new List<string>();
+        Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, sFields, "tdBookingSessionPosCostAcc", "SessionPosID=" + lSessionPosID, "", "PosID");
+        for (; !rs.EOF; rs.MoveNext())
+        {
+            var asValues = new List<string>();
+            for (int i = 0; i < sFields.Split(',').Length; i++) asValues.Add(rs[i].cValue.ToString("0.##"));
+            asRows.Add(string.Join("/", asValues));
+        }
+        return string.Join(";", asRows);
     }
 
     static List<string> mValues(ClientInfo oClientInfo, string sField, int lSrcPosID)

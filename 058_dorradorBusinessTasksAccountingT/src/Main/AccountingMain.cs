@@ -310,8 +310,8 @@ namespace dorrador.BusinessTasks.Accounting.Main
 		{
 			SessionPosCostAcc oCostAcc = new SessionPosCostAcc();
 			oCostAcc.bInitCreation(oClientInfo, this);
-			oCostAcc.oMember.set_Prop("CostCenterID", lCostCenterID);
-			oCostAcc.oMember.set_Prop("CostObjectiveID", lCostObjectiveID);
+			oCostAcc.oMember.set_Prop("CostCenter", lCostCenterID);
+			oCostAcc.oMember.set_Prop("CostObjective", lCostObjectiveID);
 			oCostAcc.oMember.set_Prop("ProjectID", lProjectID);
 			return oCostAccs.bAdd(oCostAcc, -1);
 		}
@@ -321,10 +321,10 @@ namespace dorrador.BusinessTasks.Accounting.Main
 		{
 			string sSide = bDebitCost(oClientInfo) ? "Debit" : bCreditCost(oClientInfo) ? "Credit" : null;
 			if (sSide == null) return false;
-			Recordset rs = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "DefaultCostCenterID,DefaultCostObjectiveID", "tdImpersonalAccounts", "AccountID=@AccountID",
+			Recordset rs = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "CostCenter,CostObjective", "tdImpersonalAccounts", "AccountID=@AccountID",
 				new QueryParams("AccountID", oMember.get_lProp(sSide + "Account", 0)));
-			if (rs.EOF || (rs["DefaultCostCenterID"].lValue == 0 && rs["DefaultCostObjectiveID"].lValue == 0)) return false;
-			return bAddCostAcc(oClientInfo, rs["DefaultCostCenterID"].lValue, rs["DefaultCostObjectiveID"].lValue, 0);
+			if (rs.EOF || (rs["CostCenter"].lValue == 0 && rs["CostObjective"].lValue == 0)) return false;
+			return bAddCostAcc(oClientInfo, rs["CostCenter"].lValue, rs["CostObjective"].lValue, 0);
 		}
 
 		/// <summary>
