@@ -23,9 +23,10 @@ namespace dorrador.BusinessTasks.PPS.PPSOrders
             return ToolFunctions.glGetResourceTimeModel(oClientInfo, mlResourceID);
         }
 
+        /// <summary>The free working time from dtFrom to dtTo; 121 ends the day's last slot at the end it is given, so dtTo is held to the day's working time.</summary>
         public decimal gcGetAvailableAmount(ClientInfo oClientInfo, DateTime dtFrom, DateTime dtTo, bool bCheckSpecialDays = true)
         {
-            return ToolFunctions.gdGetAvailableAmountInIntervall(oClientInfo, mlResourceID, dtFrom, dtTo, "100", true, bCheckSpecialDays);
+            return ToolFunctions.gdGetAvailableAmountInIntervall(oClientInfo, mlResourceID, dtFrom, gdtGetLastAvailable(oClientInfo, dtTo), "100", true, bCheckSpecialDays);
         }
 
         /// <summary>The end of dAmount working time from dtStart on.</summary>

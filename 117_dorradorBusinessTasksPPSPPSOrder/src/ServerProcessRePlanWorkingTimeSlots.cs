@@ -334,9 +334,9 @@ namespace dorrador.BusinessTasks.PPS.PPSOrderTools
 
 			if (rsPos["ResourceID"].lValue > 0)
 			{
-				// The row is moved to the next boundary at which the assigned resource is
-				// available, unless that boundary lies before the computed start.
-				dtAvDate = ToolFunctions.gdtGetAvailableBoundaryDate(oClientInfo, rsPos["ResourceID"].lValue, dtNewAllocFrom, true, false, 100);
+				// The row is moved to the start of the assigned resource's working time on its
+				// day (121 gives it as a time of day), unless that lies before the computed start.
+				dtAvDate = dtNewAllocFrom.Date + ToolFunctions.gdtGetAvailableBoundaryDate(oClientInfo, rsPos["ResourceID"].lValue, dtNewAllocFrom, true, false, 100).TimeOfDay;
 				if (dtAvDate > dtNewAllocFrom)
 					dtNewAllocFrom = dtAvDate;
 			}

@@ -82,11 +82,13 @@ public class PPSProcesses36Tests
         {
             Assert.Equal("OK;2", msRun(oClientInfo, "CreateResourceWorkloadStats",
                 "<DlgParams><txtResourceCatalogID>3611001</txtResourceCatalogID><txtDateFrom>03.03.2031</txtDateFrom><txtDateTo>03.03.2031</txtDateTo></DlgParams>"));
-            string sFields = "ResourceGroupID, PPSPlannedAmount, PlannedAmount, PPSUsedAmount, UsedAmount";
+            string sFields = "ResourceGroupID, PPSPlannedAmount, PlannedAmount, PPSUsedAmount, UsedAmount, AvailableAmount";
             var rs = DataMethods.grsGetDBRecordset(oClientInfo, sFields, "tdStatResourceWorkloads", "ResourceID=3611001 AND Date='2031-03-03'");
-            // Planned: the PPS position (2 h) and the other allocation (1 h), not its own allocation again; used: the half hour booked, and the other allocation.
-            Assert.Equal(new[] { 3611001m, 7200m, 10800m, 1800m, 5400m }, new[] { rs[0].cValue, rs[1].cValue, rs[2].cValue, rs[3].cValue, rs[4].cValue });
+            // Planned: the PPS position (2 h) and the other allocation (1 h), not its own allocation again; used: the half hour booked, and the other allocation;
+            // available: the shift's free time after the allocations, 11-16.
+            Assert.Equal(new[] { 3611001m, 7200m, 10800m, 1800m, 5400m, 18000m }, new[] { rs[0].cValue, rs[1].cValue, rs[2].cValue, rs[3].cValue, rs[4].cValue, rs[5].cValue });
             Assert.Equal(0m, DataMethods.gcGetDBValue(oClientInfo, "PlannedAmount+UsedAmount", "tdStatResourceWorkloads", "ResourceID=3611002 AND Date='2031-03-03'"));
+            Assert.Equal(28800m, DataMethods.gcGetDBValue(oClientInfo, "AvailableAmount", "tdStatResourceWorkloads", "ResourceID=3611002 AND Date='2031-03-03'"));
 
             // A past day once written is not calculated again.
             string sPast = "<DlgParams><txtResourceID>3611002</txtResourceID><txtDateFrom>02.03.2020</txtDateFrom><txtDateTo>02.03.2020</txtDateTo></DlgParams>";
@@ -127,7 +129,7 @@ public class PPSProcesses36Tests
     }
 
     [Fact]
-    public void ReplanningMovesARowUpToTheEndOfItsPredecessorOnTheResourceButNoStartedRow()
+    public void ReplanningMovesARowUpToTheEndOfItsPredecessorOrIntoTheShiftButNoStartedRow()
     {
         var oClientInfo = goSession();
         mWithData(oClientInfo, () =>
@@ -139,13 +141,16 @@ public class PPSProcesses36Tests
             Assert.Equal(new DateTime(2031, 3, 10, 9, 0, 1), dtFrom(3611204));
             Assert.Equal(new DateTime(2031, 3, 10, 15, 0, 0), dtFrom(3611205));
             Assert.Equal(new DateTime(2031, 3, 3, 8, 0, 0), dtFrom(3611201));
+            // A row before the shift, with no room after its predecessor, moves to the shift's start.
+            Assert.Equal(new DateTime(2031, 3, 17, 8, 0, 0), dtFrom(3611206));
         },
             "INSERT INTO tsTempPPSPlanning (EntryID, UserInitials, PPSOrderID, AllocDesc, AllocFrom, AllocTo, AllocAmount, TempAllocFrom, ResourceID, IsStarted) VALUES " +
                 "(3611201, 'ADM', 3611201, 'Drehen', '2031-03-03 08:00', '2031-03-03 09:00', 3600, '2031-03-03 08:00', 3611002, 0), " +
                 "(3611202, 'ADM', 3611202, 'Fräsen', '2031-03-03 11:00', '2031-03-03 12:00', 3600, '2031-03-03 11:00', 3611002, 0), " +
                 "(3611203, 'ADM', 3611203, 'Bohren', '2031-03-10 08:00', '2031-03-10 09:00', 3600, '2031-03-10 08:00', 3611001, 0), " +
                 "(3611204, 'ADM', 3611201, 'Schleifen', '2031-03-10 13:00', '2031-03-10 14:00', 3600, '2031-03-10 13:00', 3611001, 0), " +
-                "(3611205, 'ADM', 3611202, 'Prüfen', '2031-03-10 15:00', '2031-03-10 16:00', 3600, '2031-03-10 15:00', 3611001, -1)");
+                "(3611205, 'ADM', 3611202, 'Prüfen', '2031-03-10 15:00', '2031-03-10 16:00', 3600, '2031-03-10 15:00', 3611001, -1), " +
+                "(3611206, 'ADM', 3611206, 'Entgraten', '2031-03-17 06:00', '2031-03-17 07:00', 3600, '2031-03-17 06:00', 3611001, 0)");
     }
 
     [Fact]
