@@ -49,8 +49,7 @@ public class Devices36Tests : IClassFixture<AspSystemTests.WebApp>
 
     string msSave(string sValues)
     {
-        return moApp.sRequest("BaseEditMain.aspx?ClientID=" + ClientID + "&EditName=BaseDevices&PageIndex=0",
-            "XmlOrigValues=" + Uri.EscapeDataString("<DlgParams></DlgParams>") + "&XmlNewValues=" + Uri.EscapeDataString("<DlgParams>" + sValues + "</DlgParams>"), null, Form);
+        return BaseEditPage.gsSave(moApp, "BaseDevices", 0, "", "<DlgParams></DlgParams>", "<DlgParams>" + sValues + "</DlgParams>");
     }
 
     [Fact]
@@ -59,9 +58,9 @@ public class Devices36Tests : IClassFixture<AspSystemTests.WebApp>
         var oClientInfo = goSession();
         mWithData(oClientInfo, () =>
         {
-            Assert.Contains("<p id=\"Answer\">OK;", msSave("<txtDeviceNumber>SN-36-001</txtDeviceNumber><txtProductID>3634001</txtProductID><txtCustomerID>3634001</txtCustomerID>" +
+            Assert.StartsWith("OK;", msSave("<txtDeviceNumber>SN-36-001</txtDeviceNumber><txtProductID>3634001</txtProductID><txtCustomerID>3634001</txtCustomerID>" +
                 "<txtCustomerProductNumber></txtCustomerProductNumber><txtServiceIntervalDays>90</txtServiceIntervalDays>"));
-            Assert.Contains("<p id=\"Answer\">OK;", msSave("<txtDeviceNumber>SN-36-001</txtDeviceNumber><txtProductID>3634002</txtProductID><txtCustomerID>3634002</txtCustomerID>" +
+            Assert.StartsWith("OK;", msSave("<txtDeviceNumber>SN-36-001</txtDeviceNumber><txtProductID>3634002</txtProductID><txtCustomerID>3634002</txtCustomerID>" +
                 "<txtCustomerProductName1>Kühlraum hinten</txtCustomerProductName1>"));
             // The customer's product fields come from the product's customer row where the dialog left them empty.
             var rs = DataMethods.grsGetDBRecordset(oClientInfo, "CustomerID, CustomerProductNumber, CustomerProductName1, CustomerProductName2, ServiceIntervalDays",
@@ -70,8 +69,8 @@ public class Devices36Tests : IClassFixture<AspSystemTests.WebApp>
             Assert.Equal("Kühlraum hinten", DataMethods.gsGetDBValue(oClientInfo, "CustomerProductName1", "tdDevices", "ProductID=3634002"));
 
             Assert.Contains("ERROR;Fehler beim Speichern aufgetreten: Die Gerätenummer wurde für diesen Artikel bereits vergeben",
-                System.Net.WebUtility.HtmlDecode(msSave("<txtDeviceNumber>SN-36-001</txtDeviceNumber><txtProductID>3634001</txtProductID>")));
-            Assert.Contains("ERROR;Bitte geben Sie eine Gerätenummer an.", System.Net.WebUtility.HtmlDecode(msSave("<txtDeviceNumber></txtDeviceNumber><txtProductID>3634001</txtProductID>")));
+                msSave("<txtDeviceNumber>SN-36-001</txtDeviceNumber><txtProductID>3634001</txtProductID>"));
+            Assert.Contains("ERROR;Bitte geben Sie eine Gerätenummer an.", msSave("<txtDeviceNumber></txtDeviceNumber><txtProductID>3634001</txtProductID>"));
             Assert.Equal(2, DataMethods.glGetDBCount(oClientInfo, "tdDevices", "ProductID BETWEEN 3634001 AND 3634002"));
         });
     }

@@ -1,6 +1,5 @@
 using static TestSession;
 using System;
-using System.Net;
 using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 using Xunit;
@@ -11,7 +10,6 @@ using Xunit;
 // General save, all inside one transaction.
 public class DialogSavePagesTests : IClassFixture<AspSystemTests.WebApp>
 {
-    const string Form = "application/x-www-form-urlencoded";
     readonly AspSystemTests.WebApp moApp;
 
     public DialogSavePagesTests(AspSystemTests.WebApp oApp)
@@ -22,12 +20,7 @@ public class DialogSavePagesTests : IClassFixture<AspSystemTests.WebApp>
     // The page's answer to a save: OK;<record ID> or ERROR;<texts>.
     string msAnswer(string sEdit, string sValues, string sRecordID = "", string sOrig = "", string sCopySourceID = "", int lPage = 0)
     {
-        string sPage = moApp.sRequest("BaseEditMain.aspx?ClientID=" + ClientID + "&EditName=" + sEdit + "&PageIndex=" + lPage,
-            "RecordID=" + Uri.EscapeDataString(sRecordID) + "&CopySourceID=" + Uri.EscapeDataString(sCopySourceID) +
-            "&XmlOrigValues=" + Uri.EscapeDataString(sOrig) + "&XmlNewValues=" + Uri.EscapeDataString(sValues), null, Form);
-        int i = sPage.IndexOf("<p id=\"Answer\">");
-        Assert.True(i >= 0, sPage);
-        return WebUtility.HtmlDecode(sPage.Substring(i + 15, sPage.IndexOf("</p>", i) - i - 15)).Trim();
+        return BaseEditPage.gsSave(moApp, sEdit, lPage, sRecordID, sOrig, sValues, sCopySourceID);
     }
 
     // A save of the page's values (in DlgParams) that the page answers with the record's ID.
