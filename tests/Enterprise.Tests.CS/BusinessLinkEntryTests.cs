@@ -33,11 +33,7 @@ public class BusinessLinkEntryTests
         Assert.False(BusinessLinkMethods.gbCallBusinessLinkMethod("Partner", "", "P-3101", (int)wfEnumEntityTypes.Partners, "geheim31", "TransferSalesContact", Params, ref sResult));
         Assert.Equal("Der angegebene Zugang ist nicht freigegeben.", sResult);
 
-        string sAppPath = Path.Combine(Path.GetTempPath(), "BusinessLinkEntryTests");
-        string sDir = Path.Combine(sAppPath, "ie50", "crm", "Partner", "leads", "leadmain");
-        Directory.CreateDirectory(sDir);
-        File.WriteAllText(Path.Combine(sDir, "TemplateSalesContact.xml"), "<Table><ContactDesc><DBTYPE>0</DBTYPE></ContactDesc></Table>");
-        oClientInfo.sAppPath = sAppPath;
+        oClientInfo.sAppPath = Path.GetFullPath(Path.Combine(System.AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "web"));
         int lRequestID = BusinessLinks.glWriteRequestJournal(oClientInfo, "TransferSalesContact", "P-3101", (int)wfEnumEntityTypes.Partners, Params);
         Assert.True(BusinessLinks.gbUpdateRequestJournal(oClientInfo, lRequestID, "RecordID", "3100001"));
         Assert.True(BusinessLinkMethods.gbProcessBusinessLinkMethod(oClientInfo, lRequestID, true, ref sResult), sResult);

@@ -97,18 +97,14 @@ public class CRMMarketingTests
 
 // 010 FrontendApp.AspBusinessLinks: a partner's sales contact, handed over as the business-link
 // method TransferSalesContact (tsSysEvents BusinessLink2), is stored as a CRM contact of the
-// address with the partner's IDs; the template of its columns is written into a temporary app path.
+// address with the partner's IDs; the template of its columns is the one web/ie50 ships.
 public class BusinessLinksTests
 {
     [Fact]
     public void PartnerSalesContactTransferCreatesTheContact()
     {
         var oClientInfo = goSession();
-        string sAppPath = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "BusinessLinksTests");
-        string sDir = System.IO.Path.Combine(sAppPath, "ie50", "crm", "Partner", "leads", "leadmain");
-        System.IO.Directory.CreateDirectory(sDir);
-        System.IO.File.WriteAllText(System.IO.Path.Combine(sDir, "TemplateSalesContact.xml"), "<Table><ContactDesc><DBTYPE>0</DBTYPE></ContactDesc></Table>");
-        oClientInfo.sAppPath = sAppPath;
+        oClientInfo.sAppPath = System.IO.Path.GetFullPath(System.IO.Path.Combine(System.AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "web"));
         foreach (string s in new[] { "tdSalesContacts WHERE AddressID=10101", "tdPartners WHERE PartnerID=10101", "tdAddresses WHERE AddressID=10101" })
             DataMethods2.glDBExecute(oClientInfo, "DELETE FROM " + s);
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdAddresses (AddressID, Matchcode) VALUES (10101, 'Kunde 010')");
