@@ -6994,3 +6994,40 @@ ALTER TABLE tdPPSOrderPositions ADD COLUMN IF NOT EXISTS BaseDecimals integer DE
   ADD COLUMN IF NOT EXISTS PosNumber varchar(50), ADD COLUMN IF NOT EXISTS PosQuantity numeric(19,4) DEFAULT 0,
   ADD COLUMN IF NOT EXISTS UnitConversion numeric(19,4) DEFAULT 0, ADD COLUMN IF NOT EXISTS WarehouseOut integer DEFAULT 0;
 ALTER TABLE tdComponentPosExternalProductionTypes ADD COLUMN IF NOT EXISTS DescriptionText varchar(255);
+-- 42 (mail/CRM/marketing): a mail folder's sales contact for each saved mail (104 MailCreateContact
+-- on Mail/SaveInfo: CreateContact -1 the sender, -2 every address; the contact's type, topic and
+-- result; a project number in the subject); the mailing lists that forward a fetched folder's mails
+-- (091 gbForwardMailingList), the list itself as the sender; the marketing scores of an address (104
+-- MarketingScore, from a sales contact's type and result and a booked order position's product); the
+-- newsletter emissions and their journal, sent by the server process SendNewsletter or by the timer
+-- (TimerNewsletterSend); the marketing groups a target group's filter names; whether a CRM event's
+-- participant took part; the newsletter placeholders filled by 104 EventNewsletterPlaceholder, also
+-- when 158's placeholders raise SetCustomPlaceholders2.
+ALTER TABLE tdMailFolders ADD COLUMN IF NOT EXISTS CreateContact integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS CheckProjectContact smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ProjectContactDefaultAddress integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS ContactType integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ContactTopic integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS ContactResult integer NOT NULL DEFAULT 0;
+ALTER TABLE tdMailingLists ADD COLUMN IF NOT EXISTS MailFolderID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS UseMailingListAsFrom smallint NOT NULL DEFAULT 0;
+ALTER TABLE tdAddresses ADD COLUMN IF NOT EXISTS MarketingScore numeric(19,4) NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdAddressMarketingScores (EntryID integer PRIMARY KEY, AddressID integer, ContactID integer NOT NULL DEFAULT 0,
+  TypeID integer NOT NULL DEFAULT 0, ReferenceID integer NOT NULL DEFAULT 0, ScoreValue numeric(19,4) NOT NULL DEFAULT 0, EntryDate timestamp);
+CREATE TABLE IF NOT EXISTS tdNewsletterEmissions (EmissionID integer PRIMARY KEY, NewsletterID integer NOT NULL DEFAULT 0, EMailSubject varchar(255),
+  SenderEMail varchar(255), SenderAlias varchar(255), NewsletterText text, SendState integer NOT NULL DEFAULT 0, StartSendDate timestamp,
+  SendDate timestamp, SendCount integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdNewsletterJournal (EmissionID integer, AddressID integer, ContactID integer NOT NULL DEFAULT 0, EMail varchar(255),
+  SalesContactID integer NOT NULL DEFAULT 0, SendState integer NOT NULL DEFAULT 0, PRIMARY KEY (EmissionID, AddressID, ContactID));
+ALTER TABLE tdNewsletter ADD COLUMN IF NOT EXISTS TrackOpen smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS TrackClick smallint NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS TrackLink varchar(255), ADD COLUMN IF NOT EXISTS CouponID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS SalesContactSendCreate smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS SalesContactSendDesc varchar(100),
+  ADD COLUMN IF NOT EXISTS SalesContactSendType integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS SalesContactSendTopic integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS SalesContactSendResult integer NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdMarketingGroups (MarketingGroupName varchar(100) PRIMARY KEY, MarketingGroupDesc varchar(255));
+ALTER TABLE tdCRMEventParticipants ADD COLUMN IF NOT EXISTS Participated smallint NOT NULL DEFAULT 0;
+INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES
+  ('SendNewsletter', 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.SendNewsletter', 50) ON CONFLICT DO NOTHING;
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('PlaceHolders', 'SetCustomPlaceholders2', 2, 104, 4, 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.EventNewsletterPlaceholder'),
+  ('TimerService', 'Timer', 1, 1041, 3, 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Marketing.TimerNewsletterSend') ON CONFLICT DO NOTHING;
+INSERT INTO tsPlaceholders (PlaceholderName, PlaceholderType, PlaceholderDesc, Newsletter) VALUES
+  ('CRMNewsletterConfirmLink', -1, 'CRMNewsletterConfirmLink', -1), ('CRMNewsletterUnsubscribeLink', -1, 'CRMNewsletterUnsubscribeLink', -1) ON CONFLICT DO NOTHING;

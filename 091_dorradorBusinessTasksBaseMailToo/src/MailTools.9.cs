@@ -542,6 +542,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
 			if (oWOXmlObj.bInit(oClientInfo, sFWHeaderXMLFile))
 			{
 				oWOXmlObj.sValues = MailTools.gsGetMailHeaderValues(oClientInfo, oMail, "Print", false);
+				oWOXmlObj.bPrintMode = true;
 				foreach (XmlDialogRow oRow in oWOXmlObj.Rows)
 				{
 					foreach (XmlDialogField oField in oRow.Fields)

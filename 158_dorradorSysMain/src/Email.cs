@@ -188,18 +188,20 @@ namespace dorrador.Sys.Email
 
         public string sAddress => sEMailAlias == "" ? sEMail : sEMailAlias + " <" + sEMail + ">";
 
-        /// <summary>The mail of the contact, or with no contact of the address.</summary>
+        /// <summary>The mail of the contact, or with no contact of the address; a mailing list's own mail.</summary>
         public void SetEMail(ClientInfo oClientInfo)
         {
-            sEMail = lContactID > 0
+            sEMail = lMailingListID > 0 ? DataMethods.gsGetDBValuePQ(oClientInfo, "EMail", "tdMailingLists", "MailingListID=@ID", new QueryParams("ID", lMailingListID))
+                : lContactID > 0
                 ? DataMethods.gsGetDBValuePQ(oClientInfo, "EMail", "tdContacts", "ContactID=@ID", new QueryParams("ID", lContactID))
                 : DataMethods.gsGetDBValuePQ(oClientInfo, "EMail", "tdAddresses", "AddressID=@ID", new QueryParams("ID", lAddressID));
         }
 
-        /// <summary>The contact's first and last name, or with no contact the address's name.</summary>
+        /// <summary>The contact's first and last name, or with no contact the address's name; a mailing list's description.</summary>
         public void SetEMailAlias(ClientInfo oClientInfo)
         {
-            sEMailAlias = lContactID > 0
+            sEMailAlias = lMailingListID > 0 ? DataMethods.gsGetDBValuePQ(oClientInfo, "MailingListDesc", "tdMailingLists", "MailingListID=@ID", new QueryParams("ID", lMailingListID))
+                : lContactID > 0
                 ? DataMethods.gsGetDBValuePQ(oClientInfo, "ISNULL(FirstName, '') + ' ' + ISNULL(LastName, '')", "tdContacts", "ContactID=@ID", new QueryParams("ID", lContactID)).Trim()
                 : DataMethods.gsGetDBValuePQ(oClientInfo, "Name1", "tdAddresses", "AddressID=@ID", new QueryParams("ID", lAddressID));
         }

@@ -41,13 +41,13 @@ namespace dorrador.Sys.Email
     {
     }
 
-    /// <summary>A mail rule's condition (tsMailRuleConditionDefs names the class).</summary>
+    /// <summary>A mail rule's condition (tsMailRuleConditions names the class).</summary>
     public interface IMailRuleCondition
     {
         bool gbMatchRule(ClientInfo oClientInfo, int lMailRuleID, string sRuleCheckCondition, EMail oMail);
     }
 
-    /// <summary>A mail rule's action (tsMailRuleActionDefs names the class).</summary>
+    /// <summary>A mail rule's action (tsMailRuleActions names the class).</summary>
     public interface IMailRuleAction
     {
         bool gbRunAction(ClientInfo oClientInfo, int lMailRuleID, string sRuleAction, EMail oMail);

@@ -233,6 +233,7 @@ namespace dorrador.Sys.Main
                 string sErr = "";
                 oDynObj.set_Prop("rsPlaceholders", rs);
                 oDynObj.set_Prop("Placeholder", sPlaceholder);
+                oDynObj.set_Prop("PlaceholderName", sName);
                 oDynObj.set_Prop("AddressID", lAddressID);
                 oDynObj.set_Prop("ContactID", lContactID);
                 oDynObj.set_Prop("Entity", sEntity);
