@@ -6997,7 +6997,7 @@ ALTER TABLE tdComponentPosExternalProductionTypes ADD COLUMN IF NOT EXISTS Descr
 -- 42 (mail/CRM/marketing): a mail folder's sales contact for each saved mail (104 MailCreateContact
 -- on Mail/SaveInfo: CreateContact -1 the sender, -2 every address; the contact's type, topic and
 -- result; a project number in the subject); the mailing lists that forward a fetched folder's mails
--- (091 gbForwardMailingList), the list itself as the sender; the marketing scores of an address (104
+-- (091 gbForwardMailingList) to its members as To, CC or BCC, the list itself as the sender; the marketing scores of an address (104
 -- MarketingScore, from a sales contact's type and result and a booked order position's product); the
 -- newsletter emissions and their journal, sent by the server process SendNewsletter or by the timer
 -- (TimerNewsletterSend); the marketing groups a target group's filter names; whether a CRM event's
@@ -7009,6 +7009,7 @@ ALTER TABLE tdMailFolders ADD COLUMN IF NOT EXISTS CreateContact integer NOT NUL
   ADD COLUMN IF NOT EXISTS ContactResult integer NOT NULL DEFAULT 0;
 ALTER TABLE tdMailingLists ADD COLUMN IF NOT EXISTS MailFolderID integer NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS UseMailingListAsFrom smallint NOT NULL DEFAULT 0;
+ALTER TABLE tdMailingListAddresses ADD COLUMN IF NOT EXISTS AddressType integer NOT NULL DEFAULT 1;
 ALTER TABLE tdAddresses ADD COLUMN IF NOT EXISTS MarketingScore numeric(19,4) NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS tdAddressMarketingScores (EntryID integer PRIMARY KEY, AddressID integer, ContactID integer NOT NULL DEFAULT 0,
   TypeID integer NOT NULL DEFAULT 0, ReferenceID integer NOT NULL DEFAULT 0, ScoreValue numeric(19,4) NOT NULL DEFAULT 0, EntryDate timestamp);

@@ -285,10 +285,12 @@ namespace dorrador.Sys.Email
             return sList;
         }
 
-        /// <summary>Adds the members' mails of a mailing list (tdMailingListAddresses) to sAddresses.</summary>
+        /// <summary>Adds the mails of a mailing list's members (tdMailingListAddresses) of one address type (1 To, 2 CC, 3 BCC) to sAddresses.</summary>
         public static bool gbGetMailingListAddresses(ClientInfo oClientInfo, int lMailingListID, ref string sAddresses, int lType)
         {
-            Recordset rs = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "EMail", "tdMailingListAddresses", "MailingListID=@ID", new QueryParams("ID", lMailingListID), "", "");
+            QueryParams oParams = new QueryParams("ID", lMailingListID);
+            oParams.AddParam("Type", lType);
+            Recordset rs = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "EMail", "tdMailingListAddresses", "MailingListID=@ID AND AddressType=@Type", oParams, "", "");
             for (; !rs.EOF; rs.MoveNext())
                 sAddresses += (string.IsNullOrEmpty(sAddresses) ? "" : ";") + rs["EMail"].sValue;
             return true;
