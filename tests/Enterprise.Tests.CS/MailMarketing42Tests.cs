@@ -40,6 +40,11 @@ public class MailMarketing42Tests : IClassFixture<AspSystemTests.WebApp>
             "DELETE FROM tdMailInfos WHERE FolderID=" + lFolderID, "DELETE FROM tdMailFolderProperties WHERE MailFolderID=" + lFolderID,
             "DELETE FROM tdMailFolders WHERE MailFolderID=" + lFolderID,
             "INSERT INTO tdMailFolders(MailFolderID,MailFolderName,MailFolderType,Owner) VALUES (" + lFolderID + ",'F" + lFolderID + "','" + sType + "','ADM')");
+        mFolderProperties(oClientInfo, lFolderID, sEMail, oSmtp);
+    }
+
+    static void mFolderProperties(ClientInfo oClientInfo, int lFolderID, string sEMail, TcpListener oSmtp)
+    {
         FolderFunctions.gbUpdateMailFolderProperties(oClientInfo, lFolderID, "EMail", sEMail);
         if (oSmtp == null) return;
         FolderFunctions.gbUpdateMailFolderProperties(oClientInfo, lFolderID, "SMTPServer", "127.0.0.1");
@@ -119,9 +124,14 @@ public class MailMarketing42Tests : IClassFixture<AspSystemTests.WebApp>
             "'Neuigkeiten 42', 'news42@127.0.0.1', 'Büro 42', '<p>Neu bei uns.</p><p>Bestätigen: $CRMNewsletterConfirmLink$</p>')",
             "INSERT INTO tdNewsletterJournal (EmissionID, AddressID, EMail) VALUES (4200001,4200011,'n42@127.0.0.1'),(4200001,4200012,'s42@127.0.0.1')," +
             "(4200001,4200013,'e42@127.0.0.1'),(4200001,4200014,'n42@127.0.0.1')");
-        // The sent mails go to this folder, which makes a sales contact of type 4201 for each address.
-        mFolder(oClientInfo, 4200003, "mfOutgoing", "news42@127.0.0.1", oSmtp);
-        Exec(oClientInfo, "UPDATE tdMailFolders SET CreateContact=-2, ContactType=4201 WHERE MailFolderID=4200003");
+        // The sent mails go to this folder, saved by its dialog to make a sales contact of type 4201 for each address.
+        Exec(oClientInfo, "DELETE FROM tdMailContents WHERE MailID IN (SELECT MailID FROM tdMailInfos WHERE FolderID IN (SELECT MailFolderID FROM tdMailFolders WHERE MailFolderName='Newsletter 42'))",
+            "DELETE FROM tdMailInfos WHERE FolderID IN (SELECT MailFolderID FROM tdMailFolders WHERE MailFolderName='Newsletter 42')",
+            "DELETE FROM tdMailFolderProperties WHERE MailFolderID IN (SELECT MailFolderID FROM tdMailFolders WHERE MailFolderName='Newsletter 42')",
+            "DELETE FROM tdMailFolders WHERE MailFolderName='Newsletter 42'");
+        int lFolderID = int.Parse(BaseEditPage.gsID(BaseEditPage.gsSave(moApp, "MailFolders", 0, "", "", "<DlgParams><txtMailFolderName>Newsletter 42</txtMailFolderName>" +
+            "<cboMailFolderType>mfOutgoing</cboMailFolderType><cboOwner>ADM</cboOwner><cboCreateContact>-2</cboCreateContact><cboContactType>4201</cboContactType></DlgParams>")));
+        mFolderProperties(oClientInfo, lFolderID, "news42@127.0.0.1", oSmtp);
 
         Assert.Equal("OK;4", moApp.sRequest("ServerProcess.aspx?ClientID=" + ClientID + "&Process=SendNewsletter&Params=" +
             Uri.EscapeDataString("<Params><Emission>4200001</Emission></Params>")));
@@ -133,7 +143,7 @@ public class MailMarketing42Tests : IClassFixture<AspSystemTests.WebApp>
         Assert.Equal(3, colSent.Count);
         Assert.Equal(new[] { "4200011", "4200012" }, gasColumn(DataMethods.grsGetDBRecordset(oClientInfo, "AddressID", "tdSalesContacts", sAddresses + " AND ContactType=4201 AND ReferenceType='EMail'", "", "AddressID"), "AddressID"));
         Assert.Equal(10m, DataMethods.gcGetDBValue(oClientInfo, "MarketingScore", "tdAddresses", "AddressID=4200012"));
-        string sMailID = DataMethods.gsGetDBValue(oClientInfo, "MailID", "tdMailInfos", "FolderID=4200003 AND MailTo LIKE '%s42@%'");
+        string sMailID = DataMethods.gsGetDBValue(oClientInfo, "MailID", "tdMailInfos", "FolderID=" + lFolderID + " AND MailTo LIKE '%s42@%'");
         Assert.Contains("/services/Subscribe.aspx?Params=", DataMethods.gsGetDBValue(oClientInfo, "ContentBody", "tdMailContents", "MailID=" + sMailID));
     }
 
