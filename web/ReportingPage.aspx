@@ -5,9 +5,11 @@
 // A report by its tsReportingPage name (query Report), created as 071's engine creates it
 // (SmartReportTools.goGenerateReportPageObject) once its row is found, with the report dialog's
 // values (Params, <DlgParams>...): its caption, header, the rows of every page and its footer as
-// an HTML table; columns named RptGroup..., Hidden... and Entity... are not shown, as in 071.
-// As the print engine (066) reads a report: where the first RptGroup column's value changes, the
-// group's title (gsGetRptInfoString wfRptInfoGroupTitle, <RptGroupValue> added to the values);
+// an HTML table; columns named RptGroup..., Hidden... and Entity... are not shown, as in 071; a
+// shown column past the header's items has an empty heading (066's field list describes it so).
+// As the print engine (066) reads a report, its caption, titles and footers written as HTML: where
+// the first RptGroup column's value changes, the group's title if it has one (gsGetRptInfoString
+// wfRptInfoGroupTitle, <RptGroupValue> added to the values);
 // after a group's last row, its footer (goGetRptGroupFooter); the report's footers as long as the
 // report names a next one (sRepeatParam); with no rows, the report's hint (wfRptInfoNoData).
 string msReport()
@@ -19,9 +21,11 @@ string msReport()
         oRpt = dorrador.FrontendSystem.AspReports.SmartReportTools.goGenerateReportPageObject(oClientInfo, sReport);
     if (oRpt == null) return "ERROR;" + HttpUtility.HtmlEncode(dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Der Bericht existiert nicht"));
     sParams = sParams.Replace("<DlgParams>", "<DlgParams><REPORT>" + HttpUtility.HtmlEncode(sReport) + "</REPORT>"); // the report's name, as 071's engine hands it in
-    var sb = new StringBuilder("<h1>" + HttpUtility.HtmlEncode(oRpt.gsGetRptCaption(oClientInfo, sParams)) + "</h1>\n<table id=\"Report\">\n<tr>");
+    var sb = new StringBuilder("<h1>" + msText(oRpt.gsGetRptCaption(oClientInfo, sParams)) + "</h1>\n<table id=\"Report\">\n<tr>");
     clsRptHeader oHeader = oRpt.goGetRptHeader(oClientInfo, sParams);
-    if (oHeader != null) foreach (clsRptHeaderItem oItem in oHeader.gcolGetItems()) sb.Append("<th>" + HttpUtility.HtmlEncode(oItem.sDesc) + "</th>");
+    int lHeads = 0, lColumns = 0;
+    if (oHeader != null) foreach (clsRptHeaderItem oItem in oHeader.gcolGetItems()) { sb.Append("<th>" + HttpUtility.HtmlEncode(oItem.sDesc) + "</th>"); lHeads++; }
+    int lHeadEnd = sb.Length;
     sb.Append("</tr>\n");
     int lPages = oRpt.glGetRptPageCount(oClientInfo, sParams, ref sInfo);
     var lRows = new System.Collections.Generic.List<string[]>();
@@ -34,20 +38,23 @@ string msReport()
         {
             var sbRow = new StringBuilder("<tr>");
             string sGroup = "";
+            int lCells = 0;
             for (int i = 0; i < rs.Fields.Count(); i++)
             {
                 string sName = (rs.get_Fields(i).Name ?? "").ToLower();
                 if (sName.Contains("rptgroup") && (sGroupField ?? sName) == sName) { sGroupField = sName; sGroup = rs.get_Fields(i).sValue; }
-                if (!sName.StartsWith("rptgroup") && !sName.StartsWith("hidden") && !sName.StartsWith("entity")) sbRow.Append("<td>" + HttpUtility.HtmlEncode(rs.get_Fields(i).sValue) + "</td>");
+                if (!sName.StartsWith("rptgroup") && !sName.StartsWith("hidden") && !sName.StartsWith("entity")) { sbRow.Append("<td>" + HttpUtility.HtmlEncode(rs.get_Fields(i).sValue) + "</td>"); lCells++; }
             }
+            lColumns = Math.Max(lColumns, lCells);
             lRows.Add(new[] { sbRow.Append("</tr>\n").ToString(), sGroup });
         }
     }
+    sb.Insert(lHeadEnd, string.Concat(System.Linq.Enumerable.Repeat("<th></th>", Math.Max(0, lColumns - lHeads))));
     for (int i = 0; i < lRows.Count; i++)
     {
         string sGroup = lRows[i][1], sGroupParams = sParams.Replace("</DlgParams>", "<RptGroupValue>" + System.Security.SecurityElement.Escape(sGroup) + "</RptGroupValue></DlgParams>");
-        if (sGroup != (i == 0 ? "" : lRows[i - 1][1]))
-            sb.Append("<tr class=\"RptGroup\"><td colspan=\"99\">" + msText(oRpt.gsGetRptInfoString(oClientInfo, sGroupParams, PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)) + "</td></tr>\n");
+        string sTitle = sGroup != (i == 0 ? "" : lRows[i - 1][1]) ? msText(oRpt.gsGetRptInfoString(oClientInfo, sGroupParams, PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)) : "";
+        if (sTitle != "") sb.Append("<tr class=\"RptGroup\"><td colspan=\"99\">" + sTitle + "</td></tr>\n");
         sb.Append(lRows[i][0]);
         if (sGroupField != null && (i == lRows.Count - 1 || lRows[i + 1][1] != sGroup))
             mAppendFooter(sb, oRpt.goGetRptGroupFooter(oClientInfo, sGroupParams, sGroup), "RptGroupFooter");
@@ -62,14 +69,15 @@ void mAppendFooter(StringBuilder sb, clsRptFooter oFooter, string sClass)
 {
     if (oFooter == null) return;
     sb.Append("<tr class=\"" + sClass + "\">");
-    foreach (clsRptFooterItem oItem in oFooter.gcolGetItems()) sb.Append("<td>" + HttpUtility.HtmlEncode(oItem.sDesc) + "</td>");
+    foreach (clsRptFooterItem oItem in oFooter.gcolGetItems()) sb.Append("<td>" + msText(oItem.sDesc) + "</td>");
     sb.Append("</tr>\n");
 }
 
-// A report's text without the marks the print engine takes out ($entity<Name>$, $PageBreak$).
+// A report's text as the print engine writes it, as HTML, without the marks it takes out
+// ($entity<Name>$, $PageBreak$).
 static string msText(string sText)
 {
-    return HttpUtility.HtmlEncode(System.Text.RegularExpressions.Regex.Replace(sText ?? "", @"(?i)\$(entity\w*|PageBreak)\$", ""));
+    return System.Text.RegularExpressions.Regex.Replace(sText ?? "", @"(?i)\$(entity\w*|PageBreak)\$", "");
 }
 </script>
 <html>

@@ -2,8 +2,8 @@
 <script runat="server">
 // A server process by its tsServerProcesses name (query Process) with its parameters (Params):
 // started, its items processed batch by batch, closed (cancelled after a failed batch, and after a
-// start or batch that throws, before the error goes on) through 158 ServerProcess; answers
-// OK;<item count> or ERROR;<error texts>.
+// start or batch that throws, its exception logged to the event log, before the error goes on)
+// through 158 ServerProcess; answers OK;<item count> or ERROR;<error texts>.
 public override string sResponseText(dorrador.Sys.Data.ClientInfo oClientInfo, string sClientID, ref dorrador.FrontendSystem.AspSystem.wfEnumContentTypes lContentType)
 {
     string sProcess = Request["Process"] ?? "";
@@ -16,8 +16,9 @@ public override string sResponseText(dorrador.Sys.Data.ClientInfo oClientInfo, s
         bOK = bStarted = dorrador.Sys.Main.ServerProcess.gbStartServerProcess(oClientInfo, sProcess, Request["Params"] ?? "", ref lCount);
         while (bOK && !bEnd) bOK = dorrador.Sys.Main.ServerProcess.gbProcessItems(oClientInfo, sProcess, ref bEnd, ref lItem);
     }
-    catch
+    catch (Exception ex)
     {
+        oClientInfo.LogSysEvent(ex, "ServerProcess " + sProcess);
         dorrador.Sys.Main.ServerProcess.gbCloseServerProcess(oClientInfo, sProcess, true);
         throw;
     }

@@ -34,8 +34,8 @@ namespace dorrador.BusinessTasks.PrintServices
             string sEntityType = "", sCustomerNumber = "", sCustomerGroup = "", sFormString = "", sQuery = "";
             int lPrintGroupID = 0, lCurrentPrintGroupID = 0, lCustomerID = 0;
             string sDivisionID = "", sCurrentDivisionID = "", sUser = "";
-            int lOrderTypeID = 0, lFormID = 0, lOrderNumberForPrint = 0;
-            string sCurrentCustomer = "", sEmail = "", sCollectionType = "";
+            int lOrderTypeID = 0, lFormID = 0;
+            string sCurrentCustomer = "", sEmail = "", sCollectionType = "", sOrderNumberForPrint = "";
             int lAddressID = 0;
             Recordset oRs;
             string sFormInfoText = "";
@@ -60,7 +60,7 @@ namespace dorrador.BusinessTasks.PrintServices
                         sCustomerGroup = oFRs[1].sValue;
                         lCustomerID = oFRs[2].lValue;
                         lOrderTypeID = oFRs[3].lValue;
-                        lOrderNumberForPrint = oFRs[4].lValue;
+                        sOrderNumberForPrint = oFRs[4].sValue;
                         sCurrentDivisionID = oFRs[5].sValue;
                     }
                     lAddressID = DataMethods.glGetDBValue(oClientInfo, "AddressID", "tdCustomers", "CustomerID=" + lCustomerID);
@@ -81,7 +81,7 @@ namespace dorrador.BusinessTasks.PrintServices
                         sCustomerGroup = oPORs[1].sValue;
                         lCustomerID = oPORs[2].lValue;
                         lOrderTypeID = oPORs[3].lValue;
-                        lOrderNumberForPrint = oPORs[4].lValue;
+                        sOrderNumberForPrint = oPORs[4].sValue;
                         sCurrentDivisionID = oPORs[5].sValue;
                     }
                     lAddressID = DataMethods.glGetDBValue(oClientInfo, "AddressID", "tdSuppliers", "SupplierID=" + lCustomerID);

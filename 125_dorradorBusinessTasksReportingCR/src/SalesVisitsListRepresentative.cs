@@ -42,7 +42,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
                 case PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle:
                     // Gruppenüberschriften
 
-                    int lRepresentativeID = Convert.ToInt32(Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "RptGroupValue"));
+                    int lRepresentativeID = Sys.Tools.DataTypeFunctions.glCInt(Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "RptGroupValue"));
 
                     // The caption reuses the full report filter plus the group's representative,
                     // so a group with no matching rows gets an empty caption rather than a name.

@@ -148,9 +148,9 @@ namespace dorrador.BusinessTasks.Sales.BlanketOrders
 
         public clsRptFooter goGetRptGroupFooter(ClientInfo oClientInfo, string sParams, object vntGroupValue)
         {
-            // The group value is the BlanketOrderID selected as rptGroupValue and is unboxed as
-            // int.
-            return moGetFooter(oClientInfo, sParams, ((int)vntGroupValue));
+            // The group value is the BlanketOrderID selected as rptGroupValue (a string from the
+            // print engine), read as a number.
+            return moGetFooter(oClientInfo, sParams, DataTypeFunctions.glCInt(vntGroupValue));
         }
 
         /// <summary>

@@ -64,7 +64,7 @@ public class WebStart38Tests : IClassFixture<AspSystemTests.WebApp>
         {
             string sPage = msReport("ProjectOrders", "<txtSupplierFromExt>38701</txtSupplierFromExt><txtSupplierToExt>38701</txtSupplierToExt><cboOrder>po.OrderNumber</cboOrder>");
             var asOrder = Regex.Matches(sPage, "Projekt: [^,<]*|B-387[0-9]");
-            Assert.Equal("Projekt: Projekt Nord;B-3871;B-3873;Projekt: Projekt S&#252;d;B-3872", string.Join(";", System.Linq.Enumerable.Select(System.Linq.Enumerable.Cast<Match>(asOrder), m => m.Value)));
+            Assert.Equal("Projekt: Projekt Nord;B-3871;B-3873;Projekt: Projekt Süd;B-3872", string.Join(";", System.Linq.Enumerable.Select(System.Linq.Enumerable.Cast<Match>(asOrder), m => m.Value)));
             Assert.Contains("<td colspan=\"99\"> Projekt: Projekt Nord, Verantwortlich: Administrator, Status: Offen</td>", sPage);
         }
         finally { DataMethods2.glDBExecute(oClientInfo, sDelete); }

@@ -3,11 +3,12 @@
 // A CMS page (the links of the CMS engine lead here): the session's client with the application's
 // folder, the site and group asked for, the visitor's values kept in the session between requests,
 // the posted form; the engine (ASPCMSMain.gsGetPage) builds the page; the cache tokens of its links
-// are filled in.
+// are filled in. A ClientID that names no open session (unknown, or ended) shows the re-login page.
 void Page_Load(object sender, EventArgs e)
 {
     string sClientID = Request.QueryString["ClientID"];
     var oClientInfo = dorrador.Sys.Data.ClientLogin.goGetClientInfo(sClientID, Convert.ToString(Application["AppName"]));
+    if (oClientInfo == null) Server.Transfer(Application["WebPageRoot"] + "/ie50/System/Login/SysReLoginBackground.aspx");
     oClientInfo.sAppPath = Convert.ToString(Application["AppPath"]);
     var oInfo = new dorrador.FrontendApp.CMS.ASPCMS.ASPCMSInfo { oClientInfo = oClientInfo, oRequest = Request, oResponse = Response,
         sLanguageInternal = oClientInfo.oClientProperties.sCurrentLanguage, sLanguage = Request.QueryString["Language"] ?? "" };

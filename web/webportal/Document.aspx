@@ -6,6 +6,8 @@
 // the document store (DocStorage.galGetBinaryData), any other is the file under
 // CustomUpload/<database>/<DocumentPath>, sent with its content type. The session is the query's
 // ClientID or, for a link on a portal page, that page's (Referer). No session 403, unknown 404.
+// Reached as 009's document output page (Global.asax), a private document goes only to a user
+// whom 009 allows it (DocPermissions.gbCheckDocPermission: its owner, or by its approvals), else 403.
 void Page_Load(object sender, EventArgs e)
 {
     string sClientID = Request.QueryString["ClientID"];
@@ -13,6 +15,7 @@ void Page_Load(object sender, EventArgs e)
     var oClientInfo = string.IsNullOrEmpty(sClientID) ? null : dorrador.Sys.Data.ClientLogin.goGetClientInfo(sClientID, Convert.ToString(Application["AppName"]));
     if (oClientInfo == null) { Response.StatusCode = 403; return; }
     int lDocumentID = dorrador.Sys.Tools.DataTypeFunctions.glCInt(Request.QueryString["DocumentID"]);
+    if (Context.Items["DocumentOutput"] != null && !dorrador.Sys.Document.DocPermissions.gbCheckDocPermission(oClientInfo, lDocumentID)) { Response.StatusCode = 403; return; }
     var rs = dorrador.Sys.Data.DataMethods.grsGetDBRecordsetPQ(oClientInfo, "DocumentPath,DocumentTypeDesc", "tdDocuments", "DocumentID=@DocumentID",
         new dorrador.Sys.Data.QueryParams("DocumentID", lDocumentID));
     byte[] abData = null;
