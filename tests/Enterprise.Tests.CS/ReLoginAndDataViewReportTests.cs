@@ -4,7 +4,8 @@ using static TestSession;
 
 // Pages of the web start: 075 DialogPage hands a page whose ClientID names no open session
 // (unknown, or logged off when it expired) on to the re-login page,
-// web/ie50/System/Login/SysReLoginBackground.aspx; 017's seeded data views printed by a SmartReport
+// web/ie50/System/Login/SysReLoginBackground.aspx (a phone page to web/phone/errpage.aspx), as do
+// the CMS and the web shop; 017's seeded data views printed by a SmartReport
 // (071, ReportPrint.aspx) show the fields the view uses (tsUserDataViewFieldUsage), here all of the
 // search history's, its computed description among them. Records are numbered 3690001 on.
 public class ReLoginAndDataViewReportTests : IClassFixture<AspSystemTests.WebApp>
@@ -37,6 +38,10 @@ public class ReLoginAndDataViewReportTests : IClassFixture<AspSystemTests.WebApp
         Assert.Contains("<a href=\"/Login.aspx\">", sPage);
         Assert.Contains(ReLogin, moApp.sRequest("ReportingPage.aspx?ClientID=wf-unknown&Report=Leadlists"));
         Assert.Contains(ReLogin, moApp.sRequest("BaseEditMain.aspx?ClientID=&EditName=ProductGroups&PageIndex=1", "RecordID=1", null, "application/x-www-form-urlencoded"));
+        // A phone page goes to the phone's error page; the CMS and the web shop show the re-login page too (issue 45).
+        Assert.Contains(ReLogin, moApp.sRequest("phone/Dashboard.aspx?ClientID=" + OwnID));
+        Assert.Contains(ReLogin, moApp.sRequest("CMS/CMS.aspx?ClientID=" + OwnID + "&SiteID=1&GroupID=1"));
+        Assert.Contains(ReLogin, moApp.sRequest("Shop/Shop.aspx?ClientID=" + OwnID + "&Shop=14&Type=0&Language=D"));
     }
 
     [Fact]
