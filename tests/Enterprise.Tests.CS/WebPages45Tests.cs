@@ -49,24 +49,37 @@ public class WebPages45Tests : IClassFixture<AspSystemTests.WebApp>
     }
 
     // The group value comes as the engine hands it, a string: blanket order 26600001's footer
-    // (seeded), the title of the seeded visits that have no representative.
+    // (seeded); the title of the seeded visits without a representative (an empty value, after a
+    // visit of representative 1), which has no text.
     [Fact]
     public void GroupFootersAndTitlesReadTheGroupValueAsAString()
     {
-        Assert.Contains("<tr class=\"RptGroupFooter\"><td></td><td>Summe</td><td></td><td></td><td></td><td></td><td></td><td></td><td>120,00</td></tr>",
-            msReport("SalesOpenBlanketOrders", "<cboBlanketOrderGroup>Rahmen 26f</cboBlanketOrderGroup><chkOrderSubGroups>-1</chkOrderSubGroups>"));
-        string sPage = msReport("SalesVisitsListRepresentative", "<txtDateFrom>01.03.2026</txtDateFrom><txtDateTo>31.03.2026</txtDateTo><cboOrder>SC.ContactDate</cboOrder>");
-        Assert.Contains("<tr class=\"RptGroup\"><td colspan=\"99\">Vertreter:</td></tr>\n<tr><td>03.03.2026</td><td>Besuch Vorwoche</td>", sPage);
+        var oClientInfo = goSession();
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdSalesContacts (ContactID, ContactDate, ContactDesc, ContactType, ContactResult, RepresentativeID) VALUES (4500101, '2026-03-10', 'Besuch 45', 9791, 9791, 1)");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdVisits (VisitID, SalesContactID) VALUES (4500101, 4500101)");
+        try
+        {
+            Assert.Contains("<tr class=\"RptGroupFooter\"><td></td><td>Summe</td><td></td><td></td><td></td><td></td><td></td><td></td><td>120,00</td></tr>",
+                msReport("SalesOpenBlanketOrders", "<cboBlanketOrderGroup>Rahmen 26f</cboBlanketOrderGroup><chkOrderSubGroups>-1</chkOrderSubGroups>"));
+            Assert.Contains("<tr class=\"RptGroup\"><td colspan=\"99\">Vertreter: Vertreter V</td></tr>\n<tr><td>10.03.2026</td><td>Besuch 45</td><td></td><td></td><td>Besuch</td><td>Auftrag</td><td></td></tr>\n" +
+                "<tr><td>03.03.2026</td><td>Besuch Vorwoche</td>",
+                msReport("SalesVisitsListRepresentative", "<txtDateFrom>01.03.2026</txtDateFrom><txtDateTo>31.03.2026</txtDateTo><cboOrder>SC.ContactDate</cboOrder>"));
+        }
+        finally
+        {
+            DataMethods2.glDBDelete(oClientInfo, "tdVisits", "VisitID=4500101");
+            DataMethods2.glDBDelete(oClientInfo, "tdSalesContacts", "ContactID=4500101");
+        }
     }
 
-    // An order of type 2605 numbered by the range SalesOrder: its form (print variant 2605001, as the
+    // An order of type 2605 saved final, numbered by the range SalesOrder: its form (print variant 2605001, as the
     // order mailing looks it up) and its archive document, as 082 has it printed for a portal order.
     [Fact]
     public void OrderOfTheNumberRangeGetsItsFormAndArchiveDocument()
     {
         var oClientInfo = goSession();
         SalesOrder oOrder = SalesOrderMethods2.goCreateSalesOrder(oClientInfo, 2605, "", 9470);
-        int lOrderID = SalesOrderMethodsT.glSaveSalesOrder(oClientInfo, oOrder, false), lDocumentID = 0;
+        int lOrderID = SalesOrderMethodsT.glSaveSalesOrder(oClientInfo, oOrder, true), lDocumentID = 0;
         string sNumber = DataMethods.gsGetDBValue(oClientInfo, "OrderNumber", "tdSalesOrders", "OrderID=" + lOrderID);
         try
         {
@@ -90,11 +103,12 @@ public class WebPages45Tests : IClassFixture<AspSystemTests.WebApp>
     {
         var oClientInfo = goSession();
         int lType = 0;
+        string sTarget = "";
         int lDocumentID = DocDocumentsT.glAddDocument(oClientInfo, "docs45/plan.txt", "Plan 45", "text/plain", ref lType, 0, 0,
             lPrivateDocID: DocStorage.glStoreBinary(oClientInfo, Encoding.UTF8.GetBytes("Plan 45"), "plan45"));
         try
         {
-            string sLink = DocDocumentsT.gsGetDocumentLink(oClientInfo, false, lDocumentID);
+            string sLink = DocDocumentsT.gsGetDocumentLink(oClientInfo, false, lDocumentID, false, "", ref sTarget);
             sLink = sLink.Substring(sLink.IndexOf("/ie50/base/documents/document_output.aspx?") + 1);
             Assert.Equal("Plan 45", moApp.sRequest(sLink));
             goSession(Employee);
