@@ -6994,3 +6994,35 @@ ALTER TABLE tdPPSOrderPositions ADD COLUMN IF NOT EXISTS BaseDecimals integer DE
   ADD COLUMN IF NOT EXISTS PosNumber varchar(50), ADD COLUMN IF NOT EXISTS PosQuantity numeric(19,4) DEFAULT 0,
   ADD COLUMN IF NOT EXISTS UnitConversion numeric(19,4) DEFAULT 0, ADD COLUMN IF NOT EXISTS WarehouseOut integer DEFAULT 0;
 ALTER TABLE tdComponentPosExternalProductionTypes ADD COLUMN IF NOT EXISTS DescriptionText varchar(255);
+-- 43 (business link): what 010's partner transfers (BusinessLink2 TransferLeads, TransferProspects,
+-- TransferContracts, TransferSalesContact, UpdateHosting, TransferUserData) read and write: the link
+-- of a partner's address, lead and opportunity to ours (tdLeadBusinessLinks, "Internal" our IDs,
+-- "External" the partner's), the partner's IDs kept on our records (...ERPID), the lookups they
+-- check values against, the hosting packages' products, the hosted databases with their users.
+CREATE TABLE IF NOT EXISTS tdLeadBusinessLinks (InternalAddressID integer, ExternalAddressID integer, InternalLeadID integer, ExternalLeadID integer,
+  InternalPartnerID integer, ExternalPartnerID integer, InternalOpportunityID integer, ExternalOpportunityID integer);
+ALTER TABLE tdLeads ADD COLUMN IF NOT EXISTS LeadERPID integer;
+ALTER TABLE tdContacts ADD COLUMN IF NOT EXISTS ContactERPID integer, ADD COLUMN IF NOT EXISTS Profession varchar(50);
+ALTER TABLE tdCustomers ADD COLUMN IF NOT EXISTS CustomerERPID integer;
+ALTER TABLE tdProspects ADD COLUMN IF NOT EXISTS ProspectERPID integer;
+ALTER TABLE tdSalesOrderContracts ADD COLUMN IF NOT EXISTS ContractERPID integer, ADD COLUMN IF NOT EXISTS CreationDate timestamp,
+  ADD COLUMN IF NOT EXISTS CreationUser varchar(50);
+ALTER TABLE tdLeadTransfers ADD COLUMN IF NOT EXISTS TransferID integer;
+ALTER TABLE tdCompetitors ADD COLUMN IF NOT EXISTS MatchcodeAdd varchar(100), ADD COLUMN IF NOT EXISTS CompetitorERPID integer;
+ALTER TABLE tdLeadCompetitors ADD COLUMN IF NOT EXISTS LeadCompID integer, ADD COLUMN IF NOT EXISTS MemoText text;
+ALTER TABLE tdSalesContactTypes ADD COLUMN IF NOT EXISTS CRMEventInvitation smallint NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS CRMEventRegistration smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CRMEventConfirmation smallint NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdContactProfessions (ContactProfessionName varchar(50) PRIMARY KEY, ContactProfessionDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdAddressSources (AddressSourceName varchar(50) PRIMARY KEY, AddressSourceDesc varchar(255));
+-- The link of a partner's address to the addresses of its leads (tdDeliveryAddresses), type 2, as
+-- TransferLeads counts it.
+CREATE TABLE IF NOT EXISTS tdAddressLinkTypes (LinkTypeID integer PRIMARY KEY, LinkTypeDesc varchar(100), LinkTypeDesc2 varchar(100));
+INSERT INTO tdAddressLinkTypes (LinkTypeID, LinkTypeDesc, LinkTypeDesc2) VALUES (2, 'Leads', 'Leads von') ON CONFLICT DO NOTHING;
+CREATE TABLE IF NOT EXISTS tdHostingProducts (PackageID integer, UserCount integer, ProductID integer, PRIMARY KEY (PackageID, UserCount));
+CREATE TABLE IF NOT EXISTS tdHosting (HostingID integer PRIMARY KEY, Name1 varchar(255), UserName varchar(50), PackageID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdHostingUsers (UserInitials varchar(10) PRIMARY KEY, UserName varchar(50), UserName1 varchar(100), UserName2 varchar(100),
+  UserEMail varchar(255), UserLanguage varchar(10));
+CREATE TABLE IF NOT EXISTS tdHostingUserEditions (UserInitials varchar(10), UserType integer NOT NULL DEFAULT 0, Edition varchar(50));
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('BusinessLink2', 'TransferLeads', 1, 1, 4, 'dorrador.FrontendApp.AspBusinessLinks', 'dorrador.FrontendApp.AspBusinessLinks.TransferLeads')
+  ON CONFLICT DO NOTHING;

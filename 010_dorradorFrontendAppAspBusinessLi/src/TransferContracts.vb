@@ -771,7 +771,7 @@ Public Class TransferContracts
         End If
 
         If Not DataMethods.gbDBExists(oClientInfo, "CancelID", "tdSalesOrderContractCancel", "CancelDesc=" & DataTools.gsStr2Sql(sCancel), Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) Then
-            sSQL = "INSERT INTO tdSalesOrderContractCancel(CancelID,CancelDesc,CancelType,CancelIntervalls,CancelRangeType) VALUES($1,$2,$3,$4,$5)"
+            sSQL = "INSERT INTO tdSalesOrderContractCancel(CancelID,CancelDesc,CancelType,CancelIntervalls,CancelRangeTyp) VALUES($1,$2,$3,$4,$5)"
             lID = RecordID.glGetNextRecordID(oClientInfo, "tdSalesOrderContractCancel")
             sSQL = StringFunctions.Replace(sSQL, "$1", DataTypeFunctions.gsCStr(lID), True)
             sSQL = StringFunctions.Replace(sSQL, "$2", DataTools.gsStr2Sql(sCancel), True)
