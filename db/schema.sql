@@ -7018,6 +7018,8 @@ CREATE TABLE IF NOT EXISTS tdAddressSources (AddressSourceName varchar(50) PRIMA
 -- TransferLeads counts it.
 CREATE TABLE IF NOT EXISTS tdAddressLinkTypes (LinkTypeID integer PRIMARY KEY, LinkTypeDesc varchar(100), LinkTypeDesc2 varchar(100));
 INSERT INTO tdAddressLinkTypes (LinkTypeID, LinkTypeDesc, LinkTypeDesc2) VALUES (2, 'Leads', 'Leads von') ON CONFLICT DO NOTHING;
+-- The hosting contracts' sales orders (TransferContracts, UpdateHosting): order type 13, numbers "WV...".
+INSERT INTO tdSalesOrderTypes (OrderType, TypeDesc, TypeInitials, NumberRange) VALUES (13, 'Vertrag', 'WV', 'SalesOrder') ON CONFLICT DO NOTHING;
 CREATE TABLE IF NOT EXISTS tdHostingProducts (PackageID integer, UserCount integer, ProductID integer, PRIMARY KEY (PackageID, UserCount));
 CREATE TABLE IF NOT EXISTS tdHosting (HostingID integer PRIMARY KEY, Name1 varchar(255), UserName varchar(50), PackageID integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdHostingUsers (UserInitials varchar(10) PRIMARY KEY, UserName varchar(50), UserName1 varchar(100), UserName2 varchar(100),

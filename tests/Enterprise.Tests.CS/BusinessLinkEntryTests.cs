@@ -1,26 +1,44 @@
 using static TestSession;
-using System.IO;
-using dorrador.FrontendSystem.AspSystem;
+using System;
 using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using Xunit;
 
-// 075 BusinessLinkMethods, the business link's entry: a partner's call logs in as its access area
-// through the licence check, which refuses here; a journalled call, processed in the seeded
-// session, reaches 010's handler of the method (BusinessLink2/TransferSalesContact) and the journal
-// keeps the caller and the result.
-public class BusinessLinkEntryTests
+// 075 BusinessLinkMethods, the business link's entry, through web/BusinessLink.aspx: a partner's call
+// logs in as its access area through the licence check, which refuses here; a call journalled in the
+// seeded session reaches 010's handler of the method (BusinessLink2/TransferSalesContact: the sales
+// contact and the partner's contact person, by the template web/ie50 ships) and the journal keeps
+// the caller and the result.
+public class BusinessLinkEntryTests : IClassFixture<AspSystemTests.WebApp>
 {
+    readonly AspSystemTests.WebApp moApp;
+
+    public BusinessLinkEntryTests(AspSystemTests.WebApp oApp)
+    {
+        moApp = oApp;
+    }
+
+    // The form 158 BusinessLinks.gbSendSupplierMethod posts, with the session's ClientID or without.
+    internal static string gsCall(AspSystemTests.WebApp oApp, string sMethod, string sCaller, int lCallerType, string sParams, bool bSession = true)
+    {
+        string sForm = "AccessArea=Partner&CallerNumber=" + Uri.EscapeDataString(sCaller) + "&CallerType=" + lCallerType + "&Password=geheim31&Method=" + sMethod +
+            "&Params=" + Uri.EscapeDataString(sParams) + "&RecordID=0";
+        return oApp.sRequest("BusinessLink.aspx" + (bSession ? "?ClientID=" + ClientID : ""), sForm, null, "application/x-www-form-urlencoded");
+    }
+
     const string Params = "<DlgParams><RecordSalesContact><RECORD><ContactID>3101</ContactID><AddressID>55</AddressID><AddressERPID>3100001</AddressERPID>" +
-        "<ContactDate>2026-04-01</ContactDate><ContactDesc>Besuch 31</ContactDesc></RECORD></RecordSalesContact></DlgParams>";
+        "<ContactDate>2026-04-01</ContactDate><ContactDesc>Besuch 31</ContactDesc><ContactPartner>3102</ContactPartner></RECORD></RecordSalesContact>" +
+        "<RecordSalesContactPartner><RecordContactPartner><RECORD><ContactID>3102</ContactID><FirstName>Rita</FirstName><LastName>Rot</LastName>" +
+        "<EMail>rita@rot31.example</EMail><ContactGroup/><ContactTitle/><Position/><Department/><Profession/><MainContact>-1</MainContact></RECORD></RecordContactPartner></RecordSalesContactPartner></DlgParams>";
 
     [Fact]
     public void PartnerCallIsRefusedWithoutLicenceAndAJournalledCallReachesItsHandler()
     {
         var oClientInfo = goSession();
-        foreach (string s in new[] { "tdSalesContacts WHERE AddressID=3100001", "tdPartners WHERE PartnerID=3100001", "tdAddresses WHERE AddressID=3100001",
-            "tdBusinessLinkPasswords WHERE RecordID=3100001" })
+        Issue27IDs.mFromOwnRange(oClientInfo, "tdContacts", "tdSalesContacts");
+        foreach (string s in new[] { "tdSalesContacts WHERE AddressID=3100001", "tdContacts WHERE AddressID=3100001", "tdPartners WHERE PartnerID=3100001",
+            "tdAddresses WHERE AddressID=3100001", "tdBusinessLinkPasswords WHERE RecordID=3100001" })
             DataMethods2.glDBExecute(oClientInfo, "DELETE FROM " + s);
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdAddresses (AddressID, Matchcode) VALUES (3100001, 'Kunde 31')");
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdPartners (PartnerID, AddressID, PartnerNumber) VALUES (3100001, 3100001, 'P-3101')");
@@ -29,20 +47,18 @@ public class BusinessLinkEntryTests
         // The access area's user is set up; its login meets the licence check, which refuses here.
         RegistryFunctions.gbSetRegistryValueString("Options/BusinessLink/Partner", "User", StringFunctions.gsEncryptString("ADM"), true);
         RegistryFunctions.gbSetRegistryValueString("Options/BusinessLink/Partner", "Pwd", StringFunctions.gsEncryptString("x"), true);
-        string sResult = "";
-        Assert.False(BusinessLinkMethods.gbCallBusinessLinkMethod("Partner", "", "P-3101", (int)wfEnumEntityTypes.Partners, "geheim31", "TransferSalesContact", Params, ref sResult));
-        Assert.Equal("Der angegebene Zugang ist nicht freigegeben.", sResult);
+        Assert.Equal("Der angegebene Zugang ist nicht freigegeben.", gsCall(moApp, "TransferSalesContact", "P-3101", 140, Params, false));
+        Assert.False(DataMethods.gbDBExists(oClientInfo, "ContactID", "tdSalesContacts", "AddressID=3100001"));
 
-        oClientInfo.sAppPath = Path.GetFullPath(Path.Combine(System.AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "web"));
-        int lRequestID = BusinessLinks.glWriteRequestJournal(oClientInfo, "TransferSalesContact", "P-3101", (int)wfEnumEntityTypes.Partners, Params);
-        Assert.True(BusinessLinks.gbUpdateRequestJournal(oClientInfo, lRequestID, "RecordID", "3100001"));
-        Assert.True(BusinessLinkMethods.gbProcessBusinessLinkMethod(oClientInfo, lRequestID, true, ref sResult), sResult);
-        Assert.Equal("OK", sResult);
+        // Behind the licence: the call is journalled in the session and processed.
+        Assert.Equal("OK", gsCall(moApp, "TransferSalesContact", "P-3101", 140, Params));
         Assert.Equal("Besuch 31", DataMethods.gsGetDBValue(oClientInfo, "ContactDesc", "tdSalesContacts", "AddressID=3100001 AND SalesContactERPID=3101"));
-        Assert.Equal(-1, DataMethods.glGetDBValue(oClientInfo, "Result", "tdBusinessLinkRequestJournal", "RequestID=" + lRequestID));
+        int lContactID = DataMethods.glGetDBValue(oClientInfo, "ContactID", "tdContacts", "AddressID=3100001 AND ContactERPID=3102");
+        Assert.Equal("rita@rot31.example", DataMethods.gsGetDBValue(oClientInfo, "EMail", "tdContacts", "ContactID=" + lContactID));
+        Assert.Equal(lContactID, DataMethods.glGetDBValue(oClientInfo, "ContactPartner", "tdSalesContacts", "AddressID=3100001"));
+        Assert.Equal(-1, DataMethods.glGetDBValue(oClientInfo, "MIN(Result)", "tdBusinessLinkRequestJournal", "RecordNumber='P-3101' AND EntityID=140"));
 
-        // A call that was never journalled is not processed.
-        Assert.False(BusinessLinkMethods.gbProcessBusinessLinkMethod(oClientInfo, 3199999, true, ref sResult));
-        Assert.Equal("Interner Fehler beim Verarbeiten.", sResult);
+        // Unreadable parameters are refused by the handler.
+        Assert.StartsWith("Error - Fehler bei der Parameterübergabe", gsCall(moApp, "TransferSalesContact", "P-3101", 140, "<DlgParams>"));
     }
 }
