@@ -8,7 +8,7 @@ using Xunit;
 // the partner's IDs kept on our records, a second call with the same IDs finding them again, and
 // unreadable parameters refused. Partner P-4391 (4391001); every address of the tests has "4391" in
 // its name.
-public class BusinessLinkTransfers43Tests : IClassFixture<AspSystemTests.WebApp>
+public class BusinessLinkTransfers43Tests : IClassFixture<AspSystemTests.WebApp>, System.IDisposable
 {
     readonly AspSystemTests.WebApp moApp;
 
@@ -26,6 +26,17 @@ public class BusinessLinkTransfers43Tests : IClassFixture<AspSystemTests.WebApp>
             "tdLeadCompetitors", "tdLeadTransfers", "tdSalesOrderContracts", "tdSalesOrders", "tdBankData", "tdHosting", "tdSalesContacts", "tdLeadStates", "tdLeadSources",
             "tdSalesOpportunityRatings", "tdSalesContactTypes", "tdSalesContactTopics", "tdSalesContactResults", "tdPriceLists", "tdPaymentConditions",
             "tdSalesOrderContractCancel", "tdSalesOrderContractOrders");
+        mClean(oClientInfo);
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdAddresses (AddressID, AddressNumber, Name1, PostalCode) VALUES (4391001, 'A4391', 'Partner 4391', '43900')");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdPartners (PartnerID, AddressID, PartnerNumber) VALUES (4391001, 4391001, 'P-4391')");
+        return oClientInfo;
+    }
+
+    // The records of the tests' partner and addresses, removed before and after each test.
+    public void Dispose() => mClean(goSession());
+
+    static void mClean(ClientInfo oClientInfo)
+    {
         foreach (string s in new[] { "tdLeadCompetitors WHERE LeadID IN (SELECT LeadID FROM tdLeads WHERE AddressID IN " + Addresses + ")",
             "tdCompetitors WHERE AddressID IN " + Addresses, "tdSalesOpportunities WHERE OpportunityDesc LIKE '%4391%'", "tdLeads WHERE AddressID IN " + Addresses,
             "tdContacts WHERE AddressID IN " + Addresses, "tdProspects WHERE AddressID IN " + Addresses,
@@ -35,9 +46,6 @@ public class BusinessLinkTransfers43Tests : IClassFixture<AspSystemTests.WebApp>
             "tdHostingUserEditions WHERE UserInitials IN (SELECT UserInitials FROM tdHostingUsers WHERE UserName LIKE 'u4391%')",
             "tdHostingUsers WHERE UserName LIKE 'u4391%'", "tdHosting WHERE Name1 LIKE '%4391%'", "tdAddresses WHERE Name1 LIKE '%4391%'", "tdPartners WHERE PartnerID=4391001" })
             DataMethods2.glDBExecute(oClientInfo, "DELETE FROM " + s);
-        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdAddresses (AddressID, AddressNumber, Name1, PostalCode) VALUES (4391001, 'A4391', 'Partner 4391', '43900')");
-        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdPartners (PartnerID, AddressID, PartnerNumber) VALUES (4391001, 4391001, 'P-4391')");
-        return oClientInfo;
     }
 
     string msCall(string sMethod, string sParams) => BusinessLinkEntryTests.gsCall(moApp, sMethod, "P-4391", 140, sParams);
