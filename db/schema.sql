@@ -4530,7 +4530,7 @@ CREATE TABLE IF NOT EXISTS tdProductionOrderStates (ProductionOrderStateID integ
 CREATE TABLE IF NOT EXISTS tdProductionOrderPositions (ProductionOrderPosID integer PRIMARY KEY, ProductionOrderID integer, ParentID integer NOT NULL DEFAULT 0,
   PosIndex integer NOT NULL DEFAULT 0, ComponentPosID integer NOT NULL DEFAULT 0, ComponentPosTypeID integer NOT NULL DEFAULT 0,
   ReferenceKeyID integer NOT NULL DEFAULT 0, ReferenceKeyVariantID integer NOT NULL DEFAULT 0, ReferenceKeyVersionID integer NOT NULL DEFAULT 0,
-  ReferenceProductionOrderID integer NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0, ComponentPosUnit varchar(50),
+  ReferenceProductionOrderID integer NOT NULL DEFAULT 0, ComponentPosUnit varchar(50),
   ComponentBaseQuantity numeric(19,4) NOT NULL DEFAULT 0, ExternalProduction integer NOT NULL DEFAULT 0, SupplierID integer NOT NULL DEFAULT 0,
   ExtProductID integer NOT NULL DEFAULT 0, WorkcenterID integer NOT NULL DEFAULT 0, DescriptionText varchar(255), StateSet smallint NOT NULL DEFAULT 0,
   ComponentPosDecimals integer NOT NULL DEFAULT 0);
@@ -5009,8 +5009,8 @@ INSERT INTO tdProductPlanning (PlanningID, ProductID, DeliveryDate, Quantity, Di
   (26600002, 26600001, '2037-05-02', -3, 1), (26600003, 26600001, '2037-08-01', 4, 1) ON CONFLICT DO NOTHING;
 ALTER TABLE tdComponentPosTypes ADD COLUMN IF NOT EXISTS DescriptionText varchar(100);
 INSERT INTO tdProductionOrders (ProductionOrderID, OrderNumber, ComponentID, ComponentUnit, BaseUnit) VALUES (9421, 'PA-9421', 9381, 'Stk', 'Stk') ON CONFLICT DO NOTHING;
-INSERT INTO tdProductionOrderPositions (ProductionOrderPosID, ProductionOrderID, PosIndex, ComponentPosID, ComponentPosTypeID, ReferenceKeyID, Quantity,
-  ComponentPosUnit, ComponentBaseQuantity) VALUES (942101, 9421, 1, 938101, 2, 9382, 30, 'Stk', 3) ON CONFLICT DO NOTHING;
+INSERT INTO tdProductionOrderPositions (ProductionOrderPosID, ProductionOrderID, PosIndex, ComponentPosID, ComponentPosTypeID, ReferenceKeyID,
+  ComponentPosUnit, ComponentBaseQuantity) VALUES (942101, 9421, 1, 938101, 2, 9382, 'Stk', 3) ON CONFLICT DO NOTHING;
 
 -- ---------------------------------------------------------------------------------------------
 -- 140 BusinessTasks.Sales.BlanketOrders: the blanket order (type 5) with its products (their
@@ -6080,9 +6080,9 @@ CREATE TABLE IF NOT EXISTS tdProductionOrderPositionCosts (OrderPosCostID intege
 -- process AG-26f1 with 120 s setup and 20 s piece time in all, and 25.00 wages.
 INSERT INTO tdProductionOrders (ProductionOrderID, OrderNumber, ComponentID, ComponentUnit, BaseUnit) VALUES (26600001, 'PA-26f1', 26600001, 'Stk', 'Stk')
   ON CONFLICT DO NOTHING;
-INSERT INTO tdProductionOrderPositions (ProductionOrderPosID, ProductionOrderID, PosIndex, ComponentPosID, ComponentPosTypeID, ReferenceKeyID, Quantity,
-  ComponentPosUnit, ComponentBaseQuantity) VALUES (26600001, 26600001, 1, 26600001, 2, 26600002, 8, 'Stk', 4),
-  (26600002, 26600001, 2, 26600002, 3, 26600001, 2, 'Stk', 1) ON CONFLICT DO NOTHING;
+INSERT INTO tdProductionOrderPositions (ProductionOrderPosID, ProductionOrderID, PosIndex, ComponentPosID, ComponentPosTypeID, ReferenceKeyID,
+  ComponentPosUnit, ComponentBaseQuantity) VALUES (26600001, 26600001, 1, 26600001, 2, 26600002, 'Stk', 4),
+  (26600002, 26600001, 2, 26600002, 3, 26600001, 'Stk', 1) ON CONFLICT DO NOTHING;
 INSERT INTO tdProductionStates (StateID, StateDesc, StateIndex, PosTypeID, IsPosState, IsStart) VALUES (26600001, 'Arbeitsgang angelegt 26f', 1, 3, -1, -1)
   ON CONFLICT DO NOTHING;
 INSERT INTO tdProductionOrderPositionStates (ProductionOrderPositionStateID, ProductionOrderPosID, ProductionOrderID, StateID, Quantity) VALUES
@@ -6099,7 +6099,7 @@ INSERT INTO tdProductionOrderStates (ProductionOrderStateID, ProductionOrderID, 
   (26600003, 26600002, 9381, 2, '2037-05-10', '2037-05-20'), (26600004, 26600002, 26600002, 2, '2037-05-10', '2037-05-20') ON CONFLICT DO NOTHING;
 INSERT INTO tdProductionOrderPositionTimes (OrderPosTimeID, ProductionOrderPosID, BaseTimeValue, TimeValue, TimeTypeID) VALUES
   (26600001, 26600002, 60, 120, 26600001), (26600002, 26600002, 5, 20, 26600003) ON CONFLICT DO NOTHING;
-CREATE TABLE IF NOT EXISTS tdProductionOrderPositionStateTimes (POPosStateTimeID integer PRIMARY KEY, ProductionOrderPosStateID integer NOT NULL DEFAULT 0,
+CREATE TABLE IF NOT EXISTS tdProductionOrderPositionStateTimes (StatePosTimeID integer PRIMARY KEY, ProductionOrderPosStateID integer NOT NULL DEFAULT 0,
   PosTimeID integer NOT NULL DEFAULT 0, TimeValue numeric(19,4) NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdProductionOrderPositionStateCosts (POPosStateCostID integer PRIMARY KEY, ProductionOrderPosStateID integer NOT NULL DEFAULT 0,
   CostTypeID integer NOT NULL DEFAULT 0, CostValue numeric(19,4) NOT NULL DEFAULT 0, ResourceID integer NOT NULL DEFAULT 0,
@@ -6756,9 +6756,9 @@ INSERT INTO tdCustomReportGroups VALUES (2601, 'Leere Gruppe 26') ON CONFLICT DO
 INSERT INTO tdComponentPosTypes (ComponentPosTypeID, DescriptionText) VALUES (4, 'Text') ON CONFLICT DO NOTHING;
 INSERT INTO tdProductionOrders (ProductionOrderID, OrderNumber, ComponentID, ComponentUnit, BaseUnit) VALUES (2600111, 'PA-26111', 9381, 'Stk', 'Stk')
   ON CONFLICT DO NOTHING;
-INSERT INTO tdProductionOrderPositions (ProductionOrderPosID, ProductionOrderID, PosIndex, ComponentPosID, ComponentPosTypeID, ReferenceKeyID, Quantity,
-  ComponentPosUnit, ComponentBaseQuantity, DescriptionText) VALUES (2600111, 2600111, 1, 938101, 2, 9382, 6, 'Stk', 3, NULL),
-  (2600112, 2600111, 2, 0, 4, 0, 0, NULL, 0, 'Vorsichtig montieren') ON CONFLICT DO NOTHING;
+INSERT INTO tdProductionOrderPositions (ProductionOrderPosID, ProductionOrderID, PosIndex, ComponentPosID, ComponentPosTypeID, ReferenceKeyID,
+  ComponentPosUnit, ComponentBaseQuantity, DescriptionText) VALUES (2600111, 2600111, 1, 938101, 2, 9382, 'Stk', 3, NULL),
+  (2600112, 2600111, 2, 0, 4, 0, NULL, 0, 'Vorsichtig montieren') ON CONFLICT DO NOTHING;
 
 -- ---------------------------------------------------------------------------------------------
 -- 126 BusinessTasks.Reporting.CRMSupportLists: the support cases' states, priorities, categories
@@ -6994,3 +6994,49 @@ ALTER TABLE tdPPSOrderPositions ADD COLUMN IF NOT EXISTS BaseDecimals integer DE
   ADD COLUMN IF NOT EXISTS PosNumber varchar(50), ADD COLUMN IF NOT EXISTS PosQuantity numeric(19,4) DEFAULT 0,
   ADD COLUMN IF NOT EXISTS UnitConversion numeric(19,4) DEFAULT 0, ADD COLUMN IF NOT EXISTS WarehouseOut integer DEFAULT 0;
 ALTER TABLE tdComponentPosExternalProductionTypes ADD COLUMN IF NOT EXISTS DescriptionText varchar(255);
+-- 41 (038's production orders from a bill with a work process, 052's work-process subs, 065's print
+-- designs): a work process's times and resource times are entered as a value in a time unit (the
+-- base time in seconds is reckoned from it), its resource costs are kept per resource; a production
+-- order position takes the times (from its work process time, with their units and calculation), the
+-- costs (process or resource costs) and the print flag of its bill position; the cost types that are
+-- calculated by a formula; the charges, serial numbers and print states of a position; the
+-- warehouses an order and its positions book from and into (else the product's manufacturing or main
+-- warehouse) and the proposal position they come from; the times confirmed in a position state with
+-- their dates and quantity; the stock movements a production order books (18 material out, 19
+-- product in at its costs, 2 moved) and the product type 8 of manufactured products (both named by
+-- the code); the print designs of production orders with the reports they print.
+ALTER TABLE tdWorkProcessTimes ADD COLUMN IF NOT EXISTS TimeValue numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS TimeUnit varchar(20);
+ALTER TABLE tdWorkProcessResourceTimes ADD COLUMN IF NOT EXISTS TimeValue numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS TimeUnit varchar(20);
+CREATE TABLE IF NOT EXISTS tdWorkProcessResourceCosts (WorkProcessResourceCostID integer PRIMARY KEY, WorkProcessID integer NOT NULL DEFAULT 0,
+  ResourceID integer NOT NULL DEFAULT 0, ResourceGroupID integer NOT NULL DEFAULT 0, ResourceCatalogID integer NOT NULL DEFAULT 0,
+  CostTypeID integer NOT NULL DEFAULT 0, CostValue numeric(19,4) NOT NULL DEFAULT 0);
+ALTER TABLE tdProductionOrderPositionTimes ADD COLUMN IF NOT EXISTS WorkProcessTimeID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS TimeUnit varchar(20), ADD COLUMN IF NOT EXISTS BaseTimeUnit varchar(20),
+  ADD COLUMN IF NOT EXISTS ResourceGroupID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS TimeCalculation varchar(255);
+ALTER TABLE tdProductionOrderPositionCosts ADD COLUMN IF NOT EXISTS WorkProcessCostID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS IsResourceCost smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ResourceID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS CostCalculation varchar(255);
+ALTER TABLE tdCostTypes ADD COLUMN IF NOT EXISTS IsCalculated smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CostCalculation varchar(255);
+ALTER TABLE tdComponentPos ADD COLUMN IF NOT EXISTS IsPrintable smallint NOT NULL DEFAULT -1;
+ALTER TABLE tdProductionOrderPositions ADD COLUMN IF NOT EXISTS IsPrintable smallint NOT NULL DEFAULT -1;
+ALTER TABLE tdProductionOrderPosCharges ADD COLUMN IF NOT EXISTS VariantID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS BaseQuantity numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS Booked smallint NOT NULL DEFAULT 0;
+ALTER TABLE tdProductionOrderPosSerialNumbers ADD COLUMN IF NOT EXISTS VariantID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS IdentGroup integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS Booked smallint NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdProductionOrderPrintStates (ProductionOrderPrintStateID integer PRIMARY KEY, ProductionOrderID integer NOT NULL DEFAULT 0,
+  ProductionOrderPosID integer NOT NULL DEFAULT 0, ReportID integer NOT NULL DEFAULT 0, PrintDate timestamp);
+ALTER TABLE tdProductionOrders ADD COLUMN IF NOT EXISTS InWarehouseID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS OutWarehouseID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ProposalPosID integer NOT NULL DEFAULT 0;
+ALTER TABLE tdProductionOrderPositions ADD COLUMN IF NOT EXISTS InWarehouseID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS OutWarehouseID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ProposalPosID integer NOT NULL DEFAULT 0;
+ALTER TABLE tdProductStockInfo ADD COLUMN IF NOT EXISTS ManufacturingWarehouseIn integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS ManufacturingWarehouseOut integer NOT NULL DEFAULT 0;
+ALTER TABLE tdProductionOrderPositionStateTimes ADD COLUMN IF NOT EXISTS StartDate timestamp, ADD COLUMN IF NOT EXISTS EndDate timestamp,
+  ADD COLUMN IF NOT EXISTS Quantity numeric(19,4) NOT NULL DEFAULT 0;
+INSERT INTO tdStockMovementTypes (MovementID, MovementDesc, AddPosition, RemovePosition, TransferWarehouse, ChangeManufacturing, MovementExclusion) VALUES
+  (2, 'Fertigung Umlagerung', 0, 0, -1, 0, 'Stock'), (18, 'Fertigung Abgang', 0, -1, 0, 0, 'Stock'), (19, 'Fertigung Zugang', -1, 0, 0, -1, 'Stock')
+  ON CONFLICT DO NOTHING;
+INSERT INTO tdProductTypes (ProductTypeID, ProductTypeDesc, IsStock) VALUES (8, 'Fertigungsartikel', -1) ON CONFLICT DO NOTHING;
+CREATE TABLE IF NOT EXISTS tdProductionOrderPrintDesigns (ProductionOrderPrintID integer PRIMARY KEY, Description varchar(255));
+CREATE TABLE IF NOT EXISTS tdProductionOrderPrintPosDesigns (ProductionOrderPrintPosID integer PRIMARY KEY, ProductionOrderPrintID integer NOT NULL DEFAULT 0,
+  ReportID integer NOT NULL DEFAULT 0, OrderIndex integer NOT NULL DEFAULT 0);
