@@ -50,8 +50,8 @@ Partial Public Class Functions
         End If
         Dim oEP As New DynamicObject
         Try
-            ' Only finalized orders are advanced; any other order returns "OK" without changes.
-            If gbGetDBValue(oClientInfo, "IsFinalized", "tdProductionOrders", "ProductionOrderID=" & lProductionOrderID, False) Then
+            ' A finalized order is left unchanged and returns "OK", as its positions are.
+            If Not gbGetDBValue(oClientInfo, "IsFinalized", "tdProductionOrders", "ProductionOrderID=" & lProductionOrderID, False) Then
 
                 Dim rsPostState As Recordset = grsGetProductionOrderStates(oClientInfo, lProductionOrderID, lParentStateID, lStateID, cQuantity, lParentPOPosStateID)
 

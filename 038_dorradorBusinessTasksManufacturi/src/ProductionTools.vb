@@ -56,12 +56,13 @@ Public Class ProductionTools
         Return cQuantity
     End Function
 
-    ''' <summary>Balance of all states with quantity, leaving out the rows of lNewStateID itself.</summary>
+    ''' <summary>Balance of the states with quantity from lNewStateID on (all states if 0): the quantity that reached it.</summary>
     Public Shared Function gcGetProductionOrderOverallStateQuantity(ByVal oClientInfo As ClientInfo, ByVal lProductionOrderID As Integer, Optional ByVal lProductionOrderPosID As Integer = 0, Optional ByVal lNewStateID As Integer = 0) As Decimal
         Dim rs As Recordset = mrsStateBalances(oClientInfo, lProductionOrderID, lProductionOrderPosID)
+        Dim lIndex As Integer = mlGetStateIndex(oClientInfo, lNewStateID)
         Dim cQuantity As Decimal = 0
         Do While Not rs.EOF
-            If Not rs("NoQuantity").bValue And rs("StateID").lValue <> lNewStateID Then cQuantity += rs("Balance").cValue
+            If Not rs("NoQuantity").bValue And rs("StateIndex").lValue >= lIndex Then cQuantity += rs("Balance").cValue
             rs.MoveNext()
         Loop
         Return cQuantity
@@ -80,8 +81,9 @@ Public Class ProductionTools
     End Function
 
     ''' <summary>
-    ''' The state that follows the first state still holding quantity (from lLastStateID on, if given):
-    ''' the start state when none was set, -1 when the whole quantity went on.
+    ''' The state that follows the first state still holding quantity (from lLastStateID on, if given), that
+    ''' state itself when none follows it: the start state when none was set, -1 when the whole quantity went
+    ''' on; from a given state that no quantity has reached yet, the state after it (itself if none follows).
     ''' </summary>
     Public Shared Function glGetProductionOrderNextStateID(ByVal oClientInfo As ClientInfo, ByVal lProductionOrderID As Integer, ByVal lProductionOrderPosID As Integer, ByVal lLastStateID As Integer, ByVal bSkipInfoState As Boolean) As Integer
         Dim oParams As New QueryParams
@@ -91,22 +93,30 @@ Public Class ProductionTools
             sScope = "IsPosState=-1 AND PosTypeID=(SELECT ComponentPosTypeID FROM tdProductionOrderPositions WHERE ProductionOrderPosID=@PosID)"
         End If
         Dim rs As Recordset = mrsStateBalances(oClientInfo, lProductionOrderID, lProductionOrderPosID)
-        If rs.EOF Then Return glGetDBValuePQ(oClientInfo, "StateID", "tdProductionStates", sScope & " AND IsStart=-1", oParams, 0)
+        If rs.EOF And lLastStateID = 0 Then Return glGetDBValuePQ(oClientInfo, "StateID", "tdProductionStates", sScope & " AND IsStart=-1", oParams, 0)
         Dim lFromIndex As Integer = IIf(lLastStateID = 0, 0, mlGetStateIndex(oClientInfo, lLastStateID))
+        Dim lStateID As Integer = lLastStateID
         Do While Not rs.EOF
             If rs("StateIndex").lValue >= lFromIndex And rs("Balance").cValue > 0 And Not rs("NoQuantity").bValue Then
-                oParams.AddParam("StateIndex", rs("StateIndex").lValue)
-                If bSkipInfoState Then sScope &= " AND IsInformation=0"
-                Dim rsNext As Recordset = grsGetDBRecordsetPQ(oClientInfo, "StateID", "tdProductionStates", sScope & " AND StateIndex>@StateIndex", oParams, "", "StateIndex")
-                If rsNext.EOF Then Return -1
-                Return rsNext("StateID").lValue
+                lStateID = rs("StateID").lValue
+                lFromIndex = rs("StateIndex").lValue
+                Exit Do
             End If
             rs.MoveNext()
         Loop
-        Return -1
+        If lStateID = 0 Then Return -1
+        oParams.AddParam("StateIndex", lFromIndex)
+        If bSkipInfoState Then sScope &= " AND IsInformation=0"
+        Dim rsNext As Recordset = grsGetDBRecordsetPQ(oClientInfo, "StateID", "tdProductionStates", sScope & " AND StateIndex>@StateIndex", oParams, "", "StateIndex")
+        If rsNext.EOF Then Return lStateID
+        Return rsNext("StateID").lValue
     End Function
 
-    ''' <summary>The most advanced state set on the head or position (before lLastStateID if given), or 0.</summary>
+    ''' <summary>
+    ''' The most advanced state set on the head or position (before lLastStateID if given), or 0; where none
+    ''' was set before a given state, the state the order goes on from (glGetProductionOrderNextStateID), so
+    ''' that a walk back over the states ends there.
+    ''' </summary>
     Public Shared Function glGetProductionOrderLastStateID(ByVal oClientInfo As ClientInfo, ByVal lProductionOrderID As Integer, ByVal lProductionOrderPosID As Integer, ByVal lLastStateID As Integer, ByVal lHeadStateID As Integer) As Integer
         Dim rs As Recordset = mrsStateBalances(oClientInfo, lProductionOrderID, lProductionOrderPosID)
         Dim lIndex As Integer = mlGetStateIndex(oClientInfo, lLastStateID)
@@ -115,6 +125,7 @@ Public Class ProductionTools
             If lLastStateID = 0 Or rs("StateIndex").lValue < lIndex Then lStateID = rs("StateID").lValue
             rs.MoveNext()
         Loop
+        If lStateID = 0 And lLastStateID <> 0 Then Return glGetProductionOrderNextStateID(oClientInfo, lProductionOrderID, lProductionOrderPosID, 0, False)
         Return lStateID
     End Function
 

@@ -39,13 +39,13 @@ namespace dorrador.BusinessTasks.Manufacturing.ProductionProposals
 
         /// <summary>
         /// Der Vorschlag mit den Einstellungen der Komponentenposition (tdProductionProposalPositions);
-        /// ohne Vorschlag (ID 0) eine Zeile mit den Vorgaben: Unterauftraege anlegen, kein Zusatzausschuss.
+        /// ohne Vorschlag (ID 0) eine Zeile mit den Vorgaben: Unterauftraege anlegen, kein Zusatzausschuss, Arbeitsgangkosten rechnen, kein Kalkulationsschema.
         /// </summary>
         public static Recordset grsGetProposal(ClientInfo oClientInfo, int lProposalID, int lComponentPosID, int lProposalPosID = 0)
         {
             QueryParams PQParams = new QueryParams();
             if (lProposalID == 0)
-                return DataMethods.grsGetDBRecordsetDirectPQ(oClientInfo, "SELECT 0 AS ProposalID, 0 AS CalcScrapQuantity, 0 AS AddScrapQuantity, -1 AS CreateProductionOrder", PQParams);
+                return DataMethods.grsGetDBRecordsetDirectPQ(oClientInfo, "SELECT 0 AS ProposalID, 0 AS CalcScrapQuantity, 0 AS AddScrapQuantity, -1 AS CreateProductionOrder, -1 AS CalcWorkProcessCosts, 0 AS CalculationSchemeID", PQParams);
             PQParams.AddParam("ProposalID", lProposalID);
             PQParams.AddParam("ComponentPosID", lComponentPosID);
             PQParams.AddParam("ProposalPosID", lProposalPosID);
