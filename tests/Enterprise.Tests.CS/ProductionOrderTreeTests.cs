@@ -14,8 +14,8 @@ public class ProductionOrderTreeTests
         foreach (string sSql in new[] {
             "DELETE FROM tdProductionOrderPositions WHERE ProductionOrderID=2800041", "DELETE FROM tdProductionOrders WHERE ProductionOrderID=2800041",
             "INSERT INTO tdProductionOrders (ProductionOrderID, OrderNumber, ComponentID, ComponentUnit, BaseUnit) VALUES (2800041, 'FA-2800041', 9381, 'Stk', 'Stk')",
-            "INSERT INTO tdProductionOrderPositions (ProductionOrderPosID, ProductionOrderID, ParentID, PosIndex, ComponentPosTypeID, ReferenceKeyID, Quantity, " +
-                "ComponentPosUnit, ComponentBaseQuantity, DescriptionText, ComponentPosDecimals) VALUES (2800041, 2800041, 0, 1, 2, 9382, 2.5, 'kg', 10, 'Blech 28', 2)" })
+            "INSERT INTO tdProductionOrderPositions (ProductionOrderPosID, ProductionOrderID, ParentID, PosIndex, ComponentPosTypeID, ReferenceKeyID, " +
+                "ComponentPosUnit, ComponentBaseQuantity, DescriptionText, ComponentPosDecimals) VALUES (2800041, 2800041, 0, 1, 2, 9382, 'kg', 10, 'Blech 28', 2)" })
             DataMethods2.glDBExecute(oClientInfo, sSql);
         string sTree = ASPProductionOrders.gsGetProductionOrderTree(oClientInfo, 2800041, false, false, true);
         // No state quantity yet: 0 shown with the position's two decimals.

@@ -24,12 +24,11 @@ Public Class ProductionOrdersTests
         Dim lOrderID = Functions.glCreateProductionOrder(oClientInfo, 0, 9381, 10D)
         Assert.True(lOrderID > 0, oClientInfo.oErrors.sErrText())
         Assert.Equal("Stk", DataMethods.gsGetDBValue(oClientInfo, "ComponentUnit", "tdProductionOrders", "ProductionOrderID=" & lOrderID))
-        ' The material position starts with 3 per piece; the head gets its state only once the
-        ' order is finalized.
+        ' The material position starts with 3 per piece, the head with the order's quantity.
         Dim lPosID = DataMethods.glGetDBValue(oClientInfo, "ProductionOrderPosID", "tdProductionOrderPositions", "ProductionOrderID=" & lOrderID)
         Assert.Equal(30D, Functions.gcGetProductionOrderOverallStateQuantity(oClientInfo, lOrderID, lPosID))
         Assert.Equal(9382, DataMethods.glGetDBValue(oClientInfo, "StateID", "tdProductionOrderPositionStates", "ProductionOrderPosID=" & lPosID))
-        Assert.Equal(0D, Functions.gcGetProductionOrderOverallStateQuantity(oClientInfo, lOrderID))
+        Assert.Equal(10D, Functions.gcGetProductionOrderOverallStateQuantity(oClientInfo, lOrderID))
     End Sub
 
     <Fact>
