@@ -2096,8 +2096,10 @@ INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, Actio
 ALTER TABLE tdWebShopProducts ADD COLUMN IF NOT EXISTS WebShopID integer NOT NULL DEFAULT 0;
 ALTER TABLE tsDatabases ADD COLUMN IF NOT EXISTS apiDatabaseKey varchar(50);
 INSERT INTO tsBaseEdit (BaseEditName, BaseEditDesc, EntityName, AllowNewRecords) VALUES ('APIConnections', 'API-Verbindungen', 'APIConnections', -1);
-INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask) VALUES
-  ('APIConnections', 0, 1, 'dorrador.BusinessTasks.Base.RestApi', 'dorrador.BusinessTasks.Base.RestApi.APIUpdate');
+-- General stores the connection first: the checks exclude it by its ID and the hash needs its row.
+INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask, GeneralTemplate, GeneralTable, GeneralIndex, GeneralIndexType, GeneralIndexAuto) VALUES
+  ('APIConnections', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'system/apiconnections/table.xml', 'tdAPIConnections', 'APIConnectionID', 1, 1),
+  ('APIConnections', 0, 2, 'dorrador.BusinessTasks.Base.RestApi', 'dorrador.BusinessTasks.Base.RestApi.APIUpdate', 'system/apiconnections/table.xml', 'tdAPIConnections', 'APIConnectionID', 1, 1);
 -- The look-up tables that the entity sets join: account budgets, contact groups, delivery conditions,
 -- device states, time-entry add-ons and activities, production order states and priorities,
 -- planning types, project budgets and their usage, resource groups and catalogs, sales opportunity
@@ -5162,8 +5164,11 @@ INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, Actio
   ('wfSysPrintVarTools.DataFunctions', 'LoadSalesOrder', 2, 1, 4, 'dorrador.FrontendApp.AspSalesTools', 'dorrador.FrontendApp.AspSalesTools.EventPrintLoadSalesOrder'),
   ('SmartReport_BusinessObject', 'ReadSalesOrder', 2, 1, 4, 'dorrador.FrontendApp.AspSalesTools', 'dorrador.FrontendApp.AspSalesTools.EventPrintLoadSalesOrder');
 INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask) VALUES
-  ('BaseRepresentatives', 0, 3, 'dorrador.FrontendApp.AspSalesTools', 'dorrador.FrontendApp.AspSalesTools.CommissionBase'),
-  ('BaseCommissionGroups', 0, 1, 'dorrador.FrontendApp.AspSalesTools', 'dorrador.FrontendApp.AspSalesTools.CommissionBase');
+  ('BaseRepresentatives', 0, 3, 'dorrador.FrontendApp.AspSalesTools', 'dorrador.FrontendApp.AspSalesTools.CommissionBase');
+-- The commission group is stored by General before its factors are recalculated from it.
+INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask, GeneralTemplate, GeneralTable, GeneralIndex, GeneralIndexType, GeneralIndexAuto) VALUES
+  ('BaseCommissionGroups', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'sales/commissiongroups/table.xml', 'tdCommissionGroups', 'CommissionGroupName', 0, 0),
+  ('BaseCommissionGroups', 0, 2, 'dorrador.FrontendApp.AspSalesTools', 'dorrador.FrontendApp.AspSalesTools.CommissionBase', 'sales/commissiongroups/table.xml', 'tdCommissionGroups', 'CommissionGroupName', 0, 0);
 INSERT INTO tdDiscountLists (DiscountListID, DiscountListDesc) VALUES (9720, 'Rabattliste 9720') ON CONFLICT DO NOTHING;
 INSERT INTO tdProducts (ProductID, ProductNumber, BaseUnit) VALUES (9720, 'P-9720', 'Stk') ON CONFLICT DO NOTHING;
 INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask) VALUES
@@ -6994,3 +6999,15 @@ ALTER TABLE tdPPSOrderPositions ADD COLUMN IF NOT EXISTS BaseDecimals integer DE
   ADD COLUMN IF NOT EXISTS PosNumber varchar(50), ADD COLUMN IF NOT EXISTS PosQuantity numeric(19,4) DEFAULT 0,
   ADD COLUMN IF NOT EXISTS UnitConversion numeric(19,4) DEFAULT 0, ADD COLUMN IF NOT EXISTS WarehouseOut integer DEFAULT 0;
 ALTER TABLE tdComponentPosExternalProductionTypes ADD COLUMN IF NOT EXISTS DescriptionText varchar(255);
+
+-- 44 (dialog saves, 058's booking engine): the commission group dialog's edit (its page 0 is saved by
+-- General, then 072 CommissionBase); the engine's tax rows of a taxed journal row (one per taxed amount:
+-- an output tax, TaxType 1, on the credit row, an input tax, 2, on the debit row), which 055's SalesTax
+-- method (8) reads with the journal's open-item tax key and type and the VAT accounts; a position's TaxType.
+INSERT INTO tsBaseEdit (BaseEditName, BaseEditDesc, EntityName, AllowNewRecords) VALUES ('BaseCommissionGroups', 'Provisionsgruppen', 'CommissionGroups', -1) ON CONFLICT DO NOTHING;
+CREATE TABLE IF NOT EXISTS tdBookingJournalPosTax (JournalPosID integer, TaxKey integer NOT NULL DEFAULT 0, TaxType integer NOT NULL DEFAULT 0,
+  TaxAmount numeric(19,4) NOT NULL DEFAULT 0, TaxAmountInternal numeric(19,4) NOT NULL DEFAULT 0, PrePayment smallint NOT NULL DEFAULT 0,
+  PRIMARY KEY (JournalPosID, TaxKey));
+ALTER TABLE tdBookingJournalPos ADD COLUMN IF NOT EXISTS OpenItemTaxKey integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS JournalPosType integer NOT NULL DEFAULT 0;
+ALTER TABLE tdImpersonalAccounts ADD COLUMN IF NOT EXISTS VATType integer NOT NULL DEFAULT 0;
+ALTER TABLE tdBookingSessionPos ADD COLUMN IF NOT EXISTS TaxType integer NOT NULL DEFAULT 0;

@@ -355,6 +355,8 @@ namespace dorrador.BusinessTasks.Accounting.Tools
             oSessionPos.oMember.set_Prop("BookingAmount", oRstCashBookPos["BookingAmount"].cValue);
             oSessionPos.oMember.set_Prop("TaxAmount", oRstCashBookPos["TaxAmount"].cValue);
             oSessionPos.oMember.set_Prop("TaxKey", oRstCashBookPos["TaxKey"].lValue);
+            // A receipt (direction 1 debits the cash account) bears output tax (TaxType 1), a payment input tax (2).
+            oSessionPos.oMember.set_Prop("TaxType", oRstCashBookPos["BookingDirection"].lValue == 1 ? 1 : 2);
 
             // Kostenrechnung
             int lCostCenterID;

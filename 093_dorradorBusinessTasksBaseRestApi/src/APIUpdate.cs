@@ -10,8 +10,8 @@ namespace dorrador.BusinessTasks.Base.RestApi
     public class APIUpdate : dorrador.BusinessTasks.Base.Updates.wfIBaseUpdate.IBaseUpdate
     {
         /// <summary>
-        /// Checks the dialog values of an API connection before saving; any failed check adds an
-        /// error and returns false so nothing is stored.
+        /// Checks the dialog values of an API connection after the General save of its page; any
+        /// failed check adds an error and returns false, which rolls the save back.
         /// </summary>
         public bool gbBaseUpdate(ClientInfo oClientInfo, dorrador.BusinessTasks.Base.Updates.wfIBaseUpdate.BaseUpdateInfo oUpdate)
         {
@@ -33,9 +33,9 @@ namespace dorrador.BusinessTasks.Base.RestApi
                     return false;
 
                 }
-                int lID = DataTypeFunctions.glCInt(oUpdate.sRecordID);
+                int lID = DataTypeFunctions.glCInt(oUpdate.sRecordID.bIsNullOrEmpty() ? oUpdate.sNewRecordID : oUpdate.sRecordID);
                 // The current record is excluded by its ID so re-saving a connection does not
-                // collide with its own login name; for a new record the ID converts to 0.
+                // collide with its own login name; a new record has the ID the General save gave it.
                 if(DataMethods.gbDBExists(oClientInfo, "APIConnectionID", "tdAPIConnections", "APIConnectionID<>" + lID + " AND Loginname=" + DataTools.gsStr2Sql(sLoginName), PublicEnums.wfEnumDataSources.wfDataSourceData))
                 {
                     oClientInfo.oErrors.bAdd("Dieser Loginname existiert bereits auf einer anderen Verbindung. Bitte vergeben Sie einen eindeutigen Loginnamen.");

@@ -43,6 +43,12 @@ namespace dorrador.BusinessTasks.CRM.Sales
 						string text2 = "CompetitorPrice=" + DataTypeFunctions.Str(DataTypeFunctions.gcCCur(price));
 						text2 = text2 + ",GetOrder=" + DataTypeFunctions.glCInt(flag);
 						string where = "CompetitorID=" + num2 + " AND OpportunityID=" + num;
+						// A competitor of the competitor list that the opportunity does not list yet
+						// gets its row here, which the values below fill.
+						QueryParams oParams = new QueryParams("OpportunityID", num);
+						oParams.AddParam("CompetitorID", num2);
+						dorrador.Sys.Data.DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tdOpportunityCompetitors (OpportunityID, CompetitorID) SELECT @OpportunityID, c.CompetitorID FROM tdCompetitors c " +
+							"WHERE c.CompetitorID=@CompetitorID AND NOT EXISTS (SELECT 1 FROM tdOpportunityCompetitors o WHERE o.OpportunityID=@OpportunityID AND o.CompetitorID=c.CompetitorID)", oParams);
 						dorrador.Sys.Data.DataMethods2.glDBUpdate(oClientInfo, "tdOpportunityCompetitors", text2, where);
 						dorrador.Sys.Data.DataMethods2.gbUpdateMemo(oClientInfo, "tdOpportunityCompetitors", "MemoText", text, where);
 					}

@@ -171,7 +171,7 @@ namespace dorrador.BusinessTasks.Accounting.Main
 	{
 		public DynamicObject oMember = new DynamicObject();
 
-		/// <summary>Takes the position's amount; the caller sets the cost center/objective.</summary>
+		/// <summary>All (Percentage 100) of the position's amount, reckoned when it is saved; the caller sets the cost center/objective.</summary>
 		public bool bInitCreation(ClientInfo oClientInfo, SessionPos oSessionPos)
 		{
 			oMember.set_Prop("SessionPosID", oSessionPos.oMember.get_lProp("PosID", 0));
@@ -415,15 +415,47 @@ namespace dorrador.BusinessTasks.Accounting.Main
 				QueryParams oParams = new QueryParams("PosID", lPosID);
 				foreach (string sTable in new[] { "tdBookingSessionPosSplit", "tdBookingSessionPosCostAcc", "tdBookingSessionPosOpenItems" })
 					DataMethods2.glDBExecutePQ(oClientInfo, "DELETE FROM " + sTable + " WHERE SessionPosID=@PosID", oParams);
-				foreach (SessionPosSplit o in oSplits) mbInsertSub(oClientInfo, o.oMember, "tdBookingSessionPosSplit", "SplitPosID", lPosID);
-				foreach (SessionPosCostAcc o in oCostAccs) mbInsertSub(oClientInfo, o.oMember, "tdBookingSessionPosCostAcc", "PosID", lPosID);
-				foreach (SessionPosOpenItem o in oOpenItems) mbInsertSub(oClientInfo, o.oMember, "tdBookingSessionPosOpenItems", "PosID", lPosID);
+				mSetCostAccAmounts(oClientInfo);
+				bool bSub = true;
+				foreach (SessionPosSplit o in oSplits) bSub &= mbInsertSub(oClientInfo, o.oMember, "tdBookingSessionPosSplit", "SplitPosID", lPosID);
+				foreach (SessionPosCostAcc o in oCostAccs) bSub &= mbInsertSub(oClientInfo, o.oMember, "tdBookingSessionPosCostAcc", "PosID", lPosID);
+				foreach (SessionPosOpenItem o in oOpenItems) bSub &= mbInsertSub(oClientInfo, o.oMember, "tdBookingSessionPosOpenItems", "PosID", lPosID);
+				if (!bSub)
+				{
+					oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Fehler beim Speichern der Buchungsposition") + " (" + oMember.get_sProp("DocumentNumber", "") + ")");
+					return false;
+				}
 			}
 
 			int lProcessType = DataMethods.glGetDBValuePQ(oClientInfo, "ProcessType", "tdBookingSessions", "SessionID=@SessionID",
 				new QueryParams("SessionID", oMember.get_lProp("SessionID", 0)), 0);
 			if (bFinal || lProcessType == (int)wfEnumProcessTypes.wfProcessTypeImmediate) return bProcess(oClientInfo);
 			return true;
+		}
+
+		/// <summary>
+		/// The amounts of the cost allocations: one that names none takes its Percentage of the
+		/// position's amount, at most what the allocations before it leave, on the cost side
+		/// (debit, unless only the credit account bears costs); the internal amount follows at the
+		/// position's rate, and Amount is the internal amount of the allocation's side.
+		/// </summary>
+		private void mSetCostAccAmounts(ClientInfo oClientInfo)
+		{
+			decimal cTotal = oMember.get_cProp("BookingAmount", 0m), cRest = cTotal;
+			decimal cRate = cTotal == 0 ? 1m : oMember.get_cProp("BookingAmountInternal", 0m) / cTotal;
+			string sCostSide = bCreditCost(oClientInfo) && !bDebitCost(oClientInfo) ? "Credit" : "Debit";
+			foreach (SessionPosCostAcc o in oCostAccs)
+			{
+				DynamicObject oAcc = o.oMember;
+				string sSide = oAcc.get_cProp("CreditAmount", 0m) != 0 || oAcc.get_cProp("CreditAmountInternal", 0m) != 0 ? "Credit"
+					: oAcc.get_cProp("DebitAmount", 0m) != 0 || oAcc.get_cProp("DebitAmountInternal", 0m) != 0 ? "Debit" : null;
+				if (sSide == null)
+					oAcc.set_Prop((sSide = sCostSide) + "Amount", Math.Min(cRest, Currencies.gcCurrRound(oClientInfo, cTotal * oAcc.get_cProp("Percentage", 0m) / 100m, oMember.get_sProp("CurrUnit", ""))));
+				if (oAcc.get_cProp(sSide + "AmountInternal", 0m) == 0)
+					oAcc.set_Prop(sSide + "AmountInternal", Currencies.gcCurrRound(oClientInfo, oAcc.get_cProp(sSide + "Amount", 0m) * cRate));
+				oAcc.set_Prop("Amount", oAcc.get_cProp(sSide + "AmountInternal", 0m));
+				cRest -= oAcc.get_cProp(sSide + "Amount", 0m);
+			}
 		}
 
 		private static bool mbInsertSub(ClientInfo oClientInfo, DynamicObject oSub, string sTable, string sKey, int lPosID)
@@ -496,10 +528,26 @@ namespace dorrador.BusinessTasks.Accounting.Main
 				"CurrUnit", oMember.get_sProp("CurrUnit", ""), "TaxKey", oAmount.get_lProp("TaxKey", 0), "TaxAmount", oAmount.get_cProp("TaxAmount", 0m),
 				"BookingText", oMember.get_sProp("BookingText", ""), "SessionID", oMember.get_lProp("SessionID", 0), "SessionPosID", oMember.get_lProp("PosID", 0),
 				"DocumentNumber", oMember.get_sProp("DocumentNumber", ""));
-			return DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tdBookingJournalPos(PosID,AccountType,AccountID,ContraAccountType,ContraAccountID,DivisionNr,BookingDate,BookingPeriod," +
-				"DebitAmountInternal,CreditAmountInternal,DebitAmount,CreditAmount,CurrUnit,TaxKey,TaxAmount,BookingText,SessionID,SessionPosID,DocumentNumber) VALUES (@PosID,@AccountType," +
-				"@AccountID,@ContraAccountType,@ContraAccountID,@DivisionNr,@BookingDate,@BookingPeriod,@Debit,@Credit,@DebitCurr,@CreditCurr,@CurrUnit,@TaxKey,@TaxAmount,@BookingText," +
-				"@SessionID,@SessionPosID,@DocumentNumber)", oParams) == 1;
+			// The tax of a taxed amount stands once, with the position's TaxType (1 output tax, on the
+			// credit row; 2 input tax, on the debit row), its internal amount at the amount's rate.
+			int lTaxType = oMember.get_lProp("TaxType", 0);
+			decimal cTax = oAmount.get_cProp("TaxAmount", 0m), cTaxInternal = oAmount.get_cProp("TaxAmountInternal", 0m);
+			oParams.AddParam("TaxType", lTaxType);
+			oParams.AddParam("TaxInternal", cTaxInternal != 0 || cAmount == 0 ? cTaxInternal : Currencies.gcCurrRound(oClientInfo, cTax * cInternal / cAmount));
+			try
+			{
+				return DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tdBookingJournalPos(PosID,AccountType,AccountID,ContraAccountType,ContraAccountID,DivisionNr,BookingDate,BookingPeriod," +
+					"DebitAmountInternal,CreditAmountInternal,DebitAmount,CreditAmount,CurrUnit,TaxKey,TaxAmount,BookingText,SessionID,SessionPosID,DocumentNumber) VALUES (@PosID,@AccountType," +
+					"@AccountID,@ContraAccountType,@ContraAccountID,@DivisionNr,@BookingDate,@BookingPeriod,@Debit,@Credit,@DebitCurr,@CreditCurr,@CurrUnit,@TaxKey,@TaxAmount,@BookingText," +
+					"@SessionID,@SessionPosID,@DocumentNumber)", oParams) == 1
+					&& (oAmount.get_lProp("TaxKey", 0) == 0 || cTax == 0 || bDebit == (lTaxType == 1)
+						|| DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tdBookingJournalPosTax(JournalPosID,TaxKey,TaxType,TaxAmount,TaxAmountInternal) VALUES (@PosID,@TaxKey,@TaxType,@TaxAmount,@TaxInternal)", oParams) == 1);
+			}
+			catch (Exception)
+			{
+				// The data layer has logged the failed row; the caller removes what the position booked.
+				return false;
+			}
 		}
 
 		/// <summary>The payments of the position's open items on the customer's (supplier's) open items.</summary>
@@ -556,6 +604,7 @@ namespace dorrador.BusinessTasks.Accounting.Main
 		{
 			int lPosID = oMember.get_lProp("PosID", 0);
 			string sError = "";
+			DataMethods2.glDBExecutePQ(oClientInfo, "DELETE FROM tdBookingJournalPosTax WHERE JournalPosID IN (SELECT PosID FROM tdBookingJournalPos WHERE SessionPosID=@PosID)", new QueryParams("PosID", lPosID));
 			DataMethods2.glDBExecutePQ(oClientInfo, "DELETE FROM tdBookingJournalPos WHERE SessionPosID=@PosID", new QueryParams("PosID", lPosID));
 			OIDebtAccounting.gbDeleteOpenItem(oClientInfo, lPosID, false, ref sError, (int)wfEnumBookingSources.wfBookingSourceBookingSession);
 			OICredAccounting.gbDeleteOpenItem(oClientInfo, lPosID, false, ref sError, (int)wfEnumBookingSources.wfBookingSourceBookingSession);
