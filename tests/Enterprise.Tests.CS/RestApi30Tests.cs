@@ -51,7 +51,9 @@ public class RestApi30Tests
         var oClientInfo = goSession();
         DataMethods2.glDBDelete(oClientInfo, "tdAPIConnections", "APIConnectionID=3000002");
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdAPIConnections (APIConnectionID,LoginName,Password) VALUES (3000002,'api30b','Kx9#mPq2!vLr')");
-        var oUpdate = new BaseUpdateInfo { sEditName = "APIConnections", sRecordID = "3000002",
+        // The page's General save reads the table definition web/ shipped, as BaseEditMain.aspx gives it.
+        var oUpdate = new BaseUpdateInfo { sEditName = "APIConnections", sRecordID = "3000002", sXmlOrigValues = "<Values></Values>",
+            sAppPath = System.IO.Path.Combine(System.AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "web"),
             sXmlNewValues = "<DlgParams><txtLoginname></txtLoginname><txtPassword>Kx9#mPq2!vLr</txtPassword></DlgParams>" };
         Assert.False(BaseUpdateData.gbBaseUpdate(oClientInfo, oUpdate));
         Assert.Contains("Loginnamen", oClientInfo.oErrors.sErrText());
