@@ -2476,7 +2476,7 @@ ALTER TABLE tdOpenItemsCredSub ADD COLUMN IF NOT EXISTS BookingID integer NOT NU
 -- 112's server processes: the clean-up of the items a user marked (tsTempGeneral, TempType
 -- OpenItemClean + sParams "Debt"/"Cred", Value1 the difference to settle, ID1 a difference
 -- invoice) and the taxes of customer payments (sParams "DateFrom;DateTo").
-ALTER TABLE tsTempGeneral ADD COLUMN IF NOT EXISTS ID1 integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS Value1 numeric(19,4) NOT NULL DEFAULT 0;
+ALTER TABLE tsTempGeneral ADD COLUMN IF NOT EXISTS ID1 integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS Value1 numeric(19,4) DEFAULT 0;
 CREATE TABLE IF NOT EXISTS tdOpenItemsDebtPaymentTax (PaymentID integer PRIMARY KEY, OpenItemSubID integer, TaxKey integer,
   PaymentAmount numeric(19,4) NOT NULL DEFAULT 0, TaxAmount numeric(19,4) NOT NULL DEFAULT 0);
 INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES
@@ -2697,7 +2697,7 @@ ALTER TABLE tdBookingSessionPos ADD COLUMN IF NOT EXISTS PeriodAdjustmentFrom in
   ADD COLUMN IF NOT EXISTS PeriodAdjustmentTo integer NOT NULL DEFAULT 0;
 ALTER TABLE tdImpersonalAccounts ADD COLUMN IF NOT EXISTS PeriodAdjustmentAccountID integer NOT NULL DEFAULT 0;
 ALTER TABLE tsTempGeneral ADD COLUMN IF NOT EXISTS ID3 integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ID4 integer NOT NULL DEFAULT 0,
-  ADD COLUMN IF NOT EXISTS ID5 integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS Value2 numeric(19,4) NOT NULL DEFAULT 0;
+  ADD COLUMN IF NOT EXISTS ID5 integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS Value2 numeric(19,4) DEFAULT 0;
 CREATE TABLE IF NOT EXISTS tdAdjustmentBookingBatches (BatchID integer PRIMARY KEY, DivisionNr integer, UserName varchar(50), CreationDate timestamp,
   BasePeriod integer, BatchDesc varchar(100));
 CREATE TABLE IF NOT EXISTS tdAdjustmentBookingMainPos (PosID integer PRIMARY KEY, BatchID integer, SrcSessionPosID integer, SrcSplitID integer NOT NULL DEFAULT 0,
@@ -5527,7 +5527,7 @@ CREATE TABLE IF NOT EXISTS tdPOSTempExternalAddressSearch (ResultID integer PRIM
 -- 143 BusinessTasks.Sales.Ebay: the listings (tdebayAuctions) whose product reservations
 -- (tdProductPlanning, PlanningType 9) the reset server process releases, the sold items, and
 -- the process by name.
-CREATE TABLE IF NOT EXISTS tdebayAuctions (EbayAuctionID integer PRIMARY KEY, ItemID varchar(50), ProductID integer,
+CREATE TABLE IF NOT EXISTS tdebayAuctions (EbayAuctionID integer NOT NULL DEFAULT 0, ItemID varchar(50) PRIMARY KEY, ProductID integer,
   VariantID integer NOT NULL DEFAULT 0, Quantity integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdebayItems (ItemID varchar(50) NOT NULL, TransactionID varchar(50) NOT NULL,
   Paid smallint NOT NULL DEFAULT 0, Shipped smallint NOT NULL DEFAULT 0, OrderID integer NOT NULL DEFAULT 0,
@@ -6804,7 +6804,8 @@ INSERT INTO tdStatPurchaseOrderPosHistory (OrderID, OrderPosID, ProductID, PosDe
 -- per term, the batches that create them with their results, the reorganisation runs' reports
 -- ---------------------------------------------------------------------------------------------
 CREATE TABLE IF NOT EXISTS tdSalesOrderContractTypes (ContractTypeName varchar(50) PRIMARY KEY, ContractTypeDesc varchar(100));
-CREATE TABLE IF NOT EXISTS tdSalesOrderContractAdminReport (ReportID integer PRIMARY KEY, ReportDesc varchar(255));
+CREATE TABLE IF NOT EXISTS tdSalesOrderContractsAdminReport (ReportID integer PRIMARY KEY, ReportDesc varchar(255), UserName varchar(50),
+  CreationDate timestamp);
 CREATE TABLE IF NOT EXISTS tdSalesOrderContractsAdminReportPos (ReportPosID integer PRIMARY KEY, ReportID integer, OrderID integer, OrderPosID integer);
 -- Issue 26's contracts of customer 2600031 (type WART26): a maintenance contract and a rental.
 INSERT INTO tdSalesOrderContractTypes VALUES ('WART26', 'Wartung 26') ON CONFLICT DO NOTHING;
@@ -6994,3 +6995,45 @@ ALTER TABLE tdPPSOrderPositions ADD COLUMN IF NOT EXISTS BaseDecimals integer DE
   ADD COLUMN IF NOT EXISTS PosNumber varchar(50), ADD COLUMN IF NOT EXISTS PosQuantity numeric(19,4) DEFAULT 0,
   ADD COLUMN IF NOT EXISTS UnitConversion numeric(19,4) DEFAULT 0, ADD COLUMN IF NOT EXISTS WarehouseOut integer DEFAULT 0;
 ALTER TABLE tdComponentPosExternalProductionTypes ADD COLUMN IF NOT EXISTS DescriptionText varchar(255);
+
+-- 42 (the rest of tables.txt, h42c): 142's price change of contract positions writes its report
+-- (SalesContractsPriceChange); 144 keeps a version of each order saved final when its order type
+-- saves versions, prices the shipment position by the postal-code zones of a shipment condition
+-- and country before the country's prices (Sales_AutoAddShipmentPos), and gives a position the
+-- representatives of its customer (per product group or '*') with the commission scale of their
+-- group by the position's discount, else the group's rate per product; 066/069 print a position's
+-- quantity formula (the product's, kept on the sales position); 120 links a production proposal to
+-- its demand; 103 reads the PPS properties when it copies a bill's work processes.
+CREATE TABLE IF NOT EXISTS tdSalesOrderContractsChangeReport (ReportID integer PRIMARY KEY, ReportDesc varchar(50), UserName varchar(50),
+  CreationDate timestamp);
+CREATE TABLE IF NOT EXISTS tdSalesOrderContractsChangeReportPos (ReportPosID integer PRIMARY KEY, ReportID integer NOT NULL DEFAULT 0,
+  OrderID integer NOT NULL DEFAULT 0, OrderPosID integer NOT NULL DEFAULT 0, ContractID integer NOT NULL DEFAULT 0,
+  ProductID integer NOT NULL DEFAULT 0, PriceOld numeric(19,4), PriceNew numeric(19,4), DiscountOld numeric(19,4),
+  DiscountNew numeric(19,4), Name1Old varchar(255), Name1New varchar(255), Name2Old varchar(255), Name2New varchar(255));
+CREATE TABLE IF NOT EXISTS tdSalesOrderVersions (VersionID integer PRIMARY KEY, OrderID integer NOT NULL DEFAULT 0,
+  VersionNumber integer NOT NULL DEFAULT 0, VersionDate timestamp, UserName varchar(50), OrderXml text);
+CREATE TABLE IF NOT EXISTS tdShipmentCountryZones (ZoneID integer PRIMARY KEY, ShipmentCondName varchar(50) NOT NULL,
+  CountryID varchar(10) NOT NULL, PriceType smallint NOT NULL DEFAULT 0, ExemptAmount numeric(19,4) NOT NULL DEFAULT 0,
+  ExemptAmountTo numeric(19,4) NOT NULL DEFAULT 0, ExemptPriceType smallint NOT NULL DEFAULT 0, HideInPortal smallint NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdShipmentCountryZonePostalCodes (ZoneID integer NOT NULL, PostalCodeFrom varchar(20) NOT NULL,
+  PostalCodeTo varchar(20) NOT NULL, PRIMARY KEY (ZoneID, PostalCodeFrom));
+CREATE TABLE IF NOT EXISTS tdShipmentCountryZonePrices (ZoneID integer NOT NULL, Quantity numeric(19,4) NOT NULL DEFAULT 0,
+  Price numeric(19,4) NOT NULL DEFAULT 0, PurchaseAmount numeric(19,4) NOT NULL DEFAULT 0, PRIMARY KEY (ZoneID, Quantity));
+CREATE TABLE IF NOT EXISTS tdShipmentCountryZoneScalePrices (ZoneID integer NOT NULL, ScaleAmount numeric(19,4) NOT NULL DEFAULT 0,
+  SalesAmount numeric(19,4) NOT NULL DEFAULT 0, PurchaseAmount numeric(19,4) NOT NULL DEFAULT 0, PRIMARY KEY (ZoneID, ScaleAmount));
+ALTER TABLE tdSalesOrderPos ADD COLUMN IF NOT EXISTS PositionFlags integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS UnitConversion numeric(19,6) NOT NULL DEFAULT 0;
+ALTER TABLE tdShipmentCountries ADD COLUMN IF NOT EXISTS ExemptAmountTo numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CurrUnit varchar(10);
+ALTER TABLE tdShipmentCountryGroups ADD COLUMN IF NOT EXISTS ExemptAmountTo numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CurrUnit varchar(10);
+CREATE TABLE IF NOT EXISTS tdCustomerRepresentatives (CustomerID integer NOT NULL, ProductGroup varchar(100) NOT NULL,
+  RepresentativeID integer NOT NULL, PRIMARY KEY (CustomerID, ProductGroup, RepresentativeID));
+CREATE TABLE IF NOT EXISTS tdCommissionGroupRates (RateID integer PRIMARY KEY, CommissionGroup varchar(50) NOT NULL,
+  Discount numeric(19,4) NOT NULL DEFAULT 0, CommissionRate numeric(19,4) NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdCommissionProducts (CommissionGroup varchar(50) NOT NULL, ProductID integer NOT NULL,
+  CustomerGroup varchar(50) NOT NULL, CommissionRate numeric(19,4) NOT NULL DEFAULT 0, PRIMARY KEY (CommissionGroup, ProductID, CustomerGroup));
+CREATE TABLE IF NOT EXISTS tdQuantityFormulas (FormulaID integer PRIMARY KEY, FormulaText text, ProductUnit varchar(50));
+ALTER TABLE tdSalesOrderPos ADD COLUMN IF NOT EXISTS QuantityFormula integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS QuantityFormulaValues varchar(255);
+CREATE TABLE IF NOT EXISTS tdProductionProposalReferences (ProposalID integer NOT NULL, ReferenceType integer NOT NULL DEFAULT 0,
+  ReferenceID integer NOT NULL DEFAULT 0);
+CREATE TABLE IF NOT EXISTS tdPPSGeneralProperties (PropertyName varchar(100) PRIMARY KEY, PropertyValue varchar(255));

@@ -30,7 +30,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
             {
                 Recordset rs;
                 // A missing group value defaults to 0 before the glCInt conversion.
-                string sSQL = "SELECT ReportDesc FROM tdSalesOrderContractAdminReport WHERE ReportID=" + XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", Convert.ToString(0)).glCInt().ToString();
+                string sSQL = "SELECT ReportDesc FROM tdSalesOrderContractsAdminReport WHERE ReportID=" + XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", Convert.ToString(0)).glCInt().ToString();
                 rs = dorrador.Sys.Data.DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL);
                 string sRet = rs.get_Fields("ReportDesc").sValue;
                 return (sRet);

@@ -1,7 +1,7 @@
 // Rewrites the T-SQL of the program's statements into PostgreSQL: a small tokenizer builds a tree
 // of parenthesised groups, and each statement is written out again with the T-SQL forms turned
 // into their PostgreSQL equivalents (TOP n, ISNULL, GETDATE(), table hints, [names], + on
-// strings, CONVERT, CAST types, DATEADD/DATEDIFF/DATEPART, LEN, ISNUMERIC, STR, IIF, @@IDENTITY, @@DATEFIRST (7: DATEPART's
+// strings, CONVERT, CAST types, DATEADD/DATEDIFF/DATEPART, LEN, ISNUMERIC, TRY_PARSE (whole numbers), STR, IIF, @@IDENTITY, @@DATEFIRST (7: DATEPART's
 // weekdays count from Sunday), N'...', DELETE t, INSERT t, db..name (master's or this database's),
 // UPDATE t ... FROM joins holding t (first or joined), name = expression in a select list, COLLATE, INSERT t(t.a), SET t.a,
 // ORDER BY t.a of a UNION,
@@ -392,6 +392,10 @@ namespace SqlServer
                 case "CAST":
                     int asAt = kids.FindLastIndex(k => Is(k, "AS"));
                     return asAt < 0 ? "CAST(" + R(kids) + ")" : "CAST(" + R(kids.GetRange(0, asAt)) + " AS " + Type(kids.Skip(asAt + 1).ToList()) + ")";
+                case "TRY_PARSE":                                                      // NULL for a text that is no whole number
+                    int tryAs = kids.FindLastIndex(k => Is(k, "AS"));
+                    string tryText = "CAST(" + R(kids.GetRange(0, tryAs)) + " AS text)";
+                    return "(CASE WHEN " + tryText + " ~ '^[[:space:]]*[-+]?[0-9]{1,9}[[:space:]]*$' THEN CAST(TRIM(" + tryText + ") AS " + Type(kids.Skip(tryAs + 1).ToList()) + ") END)";
                 case "CONVERT":
                     string type = Type(a[0]);
                     if (a.Count < 3 || !int.TryParse(A(2), out int style) || !Styles.TryGetValue(style, out var fmt)) return "CAST(" + A(1) + " AS " + type + ")";

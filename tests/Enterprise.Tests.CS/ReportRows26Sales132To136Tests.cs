@@ -387,7 +387,7 @@ public class ReportRows26Sales132To136Tests
                 "INSERT INTO tdSalesOrderContractBatches (ContractBatchID, UserName, CreationDate, DueDate, DivisionNr, BatchDesc) VALUES (26050831, 'ADM', '2036-02-01', '2036-02-01', 1, 'Lauf 2605')",
                 "INSERT INTO tdSalesOrderContractResults (ContractResultsID, ContractBatchID, ContractID, OrderID, StartDate, EndDate, ErrorText) VALUES " +
                 "(26050841, 26050831, 26050801, 26050201, '2036-02-01', '2036-02-29', NULL), (26050842, 26050831, 26050802, 0, '2036-02-01', '2036-02-29', 'Fehler 2605')",
-                "INSERT INTO tdSalesOrderContractAdminReport (ReportID, ReportDesc) VALUES (26050851, 'Reorg 2605')",
+                "INSERT INTO tdSalesOrderContractsAdminReport (ReportID, ReportDesc) VALUES (26050851, 'Reorg 2605')",
                 "INSERT INTO tdSalesOrderContractsAdminReportPos (ReportPosID, ReportID, OrderID, OrderPosID) VALUES (26050861, 26050851, 26050201, 26050211)",
                 "INSERT INTO tdContacts (ContactID, AddressID, ContactNumber, LastName) VALUES (26050901, 26050001, 'AP-2605-1', 'Albers') ON CONFLICT DO NOTHING");
             const string sActive = "<cboSort>0</cboSort><chkShowActive>1</chkShowActive><cboContractTypeName>ABO2605</cboContractTypeName>";
@@ -415,7 +415,7 @@ public class ReportRows26Sales132To136Tests
         }
         finally
         {
-            mExecute(oClientInfo, "DELETE FROM tdSalesOrderContractsAdminReportPos WHERE ReportID = 26050851", "DELETE FROM tdSalesOrderContractAdminReport WHERE ReportID = 26050851",
+            mExecute(oClientInfo, "DELETE FROM tdSalesOrderContractsAdminReportPos WHERE ReportID = 26050851", "DELETE FROM tdSalesOrderContractsAdminReport WHERE ReportID = 26050851",
                 "DELETE FROM tdSalesOrderContractResults WHERE ContractBatchID = 26050831", "DELETE FROM tdSalesOrderContractBatches WHERE ContractBatchID = 26050831",
                 "DELETE FROM tdSalesOrderContractOrders WHERE ContractID BETWEEN 26050801 AND 26050803", "DELETE FROM tdSalesOrderContracts WHERE ContractID BETWEEN 26050801 AND 26050803",
                 "DELETE FROM tdContacts WHERE ContactID = 26050901");
