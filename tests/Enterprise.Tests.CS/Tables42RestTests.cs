@@ -9,8 +9,9 @@ using PublicEnums = dorrador.Sys.Data.PublicEnums;
 // Issue 42, the rest of tables.txt: 142's price change of marked contract positions (server process
 // SalesContractsPriceChange) with its report; 144's order versions, the shipment position priced by
 // the postal-code zones of its condition before the country's prices, and the representatives'
-// commissions of a customer change; 069's quantity formula of a sales position in a SmartReport
-// (ReportPrint.aspx). On issue 28's customers and products (SalesDocumentChainTests), records from
+// commissions of a position; 069's quantity formula of a sales position in a SmartReport
+// (ReportPrint.aspx); 143's listings numbered at the login's workplace start; 117's bill refresh by
+// the PPS property. On issue 28's customers and products (SalesDocumentChainTests), records from
 // 4299001 up.
 public class Tables42RestTests : IClassFixture<AspSystemTests.WebApp>
 {
@@ -272,5 +273,37 @@ public class Tables42RestTests : IClassFixture<AspSystemTests.WebApp>
             GeneralProperties.gbSetGeneralProperty(oAdmin, "UpdateEbayAuction", sUpdated, 0, 0);
             DataMethods2.glDBExecute(oAdmin, "DELETE FROM tsUsers WHERE UserInitials='U42'", PublicEnums.wfEnumDataSources.wfDataSourceGlobal);
         }
+    }
+
+    // The refresh of the bills that embed a bill (server process PPSComponentUpdate) copies its
+    // work processes: with the PPS property NotUseWorkProcessDescFromTemplate the copy keeps the
+    // position's description, without it the copy is named after the template and the embedding bill.
+    [Fact]
+    public void BillRefreshNamesTheCopiedWorkProcessByThePPSProperty()
+    {
+        var oClientInfo = goSession();
+        string[] asCleanUp = { "DELETE FROM tdWorkProcesses WHERE WorkProcessID IN (SELECT ReferenceKeyID FROM tdComponentPos WHERE ComponentID=4299002 AND ComponentPosTypeID=3)",
+            "DELETE FROM tdComponentPos WHERE ComponentID IN (4299001, 4299002)", "DELETE FROM tdComponents WHERE ComponentID IN (4299001, 4299002)",
+            "DELETE FROM tdProducts WHERE ProductID IN (4299001, 4299002)", "DELETE FROM tdPPSGeneralProperties WHERE PropertyName='NotUseWorkProcessDescFromTemplate'",
+            "DELETE FROM tsClientValues WHERE ValueName LIKE 'Wizard_ComponentUpdateDatas_%'" };
+        Exec(oClientInfo, asCleanUp);
+        Exec(oClientInfo, "INSERT INTO tdProducts (ProductID, ProductNumber, Name1, BaseUnit) VALUES (4299001, 'P42-A', 'Baugruppe 42', 'Stk'), (4299002, 'P42-B', 'Gerät 42', 'Stk')",
+            "INSERT INTO tdComponents (ComponentID, DescriptionText, ProductID, VariantID, VersionID, Status) VALUES (4299001, 'Baugruppe 42', 4299001, 0, 1, 0), (4299002, 'Gerät 42', 4299002, 0, 1, 0)",
+            "INSERT INTO tdComponentPos (ComponentPosID, ComponentID, ParentID, PosIndex, ComponentPosTypeID, ReferenceKeyID, ReferenceKeyVariantID, ReferenceIsFixed, BaseQuantity, Quantity, DescriptionText) VALUES " +
+            "(4299001, 4299001, 0, 1, 3, 9601, 0, 0, 1, 1, 'Fräsen 42'), (4299002, 4299002, 0, 1, 1, 4299001, 0, 0, 1, 1, 'Baugruppe 42')",
+            "INSERT INTO tdPPSGeneralProperties (PropertyName, PropertyValue) VALUES ('NotUseWorkProcessDescFromTemplate', '-1')");
+        ClientValues.gbSetClientValue(oClientInfo, "Wizard_ComponentUpdateDatas_StartPage", "<DlgParams><txtProductIDFromExt>P42-A</txtProductIDFromExt><txtProductIDToExt>P42-A</txtProductIDToExt><chkDevelopVersion>-1</chkDevelopVersion></DlgParams>");
+        ClientValues.gbSetClientValue(oClientInfo, "Wizard_ComponentUpdateDatas_ActionPage", "<DlgParams><chkRefreshComponents>-1</chkRefreshComponents></DlgParams>");
+        string sCopied() => DataMethods.gsGetDBValue(oClientInfo, "w.Name1", "tdComponentPos p INNER JOIN tdWorkProcesses w ON p.ReferenceKeyID=w.WorkProcessID",
+            "p.ComponentID=4299002 AND p.ParentID=4299002 AND p.ComponentPosTypeID=3");
+        try
+        {
+            Assert.Equal("OK;1", moApp.sRequest("ServerProcess.aspx?ClientID=" + ClientID + "&Process=PPSComponentUpdate&Params="));
+            Assert.Equal("Fräsen 42", sCopied());
+            Exec(oClientInfo, "DELETE FROM tdPPSGeneralProperties WHERE PropertyName='NotUseWorkProcessDescFromTemplate'");
+            Assert.Equal("OK;1", moApp.sRequest("ServerProcess.aspx?ClientID=" + ClientID + "&Process=PPSComponentUpdate&Params="));
+            Assert.Equal(" - Gerät 42", sCopied());
+        }
+        finally { Exec(oClientInfo, asCleanUp); }
     }
 }
