@@ -2192,7 +2192,7 @@ CREATE TABLE IF NOT EXISTS tdBankData (BankDataID integer PRIMARY KEY, CustomerI
   SEPAMandat varchar(50), SEPADate timestamp, BankAccountOwner varchar(100), SEPASequenceType integer NOT NULL DEFAULT 0,
   SEPAAdviceType integer, ChangeDate timestamp, CreationDate timestamp);
 CREATE TABLE IF NOT EXISTS tdAttributes (AttributeName varchar(100) PRIMARY KEY, AttributeDesc varchar(255), AttributeType integer NOT NULL DEFAULT 0,
-  FieldEntity integer NOT NULL DEFAULT 0, FieldEntityDescType integer NOT NULL DEFAULT 0);
+  FieldEntity varchar(100), FieldEntityDescType integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdAttributeTargets (AttributeName varchar(100), AttributeEntity integer);
 -- 088 BusinessTasks.Base.Attributes: the list values of an attribute, its delete lock, the values
 -- of the older layout that the workplace start (UpdateAttributes, once: general property
@@ -6513,7 +6513,7 @@ INSERT INTO tdSalesOpportunities (OpportunityID, OpportunityDesc, AddressID, Div
 CREATE TABLE IF NOT EXISTS tdPurchaseOrderMainPos (MainPositionID integer PRIMARY KEY, InitialOrderID integer, State integer NOT NULL DEFAULT 0,
   State1 integer NOT NULL DEFAULT 0, State2 integer NOT NULL DEFAULT 0, State3 integer NOT NULL DEFAULT 0, Completed smallint NOT NULL DEFAULT 0,
   Completed1 smallint NOT NULL DEFAULT 0, Completed2 smallint NOT NULL DEFAULT 0);
-CREATE TABLE IF NOT EXISTS tdPurchaseOrderTaxes (OrderID integer, TaxKey varchar(20), TaxRate numeric(19,4) NOT NULL DEFAULT 0,
+CREATE TABLE IF NOT EXISTS tdPurchaseOrderTaxes (OrderID integer, TaxKey integer NOT NULL DEFAULT 0, TaxRate numeric(19,4) NOT NULL DEFAULT 0,
   TaxBase numeric(19,4) NOT NULL DEFAULT 0, TaxValue numeric(19,4) NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdPriceRequestJournal (RequestID integer PRIMARY KEY, OrderID integer);
 CREATE TABLE IF NOT EXISTS tdExternalProductionOrderSessions (OrderID integer, StockSessionID integer);
@@ -6540,7 +6540,7 @@ INSERT INTO tdPurchaseOrders (OrderID, OrderNumber, OrderType, SupplierID, Suppl
 INSERT INTO tdPurchaseOrderPos (OrderPosID, OrderID, PosIndex, ProductID, ProductNumber, Name1, Quantity, BaseQuantity, Unit, Price, PosTotal, InternalTurnover) VALUES
   (2600201, 2600051, 1, 2600011, 'P-26011', 'Kabel', 2, 2, 'Stk', 10, 20, 20), (2600203, 2600051, 2, 2600012, 'P-26012', 'Stecker', 1, 1, 'Stk', 50, 50, 50),
   (2600202, 2600052, 1, 2600011, 'P-26011', 'Kabel', 3, 3, 'Stk', 12, 36, 36) ON CONFLICT DO NOTHING;
-INSERT INTO tdPurchaseOrderTaxes (OrderID, TaxKey, TaxRate, TaxBase, TaxValue) SELECT 2600052, '1', 19, 36, 6.84
+INSERT INTO tdPurchaseOrderTaxes (OrderID, TaxKey, TaxRate, TaxBase, TaxValue) SELECT 2600052, 1, 19, 36, 6.84
   WHERE NOT EXISTS (SELECT 1 FROM tdPurchaseOrderTaxes WHERE OrderID = 2600052);
 
 -- ---------------------------------------------------------------------------------------------
@@ -6994,3 +6994,56 @@ ALTER TABLE tdPPSOrderPositions ADD COLUMN IF NOT EXISTS BaseDecimals integer DE
   ADD COLUMN IF NOT EXISTS PosNumber varchar(50), ADD COLUMN IF NOT EXISTS PosQuantity numeric(19,4) DEFAULT 0,
   ADD COLUMN IF NOT EXISTS UnitConversion numeric(19,4) DEFAULT 0, ADD COLUMN IF NOT EXISTS WarehouseOut integer DEFAULT 0;
 ALTER TABLE tdComponentPosExternalProductionTypes ADD COLUMN IF NOT EXISTS DescriptionText varchar(255);
+
+-- 42 (tables, columns and seed values of issue 42, h42b): 041's batch-number description (the
+-- group title of EmployeeBatchNumbers); 147's replaced discount lists (DiscountListID replaced by
+-- ReplaceListID from DateFrom to DateTo), the price cache (general property UsePriceCache) and the
+-- rounding bands of a threshold price list; 159's entity permissions: a user's auto permission (his
+-- representative and its sub-representatives, tdRepresentativesSub), the field values of a user's
+-- or group's read and write rules and deny rules, the named editions ("edition<name>" in an edition
+-- flag); 077's per-user entity settings (the context menu's dialog pages and methods); 160's
+-- calendar action: the sales order's payment address and the appointment types; 017's seeded
+-- views: the fields their handlers' clauses name; the entities' descriptions (008/078 data
+-- permissions) and the periods' month names.
+ALTER TABLE tdHRMBatchNumbers ADD COLUMN IF NOT EXISTS BatchNumberDesc varchar(255);
+CREATE TABLE IF NOT EXISTS tdDiscountListReplace (DiscountListID integer NOT NULL, ReplaceListID integer NOT NULL, DateFrom timestamp, DateTo timestamp);
+CREATE TABLE IF NOT EXISTS tdPriceCache (CustomerID integer NOT NULL, ProductID integer NOT NULL, VariantID integer NOT NULL DEFAULT 0,
+  Quantity numeric(19,4) NOT NULL DEFAULT 0, Price numeric(19,4) NOT NULL DEFAULT 0, Discount numeric(19,4) NOT NULL DEFAULT 0, CacheDate timestamp);
+CREATE TABLE IF NOT EXISTS tdThresholdRoundings (ThresholdID integer NOT NULL, RangeTo numeric(19,4) NOT NULL DEFAULT 0,
+  Truncation numeric(19,4) NOT NULL DEFAULT 0, Correction numeric(19,4) NOT NULL DEFAULT 0, RoundUpBegin numeric(19,4) NOT NULL DEFAULT 0);
+ALTER TABLE tsDatabaseUsers ADD COLUMN IF NOT EXISTS UseAutoPermissions smallint NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS RepresentativeID integer NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdRepresentativesSub (RepresentativeID integer NOT NULL, RepresentativeSubID integer NOT NULL,
+  PRIMARY KEY (RepresentativeID, RepresentativeSubID));
+CREATE TABLE IF NOT EXISTS tsSecRecordPermissionItems (EntityID integer NOT NULL, FieldName varchar(100) NOT NULL, UserName varchar(50) NOT NULL,
+  UserType integer NOT NULL DEFAULT 0, FieldValue varchar(255) NOT NULL);
+CREATE TABLE IF NOT EXISTS tsSecRecordDenyPermissionItems (LIKE tsSecRecordPermissionItems INCLUDING DEFAULTS);
+CREATE TABLE IF NOT EXISTS tsSecRecordWritePermissionItems (LIKE tsSecRecordPermissionItems INCLUDING DEFAULTS);
+CREATE TABLE IF NOT EXISTS tsSecRecordWriteDenyPermissionItems (LIKE tsSecRecordPermissionItems INCLUDING DEFAULTS);
+CREATE TABLE IF NOT EXISTS tsNamedEditions (EditionName varchar(100) PRIMARY KEY, Edition varchar(255));
+CREATE TABLE IF NOT EXISTS tsBaseEditSettings (SettingID integer PRIMARY KEY, EntityName varchar(100), UserName varchar(50), BaseEditName varchar(100));
+CREATE TABLE IF NOT EXISTS tsBaseEditSettingRegisters (SettingID integer NOT NULL, TabName varchar(100) NOT NULL,
+  ShowInDialog smallint NOT NULL DEFAULT 0, ShowInContext smallint NOT NULL DEFAULT 0, PRIMARY KEY (SettingID, TabName));
+CREATE TABLE IF NOT EXISTS tsBaseEditSettingMethods (SettingID integer NOT NULL, MethodName varchar(100) NOT NULL,
+  ShowInDialog smallint NOT NULL DEFAULT 0, ShowInContext smallint NOT NULL DEFAULT 0, PRIMARY KEY (SettingID, MethodName));
+ALTER TABLE tsBaseEditPages ADD COLUMN IF NOT EXISTS PageName varchar(100), ADD COLUMN IF NOT EXISTS PageDesc varchar(255),
+  ADD COLUMN IF NOT EXISTS Edition varchar(255), ADD COLUMN IF NOT EXISTS PartnerID varchar(50), ADD COLUMN IF NOT EXISTS ModuleID varchar(50);
+ALTER TABLE tdSalesOrders ADD COLUMN IF NOT EXISTS PaymentAddressID integer NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdAppointmentTypes (AppointmentTypeID integer PRIMARY KEY, AppointmentTypeDesc varchar(100), Color varchar(50),
+  Duration integer NOT NULL DEFAULT 0);
+INSERT INTO tsDataViewFields (DataViewName, FieldName, FieldDesc, FieldType, Category) VALUES ('CurrentMonth', 'ClientID', 'Sitzung', 0, '*'),
+  ('ProductListTemp', 'ClientID', 'Sitzung', 0, '*'), ('EntitySearchHistory', 'SearchID', 'Suche', 1, '*') ON CONFLICT DO NOTHING;
+UPDATE tsEntities e SET ItemDescription = v.d FROM (VALUES ('Addresses', 'Adressen'), ('Assets', 'Anlagen'), ('Attributes', 'Attribute'),
+  ('CMSSiteGroups', 'CMS-Seitengruppen'), ('CalculationPos', 'Kalkulationspositionen'), ('CashBooks', 'Kassenbücher'), ('Competitors', 'Wettbewerber'),
+  ('Contacts', 'Ansprechpartner'), ('Contracts', 'Verträge'), ('CostCenter', 'Kostenstellen'), ('CostObjectives', 'Kostenträger'),
+  ('CostTypes', 'Kostenarten'), ('Coupons', 'Gutscheine'), ('CustomReports', 'Eigene Berichte'), ('Customers', 'Kunden'), ('Divisions', 'Mandanten'),
+  ('DocumentGroups', 'Dokumentgruppen'), ('DocumentGroupsPersonal', 'Persönliche Dokumentgruppen'), ('Documents', 'Dokumente'),
+  ('Employees', 'Mitarbeiter'), ('ImpersonalAccounts', 'Sachkonten'), ('IncomeFolders', 'Posteingangsordner'), ('LeadStates', 'Lead-Status'),
+  ('MailFolderTrees', 'Mailordner'), ('PPSOrderPositions', 'PPS-Auftragspositionen'), ('Partners', 'Partner'), ('ProductGroups', 'Artikelgruppen'),
+  ('ProductionOrderPositions', 'Fertigungsauftragspositionen'), ('ProductionOrders', 'Fertigungsaufträge'), ('Products', 'Artikel'),
+  ('Projects', 'Projekte'), ('Prospects', 'Interessenten'), ('Representatives', 'Vertreter'), ('Resources', 'Ressourcen'),
+  ('SalesOpportunities', 'Verkaufschancen'), ('SalesOrders', 'Verkaufsbelege'), ('SmartReports', 'Berichte'), ('StockMovementTypes', 'Lagerbewegungsarten'),
+  ('Suppliers', 'Lieferanten'), ('SupportCases', 'Supportfälle'), ('Tasks', 'Aufgaben'), ('WPTexts', 'Portaltexte'), ('WorkProcesses', 'Arbeitsgänge')) v(n, d)
+  WHERE e.EntityName = v.n AND e.ItemDescription IS NULL;
+UPDATE tdPeriods SET PeriodDesc = (ARRAY['Januar', 'Februar', 'März', 'April', 'Mai', 'Juni', 'Juli', 'August', 'September', 'Oktober', 'November',
+  'Dezember'])[Period % 1000] WHERE PeriodDesc IS NULL AND Period % 1000 BETWEEN 1 AND 12;

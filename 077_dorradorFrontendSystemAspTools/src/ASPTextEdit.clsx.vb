@@ -574,8 +574,8 @@ Public Class ASPTextEdit
 
 		Try
 			oCurrent = moTemplateXML.selectSingleNode("//CustomListCombo")
-			oDescNode = oCurrent.selectSingleNode("//Desc")
-			oDataNode = oCurrent.selectSingleNode("//Data")
+			oDescNode = oCurrent.selectSingleNode("Desc")
+			oDataNode = oCurrent.selectSingleNode("Data")
 			Dim sList() As String
 			Dim sValues() As String
 			Dim iCount As Integer
@@ -618,8 +618,8 @@ Public Class ASPTextEdit
 
 		Try
 			oCurrent = moTemplateXML.selectSingleNode("//AdditionalFonts")
-			oDescNode = oCurrent.selectSingleNode("//Desc")
-			oDataNode = oCurrent.selectSingleNode("//Data")
+			oDescNode = oCurrent.selectSingleNode("Desc")
+			oDataNode = oCurrent.selectSingleNode("Data")
 			Dim sList() As String
 			Dim sValues() As String
 			Dim iCount As Integer

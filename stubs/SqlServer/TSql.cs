@@ -5,7 +5,7 @@
 // weekdays count from Sunday), N'...', DELETE t, INSERT t, db..name (master's or this database's),
 // UPDATE t ... FROM joins holding t (first or joined), name = expression in a select list, COLLATE, INSERT t(t.a), SET t.a,
 // ORDER BY t.a of a UNION,
-// IF EXISTS ... BEGIN ... END ELSE BEGIN ... END, LIKE '[_]',
+// IF EXISTS ... BEGIN ... END ELSE BEGIN ... END, LIKE '[_]', a time alone ('hh:mm:ss.fff': 1900-01-01),
 // CASE ... THEN '' ELSE <int> END, ALTER TABLE ... ALTER COLUMN / ADD with a T-SQL type,
 // geography::Point(...).STDistance(geography::Point(...))).
 // Unquoted names are folded to lower case by PostgreSQL, as T-SQL ignores their case; [Name]
@@ -338,6 +338,8 @@ namespace SqlServer
                         Add(sb, "\"" + n.S.Substring(1, n.S.Length - 2).Replace("''", "'") + "\""); break;
                     case 's' when i > 0 && Is(L[i - 1], "LIKE"):                             // LIKE 'a[_]b': T-SQL's escaped _ and % -> \_ and \%
                         Add(sb, n.S.Replace("[_]", "\\_").Replace("[%]", "\\%")); break;
+                    case 's' when System.Text.RegularExpressions.Regex.IsMatch(n.S, @"^'\d\d:\d\d:\d\d\.\d\d\d'$"):   // a time alone ('00:00:00.000', DataTools.gsTime2Sql)
+                        Add(sb, "'1900-01-01 " + n.S.Substring(1)); break;                                    // is a datetime of 1900-01-01 in T-SQL
                     case 'o': Add(sb, n.S == "+" && (L[Math.Max(i - 1, 0)].K == 's' || nx?.K == 's') ? "||" : n.S); break;
                     case 'w':
                         string u = n.S.ToUpperInvariant();
