@@ -63,7 +63,7 @@ public class TablesAndSeeds42Tests : IClassFixture<AspSystemTests.WebApp>
             string sYear = "<cboYear>2019</cboYear><cboCurrency>EUR</cboCurrency>";
             string sPage = msReport("InvoiceJournal", "<cboPrintMode>1</cboPrintMode>" + sYear);
             Assert.Contains("<td>Gesamt</td><td></td><td>EUR</td><td>136,00</td><td>13,84</td><td>149,84</td>", sPage);
-            Assert.Contains("<td>(davon mit Steuerschl&#252;ssel 2/7%)</td><td></td><td>EUR</td><td>100,00</td><td>7,00</td><td>107,00</td>", sPage);
+            Assert.Contains("<td>(davon mit Steuerschlüssel 2/7%)</td><td></td><td>EUR</td><td>100,00</td><td>7,00</td><td>107,00</td>", sPage);
 
             Exec("UPDATE tdPurchaseOrders SET OrderState=3 WHERE OrderID=2600052");
             sPage = msReport("InvoiceJournal", "<cboPrintMode>2</cboPrintMode>" + sYear);
