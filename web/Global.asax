@@ -9,6 +9,50 @@ void Application_Start(object sender, EventArgs e)
     Application["DocPath"] = System.Configuration.ConfigurationManager.AppSettings["DocPath"] ?? "";
     Application["WebPageRoot"] = HttpRuntime.AppDomainAppVirtualPath.TrimEnd('/');
     Application["AppPath"] = HttpRuntime.AppDomainAppPath.TrimEnd('/', '\\');
+    int lInterval = dorrador.Sys.Tools.DataTypeFunctions.glCInt(Environment.GetEnvironmentVariable("TIMER_SERVICE_INTERVAL")) * 1000;
+    if (lInterval > 0) moTimer = new System.Threading.Timer(o => mTimer(lInterval, (string)Application["AppName"], (string)Application["AppPath"], (string)Application["DocPath"]), null, lInterval, -1);
+}
+
+// The timer service (the program that ran the jobs of the TimerService/Timer rows): every
+// TIMER_SERVICE_INTERVAL seconds (an environment variable, set by web/start.sh; no timer without
+// it), after the run before it has ended, it raises TimerService/Timer (before, as its rows are)
+// with the database's name, for the session of the appSetting TimerServiceClientID, taken as a page
+// takes its session (behind the licence: a tick it refuses does nothing); the mail sync reads the
+// run's start and TimerServiceMailDebugMessages from the session cache, and is asked to stop
+// (CancelThread) when the application ends.
+static System.Threading.Timer moTimer;
+static dorrador.Sys.Data.ClientInfo moTimerClientInfo;
+
+static void mTimer(int lInterval, string sAppName, string sAppPath, string sDocPath)
+{
+    var oClientInfo = dorrador.Sys.Data.ClientLogin.goGetClientInfo(System.Configuration.ConfigurationManager.AppSettings["TimerServiceClientID"], sAppName);
+    try
+    {
+        if (oClientInfo == null) return;
+        oClientInfo.sAppName = sAppName;
+        oClientInfo.sAppPath = sAppPath;
+        oClientInfo.sDocPath = sDocPath;
+        oClientInfo.oSessionCache.gbSetValue("TimerService", "Time", "Start", DateTime.Now.ToString());
+        oClientInfo.oSessionCache.gbSetValue("TimerService", "Mail", "DebugMessages", System.Configuration.ConfigurationManager.AppSettings["TimerServiceMailDebugMessages"]);
+        moTimerClientInfo = oClientInfo;
+        string sMsg = "";
+        dorrador.Sys.Main.SysEvents.gbRaiseBeforeEvent(oClientInfo, "TimerService", "Timer", "<Params><DBName>" + oClientInfo.oClientProperties.get_sCurrentDatabase(false) + "</DBName></Params>", ref sMsg);
+    }
+    catch (Exception ex) { oClientInfo.LogSysEvent(ex, "TimerService"); }
+    finally
+    {
+        moTimerClientInfo = null;
+        if (oClientInfo != null) oClientInfo.Dispose();
+        if (moTimer != null) moTimer.Change(lInterval, -1);
+    }
+}
+
+void Application_End(object sender, EventArgs e)
+{
+    var oTimer = moTimer;
+    moTimer = null;
+    if (oTimer != null) oTimer.Dispose();
+    if (moTimerClientInfo != null) moTimerClientInfo.oSessionCache.gbSetValue("TimerService", "CancelThread", "Reason", 1);
 }
 
 // The portal's document links (/webportal/<portal>/documents/<id>/<file>, 080

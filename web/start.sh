@@ -8,6 +8,8 @@ set -euo pipefail
 cd "$(dirname "$0")/.."
 export MONO_IOMAP=all
 export MONO_EVENTLOG_TYPE=local:/var/lib/dorrador/eventlog
+# The timer service's interval in seconds (web/Global.asax) and the folder of the EWS stand-in's mailboxes.
+export TIMER_SERVICE_INTERVAL="${TIMER_SERVICE_INTERVAL:-60}" EWS_MAILBOX_FOLDER="${EWS_MAILBOX_FOLDER:-/var/lib/dorrador/ews}"
 command -v Xvfb >/dev/null || { apt-get update -qq; DEBIAN_FRONTEND=noninteractive apt-get install -y -qq xvfb; }
 dotnet build Enterprise.sln
 dotnet build web/host/host.csproj   # also copies host.exe into web/bin

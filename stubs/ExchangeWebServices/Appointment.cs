@@ -10,7 +10,7 @@ namespace Microsoft.Exchange.WebServices.Data
 	public enum TaskStatus { NotStarted, InProgress, Completed, WaitingOnOthers, Deferred }
 	public enum Month { January = 1, February, March, April, May, June, July, August, September, October, November, December }
 
-	public abstract class Recurrence
+	[Serializable] public abstract class Recurrence
 	{
 		protected Recurrence(DateTime startDate) { StartDate = startDate; }
 		public DateTime StartDate { get; set; }
@@ -19,44 +19,44 @@ namespace Microsoft.Exchange.WebServices.Data
 		public bool HasEnd { get { return NumberOfOccurrences.HasValue || EndDate.HasValue; } }
 		public void NeverEnds() { NumberOfOccurrences = null; EndDate = null; }
 
-		public abstract class IntervalPattern : Recurrence
+		[Serializable] public abstract class IntervalPattern : Recurrence
 		{
 			protected IntervalPattern(DateTime startDate, int interval) : base(startDate) { Interval = interval; }
 			public int Interval { get; set; }
 		}
 
-		public class DailyPattern : IntervalPattern
+		[Serializable] public class DailyPattern : IntervalPattern
 		{
 			public DailyPattern(DateTime startDate, int interval) : base(startDate, interval) { }
 		}
 
-		public class WeeklyPattern : IntervalPattern
+		[Serializable] public class WeeklyPattern : IntervalPattern
 		{
 			public WeeklyPattern(DateTime startDate, int interval, params DayOfTheWeek[] daysOfTheWeek) : base(startDate, interval) { DaysOfTheWeek = new List<DayOfTheWeek>(daysOfTheWeek); }
 			public List<DayOfTheWeek> DaysOfTheWeek { get; }
 		}
 
-		public class MonthlyPattern : IntervalPattern
+		[Serializable] public class MonthlyPattern : IntervalPattern
 		{
 			public MonthlyPattern(DateTime startDate, int interval, int dayOfMonth) : base(startDate, interval) { DayOfMonth = dayOfMonth; }
 			public int DayOfMonth { get; set; }
 		}
 
-		public class RelativeMonthlyPattern : IntervalPattern
+		[Serializable] public class RelativeMonthlyPattern : IntervalPattern
 		{
 			public RelativeMonthlyPattern(DateTime startDate, int interval, DayOfTheWeek dayOfTheWeek, DayOfTheWeekIndex dayOfTheWeekIndex) : base(startDate, interval) { DayOfTheWeek = dayOfTheWeek; DayOfTheWeekIndex = dayOfTheWeekIndex; }
 			public DayOfTheWeek DayOfTheWeek { get; set; }
 			public DayOfTheWeekIndex DayOfTheWeekIndex { get; set; }
 		}
 
-		public class YearlyPattern : Recurrence
+		[Serializable] public class YearlyPattern : Recurrence
 		{
 			public YearlyPattern(DateTime startDate, Month month, int dayOfMonth) : base(startDate) { Month = month; DayOfMonth = dayOfMonth; }
 			public Month Month { get; set; }
 			public int DayOfMonth { get; set; }
 		}
 
-		public class RelativeYearlyPattern : Recurrence
+		[Serializable] public class RelativeYearlyPattern : Recurrence
 		{
 			public RelativeYearlyPattern(DateTime startDate, Month month, DayOfTheWeek dayOfTheWeek, DayOfTheWeekIndex dayOfTheWeekIndex) : base(startDate) { Month = month; DayOfTheWeek = dayOfTheWeek; DayOfTheWeekIndex = dayOfTheWeekIndex; }
 			public Month Month { get; set; }
@@ -65,7 +65,7 @@ namespace Microsoft.Exchange.WebServices.Data
 		}
 	}
 
-	public class Appointment : Item
+	[Serializable] public class Appointment : Item
 	{
 		public Appointment(ExchangeService service) : base(service) { }
 		public DateTime Start { get; set; }
@@ -76,7 +76,7 @@ namespace Microsoft.Exchange.WebServices.Data
 		protected override WellKnownFolderName mDefaultFolder() { return WellKnownFolderName.Calendar; }
 	}
 
-	public class Task : Item
+	[Serializable] public class Task : Item
 	{
 		public Task(ExchangeService service) : base(service) { }
 		public DateTime? StartDate { get; set; }

@@ -10,7 +10,7 @@ namespace Microsoft.Exchange.WebServices.Data
 	public enum PhysicalAddressKey { Business, Home, Other }
 	public enum FileAsMapping { None, DisplayName, LastCommaFirst, FirstSpaceLast, Company, LastCommaFirstCompany, CompanyLastFirst, LastFirst, LastFirstCompany, CompanyLastCommaFirst, LastFirstSuffix, LastSpaceFirstCompany, CompanyLastSpaceFirst, LastSpaceFirst }
 
-	public class EmailAddress
+	[Serializable] public class EmailAddress
 	{
 		public EmailAddress(string smtpAddress) { Address = smtpAddress; }
 		public string Address { get; set; }
@@ -18,7 +18,7 @@ namespace Microsoft.Exchange.WebServices.Data
 		public override string ToString() { return Address; }
 	}
 
-	public class PhysicalAddressEntry
+	[Serializable] public class PhysicalAddressEntry
 	{
 		public string Street { get; set; }
 		public string City { get; set; }
@@ -36,7 +36,7 @@ namespace Microsoft.Exchange.WebServices.Data
 	}
 
 	/// <summary>Entries by key; setting null removes the entry.</summary>
-	public class DictionaryProperty<TKey, TEntry>
+	[Serializable] public class DictionaryProperty<TKey, TEntry>
 	{
 		internal Dictionary<TKey, TEntry> oEntries = new Dictionary<TKey, TEntry>();
 
@@ -53,11 +53,11 @@ namespace Microsoft.Exchange.WebServices.Data
 		internal void mCopy() { oEntries = new Dictionary<TKey, TEntry>(oEntries); }
 	}
 
-	public class PhoneNumberDictionary : DictionaryProperty<PhoneNumberKey, string> { }
-	public class EmailAddressDictionary : DictionaryProperty<EmailAddressKey, EmailAddress> { }
-	public class PhysicalAddressDictionary : DictionaryProperty<PhysicalAddressKey, PhysicalAddressEntry> { }
+	[Serializable] public class PhoneNumberDictionary : DictionaryProperty<PhoneNumberKey, string> { }
+	[Serializable] public class EmailAddressDictionary : DictionaryProperty<EmailAddressKey, EmailAddress> { }
+	[Serializable] public class PhysicalAddressDictionary : DictionaryProperty<PhysicalAddressKey, PhysicalAddressEntry> { }
 
-	public class Contact : Item
+	[Serializable] public class Contact : Item
 	{
 		public Contact(ExchangeService service) : base(service) { }
 

@@ -1,12 +1,16 @@
 // Stand-in for the Microsoft EWS managed client (Microsoft.Exchange.WebServices): only the members the
 // Exchange connector (089) calls. No Exchange server is reached: each mailbox (service URL plus login)
-// is kept in memory in this process; a save followed by a find, bind or sync returns what was saved.
-// A mailbox takes the password of its first login; a later login with another password is refused
-// as the server refuses it (401).
+// is kept in memory in this process, or, with the environment variable EWS_MAILBOX_FOLDER set, as a
+// file in that folder, read anew when another process changed it and written after each change, so
+// that every process that sets it sees the same mailboxes; a save followed by a find, bind or sync
+// returns what was saved. A mailbox takes the password of its first login; a later login with
+// another password is refused as the server refuses it (401).
 using System;
 using System.Collections.Generic;
+using System.IO;
 using System.Linq;
 using System.Net;
+using System.Runtime.Serialization.Formatters.Binary;
 using Microsoft.Exchange.WebServices.Autodiscover;
 
 namespace Microsoft.Exchange.WebServices.Autodiscover
@@ -59,7 +63,7 @@ namespace Microsoft.Exchange.WebServices.Data
 				string sPassword = oCred == null ? "" : oCred.Password ?? "";
 				lock (oBox)
 				{
-					if (oBox.sPassword == null) oBox.sPassword = sPassword;
+					if (oBox.sPassword == null) { oBox.sPassword = sPassword; oBox.mStore(); }
 					else if (oBox.sPassword != sPassword)
 						throw new ServiceRequestException("The request failed. The remote server returned an error: (401) Unauthorized.",
 							new WebException("The remote server returned an error: (401) Unauthorized.", null, WebExceptionStatus.ProtocolError,
@@ -129,7 +133,7 @@ namespace Microsoft.Exchange.WebServices.Data
 	}
 
 	/// <summary>One mailbox: its folders, its items and the tombstones of deleted items, numbered by change.</summary>
-	internal class Mailbox
+	[Serializable] internal class Mailbox
 	{
 		private static readonly Dictionary<string, Mailbox> moBoxes = new Dictionary<string, Mailbox>();
 		internal readonly Dictionary<string, Item> oItems = new Dictionary<string, Item>();
@@ -137,6 +141,8 @@ namespace Microsoft.Exchange.WebServices.Data
 		internal readonly List<ItemChange> oDeleted = new List<ItemChange>();
 		internal long lChangeNo;
 		internal string sPassword;
+		[NonSerialized] private string msFile;
+		[NonSerialized] private byte[] mabStored;
 
 		/// <summary>A new mailbox has the well-known folders below its root.</summary>
 		internal Mailbox()
@@ -153,8 +159,26 @@ namespace Microsoft.Exchange.WebServices.Data
 			{
 				Mailbox o;
 				if (!moBoxes.TryGetValue(sKey, out o)) moBoxes[sKey] = o = new Mailbox();
+				string sFolder = Environment.GetEnvironmentVariable("EWS_MAILBOX_FOLDER");
+				if (string.IsNullOrEmpty(sFolder)) return o;
+				string sFile = Path.Combine(Directory.CreateDirectory(sFolder).FullName, Uri.EscapeDataString(sKey));
+				byte[] ab = File.Exists(sFile) ? File.ReadAllBytes(sFile) : null;
+				if (ab != null && (o.mabStored == null || !ab.SequenceEqual(o.mabStored)))
+					using (var oStream = new MemoryStream(ab)) moBoxes[sKey] = o = (Mailbox)new BinaryFormatter().Deserialize(oStream);
+				o.msFile = sFile;
+				o.mabStored = ab ?? o.mabStored;
 				return o;
 			}
+		}
+
+		/// <summary>Writes the mailbox to its file (kept in a folder only), replaced at once for a reader in another process.</summary>
+		internal void mStore()
+		{
+			if (msFile == null) return;
+			using (var oStream = new MemoryStream()) { new BinaryFormatter().Serialize(oStream, this); mabStored = oStream.ToArray(); }
+			string sNew = msFile + "." + Guid.NewGuid().ToString("N");
+			File.WriteAllBytes(sNew, mabStored);
+			if (File.Exists(msFile)) File.Replace(sNew, msFile, null); else File.Move(sNew, msFile);
 		}
 
 		internal string sFolderKey(FolderId oFolderId)

@@ -24,18 +24,18 @@ namespace Microsoft.Exchange.WebServices.Data
 	public enum Sensitivity { Normal, Personal, Private, Confidential }
 	public enum FolderTraversal { Shallow, Deep, SoftDeleted }
 
-	public class ServiceId
+	[Serializable] public class ServiceId
 	{
 		public string UniqueId { get; protected set; }
 		public override string ToString() { return UniqueId; }
 	}
 
-	public class ItemId : ServiceId
+	[Serializable] public class ItemId : ServiceId
 	{
 		public ItemId(string uniqueId) { UniqueId = uniqueId; }
 	}
 
-	public class FolderId : ServiceId
+	[Serializable] public class FolderId : ServiceId
 	{
 		public FolderId(string uniqueId) { if (string.IsNullOrEmpty(uniqueId)) throw new ArgumentException("uniqueId"); UniqueId = uniqueId; }
 		public FolderId(WellKnownFolderName folderName) { FolderName = folderName; }
@@ -146,7 +146,7 @@ namespace Microsoft.Exchange.WebServices.Data
 		IEnumerator IEnumerable.GetEnumerator() { return GetEnumerator(); }
 	}
 
-	public class ItemChange
+	[Serializable] public class ItemChange
 	{
 		internal readonly long lChangeNo;
 		internal string sFolder;
@@ -169,7 +169,7 @@ namespace Microsoft.Exchange.WebServices.Data
 		IEnumerator IEnumerable.GetEnumerator() { return GetEnumerator(); }
 	}
 
-	public class MessageBody
+	[Serializable] public class MessageBody
 	{
 		public MessageBody() { }
 		public MessageBody(BodyType bodyType, string text) { BodyType = bodyType; Text = text; }
@@ -180,13 +180,13 @@ namespace Microsoft.Exchange.WebServices.Data
 		public override string ToString() { return Text ?? ""; }
 	}
 
-	public class TextBody : MessageBody
+	[Serializable] public class TextBody : MessageBody
 	{
 		public TextBody(string text) : base(BodyType.Text, text) { }
 	}
 
 	/// <summary>An item of the mailbox. The store keeps copies; Load reads the stored copy back.</summary>
-	public abstract class Item
+	[Serializable] public abstract class Item
 	{
 		internal long lCreateNo, lChangeNo;
 		internal string sFolder;
@@ -194,7 +194,7 @@ namespace Microsoft.Exchange.WebServices.Data
 
 		protected Item(ExchangeService service) { Service = service; }
 
-		public ExchangeService Service { get; private set; }
+		[field: NonSerialized] public ExchangeService Service { get; private set; }
 		public ItemId Id { get; private set; }
 		public FolderId ParentFolderId { get { return sFolder == null ? null : new FolderId(sFolder); } }
 		public string Subject { get; set; }
@@ -296,6 +296,7 @@ namespace Microsoft.Exchange.WebServices.Data
 			LastModifiedTime = DateTime.Now;
 			lChangeNo = ++oBox.lChangeNo;
 			oBox.oItems[Id.UniqueId] = oCopy(null);
+			oBox.mStore();
 		}
 
 		/// <summary>Moves the item to the folder: it gets a new id there, the old one reads as deleted.</summary>
@@ -324,15 +325,16 @@ namespace Microsoft.Exchange.WebServices.Data
 				if (Id == null || !oBox.oItems.TryGetValue(Id.UniqueId, out oStored)) throw new ServiceResponseException("The specified object was not found in the store.");
 				oBox.oItems.Remove(Id.UniqueId);
 				oBox.oDeleted.Add(new ItemChange(ChangeType.Delete, Id, ++oBox.lChangeNo) { sFolder = oStored.sFolder });
+				oBox.mStore();
 			}
 		}
 	}
 
-	public class Folder
+	[Serializable] public class Folder
 	{
 		internal string sParent;
 		public Folder(ExchangeService service) { Service = service; }
-		public ExchangeService Service { get; private set; }
+		[field: NonSerialized] public ExchangeService Service { get; private set; }
 		public FolderId Id { get; internal set; }
 		public string DisplayName { get; set; }
 		public string FolderClass { get; set; }
@@ -358,6 +360,7 @@ namespace Microsoft.Exchange.WebServices.Data
 				Id = new FolderId(Convert.ToBase64String(Guid.NewGuid().ToByteArray()));
 				sParent = oBox.sFolderKey(parentFolderId);
 				oBox.oFolders.Add(oCopy(null));
+				oBox.mStore();
 			}
 		}
 
@@ -365,7 +368,7 @@ namespace Microsoft.Exchange.WebServices.Data
 		public void Update()
 		{
 			Mailbox oBox = Service.oMailbox;
-			lock (oBox) oBox.oFolders.First(x => x.Id.UniqueId == Id.UniqueId).DisplayName = DisplayName;
+			lock (oBox) { oBox.oFolders.First(x => x.Id.UniqueId == Id.UniqueId).DisplayName = DisplayName; oBox.mStore(); }
 		}
 
 		/// <summary>Deletes the folder with its items and subfolders.</summary>
@@ -377,6 +380,7 @@ namespace Microsoft.Exchange.WebServices.Data
 				foreach (Folder o in oBox.goFolders(Id.UniqueId).ToList()) o.oCopy(Service).Delete(deleteMode);
 				foreach (Item o in oBox.goItems(Id.UniqueId).ToList()) o.oCopy(Service).Delete(DeleteMode.HardDelete);
 				oBox.oFolders.RemoveAll(x => x.Id.UniqueId == Id.UniqueId);
+				oBox.mStore();
 			}
 		}
 
@@ -395,7 +399,7 @@ namespace Microsoft.Exchange.WebServices.Data
 	}
 
 	/// <summary>A mail: its MIME content as sent or stored, and whether it has been read.</summary>
-	public class EmailMessage : Item
+	[Serializable] public class EmailMessage : Item
 	{
 		public EmailMessage(ExchangeService service) : base(service) { }
 		public EmailAddress From { get; set; }
@@ -411,14 +415,14 @@ namespace Microsoft.Exchange.WebServices.Data
 		public void SendAndSaveCopy() { SendAndSaveCopy(WellKnownFolderName.SentItems); }
 	}
 
-	public class MimeContent
+	[Serializable] public class MimeContent
 	{
 		public MimeContent(string characterSet, byte[] content) { CharacterSet = characterSet; Content = content; }
 		public string CharacterSet { get; set; }
 		public byte[] Content { get; set; }
 	}
 
-	public class CalendarFolder : Folder
+	[Serializable] public class CalendarFolder : Folder
 	{
 		public CalendarFolder(ExchangeService service) : base(service) { FolderClass = "IPF.Appointment"; }
 	}

@@ -4,7 +4,7 @@
 // strings, CONVERT, CAST types, DATEADD/DATEDIFF/DATEPART, LEN, ISNUMERIC, STR, IIF, @@IDENTITY, @@DATEFIRST (7: DATEPART's
 // weekdays count from Sunday), N'...', DELETE t, INSERT t, db..name (master's or this database's),
 // UPDATE t ... FROM joins holding t (first or joined), name = expression in a select list, COLLATE, INSERT t(t.a), SET t.a,
-// ORDER BY t.a of a UNION,
+// ORDER BY t.a of a UNION, ORDER BY's NULLs (first, last with DESC),
 // IF EXISTS ... BEGIN ... END ELSE BEGIN ... END, LIKE '[_]',
 // CASE ... THEN '' ELSE <int> END, ALTER TABLE ... ALTER COLUMN / ADD with a T-SQL type,
 // geography::Point(...).STDistance(geography::Point(...))).
@@ -290,10 +290,13 @@ namespace SqlServer
         {
             var sb = new StringBuilder();
             string limit = null;
-            bool bSelectList = false;
+            bool bSelectList = false, bOrderBy = false;
             for (int i = 0; i < L.Count; i++)
             {
                 N n = L[i], nx = i + 1 < L.Count ? L[i + 1] : null;
+                if (bOrderBy && (n.S == "," || n.S == ";" || Is(n, "OFFSET") || Is(n, "FOR")))   // ORDER BY a: NULL first, as SQL Server
+                { Add(sb, Is(L[i - 1], "DESC") ? "NULLS LAST" : "NULLS FIRST"); bOrderBy = n.S == ","; }  // sorts it (last with DESC)
+                if (Is(n, "ORDER") && Is(nx, "BY")) bOrderBy = true;
                 if (Is(n, "SELECT")) bSelectList = true; else if (Is(n, "FROM")) bSelectList = false;
                 if (bSelectList && n.K == 'w' && nx?.S == "=" && i + 2 < L.Count && (L[i - 1].S == "," || Is(L[i - 1], "SELECT")))
                 {                                                                            // name = expression in a select list
@@ -346,6 +349,7 @@ namespace SqlServer
                     default: Add(sb, n.S); break;
                 }
             }
+            if (bOrderBy) Add(sb, Is(L[L.Count - 1], "DESC") ? "NULLS LAST" : "NULLS FIRST");
             if (limit != null) Add(sb, "LIMIT " + limit);
             return sb.ToString();
         }
