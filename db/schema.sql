@@ -6994,3 +6994,23 @@ ALTER TABLE tdPPSOrderPositions ADD COLUMN IF NOT EXISTS BaseDecimals integer DE
   ADD COLUMN IF NOT EXISTS PosNumber varchar(50), ADD COLUMN IF NOT EXISTS PosQuantity numeric(19,4) DEFAULT 0,
   ADD COLUMN IF NOT EXISTS UnitConversion numeric(19,4) DEFAULT 0, ADD COLUMN IF NOT EXISTS WarehouseOut integer DEFAULT 0;
 ALTER TABLE tdComponentPosExternalProductionTypes ADD COLUMN IF NOT EXISTS DescriptionText varchar(255);
+
+-- ---------------------------------------------------------------------------------------------
+-- 46/44/42 (timer service, appointments to Exchange): 089's AppointmentDelete before 158's
+-- Appointment/Delete (it marks the Exchange appointment and, for a series' first task, the
+-- series' others for deletion); the series of recurring appointments (tsTaskSeries) as 121
+-- writes it from the appointment's members and 089, 121 and 073 read it: its first task, its
+-- cycle, count and end, the day, week, month and year settings (weekdays -1/0).
+-- ---------------------------------------------------------------------------------------------
+INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
+  ('Appointment', 'Delete', 1, 89, 4, 'dorrador.BusinessTasks.Base.ExchangeConnector', 'dorrador.BusinessTasks.Base.ExchangeConnector.AppointmentDelete')
+ON CONFLICT DO NOTHING;
+CREATE TABLE IF NOT EXISTS tsTaskSeries (TaskSeriesID integer PRIMARY KEY, TaskID integer, TaskTimeFrom timestamp, TaskTimeTo timestamp,
+  TaskCycle integer NOT NULL DEFAULT 0, TaskCycleCount integer NOT NULL DEFAULT 0, SeriesEndDate timestamp,
+  SeriesDayMode integer NOT NULL DEFAULT 0, SeriesDayCount integer NOT NULL DEFAULT 0, SeriesWeekMode integer NOT NULL DEFAULT 0,
+  SeriesWeekCount integer NOT NULL DEFAULT 0, Monday smallint NOT NULL DEFAULT 0, Tuesday smallint NOT NULL DEFAULT 0,
+  Wednesday smallint NOT NULL DEFAULT 0, Thursday smallint NOT NULL DEFAULT 0, Friday smallint NOT NULL DEFAULT 0,
+  Saturday smallint NOT NULL DEFAULT 0, Sunday smallint NOT NULL DEFAULT 0, SeriesMonthMode integer NOT NULL DEFAULT 0,
+  SeriesMonthDayCount integer NOT NULL DEFAULT 0, SeriesMonthWeekID integer NOT NULL DEFAULT 0, SeriesMonthDayID integer NOT NULL DEFAULT 0,
+  SeriesMonthCount integer NOT NULL DEFAULT 0, SeriesYearMode integer NOT NULL DEFAULT 0, SeriesYearDayCount integer NOT NULL DEFAULT 0,
+  SeriesYearWeekID integer NOT NULL DEFAULT 0, SeriesYearDayID integer NOT NULL DEFAULT 0, SeriesYearMonthID integer NOT NULL DEFAULT 0);

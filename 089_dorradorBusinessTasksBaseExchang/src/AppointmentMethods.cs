@@ -113,7 +113,7 @@ namespace dorrador.BusinessTasks.Base.ExchangeConnector
 				/* Folgetermine, die keiner Reihe zugeordnet sind, nicht bearbeiten */
 				sFilter += " AND (TaskSeriesID IS NULL OR TaskCycle>0)";
 				Recordset rsTask = DataMethods.grsGetDBRecordset(oClientInfo,
-					"DISTINCT TaskID,TaskDesc, UserName,ChangeDate, TaskDate,isNull(TaskDueDate,TaskDate) as TaskDueDate,TaskLocation," +
+					"DISTINCT TaskID,TaskDesc, UserName,ChangeDate, TaskDate,isNull(TaskDueDate,TaskDate) as TaskDueDate,TaskTimeFrom,TaskTimeTo,TaskLocation," +
 					"Importance,ReminderDate,PlanningAllocationID,ExchangeItemID,IsPrivate,TaskDone,TaskSeriesID,TaskCycle",
 					"tsTasks t " +
 					" LEFT JOIN tdResourceAllocation ra ON ra.AllocationPlanID=t.ResourcePlanningID" +
@@ -164,8 +164,9 @@ namespace dorrador.BusinessTasks.Base.ExchangeConnector
 						oAppointment = new Appointment(oExchangeService);
 						bNew = true;
 					}
-					DateTime dtStart = rsTask["TaskDate"].dtValue;
-					DateTime dtEnd = rsTask["TaskDueDate"].dtValue;
+					// The day and the time of day, as the import writes them and 158 books the resources.
+					DateTime dtStart = rsTask["TaskDate"].dtValue.Date + rsTask["TaskTimeFrom"].dtValue.TimeOfDay;
+					DateTime dtEnd = rsTask["TaskDueDate"].dtValue.Date + rsTask["TaskTimeTo"].dtValue.TimeOfDay;
 					oAppointment.Start = dtStart;
 					oAppointment.End=dtEnd;
 					oAppointment.Location = rsTask["TaskLocation"].sValue;

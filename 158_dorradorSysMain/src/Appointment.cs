@@ -56,12 +56,20 @@ namespace dorrador.BusinessTasks.Base.General
         }
 
         /// <summary>
-        /// Deletes the loaded task and its resource bookings.
+        /// Deletes the loaded task and its resource bookings. The system event "Appointment" (a
+        /// Task: "Task") / "Delete" goes before it with the TaskID and this object; a handler that
+        /// cancels stops the delete.
         /// </summary>
         public bool gbDel()
         {
             int lTaskID = oMember.get_lProp("TaskID", 0);
             if (moClientInfo == null || lTaskID == 0) return false;
+            string sMsg = "";
+            if (!SysEvents.gbRaiseBeforeEventObject(moClientInfo, this is Task ? "Task" : "Appointment", "Delete", lTaskID.ToString(), this, ref sMsg))
+            {
+                if (sMsg != "") moClientInfo.oErrors.bAdd(0, sMsg);
+                return false;
+            }
             int lPlanID = oMember.get_lProp("ResourcePlanningID", 0);
             if (lPlanID != 0)
                 DataMethods2.glDBDeletePQ(moClientInfo, "tdResourceAllocation", "AllocationPlanID=@PlanID", new QueryParams("PlanID", lPlanID));
@@ -108,8 +116,7 @@ namespace dorrador.BusinessTasks.Base.General
             else
             {
                 if (!DynamicObjectTools.gbBuildUpdateExpression(oClientInfo, oMember, rs, "TaskID", ref sFields)) return 0;
-                if (!string.IsNullOrEmpty(sFields))
-                    DataMethods2.glDBUpdatePQ(oClientInfo, "tsTasks", sFields, "TaskID=@TaskID", new QueryParams("TaskID", lTaskID));
+                if (!string.IsNullOrEmpty(sFields) && DataMethods2.glDBUpdatePQ(oClientInfo, "tsTasks", sFields, "TaskID=@TaskID", new QueryParams("TaskID", lTaskID)) != 1) return 0;
             }
 
             if (lPlanID != 0)
@@ -125,8 +132,8 @@ namespace dorrador.BusinessTasks.Base.General
                     oParams.AddParamDateTime("AllocFrom", dtFrom);
                     oParams.AddParamDateTime("AllocTo", dtTo);
                     oParams.AddParam("AllocDesc", oResource.sAllocationDesc ?? oMember.get_sProp("TaskDesc", ""));
-                    DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tdResourceAllocation(AllocationID,ResourceID,AllocationPlanID,AllocFrom,AllocTo,AllocDesc) " +
-                        "VALUES(@AllocationID,@ResourceID,@PlanID,@AllocFrom,@AllocTo,@AllocDesc)", oParams);
+                    if (DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tdResourceAllocation(AllocationID,ResourceID,AllocationPlanID,AllocFrom,AllocTo,AllocDesc) " +
+                        "VALUES(@AllocationID,@ResourceID,@PlanID,@AllocFrom,@AllocTo,@AllocDesc)", oParams) != 1) return 0;
                 }
             }
             SysEvents.gbRaiseAfterEventObject(oClientInfo, sPublisher, "Save", lTaskID.ToString(), this);
