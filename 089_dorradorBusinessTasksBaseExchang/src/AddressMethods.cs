@@ -59,7 +59,7 @@ namespace dorrador.BusinessTasks.Base.ExchangeConnector
         #region - gSyncRemoteItems()
         public override void gSyncRemoteItems()
         {
-            FromRemoteAddressMethods.gSyncRemoteItems(moClientInfo, mlConnectionID, msCompanyAddrTitle, msOwner, moExchangeService, mbLogInfo, moEWSVersion);
+            FromRemoteAddressMethods.gSyncRemoteItems(moClientInfo, mlConnectionID, msOwner, msCompanyAddrTitle, moExchangeService, mbLogInfo, moEWSVersion);
         }
         #endregion
 		#endregion
