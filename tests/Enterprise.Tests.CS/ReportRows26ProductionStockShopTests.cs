@@ -138,8 +138,8 @@ public class ReportRows26ProductionStockShopTests
         DataMethods2.glDBDelete(oClientInfo, "tdRatings", "RatingID BETWEEN 26600001 AND 26600004");
 
         rs = mrsRun(oClientInfo, "CouponSalesOrderList", "<txtCouponID>26600001</txtCouponID>");
-        Assert.Equal(new[] { "GS-26f1", "GS-26f2" }, gasColumn(rs, "CouponNumber"));
-        Assert.Equal(new[] { "WS-26f1", "" }, gasColumn(rs, "OrderNumber"));
+        Assert.Equal(new[] { "GS-26f2", "GS-26f1" }, gasColumn(rs, "CouponNumber"));   // no order (NULL date) sorts first, as in SQL Server
+        Assert.Equal(new[] { "", "WS-26f1" }, gasColumn(rs, "OrderNumber"));
     }
 
     // 146: the closing lists the last balance, the till's, counted and removed amounts, the cash

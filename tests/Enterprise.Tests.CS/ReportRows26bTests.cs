@@ -112,8 +112,8 @@ public class ReportRows26bTests
     {
         var oClientInfo = goSession();
         var rs = mrsRun(oClientInfo, "WorkProcessResources", "<txtResourceID>26500001</txtResourceID>");
-        Assert.Equal(new[] { "AG-26b1", "AG-26b2" }, gasColumn(rs, "WorkProcessNumber"));
-        Assert.Equal(new[] { "Stückliste 26b", "" }, gasColumn(rs, "DescriptionText"));
+        Assert.Equal(new[] { "AG-26b2", "AG-26b1" }, gasColumn(rs, "WorkProcessNumber"));   // no bill (NULL) sorts first, as in SQL Server
+        Assert.Equal(new[] { "", "Stückliste 26b" }, gasColumn(rs, "DescriptionText"));
         Assert.Equal(new[] { "AG-26b2" }, gasColumn(mrsRun(oClientInfo, "WorkProcessResources", "<txtResourceID>26500002</txtResourceID>"), "WorkProcessNumber"));
     }
 
