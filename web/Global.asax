@@ -25,9 +25,10 @@ static dorrador.Sys.Data.ClientInfo moTimerClientInfo;
 
 static void mTimer(int lInterval, string sAppName, string sAppPath, string sDocPath)
 {
-    var oClientInfo = dorrador.Sys.Data.ClientLogin.goGetClientInfo(System.Configuration.ConfigurationManager.AppSettings["TimerServiceClientID"], sAppName);
+    dorrador.Sys.Data.ClientInfo oClientInfo = null;
     try
     {
+        oClientInfo = dorrador.Sys.Data.ClientLogin.goGetClientInfo(System.Configuration.ConfigurationManager.AppSettings["TimerServiceClientID"], sAppName);
         if (oClientInfo == null) return;
         oClientInfo.sAppName = sAppName;
         oClientInfo.sAppPath = sAppPath;
@@ -38,7 +39,7 @@ static void mTimer(int lInterval, string sAppName, string sAppPath, string sDocP
         string sMsg = "";
         dorrador.Sys.Main.SysEvents.gbRaiseBeforeEvent(oClientInfo, "TimerService", "Timer", "<Params><DBName>" + oClientInfo.oClientProperties.get_sCurrentDatabase(false) + "</DBName></Params>", ref sMsg);
     }
-    catch (Exception ex) { oClientInfo.LogSysEvent(ex, "TimerService"); }
+    catch (Exception ex) { if (oClientInfo != null) oClientInfo.LogSysEvent(ex, "TimerService"); }
     finally
     {
         moTimerClientInfo = null;
