@@ -61,9 +61,10 @@ public class WebPages45Tests : IClassFixture<AspSystemTests.WebApp>
         {
             Assert.Contains("<tr class=\"RptGroupFooter\"><td></td><td>Summe</td><td></td><td></td><td></td><td></td><td></td><td></td><td>120,00</td></tr>",
                 msReport("SalesOpenBlanketOrders", "<cboBlanketOrderGroup>Rahmen 26f</cboBlanketOrderGroup><chkOrderSubGroups>-1</chkOrderSubGroups>"));
-            Assert.Contains("<tr class=\"RptGroup\"><td colspan=\"99\">Vertreter: Vertreter V</td></tr>\n<tr><td>10.03.2026</td><td>Besuch 45</td><td></td><td></td><td>Besuch</td><td>Auftrag</td><td></td></tr>\n" +
-                "<tr><td>03.03.2026</td><td>Besuch Vorwoche</td>",
-                msReport("SalesVisitsListRepresentative", "<txtDateFrom>01.03.2026</txtDateFrom><txtDateTo>31.03.2026</txtDateTo><cboOrder>SC.ContactDate</cboOrder>"));
+            // The visits without a representative come first (NULL first, as SQL Server sorts), under no title.
+            string sPage = msReport("SalesVisitsListRepresentative", "<txtDateFrom>01.03.2026</txtDateFrom><txtDateTo>31.03.2026</txtDateTo><cboOrder>SC.ContactDate</cboOrder>");
+            Assert.Contains("<tr class=\"RptGroup\"><td colspan=\"99\">Vertreter: Vertreter V</td></tr>\n<tr><td>10.03.2026</td><td>Besuch 45</td><td></td><td></td><td>Besuch</td><td>Auftrag</td><td></td></tr>", sPage);
+            Assert.InRange(sPage.IndexOf("<tr><td>03.03.2026</td><td>Besuch Vorwoche</td>"), 0, sPage.IndexOf("Vertreter: Vertreter V"));
         }
         finally
         {
