@@ -319,18 +319,19 @@ public class TablesAndSeeds42Tests : IClassFixture<AspSystemTests.WebApp>
     public void WorkloadRunGivesResourcesWithoutTimeModelTheStandardModel()
     {
         var oClientInfo = goSession();
-        int lLastModel = DataMethods.glGetDBValue(oClientInfo, "MAX(TimeModelID)", "tdTimeModels", "", 0);
+        // The standard model is made by the run (none is seeded); it and its entries go before and after.
         string[] asCleanUp = { "DELETE FROM tdStatResourceWorkloads WHERE ResourceID IN (4211, 4212)", "DELETE FROM tdResourceCatalogResources WHERE ResourceCatalogID=4201",
-            "DELETE FROM tdResources WHERE ResourceID IN (4211, 4212)", "DELETE FROM tdTimeModelEntries WHERE TimeModelID>" + lLastModel, "DELETE FROM tdTimeModels WHERE TimeModelID>" + lLastModel };
+            "DELETE FROM tdResources WHERE ResourceID IN (4211, 4212)", "DELETE FROM tdTimeModelEntries WHERE TimeModelID IN (SELECT TimeModelID FROM tdTimeModels WHERE TimeModelDesc='Standard')",
+            "DELETE FROM tdTimeModels WHERE TimeModelDesc='Standard'" };
         Exec(asCleanUp);
-        Exec("DELETE FROM tdTimeModels WHERE TimeModelDesc='Standard'", "INSERT INTO tdResources (ResourceID, ResourceDesc, TimeModelID) VALUES (4211, 'Presse 42a', 0), (4212, 'Presse 42b', 0)",
+        Exec("INSERT INTO tdResources (ResourceID, ResourceDesc, TimeModelID) VALUES (4211, 'Presse 42a', 0), (4212, 'Presse 42b', 0)",
             "INSERT INTO tdResourceCatalogResources (ResourceCatalogID, ResourceID) VALUES (4201, 4211), (4201, 4212)");
         try
         {
             string sParams = "<DlgParams><txtResourceCatalogID>4201</txtResourceCatalogID><txtDateFrom>01.12.2031</txtDateFrom><txtDateTo>01.12.2031</txtDateTo></DlgParams>";
             Assert.Contains("OK;2", moApp.sRequest("ServerProcess.aspx?ClientID=" + ClientID + "&Process=CreateResourceWorkloadStats&Params=" + Uri.EscapeDataString(sParams)));
             int lModel = DataMethods.glGetDBValue(oClientInfo, "TimeModelID", "tdTimeModels", "TimeModelDesc='Standard'", 0);
-            Assert.True(lModel > lLastModel);
+            Assert.True(lModel > 0);
             Assert.Equal(2, DataMethods.glGetDBCount(oClientInfo, "tdResources", "ResourceID IN (4211, 4212) AND TimeModelID=" + lModel));
             Assert.Equal(5, DataMethods.glGetDBCount(oClientInfo, "tdTimeModelEntries", "TimeModelID=" + lModel + " AND FromTime='1900-01-01' AND ToTime='1900-01-01'"));
         }
