@@ -20,7 +20,7 @@ public class AppointmentSeries46Tests
     {
         var oClientInfo = goSession("wf00000000-0000-0000-0000-000000000089");
         foreach (string s in new[] { "DELETE FROM TdExchangePendingDeletes WHERE ExchangeConnectionID=4691", "DELETE FROM TdExchangeRecordItems WHERE ExchangeConnectionID=4691",
-            "DELETE FROM TdExchangeConnections WHERE ExchangeConnectionID=4691", "DELETE FROM tsTasks WHERE TaskID BETWEEN 4691 AND 4693", "DELETE FROM tsTaskSeries WHERE TaskSeriesID=4691",
+            "DELETE FROM TdExchangeConnections WHERE ExchangeConnectionID=4691", "DELETE FROM tsTasks WHERE TaskID BETWEEN 4691 AND 4693 OR TaskDesc='Reihe 46'", "DELETE FROM tsTaskSeries WHERE TaskSeriesID=4691",
             "DELETE FROM tdResourceAllocation WHERE ResourceID=4691", "DELETE FROM tdResources WHERE ResourceID=4691" })
             DataMethods2.glDBExecute(oClientInfo, s);
         return oClientInfo;
