@@ -99,7 +99,7 @@ namespace dorrador.BusinessTasks.Base.General
                 oMember.set_Prop("TaskID", lTaskID);
             }
             int lPlanID = oMember.get_lProp("ResourcePlanningID", 0);
-            if (lPlanID == 0 && AppointmentResources.Count > 0) oMember.set_Prop("ResourcePlanningID", lPlanID = lTaskID);
+            if (lPlanID == 0 && AppointmentResources.Count > 0) oMember.set_Prop("ResourcePlanningID", lPlanID = RecordID.glGetNextRecordID(oClientInfo, "tdResourcePlannings"));
 
             // The times of day are stored on day zero (1900-01-01), as a time alone goes into the timestamp column.
             foreach (string sTime in new[] { "TaskTimeFrom", "TaskTimeTo" })

@@ -59,6 +59,8 @@ public class TimerService46Tests : IClassFixture<TimerService46Tests.TimerApp>
             oAppointment.oMember.set_Prop("TaskTimeTo", "10:45");
             oAppointment.AppointmentResources.bAdd(new dorrador.BusinessTasks.Base.General.AppointmentResource { lResourceID = 4681 }, -1);
             Assert.NotEqual(0, oAppointment.glSave(oClientInfo, false, false));
+            // Its booking is a planning of the plannings' counter (as 121's and the PPS orders' are), not one that another may take.
+            Assert.Equal(oAppointment.oMember.get_lProp("ResourcePlanningID", 0) + 1, RecordID.glGetNextRecordID(oClientInfo, "tdResourcePlannings"));
 
             var oMailbox = new ExchangeService(ExchangeVersion.Exchange2013) { Url = new Uri("https://127.0.0.1/EWS/Exchange.asmx"), Credentials = new NetworkCredential("timer46", "geheim") };
             Appointment oSent = null;
