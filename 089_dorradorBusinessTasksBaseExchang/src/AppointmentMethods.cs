@@ -426,18 +426,17 @@ namespace dorrador.BusinessTasks.Base.ExchangeConnector
 							HashSet<String> outDatedItems = new HashSet<String>();//Items, die zurückliegen 
 							foreach (ItemChange change in oChanges)
 							{
-								if (change.ChangeType == ChangeType.Delete)
-								{
-									// A remote delete whose ID already sits in the pending-delete
-									// list came from a local deletion; it is skipped so the local
-									// task is not deleted a second time. The ID comparison is
-									// case-sensitive via the collation because EWS IDs are
-									// case-sensitive.
-									if (DataMethods.gbDBExists(moClientInfo, "PendingDeleteItemID", "tdExchangePendingDeletes", 
-										"DeletedExchangeItemID=" + DataTools.gsStr2Sql(change.ItemId.UniqueId) + " COLLATE Latin1_General_CS_AS "+
-										" AND Entity='Appointment' AND ExchangeConnectionID=" + mlConnectionID, PublicEnums.wfEnumDataSources.wfDataSourceData))
-										deletedItems.Add(change.ItemId.UniqueId);
-								}
+								// A change whose ID already sits in the pending-delete list came
+								// from a local deletion; it is skipped so the local task is neither
+								// deleted a second time (a remote delete) nor made again (a create
+								// or update before the pending delete reaches Exchange). The ID
+								// comparison is case-sensitive via the collation because EWS IDs
+								// are case-sensitive.
+								if (DataMethods.gbDBExists(moClientInfo, "PendingDeleteItemID", "tdExchangePendingDeletes", 
+									"DeletedExchangeItemID=" + DataTools.gsStr2Sql(change.ItemId.UniqueId) + " COLLATE Latin1_General_CS_AS "+
+									" AND Entity='Appointment' AND ExchangeConnectionID=" + mlConnectionID, PublicEnums.wfEnumDataSources.wfDataSourceData))
+									deletedItems.Add(change.ItemId.UniqueId);
+								else if (change.ChangeType == ChangeType.Delete) { }
 								else if (change.Item!=null)
 								{
 									if (change.Item.GetType()==typeof(Appointment))

@@ -20,7 +20,7 @@ public class AppointmentSeries46Tests
     {
         var oClientInfo = goSession("wf00000000-0000-0000-0000-000000000089");
         foreach (string s in new[] { "DELETE FROM TdExchangePendingDeletes WHERE ExchangeConnectionID=4691", "DELETE FROM TdExchangeRecordItems WHERE ExchangeConnectionID=4691",
-            "DELETE FROM TdExchangeConnections WHERE ExchangeConnectionID=4691", "DELETE FROM tsTasks WHERE TaskID BETWEEN 4691 AND 4693 OR TaskDesc='Reihe 46'", "DELETE FROM tsTaskSeries WHERE TaskSeriesID=4691",
+            "DELETE FROM TdExchangeConnections WHERE ExchangeConnectionID=4691", "DELETE FROM tsTasks WHERE TaskID BETWEEN 4691 AND 4693", "DELETE FROM tsTaskSeries WHERE TaskSeriesID=4691",
             "DELETE FROM tdResourceAllocation WHERE ResourceID=4691", "DELETE FROM tdResources WHERE ResourceID=4691" })
             DataMethods2.glDBExecute(oClientInfo, s);
         return oClientInfo;
@@ -76,6 +76,8 @@ public class AppointmentSeries46Tests
             Assert.True(SysEvents.gbRaiseBeforeEvent(oClientInfo, "TimerService", "Timer", sParams, ref sMsg));
             Assert.Empty(oMailbox.FindItems(WellKnownFolderName.Calendar, null, new ItemView(10)));
             Assert.Empty(masPending(oClientInfo));
+            // The series' appointment, still in Exchange when the run fetched the mailbox's changes, is not made again.
+            Assert.False(DataMethods.gbDBExists(oClientInfo, "TaskID", "tsTasks", "TaskDesc='Reihe 46' AND TaskID NOT BETWEEN 4691 AND 4693"));
         }
         finally { goCleanSession(); }
     }
