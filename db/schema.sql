@@ -7245,3 +7245,7 @@ CREATE TABLE IF NOT EXISTS tsTaskSeries (TaskSeriesID integer PRIMARY KEY, TaskI
   SeriesMonthDayCount integer NOT NULL DEFAULT 0, SeriesMonthWeekID integer NOT NULL DEFAULT 0, SeriesMonthDayID integer NOT NULL DEFAULT 0,
   SeriesMonthCount integer NOT NULL DEFAULT 0, SeriesYearMode integer NOT NULL DEFAULT 0, SeriesYearDayCount integer NOT NULL DEFAULT 0,
   SeriesYearWeekID integer NOT NULL DEFAULT 0, SeriesYearDayID integer NOT NULL DEFAULT 0, SeriesYearMonthID integer NOT NULL DEFAULT 0);
+
+-- Issue 51 (business link entry, partner contracts): the next lead IDs (010's transfers draw them
+-- from tsRecordIDs) are past the seeded leads.
+INSERT INTO tsRecordIDs (TableName, MaxRecordID) VALUES ('tdLeads', 2) ON CONFLICT (TableName) DO NOTHING;

@@ -148,7 +148,7 @@ Public Class TransferContracts
                 lAddressID = DataTypeFunctions.glCInt(arr(0))
                 ' A lead is created only when none exists for the partner's lead ID. Otherwise the
                 ' existing lead is linked through mbCheckLeadBusinessLink.
-                If Not DataMethods.gbDBExists(oClientInfo, "LeadID", "tdLeads", "LeadERPID=" & DataTools.gsStr2Sql(lInternalLeadID.ToString) & " AND SenderPartnerID=" & DataTools.gsStr2Sql(sExternalPartnerID), Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) Then
+                If Not DataMethods.gbDBExists(oClientInfo, "LeadID", "tdLeads", "LeadERPID=" & DataTools.gsStr2Sql(lInternalLeadID.ToString) & " AND SenderPartnerID=" & DataTools.gsStr2Sql(sInternalPartnerID), Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) Then
                     ' The ID and the lead number from the "Leads" number range are drawn before
                     ' the insert.
                     Dim lLeadID As Integer = RecordID.glGetNextRecordID(oClientInfo, "tdLeads")

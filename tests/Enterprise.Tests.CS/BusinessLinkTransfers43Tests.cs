@@ -52,9 +52,9 @@ public class BusinessLinkTransfers43Tests : IClassFixture<AspSystemTests.WebApp>
 
     static int mlCount(ClientInfo oClientInfo, string sTable, string sWhere) => DataMethods.glGetDBValue(oClientInfo, "COUNT(*)", sTable, sWhere);
 
-    // The partner's link record: its address and lead, its ID of itself (ours of it).
+    // The partner's link record: its address and lead, its ID of itself in its system.
     static string msLink(int lAddress, int lLead) => "<RecordLeadBusinessLinks><RECORD><InternalAddressID>" + lAddress + "</InternalAddressID><InternalLeadID>" + lLead +
-        "</InternalLeadID><InternalOpportunityID>" + (lLead + 100) + "</InternalOpportunityID><InternalPartnerID>4391001</InternalPartnerID><ExternalAddressID>0</ExternalAddressID>" +
+        "</InternalLeadID><InternalOpportunityID>" + (lLead + 100) + "</InternalOpportunityID><InternalPartnerID>77</InternalPartnerID><ExternalAddressID>0</ExternalAddressID>" +
         "<ExternalLeadID>0</ExternalLeadID><ExternalOpportunityID>0</ExternalOpportunityID><ExternalPartnerID>0</ExternalPartnerID></RECORD></RecordLeadBusinessLinks>";
 
     static string msContacts(int lContact, string sFirst, string sLast) => "<RecordContacts><C" + lContact + "><RECORD><ContactID>" + lContact + "</ContactID><Matchcode>" + sLast +
@@ -122,7 +122,8 @@ public class BusinessLinkTransfers43Tests : IClassFixture<AspSystemTests.WebApp>
     }
 
     // A contract for an address we have: customer, contract with the partner's IDs, its cancel rule
-    // (under the column 142's cancel dates read), a sales order of the package's hosting products.
+    // (under the column 142's cancel dates read), a sales order of the package's hosting products,
+    // one lead (the second call finds it).
     [Fact]
     public void TransferContractsStoresCustomerContractAndItsSalesOrder()
     {
@@ -149,6 +150,7 @@ public class BusinessLinkTransfers43Tests : IClassFixture<AspSystemTests.WebApp>
             int lOrderID = DataMethods.glGetDBValue(oClientInfo, "OrderID", "tdSalesOrderContracts", "CustomerID=" + lCustomerID);
             Assert.Equal(2m, DataMethods.gcGetDBValue(oClientInfo, "Quantity", "tdSalesOrderPos", "OrderID=" + lOrderID + " AND ProductID=1401"));
             Assert.Equal(1, mlCount(oClientInfo, "tdContacts", "AddressID=4391003 AND ContactERPID=439831"));
+            Assert.Equal(1, mlCount(oClientInfo, "tdLeads", "AddressID=4391003 AND LeadERPID=439631 AND SenderPartnerID=4391001"));
         }
         Assert.Equal(2, DataMethods.glGetDBValue(oClientInfo, "CancelRangeTyp", "tdSalesOrderContractCancel", "CancelDesc='Quartal 4391'"));
         Assert.StartsWith("Error - Fehler beim Import von Vertrag", msCall("TransferContracts", "<DlgParams>"));
