@@ -4,8 +4,9 @@
 // BusinessLinks.gbSendSupplierMethod: AccessArea, CallerNumber, CallerType, Password, Method, Params;
 // its RecordID the entry does not take): 075 BusinessLinkMethods.gbCallBusinessLinkMethod logs in as
 // the access area's user, checks the caller and runs the method. With the ClientID of an open session
-// in the query (behind the licence) the call is journalled in that session and processed
-// (gbProcessBusinessLinkMethod). Answers the result as text, a call refused or failed with status 403.
+// in the query (behind the licence) the same checks and processing run in that session, which stays
+// open; a handler's exception is written to the event log before it goes on. Answers the result as
+// text, a call refused or failed with status 403.
 void Page_Load(object sender, EventArgs e)
 {
     string sResult = "", sAppName = Convert.ToString(Application["AppName"]), sClientID = Request.QueryString["ClientID"];
@@ -21,8 +22,8 @@ void Page_Load(object sender, EventArgs e)
         oClientInfo.sAppPath = Convert.ToString(Application["AppPath"]);
         oClientInfo.sDocPath = Convert.ToString(Application["DocPath"]);
         oClientInfo.sWebPageRoot = Convert.ToString(Application["WebPageRoot"]);
-        int lRequestID = dorrador.Sys.Main.BusinessLinks.glWriteRequestJournal(oClientInfo, sMethod, sCallerNumber, lCallerType, sParams);
-        bOK = dorrador.FrontendSystem.AspSystem.BusinessLinkMethods.gbProcessBusinessLinkMethod(oClientInfo, lRequestID, true, ref sResult);
+        try { bOK = dorrador.FrontendSystem.AspSystem.BusinessLinkMethods.gbCallBusinessLinkMethod(oClientInfo, sCallerNumber, lCallerType, Request.Form["Password"] ?? "", sMethod, sParams, ref sResult); }
+        catch (Exception ex) { oClientInfo.LogSysEvent(ex, "BusinessLink " + sMethod); throw; }
     }
     if (!bOK) Response.StatusCode = 403;
     Response.ContentType = "text/plain";

@@ -101,6 +101,17 @@ namespace dorrador.FrontendSystem.AspSystem
 			oClientInfo.sDocPath = sDocPath;
 			oClientInfo.sWebPageRoot = sWebPageRoot;
 
+			bool bResult = gbCallBusinessLinkMethod(oClientInfo, sCallerNumber, lCallerType, sPassword, sMethod, sParams, ref sResult);
+			ClientLogin.gbLogoff(oClientInfo);
+			return bResult;
+		}
+
+		/// <summary>
+		/// Die Schritte nach der Anmeldung: Zugang, Kennwort und Methodenberechtigung prüfen, den Aufruf
+		/// im Journal führen und verarbeiten, im angemeldeten oClientInfo (es bleibt angemeldet).
+		/// </summary>
+		public static bool gbCallBusinessLinkMethod(ClientInfo oClientInfo, string sCallerNumber, int lCallerType, string sPassword, string sMethod, string sParams, ref string sResult)
+		{
 			string sPW = null;
 			string sPWInternal = null;
 
@@ -137,7 +148,6 @@ namespace dorrador.FrontendSystem.AspSystem
 					{
 						sResult = Dictionary.gsTranslate(oClientInfo, "Der angegebene Zugang ist nicht freigegeben.");
 						BusinessLinks.gbUpdateRequestJournal(oClientInfo, lRequestID, "Message", sResult + Dictionary.gsTranslate(oClientInfo, "(Fehlerhafter Zugangstyp)"));
-						ClientLogin.gbLogoff(oClientInfo);
 						return false;
 					}
 					break;
@@ -148,7 +158,6 @@ namespace dorrador.FrontendSystem.AspSystem
 			{
 				sResult = Dictionary.gsTranslate(oClientInfo, "Der angegebene Zugang ist nicht freigegeben.");
 				BusinessLinks.gbUpdateRequestJournal(oClientInfo, lRequestID, "Message", sResult + Dictionary.gsTranslate(oClientInfo, "(Zugangsnummer unbekannt)"));
-				ClientLogin.gbLogoff(oClientInfo);
 				return false;
 			}
 
@@ -163,7 +172,6 @@ namespace dorrador.FrontendSystem.AspSystem
 			{
 				sResult = Dictionary.gsTranslate(oClientInfo, "Der angegebene Zugang ist nicht freigegeben.");
 				BusinessLinks.gbUpdateRequestJournal(oClientInfo, lRequestID, "Message", sResult + Dictionary.gsTranslate(oClientInfo, "(Zugangsberechtigung nicht eingerichtet)"));
-				ClientLogin.gbLogoff(oClientInfo);
 				return false;
 			}
 
@@ -173,7 +181,6 @@ namespace dorrador.FrontendSystem.AspSystem
 			{
 				sResult = Dictionary.gsTranslate(oClientInfo, "Der angegebene Zugang ist nicht freigegeben.");
 				BusinessLinks.gbUpdateRequestJournal(oClientInfo, lRequestID, "Message", sResult +  Dictionary.gsTranslate(oClientInfo, "(Kennwort falsch)"));
-				ClientLogin.gbLogoff(oClientInfo);
 				return false;
 			}
 
@@ -182,7 +189,6 @@ namespace dorrador.FrontendSystem.AspSystem
 			{
 				sResult = Dictionary.gsTranslate(oClientInfo, "Der angegebene Zugang ist nicht freigegeben.");
 				BusinessLinks.gbUpdateRequestJournal(oClientInfo, lRequestID, "Message", sResult +  Dictionary.gsTranslate(oClientInfo, "(Zugangsberechtigung nicht vergeben)"));
-				ClientLogin.gbLogoff(oClientInfo);
 				return false;
 			}
 
@@ -202,7 +208,6 @@ namespace dorrador.FrontendSystem.AspSystem
 			{
 				sResult = Dictionary.gsTranslate(oClientInfo, "Der angegebene Zugang ist nicht freigegeben.");
 				BusinessLinks.gbUpdateRequestJournal(oClientInfo, lRequestID, "Message", sResult + Dictionary.gsTranslate(oClientInfo, "(Methodenberechtigung fehlt)"));
-				ClientLogin.gbLogoff(oClientInfo);
 				return false;
 			}
 
@@ -211,7 +216,6 @@ namespace dorrador.FrontendSystem.AspSystem
 			{
 				sResult = Dictionary.gsTranslate(oClientInfo, "Der angegebene Zugang ist nicht freigegeben.");
 				BusinessLinks.gbUpdateRequestJournal(oClientInfo, lRequestID, "Message", sResult + Dictionary.gsTranslate(oClientInfo, "(Methodenberechtigung nicht vergeben)"));
-				ClientLogin.gbLogoff(oClientInfo);
 				return false;
 			}
 
@@ -260,7 +264,6 @@ namespace dorrador.FrontendSystem.AspSystem
 				DataMethods2.glDBExecute(oClientInfo,sSQL2);
 			}
 
-			ClientLogin.gbLogoff(oClientInfo);
 			return bResult;
 		}
 

@@ -6,8 +6,8 @@ using dorrador.Sys.Tools;
 using Xunit;
 
 // 075 BusinessLinkMethods, the business link's entry, through web/BusinessLink.aspx: a partner's call
-// logs in as its access area through the licence check, which refuses here; a call journalled in the
-// seeded session reaches 010's handler of the method (BusinessLink2/TransferSalesContact: the sales
+// logs in as its access area through the licence check, which refuses here; a call checked and
+// journalled in the seeded session reaches 010's handler of the method (BusinessLink2/TransferSalesContact: the sales
 // contact and the partner's contact person, by the template web/ie50 ships) and the journal keeps
 // the caller and the result.
 public class BusinessLinkEntryTests : IClassFixture<AspSystemTests.WebApp>
@@ -20,9 +20,9 @@ public class BusinessLinkEntryTests : IClassFixture<AspSystemTests.WebApp>
     }
 
     // The form 158 BusinessLinks.gbSendSupplierMethod posts, with the session's ClientID or without.
-    internal static string gsCall(AspSystemTests.WebApp oApp, string sMethod, string sCaller, int lCallerType, string sParams, bool bSession = true)
+    internal static string gsCall(AspSystemTests.WebApp oApp, string sMethod, string sCaller, int lCallerType, string sParams, bool bSession = true, string sPassword = "geheim31")
     {
-        string sForm = "AccessArea=Partner&CallerNumber=" + Uri.EscapeDataString(sCaller) + "&CallerType=" + lCallerType + "&Password=geheim31&Method=" + sMethod +
+        string sForm = "AccessArea=Partner&CallerNumber=" + Uri.EscapeDataString(sCaller) + "&CallerType=" + lCallerType + "&Password=" + sPassword + "&Method=" + sMethod +
             "&Params=" + Uri.EscapeDataString(sParams) + "&RecordID=0";
         return oApp.sRequest("BusinessLink.aspx" + (bSession ? "?ClientID=" + ClientID : ""), sForm, null, "application/x-www-form-urlencoded");
     }
@@ -50,7 +50,7 @@ public class BusinessLinkEntryTests : IClassFixture<AspSystemTests.WebApp>
         Assert.Equal("Der angegebene Zugang ist nicht freigegeben.", gsCall(moApp, "TransferSalesContact", "P-3101", 140, Params, false));
         Assert.False(DataMethods.gbDBExists(oClientInfo, "ContactID", "tdSalesContacts", "AddressID=3100001"));
 
-        // Behind the licence: the call is journalled in the session and processed.
+        // Behind the licence: the call is checked (the general grant of the method), journalled in the session and processed.
         Assert.Equal("OK", gsCall(moApp, "TransferSalesContact", "P-3101", 140, Params));
         Assert.Equal("Besuch 31", DataMethods.gsGetDBValue(oClientInfo, "ContactDesc", "tdSalesContacts", "AddressID=3100001 AND SalesContactERPID=3101"));
         int lContactID = DataMethods.glGetDBValue(oClientInfo, "ContactID", "tdContacts", "AddressID=3100001 AND ContactERPID=3102");

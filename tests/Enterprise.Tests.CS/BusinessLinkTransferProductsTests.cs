@@ -27,7 +27,7 @@ public class BusinessLinkTransferProductsTests : IClassFixture<AspSystemTests.We
         foreach (string s in new[] { "tdProductSupplierPrices WHERE SupplierID=3100001", "tdProductSuppliers WHERE SupplierID=3100001", "tdProductUnits WHERE " + sCopies,
             "tdProductDesc WHERE " + sCopies, "tdProducts WHERE " + sCopies, "tdPriceListProducts WHERE PriceListID=3100001", "tdProductUnits WHERE ProductID=3100101",
             "tdProductDesc WHERE ProductID=3100101", "tdProducts WHERE ProductID=3100101", "tdCustomers WHERE CustomerID=3100001", "tdSuppliers WHERE SupplierID=3100001",
-            "tdBusinessLinkPasswords WHERE RecordID=3100001" })
+            "tdBusinessLinkPasswords WHERE RecordID=3100001", "tdBusinessLinkAccess WHERE RecordID=3100001" })
             DataMethods2.glDBExecute(oClientInfo, "DELETE FROM " + s);
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdSuppliers (SupplierID, SupplierNumber, CurrencyUnit) VALUES (3100001, 'S-3101', 'EUR')");
         // The supplier's side: our customer number there, its price list, the product.
@@ -40,8 +40,11 @@ public class BusinessLinkTransferProductsTests : IClassFixture<AspSystemTests.We
         var oParams = new QueryParams("URL", sPage + "BusinessLink.aspx?ClientID=" + ClientID);
         DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tdBusinessLinkPasswords (RecordID, EntityID, InPassword, Accept, OutURL, OutAccessArea, OutCallerNumber, OutPassword) " +
             "VALUES (3100001, 110, 'ein31', -1, @URL, 'Kunden', 'K-77', 'zugang31')", oParams);
+        // There, customer K-77's access with its own grant of GetTransferProducts.
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdBusinessLinkPasswords (RecordID, EntityID, InPassword, Accept, OwnPermissions) VALUES (3100001, 100, 'zugang31', -1, -1)");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdBusinessLinkAccess (RecordID, EntityID, MethodName, PermissionName, Accept, Process) VALUES (3100001, 100, 'GetTransferProducts', '*', -1, -1)");
 
-        Assert.Equal("OK", BusinessLinkEntryTests.gsCall(moApp, "TransferProducts", "S-3101", 110, "3100101"));
+        Assert.Equal("OK", BusinessLinkEntryTests.gsCall(moApp, "TransferProducts", "S-3101", 110, "3100101", true, "ein31"));
         int lProductID = DataMethods.glGetDBValue(oClientInfo, "ProductID", "tdProducts", "ProductERPID='3100101'");
         Assert.NotEqual(0, lProductID);
         Assert.Equal("Schraube 31", DataMethods.gsGetDBValue(oClientInfo, "Name1", "tdProducts", "ProductID=" + lProductID));
@@ -52,13 +55,13 @@ public class BusinessLinkTransferProductsTests : IClassFixture<AspSystemTests.We
 
         // Again, with a changed name there: the same product is updated, its prices replaced.
         DataMethods2.glDBExecute(oClientInfo, "UPDATE tdProducts SET Name1='Schraube 31 verzinkt' WHERE ProductID=3100101");
-        Assert.Equal("OK", BusinessLinkEntryTests.gsCall(moApp, "TransferProducts", "S-3101", 110, "3100101"));
+        Assert.Equal("OK", BusinessLinkEntryTests.gsCall(moApp, "TransferProducts", "S-3101", 110, "3100101", true, "ein31"));
         Assert.Equal("Schraube 31 verzinkt", DataMethods.gsGetDBValue(oClientInfo, "Name1", "tdProducts", "ProductERPID='3100101'"));
         Assert.Equal(1, DataMethods.glGetDBValue(oClientInfo, "COUNT(*)", "tdProducts", "ProductERPID='3100101'"));
         Assert.Equal(2, DataMethods.glGetDBValue(oClientInfo, "COUNT(*)", "tdProductSupplierPrices", "SupplierID=3100001 AND ProductID=" + lProductID));
 
         // A product the supplier does not have: the transfer stops.
-        Assert.Equal("Error - Fehler beim Import von ArtikelID 3100109", BusinessLinkEntryTests.gsCall(moApp, "TransferProducts", "S-3101", 110, "3100109"));
+        Assert.Equal("Error - Fehler beim Import von ArtikelID 3100109", BusinessLinkEntryTests.gsCall(moApp, "TransferProducts", "S-3101", 110, "3100109", true, "ein31"));
         Assert.False(DataMethods.gbDBExists(oClientInfo, "ProductID", "tdProducts", "ProductERPID='3100109'"));
     }
 }

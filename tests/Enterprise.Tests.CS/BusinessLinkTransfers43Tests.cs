@@ -29,6 +29,10 @@ public class BusinessLinkTransfers43Tests : IClassFixture<AspSystemTests.WebApp>
         mClean(oClientInfo);
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdAddresses (AddressID, AddressNumber, Name1, PostalCode) VALUES (4391001, 'A4391', 'Partner 4391', '43900')");
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdPartners (PartnerID, AddressID, PartnerNumber) VALUES (4391001, 4391001, 'P-4391')");
+        // Its access, with grants of its own for the methods.
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdBusinessLinkPasswords (RecordID, EntityID, InPassword, Accept, OwnPermissions) VALUES (4391001, 140, 'geheim31', -1, -1)");
+        foreach (string sMethod in new[] { "TransferLeads", "TransferProspects", "TransferContracts", "UpdateHosting", "TransferUserData" })
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdBusinessLinkAccess (RecordID, EntityID, MethodName, PermissionName, Accept, Process) VALUES (4391001, 140, '" + sMethod + "', '*', -1, -1)");
         return oClientInfo;
     }
 
@@ -44,7 +48,8 @@ public class BusinessLinkTransfers43Tests : IClassFixture<AspSystemTests.WebApp>
             "tdSalesOrderContracts WHERE CustomerID IN (SELECT CustomerID FROM tdCustomers WHERE AddressID IN " + Addresses + ")",
             "tdCustomers WHERE AddressID IN " + Addresses, "tdLeadBusinessLinks WHERE InternalPartnerID=4391001", "tdDeliveryAddresses WHERE AddressID=4391001",
             "tdHostingUserEditions WHERE UserInitials IN (SELECT UserInitials FROM tdHostingUsers WHERE UserName LIKE 'u4391%')",
-            "tdHostingUsers WHERE UserName LIKE 'u4391%'", "tdHosting WHERE Name1 LIKE '%4391%'", "tdAddresses WHERE Name1 LIKE '%4391%'", "tdPartners WHERE PartnerID=4391001" })
+            "tdHostingUsers WHERE UserName LIKE 'u4391%'", "tdHosting WHERE Name1 LIKE '%4391%'", "tdAddresses WHERE Name1 LIKE '%4391%'", "tdPartners WHERE PartnerID=4391001",
+            "tdBusinessLinkAccess WHERE RecordID=4391001", "tdBusinessLinkPasswords WHERE RecordID=4391001" })
             DataMethods2.glDBExecute(oClientInfo, "DELETE FROM " + s);
     }
 
