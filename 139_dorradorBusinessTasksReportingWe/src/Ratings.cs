@@ -597,9 +597,48 @@ namespace dorrador.BusinessTasks.Reporting.WebPortal
             return sClause;
         }
 
+        /// <summary>
+        /// Fills the country code of the visitor log's rows without one (at most lMaxAmountOfData, 0: all)
+        /// from the IP-location service (general property WebportalReportCountryCodeURL, else ip-api.com),
+        /// waiting lSleepBetweenRequest ms between its requests; an address it places nowhere gets an
+        /// empty code, so it is not asked again. A failed request ends the run (the rest stay for the next).
+        /// </summary>
         public static bool gbFillWPLogCountryCode(ClientInfo oClientInfo, string sClause, int lMaxAmountOfData = 0, int lSleepBetweenRequest = 0)
         {
-			return true;
+            string sURL = GeneralProperties.gsGetGeneralProperty(oClientInfo, "WebportalReportCountryCodeURL", "http://ip-api.com");
+            var dicCodes = new System.Collections.Generic.Dictionary<string, string>();
+            var orqRequest = new System.Net.WebClient();
+            bool bOK = true;
+            FastRecordset frs = DataMethods.gfrsGetFastRecordset(oClientInfo, (lMaxAmountOfData > 0 ? "TOP " + lMaxAmountOfData.ToString() + " " : "") + "LogID, RemoteIP",
+                "tdWPLog", "CountryCode IS NULL AND RemoteIP<>''".gsClauseAnd(sClause), "", "LogID", wfEnumDataSources.wfDataSourceData);
+            while (!frs.EOF)
+            {
+                string sIP = frs[1].sValue, sCountryCode;
+                if (!dicCodes.TryGetValue(sIP, out sCountryCode))
+                {
+                    if (dicCodes.Count > 0 && lSleepBetweenRequest > 0)
+                        System.Threading.Thread.Sleep(lSleepBetweenRequest);
+                    try
+                    {
+                        string sResponse = orqRequest.DownloadString(sURL + "/xml/" + Uri.EscapeDataString(sIP) + "?fields=status,message,countryCode");
+                        sCountryCode = XmlFunctions.gsGetXMLText(sResponse, "status") == "success" ? XmlFunctions.gsGetXMLText(sResponse, "countryCode") : "";
+                    }
+                    catch (Exception ex)
+                    {
+                        oClientInfo.LogSysEvent(ex, "gbFillWPLogCountryCode");
+                        bOK = false;
+                        break;
+                    }
+                    dicCodes[sIP] = sCountryCode;
+                }
+                var oParams = new QueryParams("CountryCode", sCountryCode);
+                oParams.AddParamInt("LogID", frs[0].lValue);
+                // An empty parameter would write NULL: a place nowhere is written as an empty code.
+                DataMethods2.glDBUpdatePQ(oClientInfo, "tdWPLog", sCountryCode == "" ? "CountryCode=''" : "CountryCode=@CountryCode", "LogID=@LogID", oParams);
+                frs.MoveNext();
+            }
+            frs.Close();
+            return bOK;
         }
 
         public static bool gbFillWPLogBrowserTypes(ClientInfo oClientInfo, DateTime dtFrom, DateTime dtTo)
