@@ -16,10 +16,12 @@ dotnet build web/host/host.csproj   # also copies host.exe into web/bin
 shopt -s nullglob
 for f in [0-9]*/*/bin/Debug/*.dll stubs/*/bin/Debug/*.dll; do cp -f "$f" web/bin/; done
 if [ -x db/setup.sh ]; then WEB_ROOT_NAME="127.0.0.1:${1:-8080}" db/setup.sh; fi
-# The X display on a free number; it ends with the host.
-display=$(mktemp)
+# The X display on a free number and the stand-in servers (stubs/StandIns: it points the settings
+# at them in the timer's session and writes eBay's address for the proxy); they end with the host.
+display=$(mktemp) standins=$(mktemp)
 Xvfb -displayfd 1 -nolisten tcp >"$display" 2>/dev/null & xvfb=$!
-trap 'kill $xvfb; rm -f "$display"' EXIT
-until [ -s "$display" ]; do sleep 0.2; done
-export DISPLAY=":$(cat "$display")"
+mono stubs/StandIns/bin/Debug/StandIns.exe "$(sed -n 's/.*key="TimerServiceClientID" value="\([^"]*\)".*/\1/p' web/Web.config)" >"$standins" & standin=$!
+trap 'kill $xvfb $standin; rm -f "$display" "$standins"' EXIT
+until [ -s "$display" ] && [ -s "$standins" ]; do kill -0 $standin; sleep 0.2; done
+export DISPLAY=":$(cat "$display")" EBAY_TRADING_API_URL="$(cat "$standins")"
 cd web && mono bin/host.exe --port "${1:-8080}"
