@@ -7245,3 +7245,27 @@ CREATE TABLE IF NOT EXISTS tsTaskSeries (TaskSeriesID integer PRIMARY KEY, TaskI
   SeriesMonthDayCount integer NOT NULL DEFAULT 0, SeriesMonthWeekID integer NOT NULL DEFAULT 0, SeriesMonthDayID integer NOT NULL DEFAULT 0,
   SeriesMonthCount integer NOT NULL DEFAULT 0, SeriesYearMode integer NOT NULL DEFAULT 0, SeriesYearDayCount integer NOT NULL DEFAULT 0,
   SeriesYearWeekID integer NOT NULL DEFAULT 0, SeriesYearDayID integer NOT NULL DEFAULT 0, SeriesYearMonthID integer NOT NULL DEFAULT 0);
+
+-- ---------------------------------------------------------------------------------------------
+-- Issue 54 (columns, 035-121): the change log's source table of a change (098); a bill position's
+-- base decimals, carried from its product's save to the positions of a type that checks stock (a
+-- product position) (100); the calculation positions flagged as the
+-- price list's source and the scheme's sales-unit flag, which ProductEKBatchCalc and
+-- ComponentBatchCalc read (102); the version dimension PPSComponentUpdate makes for a new bill
+-- version (103); who got a newsletter's or serial mail's coupon number (104); the folders a timed
+-- mail sync takes (035, 110); a proposal batch over all divisions and a proposal variant's
+-- quantity (120).
+-- ---------------------------------------------------------------------------------------------
+ALTER TABLE tsChangeLog ADD COLUMN IF NOT EXISTS ChangeTable varchar(100);
+ALTER TABLE tdComponentPos ADD COLUMN IF NOT EXISTS BaseDecimals integer NOT NULL DEFAULT 0;
+ALTER TABLE tdComponentPosTypes ADD COLUMN IF NOT EXISTS StockCheck smallint NOT NULL DEFAULT 0;
+UPDATE tdComponentPosTypes SET StockCheck = -1 WHERE ComponentPosTypeID = 2;
+ALTER TABLE tdCalculationDefinition ADD COLUMN IF NOT EXISTS PriceListPrice smallint, ADD COLUMN IF NOT EXISTS PriceListPriceNet smallint,
+  ADD COLUMN IF NOT EXISTS UseSalesUnitAndPriceUnit smallint NOT NULL DEFAULT 0;
+ALTER TABLE tdDimensionTypes ADD COLUMN IF NOT EXISTS DimensionTypeName varchar(100), ADD COLUMN IF NOT EXISTS IsVersion smallint NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS Edition varchar(255);
+ALTER TABLE tdDimensions ADD COLUMN IF NOT EXISTS IsExpired smallint NOT NULL DEFAULT 0;
+ALTER TABLE tdCouponNumbers ADD COLUMN IF NOT EXISTS SendAddressID integer, ADD COLUMN IF NOT EXISTS SendContactID integer;
+ALTER TABLE tdMailFolders ADD COLUMN IF NOT EXISTS Synchronize smallint NOT NULL DEFAULT 0;
+ALTER TABLE tdPurchaseProposalBatches ADD COLUMN IF NOT EXISTS AllDivisions smallint NOT NULL DEFAULT 0;
+ALTER TABLE tdPurchaseProposalVariants ADD COLUMN IF NOT EXISTS Quantity numeric(19,4) NOT NULL DEFAULT 0;
