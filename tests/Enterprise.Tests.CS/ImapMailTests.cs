@@ -22,7 +22,7 @@ public class ImapMailTests
     const int FolderID = 2900041;
 
     // One IMAP4rev1 session a connection over the messages of INBOX (UID = place + 1000).
-    static void mServe(TcpListener oListener, List<string> colMessages, string sPassword)
+    internal static void mServe(TcpListener oListener, List<string> colMessages, string sPassword)
     {
         while (true)
         {
