@@ -7245,3 +7245,40 @@ CREATE TABLE IF NOT EXISTS tsTaskSeries (TaskSeriesID integer PRIMARY KEY, TaskI
   SeriesMonthDayCount integer NOT NULL DEFAULT 0, SeriesMonthWeekID integer NOT NULL DEFAULT 0, SeriesMonthDayID integer NOT NULL DEFAULT 0,
   SeriesMonthCount integer NOT NULL DEFAULT 0, SeriesYearMode integer NOT NULL DEFAULT 0, SeriesYearDayCount integer NOT NULL DEFAULT 0,
   SeriesYearWeekID integer NOT NULL DEFAULT 0, SeriesYearDayID integer NOT NULL DEFAULT 0, SeriesYearMonthID integer NOT NULL DEFAULT 0);
+
+-- ---------------------------------------------------------------------------------------------
+-- Issue 54 (columns the SQL of 141-159 names, share c): 144's project cost center and objective,
+-- order texts' own text, product-state locks of offers, orders and deliveries, variant weights
+-- and the quantities and weights of position (and combination) variants, the central
+-- transactor's open items, a prospect's template customer, the shipment time; 147's project
+-- price list, price group, discount list and price validity, a customer price group's decimals
+-- and external discount (-1, what the reader assumes without a value); 153's completed flag and
+-- base quantities of reservations; 158's EMU currencies; 159's menu editions of edition KFM.
+-- ---------------------------------------------------------------------------------------------
+ALTER TABLE tdProjects ADD COLUMN IF NOT EXISTS CostCenter integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CostObjective integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS Pricelist integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS PriceGroup varchar(50),
+  ADD COLUMN IF NOT EXISTS DiscountList integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS PricesValidFrom timestamp,
+  ADD COLUMN IF NOT EXISTS PricesValidTo timestamp;
+ALTER TABLE tdOrderTexts ADD COLUMN IF NOT EXISTS TextContent text;
+ALTER TABLE tdProductProjects ADD COLUMN IF NOT EXISTS Name1 varchar(255), ADD COLUMN IF NOT EXISTS Name2 varchar(255),
+  ADD COLUMN IF NOT EXISTS ReferenceNumber varchar(100);
+ALTER TABLE tdProductStates ADD COLUMN IF NOT EXISTS SalesOfferLock smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS SalesOfferLockDesc varchar(255),
+  ADD COLUMN IF NOT EXISTS SalesOrderLock smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS SalesOrderLockDesc varchar(255),
+  ADD COLUMN IF NOT EXISTS SalesDeliveryLock smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS SalesDeliveryLockDesc varchar(255);
+ALTER TABLE tdProductVariants ADD COLUMN IF NOT EXISTS VariantWeight numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS VariantNetWeight numeric(19,4) NOT NULL DEFAULT 0;
+ALTER TABLE tdSalesOrderPosVariants ADD COLUMN IF NOT EXISTS BaseQuantity numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS VariantWeight numeric(19,4) NOT NULL DEFAULT 0;
+ALTER TABLE tdSalesOrderPosCombVariants ADD COLUMN IF NOT EXISTS BaseQuantity numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS VariantWeight numeric(19,4) NOT NULL DEFAULT 0;
+ALTER TABLE tdSalesOrderPosCombSerialNumbers ADD COLUMN IF NOT EXISTS VariantID integer NOT NULL DEFAULT 0;
+ALTER TABLE tdCentralTransactors ADD COLUMN IF NOT EXISTS TakeOpenItems smallint NOT NULL DEFAULT 0;
+ALTER TABLE tdProspects ADD COLUMN IF NOT EXISTS TemplateCustomer integer NOT NULL DEFAULT 0;
+ALTER TABLE tdShipmentConditions ADD COLUMN IF NOT EXISTS ShipmentTimeSales integer NOT NULL DEFAULT 0;
+ALTER TABLE tdPriceGroupsCustomers ADD COLUMN IF NOT EXISTS PriceDecimals integer NOT NULL DEFAULT 2,
+  ADD COLUMN IF NOT EXISTS ExternalDiscount smallint NOT NULL DEFAULT -1;
+ALTER TABLE tdStockReservationPositions ADD COLUMN IF NOT EXISTS IsCompleted smallint NOT NULL DEFAULT 0;
+ALTER TABLE tdStockReservationPositionVariants ADD COLUMN IF NOT EXISTS BaseQuantity numeric(19,4) NOT NULL DEFAULT 0;
+ALTER TABLE tdStockReservationPosAssignments ADD COLUMN IF NOT EXISTS BaseQuantity numeric(19,4) NOT NULL DEFAULT 0;
+ALTER TABLE tdCurrencies ADD COLUMN IF NOT EXISTS EMU smallint NOT NULL DEFAULT 0;
+ALTER TABLE tsMenuTree ADD COLUMN IF NOT EXISTS EditionGO varchar(100);
