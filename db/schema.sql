@@ -7277,8 +7277,14 @@ ALTER TABLE tdProspects ADD COLUMN IF NOT EXISTS TemplateCustomer integer NOT NU
 ALTER TABLE tdShipmentConditions ADD COLUMN IF NOT EXISTS ShipmentTimeSales integer NOT NULL DEFAULT 0;
 ALTER TABLE tdPriceGroupsCustomers ADD COLUMN IF NOT EXISTS PriceDecimals integer NOT NULL DEFAULT 2,
   ADD COLUMN IF NOT EXISTS ExternalDiscount smallint NOT NULL DEFAULT -1;
+-- 144's invoice with open items asks its payment condition's collection type whether it is paid directly (1),
+-- 147's discount matrix search orders the standard matrices by their start flag (both seen in the run, not listed by the tool).
+ALTER TABLE tdCollectionTypes ADD COLUMN IF NOT EXISTS DirectPayment smallint NOT NULL DEFAULT 0;
+ALTER TABLE tdDiscountMatrixMain ADD COLUMN IF NOT EXISTS StartMatrix smallint NOT NULL DEFAULT 0;
 ALTER TABLE tdStockReservationPositions ADD COLUMN IF NOT EXISTS IsCompleted smallint NOT NULL DEFAULT 0;
 ALTER TABLE tdStockReservationPositionVariants ADD COLUMN IF NOT EXISTS BaseQuantity numeric(19,4) NOT NULL DEFAULT 0;
-ALTER TABLE tdStockReservationPosAssignments ADD COLUMN IF NOT EXISTS BaseQuantity numeric(19,4) NOT NULL DEFAULT 0;
+-- An assignment is kept per variant (VariantID, 0 without one; seen in the run, not listed by the tool).
+ALTER TABLE tdStockReservationPosAssignments ADD COLUMN IF NOT EXISTS BaseQuantity numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS VariantID integer NOT NULL DEFAULT 0;
 ALTER TABLE tdCurrencies ADD COLUMN IF NOT EXISTS EMU smallint NOT NULL DEFAULT 0;
 ALTER TABLE tsMenuTree ADD COLUMN IF NOT EXISTS EditionGO varchar(100);
