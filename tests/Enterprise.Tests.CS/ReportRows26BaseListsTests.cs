@@ -195,7 +195,7 @@ public class ReportRows26BaseListsTests : IDisposable
         Assert.Equal(new[] { "S-h1-1" }, gasColumn(rs, "SupplierNumber"));
         Assert.Equal(new[] { "9,0000" }, gasColumn(rs, "CostPrice"));
         // the scale prices follow the condition, each less the supplier's discount of 10 %
-        rs = mrsRun(oCI, "ProductSuppliersList", "<cboOrder>tdSuppliers.SupplierNumber</cboOrder><cboPriceReduction>1</cboPriceReduction>" + sProducts);
+        rs = mrsRun(oCI, "ProductSuppliersList", "<cboOrder>tdSuppliers.SupplierNumber, sp.Quantity</cboOrder><cboPriceReduction>1</cboPriceReduction>" + sProducts);
         Assert.Equal(new[] { "10,00", "9,00", "8,00" }, gasColumn(rs, "Price"));
         Assert.Equal(new[] { "9,0000", "8,1000", "7,2000" }, gasColumn(rs, "CostPrice"));
         Assert.Equal(new[] { "0", "10", "50" }, gasColumn(rs, "MinQuantity"));
