@@ -7245,3 +7245,28 @@ CREATE TABLE IF NOT EXISTS tsTaskSeries (TaskSeriesID integer PRIMARY KEY, TaskI
   SeriesMonthDayCount integer NOT NULL DEFAULT 0, SeriesMonthWeekID integer NOT NULL DEFAULT 0, SeriesMonthDayID integer NOT NULL DEFAULT 0,
   SeriesMonthCount integer NOT NULL DEFAULT 0, SeriesYearMode integer NOT NULL DEFAULT 0, SeriesYearDayCount integer NOT NULL DEFAULT 0,
   SeriesYearWeekID integer NOT NULL DEFAULT 0, SeriesYearDayID integer NOT NULL DEFAULT 0, SeriesYearMonthID integer NOT NULL DEFAULT 0);
+
+-- Issue 54 (columns of 009-077 that jobs reach): the documents database's access key (009, read when
+-- a document is stored and the documents database is missing); a CMS registration's lead creator (028);
+-- a country's DATEV code (050's customer/supplier transfer); a customer bank's comment ($6 of 056's
+-- debit advice texts); a product's calculation scheme (061's price-list change, 102's purchase price
+-- calculation); the print texts of tax keys, business-partner taxations and payment conditions and the
+-- user's phone, fax and address title (066's print data codes, 069's SmartReport fields, 072's payment
+-- text); a customer variant's product and purchase number (072's variants text); an order type without
+-- valuta date in print (072); a warehouse's inactive flag (097's warehouse save passes it on to its
+-- sub-warehouses).
+ALTER TABLE tsDatabases ADD COLUMN IF NOT EXISTS DBAccessKey text;
+ALTER TABLE tdLeads ADD COLUMN IF NOT EXISTS CreationUser varchar(50);
+ALTER TABLE tdCountries ADD COLUMN IF NOT EXISTS ExternalID varchar(50);
+ALTER TABLE tdBankData ADD COLUMN IF NOT EXISTS Comment varchar(255);
+ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS CalculationScheme integer NOT NULL DEFAULT 0;
+ALTER TABLE tdTaxKeys ADD COLUMN IF NOT EXISTS PrintText text;
+ALTER TABLE tdTaxBusinessPartners ADD COLUMN IF NOT EXISTS PrintText text;
+ALTER TABLE tdPaymentConditions ADD COLUMN IF NOT EXISTS PrintText text;
+ALTER TABLE tsUsers ADD COLUMN IF NOT EXISTS UserTelephone varchar(50), ADD COLUMN IF NOT EXISTS UserFax varchar(50),
+  ADD COLUMN IF NOT EXISTS UserAddrTitle varchar(100);
+ALTER TABLE tdProductCustomerVariants ADD COLUMN IF NOT EXISTS ProductID integer, ADD COLUMN IF NOT EXISTS CustomerPurchaseNumber varchar(50);
+-- A position's variant flag, which the position save keeps (its columns) and the variants text of the print reads.
+ALTER TABLE tdSalesOrderPos ADD COLUMN IF NOT EXISTS HasVariants smallint NOT NULL DEFAULT 0;
+ALTER TABLE tdSalesOrderTypes ADD COLUMN IF NOT EXISTS NoValutaDatePrint smallint NOT NULL DEFAULT 0;
+ALTER TABLE tdWarehouses ADD COLUMN IF NOT EXISTS InActive smallint NOT NULL DEFAULT 0;
