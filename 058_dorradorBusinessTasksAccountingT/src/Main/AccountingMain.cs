@@ -199,11 +199,11 @@ namespace dorrador.BusinessTasks.Accounting.Main
 			return true;
 		}
 
-		/// <summary>The due date from the payment condition's days (tdPaymentConditions.NetDays).</summary>
+		/// <summary>The due date from the payment condition's days (tdPaymentConditions.PaymentTarget).</summary>
 		public bool bSetPaymentCondition(ClientInfo oClientInfo, int lPaymentCondition)
 		{
 			oMember.set_Prop("PaymentCondition", lPaymentCondition);
-			int lDays = DataMethods.glGetDBValuePQ(oClientInfo, "NetDays", "tdPaymentConditions", "PaymentCondition=@PaymentCondition", new QueryParams("PaymentCondition", lPaymentCondition), 0);
+			int lDays = DataMethods.glGetDBValuePQ(oClientInfo, "PaymentTarget", "tdPaymentConditions", "ConditionID=@ConditionID", new QueryParams("ConditionID", lPaymentCondition), 0);
 			oMember.set_Prop("DueDate", oMember.get_dtProp("OpenItemDate", DateTime.Today).AddDays(lDays));
 			return true;
 		}
