@@ -377,13 +377,14 @@ namespace dorrador.Sys.Email
             return col;
         }
 
-        /// <summary>Writes the mail and its contents (a new mail gets its ID), then raises Mail/SaveInfo.</summary>
+        /// <summary>Writes the mail and its contents (a new mail gets its ID) with its sender's address and contact, then raises Mail/SaveInfo.</summary>
         public bool gbSaveInfo(ClientInfo oClientInfo, string sUser = "")
         {
             try
             {
                 if (lMailID == 0) lMailID = RecordID.glGetNextRecordID(oClientInfo, "tdMailInfos");
                 if (sOwner == "") sOwner = string.IsNullOrEmpty(sUser) ? oClientInfo.oClientProperties.sCurrentUser : sUser;
+                if (!oFrom.bAssigned) oFrom.SetInfoFromEMail(oClientInfo); // a fetched mail's sender, as 091 and 054 look it up
                 DataMethods2.glDBDelete(oClientInfo, "tdMailContents", "MailID=" + lMailID);
                 DataMethods2.glDBDelete(oClientInfo, "tdMailInfos", "MailID=" + lMailID);
                 QueryParams p = new QueryParams("MailID", lMailID);
