@@ -7,7 +7,7 @@
 // values (Params, <DlgParams>...): its caption, header, the rows of every page and its footer as
 // an HTML table; columns named RptGroup..., Hidden... and Entity... are not shown, as in 071; a
 // shown column past the header's items has an empty heading (066's field list describes it so).
-// As the print engine (066) reads a report, its caption, titles and footers written as HTML: where
+// As the print engine (066) reads a report, its caption, titles, body cells and footers written as HTML: where
 // the first RptGroup column's value changes, the group's title if it has one (gsGetRptInfoString
 // wfRptInfoGroupTitle, <RptGroupValue> added to the values);
 // after a group's last row, its footer (goGetRptGroupFooter); the report's footers as long as the
@@ -43,7 +43,7 @@ string msReport()
             {
                 string sName = (rs.get_Fields(i).Name ?? "").ToLower();
                 if (sName.Contains("rptgroup") && (sGroupField ?? sName) == sName) { sGroupField = sName; sGroup = rs.get_Fields(i).sValue; }
-                if (!sName.StartsWith("rptgroup") && !sName.StartsWith("hidden") && !sName.StartsWith("entity")) { sbRow.Append("<td>" + HttpUtility.HtmlEncode(rs.get_Fields(i).sValue) + "</td>"); lCells++; }
+                if (!sName.StartsWith("rptgroup") && !sName.StartsWith("hidden") && !sName.StartsWith("entity")) { sbRow.Append("<td>" + msText(rs.get_Fields(i).sValue) + "</td>"); lCells++; }
             }
             lColumns = Math.Max(lColumns, lCells);
             lRows.Add(new[] { sbRow.Append("</tr>\n").ToString(), sGroup });
