@@ -7245,3 +7245,7 @@ CREATE TABLE IF NOT EXISTS tsTaskSeries (TaskSeriesID integer PRIMARY KEY, TaskI
   SeriesMonthDayCount integer NOT NULL DEFAULT 0, SeriesMonthWeekID integer NOT NULL DEFAULT 0, SeriesMonthDayID integer NOT NULL DEFAULT 0,
   SeriesMonthCount integer NOT NULL DEFAULT 0, SeriesYearMode integer NOT NULL DEFAULT 0, SeriesYearDayCount integer NOT NULL DEFAULT 0,
   SeriesYearWeekID integer NOT NULL DEFAULT 0, SeriesYearDayID integer NOT NULL DEFAULT 0, SeriesYearMonthID integer NOT NULL DEFAULT 0);
+
+-- Issue 53 (mail sequences' send log): 104's MailSequence.gbSendAddress logs each sent entry with
+-- its mail template and, for a failed send, the error text as a memo.
+ALTER TABLE tdMailSequenceSendLog ADD COLUMN IF NOT EXISTS MailTemplateID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ErrText text;
