@@ -34,10 +34,15 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
         /// <summary>The main folder (mfEWS) of the mailbox logged in to.</summary>
         public int lEwsRootFolder { get; private set; }
 
-        /// <summary>Logs in with the main folder's account; false with the error added to the client's errors.</summary>
+        /// <summary>
+        /// Logs in with the main folder's account. As POP3's PopClient.gbLogin: a success clears the
+        /// folder's error log and FailureCount; a failure goes into the client's errors, the event
+        /// log (with LogInfo) and the folder's error log, and counts in FailureCount (the timer's back-off).
+        /// </summary>
         public bool gbLogin(DynamicObject oFolder)
         {
-            lEwsRootFolder = EwsDBFunctions.glGetMainFolder(moClientInfo, oFolder.get_lProp("FolderID", 0));
+            int lFolderID = oFolder.get_lProp("FolderID", 0);
+            lEwsRootFolder = EwsDBFunctions.glGetMainFolder(moClientInfo, lFolderID);
             DynamicObject oMain = EwsDBFunctions.goLoadFolderProperties(moClientInfo, lEwsRootFolder);
             try
             {
@@ -46,12 +51,20 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
                 if (oMain.get_sProp("Server", "") != "") moService.Url = new Uri(oMain.get_sProp("Server", ""));
                 else moService.AutodiscoverUrl(oMain.get_sProp("EMail", ""), s => s.StartsWith("https://"));
                 moService.FindFolders(WellKnownFolderName.MsgFolderRoot, new FolderView(1));
+                FolderFunctions.gbUpdateMailFolderProperties(moClientInfo, lFolderID, "FailureCount", "0");
+                MailTools.MailTools.gbClearMailErrorLog(moClientInfo, lFolderID);
                 return true;
             }
             catch (Exception ex)
             {
                 moService = null;
-                moClientInfo.oErrors.bAdd(ex.Message);
+                string sError = dorrador.Sys.Main.Dictionary.gsTranslate(moClientInfo, "Anmeldung am Mailserver fehlgeschlagen.") + "\r\nUser:\t" + oMain.get_sProp("User", "") +
+                    "\r\nServer:  " + oMain.get_sProp("Server", "") + "\r\nError:   " + ex.Message;
+                moClientInfo.oErrors.bAdd(sError);
+                if (oMain.get_bProp("LogInfo", false)) moClientInfo.LogSysEvent(sError, wfEnumEventLogEntryTypes.wfError);
+                MailTools.MailTools.gbAddMailErrorLog(moClientInfo, lFolderID, dorrador.Sys.Main.Dictionary.gsTranslate(moClientInfo,
+                    "gbLogin: Die Verbindung zum Mailserver konnte nicht hergestellt werden (FolderID:$1$).").Replace("$1$", lFolderID.ToString()));
+                FolderFunctions.glUpdateLoginErrorCount(moClientInfo, lFolderID);
                 return false;
             }
         }

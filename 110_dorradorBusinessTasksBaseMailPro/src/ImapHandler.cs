@@ -31,10 +31,14 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Imap
 
         public string FolderDelimiter => moImap.Delimiter;
 
-        /// <summary>Logs in with the main folder's account; false with the error added to the client's errors.</summary>
+        /// <summary>
+        /// Logs in with the main folder's account. As POP3's PopClient.gbLogin: a success clears the
+        /// folder's error log and FailureCount; a failure goes into the client's errors, the event
+        /// log (with LogInfo) and the folder's error log, and counts in FailureCount (the timer's back-off).
+        /// </summary>
         public bool gbLogin(DynamicObject oFolder)
         {
-            int lMainFolderID = FolderFunctions.glGetMainFolder(moClientInfo, oFolder.get_lProp("FolderID", 0));
+            int lFolderID = oFolder.get_lProp("FolderID", 0), lMainFolderID = FolderFunctions.glGetMainFolder(moClientInfo, lFolderID);
             DynamicObject oMain = FolderFunctions.goLoadFolderProperties(moClientInfo, lMainFolderID);
             bLogInfo = oMain.get_bProp("LogInfo", false);
             try
@@ -43,11 +47,19 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Imap
                 moImap = new Rebex.Net.Imap();
                 moImap.Connect(oMain.get_sProp("Server", ""), oMain.get_lProp("Port", 143), oMain.get_bProp("UseSSL", false) ? SslMode.Implicit : SslMode.None);
                 moImap.Login(oMain.get_sProp("User", ""), PasswordHandler.gsGetDecryptedPasswordEncryptTable(moClientInfo, lMainFolderID, true));
+                FolderFunctions.gbUpdateMailFolderProperties(moClientInfo, lFolderID, "FailureCount", "0");
+                MailTools.MailTools.gbClearMailErrorLog(moClientInfo, lFolderID);
                 return true;
             }
             catch (Exception ex)
             {
-                moClientInfo.oErrors.bAdd(ex.Message);
+                string sError = dorrador.Sys.Main.Dictionary.gsTranslate(moClientInfo, "Anmeldung am Mailserver fehlgeschlagen.") + "\r\nUser:\t" + oMain.get_sProp("User", "") +
+                    "\r\nServer:  " + oMain.get_sProp("Server", "") + ":" + oMain.get_lProp("Port", 143) + "\r\nError:   " + ex.Message;
+                moClientInfo.oErrors.bAdd(sError);
+                if (bLogInfo) moClientInfo.LogSysEvent(sError, wfEnumEventLogEntryTypes.wfError);
+                MailTools.MailTools.gbAddMailErrorLog(moClientInfo, lFolderID, dorrador.Sys.Main.Dictionary.gsTranslate(moClientInfo,
+                    "gbLogin: Die Verbindung zum Mailserver konnte nicht hergestellt werden (FolderID:$1$).").Replace("$1$", lFolderID.ToString()));
+                FolderFunctions.glUpdateLoginErrorCount(moClientInfo, lFolderID);
                 return false;
             }
         }
