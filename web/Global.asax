@@ -10,7 +10,8 @@ void Application_Start(object sender, EventArgs e)
     Application["WebPageRoot"] = HttpRuntime.AppDomainAppVirtualPath.TrimEnd('/');
     Application["AppPath"] = HttpRuntime.AppDomainAppPath.TrimEnd('/', '\\');
     int lInterval = dorrador.Sys.Tools.DataTypeFunctions.glCInt(Environment.GetEnvironmentVariable("TIMER_SERVICE_INTERVAL")) * 1000;
-    if (lInterval > 0) moTimer = new System.Threading.Timer(o => mTimer(lInterval, (string)Application["AppName"], (string)Application["AppPath"], (string)Application["DocPath"]), null, lInterval, -1);
+    var oCulture = System.Globalization.CultureInfo.GetCultureInfo(((System.Web.Configuration.GlobalizationSection)System.Web.Configuration.WebConfigurationManager.GetSection("system.web/globalization")).Culture);
+    if (lInterval > 0) moTimer = new System.Threading.Timer(o => mTimer(lInterval, (string)Application["AppName"], (string)Application["AppPath"], (string)Application["DocPath"], oCulture), null, lInterval, -1);
 }
 
 // The timer service (the program that ran the jobs of the TimerService/Timer rows): every
@@ -19,12 +20,14 @@ void Application_Start(object sender, EventArgs e)
 // with the database's name, for the session of the appSetting TimerServiceClientID, taken as a page
 // takes its session (behind the licence: a tick it refuses does nothing); the mail sync reads the
 // run's start and TimerServiceMailDebugMessages from the session cache, and is asked to stop
-// (CancelThread) when the application ends.
+// (CancelThread) when the application ends. Each tick runs under the application's culture
+// (Web.config's globalization), which the work it starts takes on.
 static System.Threading.Timer moTimer;
 static dorrador.Sys.Data.ClientInfo moTimerClientInfo;
 
-static void mTimer(int lInterval, string sAppName, string sAppPath, string sDocPath)
+static void mTimer(int lInterval, string sAppName, string sAppPath, string sDocPath, System.Globalization.CultureInfo oCulture)
 {
+    System.Threading.Thread.CurrentThread.CurrentCulture = System.Threading.Thread.CurrentThread.CurrentUICulture = oCulture;
     dorrador.Sys.Data.ClientInfo oClientInfo = null;
     try
     {
@@ -39,7 +42,11 @@ static void mTimer(int lInterval, string sAppName, string sAppPath, string sDocP
         string sMsg = "";
         dorrador.Sys.Main.SysEvents.gbRaiseBeforeEvent(oClientInfo, "TimerService", "Timer", "<Params><DBName>" + oClientInfo.oClientProperties.get_sCurrentDatabase(false) + "</DBName></Params>", ref sMsg);
     }
-    catch (Exception ex) { if (oClientInfo != null) oClientInfo.LogSysEvent(ex, "TimerService"); }
+    catch (Exception ex)
+    {
+        if (oClientInfo != null) oClientInfo.LogSysEvent(ex, "TimerService");
+        else dorrador.Sys.Tools.BasicFunctions.LogSysEvent("TimerService :\r\n" + ex, "dorrador", dorrador.Sys.Tools.wfEnumEventLogEntryTypes.wfError);
+    }
     finally
     {
         moTimerClientInfo = null;
