@@ -7341,3 +7341,7 @@ ALTER TABLE tdProductCustomerVariants ADD COLUMN IF NOT EXISTS ProductID integer
 ALTER TABLE tdSalesOrderPos ADD COLUMN IF NOT EXISTS HasVariants smallint NOT NULL DEFAULT 0;
 ALTER TABLE tdSalesOrderTypes ADD COLUMN IF NOT EXISTS NoValutaDatePrint smallint NOT NULL DEFAULT 0;
 ALTER TABLE tdWarehouses ADD COLUMN IF NOT EXISTS InActive smallint NOT NULL DEFAULT 0;
+
+-- Issue 53 (mail sequences' send log): 104's MailSequence.gbSendAddress logs each sent entry with
+-- its mail template and, for a failed send, the error text as a memo.
+ALTER TABLE tdMailSequenceSendLog ADD COLUMN IF NOT EXISTS MailTemplateID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ErrText text;
