@@ -3907,9 +3907,8 @@ CREATE TABLE IF NOT EXISTS tdStockReservationPositions (ReservationPosID integer
   RelReferenceID integer NOT NULL DEFAULT 0, RelReferenceEntityID integer NOT NULL DEFAULT 0, Completed smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdStockReservationPositionVariants (ReservationPosID integer, MainVariantID integer NOT NULL DEFAULT 0,
   Quantity numeric(19,4) NOT NULL DEFAULT 0, AssignedQuantity numeric(19,4) NOT NULL DEFAULT 0);
-CREATE TABLE IF NOT EXISTS tdStockReservationPosAssignments (ReservationPosAssignID integer PRIMARY KEY, ReservationPosID integer,
-  StockWarehouseID integer, WarehouseID integer, MainVariantID integer NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0);
-ALTER TABLE tdStockReservations ADD COLUMN IF NOT EXISTS ChangeAvailable smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS IsCompleted smallint NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdStockReservationPosAssignments (ReservationPosAssignID integer PRIMARY KEY, ReservationPosID integer);
+ALTER TABLE tdStockReservations ADD COLUMN IF NOT EXISTS ChangeAvailable smallint NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS tdProductPlanning (PlanningID integer PRIMARY KEY, OrderPosID integer, PlanningType integer, DivisionNr integer NOT NULL DEFAULT 0,
   ProductID integer, DeliveryDate timestamp, Quantity numeric(19,4) NOT NULL DEFAULT 0, VariantID integer NOT NULL DEFAULT 0, MainPosID integer NOT NULL DEFAULT 0,
   AssignedQuantity numeric(19,4) NOT NULL DEFAULT 0);
