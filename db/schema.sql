@@ -7315,3 +7315,8 @@ ALTER TABLE tdStockReservationPosAssignments ADD COLUMN IF NOT EXISTS BaseQuanti
   ADD COLUMN IF NOT EXISTS VariantID integer NOT NULL DEFAULT 0;
 ALTER TABLE tdCurrencies ADD COLUMN IF NOT EXISTS EMU smallint NOT NULL DEFAULT 0;
 ALTER TABLE tsMenuTree ADD COLUMN IF NOT EXISTS EditionGO varchar(100);
+-- Fixes (reservations, external production types): the reservation tables hold the columns 151-153
+-- use (changed in place); a bill position without an external production type (ExternalProduction 0,
+-- as 103 saves it where its kind has no default type) reads type 0, production in house (117's
+-- PPSComponentUpdate exchanging a product).
+INSERT INTO tdComponentPosExternalProductionTypes (ExternalProductionTypeID, DescriptionText) VALUES (0, 'Eigenfertigung') ON CONFLICT DO NOTHING;

@@ -138,16 +138,15 @@ public class Columns54bTests : IClassFixture<AspSystemTests.WebApp>
         string sCopies = "ComponentID IN (SELECT ComponentID FROM tdComponents WHERE ProductID IN (54521, 54524) AND Status=0)";
         string[] asCleanUp = { "DELETE FROM tdDimensionValues WHERE ValueID IN (SELECT VersionID FROM tdComponents WHERE " + sCopies + ")",
             "DELETE FROM tdComponentPos WHERE ComponentID IN (SELECT ComponentID FROM tdComponents WHERE ProductID IN (54521, 54524))",
-            "DELETE FROM tdComponents WHERE ProductID IN (54521, 54524)", "DELETE FROM tdComponentPosExternalProductionTypes WHERE ExternalProductionTypeID=54521",
+            "DELETE FROM tdComponents WHERE ProductID IN (54521, 54524)",
             "DELETE FROM tsClientValues WHERE ClientID='" + ClientID + "' AND ValueName LIKE 'Wizard_ComponentUpdateDatas_%'", Products };
         Exec(oClientInfo, asCleanUp);
         Exec(oClientInfo, "INSERT INTO tdProducts (ProductID, ProductNumber, Name1, Matchcode, BaseUnit) VALUES (54521, 'P54B-21', 'Pumpe A', 'Pumpe A', 'Stk'), " +
                 "(54524, 'P54B-24', 'Pumpe B', 'Pumpe B', 'Stk'), (54522, 'P54B-22', 'Dichtung alt', 'Dichtung alt', 'Stk'), (54523, 'P54B-23', 'Dichtung neu', 'Dichtung neu', 'Stk')",
             "INSERT INTO tdComponents (ComponentID, DescriptionText, ComponentNumber, ProductID, VariantID, VersionID, Status) VALUES " +
                 "(54521, 'Pumpe A', 'S54B-21', 54521, 0, 0, 1), (54522, 'Pumpe B', 'S54B-24', 54524, 0, 0, 1)",
-            "INSERT INTO tdComponentPosExternalProductionTypes (ExternalProductionTypeID, ComponentPosTypeID) VALUES (54521, 2)",
-            "INSERT INTO tdComponentPos (ComponentPosID, ComponentID, ParentID, PosIndex, ComponentPosTypeID, ReferenceKeyID, BaseQuantity, Quantity, BaseUnit, ComponentPosUnit, ExternalProduction) VALUES " +
-                "(54521, 54521, 0, 1, 2, 54522, 1, 1, 'Stk', 'Stk', 54521), (54522, 54522, 0, 1, 2, 54522, 2, 2, 'Stk', 'Stk', 54521)");
+            "INSERT INTO tdComponentPos (ComponentPosID, ComponentID, ParentID, PosIndex, ComponentPosTypeID, ReferenceKeyID, BaseQuantity, Quantity, BaseUnit, ComponentPosUnit) VALUES " +
+                "(54521, 54521, 0, 1, 2, 54522, 1, 1, 'Stk', 'Stk'), (54522, 54522, 0, 1, 2, 54522, 2, 2, 'Stk', 'Stk')");
         ClientValues.gbSetClientValue(oClientInfo, "Wizard_ComponentUpdateDatas_StartPage", "<DlgParams><txtProductIDFromExt>P54B-21</txtProductIDFromExt>" +
             "<txtProductIDToExt>P54B-24</txtProductIDToExt><chkReleasedVersion>-1</chkReleasedVersion></DlgParams>");
         ClientValues.gbSetClientValue(oClientInfo, "Wizard_ComponentUpdateDatas_ActionPage", "<DlgParams><chkChangeProduct>-1</chkChangeProduct></DlgParams>");
