@@ -3907,9 +3907,8 @@ CREATE TABLE IF NOT EXISTS tdStockReservationPositions (ReservationPosID integer
   RelReferenceID integer NOT NULL DEFAULT 0, RelReferenceEntityID integer NOT NULL DEFAULT 0, Completed smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdStockReservationPositionVariants (ReservationPosID integer, MainVariantID integer NOT NULL DEFAULT 0,
   Quantity numeric(19,4) NOT NULL DEFAULT 0, AssignedQuantity numeric(19,4) NOT NULL DEFAULT 0);
-CREATE TABLE IF NOT EXISTS tdStockReservationPosAssignments (ReservationPosAssignID integer PRIMARY KEY, ReservationPosID integer,
-  StockWarehouseID integer, WarehouseID integer, MainVariantID integer NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0);
-ALTER TABLE tdStockReservations ADD COLUMN IF NOT EXISTS ChangeAvailable smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS IsCompleted smallint NOT NULL DEFAULT 0;
+CREATE TABLE IF NOT EXISTS tdStockReservationPosAssignments (ReservationPosAssignID integer PRIMARY KEY, ReservationPosID integer);
+ALTER TABLE tdStockReservations ADD COLUMN IF NOT EXISTS ChangeAvailable smallint NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS tdProductPlanning (PlanningID integer PRIMARY KEY, OrderPosID integer, PlanningType integer, DivisionNr integer NOT NULL DEFAULT 0,
   ProductID integer, DeliveryDate timestamp, Quantity numeric(19,4) NOT NULL DEFAULT 0, VariantID integer NOT NULL DEFAULT 0, MainPosID integer NOT NULL DEFAULT 0,
   AssignedQuantity numeric(19,4) NOT NULL DEFAULT 0);
@@ -7345,3 +7344,9 @@ ALTER TABLE tdWarehouses ADD COLUMN IF NOT EXISTS InActive smallint NOT NULL DEF
 -- Issue 53 (mail sequences' send log): 104's MailSequence.gbSendAddress logs each sent entry with
 -- its mail template and, for a failed send, the error text as a memo.
 ALTER TABLE tdMailSequenceSendLog ADD COLUMN IF NOT EXISTS MailTemplateID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ErrText text;
+
+-- Fixes (reservations, external production types): the reservation tables hold the columns 151-153
+-- use (changed in place); a bill position without an external production type (ExternalProduction 0,
+-- as 103 saves it where its kind has no default type) reads type 0, production in house (117's
+-- PPSComponentUpdate exchanging a product).
+INSERT INTO tdComponentPosExternalProductionTypes (ExternalProductionTypeID, DescriptionText) VALUES (0, 'Eigenfertigung') ON CONFLICT DO NOTHING;
