@@ -276,8 +276,8 @@ namespace SqlServer
         protected override void SetParameter(string name, DbParameter value) => moList[IndexOf(name)] = value;
     }
 
-    // Npgsql's reader, giving the columns the spelling their names have in the statement text, else
-    // in the schema (PostgreSQL hands them back in lower case) and a schema table without empty flags.
+    // Npgsql's reader, giving the columns the spelling their names have in the statement's select list,
+    // else in the schema (PostgreSQL hands them back in lower case) and a schema table without empty flags.
     public class StandInReader : DbDataReader
     {
         readonly NpgsqlDataReader moInner;

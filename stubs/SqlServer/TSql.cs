@@ -274,11 +274,18 @@ namespace SqlServer
         static List<N> Subst(List<N> L, Dictionary<string, N> vars) =>
             L.Select(n => n.K == 'g' ? new N { K = 'g', Kids = Subst(n.Kids, vars) } : n.K == 'w' && vars.TryGetValue(n.S, out N v) ? v : n).ToList();
 
+        // A SELECT's columns are named as its select list spells them (a derived table's or
+        // subquery's too); a name written only after its FROM (a condition, a join) leaves the
+        // columns of * named as the table declares them, as SQL Server names them.
         static void Collect(List<N> nodes, Dictionary<string, string> names)
         {
-            foreach (var n in nodes)
-                if (n.K == 'g') Collect(n.Kids, names);
-                else if ((n.K == 'w' || n.K == 'q') && !names.ContainsKey(n.S.ToLowerInvariant())) names[n.S.ToLowerInvariant()] = n.S;
+            int from = nodes.Count > 0 && Is(nodes[0], "SELECT") ? nodes.FindIndex(n => Is(n, "FROM")) : -1;
+            for (int i = 0; i < nodes.Count; i++)
+            {
+                var n = nodes[i];
+                if (n.K == 'g') { if (from < 0 || i < from || n.Kids.Count > 0 && Is(n.Kids[0], "SELECT")) Collect(n.Kids, names); }
+                else if ((from < 0 || i < from) && (n.K == 'w' || n.K == 'q') && !names.ContainsKey(n.S.ToLowerInvariant())) names[n.S.ToLowerInvariant()] = n.S;
+            }
         }
 
         static bool IsHints(N n) => n.K == 'g' && n.Kids.Count > 0 && n.Kids.All(k => k.K == 'w' && Hints.Contains(k.S) || k.S == ",");
