@@ -213,6 +213,7 @@ ExitSub:
                         ' Set only after at least one row was inserted, so a failed insert
                         ' leaves the object on the insert path.
                         oMember.Prop("WorkprocessID") = lNewWorkprocessID
+                        gbSave = True
                         If Not bWithSubs Then
                             gbSave = True
                             GoTo ExitSub
@@ -235,6 +236,7 @@ ExitSub:
                     ' touching the database.
                     If sSQLUpdate <> "" Then
                         If glDBUpdate(oClientInfo, "tdWorkprocesses", sSQLUpdate, "WorkprocessID=" & lWorkprocessID) > 0 Then
+                            gbSave = True
                             If Not bWithSubs Then
                                 gbSave = True
                                 GoTo ExitSub
@@ -253,16 +255,17 @@ ExitSub:
             End If
 
             ' Runs after the main row, so lWorkprocessID already holds the ID from a fresh
-            ' insert. Resources get that ID passed in, while times and costs save with their
-            ' own values.
+            ' insert. Resources get that ID passed in, times and costs take it before they save.
             If bWithSubs Then
                 For Each oItem As WorkProcessRes In WorkprocessResources
                     oItem.gbSave(oClientInfo, lWorkprocessID, , bWithSubs)
                 Next
                 For Each oItem As WorkProcessTime In Me.WorkProcessTimes
+                    oItem.oMember.Prop("WorkProcessID") = lWorkprocessID
                     Call oItem.gbSave(oClientInfo)
                 Next
                 For Each oItem As WorkProcessCost In Me.WorkProcessCosts
+                    oItem.oMember.Prop("WorkProcessID") = lWorkprocessID
                     Call oItem.gbSave(oClientInfo)
                 Next
             End If
