@@ -22,7 +22,7 @@ Public Class ProductionTools
         Else
             oParams.AddParam("ID", lProductionOrderPosID)
         End If
-        Return grsGetDBRecordsetPQ(oClientInfo, "os.StateID, ps.StateIndex, ps.IsConfirm, ps.IsFinal, ps.NoQuantity, ps.IsInformation, " &
+        Return grsGetDBRecordsetPQ(oClientInfo, "os.StateID, ps.StateIndex, ps.PosTypeID, ps.IsConfirm, ps.IsFinal, ps.NoQuantity, ps.IsInformation, " &
                                    "os.Quantity-COALESCE((SELECT SUM(c.Quantity) FROM " & sTable & " c WHERE c." & sParent & "=os." & sKey & "),0) AS Balance",
                                    sTable & " os INNER JOIN tdProductionStates ps ON ps.StateID=os.StateID", sClause, oParams, "", "ps.StateIndex, os." & sKey)
     End Function
@@ -56,13 +56,16 @@ Public Class ProductionTools
         Return cQuantity
     End Function
 
-    ''' <summary>Balance of the states with quantity from lNewStateID on (all states if 0): the quantity that reached it.</summary>
-    Public Shared Function gcGetProductionOrderOverallStateQuantity(ByVal oClientInfo As ClientInfo, ByVal lProductionOrderID As Integer, Optional ByVal lProductionOrderPosID As Integer = 0, Optional ByVal lNewStateID As Integer = 0) As Decimal
+    ''' <summary>
+    ''' Balance of the states with quantity from lNewStateID on (all states if 0): the quantity that reached it;
+    ''' with lComponentPosTypeID only the states of that position type (tdProductionStates.PosTypeID).
+    ''' </summary>
+    Public Shared Function gcGetProductionOrderOverallStateQuantity(ByVal oClientInfo As ClientInfo, ByVal lProductionOrderID As Integer, Optional ByVal lProductionOrderPosID As Integer = 0, Optional ByVal lNewStateID As Integer = 0, Optional ByVal lComponentPosTypeID As Integer = 0) As Decimal
         Dim rs As Recordset = mrsStateBalances(oClientInfo, lProductionOrderID, lProductionOrderPosID)
         Dim lIndex As Integer = mlGetStateIndex(oClientInfo, lNewStateID)
         Dim cQuantity As Decimal = 0
         Do While Not rs.EOF
-            If Not rs("NoQuantity").bValue And rs("StateIndex").lValue >= lIndex Then cQuantity += rs("Balance").cValue
+            If Not rs("NoQuantity").bValue And rs("StateIndex").lValue >= lIndex And (lComponentPosTypeID = 0 Or rs("PosTypeID").lValue = lComponentPosTypeID) Then cQuantity += rs("Balance").cValue
             rs.MoveNext()
         Loop
         Return cQuantity

@@ -253,7 +253,7 @@ namespace dorrador.FrontendApp.ASPManufacturing
                     cPosQuantity = ProductionTools.gcGetProductionOrderOverallStateQuantity(oClientInfo,
                                                 oRSProductionOrderPos.get_Fields("ProductionOrderID").lValue,
                                                 oRSProductionOrderPos.get_Fields("ProductionOrderPosID").lValue,
-                                                0);
+                                                0, oRSProductionOrderPos.get_Fields("ComponentPosTypeID").lValue);
                 else
                     cPosQuantity = oRSProductionOrderPos.get_Fields("ComponentBaseQuantity").cValue * cViewQuantity;
 
