@@ -4046,7 +4046,7 @@ INSERT INTO tdComponentPos (ComponentPosID, ComponentID, ParentID, PosIndex, Com
   (1030103, 10301, 1030101, 1, 2, 10314, 0, 0, 1), (1030201, 10302, 0, 1, 2, 10313, 0, 0, 1)
 ON CONFLICT DO NOTHING;
 CREATE TABLE IF NOT EXISTS tdComponentPosTypes (ComponentPosTypeID integer PRIMARY KEY, EntityName varchar(100));
-INSERT INTO tdComponentPosTypes (ComponentPosTypeID, EntityName) VALUES (1, 'Components'), (2, 'Products'), (3, 'Workprocesses') ON CONFLICT DO NOTHING;
+INSERT INTO tdComponentPosTypes (ComponentPosTypeID, EntityName) VALUES (1, 'Components'), (2, 'Products'), (3, 'WorkProcesses') ON CONFLICT DO NOTHING;
 INSERT INTO tdProducts (ProductID, ProductNumber, BaseUnit) VALUES (10311, 'P-10311', 'Stk'), (10312, 'P-10312', 'Stk'), (10313, 'P-10313', 'Stk'),
   (10314, 'P-10314', 'Stk') ON CONFLICT DO NOTHING;
 
@@ -7081,8 +7081,9 @@ INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, Actio
 -- warehouses an order and its positions book from and into (else the product's manufacturing or main
 -- warehouse) and the proposal position they come from; the times confirmed in a position state with
 -- their dates and quantity; the stock movements a production order books (18 material out, 19
--- product in at its costs, 2 moved) and the product type 8 of manufactured products (both named by
--- the code); the print designs of production orders with the reports they print.
+-- product in at its costs, 2 moved) and the product type 8 of manufactured products, a type whose
+-- products have bills (both named by the code); the print designs of production orders with the
+-- reports they print.
 ALTER TABLE tdWorkProcessTimes ADD COLUMN IF NOT EXISTS TimeValue numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS TimeUnit varchar(20);
 ALTER TABLE tdWorkProcessResourceTimes ADD COLUMN IF NOT EXISTS TimeValue numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS TimeUnit varchar(20);
 CREATE TABLE IF NOT EXISTS tdWorkProcessResourceCosts (WorkProcessResourceCostID integer PRIMARY KEY, WorkProcessID integer NOT NULL DEFAULT 0,
@@ -7114,7 +7115,7 @@ ALTER TABLE tdProductionOrderPositionStateTimes ADD COLUMN IF NOT EXISTS StartDa
 INSERT INTO tdStockMovementTypes (MovementID, MovementDesc, AddPosition, RemovePosition, TransferWarehouse, ChangeManufacturing, MovementExclusion) VALUES
   (2, 'Fertigung Umlagerung', 0, 0, -1, 0, 'Stock'), (18, 'Fertigung Abgang', 0, -1, 0, 0, 'Stock'), (19, 'Fertigung Zugang', -1, 0, 0, -1, 'Stock')
   ON CONFLICT DO NOTHING;
-INSERT INTO tdProductTypes (ProductTypeID, ProductTypeDesc, IsStock) VALUES (8, 'Fertigungsartikel', -1) ON CONFLICT DO NOTHING;
+INSERT INTO tdProductTypes (ProductTypeID, ProductTypeDesc, IsStock, IsResourceList) VALUES (8, 'Fertigungsartikel', -1, -1) ON CONFLICT DO NOTHING;
 CREATE TABLE IF NOT EXISTS tdProductionOrderPrintDesigns (ProductionOrderPrintID integer PRIMARY KEY, Description varchar(255));
 CREATE TABLE IF NOT EXISTS tdProductionOrderPrintPosDesigns (ProductionOrderPrintPosID integer PRIMARY KEY, ProductionOrderPrintID integer NOT NULL DEFAULT 0,
   ReportID integer NOT NULL DEFAULT 0, OrderIndex integer NOT NULL DEFAULT 0);
@@ -7245,3 +7246,16 @@ CREATE TABLE IF NOT EXISTS tsTaskSeries (TaskSeriesID integer PRIMARY KEY, TaskI
   SeriesMonthDayCount integer NOT NULL DEFAULT 0, SeriesMonthWeekID integer NOT NULL DEFAULT 0, SeriesMonthDayID integer NOT NULL DEFAULT 0,
   SeriesMonthCount integer NOT NULL DEFAULT 0, SeriesYearMode integer NOT NULL DEFAULT 0, SeriesYearDayCount integer NOT NULL DEFAULT 0,
   SeriesYearWeekID integer NOT NULL DEFAULT 0, SeriesYearDayID integer NOT NULL DEFAULT 0, SeriesYearMonthID integer NOT NULL DEFAULT 0);
+
+-- Issue 49 (manufacturing: work plans, material planning, print designs, work centers): the state, start
+-- and end a planning state writes to its order's work plan (038); the state whose planning row a
+-- material state books (038, read by ProductionTools); the custom reports' form, owner, data
+-- source, data view and reporting page that 066 writes and 065's print designs read; whether a
+-- resource type allows splitting (121, written when a work center makes its resource type).
+ALTER TABLE tdWorkPlans ADD COLUMN IF NOT EXISTS StateID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS StartDate timestamp,
+  ADD COLUMN IF NOT EXISTS EndDate timestamp;
+ALTER TABLE tdProductPlanning ADD COLUMN IF NOT EXISTS StateID integer NOT NULL DEFAULT 0;
+ALTER TABLE tdCustomReports ADD COLUMN IF NOT EXISTS FormID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS Owner varchar(50),
+  ADD COLUMN IF NOT EXISTS DataSourceType integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS UserDataViewID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS DataViewName varchar(100), ADD COLUMN IF NOT EXISTS ReportingPage varchar(100);
+ALTER TABLE tdResourceTypes ADD COLUMN IF NOT EXISTS AllowSplitting smallint NOT NULL DEFAULT 0;
