@@ -15,7 +15,7 @@ Imports dorrador.Sys.Data.PublicEnums
 Public Class PrintOutput
     Implements IEnumerable
 
-    Private mcolPrints As Collection
+    Private mcolPrints As Sys.Tools.Collection
     Private moClientinfo As ClientInfo
 
     Public ReadOnly Property oItem(ByVal lIndex As Integer)
@@ -56,7 +56,7 @@ Public Class PrintOutput
 
         If mcolPrints Is Nothing Then
 
-            mcolPrints = New Collection
+            mcolPrints = New Sys.Tools.Collection
 
         End If
 
@@ -81,7 +81,7 @@ Public Class PrintOutput
 
         If mcolPrints Is Nothing Then
 
-            mcolPrints = New Collection
+            mcolPrints = New Sys.Tools.Collection
 
         End If
 
@@ -127,7 +127,7 @@ Public Class PrintOutput
         ' An empty collection is created so For Each over a cleared list still works.
         If mcolPrints Is Nothing Then
 
-            mcolPrints = New Collection
+            mcolPrints = New Sys.Tools.Collection
 
         End If
 
