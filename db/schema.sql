@@ -7245,3 +7245,35 @@ CREATE TABLE IF NOT EXISTS tsTaskSeries (TaskSeriesID integer PRIMARY KEY, TaskI
   SeriesMonthDayCount integer NOT NULL DEFAULT 0, SeriesMonthWeekID integer NOT NULL DEFAULT 0, SeriesMonthDayID integer NOT NULL DEFAULT 0,
   SeriesMonthCount integer NOT NULL DEFAULT 0, SeriesYearMode integer NOT NULL DEFAULT 0, SeriesYearDayCount integer NOT NULL DEFAULT 0,
   SeriesYearWeekID integer NOT NULL DEFAULT 0, SeriesYearDayID integer NOT NULL DEFAULT 0, SeriesYearMonthID integer NOT NULL DEFAULT 0);
+
+-- ---------------------------------------------------------------------------------------------
+-- Issue 50 (columns, seed counters and settings of running jobs): 077's URL filter reads the
+-- parameters a page lets through unchecked (ParamName '*': all of the page's); a customer group's
+-- payment condition (144's order, 014's shop) and its price list per division (147); the order
+-- mailing of purchase orders (114/118 -> 091, 066): the supplier's print group, the mail template
+-- by order type and division or by order type, the order's receiver address and contact and its
+-- supplier's date (and its delivery address, which 160's calendar action reads); the ID counters
+-- past the low seeds of the tables whose IDs the program draws from them; 010's hosting settings
+-- (contracts of type SaaS, order type 13, monthly positions, no cancellation rule); the print
+-- variant of order type 2 (the portal's orders), printed with form 6601.
+-- ---------------------------------------------------------------------------------------------
+CREATE TABLE IF NOT EXISTS tsURLFilterWhiteList (ParamName varchar(100), PageName varchar(255));
+ALTER TABLE tdCustomerGroups ADD COLUMN IF NOT EXISTS PaymentConditions integer NOT NULL DEFAULT 0;
+ALTER TABLE tdCustomerGroupDivisionData ADD COLUMN IF NOT EXISTS Pricelist integer NOT NULL DEFAULT 0;
+ALTER TABLE tdSuppliers ADD COLUMN IF NOT EXISTS PrintGroupID integer NOT NULL DEFAULT 0;
+ALTER TABLE tdPurchaseOrders ADD COLUMN IF NOT EXISTS AddressID integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS DeliveryAddressID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS SupplierDate timestamp;
+CREATE TABLE IF NOT EXISTS tdPurchaseOrderTypeDivisions (OrderType integer, DivisionNr integer, MailTemplateID integer NOT NULL DEFAULT 0,
+  PRIMARY KEY (OrderType, DivisionNr));
+ALTER TABLE tdPurchaseOrderTypes ADD COLUMN IF NOT EXISTS OrderTypeMailTemplateID integer NOT NULL DEFAULT 0;
+ALTER TABLE tdSalesOrderTypes ADD COLUMN IF NOT EXISTS OrderTypeMailTemplateID integer NOT NULL DEFAULT 0;
+ALTER TABLE tdSalesOrderTypeDivisions ADD COLUMN IF NOT EXISTS MailTemplateID integer NOT NULL DEFAULT 0;
+INSERT INTO tsRecordIDs (TableName, MaxRecordID) VALUES ('tdLeads', 2), ('tdLeadSources', 1), ('tdLeadStates', 2),
+  ('tdAddressLinkTypes', 2), ('tdCMSLayouts', 292), ('tdDimensionValues', 22), ('tdProductCustomerPrices', 2),
+  ('tdSalesOpportunityRatings', 1), ('tdPriceLists', 947), ('tdProductCatalogs', 948), ('tdSCShops', 949),
+  ('tdSCProductProfiles', 949) ON CONFLICT (TableName) DO NOTHING;
+INSERT INTO tsSettings (Setting, SettingValue) VALUES ('SaaSContractTypeName', 'SaaS'), ('SaaSOrderID', '13'), ('SaaSCancelID', '0'),
+  ('SaaSPositionType', '2'), ('SaaSAddheadText', 'SaaS-Hosting') ON CONFLICT DO NOTHING;
+INSERT INTO tdSalesOrderContractTypes (ContractTypeName, ContractTypeDesc) VALUES ('SaaS', 'SaaS-Hosting') ON CONFLICT DO NOTHING;
+INSERT INTO tdPrintVariantsConfig (JobID, EntityName, OrderTypeID, PrintType, FormID) VALUES (1, 'SalesOrders', 2, 'Direct', 6601)
+  ON CONFLICT DO NOTHING;
