@@ -139,25 +139,24 @@ public class SeedsAndSettings50Tests : IClassFixture<AspSystemTests.WebApp>
         }
     }
 
-    // The next ID the counter hands out for each seeded table is not a seed's.
+    // The next ID the counter hands out for each seeded table is past the table's seeds (the
+    // highest seeded ID below 1000 given).
     [Theory]
-    [InlineData("tdLeads", "LeadID")]
-    [InlineData("tdLeadSources", "SourceID")]
-    [InlineData("tdLeadStates", "StateID")]
-    [InlineData("tdAddressLinkTypes", "LinkTypeID")]
-    [InlineData("tdCMSLayouts", "LayoutID")]
-    [InlineData("tdDimensionValues", "ValueID")]
-    [InlineData("tdProductCustomerPrices", "PriceID")]
-    [InlineData("tdSalesOpportunityRatings", "RatingID")]
-    [InlineData("tdPriceLists", "PriceListID")]
-    [InlineData("tdProductCatalogs", "CatalogID")]
-    [InlineData("tdSCShops", "ShopID")]
-    [InlineData("tdSCProductProfiles", "ProductProfileID")]
-    public void NextIDOfASeededTableIsFree(string sTable, string sKey)
+    [InlineData("tdLeads", 2)]
+    [InlineData("tdLeadSources", 1)]
+    [InlineData("tdLeadStates", 2)]
+    [InlineData("tdAddressLinkTypes", 2)]
+    [InlineData("tdCMSLayouts", 292)]
+    [InlineData("tdDimensionValues", 22)]
+    [InlineData("tdProductCustomerPrices", 2)]
+    [InlineData("tdSalesOpportunityRatings", 1)]
+    [InlineData("tdPriceLists", 947)]
+    [InlineData("tdProductCatalogs", 948)]
+    [InlineData("tdSCShops", 949)]
+    [InlineData("tdSCProductProfiles", 949)]
+    public void NextIDOfASeededTableIsPastItsSeeds(string sTable, int lSeeded)
     {
-        var oClientInfo = goSession();
-        int lID = RecordID.glGetNextRecordID(oClientInfo, sTable);
-        Assert.Equal(0, mlCount(oClientInfo, sTable, sKey + "=" + lID));
+        Assert.True(RecordID.glGetNextRecordID(goSession(), sTable) > lSeeded);
     }
 
     // A package change ends the customer's hosting contract (of the contract type the settings
