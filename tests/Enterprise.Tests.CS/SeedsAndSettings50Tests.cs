@@ -170,12 +170,13 @@ public class SeedsAndSettings50Tests : IClassFixture<AspSystemTests.WebApp>
             "DELETE FROM tdSalesOrderContracts WHERE " + Customer, "DELETE FROM tdSalesOrderPayments WHERE OrderID IN (SELECT OrderID FROM tdSalesOrders WHERE " + Customer + ")",
             "DELETE FROM tdSalesOrderPos WHERE OrderID IN (SELECT OrderID FROM tdSalesOrders WHERE " + Customer + ")", "DELETE FROM tdSalesOrders WHERE " + Customer,
             "DELETE FROM tdSalesContacts WHERE AddressID=50201", "DELETE FROM tdCustomers WHERE " + Customer, "DELETE FROM tdLeadBusinessLinks WHERE InternalPartnerID=50201",
-            "DELETE FROM tdBusinessLinkPasswords WHERE RecordID=50201", "DELETE FROM tdPartners WHERE PartnerID=50201", "DELETE FROM tdAddresses WHERE AddressID IN (50201, 50202)",
+            "DELETE FROM tdBusinessLinkPasswords WHERE RecordID=50201", "DELETE FROM tdBusinessLinkAccess WHERE RecordID=50201", "DELETE FROM tdPartners WHERE PartnerID=50201", "DELETE FROM tdAddresses WHERE AddressID IN (50201, 50202)",
             "DELETE FROM tdHostingProducts WHERE PackageID=50201");
         mClean();
         Exec(oClientInfo, "INSERT INTO tdAddresses (AddressID, AddressNumber, Name1) VALUES (50201, 'A50201', 'Hosting 50'), (50202, 'A50202', 'Partner 50')",
             "INSERT INTO tdPartners (PartnerID, AddressID, PartnerNumber) VALUES (50201, 50202, 'P-50201')",
-            "INSERT INTO tdBusinessLinkPasswords (RecordID, EntityID, InPassword, Accept) VALUES (50201, 140, 'geheim31', -1)",
+            "INSERT INTO tdBusinessLinkPasswords (RecordID, EntityID, InPassword, Accept, OwnPermissions) VALUES (50201, 140, 'geheim31', -1, -1)",
+            "INSERT INTO tdBusinessLinkAccess (RecordID, EntityID, MethodName, PermissionName, Accept, Process) VALUES (50201, 140, 'UpdateHosting', '*', -1, -1)",
             "INSERT INTO tdLeadBusinessLinks (InternalAddressID, ExternalAddressID, InternalLeadID, ExternalLeadID, InternalPartnerID, ExternalPartnerID) VALUES (50201, 50211, 0, 50212, 50201, 50201)",
             "INSERT INTO tdCustomers (CustomerID, AddressID, CustomerNumber, CustomerERPID, PaymentConditions, CurrencyUnit, Taxation) VALUES (50201, 50201, 'K-50201', 50213, 9470, 'EUR', 1)",
             "INSERT INTO tdSalesOrderContracts (ContractID, ContractNumber, ContractDesc, ContractTypeName, CustomerID, Active, StartDate) VALUES (50201, '50201', 'SaaS Team.ON! - Hosting 50', 'SaaS', 50201, -1, '2026-01-01')",
