@@ -82,7 +82,7 @@ public class Manufacturing49Tests
     public void BatchCalculationIncludesTheWorkProcessCostsOfTheBill()
     {
         var oClientInfo = goSession();
-        mExecute(oClientInfo,
+        string[] asClean = {
             "DELETE FROM tdCalculationDefinition WHERE SchemaID=49001",
             "DELETE FROM tdCalculationDefinitionDetailDirectCost WHERE PosID BETWEEN 49001 AND 49003",
             "DELETE FROM tdCalculationDefinitionDetailIndirectCost WHERE PosID BETWEEN 49001 AND 49003",
@@ -96,7 +96,9 @@ public class Manufacturing49Tests
             "DELETE FROM tdComponentPos WHERE ComponentID=49001",
             "DELETE FROM tdComponents WHERE ComponentID=49001",
             "DELETE FROM tdProductStockInfo WHERE ProductID IN (49001,49002)",
-            "DELETE FROM tdProducts WHERE ProductID IN (49001,49002)",
+            "DELETE FROM tdProducts WHERE ProductID IN (49001,49002)" };
+        mExecute(oClientInfo, asClean);
+        mExecute(oClientInfo,
             "INSERT INTO tdProducts (ProductID, ProductNumber, Name1, BaseUnit, ProductGroup, ProductType) VALUES (49001, 'P-49001', 'Baugruppe 49', 'Stk', 'Waren', 8), (49002, 'P-49002', 'Blech 49', 'Stk', 'Waren', 1)",
             "INSERT INTO tdComponents (ComponentID, DescriptionText, ProductID, ComponentUnit, BaseUnit, Status) VALUES (49001, 'Baugruppe 49', 49001, 'Stk', 'Stk', 1)",
             "INSERT INTO tdWorkProcesses (WorkProcessID, WorkProcessNumber, Name1) VALUES (49001, 'AG-49', 'Montage 49')",
@@ -116,20 +118,7 @@ public class Manufacturing49Tests
                 "<txtProductFromExt>P-49001</txtProductFromExt><txtProductToExt>P-49001</txtProductToExt><txtQuantity>" + a[0] + "</txtQuantity></DlgParams>");
             Assert.Equal(decimal.Parse(a[1], System.Globalization.CultureInfo.InvariantCulture), DataMethods.gcGetDBValue(oClientInfo, "CalcPurchasePrice", "tdProductStockInfo", "ProductID=49001"));
         }
-        mExecute(oClientInfo, "DELETE FROM tdCalculationDefinition WHERE SchemaID=49001",
-            "DELETE FROM tdCalculationDefinitionDetailDirectCost WHERE PosID BETWEEN 49001 AND 49003",
-            "DELETE FROM tdCalculationDefinitionDetailIndirectCost WHERE PosID BETWEEN 49001 AND 49003",
-            "DELETE FROM tdCalculationDefinitionDetailSum WHERE PosID BETWEEN 49001 AND 49003",
-            "DELETE FROM tdCalculationSchemeVersions WHERE SchemeID=49001",
-            "DELETE FROM tdCostElementCostTypes WHERE CostElementID=49001",
-            "DELETE FROM tdProductCostTypes WHERE ProductID=49002",
-            "DELETE FROM tdWorkProcessCosts WHERE WorkProcessID=49001",
-            "DELETE FROM tdWorkProcesses WHERE WorkProcessID=49001",
-            "DELETE FROM tdCostTypes WHERE CostTypeID IN (49001,49002)",
-            "DELETE FROM tdComponentPos WHERE ComponentID=49001",
-            "DELETE FROM tdComponents WHERE ComponentID=49001",
-            "DELETE FROM tdProductStockInfo WHERE ProductID IN (49001,49002)",
-            "DELETE FROM tdProducts WHERE ProductID IN (49001,49002)");
+        mExecute(oClientInfo, asClean);
     }
 
     // Products of type 8 (manufactured, a type whose products have bills) below their reorder
