@@ -5,8 +5,8 @@
 // its RecordID the entry does not take): 075 BusinessLinkMethods.gbCallBusinessLinkMethod logs in as
 // the access area's user, checks the caller and runs the method. With the ClientID of an open session
 // in the query (behind the licence) the same checks and processing run in that session, which stays
-// open; a handler's exception is written to the event log before it goes on. Answers the result as
-// text, a call refused or failed with status 403.
+// open; a handler's exception is written to the event log and answered as a failed call, with its
+// message. Answers the result as text, a call refused or failed with status 403.
 void Page_Load(object sender, EventArgs e)
 {
     string sResult = "", sAppName = Convert.ToString(Application["AppName"]), sClientID = Request.QueryString["ClientID"];
@@ -23,7 +23,7 @@ void Page_Load(object sender, EventArgs e)
         oClientInfo.sDocPath = Convert.ToString(Application["DocPath"]);
         oClientInfo.sWebPageRoot = Convert.ToString(Application["WebPageRoot"]);
         try { bOK = dorrador.FrontendSystem.AspSystem.BusinessLinkMethods.gbCallBusinessLinkMethod(oClientInfo, sCallerNumber, lCallerType, Request.Form["Password"] ?? "", sMethod, sParams, ref sResult); }
-        catch (Exception ex) { oClientInfo.LogSysEvent(ex, "BusinessLink " + sMethod); throw; }
+        catch (Exception ex) { oClientInfo.LogSysEvent(ex, "BusinessLink " + sMethod); sResult = ex.Message; bOK = false; }
     }
     if (!bOK) Response.StatusCode = 403;
     Response.ContentType = "text/plain";

@@ -31,7 +31,7 @@ namespace dorrador.Sys.Main
         {
             int lRequestID = RecordID.glGetNextRecordID(oClientInfo, "tdBusinessLinkRequestJournal");
             var oParams = new QueryParams("RequestID", lRequestID);
-            oParams.AddParamDate("RequestDate", DateTime.Now);
+            oParams.AddParamDateTime("RequestDate", DateTime.Now);
             oParams.AddParamString("RequestMethod", sMethod);
             oParams.AddParamString("RecordNumber", sRecordNumber);
             oParams.AddParamInt("EntityID", lEntityID);

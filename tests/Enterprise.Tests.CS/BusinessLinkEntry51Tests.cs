@@ -61,6 +61,8 @@ public class BusinessLinkEntry51Tests : IClassFixture<AspSystemTests.WebApp>, Sy
         Assert.NotEqual(0, lContactID);
         Assert.Equal("51001", msJournal("P-5101", "RecordID"));
         Assert.Equal("-1", msJournal("P-5101", "Result"));
+        // The journal keeps the time of the call, not the day alone.
+        Assert.True(DataMethods.gdtGetDBValue(moClientInfo, "RequestDate", "tdBusinessLinkRequestJournal", "RecordNumber='P-5101'", System.DateTime.MinValue) > System.DateTime.Now.AddMinutes(-5));
         Assert.Equal("Administrator", DataMethods.gsGetDBValue(moClientInfo, "UserName", "tsTasks", "TaskCommand='SalesContacts;" + lContactID + "' AND TaskDesc LIKE '%Partner 5101'"));
 
         // A customer with an encrypted password and the method's general grant.
@@ -83,6 +85,14 @@ public class BusinessLinkEntry51Tests : IClassFixture<AspSystemTests.WebApp>, Sy
         Assert.Equal("0", msJournal("P-5101", "Result"));
         Assert.False(DataMethods.gbDBExists(moClientInfo, "ContactID", "tdSalesContacts", "AddressID=51001"));
         Assert.True(DataMethods.gbDBExists(moClientInfo, "ClientID", "tsClients", "ClientID='" + ClientID + "'"));
+    }
+
+    // A handler that throws (ReadInventory takes "InventoryID;WarehouseID") is answered as a failed call, with the exception's message.
+    [Fact]
+    public void HandlerExceptionIsAnsweredWithItsMessage()
+    {
+        mExecute("INSERT INTO tdBusinessLinkAccess (RecordID, EntityID, MethodName, PermissionName, Accept, Process) VALUES (51001, 140, 'ReadInventory', '*', -1, -1)");
+        Assert.Equal("Index was outside the bounds of the array.", msCall("P-5101", 140, "geheim51", "ReadInventory", "5101"));
     }
 
     // A method to be processed later (tsBusinessLinkMethods.DirectProcess) whose grant does not process it:
