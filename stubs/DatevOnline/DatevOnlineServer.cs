@@ -3,6 +3,8 @@
 // (create a job, upload files, finalize, status), accounting-documents (an order's PDF put under its
 // document id). An HttpListener on 127.0.0.1 answering from an
 // in-memory store; the client is pointed at it by the general property DATEVOnline_URL = BaseUrl.
+// The clients (Mandanten) of the consultant's account are its own small table; a job or document
+// of a client it does not hold is refused (404).
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -26,7 +28,12 @@ namespace DatevOnlineServer
         }
 
         readonly HttpListener moListener = new HttpListener();
-        public readonly List<JObject> Clients = new List<JObject>();
+        // The clients it holds (id, consultant number, client number, name).
+        public readonly List<JObject> Clients = new List<JObject>
+        {
+            new JObject { ["id"] = "455148-1", ["consultant_number"] = 455148, ["client_number"] = 1, ["name"] = "Muster GmbH" },
+            new JObject { ["id"] = "455148-2", ["consultant_number"] = 455148, ["client_number"] = 2, ["name"] = "Beispiel KG" },
+        };
         public readonly Dictionary<string, Job> Jobs = new Dictionary<string, Job>();
         /// <summary>Documents put: "client/document id" -> metadata, file name and content (Latin-1).</summary>
         public readonly Dictionary<string, Tuple<string, string, string>> Documents = new Dictionary<string, Tuple<string, string, string>>();
@@ -90,6 +97,10 @@ namespace DatevOnlineServer
             {
                 foreach (JObject oClient in Clients)
                     if ((string)oClient["id"] == m.Groups[1].Value) return oClient.ToString();
+                lStatus = 404; return "{\"error\":\"not_found\",\"error_description\":\"Client not found.\"}";
+            }
+            if ((m = Regex.Match(sPath, "^/(dxso-jobs|documents)/platform/v2/clients/([^/]+)/")).Success && !Clients.Exists(o => (string)o["id"] == m.Groups[2].Value))
+            {
                 lStatus = 404; return "{\"error\":\"not_found\",\"error_description\":\"Client not found.\"}";
             }
             if (sMethod == "POST" && (m = Regex.Match(sPath, "^/dxso-jobs/platform/v2/clients/([^/]+)/dxso-jobs$")).Success)

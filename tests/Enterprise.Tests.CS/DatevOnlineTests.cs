@@ -1,5 +1,6 @@
 using static TestSession;
 using System;
+using System.Linq;
 using System.Text;
 using dorrador.BusinessTasks.Accounting.DatevOnline;
 using dorrador.Sys.Data;
@@ -22,7 +23,6 @@ public class DatevOnlineTests
             sDivision + ",'ClientSecret','" + DatevService.gsEncryptPwd("secret") + "'),(" + sDivision + ",'AdvisorNr','455148'),(" + sDivision + ",'ClientNumber','1')");
         using (var oServer = new DatevOnlineServer.DatevOnlineServer())
         {
-            oServer.Clients.Add(new Newtonsoft.Json.Linq.JObject { ["id"] = "455148-1", ["consultant_number"] = 455148, ["client_number"] = 1 });
             GeneralProperties.gbSetGeneralProperty(oClientInfo, "DATEVOnline_URL", oServer.BaseUrl);
             try
             {
@@ -51,6 +51,11 @@ public class DatevOnlineTests
                 Assert.Equal("accountsPayableLedgerImport", oJob.ImportType);
                 Assert.Equal("2026-03", oJob.AccountingMonth);
                 Assert.Equal("<archive><content><document guid=\"1\"/></content></archive>", oJob.Files["document.xml"]);
+                // A second posting batch of the month to the same client.
+                string sJobId2 = oService.CreateJobId(oClient.Id, wfImportType.accountsReceivableLedgerImport, new DateTime(2026, 3, 20));
+                Assert.True(oService.bDataTransfer(oClient.Id, sJobId2, new FileParameter(abXml, "document.xml", "application/xml")));
+                Assert.True(oService.bFinalizeDataTransfer(oClient.Id, sJobId2));
+                Assert.Equal(2, oServer.Jobs.Values.Count(j => j.ClientId == "455148-1" && j.Ready));
                 // Requests and answers are logged, tokens not.
                 Assert.True(DataMethods.glGetDBValue(oClientInfo, "COUNT(*)", "tdDATEVTechnicalLog", "Message LIKE '%dxso-jobs%'", 0) > 0);
                 Assert.Equal(0, DataMethods.glGetDBValue(oClientInfo, "COUNT(*)", "tdDATEVTechnicalLog", "Message LIKE '%rt-1%'", 0));
@@ -58,6 +63,43 @@ public class DatevOnlineTests
             finally
             {
                 GeneralProperties.gbSetGeneralProperty(oClientInfo, "DATEVOnline_URL", "");
+            }
+        }
+    }
+
+    // Without the division's client and secret the app's credentials are the project's resources,
+    // which are empty: the server refuses the token. A client number the server does not hold is
+    // found by no lookup, and a batch for a client it does not hold is refused.
+    [Fact]
+    public void WithoutSettingsNoTokenAndAnUnknownClientIsRefused()
+    {
+        var oClientInfo = goSession();
+        string sDivision = oClientInfo.oClientProperties.lDivisionNr.ToString();
+        DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tsClientValues WHERE ValueName LIKE 'DATEVOnline%'");
+        DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdTransferAccountingSettings WHERE Setting IN ('Client','ClientSecret','AdvisorNr','ClientNumber') AND DivisionNr=" + sDivision);
+        using (var oServer = new DatevOnlineServer.DatevOnlineServer())
+        {
+            GeneralProperties.gbSetGeneralProperty(oClientInfo, "DATEVOnline_URL", oServer.BaseUrl);
+            try
+            {
+                var oService = new DatevService(oClientInfo);
+                Assert.Equal("", oService.ClientId);
+                Assert.False(oService.bGetToken("code-1", DatevService.MakeCodeVerifier(), "http://localhost"));
+
+                DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdTransferAccountingSettings (DivisionNr, Setting, SettingValue) VALUES (" + sDivision + ",'Client','app'),(" +
+                    sDivision + ",'ClientSecret','" + DatevService.gsEncryptPwd("secret") + "'),(" + sDivision + ",'AdvisorNr','455148'),(" + sDivision + ",'ClientNumber','9')");
+                oService = new DatevService(oClientInfo);
+                Assert.True(oService.bGetToken("code-1", DatevService.MakeCodeVerifier(), "http://localhost"));
+                Assert.Null(oService.GetClientData());
+                Assert.Null(oService.CreateJobId("455148-9", wfImportType.accountsPayableLedgerImport, new DateTime(2026, 3, 15)));
+                Assert.Contains("Client not found.", oClientInfo.oErrors.sErrText());
+                Assert.Empty(oServer.Jobs);
+            }
+            finally
+            {
+                GeneralProperties.gbSetGeneralProperty(oClientInfo, "DATEVOnline_URL", "");
+                DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdTransferAccountingSettings WHERE Setting IN ('Client','ClientSecret','AdvisorNr','ClientNumber') AND DivisionNr=" + sDivision);
+                DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tsClientValues WHERE ValueName LIKE 'DATEVOnline%'");
             }
         }
     }
