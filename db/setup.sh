@@ -4,7 +4,8 @@
 # writes the settings that RegistryFunctions reads (LocalMachine\Software\dorrador\3.0\Options)
 # into Mono's registry store, pointing at PostgreSQL on 127.0.0.1 through the SQL Server
 # stand-in ("pgsql:" in the server name) and naming the web start's address as the web root
-# (WebRootName, web/start.sh hands on its port), and prepares the database's document folders as an
+# (WebRootName, web/start.sh hands on its port; WebRootNameSSL, the root of links asked for by SSL,
+# names the same plain address, since the web start serves no TLS), and prepares the database's document folders as an
 # installation does. Safe to run again: it starts from a clean state.
 set -euo pipefail
 cd "$(dirname "$0")"
@@ -46,6 +47,7 @@ cat > "$reg/values.xml" <<EOF
 <value name="SysPwd" type="string">$(encode $name)</value>
 <value name="MaxPoolSize" type="int">50</value>
 <value name="WebRootName" type="string">${WEB_ROOT_NAME:-127.0.0.1:8080}</value>
+<value name="WebRootNameSSL" type="string">http://${WEB_ROOT_NAME:-127.0.0.1:8080}</value>
 </values>
 EOF
 # The database's document folders, named after its encoded name (sCurrentDatabase(True)): under

@@ -84,12 +84,12 @@ Public Class PayPal
                 oFastString.bAppend(msGetHiddenInputHTML("cancel_return", ASPCMSFunctions.gsActionCMS(oCMSInfo, _
                     oCMSInfo.lCurrentSiteID, _
                     oCMSInfo.lCurrentGroupID, _
-                    oCMSInfo.bSSL)))
+                    oCMSInfo.bSSL, True)))
             Case Else
                 oFastString.bAppend(msGetHiddenInputHTML("cancel_return", ASPCMSFunctions.gsActionCMS(oCMSInfo, _
                     oConfig.lProp("ErrorSiteID", 0), _
                     oConfig.lProp("ErrorGroupID", 0), _
-                    oCMSInfo.bSSL)))
+                    oCMSInfo.bSSL, True)))
         End Select
 
         ' Return only if Target 
@@ -100,7 +100,7 @@ Public Class PayPal
             oFastString.bAppend(msGetHiddenInputHTML("return", ASPCMSFunctions.gsActionCMS(oCMSInfo, _
                 oConfig.lProp("TargetSiteID", 0), _
                 oConfig.lProp("TargetGroupID", 0), _
-                oCMSInfo.bSSL)))
+                oCMSInfo.bSSL, True)))
         End If
 
         ' rm
@@ -115,7 +115,7 @@ Public Class PayPal
             oFastString.bAppend(msGetHiddenInputHTML("shopping_url", ASPCMSFunctions.gsActionCMS(oCMSInfo, _
                 oConfig.lProp("CartSiteID", 0), _
                 oConfig.lProp("CartGroupID", 0), _
-                oCMSInfo.bSSL)))
+                oCMSInfo.bSSL, True)))
         End If
 
         ' WithPositions chooses itemized cart fields; otherwise one total is sent for the

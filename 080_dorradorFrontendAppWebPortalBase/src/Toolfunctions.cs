@@ -139,18 +139,23 @@ namespace dorrador.FrontendApp.WebPortal.Base
     {
         /// <summary>
         /// The address of a portal page: the portal page of the web start with its parameters; a link
-        /// with an element runs that element's command on the page (as its posted form does).
+        /// with an element runs that element's command on the page (as its posted form does). An
+        /// absolute link (one called from outside, e.g. PayPal's return) has the scheme by bSSL and
+        /// the request's host, with bWebRootName the web root the settings name (WebRootName, WebRootNameSSL).
         /// </summary>
         public static string gsGetPageLink(PortalInfo oPortalInfo, int lPageID, int lProductID = 0, bool bSSL = false, string sAddURLParams = "",
-            int lElementID = 0, int lTextID = 0, int lCatalogID = 0)
+            int lElementID = 0, int lTextID = 0, int lCatalogID = 0, string sAnchor = "", bool bAbsolute = false, bool bWebRootName = false)
         {
-            string sLink = oPortalInfo.oClientInfo.sWebPageRoot + "/Portal.aspx?ClientID=" + oPortalInfo.oClientInfo.sClientID +
+            string sRoot = !bAbsolute ? oPortalInfo.oClientInfo.sWebPageRoot : bWebRootName ? SysOptions.get_sWebRootName(bSSL, oPortalInfo.oClientInfo.sAppName)
+                : (bSSL ? "https://" : "http://") + oPortalInfo.oRequest.Url.Authority + oPortalInfo.oClientInfo.sWebPageRoot;
+            string sLink = sRoot + "/Portal.aspx?ClientID=" + oPortalInfo.oClientInfo.sClientID +
                 "&PortalID=" + oPortalInfo.lPortalID.ToString() + "&PageID=" + lPageID.ToString();
             if (lElementID != 0) sLink += "&txtWebPortalCmd=" + lElementID.ToString();
             if (lProductID != 0) sLink += "&ProductID=" + lProductID.ToString();
             if (lTextID != 0) sLink += "&TextID=" + lTextID.ToString();
             if (lCatalogID != 0) sLink += "&CurrentCatalogID=" + lCatalogID.ToString();
             if (!string.IsNullOrEmpty(sAddURLParams)) sLink += "&" + sAddURLParams.TrimStart('&', '?');
+            if (!string.IsNullOrEmpty(sAnchor)) sLink += "#" + sAnchor;
             return sLink;
         }
     }

@@ -158,8 +158,14 @@ public class PortalCart30hTests : IClassFixture<AspSystemTests.WebApp>
                 moApp.sRequest(Portal + "30780002");
                 var oPayment = oServer.Payments.Values.Single();
                 Assert.Equal("53.55", (string)oPayment["transactions"][0]["amount"]["total"]);
+                // PayPal calls the return, cancel and notify links from outside: each is its page's absolute
+                // address on the web root the settings name (WebRootName; by SSL for notify).
+                string sLink(bool bSSL, string sPage, string sType) => SysOptions.get_sWebRootName(bSSL, "") + "/" + Portal + sPage + "&txtWebPortalCmd=30780021&URLTYPE=" + sType;
+                Assert.Equal(sLink(false, "30780003", "RETURN"), (string)oPayment["redirect_urls"]["return_url"]);
+                Assert.Equal(sLink(false, "30780002", "CANCEL"), (string)oPayment["redirect_urls"]["cancel_url"]);
+                Assert.Equal(sLink(true, "30780003", "NOTIFY"), (string)oPayment["transactions"][0]["notify_url"]);
                 // PayPal sends the visitor back: the confirmation page shows the order button and places no order.
-                string sReturn = ((string)oPayment["redirect_urls"]["return_url"]).TrimStart('/') + "&paymentId=" + oPayment["id"] + "&PayerID=PAYER-30h";
+                string sReturn = new System.Uri((string)oPayment["redirect_urls"]["return_url"]).PathAndQuery.TrimStart('/') + "&paymentId=" + oPayment["id"] + "&PayerID=PAYER-30h";
                 string sPage = moApp.sRequest(sReturn);
                 Assert.Equal(0, DataMethods.glGetDBValue(oClientInfo, "OrderID", "tdWPShoppingCarts", "ShoppingCartID=" + lCartID));
                 string sButton = HttpUtility.HtmlDecode(Regex.Match(sPage, "location.href='/([^']*)'").Groups[1].Value);

@@ -24,6 +24,10 @@ Public Class LeftOutFilesTests
         Assert.Contains("<input type=""hidden"" name=""business"" value=""shop@example.org"">", sHTML)
         Assert.Contains("<input type=""hidden"" name=""quantity_1"" value=""2"">", sHTML)
         Assert.Contains("<input type=""hidden"" name=""amount_1"" value=""10.00"">", sHTML)
+        ' PayPal calls the cancel link from outside: the page's absolute address on the web root the
+        ' settings name, with the session in place of the cache token.
+        Assert.Contains("<input type=""hidden"" name=""cancel_return"" value=""" & SysOptions.sWebRootName(False, "") & "/CMS/CMS.aspx?ClientID=" &
+                        oInfo.oClientInfo.sClientID & "&SiteID=0&GroupID=0"">", sHTML)
     End Sub
 
     ' The product comes from the link status the content names. Product 9711 has 3 in stock: below the sufficient 10, from the still-available 1 on.

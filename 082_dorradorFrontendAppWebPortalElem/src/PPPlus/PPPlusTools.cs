@@ -326,15 +326,15 @@ namespace dorrador.FrontendApp.WebPortal.Elements.PPPlus
             //feedback-return...
 
             string sTmpUrl = string.Empty;
-            sTmpUrl = Base.Links.gsGetPageLink(oPortalInfo, lConfirmationPageID, 0, false, "URLTYPE=RETURN", lExecuteElementID, 0, 0);
+            sTmpUrl = Base.Links.gsGetPageLink(oPortalInfo, lConfirmationPageID, 0, false, "URLTYPE=RETURN", lExecuteElementID, 0, 0, string.Empty, true, true);
             oRedirectUrls.return_url = sTmpUrl;
 
-            sTmpUrl = Base.Links.gsGetPageLink(oPortalInfo, lCancelPageID, 0, false, "URLTYPE=CANCEL", lExecuteElementID, 0, 0);
+            sTmpUrl = Base.Links.gsGetPageLink(oPortalInfo, lCancelPageID, 0, false, "URLTYPE=CANCEL", lExecuteElementID, 0, 0, string.Empty, true, true);
             oRedirectUrls.cancel_url = sTmpUrl;
 
             // The notify link is built with the fourth argument set to true, unlike the return and
             // cancel links.
-            sTmpUrl = Base.Links.gsGetPageLink(oPortalInfo, lConfirmationPageID, 0, true, "URLTYPE=NOTIFY", lExecuteElementID, 0, 0);
+            sTmpUrl = Base.Links.gsGetPageLink(oPortalInfo, lConfirmationPageID, 0, true, "URLTYPE=NOTIFY", lExecuteElementID, 0, 0, string.Empty, true, true);
             oTransaction.notify_url = sTmpUrl;
 
             oAmount.total = gsGetCurrency(cOrderSum);
