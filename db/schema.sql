@@ -7392,3 +7392,11 @@ INSERT INTO tsSettings (Setting, SettingValue) VALUES ('SaaSContractTypeName', '
 INSERT INTO tdSalesOrderContractTypes (ContractTypeName, ContractTypeDesc) VALUES ('SaaS', 'SaaS-Hosting') ON CONFLICT DO NOTHING;
 INSERT INTO tdPrintVariantsConfig (JobID, EntityName, OrderTypeID, PrintType, FormID) VALUES (1, 'SalesOrders', 2, 'Direct', 6601)
   ON CONFLICT DO NOTHING;
+
+-- ---------------------------------------------------------------------------------------------
+-- Issue 57 (first-commit calls): a sales position's mark that its PPS order was made, that it is a
+-- bill of materials and how it shows its parts (144 sets -1 and 2 at such a product's entry), which
+-- 072's print of the position's component positions reads (the PPS order's, 116).
+-- ---------------------------------------------------------------------------------------------
+ALTER TABLE tdSalesOrderPos ADD COLUMN IF NOT EXISTS PPSOrderCreated smallint NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS IsResourceList smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ShowCombinations smallint NOT NULL DEFAULT 0;

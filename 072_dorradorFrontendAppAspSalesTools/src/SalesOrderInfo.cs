@@ -713,7 +713,7 @@ namespace dorrador.FrontendApp.AspSalesTools
                     cBaseQty = oSalesPos.oMember.get_cProp("BaseQuantity");
 
                 if (PPSOrderFunctions.gbGetUsePPSOrders(oClientInfo))
-                    sHTML = PPSOrderFunctions.gsGetComponentPrintHTMLPurchase(oClientInfo, oSalesPos.oMember.get_lProp("OrderPosID"), oSalesPos.oMember.get_lProp("ProductID"), lVariantID, cBaseQty, oSalesPos.oMember.get_lProp("PPSOrderCreated"), true, oSalesOrder.oMember.get_sProp("Language"));
+                    sHTML = PPSOrderFunctions.gsGetComponentPrintHTML(oClientInfo, oSalesPos.oMember.get_lProp("OrderPosID"), oSalesPos.oMember.get_lProp("ProductID"), lVariantID, cBaseQty, oSalesPos.oMember.get_lProp("PPSOrderCreated"), true, oSalesOrder.oMember.get_sProp("Language"));
                 else
                     sHTML = Functions.gsGetComponentPrintHTML(oClientInfo, oSalesPos.oMember.get_lProp("OrderPosID"), oSalesPos.oMember.get_lProp("ProductID"), lVariantID, cBaseQty, oSalesPos.oMember.get_lProp("ProductionOrderID"), true, oSalesOrder.oMember.get_sProp("Language"));
             }

@@ -377,6 +377,19 @@ namespace dorrador.BusinessTasks.PPS.PPSOrders
             }
             return sbHTML.Append("</table>").ToString();
         }
+
+        /// <summary>
+        /// HTML-Tabelle der Materialpositionen des PPS-Auftrags einer Verkaufsposition (tdPPSOrders.SalesOrderPosID), sobald
+        /// er angelegt ist (lPPSOrderCreated, das Kennzeichen der Position), in der Form des Einkaufs (gsGetComponentPrintHTMLPurchase).
+        /// </summary>
+        public static string gsGetComponentPrintHTML(ClientInfo oClientInfo, int lOrderPosID, int lProductID, int lVariantID, decimal cBaseQuantity,
+            int lPPSOrderCreated, bool bWithHeader, string sLanguage)
+        {
+            if (lPPSOrderCreated == 0) return "";
+            int lPPSOrderID = DataMethods.glGetDBValuePQ(oClientInfo, "PPSOrderID", "tdPPSOrders", "SalesOrderPosID=@OrderPosID ORDER BY PPSOrderID",
+                new QueryParams("OrderPosID", lOrderPosID));
+            return gsGetComponentPrintHTMLPurchase(oClientInfo, lOrderPosID, lProductID, lVariantID, cBaseQuantity, lPPSOrderID, bWithHeader, sLanguage);
+        }
     }
 
     public class PPSProposalFunctions
