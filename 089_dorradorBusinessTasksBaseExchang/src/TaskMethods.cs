@@ -539,8 +539,8 @@ namespace dorrador.BusinessTasks.Base.ExchangeConnector
                 else oTask.oMember.set_Prop("TaskDueDate", DateTime.Now);
 
                 // Done state follows IsComplete rather than Status.
-                if (oExchangeTask.IsComplete) oTask.oMember.set_Prop("TaskDone", -1);
-                else oTask.oMember.set_Prop("TaskDone", 0);
+                if (oExchangeTask.IsComplete) oTask.gbSetTaskDone();
+                else oTask.gbSetTaskNotDone();
 
 
 

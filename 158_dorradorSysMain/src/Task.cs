@@ -20,6 +20,21 @@ namespace dorrador.BusinessTasks.Base.General
             oMember.set_Prop("TaskDone", -1);
             return glSave(oClientInfo, false, false) != 0;
         }
+
+        /// <summary>
+        /// Marks the task done (TaskDone -1) or not done (0) without saving it: the caller saves it with its other values.
+        /// </summary>
+        public bool gbSetTaskDone()
+        {
+            oMember.set_Prop("TaskDone", -1);
+            return true;
+        }
+
+        public bool gbSetTaskNotDone()
+        {
+            oMember.set_Prop("TaskDone", 0);
+            return true;
+        }
     }
 
     /// <summary>

@@ -98,6 +98,30 @@ public class ExchangeConnector89Tests : IClassFixture<AspSystemTests.WebApp>
         finally { goTimerSession(); }
     }
 
+    // A task done here and opened again in the mailbox comes back not done.
+    [Fact]
+    public void TimerServiceTakesBackAReopenedTaskAsNotDone()
+    {
+        var oClientInfo = goTimerSession();
+        try
+        {
+            mConnection(oClientInfo, 8914, "Task", "ex89open", "geheim");
+            DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tsTasks (TaskID, UserName, TaskDesc, TaskDate, TaskDueDate, TaskDone, TaskState, PercentComplete, CreationDate) " +
+                "VALUES (8914, 'ADM', 'Exchange Aufgabe 89 offen', @Day, @Day, -1, 2, 100, @Day)", new QueryParams("Day", DateTime.Today));
+            mRunTimer(oClientInfo);
+
+            var oExchangeTask = goMailbox("ex89open").FindItems(WellKnownFolderName.Tasks, null, new ItemView(100)).Cast<Task>().Single(o => o.Subject == "Exchange Aufgabe 89 offen");
+            Assert.True(oExchangeTask.IsComplete);
+            oExchangeTask.Status = TaskStatus.InProgress;
+            oExchangeTask.PercentComplete = 50;
+            oExchangeTask.Update(ConflictResolutionMode.AlwaysOverwrite);
+            mRunTimer(oClientInfo);
+
+            Assert.Equal(1, DataMethods.glGetDBCount(oClientInfo, "tsTasks", "TaskID=8914 AND TaskDone=0 AND TaskState=1 AND PercentComplete=50"));
+        }
+        finally { goTimerSession(); }
+    }
+
     [Fact]
     public void TimerServiceTakesBackAnAppointmentWithItsTimesAndANewContact()
     {
