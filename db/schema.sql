@@ -7396,7 +7396,12 @@ INSERT INTO tdPrintVariantsConfig (JobID, EntityName, OrderTypeID, PrintType, Fo
 -- ---------------------------------------------------------------------------------------------
 -- Issue 57 (first-commit calls): a sales position's mark that its PPS order was made, that it is a
 -- bill of materials and how it shows its parts (144 sets -1 and 2 at such a product's entry), which
--- 072's print of the position's component positions reads (the PPS order's, 116).
+-- 072's print of the position's component positions reads (the PPS order's, 116); the purchase
+-- orders' entity with its description, which 129's invoice line list names in an order's caption
+-- (Dictionary.wfEntityFromEntityList).
 -- ---------------------------------------------------------------------------------------------
 ALTER TABLE tdSalesOrderPos ADD COLUMN IF NOT EXISTS PPSOrderCreated smallint NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS IsResourceList smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ShowCombinations smallint NOT NULL DEFAULT 0;
+INSERT INTO tsEntities (EntityName, EntityID, DBTableName, DBIndexField, DBIndexFieldType, DescriptionField)
+  VALUES ('PurchaseOrders', 0, 'tdPurchaseOrders', 'OrderID', 1, 'OrderNumber') ON CONFLICT DO NOTHING;
+UPDATE tsEntities SET ItemDescription = 'Bestellungen' WHERE EntityName = 'PurchaseOrders' AND ItemDescription IS NULL;

@@ -70,5 +70,13 @@ namespace dorrador.BusinessTasks.Reporting.wfIRptInterface
 			wfVAlignTop,
 			wfVAlignBottom,
 		}
+
+		/// <summary>
+		/// Entities by their tsEntities.EntityName (Dictionary.wfEntityFromEntityList names them for the user)
+		/// </summary>
+		public enum wfEnumEntities
+		{
+			PurchaseOrders
+		}
 	}
 }

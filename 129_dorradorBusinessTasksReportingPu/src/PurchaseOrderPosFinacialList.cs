@@ -190,7 +190,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
                                 // failing.
                                 if (!rs.EOF)
                                 {
-                                    sRV = rs.get_Fields("OrderNumber").sValue + " " + Dictionary.gsTranslate(oClientInfo, "PurchaseOrders") + ": " + rs.get_Fields("ReferenceText").sValue + " - " + rs.get_Fields("SupplierNumber").sValue + " (" + rs.get_Fields("Matchcode").sValue + ")";
+                                    sRV = rs.get_Fields("OrderNumber").sValue + " " + Dictionary.wfEntityFromEntityList(oClientInfo, PublicEnums.wfEnumEntities.PurchaseOrders) + ": " + rs.get_Fields("ReferenceText").sValue + " - " + rs.get_Fields("SupplierNumber").sValue + " (" + rs.get_Fields("Matchcode").sValue + ")";
                                     rs = null;
                                 }
                             }

@@ -115,5 +115,17 @@ namespace dorrador.Sys.Main
             if (string.IsNullOrEmpty(sDesc)) return sField;
             return gsTranslateUserLanguage(oClientInfo, sDesc, sLanguage);
         }
+
+        /// <summary>
+        /// The name of an entity for the user, the entity named by an enum member (its name is the
+        /// entity's tsEntities.EntityName): its ItemDescription, translated; the name when it has none.
+        /// </summary>
+        public static string wfEntityFromEntityList(ClientInfo oClientInfo, System.Enum nEntity)
+        {
+            string sDesc = DataMethods.gsGetDBValueCachePQ(oClientInfo, "ItemDescription", "tsEntities", "EntityName=@EntityName",
+                new QueryParams("EntityName", nEntity.ToString()), "", Data.PublicEnums.wfEnumDataSources.wfDataSourceSystem);
+            if (string.IsNullOrEmpty(sDesc)) return nEntity.ToString();
+            return gsTranslate(oClientInfo, sDesc);
+        }
     }
 }

@@ -157,6 +157,8 @@ public class ReportRows26PurchaseTests
             Assert.Equal(new[] { "0", "2604071" }, gasColumn(rs, "RptGroupValue"));
             Assert.Equal("KS-264: Werkstatt 264", msGroup("CostCenter", "2604071", "Title"));
             Assert.Contains("|20,00|", msGroup("CostCenter", "2604071", "Footer"));
+            // By order: its number, the purchase orders' entity name, reference and supplier.
+            Assert.Equal("R-26456 Bestellungen:  - 26401 (H4 Lief A)", msGroup("Order", "2604056", "Title"));
         }
         finally { mDelete(oClientInfo); }
     }
