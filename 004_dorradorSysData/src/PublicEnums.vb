@@ -99,4 +99,12 @@ Public Class PublicEnums
     Enum wfEnumCustomerType
         wfCtBuyer = 1
     End Enum
+
+    ''' <summary>
+    ''' The level a general property (158 GeneralProperties) is read at: DivisionConvLevel reads the
+    ''' division's row, where the division has none the row for all divisions (0).
+    ''' </summary>
+    Enum wfConvLevel
+        DivisionConvLevel = 1
+    End Enum
 End Class

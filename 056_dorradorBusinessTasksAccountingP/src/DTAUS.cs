@@ -91,7 +91,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
          sBatchNumberSender = StringFunctions.Left(sBatchNumberSender + "         ",10); 	//10 Stellen für Beleg
          // --------- Name des Absenders kommt aus der Datenbank-Beschreibung ---------------
          string sAbsSectionName;
-         sAbsSectionName = msConvertName(oClientInfo, GeneralProperties.gsGetGeneralProperty(oClientInfo, "DatabaseDesc", null, 0, 0));
+         sAbsSectionName = msConvertName(oClientInfo, GeneralProperties.gsGetGeneralProperty(oClientInfo, "DatabaseDesc", null, 0, PublicEnums.wfConvLevel.DivisionConvLevel));
          // The sender name fills a fixed 27-character field: shorter names are space-padded,
          // longer ones cut off.
          sAbsSectionName = StringFunctions.Left(sAbsSectionName + new string(Convert.ToChar(" "), 27), 27);
@@ -435,7 +435,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
 		{
          // Defaults to false, so purpose texts are converted only when the property is switched
          // on.
-         return GeneralProperties.gbGetGeneralProperty(oClientInfo, "DTAUS_Replace_DescText", false, oClientInfo.oClientProperties.lDivisionNr, 0);
+         return GeneralProperties.gbGetGeneralProperty(oClientInfo, "DTAUS_Replace_DescText", false, oClientInfo.oClientProperties.lDivisionNr, PublicEnums.wfConvLevel.DivisionConvLevel);
       }
 
       /// <summary>
@@ -453,7 +453,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
          int lConvertType;
          // -1 spells umlauts out in two letters, 2 maps them to single replacement characters, 0
          // skips the character filter below.
-         lConvertType = GeneralProperties.glGetGeneralProperty(oClientInfo, "DTAUS_Replace_Chars", null, oClientInfo.oClientProperties.lDivisionNr, 0);
+         lConvertType = GeneralProperties.glGetGeneralProperty(oClientInfo, "DTAUS_Replace_Chars", null, oClientInfo.oClientProperties.lDivisionNr, PublicEnums.wfConvLevel.DivisionConvLevel);
          if (lConvertType == -1)	// Konvertieren mit Basic-Charset
          {
             // Runs after upper-casing, so lower-case umlauts are caught too; "ß" is untouched by

@@ -2,7 +2,7 @@ using System;
 
 namespace dorrador.BusinessTasks.Accounting.PaymentProposal
 {
-    public class PublicEnums
+    public class PublicEnums : dorrador.Sys.Data.PublicEnums
     {
         public enum wfEnumPaymentProposalTypes
         {

@@ -21,24 +21,34 @@ namespace dorrador.Sys.Main
 
         private const string msKeyClause = "PropertyName=@PropertyName AND DivisionNr=@DivisionNr AND FiscalYear=@FiscalYear";
 
-        public static object gvntGetGeneralProperty(ClientInfo oClientInfo, string sName, object vntDefault = null, int lDivision = 0, int lYear = 0)
+        /// <summary>
+        /// vntYear is the fiscal year, or the level (Data.PublicEnums.wfConvLevel): DivisionConvLevel
+        /// reads the division's row (fiscal year 0), where the division has none the row for all
+        /// divisions.
+        /// </summary>
+        public static object gvntGetGeneralProperty(ClientInfo oClientInfo, string sName, object vntDefault = null, int lDivision = 0, object vntYear = null)
         {
-            return DataMethods.gvntGetDBValuePQ(oClientInfo, "PropertyValue", msTable, msKeyClause, moKey(sName, lDivision, lYear), vntDefault);
+            if (!(vntYear is Data.PublicEnums.wfConvLevel))
+                return DataMethods.gvntGetDBValuePQ(oClientInfo, "PropertyValue", msTable, msKeyClause, moKey(sName, lDivision, DataTypeFunctions.glCInt(vntYear)), vntDefault);
+            // A missing row reads as DBNull.
+            object vntValue = gvntGetGeneralProperty(oClientInfo, sName, null, lDivision);
+            if ((vntValue == null || vntValue is System.DBNull) && lDivision != 0) vntValue = gvntGetGeneralProperty(oClientInfo, sName);
+            return vntValue == null || vntValue is System.DBNull ? vntDefault : vntValue;
         }
 
-        public static string gsGetGeneralProperty(ClientInfo oClientInfo, string sName, string sDefault = "", int lDivision = 0, int lYear = 0)
+        public static string gsGetGeneralProperty(ClientInfo oClientInfo, string sName, string sDefault = "", int lDivision = 0, object vntYear = null)
         {
-            return DataTypeFunctions.gsCStr(gvntGetGeneralProperty(oClientInfo, sName, sDefault ?? "", lDivision, lYear));
+            return DataTypeFunctions.gsCStr(gvntGetGeneralProperty(oClientInfo, sName, sDefault ?? "", lDivision, vntYear));
         }
 
-        public static int glGetGeneralProperty(ClientInfo oClientInfo, string sName, int? lDefault = null, int lDivision = 0, int lYear = 0)
+        public static int glGetGeneralProperty(ClientInfo oClientInfo, string sName, int? lDefault = null, int lDivision = 0, object vntYear = null)
         {
-            return DataTypeFunctions.glCInt(gvntGetGeneralProperty(oClientInfo, sName, lDefault ?? 0, lDivision, lYear));
+            return DataTypeFunctions.glCInt(gvntGetGeneralProperty(oClientInfo, sName, lDefault ?? 0, lDivision, vntYear));
         }
 
-        public static bool gbGetGeneralProperty(ClientInfo oClientInfo, string sName, bool bDefault = false, int lDivision = 0, int lYear = 0)
+        public static bool gbGetGeneralProperty(ClientInfo oClientInfo, string sName, bool bDefault = false, int lDivision = 0, object vntYear = null)
         {
-            return DataTypeFunctions.gbCBool(gvntGetGeneralProperty(oClientInfo, sName, bDefault, lDivision, lYear));
+            return DataTypeFunctions.gbCBool(gvntGetGeneralProperty(oClientInfo, sName, bDefault, lDivision, vntYear));
         }
 
         /// <summary>
@@ -46,10 +56,8 @@ namespace dorrador.Sys.Main
         /// </summary>
         public static string gsGetGeneralPropertyDefault(ClientInfo oClientInfo, string sName, string sDefault, int lDivision)
         {
-            // A missing row reads as DBNull.
-            object vntValue = gvntGetGeneralProperty(oClientInfo, sName, null, lDivision, 0);
-            if ((vntValue == null || vntValue is System.DBNull) && lDivision != 0) vntValue = gvntGetGeneralProperty(oClientInfo, sName, null, 0, 0);
-            return vntValue == null || vntValue is System.DBNull ? sDefault : DataTypeFunctions.gsCStr(vntValue);
+            object vntValue = gvntGetGeneralProperty(oClientInfo, sName, null, lDivision, Data.PublicEnums.wfConvLevel.DivisionConvLevel);
+            return vntValue == null ? sDefault : DataTypeFunctions.gsCStr(vntValue);
         }
 
         /// <summary>
