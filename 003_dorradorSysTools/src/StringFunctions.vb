@@ -182,6 +182,11 @@ Public Class StringFunctions
         Return Replace(sExpression, sFind, CStr(lReplace), bBinaryMode)
     End Function
 
+    ' A character (as C# callers pass StringFunctions.Chr(...)) goes in as itself, not as its code.
+    Public Shared Function Replace(sExpression As String, sFind As String, cReplace As Char, Optional bBinaryMode As Boolean = True) As String
+        Return Replace(sExpression, sFind, CStr(cReplace), bBinaryMode)
+    End Function
+
     Public Shared Function ReplaceFirst(sExpression As String, sFind As String, sReplace As String, Optional bBinaryMode As Boolean = True) As String
         Return ReplaceFirst(sExpression, sFind, sReplace, bBinaryMode, 0)
     End Function
