@@ -7392,3 +7392,12 @@ INSERT INTO tsSettings (Setting, SettingValue) VALUES ('SaaSContractTypeName', '
 INSERT INTO tdSalesOrderContractTypes (ContractTypeName, ContractTypeDesc) VALUES ('SaaS', 'SaaS-Hosting') ON CONFLICT DO NOTHING;
 INSERT INTO tdPrintVariantsConfig (JobID, EntityName, OrderTypeID, PrintType, FormID) VALUES (1, 'SalesOrders', 2, 'Direct', 6601)
   ON CONFLICT DO NOTHING;
+
+-- ---------------------------------------------------------------------------------------------
+-- Issue 57 (an entity's description in the form asked for, 158 Entities.gsGetEntityDesc): the
+-- number field (ExternalIndexField) of the entities whose records the reports give with their
+-- number or code (customers, products, cost centers and objectives, support cases).
+-- ---------------------------------------------------------------------------------------------
+UPDATE tsEntities e SET ExternalIndexField = v.f FROM (VALUES ('Customers', 'CustomerNumber'), ('Products', 'ProductNumber'),
+  ('CostCenter', 'CostCenterNumber'), ('CostObjectives', 'CostObjectiveNumber'), ('SupportCases', 'CaseNumber')) v(n, f)
+  WHERE e.EntityName = v.n AND COALESCE(e.ExternalIndexField, '') = '';

@@ -85,9 +85,9 @@ namespace dorrador.BusinessTasks.Reporting.CMS
 				if (rs["HIDDENLogValue"].sValue.bIsNotNullOrEmpty())
 				{
 					if (rs["HIDDENSiteLogtype"].sValue.bIsNotNullOrEmpty())
-						rs["Detail"].Value = dorrador.Sys.Main.Entities.gsGetEntityDesc(oClientInfo, rs["HIDDENSiteLogtype"].sValue, rs["HIDDENLogValue"].sValue);
+						rs["Detail"].Value = dorrador.Sys.Main.Entities.gsGetEntityDesc(oClientInfo, rs["HIDDENSiteLogtype"].sValue, rs["HIDDENLogValue"].sValue, wfEnumEntityDescType.EntityDesc);
 					else if (rs["HIDDENSiteGroupLogtype"].sValue.bIsNotNullOrEmpty())
-						rs["Detail"].Value = dorrador.Sys.Main.Entities.gsGetEntityDesc(oClientInfo, rs["HIDDENSiteGroupLogtype"].sValue, rs["HIDDENLogValue"].sValue);
+						rs["Detail"].Value = dorrador.Sys.Main.Entities.gsGetEntityDesc(oClientInfo, rs["HIDDENSiteGroupLogtype"].sValue, rs["HIDDENLogValue"].sValue, wfEnumEntityDescType.EntityDesc);
 				}
 				rs.MoveNext();
 			}

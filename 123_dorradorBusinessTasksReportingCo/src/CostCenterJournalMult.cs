@@ -34,9 +34,9 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting {
             }
             const string cEntity = "CostCenter";
             string psCaption = Dictionary.gsTranslate(oClientInfo, "Kostenstellenjournale von") + " " + 
-                               Entities.gsGetEntityDesc(oClientInfo, cEntity, plngCostCenterFrom) + " " + 
+                               Entities.gsGetEntityDesc(oClientInfo, cEntity, plngCostCenterFrom, wfEnumEntityDescType.wfDescBoth) + " " + 
                                Dictionary.gsTranslate(oClientInfo, "bis") + " " + 
-                               Entities.gsGetEntityDesc(oClientInfo, cEntity, plngCostCenterTo);
+                               Entities.gsGetEntityDesc(oClientInfo, cEntity, plngCostCenterTo, wfEnumEntityDescType.wfDescBoth);
             return psCaption;
         }
 
@@ -56,7 +56,7 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting {
                     // Gruppenstring für Gruppenkopf nach Kostenstelle
                     int pnCostCenterID = DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", ""));
                     // Kostenstelle
-                    psInfoString = psInfoString + " " + Dictionary.gsTranslate(oClientInfo, "Kostenstelle:") + " " + Entities.gsGetEntityDesc(oClientInfo, "CostCenter", pnCostCenterID);
+                    psInfoString = psInfoString + " " + Dictionary.gsTranslate(oClientInfo, "Kostenstelle:") + " " + Entities.gsGetEntityDesc(oClientInfo, "CostCenter", pnCostCenterID, wfEnumEntityDescType.wfDescBoth);
                     // "-1" is the checked value here. The $PageBreak$ marker has to come first in
                     // the string, so it is prepended after the text has been built.
                     if (XmlFunctions.gsGetXMLText(sParams, "chkNewPage", "") == "-1") {
@@ -394,7 +394,7 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting {
             // The translated single space is prepended to the cost center description. That
             // combined text is then appended to "Summe" and passed through gsTranslate again as
             // one string.
-            string psNameGroup = Dictionary.gsTranslate(oClientInfo, " ") + " " + Entities.gsGetEntityDesc(oClientInfo, "CostCenter", pnCostCenterID);
+            string psNameGroup = Dictionary.gsTranslate(oClientInfo, " ") + " " + Entities.gsGetEntityDesc(oClientInfo, "CostCenter", pnCostCenterID, wfEnumEntityDescType.wfDescBoth);
             if (cboView != "Compact") {
                 poRptFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "");
                 poRptFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "");

@@ -21,7 +21,7 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting
             int lSupplierID = DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sParams, "txtSupplierID", ""));
 
             sReturn = Dictionary.gsTranslate(oClientInfo, "Lieferantenartikelumsätze nach Kostenstelle") 
-                    + "<br>" + Entities.gsGetEntityDesc(oClientInfo, "Suppliers", lSupplierID);
+                    + "<br>" + Entities.gsGetEntityDesc(oClientInfo, "Suppliers", lSupplierID, Sys.Main.PublicEnums.wfEnumEntitySpecialViews.lDescription);
 
             return sReturn;
         }
@@ -33,7 +33,7 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting
                 string sCostCenter;
                 // For the group line the group value is a cost center ID (rptGroupValue of the
                 // body), shown as its description.
-                sCostCenter = Entities.gsGetEntityDesc(oClientInfo, "CostCenter", XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", ""));
+                sCostCenter = Entities.gsGetEntityDesc(oClientInfo, "CostCenter", XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", ""), Sys.Main.PublicEnums.wfEnumEntitySpecialViews.lDescription);
                 return sCostCenter;
             }
             else

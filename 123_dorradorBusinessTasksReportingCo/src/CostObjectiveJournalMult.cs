@@ -38,8 +38,8 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting
                 lCostObjectiveTo = DataMethods.glGetDBValue(oClientInfo, "CostObjectiveID", "tdCostObjectives", "CostObjectiveNumber= (select MAX(CostObjectiveNumber)  from tdCostObjectives)");
 
             string sEntityName = "CostObjectives";
-            string sCaption = Dictionary.gsTranslate(oClientInfo, "Kostenträgerjournale von") + " " + Entities.gsGetEntityDesc(oClientInfo, sEntityName, lCostObjectiveFrom) + " " +
-                Dictionary.gsTranslate(oClientInfo,"bis") + " " + Entities.gsGetEntityDesc(oClientInfo, sEntityName, lCostObjectiveTo);
+            string sCaption = Dictionary.gsTranslate(oClientInfo, "Kostenträgerjournale von") + " " + Entities.gsGetEntityDesc(oClientInfo, sEntityName, lCostObjectiveFrom, wfEnumEntityDescType.lngList) + " " +
+                Dictionary.gsTranslate(oClientInfo,"bis") + " " + Entities.gsGetEntityDesc(oClientInfo, sEntityName, lCostObjectiveTo, wfEnumEntityDescType.lngList);
             return sCaption;
         }
 
@@ -50,7 +50,7 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting
             if (nInfoString == dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
             {
                 int lCostObjective = Sys.Tools.DataTypeFunctions.glCInt(Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "RptGroupValue"));
-                sInfoString += " " + Dictionary.gsTranslate(oClientInfo, "Kostenträger:") + " " + Entities.gsGetEntityDesc(oClientInfo, "CostObjectives", lCostObjective);
+                sInfoString += " " + Dictionary.gsTranslate(oClientInfo, "Kostenträger:") + " " + Entities.gsGetEntityDesc(oClientInfo, "CostObjectives", lCostObjective, wfEnumEntityDescType.lngList);
 
 
                 // A checkbox value of "-1" means checked. The "$PageBreak$" prefix makes each
@@ -459,7 +459,7 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting
 
             // The label is built as "Summe" plus a translated blank plus the cost-object
             // description, and the whole text is then passed through translation again.
-            string sText = Dictionary.gsTranslate(oClientInfo, " ") + " " + Entities.gsGetEntityDesc(oClientInfo, "CostObjectives", lCostObjective);
+            string sText = Dictionary.gsTranslate(oClientInfo, " ") + " " + Entities.gsGetEntityDesc(oClientInfo, "CostObjectives", lCostObjective, wfEnumEntityDescType.lngList);
             if (sDetailValue != "Compact")
             {
                 oRptFooter.gAddItem("".ToString(), wfIRptInterface.PublicEnums.wfEnumAligns.Right);

@@ -34,7 +34,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 					arrSplitMonth = System.Convert.ToString(Sys.Main.GeneralProperties.gvntGetSysConstant(oClientInfo, "PeriodNames", null)).Split(';');
 					string[] arrSplit = sGroup.Split(';');
 					int lMonthNr = System.Convert.ToInt32(arrSplit[1]);
-					arrSplit[2] = Sys.Main.Entities.gsGetEntityDesc(oClientInfo, "ProductGroups", arrSplit[2]);
+					arrSplit[2] = Sys.Main.Entities.gsGetEntityDesc(oClientInfo, "ProductGroups", arrSplit[2], Sys.Main.PublicEnums.wfEnumEntityDescType.ClientLanguage);
 					return arrSplitMonth[lMonthNr-1] + " " + arrSplit[0] + " - " + Dictionary.gsTranslate(oClientInfo, "Artikelgruppe:") + " " + arrSplit[2];
 				}
 			}

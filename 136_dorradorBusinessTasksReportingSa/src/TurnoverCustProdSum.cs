@@ -21,7 +21,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             int lCustomerID = DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sParams, "txtCustomer", ""));
             if (lCustomerID != 0)
             {
-                string sCustomerDesc = Main.Entities.gsGetEntityDesc(oClientInfo, "Customers", lCustomerID);
+                string sCustomerDesc = Main.Entities.gsGetEntityDesc(oClientInfo, "Customers", lCustomerID, Main.PublicEnums.wfEnumEntityDescMode.Code);
                 sCaption = StringFunctions.Replace(Main.Dictionary.gsTranslate(oClientInfo, "Umsätze Kunde $1 nach Artikeln "), "$1", sCustomerDesc, true);
             }
             else

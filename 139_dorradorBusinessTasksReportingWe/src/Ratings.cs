@@ -135,7 +135,7 @@ namespace dorrador.BusinessTasks.Reporting.WebPortal
 							rs["EntName"].Value = "Supportfall";
 							break;
 					}
-                    rs["RecDesc"].Value = dorrador.Sys.Main.Entities.gsGetEntityDesc(oClientInfo, rs["hiddenRatingEntity"].sValue, rs["hiddenRecID"].lValue);
+                    rs["RecDesc"].Value = dorrador.Sys.Main.Entities.gsGetEntityDesc(oClientInfo, rs["hiddenEntID"].lValue, rs["hiddenRecID"].lValue, wfEnumEntityDescType.wfLookupDescAndMatchcode);
 					rs.MoveNext();
 				}
 			}

@@ -4,7 +4,17 @@ using dorrador.Sys.Xml;
 
 namespace dorrador.Sys.Main
 {
-    public enum wfEnumEntityDescType { wfEnumEntityDescDefault = 0, enumEntityDescType_Main = 0, wfECEDT_Short = 0 }
+    /// <summary>
+    /// The form of a record's description (Entities.gsGetEntityDesc), numbered as 077's list columns
+    /// number it: 1 the description (DescriptionField), 2 the list form (the description), 3 a
+    /// control's or lookup's (number, description), 5 the number alone (the code), 15 the full form
+    /// (number, description, matchcode, in the client's language); 0 and the others the description.
+    /// Added to one of them, 16 adds the matchcode (the Matchcode column of the entity's table), 32
+    /// gives the description in the client's language. The number is the ExternalIndexField, else a
+    /// text key; the parts are joined by ", ", each once.
+    /// </summary>
+    public enum wfEnumEntityDescType { wfEnumEntityDescDefault = 0, enumEntityDescType_Main = 0, wfECEDT_Short = 0,
+        EntityDesc = 1, lngList = 2, wfDescBoth = 3, wfLookupDescAndMatchcode = 3 + 16 }
 
     /// <summary>
     /// The program's entities (Customers, Products, SalesOrders ...) as tsEntities describes them:
@@ -13,6 +23,16 @@ namespace dorrador.Sys.Main
     /// </summary>
     public class Entities
     {
+        /// <summary>
+        /// The description forms under the names 125 and 135 give them (Entities.PublicEnums and, as
+        /// its base, Sys.Main.PublicEnums): inherited, a using static of PublicEnums leaves the name
+        /// to the wfEnumEntityDescType above.
+        /// </summary>
+        public class PublicEnums
+        {
+            public enum wfEnumEntityDescType { ClientLanguage = 32, wfDescFull = 15 }
+        }
+
         private static Recordset mrsEntity(ClientInfo oClientInfo, string sClause, QueryParams oParams)
         {
             return DataMethods.grsGetDBRecordsetCachePQ(oClientInfo, "*", "tsEntities", sClause, oParams, "", "",
@@ -61,19 +81,38 @@ namespace dorrador.Sys.Main
         }
 
         /// <summary>
-        /// The description (DescriptionField) of one record of the entity, read from the
+        /// One record of the entity described in the form nDescType asks for (wfEnumEntityDescType's
+        /// numbers, as any enum or number): the description (DescriptionField) is read from the
         /// DescriptionTable row that DescriptionClause ties to it where the entity names one (as
-        /// 108's report columns read it). The description type of the callers is accepted; every
-        /// type gives that field.
+        /// 108's report columns read it). "" for an unknown entity or record.
         /// </summary>
         public static string gsGetEntityDesc(ClientInfo oClientInfo, string sEntity, object vntRecordID, object nDescType = null)
         {
             Recordset rs = mrsEntity(oClientInfo, sEntity);
-            if (rs.EOF || string.IsNullOrEmpty(rs["DescriptionField"].sValue)) return "";
-            string sField = rs["DescriptionField"].sValue;
-            if (!string.IsNullOrEmpty(rs["DescriptionTable"].sValue))
+            if (rs.EOF) return "";
+            int lType = nDescType is System.Enum ? System.Convert.ToInt32(nDescType) : DataTypeFunctions.glCInt(nDescType), lForm = lType & 15;
+            string sField = rs["DescriptionField"].sValue, sNumber = rs["ExternalIndexField"].sValue;
+            if (string.IsNullOrEmpty(sField)) sField = "''";
+            else if (!string.IsNullOrEmpty(rs["DescriptionTable"].sValue))
                 sField = "(SELECT " + sField + " FROM " + rs["DescriptionTable"].sValue + " WHERE " + rs["DescriptionClause"].sValue + ")";
-            return DataMethods.gsGetDBValue(oClientInfo, sField, rs["DBTableName"].sValue, msClause(rs, vntRecordID));
+            if (string.IsNullOrEmpty(sNumber)) sNumber = rs["DBIndexFieldType"].lValue == 0 || rs["DBIndexFieldType"].lValue == 3 ? rs["DBIndexField"].sValue : "''";
+            Recordset rsRecord = DataMethods.grsGetDBRecordset(oClientInfo, sNumber + " AS wfEntityNumber," + sField + " AS wfEntityDesc" +
+                ((lType & 16) != 0 || lForm == 15 ? ",*" : ""), rs["DBTableName"].sValue, msClause(rs, vntRecordID));
+            if (rsRecord.EOF) return "";
+            string sDesc = (lType & 32) != 0 || lForm == 15 ? Dictionary.gsTranslate(oClientInfo, rsRecord[1].sValue) : rsRecord[1].sValue;
+            string[] asAll = { lForm == 3 || lForm == 5 || lForm == 15 ? rsRecord[0].sValue : "", lForm == 5 ? "" : sDesc,
+                ((lType & 16) != 0 || lForm == 15) && rsRecord.Fields.get_bItemExists("Matchcode") ? rsRecord["Matchcode"].sValue : "" };
+            var asParts = new System.Collections.Generic.List<string>();
+            foreach (string sPart in asAll) if (!string.IsNullOrEmpty(sPart) && !asParts.Contains(sPart)) asParts.Add(sPart);
+            return string.Join(", ", asParts);
+        }
+
+        /// <summary>
+        /// As above, the entity given by its number (tsEntities.EntityID).
+        /// </summary>
+        public static string gsGetEntityDesc(ClientInfo oClientInfo, int lEntityID, object vntRecordID, object nDescType = null)
+        {
+            return gsGetEntityDesc(oClientInfo, gsGetEntityName(oClientInfo, lEntityID), vntRecordID, nDescType);
         }
 
         /// <summary>

@@ -1,7 +1,13 @@
 namespace dorrador.Sys.Main
 {
-    public class PublicEnums
+    public class PublicEnums : Entities.PublicEnums
     {
+        /// <summary>
+        /// Forms of Entities.gsGetEntityDesc (wfEnumEntityDescType's numbers): the description, the
+        /// number alone (the code).
+        /// </summary>
+        public enum wfEnumEntitySpecialViews { lDescription = 1 }
+        public enum wfEnumEntityDescMode { Code = 5 }
         /// <summary>
         /// Selects which page size setting glGetPageSize reads.
         /// </summary>
