@@ -7405,3 +7405,12 @@ ALTER TABLE tdSalesOrderPos ADD COLUMN IF NOT EXISTS PPSOrderCreated smallint NO
 INSERT INTO tsEntities (EntityName, EntityID, DBTableName, DBIndexField, DBIndexFieldType, DescriptionField)
   VALUES ('PurchaseOrders', 0, 'tdPurchaseOrders', 'OrderID', 1, 'OrderNumber') ON CONFLICT DO NOTHING;
 UPDATE tsEntities SET ItemDescription = 'Bestellungen' WHERE EntityName = 'PurchaseOrders' AND ItemDescription IS NULL;
+
+-- ---------------------------------------------------------------------------------------------
+-- Issue 57 (an entity's description in the form asked for, 158 Entities.gsGetEntityDesc): the
+-- number field (ExternalIndexField) of the entities whose records the reports give with their
+-- number or code (customers, products, cost centers and objectives, support cases).
+-- ---------------------------------------------------------------------------------------------
+UPDATE tsEntities e SET ExternalIndexField = v.f FROM (VALUES ('Customers', 'CustomerNumber'), ('Products', 'ProductNumber'),
+  ('CostCenter', 'CostCenterNumber'), ('CostObjectives', 'CostObjectiveNumber'), ('SupportCases', 'CaseNumber')) v(n, f)
+  WHERE e.EntityName = v.n AND COALESCE(e.ExternalIndexField, '') = '';
