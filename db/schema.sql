@@ -1369,7 +1369,9 @@ INSERT INTO tsUserCombo (UserComboName, BusinessComponent, BusinessTaskFullName)
 -- record (078 EMailCurrentUser).
 ALTER TABLE tsUsers ADD COLUMN IF NOT EXISTS UserEMail varchar(255);
 UPDATE tsUsers SET UserEMail = 'employee@example.org' WHERE UserInitials = 'EMP';
-ALTER TABLE tdAddresses ADD COLUMN IF NOT EXISTS EMail varchar(255), ADD COLUMN IF NOT EXISTS Matchcode varchar(100);
+-- An address's and a contact's mail compare without case (nocase), as SQL Server compares them: a
+-- mail's sender is found in other capitals (158 EMailAddress.SetInfoFromEMail) (issue 58).
+ALTER TABLE tdAddresses ADD COLUMN IF NOT EXISTS EMail varchar(255) COLLATE nocase, ADD COLUMN IF NOT EXISTS Matchcode varchar(100);
 CREATE TABLE IF NOT EXISTS tdEmployees (EmployeeID integer PRIMARY KEY, AddressID integer, UserAccount varchar(50),
   -- the HRM master data that 041's employee lists read
   EmployeeGroup varchar(50), EmployeeState integer NOT NULL DEFAULT 0, Division integer NOT NULL DEFAULT 0, Birthdate timestamp, Sex integer NOT NULL DEFAULT 0,
@@ -1383,7 +1385,7 @@ CREATE TABLE IF NOT EXISTS tdEmployees (EmployeeID integer PRIMARY KEY, AddressI
   TaxationClass integer NOT NULL DEFAULT 0, TaxationChildFree numeric(19,4) NOT NULL DEFAULT 0, TaxationFreeAmountMonth numeric(19,4) NOT NULL DEFAULT 0,
   TaxationFreeAmountYear numeric(19,4) NOT NULL DEFAULT 0, BankIdentifierID integer NOT NULL DEFAULT 0, BankInstitutAccountNumber varchar(50),
   BankInstitutAccountOwnerName varchar(100), BankInstitutAccountOwnerPostalCode varchar(20), BankInstitutAccountOwnerCity varchar(100));
-CREATE TABLE IF NOT EXISTS tdContacts (ContactID integer PRIMARY KEY, AddressID integer, EMail varchar(255), Matchcode varchar(100));
+CREATE TABLE IF NOT EXISTS tdContacts (ContactID integer PRIMARY KEY, AddressID integer, EMail varchar(255) COLLATE nocase, Matchcode varchar(100));
 CREATE TABLE IF NOT EXISTS tdMailingLists (MailingListID integer PRIMARY KEY, MailingListDesc varchar(255), EMail varchar(255));
 INSERT INTO tdAddresses (AddressID, EMail, Matchcode) VALUES (9770, 'sales@example.org', 'Sales') ON CONFLICT DO NOTHING;
 INSERT INTO tdEmployees (EmployeeID, AddressID, UserAccount) VALUES (9770, 9770, 'EMP') ON CONFLICT DO NOTHING;
