@@ -7,6 +7,8 @@
 // http://127.0.0.1/api/); then it writes eBay's address, which the proxy reads from the environment
 // (EBAY_TRADING_API_URL), as its one line of output and runs until it is ended.
 // eBay's site-wide data of the German site (77) are its own small table, as the geocoder's addresses.
+// It also runs the SMTP server (stubs/SmtpMailServer) on SMTP's port 25 of 127.0.0.1, keeping the mails
+// in /var/lib/dorrador/mails, and sets the option SMTPServer (registry, Options) to 127.0.0.1.
 using System;
 using System.Threading;
 using dorrador.Sys.Data;
@@ -23,6 +25,8 @@ static class Program
         var oShopware = new ShopwareServer.ShopwareServer();
         var oMagento = new MagentoServer.MagentoServer();
         var oDatev = new DatevOnlineServer.DatevOnlineServer();
+        // The SMTP server on SMTP's port 25, where the program sends unless a mail folder names a server.
+        var oSmtp = new SmtpMailServer.SmtpMailServer("/var/lib/dorrador/mails", 25);
 
         var oGermany = new EbayTradingServer.EbayTradingServer.Site { CategoryVersion = "1" };
         oGermany.Currencies.Add("EUR");
@@ -42,6 +46,7 @@ static class Program
         User.gbSetUserPreference(oClientInfo, "BasePayPal_URL", oPayPal.BaseUrl, false, true);
         DataMethods2.glDBUpdatePQ(oClientInfo, "tdSCShops", "APIURL=@URL", "APIURL='http://127.0.0.1/rest/'", new QueryParams("URL", oMagento.BaseUrl));
         DataMethods2.glDBUpdatePQ(oClientInfo, "tdSCShops", "APIURL=@URL", "APIURL='http://127.0.0.1/api/'", new QueryParams("URL", oShopware.BaseUrl));
+        dorrador.Sys.Tools.RegistryFunctions.gbSetRegistryValueString("Options", "SMTPServer", "127.0.0.1", true);
         oClientInfo.Dispose();
         Console.WriteLine(oEbay.Url);
         Thread.Sleep(Timeout.Infinite);
