@@ -334,6 +334,33 @@ public class DialogSavePagesTests : IClassFixture<AspSystemTests.WebApp>
         DataMethods2.glDBDelete(oClientInfo, "tdWarehouseTypes", "WarehouseTypeID=3500001");
     }
 
+    // Issue 60: a saved record's required field (the table definition's REQUIRED with its MESSAGE)
+    // cannot be cleared: a warehouse's description posted empty and a calculation scheme's left out
+    // of the new values are refused with Missing;<field>, and the stored values stay.
+    [Fact]
+    public void ClearingARequiredFieldOfASavedRecordIsRefused()
+    {
+        var oClientInfo = goSession();
+        Issue27IDs.mFromOwnRange(oClientInfo, "tdWarehouses", "tdCalculationSchemes");
+        string sWarehouse = gsSaved("Warehouses", "<txtWarehouseDesc>Lager 60</txtWarehouseDesc><cboWarehouseType>1</cboWarehouseType>");
+        string sScheme = gsSaved("CalculationSchemes", "<txtSchemeDesc>Schema 60</txtSchemeDesc>");
+        try
+        {
+            mRefused("Missing;WarehouseDesc", "Warehouses", "<txtWarehouseDesc></txtWarehouseDesc><cboWarehouseType>1</cboWarehouseType>", sWarehouse,
+                "<txtWarehouseDesc>Lager 60</txtWarehouseDesc><cboWarehouseType>1</cboWarehouseType>");
+            mRefused("Missing;SchemeDesc", "CalculationSchemes", "", sScheme, "<txtSchemeDesc>Schema 60</txtSchemeDesc>");
+            Assert.Equal("Lager 60", DataMethods.gsGetDBValue(oClientInfo, "WarehouseDesc", "tdWarehouses", "WarehouseID=" + sWarehouse));
+            Assert.Equal("Schema 60", DataMethods.gsGetDBValue(oClientInfo, "SchemeDesc", "tdCalculationSchemes", "SchemeID=" + sScheme));
+        }
+        finally
+        {
+            DataMethods2.glDBDelete(oClientInfo, "tdWarehouseDivisions", "WarehouseID=" + sWarehouse);
+            DataMethods2.glDBDelete(oClientInfo, "tdWarehouses", "WarehouseID=" + sWarehouse);
+            DataMethods2.glDBDelete(oClientInfo, "tdCalculationSchemeVersions", "SchemeID=" + sScheme);
+            DataMethods2.glDBDelete(oClientInfo, "tdCalculationSchemes", "SchemeID=" + sScheme);
+        }
+    }
+
     // 097 WPProductCatalogs after the General save: a direct name once only (the save undone); a
     // copied catalog takes the products of its source.
     [Fact]
