@@ -7392,3 +7392,15 @@ INSERT INTO tsSettings (Setting, SettingValue) VALUES ('SaaSContractTypeName', '
 INSERT INTO tdSalesOrderContractTypes (ContractTypeName, ContractTypeDesc) VALUES ('SaaS', 'SaaS-Hosting') ON CONFLICT DO NOTHING;
 INSERT INTO tdPrintVariantsConfig (JobID, EntityName, OrderTypeID, PrintType, FormID) VALUES (1, 'SalesOrders', 2, 'Direct', 6601)
   ON CONFLICT DO NOTHING;
+
+-- Issue 60 (columns behind the licence and of a releasing state, seeded customers that can order): a
+-- payment condition's DATEV code, a customer's or supplier's bank country and a supplier's default
+-- bank (050's customer and supplier transfer); a work process's description, the text of an outside
+-- work step's purchase position (038, a state with IsRelease); the seeded customer groups' payment
+-- condition and the currency of customers 12211-12213 (144's order, 014's B2B login).
+ALTER TABLE tdPaymentConditions ADD COLUMN IF NOT EXISTS ExternalID varchar(50);
+ALTER TABLE tdBankData ADD COLUMN IF NOT EXISTS BankCountry varchar(10);
+ALTER TABLE tdBankDataS ADD COLUMN IF NOT EXISTS BankCountry varchar(10), ADD COLUMN IF NOT EXISTS DefaultBank smallint NOT NULL DEFAULT 0;
+ALTER TABLE tdWorkProcesses ADD COLUMN IF NOT EXISTS DescriptionText text;
+UPDATE tdCustomerGroups SET PaymentConditions = 9470 WHERE CustomerGroupName IN ('Handel', 'Fachhandel', 'Industrie');
+UPDATE tdCustomers SET CurrencyUnit = 'EUR' WHERE CustomerID IN (12211, 12212, 12213);

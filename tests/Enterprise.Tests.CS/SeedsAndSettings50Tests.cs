@@ -82,6 +82,41 @@ public class SeedsAndSettings50Tests : IClassFixture<AspSystemTests.WebApp>
         }
     }
 
+    // Issue 60: the seeded customer 12211 orders: without a condition of its own it takes its group's
+    // (Fachhandel's seeded 9470) and its seeded currency, and its order is saved.
+    [Fact]
+    public void SeededCustomerOrdersWithItsGroupsPaymentConditionAndItsCurrency()
+    {
+        var oClientInfo = goSession();
+        void mClean() => Exec(oClientInfo, "DELETE FROM tdProductCustomerPrices WHERE ProductID=6000041", "DELETE FROM tdProductCustomers WHERE ProductID=6000041",
+            "DELETE FROM tdProducts WHERE ProductID=6000041");
+        mClean();
+        Exec(oClientInfo, "INSERT INTO tdProducts (ProductID, ProductNumber, Name1, BaseUnit, SalesUnit, Taxation, ProductGroup, ProductType) VALUES (6000041, 'P-6000041', 'Ware 60', 'Stk', 'Stk', 1, 'Waren', 1)",
+            "INSERT INTO tdProductCustomers (CustomerID, ProductID, PriceDecimals, CurrUnit) VALUES (12211, 6000041, 2, 'EUR')",
+            "INSERT INTO tdProductCustomerPrices (CustomerID, ProductID, Quantity, Price) VALUES (12211, 6000041, 1, 20)");
+        try
+        {
+            SalesOrder oOrder = SalesOrderMethods2.goCreateSalesOrder(oClientInfo, 2, "", 12211);
+            oOrder.oMember.set_Prop("DeliveryDate", DateTime.Today);
+            var oPos = new SalesOrderPos();
+            Assert.True(oPos.gbNew(oClientInfo, dorrador.BusinessTasks.Sales.Orders.PublicEnums.wfEnumSalesPosTypes.wfSalesPosTypeProduct));
+            Assert.True(SalesOrderPosMethods.gbSetProduct(oClientInfo, oOrder, oPos, 6000041, true), oClientInfo.oErrors.sErrText());
+            oPos.oMember.set_Prop("Quantity", 2m);
+            oOrder.Positions.bAdd(oPos, -1);
+            Assert.True(SalesOrderMethods.gbRecalcOrder(oClientInfo, oOrder));
+            int lOrderID = SalesOrderMethodsT.glSaveSalesOrder(oClientInfo, oOrder, true);
+            Assert.True(lOrderID > 0, oOrder.oMember.get_sProp("Message", ""));
+            Assert.Equal(9470, DataMethods.glGetDBValue(oClientInfo, "PaymentCondition", "tdSalesOrderPayments", "OrderID=" + lOrderID));
+            Assert.Equal("EUR", DataMethods.gsGetDBValue(oClientInfo, "CurrUnit", "tdSalesOrders", "OrderID=" + lOrderID));
+            Assert.Equal(40m, DataMethods.gcGetDBValue(oClientInfo, "OrderSum", "tdSalesOrders", "OrderID=" + lOrderID));
+            Assert.True(SalesOrderMethodsT.gbDeleteSalesOrder(oClientInfo, lOrderID), oClientInfo.oErrors.sErrText());
+        }
+        finally
+        {
+            mClean();
+        }
+    }
+
     // A purchase order goes out to its receiver address with the mail template of its order type
     // and division and the form of its supplier's print group.
     [Fact]

@@ -221,6 +221,30 @@ Public Class ASPWebshopJobs30Tests
         End Try
     End Sub
 
+    ' Issue 60: the seeded customer 12212 (group Industrie, no condition of his own), made a shop
+    ' customer with a password, logs in: the session keeps him with his group's payment condition.
+    <Fact>
+    Public Sub SeededCustomerLogsInWithHisGroupsPaymentCondition()
+        Dim oClientInfo = goSession(sClient)
+        Dim asClean = {"DELETE FROM tdWebshopCustomerPassword WHERE CustomerID=12212", "DELETE FROM tdWebShopCustomers WHERE CustomerID=12212"}
+        For Each sSql In asClean
+            DataMethods2.glDBExecute(oClientInfo, sSql)
+        Next
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdWebShopCustomers (CustomerID, WebShopID) VALUES (12212, 14)")
+        DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tdWebshopCustomerPassword (CustomerID, CustomerPWD) VALUES (12212, @PWD)", New QueryParams("PWD", New ASPWebShopItem().gsEncrypt("geheim60")))
+        ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
+        Try
+            Assert.Contains("Neu im Shop 14", msPage("Shop=14&Type=-2&Language=D", "cmdB2BLogin=OK&txtB2BLoginInput=K-12212&txtB2BLoginPWD=geheim60"))
+            Assert.Equal(12212, ClientValues.glGetClientValue(oClientInfo, "WebShopCustomerID", 0))
+            Assert.Contains("<PaymentType>9470</PaymentType>", ClientValues.gsGetClientValue(oClientInfo, "WebShopPayment", ""))
+        Finally
+            ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
+            For Each sSql In asClean
+                DataMethods2.glDBExecute(oClientInfo, sSql)
+            Next
+        End Try
+    End Sub
+
     ' With the shop's catalogs (default catalog, property 344) and customers kept to their own
     ' catalogs (367), a guest sees every catalog's products, the logged-in customer those of his.
     <Fact>

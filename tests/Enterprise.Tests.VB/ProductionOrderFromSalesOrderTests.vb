@@ -71,4 +71,73 @@ Public Class ProductionOrderFromSalesOrderTests
         End Try
     End Sub
 
+    ' Issue 60: the production order of a sales order keeps its outside work step's supplier and
+    ' product (work process 6000021 of an external production type, bought as product 6000023 from
+    ' supplier 9661); a state that releases (the seeded Freigegeben 26600002, with its work-step
+    ' state 6000022) buys it: a purchase order of that supplier whose position names the work
+    ' process and its description.
+    <Fact>
+    Public Sub ReleasingStateBuysTheOutsideWorkStepOfTheSalesOrdersProductionOrder()
+        Dim oClientInfo = goSession(sClientID)
+        oClientInfo.sAppPath = ProductionOrdersTests.gsAppPath()
+        Dim sPurchase = "OrderID IN (SELECT OrderID FROM tdPurchaseOrderPos WHERE ProductID=6000023)"
+        Dim sOrders = "ProductionOrderID IN (SELECT ProductionOrderID FROM tdProductionOrders WHERE ComponentID=6000021)"
+        ' The production order, which has gone on, goes first; then the sales order can go.
+        Dim asOrders = {"DELETE FROM tdProductionOrderPositionStates WHERE " & sOrders, "DELETE FROM tdProductionOrderHistoryPositions WHERE " & sOrders,
+            "DELETE FROM tdProductionOrderPositions WHERE " & sOrders, "DELETE FROM tdProductionOrderStates WHERE " & sOrders,
+            "DELETE FROM tdProductionOrders WHERE ComponentID=6000021"}
+        Dim asClean = asOrders.Concat({"DELETE FROM tdPurchaseOrderTax WHERE " & sPurchase, "DELETE FROM tdPurchaseOrders WHERE " & sPurchase,
+            "DELETE FROM tdPurchaseOrderPos WHERE ProductID=6000023", "DELETE FROM tdComponentPos WHERE ComponentID=6000021",
+            "DELETE FROM tdComponents WHERE ComponentID=6000021", "DELETE FROM tdWorkProcessExternalProduction WHERE WorkProcessID=6000021",
+            "DELETE FROM tdWorkProcesses WHERE WorkProcessID=6000021", "DELETE FROM tdComponentPosExternalProductionTypes WHERE ExternalProductionTypeID=6000021",
+            "DELETE FROM tdProductSuppliers WHERE ProductID=6000023", "DELETE FROM tdProductCustomerPrices WHERE CustomerID=2800021",
+            "DELETE FROM tdProductCustomers WHERE CustomerID=2800021", "DELETE FROM tdCustomers WHERE CustomerID=2800021",
+            "DELETE FROM tdAddresses WHERE AddressID=2800021", "DELETE FROM tdProducts WHERE ProductID IN (6000021,6000023)",
+            "DELETE FROM tdGeneralProperties WHERE PropertyName='PPSCreateDirectPO'", "DELETE FROM tdProductionStates WHERE StateID=6000022"}).ToArray()
+        For Each sSql In asClean.Concat({
+            "INSERT INTO tdProductionStates (StateID, StateDesc, StateIndex, PosTypeID, ParentStateID, IsPosState) VALUES (6000022, 'Arbeitsgang freigegeben 60', 2, 3, 26600002, -1)",
+            "INSERT INTO tdTaxMatrix (TaxProduct,TaxBusinessPartner,SalesTax,TaxGroup,TaxGroupThreshold) " &
+                "SELECT 1,1,-1,1,1 WHERE NOT EXISTS (SELECT 1 FROM tdTaxMatrix WHERE TaxProduct=1 AND TaxBusinessPartner=1 AND SalesTax=-1)",
+            "INSERT INTO tdAddresses (AddressID, Name1, Country, Matchcode) VALUES (2800021, 'Kunde 28-21', 'DE', 'K28-21')",
+            "INSERT INTO tdCustomers (CustomerID, AddressID, CustomerNumber, CurrencyUnit, Taxation, PaymentConditions) VALUES (2800021, 2800021, 'K-2800021', 'EUR', 1, 9470)",
+            "INSERT INTO tdProducts (ProductID, ProductNumber, Name1, BaseUnit, SalesUnit, Taxation, ProductType, ProductGroup) VALUES " &
+                "(6000021, 'P-6000021', 'Gehäuse 60', 'Stk', 'Stk', 1, 8, 'Waren'), (6000023, 'P-6000023', 'Lackierung 60', 'Stk', 'Stk', 96, 1, 'Waren')",
+            "INSERT INTO tdProductCustomers (CustomerID, ProductID, PriceDecimals, CurrUnit) VALUES (2800021, 6000021, 2, 'EUR')",
+            "INSERT INTO tdProductCustomerPrices (CustomerID, ProductID, Quantity, Price) VALUES (2800021, 6000021, 1, 80)",
+            "INSERT INTO tdProductSuppliers (ProductID, SupplierID, Price, Discount) VALUES (6000023, 9661, 8, 0)",
+            "INSERT INTO tdComponentPosExternalProductionTypes (ExternalProductionTypeID, ComponentPosTypeID, IsExternalProduction) VALUES (6000021, 3, -1)",
+            "INSERT INTO tdWorkProcesses (WorkProcessID, WorkProcessNumber, Name1, DescriptionText) VALUES (6000021, 'AG-60', 'Lackieren 60', 'Pulverbeschichtung RAL 7016')",
+            "INSERT INTO tdWorkProcessExternalProduction (WorkProcessID, ProductID, SupplierID) VALUES (6000021, 6000023, 9661)",
+            "INSERT INTO tdComponents (ComponentID, DescriptionText, ProductID, ComponentUnit, BaseUnit, Status) VALUES (6000021, 'Gehäuse 60', 6000021, 'Stk', 'Stk', 1)",
+            "INSERT INTO tdComponentPos (ComponentPosID, ComponentID, ComponentPosTypeID, ReferenceKeyID, PosIndex, Quantity, ComponentPosUnit, BaseUnit, ExternalProduction) VALUES " &
+                "(6000021, 6000021, 3, 6000021, 1, 1, 'mal', 'mal', 6000021)",
+            "INSERT INTO tdGeneralProperties (PropertyName, DivisionNr, PropertyValue) VALUES ('PPSCreateDirectPO', " & oClientInfo.oClientProperties.lDivisionNr & ", '-1')"})
+            DataMethods2.glDBExecute(oClientInfo, sSql)
+        Next
+        Try
+            Dim sMessage As String = ""
+            Dim lSalesOrderID = glSaveOrder(oClientInfo, 6000021, sMessage)
+            Assert.True(lSalesOrderID > 0, sMessage)
+            Dim lOrderID = DataMethods.glGetDBValue(oClientInfo, "MAX(ProductionOrderID)", "tdProductionOrders", "ComponentID=6000021")
+            Assert.Equal(9661, DataMethods.glGetDBValue(oClientInfo, "SupplierID", "tdProductionOrderPositions", "ProductionOrderID=" & lOrderID))
+            Assert.False(DataMethods.gbDBExists(oClientInfo, "OrderID", "tdPurchaseOrderPos", "ProductID=6000023"))
+
+            Dim cCalcPrice As Decimal = 0
+            Dim sResult = dorrador.BusinessTasks.Manufacturing.ProductionOrders.Functions.gsSetProductionOrderState(oClientInfo, lOrderID, 26600002, 3D, cCalcPrice, True)
+            Assert.True(sResult = "OK", sResult)
+            Dim lPurchaseID = DataMethods.glGetDBValue(oClientInfo, "OrderID", "tdPurchaseOrderPos", "ProductID=6000023")
+            Assert.Equal(9661, DataMethods.glGetDBValue(oClientInfo, "SupplierID", "tdPurchaseOrders", "OrderID=" & lPurchaseID))
+            Assert.Equal(3D, DataMethods.gcGetDBValue(oClientInfo, "Quantity", "tdPurchaseOrderPos", "ProductID=6000023"))
+            Assert.EndsWith("Lackieren 60<br><br>Pulverbeschichtung RAL 7016", DataMethods.gsGetDBValue(oClientInfo, "PosText", "tdPurchaseOrderPos", "ProductID=6000023"))
+            For Each sSql In asOrders
+                DataMethods2.glDBExecute(oClientInfo, sSql)
+            Next
+            Assert.True(SalesOrderMethodsT.gbDeleteSalesOrder(oClientInfo, lSalesOrderID), oClientInfo.oErrors.sErrText())
+        Finally
+            For Each sSql In asClean
+                DataMethods2.glDBExecute(oClientInfo, sSql)
+            Next
+        End Try
+    End Sub
+
 End Class
