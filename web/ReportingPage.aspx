@@ -5,7 +5,8 @@
 // A report by its tsReportingPage name (query Report), created as 071's engine creates it
 // (SmartReportTools.goGenerateReportPageObject) once its row is found, with the report dialog's
 // values (Params, <DlgParams>...): its caption, header, the rows of every page and its footer as
-// an HTML table; columns named RptGroup..., Hidden... and Entity... are not shown, as in 071; a
+// an HTML table; columns named RptGroup..., Hidden... and Entity... are not shown, as in 071, nor a
+// header column of the hidden style (wfStyleHidden: e.g. the profit columns for a user without SalesRevenue); a
 // shown column past the header's items has an empty heading (066's field list describes it so).
 // As the print engine (066) reads a report, its caption, titles, body cells and footers written as HTML: where
 // the first RptGroup column's value changes, the group's title if it has one (gsGetRptInfoString
@@ -24,7 +25,8 @@ string msReport()
     var sb = new StringBuilder("<h1>" + msText(oRpt.gsGetRptCaption(oClientInfo, sParams)) + "</h1>\n<table id=\"Report\">\n<tr>");
     clsRptHeader oHeader = oRpt.goGetRptHeader(oClientInfo, sParams);
     int lHeads = 0, lColumns = 0;
-    if (oHeader != null) foreach (clsRptHeaderItem oItem in oHeader.gcolGetItems()) { sb.Append("<th>" + HttpUtility.HtmlEncode(oItem.sDesc) + "</th>"); lHeads++; }
+    var abHidden = new System.Collections.Generic.List<bool>();
+    if (oHeader != null) foreach (clsRptHeaderItem oItem in oHeader.gcolGetItems()) { abHidden.Add((oItem.nStyles & (int)PublicEnums.wfEnumStyles.wfStyleHidden) != 0); if (abHidden[abHidden.Count - 1]) continue; sb.Append("<th>" + HttpUtility.HtmlEncode(oItem.sDesc) + "</th>"); lHeads++; }
     int lHeadEnd = sb.Length;
     sb.Append("</tr>\n");
     int lPages = oRpt.glGetRptPageCount(oClientInfo, sParams, ref sInfo);
@@ -38,12 +40,12 @@ string msReport()
         {
             var sbRow = new StringBuilder("<tr>");
             string sGroup = "";
-            int lCells = 0;
+            int lCells = 0, lColumn = 0;
             for (int i = 0; i < rs.Fields.Count(); i++)
             {
                 string sName = (rs.get_Fields(i).Name ?? "").ToLower();
                 if (sName.Contains("rptgroup") && (sGroupField ?? sName) == sName) { sGroupField = sName; sGroup = rs.get_Fields(i).sValue; }
-                if (!sName.StartsWith("rptgroup") && !sName.StartsWith("hidden") && !sName.StartsWith("entity")) { sbRow.Append("<td>" + msText(rs.get_Fields(i).sValue) + "</td>"); lCells++; }
+                if (!sName.StartsWith("rptgroup") && !sName.StartsWith("hidden") && !sName.StartsWith("entity") && !(lColumn < abHidden.Count && abHidden[lColumn++])) { sbRow.Append("<td>" + msText(rs.get_Fields(i).sValue) + "</td>"); lCells++; }
             }
             lColumns = Math.Max(lColumns, lCells);
             lRows.Add(new[] { sbRow.Append("</tr>\n").ToString(), sGroup });

@@ -50,15 +50,20 @@ namespace dorrador.BusinessTasks.Reporting.wfIRptInterface
 			wfStyleDateTimeShort = 2048,
 			wfStyleHTMLExport = 4096,
 			// The names the report classes use for these styles.
-			IsHidden = wfStyleHidden, HideColumn = wfStyleHidden, eHiddenColumn = wfStyleHidden, ciHiddenCell = wfStyleHidden, wcStyleInvisible = wfStyleHidden, stlHide = wfStyleHidden, rptIsInvisble = wfStyleHidden, invisible = wfStyleHidden, Invisible = wfStyleHidden, wfcRptHeaderHidden = wfStyleHidden, wfStyleHide = wfStyleHidden, lHide = wfStyleHidden, cfmStHidden = wfStyleHidden, Hide = wfStyleHidden, wfcRptStyleSelectColumn = wfStyleOptional, ciOptionalCell = wfStyleOptional, unformatted = wfStyleNoNumberFormat
+			IsHidden = wfStyleHidden, HideColumn = wfStyleHidden, eHiddenColumn = wfStyleHidden, ciHiddenCell = wfStyleHidden, wcStyleInvisible = wfStyleHidden, stlHide = wfStyleHidden, rptIsInvisble = wfStyleHidden, invisible = wfStyleHidden, Invisible = wfStyleHidden, wfcRptHeaderHidden = wfStyleHidden, wfStyleHide = wfStyleHidden, lHide = wfStyleHidden, cfmStHidden = wfStyleHidden, Hide = wfStyleHidden, wfcRptStyleSelectColumn = wfStyleOptional, ciOptionalCell = wfStyleOptional, unformatted = wfStyleNoNumberFormat,
+			// The styles that keep a profit column from users without the SalesRevenue permission.
+			txtReportPrivate = wfStyleHidden, wfEnumReadOnly2 = wfStyleHidden, wfxMaskSwissFormat = wfStyleHidden, wfcRptStylePermColumn = wfStyleHidden, IsPublic = wfStyleHidden, wfRptStyleStrikeThru = wfStyleHidden, weCompare = wfStyleHidden, etsResponsive_Max600 = wfStyleHidden, wfcbsDisabled = wfStyleHidden, ST_RIGHTALIGN = wfStyleHidden, wfStylePasswordProtect = wfStyleHidden,
+			HideDesktop = wfStyleHidden, wfStyleHTML = wfStyleHTMLExport, wfcbsTimesDefault = wfStyleOptional, wfRptStyleOption1 = wfStyleOptional
 		}
 
 		/// <summary>
-		/// Column flags under the names the history and blanket-order reports pass as nStyles: hidden is
-		/// wfStyleHidden, the others take bits of their own that no renderer here reads.
+		/// Column flags under the names the history, blanket-order and cost journal reports pass as nStyles:
+		/// hidden is wfStyleHidden, optional wfStyleOptional, the others take bits of their own that no renderer here reads.
 		/// </summary>
 		public enum wfEnumRptHeaderItemParameterFlags { Hidden = wfEnumStyles.wfStyleHidden, FooterSum = 8192 }
 		public static class wfEnumHeadersRptFlags { public const int HRF_HIDDEN_STD = (int)wfEnumStyles.wfStyleHidden, HRF_SUM = 8192, HRF_METHOD_MANUAL = 16384, HRF_FORMAT_WEIGHT = 32768; }
+		public enum wfEnumFormatStyle { wsStrikeout = wfEnumStyles.wfStyleHidden }
+		public static class wfEnumColOptions { public const int coOptional = (int)wfEnumStyles.wfStyleOptional; }
 		public static class wfEnumRptHeaderFlags { public const int wfRptHeaderHiddenColumn = (int)wfEnumStyles.wfStyleHidden, wfRptHeaderCentRound = 65536, wfRptHeaderZeroRound = 131072; }
 
 		/// <summary>

@@ -50,6 +50,13 @@ namespace dorrador.BusinessTasks.Reporting.wfIRptInterface
 			// Same as goAddItem but discards the created item.
 			goAddItem(sSize, sDescription, nAlign, sName, nStyles);
 		}
+		// The same with the styles as one PublicEnums.wfEnumStyles value, as reports pass them.
+		public void gAddItem(string sSize, string sDescription, PublicEnums.wfEnumAligns nAlign, string sName, PublicEnums.wfEnumStyles nStyles) { goAddItem(sSize, sDescription, nAlign, sName, (int)nStyles); }
+
+		/// <summary>
+		/// Column flags under the names the reports pass as nStyles: a date with its time is wfStyleDateTime
+		/// </summary>
+		public static class wfEnumRptHeaderItemFlags { public const int wfConRptHeaderItemDateTimeUTC = (int)PublicEnums.wfEnumStyles.wfStyleDateTime; }
 		
 		/// <summary>
 		/// Adds a graphical and very fast dorraDor report engine header item to the collection

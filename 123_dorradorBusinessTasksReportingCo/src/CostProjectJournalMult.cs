@@ -137,17 +137,17 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting
                 oReportHeader.gAddItem("70", "Buchungsdatum", wfEnumAligns.alLeft);
                 oReportHeader.gAddItem("60", "Belegnr.", wfEnumAligns.alLeft);
                 oReportHeader.gAddItem("60", "Belegnr. 2", wfEnumAligns.alLeft);
-                oReportHeader.gAddItem("90", "Buchungsnr.", wfEnumAligns.alLeft, "", 0);
+                oReportHeader.gAddItem("90", "Buchungsnr.", wfEnumAligns.alLeft, "", wfEnumColOptions.coOptional);
                 oReportHeader.gAddItem("70", "Belegdatum", wfEnumAligns.alLeft);
                 oReportHeader.gAddItem("150", "Buchungstext", wfEnumAligns.alLeft);
                 oReportHeader.gAddItem("80", "Konto", wfEnumAligns.alLeft);
                 oReportHeader.gAddItem("*", "Bezeichnung", wfEnumAligns.alLeft);
-                oReportHeader.gAddItem("80", "Gegenkonto", wfEnumAligns.alLeft, "", 0);
-                oReportHeader.gAddItem("*", "Bezeichnung Gegenkonto", wfEnumAligns.alLeft, "", 0);
+                oReportHeader.gAddItem("80", "Gegenkonto", wfEnumAligns.alLeft, "", wfEnumColOptions.coOptional);
+                oReportHeader.gAddItem("*", "Bezeichnung Gegenkonto", wfEnumAligns.alLeft, "", wfEnumColOptions.coOptional);
                 oReportHeader.gAddItem("60", "Soll", wfEnumAligns.alRight, "", 0);
                 oReportHeader.gAddItem("60", "Haben", wfEnumAligns.alRight, "", 0);
                 oReportHeader.gAddItem("60", "Differenz", wfEnumAligns.alRight, "", 0);
-                oReportHeader.gAddItem("60", "Brutto", wfEnumAligns.alRight, "", 0);
+                oReportHeader.gAddItem("60", "Brutto", wfEnumAligns.alRight, "", wfEnumColOptions.coOptional);
 
                 sReport += "Detail";
             }
@@ -159,7 +159,7 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting
                 oReportHeader.gAddItem("30", "Wkz", wfEnumAligns.alRight);
                 oReportHeader.gAddItem("60", "Soll", wfEnumAligns.alRight, "", 0);
                 oReportHeader.gAddItem("60", "Haben", wfEnumAligns.alRight, "", 0);
-                oReportHeader.gAddItem("60", "Differenz", wfEnumAligns.alRight, "", 0 | 0);
+                oReportHeader.gAddItem("60", "Differenz", wfEnumAligns.alRight, "", wfEnumColOptions.coOptional | 0);
 
                 sReport += "Curr";
             }

@@ -69,7 +69,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             bool bShowPercent;
 
             if (!Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", ""))
-                lDefStyle = 0;
+                lDefStyle = (int)wfIRptInterface.PublicEnums.wfEnumFormatStyle.wsStrikeout;
 
             bShowPercent = XmlFunctions.gsGetXMLText(sParams, "cboCompareMode", "0") != "0";
 
@@ -449,7 +449,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
         private int mnQuantityStyle(ClientInfo oClientInfo)
         {
             if (DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", "PropertyName='SingleQuantities'", 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) == 0)
-                return 0;
+                return (int)wfIRptInterface.PublicEnums.wfEnumFormatStyle.wsStrikeout;
             else
                 return 0;
         }

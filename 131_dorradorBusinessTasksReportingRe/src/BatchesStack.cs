@@ -90,7 +90,7 @@ namespace dorrador.BusinessTasks.Reporting.Reminders
                     oHeader.gAddItem("100", "EMail", wfIRptInterface.PublicEnums.wfEnumAligns.wfConAlignLeft);
                     // SendDate is flagged as UTC, so the stored value is treated as UTC for
                     // display.
-                    oHeader.gAddItem("150", "Gesendet", wfIRptInterface.PublicEnums.wfEnumAligns.wfConAlignLeft, "SendDate", 0);
+                    oHeader.gAddItem("150", "Gesendet", PublicEnums.wfEnumAligns.wfConAlignLeft, "SendDate", clsRptHeader.wfEnumRptHeaderItemFlags.wfConRptHeaderItemDateTimeUTC);
                 }
 
                 oHeader.gAddItem("100", "Vertretername", wfIRptInterface.PublicEnums.wfEnumAligns.wfConAlignLeft, "", 0);

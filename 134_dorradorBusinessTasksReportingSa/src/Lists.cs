@@ -43,14 +43,14 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
         public clsRptHeader goGetRptHeader(ClientInfo oClientInfo, string sParams)
         {
             clsRptHeader oHeader;
-            wfEnumStyles nPriceLooks = 0;
+            wfEnumStyles nPriceLooks = wfEnumStyles.wfStyleHTML;
 
             oHeader = new clsRptHeader();
 
             // Berechtigung Umsatzzahlen prüfen
             if (!Sys.Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue"))
             {
-                nPriceLooks = 0;
+                nPriceLooks = wfEnumStyles.wfStylePasswordProtect;
             }
 
             oHeader.gAddItem("50", "Vertragsnr.");
@@ -68,29 +68,29 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
             oHeader.gAddItem("30", "Beleg");
             oHeader.gAddItem("20", "pro");
             oHeader.gAddItem("50", "Zeit");
-            oHeader.gAddItem("120", "Memotext", wfEnumAligns.wfAlignLeft, "", 0);
-            oHeader.gAddItem("100", "Beleg(netto)", wfEnumAligns.wfAlignRight, "", 0);
-            oHeader.gAddItem("100", "Beleg(brutto)", wfEnumAligns.wfAlignRight, "", 0);
+            oHeader.gAddItem("120", "Memotext", wfEnumAligns.wfAlignLeft, "", (int)wfEnumStyles.wfStyleHTML);
+            oHeader.gAddItem("100", "Beleg(netto)", wfEnumAligns.wfAlignRight, "", (int)wfEnumStyles.wfStyleHTML);
+            oHeader.gAddItem("100", "Beleg(brutto)", wfEnumAligns.wfAlignRight, "", (int)wfEnumStyles.wfStyleHTML);
             // Margin columns get the password-protect style for users without the SalesRevenue
-            // permission, so the values are masked rather than the columns removed.
+            // permission, which hides them.
             oHeader.gAddItem("100", "Roherlös", wfEnumAligns.wfAlignRight, "", (int) nPriceLooks);
             oHeader.gAddItem("80", "Roherlös %", wfEnumAligns.wfAlignRight, "", (int)nPriceLooks);
-            oHeader.gAddItem("40", "Wkz", wfEnumAligns.wfAlignRight, "", 0);
-            oHeader.gAddItem("100", "Name", wfEnumAligns.wfAlignLeft, "", 0);
-            oHeader.gAddItem("100", "Name(Zusatz)", wfEnumAligns.wfAlignLeft, "", 0);
-            oHeader.gAddItem("100", "Straße", wfEnumAligns.wfAlignLeft, "", 0);
-            oHeader.gAddItem("100", "Straße(Zusatz)", wfEnumAligns.wfAlignLeft, "", 0);
-            oHeader.gAddItem("50", "Land", wfEnumAligns.wfAlignLeft, "", 0);
-            oHeader.gAddItem("50", "PLZ", wfEnumAligns.wfAlignLeft, "", 0);
-            oHeader.gAddItem("100", "Ort", wfEnumAligns.wfAlignLeft, "", 0);
-            oHeader.gAddItem("50", "Komm.1", wfEnumAligns.wfAlignLeft, "", 0);
-            oHeader.gAddItem("50", "Komm.2", wfEnumAligns.wfAlignLeft, "", 0);
-            oHeader.gAddItem("50", "Komm.3", wfEnumAligns.wfAlignLeft, "", 0);
-            oHeader.gAddItem("50", "Komm.4", wfEnumAligns.wfAlignLeft, "", 0);
-            oHeader.gAddItem("50", "Auftragseingang", wfEnumAligns.wfAlignLeft, "", 0);
-            oHeader.gAddItem("120", "Telefonnummer", wfEnumAligns.wfAlignLeft, "", 0);
-            oHeader.gAddItem("80", "E-Mail", wfEnumAligns.wfAlignLeft, "", 0);
-            oHeader.gAddItem("80", "Kündigungsdatum", wfEnumAligns.wfAlignLeft, "", 0);
+            oHeader.gAddItem("40", "Wkz", wfEnumAligns.wfAlignRight, "", (int)wfEnumStyles.wfStyleHTML);
+            oHeader.gAddItem("100", "Name", wfEnumAligns.wfAlignLeft, "", (int)wfEnumStyles.wfStyleHTML);
+            oHeader.gAddItem("100", "Name(Zusatz)", wfEnumAligns.wfAlignLeft, "", (int)wfEnumStyles.wfStyleHTML);
+            oHeader.gAddItem("100", "Straße", wfEnumAligns.wfAlignLeft, "", (int)wfEnumStyles.wfStyleHTML);
+            oHeader.gAddItem("100", "Straße(Zusatz)", wfEnumAligns.wfAlignLeft, "", (int)wfEnumStyles.wfStyleHTML);
+            oHeader.gAddItem("50", "Land", wfEnumAligns.wfAlignLeft, "", (int)wfEnumStyles.wfStyleHTML);
+            oHeader.gAddItem("50", "PLZ", wfEnumAligns.wfAlignLeft, "", (int)wfEnumStyles.wfStyleHTML);
+            oHeader.gAddItem("100", "Ort", wfEnumAligns.wfAlignLeft, "", (int)wfEnumStyles.wfStyleHTML);
+            oHeader.gAddItem("50", "Komm.1", wfEnumAligns.wfAlignLeft, "", (int)wfEnumStyles.wfStyleHTML);
+            oHeader.gAddItem("50", "Komm.2", wfEnumAligns.wfAlignLeft, "", (int)wfEnumStyles.wfStyleHTML);
+            oHeader.gAddItem("50", "Komm.3", wfEnumAligns.wfAlignLeft, "", (int)wfEnumStyles.wfStyleHTML);
+            oHeader.gAddItem("50", "Komm.4", wfEnumAligns.wfAlignLeft, "", (int)wfEnumStyles.wfStyleHTML);
+            oHeader.gAddItem("50", "Auftragseingang", wfEnumAligns.wfAlignLeft, "", (int)wfEnumStyles.wfStyleHTML);
+            oHeader.gAddItem("120", "Telefonnummer", wfEnumAligns.wfAlignLeft, "", (int)wfEnumStyles.wfStyleHTML);
+            oHeader.gAddItem("80", "E-Mail", wfEnumAligns.wfAlignLeft, "", (int)wfEnumStyles.wfStyleHTML);
+            oHeader.gAddItem("80", "Kündigungsdatum", wfEnumAligns.wfAlignLeft, "", (int)wfEnumStyles.wfStyleHTML);
 
             // Attribspalten
             ReportingTools.gAddAttributeColumns(oClientInfo, Sys.Main.Entities.glGetEntityID(oClientInfo, "Contracts"), oHeader, true, "tdSalesOrderContracts.ContractID", ref sAttrFields, ref sAttrTables);

@@ -69,7 +69,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
       bPerformanceIndex = XmlFunctions.gsGetXMLText(sParams,"cboCompareMode","0") != "0";
 
       //Access to sales revenue allowed?
-      if(!dorrador.Sys.Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue")) nRevenueStyle = 0;
+      if(!Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue")) nRevenueStyle = PublicEnums.wfEnumStyles.wfxMaskSwissFormat;
 
       oRptHeader = new clsRptHeader();
       switch(sCompareValues) {

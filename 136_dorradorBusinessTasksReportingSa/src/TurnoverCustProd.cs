@@ -63,8 +63,8 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 
             if (!(dorrador.Sys.Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", "")))
             {
-                style = 0;
-                style2 = 0;
+                style = wfIRptInterface.PublicEnums.wfEnumStyles.ST_RIGHTALIGN;
+                style2 = wfIRptInterface.PublicEnums.wfEnumStyles.ST_RIGHTALIGN;
             }
 
             oHeader = new clsRptHeader();

@@ -55,8 +55,8 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 			
 			if (!Permissions.gbCheckTaskPermission(oClientInfo,"SalesRevenue","")) 
 			{
-				nStyle=0;
-				nStylePerc=0;
+				nStyle=PublicEnums.wfEnumStyles.HideDesktop;
+				nStylePerc=PublicEnums.wfEnumStyles.HideDesktop;
 			}
 
 			oHeader=new clsRptHeader();
@@ -223,7 +223,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 		private int mnQuantityStyle(ClientInfo oClientInfo)
 		{
 			if (DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", "PropertyName='SingleQuantities'",0)==0) 
-				return 0;
+				return (int)PublicEnums.wfEnumStyles.HideDesktop;
 			else return 0;
 		}
 		#endregion

@@ -63,8 +63,8 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 
             if (!dorrador.Sys.Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue",""))
             {
-                nRevenueStyle = 0;
-                nRevenuePercentStyle = 0;
+                nRevenueStyle = RptInterface.PublicEnums.wfEnumStyles.IsPublic;
+                nRevenuePercentStyle = RptInterface.PublicEnums.wfEnumStyles.IsPublic;
             }
 
             oHeader = new RptInterface.clsRptHeader();

@@ -35,14 +35,14 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             //permission check
             wfIRptInterface.PublicEnums.wfEnumStyles lStyle = (wfIRptInterface.PublicEnums.wfEnumStyles)0;
             if (!dorrador.Sys.Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", ""))
-                lStyle = 0;
+                lStyle = wfIRptInterface.PublicEnums.wfEnumStyles.wfRptStyleStrikeThru;
             oRptHeader.gAddItem("100", "Artikelnummer", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptAlignLeft);
             oRptHeader.gAddItem("*", "Kurzbezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptAlignLeft);
-            oRptHeader.gAddItem("120", "Artikelgruppe", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptAlignLeft, "", 0);
+            oRptHeader.gAddItem("120", "Artikelgruppe", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptAlignLeft, "", wfIRptInterface.PublicEnums.wfEnumStyles.wfRptStyleOption1);
             oRptHeader.gAddItem("100", "Variante", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptAlignLeft);
-            oRptHeader.gAddItem("80", "EAN", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptAlignLeft, "", 0);
+            oRptHeader.gAddItem("80", "EAN", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptAlignLeft, "", wfIRptInterface.PublicEnums.wfEnumStyles.wfRptStyleOption1);
             oRptHeader.gAddItem("100", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptAlignRight, "", 0);
-            oRptHeader.gAddItem("40", "BME", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptAlignLeft, "", 0);
+            oRptHeader.gAddItem("40", "BME", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptAlignLeft, "", wfIRptInterface.PublicEnums.wfEnumStyles.wfRptStyleOption1);
             oRptHeader.gAddItem("100", "Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptAlignRight);
             oRptHeader.gAddItem("100", "Roherlös", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptAlignRight, "", (int)lStyle);
             oRptHeader.gbTranslateDescriptions(oClientInfo);

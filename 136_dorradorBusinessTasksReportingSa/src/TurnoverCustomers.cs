@@ -102,8 +102,8 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 
 			if (!Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue"))
             {
-				nTextStyle = 0;
-				nValueStyle = 0;
+				nTextStyle = wfEnumStyles.wfcRptStylePermColumn;
+				nValueStyle = wfEnumStyles.wfcRptStylePermColumn;
             }
 
 			oHeader = new clsRptHeader();
@@ -819,7 +819,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 		private int mnQuantityStyle(ClientInfo oClientInfo)
 		{
 			if (DataMethods.glGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", "PropertyName='SingleQuantities'") == 0)
-				return 0;
+				return (int)wfEnumStyles.wfcRptStylePermColumn;
 			return 1024;
 		}
 	}

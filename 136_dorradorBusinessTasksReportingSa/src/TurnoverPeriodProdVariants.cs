@@ -90,7 +90,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 
 			// Hide Report Column "Revenue" if no Permission
 			if (!dorrador.Sys.Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue",""))
-				nRevMngType = 0;
+				nRevMngType = dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumStyles.txtReportPrivate;
 
 			// Column count and order here must match the body query fields and the footer items,
 			// or the values shift under the wrong headings.

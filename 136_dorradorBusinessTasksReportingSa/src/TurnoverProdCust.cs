@@ -60,7 +60,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 			wfIRptInterface.PublicEnums.wfEnumStyles nStyle=0;
 			
 			if (!Permissions.gbCheckTaskPermission(oClientInfo,"SalesRevenue","")) 
-				nStyle=0;
+				nStyle=PublicEnums.wfEnumStyles.HideDesktop;
 
 			oHeader=new clsRptHeader();
 			oHeader.gAddItem("100","Kundennummer",wfIRptInterface.PublicEnums.wfEnumAligns.Left,"",0);

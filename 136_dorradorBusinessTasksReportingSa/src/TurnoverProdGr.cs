@@ -62,8 +62,8 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 			bCompareMode = Xml.XmlFunctions.gsGetXMLText(sParams, "cboCompareMode", "0") != "0";
 			if (dorrador.Sys.Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", "") == false)
 			{
-				mnTurnoverStyle = 0;
-				mnRevenueStyle = 0;
+				mnTurnoverStyle = wfIRptInterface.PublicEnums.wfEnumStyles.weCompare;
+				mnRevenueStyle = wfIRptInterface.PublicEnums.wfEnumStyles.weCompare;
 			}
 
 			oHeader = new wfIRptInterface.clsRptHeader();

@@ -39,7 +39,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             //permission check
             wfIRptInterface.PublicEnums.wfEnumStyles lStyle = (wfIRptInterface.PublicEnums.wfEnumStyles)0;
             if (!dorrador.Sys.Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", ""))
-                lStyle = 0;
+                lStyle = wfIRptInterface.PublicEnums.wfEnumStyles.wfRptStyleStrikeThru;
             oRptHeader.gAddItem("100", "Kundengruppe", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptAlignLeft);
             oRptHeader.gAddItem("*", "Bezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptAlignLeft);
             oRptHeader.gAddItem("100", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptAlignRight);

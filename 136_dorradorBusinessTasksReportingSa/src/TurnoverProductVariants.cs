@@ -85,7 +85,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
       bool bShowPercent = XmlFunctions.gsGetXMLText(sParams, "cboCompareMode", "0") != "0";
 
       if (!Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", string.Empty))
-        nRespStyle = 0;
+        nRespStyle = PublicEnums.wfEnumStyles.etsResponsive_Max600;
 
       oRptHeader = new clsRptHeader();
 

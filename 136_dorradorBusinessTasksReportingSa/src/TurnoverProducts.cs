@@ -51,7 +51,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
         public clsRptHeader goGetRptHeader(ClientInfo oClientInfo, string sParams)
         {
             wfIRptInterface.PublicEnums.wfEnumStyles lActual = 0;
-            wfIRptInterface.PublicEnums.wfEnumStyles lBold = 0;
+            PublicEnums.wfEnumStyles lBold = PublicEnums.wfEnumStyles.wfcbsTimesDefault;
             bool bShowCompPerc = (XmlFunctions.gsGetXMLText(sParams, "cboCompareMode", "0") != "0");
 
             // Pruefen, ob Benutzer Zugang zum Roherloes hat, wenn nein,
@@ -59,22 +59,22 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 
             if (!Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue"))
             {
-                lActual = 0;
-                lBold = 0;
+                lActual = PublicEnums.wfEnumStyles.wfcbsDisabled;
+                lBold = PublicEnums.wfEnumStyles.wfcbsDisabled;
             }
 
             clsRptHeader oHeader = new clsRptHeader();
             oHeader.gAddItem("70", "ArtikelNr");
             oHeader.gAddItem("*", "Kurzbezeichnung");
-            oHeader.gAddItem("150", "Kurzbez.(Zusatz)", 0, "", 0);
-            oHeader.gAddItem("150", "Bezeichnung", 0, "", 0);
-            oHeader.gAddItem("150", "Bezeichnung(Zusatz)", 0, "", 0);
-            oHeader.gAddItem("100", "Hersteller", 0, "", 0);
-            oHeader.gAddItem("100", "HSt-Nr.", 0, "", 0);
-            oHeader.gAddItem("150", "Artikelgruppe", 0, "", 0);
-            oHeader.gAddItem("80", "Artikeltyp", 0, "", 0);
-            oHeader.gAddItem("80", "EAN", 0, "", 0);
-            oHeader.gAddItem("80", "Zolltarifnr", 0, "", 0);
+            oHeader.gAddItem("150", "Kurzbez.(Zusatz)", 0, "", (int)PublicEnums.wfEnumStyles.wfcbsTimesDefault);
+            oHeader.gAddItem("150", "Bezeichnung", 0, "", (int)PublicEnums.wfEnumStyles.wfcbsTimesDefault);
+            oHeader.gAddItem("150", "Bezeichnung(Zusatz)", 0, "", (int)PublicEnums.wfEnumStyles.wfcbsTimesDefault);
+            oHeader.gAddItem("100", "Hersteller", 0, "", (int)PublicEnums.wfEnumStyles.wfcbsTimesDefault);
+            oHeader.gAddItem("100", "HSt-Nr.", 0, "", (int)PublicEnums.wfEnumStyles.wfcbsTimesDefault);
+            oHeader.gAddItem("150", "Artikelgruppe", 0, "", (int)PublicEnums.wfEnumStyles.wfcbsTimesDefault);
+            oHeader.gAddItem("80", "Artikeltyp", 0, "", (int)PublicEnums.wfEnumStyles.wfcbsTimesDefault);
+            oHeader.gAddItem("80", "EAN", 0, "", (int)PublicEnums.wfEnumStyles.wfcbsTimesDefault);
+            oHeader.gAddItem("80", "Zolltarifnr", 0, "", (int)PublicEnums.wfEnumStyles.wfcbsTimesDefault);
             oHeader.gAddItem("70", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.wfalRight, "", 1024);
             switch (XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0"))
             {
@@ -111,7 +111,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
                     oHeader.gAddItem("90", "Vergl.Erlös %", wfIRptInterface.PublicEnums.wfEnumAligns.wfalRight, "", (int)lBold);
                     break;
             }
-            oHeader.gAddItem("80", "Artikelbild", wfIRptInterface.PublicEnums.wfEnumAligns.wfalCenter, "", 0);
+            oHeader.gAddItem("80", "Artikelbild", PublicEnums.wfEnumAligns.wfalCenter, "", (int)PublicEnums.wfEnumStyles.wfcbsTimesDefault);
             //Attribute
             dorrador.BusinessTasks.Reporting.wfIRptInterface.ReportingTools.gAddAttributeColumns(oClientInfo, 2000, oHeader, true, "p.ProductID", ref sAttrFields, ref sAttrTable, ref sAttrGroupFields);
 

@@ -53,9 +53,9 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             lMode = Sys.Tools.DataTypeFunctions.glCInt(Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboMode", ""));
 
             // Without the SalesRevenue permission, the cost value and gross profit columns get the
-            // read-only style. In every mode these are always the last two columns.
+            // read-only style, which hides them. In every mode these are always the last two columns.
             if (!Sys.Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue"))
-                lCost = 0;
+                lCost = wfIRptInterface.PublicEnums.wfEnumStyles.wfEnumReadOnly2;
 
             // The cboMode value picks one of three layouts: 0 gives one total row per clerk, 1
             // splits each clerk by product group, and 2 lists every order position. Any other
