@@ -105,13 +105,14 @@ public class MailSenders52Tests : IClassFixture<AspSystemTests.WebApp>
         }
     }
 
-    // The empty list's 25 rows are blank cells (&nbsp;) and a tall cell (a table) for handwriting,
+    // The empty list's 25 rows are blank cells (&nbsp;) and a tall cell (a table) for handwriting (its last
+    // two cells fall under the hidden columns),
     // for an inventory with positions (the seeded one of issue 26).
     [Fact]
     public void EmptyCountingListPrintsItsBlankCells()
     {
         string sPage = moApp.sRequest("ReportingPage.aspx?ClientID=" + ClientID + "&Report=CountingList&Params=" +
             Uri.EscapeDataString("<DlgParams><txtInventory>26500001</txtInventory><chkAsEmptyList>-1</chkAsEmptyList></DlgParams>"));
-        Assert.Equal(25, sPage.Split(new[] { "<tr><td>&nbsp;</td><td>&nbsp;</td><td><TABLE border=0 height=30px width=100%><TR><TD class=head ></TD></TR></TABLE></td><td>&nbsp;</td><td>&nbsp;</td></tr>" }, StringSplitOptions.None).Length - 1);
+        Assert.Equal(25, sPage.Split(new[] { "<tr><td>&nbsp;</td><td>&nbsp;</td><td><TABLE border=0 height=30px width=100%><TR><TD class=head ></TD></TR></TABLE></td></tr>" }, StringSplitOptions.None).Length - 1);
     }
 }

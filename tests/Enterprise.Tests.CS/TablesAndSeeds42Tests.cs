@@ -307,7 +307,7 @@ public class TablesAndSeeds42Tests : IClassFixture<AspSystemTests.WebApp>
         try
         {
             string sPage = msReport("TurnoverCustPer", "<txtCustomer>4201</txtCustomer><cboYear>" + lYear + "</cboYear><cboCompareValues>0</cboCompareValues><cboCompareMode>0</cboCompareMode><cboCurrency>EUR</cboCurrency>");
-            Assert.Contains("<tr><td>" + lYear + "001</td><td>Januar</td><td>2</td><td>100</td><td>40</td></tr>", sPage);
+            Assert.Contains("<tr><td>" + lYear + "001</td><td>Januar</td><td>100</td><td>40</td></tr>", sPage); // the quantity column is hidden without single quantities
             Assert.Contains("<tr><td>" + lYear + "012</td><td>Dezember</td><td></td>", sPage);
         }
         finally { Exec(asCleanUp); }
