@@ -4,8 +4,9 @@
 // at them in the session given (the schema's): the general properties GeocoderURL,
 // WebportalReportCountryCodeURL and DATEVOnline_URL, the user preference BasePayPal_URL (all users)
 // and the APIURL of the schema's shops (a Magento shop's http://127.0.0.1/rest/, a Shopware shop's
-// http://127.0.0.1/api/); then it writes eBay's address, which the proxy reads from the environment
-// (EBAY_TRADING_API_URL), as its one line of output and runs until it is ended.
+// http://127.0.0.1/api/), and the option OAuth2TokenURL at the identity platform's token endpoint
+// (stubs/IdentityPlatform, a sign-in stand-in); then it writes eBay's address, which the proxy reads from
+// the environment (EBAY_TRADING_API_URL), as its one line of output and runs until it is ended.
 // eBay's site-wide data of the German site (77) are its own small table, as the geocoder's addresses.
 using System;
 using System.Threading;
@@ -23,6 +24,7 @@ static class Program
         var oShopware = new ShopwareServer.ShopwareServer();
         var oMagento = new MagentoServer.MagentoServer();
         var oDatev = new DatevOnlineServer.DatevOnlineServer();
+        var oTokens = new IdentityPlatform.TokenEndpoint();
 
         var oGermany = new EbayTradingServer.EbayTradingServer.Site { CategoryVersion = "1" };
         oGermany.Currencies.Add("EUR");
@@ -42,6 +44,7 @@ static class Program
         User.gbSetUserPreference(oClientInfo, "BasePayPal_URL", oPayPal.BaseUrl, false, true);
         DataMethods2.glDBUpdatePQ(oClientInfo, "tdSCShops", "APIURL=@URL", "APIURL='http://127.0.0.1/rest/'", new QueryParams("URL", oMagento.BaseUrl));
         DataMethods2.glDBUpdatePQ(oClientInfo, "tdSCShops", "APIURL=@URL", "APIURL='http://127.0.0.1/api/'", new QueryParams("URL", oShopware.BaseUrl));
+        dorrador.Sys.Tools.RegistryFunctions.gbSetRegistryValueString("Options", "OAuth2TokenURL", oTokens.sURL, true);
         oClientInfo.Dispose();
         Console.WriteLine(oEbay.Url);
         Thread.Sleep(Timeout.Infinite);
