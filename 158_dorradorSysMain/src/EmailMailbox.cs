@@ -90,14 +90,46 @@ namespace dorrador.Sys.Email
         internal string sDocumentIDs => msDocumentIDs;
 
         /// <summary>
-        /// An OAuth2 token of the Microsoft identity platform for a mailbox. That platform can't be
-        /// reached from here: no token (""), logged, and the caller's login fails.
+        /// An OAuth2 token of the Microsoft identity platform for a mailbox: its token endpoint (the option
+        /// OAuth2TokenURL, else the platform's own) asked for the user's access token by the resource-owner
+        /// password grant of the application's client ID, answered as its callers send it, the SASL XOAUTH2
+        /// answer ("user=..^Aauth=Bearer ..^A^A", base64); "" when the platform refuses or can't be reached.
         /// </summary>
-        public static string gsGetTokenForApplication(string sClientID, string sUser, string sPassword, string[] asScopes) => "";
+        public static string gsGetTokenForApplication(string sClientID, string sUser, string sPassword, string[] asScopes) =>
+            msGetTokenForApplication(sClientID, sUser, sPassword, asScopes, out string sError);
 
         public static string gsGetTokenForApplication(ClientInfo oClientInfo, int lFolderID, string sClientID, string sUser, string sPassword, string[] asScopes)
         {
-            oClientInfo.LogSysEvent("OAuth2 token for folder " + lFolderID + ": no identity platform reachable.");
+            string sToken = msGetTokenForApplication(sClientID, sUser, sPassword, asScopes, out string sError);
+            if (sToken == "" && FolderFunctions.gbGetMailFolderProperty(oClientInfo, lFolderID, "LogInfo"))
+                oClientInfo.LogSysEvent("OAuth2 token for folder " + lFolderID + ": " + sError);
+            return sToken;
+        }
+
+        private static string msGetTokenForApplication(string sClientID, string sUser, string sPassword, string[] asScopes, out string sError)
+        {
+            string sURL = SysOptions.get_sOption("OAuth2TokenURL", "");
+            if (sURL == "") sURL = "https://login.microsoftonline.com/organizations/oauth2/v2.0/token";
+            var colForm = new System.Collections.Specialized.NameValueCollection { { "client_id", sClientID }, { "username", sUser },
+                { "password", sPassword }, { "scope", string.Join(" ", asScopes) }, { "grant_type", "password" } };
+            try
+            {
+                using (var oWeb = new System.Net.WebClient())
+                {
+                    string sToken = (string)Newtonsoft.Json.Linq.JObject.Parse(Encoding.UTF8.GetString(oWeb.UploadValues(sURL, "POST", colForm)))["access_token"] ?? "";
+                    sError = sToken == "" ? "no access_token" : "";
+                    return sToken == "" ? "" : Convert.ToBase64String(Encoding.ASCII.GetBytes("user=" + sUser + "\u0001auth=Bearer " + sToken + "\u0001\u0001"));
+                }
+            }
+            catch (System.Net.WebException e) when (e.Response != null)
+            {
+                using (var oReader = new System.IO.StreamReader(e.Response.GetResponseStream()))
+                    sError = oReader.ReadToEnd();
+            }
+            catch (Exception e)
+            {
+                sError = e.Message;
+            }
             return "";
         }
     }

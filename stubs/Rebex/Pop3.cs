@@ -49,9 +49,13 @@ namespace Rebex.Net
 			moClient.Authenticate(sUser, sPassword);
 		}
 
+		// The handler's token is the SASL XOAUTH2 answer ("user=..^Aauth=Bearer ..^A^A", base64): MailKit's
+		// XOAUTH2 sends the same answer from its user and access token.
 		public void Login(string sToken, Pop3Authentication lMethod)
 		{
-			moClient.Authenticate(new SaslMechanismOAuth2("", sToken));
+			if (string.IsNullOrEmpty(sToken)) throw new ArgumentException("No OAuth2 token for the login.", "sToken");
+			string[] asPart = System.Text.Encoding.ASCII.GetString(Convert.FromBase64String(sToken)).Split('\u0001');
+			moClient.Authenticate(new SaslMechanismOAuth2(asPart[0].Substring(5), asPart[1].Substring(12)));
 		}
 
 		public int GetMessageCount() { return moClient.Count; }
