@@ -7429,3 +7429,14 @@ ALTER TABLE tdBankDataS ADD COLUMN IF NOT EXISTS BankCountry varchar(10), ADD CO
 ALTER TABLE tdWorkProcesses ADD COLUMN IF NOT EXISTS DescriptionText text;
 UPDATE tdCustomerGroups SET PaymentConditions = 9470 WHERE CustomerGroupName IN ('Handel', 'Fachhandel', 'Industrie');
 UPDATE tdCustomers SET CurrencyUnit = 'EUR' WHERE CustomerID IN (12211, 12212, 12213);
+
+-- ---------------------------------------------------------------------------------------------
+-- 014 web shop: shop 14's setting 55 (links to the product detail in the order mail), which the
+-- shop configuration's save always writes and the HTML order mail reads as a Boolean; the data
+-- combo AddressTitles of the address form's title (cboAddressTitel), the address titles; the
+-- collection type of the seeded groups' condition 9470, which the address step of their logged-in
+-- customers looks up (ASPWebShopPaymentInfo.bIsPaymentSystem).
+-- ---------------------------------------------------------------------------------------------
+INSERT INTO tdWebShopProperties (WebShopID, ShopProperty, ShopValue) VALUES (14, 55, '0') ON CONFLICT DO NOTHING;
+INSERT INTO tsDataCombo (DataComboName, SourceQuery) VALUES ('AddressTitles', 'SELECT TitleID, TitleID FROM tdAddressTitles ORDER BY TitleID') ON CONFLICT DO NOTHING;
+UPDATE tdPaymentConditions SET CollectionType = 'RE14' WHERE ConditionID = 9470;
