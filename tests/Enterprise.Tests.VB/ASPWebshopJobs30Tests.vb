@@ -358,4 +358,48 @@ Public Class ASPWebshopJobs30Tests
         End Try
         Assert.False(DataMethods.gbDBExists(oClientInfo, "CustomerID", "tdWebshopCustomerPassword", "CustomerID=3001402"))
     End Sub
+
+    ' A visitor reads customer K-30-1401's address (with his mail address) by his number and orders
+    ' with the complete confirmation (cboMail 0): the order's HTML mail is written, which reads the
+    ' shop's setting 55 (links to the product detail) as a Boolean, and the thanks page names the
+    ' order. The order's rows are removed afterwards.
+    <Fact>
+    Public Sub OrderWithTheHtmlConfirmationReachesTheThanksPage()
+        Dim oClientInfo = goSession(sClient)
+        ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
+        Dim lLastOrderID = DataMethods.glGetDBValue(oClientInfo, "max(OrderID)", "tdSalesOrders", "1=1")
+        Try
+            For Each sForm In {"HIDDENCurrentAction=4&ProductID1401=1&HIDDEN1401=Webshop+Lampe&cmdAdd=OK", "HIDDENCurrentAction=6&txtKdNummer=K-30-1401&txtPLZKdNr=&cmdLoadAddress=OK",
+                               "HIDDENCurrentAction=5&cmdPayment=OK", "HIDDENCurrentAction=7&optPayment=1401&cmdFinal=OK"}
+                msPage("Shop=14&Type=-2&Language=D", sForm)
+            Next
+            Dim sThanks = msPage("Shop=14&Type=-2&Language=D", "HIDDENCurrentAction=8&cboMail=0&cmdThanks=OK")
+            Assert.Contains("Ihre Belegnummer lautet:", sThanks)
+            Assert.Contains(DataMethods.gsGetDBValue(oClientInfo, "OrderNumber", "tdSalesOrders", "CustomerID=3001401 AND OrderID>" & lLastOrderID), sThanks)
+        Finally
+            Dim lOrderID = DataMethods.glGetDBValue(oClientInfo, "max(OrderID)", "tdSalesOrders", "CustomerID=3001401 AND OrderID>" & lLastOrderID)
+            For Each sTable In {"tdSalesOrderPos", "tdSalesOrderTaxes", "tdSalesOrderPayments", "tdOrderHistory", "tdOrderStateLog", "tdStatSalesOrderHistory",
+                                "tdStatSalesOrderPosHistory", "tsWebshopLog", "tdSalesOrders"}
+                If lOrderID <> 0 Then DataMethods2.glDBDelete(oClientInfo, sTable, "OrderID=" & lOrderID)
+            Next
+            ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
+        End Try
+    End Sub
+
+    ' The address step's title (cboAddressTitel, data combo AddressTitles) offers the address titles.
+    <Fact>
+    Public Sub AddressStepOffersTheAddressTitles()
+        Dim oClientInfo = goSession(sClient)
+        ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdAddressTitles (TitleID) VALUES ('Frau14')")
+        Try
+            msPage("Shop=14&Type=-2&Language=D", "HIDDENCurrentAction=4&ProductID1401=1&HIDDEN1401=Webshop+Lampe&cmdAdd=OK")
+            Dim sAddress = msPage("Shop=14&Type=-2&Language=D", "HIDDENCurrentAction=-1&chkAGBOK=on&cmdShipping=OK")
+            Assert.Contains("<SELECT ID=""cboAddressTitel""", sAddress)
+            Assert.Contains("<OPTION  VALUE=""Frau14"" >Frau14</OPTION>", sAddress)
+        Finally
+            DataMethods2.glDBDelete(oClientInfo, "tdAddressTitles", "TitleID='Frau14'")
+            ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
+        End Try
+    End Sub
 End Class
