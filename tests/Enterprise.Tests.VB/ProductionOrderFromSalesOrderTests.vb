@@ -4,8 +4,10 @@ Imports dorrador.BusinessTasks.Sales.Orders
 
 ' 038 ProductionOrderEvents through its tsSysEvents rows (SalesOrder/Save after, SalesOrder/Delete
 ' before): a saved sales order (type 2) of a manufactured product (issue 28's product 2800021,
-' ProductType 8, released bill 2800021 with 2 pieces of material 2800022) gets its production
-' order; the order's delete removes it; a product without a released bill stops the save.
+' ProductType 8, released bill 2800021 with 2 pieces of material 2800022 and the sub-assembly 2800024
+' of its own released bill) gets its production order, whose sub-assembly position keeps the
+' sub-assembly's production order; the order's delete removes both; a product without a released
+' bill stops the save.
 Public Class ProductionOrderFromSalesOrderTests
 
     Private Const sClientID As String = "wf00000000-0000-0000-0000-000000000001"
@@ -28,21 +30,21 @@ Public Class ProductionOrderFromSalesOrderTests
     Public Sub SavedSalesOrderGetsTheProductionOrderOfItsPositionAndItsDeleteRemovesIt()
         Dim oClientInfo = goSession(sClientID)
         oClientInfo.sAppPath = ProductionOrdersTests.gsAppPath()
-        For Each sSql In {"DELETE FROM tdComponentPos WHERE ComponentID=2800021", "DELETE FROM tdComponents WHERE ComponentID=2800021",
+        For Each sSql In {"DELETE FROM tdComponentPos WHERE ComponentID IN (2800021,2800024)", "DELETE FROM tdComponents WHERE ComponentID IN (2800021,2800024)",
             "DELETE FROM tdProductCustomerPrices WHERE CustomerID=2800021", "DELETE FROM tdProductCustomers WHERE CustomerID=2800021",
-            "DELETE FROM tdCustomers WHERE CustomerID=2800021", "DELETE FROM tdAddresses WHERE AddressID=2800021", "DELETE FROM tdProducts WHERE ProductID IN (2800021,2800022,2800023)",
+            "DELETE FROM tdCustomers WHERE CustomerID=2800021", "DELETE FROM tdAddresses WHERE AddressID=2800021", "DELETE FROM tdProducts WHERE ProductID IN (2800021,2800022,2800023,2800024)",
             "DELETE FROM tdGeneralProperties WHERE PropertyName='PPSCreateDirectPO'",
             "INSERT INTO tdTaxMatrix (TaxProduct,TaxBusinessPartner,SalesTax,TaxGroup,TaxGroupThreshold) " &
                 "SELECT 1,1,-1,1,1 WHERE NOT EXISTS (SELECT 1 FROM tdTaxMatrix WHERE TaxProduct=1 AND TaxBusinessPartner=1 AND SalesTax=-1)",
             "INSERT INTO tdAddresses (AddressID, Name1, Country, Matchcode) VALUES (2800021, 'Kunde 28-21', 'DE', 'K28-21')",
             "INSERT INTO tdCustomers (CustomerID, AddressID, CustomerNumber, CurrencyUnit, Taxation, PaymentConditions) VALUES (2800021, 2800021, 'K-2800021', 'EUR', 1, 9470)",
             "INSERT INTO tdProducts (ProductID, ProductNumber, Name1, BaseUnit, SalesUnit, Taxation, ProductType, ProductGroup) VALUES " &
-                "(2800021, 'P-2800021', 'Gefertigt', 'Stk', 'Stk', 1, 8, 'Waren'), (2800022, 'P-2800022', 'Material', 'Stk', 'Stk', 1, 1, 'Waren'), (2800023, 'P-2800023', 'Ohne Stückliste', 'Stk', 'Stk', 1, 8, 'Waren')",
+                "(2800021, 'P-2800021', 'Gefertigt', 'Stk', 'Stk', 1, 8, 'Waren'), (2800022, 'P-2800022', 'Material', 'Stk', 'Stk', 1, 1, 'Waren'), (2800023, 'P-2800023', 'Ohne Stückliste', 'Stk', 'Stk', 1, 8, 'Waren'), (2800024, 'P-2800024', 'Schublade', 'Stk', 'Stk', 1, 8, 'Waren')",
             "INSERT INTO tdProductCustomers (CustomerID, ProductID, PriceDecimals, CurrUnit) VALUES (2800021, 2800021, 2, 'EUR'), (2800021, 2800023, 2, 'EUR')",
             "INSERT INTO tdProductCustomerPrices (CustomerID, ProductID, Quantity, Price) VALUES (2800021, 2800021, 1, 50), (2800021, 2800023, 1, 50)",
-            "INSERT INTO tdComponents (ComponentID, DescriptionText, ProductID, ComponentUnit, BaseUnit, Status) VALUES (2800021, 'Baugruppe 28', 2800021, 'Stk', 'Stk', 1)",
-            "INSERT INTO tdComponentPos (ComponentPosID, ComponentID, ComponentPosTypeID, ReferenceKeyID, PosIndex, Quantity, ComponentPosUnit, BaseUnit) VALUES " &
-                "(2800021, 2800021, 2, 2800022, 1, 2, 'Stk', 'Stk')",
+            "INSERT INTO tdComponents (ComponentID, DescriptionText, ProductID, ComponentUnit, BaseUnit, Status) VALUES (2800021, 'Baugruppe 28', 2800021, 'Stk', 'Stk', 1), (2800024, 'Schublade 28', 2800024, 'Stk', 'Stk', 1)",
+            "INSERT INTO tdComponentPos (ComponentPosID, ComponentID, ComponentPosTypeID, ReferenceKeyID, PosIndex, Quantity, ComponentPosUnit, BaseUnit, ReferenceIsFixed) VALUES " &
+                "(2800021, 2800021, 2, 2800022, 1, 2, 'Stk', 'Stk', 0), (2800022, 2800021, 1, 2800024, 2, 1, 'Stk', 'Stk', -1), (2800024, 2800024, 2, 2800022, 1, 1, 'Stk', 'Stk', 0)",
             "INSERT INTO tdGeneralProperties (PropertyName, DivisionNr, PropertyValue) VALUES ('PPSCreateDirectPO', " & oClientInfo.oClientProperties.lDivisionNr & ", '-1')"}
             DataMethods2.glDBExecute(oClientInfo, sSql)
         Next
@@ -56,12 +58,18 @@ Public Class ProductionOrderFromSalesOrderTests
             Assert.Equal(2800021, DataMethods.glGetDBValue(oClientInfo, "ComponentID", "tdProductionOrders", "ProductionOrderID=" & lProductionOrderID))
             Assert.Equal(lProductionOrderID, DataMethods.glGetDBValue(oClientInfo, "ProductionOrderID", "tdSalesOrderPos", "OrderPosID=" & lOrderPosID))
             ' 3 pieces of 2 pieces of material.
-            Dim lPosID = DataMethods.glGetDBValue(oClientInfo, "ProductionOrderPosID", "tdProductionOrderPositions", "ProductionOrderID=" & lProductionOrderID)
+            Dim lPosID = DataMethods.glGetDBValue(oClientInfo, "ProductionOrderPosID", "tdProductionOrderPositions", "ProductionOrderID=" & lProductionOrderID & " AND ComponentPosTypeID=2")
             Assert.Equal(6D, dorrador.BusinessTasks.Manufacturing.ProductionOrders.Functions.gcGetProductionOrderOverallStateQuantity(oClientInfo, lProductionOrderID, lPosID))
 
-            ' The untouched production order goes with the sales order.
+            ' The sub-assembly's own production order (3 pieces), kept by its position.
+            Dim lSubOrderID = DataMethods.glGetDBValue(oClientInfo, "ProductionOrderID", "tdProductionOrders", "MainProductionOrderID=" & lProductionOrderID)
+            Assert.Equal(2800024, DataMethods.glGetDBValue(oClientInfo, "ComponentID", "tdProductionOrders", "ProductionOrderID=" & lSubOrderID))
+            Assert.Equal(lSubOrderID, DataMethods.glGetDBValue(oClientInfo, "ReferenceProductionOrderID", "tdProductionOrderPositions", "ProductionOrderID=" & lProductionOrderID & " AND ComponentPosTypeID=1"))
+            Assert.Equal(3D, dorrador.BusinessTasks.Manufacturing.ProductionOrders.Functions.gcGetProductionOrderOverallStateQuantity(oClientInfo, lSubOrderID))
+
+            ' The untouched production order goes with the sales order, its sub-assembly's with it.
             Assert.True(SalesOrderMethodsT.gbDeleteSalesOrder(oClientInfo, lOrderID), oClientInfo.oErrors.sErrText())
-            Assert.False(DataMethods.gbDBExists(oClientInfo, "ProductionOrderID", "tdProductionOrders", "ProductionOrderID=" & lProductionOrderID))
+            Assert.False(DataMethods.gbDBExists(oClientInfo, "ProductionOrderID", "tdProductionOrders", "ProductionOrderID IN (" & lProductionOrderID & "," & lSubOrderID & ")"))
 
             ' Without a released bill of materials the save is refused.
             Assert.Equal(0, glSaveOrder(oClientInfo, 2800023, sMessage))
