@@ -7440,3 +7440,11 @@ UPDATE tdCustomers SET CurrencyUnit = 'EUR' WHERE CustomerID IN (12211, 12212, 1
 INSERT INTO tdWebShopProperties (WebShopID, ShopProperty, ShopValue) VALUES (14, 55, '0') ON CONFLICT DO NOTHING;
 INSERT INTO tsDataCombo (DataComboName, SourceQuery) VALUES ('AddressTitles', 'SELECT TitleID, TitleID FROM tdAddressTitles ORDER BY TitleID') ON CONFLICT DO NOTHING;
 UPDATE tdPaymentConditions SET CollectionType = 'RE14' WHERE ConditionID = 9470;
+
+-- ---------------------------------------------------------------------------------------------
+-- 014 web shop: shop 14's own mail address (setting 9, which the shop configuration's save writes
+-- from its field txtEMail), the sender of the order confirmation and the recipient of the shop's
+-- copy (wfCEMail); the address titles the address form offers.
+-- ---------------------------------------------------------------------------------------------
+INSERT INTO tdWebShopProperties (WebShopID, ShopProperty, ShopValue) VALUES (14, 9, 'shop14@example.org') ON CONFLICT DO NOTHING;
+INSERT INTO tdAddressTitles (TitleID) VALUES ('Herr'), ('Frau'), ('Firma') ON CONFLICT DO NOTHING;

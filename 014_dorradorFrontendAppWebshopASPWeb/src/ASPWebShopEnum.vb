@@ -766,7 +766,7 @@ Public Class ASPWebShopEnum
         pdfViaEmail = 306
         wfAddressChangeToOrder = 307
         wfAffilinetNr = 308
-        wfCEMail = 309
+        wfCEMail = wfShopPropertiesEMailShopOwner
         wfEMail = 310
         wfEnableDeliveryGroup = 311
         wfEnableDeliveryLeadtime = 312
@@ -1001,14 +1001,14 @@ Public Class ASPWebShopEnum
         wfShoppingCartActionGetDouble = 15
         wfShoppingCartActionPaymentReturnCart = 16
         wfShoppingCartActionRefreshCart = 17
-        wfShoppingCartActionReceiver = 18            'Delivery (receiver) address page
+        wfShoppingCartActionReceiver = wfShoppingCartActionShipping 'Delivery (receiver) address page
         wfShoppingCartActionOrderEdit = 19
         wfShoppingCartActionReceiverReturnCart = 20
         wfShoppingCartActionFinalReturnCart = 21
         ' The names the cart's steps and pages use for the actions above.
         wfShoppingCartActionBasket = wfShoppingCartActionDoneOK
-        wfShoppingCartActionStartOrder = wfShoppingCartActionOrder
-        wfShoppingCartActionEnterAddress = wfShoppingCartActionShipping
+        wfShoppingCartActionStartOrder = wfShoppingCartActionNone
+        wfShoppingCartActionEnterAddress = wfShoppingCartActionOrder
         wfShoppingCartActionReadTmp = wfShoppingCartActionLoadAddress
         wfShoppingCartActionPrintPreview = wfShoppingCartActionGetDouble
         wfShoppingCartActionEnterDeliveryAddress = wfShoppingCartActionLoadAddressDelivery

@@ -363,7 +363,7 @@ Partial Public Class ASPWebShopShoppingCart
                     End If
                 End If
 
-            Case ASPWebShopEnum.wfEnumShoppingCartActionRefresh.wfShoppingCartActionShipping
+            Case ASPWebShopEnum.wfEnumShoppingCartActionRefresh.wfShoppingCartActionEnterAddress
                 oXML = moLoadXML(oItem)
                 oNodeRoot = oXML.selectSingleNode("//" & oItem.wfClientValueProductsRoot)
                 oItem.bHasProducts = oNodeRoot.selectNodes(oItem.wfClientValueProductsProduct).length > 0

@@ -8,8 +8,9 @@ Namespace Global.dorrador.FrontendApp.Webshop.Modulation.wfWebshop
     ''' <summary>
     ''' The B2B login of the standard modulation: a shop customer (tdWebshopCustomers) logs in with
     ''' his customer number and the password the shop sent him (tdWebshopCustomerPassword, kept
-    ''' encrypted). On success the item holds his customer ID and the client value LoginInfo his
-    ''' number, which later requests of the session find (ASPWebShopB2B.gbLoginOK).
+    ''' encrypted). On success the item holds his customer ID, the client value LoginInfo his
+    ''' number, which later requests of the session find (ASPWebShopB2B.gbLoginOK), and the session's
+    ''' address his address.
     ''' </summary>
     Public Class B2BLogin
         Implements Modulation.wfIWebshopModulation.IB2BLogin
@@ -48,6 +49,10 @@ Namespace Global.dorrador.FrontendApp.Webshop.Modulation.wfWebshop
             End If
             oItem.lCustomerID = lCustomerID
             ClientValues.gbSetClientValue(oItem.oClientInfo, oItem.wfClientValueLoginInfo, sNumber)
+            ' His address becomes the session's, with his ID and number, which the order books on.
+            Dim oAddress As New ASPWebShopAddressInfo With {.sCustomerNumber = sNumber}
+            oAddress.gGetCustomer(oItem, False)
+            oAddress.gSaveCustomer(oItem)
             Return True
         End Function
 
