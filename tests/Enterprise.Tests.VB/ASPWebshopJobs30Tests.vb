@@ -297,7 +297,7 @@ Public Class ASPWebshopJobs30Tests
         ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
         Try
             msPage("Shop=14&Type=-2&Language=D", "cmdAdd=OK&ProductID1401=1&HIDDEN1401=Webshop+Lampe")
-            msPage("Shop=14&Type=-2&Language=D", "cmdPayment=OK&HIDDENCurrentAction=6&cboAddressTitel=Herr&txtName1=Max+Karte&txtStreet=Hauptstr.+1&txtPostalCode=10115&txtCity=Berlin&cboCountries=DE")
+            msPage("Shop=14&Type=-2&Language=D", "cmdPayment=OK&HIDDENCurrentAction=2&cboAddressTitel=Herr&txtName1=Max+Karte&txtStreet=Hauptstr.+1&txtPostalCode=10115&txtCity=Berlin&cboCountries=DE")
             Dim sCard = "cmdFinal=OK&HIDDENCurrentAction=7&optPayment=3001401&cboCreditCard3001401=VISA30&txtCardCheckNumber3001401=123&txtValidToMonth3001401=12&txtValidToYear3001401=30&txtCardNumber3001401="
             Assert.Contains("Ihre Kreditkartennummer ist ungültig.", msPage("Shop=14&Type=-2&Language=D", sCard & "4111111111111112"))
             Dim sFinal = msPage("Shop=14&Type=-2&Language=D", sCard & "4111111111111111")
@@ -369,7 +369,7 @@ Public Class ASPWebshopJobs30Tests
         ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
         Dim lLastOrderID = DataMethods.glGetDBValue(oClientInfo, "max(OrderID)", "tdSalesOrders", "1=1")
         Try
-            For Each sForm In {"HIDDENCurrentAction=4&ProductID1401=1&HIDDEN1401=Webshop+Lampe&cmdAdd=OK", "HIDDENCurrentAction=6&txtKdNummer=K-30-1401&txtPLZKdNr=&cmdLoadAddress=OK",
+            For Each sForm In {"HIDDENCurrentAction=4&ProductID1401=1&HIDDEN1401=Webshop+Lampe&cmdAdd=OK", "HIDDENCurrentAction=2&txtKdNummer=K-30-1401&txtPLZKdNr=&cmdLoadAddress=OK",
                                "HIDDENCurrentAction=5&cmdPayment=OK", "HIDDENCurrentAction=7&optPayment=1401&cmdFinal=OK"}
                 msPage("Shop=14&Type=-2&Language=D", sForm)
             Next
@@ -394,11 +394,102 @@ Public Class ASPWebshopJobs30Tests
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdAddressTitles (TitleID) VALUES ('Frau14')")
         Try
             msPage("Shop=14&Type=-2&Language=D", "HIDDENCurrentAction=4&ProductID1401=1&HIDDEN1401=Webshop+Lampe&cmdAdd=OK")
-            Dim sAddress = msPage("Shop=14&Type=-2&Language=D", "HIDDENCurrentAction=-1&chkAGBOK=on&cmdShipping=OK")
+            Dim sAddress = msPage("Shop=14&Type=-2&Language=D", "HIDDENCurrentAction=-1&ProductID1401=1&HIDDEN1401=Webshop+Lampe&chkAGBOK=on&cmdOrder=OK")
             Assert.Contains("<SELECT ID=""cboAddressTitel""", sAddress)
             Assert.Contains("<OPTION  VALUE=""Frau14"" >Frau14</OPTION>", sAddress)
         Finally
             DataMethods2.glDBDelete(oClientInfo, "tdAddressTitles", "TitleID='Frau14'")
+            ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
+        End Try
+    End Sub
+
+    ' The order route by the shop's own buttons: the cart's order button (cmdOrder) shows the address
+    ' step (2), whose "Weiter" (cmdShipping) keeps the address and shows the delivery address step (6),
+    ' whose "Weiter" (cmdPayment) shows the payment step.
+    <Fact>
+    Public Sub OrderButtonLeadsThroughTheAddressStepsToPayment()
+        Dim oClientInfo = goSession(sClient)
+        ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
+        Try
+            msPage("Shop=14&Type=-2&Language=D", "HIDDENCurrentAction=4&ProductID1401=1&HIDDEN1401=Webshop+Lampe&cmdAdd=OK")
+            Dim sAddress = msPage("Shop=14&Type=-2&Language=D", "HIDDENCurrentAction=-1&ProductID1401=1&HIDDEN1401=Webshop+Lampe&chkAGBOK=on&cmdOrder=OK")
+            Assert.Contains("name=""HIDDENCurrentAction"" Value=""2""", sAddress)
+            Assert.Contains("name=""cmdShipping""", sAddress)
+            Dim sDelivery = msPage("Shop=14&Type=-2&Language=D", "HIDDENCurrentAction=2&cboAddressTitel=Herr&txtName1=Max+Weg&txtStreet=Hauptstr.+1&txtPostalCode=10115&txtCity=Berlin&cboCountries=DE&cmdShipping=OK")
+            Assert.Contains("name=""chkShipping""", sDelivery)
+            Assert.Contains("Name=""optPayment""", msPage("Shop=14&Type=-2&Language=D", "HIDDENCurrentAction=6&cboAddressTitel=&txtName1=&cmdPayment=OK"))
+            Assert.Contains("<Name1>Max Weg</Name1>", ClientValues.gsGetClientValue(oClientInfo, "WebShopAddress", ""))
+        Finally
+            ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
+        End Try
+    End Sub
+
+    ' A logged-in shop customer (K-30-1402, here with a street) orders: the address step shows his
+    ' address, and the order is booked on him, not on a new customer.
+    <Fact>
+    Public Sub LoggedInCustomersOrderIsBookedOnHim()
+        Dim oClientInfo = goSession(sClient)
+        ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
+        DataMethods2.glDBDelete(oClientInfo, "tdWebshopCustomerPassword", "CustomerID=3001402")
+        DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tdWebshopCustomerPassword (CustomerID, CustomerPWD) VALUES (3001402, @PWD)", New QueryParams("PWD", New ASPWebShopItem().gsEncrypt("geheim30")))
+        DataMethods2.glDBExecute(oClientInfo, "UPDATE tdAddresses SET Street='Weg 2', PostalCode='10117', City='Berlin' WHERE AddressID=3001402")
+        Dim lCustomers = DataMethods.glGetDBValue(oClientInfo, "count(*)", "tdCustomers", "1=1")
+        Dim sNumber As String = ""
+        Try
+            msPage("Shop=14&Type=-2&Language=D", "cmdB2BLogin=OK&txtB2BLoginInput=K-30-1402&txtB2BLoginPWD=geheim30")
+            msPage("Shop=14&Type=-2&Language=D", "HIDDENCurrentAction=4&ProductID1401=1&HIDDEN1401=Webshop+Lampe&cmdAdd=OK")
+            Assert.Contains("Bert Shop", msPage("Shop=14&Type=-2&Language=D", "HIDDENCurrentAction=-1&ProductID1401=1&HIDDEN1401=Webshop+Lampe&chkAGBOK=on&cmdOrder=OK"))
+            msPage("Shop=14&Type=-2&Language=D", "HIDDENCurrentAction=2&txtKdNummer=K-30-1402&cmdShipping=OK")
+            msPage("Shop=14&Type=-2&Language=D", "HIDDENCurrentAction=6&cmdFinal=OK")
+            sNumber = Text.RegularExpressions.Regex.Match(msPage("Shop=14&Type=-2&Language=D", "HIDDENCurrentAction=8&cboMail=1&cmdThanks=OK"), "Belegnummer lautet:.*?<B>([^<]+)</B>").Groups(1).Value
+            Assert.Equal(3001402, DataMethods.glGetDBValuePQ(oClientInfo, "CustomerID", "tdSalesOrders", "OrderNumber=@Number", New QueryParams("Number", sNumber)))
+            Assert.Equal(lCustomers, DataMethods.glGetDBValue(oClientInfo, "count(*)", "tdCustomers", "1=1"))
+        Finally
+            Dim lOrderID = DataMethods.glGetDBValuePQ(oClientInfo, "OrderID", "tdSalesOrders", "OrderNumber=@Number", New QueryParams("Number", sNumber))
+            For Each sTable In {"tdSalesOrderPos", "tdSalesOrderTaxes", "tdSalesOrderPayments", "tdOrderHistory", "tdOrderStateLog", "tdStatSalesOrderHistory",
+                                "tdStatSalesOrderPosHistory", "tsWebshopLog", "tdSalesOrders"}
+                If lOrderID <> 0 Then DataMethods2.glDBDelete(oClientInfo, sTable, "OrderID=" & lOrderID)
+            Next
+            DataMethods2.glDBExecute(oClientInfo, "UPDATE tdAddresses SET Street=NULL, PostalCode=NULL, City=NULL WHERE AddressID=3001402")
+            DataMethods2.glDBDelete(oClientInfo, "tdWebshopCustomerPassword", "CustomerID=3001402")
+            ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
+        End Try
+    End Sub
+
+    ' The order confirmation to the buyer's mail address goes out from the shop's own address
+    ' (setting 9, which the shop configuration writes), and the shop's copy of the order goes to it.
+    <Fact>
+    Public Sub OrderConfirmationComesFromTheShopsAddress()
+        Dim oClientInfo = goSession(sClient)
+        ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
+        Dim oListener As New TcpListener(IPAddress.Loopback, 25)
+        Dim sNumber As String = ""
+        oListener.Start()
+        Try
+            For Each sForm In {"HIDDENCurrentAction=4&ProductID1401=1&HIDDEN1401=Webshop+Lampe&cmdAdd=OK",
+                               "HIDDENCurrentAction=2&cboAddressTitel=Frau&txtName1=Mia+Post&txtStreet=Hauptstr.+3&txtPostalCode=10115&txtCity=Berlin&cboCountries=DE&txtMail=mia14%40example.org&cmdPayment=OK",
+                               "HIDDENCurrentAction=7&optPayment=1401&cmdFinal=OK"}
+                msPage("Shop=14&Type=-2&Language=D", sForm)
+            Next
+            Dim tMails = Threading.Tasks.Task.Run(Function() New String() {msReceiveMail(oListener), msReceiveMail(oListener)})
+            sNumber = Text.RegularExpressions.Regex.Match(msPage("Shop=14&Type=-2&Language=D", "HIDDENCurrentAction=8&cboMail=1&cmdThanks=OK"), "Belegnummer lautet:.*?<B>([^<]+)</B>").Groups(1).Value
+            Assert.True(tMails.Wait(10000))
+            Dim sConfirmation = tMails.Result.First(Function(sMail) sMail.Contains("Subject: Ihre Bestellung: " & sNumber))
+            Assert.Contains("From: shop14@example.org", sConfirmation)
+            Assert.Contains("<mia14@example.org>", sConfirmation)
+            Assert.Contains("To: shop14@example.org", tMails.Result.First(Function(sMail) sMail.Contains("Subject: Neue Webshop-Bestellung")))
+        Finally
+            oListener.Stop()
+            Dim rsOrder = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "o.OrderID, o.CustomerID, c.AddressID", "tdSalesOrders as o inner join tdCustomers as c on c.CustomerID = o.CustomerID",
+                                                          "o.OrderNumber=@Number", New QueryParams("Number", sNumber), "", "")
+            If Not rsOrder.EOF Then
+                For Each sTable In {"tdSalesOrderPos", "tdSalesOrderTaxes", "tdSalesOrderPayments", "tdOrderHistory", "tdOrderStateLog", "tdStatSalesOrderHistory",
+                                    "tdStatSalesOrderPosHistory", "tsWebshopLog", "tdSalesOrders"}
+                    DataMethods2.glDBDelete(oClientInfo, sTable, "OrderID=" & rsOrder("OrderID").lValue)
+                Next
+                DataMethods2.glDBDelete(oClientInfo, "tdCustomers", "CustomerID=" & rsOrder("CustomerID").lValue)
+                DataMethods2.glDBDelete(oClientInfo, "tdAddresses", "AddressID=" & rsOrder("AddressID").lValue)
+            End If
             ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
         End Try
     End Sub

@@ -56,13 +56,13 @@ Public Class ASPWebshopTests
         Return oItem
     End Function
 
-    ' He enters his address (page 6), chooses payment on invoice (page 7) and sends the order from
+    ' He enters his address (page 2), chooses payment on invoice (page 7) and sends the order from
     ' the final page (8, "cmdThanks"): a new customer's sales order holds the product, the thanks
     ' page names its number, and sending the final page once more places no second order.
     <Fact>
     Public Sub FinalPageSendsTheCartAsASalesOrder()
         Dim oItem = moVisitorWithCart()
-        msPost(oItem, oItem.wfShoppingCartPayment, "OK", "HIDDENCurrentAction", "6", "cboAddressTitel", "Herr", "txtName1", "Max Kunde",
+        msPost(oItem, oItem.wfShoppingCartPayment, "OK", "HIDDENCurrentAction", "2", "cboAddressTitel", "Herr", "txtName1", "Max Kunde",
                "txtStreet", "Hauptstr. 1", "txtPostalCode", "10115", "txtCity", "Berlin", "cboCountries", "DE")
         Dim sFinal = msPost(oItem, oItem.wfShoppingCartFinal, "OK", "HIDDENCurrentAction", "7", "optPayment", "1401")
         Assert.Contains("name=""" & oItem.wfShoppingCartThanks & """", sFinal)
@@ -81,7 +81,7 @@ Public Class ASPWebshopTests
     <Fact>
     Public Sub AddressWithoutNameIsRefused()
         Dim oItem = moVisitorWithCart()
-        msPost(oItem, oItem.wfShoppingCartPayment, "OK", "HIDDENCurrentAction", "6", "cboAddressTitel", "Herr",
+        msPost(oItem, oItem.wfShoppingCartPayment, "OK", "HIDDENCurrentAction", "2", "cboAddressTitel", "Herr",
                "txtStreet", "Hauptstr. 1", "txtPostalCode", "10115", "txtCity", "Berlin", "cboCountries", "DE")
         Assert.Equal("Das Feld 'Name' muss ausgefüllt werden.", oItem.oAddressInfo.sMsg)
     End Sub
