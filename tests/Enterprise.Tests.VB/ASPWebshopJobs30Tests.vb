@@ -367,7 +367,13 @@ Public Class ASPWebshopJobs30Tests
     Public Sub OrderWithTheHtmlConfirmationReachesTheThanksPage()
         Dim oClientInfo = goSession(sClient)
         ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
-        Dim lLastOrderID = DataMethods.glGetDBValue(oClientInfo, "max(OrderID)", "tdSalesOrders", "1=1")
+        ' The order is the customer's one that was not there before (new orders may take IDs below the seeded ones).
+        Dim sClause = "CustomerID=3001401"
+        Dim rs = DataMethods.grsGetDBRecordset(oClientInfo, "OrderID", "tdSalesOrders", sClause)
+        Do While Not rs.EOF
+            sClause &= " AND OrderID<>" & rs("OrderID").lValue
+            rs.MoveNext()
+        Loop
         Try
             For Each sForm In {"HIDDENCurrentAction=4&ProductID1401=1&HIDDEN1401=Webshop+Lampe&cmdAdd=OK", "HIDDENCurrentAction=2&txtKdNummer=K-30-1401&txtPLZKdNr=&cmdLoadAddress=OK",
                                "HIDDENCurrentAction=5&cmdPayment=OK", "HIDDENCurrentAction=7&optPayment=1401&cmdFinal=OK"}
@@ -375,9 +381,11 @@ Public Class ASPWebshopJobs30Tests
             Next
             Dim sThanks = msPage("Shop=14&Type=-2&Language=D", "HIDDENCurrentAction=8&cboMail=0&cmdThanks=OK")
             Assert.Contains("Ihre Belegnummer lautet:", sThanks)
-            Assert.Contains(DataMethods.gsGetDBValue(oClientInfo, "OrderNumber", "tdSalesOrders", "CustomerID=3001401 AND OrderID>" & lLastOrderID), sThanks)
+            Dim sNumber = DataMethods.gsGetDBValue(oClientInfo, "OrderNumber", "tdSalesOrders", sClause)
+            Assert.NotEqual("", sNumber)
+            Assert.Contains(sNumber, sThanks)
         Finally
-            Dim lOrderID = DataMethods.glGetDBValue(oClientInfo, "max(OrderID)", "tdSalesOrders", "CustomerID=3001401 AND OrderID>" & lLastOrderID)
+            Dim lOrderID = DataMethods.glGetDBValue(oClientInfo, "max(OrderID)", "tdSalesOrders", sClause)
             For Each sTable In {"tdSalesOrderPos", "tdSalesOrderTaxes", "tdSalesOrderPayments", "tdOrderHistory", "tdOrderStateLog", "tdStatSalesOrderHistory",
                                 "tdStatSalesOrderPosHistory", "tsWebshopLog", "tdSalesOrders"}
                 If lOrderID <> 0 Then DataMethods2.glDBDelete(oClientInfo, sTable, "OrderID=" & lOrderID)
