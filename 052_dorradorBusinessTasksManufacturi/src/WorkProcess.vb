@@ -100,7 +100,8 @@ Public Class WorkProcess
     End Function
 
     ''' <summary>
-    ''' Loads the tdWorkprocesses row and all its resource, time and cost rows. Returns False
+    ''' Loads the tdWorkprocesses row, all its resource, time and cost rows and its external
+    ''' production. Returns False
     ''' when the before-load event cancels, no row has that ID, or a row cannot be mapped.
     ''' Exceptions are logged and rethrown.
     ''' </summary>
@@ -160,6 +161,8 @@ Public Class WorkProcess
                 Call Me.WorkProcessCosts.bAdd(oWorkProcessCost)
                 oRs.MoveNext()
             End While
+
+            If Not Me.WorkProcessExternalProduction.gbLoad(oClientInfo, lWorkprocessID) Then GoTo ExitSub
 
             ' Snapshot of main fields only, taken last so it matches what was just read.
             msXMLLoadValues = sXml()
