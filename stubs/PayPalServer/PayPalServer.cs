@@ -1,6 +1,7 @@
 // Stands for PayPal's REST API v1 (the endpoints 082's PayPal PLUS elements call through the SDK):
 // an HttpListener on 127.0.0.1 that hands out a token for one client and keeps payments in memory
-// (create, look up, patch, execute into a completed sale) and reports the executed ones as the
+// (create, look up, patch, execute an approved one into a completed sale), answers their approval_url
+// as PayPal's page does for its buyer (PayerID), and reports the executed ones as the
 // account's transactions (v1 reporting: a date range of at most 31 days, paged); and the Orders
 // API v2 that PayPal Express calls (look up, patch, capture the orders it holds).
 using System;
@@ -21,7 +22,7 @@ namespace PayPalServer
     {
         readonly HttpListener moListener = new HttpListener();
         public readonly Dictionary<string, JObject> Payments = new Dictionary<string, JObject>(), Orders = new Dictionary<string, JObject>();
-        public string ClientID = "client", Secret = "secret", Token = "stand-in-token";
+        public string ClientID = "client", Secret = "secret", Token = "stand-in-token", PayerID = "PAYER-1";
         public string BaseUrl { get; }
 
         public PayPalServer()
@@ -43,20 +44,38 @@ namespace PayPalServer
             moListener.BeginGetContext(OnContext, null);
             string sBody = new StreamReader(ctx.Request.InputStream).ReadToEnd();
             int lStatus = 200;
-            string sAnswer;
-            lock (this) sAnswer = Answer(ctx.Request.HttpMethod, ctx.Request.Url.AbsolutePath, ctx.Request.QueryString, ctx.Request.Headers["Authorization"], sBody, ref lStatus);
+            string sAnswer, sLocation = null;
+            lock (this) sAnswer = ctx.Request.Url.AbsolutePath == "/checkoutnow" ? Approve(ctx.Request.QueryString["token"], ref lStatus, out sLocation)
+                : Answer(ctx.Request.HttpMethod, ctx.Request.Url.AbsolutePath, ctx.Request.QueryString, ctx.Request.Headers["Authorization"], sBody, ref lStatus);
             var aBytes = Encoding.UTF8.GetBytes(sAnswer);
             ctx.Response.StatusCode = lStatus;
+            if (sLocation != null) ctx.Response.RedirectLocation = sLocation;
             ctx.Response.ContentType = "application/json";
             ctx.Response.ContentLength64 = aBytes.Length;
             ctx.Response.OutputStream.Write(aBytes, 0, aBytes.Length);
             ctx.Response.Close();
         }
 
-        static string Error(ref int lStatus, int lCode, string sName)
+        static string Error(ref int lStatus, int lCode, string sName, string sMessage = null)
         {
             lStatus = lCode;
-            return new JObject(new JProperty("name", sName), new JProperty("message", sName)).ToString();
+            return new JObject(new JProperty("name", sName), new JProperty("message", sMessage ?? sName)).ToString();
+        }
+
+        // PayPal's approval page (a payment's approval_url, the token its ID): the buyer approves the
+        // created payment as payer PayerID and is sent on to its return link with paymentId, token and PayerID.
+        string Approve(string sToken, ref int lStatus, out string sLocation)
+        {
+            sLocation = null;
+            JObject oPayment;
+            if (sToken == null || !Payments.TryGetValue(sToken, out oPayment) || (string)oPayment["state"] != "created")
+                return Error(ref lStatus, 404, "INVALID_RESOURCE_ID");
+            if (oPayment["payer"]["payer_info"] == null) oPayment["payer"]["payer_info"] = new JObject();
+            oPayment["payer"]["payer_info"]["payer_id"] = PayerID;
+            string sReturn = (string)oPayment["redirect_urls"]["return_url"];
+            sLocation = sReturn + (sReturn.Contains("?") ? "&" : "?") + "paymentId=" + Uri.EscapeDataString(sToken) + "&token=" + Uri.EscapeDataString(sToken) + "&PayerID=" + Uri.EscapeDataString(PayerID);
+            lStatus = 302;
+            return "";
         }
 
         string Answer(string sMethod, string sPath, NameValueCollection oQuery, string sAuth, string sBody, ref int lStatus)
@@ -99,9 +118,11 @@ namespace PayPalServer
             }
             else if (sMethod == "POST" && m.Groups[2].Success)
             {
+                // Only a payment its buyer approved is executed, for his payer ID.
+                string sApprovedBy = (string)oStored.SelectToken("payer.payer_info.payer_id");
+                if (sApprovedBy == null) return Error(ref lStatus, 400, "PAYMENT_NOT_APPROVED_FOR_EXECUTION", "Payer has not approved payment.");
+                if (sApprovedBy != (string)JObject.Parse(sBody)["payer_id"]) return Error(ref lStatus, 400, "INVALID_PAYER_ID", "Payer ID is invalid.");
                 oStored["state"] = "approved";
-                if (oStored["payer"]["payer_info"] == null) oStored["payer"]["payer_info"] = new JObject();
-                oStored["payer"]["payer_info"]["payer_id"] = (string)JObject.Parse(sBody)["payer_id"];
                 oStored["transactions"][0]["related_resources"] = new JArray(new JObject(new JProperty("sale",
                     new JObject(new JProperty("id", "SALE-" + oStored["id"]), new JProperty("state", "completed")))));
             }
