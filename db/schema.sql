@@ -5576,7 +5576,8 @@ ON CONFLICT DO NOTHING;
 -- ---------------------------------------------------------------------------------------------
 -- 082 FrontendApp.WebPortal.Elements.PPPlus: the PayPal PLUS elements (payment wall, checkout
 -- button, execute) by their element types; page 82 of portal 1 with the payment wall (element
--- 820) that creates the PayPal payment of the visitor's cart. Cart positions that are no coupon
+-- 820) that creates the PayPal payment of the visitor's cart, whose approval returns the buyer to
+-- the confirmation page 83 (its ConfirmationPageID, the order button below). Cart positions that are no coupon
 -- have no CouponNumberID (the wall sends the positions "CouponNumberID IS NULL").
 -- ---------------------------------------------------------------------------------------------
 ALTER TABLE tdWPShoppingCartPos ALTER COLUMN CouponNumberID DROP NOT NULL, ALTER COLUMN CouponNumberID DROP DEFAULT;
@@ -5589,7 +5590,7 @@ INSERT INTO tdWPPages (PageID, PortalID, PageDesc) VALUES (82, 1, 'Bezahlen') ON
 INSERT INTO tdWPElements (ElementID, PortalID, PageID, ParentElement, ElementIndex, ElementName, ElementTypeID) VALUES
   (820, 1, 82, 0, 1, 'PPPlusWall', 821) ON CONFLICT DO NOTHING;
 INSERT INTO tdWPElementProperties (ElementID, PropertyName, PropertyValue) VALUES (820, 'PPPClientID', 'client'),
-  (820, 'PPPSecret', 'secret'), (820, 'Sandbox', '-1'), (820, 'ConfirmationPageID', '82'),
+  (820, 'PPPSecret', 'secret'), (820, 'Sandbox', '-1'), (820, 'ConfirmationPageID', '83'),
   (820, 'TransactionDescription', 'Webshop') ON CONFLICT DO NOTHING;
 -- PayPal Express (element type 824, element 3101 on page 3101): the PayPal button of the visitor's
 -- cart (its gross sum, the cart as reference); on approval the order is created, checked against
@@ -6244,11 +6245,12 @@ INSERT INTO tdWPElements (ElementID, PortalID, PageID, ParentElement, ElementInd
 -- delivery addresses linked to an address (LinkType as the form's CreateDeliveryAddressType).
 CREATE TABLE IF NOT EXISTS tdWPDataSourceFields (DataSourceName varchar(100), FieldName varchar(100), FieldDesc varchar(255), PRIMARY KEY (DataSourceName, FieldName));
 CREATE TABLE IF NOT EXISTS tdDeliveryAddresses (AddressID integer, DeliveryAddressID integer, LinkType integer NOT NULL DEFAULT 0);
--- The checkout: the order button of the PayPal PLUS page 82 (element 821) turns the cart into a sales order,
+-- The checkout: the order button of the PayPal PLUS confirmation page 83 (element 821) turns the cart into a sales order,
 -- which keeps the PayPal sale as its payment reference.
 ALTER TABLE tdSalesOrders ADD COLUMN IF NOT EXISTS PaymentRefInfo varchar(100), ADD COLUMN IF NOT EXISTS MemoText text;
+INSERT INTO tdWPPages (PageID, PortalID, PageDesc) VALUES (83, 1, 'Bestellen') ON CONFLICT DO NOTHING;
 INSERT INTO tdWPElements (ElementID, PortalID, PageID, ParentElement, ElementIndex, ElementName, ElementTypeID) VALUES
-  (821, 1, 82, 0, 2, 'PPPlusExecute', 823) ON CONFLICT DO NOTHING;
+  (821, 1, 83, 0, 1, 'PPPlusExecute', 823) ON CONFLICT DO NOTHING;
 
 -- ---------------------------------------------------------------------------------------------
 -- 145 import of a ZUGFeRD invoice as a purchase order: the supplier is found by the seller's payee
