@@ -383,8 +383,11 @@ public class LedgerJobs36Tests
                 foreach (var o in new[] { Tuple.Create("49.90", "RE-447121", true), Tuple.Create("12.00", "RE-447122", true), Tuple.Create("99.00", "RE-447123", false) })
                 {
                     var oPayment = new PayPal.Api.Payment { intent = "sale", payer = new PayPal.Api.Payer { payment_method = "paypal", payer_info = new PayPal.Api.PayerInfo { email = "kunde@example.org" } },
+                        redirect_urls = new PayPal.Api.RedirectUrls { return_url = "http://127.0.0.1/return", cancel_url = "http://127.0.0.1/cancel" },
                         transactions = new List<PayPal.Api.Transaction> { new PayPal.Api.Transaction { amount = new PayPal.Api.Amount { currency = "EUR", total = o.Item1 }, invoice_number = o.Item2, description = "Bestellung" } } }.Create(oContext);
-                    if (o.Item3) PayPal.Api.Payment.Execute(oContext, oPayment.id, new PayPal.Api.PaymentExecution { payer_id = "BUYER-1" });
+                    // The buyer approves the payment at PayPal (its approval_url), which returns him with his payer ID.
+                    if (o.Item3) PayPal.Api.Payment.Execute(oContext, oPayment.id, new PayPal.Api.PaymentExecution {
+                        payer_id = System.Web.HttpUtility.ParseQueryString(PayPalPlusTests.goApprove(oServer.Payments[oPayment.id]).Query)["PayerID"] });
                 }
                 Exec(oClientInfo, "INSERT INTO tsUserPreferences (Preference, UserName, PrefValue) VALUES ('BasePayPal_URL', '*', '" + oServer.BaseUrl + "')",
                     "INSERT INTO tdBankAccounts (BankAccountID, BankAccountName, ImpersonalAccountID) VALUES (447101, 'PayPal', 447104)");

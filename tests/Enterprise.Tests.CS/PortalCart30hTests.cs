@@ -164,9 +164,8 @@ public class PortalCart30hTests : IClassFixture<AspSystemTests.WebApp>
                 Assert.Equal(sLink(false, "30780003", "RETURN"), (string)oPayment["redirect_urls"]["return_url"]);
                 Assert.Equal(sLink(false, "30780002", "CANCEL"), (string)oPayment["redirect_urls"]["cancel_url"]);
                 Assert.Equal(sLink(true, "30780003", "NOTIFY"), (string)oPayment["transactions"][0]["notify_url"]);
-                // PayPal sends the visitor back: the confirmation page shows the order button and places no order.
-                string sReturn = new System.Uri((string)oPayment["redirect_urls"]["return_url"]).PathAndQuery.TrimStart('/') + "&paymentId=" + oPayment["id"] + "&PayerID=PAYER-30h";
-                string sPage = moApp.sRequest(sReturn);
+                // The buyer approves at PayPal, which sends him back: the confirmation page shows the order button and places no order.
+                string sPage = moApp.sRequest(PayPalPlusTests.goApprove(oPayment).PathAndQuery.TrimStart('/'));
                 Assert.Equal(0, DataMethods.glGetDBValue(oClientInfo, "OrderID", "tdWPShoppingCarts", "ShoppingCartID=" + lCartID));
                 string sButton = HttpUtility.HtmlDecode(Regex.Match(sPage, "location.href='/([^']*)'").Groups[1].Value);
                 Assert.Contains("txtWebPortalCmd=30780023", sButton);
@@ -175,7 +174,7 @@ public class PortalCart30hTests : IClassFixture<AspSystemTests.WebApp>
                 int lOrderID = DataMethods.glGetDBValue(oClientInfo, "OrderID", "tdWPShoppingCarts", "ShoppingCartID=" + lCartID + " AND CartType=4");
                 Assert.Equal(53.55m, DataMethods.gcGetDBValue(oClientInfo, "OrderSumGross", "tdSalesOrders", "OrderID=" + lOrderID));
                 Assert.Equal("approved", (string)oPayment["state"]);
-                Assert.Equal("PAYER-30h", (string)oPayment["payer"]["payer_info"]["payer_id"]);
+                Assert.Equal(oServer.PayerID, (string)oPayment["payer"]["payer_info"]["payer_id"]);
                 Assert.Equal(0, ShoppingCartFunctions.glGetCurrentShoppingCart(new PortalInfo(oClientInfo, 1, null)));
             },
                 "INSERT INTO tsUserPreferences (Preference, UserName, PrefValue) VALUES ('BasePayPal_URL', '*', '" + oServer.BaseUrl + "')",

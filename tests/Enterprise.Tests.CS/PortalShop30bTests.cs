@@ -6,7 +6,7 @@ using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using Xunit;
 
-// 082's PayPal PLUS checkout (page 82, element 821) of a cart of two products against the PayPal stand-in;
+// 082's PayPal PLUS checkout (page 82, its confirmation page 83 with element 821) of a cart of two products against the PayPal stand-in;
 // 084's delivery-address form and delete (pages 3016 and 3015, elements from their tdWPElementTypes rows) as
 // Portal.aspx posts them. 006 WebPortal.Shop's sort orders of the shop's product list (tsSysEvents row DataSourceOrder): the
 // list's order field and joins as the handler sets them, run as the list's query over two products of
@@ -168,12 +168,12 @@ public class PortalShop30bTests
                 oClientInfo.oErrors.bClear();
                 // The cup's price in the cart is not the customer's price (4.50 net for the shop's template
                 // customer, 10.71 gross for two): the order's sum differs from the payment's, nothing is ordered.
-                mCheckout(oClientInfo);
+                mCheckout(oClientInfo, oServer);
                 Assert.Contains("Der Warenkorb hat sich geändert", oClientInfo.oErrors.sErrText());
                 Assert.Equal(0, DataMethods.glGetDBValue(oClientInfo, "OrderID", "tdWPShoppingCarts", "ShoppingCartID=30500010"));
                 oClientInfo.oErrors.bClear();
                 DataMethods2.glDBExecute(oClientInfo, "UPDATE tdWPShoppingCartPos SET Price=5.355, PriceS=10.71 WHERE PosID=30500012");
-                mCheckout(oClientInfo);
+                mCheckout(oClientInfo, oServer);
                 Assert.DoesNotContain("Der Warenkorb hat sich geändert", oClientInfo.oErrors.sErrText());
                 lOrderID = DataMethods.glGetDBValue(oClientInfo, "OrderID", "tdWPShoppingCarts", "ShoppingCartID=30500010 AND CartType=4");
                 Assert.NotEqual(0, lOrderID);
@@ -194,13 +194,12 @@ public class PortalShop30bTests
         }
     }
 
-    // PayPal's return to the payment page (the wall creates the payment of the cart, the execute button keeps the
-    // payer), then the order button posted to the page.
-    static void mCheckout(ClientInfo oClientInfo)
+    // The payment page (the wall creates the payment of the cart), its approval at PayPal and the return to the
+    // confirmation page (the execute button keeps the payer), then the order button posted to that page.
+    static void mCheckout(ClientInfo oClientInfo, PayPalServer.PayPalServer oServer)
     {
-        var oPage = new WPPage();
-        Assert.True(oPage.bInit(new PortalInfo(oClientInfo, 1, new HttpRequest("", "http://127.0.0.1/Portal.aspx", "URLTYPE=RETURN&PayerID=PAYER-30b")), 82));
-        Assert.True(oPage.bDrawElements(new FastString(), 0));
-        Assert.True(goPost(oClientInfo, 82, "txtWebPortalCmd", "821").bExecuteCommand(821));
+        Assert.True(goPost(oClientInfo, 82).bDrawElements(new FastString(), 0));
+        Assert.True(PayPalPlusTests.goReturn(oClientInfo, PayPalPlusTests.goApprove(oServer.Payments["PAY-" + oServer.Payments.Count])).bDrawElements(new FastString(), 0));
+        Assert.True(goPost(oClientInfo, 83, "txtWebPortalCmd", "821").bExecuteCommand(821));
     }
 }

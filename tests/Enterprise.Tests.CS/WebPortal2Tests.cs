@@ -235,10 +235,12 @@ public class WebPortal2Tests : IClassFixture<AspSystemTests.WebApp>
             try
             {
                 oClientInfo.oErrors.bClear();
+                // The wall creates the payment, the buyer approves it at PayPal and returns to the confirmation page.
+                Assert.True(goPage(oClientInfo, 82, "").bDrawElements(new FastString(), 0));
                 var osHTML = new FastString();
-                Assert.True(goPage(oClientInfo, 82, "PayerID=PAYER-1").bDrawElements(osHTML, 0));
+                Assert.True(PayPalPlusTests.goReturn(oClientInfo, PayPalPlusTests.goApprove(oServer.Payments["PAY-1"])).bDrawElements(osHTML, 0));
                 Assert.Contains("id=\"PPPlusExecute\"", osHTML.sString);
-                Assert.True(goPage(oClientInfo, 82, "").bExecuteCommand(821));
+                Assert.True(goPage(oClientInfo, 83, "").bExecuteCommand(821));
                 lOrderID = DataMethods.glGetDBValue(oClientInfo, "OrderID", "tdWPShoppingCarts", "ShoppingCartID=" + lCartID + " AND CartType=4");
                 Assert.NotEqual(0, lOrderID);
                 Assert.Equal(3m, DataMethods.gcGetDBValue(oClientInfo, "Quantity", "tdSalesOrderPos", "OrderID=" + lOrderID + " AND ProductID=9471"));
