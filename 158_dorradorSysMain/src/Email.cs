@@ -79,7 +79,7 @@ namespace dorrador.Sys.Email
             try
             {
                 oMsg = new MailMessage { From = moAddress(sFrom, sFromAlias), Subject = sSubject, Body = sBody, IsBodyHtml = lMailFormat == wfEnumBodyFormat.BodyFormatHtml,
-                    SubjectEncoding = Encoding.UTF8, BodyEncoding = Encoding.UTF8, Priority = (MailPriority)lImportance };
+                    SubjectEncoding = Encoding.UTF8, BodyEncoding = new UTF8Encoding(false), Priority = (MailPriority)lImportance };
                 if (!string.IsNullOrEmpty(sSender)) oMsg.Sender = new MailAddress(sSender);
                 mAddAll(oMsg.To, sTo, sToAlias);
                 mAddAll(oMsg.CC, sCC, sCCAlias);
@@ -95,9 +95,9 @@ namespace dorrador.Sys.Email
                 {
                     int lDocID = int.Parse(sDoc.Split('$')[0]);
                     var abDoc = (byte[])Type.GetType("dorrador.Sys.Document.DocumentTools, dorrador.Sys.Document", true).GetMethod("galGetDocumentBinaryData").Invoke(null, new object[] { oClientInfo, lDocID });
-                    Recordset rsDoc = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "DocumentDesc, DocumentTypeDesc", "tdDocuments", "DocumentID=@ID", new QueryParams("ID", lDocID), "", "");
+                    Recordset rsDoc = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "DocumentPath, DocumentTypeDesc", "tdDocuments", "DocumentID=@ID", new QueryParams("ID", lDocID), "", "");
                     string sType = rsDoc["DocumentTypeDesc"].sValue;
-                    oMsg.Attachments.Add(new Attachment(new System.IO.MemoryStream(abDoc), rsDoc["DocumentDesc"].sValue, sType.Contains("/") ? sType : null));
+                    oMsg.Attachments.Add(new Attachment(new System.IO.MemoryStream(abDoc), System.IO.Path.GetFileName(rsDoc["DocumentPath"].sValue), sType.Contains("/") ? sType : null));
                 }
             }
             catch (Exception ex)

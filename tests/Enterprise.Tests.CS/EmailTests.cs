@@ -1,9 +1,11 @@
 using static TestSession;
+using System;
 using System.Data;
 using System.IO;
 using System.Net;
 using System.Net.Sockets;
 using System.Text;
+using System.Text.RegularExpressions;
 using System.Threading.Tasks;
 using dorrador.Sys.Data;
 using dorrador.Sys.DataConnection;
@@ -40,6 +42,36 @@ public class EmailTests
         finally
         {
             oListener.Stop();
+        }
+    }
+
+    // A portal order's confirmation (082): the order's PDF that 066 makes (described without an
+    // extension) goes with the mail under its file's name, and the text part comes first, as its text
+    // alone (no byte-order mark).
+    [Fact]
+    public void OrderDocumentGoesByItsFileNameAfterTheTextWithoutMark()
+    {
+        var oClientInfo = goSession();
+        var oListener = new TcpListener(IPAddress.Loopback, 0);
+        oListener.Start();
+        int lDocID = dorrador.FrontendApp.Print.ToolFunctions.glCreateOrderDocument(oClientInfo, 11401, 0, dorrador.FrontendApp.Print.ToolFunctions.wfEnumOrderType.Sales, true, "", "", "", true);
+        try
+        {
+            Task<string> oReceived = Task.Run(() => msReceiveOne(oListener));
+            var oMail = new EmailClient { sSMTPServer = "127.0.0.1", lSMTPPort = ((IPEndPoint)oListener.LocalEndpoint).Port };
+            oMail.bAddDocuments(oClientInfo, lDocID + "$0");
+            Assert.True(oMail.bSendDirect(oClientInfo, "einkauf@druckerei.example", "shop@example.org", "Ihr Auftrag", "Anbei Ihr Auftrag."));
+            Assert.True(oReceived.Wait(10000));
+            Assert.Contains("filename=Verkaufsbeleg_AB-11401.pdf", oReceived.Result);
+            string sText = Regex.Match(oReceived.Result, "text/plain; charset=utf-8\\s+content-transfer-encoding: base64\\s+(\\S+)", RegexOptions.IgnoreCase).Groups[1].Value;
+            Assert.Equal("Anbei", Encoding.ASCII.GetString(Convert.FromBase64String(sText), 0, 5));
+        }
+        finally
+        {
+            oListener.Stop();
+            DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdDocumentBinary WHERE DocumentID=" + DataMethods.glGetDBValue(oClientInfo, "PrivateDocID", "tdDocuments", "DocumentID=" + lDocID));
+            DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tsSecItemApprovals WHERE EntityID=6000 AND ItemID=" + lDocID);
+            DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdDocuments WHERE DocumentID=" + lDocID);
         }
     }
 }
