@@ -193,6 +193,9 @@ CREATE TABLE tsPlaceholders (
 -- The program's constants (GeneralProperties.gvntGetSysConstant) and the descriptions of table
 -- columns (Dictionary.gsGetDBFieldDescription).
 CREATE TABLE tsSysConstants (ConstantName varchar(100) PRIMARY KEY, ConstantValue text);
+-- The month names, January first (125's lists take month n's as entry n - 1 and translate it).
+INSERT INTO tsSysConstants (ConstantName, ConstantValue) VALUES
+  ('PeriodNames', 'Januar;Februar;März;April;Mai;Juni;Juli;August;September;Oktober;November;Dezember');
 
 -- ---------------------------------------------------------------------------------------------
 -- 159 Sys.Permissions: base data, task permissions, user groups, add-in modules
