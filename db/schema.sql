@@ -2223,8 +2223,8 @@ ON CONFLICT (EntityName) DO NOTHING;
 CREATE TABLE IF NOT EXISTS tsReportingSettings (SettingID integer PRIMARY KEY, ReportingSettingName varchar(255), UserName varchar(50));
 CREATE TABLE IF NOT EXISTS tsReportingSettingCols (SettingID integer, ColDesc varchar(255), ShowCol smallint NOT NULL DEFAULT 0);
 INSERT INTO tdCustomerGroups VALUES ('Handel', '01'), ('Fachhandel', '0101'), ('Industrie', '02') ON CONFLICT DO NOTHING;
-INSERT INTO tdAddresses (AddressID, Matchcode, Name1, City) VALUES (12211, 'Müller', 'Müller GmbH', 'Köln'),
-  (12212, 'Schmidt', 'Schmidt KG', 'Bonn'), (12213, 'Alt', 'Alt AG', 'Trier') ON CONFLICT DO NOTHING;
+INSERT INTO tdAddresses (AddressID, Matchcode, Name1, Street, PostalCode, City, Country) VALUES (12211, 'Müller', 'Müller GmbH', 'Domstr. 1', '50667', 'Köln', 'DE'),
+  (12212, 'Schmidt', 'Schmidt KG', 'Markt 2', '53111', 'Bonn', 'DE'), (12213, 'Alt', 'Alt AG', 'Hauptmarkt 3', '54290', 'Trier', 'DE') ON CONFLICT DO NOTHING;
 INSERT INTO tdCustomers (CustomerID, AddressID, CustomerNumber, CustomerGroup, InActive) VALUES (12211, 12211, 'K-12211', 'Fachhandel', 0),
   (12212, 12212, 'K-12212', 'Industrie', 0), (12213, 12213, 'K-12213', 'Handel', -1) ON CONFLICT DO NOTHING;
 
@@ -7447,7 +7447,8 @@ UPDATE tdPaymentConditions SET CollectionType = 'RE14' WHERE ConditionID = 9470;
 -- ---------------------------------------------------------------------------------------------
 -- 014 web shop: shop 14's own mail address (setting 9, which the shop configuration's save writes
 -- from its field txtEMail), the sender of the order confirmation and the recipient of the shop's
--- copy (wfCEMail); the address titles the address form offers.
+-- copy (wfCEMail); the address titles the address form offers; the text of the order refused
+-- without the AGB ticked (21000, wfShopPropAGBError).
 -- ---------------------------------------------------------------------------------------------
-INSERT INTO tdWebShopProperties (WebShopID, ShopProperty, ShopValue) VALUES (14, 9, 'shop14@example.org') ON CONFLICT DO NOTHING;
+INSERT INTO tdWebShopProperties (WebShopID, ShopProperty, ShopValue) VALUES (14, 9, 'shop14@example.org'), (14, 21000, 'Bitte die AGB bestätigen.') ON CONFLICT DO NOTHING;
 INSERT INTO tdAddressTitles (TitleID) VALUES ('Herr'), ('Frau'), ('Firma') ON CONFLICT DO NOTHING;

@@ -464,6 +464,59 @@ Public Class ASPWebshopJobs30Tests
         End Try
     End Sub
 
+    ' Issue 64: the seeded customer 12211, made a shop customer with a password, logs in and orders: the
+    ' address step shows his stored address (street, postal code, country), which it takes on to the
+    ' delivery address step, and the thanks page names his order.
+    <Fact>
+    Public Sub SeededCustomersLoggedInOrderReachesTheThanksPage()
+        Dim oClientInfo = goSession(sClient)
+        Dim asClean = {"DELETE FROM tdWebshopCustomerPassword WHERE CustomerID=12211", "DELETE FROM tdWebShopCustomers WHERE CustomerID=12211"}
+        For Each sSql In asClean
+            DataMethods2.glDBExecute(oClientInfo, sSql)
+        Next
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdWebShopCustomers (CustomerID, WebShopID) VALUES (12211, 14)")
+        DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tdWebshopCustomerPassword (CustomerID, CustomerPWD) VALUES (12211, @PWD)", New QueryParams("PWD", New ASPWebShopItem().gsEncrypt("geheim64")))
+        ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
+        Dim sNumber As String = ""
+        Try
+            msPage("Shop=14&Type=-2&Language=D", "cmdB2BLogin=OK&txtB2BLoginInput=K-12211&txtB2BLoginPWD=geheim64")
+            msPage("Shop=14&Type=-2&Language=D", "HIDDENCurrentAction=4&ProductID1401=1&HIDDEN1401=Webshop+Lampe&cmdAdd=OK")
+            Assert.Contains("Domstr. 1", msPage("Shop=14&Type=-2&Language=D", "HIDDENCurrentAction=-1&ProductID1401=1&HIDDEN1401=Webshop+Lampe&chkAGBOK=on&cmdOrder=OK"))
+            Dim sDelivery = msPage("Shop=14&Type=-2&Language=D", "HIDDENCurrentAction=2&txtKdNummer=K-12211&cmdShipping=OK")
+            Assert.DoesNotContain("muss ausgefüllt werden", sDelivery)
+            Assert.Contains("name=""chkShipping""", sDelivery)
+            msPage("Shop=14&Type=-2&Language=D", "HIDDENCurrentAction=6&cmdFinal=OK")
+            sNumber = Text.RegularExpressions.Regex.Match(msPage("Shop=14&Type=-2&Language=D", "HIDDENCurrentAction=8&cboMail=1&cmdThanks=OK"), "Belegnummer lautet:.*?<B>([^<]+)</B>").Groups(1).Value
+            Assert.Equal(12211, DataMethods.glGetDBValuePQ(oClientInfo, "CustomerID", "tdSalesOrders", "OrderNumber=@Number", New QueryParams("Number", sNumber)))
+        Finally
+            Dim lOrderID = DataMethods.glGetDBValuePQ(oClientInfo, "OrderID", "tdSalesOrders", "OrderNumber=@Number", New QueryParams("Number", sNumber))
+            For Each sTable In {"tdSalesOrderPos", "tdSalesOrderTaxes", "tdSalesOrderPayments", "tdOrderHistory", "tdOrderStateLog", "tdStatSalesOrderHistory",
+                                "tdStatSalesOrderPosHistory", "tsWebshopLog", "tdSalesOrders"}
+                If lOrderID <> 0 Then DataMethods2.glDBDelete(oClientInfo, sTable, "OrderID=" & lOrderID)
+            Next
+            For Each sSql In asClean
+                DataMethods2.glDBExecute(oClientInfo, sSql)
+            Next
+            ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
+        End Try
+    End Sub
+
+    ' The cart's order button without the AGB ticked (chkAGBOK) keeps the visitor in the cart with
+    ' shop 14's text for it (wfShopPropAGBError).
+    <Fact>
+    Public Sub OrderWithoutTheAGBShowsTheShopsMessage()
+        Dim oClientInfo = goSession(sClient)
+        ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
+        Try
+            msPage("Shop=14&Type=-2&Language=D", "HIDDENCurrentAction=4&ProductID1401=1&HIDDEN1401=Webshop+Lampe&cmdAdd=OK")
+            Dim sCart = msPage("Shop=14&Type=-2&Language=D", "HIDDENCurrentAction=-1&ProductID1401=1&HIDDEN1401=Webshop+Lampe&cmdOrder=OK")
+            Assert.Contains("Bitte die AGB bestätigen.", sCart)
+            Assert.DoesNotContain("name=""cmdShipping""", sCart)
+        Finally
+            ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
+        End Try
+    End Sub
+
     ' The order confirmation to the buyer's mail address goes out from the shop's own address
     ' (setting 9, which the shop configuration writes), and the shop's copy of the order goes to it.
     <Fact>
