@@ -2417,7 +2417,9 @@ ALTER TABLE tdDimensionValues ADD COLUMN IF NOT EXISTS DocumentID integer NOT NU
 CREATE TABLE IF NOT EXISTS tdOrderTexts (TextID integer PRIMARY KEY, TextDesc varchar(255), DivisionNr integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdOrderTextLanguages (TextID integer, Language varchar(10), TextContent text);
 CREATE TABLE IF NOT EXISTS tdKnowledgeBase (KnowledgeBaseID integer PRIMARY KEY, EntryDesc varchar(255), EntryQuestion text, EntryReply text);
-CREATE TABLE IF NOT EXISTS tdWebShopCustomers (CustomerID integer, WebShopID integer, WebShopEMail varchar(255), WebEMail varchar(255), PRIMARY KEY (CustomerID, WebShopID));
+-- The shop (014) reads a customer's shop mail as WebEMail, which the customer dialog (097) writes as WebShopEMail.
+CREATE TABLE IF NOT EXISTS tdWebShopCustomers (CustomerID integer, WebShopID integer, WebShopEMail varchar(255),
+  WebEMail varchar(255) GENERATED ALWAYS AS (WebShopEMail) STORED, PRIMARY KEY (CustomerID, WebShopID));
 ALTER TABLE tdWebShopProducts ADD COLUMN IF NOT EXISTS WebShopID integer NOT NULL DEFAULT 1, ADD COLUMN IF NOT EXISTS LastSearchCache text;
 CREATE TABLE IF NOT EXISTS tdWebShopProductDesc (ProductID integer, Language varchar(10), WebDescription text);
 ALTER TABLE tdWebShopProductDocuments ADD COLUMN IF NOT EXISTS WebShopID integer NOT NULL DEFAULT 1, ADD COLUMN IF NOT EXISTS PosID integer NOT NULL DEFAULT 0,
@@ -5773,7 +5775,7 @@ INSERT INTO tdAddresses (AddressID, AddressNumber, Name1, Country, EMail, Langua
   (3001402, 'A-30-1402', 'Bert Shop', 'DE', NULL, 'D') ON CONFLICT DO NOTHING;
 INSERT INTO tdCustomers (CustomerID, AddressID, CustomerNumber, CurrencyUnit, PriceType, Taxation, TaxEUCountry, PricelistID, PaymentConditions) VALUES
   (3001401, 3001401, 'K-30-1401', 'EUR', 0, 1, 'DE', 1401, 1401), (3001402, 3001402, 'K-30-1402', 'EUR', 0, 1, 'DE', 1401, 1401) ON CONFLICT DO NOTHING;
-INSERT INTO tdWebShopCustomers (CustomerID, WebShopID, WebEMail) VALUES (3001401, 14, 'anna30.shop@example.org'), (3001402, 14, NULL) ON CONFLICT DO NOTHING;
+INSERT INTO tdWebShopCustomers (CustomerID, WebShopID, WebShopEMail) VALUES (3001401, 14, 'anna30.shop@example.org'), (3001402, 14, NULL) ON CONFLICT DO NOTHING;
 INSERT INTO tdWebShopProperties (WebShopID, ShopProperty, ShopValue) VALUES (14, 390, 'shop14@example.org'), (1, 390, 'shop1@example.org') ON CONFLICT DO NOTHING;
 -- Shop 14's customers may log in (B2B login optional, property 17) with number and password; the
 -- login page (where login is expected) holds number, password, button and the error text.
