@@ -62,8 +62,11 @@ public class CRMSalesTests
 // of two addresses. Its start records the marketing activity with its mail; the addresses of a
 // target group are only found with the licence edition CRM4, which the seeded session, as a login
 // without such a licence leaves it, lacks, so the list of recipients stays empty.
-public class CRMMarketingTests
+public class CRMMarketingTests : System.IDisposable
 {
+    // The outgoing folder of the sender is not left for other senders.
+    public void Dispose() => gRemoveMailFolders(goSession(), "MailFolderID=10401");
+
     [Fact]
     public void SerialMailWithoutTheCRMEditionRecordsTheActivityButFindsNoAddress()
     {

@@ -12,8 +12,11 @@ using Xunit;
 // Mail/SaveInfo row, the actions of tsMailRuleActions), sent by SMTP to a listener on 127.0.0.1.
 // Folders and rules from 2900001 up, owner MT29.
 [Collection("Mail")]
-public class MailRulesJobsTests
+public class MailRulesJobsTests : System.IDisposable
 {
+    // The outgoing folder, sending to a listener since closed, is not left for other senders.
+    public void Dispose() => gRemoveMailFolders(goSession(), "MailFolderID IN (2900001, 2900002)");
+
     static void Exec(ClientInfo oClientInfo, string sSql) => DataMethods2.glDBExecute(oClientInfo, sSql);
 
     static void mFolder(ClientInfo oClientInfo, int lFolderID, string sType)

@@ -18,9 +18,12 @@ using Xunit;
 // reached through the rows of db/schema.sql (tsSysEvents, tsServerProcesses, tsMailRule*), on mails
 // of the store in 158 (dorrador.Sys.Email.EMail). Folders 99xx of the owner MT1.
 [Collection("Mail")]
-public class MailToolsTests
+public class MailToolsTests : IDisposable
 {
     const string ClientID = "wf00000000-0000-0000-0000-000000000001";
+
+    // The folders go with each test: those of ADM, sending to a listener since closed, would take other tests' mails.
+    public void Dispose() => gRemoveMailFolders(goSession(), "MailFolderID BETWEEN 9900 AND 9999");
 
     static void mFolder(ClientInfo oClientInfo, int lFolderID, string sType, string sOwner = "MT1", int lParentID = 0)
     {

@@ -95,6 +95,7 @@ public class OrderMailAsPdfJobsTests
         finally
         {
             oListener.Stop();
+            gRemoveMailFolders(oClientInfo, "MailFolderID=2900011");
             GeneralProperties.gbSetGeneralProperty(oClientInfo, "SalesOrderMailToRepresentative", 0);
         }
     }

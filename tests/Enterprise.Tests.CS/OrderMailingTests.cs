@@ -18,8 +18,11 @@ using Xunit;
 // as PDF by SMTP to a listener on 127.0.0.1. Outside a request the PDF is written under the
 // session's document folder, which the test gives it.
 [Collection("Mail")]
-public class OrderMailingTests
+public class OrderMailingTests : IDisposable
 {
+    // The outgoing folder, sending to a listener since closed, is not left for other senders.
+    public void Dispose() => gRemoveMailFolders(goSession(), "MailFolderID=11401");
+
     [Fact]
     public void SalesOrderReceiverIsTheEMailOfTheOrderAddress()
     {

@@ -86,6 +86,11 @@ public class PayPalExpressTests
             {
                 System.Threading.Thread.CurrentThread.CurrentCulture = oCulture;
                 DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tsUserPreferences WHERE Preference='BasePayPal_URL'");
+                // The outgoing folder the order's mail made for its sender is not left for other senders.
+                gRemoveSenderFolder(oClientInfo, "info@webshop.example");
+                // Nor is its sales order, which a later run would find by the same payment reference.
+                DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdSalesOrderPos WHERE OrderID IN (SELECT OrderID FROM tdSalesOrders WHERE PaymentRefInfo='CAP-ORD-31A')");
+                DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdSalesOrders WHERE PaymentRefInfo='CAP-ORD-31A'");
                 ShoppingCartFunctions.gbSetCurrentShoppingCart(oCartInfo, 0);
                 DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdWPShoppingCartPos WHERE ShoppingCartID=" + lCartID);
                 DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdWPShoppingCarts WHERE ShoppingCartID=" + lCartID);

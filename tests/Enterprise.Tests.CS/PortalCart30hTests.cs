@@ -56,6 +56,8 @@ public class PortalCart30hTests : IClassFixture<AspSystemTests.WebApp>
         {
             oClientInfo.oErrors.bClear();
             foreach (string sSQL in masCleanUp) DataMethods2.glDBExecute(oClientInfo, sSQL);
+            // The outgoing folder an order's mail made for the shop's sender is not left for other senders.
+            gRemoveSenderFolder(oClientInfo, "info@shop.example");
         }
     }
 

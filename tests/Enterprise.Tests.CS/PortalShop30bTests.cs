@@ -188,6 +188,8 @@ public class PortalShop30bTests
                 DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdWPShoppingCarts WHERE ShoppingCartID=30500010");
                 DataMethods2.glDBDelete(oClientInfo, "tdSalesOrderPos", "OrderID=" + lOrderID);
                 DataMethods2.glDBDelete(oClientInfo, "tdSalesOrders", "OrderID=" + lOrderID);
+                // The outgoing folder the order's mail made for the shop's sender is not left for other senders.
+                gRemoveSenderFolder(oClientInfo, "info@shop.example");
                 DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdProductCustomerPrices WHERE PriceID=30500000");
                 DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdProductCustomers WHERE CustomerID=9470 AND ProductID=3000001");
             }

@@ -1,5 +1,6 @@
 using System.Data;
 using System.IO;
+using System.Linq;
 using System.Net.Sockets;
 using System.Text;
 using dorrador.Sys.Data;
@@ -59,6 +60,21 @@ static class TestSession
         string sFullClassName = DataMethods.gsGetDBValue(oClientInfo, "BusinessTaskFullName", "tsReportingPage", sClause);
         return (dorrador.BusinessTasks.Reporting.wfIRptInterface.IRptInterface)dorrador.Sys.Tools.BasicFunctions.CreateObject(sComponent, sFullClassName);
     }
+
+    // Removes the mail folders that sWhere picks on tdMailFolders, with their mails and properties: a
+    // sender with no folder of its own takes its user's first outgoing folder, so none stays behind.
+    internal static void gRemoveMailFolders(ClientInfo oClientInfo, string sWhere)
+    {
+        string sIDs = string.Join(",", gasColumn(DataMethods.grsGetDBRecordset(oClientInfo, "MailFolderID", "tdMailFolders", sWhere, "", ""), "MailFolderID").Append("0"));
+        DataMethods2.glDBDelete(oClientInfo, "tdMailContents", "MailID IN (SELECT MailID FROM tdMailInfos WHERE FolderID IN (" + sIDs + "))");
+        DataMethods2.glDBDelete(oClientInfo, "tdMailInfos", "FolderID IN (" + sIDs + ")");
+        DataMethods2.glDBDelete(oClientInfo, "tdMailFolderProperties", "MailFolderID IN (" + sIDs + ")");
+        DataMethods2.glDBDelete(oClientInfo, "tdMailFolders", "MailFolderID IN (" + sIDs + ")");
+    }
+
+    // The outgoing folder that a mail sent from sEMail made for its sender, which had none (091 MailTools.gbSaveMail).
+    internal static void gRemoveSenderFolder(ClientInfo oClientInfo, string sEMail) =>
+        gRemoveMailFolders(oClientInfo, "MailFolderID IN (SELECT MailFolderID FROM tdMailFolderProperties WHERE PropertyName='EMail' AND PropertyValue='" + sEMail + "')");
 
     internal static string[] gasColumn(Recordset rs, string sField)
     {

@@ -34,6 +34,17 @@ public class WebHostTests
         });
     }
 
+    [Fact]
+    public void PathAspNetCannotMapGetsAnErrorAndTheHostServesOn()
+    {
+        RunHost("<%@ Page Language=\"C#\" %>ok", "", "", (answer, cookies, uri) =>
+        {
+            var ex = Assert.Throws<WebException>(() => Post(new Uri(uri, "/" + uri.AbsoluteUri), cookies, ""));
+            Assert.Equal(HttpStatusCode.BadRequest, ((HttpWebResponse)ex.Response).StatusCode);
+            Assert.Equal("ok", Post(uri, cookies, ""));
+        });
+    }
+
     // Starts the host on a free port against a folder with the page and the test's assemblies in bin.
     static void RunHost(string page, string query, string form, Action<string, CookieContainer, Uri> check)
     {

@@ -254,6 +254,8 @@ public class WebPortal2Tests : IClassFixture<AspSystemTests.WebApp>
                 DataMethods2.glDBDelete(oClientInfo, "tdWPShoppingCarts", "ShoppingCartID=" + lCartID);
                 DataMethods2.glDBDelete(oClientInfo, "tdSalesOrderPos", "OrderID=" + lOrderID);
                 DataMethods2.glDBDelete(oClientInfo, "tdSalesOrders", "OrderID=" + lOrderID);
+                // The outgoing folder the order's mail made for the shop's sender is not left for other senders.
+                gRemoveSenderFolder(oClientInfo, "info@shop.example");
             }
         }
     }

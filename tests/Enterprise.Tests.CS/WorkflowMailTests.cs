@@ -13,8 +13,11 @@ using Xunit;
 // 079 dorrador.FrontendApp.AspWorkflow: the mail action of a workflow rule (160), sent by the
 // handler of SysWorkflow/ExecuteActionMail (db/schema.sql) through 091's MailTools by SMTP.
 [Collection("Mail")]
-public class WorkflowMailTests
+public class WorkflowMailTests : System.IDisposable
 {
+    // The outgoing folder, sending to a listener since closed, is not left for other senders.
+    public void Dispose() => gRemoveMailFolders(goSession(), "MailFolderID=7901");
+
     [Fact]
     public void RuleSendsItsMailToTheOrderCustomer()
     {

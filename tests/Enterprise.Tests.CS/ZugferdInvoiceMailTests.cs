@@ -12,8 +12,11 @@ using Xunit;
 // attaches the CII XML of 145's ZUGFeRDExport (called by name) as XRechnung_<number>.xml; it sends
 // through the outgoing folder of OrderMailingTests (same collection).
 [Collection("Mail")]
-public class ZugferdInvoiceMailTests
+public class ZugferdInvoiceMailTests : System.IDisposable
 {
+    // The outgoing folder, sending to a listener since closed, is not left for other senders.
+    public void Dispose() => gRemoveMailFolders(goSession(), "MailFolderID=11401");
+
     [Fact]
     public void MailedInvoiceCarriesItsCIIXml()
     {

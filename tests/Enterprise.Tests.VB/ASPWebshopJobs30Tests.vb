@@ -12,6 +12,16 @@ Imports dorrador.FrontendApp.Webshop.ASPWebshop
 Public Class ASPWebshopJobs30Tests
     Private Const sClient = "wf00000000-0000-0000-0000-000000003014"
 
+    ' Removes the outgoing folders of the shop's address with their mails: an order's mail makes one where
+    ' there is none, and it would take the mails of other senders of ADM that have none of their own.
+    Private Shared Sub mRemoveShopFolders(oClientInfo As ClientInfo)
+        Dim sFolders = "(SELECT MailFolderID FROM tdMailFolderProperties WHERE PropertyName='EMail' AND PropertyValue='shop14@example.org')"
+        For Each sDelete In {"tdMailContents WHERE MailID IN (SELECT MailID FROM tdMailInfos WHERE FolderID IN " & sFolders & ")", "tdMailInfos WHERE FolderID IN " & sFolders,
+                             "tdMailFolders WHERE MailFolderID IN " & sFolders, "tdMailFolderProperties WHERE MailFolderID IN " & sFolders}
+            DataMethods2.glDBExecute(oClientInfo, "DELETE FROM " & sDelete)
+        Next
+    End Sub
+
     ' A request of the visitor to the shop's page: the query and, when given, the posted form.
     Friend Class ShopRequest
         Inherits TestRequest
@@ -390,6 +400,7 @@ Public Class ASPWebshopJobs30Tests
                                 "tdStatSalesOrderPosHistory", "tsWebshopLog", "tdSalesOrders"}
                 If lOrderID <> 0 Then DataMethods2.glDBDelete(oClientInfo, sTable, "OrderID=" & lOrderID)
             Next
+            mRemoveShopFolders(oClientInfo)
             ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
         End Try
     End Sub
@@ -470,6 +481,11 @@ Public Class ASPWebshopJobs30Tests
     Public Sub OrderConfirmationComesFromTheShopsAddress()
         Dim oClientInfo = goSession(sClient)
         ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
+        ' The shop's address has an outgoing folder of ADM of its own, with no SMTP server (its mails go
+        ' to 127.0.0.1:25): no other folder of ADM, the first one of a sender without its own, takes them.
+        mRemoveShopFolders(oClientInfo)
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdMailFolders(MailFolderID,MailFolderName,MailFolderType,Owner) VALUES (1401,'F1401','mfOutgoing','ADM')")
+        dorrador.Sys.Email.FolderFunctions.gbUpdateMailFolderProperties(oClientInfo, 1401, "EMail", "shop14@example.org")
         Dim oListener As New TcpListener(IPAddress.Loopback, 25)
         Dim sNumber As String = ""
         oListener.Start()
@@ -498,6 +514,7 @@ Public Class ASPWebshopJobs30Tests
                 DataMethods2.glDBDelete(oClientInfo, "tdCustomers", "CustomerID=" & rsOrder("CustomerID").lValue)
                 DataMethods2.glDBDelete(oClientInfo, "tdAddresses", "AddressID=" & rsOrder("AddressID").lValue)
             End If
+            mRemoveShopFolders(oClientInfo)
             ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
         End Try
     End Sub
