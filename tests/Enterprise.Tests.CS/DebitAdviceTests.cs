@@ -76,16 +76,23 @@ public class DebitAdviceTests
         dorrador.Sys.Email.FolderFunctions.gbUpdateMailFolderProperties(oClientInfo, 2900141, "SMTPServer", "127.0.0.1");
         dorrador.Sys.Email.FolderFunctions.gbUpdateMailFolderProperties(oClientInfo, 2900141, "SMTPPort", ((System.Net.IPEndPoint)oListener.LocalEndpoint).Port.ToString());
         var tData = System.Threading.Tasks.Task.Run(() => msReceiveOne(oListener));
-        DataMethods2.glDBDelete(oClientInfo, "tsClientSysLocks", "LockName='ServerProcess' AND LockObjectID='DebitAdviceProposalMailing'");
-        Assert.True(ServerProcess.gbStartServerProcess(oClientInfo, "DebitAdviceProposalMailing", lBatchID.ToString(), ref lCount), oClientInfo.oErrors.sErrText());
-        for (bEnd = false; !bEnd;) Assert.True(ServerProcess.gbProcessItems(oClientInfo, "DebitAdviceProposalMailing", ref bEnd, ref lItem), oClientInfo.oErrors.sErrText());
-        Assert.True(ServerProcess.gbCloseServerProcess(oClientInfo, "DebitAdviceProposalMailing", false));
-        Assert.True(tData.Wait(20000));
-        oListener.Stop();
-        Assert.Contains("RCPT TO:<kunde29@example.org>", tData.Result);
-        Assert.Contains("Subject: Lastschriftavis", tData.Result);
-        Exec(oClientInfo, "DELETE FROM tdMailFolderProperties WHERE MailFolderID=2900141");
-        Exec(oClientInfo, "DELETE FROM tdMailFolders WHERE MailFolderID=2900141");
+        try
+        {
+            DataMethods2.glDBDelete(oClientInfo, "tsClientSysLocks", "LockName='ServerProcess' AND LockObjectID='DebitAdviceProposalMailing'");
+            Assert.True(ServerProcess.gbStartServerProcess(oClientInfo, "DebitAdviceProposalMailing", lBatchID.ToString(), ref lCount), oClientInfo.oErrors.sErrText());
+            for (bEnd = false; !bEnd;) Assert.True(ServerProcess.gbProcessItems(oClientInfo, "DebitAdviceProposalMailing", ref bEnd, ref lItem), oClientInfo.oErrors.sErrText());
+            Assert.True(ServerProcess.gbCloseServerProcess(oClientInfo, "DebitAdviceProposalMailing", false));
+            Assert.True(tData.Wait(20000));
+            oListener.Stop();
+            Assert.Contains("RCPT TO:<kunde29@example.org>", tData.Result);
+            Assert.Contains("Subject: Lastschriftavis", tData.Result);
+        }
+        finally
+        {
+            // The test's outgoing folder, with its listener gone, is not left for other senders, also when the test fails.
+            oListener.Stop();
+            gRemoveMailFolders(oClientInfo, "MailFolderID=2900141");
+        }
 
         // The customer's item, due this month, is not left for the liquidity forecast of other tests.
         Exec(oClientInfo, "DELETE FROM tdOpenItemsDebtMain WHERE OpenItemID=2900111");
