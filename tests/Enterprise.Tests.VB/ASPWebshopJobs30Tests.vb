@@ -38,6 +38,25 @@ Public Class ASPWebshopJobs30Tests
         Return oWriter.ToString()
     End Function
 
+    ' An order the shop placed, removed with its rows (none for 0).
+    Private Shared Sub mRemoveOrder(oClientInfo As ClientInfo, lOrderID As Integer)
+        For Each sTable In {"tdSalesOrderPos", "tdSalesOrderTaxes", "tdSalesOrderPayments", "tdOrderHistory", "tdOrderStateLog", "tdStatSalesOrderHistory",
+                            "tdStatSalesOrderPosHistory", "tsWebshopLog", "tdSalesOrders"}
+            If lOrderID <> 0 Then DataMethods2.glDBDelete(oClientInfo, sTable, "OrderID=" & lOrderID)
+        Next
+    End Sub
+
+    ' A seeded customer made a customer of shop 14 with a password; the statements that take it back.
+    Private Shared Function masMakeShopCustomer(oClientInfo As ClientInfo, lCustomerID As Integer, sPassword As String) As String()
+        Dim asClean = {"DELETE FROM tdWebshopCustomerPassword WHERE CustomerID=" & lCustomerID, "DELETE FROM tdWebShopCustomers WHERE CustomerID=" & lCustomerID}
+        For Each sSql In asClean
+            DataMethods2.glDBExecute(oClientInfo, sSql)
+        Next
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdWebShopCustomers (CustomerID, WebShopID) VALUES (" & lCustomerID & ", 14)")
+        DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tdWebshopCustomerPassword (CustomerID, CustomerPWD) VALUES (" & lCustomerID & ", @PWD)", New QueryParams("PWD", New ASPWebShopItem().gsEncrypt(sPassword)))
+        Return asClean
+    End Function
+
     ' One SMTP session on 127.0.0.1:25 (the server a mail goes to when none is set), answered
     ' throughout; what DATA carries, decoded from base64 where it is so.
     Private Shared Function msReceiveMail(oListener As TcpListener) As String
@@ -236,12 +255,7 @@ Public Class ASPWebshopJobs30Tests
     <Fact>
     Public Sub SeededCustomerLogsInWithHisGroupsPaymentCondition()
         Dim oClientInfo = goSession(sClient)
-        Dim asClean = {"DELETE FROM tdWebshopCustomerPassword WHERE CustomerID=12212", "DELETE FROM tdWebShopCustomers WHERE CustomerID=12212"}
-        For Each sSql In asClean
-            DataMethods2.glDBExecute(oClientInfo, sSql)
-        Next
-        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdWebShopCustomers (CustomerID, WebShopID) VALUES (12212, 14)")
-        DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tdWebshopCustomerPassword (CustomerID, CustomerPWD) VALUES (12212, @PWD)", New QueryParams("PWD", New ASPWebShopItem().gsEncrypt("geheim60")))
+        Dim asClean = masMakeShopCustomer(oClientInfo, 12212, "geheim60")
         ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
         Try
             Assert.Contains("Neu im Shop 14", msPage("Shop=14&Type=-2&Language=D", "cmdB2BLogin=OK&txtB2BLoginInput=K-12212&txtB2BLoginPWD=geheim60"))
@@ -395,11 +409,7 @@ Public Class ASPWebshopJobs30Tests
             Assert.NotEqual("", sNumber)
             Assert.Contains(sNumber, sThanks)
         Finally
-            Dim lOrderID = DataMethods.glGetDBValue(oClientInfo, "max(OrderID)", "tdSalesOrders", sClause)
-            For Each sTable In {"tdSalesOrderPos", "tdSalesOrderTaxes", "tdSalesOrderPayments", "tdOrderHistory", "tdOrderStateLog", "tdStatSalesOrderHistory",
-                                "tdStatSalesOrderPosHistory", "tsWebshopLog", "tdSalesOrders"}
-                If lOrderID <> 0 Then DataMethods2.glDBDelete(oClientInfo, sTable, "OrderID=" & lOrderID)
-            Next
+            mRemoveOrder(oClientInfo, DataMethods.glGetDBValue(oClientInfo, "max(OrderID)", "tdSalesOrders", sClause))
             mRemoveShopFolders(oClientInfo)
             ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
         End Try
@@ -464,11 +474,7 @@ Public Class ASPWebshopJobs30Tests
             Assert.Equal(3001402, DataMethods.glGetDBValuePQ(oClientInfo, "CustomerID", "tdSalesOrders", "OrderNumber=@Number", New QueryParams("Number", sNumber)))
             Assert.Equal(lCustomers, DataMethods.glGetDBValue(oClientInfo, "count(*)", "tdCustomers", "1=1"))
         Finally
-            Dim lOrderID = DataMethods.glGetDBValuePQ(oClientInfo, "OrderID", "tdSalesOrders", "OrderNumber=@Number", New QueryParams("Number", sNumber))
-            For Each sTable In {"tdSalesOrderPos", "tdSalesOrderTaxes", "tdSalesOrderPayments", "tdOrderHistory", "tdOrderStateLog", "tdStatSalesOrderHistory",
-                                "tdStatSalesOrderPosHistory", "tsWebshopLog", "tdSalesOrders"}
-                If lOrderID <> 0 Then DataMethods2.glDBDelete(oClientInfo, sTable, "OrderID=" & lOrderID)
-            Next
+            mRemoveOrder(oClientInfo, DataMethods.glGetDBValuePQ(oClientInfo, "OrderID", "tdSalesOrders", "OrderNumber=@Number", New QueryParams("Number", sNumber)))
             DataMethods2.glDBExecute(oClientInfo, "UPDATE tdAddresses SET Street=NULL, PostalCode=NULL, City=NULL WHERE AddressID=3001402")
             DataMethods2.glDBDelete(oClientInfo, "tdWebshopCustomerPassword", "CustomerID=3001402")
             ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
@@ -481,12 +487,7 @@ Public Class ASPWebshopJobs30Tests
     <Fact>
     Public Sub SeededCustomersLoggedInOrderReachesTheThanksPage()
         Dim oClientInfo = goSession(sClient)
-        Dim asClean = {"DELETE FROM tdWebshopCustomerPassword WHERE CustomerID=12211", "DELETE FROM tdWebShopCustomers WHERE CustomerID=12211"}
-        For Each sSql In asClean
-            DataMethods2.glDBExecute(oClientInfo, sSql)
-        Next
-        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdWebShopCustomers (CustomerID, WebShopID) VALUES (12211, 14)")
-        DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tdWebshopCustomerPassword (CustomerID, CustomerPWD) VALUES (12211, @PWD)", New QueryParams("PWD", New ASPWebShopItem().gsEncrypt("geheim64")))
+        Dim asClean = masMakeShopCustomer(oClientInfo, 12211, "geheim64")
         ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
         Dim sNumber As String = ""
         Try
@@ -500,11 +501,7 @@ Public Class ASPWebshopJobs30Tests
             sNumber = Text.RegularExpressions.Regex.Match(msPage("Shop=14&Type=-2&Language=D", "HIDDENCurrentAction=8&cboMail=1&cmdThanks=OK"), "Belegnummer lautet:.*?<B>([^<]+)</B>").Groups(1).Value
             Assert.Equal(12211, DataMethods.glGetDBValuePQ(oClientInfo, "CustomerID", "tdSalesOrders", "OrderNumber=@Number", New QueryParams("Number", sNumber)))
         Finally
-            Dim lOrderID = DataMethods.glGetDBValuePQ(oClientInfo, "OrderID", "tdSalesOrders", "OrderNumber=@Number", New QueryParams("Number", sNumber))
-            For Each sTable In {"tdSalesOrderPos", "tdSalesOrderTaxes", "tdSalesOrderPayments", "tdOrderHistory", "tdOrderStateLog", "tdStatSalesOrderHistory",
-                                "tdStatSalesOrderPosHistory", "tsWebshopLog", "tdSalesOrders"}
-                If lOrderID <> 0 Then DataMethods2.glDBDelete(oClientInfo, sTable, "OrderID=" & lOrderID)
-            Next
+            mRemoveOrder(oClientInfo, DataMethods.glGetDBValuePQ(oClientInfo, "OrderID", "tdSalesOrders", "OrderNumber=@Number", New QueryParams("Number", sNumber)))
             For Each sSql In asClean
                 DataMethods2.glDBExecute(oClientInfo, sSql)
             Next
@@ -560,10 +557,7 @@ Public Class ASPWebshopJobs30Tests
             Dim rsOrder = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "o.OrderID, o.CustomerID, c.AddressID", "tdSalesOrders as o inner join tdCustomers as c on c.CustomerID = o.CustomerID",
                                                           "o.OrderNumber=@Number", New QueryParams("Number", sNumber), "", "")
             If Not rsOrder.EOF Then
-                For Each sTable In {"tdSalesOrderPos", "tdSalesOrderTaxes", "tdSalesOrderPayments", "tdOrderHistory", "tdOrderStateLog", "tdStatSalesOrderHistory",
-                                    "tdStatSalesOrderPosHistory", "tsWebshopLog", "tdSalesOrders"}
-                    DataMethods2.glDBDelete(oClientInfo, sTable, "OrderID=" & rsOrder("OrderID").lValue)
-                Next
+                mRemoveOrder(oClientInfo, rsOrder("OrderID").lValue)
                 DataMethods2.glDBDelete(oClientInfo, "tdCustomers", "CustomerID=" & rsOrder("CustomerID").lValue)
                 DataMethods2.glDBDelete(oClientInfo, "tdAddresses", "AddressID=" & rsOrder("AddressID").lValue)
             End If
