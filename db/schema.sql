@@ -3145,6 +3145,9 @@ CREATE TABLE IF NOT EXISTS tdStatPurchaseDetail (StatID integer PRIMARY KEY, Pur
   ProductID integer NOT NULL DEFAULT 0, RepresentativeID integer NOT NULL DEFAULT 0, SupplierGroup varchar(50), ProductGroup varchar(50),
   RepresentativeGroup varchar(50), DivisionNr integer NOT NULL DEFAULT 1, Turnover numeric(19,4) NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0,
   OrderID integer, OrderPosID integer, PurchaseDate timestamp);
+-- The purchase statistics that 067's PurchaseStat books on a complete save (StatID counted by the database).
+CREATE SEQUENCE IF NOT EXISTS tdStatPurchaseDetail_StatID;
+ALTER TABLE tdStatPurchaseDetail ALTER COLUMN StatID SET DEFAULT nextval('tdStatPurchaseDetail_StatID');
 CREATE TABLE IF NOT EXISTS tdStatPurchaseSupplierGroups (SupplierGroup varchar(50), PurchasePeriod integer, DivisionNr integer NOT NULL DEFAULT 1,
   Turnover numeric(19,4) NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0);
 ALTER TABLE tdSuppliers ADD COLUMN IF NOT EXISTS SupplierGroup varchar(50);

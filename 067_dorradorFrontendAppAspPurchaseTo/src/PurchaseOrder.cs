@@ -42,6 +42,7 @@ namespace dorrador.BusinessTasks.Purchase.Orders
             oMember.set_Prop("OrderID", 0);
             oMember.set_Prop("OrderDate", oClientInfo.oClientProperties.dtBookingDate);
             oMember.set_Prop("BookingDate", oClientInfo.oClientProperties.dtBookingDate);
+            oMember.set_Prop("BookingPeriod", oClientInfo.oClientProperties.lCurrentPeriod);
             oMember.set_Prop("DivisionNr", oClientInfo.oClientProperties.lDivisionNr);
             oMember.set_Prop("UserName", oClientInfo.oClientProperties.sCurrentUser);
             oMember.set_Prop("CurrUnit", Currencies.gsCurrUnitInternal(oClientInfo));
@@ -472,6 +473,7 @@ namespace dorrador.BusinessTasks.Purchase.Orders
                 oOrder.oMember.set_Prop("OrderNumber", "");
                 oOrder.oMember.set_Prop("OrderDate", oClientInfo.oClientProperties.dtBookingDate);
                 oOrder.oMember.set_Prop("BookingDate", oClientInfo.oClientProperties.dtBookingDate);
+                oOrder.oMember.set_Prop("BookingPeriod", oClientInfo.oClientProperties.lCurrentPeriod);
                 oOrder.oMember.set_Prop("UserName", oClientInfo.oClientProperties.sCurrentUser);
                 foreach (PurchaseOrderPos oPos in oOrder.Positions)
                 {
@@ -490,7 +492,8 @@ namespace dorrador.BusinessTasks.Purchase.Orders
     {
         /// <summary>
         /// Speichert Kopf, Positionen (ohne die als gelöscht markierten), Varianten, Referenzen und Steuersummen. Gibt die OrderID zurück, 0 bei Fehler
-        /// (Meldung in oMember "Message"). bComplete = false speichert den Vorgang als nicht abgeschlossen.
+        /// (Meldung in oMember "Message"). bComplete = false speichert den Vorgang als nicht abgeschlossen; ein abgeschlossener
+        /// schreibt Einkaufsstatistik und Historie (PurchaseStat), die eines früheren Speicherns werden vorher entfernt.
         /// Vor und nach dem Speichern geht das Ereignis PurchaseOrder/Save (Parameter -1 = abgeschlossen, 0 = nicht) an die Handler.
         /// </summary>
         public static int glSavePurchaseOrder(ClientInfo oClientInfo, PurchaseOrder oOrder, bool bComplete = false)
@@ -527,6 +530,8 @@ namespace dorrador.BusinessTasks.Purchase.Orders
                     mbInsert(oClientInfo, "tdPurchaseOrders", oOrder.oMember);
                 else
                     mbUpdate(oClientInfo, "tdPurchaseOrders", oOrder.oMember, "OrderID=" + lOrderID.ToString());
+                // The statistics and history of an order saved before go; a complete order writes them anew below.
+                if (!bNew) Stat.PurchaseStat.gbDeletePurchaseStat(oClientInfo, lOrderID);
 
                 DataMethods2.glDBDelete(oClientInfo, "tdPurchaseOrderPosVar", "OrderPosID IN (SELECT OrderPosID FROM tdPurchaseOrderPos WHERE OrderID=" + lOrderID.ToString() + ")");
                 DataMethods2.glDBDelete(oClientInfo, "tdPurchaseOrderPosRef", "OrderPosID IN (SELECT OrderPosID FROM tdPurchaseOrderPos WHERE OrderID=" + lOrderID.ToString() + ")");
@@ -569,6 +574,7 @@ namespace dorrador.BusinessTasks.Purchase.Orders
                     mbInsert(oClientInfo, "tdPurchaseOrderPayments", oPayment.oMember);
                 }
 
+                if (bComplete) Stat.PurchaseStat.gbAddPurchaseStat(oClientInfo, oOrder);
                 SysEvents.gbRaiseAfterEventObject(oClientInfo, "PurchaseOrder", "Save", bComplete ? "-1" : "0", oOrder, ref sMessage);
                 return lOrderID;
             }

@@ -1,0 +1,125 @@
+using static TestSession;
+using dorrador.BusinessTasks.Purchase.Orders;
+using dorrador.BusinessTasks.Purchase.Stat;
+using dorrador.Sys.Data;
+using Xunit;
+
+// 067 purchase statistics (issue 70): orders of suppliers 70701/70702 (IDs 7070xxx) saved
+// complete through glSavePurchaseOrder are listed by 128's history lists and summed by 130's
+// supplier turnover in their period (the tsReportingPage rows, as the report viewer runs them);
+// order type 7071 has revenue statistics, 7072 none, 7073 the negative sign (a credit).
+public class PurchaseStatTests
+{
+    const string Suppliers = "<txtSupplierFromExt>70701</txtSupplierFromExt><txtSupplierToExt>70702</txtSupplierToExt>";
+
+    static void mDelete(ClientInfo oClientInfo)
+    {
+        var rs = DataMethods.grsGetDBRecordset(oClientInfo, "OrderID", "tdPurchaseOrders", "SupplierID IN (7070001, 7070002)");
+        for (; !rs.EOF; rs.MoveNext()) PurchaseStat.gbDeletePurchaseStat(oClientInfo, rs["OrderID"].lValue);
+        foreach (string s in new[] { "tdPurchaseOrderPos WHERE OrderID IN (SELECT OrderID FROM tdPurchaseOrders WHERE SupplierID IN (7070001, 7070002))",
+            "tdPurchaseOrderTax WHERE OrderID IN (SELECT OrderID FROM tdPurchaseOrders WHERE SupplierID IN (7070001, 7070002))",
+            "tdPurchaseOrders WHERE SupplierID IN (7070001, 7070002)", "tdPurchaseOrderTypes WHERE OrderType IN (7071, 7072, 7073)",
+            "tdSuppliers WHERE SupplierID IN (7070001, 7070002)", "tdAddresses WHERE AddressID IN (7070001, 7070002)", "tdProducts WHERE ProductID IN (7070011, 7070012)" })
+            DataMethods2.glDBExecute(oClientInfo, "DELETE FROM " + s);
+    }
+
+    static void mCreate(ClientInfo oClientInfo)
+    {
+        mDelete(oClientInfo);
+        foreach (string s in new[] { "tdAddresses (AddressID, Matchcode, Name1) VALUES (7070001, 'Lief 70A', 'Lieferant 70A'), (7070002, 'Lief 70B', 'Lieferant 70B')",
+            "tdSuppliers (SupplierID, SupplierNumber, AddressID, CurrencyUnit, Taxation) VALUES (7070001, '70701', 7070001, 'EUR', 1), (7070002, '70702', 7070002, 'EUR', 1)",
+            "tdProducts (ProductID, ProductNumber, Matchcode, Name1, BaseUnit, Taxation) VALUES (7070011, 'P-70701', 'Schraube', 'Schraube', 'Stk', 1), (7070012, 'P-70702', 'Mutter', 'Mutter', 'Stk', 1)",
+            "tdPurchaseOrderTypes (OrderType, TypeDesc, TypeInitials, StateOutput, RevenueStat) VALUES (7071, 'Rechnung 70', 'R70', 4, 1), (7072, 'Bestellung 70', 'B70', 1, 0), (7073, 'Gutschrift 70', 'G70', 4, -1)" })
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO " + s);
+    }
+
+    // An order of the type to the supplier, its positions (product, quantity, price) saved complete or not.
+    static int glSave(ClientInfo oClientInfo, int lOrderType, int lSupplierID, bool bComplete, params (int, decimal, decimal)[] aPos)
+    {
+        PurchaseOrder oOrder = PurchaseOrderMethods2.goCreatePurchaseOrder(oClientInfo, lOrderType, "", lSupplierID, false);
+        foreach (var (lProductID, cQuantity, cPrice) in aPos)
+        {
+            var oPos = new PurchaseOrderPos();
+            oPos.gbNew(oClientInfo, dorrador.BusinessTasks.Purchase.Orders.PublicEnums.wfEnumPurchasePosTypes.wfPurchasePosTypeArticle);
+            Assert.True(PurchaseOrderPosMethods.gbSetProduct(oClientInfo, oOrder, oPos, lProductID, false));
+            oPos.oMember.set_Prop("Quantity", cQuantity);
+            oPos.oMember.set_Prop("Price", cPrice);
+            Assert.True(PurchaseOrderPosMethods.gbSetProductUnit(oClientInfo, oOrder, oPos, "Stk", true));
+            oOrder.Positions.bAdd(oPos);
+        }
+        int lOrderID = PurchaseOrderMethodsT.glSavePurchaseOrder(oClientInfo, oOrder, bComplete);
+        Assert.True(lOrderID > 0, oOrder.oMember.get_sProp("Message", ""));
+        return lOrderID;
+    }
+
+    static int glSaveAgain(ClientInfo oClientInfo, int lOrderID, bool bComplete)
+    {
+        var oOrder = new PurchaseOrder();
+        Assert.True(oOrder.gbLoad(oClientInfo, lOrderID));
+        return PurchaseOrderMethodsT.glSavePurchaseOrder(oClientInfo, oOrder, bComplete);
+    }
+
+    static string msPeriod(ClientInfo oClientInfo) => "<cboPeriodFrom>" + oClientInfo.oClientProperties.lCurrentPeriod + "</cboPeriodFrom><cboPeriodTo>" +
+        oClientInfo.oClientProperties.lCurrentPeriod + "</cboPeriodTo>";
+
+    static Recordset mrsTurnover(ClientInfo oClientInfo) => ReportRows26Tests.mrsRun(oClientInfo, "TurnoverSuppliers",
+        "<cboCompareValues>0</cboCompareValues><cboCurrency>EUR</cboCurrency><cboOrder>c.SupplierNumber</cboOrder>" + Suppliers + msPeriod(oClientInfo));
+
+    [Fact]
+    public void CompleteOrdersAreListedInTheHistoryAndSummedInTheSupplierTurnoverOnce()
+    {
+        var oClientInfo = goSession();
+        mCreate(oClientInfo);
+        try
+        {
+            glSave(oClientInfo, 7071, 7070001, true, (7070011, 4m, 10m));
+            int lOrderB = glSave(oClientInfo, 7071, 7070002, true, (7070011, 2m, 15m), (7070012, 1m, 5m));
+            Assert.Equal(lOrderB, glSaveAgain(oClientInfo, lOrderB, true));
+
+            var rs = ReportRows26Tests.mrsRun(oClientInfo, "SupplierOrders", "<txtSupplier>7070002</txtSupplier><cboOrder>h.OrderNumber</cboOrder>" + msPeriod(oClientInfo));
+            Assert.Equal(new[] { lOrderB.ToString() }, gasColumn(rs, "OrderNumber"));
+            Assert.Equal(new[] { "41,65" }, gasColumn(rs, "OrderSum"));
+            Assert.Equal(new[] { "35" }, gasColumn(rs, "InternalSum"));
+            rs = ReportRows26Tests.mrsRun(oClientInfo, "SupplierProducts", "<txtSupplier>7070002</txtSupplier><cboOrder>hp.OrderPosID</cboOrder>" + msPeriod(oClientInfo));
+            Assert.Equal(new[] { "P-70701", "P-70702" }, gasColumn(rs, "ProductNumber"));
+            Assert.Equal(new[] { "2", "1" }, gasColumn(rs, "Quantity"));
+            rs = ReportRows26Tests.mrsRun(oClientInfo, "PurchaseProducts", "<txtProduct>7070011</txtProduct><cboOrder>c.SupplierNumber</cboOrder>" + Suppliers + msPeriod(oClientInfo));
+            Assert.Equal(new[] { "70701", "70702" }, gasColumn(rs, "SupplierNumber"));
+            Assert.Equal(new[] { "10", "15" }, gasColumn(rs, "Price"));
+
+            rs = mrsTurnover(oClientInfo);
+            Assert.Equal(new[] { "70701", "70702" }, gasColumn(rs, "SupplierNumber"));
+            Assert.Equal(new[] { "4", "3" }, gasColumn(rs, "SumQuantity"));
+            Assert.Equal(new[] { "40", "35" }, gasColumn(rs, "SumTurnover"));
+        }
+        finally { mDelete(oClientInfo); }
+    }
+
+    // An order saved again incomplete leaves the history and the turnover; an order type without
+    // revenue statistics is listed in the history only; a credit's type counts negative.
+    [Fact]
+    public void IncompleteOrdersAndTypesWithoutRevenueStatisticsAreNotSummed()
+    {
+        var oClientInfo = goSession();
+        mCreate(oClientInfo);
+        try
+        {
+            int lOrderA = glSave(oClientInfo, 7071, 7070001, true, (7070011, 4m, 10m));
+            Assert.Equal(lOrderA, glSaveAgain(oClientInfo, lOrderA, false));
+            glSave(oClientInfo, 7071, 7070001, false, (7070012, 9m, 10m));
+            Assert.Equal(0, DataMethods.glGetDBCount(oClientInfo, "tdStatPurchaseOrderHistory", "SupplierID=7070001"));
+            Assert.Equal(0, DataMethods.glGetDBCount(oClientInfo, "tdStatPurchaseSuppliers", "SupplierID=7070001"));
+
+            int lOrderB = glSave(oClientInfo, 7072, 7070002, true, (7070011, 2m, 15m));
+            glSave(oClientInfo, 7073, 7070002, true, (7070012, 1m, 5m));
+            var rs = ReportRows26Tests.mrsRun(oClientInfo, "SupplierOrders", "<txtSupplier>7070002</txtSupplier><cboOrder>h.OrderID</cboOrder>" + msPeriod(oClientInfo));
+            Assert.Equal(lOrderB.ToString(), gasColumn(rs, "OrderNumber")[0]);
+            Assert.Equal(2, rs.RecordCount);
+            rs = mrsTurnover(oClientInfo);
+            Assert.Equal(new[] { "70702" }, gasColumn(rs, "SupplierNumber"));
+            Assert.Equal(new[] { "-1" }, gasColumn(rs, "SumQuantity"));
+            Assert.Equal(new[] { "-5" }, gasColumn(rs, "SumTurnover"));
+        }
+        finally { mDelete(oClientInfo); }
+    }
+}
