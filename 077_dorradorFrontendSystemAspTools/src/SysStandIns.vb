@@ -1,4 +1,5 @@
 Imports dorrador.Sys.Data
+Imports System.Security.Cryptography.X509Certificates
 
 Namespace Global.dorrador.Sys.Main
 
@@ -37,12 +38,20 @@ Namespace Global.dorrador.Sys.Email
     ''' </summary>
     Public Class MailCertificates
         ''' <summary>
-        ''' Stores an X.509 certificate file in the binary store under its subject and returns
-        ''' the new ID; a file that is no certificate throws.
+        ''' Stores an X.509 certificate file in the binary store under its mail (by which a mail is
+        ''' encrypted to it), else its subject, and returns the new ID. A PKCS#12 file that needs its
+        ''' password (given when a mail is signed with it) is stored as it is, without a name; a file
+        ''' that is no certificate throws.
         ''' </summary>
         Public Shared Function glAddCert(ByVal oClientInfo As ClientInfo, ByVal abyCert() As Byte) As Integer
-            Dim oCert As New System.Security.Cryptography.X509Certificates.X509Certificate2(abyCert)
-            Return dorrador.Sys.Document.DocStorage.glStoreBinary(oClientInfo, abyCert, oCert.Subject)
+            Dim sName As String = ""
+            Try
+                Dim oCert As New X509Certificate2(abyCert)
+                sName = oCert.GetNameInfo(X509NameType.EmailName, False)
+                If sName = "" Then sName = Microsoft.VisualBasic.Left(oCert.Subject, 50) ' as far as the store's name takes it
+            Catch ex As System.Security.Cryptography.CryptographicException When X509Certificate2.GetCertContentType(abyCert) = X509ContentType.Pkcs12
+            End Try
+            Return dorrador.Sys.Document.DocStorage.glStoreBinary(oClientInfo, abyCert, sName)
         End Function
     End Class
 

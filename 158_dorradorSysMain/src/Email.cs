@@ -107,6 +107,12 @@ namespace dorrador.Sys.Email
                 oClientInfo.oErrors.bAdd(0, ex.Message);
                 return false;
             }
+            return mbSend(oClientInfo, oMsg);
+        }
+
+        /// <summary>Hands the mail to the SMTP server (EmailClientRebex signs or encrypts it first).</summary>
+        protected virtual bool mbSend(ClientInfo oClientInfo, MailMessage oMsg)
+        {
             SmtpClient oSmtp = moSmtpClient(oClientInfo);
             if (!bAllowAsyncTransfer) return mbTransfer(oClientInfo, oSmtp, oMsg);
             Task.Run(() => mbTransfer(oClientInfo, oSmtp, oMsg));
@@ -128,7 +134,7 @@ namespace dorrador.Sys.Email
             }
         }
 
-        private SmtpClient moSmtpClient(ClientInfo oClientInfo)
+        protected SmtpClient moSmtpClient(ClientInfo oClientInfo)
         {
             string sServer = sSMTPServer;
             if (string.IsNullOrEmpty(sServer)) sServer = SysOptions.get_sOption("SMTPServer", oClientInfo.sAppName);

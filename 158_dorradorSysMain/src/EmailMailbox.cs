@@ -1,4 +1,5 @@
 using System;
+using System.Linq;
 using System.Text;
 using System.Threading;
 using dorrador.Sys.Data;
@@ -134,9 +135,77 @@ namespace dorrador.Sys.Email
         }
     }
 
-    /// <summary>The client of folders set to send with the licensed library: the same SMTP transfer here.</summary>
+    /// <summary>
+    /// The client of folders set to send with the licensed library and of signed or encrypted mails: the same
+    /// SMTP settings, sent through MailKit. A mail with a certificate (lMailSignCertificate, a file of 077's
+    /// store, MailCertificates.glAddCert: a PKCS#12 file opened with sCertificatePwd) goes signed (S/MIME,
+    /// multipart/signed); with bEncryptMessage encrypted to each recipient's certificate of that store (named
+    /// by his mail); a recipient without one refuses the mail.
+    /// </summary>
     public class EmailClientRebex : EmailClient
     {
+        protected override bool mbSend(ClientInfo oClientInfo, System.Net.Mail.MailMessage oMsg)
+        {
+            if (lMailSignCertificate <= 0 && !bEncryptMessage) return base.mbSend(oClientInfo, oMsg);
+            MimeKit.MimeMessage oMime;
+            try
+            {
+                using (oMsg) oMime = MimeKit.MimeMessage.CreateFromMailMessage(oMsg);
+                foreach (MimeKit.MimePart oPart in oMime.Attachments) oPart.FileName = oPart.FileName; // the file's name also in its disposition
+                using (var oContext = new MimeKit.Cryptography.TemporarySecureMimeContext())
+                {
+                    if (lMailSignCertificate > 0)
+                        oMime.Body = MimeKit.Cryptography.MultipartSigned.Create(oContext, new MimeKit.Cryptography.CmsSigner(new System.IO.MemoryStream(
+                            mcolCertificates(oClientInfo, "DocumentID=@ID", new QueryParams("ID", lMailSignCertificate)).FirstOrDefault()), sCertificatePwd), oMime.Body);
+                    if (bEncryptMessage)
+                    {
+                        var colTo = oMime.To.Mailboxes.Concat(oMime.Cc.Mailboxes).Concat(oMime.Bcc.Mailboxes).ToList();
+                        foreach (MimeKit.MailboxAddress oTo in colTo)
+                            foreach (byte[] abyCert in mcolCertificates(oClientInfo, "LOWER(Name)=LOWER(@Mail)", new QueryParams("Mail", oTo.Address)))
+                                oContext.Import(new System.Security.Cryptography.X509Certificates.X509Certificate2(abyCert));
+                        oMime.Body = MimeKit.Cryptography.ApplicationPkcs7Mime.Encrypt(oContext, colTo, oMime.Body);
+                    }
+                }
+            }
+            catch (Exception ex)
+            {
+                oClientInfo.LogSysEvent(ex, "EmailClient.bSend: ");
+                oClientInfo.oErrors.bAdd(0, ex is MimeKit.Cryptography.CertificateNotFoundException oNone ? oNone.Mailbox.Address + ": " + ex.Message : ex.Message);
+                return false;
+            }
+            if (!bAllowAsyncTransfer) return mbTransfer(oClientInfo, oMime);
+            System.Threading.Tasks.Task.Run(() => mbTransfer(oClientInfo, oMime));
+            return true;
+        }
+
+        // The files of 077's certificate store (tdDocumentBinary) that the clause names.
+        private static System.Collections.Generic.IEnumerable<byte[]> mcolCertificates(ClientInfo oClientInfo, string sClause, QueryParams oParams)
+        {
+            Recordset rs = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "DocumentData2", "tdDocumentBinary", sClause, oParams, "", "DocumentID", PublicEnums.wfEnumDataSources.wfDataSourceDocuments);
+            for (; !rs.EOF; rs.MoveNext()) yield return rs["DocumentData2"].abyValue;
+        }
+
+        private bool mbTransfer(ClientInfo oClientInfo, MimeKit.MimeMessage oMime)
+        {
+            try
+            {
+                using (System.Net.Mail.SmtpClient oSettings = moSmtpClient(oClientInfo))
+                using (var oSmtp = new MailKit.Net.Smtp.SmtpClient())
+                {
+                    oSmtp.Connect(oSettings.Host, oSettings.Port, oSettings.EnableSsl ? MailKit.Security.SecureSocketOptions.StartTls : MailKit.Security.SecureSocketOptions.None);
+                    if (oSettings.Credentials is System.Net.NetworkCredential oLogin) oSmtp.Authenticate(oLogin);
+                    oSmtp.Send(oMime);
+                    oSmtp.Disconnect(true);
+                }
+                return true;
+            }
+            catch (Exception ex)
+            {
+                oClientInfo.LogSysEvent(ex, "EmailClient.bSend: ");
+                oClientInfo.oErrors.bAdd(0, ex.Message);
+                return false;
+            }
+        }
     }
 
     public partial class EMailAddress
@@ -190,12 +259,12 @@ namespace dorrador.Sys.Email
         /// <summary>An attachment taken from a stored document.</summary>
         public bool bSetDocumentInfo(ClientInfo oClientInfo, int lDocumentID, int lPrivateDocumentID = 0)
         {
-            Recordset rs = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "DocumentDesc", "tdDocuments", "DocumentID=@ID", new QueryParams("ID", lDocumentID), "", "");
+            Recordset rs = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "DocumentPath", "tdDocuments", "DocumentID=@ID", new QueryParams("ID", lDocumentID), "", "");
             if (rs.EOF) return false;
             lDocID = lDocumentID;
             lPrivateDocID = lPrivateDocumentID;
             sContentDisposition = "attachment";
-            sContentDispositionFileName = rs["DocumentDesc"].sValue;
+            sContentDispositionFileName = System.IO.Path.GetFileName(rs["DocumentPath"].sValue); // the name the mail goes out with (EmailClient.bSend)
             return true;
         }
 

@@ -42,7 +42,7 @@ public class DataViewEMailTests
         Assert.Equal("<DIV>Hallo &lt;Anna&gt;<BR>Gruß</DIV>", rs["EMail_MailBody"].sValue);
         Assert.Contains("<B>!</B>", rs["EMail_PriorityShort"].sValue);
         Assert.Equal("@", rs["EMail_HasDocumentsFlag"].sValue);
-        Assert.Equal("Plan 31", rs["EMail_Documents"].sValue);
+        Assert.Equal("plan31.txt", rs["EMail_Documents"].sValue); // by its file, as the mail went out
         Assert.Contains("DocumentID=" + lDocID, rs["EMail_DocumentsLink"].sValue);
     }
 }
