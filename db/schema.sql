@@ -701,7 +701,7 @@ INSERT INTO tsEntities (EntityName, EntityID, DBTableName, DBIndexField, DBIndex
   ('Products', 2000, 'tdProducts', 'ProductID', 1, 'ProductNumber')
 ON CONFLICT (EntityName) DO NOTHING;
 INSERT INTO tsEntities (EntityName, EntityID, DBTableName, DBIndexField, DBIndexFieldType, DescriptionField) VALUES
-  ('ProductGroups', 2100, 'tdProductGroups', 'ProductGroupName', 0, 'ProductGroupName')
+  ('ProductGroups', 2100, 'tdProductGroups', 'ProductGroupName', 0, 'ProductGroupDesc')
 ON CONFLICT (EntityName) DO NOTHING;
 INSERT INTO tsAddressEntities (EntityName, AddressIDField) VALUES ('Customers', 'AddressID');
 INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, ActionType, ActionCommand, BusinessTaskFullName) VALUES
@@ -2225,8 +2225,9 @@ CREATE TABLE IF NOT EXISTS tsReportingSettingCols (SettingID integer, ColDesc va
 INSERT INTO tdCustomerGroups VALUES ('Handel', '01'), ('Fachhandel', '0101'), ('Industrie', '02') ON CONFLICT DO NOTHING;
 INSERT INTO tdAddresses (AddressID, Matchcode, Name1, Street, PostalCode, City, Country) VALUES (12211, 'Müller', 'Müller GmbH', 'Domstr. 1', '50667', 'Köln', 'DE'),
   (12212, 'Schmidt', 'Schmidt KG', 'Markt 2', '53111', 'Bonn', 'DE'), (12213, 'Alt', 'Alt AG', 'Hauptmarkt 3', '54290', 'Trier', 'DE') ON CONFLICT DO NOTHING;
-INSERT INTO tdCustomers (CustomerID, AddressID, CustomerNumber, CustomerGroup, InActive) VALUES (12211, 12211, 'K-12211', 'Fachhandel', 0),
-  (12212, 12212, 'K-12212', 'Industrie', 0), (12213, 12213, 'K-12213', 'Handel', -1) ON CONFLICT DO NOTHING;
+INSERT INTO tdCustomers (CustomerID, AddressID, CustomerNumber, CustomerGroup, InActive, Taxation, TaxEUCountry, PricelistID, PaymentConditions) VALUES
+  (12211, 12211, 'K-12211', 'Fachhandel', 0, 1, 'DE', 1401, 1401), (12212, 12212, 'K-12212', 'Industrie', 0, 1, 'DE', 1401, 1401),
+  (12213, 12213, 'K-12213', 'Handel', -1, 1, 'DE', 1401, 1401) ON CONFLICT DO NOTHING;
 
 -- ---------------------------------------------------------------------------------------------
 -- 112 BusinessTasks.OpenItems.Accounting: customer open items (main row with its totals, sub rows
@@ -2309,7 +2310,7 @@ CREATE TABLE IF NOT EXISTS tdProductTypes (ProductTypeID integer PRIMARY KEY, Pr
 CREATE TABLE IF NOT EXISTS tdDivisions (DivisionID integer PRIMARY KEY, MenuText varchar(100), MenuColor varchar(50), DefaultWarehouse integer NOT NULL DEFAULT 0,
   PricelistID integer NOT NULL DEFAULT 0, DiscountlistID integer NOT NULL DEFAULT 0,
   DivisionDesc varchar(100));
-INSERT INTO tdDivisions (DivisionID) VALUES (1) ON CONFLICT DO NOTHING;
+INSERT INTO tdDivisions (DivisionID, DivisionDesc) VALUES (1, 'Hauptbetrieb') ON CONFLICT DO NOTHING;
 CREATE TABLE IF NOT EXISTS tdWarehouseTypes (WarehouseTypeID integer PRIMARY KEY, WarehouseTypeDesc varchar(100),
   HasStocks smallint NOT NULL DEFAULT -1, Blocked smallint NOT NULL DEFAULT 0, WithSubWarehouses integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdStockProperties (PropertyName varchar(100) PRIMARY KEY, PropertyValue varchar(255));

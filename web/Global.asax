@@ -11,7 +11,37 @@ void Application_Start(object sender, EventArgs e)
     Application["AppPath"] = HttpRuntime.AppDomainAppPath.TrimEnd('/', '\\');
     int lInterval = dorrador.Sys.Tools.DataTypeFunctions.glCInt(Environment.GetEnvironmentVariable("TIMER_SERVICE_INTERVAL")) * 1000;
     var oCulture = System.Globalization.CultureInfo.GetCultureInfo(((System.Web.Configuration.GlobalizationSection)System.Web.Configuration.WebConfigurationManager.GetSection("system.web/globalization")).Culture);
+    mBuildShopCaches((string)Application["AppName"], (string)Application["AppPath"], (string)Application["DocPath"], oCulture);
     if (lInterval > 0) moTimer = new System.Threading.Timer(o => mTimer(lInterval, (string)Application["AppName"], (string)Application["AppPath"], (string)Application["DocPath"], oCulture), null, lInterval, -1);
+}
+
+// The shops' page caches (tdWebshopLanguages' HTML columns, which the shop's pages are written from):
+// once at the start, for each shop with a language whose caches are empty (as a fresh database's
+// seeded shops have them), the shop configuration's save (014 ASPShopConfigMain.gbSaveConfiguration,
+// no dialog values) builds them, in the timer's session and the application's culture.
+static void mBuildShopCaches(string sAppName, string sAppPath, string sDocPath, System.Globalization.CultureInfo oCulture)
+{
+    var oThreadCulture = System.Threading.Thread.CurrentThread.CurrentCulture;
+    System.Threading.Thread.CurrentThread.CurrentCulture = oCulture;
+    dorrador.Sys.Data.ClientInfo oClientInfo = null;
+    try
+    {
+        oClientInfo = dorrador.Sys.Data.ClientLogin.goGetClientInfo(System.Configuration.ConfigurationManager.AppSettings["TimerServiceClientID"], sAppName);
+        if (oClientInfo == null) return;
+        oClientInfo.sAppPath = sAppPath;
+        oClientInfo.sDocPath = sDocPath;
+        var rs = dorrador.Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "DISTINCT WebShopID", "tdWebshopLanguages", "HTMLHeaderCache IS NULL");
+        for (; !rs.EOF; rs.MoveNext()) new dorrador.FrontendApp.Webshop.ASPWebshop.ASPShopConfigMain().gbSaveConfiguration(oClientInfo, rs["WebShopID"].lValue, null);
+    }
+    catch (Exception ex)
+    {
+        dorrador.Sys.Tools.BasicFunctions.LogSysEvent("ShopCaches :\r\n" + ex, "dorrador", dorrador.Sys.Tools.wfEnumEventLogEntryTypes.wfError);
+    }
+    finally
+    {
+        if (oClientInfo != null) oClientInfo.Dispose();
+        System.Threading.Thread.CurrentThread.CurrentCulture = oThreadCulture;
+    }
 }
 
 // The timer service (the program that ran the jobs of the TimerService/Timer rows): every

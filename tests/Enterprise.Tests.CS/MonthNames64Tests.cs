@@ -5,7 +5,9 @@ using Xunit;
 
 // Issue 64: 125's opportunity lists title their month groups with the system constant
 // PeriodNames, run from ReportingPage.aspx (web/, run by web/host as AspSystemTests does) on two
-// opportunities of address A-64001 (IDs 64000xx), in March and December 2034, each with its order.
+// opportunities of address A-64001 (IDs 64000xx), in March and December 2034, each with its order;
+// issue 69: OpportunityProductGroup titles the group by its description (the seeded WS14's) and its
+// caption names the session's division.
 public class MonthNames64Tests : IClassFixture<AspSystemTests.WebApp>
 {
     readonly AspSystemTests.WebApp moApp;
@@ -38,15 +40,16 @@ public class MonthNames64Tests : IClassFixture<AspSystemTests.WebApp>
             "INSERT INTO tdSalesOrders (OrderID, OrderNumber, OrderType, CustomerID, AddressID, OrderState, DivisionNr) VALUES " +
             "(6400011, 'AB-64011', 2, 6400001, 6400001, 1, 1), (6400012, 'AB-64012', 2, 6400001, 6400001, 1, 1)",
             "INSERT INTO tdSalesOrderPos (OrderPosID, OrderID, PosIndex, PosType, ProductGroup, InternalTurnover) VALUES " +
-            "(6400011, 6400011, 1, 1, 'PG64', 1000), (6400012, 6400012, 1, 1, 'PG64', 500)",
+            "(6400011, 6400011, 1, 1, 'WS14', 1000), (6400012, 6400012, 1, 1, 'WS14', 500)",
             "INSERT INTO tdSalesOpportunities (OpportunityID, OpportunityDesc, OpportunityDate, AddressID, CustomerID, OpportunityRating, OrderSumInternal, " +
             "Completed, DivisionNr, OrderID) VALUES (6400001, 'Hallendach', '2034-03-15', 6400001, 6400001, 6400001, 1000, 0, 1, 6400011), " +
             "(6400002, 'Fenster', '2034-12-30', 6400001, 6400001, 6400001, 500, 0, 1, 6400012)");
         try
         {
             string sPage = msReport("OpportunityProductGroup", "<cboUseProductGroup>0</cboUseProductGroup>");
-            Assert.Matches("<tr class=\"RptGroup\"><td colspan=\"99\">März +2034 - Artikelgruppe: ", sPage);
-            Assert.Matches("<tr class=\"RptGroup\"><td colspan=\"99\">Dezember +2034 - Artikelgruppe: ", sPage);
+            Assert.Matches("<tr class=\"RptGroup\"><td colspan=\"99\">März +2034 - Artikelgruppe: Lampen</td>", sPage);
+            Assert.Matches("<tr class=\"RptGroup\"><td colspan=\"99\">Dezember +2034 - Artikelgruppe: Lampen</td>", sPage);
+            Assert.Contains("<h1>Chancenbewertungsliste Hauptbetrieb</h1>", sPage);
             foreach (string sReport in new[] { "OppsList", "Ratings" })
             {
                 sPage = msReport(sReport, "<cboOrder>OpportunityDate</cboOrder>");

@@ -82,15 +82,17 @@ public class SeedsAndSettings50Tests : IClassFixture<AspSystemTests.WebApp>
         }
     }
 
-    // Issue 60: the seeded customer 12211 orders: without a condition of its own it takes its group's
+    // Issue 60: the seeded customer 12211 orders: here without a condition of its own it takes its group's
     // (Fachhandel's seeded 9470) and its seeded currency, and its order is saved.
     [Fact]
     public void SeededCustomerOrdersWithItsGroupsPaymentConditionAndItsCurrency()
     {
         var oClientInfo = goSession();
+        int lCondition = DataMethods.glGetDBValue(oClientInfo, "PaymentConditions", "tdCustomers", "CustomerID=12211");
         void mClean() => Exec(oClientInfo, "DELETE FROM tdProductCustomerPrices WHERE ProductID=6000041", "DELETE FROM tdProductCustomers WHERE ProductID=6000041",
-            "DELETE FROM tdProducts WHERE ProductID=6000041");
+            "DELETE FROM tdProducts WHERE ProductID=6000041", "UPDATE tdCustomers SET PaymentConditions=" + lCondition + " WHERE CustomerID=12211");
         mClean();
+        Exec(oClientInfo, "UPDATE tdCustomers SET PaymentConditions=NULL WHERE CustomerID=12211");
         Exec(oClientInfo, "INSERT INTO tdProducts (ProductID, ProductNumber, Name1, BaseUnit, SalesUnit, Taxation, ProductGroup, ProductType) VALUES (6000041, 'P-6000041', 'Ware 60', 'Stk', 'Stk', 1, 'Waren', 1)",
             "INSERT INTO tdProductCustomers (CustomerID, ProductID, PriceDecimals, CurrUnit) VALUES (12211, 6000041, 2, 'EUR')",
             "INSERT INTO tdProductCustomerPrices (CustomerID, ProductID, Quantity, Price) VALUES (12211, 6000041, 1, 20)");

@@ -250,18 +250,21 @@ Public Class ASPWebshopJobs30Tests
         End Try
     End Sub
 
-    ' Issue 60: the seeded customer 12212 (group Industrie, no condition of his own), made a shop
-    ' customer with a password, logs in: the session keeps him with his group's payment condition.
+    ' Issue 60: the seeded customer 12212 (group Industrie), here without a condition of his own, made a
+    ' shop customer with a password, logs in: the session keeps him with his group's payment condition.
     <Fact>
     Public Sub SeededCustomerLogsInWithHisGroupsPaymentCondition()
         Dim oClientInfo = goSession(sClient)
         Dim asClean = masMakeShopCustomer(oClientInfo, 12212, "geheim60")
+        Dim lCondition = DataMethods.glGetDBValue(oClientInfo, "PaymentConditions", "tdCustomers", "CustomerID=12212")
+        DataMethods2.glDBExecute(oClientInfo, "UPDATE tdCustomers SET PaymentConditions=NULL WHERE CustomerID=12212")
         ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
         Try
             Assert.Contains("Neu im Shop 14", msPage("Shop=14&Type=-2&Language=D", "cmdB2BLogin=OK&txtB2BLoginInput=K-12212&txtB2BLoginPWD=geheim60"))
             Assert.Equal(12212, ClientValues.glGetClientValue(oClientInfo, "WebShopCustomerID", 0))
             Assert.Contains("<PaymentType>9470</PaymentType>", ClientValues.gsGetClientValue(oClientInfo, "WebShopPayment", ""))
         Finally
+            DataMethods2.glDBExecute(oClientInfo, "UPDATE tdCustomers SET PaymentConditions=" & lCondition & " WHERE CustomerID=12212")
             ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
             For Each sSql In asClean
                 DataMethods2.glDBExecute(oClientInfo, sSql)
@@ -483,7 +486,8 @@ Public Class ASPWebshopJobs30Tests
 
     ' Issue 64: the seeded customer 12211, made a shop customer with a password, logs in and orders: the
     ' address step shows his stored address (street, postal code, country), which it takes on to the
-    ' delivery address step, and the thanks page names his order.
+    ' delivery address step, and the thanks page names his order; issue 69: priced from his price list
+    ' (1401) with his taxation's tax.
     <Fact>
     Public Sub SeededCustomersLoggedInOrderReachesTheThanksPage()
         Dim oClientInfo = goSession(sClient)
@@ -500,6 +504,8 @@ Public Class ASPWebshopJobs30Tests
             msPage("Shop=14&Type=-2&Language=D", "HIDDENCurrentAction=6&cmdFinal=OK")
             sNumber = Text.RegularExpressions.Regex.Match(msPage("Shop=14&Type=-2&Language=D", "HIDDENCurrentAction=8&cboMail=1&cmdThanks=OK"), "Belegnummer lautet:.*?<B>([^<]+)</B>").Groups(1).Value
             Assert.Equal(12211, DataMethods.glGetDBValuePQ(oClientInfo, "CustomerID", "tdSalesOrders", "OrderNumber=@Number", New QueryParams("Number", sNumber)))
+            Assert.Equal(12.5D, DataMethods.gcGetDBValuePQ(oClientInfo, "OrderSum", "tdSalesOrders", "OrderNumber=@Number", New QueryParams("Number", sNumber)))
+            Assert.Equal(2.38D, DataMethods.gcGetDBValuePQ(oClientInfo, "TaxSum", "tdSalesOrders", "OrderNumber=@Number", New QueryParams("Number", sNumber)))
         Finally
             mRemoveOrder(oClientInfo, DataMethods.glGetDBValuePQ(oClientInfo, "OrderID", "tdSalesOrders", "OrderNumber=@Number", New QueryParams("Number", sNumber)))
             For Each sSql In asClean
