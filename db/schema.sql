@@ -5601,16 +5601,18 @@ INSERT INTO tdWPElementProperties (ElementID, PropertyName, PropertyValue) VALUE
 -- cart (its gross sum, the cart as reference); on approval the order is created, checked against
 -- PayPal's order (Orders API v2), captured, and the order mail gets the PDFs of the coupons sold in
 -- the cart (their print layout's document).
--- A refused payment deletes the order again, which the delete journal keeps.
+-- A refused payment deletes the order again, which the delete journal keeps. Its success and error page is page 3102: the
+-- buyer's return from PayPal names it with the element, whose capture runs there; the page shows what was refused.
 ALTER TABLE tdWPShoppingCartPos ADD COLUMN IF NOT EXISTS SaleCouponID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS SaleCouponLayoutID integer NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS SaleCouponValue numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS SaleCouponText varchar(1000);
 INSERT INTO tdWPElementTypes (ElementTypeID, TypeName, AssemblyName, ClassName) VALUES
   (824, 'PayPalExpress', 'dorrador.FrontendApp.WebPortal.Elements.PPPlus', 'dorrador.FrontendApp.WebPortal.Elements.PPExpress.PayPalExpress') ON CONFLICT DO NOTHING;
-INSERT INTO tdWPPages (PageID, PortalID, PageDesc) VALUES (3101, 1, 'PayPal Express') ON CONFLICT DO NOTHING;
+INSERT INTO tdWPPages (PageID, PortalID, PageDesc) VALUES (3101, 1, 'PayPal Express'), (3102, 1, 'Ihre Bestellung') ON CONFLICT DO NOTHING;
 INSERT INTO tdWPElements (ElementID, PortalID, PageID, ParentElement, ElementIndex, ElementName, ElementTypeID) VALUES
   (3101, 1, 3101, 0, 1, 'PayPalExpress', 824) ON CONFLICT DO NOTHING;
 INSERT INTO tdWPElementProperties (ElementID, PropertyName, PropertyValue) VALUES (3101, 'ClientID', 'client'), (3101, 'Secret', 'secret'),
-  (3101, 'Sandbox', '-1'), (3101, 'SuccessPageID', '82'), (3101, 'ErrorPageID', '82'), (3101, 'Await', '-1') ON CONFLICT DO NOTHING;
+  (3101, 'Sandbox', '-1'), (3101, 'SuccessPageID', '3102'), (3101, 'ErrorPageID', '3102'), (3101, 'Await', '-1'),
+  (3101, 'MailTemplateInfoTo', 'bestellung@shop.example') ON CONFLICT DO NOTHING;
 
 -- ---------------------------------------------------------------------------------------------
 -- 014 FrontendApp.Webshop.ASPWebshop: what the shop's product list and cart read of a product
@@ -6256,6 +6258,14 @@ ALTER TABLE tdSalesOrders ADD COLUMN IF NOT EXISTS PaymentRefInfo varchar(100), 
 INSERT INTO tdWPPages (PageID, PortalID, PageDesc) VALUES (83, 1, 'Bestellen') ON CONFLICT DO NOTHING;
 INSERT INTO tdWPElements (ElementID, PortalID, PageID, ParentElement, ElementIndex, ElementName, ElementTypeID) VALUES
   (821, 1, 83, 0, 1, 'PPPlusExecute', 823) ON CONFLICT DO NOTHING;
+-- Its mail to the buyer: mail template 821, its sender and texts (as the order mail template 11401); the shop's copy
+-- of an order (the info mail) goes to the sender's address, as PayPal Express's (element 3101).
+INSERT INTO tdMailTemplates (MailTemplateID, MailTemplateFrom) VALUES (821, 'bestellung@shop.example') ON CONFLICT DO NOTHING;
+INSERT INTO tdMailTemplateTexts (MailTemplateID, TemplateLanguage, MailTemplateSubject, TemplateText)
+  SELECT 821, l, 'Ihre Bestellung $OrderNumber$', 'Vielen Dank für Ihre Bestellung $OrderNumber$ über $OrderSumGross$ $CurrUnit$.' FROM (VALUES ('D'), ('DE')) v(l)
+  WHERE NOT EXISTS (SELECT 1 FROM tdMailTemplateTexts WHERE MailTemplateID = 821);
+INSERT INTO tdWPElementProperties (ElementID, PropertyName, PropertyValue) VALUES (821, 'MailTemplate', '821'),
+  (821, 'MailTemplateInfoTo', 'bestellung@shop.example') ON CONFLICT DO NOTHING;
 
 -- ---------------------------------------------------------------------------------------------
 -- 145 import of a ZUGFeRD invoice as a purchase order: the supplier is found by the seller's payee

@@ -87,23 +87,28 @@ namespace dorrador.FrontendApp.WebPortal.Base
 
         /// <summary>
         /// Runs the command of the element that posted the form (its ID in the field
-        /// txtWebPortalCmd, of the form or the link) when it belongs to this page.
+        /// txtWebPortalCmd, of the form or the link) when it belongs to this page's portal: a link
+        /// may name the element with another page (PayPal Express's return names its success page).
         /// </summary>
         public bool bExecuteCommand(int lElementID)
         {
             var oParams = mParams(lCurrentPageID, oPortalInfo.lPortalID);
             oParams.AddParamInt("ElementID", lElementID);
-            if (!DataMethods.gbDBExistsPQ(oPortalInfo.oClientInfo, "ElementID", "tdWPElements", "ElementID=@ElementID AND PageID=@PageID", oParams)) return false;
+            if (!DataMethods.gbDBExistsPQ(oPortalInfo.oClientInfo, "ElementID", "tdWPElements", "ElementID=@ElementID AND PortalID=@PortalID", oParams)) return false;
             WPElement oElement = goCreateElement(lElementID);
             return oElement != null && oElement.bExecuteCmd();
         }
 
-        /// <summary>The whole page: its elements, then the scripts they asked for in the head and at the body's end.</summary>
+        /// <summary>
+        /// The whole page: its elements, then the scripts they asked for in the head and at the body's end;
+        /// the info text and the visitor's messages (the session's errors) before the elements.
+        /// </summary>
         public bool bDrawPage(FastString osHTML)
         {
             var osBody = new FastString();
             bool bOK = bDrawElements(osBody, 0);
             string sInfo = Toolfunctions.gsGetWebPortalParam(oPortalInfo, "InfoText");
+            string sErrors = bExternalMode ? "" : oPortalInfo.oClientInfo.oErrors.sErrText().TrimEnd();
             osHTML.bAppend("<!DOCTYPE html>\r\n<html><head><meta charset=\"utf-8\" /><title>");
             osHTML.bAppend(System.Web.HttpUtility.HtmlEncode(Toolfunctions.gsGetPageText(oPortalInfo, lCurrentPageID, "PageDesc", false)));
             osHTML.bAppend("</title>");
@@ -114,6 +119,8 @@ namespace dorrador.FrontendApp.WebPortal.Base
                 osHTML.bAppend("<div class=\"wfInfoText\">" + System.Web.HttpUtility.HtmlEncode(sInfo) + "</div>");
                 Toolfunctions.gbSetWebPortalParam(oPortalInfo, "InfoText", "");
             }
+            if (!string.IsNullOrEmpty(sErrors))
+                osHTML.bAppend("<div class=\"wfErrorText\">" + System.Web.HttpUtility.HtmlEncode(sErrors).Replace("\r\n", "<br />") + "</div>");
             osHTML.bAppend(osBody.sString);
             foreach (string sInclude in oPortalInfo.CollectionBodyEndScriptIncldues) osHTML.bAppend(msInclude(sInclude));
             osHTML.bAppend("</body></html>");
@@ -170,6 +177,7 @@ namespace dorrador.FrontendApp.WebPortal.Base
                 return;
             }
             oClientInfo.sWebPageRoot = DataTypeFunctions.gsCStr(Application["WebPageRoot"]);
+            oClientInfo.sDocPath = DataTypeFunctions.gsCStr(Application["DocPath"]);
             var oInfo = new PortalInfo(oClientInfo, DataTypeFunctions.glCInt(Request.QueryString["PortalID"]), Request);
             if (!bInit(oInfo, DataTypeFunctions.glCInt(Request.QueryString["PageID"])))
             {
@@ -184,6 +192,8 @@ namespace dorrador.FrontendApp.WebPortal.Base
                 if (oInfo.lTargetPage != 0 && string.IsNullOrEmpty(oInfo.sRedirectLink)) oInfo.sRedirectLink = Links.gsGetPageLink(oInfo, oInfo.lTargetPage);
                 if (!string.IsNullOrEmpty(oInfo.sRedirectLink))
                 {
+                    // The visitor's messages of the command are shown by the page he is sent to, as the info text.
+                    if (oClientInfo.oErrors.lCount() > 0) Toolfunctions.gbSetInfoText(oInfo, oClientInfo.oErrors.sErrText().TrimEnd());
                     Response.Redirect(oInfo.sRedirectLink, false);
                     return;
                 }

@@ -3,7 +3,8 @@
 // (create, look up, patch, execute an approved one into a completed sale), answers their approval_url
 // as PayPal's page does for its buyer (PayerID), and reports the executed ones as the
 // account's transactions (v1 reporting: a date range of at most 31 days, paged); and the Orders
-// API v2 that PayPal Express calls (look up, patch, capture the orders it holds).
+// API v2 that PayPal Express calls (create an order as PayPal's button script does, approve it at its
+// approve link for the buyer, look up, patch, capture).
 using System;
 using System.Collections.Generic;
 using System.Collections.Specialized;
@@ -64,10 +65,19 @@ namespace PayPalServer
 
         // PayPal's approval page (a payment's approval_url, the token its ID): the buyer approves the
         // created payment as payer PayerID and is sent on to its return link with paymentId, token and PayerID.
+        // An order's approve link (the token its ID) approves the created order for him (PayPal's button
+        // script then calls its onApprove).
         string Approve(string sToken, ref int lStatus, out string sLocation)
         {
             sLocation = null;
-            JObject oPayment;
+            JObject oPayment, oOrder;
+            if (sToken != null && Orders.TryGetValue(sToken, out oOrder))
+            {
+                if ((string)oOrder["status"] != "CREATED") return Error(ref lStatus, 422, "ORDER_ALREADY_APPROVED");
+                oOrder["status"] = "APPROVED";
+                oOrder["payer"] = new JObject(new JProperty("payer_id", PayerID));
+                return oOrder.ToString();
+            }
             if (sToken == null || !Payments.TryGetValue(sToken, out oPayment) || (string)oPayment["state"] != "created")
                 return Error(ref lStatus, 404, "INVALID_RESOURCE_ID");
             if (oPayment["payer"]["payer_info"] == null) oPayment["payer"]["payer_info"] = new JObject();
@@ -86,6 +96,7 @@ namespace PayPalServer
                     : Error(ref lStatus, 401, "invalid_client");
             if (sAuth != "Bearer " + Token) return Error(ref lStatus, 401, "AUTHENTICATION_FAILURE");
             if (sPath == "/v1/reporting/transactions" && sMethod == "GET") return TransactionsAnswer(oQuery, ref lStatus);
+            if (sPath == "/v2/checkout/orders" && sMethod == "POST") return CreateOrder(sBody, ref lStatus);
             Match m2 = Regex.Match(sPath, "^/v2/checkout/orders/([^/]+)(/capture)?$");
             if (m2.Success) return OrderAnswer(sMethod, Uri.UnescapeDataString(m2.Groups[1].Value), m2.Groups[2].Success, sBody, ref lStatus);
             Match m = Regex.Match(sPath, "^/v1/payments/payment(?:/([^/]+))?(/execute)?$");
@@ -177,6 +188,29 @@ namespace PayPalServer
             lStatus = 400;
             return new JObject(new JProperty("name", "INVALID_REQUEST"), new JProperty("message", "Request is not well-formed, syntactically incorrect, or violates schema."),
                 new JProperty("details", new JArray(new JObject(new JProperty("issue", sIssue))))).ToString();
+        }
+
+        // Orders API v2: an order is created from the request's body (its purchase units, each with an
+        // amount; intent CAPTURE unless given) in state CREATED, with its links (approve: the buyer's page).
+        string CreateOrder(string sBody, ref int lStatus)
+        {
+            JObject oOrder;
+            try { oOrder = JObject.Parse(sBody); } catch (Exception) { return RequestError(ref lStatus, "The body is no JSON object."); }
+            var aUnits = oOrder["purchase_units"] as JArray;
+            if (aUnits == null || aUnits.Count == 0 || aUnits.Any(o => o.SelectToken("amount.value") == null))
+                return RequestError(ref lStatus, "purchase_units with an amount each are required.");
+            string sID = "ORDER-" + (Orders.Count + 1);
+            oOrder["id"] = sID;
+            oOrder["intent"] = (string)oOrder["intent"] ?? "CAPTURE";
+            oOrder["status"] = "CREATED";
+            oOrder["create_time"] = DateTime.UtcNow.ToString("yyyy-MM-ddTHH:mm:ssZ", CultureInfo.InvariantCulture);
+            oOrder["links"] = new JArray(new JObject(new JProperty("href", BaseUrl + "v2/checkout/orders/" + sID), new JProperty("rel", "self"), new JProperty("method", "GET")),
+                new JObject(new JProperty("href", BaseUrl + "checkoutnow?token=" + sID), new JProperty("rel", "approve"), new JProperty("method", "GET")),
+                new JObject(new JProperty("href", BaseUrl + "v2/checkout/orders/" + sID), new JProperty("rel", "update"), new JProperty("method", "PATCH")),
+                new JObject(new JProperty("href", BaseUrl + "v2/checkout/orders/" + sID + "/capture"), new JProperty("rel", "capture"), new JProperty("method", "POST")));
+            Orders[sID] = oOrder;
+            lStatus = 201;
+            return oOrder.ToString();
         }
 
         // Orders API v2: an order (as the buyer approved it in PayPal's own page) is looked up,

@@ -1,4 +1,5 @@
 using static TestSession;
+using System.Text.RegularExpressions;
 using System.Web;
 using dorrador.FrontendApp.WebPortal.Base;
 using dorrador.FrontendApp.WebPortal.Shop;
@@ -11,9 +12,18 @@ using Xunit;
 // button for the visitor's cart: its gross sum and the cart as the order's reference; without a
 // cart it draws nothing. On the buyer's approval it turns the cart into a sales order, checks
 // PayPal's order (stubs/PayPalServer, which the user preference BasePayPal_URL points at) against
-// it, gives it the order number and captures it; an order of another cart is not captured.
-public class PayPalExpressTests
+// it, gives it the order number and captures it; an order of another cart is not captured. Over HTTP
+// (web/Portal.aspx): the button's return link names the success page 3102 with the element, whose capture
+// runs there; a refused payment's message is shown by that page.
+public class PayPalExpressTests : IClassFixture<AspSystemTests.WebApp>
 {
+    readonly AspSystemTests.WebApp moApp;
+
+    public PayPalExpressTests(AspSystemTests.WebApp oApp)
+    {
+        moApp = oApp;
+    }
+
     [Fact]
     public void ButtonCarriesTheCartsGrossSumAndReference()
     {
@@ -105,5 +115,65 @@ public class PayPalExpressTests
         ShoppingCartFunctions.gbSetCurrentShoppingCart(oPortalInfo, lCartID);
         var oPage = new WPPage();
         return oPage.bInit(oPortalInfo, 3101) && oPage.bExecuteCommand(3101);
+    }
+    [Fact]
+    public void ReturnLinkCapturesOnTheSuccessPageWhichShowsARefusal()
+    {
+        ClientInfo oClientInfo = goSession();
+        const string Portal = "Portal.aspx?ClientID=" + ClientID + "&PortalID=1&PageID=";
+        var oCartInfo = new PortalInfo(oClientInfo, 1, null);
+        using (var oServer = new PayPalServer.PayPalServer())
+        {
+            DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tsUserPreferences WHERE Preference='BasePayPal_URL'");
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tsUserPreferences (Preference, UserName, PrefValue) VALUES ('BasePayPal_URL', '*', '" + oServer.BaseUrl + "')");
+            var lCarts = new System.Collections.Generic.List<int>();
+            try
+            {
+                // The buyer's cart, its button (amount, reference, return link), the order the button's script
+                // creates at PayPal (amount sAmount, else the button's), which the buyer approves; then the return.
+                System.Func<string, string> sPay = sAmount =>
+                {
+                    int lCartID = ShoppingCartFunctions.glCreateShoppingCart(oCartInfo);
+                    lCarts.Add(lCartID);
+                    ShoppingCartFunctions.gbSetCurrentShoppingCart(oCartInfo, lCartID);
+                    DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdWPShoppingCartPos (PosID, ShoppingCartID, ProductID, Name1, Quantity, Price, PriceS, Unit) VALUES " +
+                        "(" + (3100003 + lCarts.Count) + ", " + lCartID + ", 9471, 'Schraube', 3, 9.99, 29.97, 'Stk')");
+                    string sButton = moApp.sRequest(Portal + "3101");
+                    var oRequest = (System.Net.HttpWebRequest)System.Net.WebRequest.Create(oServer.BaseUrl + "v2/checkout/orders");
+                    oRequest.Method = "POST";
+                    oRequest.Headers.Add("Authorization", "Bearer " + oServer.Token);
+                    byte[] abBody = System.Text.Encoding.UTF8.GetBytes("{\"purchase_units\":[{\"amount\":{\"currency_code\":\"EUR\",\"value\":\"" +
+                        (sAmount ?? Regex.Match(sButton, "value: '([^']*)'").Groups[1].Value) + "\"},\"reference_id\":\"" + Regex.Match(sButton, "reference_id: '([^']*)'").Groups[1].Value + "\"}]}");
+                    using (var oStream = oRequest.GetRequestStream()) oStream.Write(abBody, 0, abBody.Length);
+                    JObject oOrder;
+                    using (var oResponse = oRequest.GetResponse()) oOrder = JObject.Parse(new System.IO.StreamReader(oResponse.GetResponseStream()).ReadToEnd());
+                    using (System.Net.WebRequest.Create((string)oOrder.SelectToken("links[?(@.rel=='approve')].href")).GetResponse()) { }
+                    return moApp.sRequest(Regex.Match(sButton, "window.location.href = '/([^']*)'").Groups[1].Value + (string)oOrder["id"]);
+                };
+                Assert.Contains("<title>Ihre Bestellung</title>", sPay(null));
+                Assert.Equal("COMPLETED", (string)oServer.Orders["ORDER-1"]["status"]);
+                Assert.Equal(35.7m, DataMethods.gcGetDBValue(oClientInfo, "OrderSumGross", "tdSalesOrders", "PaymentRefInfo='CAP-ORDER-1'"));
+                Assert.Equal(0, ShoppingCartFunctions.glGetCurrentShoppingCart(oCartInfo));
+                // An order at PayPal of another amount than the cart's: refused, the page says why, nothing is captured.
+                string sPage = System.Web.HttpUtility.HtmlDecode(sPay("30.00"));
+                Assert.Contains("<title>Ihre Bestellung</title>", sPage);
+                Assert.Contains("Die Artikel im Warenkorb haben sich zwischenzeitlich geändert", sPage);
+                Assert.Equal("APPROVED", (string)oServer.Orders["ORDER-2"]["status"]);
+                Assert.Equal(1, DataMethods.glGetDBValue(oClientInfo, "CartType", "tdWPShoppingCarts", "ShoppingCartID=" + lCarts[1]));
+            }
+            finally
+            {
+                DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tsUserPreferences WHERE Preference='BasePayPal_URL'");
+                gRemoveSenderFolder(oClientInfo, "info@webshop.example");
+                DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdSalesOrderPos WHERE OrderID IN (SELECT OrderID FROM tdSalesOrders WHERE PaymentRefInfo='CAP-ORDER-1')");
+                DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdSalesOrders WHERE PaymentRefInfo='CAP-ORDER-1'");
+                ShoppingCartFunctions.gbSetCurrentShoppingCart(oCartInfo, 0);
+                foreach (int lCartID in lCarts)
+                {
+                    DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdWPShoppingCartPos WHERE ShoppingCartID=" + lCartID);
+                    DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdWPShoppingCarts WHERE ShoppingCartID=" + lCartID);
+                }
+            }
+        }
     }
 }

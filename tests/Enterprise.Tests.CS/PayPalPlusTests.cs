@@ -105,6 +105,8 @@ public class PayPalPlusTests
                 }
                 DataMethods2.glDBDelete(oClientInfo, "tdWPShoppingCartPos", "ShoppingCartID=" + lCartID);
                 DataMethods2.glDBDelete(oClientInfo, "tdWPShoppingCarts", "ShoppingCartID=" + lCartID);
+                // The outgoing folder an order's mail made for the shop's sender is not left for other senders.
+                gRemoveSenderFolder(oClientInfo, "info@shop.example");
             }
         }
     }

@@ -11,7 +11,8 @@ using Xunit;
 // 30780001-30780002 of the shop's template customer 9470 (net prices, 19 %): coupons redeemed into
 // the cart (cart page 7, coupon element 73) priced by 006's coupon rules, the filter tree's values
 // and the search preview through AJAXTools.aspx, the visit log that an anonymous rating (product
-// page 2, element 74) is keyed by, and the PayPal PLUS return and order (stubs/PayPalServer).
+// page 2, element 74) is keyed by, and the PayPal PLUS return and order (stubs/PayPalServer): also through the
+// schema's payment page 82 and order button 821, whose mail carries its template's document and whose refusal the page shows.
 public class PortalCart30hTests : IClassFixture<AspSystemTests.WebApp>
 {
     const string Portal = "Portal.aspx?ClientID=wf00000000-0000-0000-0000-000000000001&PortalID=1&PageID=";
@@ -185,5 +186,91 @@ public class PortalCart30hTests : IClassFixture<AspSystemTests.WebApp>
                     "(30780021, 1, 30780002, 0, 1, 'Wall', 821), (30780022, 1, 30780002, 0, 2, 'Checkout', 822), (30780023, 1, 30780003, 0, 1, 'Execute', 823)",
                 "INSERT INTO tdWPElementProperties (ElementID, PropertyName, PropertyValue) VALUES (30780021, 'PPPClientID', 'client'), " +
                     "(30780021, 'PPPSecret', 'secret'), (30780021, 'Sandbox', '-1'), (30780021, 'ConfirmationPageID', '30780003')");
+    }
+    // A cart of the visitor with 2 Becher at the customer's gross price (the order's gross sum, which the PLUS payment takes).
+    static int mlGrossCart(ClientInfo oClientInfo)
+    {
+        var oPortalInfo = new PortalInfo(oClientInfo, 1, null);
+        int lCartID = ShoppingCartFunctions.glCreateShoppingCart(oPortalInfo);
+        ShoppingCartFunctions.gbSetCurrentShoppingCart(oPortalInfo, lCartID);
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdWPShoppingCartPos (PosID, ShoppingCartID, ProductID, Name1, Quantity, Price, PriceS, Unit, CouponNumberID) VALUES " +
+            "(30780001, " + lCartID + ", 30780001, 'Becher 30h', 2, 14.875, 29.75, 'Stk', NULL)");
+        return lCartID;
+    }
+
+    // The seeded PLUS pages: the wall of page 82 creates the payment of the cart, the return (approved at
+    // PayPal, else the return link called as it is) shows the order button of page 83, which is clicked.
+    string msClickOrderButton(PayPalServer.PayPalServer oServer, bool bApprove)
+    {
+        moApp.sRequest(Portal + "82");
+        var oPayment = oServer.Payments.Values.Single();
+        string sPage = moApp.sRequest(bApprove ? PayPalPlusTests.goApprove(oPayment).PathAndQuery.TrimStart('/')
+            : Portal + "83&txtWebPortalCmd=820&URLTYPE=RETURN&paymentId=" + oPayment["id"] + "&PayerID=" + oServer.PayerID);
+        return moApp.sRequest(HttpUtility.HtmlDecode(Regex.Match(sPage, "location.href='/([^']*)'").Groups[1].Value));
+    }
+
+    [Fact]
+    public void PayPalPlusOrderButtonShowsPayPalsRefusalOfAnUnapprovedPayment()
+    {
+        var oClientInfo = goSession();
+        using (var oServer = new PayPalServer.PayPalServer())
+            mWithData(oClientInfo, () =>
+            {
+                int lCartID = mlGrossCart(oClientInfo);
+                string sPage = HttpUtility.HtmlDecode(msClickOrderButton(oServer, false));
+                Assert.Matches("<div class=\"wfErrorText\">[^<]*nicht durch PayPal autorisiert", sPage);
+                Assert.Equal(0, DataMethods.glGetDBValue(oClientInfo, "OrderID", "tdWPShoppingCarts", "ShoppingCartID=" + lCartID));
+            },
+                "INSERT INTO tsUserPreferences (Preference, UserName, PrefValue) VALUES ('BasePayPal_URL', '*', '" + oServer.BaseUrl + "')");
+    }
+
+    [Fact]
+    public void PayPalPlusOrderMailCarriesTheDocumentOfItsTemplateStoredAsAFile()
+    {
+        var oClientInfo = goSession();
+        // A document of the order button's mail template 821, stored as a file in the web application's document folder.
+        string sDocPath = Regex.Match(System.IO.File.ReadAllText(System.IO.Path.Combine(System.AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "web", "Web.config")),
+            "key=\"DocPath\" value=\"([^\"]*)\"").Groups[1].Value;
+        string sFile = System.IO.Path.Combine(sDocPath, dorrador.Sys.Tools.StringFunctions.gsEncryptString(oClientInfo.oClientProperties.get_sCurrentDatabase(false)), "agb30h.pdf");
+        var oListener = new System.Net.Sockets.TcpListener(System.Net.IPAddress.Loopback, 0);
+        using (var oServer = new PayPalServer.PayPalServer())
+            mWithData(oClientInfo, () =>
+            {
+                oListener.Start();
+                try
+                {
+                    System.IO.File.WriteAllText(sFile, "%PDF-1.1 AGB 30h");
+                    DataMethods2.glDBExecute(oClientInfo, "UPDATE tdAddresses SET EMail='kaeufer30h@example.org' WHERE AddressID=9470");
+                    DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdDocuments (DocumentID, DocumentPath, DocumentType, DocumentDesc, DocumentTypeDesc) VALUES (30780001, 'agb30h.pdf', 0, 'AGB 30h', 'application/pdf')");
+                    DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdDocumentReferences (ReferenceID, DocumentID, TypeID) VALUES (821, 30780001, 24)");
+                    // The template's sender sends through an outgoing folder to the listener (the shop's copy of the order may come first).
+                    DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdMailFolders (MailFolderID, MailFolderName, MailFolderType, Owner) VALUES (30780001, 'F30h', 'mfOutgoing', 'ADM')");
+                    dorrador.Sys.Email.FolderFunctions.gbUpdateMailFolderProperties(oClientInfo, 30780001, "EMail", "bestellung@shop.example");
+                    dorrador.Sys.Email.FolderFunctions.gbUpdateMailFolderProperties(oClientInfo, 30780001, "SMTPServer", "127.0.0.1");
+                    dorrador.Sys.Email.FolderFunctions.gbUpdateMailFolderProperties(oClientInfo, 30780001, "SMTPPort", ((System.Net.IPEndPoint)oListener.LocalEndpoint).Port.ToString());
+                    var tData = System.Threading.Tasks.Task.Run(() =>
+                    {
+                        string sData = msReceiveOne(oListener);
+                        return sData.Contains("FROM:<bestellung@shop.example>") ? sData : msReceiveOne(oListener);
+                    });
+                    int lCartID = mlGrossCart(oClientInfo);
+                    msClickOrderButton(oServer, true);
+                    Assert.NotEqual(0, DataMethods.glGetDBValue(oClientInfo, "OrderID", "tdWPShoppingCarts", "ShoppingCartID=" + lCartID + " AND CartType=4"));
+                    Assert.True(tData.Wait(30000));
+                    Assert.Contains("RCPT TO:<kaeufer30h@example.org>", tData.Result);
+                    Assert.Contains("filename=agb30h.pdf", tData.Result);
+                }
+                finally
+                {
+                    oListener.Stop();
+                    System.IO.File.Delete(sFile);
+                    DataMethods2.glDBExecute(oClientInfo, "UPDATE tdAddresses SET EMail=NULL WHERE AddressID=9470");
+                    DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdDocumentReferences WHERE DocumentID=30780001");
+                    DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdDocuments WHERE DocumentID=30780001");
+                    gRemoveMailFolders(oClientInfo, "MailFolderID=30780001");
+                    gRemoveSenderFolder(oClientInfo, "kaeufer30h@example.org");
+                }
+            },
+                "INSERT INTO tsUserPreferences (Preference, UserName, PrefValue) VALUES ('BasePayPal_URL', '*', '" + oServer.BaseUrl + "')");
     }
 }

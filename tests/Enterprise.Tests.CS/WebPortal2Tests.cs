@@ -74,15 +74,17 @@ public class WebPortal2Tests : IClassFixture<AspSystemTests.WebApp>
     }
 
     [Fact]
-    public void ProductNotificationRejectsABadAddressAndAnotherPagesElement()
+    public void ProductNotificationRejectsABadAddressAndAnotherPortalsElement()
     {
         var oClientInfo = goSession();
         oClientInfo.oErrors.bClear();
         Assert.False(goPage(oClientInfo, 2, "ProductID=9471&EMailAddress=kein-mail").bExecuteCommand(22));
         Assert.Contains("Falsche Adresse: kein-mail", oClientInfo.oErrors.sErrText());
         Assert.Equal(0, DataMethods.glGetDBCount(oClientInfo, "tdWPProductNotifications", "ElementID=22"));
-        // An element of another page runs no command from this page's form.
-        Assert.False(goPage(oClientInfo, 1, "ProductID=9471&EMailAddress=kunde@example.com").bExecuteCommand(22));
+        // An element of another portal runs no command from this portal's page.
+        var oPage = new WPPage();
+        oPage.bInit(new PortalInfo(oClientInfo, 2, new HttpRequest("", "http://127.0.0.1/Portal.aspx", "ProductID=9471&EMailAddress=kunde@example.com")), 2);
+        Assert.False(oPage.bExecuteCommand(22));
         Assert.Equal(0, DataMethods.glGetDBCount(oClientInfo, "tdWPProductNotifications", "ElementID=22"));
     }
 

@@ -323,6 +323,8 @@ namespace dorrador.FrontendApp.WebPortal.Elements.PPExpress
                 string sUpdateString = "PaymentRefInfo=" + sCaptureID.gs2Sql();
                 if (lOrderStatePending > 0) sUpdateString += ", ManualOrderState=" + lOrderStatePending.ToString();
                 DataMethods2.glDBUpdate(this.oPortalInfo.oClientInfo, "tdSalesOrders", sUpdateString, "OrderID=" + lSalesOrderID.ToString());
+                // The cart is done (as after a PLUS order): it keeps its order, the buyer's next product goes into a new cart.
+                SalesOrders.gAfterOrderFinalSave(this.oPortalInfo, oOrder, lSalesOrderID, this.lShoppingCartID, (int)ECartType.Order);
 
                 PPPlusTools.gbCreateTask(this.oPortalInfo, "Webshop: PayPal Zahlung erfolgreich", sTaskSubjectSuccess, lTaskUserSuccess, lSalesOrderID, "PayPal Express: Eine Zahlung via PayPal-Express-Schnittstelle wurde erfoglreich abgewickelt. PayPal-Transactions-ID: " + sCaptureID);
 
