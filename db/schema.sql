@@ -5616,7 +5616,7 @@ INSERT INTO tdWPElements (ElementID, PortalID, PageID, ParentElement, ElementInd
   (3101, 1, 3101, 0, 1, 'PayPalExpress', 824) ON CONFLICT DO NOTHING;
 INSERT INTO tdWPElementProperties (ElementID, PropertyName, PropertyValue) VALUES (3101, 'ClientID', 'client'), (3101, 'Secret', 'secret'),
   (3101, 'Sandbox', '-1'), (3101, 'SuccessPageID', '3102'), (3101, 'ErrorPageID', '3102'), (3101, 'Await', '-1'),
-  (3101, 'MailTemplateInfoTo', 'bestellung@shop.example') ON CONFLICT DO NOTHING;
+  (3101, 'MailTemplateInfoTo', 'bestellung@shop.example'), (3101, 'MailTemplate', '821') ON CONFLICT DO NOTHING;
 
 -- ---------------------------------------------------------------------------------------------
 -- 014 FrontendApp.Webshop.ASPWebshop: what the shop's product list and cart read of a product
@@ -6262,14 +6262,15 @@ ALTER TABLE tdSalesOrders ADD COLUMN IF NOT EXISTS PaymentRefInfo varchar(100), 
 INSERT INTO tdWPPages (PageID, PortalID, PageDesc) VALUES (83, 1, 'Bestellen') ON CONFLICT DO NOTHING;
 INSERT INTO tdWPElements (ElementID, PortalID, PageID, ParentElement, ElementIndex, ElementName, ElementTypeID) VALUES
   (821, 1, 83, 0, 1, 'PPPlusExecute', 823) ON CONFLICT DO NOTHING;
--- Its mail to the buyer: mail template 821, its sender and texts (as the order mail template 11401); the shop's copy
--- of an order (the info mail) goes to the sender's address, as PayPal Express's (element 3101).
+-- Its mail to the buyer: mail template 821, its sender and texts (as the order mail template 11401), also PayPal
+-- Express's (element 3101); the shop's copy of an order (the info mail) goes to the sender's address, as Express's;
+-- a placed order leads to Express's page 3102.
 INSERT INTO tdMailTemplates (MailTemplateID, MailTemplateFrom) VALUES (821, 'bestellung@shop.example') ON CONFLICT DO NOTHING;
 INSERT INTO tdMailTemplateTexts (MailTemplateID, TemplateLanguage, MailTemplateSubject, TemplateText)
   SELECT 821, l, 'Ihre Bestellung $OrderNumber$', 'Vielen Dank für Ihre Bestellung $OrderNumber$ über $OrderSumGross$ $CurrUnit$.' FROM (VALUES ('D'), ('DE')) v(l)
   WHERE NOT EXISTS (SELECT 1 FROM tdMailTemplateTexts WHERE MailTemplateID = 821);
 INSERT INTO tdWPElementProperties (ElementID, PropertyName, PropertyValue) VALUES (821, 'MailTemplate', '821'),
-  (821, 'MailTemplateInfoTo', 'bestellung@shop.example') ON CONFLICT DO NOTHING;
+  (821, 'MailTemplateInfoTo', 'bestellung@shop.example'), (821, 'TargetSuccessPage', '3102') ON CONFLICT DO NOTHING;
 
 -- ---------------------------------------------------------------------------------------------
 -- 145 import of a ZUGFeRD invoice as a purchase order: the supplier is found by the seller's payee
