@@ -7467,7 +7467,8 @@ UPDATE tdPaymentConditions SET CollectionType = 'RE14' WHERE ConditionID = 9470;
 -- 014 web shop: shop 14's own mail address (setting 9, which the shop configuration's save writes
 -- from its field txtEMail), the sender of the order confirmation and the recipient of the shop's
 -- copy (wfCEMail); the address titles the address form offers; the text of the order refused
--- without the AGB ticked (21000, wfShopPropAGBError).
+-- without the AGB ticked (21000, wfShopPropAGBError); the label of the link list's login button (22008, wfShopPropB2BLoginText).
 -- ---------------------------------------------------------------------------------------------
-INSERT INTO tdWebShopProperties (WebShopID, ShopProperty, ShopValue) VALUES (14, 9, 'shop14@example.org'), (14, 21000, 'Bitte die AGB bestätigen.') ON CONFLICT DO NOTHING;
+INSERT INTO tdWebShopProperties (WebShopID, ShopProperty, ShopValue) VALUES (14, 9, 'shop14@example.org'), (14, 21000, 'Bitte die AGB bestätigen.'),
+  (14, 22008, 'Anmelden') ON CONFLICT DO NOTHING;
 INSERT INTO tdAddressTitles (TitleID) VALUES ('Herr'), ('Frau'), ('Firma') ON CONFLICT DO NOTHING;

@@ -38,12 +38,13 @@ Public Class ASPWebshopJobs30Tests
         Return oWriter.ToString()
     End Function
 
-    ' An order the shop placed, removed with its rows (none for 0).
+    ' An order the shop placed, removed with its rows (none for 0), and the shop's outgoing folders its mails made.
     Private Shared Sub mRemoveOrder(oClientInfo As ClientInfo, lOrderID As Integer)
         For Each sTable In {"tdSalesOrderPos", "tdSalesOrderTaxes", "tdSalesOrderPayments", "tdOrderHistory", "tdOrderStateLog", "tdStatSalesOrderHistory",
                             "tdStatSalesOrderPosHistory", "tsWebshopLog", "tdSalesOrders"}
             If lOrderID <> 0 Then DataMethods2.glDBDelete(oClientInfo, sTable, "OrderID=" & lOrderID)
         Next
+        mRemoveShopFolders(oClientInfo)
     End Sub
 
     ' A seeded customer made a customer of shop 14 with a password; the statements that take it back.
@@ -413,7 +414,6 @@ Public Class ASPWebshopJobs30Tests
             Assert.Contains(sNumber, sThanks)
         Finally
             mRemoveOrder(oClientInfo, DataMethods.glGetDBValue(oClientInfo, "max(OrderID)", "tdSalesOrders", sClause))
-            mRemoveShopFolders(oClientInfo)
             ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
         End Try
     End Sub
@@ -567,7 +567,6 @@ Public Class ASPWebshopJobs30Tests
                 DataMethods2.glDBDelete(oClientInfo, "tdCustomers", "CustomerID=" & rsOrder("CustomerID").lValue)
                 DataMethods2.glDBDelete(oClientInfo, "tdAddresses", "AddressID=" & rsOrder("AddressID").lValue)
             End If
-            mRemoveShopFolders(oClientInfo)
             ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
         End Try
     End Sub
