@@ -8,7 +8,7 @@
 // an HTML table; columns named RptGroup..., Hidden... and Entity... are not shown, as in 071, nor a
 // header column of the hidden style (wfStyleHidden: e.g. the profit columns for a user without SalesRevenue); a
 // shown column past the header's items has an empty heading (066's field list describes it so).
-// As the print engine (066) reads a report, its caption, titles, body cells and footers written as HTML: where
+// As the print engine (066) reads a report, its caption, header, titles, body cells and footers written as HTML: where
 // the first RptGroup column's value changes, the group's title if it has one (gsGetRptInfoString
 // wfRptInfoGroupTitle, <RptGroupValue> added to the values);
 // after a group's last row, its footer (goGetRptGroupFooter); the report's footers as long as the
@@ -26,7 +26,7 @@ string msReport()
     clsRptHeader oHeader = oRpt.goGetRptHeader(oClientInfo, sParams);
     int lHeads = 0, lColumns = 0;
     var abHidden = new System.Collections.Generic.List<bool>();
-    if (oHeader != null) foreach (clsRptHeaderItem oItem in oHeader.gcolGetItems()) { abHidden.Add((oItem.nStyles & (int)PublicEnums.wfEnumStyles.wfStyleHidden) != 0); if (abHidden[abHidden.Count - 1]) continue; sb.Append("<th>" + HttpUtility.HtmlEncode(oItem.sDesc) + "</th>"); lHeads++; }
+    if (oHeader != null) foreach (clsRptHeaderItem oItem in oHeader.gcolGetItems()) { abHidden.Add((oItem.nStyles & (int)PublicEnums.wfEnumStyles.wfStyleHidden) != 0); if (abHidden[abHidden.Count - 1]) continue; sb.Append("<th>" + msText(oItem.sDesc) + "</th>"); lHeads++; }
     int lHeadEnd = sb.Length;
     sb.Append("</tr>\n");
     int lPages = oRpt.glGetRptPageCount(oClientInfo, sParams, ref sInfo);

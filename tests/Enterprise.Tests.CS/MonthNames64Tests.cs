@@ -50,6 +50,7 @@ public class MonthNames64Tests : IClassFixture<AspSystemTests.WebApp>
             Assert.Matches("<tr class=\"RptGroup\"><td colspan=\"99\">März +2034 - Artikelgruppe: Lampen</td>", sPage);
             Assert.Matches("<tr class=\"RptGroup\"><td colspan=\"99\">Dezember +2034 - Artikelgruppe: Lampen</td>", sPage);
             Assert.Contains("<h1>Chancenbewertungsliste Hauptbetrieb</h1>", sPage);
+            Assert.Contains("<th><NOBR>Wert(intern)</NOBR></th>", sPage);
             foreach (string sReport in new[] { "OppsList", "Ratings" })
             {
                 sPage = msReport(sReport, "<cboOrder>OpportunityDate</cboOrder>");

@@ -46,9 +46,9 @@ public class ReportStyles57Tests : IClassFixture<AspSystemTests.WebApp>
         {
             string sParams = "<cboCompareValues>0</cboCompareValues><cboPeriodFrom>2017007</cboPeriodFrom><cboPeriodTo>2017007</cboPeriodTo><cboCurrency>EUR</cboCurrency><chkAllDivisions>-1</chkAllDivisions>";
             string sAdmin = msReport(ClientID, "TurnoverCustomers", sParams), sEmployee = msReport(EmployeeID, "TurnoverCustomers", sParams);
-            Assert.Contains("<th>Umsatz</th><th>Roherl&#246;s</th><th>Roherl&#246;s %</th></tr>", sAdmin);
+            Assert.Contains("<th>Umsatz</th><th>Roherlös</th><th>Roherlös %</th></tr>", sAdmin);
             Assert.Contains("<td>100</td><td>40</td>", sAdmin);
-            Assert.DoesNotContain("Roherl&#246;s", sEmployee);
+            Assert.DoesNotContain("Roherlös", sEmployee);
             Assert.Contains("<td>100</td></tr>", sEmployee);
             Assert.Contains("<td>200</td></tr>", sEmployee);
         }

@@ -42,7 +42,7 @@ public class WebPages45Tests : IClassFixture<AspSystemTests.WebApp>
             sPage = msReport("CMSLog", "<txtParamClientID>wf45</txtParamClientID>");
             Assert.Contains("<td>10.0.0.46</td>", sPage);
             Assert.DoesNotContain("RptGroup", sPage);
-            Assert.Contains("<th>Begr&#252;ndung f&#252;r Abweichung</th><th></th><th></th></tr>",
+            Assert.Contains("<th>Begründung für Abweichung</th><th></th><th></th></tr>",
                 msReport("EmployeeAbsences", "<txtCalendarYear>2025</txtCalendarYear><txtEmployeeID>10703</txtEmployeeID>"));
         }
         finally { DataMethods2.glDBDelete(oClientInfo, "tdCMSLog", "ClientID='wf45'"); }
