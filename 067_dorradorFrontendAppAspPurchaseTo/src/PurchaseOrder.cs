@@ -317,7 +317,7 @@ namespace dorrador.BusinessTasks.Purchase.Orders
         }
 
         /// <summary>
-        /// Setzt Lieferant, Lieferantennummer, Matchcode, Währung und Steuerpflicht des Lieferanten.
+        /// Setzt Lieferant, Lieferantennummer, Matchcode, Währung (mit dem Kurs der Buchungsperiode) und Steuerpflicht des Lieferanten.
         /// </summary>
         public static bool gbSetSupplier(ClientInfo oClientInfo, PurchaseOrder oOrder, int lSupplierID)
         {
@@ -330,6 +330,7 @@ namespace dorrador.BusinessTasks.Purchase.Orders
             oOrder.oMember.set_Prop("Matchcode", rs.get_Item("Matchcode").sValue);
             if (DataTools.gbExistDBField(oClientInfo, "tdSuppliers", "CurrencyUnit") && rs.get_Item("CurrencyUnit").sValue != "")
                 oOrder.oMember.set_Prop("CurrUnit", rs.get_Item("CurrencyUnit").sValue);
+            oOrder.oMember.set_Prop("CurrRate", Currencies.gdCurrRate(oClientInfo, oOrder.oMember.get_dtProp("BookingDate"), oOrder.oMember.get_sProp("CurrUnit")));
             if (DataTools.gbExistDBField(oClientInfo, "tdSuppliers", "Taxation"))
                 oOrder.oMember.set_Prop("Taxation", rs.get_Item("Taxation").lValue);
             return true;

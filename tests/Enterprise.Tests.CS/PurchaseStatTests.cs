@@ -19,7 +19,7 @@ public class PurchaseStatTests
         foreach (string s in new[] { "tdPurchaseOrderPos WHERE OrderID IN (SELECT OrderID FROM tdPurchaseOrders WHERE SupplierID IN (7070001, 7070002))",
             "tdPurchaseOrderTax WHERE OrderID IN (SELECT OrderID FROM tdPurchaseOrders WHERE SupplierID IN (7070001, 7070002))",
             "tdPurchaseOrders WHERE SupplierID IN (7070001, 7070002)", "tdPurchaseOrderTypes WHERE OrderType IN (7071, 7072, 7073)",
-            "tdSuppliers WHERE SupplierID IN (7070001, 7070002)", "tdAddresses WHERE AddressID IN (7070001, 7070002)", "tdProducts WHERE ProductID IN (7070011, 7070012)" })
+            "tdSuppliers WHERE SupplierID IN (7070001, 7070002)", "tdCurrencyRates WHERE CurrUnit='XPM'", "tdAddresses WHERE AddressID IN (7070001, 7070002)", "tdProducts WHERE ProductID IN (7070011, 7070012)" })
             DataMethods2.glDBExecute(oClientInfo, "DELETE FROM " + s);
     }
 
@@ -91,6 +91,25 @@ public class PurchaseStatTests
             Assert.Equal(new[] { "70701", "70702" }, gasColumn(rs, "SupplierNumber"));
             Assert.Equal(new[] { "4", "3" }, gasColumn(rs, "SumQuantity"));
             Assert.Equal(new[] { "40", "35" }, gasColumn(rs, "SumTurnover"));
+        }
+        finally { mDelete(oClientInfo); }
+    }
+
+    // An order in the supplier's foreign currency converts at its period's rate (600 XPM at 0.5: 300 EUR).
+    [Fact]
+    public void AnOrderInTheSuppliersCurrencyIsConvertedAtItsPeriodsRate()
+    {
+        var oClientInfo = goSession();
+        mCreate(oClientInfo);
+        try
+        {
+            DataMethods2.glDBExecute(oClientInfo, "UPDATE tdSuppliers SET CurrencyUnit='XPM' WHERE SupplierID=7070002");
+            DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tdCurrencyRates (CurrUnit, FinancialPeriod, CurrRate) VALUES ('XPM', @Period, 0.5)",
+                new QueryParams("Period", oClientInfo.oClientProperties.lCurrentPeriod));
+            glSave(oClientInfo, 7071, 7070002, true, (7070011, 6m, 100m));
+            var rs = ReportRows26Tests.mrsRun(oClientInfo, "SupplierOrders", "<txtSupplier>7070002</txtSupplier><cboOrder>h.OrderNumber</cboOrder>" + msPeriod(oClientInfo));
+            Assert.Equal(new[] { "300" }, gasColumn(rs, "InternalSum"));
+            Assert.Equal(new[] { "300" }, gasColumn(mrsTurnover(oClientInfo), "SumTurnover"));
         }
         finally { mDelete(oClientInfo); }
     }
