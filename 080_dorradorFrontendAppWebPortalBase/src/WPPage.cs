@@ -87,14 +87,16 @@ namespace dorrador.FrontendApp.WebPortal.Base
 
         /// <summary>
         /// Runs the command of the element that posted the form (its ID in the field
-        /// txtWebPortalCmd, of the form or the link) when it belongs to this page's portal: a link
-        /// may name the element with another page (PayPal Express's return names its success page).
+        /// txtWebPortalCmd, of the form or the link) when it belongs to this page's portal and the
+        /// visitor may see it (gbElementIsAllowed, as bDrawElements draws it): a link may name the
+        /// element with another page (PayPal Express's return names its success page).
         /// </summary>
         public bool bExecuteCommand(int lElementID)
         {
             var oParams = mParams(lCurrentPageID, oPortalInfo.lPortalID);
             oParams.AddParamInt("ElementID", lElementID);
-            if (!DataMethods.gbDBExistsPQ(oPortalInfo.oClientInfo, "ElementID", "tdWPElements", "ElementID=@ElementID AND PortalID=@PortalID", oParams)) return false;
+            if (!DataMethods.gbDBExistsPQ(oPortalInfo.oClientInfo, "ElementID", "tdWPElements", "ElementID=@ElementID AND PortalID=@PortalID", oParams) ||
+                !WPElement.gbElementIsAllowed(oPortalInfo, lElementID)) return false;
             WPElement oElement = goCreateElement(lElementID);
             return oElement != null && oElement.bExecuteCmd();
         }

@@ -86,6 +86,17 @@ public class WebPortal2Tests : IClassFixture<AspSystemTests.WebApp>
         oPage.bInit(new PortalInfo(oClientInfo, 2, new HttpRequest("", "http://127.0.0.1/Portal.aspx", "ProductID=9471&EMailAddress=kunde@example.com")), 2);
         Assert.False(oPage.bExecuteCommand(22));
         Assert.Equal(0, DataMethods.glGetDBCount(oClientInfo, "tdWPProductNotifications", "ElementID=22"));
+        // Nor an element kept for a permission group from a visitor outside it (as it is not drawn for him).
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdWPRecordPermissions (EntityID,RecordID,PermissionGroup) VALUES (5600,22,'Partner')");
+        try
+        {
+            Assert.False(goPage(oClientInfo, 2, "ProductID=9471&EMailAddress=kunde@example.com").bExecuteCommand(22));
+            Assert.Equal(0, DataMethods.glGetDBCount(oClientInfo, "tdWPProductNotifications", "ElementID=22"));
+        }
+        finally
+        {
+            DataMethods2.glDBDelete(oClientInfo, "tdWPRecordPermissions", "EntityID=5600 AND RecordID=22");
+        }
     }
 
     [Fact]
