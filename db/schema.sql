@@ -3636,7 +3636,7 @@ ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS ConsumptionUnit varchar(50), ADD
   ADD COLUMN IF NOT EXISTS SalesMinQuantity numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS UseForTimeInput smallint NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS WeightUnit varchar(50);
 ALTER TABLE tdProductCustomers ADD COLUMN IF NOT EXISTS CustSalesMinQuantity numeric(19,4) NOT NULL DEFAULT 0;
-INSERT INTO tdProductGroups (ProductGroupName, ProductGroupTree) VALUES ('Waren', 'Waren') ON CONFLICT DO NOTHING;
+INSERT INTO tdProductGroups (ProductGroupName, ProductGroupTree, ProductGroupDesc) VALUES ('Waren', 'Waren', 'Waren') ON CONFLICT DO NOTHING;
 UPDATE tdProducts SET ProductGroup = 'Waren', Name1 = 'Artikel 9471', ProductType = 1 WHERE ProductID = 9471;
 ALTER TABLE tdProductTypes ADD COLUMN IF NOT EXISTS IsCombination smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS IsResourceList smallint NOT NULL DEFAULT 0;
 INSERT INTO tdProductTypes (ProductTypeID, ProductTypeDesc, IsStock) VALUES (1, 'Lagerartikel', -1) ON CONFLICT DO NOTHING;
@@ -5718,7 +5718,7 @@ INSERT INTO tdWebShopMemos (MemoID, MemoContent) VALUES (3001401, '<P>Neu im Sho
 INSERT INTO tdWebShopMemoReference (WebShopID, MemoType, MemoID, MemoPos, Language) SELECT 14, t, m, p, 'D' FROM (VALUES (3, 3001401, 1), (1, 3001402, 1), (1, 3001403, 2)) v(t, m, p)
   WHERE NOT EXISTS (SELECT 1 FROM tdWebShopMemoReference WHERE MemoID = 3001401);
 -- The shop's product groups in its link list ($4$ in a link list row), with their names per
--- language: group WS14 (Lampen, in D "Leuchten") and WS30 of product 3001411 (no text for D).
+-- language: group WS14 (Lampen, in D "Leuchten") and WS30 of product 3001411 (no text for D), priced in the shop's list 1401.
 CREATE TABLE IF NOT EXISTS tdProductGroupDesc (ProductGroupName varchar(100) NOT NULL, Language varchar(10) NOT NULL, ProductGroupDesc varchar(255),
   PRIMARY KEY (ProductGroupName, Language));
 INSERT INTO tdProductGroups (ProductGroupName, ProductGroupDesc) VALUES ('WS14', 'Lampen'), ('WS30', 'Schirme') ON CONFLICT DO NOTHING;
@@ -5726,6 +5726,7 @@ INSERT INTO tdProductGroupDesc (ProductGroupName, Language, ProductGroupDesc) VA
 INSERT INTO tdProducts (ProductID, ProductNumber, ProductGroup, Name1, BaseUnit, ProductType, Taxation) VALUES
   (3001411, 'WS-3001411', 'WS30', 'Webshop Schirm', 'Stk', 1, 1) ON CONFLICT DO NOTHING;
 INSERT INTO tdWebShopProducts (ProductID) VALUES (3001411) ON CONFLICT DO NOTHING;
+INSERT INTO tdPriceListProducts (PriceListID, ProductID, VariantID, Quantity, Price) VALUES (1401, 3001411, 0, 0, 8) ON CONFLICT DO NOTHING;
 INSERT INTO tdWebShopContent (WebShopID, Type, ColumnID, RowID, ContentID, Content, NewRow, NewColumn) SELECT 14, 2, 1, r, r, c, -1, -1
   FROM (VALUES (1, '$4$'), (2, '$1000$')) v(r, c) WHERE NOT EXISTS (SELECT 1 FROM tdWebShopContent WHERE WebShopID = 14 AND Type = 2);
 -- The link list's first outside link ($1000$): its text (property 4000), its parameter and the
@@ -5736,9 +5737,9 @@ INSERT INTO tdWebShopEntityParams (WebShopID, WebEntity, Param, ShowCase) VALUES
 INSERT INTO tdWebShopProperties (WebShopID, ShopProperty, ShopValue) VALUES (14, 4000, 'Versand') ON CONFLICT DO NOTHING;
 INSERT INTO tdWebShopEntitySites (ShopID, WebEntity, SiteIDLinkList, SiteIDDetail) SELECT 14, 1000, 0, 3001401
   WHERE NOT EXISTS (SELECT 1 FROM tdWebShopEntitySites WHERE ShopID = 14 AND WebEntity = 1000);
--- The product list's entry (number and name of each product) as the list reads it, from shop 1.
+-- The product list's entry (number of each product and its name as the link to its detail page, 212) as every shop's list reads it, from shop 1.
 INSERT INTO tdWebShopContent (WebShopID, Type, ColumnID, RowID, ContentID, Content, NewRow, NewColumn) SELECT 1, 5, c, 1, c, t, -1, -1
-  FROM (VALUES (1, '$201$'), (2, '$224$')) v(c, t) WHERE NOT EXISTS (SELECT 1 FROM tdWebShopContent WHERE WebShopID = 1 AND Type = 5);
+  FROM (VALUES (1, '$201$'), (2, '$212$')) v(c, t) WHERE NOT EXISTS (SELECT 1 FROM tdWebShopContent WHERE WebShopID = 1 AND Type = 5);
 -- The catalogs a shop customer may see when the shop shows logged-in customers their own catalogs
 -- only (property 367): customer 3001401 gets catalog 3001401 (product 1401), not 3001402 (3001411).
 CREATE TABLE IF NOT EXISTS tdWebshopCustomerProductCatalogs (CustomerID integer NOT NULL, CatalogID integer NOT NULL, PRIMARY KEY (CustomerID, CatalogID));
@@ -7467,8 +7468,12 @@ UPDATE tdPaymentConditions SET CollectionType = 'RE14' WHERE ConditionID = 9470;
 -- 014 web shop: shop 14's own mail address (setting 9, which the shop configuration's save writes
 -- from its field txtEMail), the sender of the order confirmation and the recipient of the shop's
 -- copy (wfCEMail); the address titles the address form offers; the text of the order refused
--- without the AGB ticked (21000, wfShopPropAGBError); the label of the link list's login button (22008, wfShopPropB2BLoginText).
+-- without the AGB ticked (21000, wfShopPropAGBError); the label of the link list's login button (22008, wfShopPropB2BLoginText),
+-- of the detail page's basket button (1011), of the logoff button (1014) and of the cart's buttons (22006 empty, 21011 recalculate,
+-- 21012 order); the shop's name, which the thanks page names (WebShopName).
 -- ---------------------------------------------------------------------------------------------
 INSERT INTO tdWebShopProperties (WebShopID, ShopProperty, ShopValue) VALUES (14, 9, 'shop14@example.org'), (14, 21000, 'Bitte die AGB bestätigen.'),
-  (14, 22008, 'Anmelden') ON CONFLICT DO NOTHING;
+  (14, 22008, 'Anmelden'), (14, 1011, 'In den Warenkorb'), (14, 1014, 'Abmelden'), (14, 22006, 'Warenkorb leeren'), (14, 21011, 'Neu berechnen'),
+  (14, 21012, 'Bestellen') ON CONFLICT DO NOTHING;
+INSERT INTO tdGeneralProperties (PropertyName, PropertyValue) VALUES ('WebShopName', 'Shop14') ON CONFLICT DO NOTHING;
 INSERT INTO tdAddressTitles (TitleID) VALUES ('Herr'), ('Frau'), ('Firma') ON CONFLICT DO NOTHING;

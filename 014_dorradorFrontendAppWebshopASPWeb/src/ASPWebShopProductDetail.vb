@@ -22,7 +22,7 @@ Public Class ASPWebShopProductDetail
 
         sOutput.bAppend("<TR>")
         sOutput.bAppend("<TD Class=""" & oItem.wfStyleDetailProductDetailBackground & """ width=""100%"" valign=""TOP"">")
-        sOutput.bAppend("<INPUT TYPE=""HIDDEN"" name=""HIDDENCurrentAction"" Value=""" & ASPWebShopEnum.wfEnumShoppingCartActionRefresh.wfShoppingCartActionAdd & """ >")
+        sOutput.bAppend("<INPUT TYPE=""HIDDEN"" name=""HIDDENCurrentAction"" Value=""" & ASPWebShopEnum.wfEnumShoppingCartActionRefresh.wfShoppingCartActionBasket & """ >")
         sOutput.bAppend(msGetProductDetail(oItem))
 
 

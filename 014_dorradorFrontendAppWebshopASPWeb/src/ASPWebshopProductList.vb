@@ -30,8 +30,9 @@ Public Class ASPWebShopProductList
 
         sb.bAppend("<TR valign=""TOP"">")
         sb.bAppend("<TD Class=""" & oItem.wfStyleDetailProductListBackground & """ width=""100%"" height=""100%"" valign=""TOP"">")
-        ' The add button posts this step, as the cart's form posts its own (mSetDefaultAction, mlExecuteLastAction).
-        sb.bAppend("<INPUT TYPE=""HIDDEN"" name=""HIDDENCurrentAction"" Value=""" & ASPWebShopEnum.wfEnumShoppingCartActionRefresh.wfShoppingCartActionAdd & """ >")
+        ' The add button posts the basket's step, as the cart's form posts its own (mSetDefaultAction, mlExecuteLastAction),
+        ' so the cart it leads to knows its products and enables its order button.
+        sb.bAppend("<INPUT TYPE=""HIDDEN"" name=""HIDDENCurrentAction"" Value=""" & ASPWebShopEnum.wfEnumShoppingCartActionRefresh.wfShoppingCartActionBasket & """ >")
         sb.bAppend(msGetProductList(oItem, bHotTopic))
         sb.bAppend("</TD>")
         sb.bAppend("</TR>")

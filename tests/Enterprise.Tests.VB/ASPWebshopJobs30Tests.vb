@@ -163,7 +163,7 @@ Public Class ASPWebshopJobs30Tests
 
     ' The shop's saved configuration builds its page caches; the detail page (type 9) of product
     ' 1401 then shows its number, name and net price (the template customer's price type) and the
-    ' detail's meta tags; a product the shop doesn't sell falls back to the start page; a link by
+    ' detail's meta tags and its labelled basket button; a product the shop doesn't sell falls back to the start page; a link by
     ' product number (Deep) finds its product (one without price "on request"), or the start page.
     <Fact>
     Public Sub ProductDetailShowsTheShopProduct()
@@ -172,25 +172,28 @@ Public Class ASPWebshopJobs30Tests
         Assert.Contains("WS-1401", sDetail)
         Assert.Contains("Webshop Lampe", sDetail)
         Assert.Contains("12,50 EUR je 1 Stk", sDetail)
+        Assert.Contains("Name=""cmdAdd"" value=""In den Warenkorb""", sDetail)
         Assert.Contains("<meta Name=""description"" CONTENT=""Lampen aus Shop 14"" >", sDetail)
         Assert.Contains("Neu im Shop 14", msPage("Shop=14&Type=9&Param=3001499&Language=D"))
         Dim sDeep = msPage("Shop=14&Type=9&Deep=WS-3001411&Language=D")
         Assert.Contains("Webshop Schirm", sDeep)
-        Assert.Contains("Preis auf Anfrage", sDeep)
+        Assert.Contains("8,00 EUR je 1 Stk", sDeep)
+        Assert.Contains("Preis auf Anfrage", msPage("Shop=14&Type=9&Deep=GS-9611&Language=D"))
         Assert.Contains("Neu im Shop 14", msPage("Shop=14&Type=9&Deep=WS-NIX&Language=D"))
     End Sub
 
     ' The link list's product groups ($4$) under their names in the page's language, or else
-    ' their own; a group's link leads to the product list of its products alone, as a search
-    ' (txtSearch) for one of them finds it alone.
+    ' their own (Waren); a group's link leads to the product list of its products alone, each name a link to its
+    ' detail, as a search (txtSearch) for one of them finds it alone.
     <Fact>
     Public Sub ProductGroupsLeadToTheirProductLists()
         Assert.True(New ASPShopConfigMain().gbSaveConfiguration(goSession(sClient), 14, Nothing))
         Dim sStart = msPage("Shop=14&Type=0&Language=D")
         Assert.Contains("Type=1&Param=WS14&Group=WS14&Language=D""><font class=""clsTDLinkListFont1"" ><NOBR>Leuchten</NOBR>", sStart)
         Assert.Contains("<NOBR>Schirme</NOBR>", sStart)
+        Assert.Contains("<NOBR>Waren</NOBR>", sStart)
         Dim sList = msPage("Shop=14&Type=1&Param=WS30&Group=WS30&Language=D")
-        Assert.Contains("Webshop Schirm", sList)
+        Assert.Contains("Type=9&Param=3001411&Group=WS30&Language=D""><font class=""clsTDDetailProductListFont"" >Webshop Schirm</font>", sList)
         Assert.DoesNotContain("Webshop Lampe", sList)
         Dim oClientInfo = goSession(sClient)
         Try
@@ -226,7 +229,7 @@ Public Class ASPWebshopJobs30Tests
 
     ' Login (cmdB2BLogin, optional in shop 14, its form in the link list) through the standard
     ' modulation's B2BLogin: a wrong password logs nobody in; number and password log the customer in for the session;
-    ' logging off (cmdB2BLogoff) forgets him and writes the shop's visitor log.
+    ' logging off (cmdB2BLogoff, labelled by 1014) forgets him and writes the shop's visitor log.
     <Fact>
     Public Sub CustomerLogsInWithNumberAndPassword()
         Dim oClientInfo = goSession(sClient)
@@ -239,7 +242,9 @@ Public Class ASPWebshopJobs30Tests
             Assert.Contains("<INPUT type=""Password"" name=""txtB2BLoginPWD"" >", sStart)
             msPage("Shop=14&Type=-2&Language=D", "cmdB2BLogin=OK&txtB2BLoginInput=K-30-1401&txtB2BLoginPWD=falsch")
             Assert.Equal("", ClientValues.gsGetClientValue(oClientInfo, "WebShopLoginInfo", ""))
-            Assert.Contains("Neu im Shop 14", msPage("Shop=14&Type=-2&Language=D", "cmdB2BLogin=OK&txtB2BLoginInput=K-30-1401&txtB2BLoginPWD=geheim30"))
+            Dim sIn = msPage("Shop=14&Type=-2&Language=D", "cmdB2BLogin=OK&txtB2BLoginInput=K-30-1401&txtB2BLoginPWD=geheim30")
+            Assert.Contains("Neu im Shop 14", sIn)
+            Assert.Contains("Name=""cmdB2BLogoff"" value=""Abmelden""", sIn)
             Assert.Equal("K-30-1401", ClientValues.gsGetClientValue(oClientInfo, "WebShopLoginInfo", ""))
             Assert.Equal(3001401, ClientValues.glGetClientValue(oClientInfo, "WebShopCustomerID", 0))
             Dim lLogs = DataMethods.glGetDBValue(oClientInfo, "count(*)", "tsWebshopLog", "ClientID='" & sClient & "' AND WebshopID=14")
@@ -486,7 +491,7 @@ Public Class ASPWebshopJobs30Tests
 
     ' Issue 64: the seeded customer 12211, made a shop customer with a password, logs in and orders: the
     ' address step shows his stored address (street, postal code, country), which it takes on to the
-    ' delivery address step, and the thanks page names his order; issue 69: priced from his price list
+    ' delivery address step, and the thanks page names his order and the shop (WebShopName); issue 69: priced from his price list
     ' (1401) with his taxation's tax.
     <Fact>
     Public Sub SeededCustomersLoggedInOrderReachesTheThanksPage()
@@ -502,7 +507,9 @@ Public Class ASPWebshopJobs30Tests
             Assert.DoesNotContain("muss ausgefüllt werden", sDelivery)
             Assert.Contains("name=""chkShipping""", sDelivery)
             msPage("Shop=14&Type=-2&Language=D", "HIDDENCurrentAction=6&cmdFinal=OK")
-            sNumber = Text.RegularExpressions.Regex.Match(msPage("Shop=14&Type=-2&Language=D", "HIDDENCurrentAction=8&cboMail=1&cmdThanks=OK"), "Belegnummer lautet:.*?<B>([^<]+)</B>").Groups(1).Value
+            Dim sThanks = msPage("Shop=14&Type=-2&Language=D", "HIDDENCurrentAction=8&cboMail=1&cmdThanks=OK")
+            Assert.Contains("/Shop/Shop14'</NOBR>", sThanks)
+            sNumber = Text.RegularExpressions.Regex.Match(sThanks, "Belegnummer lautet:.*?<B>([^<]+)</B>").Groups(1).Value
             Assert.Equal(12211, DataMethods.glGetDBValuePQ(oClientInfo, "CustomerID", "tdSalesOrders", "OrderNumber=@Number", New QueryParams("Number", sNumber)))
             Assert.Equal(12.5D, DataMethods.gcGetDBValuePQ(oClientInfo, "OrderSum", "tdSalesOrders", "OrderNumber=@Number", New QueryParams("Number", sNumber)))
             Assert.Equal(2.38D, DataMethods.gcGetDBValuePQ(oClientInfo, "TaxSum", "tdSalesOrders", "OrderNumber=@Number", New QueryParams("Number", sNumber)))

@@ -5,7 +5,7 @@ Imports dorrador.Sys.Data
 Imports dorrador.FrontendApp.Webshop.ASPWebshop
 
 ' 014: the product list's form posts its step (HIDDENCurrentAction) with the add button, so the cart
-' it leads to shows the product and no payment notice; a payment add-in's failure return
+' it leads to shows the product, no payment notice and its order button enabled; a payment add-in's failure return
 ' (cmdShopPaymentError) still shows the notice.
 Public Class ASPWebshopListAdd30Tests
     Private Const sClient = "wf00000000-0000-0000-0000-000000003014"
@@ -27,6 +27,7 @@ Public Class ASPWebshopListAdd30Tests
             Dim sCart = msPage("Shop=14&Type=-2&Language=D", "HIDDENCurrentAction=" & oStep.Groups(1).Value & "&ProductID1401=2&HIDDEN1401=Webshop+Lampe&cmdAdd=OK")
             Assert.Contains("Webshop Lampe", sCart)
             Assert.DoesNotContain("Fehler im Zahlungsmodul", sCart)
+            Assert.Contains("<input  type=""submit""  value=""Bestellen""  name=""cmdOrder""", sCart)
             Assert.Contains("Fehler im Zahlungsmodul", msPage("Shop=14&Type=3&Param=cmdShopPaymentError&LastAction=11&Language=D"))
         Finally
             ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
