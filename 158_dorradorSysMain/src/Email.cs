@@ -97,7 +97,7 @@ namespace dorrador.Sys.Email
                     var abDoc = (byte[])Type.GetType("dorrador.Sys.Document.DocumentTools, dorrador.Sys.Document", true).GetMethod("galGetDocumentBinaryData").Invoke(null, new object[] { oClientInfo, lDocID });
                     Recordset rsDoc = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "DocumentPath, DocumentTypeDesc", "tdDocuments", "DocumentID=@ID", new QueryParams("ID", lDocID), "", "");
                     string sType = rsDoc["DocumentTypeDesc"].sValue;
-                    oMsg.Attachments.Add(new Attachment(new System.IO.MemoryStream(abDoc), System.IO.Path.GetFileName(rsDoc["DocumentPath"].sValue), sType.Contains("/") ? sType : null));
+                    oMsg.Attachments.Add(new Attachment(new System.IO.MemoryStream(abDoc), System.IO.Path.GetFileName(rsDoc["DocumentPath"].sValue), sType.Contains("/") ? sType : System.Net.Mime.MediaTypeNames.Application.Octet));
                 }
             }
             catch (Exception ex)

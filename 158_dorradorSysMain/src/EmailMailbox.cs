@@ -259,12 +259,13 @@ namespace dorrador.Sys.Email
         /// <summary>An attachment taken from a stored document.</summary>
         public bool bSetDocumentInfo(ClientInfo oClientInfo, int lDocumentID, int lPrivateDocumentID = 0)
         {
-            Recordset rs = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "DocumentPath", "tdDocuments", "DocumentID=@ID", new QueryParams("ID", lDocumentID), "", "");
+            Recordset rs = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "DocumentPath, DocumentTypeDesc", "tdDocuments", "DocumentID=@ID", new QueryParams("ID", lDocumentID), "", "");
             if (rs.EOF) return false;
             lDocID = lDocumentID;
             lPrivateDocID = lPrivateDocumentID;
             sContentDisposition = "attachment";
             sContentDispositionFileName = System.IO.Path.GetFileName(rs["DocumentPath"].sValue); // the name the mail goes out with (EmailClient.bSend)
+            sContentType = rs["DocumentTypeDesc"].sValue.Contains("/") ? rs["DocumentTypeDesc"].sValue : System.Net.Mime.MediaTypeNames.Application.Octet; // and its type
             return true;
         }
 

@@ -127,6 +127,13 @@ public class AspSystemTests : IClassFixture<AspSystemTests.WebApp>
         Assert.DoesNotContain("dashboardItemAspSystemTestsPhone", sPage);
     }
 
+    [Fact]
+    public void UploadWithoutAFileIsRefused()
+    {
+        // FileUpload.glAddFile stores nothing and gives 0 for a form that posts no file.
+        Assert.Equal("ERROR;", moApp.sRequest("Upload.aspx?ClientID=" + ClientID, "Name=75", null, "application/x-www-form-urlencoded").Trim());
+    }
+
     static ClientInfo goSession()
     {
         using (var cnn = dorrador.Sys.DataConnection.DBConnection.GetConnection("Data Source=pgsql:127.0.0.1;Initial Catalog=enterprise;User ID=enterprise;Password=enterprise"))

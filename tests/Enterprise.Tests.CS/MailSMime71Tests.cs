@@ -1,6 +1,7 @@
 using static TestSession;
 using System;
 using System.IO;
+using System.Linq;
 using System.Net;
 using System.Net.Sockets;
 using System.Threading.Tasks;
@@ -20,7 +21,8 @@ using Xunit;
 
 // Issue 71: 091's send with the mail dialog's certificate (cboMailCertificates, an ID of 077's
 // upload MailCertificates.glAddCert), its password (txtPWD) and chkEncryptMessage goes through
-// 158's EmailClientRebex as S/MIME; the sent mail's stored copy names its attachment by its file.
+// 158's EmailClientRebex as S/MIME; the sent mail's stored copy names its attachment by its file and keeps its type
+// (a document without one goes as application/octet-stream).
 // Outgoing folder 7101 of ADM, SMTP to a listener on 127.0.0.1.
 [Collection("Mail")]
 public class MailSMime71Tests
@@ -93,19 +95,23 @@ public class MailSMime71Tests
         mMakeCertificate("alice71@example.org", "Kennwort71", out byte[] abyPfx, out byte[] abyCert);
         int lCert = mlUpload(oClientInfo, abyPfx);
         int lDoc = dorrador.Sys.Document.DocumentTools.glBin2PrivateDocument(oClientInfo, "Angebot 7101.pdf", new byte[] { 37, 80, 68, 70 }, "Angebot 7101", "application/pdf");
+        int lUntyped = dorrador.Sys.Document.DocumentTools.glBin2PrivateDocument(oClientInfo, "Notiz 7101.dat", new byte[] { 1, 2 }, "Notiz 7101", ""); // a document without a type
         try
         {
-            SaveMailParams oParams = goSendParams("kunde71@example.org", "Signiert 71", lCert, "Kennwort71", false, lDoc.ToString());
+            SaveMailParams oParams = goSendParams("kunde71@example.org", "Signiert 71", lCert, "Kennwort71", false, lDoc + "," + lUntyped);
             MimeMessage oSent = goSend(oClientInfo, oParams, out bool bSent);
             Assert.True(bSent, oClientInfo.oErrors.sErrText());
             var oSigned = Assert.IsType<MultipartSigned>(oSent.Body);
             using (var oContext = new TemporarySecureMimeContext())
                 Assert.True(Assert.Single(oSigned.Verify(oContext)).Verify(true));
             Assert.Contains("filename=\"Angebot 7101.pdf\"", oSent.ToString());
+            Assert.Equal(new[] { "application/pdf", "application/octet-stream" }, Assert.IsType<Multipart>(oSigned[0]).Skip(1).Select(o => o.ContentType.MimeType));
 
             var oMail = new EMail();
             Assert.True(oMail.gbLoadInfo(oClientInfo, oParams.lMailID));
-            Assert.Equal("Angebot 7101.pdf", oMail.sDocuments);
+            Assert.Equal("Angebot 7101.pdf; Notiz 7101.dat", oMail.sDocuments);
+            // The sent folder's copy keeps each attachment's type.
+            Assert.Equal(new[] { "application/pdf", "application/octet-stream" }, oMail.colAttachments.Cast<EMailContent>().Select(o => o.sContentType));
 
             // The wrong password refuses the mail, which is not kept.
             oClientInfo.oErrors.bClear();
@@ -116,10 +122,10 @@ public class MailSMime71Tests
         finally
         {
             gRemoveMailFolders(oClientInfo, "MailFolderID=7101");
-            int lPriv = DataMethods.glGetDBValue(oClientInfo, "PrivateDocID", "tdDocuments", "DocumentID=" + lDoc);
-            DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdDocumentBinary WHERE DocumentID IN (" + lCert + "," + lPriv + ")");
-            DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tsSecItemApprovals WHERE EntityID=6000 AND ItemID=" + lDoc);
-            DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdDocuments WHERE DocumentID=" + lDoc);
+            int lPriv = DataMethods.glGetDBValue(oClientInfo, "PrivateDocID", "tdDocuments", "DocumentID=" + lDoc), lPriv2 = DataMethods.glGetDBValue(oClientInfo, "PrivateDocID", "tdDocuments", "DocumentID=" + lUntyped);
+            DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdDocumentBinary WHERE DocumentID IN (" + lCert + "," + lPriv + "," + lPriv2 + ")");
+            DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tsSecItemApprovals WHERE EntityID=6000 AND ItemID IN (" + lDoc + "," + lUntyped + ")");
+            DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdDocuments WHERE DocumentID IN (" + lDoc + "," + lUntyped + ")");
         }
     }
 
