@@ -20,7 +20,7 @@ Public Class FileUpload
 		Dim sDatabase As String
 
 		' Dateiname vom Client
-		If oRequest.Files.Count = 0 Then
+		If oRequest.Files.Count = 0 OrElse oRequest.Files(lFileID).FileName = "" Then
 			Exit Function
 		End If
 		sDatabase = oClientInfo.oClientProperties.sCurrentDatabase(False)

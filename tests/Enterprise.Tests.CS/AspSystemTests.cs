@@ -130,8 +130,10 @@ public class AspSystemTests : IClassFixture<AspSystemTests.WebApp>
     [Fact]
     public void UploadWithoutAFileIsRefused()
     {
-        // FileUpload.glAddFile stores nothing and gives 0 for a form that posts no file.
+        // FileUpload.glAddFile stores nothing and gives 0 for a form that posts no file, or a file field with no file chosen.
         Assert.Equal("ERROR;", moApp.sRequest("Upload.aspx?ClientID=" + ClientID, "Name=75", null, "application/x-www-form-urlencoded").Trim());
+        Assert.Equal("ERROR;", moApp.sRequest("Upload.aspx?ClientID=" + ClientID, "--b79\r\nContent-Disposition: form-data; name=\"File\"; filename=\"\"\r\n" +
+            "Content-Type: application/octet-stream\r\n\r\n\r\n--b79--\r\n", null, "multipart/form-data; boundary=b79").Trim());
     }
 
     static ClientInfo goSession()
