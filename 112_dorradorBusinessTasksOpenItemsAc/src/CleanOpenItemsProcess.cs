@@ -50,14 +50,16 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
         public bool bProcessItem(ClientInfo oClientInfo, string sParams, DynamicObject oParams, string sItemID)
         {
             int lOpenItemID = DataTypeFunctions.glCInt(sItemID);
-            string sClauseCleanOpenItem = msGetClause();
+            // The values are read from this item's mark only.
+            string sClauseCleanOpenItem = msGetClause().gsClauseAnd("m.OpenItemID=@OpenItemID");
+            QueryParams oItemParams = new QueryParams("OpenItemID", lOpenItemID);
             string sTables = msGetTables(oClientInfo, sParams);
             // A set ID1 means a difference invoice is wanted; the maximum difference then stays 0.
-            bool bCreateDiffInvoice = DataMethods.gbGetDBValue(oClientInfo, "t.ID1", sTables, sClauseCleanOpenItem, false, wfEnumDataSources.wfDataSourceData);
+            bool bCreateDiffInvoice = DataMethods.gbGetDBValuePQ(oClientInfo, "t.ID1", sTables, sClauseCleanOpenItem, oItemParams, false, wfEnumDataSources.wfDataSourceData);
             decimal rMaxDifference = 0.0M;
             if (!bCreateDiffInvoice)
             {
-                rMaxDifference = DataMethods.gcGetDBValue(oClientInfo, "t.Value1", sTables, sClauseCleanOpenItem, 0.0m, wfEnumDataSources.wfDataSourceData);
+                rMaxDifference = DataMethods.gcGetDBValuePQ(oClientInfo, "t.Value1", sTables, sClauseCleanOpenItem, oItemParams, 0.0m, wfEnumDataSources.wfDataSourceData);
             }
             // With no difference invoice and a zero maximum difference there is nothing to settle,
             // so the item is skipped.

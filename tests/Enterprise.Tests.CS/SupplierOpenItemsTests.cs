@@ -164,6 +164,24 @@ public class SupplierOpenItemsTests
         }
 
         [Fact]
+        public void CleanUpProcessSettlesEachMarkedItemByItsOwnDifference()
+        {
+            // Issue 78: the first item is settled in part and stays open; the second still takes its own difference.
+            ClientInfo oClientInfo = goSupplier();
+            string sError = "";
+            OpenItem oFirst = goInvoice("ER-29007", 100m, new DateTime(2026, 3, 20)), oSecond = goInvoice("ER-29008", 50m, new DateTime(2026, 3, 20));
+            Assert.True(OICredAccounting.gbAddNewOpenItem(oClientInfo, oFirst, ref sError), sError);
+            Assert.True(OICredAccounting.gbAddNewOpenItem(oClientInfo, oSecond, ref sError), sError);
+            Exec(oClientInfo, "DELETE FROM tsTempGeneral WHERE TempType='OpenItemCleanCred'");
+            Exec(oClientInfo, "INSERT INTO tsTempGeneral (UserInitials, TempType, MainID, Value1) VALUES ('" + oClientInfo.oClientProperties.sCurrentUser + "', 'OpenItemCleanCred', " + oFirst.lOpenItemID + ", 1), ('"
+                + oClientInfo.oClientProperties.sCurrentUser + "', 'OpenItemCleanCred', " + oSecond.lOpenItemID + ", 4)");
+            int lCount = 0;
+            Assert.True(mbRunProcess(oClientInfo, "CleanOpenItemsProcess", "Cred", ref lCount), oClientInfo.oErrors.sErrText());
+            Assert.Equal(1m, DataMethods.gcGetDBValue(oClientInfo, "SumPayed", "tdOpenItemsCredMain", "OpenItemID=" + oFirst.lOpenItemID));
+            Assert.Equal(4m, DataMethods.gcGetDBValue(oClientInfo, "SumPayed", "tdOpenItemsCredMain", "OpenItemID=" + oSecond.lOpenItemID));
+        }
+
+        [Fact]
         public void PaymentTaxesProcessTaxesACustomerPaymentOnce()
         {
             ClientInfo oClientInfo = goSession();
