@@ -86,17 +86,27 @@ namespace dorrador.FrontendApp.WebPortal.Base
         }
 
         /// <summary>
-        /// Runs the command of the element that posted the form (its ID in the field
-        /// txtWebPortalCmd, of the form or the link) when it belongs to this page's portal and the
-        /// visitor may see it (gbElementIsAllowed, as bDrawElements draws it): a link may name the
-        /// element with another page (PayPal Express's return names its success page).
+        /// Whether an element belongs to this page's portal and the visitor may see it, as
+        /// bDrawElements draws it: it and each parent up its ParentElement chain allowed (gbElementIsAllowed).
         /// </summary>
-        public bool bExecuteCommand(int lElementID)
+        public bool bElementIsAllowed(int lElementID)
         {
             var oParams = mParams(lCurrentPageID, oPortalInfo.lPortalID);
             oParams.AddParamInt("ElementID", lElementID);
-            if (!DataMethods.gbDBExistsPQ(oPortalInfo.oClientInfo, "ElementID", "tdWPElements", "ElementID=@ElementID AND PortalID=@PortalID", oParams) ||
-                !WPElement.gbElementIsAllowed(oPortalInfo, lElementID)) return false;
+            if (!DataMethods.gbDBExistsPQ(oPortalInfo.oClientInfo, "ElementID", "tdWPElements", "ElementID=@ElementID AND PortalID=@PortalID", oParams)) return false;
+            for (; lElementID != 0; lElementID = DataMethods.glGetDBValuePQ(oPortalInfo.oClientInfo, "ParentElement", "tdWPElements", "ElementID=@ElementID", new QueryParams("ElementID", lElementID)))
+                if (!WPElement.gbElementIsAllowed(oPortalInfo, lElementID)) return false;
+            return true;
+        }
+
+        /// <summary>
+        /// Runs the command of the element that posted the form (its ID in the field
+        /// txtWebPortalCmd, of the form or the link) when the visitor may see it (bElementIsAllowed):
+        /// a link may name the element with another page (PayPal Express's return names its success page).
+        /// </summary>
+        public bool bExecuteCommand(int lElementID)
+        {
+            if (!bElementIsAllowed(lElementID)) return false;
             WPElement oElement = goCreateElement(lElementID);
             return oElement != null && oElement.bExecuteCmd();
         }

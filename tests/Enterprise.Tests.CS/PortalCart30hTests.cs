@@ -30,7 +30,8 @@ public class PortalCart30hTests : IClassFixture<AspSystemTests.WebApp>
         "DELETE FROM tdProductCustomerPrices WHERE CustomerID=9470 AND ProductID BETWEEN 30780001 AND 30780009",
         "DELETE FROM tdCoupons WHERE CouponID BETWEEN 30780001 AND 30780009", "DELETE FROM tdCouponNumbers WHERE NumberID BETWEEN 30780001 AND 30780009",
         "DELETE FROM tdWPPages WHERE PageID BETWEEN 30780001 AND 30780009", "DELETE FROM tdWPElements WHERE ElementID BETWEEN 30780010 AND 30780099",
-        "DELETE FROM tdWPElementProperties WHERE ElementID BETWEEN 30780010 AND 30780099", "DELETE FROM tdRatings WHERE RecordID BETWEEN 30780001 AND 30780009",
+        "DELETE FROM tdWPElementProperties WHERE ElementID BETWEEN 30780010 AND 30780099", "DELETE FROM tdWPRecordPermissions WHERE EntityID=5600 AND RecordID BETWEEN 30780010 AND 30780099",
+        "DELETE FROM tdRatings WHERE RecordID BETWEEN 30780001 AND 30780009",
         "DELETE FROM tdSalesOrders WHERE OrderID IN (SELECT OrderID FROM tdSalesOrderPos WHERE ProductID BETWEEN 30780001 AND 30780009)",
         "DELETE FROM tdSalesOrderPos WHERE ProductID BETWEEN 30780001 AND 30780009",
         "DELETE FROM tdWPShoppingCarts WHERE ShoppingCartID IN (SELECT ShoppingCartID FROM tdWPShoppingCartPos WHERE ProductID BETWEEN 30780001 AND 30780009)",
@@ -121,6 +122,14 @@ public class PortalCart30hTests : IClassFixture<AspSystemTests.WebApp>
             // The preview: the shop's products that match, linked to the page named.
             Assert.Equal("<a href=\"/" + Portal + "2&ProductID=30780002\">Schale 30h</a>", moApp.sRequest(Ajax + "&Cmd=SearchPreview&PageID=2&SearchText=Schale+30h"));
             Assert.Equal("", moApp.sRequest(Ajax + "&Cmd=SearchPreview&PageID=2&SearchText=30hxyz"));
+            // A container kept for the group Partner: for a visitor outside it neither drawn nor its controls' values kept; nor another portal's element.
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdWPRecordPermissions (EntityID,RecordID,PermissionGroup) VALUES (5600,30780011,'Partner')");
+            Assert.Equal("ERROR;", msPost(sSet + "&ElementID=30780014&Mode=5&ReloadElementID=30780011", "Value=Tasse"));
+            Assert.Equal(1, DataMethods.glGetDBCount(oClientInfo, "tsClientValues", "ValueName='WebPortalParams_FilterElementValue_30780011_30780014' AND ClientValue='Sch'"));
+            Assert.Equal("ERROR;", moApp.sRequest(Ajax + "&Cmd=DrawElement&PageID=30780001&ElementID=30780012"));
+            DataMethods2.glDBExecute(oClientInfo, "UPDATE tdWPElements SET PortalID=2 WHERE ElementID=30780015");
+            DataMethods2.glDBDelete(oClientInfo, "tdWPRecordPermissions", "EntityID=5600 AND RecordID=30780011");
+            Assert.Equal("ERROR;", moApp.sRequest(Ajax + "&Cmd=DrawElement&PageID=30780001&ElementID=30780015"));
         },
             "INSERT INTO tdWPPages (PageID, PortalID, PageDesc) VALUES (30780001, 1, 'Filter 30h')",
             "INSERT INTO tdWPElements (ElementID, PortalID, PageID, ParentElement, ElementIndex, ElementName, ElementTypeID) VALUES " +

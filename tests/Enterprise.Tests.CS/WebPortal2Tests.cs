@@ -100,6 +100,25 @@ public class WebPortal2Tests : IClassFixture<AspSystemTests.WebApp>
     }
 
     [Fact]
+    public void ChildOfARestrictedContainerRunsNoCommandForAVisitorOutsideItsGroup()
+    {
+        var oClientInfo = goSession();
+        // The notification form inside the price container kept for the group Partner, which the page draws only through the container.
+        DataMethods2.glDBExecute(oClientInfo, "UPDATE tdWPElements SET ParentElement=20 WHERE ElementID=22");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdWPRecordPermissions (EntityID,RecordID,PermissionGroup) VALUES (5600,20,'Partner')");
+        try
+        {
+            Assert.False(goPage(oClientInfo, 2, "ProductID=9471&EMailAddress=kunde@example.com").bExecuteCommand(22));
+            Assert.Equal(0, DataMethods.glGetDBCount(oClientInfo, "tdWPProductNotifications", "ElementID=22"));
+        }
+        finally
+        {
+            DataMethods2.glDBExecute(oClientInfo, "UPDATE tdWPElements SET ParentElement=0 WHERE ElementID=22");
+            DataMethods2.glDBDelete(oClientInfo, "tdWPRecordPermissions", "EntityID=5600 AND RecordID=20");
+        }
+    }
+
+    [Fact]
     public void TabMenuListsTheSubpagesTheVisitorMaySee()
     {
         string sPage = moApp.sRequest("Portal.aspx?ClientID=" + ClientID + "&PortalID=1&PageID=3");

@@ -7,7 +7,9 @@
 // 5 text) and answers the container's element to reload (ReloadElementID); SearchPreview answers
 // the shop's products (the data source ShopProductClause) that match SearchText, each linked to
 // PageID with its ProductID; SaveToggledView keeps a toggle view's choice; DrawElement answers an
-// element of PageID. Without a session, or for an element of no filter container, "ERROR;".
+// element of PageID. Without a session, for an element of no filter container, or for an element
+// (ElementID, ReloadElementID) of another portal or that the portal page hides from the visitor
+// (WPPage.bElementIsAllowed), "ERROR;".
 void Page_Load(object sender, EventArgs e)
 {
     Response.ContentType = "text/html";
@@ -21,6 +23,8 @@ void Page_Load(object sender, EventArgs e)
     var oPage = new dorrador.FrontendApp.WebPortal.Base.WPPage();
     bool bPage = oPage.bInit(oInfo, mlParam("PageID"));
     int lElementID = mlParam("ElementID");
+    foreach (int lID in new[] { lElementID, mlParam("ReloadElementID") })
+        if (lID != 0 && !oPage.bElementIsAllowed(lID)) { mError(403); return; }
     var osHTML = new dorrador.Sys.Tools.FastString();
     switch (Request["Cmd"])
     {
