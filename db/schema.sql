@@ -6563,6 +6563,10 @@ CREATE OR REPLACE VIEW vwPurchaseOrderPosFinancialList AS SELECT po.OrderID, po.
 -- two positions, an invoice (type 2602, output state 4) from supplier 26002 with its tax row.
 INSERT INTO tdPurchaseOrderTypes (OrderType, TypeDesc, StateOutput, Fincancials) VALUES (2601, 'Bestellung 26', 1, 0), (2602, 'Rechnung 26', 4, -1)
   ON CONFLICT DO NOTHING;
+-- Issue 78: a purchase credit note. A financial purchase type's sign is read as on the sales side: -1 an invoice
+-- (162 books it as "Eingangsrechnung", 050 credits the supplier), 1 a credit note (162's "Gutschrift", accounts swapped;
+-- 050 debits the supplier), 2 a cancellation.
+INSERT INTO tdPurchaseOrderTypes (OrderType, TypeDesc, StateOutput, Fincancials) VALUES (2603, 'Gutschrift 26', 4, 1) ON CONFLICT DO NOTHING;
 INSERT INTO tdPurchaseOrders (OrderID, OrderNumber, OrderType, SupplierID, SupplierNumber, Matchcode, CurrUnit, DivisionNr, BookingDate, BookingPeriod,
   OrderSum, TaxSum, OrderSumGross, OrderState) VALUES (2600051, 'B-26051', 2601, 2600001, '26001', 'Lief A', 'EUR', 1, '2019-01-10', 2019001, 70, 13.3, 83.3, 1),
   (2600052, 'R-26052', 2602, 2600002, '26002', 'Lief B', 'EUR', 1, '2019-01-11', 2019001, 36, 6.84, 42.84, 1) ON CONFLICT DO NOTHING;

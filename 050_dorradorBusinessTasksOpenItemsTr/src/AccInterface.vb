@@ -700,7 +700,7 @@ Public Class AccInterface
         End If
 
         ' For sales documents, a Fincancials value above zero marks a credit note. The
-        ' purchase side tests for a value below zero instead.
+        ' purchase side negates the values below zero (its invoices) instead.
         lAppType = DataMethods.glGetDBValue(oclientinfo, "Fincancials", "tdSalesOrderTypes", "OrderType=" & oSalesOrder.oMember.lProp("OrderType"))
 
         If lAppType > 0 Then
@@ -1118,8 +1118,8 @@ Public Class AccInterface
 
         lAppType = DataMethods.glGetDBValue(oclientinfo, "Fincancials", "tdPurchaseOrderTypes", "OrderType=" & oPurchaseOrder.oMember.lProp("OrderType"))
 
-        ' For purchase documents, a Fincancials value below zero marks a credit note, so every
-        ' amount is negated.
+        ' A purchase invoice has a Fincancials value below zero (a credit note one above, as on
+        ' the sales side); its amounts are negated, as the supplier account (Konto) takes the credit.
         If lAppType < 0 Then
             ' Gutschrift
             bReverse = True

@@ -8,7 +8,8 @@ namespace dorrador.BusinessTasks.OpenItems.TransferAccounting
 	/// <summary>
 	/// The accounting-transfer run (server process, sParams "TransferType;DateFrom;DateTo"): hands
 	/// the waiting items of one transfer type and the client's division to the division's plug-in,
-	/// marks each item transferred (1) or failed (2) and lists it under one batch.
+	/// marks each item transferred (1) or failed (2) and lists it under one batch, with its time and a failure's message
+	/// (which 129's OrderStates shows).
 	/// </summary>
 	public class TransferProcess : IServerProcess
 	{
@@ -104,8 +105,9 @@ namespace dorrador.BusinessTasks.OpenItems.TransferAccounting
 			oDBParams.AddParam("ExternalID", sExternalID ?? "");
 			oDBParams.AddParam("BatchItemID", RecordID.glGetNextRecordID(oClientInfo, "tdTransferAccountingBatchItems"));
 			oDBParams.AddParam("BatchID", ClientValues.glGetClientValue(oClientInfo, "TransferAccounting_BatchID"));
+			oDBParams.AddParam("ErrorMessage", bDone ? "" : oClientInfo.oErrors.sErrText().Trim());
 			DataMethods2.glDBExecutePQ(oClientInfo, "UPDATE tdTransferAccounting SET TransferStatus=@TransferStatus, ExternalID=@ExternalID WHERE TransferID=@TransferID", oDBParams);
-			DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tdTransferAccountingBatchItems(BatchItemID,BatchID,TransferID,TransferStatus) VALUES (@BatchItemID,@BatchID,@TransferID,@TransferStatus)", oDBParams);
+			DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tdTransferAccountingBatchItems(BatchItemID,BatchID,TransferID,TransferStatus,TransferDate,ErrorMessage) VALUES (@BatchItemID,@BatchID,@TransferID,@TransferStatus,GETDATE(),@ErrorMessage)", oDBParams);
 			return bDone;
 		}
 
