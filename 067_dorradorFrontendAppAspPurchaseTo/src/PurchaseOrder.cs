@@ -494,7 +494,8 @@ namespace dorrador.BusinessTasks.Purchase.Orders
         /// <summary>
         /// Speichert Kopf, Positionen (ohne die als gelöscht markierten), Varianten, Referenzen und Steuersummen. Gibt die OrderID zurück, 0 bei Fehler
         /// (Meldung in oMember "Message"). bComplete = false speichert den Vorgang als nicht abgeschlossen; ein abgeschlossener
-        /// schreibt Einkaufsstatistik und Historie (PurchaseStat), die eines früheren Speicherns werden vorher entfernt.
+        /// schreibt Einkaufsstatistik und Historie (PurchaseStat), die eines früheren Speicherns werden vorher entfernt; ist seine Vorgangsart
+        /// eine Finanzart, gehen offene Posten und Fibu-Übergabe mit (PurchaseOrderFinancials). Ohne Kurs einer Fremdwährung wird er nicht gespeichert.
         /// Vor und nach dem Speichern geht das Ereignis PurchaseOrder/Save (Parameter -1 = abgeschlossen, 0 = nicht) an die Handler.
         /// </summary>
         public static int glSavePurchaseOrder(ClientInfo oClientInfo, PurchaseOrder oOrder, bool bComplete = false)
@@ -505,6 +506,13 @@ namespace dorrador.BusinessTasks.Purchase.Orders
                 if (oOrder.oMember.get_lProp("SupplierID") == 0)
                 {
                     oOrder.oMember.set_Prop("Message", Dictionary.gsTranslate(oClientInfo, "Kein Lieferant angegeben."));
+                    return 0;
+                }
+                // As for a sales order saved final: a currency that needs a rate refuses a rate of 0.
+                if (bComplete && oOrder.oMember.get_dProp("CurrRate", 0.0) == 0.0 && !oOrder.oMember.get_bProp("NoRateValidate", false)
+                    && Currencies.gbRateNeeded(oClientInfo, oOrder.oMember.get_sProp("CurrUnit"), oOrder.oMember.get_lProp("BookingPeriod")))
+                {
+                    oOrder.oMember.set_Prop("Message", Dictionary.gsTranslate(oClientInfo, "Kein Währungskurs angegeben."));
                     return 0;
                 }
 
@@ -524,6 +532,15 @@ namespace dorrador.BusinessTasks.Purchase.Orders
                 {
                     oOrder.oMember.set_Prop("Message", sMessage);
                     if (bNew) oOrder.oMember.set_Prop("OrderID", 0);
+                    return 0;
+                }
+
+                // A financial order type: an order saved back incomplete loses its open items and waiting transfer entry.
+                int lFincancials = PurchaseOrderFinancials.glGetFincancials(oClientInfo, oOrder);
+                bool bWasComplete = !bNew && DataMethods.glGetDBValue(oClientInfo, "OrderCompleted", "tdPurchaseOrders", "OrderID=" + lOrderID.ToString()) != 0;
+                if (!bComplete && !bNew && !PurchaseOrderFinancials.gbResetPurchaseOrderFinancials(oClientInfo, oOrder, lFincancials))
+                {
+                    oOrder.oMember.set_Prop("Message", oClientInfo.oErrors.sErrText());
                     return 0;
                 }
 
@@ -576,6 +593,13 @@ namespace dorrador.BusinessTasks.Purchase.Orders
                 }
 
                 if (bComplete) Stat.PurchaseStat.gbAddPurchaseStat(oClientInfo, oOrder);
+                // ... and one saved complete goes to accounting (open items, transfer queue), as 144's final sales order.
+                if (bComplete && lFincancials != 0 && PurchaseOrderFinancials.gbReadyForFinancials(oClientInfo, oOrder)
+                    && !PurchaseOrderFinancials.gbAddPurchaseOrderFinancials(oClientInfo, oOrder, bWasComplete, lFincancials))
+                {
+                    oOrder.oMember.set_Prop("Message", Dictionary.gsTranslate(oClientInfo, "Fehler bei Fibu-Übergabe:") + " " + oClientInfo.oErrors.sErrText());
+                    return 0;
+                }
                 SysEvents.gbRaiseAfterEventObject(oClientInfo, "PurchaseOrder", "Save", bComplete ? "-1" : "0", oOrder, ref sMessage);
                 return lOrderID;
             }
