@@ -222,7 +222,7 @@ namespace dorrador.BusinessTasks.Purchase.Orders
     public class PurchaseOrderPayments : PurchaseOrderItems
     {
         /// <summary>
-        /// Die Standardzahlung: die einzige, sonst die erste mit IsDefault; ist keine markiert, wird die erste markiert.
+        /// Die Standardzahlung: die erste mit IsDefault; ist keine markiert (auch die einzige), wird die erste markiert.
         /// </summary>
         public PurchaseOrderPayment oDefaultPayment
         {
@@ -230,7 +230,7 @@ namespace dorrador.BusinessTasks.Purchase.Orders
             {
                 if (lCount() == 0) return null;
                 foreach (PurchaseOrderPayment oPayment in this)
-                    if (lCount() == 1 || oPayment.oMember.get_bProp("IsDefault", false)) return oPayment;
+                    if (oPayment.oMember.get_bProp("IsDefault", false)) return oPayment;
                 PurchaseOrderPayment oFirst = (PurchaseOrderPayment)this[0];
                 oFirst.oMember.set_Prop("IsDefault", -1);
                 return oFirst;
@@ -370,6 +370,10 @@ namespace dorrador.BusinessTasks.Purchase.Orders
                 decimal cPosTotal = DataTypeFunctions.gcRound(oPos.oMember.get_cProp("Quantity") * oPos.oMember.get_cProp("Price") * (100 - oPos.oMember.get_cProp("Discount")) / 100, 2,
                     DataTypeFunctions.wfEnumRoundMode.wfRoundModeBusiness);
                 oPos.oMember.set_Prop("PosTotal", cPosTotal);
+                // The net turnover, which the transfer books, and its internal value at the order's rate.
+                oPos.oMember.set_Prop("Turnover", cPosTotal);
+                oPos.oMember.set_Prop("InternalTurnover", Currencies.gcCurrConvert(oClientInfo, cPosTotal, oOrder.oMember.get_dtProp("BookingDate"),
+                    oOrder.oMember.get_sProp("CurrUnit"), oOrder.oMember.get_dProp("CurrRate"), "", 0, true));
                 cOrderSum += cPosTotal;
 
                 int lTaxKey = oPos.oMember.get_lProp("TaxKey");

@@ -35,7 +35,7 @@ namespace dorrador.BusinessTasks.Purchase.Orders
 
         /// <summary>
         /// Queues the order (licence edition WWS1 or KFM, as for sales orders; a waiting entry moves to the order's date) and
-        /// writes one open item per payment; bEditBooking (the order was complete before) replaces the items of the save before.
+        /// writes one open item per payment (licence edition KFM or WWS16); bEditBooking (the order was complete before) replaces the items of the save before.
         /// An invoice payment (Fincancials 1) or a credit note (2) counts negative and goes onto the item of its reference order.
         /// </summary>
         public static bool gbAddPurchaseOrderFinancials(ClientInfo oClientInfo, PurchaseOrder oOrder, bool bEditBooking, int lFincancials)
@@ -57,7 +57,17 @@ namespace dorrador.BusinessTasks.Purchase.Orders
                 if (!DataMethods.gbGetDBValuePQ(oClientInfo, "SettingValue", "tdTransferAccountingSettings", "Setting='CreateOpenItemsWithoutFMSTransfer' AND DivisionNr=@DivisionNr", oParams, false))
                     return true;
             }
+            // Open items only under licence edition KFM or WWS16, as for a sales invoice.
+            return !Editions.gbCheckDBEditions(oClientInfo, "KFM,WWS16") || gbAddOpenItems(oClientInfo, oOrder, bEditBooking, lFincancials);
+        }
 
+        /// <summary>
+        /// One open item of the supplier per payment of the order; bEditBooking replaces the items of the save before.
+        /// </summary>
+        public static bool gbAddOpenItems(ClientInfo oClientInfo, PurchaseOrder oOrder, bool bEditBooking, int lFincancials)
+        {
+            string sMessageError = "";
+            int lDivisionNr = oOrder.oMember.get_lProp("DivisionNr", 0);
             if (bEditBooking && !OICredAccounting.gbDeleteOpenItem(oClientInfo, oOrder.lOrderID, true, ref sMessageError)) return mbError(oClientInfo, sMessageError);
 
             // The tax key with the highest base is the item's.

@@ -5,9 +5,10 @@ using dorrador.Sys.Data;
 using Xunit;
 
 // Issue 78 (067): a purchase invoice (order type 7081, Fincancials -1 as the seeded 2602) saved complete
-// through glSavePurchaseOrder gives its supplier's open item from its payment; saved back incomplete,
-// the item goes. The transfer queue needs licence edition WWS1 or KFM, so from the seeded session the
-// order is not queued. A complete order in a currency without a rate for its period is refused.
+// through glSavePurchaseOrder keeps its positions' turnover and its lone payment as the default one. Its
+// supplier's open items need licence edition KFM or WWS16 and its transfer queue WWS1 or KFM, which the
+// seeded session lacks: behind that check (gbAddOpenItems) the item comes from its payment; saved back
+// incomplete, the item goes. A complete order in a currency without a rate for its period is refused.
 public class PurchaseOrderFinancialsTests
 {
     static void mDelete(ClientInfo oClientInfo)
@@ -62,10 +63,14 @@ public class PurchaseOrderFinancialsTests
         {
             int lOrderID = PurchaseOrderMethodsT.glSavePurchaseOrder(oClientInfo, goInvoice(oClientInfo), true);
             Assert.True(lOrderID > 0);
-            // Saved complete again: the item is replaced, not doubled.
+            Assert.False(DataMethods.gbDBExists(oClientInfo, "OpenItemID", "tdOpenItemsCredMain", "SupplierID=7080001"));
+            Assert.Equal(300m, DataMethods.gcGetDBValue(oClientInfo, "InternalTurnover", "tdPurchaseOrderPos", "Turnover=600 AND OrderID=" + lOrderID, 0m));
+            Assert.Equal(-1, DataMethods.glGetDBValue(oClientInfo, "IsDefault", "tdPurchaseOrderPayments", "OrderID=" + lOrderID));
+            // Behind the licence check; made again, the item is replaced, not doubled.
             var oOrder = new PurchaseOrder();
             Assert.True(oOrder.gbLoad(oClientInfo, lOrderID));
-            Assert.Equal(lOrderID, PurchaseOrderMethodsT.glSavePurchaseOrder(oClientInfo, oOrder, true));
+            Assert.True(PurchaseOrderFinancials.gbAddOpenItems(oClientInfo, oOrder, false, -1));
+            Assert.True(PurchaseOrderFinancials.gbAddOpenItems(oClientInfo, oOrder, true, -1));
             Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdOpenItemsCredMain", "SupplierID=7080001");
             Assert.Equal(lOrderID.ToString(), rs["OpenItemNr"].sValue);
             Assert.Equal(714m, rs["SumInvoiced"].cValue);
