@@ -40,7 +40,6 @@ namespace dorrador.BusinessTasks.Purchase.Orders
         /// </summary>
         public static bool gbAddPurchaseOrderFinancials(ClientInfo oClientInfo, PurchaseOrder oOrder, bool bEditBooking, int lFincancials)
         {
-            string sMessageError = "";
             if (lFincancials == 0) return true;
             int lDivisionNr = oOrder.oMember.get_lProp("DivisionNr", 0);
             if (Editions.gbCheckDBEditions(oClientInfo, "WWS1,KFM") &&
