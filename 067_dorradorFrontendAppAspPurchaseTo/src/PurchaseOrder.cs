@@ -317,7 +317,7 @@ namespace dorrador.BusinessTasks.Purchase.Orders
         }
 
         /// <summary>
-        /// Setzt Lieferant, Lieferantennummer, Matchcode, Währung (mit dem Kurs der Buchungsperiode) und Steuerpflicht des Lieferanten.
+        /// Setzt Lieferant, Lieferantennummer, Matchcode, Währung (mit dem Kurs der Buchungsperiode), Steuerpflicht und Zahlungskondition des Lieferanten.
         /// </summary>
         public static bool gbSetSupplier(ClientInfo oClientInfo, PurchaseOrder oOrder, int lSupplierID)
         {
@@ -333,6 +333,14 @@ namespace dorrador.BusinessTasks.Purchase.Orders
             oOrder.oMember.set_Prop("CurrRate", Currencies.gdCurrRate(oClientInfo, oOrder.oMember.get_dtProp("BookingDate"), oOrder.oMember.get_sProp("CurrUnit")));
             if (DataTools.gbExistDBField(oClientInfo, "tdSuppliers", "Taxation"))
                 oOrder.oMember.set_Prop("Taxation", rs.get_Item("Taxation").lValue);
+            // As a customer's for a sales order: the supplier's payment condition replaces the payments with one default payment.
+            int lPaymentCondition = rs.get_Item("PaymentConditions").lValue;
+            if (lPaymentCondition == 0) return true;
+            PurchaseOrderPayment oPayment = new PurchaseOrderPayment();
+            oPayment.gbSetPaymentCondition(oClientInfo, lPaymentCondition);
+            oPayment.oMember.set_Prop("IsDefault", -1);
+            oOrder.Payments.bClear();
+            oOrder.Payments.bAdd(oPayment);
             return true;
         }
 

@@ -5,7 +5,8 @@ using dorrador.Sys.Data;
 using Xunit;
 
 // Issue 78 (067): a purchase invoice (order type 7081, Fincancials -1 as the seeded 2602) saved complete
-// through glSavePurchaseOrder keeps its positions' turnover and its lone payment as the default one. Its
+// through glSavePurchaseOrder keeps its positions' turnover and, as its default payment, its supplier's
+// payment condition, which goCreatePurchaseOrder gives it (issue 82). Its
 // supplier's open items need licence edition KFM or WWS16 and its transfer queue WWS1 or KFM, which the
 // seeded session lacks: behind that check (gbAddOpenItems) the item comes from its payment; saved back
 // incomplete, the item goes. A complete order in a currency without a rate for its period is refused.
@@ -29,17 +30,17 @@ public class PurchaseOrderFinancialsTests
         var oClientInfo = goSession();
         mDelete(oClientInfo);
         foreach (string s in new[] { "tdAddresses (AddressID, Matchcode, Name1) VALUES (7080001, 'Lief 78', 'Lieferant 78')",
-            "tdSuppliers (SupplierID, SupplierNumber, AddressID, CurrencyUnit, Taxation) VALUES (7080001, '70801', 7080001, 'XPO', 1)",
+            "tdSuppliers (SupplierID, SupplierNumber, AddressID, CurrencyUnit, Taxation, PaymentConditions) VALUES (7080001, '70801', 7080001, 'XPO', 1, 7080001)",
             "tdProducts (ProductID, ProductNumber, Matchcode, Name1, BaseUnit, Taxation) VALUES (7080011, 'P-70801', 'Bolzen', 'Bolzen', 'Stk', 1)",
             "tdPurchaseOrderTypes (OrderType, TypeDesc, StateOutput, Fincancials) VALUES (7081, 'Rechnung 78', 4, -1)",
-            "tdPaymentConditions (ConditionID, ConditionDesc, PaymentTarget, CashDiscountPercent1, CashDiscountDuration1) VALUES (7080001, '30 Tage, 10 Tage 2%', 30, 2, 10)" })
+            "tdPaymentConditions (ConditionID, ConditionDesc, PaymentTarget, CashDiscountPercent1, CashDiscountDuration1, CollectionType) VALUES (7080001, '30 Tage, 10 Tage 2%', 30, 2, 10, 'UEB78')" })
             DataMethods2.glDBExecute(oClientInfo, "INSERT INTO " + s);
         DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tdCurrencyRates (CurrUnit, FinancialPeriod, CurrRate) VALUES ('XPO', @Period, 0.5)",
             new QueryParams("Period", oClientInfo.oClientProperties.lCurrentPeriod));
         return oClientInfo;
     }
 
-    // An invoice of 6 x 100 (19% tax) with the payment condition, as a screen makes it.
+    // An invoice of 6 x 100 (19% tax) for the supplier, as 145, 038 and 120 make one.
     static PurchaseOrder goInvoice(ClientInfo oClientInfo)
     {
         PurchaseOrder oOrder = PurchaseOrderMethods2.goCreatePurchaseOrder(oClientInfo, 7081, "", 7080001, false);
@@ -49,9 +50,6 @@ public class PurchaseOrderFinancialsTests
         oPos.oMember.set_Prop("Quantity", 6m);
         oPos.oMember.set_Prop("Price", 100m);
         oOrder.Positions.bAdd(oPos);
-        var oPayment = new PurchaseOrderPayment();
-        Assert.True(oPayment.gbSetPaymentCondition(oClientInfo, 7080001));
-        oOrder.Payments.bAdd(oPayment);
         return oOrder;
     }
 
@@ -65,7 +63,8 @@ public class PurchaseOrderFinancialsTests
             Assert.True(lOrderID > 0);
             Assert.False(DataMethods.gbDBExists(oClientInfo, "OpenItemID", "tdOpenItemsCredMain", "SupplierID=7080001"));
             Assert.Equal(300m, DataMethods.gcGetDBValue(oClientInfo, "InternalTurnover", "tdPurchaseOrderPos", "Turnover=600 AND OrderID=" + lOrderID, 0m));
-            Assert.Equal(-1, DataMethods.glGetDBValue(oClientInfo, "IsDefault", "tdPurchaseOrderPayments", "OrderID=" + lOrderID));
+            Assert.Equal(1, DataMethods.glGetDBCount(oClientInfo, "tdPurchaseOrderPayments", "OrderID=" + lOrderID +
+                " AND IsDefault=-1 AND PaymentCondition=7080001 AND PaymentTarget=30 AND CashDiscountPercent1=2 AND CollectionType='UEB78'"));
             // Behind the licence check; made again, the item is replaced, not doubled.
             var oOrder = new PurchaseOrder();
             Assert.True(oOrder.gbLoad(oClientInfo, lOrderID));
@@ -88,6 +87,20 @@ public class PurchaseOrderFinancialsTests
             Assert.True(oOrder.gbLoad(oClientInfo, lOrderID));
             Assert.Equal(lOrderID, PurchaseOrderMethodsT.glSavePurchaseOrder(oClientInfo, oOrder, false));
             Assert.False(DataMethods.gbDBExists(oClientInfo, "OpenItemID", "tdOpenItemsCredMain", "SupplierID=7080001"));
+        }
+        finally { mDelete(oClientInfo); }
+    }
+
+    [Fact]
+    public void SupplierWithoutPaymentConditionGivesTheOrderNoPayment()
+    {
+        var oClientInfo = goCreate();
+        try
+        {
+            DataMethods2.glDBExecute(oClientInfo, "UPDATE tdSuppliers SET PaymentConditions=0 WHERE SupplierID=7080001");
+            int lOrderID = PurchaseOrderMethodsT.glSavePurchaseOrder(oClientInfo, goInvoice(oClientInfo), true);
+            Assert.True(lOrderID > 0);
+            Assert.False(DataMethods.gbDBExists(oClientInfo, "OrderID", "tdPurchaseOrderPayments", "OrderID=" + lOrderID));
         }
         finally { mDelete(oClientInfo); }
     }
