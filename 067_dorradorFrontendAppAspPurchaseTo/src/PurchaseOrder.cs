@@ -317,7 +317,7 @@ namespace dorrador.BusinessTasks.Purchase.Orders
         }
 
         /// <summary>
-        /// Setzt Lieferant, Lieferantennummer, Matchcode, Währung (mit dem Kurs der Buchungsperiode), Steuerpflicht und Zahlungskondition des Lieferanten.
+        /// Setzt Lieferant, Lieferantennummer, Matchcode, Adresse, Währung (mit dem Kurs der Buchungsperiode), Steuerpflicht und Zahlungskondition des Lieferanten.
         /// </summary>
         public static bool gbSetSupplier(ClientInfo oClientInfo, PurchaseOrder oOrder, int lSupplierID)
         {
@@ -328,6 +328,7 @@ namespace dorrador.BusinessTasks.Purchase.Orders
             oOrder.oMember.set_Prop("SupplierID", lSupplierID);
             oOrder.oMember.set_Prop("SupplierNumber", rs.get_Item("SupplierNumber").sValue);
             oOrder.oMember.set_Prop("Matchcode", rs.get_Item("Matchcode").sValue);
+            oOrder.oMember.set_Prop("AddressID", rs.get_Item("AddressID").lValue);
             if (DataTools.gbExistDBField(oClientInfo, "tdSuppliers", "CurrencyUnit") && rs.get_Item("CurrencyUnit").sValue != "")
                 oOrder.oMember.set_Prop("CurrUnit", rs.get_Item("CurrencyUnit").sValue);
             oOrder.oMember.set_Prop("CurrRate", Currencies.gdCurrRate(oClientInfo, oOrder.oMember.get_dtProp("BookingDate"), oOrder.oMember.get_sProp("CurrUnit")));
@@ -378,6 +379,11 @@ namespace dorrador.BusinessTasks.Purchase.Orders
                 decimal cPosTotal = DataTypeFunctions.gcRound(oPos.oMember.get_cProp("Quantity") * oPos.oMember.get_cProp("Price") * (100 - oPos.oMember.get_cProp("Discount")) / 100, 2,
                     DataTypeFunctions.wfEnumRoundMode.wfRoundModeBusiness);
                 oPos.oMember.set_Prop("PosTotal", cPosTotal);
+                // As for a sales position: the quantity in the base unit (a conversion of 0 is the base unit), the sum before the discount and the discount as a negative amount.
+                decimal cConversion = oPos.oMember.get_cProp("UnitConversion");
+                oPos.oMember.set_Prop("BaseQuantity", oPos.oMember.get_cProp("Quantity") * (cConversion == 0 ? 1 : cConversion));
+                oPos.oMember.set_Prop("PriceS", DataTypeFunctions.gcRound(oPos.oMember.get_cProp("Quantity") * oPos.oMember.get_cProp("Price"), 2, DataTypeFunctions.wfEnumRoundMode.wfRoundModeBusiness));
+                oPos.oMember.set_Prop("DiscountS", cPosTotal - oPos.oMember.get_cProp("PriceS"));
                 // The net turnover, which the transfer books, and its internal value at the order's rate.
                 oPos.oMember.set_Prop("Turnover", cPosTotal);
                 oPos.oMember.set_Prop("InternalTurnover", Currencies.gcCurrConvert(oClientInfo, cPosTotal, oOrder.oMember.get_dtProp("BookingDate"),
@@ -668,7 +674,8 @@ namespace dorrador.BusinessTasks.Purchase.Orders
         }
 
         /// <summary>
-        /// Bestelleinheit der Position; Umrechnung aus tdProductUnits, Basismenge folgt der Menge.
+        /// Bestelleinheit der Position; Umrechnung aus tdProductUnits. Wie beim Verkaufsbeleg bleibt die Basismenge: die Menge folgt aus ihr,
+        /// aufgerundet auf die Nachkommastellen der Position, die Basismenge dann aus der Menge.
         /// </summary>
         public static bool gbSetProductUnit(ClientInfo oClientInfo, PurchaseOrder oOrder, PurchaseOrderPos oPos, string sUnit, bool bKeepPrice = false)
         {
@@ -690,7 +697,9 @@ namespace dorrador.BusinessTasks.Purchase.Orders
             decimal cOldConversion = oPos.oMember.get_cProp("UnitConversion");
             oPos.oMember.set_Prop("Unit", sUnit);
             oPos.oMember.set_Prop("UnitConversion", cConversion);
-            oPos.oMember.set_Prop("BaseQuantity", oPos.oMember.get_cProp("Quantity") * cConversion);
+            decimal cQuantity = DataTypeFunctions.gcRound(oPos.oMember.get_cProp("BaseQuantity") / cConversion, oPos.oMember.get_lProp("QuantityDecimals"), DataTypeFunctions.wfEnumRoundMode.wfRoundUp);
+            oPos.oMember.set_Prop("Quantity", cQuantity);
+            oPos.oMember.set_Prop("BaseQuantity", cQuantity * cConversion);
             if (!bKeepPrice && cOldConversion != 0)
                 oPos.oMember.set_Prop("Price", oPos.oMember.get_cProp("Price") / cOldConversion * cConversion);
             return true;

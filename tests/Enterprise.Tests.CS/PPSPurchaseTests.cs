@@ -134,8 +134,42 @@ public class PPSPurchaseTests
         var oPos = (PurchaseOrderPos)oOrder.Positions[0];
         Assert.Equal(968101, oPos.oMember.get_lProp("ReferencePosID"));
         Assert.Equal(20m, oPos.oMember["Quantity", 0m]);
+        Assert.Equal(20m, oPos.oMember["BaseQuantity", 0m]);
         Assert.Equal(oPos.oMember.get_lProp("OrderPosID"), DataMethods.glGetDBValue(oCI, "PurchaseOrderPosIDOrder", "tdBlanketPurchaseOrderProductPos", "ProductPosID=968111", 0));
         // A second call returns the order already made for the line.
         Assert.Equal(lOrderID, OrderFunctions.glCreateOrder(oCI, 968111));
+    }
+
+    // Issue 85: a call-off of 20 Stk on an agreement position of 10 Karton (10 Stk each, 50 less 10 %)
+    // orders 2 Karton, base 20, at 90 (100 before the discount of 10).
+    [Fact]
+    public void CallOffInTheBaseUnitBecomesTheAgreementsOrderUnit()
+    {
+        ClientInfo oCI = goSession();
+        const string sOrders = "(SELECT OrderID FROM tdPurchaseOrders WHERE OrderID=851101 OR ReferenceOrderID=851101)";
+        string[] asDelete = { "tdStatPurchaseOrderPosHistory WHERE OrderID IN " + sOrders, "tdStatPurchaseOrderHistory WHERE OrderID IN " + sOrders,
+            "tdPurchaseOrderTax WHERE OrderID IN " + sOrders, "tdPurchaseOrderPos WHERE OrderID IN " + sOrders, "tdPurchaseOrders WHERE OrderID IN " + sOrders,
+            "tdBlanketPurchaseOrderProductPos WHERE BlanketOrderID=851101", "tdBlanketPurchaseOrderProducts WHERE BlanketOrderID=851101", "tdBlanketPurchaseOrders WHERE BlanketOrderID=851101" };
+        foreach (string s in asDelete) DataMethods2.glDBExecute(oCI, "DELETE FROM " + s);
+        foreach (string s in new[] { "tdPurchaseOrders (OrderID, OrderNumber, OrderType, SupplierID, SupplierNumber, Taxation, CurrUnit) VALUES (851101, 'R-851101', 4, 9661, '70001', 96, 'EUR')",
+            "tdPurchaseOrderPos (OrderPosID, OrderID, PosIndex, PosType, ProductID, ProductNumber, Quantity, BaseQuantity, Unit, BaseUnit, UnitConversion, Price, Discount, TaxKey) VALUES " +
+            "(851101, 851101, 1, 1, 9212, 'P-9212', 10, 100, 'Karton', 'Stk', 10, 50, 10, 1)",
+            "tdBlanketPurchaseOrders (BlanketOrderID, BlanketOrderNumber, PurchaseOrderID) VALUES (851101, 'R-851101', 851101)",
+            "tdBlanketPurchaseOrderProducts (BlanketOrderProductID, BlanketOrderID, ProductID, InitialPurchaseOrderPosID) VALUES (851101, 851101, 9212, 851101)",
+            "tdBlanketPurchaseOrderProductPos (ProductPosID, BlanketOrderProductID, BlanketOrderID, Quantity, DeliveryDate) VALUES (851111, 851101, 851101, 20, '2026-05-04')" })
+            DataMethods2.glDBExecute(oCI, "INSERT INTO " + s);
+        try
+        {
+            int lOrderID = OrderFunctions.glCreateOrder(oCI, 851111);
+            Recordset rs = DataMethods.grsGetDBRecordset(oCI, "*", "tdPurchaseOrderPos", "OrderID=" + lOrderID);
+            Assert.Equal("Karton", rs["Unit"].sValue);
+            Assert.Equal(2m, rs["Quantity"].cValue);
+            Assert.Equal(20m, rs["BaseQuantity"].cValue);
+            Assert.Equal(50m, rs["Price"].cValue);
+            Assert.Equal(90m, rs["PosTotal"].cValue);
+            Assert.Equal(100m, rs["PriceS"].cValue);
+            Assert.Equal(-10m, rs["DiscountS"].cValue);
+        }
+        finally { foreach (string s in asDelete) DataMethods2.glDBExecute(oCI, "DELETE FROM " + s); }
     }
 }

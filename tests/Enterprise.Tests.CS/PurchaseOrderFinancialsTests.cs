@@ -6,7 +6,7 @@ using Xunit;
 
 // Issue 78 (067): a purchase invoice (order type 7081, Fincancials -1 as the seeded 2602) saved complete
 // through glSavePurchaseOrder keeps its positions' turnover and, as its default payment, its supplier's
-// payment condition, which goCreatePurchaseOrder gives it (issue 82). Its
+// payment condition, which goCreatePurchaseOrder gives it (issue 82), as it gives its address (issue 85). Its
 // supplier's open items need licence edition KFM or WWS16 and its transfer queue WWS1 or KFM, which the
 // seeded session lacks: behind that check (gbAddOpenItems) the item comes from its payment; saved back
 // incomplete, the item goes. A complete order in a currency without a rate for its period is refused.
@@ -29,7 +29,7 @@ public class PurchaseOrderFinancialsTests
     {
         var oClientInfo = goSession();
         mDelete(oClientInfo);
-        foreach (string s in new[] { "tdAddresses (AddressID, Matchcode, Name1) VALUES (7080001, 'Lief 78', 'Lieferant 78')",
+        foreach (string s in new[] { "tdAddresses (AddressID, Matchcode, Name1, EMail) VALUES (7080001, 'Lief 78', 'Lieferant 78', 'rechnung78@example.org')",
             "tdSuppliers (SupplierID, SupplierNumber, AddressID, CurrencyUnit, Taxation, PaymentConditions) VALUES (7080001, '70801', 7080001, 'XPO', 1, 7080001)",
             "tdProducts (ProductID, ProductNumber, Matchcode, Name1, BaseUnit, Taxation) VALUES (7080011, 'P-70801', 'Bolzen', 'Bolzen', 'Stk', 1)",
             "tdPurchaseOrderTypes (OrderType, TypeDesc, StateOutput, Fincancials) VALUES (7081, 'Rechnung 78', 4, -1)",
@@ -87,6 +87,20 @@ public class PurchaseOrderFinancialsTests
             Assert.True(oOrder.gbLoad(oClientInfo, lOrderID));
             Assert.Equal(lOrderID, PurchaseOrderMethodsT.glSavePurchaseOrder(oClientInfo, oOrder, false));
             Assert.False(DataMethods.gbDBExists(oClientInfo, "OpenItemID", "tdOpenItemsCredMain", "SupplierID=7080001"));
+        }
+        finally { mDelete(oClientInfo); }
+    }
+
+    // Issue 85: the order keeps its supplier's address, whose e-mail 114's order mailing sends it to.
+    [Fact]
+    public void OrderMadeForASupplierIsMailedToTheSuppliersAddress()
+    {
+        var oClientInfo = goCreate();
+        try
+        {
+            int lOrderID = PurchaseOrderMethodsT.glSavePurchaseOrder(oClientInfo, goInvoice(oClientInfo), true);
+            Assert.Equal(7080001, DataMethods.glGetDBValue(oClientInfo, "AddressID", "tdPurchaseOrders", "OrderID=" + lOrderID));
+            Assert.Equal("rechnung78@example.org", dorrador.BusinessTasks.PrintServices.OrderMailing.OrderMailingMethods.gsGetOrderReceiverEMail(oClientInfo, 4000, lOrderID));
         }
         finally { mDelete(oClientInfo); }
     }

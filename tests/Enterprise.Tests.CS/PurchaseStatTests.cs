@@ -19,7 +19,7 @@ public class PurchaseStatTests
         foreach (string s in new[] { "tdPurchaseOrderPos WHERE OrderID IN (SELECT OrderID FROM tdPurchaseOrders WHERE SupplierID IN (7070001, 7070002))",
             "tdPurchaseOrderTax WHERE OrderID IN (SELECT OrderID FROM tdPurchaseOrders WHERE SupplierID IN (7070001, 7070002))",
             "tdPurchaseOrders WHERE SupplierID IN (7070001, 7070002)", "tdPurchaseOrderTypes WHERE OrderType IN (7071, 7072, 7073)",
-            "tdSuppliers WHERE SupplierID IN (7070001, 7070002)", "tdCurrencyRates WHERE CurrUnit='XPM'", "tdAddresses WHERE AddressID IN (7070001, 7070002)", "tdProducts WHERE ProductID IN (7070011, 7070012)" })
+            "tdSuppliers WHERE SupplierID IN (7070001, 7070002)", "tdCurrencyRates WHERE CurrUnit='XPM'", "tdAddresses WHERE AddressID IN (7070001, 7070002)", "tdProducts WHERE ProductID IN (7070011, 7070012)", "tdProductUnits WHERE ProductID=7070012" })
             DataMethods2.glDBExecute(oClientInfo, "DELETE FROM " + s);
     }
 
@@ -29,6 +29,7 @@ public class PurchaseStatTests
         foreach (string s in new[] { "tdAddresses (AddressID, Matchcode, Name1) VALUES (7070001, 'Lief 70A', 'Lieferant 70A'), (7070002, 'Lief 70B', 'Lieferant 70B')",
             "tdSuppliers (SupplierID, SupplierNumber, AddressID, CurrencyUnit, Taxation) VALUES (7070001, '70701', 7070001, 'EUR', 1), (7070002, '70702', 7070002, 'EUR', 1)",
             "tdProducts (ProductID, ProductNumber, Matchcode, Name1, BaseUnit, Taxation) VALUES (7070011, 'P-70701', 'Schraube', 'Schraube', 'Stk', 1), (7070012, 'P-70702', 'Mutter', 'Mutter', 'Stk', 1)",
+            "tdProductUnits (ProductID, Unit, UnitConversion) VALUES (7070012, 'Karton', 10)",
             "tdPurchaseOrderTypes (OrderType, TypeDesc, TypeInitials, StateOutput, RevenueStat) VALUES (7071, 'Rechnung 70', 'R70', 4, 1), (7072, 'Bestellung 70', 'B70', 1, 0), (7073, 'Gutschrift 70', 'G70', 4, -1)" })
             DataMethods2.glDBExecute(oClientInfo, "INSERT INTO " + s);
     }
@@ -44,7 +45,6 @@ public class PurchaseStatTests
             Assert.True(PurchaseOrderPosMethods.gbSetProduct(oClientInfo, oOrder, oPos, lProductID, false));
             oPos.oMember.set_Prop("Quantity", cQuantity);
             oPos.oMember.set_Prop("Price", cPrice);
-            Assert.True(PurchaseOrderPosMethods.gbSetProductUnit(oClientInfo, oOrder, oPos, "Stk", true));
             oOrder.Positions.bAdd(oPos);
         }
         int lOrderID = PurchaseOrderMethodsT.glSavePurchaseOrder(oClientInfo, oOrder, bComplete);
@@ -138,6 +138,41 @@ public class PurchaseStatTests
             Assert.Equal(new[] { "70702" }, gasColumn(rs, "SupplierNumber"));
             Assert.Equal(new[] { "-1" }, gasColumn(rs, "SumQuantity"));
             Assert.Equal(new[] { "-5" }, gasColumn(rs, "SumTurnover"));
+        }
+        finally { mDelete(oClientInfo); }
+    }
+
+    // Issue 85: a save keeps each position's base quantity (3 Karton of 10 Stk: 30), its sum before the
+    // discount and the discount (4 x 10 less 25 %: 40 and -10), which 129's order journal sums.
+    [Fact]
+    public void SavedOrderKeepsBaseQuantitiesAndPositionSumsForTheOrderJournal()
+    {
+        var oClientInfo = goSession();
+        mCreate(oClientInfo);
+        try
+        {
+            PurchaseOrder oOrder = PurchaseOrderMethods2.goCreatePurchaseOrder(oClientInfo, 7072, "", 7070001, false);
+            foreach (var (lProductID, sUnit, cBaseQuantity, cPrice, cDiscount) in new[] { (7070011, "Stk", 4m, 10m, 25m), (7070012, "Karton", 30m, 2.5m, 0m) })
+            {
+                var oPos = new PurchaseOrderPos();
+                oPos.gbNew(oClientInfo, dorrador.BusinessTasks.Purchase.Orders.PublicEnums.wfEnumPurchasePosTypes.wfPurchasePosTypeArticle);
+                Assert.True(PurchaseOrderPosMethods.gbSetProduct(oClientInfo, oOrder, oPos, lProductID, false));
+                oPos.oMember.set_Prop("BaseQuantity", cBaseQuantity);
+                oPos.oMember.set_Prop("Price", cPrice);
+                oPos.oMember.set_Prop("Discount", cDiscount);
+                Assert.True(PurchaseOrderPosMethods.gbSetProductUnit(oClientInfo, oOrder, oPos, sUnit));
+                oOrder.Positions.bAdd(oPos);
+            }
+            int lOrderID = PurchaseOrderMethodsT.glSavePurchaseOrder(oClientInfo, oOrder, true);
+            Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "Quantity, BaseQuantity, Price, PriceS, DiscountS, PosTotal", "tdPurchaseOrderPos", "OrderID=" + lOrderID, "", "PosIndex");
+            Assert.Equal(new[] { "4", "3" }, gasColumn(rs, "Quantity"));
+            Assert.Equal(new[] { "4", "30" }, gasColumn(rs, "BaseQuantity"));
+            Assert.Equal(new[] { "10", "25" }, gasColumn(rs, "Price"));
+            Assert.Equal(new[] { "40", "75" }, gasColumn(rs, "PriceS"));
+            Assert.Equal(new[] { "-10", "0" }, gasColumn(rs, "DiscountS"));
+            rs = ReportRows26Tests.mrsRun(oClientInfo, "OrderJournal", "<cboPrintMode>1</cboPrintMode><cboOrder>1</cboOrder>" + Suppliers);
+            Assert.Equal(new[] { lOrderID.ToString() }, gasColumn(rs, "EntityPurchaseOrders"));
+            Assert.Equal(new[] { "105" }, gasColumn(rs, "OrderSum"));
         }
         finally { mDelete(oClientInfo); }
     }
