@@ -411,6 +411,7 @@ namespace SqlServer
                     return "(CASE WHEN " + tryText + " ~ '^[[:space:]]*[-+]?[0-9]{1,9}[[:space:]]*$' THEN CAST(TRIM(" + tryText + ") AS " + Type(kids.Skip(tryAs + 1).ToList()) + ") END)";
                 case "CONVERT":
                     string type = Type(a[0]);
+                    if (type == "char") type = "char(30)";                             // T-SQL's CONVERT to char without a length keeps 30 characters
                     if (a.Count < 3 || !int.TryParse(A(2), out int style) || !Styles.TryGetValue(style, out var fmt)) return "CAST(" + A(1) + " AS " + type + ")";
                     return type.Contains("char") || type == "text" ? "TO_CHAR(" + A(1) + ", '" + fmt + "')" : "CAST(TO_TIMESTAMP(" + A(1) + ", '" + fmt + "') AS " + type + ")";
                 case "DATEADD":

@@ -143,7 +143,7 @@ public class PurchaseStatTests
     }
 
     // Issue 85: a save keeps each position's base quantity (3 Karton of 10 Stk: 30), its sum before the
-    // discount and the discount (4 x 10 less 25 %: 40 and -10), which 129's order journal sums.
+    // discount and the discount (4 x 10 less 25 %: 40 and -10), which 129's order journal sums and lists.
     [Fact]
     public void SavedOrderKeepsBaseQuantitiesAndPositionSumsForTheOrderJournal()
     {
@@ -173,6 +173,11 @@ public class PurchaseStatTests
             rs = ReportRows26Tests.mrsRun(oClientInfo, "OrderJournal", "<cboPrintMode>1</cboPrintMode><cboOrder>1</cboOrder>" + Suppliers);
             Assert.Equal(new[] { lOrderID.ToString() }, gasColumn(rs, "EntityPurchaseOrders"));
             Assert.Equal(new[] { "105" }, gasColumn(rs, "OrderSum"));
+            // Its positions (in no fixed order) with their discount and their sum after it (unnamed columns, the 15th and 16th).
+            rs = ReportRows26Tests.mrsRun(oClientInfo, "OrderJournal", "<cboPrintMode>2</cboPrintMode><cboOrder>1</cboOrder>" + Suppliers);
+            var asPositions = new System.Collections.Generic.List<string>();
+            for (rs.MoveFirst(); !rs.EOF; rs.MoveNext()) asPositions.Add(rs.get_Fields(14).sValue + " " + rs.get_Fields(15).cValue.ToString("0.##"));
+            Assert.Equal(new[] { "0.0000 % 75", "25.0000 % 30" }, System.Linq.Enumerable.OrderBy(asPositions, x => x));
         }
         finally { mDelete(oClientInfo); }
     }
