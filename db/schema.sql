@@ -3412,7 +3412,7 @@ CREATE TABLE IF NOT EXISTS tdPurchaseOrderPos (OrderPosID integer PRIMARY KEY, O
   DeliveryRequestDate timestamp, PriceS numeric(19,4) NOT NULL DEFAULT 0, DiscountS numeric(19,4) NOT NULL DEFAULT 0,
   InternalTurnover numeric(19,4) NOT NULL DEFAULT 0, ProductGroup varchar(100), PurchaseAccountID integer NOT NULL DEFAULT 0, WarehouseID integer NOT NULL DEFAULT 0,
   StockPosID integer NOT NULL DEFAULT 0, ExpenseCode varchar(20), DeliveryDateConfirmed smallint NOT NULL DEFAULT 0,
-  QuantityDecimals integer NOT NULL DEFAULT 0);
+  QuantityDecimals integer NOT NULL DEFAULT 0, MainPosQuantity numeric(19,4) NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdPurchaseOrderPosVar (OrderPosID integer, VariantID integer NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0,
   BaseQuantity numeric(19,4) NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdPurchaseOrderPosRef (OrderPosID integer, ReferenceID integer NOT NULL DEFAULT 0, ReferenceType integer NOT NULL DEFAULT 0);
@@ -3487,7 +3487,7 @@ INSERT INTO tdBasicProductionResults (ResultID, OrderID, ProductionDate, Quantit
   ON CONFLICT DO NOTHING;
 INSERT INTO tdBasicProductionResultPos (OrderPosID, ResultID, ProductID, Quantity, Unit) VALUES (26500001, 26500001, 26500002, 4, 'Stk'),
   (26500002, 26500001, 26500003, 16, 'Stk') ON CONFLICT DO NOTHING;
-INSERT INTO tdPurchaseOrderTypes (OrderType, TypeDesc) VALUES (1, 'Bestellung'), (3, 'Lieferung') ON CONFLICT DO NOTHING;
+INSERT INTO tdPurchaseOrderTypes (OrderType, TypeDesc, StateOutput) VALUES (1, 'Bestellung', 1), (3, 'Lieferung', 2) ON CONFLICT DO NOTHING;
 -- 128 PurchaseHistory SerialNumbers: the type initials its card shows for a purchase order
 ALTER TABLE tdPurchaseOrderTypes ADD COLUMN IF NOT EXISTS TypeInitials varchar(10);
 INSERT INTO tdSuppliers (SupplierID, SupplierNumber, CurrencyUnit, Taxation, MinOrderValue) VALUES
@@ -3938,7 +3938,7 @@ CREATE TABLE IF NOT EXISTS tdBlanketPurchaseOrderProducts (BlanketOrderProductID
 CREATE TABLE IF NOT EXISTS tdBlanketPurchaseOrderProductPos (ProductPosID integer PRIMARY KEY, BlanketOrderProductID integer NOT NULL DEFAULT 0,
   BlanketOrderID integer NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0, DeliveryDate timestamp, MainPosID integer,
   PurchaseOrderPosIDOrder integer, PurchaseOrderPosIDDelivery integer, ProductPosSource integer NOT NULL DEFAULT 0, TextDesc varchar(255));
-INSERT INTO tdPurchaseOrderTypes (OrderType, TypeDesc, IsBlanketOrder) VALUES (2, 'Abrufbestellung', 0), (4, 'Rahmenbestellung', -1) ON CONFLICT DO NOTHING;
+INSERT INTO tdPurchaseOrderTypes (OrderType, TypeDesc, IsBlanketOrder, StateOutput) VALUES (2, 'Abrufbestellung', 0, 1), (4, 'Rahmenbestellung', -1, 0) ON CONFLICT DO NOTHING;
 INSERT INTO tdPurchaseOrders (OrderID, OrderNumber, OrderType, SupplierID, SupplierNumber, Taxation, CurrUnit) VALUES (9681, 'R-9681', 4, 9661, '70001', 96, 'EUR');
 INSERT INTO tdPurchaseOrderPos (OrderPosID, OrderID, PosIndex, PosNumber, PosType, ProductID, ProductNumber, Quantity, BaseQuantity, Unit, BaseUnit, Price, TaxKey) VALUES
   (968101, 9681, 1, '1', 1, 9651, 'P-9651', 100, 100, 'Stk', 'Stk', 11, 1), (968102, 9681, 2, '2', 1, 9653, 'P-9653', 500, 500, 'kg', 'kg', 4, 1);
@@ -6540,7 +6540,7 @@ INSERT INTO tdSalesOpportunities (OpportunityID, OpportunityDesc, AddressID, Div
 -- and stock sessions
 -- ---------------------------------------------------------------------------------------------
 CREATE TABLE IF NOT EXISTS tdPurchaseOrderMainPos (MainPositionID integer PRIMARY KEY, InitialOrderID integer, State integer NOT NULL DEFAULT 0,
-  State1 integer NOT NULL DEFAULT 0, State2 integer NOT NULL DEFAULT 0, State3 integer NOT NULL DEFAULT 0, Completed smallint NOT NULL DEFAULT 0,
+  State1 numeric(19,4) NOT NULL DEFAULT 0, State2 numeric(19,4) NOT NULL DEFAULT 0, State3 numeric(19,4) NOT NULL DEFAULT 0, Completed smallint NOT NULL DEFAULT 0,
   Completed1 smallint NOT NULL DEFAULT 0, Completed2 smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdPurchaseOrderTaxes (OrderID integer, TaxKey integer NOT NULL DEFAULT 0, TaxRate numeric(19,4) NOT NULL DEFAULT 0,
   TaxBase numeric(19,4) NOT NULL DEFAULT 0, TaxValue numeric(19,4) NOT NULL DEFAULT 0);

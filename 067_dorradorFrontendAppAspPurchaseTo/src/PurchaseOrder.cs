@@ -376,13 +376,16 @@ namespace dorrador.BusinessTasks.Purchase.Orders
             foreach (PurchaseOrderPos oPos in oOrder.Positions)
             {
                 if (oPos.oMember.get_lProp("PosDeleted") != 0) continue;
-                decimal cPosTotal = DataTypeFunctions.gcRound(oPos.oMember.get_cProp("Quantity") * oPos.oMember.get_cProp("Price") * (100 - oPos.oMember.get_cProp("Discount")) / 100, 2,
+                // As for a sales position, the price is per the position's price unit (where it is not 0).
+                decimal cPriceUnit = oPos.oMember.get_cProp("PriceUnit");
+                decimal cPriceSum = oPos.oMember.get_cProp("Quantity") * oPos.oMember.get_cProp("Price") / (cPriceUnit == 0 ? 1 : cPriceUnit);
+                decimal cPosTotal = DataTypeFunctions.gcRound(cPriceSum * (100 - oPos.oMember.get_cProp("Discount")) / 100, 2,
                     DataTypeFunctions.wfEnumRoundMode.wfRoundModeBusiness);
                 oPos.oMember.set_Prop("PosTotal", cPosTotal);
                 // As for a sales position: the quantity in the base unit (a conversion of 0 is the base unit), the sum before the discount and the discount as a negative amount.
                 decimal cConversion = oPos.oMember.get_cProp("UnitConversion");
                 oPos.oMember.set_Prop("BaseQuantity", oPos.oMember.get_cProp("Quantity") * (cConversion == 0 ? 1 : cConversion));
-                oPos.oMember.set_Prop("PriceS", DataTypeFunctions.gcRound(oPos.oMember.get_cProp("Quantity") * oPos.oMember.get_cProp("Price"), 2, DataTypeFunctions.wfEnumRoundMode.wfRoundModeBusiness));
+                oPos.oMember.set_Prop("PriceS", DataTypeFunctions.gcRound(cPriceSum, 2, DataTypeFunctions.wfEnumRoundMode.wfRoundModeBusiness));
                 oPos.oMember.set_Prop("DiscountS", cPosTotal - oPos.oMember.get_cProp("PriceS"));
                 // The net turnover, which the transfer books, and its internal value at the order's rate.
                 oPos.oMember.set_Prop("Turnover", cPosTotal);
@@ -467,7 +470,7 @@ namespace dorrador.BusinessTasks.Purchase.Orders
     {
         /// <summary>
         /// Neuer Vorgang der Vorgangsart; sReferenceOrderID gibt den Vorgang an, aus dem er entsteht (Lieferant und Positionen werden übernommen,
-        /// jede Position mit ReferencePosID = ihrer Quellposition).
+        /// jede Position mit ReferencePosID = ihrer Quellposition; sie behält deren Hauptposition, hat aber noch nichts auf ihr gebucht).
         /// </summary>
         /// <summary>
         /// Neuer Vorgang wie oben, für den Lieferanten lSupplierID (0: keiner); ein Quellvorgang wird immer ganz übernommen.
@@ -498,6 +501,7 @@ namespace dorrador.BusinessTasks.Purchase.Orders
                 {
                     oPos.oMember.set_Prop("ReferencePosID", oPos.oMember.get_lProp("OrderPosID"));
                     oPos.oMember.set_Prop("OrderPosID", 0);
+                    oPos.oMember.set_Prop("MainPosQuantity", 0);
                 }
             }
             else if (!oOrder.gbNew(oClientInfo)) return null;
@@ -511,8 +515,8 @@ namespace dorrador.BusinessTasks.Purchase.Orders
     {
         /// <summary>
         /// Speichert Kopf, Positionen (ohne die als gelöscht markierten), Varianten, Referenzen und Steuersummen. Gibt die OrderID zurück, 0 bei Fehler
-        /// (Meldung in oMember "Message"). bComplete = false speichert den Vorgang als nicht abgeschlossen; ein abgeschlossener
-        /// schreibt Einkaufsstatistik und Historie (PurchaseStat), die eines früheren Speicherns werden vorher entfernt; ist seine Vorgangsart
+        /// (Meldung in oMember "Message"). bComplete = false speichert den Vorgang als nicht abgeschlossen (OrderState 0); ein abgeschlossener (OrderState 1)
+        /// bucht die Basismengen seiner Artikelpositionen auf deren Hauptpositionen (mbSavePositionState), schreibt Einkaufsstatistik und Historie (PurchaseStat), die eines früheren Speicherns werden vorher entfernt; ist seine Vorgangsart
         /// eine Finanzart, gehen offene Posten und Fibu-Übergabe mit (PurchaseOrderFinancials). Ohne Kurs einer Fremdwährung wird er nicht gespeichert.
         /// Vor und nach dem Speichern geht das Ereignis PurchaseOrder/Save (Parameter -1 = abgeschlossen, 0 = nicht) an die Handler.
         /// </summary>
@@ -535,7 +539,8 @@ namespace dorrador.BusinessTasks.Purchase.Orders
                 }
 
                 PurchaseOrderMethods.gbRecalcOrder(oClientInfo, oOrder);
-                oOrder.oMember.set_Prop("OrderCompleted", bComplete ? -1 : 0);
+                // As 144's final save: a complete order is processed (OrderState 1), one saved incomplete is not.
+                oOrder.oMember.set_Prop("OrderState", bComplete ? 1 : 0);
 
                 int lOrderID = oOrder.oMember.get_lProp("OrderID");
                 bool bNew = lOrderID == 0;
@@ -555,7 +560,7 @@ namespace dorrador.BusinessTasks.Purchase.Orders
 
                 // A financial order type: an order saved back incomplete loses its open items and waiting transfer entry.
                 int lFincancials = PurchaseOrderFinancials.glGetFincancials(oClientInfo, oOrder);
-                bool bWasComplete = !bNew && DataMethods.glGetDBValue(oClientInfo, "OrderCompleted", "tdPurchaseOrders", "OrderID=" + lOrderID.ToString()) != 0;
+                bool bWasComplete = !bNew && DataMethods.glGetDBValue(oClientInfo, "OrderState", "tdPurchaseOrders", "OrderID=" + lOrderID.ToString()) != 0;
                 if (!bComplete && !bNew && !PurchaseOrderFinancials.gbResetPurchaseOrderFinancials(oClientInfo, oOrder, lFincancials))
                 {
                     oOrder.oMember.set_Prop("Message", oClientInfo.oErrors.sErrText());
@@ -576,8 +581,10 @@ namespace dorrador.BusinessTasks.Purchase.Orders
                 DataMethods2.glDBDelete(oClientInfo, "tdPurchaseOrderPayments", "OrderID=" + lOrderID.ToString());
 
                 int lPosIndex = 0;
+                int lStateOutput = DataMethods.glGetDBValue(oClientInfo, "StateOutput", "tdPurchaseOrderTypes", "OrderType=" + oOrder.oMember.get_lProp("OrderType").ToString());
                 foreach (PurchaseOrderPos oPos in oOrder.Positions)
                 {
+                    if (bComplete) mbSavePositionState(oClientInfo, oOrder, oPos, lStateOutput);
                     if (oPos.oMember.get_lProp("PosDeleted") != 0) continue;
                     lPosIndex++;
                     if (oPos.oMember.get_lProp("OrderPosID") == 0)
@@ -628,6 +635,34 @@ namespace dorrador.BusinessTasks.Purchase.Orders
             }
         }
 
+        /// <summary>
+        /// As 144's final save: an article position books its base quantity, less what it booked before (MainPosQuantity), into each
+        /// state of its main position that the order type's StateOutput names (bit 1 State1, 2 State2, 4 State3), with StateOutput's sign;
+        /// a deleted position takes back what it booked. A position without a main position gets one (InitialOrderID = the order).
+        /// </summary>
+        private static void mbSavePositionState(ClientInfo oClientInfo, PurchaseOrder oOrder, PurchaseOrderPos oPos, int lStateOutput)
+        {
+            if (lStateOutput == 0 || oPos.oMember.get_lProp("PosType") != (int)PublicEnums.wfEnumPurchasePosTypes.wfPurchasePosTypeArticle) return;
+            bool bDeleted = oPos.oMember.get_lProp("PosDeleted") != 0;
+            if (oPos.oMember.get_lProp("MainPosID") == 0)
+            {
+                if (bDeleted) return;
+                oPos.oMember.set_Prop("MainPosID", RecordID.glGetNextRecordID(oClientInfo, "tdPurchaseOrderMainPos"));
+                QueryParams oNew = new QueryParams("MainPositionID", oPos.oMember.get_lProp("MainPosID"));
+                oNew.AddParam("InitialOrderID", oOrder.lOrderID);
+                DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tdPurchaseOrderMainPos (MainPositionID,InitialOrderID) VALUES (@MainPositionID,@InitialOrderID)", oNew);
+            }
+            QueryParams PQParams = new QueryParams("MainPositionID", oPos.oMember.get_lProp("MainPosID"));
+            PQParams.AddParam("Change", Math.Sign(lStateOutput) * ((bDeleted ? 0 : oPos.oMember.get_cProp("BaseQuantity")) - oPos.oMember.get_cProp("MainPosQuantity")));
+            string sStates = "";
+            for (int i = 0; i < 3; i++)
+                if ((Math.Abs(lStateOutput) & (1 << i)) != 0) sStates += (sStates == "" ? "" : ",") + "State" + (i + 1) + "=State" + (i + 1) + "+@Change";
+            if (sStates != "") DataMethods2.glDBExecutePQ(oClientInfo, "UPDATE tdPurchaseOrderMainPos SET " + sStates + " WHERE MainPositionID=@MainPositionID", PQParams);
+            DataMethods2.glDBExecutePQ(oClientInfo, "UPDATE tdPurchaseOrderMainPos SET Completed1=CASE WHEN State1<=State2 THEN -1 ELSE 0 END," +
+                "Completed2=CASE WHEN State2=State3 THEN -1 ELSE 0 END WHERE MainPositionID=@MainPositionID", PQParams);
+            oPos.oMember.set_Prop("MainPosQuantity", bDeleted ? 0 : oPos.oMember.get_cProp("BaseQuantity"));
+        }
+
         private static void mbInsert(ClientInfo oClientInfo, string sTable, DynamicObject oMember)
         {
             string sFields = "", sValues = "";
@@ -674,18 +709,20 @@ namespace dorrador.BusinessTasks.Purchase.Orders
         }
 
         /// <summary>
-        /// Bestelleinheit der Position; Umrechnung aus tdProductUnits. Wie beim Verkaufsbeleg bleibt die Basismenge: die Menge folgt aus ihr,
+        /// Bestelleinheit der Position; Umrechnung und Nachkommastellen (UnitDecimals) aus tdProductUnits, für die Basiseinheit 1 und
+        /// BaseDecimals des Artikels; eine Umrechnung 0 zählt als 1. Wie beim Verkaufsbeleg bleibt die Basismenge: die Menge folgt aus ihr,
         /// aufgerundet auf die Nachkommastellen der Position, die Basismenge dann aus der Menge.
         /// </summary>
         public static bool gbSetProductUnit(ClientInfo oClientInfo, PurchaseOrder oOrder, PurchaseOrderPos oPos, string sUnit, bool bKeepPrice = false)
         {
             decimal cConversion = 1;
+            QueryParams PQParams = new QueryParams();
+            PQParams.AddParam("ProductID", oPos.oMember.get_lProp("ProductID"));
+            int lDecimals = DataMethods.glGetDBValuePQ(oClientInfo, "BaseDecimals", "tdProducts", "ProductID=@ProductID", PQParams, 0);
             if (sUnit != oPos.oMember.get_sProp("BaseUnit") && sUnit != "")
             {
-                QueryParams PQParams = new QueryParams();
-                PQParams.AddParam("ProductID", oPos.oMember.get_lProp("ProductID"));
                 PQParams.AddParam("Unit", sUnit);
-                Recordset rs = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "UnitConversion", "tdProductUnits", "ProductID=@ProductID AND Unit=@Unit", PQParams, "", "",
+                Recordset rs = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "UnitConversion,UnitDecimals", "tdProductUnits", "ProductID=@ProductID AND Unit=@Unit", PQParams, "", "",
                     dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (rs.EOF)
                 {
@@ -693,10 +730,13 @@ namespace dorrador.BusinessTasks.Purchase.Orders
                     return false;
                 }
                 cConversion = rs.get_Item("UnitConversion").cValue;
+                if (cConversion == 0) cConversion = 1;
+                lDecimals = rs.get_Item("UnitDecimals").lValue;
             }
             decimal cOldConversion = oPos.oMember.get_cProp("UnitConversion");
             oPos.oMember.set_Prop("Unit", sUnit);
             oPos.oMember.set_Prop("UnitConversion", cConversion);
+            oPos.oMember.set_Prop("QuantityDecimals", lDecimals);
             decimal cQuantity = DataTypeFunctions.gcRound(oPos.oMember.get_cProp("BaseQuantity") / cConversion, oPos.oMember.get_lProp("QuantityDecimals"), DataTypeFunctions.wfEnumRoundMode.wfRoundUp);
             oPos.oMember.set_Prop("Quantity", cQuantity);
             oPos.oMember.set_Prop("BaseQuantity", cQuantity * cConversion);
@@ -715,7 +755,7 @@ namespace dorrador.BusinessTasks.Purchase.Orders
         }
 
         /// <summary>
-        /// Einkaufspreis und Rabatt des Lieferanten (tdProductSuppliers) für die Bestelleinheit.
+        /// Einkaufspreis (je Preiseinheit) und Rabatt des Lieferanten (tdProductSuppliers) für die Bestelleinheit.
         /// </summary>
         public static bool gbRefreshProductPrice(ClientInfo oClientInfo, PurchaseOrder oOrder, PurchaseOrderPos oPos)
         {
@@ -728,6 +768,7 @@ namespace dorrador.BusinessTasks.Purchase.Orders
             decimal cConversion = oPos.oMember.get_cProp("UnitConversion");
             if (cConversion == 0) cConversion = 1;
             oPos.oMember.set_Prop("Price", rs.get_Item("Price").cValue * cConversion);
+            oPos.oMember.set_Prop("PriceUnit", rs.get_Item("PriceUnit").cValue);
             if (DataTools.gbExistDBField(oClientInfo, "tdProductSuppliers", "Discount"))
                 oPos.oMember.set_Prop("Discount", rs.get_Item("Discount").cValue);
             return true;

@@ -107,7 +107,7 @@ public class PPSPurchaseTests
         Assert.NotEqual(0, lOrderBatchID);
         int lOrderID = DataMethods.glGetDBValue(oCI, "OrderID", "tdPurchaseProposalOrders", "OrderBatchID=" + lOrderBatchID, 0);
         Assert.Equal(36m, DataMethods.gcGetDBValue(oCI, "OrderSum", "tdPurchaseOrders", "OrderID=" + lOrderID, 0));
-        Assert.Equal(0, DataMethods.glGetDBValue(oCI, "OrderCompleted", "tdPurchaseOrders", "OrderID=" + lOrderID, -1));
+        Assert.Equal(0, DataMethods.glGetDBValue(oCI, "OrderState", "tdPurchaseOrders", "OrderID=" + lOrderID, -1));
     }
 
     [Fact]

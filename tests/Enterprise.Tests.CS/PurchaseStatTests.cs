@@ -16,9 +16,10 @@ public class PurchaseStatTests
     {
         var rs = DataMethods.grsGetDBRecordset(oClientInfo, "OrderID", "tdPurchaseOrders", "SupplierID IN (7070001, 7070002)");
         for (; !rs.EOF; rs.MoveNext()) PurchaseStat.gbDeletePurchaseStat(oClientInfo, rs["OrderID"].lValue);
-        foreach (string s in new[] { "tdPurchaseOrderPos WHERE OrderID IN (SELECT OrderID FROM tdPurchaseOrders WHERE SupplierID IN (7070001, 7070002))",
+        foreach (string s in new[] { "tdPurchaseOrderMainPos WHERE InitialOrderID IN (SELECT OrderID FROM tdPurchaseOrders WHERE SupplierID IN (7070001, 7070002))",
+            "tdPurchaseOrderPos WHERE OrderID IN (SELECT OrderID FROM tdPurchaseOrders WHERE SupplierID IN (7070001, 7070002))",
             "tdPurchaseOrderTax WHERE OrderID IN (SELECT OrderID FROM tdPurchaseOrders WHERE SupplierID IN (7070001, 7070002))",
-            "tdPurchaseOrders WHERE SupplierID IN (7070001, 7070002)", "tdPurchaseOrderTypes WHERE OrderType IN (7071, 7072, 7073)",
+            "tdPurchaseOrders WHERE SupplierID IN (7070001, 7070002)", "tdPurchaseOrderTypes WHERE OrderType IN (7071, 7072, 7073, 7074)", "tdProductSuppliers WHERE ProductID=7070011",
             "tdSuppliers WHERE SupplierID IN (7070001, 7070002)", "tdCurrencyRates WHERE CurrUnit='XPM'", "tdAddresses WHERE AddressID IN (7070001, 7070002)", "tdProducts WHERE ProductID IN (7070011, 7070012)", "tdProductUnits WHERE ProductID=7070012" })
             DataMethods2.glDBExecute(oClientInfo, "DELETE FROM " + s);
     }
@@ -28,9 +29,10 @@ public class PurchaseStatTests
         mDelete(oClientInfo);
         foreach (string s in new[] { "tdAddresses (AddressID, Matchcode, Name1) VALUES (7070001, 'Lief 70A', 'Lieferant 70A'), (7070002, 'Lief 70B', 'Lieferant 70B')",
             "tdSuppliers (SupplierID, SupplierNumber, AddressID, CurrencyUnit, Taxation) VALUES (7070001, '70701', 7070001, 'EUR', 1), (7070002, '70702', 7070002, 'EUR', 1)",
-            "tdProducts (ProductID, ProductNumber, Matchcode, Name1, BaseUnit, Taxation) VALUES (7070011, 'P-70701', 'Schraube', 'Schraube', 'Stk', 1), (7070012, 'P-70702', 'Mutter', 'Mutter', 'Stk', 1)",
-            "tdProductUnits (ProductID, Unit, UnitConversion) VALUES (7070012, 'Karton', 10)",
-            "tdPurchaseOrderTypes (OrderType, TypeDesc, TypeInitials, StateOutput, RevenueStat) VALUES (7071, 'Rechnung 70', 'R70', 4, 1), (7072, 'Bestellung 70', 'B70', 1, 0), (7073, 'Gutschrift 70', 'G70', 4, -1)" })
+            "tdProducts (ProductID, ProductNumber, Matchcode, Name1, BaseUnit, Taxation, BaseDecimals) VALUES (7070011, 'P-70701', 'Schraube', 'Schraube', 'Stk', 1, 3), (7070012, 'P-70702', 'Mutter', 'Mutter', 'Stk', 1, 0)",
+            "tdProductUnits (ProductID, Unit, UnitConversion, UnitDecimals) VALUES (7070012, 'Karton', 10, 0), (7070012, 'Rolle', 2.5, 1), (7070012, 'Palette', 0, 0)",
+            "tdProductSuppliers (ProductID, SupplierID, Price, PriceUnit, Discount) VALUES (7070011, 7070001, 310, 100, 10)",
+            "tdPurchaseOrderTypes (OrderType, TypeDesc, TypeInitials, StateOutput, RevenueStat) VALUES (7071, 'Rechnung 70', 'R70', 4, 1), (7072, 'Bestellung 70', 'B70', 1, 0), (7073, 'Gutschrift 70', 'G70', 4, -1), (7074, 'Lieferung 70', 'L70', 2, 0)" })
             DataMethods2.glDBExecute(oClientInfo, "INSERT INTO " + s);
     }
 
@@ -178,6 +180,101 @@ public class PurchaseStatTests
             var asPositions = new System.Collections.Generic.List<string>();
             for (rs.MoveFirst(); !rs.EOF; rs.MoveNext()) asPositions.Add(rs.get_Fields(14).sValue + " " + rs.get_Fields(15).cValue.ToString("0.##"));
             Assert.Equal(new[] { "0.0000 % 75", "25.0000 % 30" }, System.Linq.Enumerable.OrderBy(asPositions, x => x));
+        }
+        finally { mDelete(oClientInfo); }
+    }
+
+    // Issue 88: a unit takes its decimals (the base unit the product's BaseDecimals, another unit its UnitDecimals) before the
+    // quantity is rounded up to them, and a conversion of 0 counts as 1.
+    [Fact]
+    public void OrderUnitRoundsToItsDecimalsAndAConversionOfZeroCountsAsOne()
+    {
+        var oClientInfo = goSession();
+        mCreate(oClientInfo);
+        try
+        {
+            PurchaseOrder oOrder = PurchaseOrderMethods2.goCreatePurchaseOrder(oClientInfo, 7072, "", 7070001, false);
+            foreach (var (lProductID, sUnit, cBaseQuantity, cQuantity, cNewBase) in new[] { (7070011, "Stk", 7.25m, 7.25m, 7.25m), (7070012, "Rolle", 6m, 2.4m, 6m), (7070012, "Palette", 4m, 4m, 4m) })
+            {
+                var oPos = new PurchaseOrderPos();
+                oPos.gbNew(oClientInfo, dorrador.BusinessTasks.Purchase.Orders.PublicEnums.wfEnumPurchasePosTypes.wfPurchasePosTypeArticle);
+                Assert.True(PurchaseOrderPosMethods.gbSetProduct(oClientInfo, oOrder, oPos, lProductID, false));
+                oPos.oMember.set_Prop("BaseQuantity", cBaseQuantity);
+                Assert.True(PurchaseOrderPosMethods.gbSetProductUnit(oClientInfo, oOrder, oPos, sUnit));
+                Assert.Equal(cQuantity, oPos.oMember["Quantity", 0m]);
+                Assert.Equal(cNewBase, oPos.oMember["BaseQuantity", 0m]);
+            }
+        }
+        finally { mDelete(oClientInfo); }
+    }
+
+    // Issue 88: the supplier's price is per its price unit: 50 Stk at 310 per 100 less 10 % are 155 before the discount, 139,50 after it.
+    [Fact]
+    public void SuppliersPricePerPriceUnitGivesThePositionsSum()
+    {
+        var oClientInfo = goSession();
+        mCreate(oClientInfo);
+        try
+        {
+            PurchaseOrder oOrder = PurchaseOrderMethods2.goCreatePurchaseOrder(oClientInfo, 7072, "", 7070001, false);
+            var oPos = new PurchaseOrderPos();
+            oPos.gbNew(oClientInfo, dorrador.BusinessTasks.Purchase.Orders.PublicEnums.wfEnumPurchasePosTypes.wfPurchasePosTypeArticle);
+            Assert.True(PurchaseOrderPosMethods.gbSetProduct(oClientInfo, oOrder, oPos, 7070011, true));
+            oPos.oMember.set_Prop("Quantity", 50m);
+            oOrder.Positions.bAdd(oPos);
+            int lOrderID = PurchaseOrderMethodsT.glSavePurchaseOrder(oClientInfo, oOrder, true);
+            Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "PriceS, DiscountS, PosTotal", "tdPurchaseOrderPos", "OrderID=" + lOrderID);
+            Assert.Equal(155m, rs["PriceS"].cValue);
+            Assert.Equal(-15.5m, rs["DiscountS"].cValue);
+            Assert.Equal(139.5m, rs["PosTotal"].cValue);
+            Assert.Equal(139.5m, DataMethods.gcGetDBValue(oClientInfo, "OrderSum", "tdPurchaseOrders", "OrderID=" + lOrderID, 0));
+        }
+        finally { mDelete(oClientInfo); }
+    }
+
+    // Issue 89: a complete save marks the order processed (OrderState 1), not closed (OrderCompleted); saved incomplete it is 0 again.
+    [Fact]
+    public void CompleteSaveMarksTheOrderProcessedNotClosed()
+    {
+        var oClientInfo = goSession();
+        mCreate(oClientInfo);
+        try
+        {
+            int lOrderID = glSave(oClientInfo, 7072, 7070001, true, (7070011, 4m, 10m));
+            Assert.Equal(1, DataMethods.glGetDBValue(oClientInfo, "OrderState", "tdPurchaseOrders", "OrderID=" + lOrderID, -1));
+            Assert.Equal(0, DataMethods.glGetDBValue(oClientInfo, "OrderCompleted", "tdPurchaseOrders", "OrderID=" + lOrderID, -1));
+            glSaveAgain(oClientInfo, lOrderID, false);
+            Assert.Equal(0, DataMethods.glGetDBValue(oClientInfo, "OrderState", "tdPurchaseOrders", "OrderID=" + lOrderID, -1));
+        }
+        finally { mDelete(oClientInfo); }
+    }
+
+    // Issue 89: an order's complete save books its base quantity as ordered (State1) on a new main position, a second one only the
+    // change, one incomplete nothing; a delivery made from the order books what it delivers (State2) on the same main position.
+    [Fact]
+    public void OrderAndDeliveryBookTheirQuantitiesOnTheMainPosition()
+    {
+        var oClientInfo = goSession();
+        mCreate(oClientInfo);
+        try
+        {
+            int lOrderID = glSave(oClientInfo, 7072, 7070001, true, (7070011, 7.25m, 10m));
+            int lMainPosID = DataMethods.glGetDBValue(oClientInfo, "MainPosID", "tdPurchaseOrderPos", "OrderID=" + lOrderID, 0);
+            Assert.Equal(lOrderID, DataMethods.glGetDBValue(oClientInfo, "InitialOrderID", "tdPurchaseOrderMainPos", "MainPositionID=" + lMainPosID, 0));
+            var oOrder = new PurchaseOrder();
+            Assert.True(oOrder.gbLoad(oClientInfo, lOrderID));
+            oOrder.Positions.get_oItem(0).oMember.set_Prop("Quantity", 10m);
+            PurchaseOrderMethodsT.glSavePurchaseOrder(oClientInfo, oOrder, true);
+            glSaveAgain(oClientInfo, lOrderID, false);
+            Assert.Equal(10m, DataMethods.gcGetDBValue(oClientInfo, "State1", "tdPurchaseOrderMainPos", "MainPositionID=" + lMainPosID, 0));
+
+            PurchaseOrder oDelivery = PurchaseOrderMethods2.goCreatePurchaseOrder(oClientInfo, 7074, lOrderID.ToString());
+            oDelivery.Positions.get_oItem(0).oMember.set_Prop("Quantity", 4m);
+            Assert.True(PurchaseOrderMethodsT.glSavePurchaseOrder(oClientInfo, oDelivery, true) > 0, oDelivery.oMember.get_sProp("Message", ""));
+            Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "State1, State2, Completed1", "tdPurchaseOrderMainPos", "MainPositionID=" + lMainPosID);
+            Assert.Equal(10m, rs["State1"].cValue);
+            Assert.Equal(4m, rs["State2"].cValue);
+            Assert.Equal(0, rs["Completed1"].lValue);
         }
         finally { mDelete(oClientInfo); }
     }
