@@ -3416,8 +3416,6 @@ CREATE TABLE IF NOT EXISTS tdPurchaseOrderPos (OrderPosID integer PRIMARY KEY, O
 CREATE TABLE IF NOT EXISTS tdPurchaseOrderPosVar (OrderPosID integer, VariantID integer NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0,
   BaseQuantity numeric(19,4) NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdPurchaseOrderPosRef (OrderPosID integer, ReferenceID integer NOT NULL DEFAULT 0, ReferenceType integer NOT NULL DEFAULT 0);
-CREATE TABLE IF NOT EXISTS tdPurchaseOrderTax (OrderID integer, TaxKey integer NOT NULL DEFAULT 0, TaxRate numeric(19,4) NOT NULL DEFAULT 0,
-  NetAmount numeric(19,4) NOT NULL DEFAULT 0, TaxAmount numeric(19,4) NOT NULL DEFAULT 0, PRIMARY KEY (OrderID, TaxKey));
 CREATE TABLE IF NOT EXISTS tdPurchaseOrderPayments (OrderID integer, PaymentCondition integer NOT NULL DEFAULT 0, CreditCard varchar(50),
   IsDefault smallint NOT NULL DEFAULT 0, CollectionType varchar(50), ConditionDesc varchar(255), PaymentTarget integer NOT NULL DEFAULT 0,
   CashDiscountPercent1 numeric(19,4) NOT NULL DEFAULT 0, CashDiscountPercent2 numeric(19,4) NOT NULL DEFAULT 0,

@@ -112,7 +112,7 @@ namespace dorrador.BusinessTasks.Purchase.Orders
                 rs.MoveNext();
             }
 
-            rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdPurchaseOrderTax", "OrderID=" + lOrderID.ToString());
+            rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdPurchaseOrderTaxes", "OrderID=" + lOrderID.ToString());
             while (!rs.EOF)
             {
                 PurchaseOrderTax oTax = new PurchaseOrderTax();
@@ -168,7 +168,7 @@ namespace dorrador.BusinessTasks.Purchase.Orders
     }
 
     /// <summary>
-    /// Steuersumme eines Steuerschlüssels im Vorgang (tdPurchaseOrderTax)
+    /// Steuersumme eines Steuerschlüssels im Vorgang (tdPurchaseOrderTaxes)
     /// </summary>
     public class PurchaseOrderTax
     {
@@ -176,8 +176,8 @@ namespace dorrador.BusinessTasks.Purchase.Orders
         public DynamicObject oMember { get { if (moMember == null) moMember = new DynamicObject(); return moMember; } }
         public int lTaxKey { get { return oMember.get_lProp("TaxKey"); } set { oMember.set_Prop("TaxKey", value); } }
         public decimal cTaxRate { get { return oMember.get_cProp("TaxRate"); } set { oMember.set_Prop("TaxRate", value); } }
-        public decimal cTaxBase { get { return oMember.get_cProp("NetAmount"); } set { oMember.set_Prop("NetAmount", value); } }
-        public decimal cTaxValue { get { return oMember.get_cProp("TaxAmount"); } set { oMember.set_Prop("TaxAmount", value); } }
+        public decimal cTaxBase { get { return oMember.get_cProp("TaxBase"); } set { oMember.set_Prop("TaxBase", value); } }
+        public decimal cTaxValue { get { return oMember.get_cProp("TaxValue"); } set { oMember.set_Prop("TaxValue", value); } }
     }
 
     public class PurchaseOrderPayment
@@ -307,9 +307,12 @@ namespace dorrador.BusinessTasks.Purchase.Orders
             return true;
         }
 
+        /// <summary>
+        /// Marks the order printed (OrderState 3), as 144's gbSetPrintedState marks a sales order.
+        /// </summary>
         public static bool gbSetPrintedState(ClientInfo oClientInfo, int lOrderID)
         {
-            DataMethods2.glDBUpdate(oClientInfo, "tdPurchaseOrders", "OrderState=2", "OrderID=" + lOrderID);
+            DataMethods2.glDBUpdate(oClientInfo, "tdPurchaseOrders", "OrderState=" + (int)dorrador.Sys.Main.PublicEnums.wfEnumSalesPosStates.wfSalesStatePrinted, "OrderID=" + lOrderID);
             DynamicObject oPara = new DynamicObject();
             oPara.set_Prop("OrderID", lOrderID);
             SysEvents.gbRaiseAfterEventObject(oClientInfo, "PurchaseOrderMethods", "SetPrintedState", "", oPara);
@@ -399,18 +402,18 @@ namespace dorrador.BusinessTasks.Purchase.Orders
                     PurchaseOrderTax oNewTax = new PurchaseOrderTax();
                     oNewTax.oMember.set_Prop("TaxKey", lTaxKey);
                     oNewTax.oMember.set_Prop("TaxRate", lTaxKey == 0 ? 0m : Tax.gcGetTaxRate2(oClientInfo, lTaxKey));
-                    oNewTax.oMember.set_Prop("NetAmount", 0m);
+                    oNewTax.oMember.set_Prop("TaxBase", 0m);
                     dicTax[lTaxKey] = oNewTax;
                 }
-                dicTax[lTaxKey].oMember.set_Prop("NetAmount", dicTax[lTaxKey].oMember.get_cProp("NetAmount") + cPosTotal);
+                dicTax[lTaxKey].oMember.set_Prop("TaxBase", dicTax[lTaxKey].oMember.get_cProp("TaxBase") + cPosTotal);
             }
 
             decimal cTaxSum = 0;
             oOrder.Taxes = new PurchaseOrderItems();
             foreach (PurchaseOrderTax oTax in dicTax.Values)
             {
-                decimal cTax = DataTypeFunctions.gcRound(oTax.oMember.get_cProp("NetAmount") * oTax.oMember.get_cProp("TaxRate") / 100, 2, DataTypeFunctions.wfEnumRoundMode.wfRoundModeBusiness);
-                oTax.oMember.set_Prop("TaxAmount", cTax);
+                decimal cTax = DataTypeFunctions.gcRound(oTax.oMember.get_cProp("TaxBase") * oTax.oMember.get_cProp("TaxRate") / 100, 2, DataTypeFunctions.wfEnumRoundMode.wfRoundModeBusiness);
+                oTax.oMember.set_Prop("TaxValue", cTax);
                 cTaxSum += cTax;
                 oOrder.Taxes.Add(oTax);
             }
@@ -577,7 +580,7 @@ namespace dorrador.BusinessTasks.Purchase.Orders
                 DataMethods2.glDBDelete(oClientInfo, "tdPurchaseOrderPosVar", "OrderPosID IN (SELECT OrderPosID FROM tdPurchaseOrderPos WHERE OrderID=" + lOrderID.ToString() + ")");
                 DataMethods2.glDBDelete(oClientInfo, "tdPurchaseOrderPosRef", "OrderPosID IN (SELECT OrderPosID FROM tdPurchaseOrderPos WHERE OrderID=" + lOrderID.ToString() + ")");
                 DataMethods2.glDBDelete(oClientInfo, "tdPurchaseOrderPos", "OrderID=" + lOrderID.ToString());
-                DataMethods2.glDBDelete(oClientInfo, "tdPurchaseOrderTax", "OrderID=" + lOrderID.ToString());
+                DataMethods2.glDBDelete(oClientInfo, "tdPurchaseOrderTaxes", "OrderID=" + lOrderID.ToString());
                 DataMethods2.glDBDelete(oClientInfo, "tdPurchaseOrderPayments", "OrderID=" + lOrderID.ToString());
 
                 int lPosIndex = 0;
@@ -609,7 +612,7 @@ namespace dorrador.BusinessTasks.Purchase.Orders
                 foreach (PurchaseOrderTax oTax in oOrder.Taxes)
                 {
                     oTax.oMember.set_Prop("OrderID", lOrderID);
-                    mbInsert(oClientInfo, "tdPurchaseOrderTax", oTax.oMember);
+                    mbInsert(oClientInfo, "tdPurchaseOrderTaxes", oTax.oMember);
                 }
                 foreach (PurchaseOrderPayment oPayment in oOrder.Payments)
                 {

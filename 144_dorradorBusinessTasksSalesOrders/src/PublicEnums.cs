@@ -51,14 +51,6 @@ namespace dorrador.BusinessTasks.Sales.Orders
             wfProductProdRelTypeMandatory = 1
         }
 
-        /// <summary>
-        /// tdSalesOrders.OrderState (0 open, 2 printed: both still editable).
-        /// </summary>
-        public enum wfEnumSalesPosStates
-        {
-            wfSalesStatePrinted = 2
-        }
-
         public enum wfEnumSalesPosDiscountType
         {
             wfSalesPosDiscountTypeSum = 0,

@@ -3644,7 +3644,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
         public static bool gbSetPrintedState(ClientInfo oClientInfo, int lOrderID)
         {
-            dorrador.Sys.Data.DataMethods2.glDBUpdate(oClientInfo, "tdSalesOrders", "OrderState=" + (int)PublicEnums.wfEnumSalesPosStates.wfSalesStatePrinted,
+            dorrador.Sys.Data.DataMethods2.glDBUpdate(oClientInfo, "tdSalesOrders", "OrderState=" + (int)dorrador.Sys.Main.PublicEnums.wfEnumSalesPosStates.wfSalesStatePrinted,
             "OrderID=" + lOrderID);
 
             dorrador.Sys.Tools.DynamicObject oPara = new DynamicObject();

@@ -36,6 +36,14 @@ namespace dorrador.Sys.Main
             wfCode = 2
         }
         /// <summary>
+        /// tdSalesOrders.OrderState and tdPurchaseOrders.OrderState: 0 new, 1 processed, 2 changed after
+        /// it was processed (0 and 2 are still being edited), 3 printed.
+        /// </summary>
+        public enum wfEnumSalesPosStates
+        {
+            wfSalesStatePrinted = 3
+        }
+        /// <summary>
         /// tdAttributes.AttributeType (1 number, 4 yes/no, 7 text, 8 memo, 9 entity reference).
         /// </summary>
         public enum wfEnumAttributeTypes

@@ -25,7 +25,7 @@ public class AscTransferTests
         oClientInfo.sDocPath = sDocPath;
         QueryParams oParams = new QueryParams("OrderID", OrderID);
         oParams.AddParam("DivisionNr", lDivisionNr);
-        foreach (string sTable in new[] { "tdPurchaseOrders", "tdPurchaseOrderPos", "tdPurchaseOrderTax" })
+        foreach (string sTable in new[] { "tdPurchaseOrders", "tdPurchaseOrderPos", "tdPurchaseOrderTaxes" })
             DataMethods2.glDBExecutePQ(oClientInfo, "DELETE FROM " + sTable + " WHERE OrderID BETWEEN @OrderID AND @OrderID+2", oParams);
         DataMethods2.glDBExecutePQ(oClientInfo, "DELETE FROM tdTransferAccountingSettings WHERE DivisionNr=@DivisionNr", oParams);
         DataMethods2.glDBExecutePQ(oClientInfo, "DELETE FROM tdTaxAccounts WHERE TaxKey=162 AND DivisionNr=@DivisionNr", oParams);
@@ -41,7 +41,7 @@ public class AscTransferTests
             + "VALUES (@OrderID,'ER-16201',2602,'70001','EUR','2026-03-20','2026-03-20',@DivisionNr),(@OrderID+1,'GS-16202',2603,'70001','EUR','2026-03-20','2026-03-20',@DivisionNr),"
             + "(@OrderID+2,'ER-16203',2602,'70001','EUR','2026-03-20','2026-03-20',@DivisionNr)", oParams);
         DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tdPurchaseOrderPos(OrderPosID,OrderID,PosType,TaxKey,Turnover) VALUES (@OrderID,@OrderID,1,162,100),(@OrderID+1,@OrderID+1,1,162,20),(@OrderID+2,@OrderID+2,1,163,10)", oParams);
-        DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tdPurchaseOrderTax(OrderID,TaxKey,TaxRate,NetAmount,TaxAmount) VALUES (@OrderID,162,19,100,19),(@OrderID+1,162,19,20,3.8),(@OrderID+2,163,7,10,0.7)", oParams);
+        DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tdPurchaseOrderTaxes(OrderID,TaxKey,TaxRate,TaxBase,TaxValue) VALUES (@OrderID,162,19,100,19),(@OrderID+1,162,19,20,3.8),(@OrderID+2,163,7,10,0.7)", oParams);
         for (int i = 0; i < 3; i++)
             Assert.True(AccTransfer.gbAddTransferItem(oClientInfo, 2, OrderID + i, new DateTime(2026, 3, 20), lDivisionNr));
         try

@@ -94,7 +94,7 @@ public class PPSPurchaseTests
         Assert.Equal(222m, oOrder.oMember["OrderSum", 0m]);
         Assert.Equal(42.18m, oOrder.oMember["TaxSum", 0m]);
         Assert.Equal(264.18m, oOrder.oMember["OrderSumGross", 0m]);
-        Assert.Equal(42.18m, DataMethods.gcGetDBValue(oCI, "TaxAmount", "tdPurchaseOrderTax", "TaxKey=1 AND OrderID=" + lOrderID, 0));
+        Assert.Equal(42.18m, DataMethods.gcGetDBValue(oCI, "TaxValue", "tdPurchaseOrderTaxes", "TaxKey=1 AND OrderID=" + lOrderID, 0));
         Assert.Equal(0, DataMethods.glGetDBCount(oCI, "tdPurchaseProposals", "BatchID=9671 AND ProcessDate IS NULL"));
     }
 
@@ -148,7 +148,7 @@ public class PPSPurchaseTests
         ClientInfo oCI = goSession();
         const string sOrders = "(SELECT OrderID FROM tdPurchaseOrders WHERE OrderID=851101 OR ReferenceOrderID=851101)";
         string[] asDelete = { "tdStatPurchaseOrderPosHistory WHERE OrderID IN " + sOrders, "tdStatPurchaseOrderHistory WHERE OrderID IN " + sOrders,
-            "tdPurchaseOrderTax WHERE OrderID IN " + sOrders, "tdPurchaseOrderPos WHERE OrderID IN " + sOrders, "tdPurchaseOrders WHERE OrderID IN " + sOrders,
+            "tdPurchaseOrderTaxes WHERE OrderID IN " + sOrders, "tdPurchaseOrderPos WHERE OrderID IN " + sOrders, "tdPurchaseOrders WHERE OrderID IN " + sOrders,
             "tdBlanketPurchaseOrderProductPos WHERE BlanketOrderID=851101", "tdBlanketPurchaseOrderProducts WHERE BlanketOrderID=851101", "tdBlanketPurchaseOrders WHERE BlanketOrderID=851101" };
         foreach (string s in asDelete) DataMethods2.glDBExecute(oCI, "DELETE FROM " + s);
         foreach (string s in new[] { "tdPurchaseOrders (OrderID, OrderNumber, OrderType, SupplierID, SupplierNumber, Taxation, CurrUnit) VALUES (851101, 'R-851101', 4, 9661, '70001', 96, 'EUR')",

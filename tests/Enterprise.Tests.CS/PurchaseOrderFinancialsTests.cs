@@ -17,7 +17,7 @@ public class PurchaseOrderFinancialsTests
         const string sOrders = "(SELECT OrderID FROM tdPurchaseOrders WHERE SupplierID=7080001)";
         foreach (string s in new[] { "tdOpenItemsCredSub WHERE OpenItemID IN (SELECT OpenItemID FROM tdOpenItemsCredMain WHERE SupplierID=7080001)",
             "tdOpenItemsCredMain WHERE SupplierID=7080001", "tdTransferAccounting WHERE ItemType=2 AND ItemID IN " + sOrders,
-            "tdPurchaseOrderPayments WHERE OrderID IN " + sOrders, "tdPurchaseOrderTax WHERE OrderID IN " + sOrders, "tdPurchaseOrderPos WHERE OrderID IN " + sOrders,
+            "tdPurchaseOrderPayments WHERE OrderID IN " + sOrders, "tdPurchaseOrderTaxes WHERE OrderID IN " + sOrders, "tdPurchaseOrderPos WHERE OrderID IN " + sOrders,
             "tdStatPurchaseOrderHistory WHERE SupplierID=7080001", "tdStatPurchaseOrderPosHistory WHERE OrderID IN " + sOrders,
             "tdPurchaseOrders WHERE SupplierID=7080001", "tdPurchaseOrderTypes WHERE OrderType=7081", "tdSuppliers WHERE SupplierID=7080001",
             "tdAddresses WHERE AddressID=7080001", "tdProducts WHERE ProductID=7080011", "tdPaymentConditions WHERE ConditionID=7080001",

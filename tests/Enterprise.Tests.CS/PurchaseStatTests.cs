@@ -18,7 +18,7 @@ public class PurchaseStatTests
         for (; !rs.EOF; rs.MoveNext()) PurchaseStat.gbDeletePurchaseStat(oClientInfo, rs["OrderID"].lValue);
         foreach (string s in new[] { "tdPurchaseOrderMainPos WHERE InitialOrderID IN (SELECT OrderID FROM tdPurchaseOrders WHERE SupplierID IN (7070001, 7070002))",
             "tdPurchaseOrderPos WHERE OrderID IN (SELECT OrderID FROM tdPurchaseOrders WHERE SupplierID IN (7070001, 7070002))",
-            "tdPurchaseOrderTax WHERE OrderID IN (SELECT OrderID FROM tdPurchaseOrders WHERE SupplierID IN (7070001, 7070002))",
+            "tdPurchaseOrderTaxes WHERE OrderID IN (SELECT OrderID FROM tdPurchaseOrders WHERE SupplierID IN (7070001, 7070002))",
             "tdPurchaseOrders WHERE SupplierID IN (7070001, 7070002)", "tdPurchaseOrderTypes WHERE OrderType IN (7071, 7072, 7073, 7074)", "tdProductSuppliers WHERE ProductID=7070011",
             "tdSuppliers WHERE SupplierID IN (7070001, 7070002)", "tdCurrencyRates WHERE CurrUnit='XPM'", "tdAddresses WHERE AddressID IN (7070001, 7070002)", "tdProducts WHERE ProductID IN (7070011, 7070012)", "tdProductUnits WHERE ProductID=7070012" })
             DataMethods2.glDBExecute(oClientInfo, "DELETE FROM " + s);
@@ -275,6 +275,29 @@ public class PurchaseStatTests
             Assert.Equal(10m, rs["State1"].cValue);
             Assert.Equal(4m, rs["State2"].cValue);
             Assert.Equal(0, rs["Completed1"].lValue);
+        }
+        finally { mDelete(oClientInfo); }
+    }
+
+    // Issue 92: a purchase invoice saved complete keeps its tax per key in tdPurchaseOrderTaxes, a second save in place of the
+    // first, and 129's invoice journal lists it with that tax.
+    [Fact]
+    public void SavedPurchaseInvoiceIsListedWithItsTaxInTheInvoiceJournal()
+    {
+        var oClientInfo = goSession();
+        mCreate(oClientInfo);
+        try
+        {
+            DataMethods2.glDBExecute(oClientInfo, "UPDATE tdPurchaseOrderTypes SET Fincancials=-1 WHERE OrderType=7071");
+            int lOrderID = glSave(oClientInfo, 7071, 7070001, true, (7070011, 4m, 10m));
+            Assert.Equal(lOrderID, glSaveAgain(oClientInfo, lOrderID, true));
+            Assert.Equal(1, DataMethods.glGetDBCount(oClientInfo, "tdPurchaseOrderTaxes", "OrderID=" + lOrderID));
+            string sNumber = DataMethods.gsGetDBValue(oClientInfo, "OrderNumber", "tdPurchaseOrders", "OrderID=" + lOrderID);
+            var rs = ReportRows26Tests.mrsRun(oClientInfo, "InvoiceJournal", "<cboPrintMode>1</cboPrintMode><cboYear>" + oClientInfo.oClientProperties.lCurrentPeriod / 1000 +
+                "</cboYear><txtOrderNrFromExt>" + sNumber + "</txtOrderNrFromExt><txtOrderNrToExt>" + sNumber + "</txtOrderNrToExt>");
+            Assert.Equal(new[] { sNumber }, gasColumn(rs, "OrderNumber"));
+            Assert.Equal(new[] { "40" }, gasColumn(rs, "TaxBase"));
+            Assert.Equal(new[] { "7,6" }, gasColumn(rs, "TaxValue"));
         }
         finally { mDelete(oClientInfo); }
     }

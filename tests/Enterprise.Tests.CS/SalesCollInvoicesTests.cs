@@ -2,6 +2,7 @@ using static TestSession;
 using dorrador.BusinessTasks.Sales.CollInvoices;
 using dorrador.BusinessTasks.Sales.Orders;
 using dorrador.Sys.Data;
+using dorrador.Sys.Main;
 using Xunit;
 
 // 141 collective invoices: the marked orders of a batch become one invoice per customer
@@ -54,5 +55,34 @@ public class SalesCollInvoicesTests
         Assert.Equal(2, DataMethods.glGetDBCount(oClientInfo, "tdSalesOrderPos", "OrderID=" + lInvoiceID + " AND PosType=1"));
         // The batch is closed: its source rows are gone.
         Assert.False(DataMethods.gbDBExists(oClientInfo, "OrderID", "tdCollectiveInvoiceSources", "BatchID=" + lBatchID));
+    }
+
+    // Issue 93: a delivery mailed with OrderMailSetOrderPrinted (066's path, which 114's order mailing takes) is printed
+    // (OrderState 3), and a printed delivery is still a source of a collective invoice.
+    [Fact]
+    public void MailedDeliveryIsPrintedAndStaysACollectiveInvoiceSource()
+    {
+        var oClientInfo = goSession();
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdTaxMatrix (TaxProduct,TaxBusinessPartner,SalesTax,TaxGroup,TaxGroupThreshold) " +
+            "SELECT 1,1,-1,1,1 WHERE NOT EXISTS (SELECT 1 FROM tdTaxMatrix WHERE TaxProduct=1 AND TaxBusinessPartner=1 AND SalesTax=-1)");
+        int lDelivery = glNewDelivery(oClientInfo, 2);
+        GeneralProperties.gbSetGeneralProperty(oClientInfo, "OrderMailSetOrderPrinted", -1);
+        try
+        {
+            dorrador.FrontendApp.Print.ToolFunctions.gSetPrintedStateFromMail(oClientInfo, "salesorders", lDelivery);
+            Assert.Equal(3, DataMethods.glGetDBValue(oClientInfo, "OrderState", "tdSalesOrders", "OrderID=" + lDelivery));
+            // The run takes the orders of the collective invoice types it is given (here the delivery's own).
+            DataMethods2.glDBExecute(oClientInfo, "UPDATE tdSalesOrders SET CollectiveInvoiceTypeOrder='SR93' WHERE OrderID=" + lDelivery);
+            string sNumber = DataMethods.gsGetDBValue(oClientInfo, "OrderNumber", "tdSalesOrders", "OrderID=" + lDelivery);
+            Assert.True(CollInvoices.gbCreateBatchesAndSources(oClientInfo, "<Params><txtSalesOrderFromExt>" + sNumber + "</txtSalesOrderFromExt><txtSalesOrderToExt>" +
+                sNumber + "</txtSalesOrderToExt></Params>", "SR93"));
+            Assert.True(DataMethods.gbDBExists(oClientInfo, "OrderID", "tdCollectiveInvoiceSources", "OrderID=" + lDelivery));
+        }
+        finally
+        {
+            GeneralProperties.gbClearGeneralProperty(oClientInfo, "OrderMailSetOrderPrinted");
+            DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdCollectiveInvoiceSources WHERE OrderID=" + lDelivery);
+            DataMethods2.glDBExecute(oClientInfo, "UPDATE tdSalesOrders SET Completed=-1 WHERE OrderID=" + lDelivery);
+        }
     }
 }

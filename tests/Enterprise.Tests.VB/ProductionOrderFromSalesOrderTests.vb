@@ -94,7 +94,7 @@ Public Class ProductionOrderFromSalesOrderTests
         Dim asOrders = {"DELETE FROM tdProductionOrderPositionStates WHERE " & sOrders, "DELETE FROM tdProductionOrderHistoryPositions WHERE " & sOrders,
             "DELETE FROM tdProductionOrderPositions WHERE " & sOrders, "DELETE FROM tdProductionOrderStates WHERE " & sOrders,
             "DELETE FROM tdProductionOrders WHERE ComponentID=6000021"}
-        Dim asClean = asOrders.Concat({"DELETE FROM tdPurchaseOrderTax WHERE " & sPurchase, "DELETE FROM tdPurchaseOrders WHERE " & sPurchase,
+        Dim asClean = asOrders.Concat({"DELETE FROM tdPurchaseOrderTaxes WHERE " & sPurchase, "DELETE FROM tdPurchaseOrders WHERE " & sPurchase,
             "DELETE FROM tdPurchaseOrderPos WHERE ProductID=6000023", "DELETE FROM tdComponentPos WHERE ComponentID=6000021",
             "DELETE FROM tdComponents WHERE ComponentID=6000021", "DELETE FROM tdWorkProcessExternalProduction WHERE WorkProcessID=6000021",
             "DELETE FROM tdWorkProcesses WHERE WorkProcessID=6000021", "DELETE FROM tdComponentPosExternalProductionTypes WHERE ExternalProductionTypeID=6000021",
