@@ -11,6 +11,9 @@ public class SalesCollInvoicesTests
 {
     static int glNewDelivery(ClientInfo oClientInfo, decimal cQuantity)
     {
+        // The seeded tax matrix row of customer and product, as SalesOrdersTests sets it.
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdTaxMatrix (TaxProduct,TaxBusinessPartner,SalesTax,TaxGroup,TaxGroupThreshold) " +
+            "SELECT 1,1,-1,1,1 WHERE NOT EXISTS (SELECT 1 FROM tdTaxMatrix WHERE TaxProduct=1 AND TaxBusinessPartner=1 AND SalesTax=-1)");
         SalesOrder oOrder = SalesOrderMethods2.goCreateSalesOrder(oClientInfo, 3, "", 9470);
         oOrder.oMember.set_Prop("DeliveryDate", System.DateTime.Today);
         var oPos = new SalesOrderPos();
@@ -28,9 +31,6 @@ public class SalesCollInvoicesTests
     public void TwoDeliveryNotesOfOneCustomerBecomeOneCollectiveInvoice()
     {
         var oClientInfo = goSession();
-        // The seeded tax matrix row of customer and product, as SalesOrdersTests sets it.
-        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdTaxMatrix (TaxProduct,TaxBusinessPartner,SalesTax,TaxGroup,TaxGroupThreshold) " +
-            "SELECT 1,1,-1,1,1 WHERE NOT EXISTS (SELECT 1 FROM tdTaxMatrix WHERE TaxProduct=1 AND TaxBusinessPartner=1 AND SalesTax=-1)");
         int lDelivery1 = glNewDelivery(oClientInfo, 2);
         int lDelivery2 = glNewDelivery(oClientInfo, 3);
 
@@ -63,8 +63,6 @@ public class SalesCollInvoicesTests
     public void MailedDeliveryIsPrintedAndStaysACollectiveInvoiceSource()
     {
         var oClientInfo = goSession();
-        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdTaxMatrix (TaxProduct,TaxBusinessPartner,SalesTax,TaxGroup,TaxGroupThreshold) " +
-            "SELECT 1,1,-1,1,1 WHERE NOT EXISTS (SELECT 1 FROM tdTaxMatrix WHERE TaxProduct=1 AND TaxBusinessPartner=1 AND SalesTax=-1)");
         int lDelivery = glNewDelivery(oClientInfo, 2);
         GeneralProperties.gbSetGeneralProperty(oClientInfo, "OrderMailSetOrderPrinted", -1);
         try
