@@ -3485,7 +3485,7 @@ INSERT INTO tdBasicProductionResults (ResultID, OrderID, ProductionDate, Quantit
   ON CONFLICT DO NOTHING;
 INSERT INTO tdBasicProductionResultPos (OrderPosID, ResultID, ProductID, Quantity, Unit) VALUES (26500001, 26500001, 26500002, 4, 'Stk'),
   (26500002, 26500001, 26500003, 16, 'Stk') ON CONFLICT DO NOTHING;
-INSERT INTO tdPurchaseOrderTypes (OrderType, TypeDesc, StateOutput) VALUES (1, 'Bestellung', 1), (3, 'Lieferung', 2) ON CONFLICT DO NOTHING;
+INSERT INTO tdPurchaseOrderTypes (OrderType, TypeDesc, TypeInitials, StateOutput) VALUES (1, 'Bestellung', 'BE', 1), (3, 'Lieferung', 'LI', 2) ON CONFLICT DO NOTHING;
 -- 128 PurchaseHistory SerialNumbers: the type initials its card shows for a purchase order
 ALTER TABLE tdPurchaseOrderTypes ADD COLUMN IF NOT EXISTS TypeInitials varchar(10);
 INSERT INTO tdSuppliers (SupplierID, SupplierNumber, CurrencyUnit, Taxation, MinOrderValue) VALUES
@@ -3936,7 +3936,7 @@ CREATE TABLE IF NOT EXISTS tdBlanketPurchaseOrderProducts (BlanketOrderProductID
 CREATE TABLE IF NOT EXISTS tdBlanketPurchaseOrderProductPos (ProductPosID integer PRIMARY KEY, BlanketOrderProductID integer NOT NULL DEFAULT 0,
   BlanketOrderID integer NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0, DeliveryDate timestamp, MainPosID integer,
   PurchaseOrderPosIDOrder integer, PurchaseOrderPosIDDelivery integer, ProductPosSource integer NOT NULL DEFAULT 0, TextDesc varchar(255));
-INSERT INTO tdPurchaseOrderTypes (OrderType, TypeDesc, IsBlanketOrder, StateOutput) VALUES (2, 'Abrufbestellung', 0, 1), (4, 'Rahmenbestellung', -1, 0) ON CONFLICT DO NOTHING;
+INSERT INTO tdPurchaseOrderTypes (OrderType, TypeDesc, TypeInitials, IsBlanketOrder, StateOutput) VALUES (2, 'Abrufbestellung', 'AR', 0, 1), (4, 'Rahmenbestellung', 'RA', -1, 0) ON CONFLICT DO NOTHING;
 INSERT INTO tdPurchaseOrders (OrderID, OrderNumber, OrderType, SupplierID, SupplierNumber, Taxation, CurrUnit) VALUES (9681, 'R-9681', 4, 9661, '70001', 96, 'EUR');
 INSERT INTO tdPurchaseOrderPos (OrderPosID, OrderID, PosIndex, PosNumber, PosType, ProductID, ProductNumber, Quantity, BaseQuantity, Unit, BaseUnit, Price, TaxKey) VALUES
   (968101, 9681, 1, '1', 1, 9651, 'P-9651', 100, 100, 'Stk', 'Stk', 11, 1), (968102, 9681, 2, '2', 1, 9653, 'P-9653', 500, 500, 'kg', 'kg', 4, 1);
@@ -6559,12 +6559,12 @@ CREATE OR REPLACE VIEW vwPurchaseOrderPosFinancialList AS SELECT po.OrderID, po.
   LEFT JOIN tdImpersonalAccounts ia ON ia.AccountID = pop.PurchaseAccountID WHERE t.Fincancials <> 0;
 -- Issue 26's purchase orders in 2019: an order (type 2601, output state 1) to supplier 26001 with
 -- two positions, an invoice (type 2602, output state 4) from supplier 26002 with its tax row.
-INSERT INTO tdPurchaseOrderTypes (OrderType, TypeDesc, StateOutput, Fincancials) VALUES (2601, 'Bestellung 26', 1, 0), (2602, 'Rechnung 26', 4, -1)
+INSERT INTO tdPurchaseOrderTypes (OrderType, TypeDesc, TypeInitials, StateOutput, Fincancials) VALUES (2601, 'Bestellung 26', 'BE', 1, 0), (2602, 'Rechnung 26', 'ER', 4, -1)
   ON CONFLICT DO NOTHING;
 -- Issue 78: a purchase credit note. A financial purchase type's sign is read as on the sales side: -1 an invoice
 -- (162 books it as "Eingangsrechnung", 050 credits the supplier), 1 a credit note (162's "Gutschrift", accounts swapped;
 -- 050 debits the supplier), 2 a cancellation.
-INSERT INTO tdPurchaseOrderTypes (OrderType, TypeDesc, StateOutput, Fincancials) VALUES (2603, 'Gutschrift 26', 4, 1) ON CONFLICT DO NOTHING;
+INSERT INTO tdPurchaseOrderTypes (OrderType, TypeDesc, TypeInitials, StateOutput, Fincancials) VALUES (2603, 'Gutschrift 26', 'GU', 4, 1) ON CONFLICT DO NOTHING;
 INSERT INTO tdPurchaseOrders (OrderID, OrderNumber, OrderType, SupplierID, SupplierNumber, Matchcode, CurrUnit, DivisionNr, BookingDate, BookingPeriod,
   OrderSum, TaxSum, OrderSumGross, OrderState) VALUES (2600051, 'B-26051', 2601, 2600001, '26001', 'Lief A', 'EUR', 1, '2019-01-10', 2019001, 70, 13.3, 83.3, 1),
   (2600052, 'R-26052', 2602, 2600002, '26002', 'Lief B', 'EUR', 1, '2019-01-11', 2019001, 36, 6.84, 42.84, 1) ON CONFLICT DO NOTHING;

@@ -51,7 +51,7 @@ namespace dorrador.BusinessTasks.Purchase.Orders
         }
 
         /// <summary>
-        /// Übernimmt Vorgangsart und Beschreibung aus tdPurchaseOrderTypes.
+        /// Übernimmt Vorgangsart, Beschreibung und Kürzel aus tdPurchaseOrderTypes.
         /// </summary>
         public bool gbInitOrderType(ClientInfo oClientInfo, int lOrderType)
         {
@@ -63,6 +63,7 @@ namespace dorrador.BusinessTasks.Purchase.Orders
             }
             oMember.set_Prop("OrderType", lOrderType);
             oMember.set_Prop("OrderTypeDesc", rs.get_Item("TypeDesc").sValue);
+            oMember.set_Prop("OrderTypeInitials", rs.get_Item("TypeInitials").sValue);
             return true;
         }
 
@@ -288,9 +289,6 @@ namespace dorrador.BusinessTasks.Purchase.Orders
         }
 
         /// <summary>
-        /// Setzt den Vorgang auf gedruckt (OrderState 2 wie im Verkauf) und meldet SetPrintedState.
-        /// </summary>
-        /// <summary>
         /// Nettogewicht des Vorgangs (NetWeightSum) aus Menge und Artikel-Nettogewicht der nicht gelöschten Artikelpositionen.
         /// </summary>
         public static bool gbCalcOrderNetWeight(ClientInfo oClientInfo, PurchaseOrder oOrder)
@@ -320,17 +318,18 @@ namespace dorrador.BusinessTasks.Purchase.Orders
         }
 
         /// <summary>
-        /// Setzt Lieferant, Lieferantennummer, Matchcode, Adresse, Währung (mit dem Kurs der Buchungsperiode), Steuerpflicht und Zahlungskondition des Lieferanten.
+        /// Setzt Lieferant, Lieferantennummer, Matchcode, Name und Anschrift, Adresse, Währung (mit dem Kurs der Buchungsperiode), Steuerpflicht und Zahlungskondition des Lieferanten.
         /// </summary>
         public static bool gbSetSupplier(ClientInfo oClientInfo, PurchaseOrder oOrder, int lSupplierID)
         {
-            // The supplier's matchcode is that of its address.
-            Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "s.*, a.Matchcode", "tdSuppliers s LEFT JOIN tdAddresses a ON a.AddressID=s.AddressID",
+            // The supplier's matchcode, name and address lines are those of its address, as 144's gbSetCustomer copies a customer's.
+            string[] sAddressFields = { "Matchcode", "Name1", "Name2", "Street", "Street2", "Country", "PostalCode", "City" };
+            Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "s.*, a." + string.Join(", a.", sAddressFields), "tdSuppliers s LEFT JOIN tdAddresses a ON a.AddressID=s.AddressID",
                 "s.SupplierID=" + lSupplierID.ToString());
             if (rs.EOF) return false;
             oOrder.oMember.set_Prop("SupplierID", lSupplierID);
             oOrder.oMember.set_Prop("SupplierNumber", rs.get_Item("SupplierNumber").sValue);
-            oOrder.oMember.set_Prop("Matchcode", rs.get_Item("Matchcode").sValue);
+            foreach (string sField in sAddressFields) oOrder.oMember.set_Prop(sField, rs.get_Item(sField).sValue);
             oOrder.oMember.set_Prop("AddressID", rs.get_Item("AddressID").lValue);
             if (DataTools.gbExistDBField(oClientInfo, "tdSuppliers", "CurrencyUnit") && rs.get_Item("CurrencyUnit").sValue != "")
                 oOrder.oMember.set_Prop("CurrUnit", rs.get_Item("CurrencyUnit").sValue);
@@ -493,7 +492,6 @@ namespace dorrador.BusinessTasks.Purchase.Orders
             {
                 if (!oOrder.gbLoad(oClientInfo, lRefOrderID)) return null;
                 oOrder.oMember.set_Prop("ReferenceOrderID", lRefOrderID);
-                oOrder.oMember.set_Prop("ReferenceOrderNumber", oOrder.oMember.get_sProp("OrderNumber"));
                 oOrder.oMember.set_Prop("OrderID", 0);
                 oOrder.oMember.set_Prop("OrderNumber", "");
                 oOrder.oMember.set_Prop("OrderDate", oClientInfo.oClientProperties.dtBookingDate);
@@ -518,7 +516,7 @@ namespace dorrador.BusinessTasks.Purchase.Orders
     {
         /// <summary>
         /// Speichert Kopf, Positionen (ohne die als gelöscht markierten), Varianten, Referenzen und Steuersummen. Gibt die OrderID zurück, 0 bei Fehler
-        /// (Meldung in oMember "Message"). bComplete = false speichert den Vorgang als nicht abgeschlossen (OrderState 0); ein abgeschlossener (OrderState 1)
+        /// (Meldung in oMember "Message"). bComplete = false speichert den Vorgang als nicht abgeschlossen (OrderState 0, nach einem abgeschlossenen 2); ein abgeschlossener (OrderState 1)
         /// bucht die Basismengen seiner Artikelpositionen auf deren Hauptpositionen (mbSavePositionState), schreibt Einkaufsstatistik und Historie (PurchaseStat), die eines früheren Speicherns werden vorher entfernt; ist seine Vorgangsart
         /// eine Finanzart, gehen offene Posten und Fibu-Übergabe mit (PurchaseOrderFinancials). Ohne Kurs einer Fremdwährung wird er nicht gespeichert.
         /// Vor und nach dem Speichern geht das Ereignis PurchaseOrder/Save (Parameter -1 = abgeschlossen, 0 = nicht) an die Handler.
@@ -542,8 +540,8 @@ namespace dorrador.BusinessTasks.Purchase.Orders
                 }
 
                 PurchaseOrderMethods.gbRecalcOrder(oClientInfo, oOrder);
-                // As 144's final save: a complete order is processed (OrderState 1), one saved incomplete is not.
-                oOrder.oMember.set_Prop("OrderState", bComplete ? 1 : 0);
+                // As 144's save: a complete order is processed (OrderState 1); one saved incomplete stays new (0), or is changed (2) once it was processed.
+                oOrder.oMember.set_Prop("OrderState", bComplete ? 1 : oOrder.lOrderID != 0 && oOrder.oMember.get_lProp("OrderState", 0) > 0 ? 2 : 0);
 
                 int lOrderID = oOrder.oMember.get_lProp("OrderID");
                 bool bNew = lOrderID == 0;
@@ -563,7 +561,7 @@ namespace dorrador.BusinessTasks.Purchase.Orders
 
                 // A financial order type: an order saved back incomplete loses its open items and waiting transfer entry.
                 int lFincancials = PurchaseOrderFinancials.glGetFincancials(oClientInfo, oOrder);
-                bool bWasComplete = !bNew && DataMethods.glGetDBValue(oClientInfo, "OrderState", "tdPurchaseOrders", "OrderID=" + lOrderID.ToString()) != 0;
+                bool bWasComplete = !bNew && DataMethods.glGetDBValue(oClientInfo, "OrderState", "tdPurchaseOrders", "OrderID=" + lOrderID.ToString() + " AND OrderState<>2") != 0;
                 if (!bComplete && !bNew && !PurchaseOrderFinancials.gbResetPurchaseOrderFinancials(oClientInfo, oOrder, lFincancials))
                 {
                     oOrder.oMember.set_Prop("Message", oClientInfo.oErrors.sErrText());

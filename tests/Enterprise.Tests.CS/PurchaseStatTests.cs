@@ -27,7 +27,7 @@ public class PurchaseStatTests
     static void mCreate(ClientInfo oClientInfo)
     {
         mDelete(oClientInfo);
-        foreach (string s in new[] { "tdAddresses (AddressID, Matchcode, Name1) VALUES (7070001, 'Lief 70A', 'Lieferant 70A'), (7070002, 'Lief 70B', 'Lieferant 70B')",
+        foreach (string s in new[] { "tdAddresses (AddressID, Matchcode, Name1, City) VALUES (7070001, 'Lief 70A', 'Lieferant 70A', 'Köln'), (7070002, 'Lief 70B', 'Lieferant 70B', 'Bonn')",
             "tdSuppliers (SupplierID, SupplierNumber, AddressID, CurrencyUnit, Taxation) VALUES (7070001, '70701', 7070001, 'EUR', 1), (7070002, '70702', 7070002, 'EUR', 1)",
             "tdProducts (ProductID, ProductNumber, Matchcode, Name1, BaseUnit, Taxation, BaseDecimals) VALUES (7070011, 'P-70701', 'Schraube', 'Schraube', 'Stk', 1, 3), (7070012, 'P-70702', 'Mutter', 'Mutter', 'Stk', 1, 0)",
             "tdProductUnits (ProductID, Unit, UnitConversion, UnitDecimals) VALUES (7070012, 'Karton', 10, 0), (7070012, 'Rolle', 2.5, 1), (7070012, 'Palette', 0, 0)",
@@ -232,7 +232,8 @@ public class PurchaseStatTests
         finally { mDelete(oClientInfo); }
     }
 
-    // Issue 89: a complete save marks the order processed (OrderState 1), not closed (OrderCompleted); saved incomplete it is 0 again.
+    // Issue 89: a complete save marks the order processed (OrderState 1), not closed (OrderCompleted). Issue 96: saved incomplete then,
+    // it is changed (2), as 144; complete again, processed, its quantity booked once. A new order saved incomplete is 0.
     [Fact]
     public void CompleteSaveMarksTheOrderProcessedNotClosed()
     {
@@ -244,6 +245,11 @@ public class PurchaseStatTests
             Assert.Equal(1, DataMethods.glGetDBValue(oClientInfo, "OrderState", "tdPurchaseOrders", "OrderID=" + lOrderID, -1));
             Assert.Equal(0, DataMethods.glGetDBValue(oClientInfo, "OrderCompleted", "tdPurchaseOrders", "OrderID=" + lOrderID, -1));
             glSaveAgain(oClientInfo, lOrderID, false);
+            Assert.Equal(2, DataMethods.glGetDBValue(oClientInfo, "OrderState", "tdPurchaseOrders", "OrderID=" + lOrderID, -1));
+            glSaveAgain(oClientInfo, lOrderID, true);
+            Assert.Equal(1, DataMethods.glGetDBValue(oClientInfo, "OrderState", "tdPurchaseOrders", "OrderID=" + lOrderID, -1));
+            Assert.Equal(4m, DataMethods.gcGetDBValue(oClientInfo, "State1", "tdPurchaseOrderMainPos", "InitialOrderID=" + lOrderID, 0));
+            lOrderID = glSave(oClientInfo, 7072, 7070002, false, (7070011, 4m, 10m));
             Assert.Equal(0, DataMethods.glGetDBValue(oClientInfo, "OrderState", "tdPurchaseOrders", "OrderID=" + lOrderID, -1));
         }
         finally { mDelete(oClientInfo); }
@@ -275,6 +281,27 @@ public class PurchaseStatTests
             Assert.Equal(10m, rs["State1"].cValue);
             Assert.Equal(4m, rs["State2"].cValue);
             Assert.Equal(0, rs["Completed1"].lValue);
+        }
+        finally { mDelete(oClientInfo); }
+    }
+
+    // Issue 96: a document made by goCreatePurchaseOrder has its type's initials and its supplier's name and address (093, 129 read
+    // them); one made from it keeps the source's ReferenceOrderNumber, the supplier's document number.
+    [Fact]
+    public void DocumentHasTypeInitialsAndSupplierAddressAndKeepsTheSuppliersDocumentNumber()
+    {
+        var oClientInfo = goSession();
+        mCreate(oClientInfo);
+        try
+        {
+            int lOrderID = glSave(oClientInfo, 7072, 7070001, true, (7070011, 4m, 10m));
+            DataMethods2.glDBExecute(oClientInfo, "UPDATE tdPurchaseOrders SET ReferenceOrderNumber='AB-70' WHERE OrderID=" + lOrderID);
+            PurchaseOrder oDelivery = PurchaseOrderMethods2.goCreatePurchaseOrder(oClientInfo, 7074, lOrderID.ToString());
+            int lDeliveryID = PurchaseOrderMethodsT.glSavePurchaseOrder(oClientInfo, oDelivery, true);
+            Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdPurchaseOrders", "OrderID IN (" + lOrderID + "," + lDeliveryID + ")", "", "OrderID");
+            Assert.Equal("B70 Lieferant 70A Köln AB-70", rs["OrderTypeInitials"].sValue + " " + rs["Name1"].sValue + " " + rs["City"].sValue + " " + rs["ReferenceOrderNumber"].sValue);
+            rs.MoveNext();
+            Assert.Equal("L70 Lieferant 70A Köln AB-70", rs["OrderTypeInitials"].sValue + " " + rs["Name1"].sValue + " " + rs["City"].sValue + " " + rs["ReferenceOrderNumber"].sValue);
         }
         finally { mDelete(oClientInfo); }
     }
