@@ -318,19 +318,30 @@ namespace dorrador.BusinessTasks.Purchase.Orders
         }
 
         /// <summary>
-        /// Setzt Lieferant, Lieferantennummer, Matchcode, Name und Anschrift, Adresse, Währung (mit dem Kurs der Buchungsperiode), Steuerpflicht und Zahlungskondition des Lieferanten.
+        /// Setzt Lieferant, Lieferantennummer, Matchcode, Name, Anschrift und Sprache, Adresse, Lieferantengruppe, Vertreter (mit seiner Gruppe), Kostenstelle, Kostenträger,
+        /// Lieferbedingung, Währung (mit dem Kurs der Buchungsperiode), Steuerpflicht und Zahlungskondition des Lieferanten; ein unbekannter Lieferant gibt false und eine Meldung.
         /// </summary>
         public static bool gbSetSupplier(ClientInfo oClientInfo, PurchaseOrder oOrder, int lSupplierID)
         {
-            // The supplier's matchcode, name and address lines are those of its address, as 144's gbSetCustomer copies a customer's.
-            string[] sAddressFields = { "Matchcode", "Name1", "Name2", "Street", "Street2", "Country", "PostalCode", "City" };
+            // The supplier's matchcode, name, address lines and language are those of its address, as 144's gbSetCustomer copies a customer's.
+            string[] sAddressFields = { "Matchcode", "Name1", "Name2", "Street", "Street2", "Country", "PostalCode", "City", "Language" };
             Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "s.*, a." + string.Join(", a.", sAddressFields), "tdSuppliers s LEFT JOIN tdAddresses a ON a.AddressID=s.AddressID",
                 "s.SupplierID=" + lSupplierID.ToString());
-            if (rs.EOF) return false;
+            if (rs.EOF)
+            {
+                oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Fehler bei der Ermittlung des Lieferanten."));
+                return false;
+            }
             oOrder.oMember.set_Prop("SupplierID", lSupplierID);
             oOrder.oMember.set_Prop("SupplierNumber", rs.get_Item("SupplierNumber").sValue);
             foreach (string sField in sAddressFields) oOrder.oMember.set_Prop(sField, rs.get_Item(sField).sValue);
             oOrder.oMember.set_Prop("AddressID", rs.get_Item("AddressID").lValue);
+            foreach (string sField in new[] { "SupplierGroup", "DeliveryCondition" }) oOrder.oMember.set_Prop(sField, rs.get_Item(sField).sValue);
+            foreach (string sField in new[] { "CostCenter", "CostObjective" }) oOrder.oMember.set_Prop(sField, rs.get_Item(sField).lValue);
+            // The supplier's representative is the order's, with his group, as 144 sets a customer's.
+            oOrder.oMember.set_Prop("RepresentativeID", rs.get_Item("Representative").lValue);
+            oOrder.oMember.set_Prop("RepresentativeGroup", DataMethods.gsGetDBValuePQ(oClientInfo, "RepresentativeGroup", "tdRepresentatives", "RepresentativeID=@RepresentativeID",
+                new QueryParams("RepresentativeID", rs.get_Item("Representative").lValue)));
             if (DataTools.gbExistDBField(oClientInfo, "tdSuppliers", "CurrencyUnit") && rs.get_Item("CurrencyUnit").sValue != "")
                 oOrder.oMember.set_Prop("CurrUnit", rs.get_Item("CurrencyUnit").sValue);
             oOrder.oMember.set_Prop("CurrRate", Currencies.gdCurrRate(oClientInfo, oOrder.oMember.get_dtProp("BookingDate"), oOrder.oMember.get_sProp("CurrUnit")));
@@ -347,9 +358,6 @@ namespace dorrador.BusinessTasks.Purchase.Orders
             return true;
         }
 
-        /// <summary>
-        /// Rechnet Positionssummen, Steuersummen je Steuerschlüssel und die Vorgangssummen neu; gelöschte Positionen (PosDeleted) zählen nicht.
-        /// </summary>
         /// <summary>
         /// Übernimmt die Merkmale des Projekts (tdAttributeValues, Entität 6100), die auch für Vorgänge (3000) gelten, als Attribute_-Eigenschaften.
         /// </summary>
@@ -371,6 +379,9 @@ namespace dorrador.BusinessTasks.Purchase.Orders
             return true;
         }
 
+        /// <summary>
+        /// Rechnet Positionssummen, Steuersummen je Steuerschlüssel und die Vorgangssummen neu; gelöschte Positionen (PosDeleted) zählen nicht.
+        /// </summary>
         public static bool gbRecalcOrder(ClientInfo oClientInfo, PurchaseOrder oOrder)
         {
             Dictionary<int, PurchaseOrderTax> dicTax = new Dictionary<int, PurchaseOrderTax>();
@@ -471,11 +482,7 @@ namespace dorrador.BusinessTasks.Purchase.Orders
     public class PurchaseOrderMethods2
     {
         /// <summary>
-        /// Neuer Vorgang der Vorgangsart; sReferenceOrderID gibt den Vorgang an, aus dem er entsteht (Lieferant und Positionen werden übernommen,
-        /// jede Position mit ReferencePosID = ihrer Quellposition; sie behält deren Hauptposition, hat aber noch nichts auf ihr gebucht).
-        /// </summary>
-        /// <summary>
-        /// Neuer Vorgang wie oben, für den Lieferanten lSupplierID (0: keiner); ein Quellvorgang wird immer ganz übernommen.
+        /// Neuer Vorgang wie unten, für den Lieferanten lSupplierID (0: keiner); ein Quellvorgang wird immer ganz übernommen.
         /// </summary>
         public static PurchaseOrder goCreatePurchaseOrder(ClientInfo oClientInfo, int lOrderType, string sReferenceOrderID, int lSupplierID, bool bFullCopy)
         {
@@ -484,6 +491,10 @@ namespace dorrador.BusinessTasks.Purchase.Orders
             return oOrder;
         }
 
+        /// <summary>
+        /// Neuer Vorgang der Vorgangsart; sReferenceOrderID gibt den Vorgang an, aus dem er entsteht (Lieferant und Positionen werden übernommen,
+        /// jede Position mit ReferencePosID = ihrer Quellposition; sie behält deren Hauptposition, hat aber noch nichts auf ihr gebucht).
+        /// </summary>
         public static PurchaseOrder goCreatePurchaseOrder(ClientInfo oClientInfo, int lOrderType, string sReferenceOrderID)
         {
             PurchaseOrder oOrder = new PurchaseOrder();

@@ -20,15 +20,17 @@ public class PurchaseStatTests
             "tdPurchaseOrderPos WHERE OrderID IN (SELECT OrderID FROM tdPurchaseOrders WHERE SupplierID IN (7070001, 7070002))",
             "tdPurchaseOrderTaxes WHERE OrderID IN (SELECT OrderID FROM tdPurchaseOrders WHERE SupplierID IN (7070001, 7070002))",
             "tdPurchaseOrders WHERE SupplierID IN (7070001, 7070002)", "tdPurchaseOrderTypes WHERE OrderType IN (7071, 7072, 7073, 7074)", "tdProductSuppliers WHERE ProductID=7070011",
-            "tdSuppliers WHERE SupplierID IN (7070001, 7070002)", "tdCurrencyRates WHERE CurrUnit='XPM'", "tdAddresses WHERE AddressID IN (7070001, 7070002)", "tdProducts WHERE ProductID IN (7070011, 7070012)", "tdProductUnits WHERE ProductID=7070012" })
+            "tdSuppliers WHERE SupplierID IN (7070001, 7070002)", "tdRepresentatives WHERE RepresentativeID=7070021", "tdCurrencyRates WHERE CurrUnit='XPM'", "tdAddresses WHERE AddressID IN (7070001, 7070002)", "tdProducts WHERE ProductID IN (7070011, 7070012)", "tdProductUnits WHERE ProductID=7070012" })
             DataMethods2.glDBExecute(oClientInfo, "DELETE FROM " + s);
     }
 
     static void mCreate(ClientInfo oClientInfo)
     {
         mDelete(oClientInfo);
-        foreach (string s in new[] { "tdAddresses (AddressID, Matchcode, Name1, City) VALUES (7070001, 'Lief 70A', 'Lieferant 70A', 'Köln'), (7070002, 'Lief 70B', 'Lieferant 70B', 'Bonn')",
-            "tdSuppliers (SupplierID, SupplierNumber, AddressID, CurrencyUnit, Taxation) VALUES (7070001, '70701', 7070001, 'EUR', 1), (7070002, '70702', 7070002, 'EUR', 1)",
+        foreach (string s in new[] { "tdAddresses (AddressID, Matchcode, Name1, City, Language) VALUES (7070001, 'Lief 70A', 'Lieferant 70A', 'Köln', 'E'), (7070002, 'Lief 70B', 'Lieferant 70B', 'Bonn', 'D')",
+            "tdSuppliers (SupplierID, SupplierNumber, AddressID, CurrencyUnit, Taxation, SupplierGroup, Representative, CostCenter, CostObjective, DeliveryCondition) VALUES " +
+                "(7070001, '70701', 7070001, 'EUR', 1, 'LG70', 7070021, 26500001, 26500001, 'frei Haus'), (7070002, '70702', 7070002, 'EUR', 1, NULL, 0, 0, 0, NULL)",
+            "tdRepresentatives (RepresentativeID, RepresentativeGroup) VALUES (7070021, 'VG70')",
             "tdProducts (ProductID, ProductNumber, Matchcode, Name1, BaseUnit, Taxation, BaseDecimals) VALUES (7070011, 'P-70701', 'Schraube', 'Schraube', 'Stk', 1, 3), (7070012, 'P-70702', 'Mutter', 'Mutter', 'Stk', 1, 0)",
             "tdProductUnits (ProductID, Unit, UnitConversion, UnitDecimals) VALUES (7070012, 'Karton', 10, 0), (7070012, 'Rolle', 2.5, 1), (7070012, 'Palette', 0, 0)",
             "tdProductSuppliers (ProductID, SupplierID, Price, PriceUnit, Discount) VALUES (7070011, 7070001, 310, 100, 10)",
@@ -285,10 +287,11 @@ public class PurchaseStatTests
         finally { mDelete(oClientInfo); }
     }
 
-    // Issue 96: a document made by goCreatePurchaseOrder has its type's initials and its supplier's name and address (093, 129 read
-    // them); one made from it keeps the source's ReferenceOrderNumber, the supplier's document number.
+    // Issues 96, 99: a document made by goCreatePurchaseOrder has its type's initials and its supplier's name, address, language,
+    // group, representative, cost center, cost objective and delivery condition (093, 114, 123, 129 read them); one made from it
+    // keeps the source's ReferenceOrderNumber, the supplier's document number. An unknown supplier is refused with a message.
     [Fact]
-    public void DocumentHasTypeInitialsAndSupplierAddressAndKeepsTheSuppliersDocumentNumber()
+    public void DocumentHasTypeInitialsAndSupplierValuesAndKeepsTheSuppliersDocumentNumber()
     {
         var oClientInfo = goSession();
         mCreate(oClientInfo);
@@ -302,6 +305,11 @@ public class PurchaseStatTests
             Assert.Equal("B70 Lieferant 70A Köln AB-70", rs["OrderTypeInitials"].sValue + " " + rs["Name1"].sValue + " " + rs["City"].sValue + " " + rs["ReferenceOrderNumber"].sValue);
             rs.MoveNext();
             Assert.Equal("L70 Lieferant 70A Köln AB-70", rs["OrderTypeInitials"].sValue + " " + rs["Name1"].sValue + " " + rs["City"].sValue + " " + rs["ReferenceOrderNumber"].sValue);
+            Assert.Equal("E LG70 7070021 VG70 26500001 26500001 frei Haus", string.Join(" ", System.Array.ConvertAll(new[] { "Language", "SupplierGroup", "RepresentativeID",
+                "RepresentativeGroup", "CostCenter", "CostObjective", "DeliveryCondition" }, sField => rs[sField].sValue)));
+            oClientInfo.oErrors.bClear();
+            Assert.Null(PurchaseOrderMethods2.goCreatePurchaseOrder(oClientInfo, 7072, "", 7070099, false));
+            Assert.Contains("Fehler bei der Ermittlung des Lieferanten.", oClientInfo.oErrors.sErrText());
         }
         finally { mDelete(oClientInfo); }
     }
