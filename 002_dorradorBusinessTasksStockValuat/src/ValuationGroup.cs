@@ -121,7 +121,7 @@ namespace dorrador.BusinessTasks.Stock.Valuation.ValuationGroup
 						for (i = j; i <= k; i++)
 						{
 							if (sIdentString.bIsNotNullOrEmpty()) sIdentString += ",";
-							sIdentString += sIdentsArray[i];
+							sIdentString += sIdentsArray[i].gs2Sql();
 						}
 
 						oRs = DataMethods.grsGetDBRecordset(oClientInfo, sTables, sFields,
