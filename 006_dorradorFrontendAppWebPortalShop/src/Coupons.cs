@@ -108,7 +108,8 @@ namespace dorrador.FrontendApp.WebPortal.Shop
             // Coupon als verbraucht setzen und Coupon Info in den ShoppingCart schreiben
             lNumberID = CouponMethods.glSetCouponUsed(oClientInfo, lNumberID, oPortalInfo.oLogInInfo.lAddressID, oPortalInfo.oLogInInfo.lContactID);
             //Bei Mehrfachgutscheinen kann gleichzeitig wieder der Anzahlwert zurückgesetzt werden, damit der Gutschein direkt wieder verfügbar ist
-            DataMethods2.glDBUpdate(oClientInfo, "tdCouponNumbers", "CouponUsed=0", "NumberID=" + lNumberID.ToString());
+            if (0 != DataMethods.glGetDBValue(oClientInfo, "MultiUse", "tdCouponNumbers INNER JOIN tdCoupons ON tdCoupons.CouponID=tdCouponNumbers.CouponID", "NumberID = " + lNumberID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData))
+                DataMethods2.glDBUpdate(oClientInfo, "tdCouponNumbers", "CouponUsed=0", "NumberID=" + lNumberID.ToString());
 
             DataMethods2.glDBUpdate(oClientInfo, "tdWPShoppingCartPos", "CouponNumberID=" + lNumberID.ToString() + ",TextInfo=" + DataTools.gsStr2Sql(sCouponNumber), "PosID=" + lPosID.ToString());
 

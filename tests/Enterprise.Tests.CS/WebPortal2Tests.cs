@@ -229,6 +229,41 @@ public class WebPortal2Tests : IClassFixture<AspSystemTests.WebApp>
         }
     }
 
+    // A single-use coupon stays used once redeemed, so another cart cannot take it again.
+    [Fact]
+    public void SingleUseCouponStaysUsedForTheNextCart()
+    {
+        var oClientInfo = goSession();
+        var oPortal = new PortalInfo(oClientInfo, 1, null);
+        int lCartID = dorrador.FrontendApp.WebPortal.Shop.ShoppingCartFunctions.glCreateShoppingCart(oPortal);
+        int lCartID2 = dorrador.FrontendApp.WebPortal.Shop.ShoppingCartFunctions.glCreateShoppingCart(oPortal);
+        DataMethods2.glDBExecute(oClientInfo, "UPDATE tdCouponNumbers SET CouponUsed=0 WHERE NumberID=96111");
+        var oCarts = new QueryParams("Cart", lCartID);
+        oCarts.AddParam("Cart2", lCartID2);
+        DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tdWPShoppingCartPos (PosID, ShoppingCartID, ProductID, Name1, Quantity, Price, PriceS, Unit) VALUES (8403, @Cart, 9471, 'Schraube', 3, 10, 30, 'Stk'), (8404, @Cart2, 9471, 'Schraube', 3, 10, 30, 'Stk')", oCarts);
+        try
+        {
+            oClientInfo.oErrors.bClear();
+            dorrador.FrontendApp.WebPortal.Shop.ShoppingCartFunctions.gbSetCurrentShoppingCart(oPortal, lCartID);
+            Assert.True(goPost(oClientInfo, 7, "Coupon_Value", "GS-96111").bExecuteCommand(73));
+            Assert.Equal("", oClientInfo.oErrors.sErrText());
+            Assert.Equal(-1, DataMethods.glGetDBValue(oClientInfo, "CouponUsed", "tdCouponNumbers", "NumberID=96111", 0));
+            dorrador.FrontendApp.WebPortal.Shop.ShoppingCartFunctions.gbSetCurrentShoppingCart(oPortal, lCartID2);
+            Assert.True(goPost(oClientInfo, 7, "Coupon_Value", "GS-96111").bExecuteCommand(73));
+            Assert.Contains("Gutschein schon verwendet", oClientInfo.oErrors.sErrText());
+            Assert.Equal(0, DataMethods.glGetDBCountPQ(oClientInfo, "tdWPShoppingCartPos", "ShoppingCartID=@Cart2 AND CouponNumberID=96111", oCarts));
+        }
+        finally
+        {
+            oClientInfo.oErrors.bClear();
+            dorrador.FrontendApp.WebPortal.Shop.ShoppingCartFunctions.gbSetCurrentShoppingCart(oPortal, 0);
+            DataMethods2.glDBDeletePQ(oClientInfo, "tdWPShoppingCartPos", "ShoppingCartID IN (@Cart,@Cart2)", oCarts);
+            DataMethods2.glDBDeletePQ(oClientInfo, "tdWPShoppingCarts", "ShoppingCartID IN (@Cart,@Cart2)", oCarts);
+            DataMethods2.glDBExecute(oClientInfo, "UPDATE tdCouponNumbers SET CouponUsed=0 WHERE NumberID=96111");
+            Toolfunctions.gbSetInfoText(oPortal, "");
+        }
+    }
+
     [Fact]
     public void RatingElementSavesAndUpdatesTheVisitorsRating()
     {
