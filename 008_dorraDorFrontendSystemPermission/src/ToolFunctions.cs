@@ -466,7 +466,7 @@ namespace dorraDor.FrontendSystem.Permission
                 sSql = dorrador.Sys.Tools.StringFunctions.Replace(sSql, "$1$", sGroup.gs2Sql(), true);
                 sSql = dorrador.Sys.Tools.StringFunctions.Replace(sSql, "$2$", sNewGroupUserInitials.gs2Sql(), true);
                 if (lMembertype == ToolFunctions.wfEnumMemberType.IsUser) {
-                    sSql = dorrador.Sys.Tools.StringFunctions.Replace(sSql, "$3$", (int)ToolFunctions.wfEnumMemberType.IsUser, true);
+                    sSql = dorrador.Sys.Tools.StringFunctions.Replace(sSql, "$3$", (int)ToolFunctions.wfEnumMemberType.IsGroup, true);
                 } else {
                     sSql = dorrador.Sys.Tools.StringFunctions.Replace(sSql, "$3$", (int)ToolFunctions.wfEnumMemberType.IsGroup, true);
                 }
@@ -664,10 +664,9 @@ namespace dorraDor.FrontendSystem.Permission
 
 			try
 			{
-				// As with sGroups above, the first value is overwritten. The IN list is built from
-				// sGroupInitials alone.
+				// The group and its subgroups are formatted as the IN list, so it is never empty.
 				string sGroups = dorrador.Sys.Permissions.PermissionInfos.gsGetGroupGroupMembers(oClientInfo, sGroupInitials);
-				sGroups = dorrador.Sys.Permissions.PermissionInfos.gsGroupsSQLFormat(sGroupInitials);
+				sGroups = dorrador.Sys.Permissions.PermissionInfos.gsGroupsSQLFormat(sGroupInitials + ";" + sGroups);
 				
 				// Only user members (MemberType 0) are selected. The left join keeps members that
 				// have no tsDatabaseUsers row, with an empty UserDesc.

@@ -28,6 +28,32 @@ public class PermissionAdminTests
         Assert.False(ToolFunctions.gbCheckGroupLoop(oClientInfo, sParent, sOther));
     }
 
+    // A group made under a parent with a user as its first member: the user counts among the
+    // parent's users through the subgroup, and a group without subgroups lists its own users.
+    [Fact]
+    public void RecursiveGroupUsersTakeInTheUsersOfTheSubgroups()
+    {
+        ClientInfo oClientInfo = goSession();
+        string sParent = ToolFunctions.gsAddNewGroup(oClientInfo, "Testgruppe Rekursiv");
+        string sChild = ToolFunctions.gsAddNewGroup(oClientInfo, "Testgruppe Rekursiv Nord", sParent, "EMP", ToolFunctions.wfEnumMemberType.IsUser);
+        var oParams = new QueryParams("Parent", sParent);
+        oParams.AddParam("Child", sChild);
+        try
+        {
+            Assert.True(DataMethods.gbDBExistsPQ(oClientInfo, "UserGroup", "tsUserGroupMembers", "UserGroup=@Parent AND MemberName=@Child AND MemberType=-1", oParams));
+            foreach (string sGroup in new[] { sParent, sChild })
+            {
+                var rs = ToolFunctions.grsGetRecursiveGroupUsers(oClientInfo, sGroup);
+                Assert.Equal(new[] { "EMP" }, gasColumn(rs, "UserInitials"));
+            }
+        }
+        finally
+        {
+            DataMethods2.glDBDeletePQ(oClientInfo, "tsUserGroupMembers", "UserGroup IN (@Parent,@Child)", oParams);
+            DataMethods2.glDBDeletePQ(oClientInfo, "tsUserGroups", "UserGroupInitials IN (@Parent,@Child)", oParams);
+        }
+    }
+
     // A workplace task right granted to a group with its menu children, set to OK and then taken
     // back: the group's member sees the menu items in the workplace tree only while it stands.
     [Fact]
