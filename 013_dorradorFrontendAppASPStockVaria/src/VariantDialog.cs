@@ -635,7 +635,7 @@ namespace dorrador.FrontendApp.ASPStockVariants
                             // lDec. The overload without bExists is used, so a missing price
                             // appears as the value returned, not as an empty field.
                             sb.bAppend("<TD class=\"entryField\" width=\"40%\"><INPUT TYPE=TEXT style=\"text-align:right;width:100%\" ID=txtPrice" + arrValid[lOrder] + " NAME=txtPrice" + arrValid[lOrder] + " OnChange=\"SetDirty()\" VALUE=" + DataTypeFunctions.gsFormatNumber(StockVariant.gcGetVariantPrice(oClientInfo, lProductID, StockVariant.glGetVariantID(oClientInfo, lProductID, arrValid[lOrder]), lAddID, lDialogType), 2) + "></INPUT></TD>" + StringFunctions.vbCrLf());
-                            sb.bAppend("<TD class=\"entryField\" width=\"10%\" ALIGN=\"center\"><BUTTON ID=cmdtxt" + arrValid[lOrder] + " NAME=cmdtxt" + arrValid[lOrder] + " OnClick=\"mPriceListClick('" + arrValid[lOrder] + "';return false;\")>...</BUTTON>" + StringFunctions.vbCrLf());
+                            sb.bAppend("<TD class=\"entryField\" width=\"10%\" ALIGN=\"center\"><BUTTON ID=cmdtxt" + arrValid[lOrder] + " NAME=cmdtxt" + arrValid[lOrder] + " OnClick=\"mPriceListClick('" + arrValid[lOrder] + "');return false;\">...</BUTTON>" + StringFunctions.vbCrLf());
                             sb.bAppend("<INPUT TYPE=Text style=\"display:none\" ID=txtPriceList" + arrValid[lOrder] + " NAME=txtPriceList" + arrValid[lOrder] + " ></INPUT>" + StringFunctions.vbCrLf());
                             sb.bAppend("</TD>" + StringFunctions.vbCrLf());
                             sb.bAppend("</TR>" + StringFunctions.vbCrLf());
@@ -1108,7 +1108,7 @@ namespace dorrador.FrontendApp.ASPStockVariants
                             sb.bAppend("<TR>" + StringFunctions.vbCrLf());
                             sb.bAppend("<TD class=\"entryField\" width=\"50%\"><DIV ID=div" + arrValid[lOrder] + " NAME=div" + arrValid[lOrder] + ">" + StockVariant.gsGetVariantDescCombination(oClientInfo, arrValid[lOrder]) + "</DIV></TD>" + StringFunctions.vbCrLf());
                             sb.bAppend("<TD class=\"entryField\" width=\"40%\"><INPUT TYPE=TEXT style=\"text-align:right;width:100%\" ID=txtDiscount" + arrValid[lOrder] + " NAME=txtDiscount" + arrValid[lOrder] + " OnChange=\"SetDirty()\" VALUE=" + DataTypeFunctions.gsFormatNumber(StockVariant.gcGetVariantDiscount(oClientInfo, lProductID, StockVariant.glGetVariantID(oClientInfo, lProductID, arrValid[lOrder]), lAddID, lDialogType), 2) + "></INPUT></TD>" + StringFunctions.vbCrLf());
-                            sb.bAppend("<TD class=\"entryField\" width=\"10%\" ALIGN=\"center\"><BUTTON ID=cmdtxt" + arrValid[lOrder] + " NAME=cmdtxt" + arrValid[lOrder] + " OnClick=\"mDiscountListClick('" + arrValid[lOrder] + "';return false;\")>...</BUTTON>" + StringFunctions.vbCrLf());
+                            sb.bAppend("<TD class=\"entryField\" width=\"10%\" ALIGN=\"center\"><BUTTON ID=cmdtxt" + arrValid[lOrder] + " NAME=cmdtxt" + arrValid[lOrder] + " OnClick=\"mDiscountListClick('" + arrValid[lOrder] + "');return false;\">...</BUTTON>" + StringFunctions.vbCrLf());
                             sb.bAppend("<INPUT TYPE=Text style=\"display:none\" ID=txtDiscountList" + arrValid[lOrder] + " NAME=txtDiscountList" + arrValid[lOrder] + " ></INPUT>" + StringFunctions.vbCrLf());
                             sb.bAppend("</TD>" + StringFunctions.vbCrLf());
                             sb.bAppend("</TR>" + StringFunctions.vbCrLf());
@@ -1712,11 +1712,12 @@ namespace dorrador.FrontendApp.ASPStockVariants
                 return "";
             }
             oNode = oXMLDialog.selectSingleNode("//DlgParams");
-            // Only fields whose name starts with "txt" count, except txtStock... and txtXMLValue.
+            // Only fields whose name starts with "txt" count, except txtStock..., txtAll...,
+            // txtHAll... and txtXMLValue.
             // The rest of the name is the combination key, e.g. "txt3-7_5-2" gives "3-7_5-2".
             foreach (XmlNode oNode2 in oNode.childNodes())
             {
-                if (!(StringFunctions.Left(oNode2.nodeName, 8) == "txtStock"))
+                if (!(StringFunctions.Left(oNode2.nodeName, 8) == "txtStock") && !(StringFunctions.Left(oNode2.nodeName, 6) == "txtAll") && !(StringFunctions.Left(oNode2.nodeName, 7) == "txtHAll"))
                 {
                     if (!(StringFunctions.Left(oNode2.nodeName, 11) == "txtXMLValue"))
                     {
