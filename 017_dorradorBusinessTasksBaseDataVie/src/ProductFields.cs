@@ -118,7 +118,7 @@ namespace dorrador.BusinessTasks.Base.DataView.DataViews
 				}
 				
 				// If no needed field is in dataview, return
-				if (!(bDoPrice || bDoAvailable))
+				if (!(bDoPrice || bDoAvailable || bDoFirstVariantID))
 					return;
 
 				// Vorbereitungen fuer Preise
