@@ -150,6 +150,7 @@ namespace dorrador.BusinessTasks.Base.DataView.DataViews
                 }
                 oDataView.rsData.MoveNext();
             }
+            oDataView.rsData.MoveFirst();
             bError = false;
             sMsg = "";
         }

@@ -134,8 +134,10 @@ namespace dorrador.BusinessTasks.Base.DataView.DataViews
             sCurrSign = DataMethods.gsGetDBValue(oClientInfo, "CurrSign", "tdCurrencies", "CurrUnit=" + sCurrUnit.gs2Sql(),
                                                  "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
+            bool bRowsRead = false;
             while (!oDataView.rsData.EOF)
             {
+                bRowsRead = true;
                 int nProductID;
                 nProductID = oDataView.rsData.get_Item("PK_ShoppingCartTemp").lValue;
 
@@ -206,6 +208,8 @@ namespace dorrador.BusinessTasks.Base.DataView.DataViews
                 }
                 oDataView.rsData.MoveNext();
             }
+            if (bRowsRead)
+                oDataView.rsData.MoveFirst();
             bError = false;
             sMsg = "";
         }
