@@ -108,10 +108,9 @@ namespace dorrador.BusinessTasks.Base.Updates.Users
                 }
             }
 
-            // The last edition is flushed here unless it already appears past the first position
-            // of the result.
+            // The last edition is flushed here unless the result already holds an entry of it.
             if (Extensions.bIsNotNullOrEmpty(sLastEditionKz))
-                if (StringFunctions.InStr(1, sResult, sLastEditionKz, true) <= 1)
+                if (StringFunctions.InStr(1, sResult, "," + sLastEditionKz, true) < 1)
                     sResult += "," + StringFunctions.Left(sLastEditionKz, 3) + DataTypeFunctions.gsCStr(nEditionBits);
 
             // Drops the leading comma, so ",0105,0203" becomes "0105,0203".

@@ -698,6 +698,19 @@ public class DialogSavePagesTests : IClassFixture<AspSystemTests.WebApp>
         mDeleteUsers(oClientInfo);
     }
 
+    // 022 Users page 1: the last edition is stored even when its number stands inside an earlier
+    // entry (edition 103 after edition 010 with the bits 1 and 2, stored as "0103").
+    [Fact]
+    public void LastEditionIsStoredWhenAnEarlierEntryHoldsItsDigits()
+    {
+        var oClientInfo = goSession();
+        mDeleteUsers(oClientInfo);
+        Assert.Equal("BA001", gsSaved("Users", "<txtUserName>Baum Otto</txtUserName>"));
+        Assert.Equal("BA001", gsSaved("Users", "<txtXmlMasterPage3><DlgParams><Edt010/><Edt0101>-1</Edt0101><Edt0102>-1</Edt0102><Edt103/><Edt1031>-1</Edt1031></DlgParams></txtXmlMasterPage3>", "BA001", lPage: 1));
+        Assert.Equal("0103,1031", DataMethods.gsGetDBValue(oClientInfo, "Edition", "tsUserEditions", "UserName='BA001'"));
+        mDeleteUsers(oClientInfo);
+    }
+
     static void mDeleteUsers(ClientInfo oClientInfo)
     {
         foreach (string sTable in new[] { "tsUsers", "tsDatabaseUsers" }) DataMethods2.glDBDelete(oClientInfo, sTable, "UserInitials LIKE 'BA0%'");
