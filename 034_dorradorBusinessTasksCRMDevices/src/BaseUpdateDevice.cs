@@ -92,7 +92,7 @@ namespace dorrador.BusinessTasks.CRM.Devices
             lCustID = (Int32)XmlFunctions.glGetXMLTextValue(oUpdate.sXmlNewValues, "//txtCustomerID");
             // With no matching tdProductCustomers row the value is written as empty text into the
             // field.
-            sCustomerProdFieldValue = DataMethods.gsGetDBValue(oClientInfo, ("DISTINCT " + sCustomerProdFieldName), "tdProductCustomers", "ProductID=" + lProdID.ToString() + " AND CustomerID=" + lCustID.ToString());                        
+            sCustomerProdFieldValue = global::System.Security.SecurityElement.Escape(DataMethods.gsGetDBValue(oClientInfo, ("DISTINCT " + sCustomerProdFieldName), "tdProductCustomers", "ProductID=" + lProdID.ToString() + " AND CustomerID=" + lCustID.ToString()));
 
             
 
