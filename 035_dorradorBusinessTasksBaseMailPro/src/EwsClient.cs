@@ -633,6 +633,10 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
                     DataMethods2.glDBUpdatePQ(oClientInfo, "tdMailFolders", "MailFolderName=@Name,MailFolderDesc=@Name", "MailFolderID=" + lFolderID.ToString(), new QueryParams("Name", sNewFolderName));
 
                 }
+                else
+                {
+                    return false;
+                }
             }
             finally
             {
@@ -775,7 +779,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
                     // The delete is permanent in a deleted-items folder, when DeleteComplete is
                     // present, or when Permanent is set.
                     bool bDeletePermanently = oFolder.get_bProp("EwsDeletedFolder", false) || ((oParams != null) && (oParams.bPropExists("DeleteComplete") || oParams.get_bProp("Permanent", false)));
-                    handler.bDeleteMessage(sMessageUid, bDeletePermanently);
+                    bool bDeleted = handler.bDeleteMessage(sMessageUid, bDeletePermanently);
                     // The local copy is only changed when MoveToTrash or DeleteComplete is passed;
                     // otherwise just the server message is deleted.
                     if ((oParams != null) && (oParams.bPropExists("MoveToTrash") || oParams.bPropExists("DeleteComplete")))
@@ -790,6 +794,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
                             DBFunctions.gbDeleteMailComplete(oClientInfo, lMailID, sOwner);
                         }
                     }
+                    return bDeleted;
                 }
             }
             catch (Exception exception)
@@ -1506,10 +1511,11 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
             ClientInfo oClientInfo = (ClientInfo)array.GetValue(0);
             int lFolderID = (int)array.GetValue(1);
             MailMessage oMailMessage = (MailMessage)array.GetValue(2);
+            EwsHandler handler = null;
             try
             {
                 DynamicObject oFolder = EwsDBFunctions.goLoadFolderProperties(oClientInfo, lFolderID);
-                EwsHandler handler = new EwsHandler(oClientInfo);
+                handler = new EwsHandler(oClientInfo);
                 if (handler.bTryLogin(oFolder, 3))
                 {
                     string sEwsFolderId = oFolder.get_sProp("EwsFolderId", "");
@@ -1531,6 +1537,10 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
                 MailTools.MailTools.gbAddMailErrorLog(oClientInfo, lFolderID, str2, Dictionary.gsTranslate(oClientInfo, "Fehler bei Mailversand"));
                 oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.Error);
                 oClientInfo.oErrors.bAdd(exception.Message);
+            }
+            finally
+            {
+                handler?.gbLogout(true);
             }
         }
 

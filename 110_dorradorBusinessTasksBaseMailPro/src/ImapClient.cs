@@ -709,6 +709,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Imap
                     OutSqlMethods2.glDBUpdate(oClientInfo, "tdMailFolders", sSql, "MailFolderID=" + lFolderID.ToString());
 
                 }
+                else return false;
             }
             finally
             {
@@ -716,7 +717,6 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Imap
                     MailClient.gbLogout(true);
             }
 
-            // Also reached when the login fails, so true does not prove that anything was renamed.
             return true;
         }
 
