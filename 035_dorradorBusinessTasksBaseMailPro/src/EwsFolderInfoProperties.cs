@@ -64,7 +64,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
         /// <returns></returns>
         public override int GetHashCode()
         {
-            return Name.GetHashCode();
+            return StringComparer.CurrentCultureIgnoreCase.GetHashCode(Name);
         }
 
         /// <summary>
