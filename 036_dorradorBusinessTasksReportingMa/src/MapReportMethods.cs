@@ -387,6 +387,7 @@ namespace dorrador.BusinessTasks.Reporting.MapReports
 				Thread.Sleep(2000);
 
 			string sRequestURL = "https://nominatim.openstreetmap.org/search?format=xml&email=geo-support@mailhost.example&q=" + sAddress + "&limit=1";
+			bool bOK = false;
 			var oParameters = new Sys.Tools.DynamicObject();
 			oParameters.set_Prop("AdressID", lAddressID);
 			oParameters.set_Prop("URL", sRequestURL);
@@ -441,6 +442,7 @@ namespace dorrador.BusinessTasks.Reporting.MapReports
 									cLong = oParameters.get_cProp("Long", 0M);
 
 									mWriteMapRequestLog(oClientInfo, lAddressID, sRequestURL, oStopWatch.ElapsedMilliseconds, sResponse, "OK");
+									bOK = true;
 								}
 								catch (Exception exx)
 								{
@@ -452,7 +454,7 @@ namespace dorrador.BusinessTasks.Reporting.MapReports
 								//wenn mit Straßenangabe nichts gefunden wird, funzt die Suche ohne Straße manchmal doch
 								if (sStreet.Length > 0)
 								{
-									gbGetCoordinatesNominatim(oClientInfo, lAddressID, "", sPostalCode, sCity, sCountry, ref cLat, ref cLong);
+									bOK = gbGetCoordinatesNominatim(oClientInfo, lAddressID, "", sPostalCode, sCity, sCountry, ref cLat, ref cLong);
 								}
 								else
 									mWriteMapRequestLog(oClientInfo, lAddressID, sRequestURL, oStopWatch.ElapsedMilliseconds, sResponse, "kein results");
@@ -475,7 +477,7 @@ namespace dorrador.BusinessTasks.Reporting.MapReports
 				oClientInfo.oErrors.bAdd("Geo-Daten-Abruf: Fehler beim Abruf: " + err.Message);
 				return false;
 			}
-			return true;
+			return bOK;
 		}
 
 
