@@ -1137,12 +1137,7 @@ namespace dorrador.BusinessTasks.Reporting.ChiefInfo
 					sQry = StringFunctions.Replace(sQry, "s.SourceName", "so.OrderSource", false);
 					sClause = StringFunctions.Replace(sClause, "s.SourceName", "so.OrderSource", false);
 
-					if (sTableFilter.bIsNullOrEmpty())
-					{
-						// tdSalesOrders is added only when no filter table was listed. A
-						// salesordersources filter supplies the so join through its clause text.
-						sQry += "tdSalesOrders AS so, ";
-					}
+					sQry += "tdSalesOrders AS so, ";
 					sClause = DataTools.gsClauseAnd(sClause, "(s.OrderID=so.OrderID) AND (so.OrderSource is not null)");
 				}
 
@@ -1835,6 +1830,9 @@ namespace dorrador.BusinessTasks.Reporting.ChiefInfo
 			bool bEntityTable = false;
 			// Any value other than "0", including an empty one, counts as a comparison for the
 			// filter clauses. The switch below, however, handles only "0", "1" and "2".
+			// Matrix mode shows no comparison columns, so the count ignores them as the body does.
+			if (XmlFunctions.gsGetXMLText(sParams, "chkMatrix", "").bIsNotNullOrEmpty())
+				sCompareValues = "0";
 			bool bCompare = sCompareValues != "0";
 			mGetFilterData(ref oClientInfo, ref bGroupStatTable, ref sTableStat, ref sTableBudget, ref bEntityTable, ref bNeedsEntityField, ref sTableEntity, ref bAddressCustomers, ref bAddressRepresentatives, ref bOrderSource, ref sTableFilter, ref bCompare, ref sQryFilter);
 			switch (sCompareValues)
@@ -1861,10 +1859,7 @@ namespace dorrador.BusinessTasks.Reporting.ChiefInfo
 						sQry = StringFunctions.Replace(sQry, "s.SourceName", "so.OrderSource", false);
 						sQryFilter = StringFunctions.Replace(sQryFilter, "s.SourceName", "so.OrderSource", false);
 
-						if (sTableFilter.bIsNullOrEmpty())
-						{
-							sQry += "tdSalesOrders AS so, ";
-						}
+						sQry += "tdSalesOrders AS so, ";
 						sQryFilter = DataTools.gsClauseAnd(sQryFilter, "(so.OrderID=s.OrderID) AND (so.OrderSource is not null)");
 					}
 
@@ -2109,12 +2104,12 @@ namespace dorrador.BusinessTasks.Reporting.ChiefInfo
                     lMatrixColCount += lColCount;
                     if (lMatrixColCount > MAXCOLS)
                     {
-                        // The id uses the running cost, not the column index, matching the running
-                        // count in the body subqueries. Both loops must advance identically.
-                        oRptHeader.gAddItem("100", "...", wfEnumAligns.wfAlgRight, "Col" + lMatrixColCount.ToString(), 0);
+                        // The id is the column index derived from the running cost, matching the
+                        // field position in the footer. Both loops must advance identically.
+                        oRptHeader.gAddItem("100", "...", wfEnumAligns.wfAlgRight, "Col" + (lMatrixColCount / lColCount).ToString(), 0);
                         break;
                     }
-                    oRptHeader.gAddItem("100", vntMatrixCol, wfEnumAligns.wfAlgRight, "Col" + lMatrixColCount.ToString(), 0);
+                    oRptHeader.gAddItem("100", vntMatrixCol, wfEnumAligns.wfAlgRight, "Col" + (lMatrixColCount / lColCount).ToString(), 0);
                 }
                 oRptHeader.gAddItem("100", asColHeader[2], wfEnumAligns.wfAlgRight, "Sum", 1);
             }
@@ -2486,7 +2481,7 @@ namespace dorrador.BusinessTasks.Reporting.ChiefInfo
 									sQryField = sQryField + ", (SUM(s.Quantity)*100) AS QuantityDiff";
 									if (sRowOrder == "QuantityDiff")
 									{
-										sQryOrderField += ", CASE ISNULL(SUM(c.Quantity),0) WHEN 0 THEN 0 ELSE (SUM(s.Quantity)*100)/SUM(c.Quantity) END AS QuantityDiffOrder";
+										sQryOrderField += ", CASE ISNULL(SUM(c.QuantityBudget),0) WHEN 0 THEN 0 ELSE (SUM(s.Quantity)*100)/SUM(c.QuantityBudget) END AS QuantityDiffOrder";
 										sRowOrder = "QuantityDiffOrder";
 									}
 									break;
@@ -2494,7 +2489,7 @@ namespace dorrador.BusinessTasks.Reporting.ChiefInfo
 									sQryField = sQryField + ", ((SUM(s.Quantity)-SUM(c.QuantityBudget))*100) AS QuantityDiff";
 									if (sRowOrder == "QuantityDiff")
 									{
-										sQryOrderField += ", CASE ISNULL(SUM(c.Quantity),0) WHEN 0 THEN 0 ELSE ((SUM(s.Quantity)-SUM(c.QuantityBudget))*100)/SUM(c.Quantity) END AS QuantityDiffOrder";
+										sQryOrderField += ", CASE ISNULL(SUM(c.QuantityBudget),0) WHEN 0 THEN 0 ELSE ((SUM(s.Quantity)-SUM(c.QuantityBudget))*100)/SUM(c.QuantityBudget) END AS QuantityDiffOrder";
 										sRowOrder = "QuantityDiffOrder";
 									}
 									break;
@@ -2567,7 +2562,7 @@ namespace dorrador.BusinessTasks.Reporting.ChiefInfo
 									sQryField += ", (SUM(s.Turnover)*100) AS TurnoverDiff";
 									if (sRowOrder == "TurnoverDiff")
 									{
-										sQryOrderField += ", CASE ISNULL(SUM(c.Turnover),0) WHEN 0 THEN 0 ELSE (SUM(s.Turnover)*100)/SUM(c.Turnover) END AS TurnoverDiffOrder";
+										sQryOrderField += ", CASE ISNULL(SUM(c.TurnoverBudget),0) WHEN 0 THEN 0 ELSE (SUM(s.Turnover)*100)/SUM(c.TurnoverBudget) END AS TurnoverDiffOrder";
 										sRowOrder = "TurnoverDiffOrder";
 									}
 									break;
@@ -2575,7 +2570,7 @@ namespace dorrador.BusinessTasks.Reporting.ChiefInfo
 									sQryField += ", ((SUM(s.Turnover)-SUM(c.TurnoverBudget))*100) AS TurnoverDiff";
 									if (sRowOrder == "TurnoverDiff")
 									{
-										sQryOrderField += ", CASE ISNULL(SUM(c.Turnover),0) WHEN 0 THEN 0 ELSE ((SUM(s.Turnover)-SUM(c.TurnoverBudget))*100)/SUM(c.Turnover) END AS TurnoverDiffOrder";
+										sQryOrderField += ", CASE ISNULL(SUM(c.TurnoverBudget),0) WHEN 0 THEN 0 ELSE ((SUM(s.Turnover)-SUM(c.TurnoverBudget))*100)/SUM(c.TurnoverBudget) END AS TurnoverDiffOrder";
 										sRowOrder = "TurnoverDiffOrder";
 									}
 									break;
@@ -2648,7 +2643,7 @@ namespace dorrador.BusinessTasks.Reporting.ChiefInfo
 									sQryField += ", (SUM(s.Revenue)*100) AS RevenueDiff";
 									if (sRowOrder == "RevenueDiff")
 									{
-										sQryOrderField += ", CASE ISNULL(SUM(c.Revenue),0) WHEN 0 THEN 0 ELSE (SUM(s.Revenue)*100)/SUM(c.Revenue) END AS RevenueDiffOrder";
+										sQryOrderField += ", CASE ISNULL(SUM(c.RevenueBudget),0) WHEN 0 THEN 0 ELSE (SUM(s.Revenue)*100)/SUM(c.RevenueBudget) END AS RevenueDiffOrder";
 										sRowOrder = "RevenueDiffOrder";
 									}
 									break;
@@ -2656,7 +2651,7 @@ namespace dorrador.BusinessTasks.Reporting.ChiefInfo
 									sQryField += ", ((SUM(s.Revenue)-SUM(c.RevenueBudget))*100) AS RevenueDiff";
 									if (sRowOrder == "RevenueDiff")
 									{
-										sQryOrderField += ", CASE ISNULL(SUM(c.Revenue),0) WHEN 0 THEN 0 ELSE ((SUM(s.Revenue)-SUM(c.RevenueBudget))*100)/SUM(c.Revenue) END AS RevenueDiffOrder";
+										sQryOrderField += ", CASE ISNULL(SUM(c.RevenueBudget),0) WHEN 0 THEN 0 ELSE ((SUM(s.Revenue)-SUM(c.RevenueBudget))*100)/SUM(c.RevenueBudget) END AS RevenueDiffOrder";
 										sRowOrder = "RevenueDiffOrder";
 									}
 									break;
@@ -2775,10 +2770,7 @@ namespace dorrador.BusinessTasks.Reporting.ChiefInfo
 						sQryFilter = StringFunctions.Replace(sQryFilter, "s.SourceName", "so.OrderSource", false);
 						sQryGroupBy = StringFunctions.Replace(sQryGroupBy, "s.SourceName", "so.OrderSource", false);
 
-						if (sTableFilter.bIsNullOrEmpty())
-						{
-							sQry += "tdSalesOrders AS so, ";
-						}
+						sQry += "tdSalesOrders AS so, ";
 						sQryFilter = DataTools.gsClauseAnd(sQryFilter, "(s.OrderID=so.OrderID) AND (so.OrderSource is not null)");
 					}
 
@@ -2902,10 +2894,10 @@ namespace dorrador.BusinessTasks.Reporting.ChiefInfo
 						sQryFilter = StringFunctions.Replace(sQryFilter, "s.SourceName", "so.OrderSource", false);
 						sQryGroupBy = StringFunctions.Replace(sQryGroupBy, "s.SourceName", "so.OrderSource", false);
 
-						if (sTableEntity == "tdSalesOrders")
+						if (!bEntityTable)
 						{
-							sQry += "SELECT OrderID,OrderSource FROM tdSalesOrders) AS so, ";
-							sQryFilter = DataTools.gsClauseAnd(sQryFilter, "(so.OrderID=s.OrderID) AND (so.OrderSource is not null)");
+							sQry += "(SELECT OrderID,OrderSource FROM tdSalesOrders) AS so, ";
+							sQryFilter = DataTools.gsClauseAnd(sQryFilter, "(so.OrderID=ISNULL(s.OrderID,c.OrderID)) AND (so.OrderSource is not null)");
 						}
 						else
 						{
