@@ -153,11 +153,11 @@ namespace dorrador.BusinessTasks.Reporting.ChiefInfo
 				// st.CustomerID = st2.CustomerID.
 				sClauseSub=gsClauseAnd(sClauseSub, saGroupCols[lShowMode]+" = "+
 					Replace(saGroupCols[lShowMode], "st.", "st2.", true));
-				sColumnsPrev="(SELECT SUM(Turnover) FROM "+sTableSales+" WHERE "+sClauseSub+"), ";
+				sColumnsPrev="(SELECT SUM(Turnover) FROM "+sTableSales+" WHERE "+sClauseSub+") AS SumTurnoverPrev, ";
 				sClauseSub = Replace(sClauseSales, "st.", "st2.", true);
 				sClauseSub = gsClauseAnd(sClauseSub, saGroupCols[lShowMode] + " = " + 
 					Replace(saGroupCols[lShowMode], "st.", "st2.", true));
-				sColumnsSales = "(SELECT SUM(Turnover) FROM " + sTableSales + " WHERE " + sClauseSub + "), ";
+				sColumnsSales = "(SELECT SUM(Turnover) FROM " + sTableSales + " WHERE " + sClauseSub + ") AS SumTurnover, ";
 			}
 			else
 			{
@@ -282,7 +282,7 @@ namespace dorrador.BusinessTasks.Reporting.ChiefInfo
 				// The upper bound is exclusive on the following day, so sales with a time on the
 				// end date are included, e.g. an end of 31 March gives < 1 April.
 				sClauseDates = gsClauseAnd(sClauseDates, "st.SalesDate<" + gsDate2Sql(dtDateTo.AddDays(1)));
-				if(bPrevYear)
+				if(bPrevYear || bBoth)
 					dtDateTo=dtDateTo.AddYears(-1);
 				sClauseDatesPrev = gsClauseAnd(sClauseDatesPrev, "st.SalesDate<" + gsDate2Sql(dtDateTo.AddDays(1)));
 			}
