@@ -79,8 +79,10 @@ namespace dorrador.BusinessTasks.Reporting.CMS
 			if (!Regex.IsMatch(strOrder, OrderListPattern, RegexOptions.IgnoreCase))
 				strOrder = string.Empty;
 			Recordset rs = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, iPageSize, strFields, strTables, strClause, "", strOrder, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+			bool bHasRows = false;
 			while (!(rs.EOF))
 			{
+				bHasRows = true;
 				//fill detail
 				if (rs["HIDDENLogValue"].sValue.bIsNotNullOrEmpty())
 				{
@@ -91,6 +93,8 @@ namespace dorrador.BusinessTasks.Reporting.CMS
 				}
 				rs.MoveNext();
 			}
+			if (bHasRows)
+				rs.MoveFirst();
 			return rs;
 		}
 		//===================================================================================
