@@ -215,10 +215,10 @@ namespace dorrador.BusinessTasks.Reporting.HRM
                     sDateTo = sDateTo + " 23:59:59";
                 }
                 var sPSAID = Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtPSAID", "");
-                sSQL = "SELECT COUNT(*) FROM tdHRMBatchNumbers,tdHRMPersonalServiceAgencies,tdEmploymentSubOffices,tdAddresses " +
-                                 " WHERE  tdHRMBatchNumbers.PSAID = tdHRMPersonalServiceAgencies.PSAID"+
-                                 " AND tdHRMBatchNumbers.EmploymentSubOfficeID = tdEmploymentSubOffices.EmploymentSubOfficeID"+
-                                 " AND tdEmploymentSubOffices.AddressID = tdAddresses.AddressID"
+                sSQL = "SELECT COUNT(*) FROM tdHRMBatchNumbers " +
+                                 " LEFT JOIN tdHRMPersonalServiceAgencies ON tdHRMBatchNumbers.PSAID = tdHRMPersonalServiceAgencies.PSAID"+
+                                 " LEFT JOIN tdEmploymentSubOffices ON tdHRMBatchNumbers.EmploymentSubOfficeID = tdEmploymentSubOffices.EmploymentSubOfficeID"+
+                                 " LEFT JOIN tdAddresses ON tdEmploymentSubOffices.AddressID = tdAddresses.AddressID WHERE 1=1"
                                    + (sDateFrom.bIsNotNullOrEmpty() ? $" AND tdHRMBatchNumbers.StartDate >={sDateFrom.gsDateTime2Sql()}" : "")
                                     + (sDateTo.bIsNotNullOrEmpty() ? $" AND tdHRMBatchNumbers.EndDate <={sDateTo.gsDateTime2Sql()}" : "")
                                      + (sPSAID.bIsNotNullOrEmpty() ? $" AND tdHRMBatchNumbers.PSAID ={sPSAID.glCInt()}": "");
