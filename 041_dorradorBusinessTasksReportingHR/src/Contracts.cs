@@ -154,8 +154,7 @@ namespace dorrador.BusinessTasks.Reporting.HRM
                         break;
                 }
 
-                // For values other than 1 to 3, sSQLOrderBy stays empty and "ORDER BY" is left
-                // without a column.
+                // For values other than 1 to 3, sSQLOrderBy stays empty and no ORDER BY is added.
                 switch (iOrderby)
                 {
                     case 1:
@@ -168,7 +167,8 @@ namespace dorrador.BusinessTasks.Reporting.HRM
                         sSQLOrderBy = "tdEmploymentSubOffices.EmploymentSubOfficeNumber";
                         break;
                 }
-                sSQL = sSQL + " ORDER BY " + sSQLOrderBy;
+                if (sSQLOrderBy.bIsNotNullOrEmpty())
+                    sSQL = sSQL + " ORDER BY " + sSQLOrderBy;
 
                 // The query is passed as complete SQL text and paged with half-page size, the same
                 // size used by glGetRptPageCount.

@@ -159,7 +159,8 @@ namespace dorrador.BusinessTasks.Reporting.HRM
                 default:
                     break;
             }
-            sSql += " ORDER BY " + sOrder;
+            if (sOrder.bIsNotNullOrEmpty())
+                sSql += " ORDER BY " + sOrder;
             oRs = DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, lPageSize.glCInt(), sSql);
 
             // Without grouping, column 0 is the contract ID and column 9 is the first summary
@@ -234,12 +235,12 @@ namespace dorrador.BusinessTasks.Reporting.HRM
 
             sLinkCondition = XmlFunctions.gsGetXMLText(sParams, "txtPSAID");
 
-            // This count joins the four tables in the WHERE clause, so only contracts that have a
-            // PSA, a sub-office and an address are counted.
-            sSql = "SELECT COUNT(*) FROM tdHRMBatchNumbers,tdHRMPersonalServiceAgencies,tdEmploymentSubOffices,tdAddresses " +
-                    " WHERE  tdHRMBatchNumbers.PSAID = tdHRMPersonalServiceAgencies.PSAID" +
-				    " AND tdHRMBatchNumbers.EmploymentSubOfficeID = tdEmploymentSubOffices.EmploymentSubOfficeID" +
-				    " AND tdEmploymentSubOffices.AddressID = tdAddresses.AddressID" +
+            // This count uses the same left joins as the body, so contracts without a PSA, a
+            // sub-office or an address are counted too.
+            sSql = "SELECT COUNT(*) FROM tdHRMBatchNumbers LEFT JOIN tdHRMPersonalServiceAgencies ON tdHRMBatchNumbers.PSAID = tdHRMPersonalServiceAgencies.PSAID" +
+                    " LEFT JOIN tdEmploymentSubOffices ON tdHRMBatchNumbers.EmploymentSubOfficeID = tdEmploymentSubOffices.EmploymentSubOfficeID" +
+                    " LEFT JOIN tdAddresses ON tdEmploymentSubOffices.AddressID = tdAddresses.AddressID" +
+                    " WHERE 1=1" +
                     BasicFunctions.IIf( sDateFrom.bIsNotNullOrEmpty(), " AND tdHRMBatchNumbers.StartDate >=" + sDateFrom.gsDateTime2Sql(),"") +
                     BasicFunctions.IIf( sDateTo.bIsNotNullOrEmpty(), " AND tdHRMBatchNumbers.EndDate <=" + sDateTo.gsDateTime2Sql(), "") +
                     BasicFunctions.IIf( sLinkCondition.bIsNotNullOrEmpty(), " AND tdHRMBatchNumbers.PSAID =" + sLinkCondition.glCInt().ToString(),"");

@@ -77,6 +77,23 @@ public class ReportRows26HRMCostCRMTests
         return oFooter == null ? null : masFooter(oFooter);
     }
 
+    // 041 HRM contract lists count a contract without agency and job office, as their body lists
+    // it, so it gets a page.
+    [Fact]
+    public void HRMContractListsCountAContractWithoutAgency()
+    {
+        var oClientInfo = goSession();
+        mMakeHRMData(oClientInfo);
+        try
+        {
+            Exec(oClientInfo, "INSERT INTO tdHRMBatchNumbers (BatchNumberID, BatchNumber, StartDate, EndDate, EmployeeCount) VALUES (2630004, 'V-26h3-4', '2039-01-01', '2039-12-31', 1)");
+            const string sDialog = "<cboGroup>0</cboGroup><cboOrder>1</cboOrder><txtDateFrom>01.01.2039</txtDateFrom><txtDateTo>31.12.2039</txtDateTo>";
+            Assert.Contains("V-26h3-4", gasColumn(mrsRun(oClientInfo, "Contracts", sDialog), "BatchNumber"));
+            Assert.Contains("V-26h3-4", gasColumn(mrsRun(oClientInfo, "EmployeeStates", sDialog), "BatchNumber"));
+        }
+        finally { mDropHRMData(oClientInfo); }
+    }
+
     // 041 HRM lists of an agency: its contracts, employees, employees per contract with their
     // state, the state counts per contract, and the social security check (shared numbers and
     // empty ones are listed, a number of one employee only is left out).
