@@ -167,6 +167,7 @@ namespace dorrador.BusinessTasks.Reporting.HRM
                         break;
                     }
                 case 3:
+                default:
                     {
                         sOrder = "tdAddresses.Name2,tdAddresses.Name1";
                         break;

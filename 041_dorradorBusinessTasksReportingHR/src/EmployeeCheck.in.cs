@@ -143,6 +143,7 @@ namespace dorrador.BusinessTasks.Reporting.HRM
                     sOrderBy = "tdHRMPersonalServiceAgencies.PSANumber,tdAddresses.Name2,tdAddresses.Name1";
                     break;
                 case 3:
+                default:
                     // AddrName2
                     sOrderBy = "tdAddresses.Name2,tdAddresses.Name1";
                     break;

@@ -244,6 +244,7 @@ namespace dorrador.BusinessTasks.Reporting.HRM
 					break;
 				}
 				case 3: //MA-Name
+				default:
 				{
 					sOrder = "tdAddresses.Name2,tdAddresses.Name1";
 					break;

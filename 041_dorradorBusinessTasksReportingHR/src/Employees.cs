@@ -114,6 +114,7 @@ namespace dorrador.BusinessTasks.Reporting.HRM
                     sOrder = "tdemployees.EmployeeNumber";
                     break;
                 default:
+                    sOrder = "tdAddresses.Name1,tdAddresses.Name2";
                     break;
             }
             sSql += " ORDER BY " + sOrder;

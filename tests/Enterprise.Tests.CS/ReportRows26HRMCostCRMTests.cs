@@ -136,6 +136,23 @@ public class ReportRows26HRMCostCRMTests
         finally { mDropHRMData(oClientInfo); }
     }
 
+    // 041 HRM lists run with no sort order chosen (cboOrder 0): employees come by name, contracts
+    // and their state counts in any order.
+    [Fact]
+    public void HRMListsRunWithoutASortOrder()
+    {
+        var oClientInfo = goSession();
+        mMakeHRMData(oClientInfo);
+        try
+        {
+            const string sDialog = "<cboGroup>0</cboGroup><cboOrder>0</cboOrder><txtPSAID>2630001</txtPSAID>";
+            Assert.Equal(new[] { "Adler26h3", "Berg26h3", "Claus26h3", "Dorn26h3" }, gasColumn(mrsRun(oClientInfo, "Employees", sDialog), "Name2"));
+            Assert.Equal(new[] { "V-26h3-1", "V-26h3-2" }, gasColumn(mrsRun(oClientInfo, "EmployeeStates", sDialog), "BatchNumber").OrderBy(x => x));
+            Assert.Equal(new[] { "V-26h3-1", "V-26h3-2" }, gasColumn(mrsRun(oClientInfo, "Contracts", sDialog), "BatchNumber").OrderBy(x => x));
+        }
+        finally { mDropHRMData(oClientInfo); }
+    }
+
     // 041 time reports: an agency's time entries in a period with each employee's sum, the daily
     // sums against the employee's time model (8 h on Mondays, 4 h on Tuesdays), and the payroll
     // results of a period with the wage (hours times hourly wage).
