@@ -54,7 +54,7 @@ namespace dorrador.BusinessTasks.Reporting.HRM
             }
             //----------------------
 
-            System.DateTime dtDateFrom = dtFrom;
+            System.DateTime dtDateFrom = dtFrom == default ? dtTo : dtFrom;
 
             // Verfügbarkeit vom MA aus Zeitmodell holen (Stunden)
             sClause = " EmployeeID=" + DataTypeFunctions.glCInt(sEmployeeID).ToString();
@@ -302,7 +302,7 @@ namespace dorrador.BusinessTasks.Reporting.HRM
          sClause = " EmployeeID=" + DataTypeFunctions.glCInt(vntGroupValue).ToString();
          int lTimeModelID2 = DataMethods.glGetDBValue(oClientInfo, "EmployeeTimeModelID", "tdEmployees", sClause);
 
-         System.DateTime dtDateFrom2 = dtDateFrom;
+         System.DateTime dtDateFrom2 = dtDateFrom == default ? dtTo : dtDateFrom;
          if (lTimeModelID2 > 0)
          {
             // The whole selected range is walked day by day with the employee's current time
