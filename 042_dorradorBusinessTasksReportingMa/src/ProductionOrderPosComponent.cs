@@ -170,6 +170,7 @@ namespace dorrador.BusinessTasks.Reporting.Manufacturing
                         else
                             rsRes.Delete();
                     }
+                    rsRes.MoveFirst();
                 }
             }
             return rsRes;

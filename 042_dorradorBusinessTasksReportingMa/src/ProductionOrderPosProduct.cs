@@ -156,6 +156,7 @@ namespace dorrador.BusinessTasks.Reporting.Manufacturing
 							grsGetRptBody.Delete();
 						else
 							grsGetRptBody.MoveNext();
+					grsGetRptBody.MoveFirst();
 				}
 			}
 			return grsGetRptBody;

@@ -152,6 +152,7 @@ namespace dorrador.BusinessTasks.Reporting.Manufacturing
 								grsGetRptBody.Delete();
 							else
 								grsGetRptBody.MoveNext();
+					grsGetRptBody.MoveFirst();
 				}
 			}
 			return grsGetRptBody;
