@@ -84,8 +84,8 @@ namespace dorrador.BusinessTasks.Reporting.Manufacturing
 					}
 				}
 
-				// If sPosIDs stays empty, the clause becomes "IN()".
-				Recordset rsHeader = DataMethods.grsGetDBRecordset(oClientInfo, "*,ct.CostDesc", "tdProductionOrderPositionCosts popc INNER JOIN tdCostTypes ct ON popc.CostTypeID=ct.CostTypeID", "ProductionOrderPosID IN(" + sPosIDs + ")");
+				// If sPosIDs stays empty, the clause matches no rows.
+				Recordset rsHeader = DataMethods.grsGetDBRecordset(oClientInfo, "*,ct.CostDesc", "tdProductionOrderPositionCosts popc INNER JOIN tdCostTypes ct ON popc.CostTypeID=ct.CostTypeID", (sPosIDs == "" ? "1=0" : "ProductionOrderPosID IN(" + sPosIDs + ")"));
 
 				// A blank row is added so column names exist even when there are no cost rows.
 				if (rsHeader.EOF)
@@ -154,7 +154,7 @@ namespace dorrador.BusinessTasks.Reporting.Manufacturing
 					bPrintMode = DataTypeFunctions.gbCBool(oNode.text);
 
 				// Cost rows for every selected position, joined to their cost type description.
-				grsGetRptBody = DataMethods.grsGetDBRecordset(oClientInfo, "*,ct.CostDesc", "tdProductionOrderPositionCosts popc INNER JOIN tdCostTypes ct ON popc.CostTypeID=ct.CostTypeID", "ProductionOrderPosID IN(" + sPosIDs + ")");
+				grsGetRptBody = DataMethods.grsGetDBRecordset(oClientInfo, "*,ct.CostDesc", "tdProductionOrderPositionCosts popc INNER JOIN tdCostTypes ct ON popc.CostTypeID=ct.CostTypeID", (sPosIDs == "" ? "1=0" : "ProductionOrderPosID IN(" + sPosIDs + ")"));
 
 				if (grsGetRptBody.EOF)
 				{
@@ -172,8 +172,9 @@ namespace dorrador.BusinessTasks.Reporting.Manufacturing
 							grsGetRptBody.get_Fields("ProductionOrderPosID").lValue);
 
 						// Scales the cost from produced to printed quantity: 200 / 50 * 10 = 40. A
-						// produced quantity of 0 makes the decimal division throw.
-						grsGetRptBody.get_Fields("CostValue").Value = grsGetRptBody.get_Fields("CostValue").cValue / decOverallProducedQuantity * decQuantity;
+						// produced quantity of 0 leaves the cost unscaled.
+						if (decOverallProducedQuantity != 0)
+							grsGetRptBody.get_Fields("CostValue").Value = grsGetRptBody.get_Fields("CostValue").cValue / decOverallProducedQuantity * decQuantity;
 						grsGetRptBody.MoveNext();
 					}
 					// The scaling pass leaves the cursor at EOF, so it is moved back to the first

@@ -158,7 +158,8 @@ namespace dorrador.BusinessTasks.Reporting.Manufacturing
                     while (!rsReturn.EOF)
                     {
                         decimal cProdOrderQuantity = dorrador.BusinessTasks.Manufacturing.ProductionOrders.Functions.gcGetProductionOrderOverallStateQuantity(oClientInfo, DataMethods.glGetDBValue(oClientInfo, "ProductionOrderID", "tdProductionOrderPositions", "ProductionOrderPosID=" + rsReturn.get_Fields("ProductionOrderPosID").lValue.ToString()), rsReturn.get_Fields("ProductionOrderPosID").lValue);
-                        rsReturn.get_Fields("TimeValue").Value = rsReturn.get_Fields("TimeValue").cValue / cProdOrderQuantity * cOrderQuantity;
+                        if (cProdOrderQuantity != 0)
+                            rsReturn.get_Fields("TimeValue").Value = rsReturn.get_Fields("TimeValue").cValue / cProdOrderQuantity * cOrderQuantity;
                         rsReturn.MoveNext();
                     }
                     rsReturn.MoveFirst();

@@ -225,4 +225,28 @@ public class ReportRows26ProductionStockShopTests
             DataMethods2.glDBDelete(oClientInfo, "tdStandardSmartReports", "ReportName='Auftragsliste 26f'");
         }
     }
+
+    // 042: the wages of a work step whose order has produced nothing yet stay as booked (25.00),
+    // unscaled.
+    [Fact]
+    public void CostsOfAnOrderWithNothingProducedStayUnscaled()
+    {
+        var oClientInfo = goSession();
+        string[] asCleanUp = { "DELETE FROM tdProductionOrderPositionCosts WHERE OrderPosCostID=4260001", "DELETE FROM tdProductionOrderPositions WHERE ProductionOrderPosID=4260001",
+            "DELETE FROM tdProductionOrders WHERE ProductionOrderID=4260001" };
+        foreach (string sSQL in asCleanUp) DataMethods2.glDBExecute(oClientInfo, sSQL);
+        try
+        {
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdProductionOrders (ProductionOrderID, OrderNumber, ComponentID, ComponentUnit, BaseUnit) VALUES (4260001, 'PA-42', 26600001, 'Stk', 'Stk')");
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdProductionOrderPositions (ProductionOrderPosID, ProductionOrderID, PosIndex, ComponentPosID, ComponentPosTypeID, ReferenceKeyID, ComponentPosUnit, ComponentBaseQuantity) " +
+                "VALUES (4260001, 4260001, 1, 26600002, 3, 26600001, 'Stk', 1)");
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdProductionOrderPositionCosts (OrderPosCostID, ProductionOrderPosID, CostTypeID, CostValue) VALUES (4260001, 4260001, 26600001, 25)");
+            var rs = mrsRun(oClientInfo, "ProductionOrderPosWorkprocessCosts", "<txtOrderPosID>4260001</txtOrderPosID><txtOrderPrintQuantity>4</txtOrderPrintQuantity>");
+            Assert.Equal(new[] { "25" }, gasColumn(rs, "CostValue"));
+        }
+        finally
+        {
+            foreach (string sSQL in asCleanUp) DataMethods2.glDBExecute(oClientInfo, sSQL);
+        }
+    }
 }
