@@ -67,6 +67,8 @@ namespace dorrador.BusinessTasks.Reporting.Manufacturing
 					rsOrderPositions.Close();
 				}
 
+                if (string.IsNullOrEmpty(sOrderPosIDFilter))
+                    sOrderPosIDFilter = "NULL";
 			    var rsPosTimes = DataMethods.grsGetDBRecordset(oClientInfo,  "*,ctt.TimeDesc", "tdProductionOrderPositionTimes popt INNER JOIN tdComponentTimeTypes ctt ON popt.TimeTypeID=ctt.ComponentTimeTypeID",  "ProductionOrderPosID IN(" + sOrderPosIDFilter + ")",  "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 				if (rsPosTimes.EOF)
 					rsPosTimes.AddNew();
@@ -147,6 +149,8 @@ namespace dorrador.BusinessTasks.Reporting.Manufacturing
                 var lPrintMode = false;
 			    if (segTestXmlNode != null)
 			        lPrintMode = DataTypeFunctions.gbCBool(segTestXmlNode.text);
+                if (string.IsNullOrEmpty(sOrderPosIDFilter))
+                    sOrderPosIDFilter = "NULL";
                 rsReturn=DataMethods.grsGetDBRecordset(oClientInfo,  "*,ctt.TimeDesc", "tdProductionOrderPositionTimes popt INNER JOIN tdComponentTimeTypes ctt ON popt.TimeTypeID=ctt.ComponentTimeTypeID",  "ProductionOrderPosID IN(" + sOrderPosIDFilter + ")",  "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 				if (rsReturn.EOF)
                 {

@@ -75,6 +75,14 @@ public class ReportRows26ProductionStockShopTests
         Assert.Equal(0, oList.glGetRptPageCount(oClientInfo, "<DlgParams>" + sLists + "<txtCheckDate>15.05.2037</txtCheckDate></DlgParams>", ref sInfo));
     }
 
+    // 042: the times of an order that has no positions are an empty report (its blank row).
+    [Fact]
+    public void TimesOfAnOrderWithoutPositionsAreAnEmptyReport()
+    {
+        var oClientInfo = goSession();
+        Assert.Equal(new[] { "" }, gasColumn(mrsRun(oClientInfo, "ProductionOrderPosWorkprocessTimes", "<txtOrderNumber>26699999</txtOrderNumber>"), "TimeValue"));
+    }
+
     // 138: the counting list of all variants lists a variant never counted with a book stock of
     // 0, each with its own supplier order number or else the product's; the import log lists the
     // lines the inventory import left in the client value. 137: the availability list sums a
