@@ -139,6 +139,7 @@ namespace dorrador.BusinessTasks.Reporting.Manufacturing
 
                 rsRes.MoveNext();
             }
+            rsRes.MoveFirst();
 
             return rsRes;
         }

@@ -117,6 +117,7 @@ namespace dorrador.BusinessTasks.Reporting.Manufacturing
 			    }
                 rsDBData.MoveNext();
 			}
+            rsDBData.MoveFirst();
             return rsDBData;
 		}
 
