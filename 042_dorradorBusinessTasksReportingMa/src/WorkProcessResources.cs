@@ -63,7 +63,11 @@ namespace dorrador.BusinessTasks.Reporting.Manufacturing
 
             string sTables = "tdWorkProcessResources wpr " +
                 "INNER JOIN tdWorkProcesses wp ON wpr.WorkProcessID=wp.WorkProcessID " +
-                "INNER JOIN tdResources r ON r.ResourceID = wpr.ResourceID";
+                "INNER JOIN tdResources r ON r.ResourceID = wpr.ResourceID " +
+                "LEFT JOIN tdComponentPos cp " +
+                "INNER JOIN tdComponents c ON c.ComponentID=cp.ComponentID " +
+                "ON cp.ComponentPosTypeID=3 " +
+                "AND cp.ReferenceKeyID=wpr.WorkProcessID";
             var recordCount = DataMethods.glGetDBCount(oClientInfo, sTables, this.msGetClause(oClientInfo, sParams));
             if (recordCount > 0)
             {
