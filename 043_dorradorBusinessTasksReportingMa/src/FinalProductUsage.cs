@@ -1,4 +1,5 @@
 using System.Collections.Generic;
+using System.Text.RegularExpressions;
 using dorrador;
 using dorrador.Sys.Data;
 using dorrador.Sys.Xml;
@@ -137,11 +138,15 @@ namespace dorrador.BusinessTasks.Reporting.ManufacturingBaseLists
 			if (sClause.bIsNotNullOrEmpty()) sSQL = sSQL + " WHERE " + sClause;
 
 			//Sortierung zusammensetzen
-			sOrder = XmlFunctions.gsGetXMLText(sParams, "cboOrder", "") + " " + XmlFunctions.gsGetXMLText(sParams, "cboOrderView", "");
+			string sOrderField = XmlFunctions.gsGetXMLText(sParams, "cboOrder", "").Trim();
+			string sOrderView = XmlFunctions.gsGetXMLText(sParams, "cboOrderView", "").Trim();
+			if (!Regex.IsMatch(sOrderField, @"^[A-Za-z0-9_\.\[\], ]*$")) sOrderField = "";
+			if (!Regex.IsMatch(sOrderView, @"^(?i:ASC|DESC)?$")) sOrderView = "";
+			sOrder = sOrderField.Length > 0 ? (sOrderField + " " + sOrderView).Trim() : "";
 			if (sOrder.bIsNotNullOrEmpty()) sOrder += ", ";
 			sOrder += " tdComponents.ComponentID";
 			sSQL = sSQL + " ORDER BY " + sOrder;
-			string lsReportUniqueIDSQLcheck = XmlFunctions.gsGetXMLText(sParams, "cboOrderView", "");
+			string lsReportUniqueIDSQLcheck = sOrderView;
 			sSQL = sSQL + " " + lsReportUniqueIDSQLcheck;
 
 			rs = DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, lPageSize, sSQL);
