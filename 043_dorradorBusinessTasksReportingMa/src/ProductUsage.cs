@@ -117,7 +117,8 @@ namespace dorrador.BusinessTasks.Reporting.ManufacturingBaseLists
 			if (sClause.bIsNotNullOrEmpty()) sSQL = sSQL + " WHERE " + sClause;
 
 			//Sortierung zusammensetzen
-			sOrder = XmlFunctions.gsGetXMLText(sParams, "cboOrder", "") + " " + XmlFunctions.gsGetXMLText(sParams, "cboOrderView", "");
+			string sOrderField = msGetOrderParam(sParams, "cboOrder", false);
+			sOrder = sOrderField.Length > 0 ? (sOrderField + " " + msGetOrderParam(sParams, "cboOrderView", true)).Trim() : "";
 			if (sOrder.bIsNotNullOrEmpty()) sOrder += ", ";
 			sOrder += "ReferenceKeyID";
 			if (XmlFunctions.gsGetXMLText(sParams, "chkShowVariants", "") == "-1")
@@ -128,7 +129,7 @@ namespace dorrador.BusinessTasks.Reporting.ManufacturingBaseLists
 			if (sOrder.bIsNotNullOrEmpty()) sOrder += ", ";
 			sOrder += "ComponentNumber";
 			sSQL = sSQL + " ORDER BY " + sOrder;
-			string lsReportUniqueIDSQLcheck = XmlFunctions.gsGetXMLText(sParams, "cboOrderView", "");
+			string lsReportUniqueIDSQLcheck = msGetOrderParam(sParams, "cboOrderView", true);
 			sSQL = sSQL + " " + lsReportUniqueIDSQLcheck;
 
 			rs = DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, lPageSize, sSQL);
@@ -230,6 +231,18 @@ namespace dorrador.BusinessTasks.Reporting.ManufacturingBaseLists
 		#endregion IRptInterface
 
 		#region private
+		private static string msGetOrderParam(string sParams, string sName, bool bDirection)
+		{
+			string sValue = XmlFunctions.gsGetXMLText(sParams, sName, "").Trim();
+			if (bDirection)
+				return (sValue.Equals("ASC", StringComparison.OrdinalIgnoreCase) || sValue.Equals("DESC", StringComparison.OrdinalIgnoreCase)) ? sValue : "";
+			foreach (char c in sValue)
+			{
+				if (!char.IsLetterOrDigit(c) && c != '_' && c != '.' && c != ',' && c != ' ') return "";
+			}
+			return sValue;
+		}
+
 		private void msGetLevel(ClientInfo oClientInfo, ref string sLevel, int lParentID)
 		{
 			if (lParentID == 0)

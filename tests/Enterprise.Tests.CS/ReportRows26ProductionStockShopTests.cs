@@ -110,6 +110,15 @@ public class ReportRows26ProductionStockShopTests
         ClientValues.gbClearClientValue(oClientInfo, "StockInventoryImportLog");
     }
 
+    // 043: the part usage with no sort chosen is sorted by its own columns.
+    [Fact]
+    public void PartUsageWithoutSortOrderIsSortedByItsOwnColumns()
+    {
+        var oClientInfo = goSession();
+        var rs = mrsRun(oClientInfo, "ProductUsage", "<cboShowOption>0</cboShowOption><txtProductNumberFromExt>P-26011</txtProductNumberFromExt><txtProductNumberToExt>P-26011</txtProductNumberToExt>");
+        Assert.Equal(new[] { "S-26093" }, gasColumn(rs, "ComponentNumber"));
+    }
+
     // 139 and 144: the shop orders (from a shopping cart, of any type; the open ones not
     // completed), the web-shop orders (type 7, cart or not) and their products summed, the product
     // ratings of a period and their averages (made here: 084's test clears the product ratings);
