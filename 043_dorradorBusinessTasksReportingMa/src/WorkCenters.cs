@@ -1,5 +1,6 @@
 using dorrador.Sys.Data;
 using dorrador.Sys.Main;
+using System.Text.RegularExpressions;
 
 namespace dorrador.BusinessTasks.Reporting.ManufacturingBaseLists
 {
@@ -51,11 +52,13 @@ namespace dorrador.BusinessTasks.Reporting.ManufacturingBaseLists
             if (sClause.bIsNotNullOrEmpty()) sSQL += " WHERE " + sClause;
 
             sOrder = Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboOrder", "");
+            if (!Regex.IsMatch(sOrder, @"^[A-Za-z0-9_\.\[\], ]*$")) sOrder = "";
             if (sOrder.bIsNotNullOrEmpty())
             {
                 sSQL += " ORDER BY " + sOrder;
 
                 string arg = Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboOrderView", "");
+                if (!Regex.IsMatch(arg, @"^\s*(ASC|DESC)?\s*$", RegexOptions.IgnoreCase)) arg = "";
                 sSQL = sSQL + " " + arg;
             }
 
