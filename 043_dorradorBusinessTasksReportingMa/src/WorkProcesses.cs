@@ -1,3 +1,4 @@
+using System.Text.RegularExpressions;
 using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 
@@ -54,12 +55,14 @@ namespace dorrador.BusinessTasks.Reporting.ManufacturingBaseLists
             if (sClause.bIsNotNullOrEmpty()) sSQL += " WHERE " + sClause;
 
             sOrder = Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboOrder", "");
-            if (sOrder.bIsNotNullOrEmpty())
+            if (sOrder.bIsNotNullOrEmpty()
+                && Regex.IsMatch(sOrder, @"^\s*[\w.\[\]]+(\s+(ASC|DESC))?(\s*,\s*[\w.\[\]]+(\s+(ASC|DESC))?)*\s*$", RegexOptions.IgnoreCase))
             {
                 sSQL += " ORDER BY " + sOrder;
 
                 string arg = Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboOrderView", "");
-                sSQL = sSQL + " " + arg;
+                if (Regex.IsMatch(arg, @"^\s*(ASC|DESC)?\s*$", RegexOptions.IgnoreCase))
+                    sSQL = sSQL + " " + arg;
             }
 
             rsBody = DataMethods.grsGetDBRecordsetPageDirect(oClientInfo,
