@@ -42,9 +42,8 @@ namespace dorrador.BusinessTasks.Sales.Coupons
 			sFields = "sum(case ";
 			sFields = sFields + " when t.Fincancials= 0 then 0 ";
 			sFields = sFields + " when t.Fincancials < 0 then so.OrderSumGross-so.TaxSum";
-			// In this branch only the gross is negated and the tax is still subtracted, so the
-			// result is -(gross + tax) rather than the negated net.
-			sFields = sFields + " when t.Fincancials > 0 then -so.OrderSumGross-so.TaxSum";
+			// In this branch the net (gross minus tax) is negated as a whole.
+			sFields = sFields + " when t.Fincancials > 0 then -(so.OrderSumGross-so.TaxSum)";
 			sFields = sFields + " else so.OrderSumGross-so.TaxSum";
 			sFields = sFields + " end) as SumNetto ";
 			sFields = sFields + " , ";
