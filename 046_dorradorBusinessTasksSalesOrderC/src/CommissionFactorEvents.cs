@@ -82,7 +82,13 @@ namespace dorrador.BusinessTasks.Sales.OrderComm
 					oRsRep = DataMethods.grsGetDBRecordset(oClientInfo, "Representative", "tdSalesOrderPosCommissions", "OrderID=" + oSalesOrder.lOrderID.ToString(), "Representative", "", wfEnumDataSources.wfDataSourceData);
 					while (!(oRsRep.EOF))
 					{
-						mcolObjectsAffected.Add(oRsRep.get_Item(0).lValue, "R_" + oRsRep.get_Item(0).sValue, -1, -1);
+						try
+						{
+							mcolObjectsAffected.Add(oRsRep.get_Item(0).lValue, "R_" + oRsRep.get_Item(0).sValue, -1, -1);
+						}
+						catch
+						{
+						}
 						oRsRep.MoveNext();
 					}
 					oRsRep.Close();
