@@ -367,7 +367,10 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Adapter
                 // The order row is inserted before the positions because they need its
                 // ConnectorOrderID.
                 oShopConnectorOrder.oMember.set_Prop("OrderState", wfEnumOrderState.wfEnumOrderStateNew);
-                oShopConnectorOrder.bInsert(oClientInfo);
+                if (!oShopConnectorOrder.bInsert(oClientInfo))
+                {
+                    return 0;
+                }
             }
             else
             {
@@ -424,6 +427,7 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Adapter
                     // The counter rises only for written items, so position numbers stay
                     // continuous when items are skipped.
                     lPosNumber++;
+                    posMatchType = 0;
                     int productID = ShopConnectorProduct.glGetProductID(oClientInfo, lShopID, orderItem.ProductId.ToString());
                     // An unlinked product is matched through sAssignmentField, which must then be
                     // non-null or Equals throws. A match is saved as a product link so later

@@ -432,7 +432,10 @@ public class OrderAdapter {
 					if (bCreateOrder)
 					{
 						oOrder.oMember.set_Prop("OrderState", (int)wfEnumOrderState.WebshopCustomerInvalid);
-						oOrder.bInsert(oClientInfo);
+						if (!oOrder.bInsert(oClientInfo))
+						{
+							return 0;
+						}
 					}
 					else
 					{
@@ -473,6 +476,7 @@ public class OrderAdapter {
 						string couponNumber = "";
 						string shopProductID = "";
 						int productId = 0;
+						matchType = 0;
 						int variantId = 0;
 
 						// The shop position number is used as given; a missing position becomes 0.
@@ -693,8 +697,6 @@ public class OrderAdapter {
 
 						oOrderPos.oMember.set_Prop("PositionDiscount", positionDiscount);
 
-						// matchType is declared outside the loop, so a line that needed no new
-						// match keeps the value set by an earlier line.
 						oOrderPos.oMember.set_Prop("PosMatchType", matchType);
 
 						if (!oOrderPos.bInsert(oClientInfo))
