@@ -1374,14 +1374,14 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Adapter
                         // A child is queued for linking when the shop's configurable parent does
                         // not yet list the child's shop ID among its configurable product links,
                         // including when the parent has no links at all.
-                        if (oReturnProduct.ExtensionAttributes.ConfigurableProductLinks == null
+                        if (oReturnProduct?.ExtensionAttributes?.ConfigurableProductLinks == null
                             || !oReturnProduct.ExtensionAttributes.ConfigurableProductLinks.Contains((long)child.Id))
                         {
                             exitingChilds.Add(child.Sku);
                         }
                     }
 
-                    if (oReturnProduct.ExtensionAttributes.ConfigurableProductLinks != null)
+                    if (oReturnProduct?.ExtensionAttributes?.ConfigurableProductLinks != null)
                     {
                         // Shop children that this run did not export are disabled rather than
                         // deleted, so they stay in the shop but drop out of sale.
