@@ -793,16 +793,14 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3
 
             try
             {
-                // The adapter result is not evaluated. The method returns false after a successful
-                // call as well, so callers cannot tell success from failure by the return value.
-                var test = goGetOrderAdapter(oClientInfo, lShopID).Invoice(oClientInfo, lShopID, lShopOrderID);
+                // The adapter's result is returned: true when the shop created the invoice.
+                return goGetOrderAdapter(oClientInfo, lShopID).Invoice(oClientInfo, lShopID, lShopOrderID);
             }
             catch (Exception ex)
             {
                 ShopConnectorGeneral.CreateLogEntry(oClientInfo, "Fehler beim Erstellen der Rechnung im Shopsystem (" + sShopOrderNumber + "). ", ex, lShopID, wfEnumEventLogEntryTypes.Error);
                 return false;
             }
-            return false;
         }
 
 
@@ -957,14 +955,13 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3
 
             try
             {
-                var test = goGetOrderAdapter(oClientInfo, lShopID).Ship(oClientInfo, lShopID, lShopOrderID);
+                return goGetOrderAdapter(oClientInfo, lShopID).Ship(oClientInfo, lShopID, lShopOrderID);
             }
             catch (Exception ex)
             {
                 ShopConnectorGeneral.CreateLogEntry(oClientInfo, "Fehler beim Erstellen der Rechnung im Shopsystem (" + sShopOrderNumber + "). ", ex, lShopID, wfEnumEventLogEntryTypes.Error);
                 return false;
             }
-            return false;
         }
 
         #region private
