@@ -31,9 +31,8 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Resource
         {
             CategoryPostEntity testentity = new CategoryPostEntity();
             testentity.Category = entity;
-            // The entity's own Id becomes part of the path, so a default Id of 0 yields
-            // "V1/categories/0".
-            RestSharp.RestRequest request = new RestSharp.RestRequest($"V1/categories/{entity.Id}", RestSharp.Method.POST);
+            // The category is posted to the collection path; the entity's Id is not part of it.
+            RestSharp.RestRequest request = new RestSharp.RestRequest("V1/categories", RestSharp.Method.POST);
             request.AddHeader("Content-Type", "application/json; charset=utf-8");
             request.AddParameter("text/json", JsonConvert.SerializeObject(testentity, Converter.Settings),ParameterType.RequestBody);
             
