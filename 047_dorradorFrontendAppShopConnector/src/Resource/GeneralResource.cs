@@ -43,7 +43,7 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Resource
             else
             {
                 string msg = string.Empty;
-                if (response.ContentType.Equals("application/json; charset=utf-8"))
+                if ("application/json; charset=utf-8".Equals(response.ContentType))
                 {
                     Newtonsoft.Json.Linq.JObject obj = Newtonsoft.Json.Linq.JObject.Parse(response.Content);
                     if (obj["message"] != null)

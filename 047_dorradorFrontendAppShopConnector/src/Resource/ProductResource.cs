@@ -681,7 +681,7 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Resource
             else
             {
                 string sResponseMessage = string.Empty;
-                if (response.ContentType.Equals("application/json; charset=utf-8"))
+                if ("application/json; charset=utf-8".Equals(response.ContentType))
                 {
                     JObject joResponse = JObject.Parse(response.Content);
                     if (joResponse["message"] != null)
