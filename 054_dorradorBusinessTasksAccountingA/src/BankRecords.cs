@@ -705,7 +705,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                     if (oDocument == null)
                     {
                         oErrors.Add(oClientInfo.oErrors.sErrText());
-                        break;
+                        continue;
                     }
 
 
@@ -3321,7 +3321,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                                                     else if (!bRequireWriteoffOverPayment && cRestToPaySkontoOurter > cTmp)
                                                     {
                                                         cValue = cTmp;
-                                                        cTmp = cCashDiscount;
+                                                        cTmp = 0;
                                                         cCashDiscount = 0;
                                                     }
                                                     else

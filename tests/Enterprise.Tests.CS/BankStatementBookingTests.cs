@@ -70,4 +70,55 @@ public class BankStatementBookingTests
         Assert.Equal(0, BankRecords.glCreateBookings(oClientInfo, lBatchID, 0));
         Assert.Contains("keine neuen", oClientInfo.oErrors.sErrText());
     }
+
+    // A payment of 100 against an open item of 238 (no tolerance, no discount, no credit note) pays
+    // 100 of it as an instalment; the shortfall is no payment left over for a new open item.
+    [Fact]
+    public void PartPaymentPaysOnlyWhatCameIn()
+    {
+        ClientInfo oClientInfo = goSession();
+        int lDivision = oClientInfo.oClientProperties.lDivisionNr;
+        string[] asCleanUp = {
+            "DELETE FROM tdBankAccountImportRecordOpenItems WHERE OpenItemID=2900022",
+            "DELETE FROM tdBankAccountImportRecords WHERE BankRecordBatchID IN (SELECT BankRecordBatchID FROM tdBankAccountImportBatches WHERE BankAccountID=2900021)",
+            "DELETE FROM tdBankAccountImportBatches WHERE BankAccountID=2900021", "DELETE FROM tdBankAccounts WHERE BankAccountID=2900021",
+            "DELETE FROM tdBookingSessionPosOpenItems WHERE SessionPosID IN (SELECT PosID FROM tdBookingSessionPos WHERE SessionID IN (SELECT SessionID FROM tdBookingSessions WHERE BookingJournalID=2900021))",
+            "DELETE FROM tdBookingSessionPos WHERE SessionID IN (SELECT SessionID FROM tdBookingSessions WHERE BookingJournalID=2900021)",
+            "DELETE FROM tdBookingSessions WHERE BookingJournalID=2900021",
+            "DELETE FROM tdOpenItemsDebtSub WHERE OpenItemID=2900022", "DELETE FROM tdOpenItemsDebtMain WHERE OpenItemID=2900022", "DELETE FROM tdCustomers WHERE CustomerID=2900022",
+            "DELETE FROM tdPeriods WHERE Period=2029003", "DELETE FROM tdImportDetectionGeneral WHERE PropertyName='SearchReferenceText'",
+            "DELETE FROM tdTransferAccountingSettings WHERE Setting='BookingJournalIDImportBankRecords' AND DivisionNr=" + lDivision };
+        foreach (string sSql in asCleanUp) DataMethods2.glDBExecute(oClientInfo, sSql);
+        try
+        {
+            foreach (string sSql in new[] {
+                "INSERT INTO tdTransferAccountingSettings (DivisionNr, Setting, SettingValue) VALUES (" + lDivision + ", 'BookingJournalIDImportBankRecords', '2900021')",
+                "INSERT INTO tdImportDetectionGeneral (PropertyName, PropertyValue) VALUES ('SearchReferenceText', '-1')",
+                "INSERT INTO tdPeriods (Period, StartDate, EndDate) VALUES (2029003, '2029-03-01', '2029-03-31')",
+                "INSERT INTO tdBankAccounts (BankAccountID, BankAccountName, IBAN, ImpersonalAccountID) VALUES (2900021, 'Hausbank 29', 'DE29370400440532013029', 1200)",
+                "INSERT INTO tdCustomers (CustomerID, CustomerNumber) VALUES (2900022, 'K-2900022')",
+                "INSERT INTO tdOpenItemsDebtMain (OpenItemID, OpenItemNr, CustomerID, DivisionNr, CurrUnit, ReferenceText, DueDate, SumInvoiced, SumInvoicedInternal)" +
+                " VALUES (2900022, 'RE-29022', 2900022, " + lDivision + ", 'EUR', 'E2E-29022', '2029-03-31', 238, 238)" })
+                DataMethods2.glDBExecute(oClientInfo, sSql);
+            oClientInfo.sDocPath = Path.Combine(Path.GetTempPath(), "imp" + Guid.NewGuid().ToString("N"));
+            string sFolder = Path.Combine(oClientInfo.sDocPath, StringFunctions.gsEncryptString(oClientInfo.oClientProperties.get_sCurrentDatabase(false)), "Import");
+            Directory.CreateDirectory(sFolder);
+            File.WriteAllText(Path.Combine(sFolder, "camt29b.xml"), Camt.Replace("238.00", "100.00").Replace("29021", "29022"));
+            int lBatchID = 0;
+            string sResult = BankRecords.gsXMLImport(oClientInfo, "camt29b.xml", 2, ref lBatchID, false, 0);
+            Assert.True(sResult.StartsWith("OK;"), sResult);
+            Directory.Delete(oClientInfo.sDocPath, true);
+
+            Assert.True(BankRecords.glCreateBookings(oClientInfo, lBatchID, 0) != 0, oClientInfo.oErrors.sErrText());
+            int lPosID = DataMethods.glGetDBValue(oClientInfo, "SessionPosID", "tdBankAccountImportRecords", "BankRecordBatchID=" + lBatchID);
+            Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "OpenItemNumber,PayedAmount", "tdBookingSessionPosOpenItems", "SessionPosID=" + lPosID);
+            Assert.Equal(new[] { "RE-29022" }, gasColumn(rs, "OpenItemNumber"));
+            Assert.Equal(new[] { "100" }, gasColumn(rs, "PayedAmount"));
+        }
+        finally
+        {
+            oClientInfo.oErrors.bClear();
+            foreach (string sSql in asCleanUp) DataMethods2.glDBExecute(oClientInfo, sSql);
+        }
+    }
 }
