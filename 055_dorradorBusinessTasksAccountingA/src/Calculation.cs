@@ -145,7 +145,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
 					DateInterval = DateInterval.Weekday;
 					StartDate = today.AddDays(1 - (int)today.DayOfWeek);
 					mdtEndDate = today.AddDays(7 * lIntervalCount);
-					mdtEndDate = EndDate.AddDays((int)EndDate.DayOfWeek - 1);
+					mdtEndDate = EndDate.AddDays(1 - (int)EndDate.DayOfWeek);
 					break;
 				case 2:
 					DateInterval = DateInterval.Month;
