@@ -275,6 +275,8 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
 							return -1;
 						}
 						oParams.PosValue = SchemaPos["PosValue"].sValue;
+						oParams.MethodID = MethodID;
+						oParams.PosID = PosID;
 						break;
 					case (int)PublicEnums.wfEnumPosType.PeriodenWerte: // Kalkulation
 						oParams.MethodID = SchemaPos["MethodID"].lValue;
@@ -355,6 +357,8 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
 							return -1;
 						}
 						oParams.PosValue = SchemaPos["PosValue"].sValue;
+						oParams.MethodID = MethodID;
+						oParams.PosID = PosID;
 						break;
 					case (int)PublicEnums.wfEnumPosType.PeriodenWerte: // Kalkulation
 						oParams.MethodID = SchemaPos["MethodID"].lValue;

@@ -119,6 +119,8 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
                                 // Calculation before the loop because the methods read them from
                                 // there.
                                 oCalculation.PosValue = rec["PosValue"].sValue;
+                                oCalculation.MethodID = lMethodID;
+                                oCalculation.PosID = lPosID;
                                 break;
                             case 2:
                                 oCalculation.MethodID = rec["MethodID"].lValue;
