@@ -24,35 +24,35 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
             decimal cValue = 0;
             if (!frs.EOF)
             {
-                System.DateTime dtDate = frs[1].dtValue;
-                // For day intervals the month amount falls on one day only: the contract's start
-                // day in its start month, otherwise the first of the month.
-                if (oParameter.DateInterval == DateInterval.Day)
-                {
-                    if (dtDate.Year == dtDateFrom.Year && dtDate.Month == dtDateFrom.Month)
-                    {
-                        if (dtDateFrom.Day != dtDate.Day)
-                            return 0;
-                    }
-                    else if (dtDateFrom.Day != 1)
-                        return 0;
-                }
-                else if (oParameter.DateInterval == DateInterval.Weekday)
-                {
-                    if (dtDate.Year == dtDateFrom.Year && dtDate.Month == dtDateFrom.Month)
-                    {
-                        // Both dates are moved to their Monday (DayOfWeek+1 back) so only the week
-                        // is compared; Sunday moves forward to the next Monday.
-                        if (dtDate.AddDays(1 - (int)dtDate.DayOfWeek) != dtDateFrom.AddDays(1 - (int)dtDateFrom.DayOfWeek))
-                            return 0;
-                    }
-                    else if (dtDateFrom.Day > 7)
-                        return 0;
-                }
                 // Indexed by month number 1 to 12, so size 14 leaves room without shifting.
                 decimal[] oValues = new decimal[14];
                 while (!frs.EOF)
                 {
+                    System.DateTime dtDate = frs[1].dtValue;
+                    // For day intervals the month amount falls on one day only: the contract's start
+                    // day in its start month, otherwise the first of the month.
+                    if (oParameter.DateInterval == DateInterval.Day)
+                    {
+                        if (dtDate.Year == dtDateFrom.Year && dtDate.Month == dtDateFrom.Month)
+                        {
+                            if (dtDateFrom.Day != dtDate.Day)
+                            { frs.MoveNext(); continue; }
+                        }
+                        else if (dtDateFrom.Day != 1)
+                        { frs.MoveNext(); continue; }
+                    }
+                    else if (oParameter.DateInterval == DateInterval.Weekday)
+                    {
+                        if (dtDate.Year == dtDateFrom.Year && dtDate.Month == dtDateFrom.Month)
+                        {
+                            // Both dates are moved to their Monday (DayOfWeek+1 back) so only the week
+                            // is compared; Sunday moves forward to the next Monday.
+                            if (dtDate.AddDays(1 - (int)dtDate.DayOfWeek) != dtDateFrom.AddDays(1 - (int)dtDateFrom.DayOfWeek))
+                            { frs.MoveNext(); continue; }
+                        }
+                        else if (dtDateFrom.Day > 7)
+                        { frs.MoveNext(); continue; }
+                    }
                     int lOrderID = frs[0].lValue;
                     // Each contract's year values are added for the interval month only; a null
                     // result adds nothing.
