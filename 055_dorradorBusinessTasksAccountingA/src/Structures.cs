@@ -610,30 +610,29 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
 
 				var dtBookingDate = rs["BookingDate"].dtValue;
 
-				// Months between occurrences. A weekly booking is stepped by one month and a
-				// monthly one by two, because this maps enum values to month counts. Any other
-				// interval type leaves 0 and would make the division in mcGetBookingAmount fail
-				// once the range is more than a month.
+				// Months between occurrences. IntervalType is the periodic booking's own code:
+				// 0 monthly, 1 every two months, 2 quarterly, 3 half-yearly, 4 yearly. Any other
+				// value leaves 0, and mcGetBookingAmount then does not shift the first date.
 				int iMonths = 0;
 				switch (iIntervalType)
 				{
-					case (int)PublicEnums.wfInterval.Woche:
+					case 0:
 						iMonths = 1;
 						break;
 
-					case (int)PublicEnums.wfInterval.Monat:
+					case 1:
 						iMonths = 2;
 						break;
 
-					case (int)PublicEnums.wfInterval.Quartal:
+					case 2:
 						iMonths = 3;
 						break;
 
-					case (int)PublicEnums.wfInterval.Halbjahr:
+					case 3:
 						iMonths = 6;
 						break;
 
-					case (int)PublicEnums.wfInterval.Jahr:
+					case 4:
 						iMonths = 12;
 						break;
 				}
@@ -696,7 +695,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
 			// 31 Jan to 1 Mar gives 2.
 			var lRange = Microsoft.VisualBasic.DateAndTime.DateDiff(Microsoft.VisualBasic.DateInterval.Month, dtFirstDate, dtLastDate, Microsoft.VisualBasic.FirstDayOfWeek.Sunday, Microsoft.VisualBasic.FirstWeekOfYear.Jan1);
 
-			if (lRange > 0)
+			if (lRange > 0 && lMonths > 0)
 			{
 				// auf den Monat runden, in dem buchungsdatum im buchungsinterval liegt
 				lRange = (lRange / lMonths) * lMonths;
