@@ -101,7 +101,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
 				// Keeps only positions of customers that have at least one negative PaymentAmount
 				// in this batch; every position of a customer without one is deleted, whatever its
 				// own sign.
-				string sDelCmd = "DELETE FROM tdPaymentDebtBatchPos WHERE OpenItemID IN (SELECT pbp.OpenItemID FROM tdPaymentDebtBatchPos pbp " +
+				string sDelCmd = "DELETE FROM tdPaymentDebtBatchPos WHERE BatchID = " + lBatchID + " AND OpenItemID IN (SELECT pbp.OpenItemID FROM tdPaymentDebtBatchPos pbp " +
 					"INNER JOIN tdOpenItemsDebtMain oi ON pbp.OpenItemID=oi.OpenItemID WHERE pbp.BatchID = " + lBatchID + " AND NOT EXISTS(SELECT pbp2.PosID FROM tdPaymentDebtBatchPos pbp2 INNER JOIN tdOpenItemsDebtMain oi2 ON pbp2.OpenItemID=oi2.OpenItemID WHERE pbp2.BatchID=" + lBatchID + " AND pbp2.PaymentAmount<0 AND oi.CustomerID=oi2.CustomerID))";
 
 				glDBExecute(oClientInfo, sDelCmd);

@@ -141,4 +141,47 @@ public class DebitAdviceTests
         Assert.Contains("<InstdAmt Ccy=\"EUR\">50.00</InstdAmt>", sXml);
         Assert.Contains("DE02120300000000202051", sXml);
     }
+
+    [Fact]
+    public void PaymentDebtProposalKeepsTheItemsPositionInAnEarlierBatch()
+    {
+        ClientInfo oClientInfo = goSession();
+        int lDivision = oClientInfo.oClientProperties.lDivisionNr;
+        string sToday = DateTime.Today.ToString("yyyy-MM-dd");
+        string[] asClean = {
+            "DELETE FROM tdPaymentDebtBatchPos WHERE OpenItemID=2900131", "DELETE FROM tdPaymentDebtBatches WHERE BatchID=2900131",
+            "DELETE FROM tdOpenItemsDebtMain WHERE OpenItemID=2900131", "DELETE FROM tdCustomers WHERE CustomerID=2900131",
+            "DELETE FROM tdAddresses WHERE AddressID=2900131" };
+        foreach (string sSql in asClean) Exec(oClientInfo, sSql);
+        try
+        {
+            // An invoice of a customer without credits, already a changed position of an earlier batch.
+            foreach (string sSql in new[] {
+                "INSERT INTO tdAddresses (AddressID, Name1) VALUES (2900131, 'Kunde 29 Rechnung')",
+                "INSERT INTO tdCustomers (CustomerID, CustomerNumber, AddressID) VALUES (2900131, 'K-2900131', 2900131)",
+                "INSERT INTO tdOpenItemsDebtMain (OpenItemID, OpenItemNr, CustomerID, AddressID, DivisionNr, CurrUnit, DueDate, SumInvoiced, SumInvoicedInternal) " +
+                "VALUES (2900131, 'RE-29131', 2900131, 2900131, " + lDivision + ", 'EUR', '" + sToday + "', 80, 80)",
+                "INSERT INTO tdPaymentDebtBatches (BatchID, BatchNumber) VALUES (2900131, 'GS-29131')",
+                "INSERT INTO tdPaymentDebtBatchPos (PosID, BatchID, OpenItemID, PaymentAmount, OpenItemChanged) VALUES (2900131, 2900131, 2900131, 80, -1)" })
+                Exec(oClientInfo, sSql);
+
+            string sParams = "<Params><txtCustomerFromExt>K-2900131</txtCustomerFromExt><txtCustomerToExt>K-2900131</txtCustomerToExt>" +
+                "<txtDueDate>" + sToday + "</txtDueDate><txtBookingDate>" + sToday + "</txtBookingDate></Params>";
+            int lCount = 0;
+            DataMethods2.glDBDelete(oClientInfo, "tsClientSysLocks", "LockName='ServerProcess' AND LockObjectID='CreatePaymentDebtProposal'");
+            Assert.True(ServerProcess.gbStartServerProcess(oClientInfo, "CreatePaymentDebtProposal", sParams, ref lCount), oClientInfo.oErrors.sErrText());
+            bool bEnd = false;
+            int lItem = 0;
+            while (!bEnd) Assert.True(ServerProcess.gbProcessItems(oClientInfo, "CreatePaymentDebtProposal", ref bEnd, ref lItem), oClientInfo.oErrors.sErrText());
+            Assert.True(ServerProcess.gbCloseServerProcess(oClientInfo, "CreatePaymentDebtProposal", false));
+
+            // No credit, so no new proposal; the earlier batch keeps its position.
+            Assert.StartsWith("ERROR$;$", ClientValues.gsGetClientValue(oClientInfo, "CreatedPaymentDebtProposalsResult"));
+            Assert.True(DataMethods.gbDBExists(oClientInfo, "PosID", "tdPaymentDebtBatchPos", "PosID=2900131 AND BatchID=2900131"));
+        }
+        finally
+        {
+            foreach (string sSql in asClean) Exec(oClientInfo, sSql);
+        }
+    }
 }
