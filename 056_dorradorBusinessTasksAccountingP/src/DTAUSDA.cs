@@ -172,6 +172,9 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
                 bool argbValue = false;
                 if (oRS2.EOF)
                 {
+                    sBLZKunde = string.Empty;
+                    sKtoKunde = string.Empty;
+                    sKundNam = string.Empty;
                     oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "DTAUS: Keine Kundenbank angegeben.") + " " + sKundNr);
                     oDynObject.set_Prop("Error", true);
                     if (!bIgnoreErrors)
@@ -310,8 +313,9 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
                 lCount += 1;
                 lSumEUR += lEurBetrag;
 
-                lCheckSumBLZ += Convert.ToInt64(sBLZKunde);
-                lCheckSumKto += Convert.ToInt64(sKtoKunde);
+                long lCheckValue;
+                if (long.TryParse(sBLZKunde, out lCheckValue)) lCheckSumBLZ += lCheckValue;
+                if (long.TryParse(sKtoKunde, out lCheckValue)) lCheckSumKto += lCheckValue;
 
                 oRS.MoveNext();
             };

@@ -522,6 +522,37 @@ public class ReportRows26HRMCostCRMTests
         finally { mDropPaymentData(oClientInfo); }
     }
 
+    // 056 DTAUSDA with IgnoreErrors: a position whose customer bank is missing after a valid one
+    // takes no bank code or account of the position before it.
+    [Fact]
+    public void DebitAdviceFileTakesNoBankOfThePositionBeforeForAMissingBank()
+    {
+        var oClientInfo = goSession();
+        mDropPaymentData(oClientInfo);
+        try
+        {
+            Exec(oClientInfo, "INSERT INTO tdBankAccounts (BankAccountID, BankAccountName, IBAN, BIC, BankNumber, AccountNumber) VALUES (2630001, 'Hausbank 26h3', 'DE89370400440532013000', 'COBADEFFXXX', '37040044', '532013000')");
+            Exec(oClientInfo, "INSERT INTO tdAddresses (AddressID, Name1) VALUES (2630082, 'Kunde L 26h3')");
+            Exec(oClientInfo, "INSERT INTO tdCustomers (CustomerID, CustomerNumber, AddressID) VALUES (2630082, 'K-26h3-L', 2630082)");
+            Exec(oClientInfo, "INSERT INTO tdBankData (BankDataID, CustomerID, BankIBAN, BankBIC, BankNumber, BankAccountNumber, BankAccountOwner, DebitAdviceAllowed, BankCollection, DefaultBank) VALUES " +
+                "(2630082, 2630082, 'DE02120300000000202051', 'BYLADEM1001', '12030000', '202051', 'Kunde L', -1, -1, -1)");
+            Exec(oClientInfo, "INSERT INTO tdOpenItemsDebtMain (OpenItemID, OpenItemNr, CustomerID, AddressID, CurrUnit) VALUES (2630081, 'RE-26h3-L1', 2630082, 2630082, 'EUR'), (2630082, 'RE-26h3-L2', 2630082, 2630082, 'EUR')");
+            Exec(oClientInfo, "INSERT INTO tdDebitAdviceBatches (BatchID, BatchNumber, DueDate) VALUES (2630081, 'LS26h3', '2031-03-02')");
+            Exec(oClientInfo, "INSERT INTO tdDebitAdviceBatchPos (PosID, BatchID, OpenItemID, CustomerBankID, DebitAdviceDesc, CurrUnit, DebitAdviceAmount) VALUES " +
+                "(2630081, 2630081, 2630081, 2630082, 'Rechnung $1', 'EUR', 119), (2630082, 2630081, 2630082, 2630099, 'Rechnung $1', 'EUR', 59.5)");
+            var oParams = moBatchParams(2630081, 1);
+            oParams.set_Prop("IgnoreErrors", true);
+            string sErr = "";
+            dorrador.Sys.Main.SysEvents.gbRaiseBeforeEventObject(oClientInfo, "DebitAdviceProposal", "ProcessProposalBatch", "", oParams, ref sErr);
+            Assert.Contains("Keine Kundenbank", oClientInfo.oErrors.sErrText());
+            oClientInfo.oErrors.bClear();
+            string sSheet = msRunCoverSheet(oClientInfo, "DTAUSDAReport", 2630081);
+            Assert.Contains("Anzahl C Sätze: 2<br>", sSheet);
+            Assert.Contains("Kontrollsumme Bankleitzahlen: 12030000<br>", sSheet);
+        }
+        finally { mDropPaymentData(oClientInfo); }
+    }
+
     static void mDropPaymentData(ClientInfo oClientInfo)
     {
         Exec(oClientInfo, "DELETE FROM tdPaymentDebtBatchPos WHERE BatchID IN (2630081, 2630082)");
