@@ -289,7 +289,9 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
 				msDebitAdviceDesc = XmlFunctions.gsGetXMLText(sParams, "//txtDebitAdviceDesc", "");
 				mbAllDivisions = XmlFunctions.gsGetXMLText(sParams, "//chkAllDivisions", "") == "-1";
 				mlSEPAAdviceType = DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sParams, "//cboSEPAAdviceType", ""));
-				mlSEPASequenceType = DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sParams, "//cboSEPASequenceType", ""));
+				sDateStr = XmlFunctions.gsGetXMLText(sParams, "//cboSEPASequenceType", "");
+				if (sDateStr.bIsNotNullOrEmpty())
+					mlSEPASequenceType = DataTypeFunctions.glCInt(sDateStr);
 			}
 			catch
 			{
