@@ -163,9 +163,9 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
                     // The before-event receives the position under the name DebitAdvicePos and is
                     // raised before the row is written.
                     SysEvents.gbRaiseBeforeEventObject(oClientInfo, "DebitAdviceProposals", "AddOP", "", oPropObject);
-                    // The insert result is not checked. The reserved PosID is returned even if no
-                    // row was written.
-                    bInsertDynamicObject(oClientInfo, oBatchObj, "tdDebitAdviceBatchPos");
+                    // The reserved PosID is returned only when the row was written; otherwise 0.
+                    if (!bInsertDynamicObject(oClientInfo, oBatchObj, "tdDebitAdviceBatchPos"))
+                        lNewPosID = 0;
                 }
 
                 return lNewPosID;
@@ -431,7 +431,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
                                 // Positions already booked without errors are skipped. Running
                                 // this again on a batch that had errors therefore retries only the
                                 // positions that failed or were never processed.
-                                if (enBatchPosProcessFlag != PublicEnums.wfEnumBatchPosProcessFlags.ProcessedWithoutErrors)
+                                if (enBatchPosProcessFlag != PublicEnums.wfEnumBatchPosProcessFlags.ProcessedWithoutErrors && rsProposal["ProcessFlag"].lValue != 0)
                                 {
                                     lOpenItemID = rsProposal["OpenItemID"].lValue;
                                     sCurrUnit = rsProposal["CurrUnit"].sValue;

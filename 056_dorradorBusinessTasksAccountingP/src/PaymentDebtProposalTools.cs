@@ -175,7 +175,8 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
 					oObject.set_Prop("LinkPosID", lLinkPosID);
 
 					
-					bInsertDynamicObject(oClientInfo, oObject, "tdPaymentDebtBatchPos");
+					if (!bInsertDynamicObject(oClientInfo, oObject, "tdPaymentDebtBatchPos"))
+						return 0;
 					DynamicObject oEventObject = new DynamicObject();
 					oEventObject.set_Prop("PosID", lPosID);
 					bool bSuccess = SysEvents.gbRaiseAfterEventObject(oClientInfo, "PaymentDebtProposal", "AddOP", "", oEventObject);

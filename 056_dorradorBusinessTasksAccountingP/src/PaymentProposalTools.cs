@@ -177,7 +177,8 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
                     oBatchPosData.set_Prop("LinkPosID", lLinkPosID);
 
                     // BatchPos-DBEintrag erstellen
-                    bInsertDynamicObject(oClientInfo, oBatchPosData, "tdPaymentBatchPos");
+                    if (!bInsertDynamicObject(oClientInfo, oBatchPosData, "tdPaymentBatchPos"))
+                        return 0;
 
                     var oPosData = new DynamicObject();
                     oPosData.set_Prop("PosID", lPosID);
@@ -512,7 +513,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
                             PublicEnums.wfEnumBatchPosProcessFlags oBatchPosProcessFlag = PublicEnums.ParseBatchPosProcessFlags(oRsPos["ProcessFlag"].lValue);
                             // Positions already marked with this flag are skipped, so booking the
                             // same batch again only retries the remaining positions.
-                            if (oBatchPosProcessFlag != PublicEnums.wfEnumBatchPosProcessFlags.ProcessedWithoutErrors)
+                            if (oBatchPosProcessFlag != PublicEnums.wfEnumBatchPosProcessFlags.ProcessedWithoutErrors && oRsPos["ProcessFlag"].lValue != 0)
                             {
                                 oOpenItemID = oRsPos["OpenItemID"].lValue;
                                 sCurrUnit = oRsPos["CurrUnit"].sValue;
