@@ -455,8 +455,8 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
 							// booking run can be repeated after errors without booking the same
 							// open item twice.
 							PublicEnums.wfEnumBatchPosProcessFlags nPosProcessFlag = PublicEnums.ParseBatchPosProcessFlags(rs["ProcessFlag"].lValue);
-							//only if not already booked
-							if (nPosProcessFlag != PublicEnums.wfEnumBatchPosProcessFlags.ProcessedWithoutErrors)
+							//only if selected and not already booked
+							if (nPosProcessFlag != PublicEnums.wfEnumBatchPosProcessFlags.ProcessedWithoutErrors && rs["ProcessFlag"].lValue != 0)
 							{
 								//get data in local variables
 								lOpenItemID = rs["OpenItemID"].lValue;
@@ -780,12 +780,18 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
 				// Amounts are negated to positive so they can be added up against the limit; e.g.
 				// with limit 1000, positions of 600, 500 and 300 select 600 and 300.
 				cPosAmount = -rs["PaymentAmountInternal"].cValue;
-				// Positions that do not fit are not reset, so a flag set earlier remains.
+				// Positions that do not fit a set limit are reset from 1 to 0, so a flag set earlier is
+				// removed.
 				if (cPosAmount + cActAmount <= cLimit)
 				{
 					sSQL = "UPDATE tdPaymentDebtBatchPos SET ProcessFlag=1 WHERE PosID=" + rs["PosID"].lValue;
 					DataMethods2.glDBExecute(oClientInfo, sSQL);
 					cActAmount = cActAmount + cPosAmount;
+				}
+				else if (cLimit != 0)
+				{
+					sSQL = "UPDATE tdPaymentDebtBatchPos SET ProcessFlag=0 WHERE ProcessFlag=1 AND PosID=" + rs["PosID"].lValue;
+					DataMethods2.glDBExecute(oClientInfo, sSQL);
 				}
 				rs.MoveNext();
 			}

@@ -844,11 +844,15 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
                 // 600 and 300 items are selected, giving a total of 900.
                 if ((cAmount + cTotAmount) <= cMaxAmount)
                 {
-                    // Only sets ProcessFlag to 1. Positions already flagged are not reset, so
-                    // flags set by earlier calls stay.
                     sSQLStatement = "UPDATE tdPaymentBatchPos SET ProcessFlag=1 WHERE PosID=" + oRs["PosID"].lValue;
                     DataMethods2.glDBExecute(oClientInfo, sSQLStatement);
                     cTotAmount += cAmount;
+                }
+                // Positions that do not fit a set limit are reset from 1 to 0.
+                else if (cMaxAmount != 0)
+                {
+                    sSQLStatement = "UPDATE tdPaymentBatchPos SET ProcessFlag=0 WHERE ProcessFlag=1 AND PosID=" + oRs["PosID"].lValue;
+                    DataMethods2.glDBExecute(oClientInfo, sSQLStatement);
                 }
 
                 oRs.MoveNext();
