@@ -507,6 +507,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
 
                         Recordset oRsPos = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdPaymentBatchPos", "BatchID=" + lBatchID);
                         bool bHasLocalErrors = false;
+                        bool bHasBookedPos = false;
 
                         while (!oRsPos.EOF)
                         {
@@ -532,14 +533,14 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
                                 if (OpenItemBooking.gbBookPaymentCred(oClientInfo, oOpenItemID, dtDueDate, sCurrUnit, cPayment, dCashDiscount, bSetCompleted, lCompletedOpenItemAccountID, sBatchNumber, iDivisionNumber, lCompletedAccountID, oClientInfo.oClientProperties.dtBookingDate, oRsPos["BookingText"].sValue))
                                 {
                                     // Naechste zahlung
-                                    PaymentBaseData.set_dtNextPaymentDate(oClientInfo, PaymentBaseData.dtNextPaymentDate(oClientInfo).AddDays(PaymentBaseData.lPaymentInterval(oClientInfo)));
-                                    DataMethods2.glDBUpdate(oClientInfo, "tdPaymentBatchPos", "ProcessFlag=" + DataTypeFunctions.glCInt(PublicEnums.wfEnumBatchPosProcessFlags.ProcessedWithErrors) + " ,ErrorText=''", "PosID=" + oRsPos["PosID"].lValue);  
+                                    bHasBookedPos = true;
+                                    DataMethods2.glDBUpdate(oClientInfo, "tdPaymentBatchPos", "ProcessFlag=" + DataTypeFunctions.glCInt(PublicEnums.wfEnumBatchPosProcessFlags.ProcessedWithoutErrors) + " ,ErrorText=''", "PosID=" + oRsPos["PosID"].lValue);  
                                 }
                                 else
                                 {
                                     // Fehler beim buchen merken
                                     bHasLocalErrors = true;
-                                    DataMethods2.glDBUpdate(oClientInfo, "tdPaymentBatchPos", "ProcessFlag=" + DataTypeFunctions.glCInt(PublicEnums.wfEnumBatchPosProcessFlags.ProcessedWithoutErrors) + ",ErrorText=" + DataTools.gsStr2Sql(oClientInfo.oErrors.sErrText()), "PosID=" + oRsPos["PosID"].lValue);  
+                                    DataMethods2.glDBUpdate(oClientInfo, "tdPaymentBatchPos", "ProcessFlag=" + DataTypeFunctions.glCInt(PublicEnums.wfEnumBatchPosProcessFlags.ProcessedWithErrors) + ",ErrorText=" + DataTools.gsStr2Sql(oClientInfo.oErrors.sErrText()), "PosID=" + oRsPos["PosID"].lValue);  
                                     // The error list is cleared after each failed position so that
                                     // the next failure's error text does not include this one's
                                     // messages.
@@ -554,6 +555,8 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
                             oRsPos.MoveNext();
                         }
                         oRsPos.Close();
+                        if (bHasBookedPos)
+                            PaymentBaseData.set_dtNextPaymentDate(oClientInfo, PaymentBaseData.dtNextPaymentDate(oClientInfo).AddDays(PaymentBaseData.lPaymentInterval(oClientInfo)));
                         // The batch is only set to PaymentBooked when no position failed in this
                         // run. Otherwise its state stays as it was and false is returned.
                         if (bHasLocalErrors)
