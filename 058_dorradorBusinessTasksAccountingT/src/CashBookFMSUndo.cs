@@ -26,13 +26,17 @@ namespace dorrador.BusinessTasks.Accounting.Tools {
 
             Recordset set = DataMethods.grsGetDBRecordset(oClientInfo, "PosID,CashBookID,BookingPeriod", "tdCashBookPos", "BookingPosID=" + ((SessionPos)oDynParams.get_oProp("SessionPos", null)).oMember.get_lProp("PosID", 0).ToString(), "", "", wfEnumDataSources.wfDataSourceData);
             while (!set.EOF) {
-                // If any linked entry lies in a closed period, the deletion is cancelled. Entries
-                // deleted earlier in this loop stay deleted.
+                // If any linked entry lies in a closed period, the deletion is cancelled before any
+                // entry is deleted.
                 if (CashBookFunctions.gbCashBookClosed(oClientInfo, set["CashBookID"].lValue, set["BookingPeriod"].lValue)) {
                     oDynParams.set_Prop("Exit", (object)-1);
                     oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Das Kassenbuch für diese Periode wurde bereits abgeschlossen"));
                     return;
                 }
+                set.MoveNext();
+            }
+            set = DataMethods.grsGetDBRecordset(oClientInfo, "PosID,CashBookID,BookingPeriod", "tdCashBookPos", "BookingPosID=" + ((SessionPos)oDynParams.get_oProp("SessionPos", null)).oMember.get_lProp("PosID", 0).ToString(), "", "", wfEnumDataSources.wfDataSourceData);
+            while (!set.EOF) {
                 DataMethods2.glDBDelete(oClientInfo, "tdCashBookPos", "PosID=" + set["PosID"].lValue.ToString());
                 set.MoveNext();
             }        
