@@ -446,9 +446,7 @@ namespace dorrador.BusinessTasks.Accounting.Tools
             mbAddNode(oReturn, "HerstellerID", oParams.get_sProp("HerstellerID", ""));
 
             sUser = dorrador.Sys.Main.User.gsGetUserDesc(oclientinfo);
-            // In the sent form the sender name is encrypted too, but without compression. Note
-            // that the encryption helper compresses in both cases, because it does not read
-            // bWithCompression.
+            // In the sent form the sender name is encrypted too, but without compression.
             if (!bShowUnencoded)
             {
                 if (!mbEncryptData(oclientinfo, oParams, ref sUser, false)) return false;
@@ -885,7 +883,7 @@ namespace dorrador.BusinessTasks.Accounting.Tools
         }
 
         /// <summary>
-        /// Compresses the UTF-8 text with GZip, wraps it in a PKCS#7 enveloped message for the
+        /// Compresses the UTF-8 text with GZip when bWithCompression is set, wraps it in a PKCS#7 enveloped message for the
         /// stored certificate and replaces sValue with the Base64 of the encoded message. sValue is
         /// changed only on success.
         /// </summary>
@@ -904,7 +902,7 @@ namespace dorrador.BusinessTasks.Accounting.Tools
                         memStreamCompress.Write(bValue, 0, bValue.Length);
                         memStreamCompress.Flush();
                     }
-                    byte[] byteContent = oMemoryStream.ToArray();
+                    byte[] byteContent = bWithCompression ? oMemoryStream.ToArray() : bValue;
 
                     ContentInfo infoContent = new ContentInfo(byteContent);
                     EnvelopedCms oEnvelopedCms = new EnvelopedCms(infoContent);
