@@ -136,13 +136,15 @@ namespace dorrador.BusinessTasks.Accounting.Tools
             }
 
             // The three steps depend on each other in this order: files must exist before zipping,
-            // and the zip bytes before storing. Their bool results are not checked, only
-            // exceptions stop the chain.
+            // and the zip bytes before storing. A false result or an exception stops the chain.
             try
             {
                 bPrepareFiles(oClientInfo, ref oGDPdUExportParams);
-                bCreateArchiv(oClientInfo, ref oGDPdUExportParams);
-                bWriteToDatabase(oClientInfo, ref oGDPdUExportParams);
+                if (!bCreateArchiv(oClientInfo, ref oGDPdUExportParams) || !bWriteToDatabase(oClientInfo, ref oGDPdUExportParams))
+                {
+                    oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Das Archiv konnte nicht erstellt oder gespeichert werden."));
+                    return false;
+                }
             }
             catch (Exception e)
             {
@@ -252,8 +254,9 @@ namespace dorrador.BusinessTasks.Accounting.Tools
                         if (oGDPdUTableNodeParams.sDBIndexColumn.bIsNullOrEmpty())
                             throw new Exception("Konfiguration fehlerhaft: tsEntities.DBIndexField / ExportTableID=" + oGDPdUTableNodeParams.lExportTableID.ToString());
 
-                        // No " AND " is added before this filter, so it relies on the relation
-                        // part leaving the clause empty.
+                        // " AND " is added before this filter when the relation part left conditions.
+                        if (sSQLClause.bIsNotNullOrEmpty())
+                            sSQLClause += " AND ";
                         sSQLClause += oRST1["DBTableName"].sValue + "." + oGDPdUTableNodeParams.sDBIndexColumn + " IN ( " + oRST1["SQLFilter"].sValue + ") ";
                     }
 
