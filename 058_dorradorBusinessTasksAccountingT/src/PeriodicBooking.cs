@@ -38,9 +38,8 @@ namespace dorrador.BusinessTasks.Accounting.Tools {
 			sCriteria = "DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr.ToString();
 			sCriteria = DataTools.gsClauseAnd(sCriteria, "InActive=0");
 			sCriteria = DataTools.gsClauseAnd(sCriteria, "StartPeriod<=" + oParams.lBookingPeriod.ToString());
-			// A NULL EndPeriod means the entry runs open-ended; the same rule is checked again per
-			// entry, where a stored zero also counts as open.
-			sCriteria = DataTools.gsClauseAnd(sCriteria, "(EndPeriod IS NULL OR EndPeriod>=" + oParams.lBookingPeriod.ToString() + ")");
+			// A NULL or zero EndPeriod means the entry runs open-ended, as in the check per entry.
+			sCriteria = DataTools.gsClauseAnd(sCriteria, "(EndPeriod IS NULL OR EndPeriod=0 OR EndPeriod>=" + oParams.lBookingPeriod.ToString() + ")");
 			if (oParams.sBookingGroup.bIsNotNullOrEmpty())
 				sCriteria = DataTools.gsClauseAnd(sCriteria, "PeriodicBookingGroup=" + DataTools.gsStr2Sql(oParams.sBookingGroup));
 			rs = DataMethods.grsGetDBRecordset(oClientInfo, "PosID", "tdPeriodicBookingPos", sCriteria, "", "", wfEnumDataSources.wfDataSourceData);

@@ -60,6 +60,31 @@ public class AccountingToolsJobsTests
         Assert.Equal(3, DataMethods.glGetDBValue(oClientInfo, "COUNT(*)", "tdPeriodicBookingJournal", "PosID BETWEEN 2900001 AND 2900003"));
     }
 
+    [Fact]
+    public void PeriodicBookingWithEndPeriodZeroIsPostedInABatchRun()
+    {
+        var oClientInfo = goSession();
+        int lPeriod = Period.glDate2Period(oClientInfo, DateTime.Today);
+        try
+        {
+            // The monthly rent runs from today's period with EndPeriod 0, that is without an end.
+            mSetPeriodicBookings(oClientInfo);
+            Exec(oClientInfo, "UPDATE tdPeriodicBookingPos SET StartPeriod=" + lPeriod + ", EndPeriod=0 WHERE PosID=2900001");
+            var oParams = new PeriodicBookingParams { lBookingPeriod = lPeriod, sBookingGroup = "G29", dtBookingDate = DateTime.Today };
+            Assert.True(PeriodicBooking.bProcess(oClientInfo, oParams), oClientInfo.oErrors.sErrText());
+            Assert.Equal(1, DataMethods.glGetDBValue(oClientInfo, "COUNT(*)", "tdPeriodicBookingJournal", "PosID=2900001 AND Period=" + lPeriod));
+        }
+        finally
+        {
+            Exec(oClientInfo, "DELETE FROM tdBookingSessions WHERE SessionID IN (SELECT p.SessionID FROM tdBookingSessionPos p INNER JOIN tdPeriodicBookingJournal j ON j.SessionPosID=p.PosID WHERE j.PosID BETWEEN 2900001 AND 2900003)");
+            Exec(oClientInfo, "DELETE FROM tdBookingJournalPos WHERE SessionPosID IN (SELECT SessionPosID FROM tdPeriodicBookingJournal WHERE PosID BETWEEN 2900001 AND 2900003)");
+            Exec(oClientInfo, "DELETE FROM tdBookingSessionPos WHERE PosID IN (SELECT SessionPosID FROM tdPeriodicBookingJournal WHERE PosID BETWEEN 2900001 AND 2900003)");
+            Exec(oClientInfo, "DELETE FROM tdPeriodicBookingJournal WHERE PosID BETWEEN 2900001 AND 2900003");
+            Exec(oClientInfo, "DELETE FROM tdPeriodicBookingPos WHERE PosID BETWEEN 2900001 AND 2900003");
+            Exec(oClientInfo, "DELETE FROM tdTransferAccountingSettings WHERE Setting='BookingJournalIDPeriodicBooking' AND DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr);
+        }
+    }
+
     static string msPostings(ClientInfo oClientInfo)
     {
         Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "p.DocumentNumber,p.BookingText,p.BookingAmount,p.PosState",
