@@ -207,7 +207,7 @@ namespace dorrador.FrontendSystem.AspDialog
 
                     // An event handler may return replacement content. An empty result leaves the
                     // merged content unchanged.
-                    if (SysEvents.gbExistsEvent(oClientInfo, "XmlDialog", sAwpPath, (short)SysEvents.wfEventType.wfBeforeEvent))
+                    if (SysEvents.gbExistsEvent(oClientInfo, "XmlDialog", sAwpPath, (short)SysEvents.wfEventType.wfAfterEvent))
                     {
                         if (sCustomContent == "$$") sCustomContent = oXmlDocument.innerXml;
                         SysEvents.gbRaiseAfterEvent(oClientInfo, "XmlDialog", sAwpPath, sCustomContent, ref sCustomContentAll);
