@@ -379,6 +379,7 @@ namespace dorrador.FrontendApp.AspFastChange
             switch (System.Convert.ToInt16(sProcessingOption))
             {
                 case 0:
+                case 3:
                     cDiscountNew = cValue;
                     break;
                 case 1:
@@ -428,9 +429,9 @@ namespace dorrador.FrontendApp.AspFastChange
             decimal cValue;
             XmlDocument oDialogConfig = new XmlDocument();
             string sDialogConfig = ClientValues.gsGetClientValue(oClientInfo, "fastchange_discountlistsSelectProducts", "");
-            // Without a readable dialog configuration no filter is applied, not even the
-            // permission clause below, and every product in the table is selected.
-            if (!oDialogConfig.loadXML(sDialogConfig)) return "";
+            // Without a readable dialog configuration only the permission clause is applied,
+            // and every product the user may access is selected.
+            if (!oDialogConfig.loadXML(sDialogConfig)) return dorrador.Sys.Permissions.EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Products");
             try
             {
                 sDialogConfig = oDialogConfig.selectSingleNode("//Call/Params/DlgParams").xml;

@@ -52,6 +52,38 @@ public class FastChangeLog30Tests
     }
 
     [Fact]
+    public void DiscountListChangeTypeThreeSetsTheDiscountFromTheSurchargeField()
+    {
+        var oClientInfo = goSession();
+        string[] asClean = { "DELETE FROM tdDiscountListProducts WHERE DiscountListID=3008001", "DELETE FROM tdDiscountLists WHERE DiscountListID=3008001",
+            "DELETE FROM tdProducts WHERE ProductID=3008003" };
+        foreach (string sSql in asClean) DataMethods2.glDBExecute(oClientInfo, sSql);
+        try
+        {
+            foreach (string sSql in new[] {
+                "INSERT INTO tdProducts (ProductID, ProductNumber, Matchcode) VALUES (3008003, 'FC30-3', 'FC30-3')",
+                "INSERT INTO tdDiscountLists (DiscountListID, DiscountListDesc) VALUES (3008001, 'Rabatte 30')",
+                "INSERT INTO tdDiscountListProducts (DiscountID, DiscountListID, ProductID, Quantity, Discount, VariantID) VALUES (3008001, 3008001, 3008003, 0, 5, 0)" })
+                DataMethods2.glDBExecute(oClientInfo, sSql);
+            ClientValues.gbSetClientValue(oClientInfo, "fastchange_discountlistsSelectProducts",
+                string.Format(Call, "<txtProductNumberFromExt>FC30-3</txtProductNumberFromExt><txtProductNumberToExt>FC30-3</txtProductNumberToExt>"));
+            ClientValues.gbSetClientValue(oClientInfo, "fastchange_discountlistsSelectType",
+                string.Format(Call, "<optType>optTypeChange</optType><cboDiscountList>3008001</cboDiscountList>"));
+            ClientValues.gbSetClientValue(oClientInfo, "fastchange_discountlistsChangeDiscounts",
+                string.Format(Call, "<cboChangeType>3</cboChangeType><txtSurcharge>7</txtSurcharge>"));
+
+            DiscountLists.goChangeDiscountList(oClientInfo);
+            Assert.Equal(7m, DataMethods.gcGetDBValue(oClientInfo, "Discount", "tdDiscountListProducts", "DiscountID=3008001"));
+        }
+        finally
+        {
+            foreach (string sSql in asClean) DataMethods2.glDBExecute(oClientInfo, sSql);
+            foreach (string sName in new[] { "SelectProducts", "SelectType", "ChangeDiscounts" })
+                ClientValues.gbClearClientValue(oClientInfo, "fastchange_discountlists" + sName);
+        }
+    }
+
+    [Fact]
     public void ProspectGroupSelectionTakesInItsSubgroups()
     {
         var oClientInfo = goSession();
