@@ -266,7 +266,7 @@ namespace dorrador.FrontendApp.AspFastChange
                                                                 sSqlValue = DataTools.gsDate2Sql(sValue);
                                                                 break;
                                                             default:
-                                                                sSqlValue = sValue;
+                                                                sSqlValue = DataTools.gsStr2Sql(sValue);
                                                                 break;
                                                         }
                                                         sStmtAdd = sClause.gsClauseAnd(sStmtAdd);
