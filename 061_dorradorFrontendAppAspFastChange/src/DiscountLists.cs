@@ -107,6 +107,7 @@ namespace dorrador.FrontendApp.AspFastChange
             // The before event receives the product recordset and list ID, so handlers can act on
             // them before any row is changed.
             SysEvents.gbRaiseBeforeEventObject(oClientInfo, "FastChangeDiscountLists", "GetProducts", "", oEventParams);
+            oProducts = (Recordset)oEventParams.get_oProp("Products");
 
             while (!oProducts.EOF)
             {

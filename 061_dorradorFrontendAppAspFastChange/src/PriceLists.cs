@@ -131,6 +131,7 @@ namespace dorrador.FrontendApp.AspFastChange
 			// The event runs before the loop, so a handler can filter or replace the recordset
 			// held in "Products" before any price is touched.
 			SysEvents.gbRaiseBeforeEventObject(oClientInfo,"FastChangePriceLists", "GetProducts","", oEventObject);
+			oProducts=(Recordset)oEventObject.get_oProp("Products");
 
 			while (!oProducts.EOF)
 				{
@@ -987,6 +988,7 @@ namespace dorrador.FrontendApp.AspFastChange
 		// The same event as in moChangePriceList, raised before the IDs are read so a handler can
 		// narrow the batch.
 		SysEvents.gbRaiseBeforeEventObject(oClientInfo,"FastChangePriceLists", "GetProducts", "",oEventObject);
+		rsProducts=(Recordset)oEventObject.get_oProp("Products");
 		
 			while (!rsProducts.EOF)
 				{
