@@ -57,7 +57,7 @@ namespace dorrador.FrontendApp.AspHelpTools
             Recordset oRs;
 
             //Nach Move sicherstellen, dass alle Indicies korrekt sind
-            gbRecreateTopicIndex(oClientInfo, lTopicID);
+            gbRecreateTopicIndex(oClientInfo, DataMethods.glGetDBValue(oClientInfo, "ParentTopic", "tdHelpTopics", "TopicID=" + lTopicID.ToString()));
             
             //Daten nochmal neu holen
             oRs = DataMethods.grsGetDBRecordset(oClientInfo, "TopicID,TopicIndex,ParentTopic", "tdHelpTopics", "TopicID=" + lTopicID.ToString());
@@ -105,7 +105,7 @@ namespace dorrador.FrontendApp.AspHelpTools
             Recordset oRs;
 
             //Nach Move sicherstellen, dass alle Indicies korrekt sind
-            gbRecreateTopicIndex(oClientInfo, lTopicID);
+            gbRecreateTopicIndex(oClientInfo, DataMethods.glGetDBValue(oClientInfo, "ParentTopic", "tdHelpTopics", "TopicID=" + lTopicID.ToString()));
 
             //Daten nochmal neu holen
             oRs = DataMethods.grsGetDBRecordset(oClientInfo, "TopicID,TopicIndex,ParentTopic", "tdHelpTopics", "TopicID=" + lTopicID.ToString());
@@ -618,6 +618,8 @@ namespace dorrador.FrontendApp.AspHelpTools
             while (StringFunctions.InStr(-1, sVersionText, "$Symbol", false) > 0)
             {
                 sPlaceholder = msGetPlaceholderValue(ref sVersionText, "Symbol");
+                if (sVersionText.IndexOf("$Symbol," + sPlaceholder + "$", StringComparison.Ordinal) < 0)
+                    break;
                 xMyImg = "";
                 if (sPlaceholder.Contains(","))
                 {
@@ -644,6 +646,8 @@ namespace dorrador.FrontendApp.AspHelpTools
                 string tsImgClick = "";
 
                 sPlaceholder = msGetPlaceholderValue(ref sVersionText, "Img");
+                if (sVersionText.IndexOf("$Img," + sPlaceholder + "$", StringComparison.Ordinal) < 0)
+                    break;
                 xMyImg = "";
                 if (sPlaceholder.Contains(","))
                 {
@@ -698,6 +702,8 @@ namespace dorrador.FrontendApp.AspHelpTools
             {
                 tbShow = true;
                 sPlaceholder = msGetPlaceholderValue(ref sVersionText, "Link");
+                if (sVersionText.IndexOf("$Link," + sPlaceholder + "$", StringComparison.Ordinal) < 0)
+                    break;
 
                 try
                 {
@@ -829,6 +835,8 @@ namespace dorrador.FrontendApp.AspHelpTools
             while (StringFunctions.InStr(-1, sVersionText, "$Link", false) > 0)
             {
                 sPlaceholder = msGetPlaceholderValue(ref sVersionText, "Link");
+                if (sVersionText.IndexOf("$Link," + sPlaceholder + "$", StringComparison.Ordinal) < 0)
+                    break;
 
                 try
                 {
@@ -867,6 +875,8 @@ namespace dorrador.FrontendApp.AspHelpTools
             while (StringFunctions.InStr(-1, sVersionText, "$ExtLink", false) > 0)
             {
                 sPlaceholder = msGetPlaceholderValue(ref sVersionText, "ExtLink");
+                if (sVersionText.IndexOf("$ExtLink," + sPlaceholder + "$", StringComparison.Ordinal) < 0)
+                    break;
 
                 try
                 {
@@ -1623,15 +1633,16 @@ namespace dorrador.FrontendApp.AspHelpTools
             if (tlAlternativeLanguagesLoaded != -1 || moDictionaryAlternativeLanguges == null)
             {
                 FrsDic = DataMethods.gfrsGetFastRecordset(oClientInfo, "LanguageID, AlternativeLanguageID", "tdHelpAlternativeLanguages");
-                moDictionaryAlternativeLanguges = new Dictionary<string, string>();
+                Dictionary<string, string> toDictionary = new Dictionary<string, string>();
 
                 ClientValues.gbSetClientValue(oClientInfo, "HelpAlternativeLanguagesLoaded", "-1");
                 while (FrsDic.EOF == false)
                 {
-                    moDictionaryAlternativeLanguges.Add(FrsDic[0].sValue, FrsDic[1].sValue);
+                    toDictionary.Add(FrsDic[0].sValue, FrsDic[1].sValue);
                     FrsDic.MoveNext();
                 }
                 FrsDic.Close();
+                moDictionaryAlternativeLanguges = toDictionary;
             }
         }
         /// <summary>
@@ -1818,7 +1829,7 @@ namespace dorrador.FrontendApp.AspHelpTools
             if (string.IsNullOrEmpty(tsFilterGroupBase))
                 tsFilter = "1=2";
             else
-                tsFilter = tsFilter + " AND ((" + tsFilterDescBase + ") AND (" + tsFilterGroupBase + ")) OR (" + tsFilterKeywordBase + ")";
+                tsFilter = tsFilter + " AND (((" + tsFilterDescBase + ") AND (" + tsFilterGroupBase + ")) OR (" + tsFilterKeywordBase + "))";
 
             Recordset tRs = DataMethods.grsGetDBRecordset(oClientInfo, "HTD.TopicDesc, HT.TopicID, HT.Edition, HT.NotEdition, HT.ParentTopic", tsSQLBase, tsFilter, "", "HTD.TopicDesc");
             while (!tRs.EOF)
