@@ -355,7 +355,14 @@ namespace dorrador.FrontendApp.ASPImport
             XmlDocument oXML = moLoadConfig(ref oClientInfo, ref sMenuID);
             FileReader oTextStream = goGetTextStream(oClientInfo, oXML);
 
-            return msShowFile(ref oClientInfo, ref oXML, ref oTextStream);
+            try
+            {
+                return msShowFile(ref oClientInfo, ref oXML, ref oTextStream);
+            }
+            finally
+            {
+                (oTextStream as IDisposable)?.Dispose();
+            }
         }
         
         public static int glCountDelimiter(ClientInfo oClientInfo, XmlDocument oXML)
@@ -401,8 +408,15 @@ namespace dorrador.FrontendApp.ASPImport
             XmlDocument oXML = moLoadConfig(ref oClientInfo, ref sMenuID);
             FileReader oTextStream = goGetTextStream(oClientInfo, oXML);
 
-            XmlDocument oXMLConverted = moConvertFunction(ref oClientInfo, ref oXML, ref oTextStream);
-            mbSaveFile(oClientInfo, oXML, oXMLConverted);
+            try
+            {
+                XmlDocument oXMLConverted = moConvertFunction(ref oClientInfo, ref oXML, ref oTextStream);
+                mbSaveFile(oClientInfo, oXML, oXMLConverted);
+            }
+            finally
+            {
+                (oTextStream as IDisposable)?.Dispose();
+            }
 
             return true;
         }
