@@ -49,6 +49,8 @@ namespace dorrador.FrontendApp.ASPImport
                     //Source
                     XmlDocument oDocument = moLoadConfig(oClientInfo, sImportType, "GetDataSource");
                     XmlNode oNode = oDocument.selectSingleNode("//Call");
+                    if (oNode != null)
+                    {
                     //remove File+Templates
                     XmlNode oNode2 = oNode.selectSingleNode("Params/DlgParams");
                     // txtSource and cboTemplates are removed so that a saved template carries
@@ -62,6 +64,7 @@ namespace dorrador.FrontendApp.ASPImport
                     oData.bAppend("<GetDataSource>");
                     oData.bAppend(oNode.xml);
                     oData.bAppend("</GetDataSource>");
+                    }
 
                     mbAddTemplateData(oClientInfo, sImportType, "AddrRepresentative", oData);
                     mbAddTemplateData(oClientInfo, sImportType, "BaseAddresses", oData);
@@ -122,6 +125,8 @@ namespace dorrador.FrontendApp.ASPImport
                     //Source
                     XmlDocument oDocument2 = moLoadConfig(oClientInfo, sImportType, "GetDataSource");
                     XmlNode oNode3 = oDocument2.selectSingleNode("//Call");
+                    if (oNode3 != null)
+                    {
 
                     //remove File+Templates
                     XmlNode oNode4 = oNode3.selectSingleNode("Params/DlgParams");
@@ -133,6 +138,7 @@ namespace dorrador.FrontendApp.ASPImport
                     oData.bAppend("<GetDataSource>");
                     oData.bAppend(oNode3.xml);
                     oData.bAppend("</GetDataSource>");
+                    }
                     mbAddTemplateData(oClientInfo, sImportType, "BaseProduct", oData);
                     mbAddTemplateData(oClientInfo, sImportType, "BaseProductIntraCommodity", oData);
                     mbAddTemplateData(oClientInfo, sImportType, "BaseAttributes", oData);

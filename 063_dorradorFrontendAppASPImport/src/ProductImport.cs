@@ -81,6 +81,7 @@ namespace dorrador.FrontendApp.ASPImport
 			loDoc = moLoadConfig(oClientInfo, "GetDataSource");
 			// Datenquelle
 			XmlNode loCall = loDoc.selectSingleNode("//Call");
+			if (loCall != null) {
 			// Call-Knoten, der Netsted ist
 			XmlNode loNode = loCall.selectSingleNode("Params/DlgParams");
 			XmlNode loChild = default;
@@ -91,6 +92,7 @@ namespace dorrador.FrontendApp.ASPImport
 			lsXMLTemplateData += "<GetDataSource>";
 			lsXMLTemplateData += loCall.xml;
 			lsXMLTemplateData += "</GetDataSource>";
+			}
 			// Basis Produkt
             loDoc = moLoadConfig(oClientInfo, "BaseProduct");
 			loCall = loDoc.selectSingleNode("//Call");
