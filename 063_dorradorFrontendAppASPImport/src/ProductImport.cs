@@ -819,6 +819,8 @@ namespace dorrador.FrontendApp.ASPImport
 								{
 									int llEANColumn = DataTypeFunctions.glCInt(lsEANReplace.Replace("'$", "").Replace("$'", ""));
 									llProductID = ProductMain.glGetProductIdFromEANNumber(oClientInfo, asFieldContent[llEANColumn]);
+									if (llProductID != 0)
+										continue;
 								}
 								if (bUseProductNumber && lsProductNumber.bIsNotNullOrEmpty())
 								{
@@ -887,7 +889,7 @@ namespace dorrador.FrontendApp.ASPImport
 								if (lsPlaceholder == lsDefaultTempProductNumber)
 								{
 									asFieldContent[llColumn] = lsProductNumber;
-									lsSQL = StringFunctions.Replace(lsSQL, lsPlaceholder, lsProductNumber, true);
+									lsSQL = StringFunctions.Replace(lsSQL, lsPlaceholder, ReplaceAZ(lsProductNumber), true);
 								}
 								else if (lsPlaceholder == lsDefaultPriceGroup)
 								{
@@ -1219,7 +1221,7 @@ namespace dorrador.FrontendApp.ASPImport
 								}
 							}
 							if (lsSQL.Contains("$*$"))
-								lsSQL = lsSQL.Replace("$*$", lsProductNumber);
+								lsSQL = lsSQL.Replace("$*$", ReplaceAZ(lsProductNumber));
 
 							// Attribute ersetzen
 							int llAttrUpper = BasicFunctions.UBound(asAttrReplace);

@@ -59,4 +59,44 @@ public class ProductImportCodesTests
             ClientValues.gbClearClientValue(oClientInfo, "ProductsBaseProductIntraCommodity");
         }
     }
+
+    // An import of new products only (update mode 2) that finds products by EAN skips a line whose
+    // EAN is a product's, even under a product number of its own; a line with a new EAN is added.
+    [Fact]
+    public void NewProductsOnlySkipALineWhoseEanIsAProducts()
+    {
+        var oClientInfo = goSession();
+        DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdProducts WHERE ProductNumber LIKE 'IMP-308E-%'");
+        DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdBaseImportTemplates WHERE TemplateName='CSV308E'");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdProducts (ProductID, ProductNumber, Name1, BaseUnit, EANNumber) VALUES (3008901, 'IMP-308E-1', 'Tasse', 'Stk', '4006381333931')");
+        string sDir = Path.Combine(Path.GetTempPath(), "import308e");
+        Directory.CreateDirectory(sDir);
+        File.WriteAllText(Path.Combine(sDir, "ean.csv"), "Nummer;Name;EAN\r\nIMP-308E-2;Tasse blau;4006381333931\r\nIMP-308E-3;Teller;4006381333948\r\n");
+        ClientValues.gbSetClientValue(oClientInfo, "ImportFilePath", sDir);
+        string sTemplate = "<Products>" +
+            "<Start><Call><Params><DlgParams><chkConverID>0</chkConverID><cboProductType>1</cboProductType><cboUpdateProducts>2</cboUpdateProducts><chkUpdateManufacturerNumber>0</chkUpdateManufacturerNumber>" +
+            "<chkUseEANNumber>-1</chkUseEANNumber><chkUseProductNumber>-1</chkUseProductNumber></DlgParams></Params></Call></Start>" +
+            "<GetDataSource><Call><Params><DlgParams><txtSource>ean.csv</txtSource><cboSeperator>59</cboSeperator><cboSeperatorField></cboSeperatorField>" +
+            "<cboEncoding>UTF-8</cboEncoding><chkFirstLine>-1</chkFirstLine></DlgParams></Params></Call></GetDataSource>" +
+            "<BaseProduct><Call><Params><DlgParams><cbo_tdProducts.ProductNumber>0</cbo_tdProducts.ProductNumber><cbo_tdProducts.Name1>1</cbo_tdProducts.Name1>" +
+            "<cbo_tdProducts.EANNumber>2</cbo_tdProducts.EANNumber></DlgParams></Params></Call></BaseProduct>" +
+            "<BaseAttributes><Call><Params><DlgParams/></Params></Call></BaseAttributes>" +
+            "<ProductStockInfo><Call><Params><DlgParams/></Params></Call></ProductStockInfo></Products>";
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdBaseImportTemplates (TemplateID,ImportType,TemplateName,TemplateData) VALUES (3008902,'Products','CSV308E'," + DataTools.gsStr2Sql(sTemplate) + ")");
+        try
+        {
+            var oImport = new dorrador.FrontendApp.ASPImport.ProductImport();
+            Assert.True(oImport.gbLoadTemplate(oClientInfo, "CSV308E", null));
+            Assert.True(oImport.gbImport(oClientInfo));
+
+            Assert.Equal(0, DataMethods.glGetDBCount(oClientInfo, "tdProducts", "ProductNumber='IMP-308E-2'"));
+            Assert.Equal(1, DataMethods.glGetDBCount(oClientInfo, "tdProducts", "ProductNumber='IMP-308E-3'"));
+            Assert.Equal("Tasse", DataMethods.gsGetDBValue(oClientInfo, "Name1", "tdProducts", "ProductID=3008901"));
+        }
+        finally
+        {
+            DataMethods2.glDBDelete(oClientInfo, "tdProducts", "ProductNumber LIKE 'IMP-308E-%'");
+            DataMethods2.glDBDelete(oClientInfo, "tdBaseImportTemplates", "TemplateName='CSV308E'");
+        }
+    }
 }
