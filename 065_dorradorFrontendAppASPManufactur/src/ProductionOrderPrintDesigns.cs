@@ -391,7 +391,7 @@ namespace dorrador.FrontendApp.ASPManufacturing
         /// <summary>
         /// An ID of 0 means insert with a new record ID, otherwise update. Without bWithPositions,
         /// a successful write returns early, before the snapshot refresh and the after-event. A
-        /// failed write still continues to the positions and returns true.
+        /// failed write returns false without saving the positions.
         /// </summary>
         public bool gbSave(ClientInfo oClientInfo, bool bWithPositions = false)
         {
@@ -433,12 +433,14 @@ namespace dorrador.FrontendApp.ASPManufacturing
                         {
                             oClientInfo.LogSysEvent("Fehler beim Speichern des Produktionsauftragdruckdesigns:SQL:" + sSqlStmt);
                             oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern des Produktionsauftragdruckdesigns:SQL:" + sSqlStmt);
+                            return false;
                         }
                     }
                     else
                     {
                         oClientInfo.LogSysEvent("Fehler beim Speichern des Produktionsauftragdruckdesigns:Fields(" + sFields + "):Values(" + sValues + "):Errors(" + sErrors + ")");
                         oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern des Produktionsauftragdruckdesigns:" + sErrors);
+                        return false;
                     }
                 }
                 else
@@ -457,12 +459,14 @@ namespace dorrador.FrontendApp.ASPManufacturing
                         {
                             oClientInfo.LogSysEvent("Fehler beim Speichern des Produktionsauftragdruckdesigns:Values:" + sValues);
                             oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern des Produktionsauftragdruckdesigns:Values:" + sValues);
+                            return false;
                         }
                     }
                     else
                     {
                         oClientInfo.LogSysEvent("Fehler beim Speichern des Produktionsauftragdruckdesigns:Fields(" + sFields + "):Values(" + sValues + "):Errors(" + sErrors + ")");
                         oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern des Produktionsauftragdruckdesigns:" + sErrors);
+                        return false;
                     }
                 }
 
