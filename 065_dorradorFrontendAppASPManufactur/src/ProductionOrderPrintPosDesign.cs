@@ -84,7 +84,7 @@ namespace dorrador.FrontendApp.ASPManufacturing
         #region gbLoad
         /// <summary>
         /// If no row is found, the object is left unchanged and true is still returned.
-        /// msXMLLoadValues is not refreshed, so a later update compares against the old snapshot.
+        /// When a row is found, msXMLLoadValues is refreshed to the loaded values.
         /// </summary>
         public bool gbLoad(ClientInfo oClientInfo, int lProductionOrderPrintPosID)
         {
@@ -93,6 +93,7 @@ namespace dorrador.FrontendApp.ASPManufacturing
             {
                 if (!(DynamicObjectTools.gbInit(oMember, rsProdOrderPrintPos)))
                     return false;
+                msXMLLoadValues = sXml();
             }
             rsProdOrderPrintPos.Close();
 
@@ -176,6 +177,7 @@ namespace dorrador.FrontendApp.ASPManufacturing
                         {
                             oClientInfo.LogSysEvent("Fehler beim Speichern der Produktionsauftragsprintposition:" + "Update(" + sValues + "):Errors(" + sErrors + ")");
                             oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern der Produktionsauftragsprintposition:" + sErrors);
+                            return true;
                         }
                     }
 
