@@ -200,6 +200,7 @@ namespace dorrador.FrontendSystem.AspReports
             {
                 foreach (dorrador.Sys.Xml.XmlNode nCondition in xmlNode.childNodes())
                 {
+                    doTemp = new DynamicObject();
                     foreach (dorrador.Sys.Xml.XmlNode n in nCondition.childNodes())
                         doTemp.set_Prop(n.nodeName, XmlFunctions.gsXMLDecode(n.text));
 
@@ -230,6 +231,7 @@ namespace dorrador.FrontendSystem.AspReports
             {
                 foreach (dorrador.Sys.Xml.XmlNode nCombination in xmlNode.childNodes())
                 {
+                    doTemp = new DynamicObject();
                     foreach (dorrador.Sys.Xml.XmlNode n in nCombination.childNodes())
                         doTemp.set_Prop(n.nodeName, XmlFunctions.gsXMLDecode(n.text));
 
@@ -257,6 +259,7 @@ namespace dorrador.FrontendSystem.AspReports
             xmlNode = xmlReport.documentElement.selectSingleNode("//Sections");
             foreach (dorrador.Sys.Xml.XmlNode nSection in xmlNode.childNodes())
             {
+                doTemp = new DynamicObject();
                 dorrador.Sys.Xml.XmlNode nFields;
                 foreach (dorrador.Sys.Xml.XmlNode n in nSection.childNodes())
                 {
