@@ -138,7 +138,7 @@ namespace dorrador.FrontendSystem.AspReports
             }
             set
             {
-                mbIsMainDataSource = true;
+                mbIsMainDataSource = value;
             }
         }
         public int lMaxRowCount
@@ -1042,7 +1042,7 @@ namespace dorrador.FrontendSystem.AspReports
         /// </summary>
         internal decimal mcGetSectionBottomWhitespace()
         {
-            return (this.cSectionHeightInMM - (this.oFields.Max(x => x.cTop + x.cHeight)));
+            return (this.cSectionHeightInMM - (this.oFields.Select(x => x.cTop + x.cHeight).DefaultIfEmpty(0M).Max()));
         }
 
         /// <summary>
