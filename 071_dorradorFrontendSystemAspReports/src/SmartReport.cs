@@ -725,9 +725,8 @@ namespace dorrador.FrontendSystem.AspReports
                                             +  "time used: "+ new TimeSpan(DateTime.Now.Ticks - nPerformanceLogTimer).TotalMilliseconds.ToString("000,000.0000") + " ms" + StringFunctions.vbCrLf() + "" + StringFunctions.vbCrLf());
 
 
-                // The loop walks backwards and removes from oOverwriteFields by index i, an index
-                // that belongs to oFirstPageFieldsList. Both lists must keep a matching order for
-                // this to remove the right field.
+                // The loop walks backwards over oFirstPageFieldsList and removes each forced field
+                // from oOverwriteFields by reference.
                 for (int i = oFirstPageFieldsList.Count - 1; i >= 0; i += -1)
                 {
                     ReportField oField = oFirstPageFieldsList[i];
@@ -738,7 +737,7 @@ namespace dorrador.FrontendSystem.AspReports
                         oField.cCalculatedHeight = cActAvailableHeight - (oSection.mcGetSectionBottomWhitespace() + (oField.cCalculatedTop > 0 ? oField.cCalculatedTop : oField.cTop));
                         oField.bForceHeight = true;
                         oDrawThisFields.Add(oField);
-                        oOverwriteFields.RemoveAt(i);
+                        oOverwriteFields.Remove(oField);
                         oRestoredFields.Add(oField);
                     }
                 }
@@ -909,6 +908,7 @@ namespace dorrador.FrontendSystem.AspReports
             Boolean bHasSubtotal;
             // The page number is a field and is advanced by mCloseAndOpenPage through ref, so all
             // pages share one counter.
+            mlCurrentPageNumber = 1;
             mOpenPage(ref osReport, ref oReportPage, mlCurrentPageNumber, ref cUsedHeightInMM, ref cNewTopInMM);
 
             // This field is also read by AvailibleHeightInMM, so sections can see the space left
