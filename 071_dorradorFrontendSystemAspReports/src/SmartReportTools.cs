@@ -1131,7 +1131,8 @@ namespace dorrador.FrontendSystem.AspReports
                         case "IsMainDataSource":
                             {
                                 // -- Unset other Sections:
-                                Data.DataMethods2.glDBUpdate(oClientInfo, "tdSmartReportSections", "IsMainDataSource=0", "ReportID=" + lReportID.ToString());
+                                if (oDyn.get_bProp(oProp.sName, false))
+                                    Data.DataMethods2.glDBUpdate(oClientInfo, "tdSmartReportSections", "IsMainDataSource=0", "ReportID=" + lReportID.ToString());
                                 break;
                             }
                     }
@@ -3093,7 +3094,7 @@ namespace dorrador.FrontendSystem.AspReports
 
                     if (!string.IsNullOrEmpty(sRecordIDValue))
                     {
-                        if (sParamName.StartsWith("RecordID") || sParamName.StartsWith(sEntityParamName) || 
+                        if (sParamName.StartsWith("RecordID") || (!string.IsNullOrEmpty(sEntityParamName) && sParamName.StartsWith(sEntityParamName)) || 
                             (sParamName.StartsWith("OrderID") && sEntityName == "Reminders"))
                             oBuffer.bAppend("<VALUE>" + sRecordIDValue + "</VALUE>");
                     }

@@ -25,6 +25,33 @@ public class ReportEngineTests
         return ClientLogin.goGetClientInfo(ClientID, "");
     }
 
+    // Saving a section's values with the main-data-source flag off leaves the report's main
+    // section as it is.
+    [Fact]
+    public void SectionSavedWithoutTheMainDataSourceFlagKeepsTheReportsMainSection()
+    {
+        var oClientInfo = goSession();
+        DataMethods2.glDBDelete(oClientInfo, "tdSmartReportSections", "ReportID=3100010");
+        DataMethods2.glDBDelete(oClientInfo, "tdSmartReports", "ReportID=3100010");
+        try
+        {
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdSmartReports (ReportID, ReportDesc, ReportWidth, ReportHeight) VALUES (3100010, 'Leads 31', 210, 297)");
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdSmartReportSections (SectionID, ReportID, SectionDesc, SectionHeight, PosIndex, SectionType, ParentSectionID, DataSource, IsMainDataSource, GUID) VALUES " +
+                "(3100011, 3100010, 'Kopf', 20, 1, 2, 0, NULL, 0, 'sr-3100011'), (3100012, 3100010, 'Leads', 0, 2, 5, 0, '2;Leadlists', -1, 'sr-3100012')");
+            var oValues = new dorrador.Sys.Tools.DynamicObject();
+            oValues.set_Prop("SectionDesc", "Kopfzeile");
+            oValues.set_Prop("IsMainDataSource", false);
+            Assert.True(SmartReportTools.SectionTools.gbSaveSectionDetailValues(oClientInfo, 3100010, 3100011, oValues), oClientInfo.oErrors.sErrText());
+            Assert.Equal("Kopfzeile", DataMethods.gsGetDBValue(oClientInfo, "SectionDesc", "tdSmartReportSections", "SectionID=3100011"));
+            Assert.Equal(-1, DataMethods.glGetDBValue(oClientInfo, "IsMainDataSource", "tdSmartReportSections", "SectionID=3100012"));
+        }
+        finally
+        {
+            DataMethods2.glDBDelete(oClientInfo, "tdSmartReportSections", "ReportID=3100010");
+            DataMethods2.glDBDelete(oClientInfo, "tdSmartReports", "ReportID=3100010");
+        }
+    }
+
     [Fact]
     public void ReportPageObjectComesFromItsReportingPageRow()
     {
