@@ -71,6 +71,7 @@ namespace dorrador.FrontendApp.AspSalesTools
 					catch
 					{
 					}
+					currRate = 0;
 					if (DataTypeFunctions.IsNumeric(sValue))
 						currRate = DataTypeFunctions.gcCCur(sValue);
 					// An empty rate removes the matrix cell instead of storing zero.
