@@ -65,6 +65,7 @@ namespace dorrador.FrontendApp.AspSalesTools
 					catch
 					{
 					}
+					currRate = 0;
 					if (DataTypeFunctions.IsNumeric(sValue))
 						currRate = DataTypeFunctions.gcCCur(sValue);
 					// An empty rate deletes the product's row.
