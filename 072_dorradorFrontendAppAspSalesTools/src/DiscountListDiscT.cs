@@ -113,8 +113,7 @@ namespace dorrador.FrontendApp.AspSalesTools
         /// <returns>Bool ob die Aktion funktioniert hat</returns>
         public static bool gbUpdateProductDiscounts(ClientInfo oClientInfo, int lProduct, string sXmlValues)
         {
-            // lDiscountlist is set outside the loop, so a row with no readable list id keeps the
-            // id of the previous row and saves to that list again.
+            // lDiscountlist is reset for every row, so a row with no readable list id is skipped.
             int lCount, lCountMax, lDiscountlist = 0;
 
             // A zero product number is rejected before any parsing or database work.
@@ -146,6 +145,7 @@ namespace dorrador.FrontendApp.AspSalesTools
             for (lCount = 0; lCount <= lCountMax - 1; lCount++)
             {
                 // DiscountListId uebernehmen
+                lDiscountlist = 0;
                 try { lDiscountlist = DataTypeFunctions.glCInt(oRoot.selectSingleNode("txtDiscountListID_R" + lCount.ToString()).text); } catch { }
 
                 // Zeile nur bearbeiten wenn es auch eine Produktnummer gibt
@@ -231,6 +231,7 @@ namespace dorrador.FrontendApp.AspSalesTools
                     for (lScale = 0; lScale <= BasicFunctions.UBound((Array)sDiscountScaleDummy); lScale++)
                     {
                         sDummyArr = StringFunctions.Split(sDiscountScaleDummy[lScale], ";");
+                        if (sDummyArr == null || sDummyArr.Length < 2) continue;
                         fDiscount = 0;
                         fVariant = 0;
                         // Each pair needs a ";" so that index 1 exists. Non-numeric parts become

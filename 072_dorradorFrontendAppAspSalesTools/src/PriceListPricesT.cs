@@ -243,12 +243,12 @@ namespace dorrador.FrontendApp.AspSalesTools
                 if (sScale.bIsNotNullOrEmpty())
                 {
                     // The scale is "qty;price" pairs separated by '#', e.g. "10;9.50#50;8.00"
-                    // gives two rows, 10 at 9.50 and 50 at 8.00. A pair with no ';' throws at
-                    // Prices[1].
+                    // gives two rows, 10 at 9.50 and 50 at 8.00. A pair with no ';' is skipped.
                     Quantity = sScale.Split('#');
                     for (lCount = 0; lCount <= BasicFunctions.UBound(Quantity); lCount++)
                     {
                         Prices = Quantity[lCount].Split(';');
+                        if (Prices.Length < 2) continue;
                         cPrice = 0;
                         cQty = 0;
                         if (DataTypeFunctions.IsNumeric(Prices[1])) cPrice = DataTypeFunctions.gcCCur(Prices[1]);
