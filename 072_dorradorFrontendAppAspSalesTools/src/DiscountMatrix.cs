@@ -159,6 +159,7 @@ namespace dorrador.FrontendApp.AspSalesTools
                             for (lLoop = 0; lLoop <= BasicFunctions.UBound((System.Array)sDiscountScaleDummy); lLoop++)
                             {
                                 sDummyArr = StringFunctions.Split(sDiscountScaleDummy[lLoop], ";");
+                                if (sDummyArr.Length < 2) continue;
 
                                 fDiscount = 0;
                                 fVariant = 0;
