@@ -47,8 +47,10 @@ namespace dorrador.FrontendApp.AspSalesTools
 
 
             // The transaction covers every row, so a successful commit writes all ten rows
-            // together; nothing here rolls back if a row throws.
+            // together; if a row throws, the transaction is rolled back.
             oClientInfo.oDataConn.gbBeginTrans(oClientInfo);
+            try
+            {
 
             int lDBProdID;
             int lProdID;
@@ -101,6 +103,12 @@ namespace dorrador.FrontendApp.AspSalesTools
             // The result depends only on the commit; failures inside mSaveProduct do not change it
             // unless they throw.
             return (oClientInfo.oDataConn.gbCommitTrans(oClientInfo)); 
+            }
+            catch (Exception)
+            {
+                oClientInfo.oDataConn.gbRollbackTrans(oClientInfo);
+                throw;
+            }
         }
 
 
