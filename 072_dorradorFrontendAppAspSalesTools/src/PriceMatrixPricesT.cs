@@ -122,7 +122,7 @@ namespace dorrador.FrontendApp.AspSalesTools
                                     cPrice = 0;
                                     cQty = 0;
 
-                                    if (DataTypeFunctions.IsNumeric(Prices[1])) cPrice = DataTypeFunctions.gcCCur(Prices[1]);
+                                    if (Prices.Length > 1 && DataTypeFunctions.IsNumeric(Prices[1])) cPrice = DataTypeFunctions.gcCCur(Prices[1]);
                                     if (DataTypeFunctions.IsNumeric(Prices[0])) cQty = DataTypeFunctions.gcCCur(Prices[0]);
                                     // Scale pairs with a zero or non-numeric quantity are skipped,
                                     // because Quantity=0 is reserved for the base price.
