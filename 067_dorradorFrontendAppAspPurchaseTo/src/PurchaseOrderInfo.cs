@@ -544,9 +544,16 @@ namespace dorrador.FrontendApp.AspPurchaseTools
 				foreach (PurchaseOrderPosVar oVariant in oPurchasePos.Variants)
 				{
 					sSort = DataMethods.gsGetDBValue(oClientInfo, "VariantDesc", "tdProductVariants", "ProductID=" + oPurchasePos.oMember.get_lProp("ProductID").ToString() + " AND VariantID=" + oVariant.oMember.get_lProp("VariantID").ToString());
-					// SortedList rejects duplicate keys, so two variants with the same VariantDesc
-					// make Add throw.
-					oSortList.Add(sSort, oVariant);
+					// SortedList rejects duplicate keys, so a repeated VariantDesc gets a numbered
+					// suffix that keeps it after the earlier entries.
+					string sSortKey = sSort;
+					int lDup = 0;
+					while (oSortList.ContainsKey(sSortKey))
+					{
+						lDup++;
+						sSortKey = sSort + " " + lDup.ToString("00000");
+					}
+					oSortList.Add(sSortKey, oVariant);
 				}
 
 				foreach (PurchaseOrderPosVar oVariant in oSortList.Values) { oSortedVariants.Add(oVariant); }

@@ -907,9 +907,16 @@ namespace dorrador.FrontendApp.AspSalesTools
                                     "ProductID=" + oSalesPos.oMember.get_lProp("ProductID") + " AND VariantID=" + oVariant.oMember.get_lProp("VariantID"), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                         sCustVariant = Dictionary.gsTranslateUserLanguage(oClientInfo, sCustVariant, oSalesOrder.oMember.get_sProp("Language"), "Variants");
                     }
-                    // Sorting by description needs distinct descriptions within the position,
-                    // because SortedList.Add rejects duplicate keys.
-                    oSortedList.Add(sCustVariant, oVariant);
+                    // SortedList.Add rejects duplicate keys, so a repeated description gets a
+                    // numbered suffix that keeps it after the earlier entries.
+                    string sSortKey = sCustVariant;
+                    int lDup = 0;
+                    while (oSortedList.ContainsKey(sSortKey))
+                    {
+                        lDup++;
+                        sSortKey = sCustVariant + " " + lDup.ToString("00000");
+                    }
+                    oSortedList.Add(sSortKey, oVariant);
                 }
                 foreach (var oVariant in oSortedList.Values)
                     oVariants.Add(oVariant);
@@ -1806,7 +1813,7 @@ namespace dorrador.FrontendApp.AspSalesTools
 			foreach (SalesOrderPos oPos in oOrder.Positions)
 			{
 				if (oPos.oMember.get_lProp("OrderPosID") == lOrderPosID)
-					return gbGetCombinationsStock(oClientInfo, oOrder, oPos, ref cStock);
+					return gbGetCombinationsStock(oClientInfo, oOrder, oPos, ref cStock, bHideReservationStock);
 			}
 
 			return false;
@@ -1996,9 +2003,16 @@ namespace dorrador.FrontendApp.AspSalesTools
                                     "ProductID=" + oComb.oMember.get_lProp("ProductID") + " AND VariantID=" + oVariant.oMember.get_lProp("VariantID"), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                         sCustVariant = Dictionary.gsTranslateUserLanguage(oClientInfo, sCustVariant, oSalesOrder.oMember.get_sProp("Language"), "Variants");
                     }
-                    // Sorting by description needs distinct descriptions within the combination
-                    // part, because SortedList.Add rejects duplicate keys.
-                    oSortedList.Add(sCustVariant, oVariant);
+                    // SortedList.Add rejects duplicate keys, so a repeated description gets a
+                    // numbered suffix that keeps it after the earlier entries.
+                    string sSortKey = sCustVariant;
+                    int lDup = 0;
+                    while (oSortedList.ContainsKey(sSortKey))
+                    {
+                        lDup++;
+                        sSortKey = sCustVariant + " " + lDup.ToString("00000");
+                    }
+                    oSortedList.Add(sSortKey, oVariant);
                 }
                 oVariants = new Collection();
                 foreach (var oVariant in oSortedList.Values)
