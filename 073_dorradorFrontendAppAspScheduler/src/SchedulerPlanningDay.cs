@@ -49,6 +49,9 @@ namespace dorrador.FrontendApp.AspScheduler
 
             oFS.bAppend("<input id='txtExpandedResourceID' type='hidden' value='0'/>");
 
+            if (lstResourceIDs == null)
+                lstResourceIDs = new List<int>();
+
             foreach (int lResourceID in lstResourceIDs)
             {
                 oRs = DataMethods.grsGetDBRecordset(oClientInfo, "  res.ResourceDesc, (SELECT CASE WHEN ISNULL(adr.Name1, '') <> ''     AND ISNULL(adr.Name2, '') <> '' THEN adr.Name1 + ',<br/>' + adr.Name2 WHEN ISNULL(adr.Name1, '') <> '' THEN adr.Name1 WHEN ISNULL(adr.Name2, '') <> '' THEN adr.Name2 ELSE res.ResourceDesc END) AS ResourceName", "tdResources res LEFT JOIN tdEmployees emp ON res.UserInitials = emp.UserAccount LEFT JOIN tdAddresses adr ON emp.AddressID = adr.AddressID", "ResourceID = " + lResourceID.ToString(), "", "", wfEnumDataSources.wfDataSourceData);
