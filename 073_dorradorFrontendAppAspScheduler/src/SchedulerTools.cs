@@ -86,6 +86,7 @@ namespace dorrador.FrontendApp.AspScheduler
           && appointment.allocTo.Day != appointment.allocFrom.Day;
         if (!bSplit)
           continue;
+        lstSplitAppointments.Clear();
         Appointment appointmentStart = (Appointment) appointment.Clone();
         // Clamping the start piece to 23:59:59 keeps it inside its own day column. The next piece
         // then starts on the following day.
@@ -118,7 +119,7 @@ namespace dorrador.FrontendApp.AspScheduler
           SchedulerTools.gAdjustAppointmentProps(lstSplitAppointments, sScale, lDivWidth, lDivHeight, sBrowserName);
           for (int index1 = lstSplitAppointments.Count - 1; index1 >= 0; --index1)
           {
-            if (lstSplitAppointments[index1].taskDate.Day < oMinDay.Day && lstSplitAppointments[index1].taskDate.Day > oMaxDay.Day)
+            if (lstSplitAppointments[index1].taskDate.Date < oMinDay.Date || lstSplitAppointments[index1].taskDate.Date > oMaxDay.Date)
               lstSplitAppointments.RemoveAt(index1);
           }
         }
@@ -134,6 +135,8 @@ namespace dorrador.FrontendApp.AspScheduler
         }
         lstAppointments.AddRange(lstSplitAppointments);
         lstAppointments.Remove(lstAppointments[index]);
+        --index;
+        --num;
       }
     }
 
@@ -1191,7 +1194,7 @@ namespace dorrador.FrontendApp.AspScheduler
         if (User.glGetUserPreference(oClientInfo, "CalendarViewTaskText", false, false, 0) == -1)
         {
           osHTML.bAppend("<div style='position:absolute;bottom:0'>");
-          osHTML.bAppend(lstAppointment.taskText);
+          osHTML.bAppend(System.Web.HttpUtility.HtmlEncode(lstAppointment.taskText));
           osHTML.bAppend("</div>");
         }
         osHTML.bAppend("</div>");
@@ -1957,12 +1960,13 @@ namespace dorrador.FrontendApp.AspScheduler
             }
             if (string.IsNullOrEmpty(str1))
                 str1 = "../../../images/button/profile_male_150.png";
-            if (lTaskID > 0)
+            int lPermTaskID = lTaskID > 0 ? lTaskID : recordset["TaskID"].lValue;
+            if (lPermTaskID > 0)
             {
-                schedulerPermissions = new SchedulerPermissions(oClientInfo, lTaskID);
+                schedulerPermissions = new SchedulerPermissions(oClientInfo, lPermTaskID);
                 SchedulerPermissions oPerm = schedulerPermissions;
-                // The permission object exists only for lTaskID > 0. The private text below is
-                // read from it, so private handling relies on a task id being given.
+                // The permission object exists only when a task id is known, given or read from
+                // the allocation row. The private text below is read from it.
                 privatePermissions = oPerm.bIsPrivate && !oPerm.bIsAttendee;
             }
             FastString popupHTML = new FastString();
@@ -2021,7 +2025,7 @@ namespace dorrador.FrontendApp.AspScheduler
                 }
                 else if (recordset["TaskCycle"].lValue == 2L)
                 {
-                    popupHTML.bAppend(string.Format("{0} {1} {2}<br>", (object)Dictionary.gsTranslate(oClientInfo, "Alle"), (object)recordset["SeriesDayCount"].lValue, (object)Dictionary.gsTranslate(oClientInfo, "Woche(n)")));
+                    popupHTML.bAppend(string.Format("{0} {1} {2}<br>", (object)Dictionary.gsTranslate(oClientInfo, "Alle"), (object)recordset["SeriesWeekCount"].lValue, (object)Dictionary.gsTranslate(oClientInfo, "Woche(n)")));
                     string str2 = "";
                     if (recordset["Monday"].lValue == -1L)
                         str2 = str2 + ", " + abbreviatedDayNames[1];

@@ -1,4 +1,5 @@
 using System;
+using System.Collections.Generic;
 using System.Text.RegularExpressions;
 using dorrador.FrontendApp.AspScheduler;
 using Xunit;
@@ -16,6 +17,26 @@ public class AspSchedulerTests
         Assert.Contains("onTimeSlotClick(\"" + new DateTime(2026, 3, 15, 23, 30, 0).ToString() + "\", 5)", sHtml);
         Assert.DoesNotContain(new DateTime(2026, 3, 16).ToString(), sHtml);
         Assert.Equal(168, Regex.Matches(sHtml, "class='OneHourSlot'").Count);
+    }
+
+    // Three two-day appointments of another user, one after the other in the list: each is cut
+    // into one piece a day, and every appointment's pieces come once.
+    [Fact]
+    public void MultiDayAppointmentsOfAnotherUserAreEachCutIntoOnePieceADay()
+    {
+        var oClientInfo = TestSession.goSession();
+        var lstAppointments = new List<Appointment> { goAppointment(1, 10), goAppointment(2, 12), goAppointment(3, 14) };
+        SchedulerTools.mConvertSingleToMultiDayAppt(oClientInfo, lstAppointments, "month", 0, 0, "", new DateTime(2026, 3, 1), new DateTime(2026, 3, 31));
+        Assert.Equal(6, lstAppointments.Count);
+        for (int lAllocationID = 1; lAllocationID <= 3; lAllocationID++)
+            Assert.Equal(2, lstAppointments.FindAll(a => a.allocationID == lAllocationID).Count);
+    }
+
+    static Appointment goAppointment(int lAllocationID, int lDay)
+    {
+        return new Appointment { allocationID = lAllocationID, creatorName = "EMP",
+            taskDate = new DateTime(2026, 3, lDay, 9, 0, 0), taskDueDate = new DateTime(2026, 3, lDay + 1, 17, 0, 0),
+            allocFrom = new DateTime(2026, 3, lDay, 9, 0, 0), allocTo = new DateTime(2026, 3, lDay + 1, 17, 0, 0) };
     }
 }
 
