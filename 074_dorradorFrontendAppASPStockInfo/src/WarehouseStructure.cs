@@ -129,8 +129,8 @@ namespace dorrador.FrontendApp.ASPStockInfo
                 if (oRoot.sDimensionDesc.bIsNotNullOrEmpty())
                     DataMethods2.glDBUpdate(oClientInfo, "tdWarehouses", "WarehouseDesc=" + DataTools.gsStr2Sql(oRoot.sDimensionDesc), "WarehouseID=" + lMainWarehouseID);
 
-                if (oRoot.sDimensionShortDesc.bIsNotNullOrEmpty())
-                    DataMethods2.glDBUpdate(oClientInfo, "tdWarehouses", "ShortDesc=" + DataTools.gsStr2Sql(oRoot.sDimensionShortDesc), "WarehouseID=" + lMainWarehouseID);
+                if (oRoot.sDimensionPrefix.bIsNotNullOrEmpty())
+                    DataMethods2.glDBUpdate(oClientInfo, "tdWarehouses", "ShortDesc=" + DataTools.gsStr2Sql(oRoot.sDimensionPrefix), "WarehouseID=" + lMainWarehouseID);
 
                 if (oRoot.lType != 0)
                     DataMethods2.glDBUpdate(oClientInfo, "tdWarehouses", "WarehouseType=" + oRoot.lType, "WarehouseID=" + lMainWarehouseID);
@@ -282,6 +282,8 @@ namespace dorrador.FrontendApp.ASPStockInfo
                 // name is then cut to 50 characters.
                 if (sWarehouseDesc.bIsNotNullOrEmpty() && StringFunctions.Right(sWarehouseDesc, 1) != " ")
                     sWarehouseDesc += " ";
+                while (sDescPrefix.bIsNotNullOrEmpty() && DataMethods.gbDBExists(oClientInfo, "WarehouseDesc", "tdWarehouses", "WarehouseDesc=" + DataTools.gsStr2Sql(sWarehouseDesc + sDeviceDescription), PublicEnums.wfEnumDataSources.wfDataSourceData))
+                    sDeviceDescription = msGetNextDeviceNumber(oClientInfo, sDeviceDescription, lDeviceType);
                 sWarehouseDesc += sDeviceDescription;
                 sWarehouseDesc = StringFunctions.Left(sWarehouseDesc, 50);
                 //Sql-Command zum Anlegen eines Lagermittels ausführen

@@ -145,6 +145,34 @@ public class StockJobsTests
     }
 
     [Fact]
+    public void WarehouseStructureWithoutShortNameNamesItsLocationsAfterTheDescription()
+    {
+        var oClientInfo = goSession();
+        DataMethods2.glDBDelete(oClientInfo, "tdWarehouseDimensions", "WarehouseID=2700020");
+        DataMethods2.glDBDelete(oClientInfo, "tdWarehouses", "MainParentID=2700020 OR WarehouseID=2700020");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdWarehouses (WarehouseID, WarehouseDesc, MainParentID, WarehouseType) VALUES (2700020, 'Lager Nord', 2700020, 1)");
+        Issue27IDs.mFromOwnRange(oClientInfo, "tdWarehouses");
+        GeneralProperties.gbSetGeneralProperty(oClientInfo, "WarehouseLocationsShortDesc", 0);
+        try
+        {
+            // The root row has no short name: the warehouse keeps none, and the locations take
+            // the first five characters of its description.
+            string sErr = "";
+            Assert.True(WarehouseStructure.gbCreateWarehouseStructure(oClientInfo, 0, 2700020, 0, "<Params>" +
+                "<ListData><DimensionID>-1</DimensionID><DimensionDesc>Lager Nord</DimensionDesc></ListData>" +
+                "<ListData><DimensionID>1</DimensionID><DimensionDesc>Regal</DimensionDesc><DimensionShortDesc>R</DimensionShortDesc><Count>1</Count><Start>1</Start><Type>1</Type></ListData>" +
+                "</Params>", ref sErr), sErr);
+            Assert.Equal("", DataMethods.gsGetDBValue(oClientInfo, "ShortDesc", "tdWarehouses", "WarehouseID=2700020"));
+            Assert.True(DataMethods.gbDBExists(oClientInfo, "WarehouseID", "tdWarehouses", "WarehouseDesc='Lager.R1' AND ParentID=2700020"));
+        }
+        finally
+        {
+            DataMethods2.glDBDelete(oClientInfo, "tdWarehouseDimensions", "WarehouseID=2700020");
+            DataMethods2.glDBDelete(oClientInfo, "tdWarehouses", "MainParentID=2700020 OR WarehouseID=2700020");
+        }
+    }
+
+    [Fact]
     public void PurchaseStatReorgRefreshesSupplierGroupsFromStartPeriodAndRebuildsTotals()
     {
         var oClientInfo = goSession();
