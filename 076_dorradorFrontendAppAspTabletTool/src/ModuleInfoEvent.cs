@@ -190,9 +190,8 @@ namespace dorrador.FrontendApp.AspTabletTools
             FastRecordset rstTemp = DataMethods.gfrsGetFastRecordset(oClientInfo, sField, sTable, sClause, "", sSort);
             if (!rstTemp.EOF)
             {
-                // This amount uses the internal sum but the sign of the opportunity's own currency
-                // unit.
-                oDyn.set_Prop("Info2", Dict.gsTranslate(oClientInfo, "Nächste") + ": " + rstTemp[0].cValue.gsFormatNumber(0) + " " + Currencies.gsGetCurrSign(oClientInfo, rstTemp[3].sValue) + " (" + rstTemp[2].lValue + "%)");
+                // This amount uses the internal sum and the internal currency sign.
+                oDyn.set_Prop("Info2", Dict.gsTranslate(oClientInfo, "Nächste") + ": " + rstTemp[0].cValue.gsFormatNumber(0) + " " + sCurrUnit + " (" + rstTemp[2].lValue + "%)");
 
             }
 
