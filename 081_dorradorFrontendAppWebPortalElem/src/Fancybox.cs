@@ -218,7 +218,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.JQuery
                 osHTML.bAppend("$(document).ready(function() { ");
                 // The selector uses the class chosen earlier, so it also matches other links on
                 // the page that have the same class.
-                osHTML.bAppend("$(\"a." + sClasses + "\").fancybox(");
+                osHTML.bAppend("$(\"a." + string.Join(".", sClasses.Split(new[] { ' ' }, StringSplitOptions.RemoveEmptyEntries)) + "\").fancybox(");
                 if (!string.IsNullOrEmpty(sFancyboxJSParamList)) osHTML.bAppend("{" + sFancyboxJSParamList + "}");
                 osHTML.bAppend("); });");
                 osHTML.bAppend("</script>" + StringFunctions.vbCrLf());

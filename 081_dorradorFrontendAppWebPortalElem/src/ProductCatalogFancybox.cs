@@ -308,7 +308,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.JQuery
                 }
                 osHTML.bAppend("<script type=\"text/javascript\">" + StringFunctions.vbCrLf());
                 osHTML.bAppend("$(document).ready(function() { ");
-                osHTML.bAppend("$(\"a." + sWPFormatCSSClass + "\").fancybox(");
+                osHTML.bAppend("$(\"a." + string.Join(".", sWPFormatCSSClass.Split(new[] { ' ' }, StringSplitOptions.RemoveEmptyEntries)) + "\").fancybox(");
                 if (!String.IsNullOrEmpty(sJavaScriptParamter))
                     osHTML.bAppend("{" + sJavaScriptParamter + "}");
                 osHTML.bAppend("); });");

@@ -439,14 +439,14 @@ namespace dorrador.FrontendApp.WebPortal.Elements.JQuery
                 osHTML.bAppend("$(document).ready(function() { ");
                 // The options are applied on document ready and again through mInitFancy plus the
                 // element id, so the same setup can be rerun after content is reloaded.
-                osHTML.bAppend("$(\"a." + sCss + "\").fancybox(");
+                osHTML.bAppend("$(\"a." + string.Join(".", sCss.Split(new[] { ' ' }, StringSplitOptions.RemoveEmptyEntries)) + "\").fancybox(");
                 if (!string.IsNullOrEmpty(sClass))
                     osHTML.bAppend("{" + sClass + " }");
 
                 osHTML.bAppend("); });");
 
                 osHTML.bAppend(" function mInitFancy" + lElementID.ToString() + "() { ");
-                osHTML.bAppend("$(\"a." + sCss + "\").fancybox(");
+                osHTML.bAppend("$(\"a." + string.Join(".", sCss.Split(new[] { ' ' }, StringSplitOptions.RemoveEmptyEntries)) + "\").fancybox(");
 
                 if (!string.IsNullOrEmpty(sClass))
                     osHTML.bAppend("{" + sClass + " }");

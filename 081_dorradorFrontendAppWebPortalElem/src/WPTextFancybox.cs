@@ -286,7 +286,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.JQuery
 				osHTML.bAppend("$(document).ready(function() { ");
 				// Binds by class, so every anchor on the page with this class joins this lightbox
 				// set.
-				osHTML.bAppend("$(\"a." + sClass + "\").fancybox(");
+				osHTML.bAppend("$(\"a." + string.Join(".", sClass.Split(new[] { ' ' }, StringSplitOptions.RemoveEmptyEntries)) + "\").fancybox(");
 				if (!string.IsNullOrEmpty(sFancyBoxParamList)) osHTML.bAppend("{" + sFancyBoxParamList + "}");
 				osHTML.bAppend("); });");
 				osHTML.bAppend("</script>" + dorrador.Sys.Tools.StringFunctions.vbCrLf());
