@@ -46,7 +46,9 @@ namespace dorrador.FrontendApp.WebPortal.Elements.JQuery
             lToggelSpeed = oProps.get_lProp("ToggleSpeed", 0);
             lTargetPage = oProps.get_lProp("TargetPage", 0);
 
-            sXML = dorrador.Sys.Main.GeneralProperties.gsGetGeneralPropertyMemo(this.moPortalInfo.oClientInfo, "WP_OnlineHelpTree_Cache", "");
+            string sCacheKey = "WP_OnlineHelpTree_Cache_" + sLanguage;
+            sXML = dorrador.Sys.Main.GeneralProperties.gsGetGeneralPropertyMemo(this.moPortalInfo.oClientInfo, sCacheKey, "");
+            if(dorrador.Sys.Main.GeneralProperties.gsGetGeneralPropertyMemo(this.moPortalInfo.oClientInfo, sCacheKey + "_Server", "") != sServerURL) sXML = string.Empty;
             if(string.IsNullOrEmpty(sXML))
             {
                 if(string.IsNullOrEmpty(sServerURL))
@@ -67,7 +69,8 @@ namespace dorrador.FrontendApp.WebPortal.Elements.JQuery
 
                 sXML = AspHelpTools.HelpTools.gsGetHelpTreeFromWebService(sServerURL, sLanguage, sAppName);
 
-                dorrador.Sys.Main.GeneralProperties.gbSetGeneralPropertyMemo(this.moPortalInfo.oClientInfo, "WP_OnlineHelpTree_Cache", sXML);
+                dorrador.Sys.Main.GeneralProperties.gbSetGeneralPropertyMemo(this.moPortalInfo.oClientInfo, sCacheKey, sXML);
+                dorrador.Sys.Main.GeneralProperties.gbSetGeneralPropertyMemo(this.moPortalInfo.oClientInfo, sCacheKey + "_Server", sServerURL);
             }
 
             //falls das target hier nicht gesetzt ist, das aktuelle setzen...

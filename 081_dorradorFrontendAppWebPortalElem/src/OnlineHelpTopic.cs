@@ -84,7 +84,9 @@ namespace dorrador.FrontendApp.WebPortal.Elements.JQuery
             if(sContent.Contains(sInnerLinkStart) || sContent.Contains("<img "))
             {
                 XmlDocument oXML;
-                string sXML = dorrador.Sys.Main.GeneralProperties.gsGetGeneralPropertyMemo(this.moPortalInfo.oClientInfo, "WP_OnlineHelpTree_Cache", "");
+                string sCacheKey = "WP_OnlineHelpTree_Cache_" + this.moPortalInfo.sLanguage;
+                string sXML = dorrador.Sys.Main.GeneralProperties.gsGetGeneralPropertyMemo(this.moPortalInfo.oClientInfo, sCacheKey, "");
+                if(dorrador.Sys.Main.GeneralProperties.gsGetGeneralPropertyMemo(this.moPortalInfo.oClientInfo, sCacheKey + "_Server", "") != sServerURL) sXML = string.Empty;
                 if(!string.IsNullOrEmpty(sXML))
                 {
                     oXML = new XmlDocument();
