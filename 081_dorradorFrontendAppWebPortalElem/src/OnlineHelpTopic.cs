@@ -70,6 +70,8 @@ namespace dorrador.FrontendApp.WebPortal.Elements.JQuery
 
                 sTitle = sTitle.Replace("'", " ");
                 sTitle = sTitle.Replace("\"", " ");
+                sTitle = sTitle.Replace("<", " ");
+                sTitle = sTitle.Replace(">", " ");
                 osHTML.bAppend("<script> document.title='" + sTitle + "'; </script>");
             }
 
@@ -98,12 +100,12 @@ namespace dorrador.FrontendApp.WebPortal.Elements.JQuery
 
                         //Beim letzten Schritt können Grafiken ergänzt werden...
                         this.mInsertImgAltText(ref sContent, lTopicID, oXML);
-
-                        //Prüft auf eingebettete Html-Javascript-Event-Listener und "entschärft" sie
-                        sContent = sContent.Replace("onclick=\"", "xsspreventonclick=\"");
                     }
                 }
             }
+
+            //Prüft auf eingebettete Html-Javascript-Event-Listener und "entschärft" sie
+            sContent = sContent.Replace("onclick=\"", "xsspreventonclick=\"");
 
             osHTML.bAppend("<DIV ID=\"" + this.sElementName + "\" ");
             if(!string.IsNullOrEmpty(sClassContainer)) osHTML.bAppend(" CLASS=\"" + sClassContainer + "\" ");
