@@ -36,10 +36,10 @@ public class PayPalPlusTests
                 var osHTML = new FastString();
                 Assert.True(oPage.bDrawElements(osHTML, 0));
 
-                // The negative position is left out of the payment's amount.
+                // The negative position is sent as no item, but it lowers the payment's amount.
                 JObject oPayment = oServer.Payments["PAY-1"];
                 Assert.Equal("sale", (string)oPayment["intent"]);
-                Assert.Equal("29.97", (string)oPayment["transactions"][0]["amount"]["total"]);
+                Assert.Equal("24.97", (string)oPayment["transactions"][0]["amount"]["total"]);
                 Assert.Equal("EUR", (string)oPayment["transactions"][0]["amount"]["currency"]);
                 Assert.Contains("\"approvalUrl\": \"" + oServer.BaseUrl + "checkoutnow?token=PAY-1\"", osHTML.sString);
                 Assert.Contains("<PPPPaymentID>PAY-1</PPPPaymentID>", Toolfunctions.gsGetWebPortalParam(oPortalInfo, "PPPlusSettings"));

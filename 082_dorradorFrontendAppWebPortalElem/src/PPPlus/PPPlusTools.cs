@@ -291,10 +291,11 @@ namespace dorrador.FrontendApp.WebPortal.Elements.PPPlus
             while (!rsPos.EOF)
             {
 
-                // Cart positions with a negative total are skipped, and they are neither sent as
-                // items nor added to the order sum.
+                // Cart positions with a negative total are not sent as items, but they are still
+                // added to the order sum.
                 if (rsPos[2].cValue < 0)
                 {
+                    cOrderSum = cOrderSum + rsPos[2].cValue;
                     rsPos.MoveNext();
                     continue;
                 }
