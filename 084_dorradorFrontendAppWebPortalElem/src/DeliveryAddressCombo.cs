@@ -91,7 +91,10 @@ namespace dorrador.FrontendApp.WebPortal.Elements.ShopAdd
 			
 			// bin ich eingeloggt?
 			if (!moPortalInfo.oLogInInfo.bLoggedIn)
+			{
+				osHTML.bAppend("</select>"+StringFunctions.vbCrLf());
 				return false;
+			}
 
 			// Datensätze lesen
 			rsData = DataMethods.grsGetDBRecordset(moPortalInfo.oClientInfo,
