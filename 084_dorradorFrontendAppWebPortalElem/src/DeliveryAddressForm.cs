@@ -16,6 +16,14 @@ namespace dorrador.FrontendApp.WebPortal.Elements.ShopAdd
 	/// </summary>
 	public class DeliveryAddressForm : WPElement
 	{
+		// Spalten, die nur serverseitig gesetzt werden
+		private static readonly string[] masProtectedFields = { "AddressID", "AddressNumber", "AccessFlag", "AddrRepresentativeID", "DivisionNr", "AddressGroup", "AdressSource", "MarketingAttribute", "CreationDate", "CreationUser", "ChangeDate", "ChangeUser" };
+
+		private static bool bIsProtectedField(string sKey)
+		{
+			return sKey != null && System.Array.Exists(masProtectedFields, s => string.Equals(s, sKey, System.StringComparison.OrdinalIgnoreCase));
+		}
+
 		public override bool bDraw(dorrador.Sys.Tools.FastString osHTML)
 		{
 			if (!bReadProps()) return false;
@@ -29,10 +37,10 @@ namespace dorrador.FrontendApp.WebPortal.Elements.ShopAdd
 			int lAddressType = oProps.get_lProp("AddressType", 0);  // 0 = Anlieferanschrift, 1 = Rechnungsanschrift
 			int lAddressID = 0;
 			DynamicObject oValues = (DynamicObject)moPortalInfo.oClientInfo.oSessionCache.gvntGetValue("WebPortal", "Form", "CurrentDynValues_" + this.lElementID.ToString(), null);
+			if (lAddressType == 0) lAddressID = ShoppingCartFunctions.glGetDeliveryAddressID(moPortalInfo);
+			else if (lAddressType == 1) lAddressID = ShoppingCartFunctions.glGetPaymentAddressID(moPortalInfo);
 			if (oValues == null)
 			{
-				if (lAddressType == 0) lAddressID = ShoppingCartFunctions.glGetDeliveryAddressID(moPortalInfo);
-				else if (lAddressType == 1) lAddressID = ShoppingCartFunctions.glGetPaymentAddressID(moPortalInfo);
 				FormTools.gbGetDataSourceRecord(moPortalInfo, moProps.get_sProp("DataSource", ""), this.lElementID, "", "AddressID=" + lAddressID.ToString());
 			}
 			else
@@ -116,7 +124,8 @@ namespace dorrador.FrontendApp.WebPortal.Elements.ShopAdd
 
 			int NumberOfFields = moPortalInfo.oRequest.Form.Count - 2; // txtEditAddressID und txtWebPortalCmd muss man abziehen. 
 			for (int i = 0; i <= NumberOfFields; i++)
-				oValues.set_Prop(moPortalInfo.oRequest.Form.Keys[i], moPortalInfo.oRequest.Form[i]);
+				if (!bIsProtectedField(moPortalInfo.oRequest.Form.Keys[i]))
+					oValues.set_Prop(moPortalInfo.oRequest.Form.Keys[i], moPortalInfo.oRequest.Form[i]);
 
 			moPortalInfo.oClientInfo.oSessionCache.gbSetValue("WebPortal", "Form", "CurrentDynValues_" + this.lElementID.ToString(), oValues);
 

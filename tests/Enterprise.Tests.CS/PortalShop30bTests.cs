@@ -101,6 +101,40 @@ public class PortalShop30bTests
     }
 
     [Fact]
+    public void DeliveryAddressFormDrawnAgainAfterAFailedSaveKeepsTheCartAddress()
+    {
+        var oClientInfo = goSession();
+        var oPortal = new PortalInfo(oClientInfo, 1, null);
+        int lCartID = dorrador.FrontendApp.WebPortal.Shop.ShoppingCartFunctions.glCreateShoppingCart(oPortal);
+        dorrador.FrontendApp.WebPortal.Shop.ShoppingCartFunctions.gbSetCurrentShoppingCart(oPortal, lCartID);
+        DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdAddresses WHERE AddressID=30500020");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdAddresses (AddressID, AddressNumber, Name1, City) VALUES (30500020, '30b-20', 'Lager Ulm 30b', 'Ulm 30b')");
+        dorrador.FrontendApp.WebPortal.Shop.ShoppingCartFunctions.gbSetDeliveryAddressID(oPortal, 30500020);
+        DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdWPElementProperties WHERE ElementID=30016");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdWPElementProperties (ElementID, PropertyName, PropertyValue) VALUES (30016, 'Check_Name1', 'Name1')");
+        try
+        {
+            oClientInfo.oErrors.bClear();
+            // The name is missing: nothing is saved, and the form drawn again still edits the
+            // cart's address rather than making a new one.
+            Assert.True(goPost(oClientInfo, 3016, "Name1", "", "City", "Ulm 30b", "txtEditAddressID", "30500020", "txtWebPortalCmd", "30016").bExecuteCommand(30016));
+            Assert.Contains("Bitte geben Sie einen Wert", oClientInfo.oErrors.sErrText());
+            var osHTML = new FastString();
+            PortalElements30gTests.goPage(oClientInfo, 3016, "").bDrawElements(osHTML, 0);
+            Assert.Contains("name=\"txtEditAddressID\" value=\"30500020\"", osHTML.sString);
+        }
+        finally
+        {
+            oClientInfo.oErrors.bClear();
+            oClientInfo.oSessionCache.gbSetValue("WebPortal", "Form", "CurrentDynValues_30016", null);
+            dorrador.FrontendApp.WebPortal.Shop.ShoppingCartFunctions.gbSetCurrentShoppingCart(oPortal, 0);
+            DataMethods2.glDBDelete(oClientInfo, "tdWPShoppingCarts", "ShoppingCartID=" + lCartID);
+            DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdAddresses WHERE AddressID=30500020");
+            DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdWPElementProperties WHERE ElementID=30016");
+        }
+    }
+
+    [Fact]
     public void DeliveryAddressDeleteSetsTheLinkedCartAddressInactive()
     {
         var oClientInfo = goSession();
