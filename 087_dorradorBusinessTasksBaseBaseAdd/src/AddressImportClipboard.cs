@@ -37,7 +37,7 @@ namespace dorrador.BusinessTasks.Base.BaseAddressImport
                 // its spaces.
                 sAdresen = sAddress.Split(sSeperators, StringSplitOptions.RemoveEmptyEntries);
 
-                sAddress.Replace(sSep, "\n");
+                sAddress = sAddress.Replace(sSep, "\n");
             }
 
             if (sAdresen.Length != 0)
