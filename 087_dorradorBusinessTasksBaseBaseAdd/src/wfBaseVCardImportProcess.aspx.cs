@@ -167,7 +167,7 @@ namespace dorrador.BusinessTasks.Base.BaseAddressImport
                     {
                         // Organizations namen : Companyname or person's name
                         // Name des Unternehmens oder des Arbeitgebers.
-                        Regex regex = new Regex("(?<sElement>(ORG))  (;TYPE=(?<sAttr>([^:]*)))* (;CHARSET=(?<sCharset>([^:]*)))* ([^:]*)* (:(?<sORG>[^\\n\\r]*))", mRegexOptions);
+                        Regex regex = new Regex("^(?<sElement>(ORG))  (;TYPE=(?<sAttr>([^:\\n\\r]*)))* (;CHARSET=(?<sCharset>([^:\\n\\r]*)))* ([^:\\n\\r]*)* (:(?<sORG>[^\\n\\r]*))", mRegexOptions);
                         Match match = regex.Match(msCard);
 
                         if (match.Success)
@@ -1014,7 +1014,7 @@ namespace dorrador.BusinessTasks.Base.BaseAddressImport
             if (oFileBytes != null)
             {
                 Encoding enc = mGetEncoding(sEncoding);
-                sFileContents = enc.GetString(oFileBytes);
+                sFileContents = enc.GetString(oFileBytes).TrimStart('\uFEFF');
             }
 
             // Covers both a missing document and a file that decodes to nothing; the returned text
