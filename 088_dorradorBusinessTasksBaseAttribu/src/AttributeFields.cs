@@ -123,13 +123,13 @@ namespace dorrador.BusinessTasks.Base.Attributes
                 lType1 = rs1[0].Type;
                 lSize1 = rs1[0].Size;
 
-                // A memo column going to any non-date type is first narrowed to nvarchar(50). Text
-                // longer than that is cut or makes the ALTER fail, and that failure returns false.
+                // A memo column going to any non-date type is first converted to nvarchar(max), so
+                // its values are kept for the cleanup below. A failed ALTER returns false.
                 if (rs1[0].IsMemo
                     && lType != 3)
                 {
                     sSQL = "ALTER TABLE tdAttributeValues " +
-                           " ALTER COLUMN " + sField + " nvarchar(50) NULL";
+                           " ALTER COLUMN " + sField + " nvarchar(max) NULL";
 
                     try
                     {
@@ -489,7 +489,7 @@ namespace dorrador.BusinessTasks.Base.Attributes
 
                     case 9:
 
-                        sSQL = DataTools.gsStr2Sql(StringFunctions.Left(DataTypeFunctions.gsCStr(vntValue), 20));
+                        sSQL = DataTools.gsStr2Sql(StringFunctions.Left(DataTypeFunctions.gsCStr(vntValue), 10));
                         break;
 
                     default:

@@ -199,6 +199,28 @@ public class StockJobsTests
     }
 
     [Fact]
+    public void MemoAttributeRetypedToAnotherMemoTypeKeepsItsLongText()
+    {
+        var oClientInfo = goSession();
+        DataMethods2.glDBDelete(oClientInfo, "tdAttributes", "AttributeName='A27Notiz'");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdAttributes (AttributeName, AttributeType, FieldLength) VALUES ('A27Notiz', 7, 0)");
+        string sText = "Anlieferung nur werktags über das Tor an der Rückseite der Halle, bitte vorher anrufen.";
+        try
+        {
+            Assert.True(AttributeFields.gbCreateAttributeField(oClientInfo, "A27Notiz", 7, 0), oClientInfo.oErrors.sErrText());
+            Assert.True(AttributeFields.gbSetAttributeValue(oClientInfo, 2000, 2700031, "A27Notiz", sText));
+            Assert.True(AttributeFields.gbChangeAttributeFieldType(oClientInfo, "A27Notiz", 8, 0, true, true), oClientInfo.oErrors.sErrText());
+            Assert.Equal(sText, AttributeFields.gsGetAttributeValue(oClientInfo, 2000, 2700031, "A27Notiz"));
+        }
+        finally
+        {
+            DataMethods2.glDBDelete(oClientInfo, "tdAttributeValues", "EntityID=2000 AND RecordID=2700031");
+            AttributeFields.gbDeleteAttributeField(oClientInfo, "A27Notiz", true, true);
+            DataMethods2.glDBDelete(oClientInfo, "tdAttributes", "AttributeName='A27Notiz'");
+        }
+    }
+
+    [Fact]
     public void WorkplaceStartMovesOldAttributeValuesAndAnAttributeDeleteDropsItsColumnUnlessLocked()
     {
         var oClientInfo = goSession();
