@@ -67,7 +67,7 @@ namespace dorrador.BusinessTasks.Base.Attributes
                 // Every old row is marked UpdateState=1 after its copy, whether
                 // gbSetAttributeValue succeeded or not, so each row is attempted only once.
                 DataMethods2.glDBUpdate(oClientInfo, "tdAttributeValuesOld", "UpdateState=1",
-                    "RecordID=" + rs["RecordID"].lValue + " AND EntityID=" + rs["EntityID"].lValue);
+                    "RecordID=" + rs["RecordID"].lValue + " AND EntityID=" + rs["EntityID"].lValue + " AND AttributeName=" + rs["AttributeName"].sValue.gs2Sql());
                 rs.MoveNext();
             }
             
