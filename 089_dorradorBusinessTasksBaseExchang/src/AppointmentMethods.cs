@@ -658,6 +658,11 @@ namespace dorrador.BusinessTasks.Base.ExchangeConnector
 						oAppointment.oMember.set_Prop("ReminderDate", oExchangeAppointment.ReminderDueBy.ToShortDateString());
 						oAppointment.oMember.set_Prop("ReminderTime", oExchangeAppointment.ReminderDueBy.ToLongTimeString());
 					}
+					else
+					{
+						oAppointment.oMember.set_Prop("ReminderDate", "");
+						oAppointment.oMember.set_Prop("ReminderTime", "");
+					}
 				}
 				catch { }
 
@@ -699,6 +704,8 @@ namespace dorrador.BusinessTasks.Base.ExchangeConnector
 							//var = w, wöch = w
 							oAppointment.oMember.set_Prop("TaskCycle", 2);
 							oAppointment.oMember.set_Prop("SeriesWeekCount", oWeeklyPattern.Interval);
+							foreach (String sDayProp in new String[] { "Monday", "Tuesday", "Wednesday", "Thursday", "Friday", "Saturday", "Sunday" })
+								oAppointment.oMember.set_Prop(sDayProp, 0);
 							foreach (DayOfTheWeek Day in oWeeklyPattern.DaysOfTheWeek)
 							{
 								switch (Day)
@@ -726,7 +733,8 @@ namespace dorrador.BusinessTasks.Base.ExchangeConnector
 										break;
 								}
 							}
-							// Monday through Friday all set is stored as a workday daily series
+							// Monday through Friday all set, with a weekly interval of 1 and no
+							// weekend day, is stored as a workday daily series
 							// (TaskCycle 1, SeriesDayMode 1). This matches the Weekday case and
 							// the case where the five days are listed one by one.
 							if (oAppointment.oMember.get_lProp("Monday",0) == -1)
@@ -737,7 +745,10 @@ namespace dorrador.BusinessTasks.Base.ExchangeConnector
 									{
 										if (oAppointment.oMember.get_lProp("Thursday", 0) == -1)
 										{
-											if (oAppointment.oMember.get_lProp("Friday", 0) == -1)
+											if (oAppointment.oMember.get_lProp("Friday", 0) == -1
+												&& oWeeklyPattern.Interval == 1
+												&& oAppointment.oMember.get_lProp("Saturday", 0) != -1
+												&& oAppointment.oMember.get_lProp("Sunday", 0) != -1)
 											{// ist werktäglich
 												oAppointment.oMember.set_Prop("TaskCycle", 1);
 												oAppointment.oMember.set_Prop("SeriesDayMode", 1);
@@ -807,7 +818,7 @@ namespace dorrador.BusinessTasks.Base.ExchangeConnector
 						&& oExchangeAppointment.Recurrence.HasEnd)
 					{
 						if(oExchangeAppointment.Recurrence.NumberOfOccurrences.HasValue)
-							oAppointment.oMember.set_Prop("TaskCycleCount", oExchangeAppointment.Recurrence.NumberOfOccurrences);
+							oAppointment.oMember.set_Prop("TaskCycleCount", oExchangeAppointment.Recurrence.NumberOfOccurrences.Value - 1);
 						if(oExchangeAppointment.Recurrence.EndDate.HasValue)
 							oAppointment.oMember.set_Prop("SeriesEndDate", oExchangeAppointment.Recurrence.EndDate);
 					}
