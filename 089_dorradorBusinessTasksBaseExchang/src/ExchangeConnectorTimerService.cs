@@ -37,6 +37,7 @@ namespace dorrador.BusinessTasks.Base.ExchangeConnector
         {
           int lExchangeConnectionID = rsExchangeConnection["ExchangeConnectionID"].lValue;
           bool bLog = rsExchangeConnection["LogInfo"].bValue;
+          bool bLockTaken = false;
           try
           {
             #region DAten abarbeiten
@@ -45,6 +46,7 @@ namespace dorrador.BusinessTasks.Base.ExchangeConnector
             if (!bTransferIsRunning)
             {
               DataMethods2.glDBUpdate(oClientInfo, "TdExchangeConnections", "TransferIsRunning=-1,LastTransferStart=getdate()", "ExchangeConnectionID=" + lExchangeConnectionID);
+              bLockTaken = true;
 
               string sOwnerUserInitial = rsExchangeConnection["OwnerUserInitial"].sValue;
               //sonst match der falsche Termin (egal von welchem) aus dem falschen Mandanten gefunden und der Termin unter falschem Namen angelegt
@@ -120,7 +122,8 @@ namespace dorrador.BusinessTasks.Base.ExchangeConnector
           }
           finally
           {
-            DataMethods2.glDBUpdate(oClientInfo, "TdExchangeConnections", "TransferIsRunning=0", "ExchangeConnectionID=" + lExchangeConnectionID);
+            if (bLockTaken)
+              DataMethods2.glDBUpdate(oClientInfo, "TdExchangeConnections", "TransferIsRunning=0", "ExchangeConnectionID=" + lExchangeConnectionID);
           }
           rsExchangeConnection.MoveNext();
         }
