@@ -84,7 +84,7 @@ namespace dorrador.BusinessTasks.Base.ExchangeConnector
             try
             {
                 Recordset rsTask = DataMethods.grsGetDBRecordset(oClientInfo,
-                                                                "ExchangeItemID,TaskID,TaskDesc,cast(TaskText as nvarchar(4000)) as TaskText,TaskDueDate,TaskDate,TaskDone," + StringFunctions.vbCrLf()
+                                                                "ExchangeItemID,TaskID,TaskDesc,cast(TaskText as nvarchar(max)) as TaskText,TaskDueDate,TaskDate,TaskDone," + StringFunctions.vbCrLf()
                                                               + "ReminderDate,TaskLocation,Importance,TaskCycle,t.IsPrivate,TaskState,PercentComplete,t.CreationDate,t.ChangeDate",
                                                                 " tsTasks t"
                                                               + "  LEFT JOIN TdExchangeRecordItems eri ON"
