@@ -46,6 +46,26 @@ public class MoreReportsBaseTests
         Assert.False(BudgetInfoT.gbUpdateTurnoverBudget(oClientInfo, "Planets", "1", 2024, 1, "EUR", "<Values/>"));
     }
 
+    // 090: a quantity budget entered beside a foreign currency is stored as entered.
+    [Fact]
+    public void QuantityBudgetIsNotConvertedByTheCurrencyRate()
+    {
+        var oClientInfo = goSession();
+        DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdCurrencyRates WHERE CurrUnit='XBQ'");
+        DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tdCurrencyRates (CurrUnit, FinancialPeriod, CurrRate) VALUES ('XBQ', @Period, 0.5)",
+            new QueryParams("Period", oClientInfo.oClientProperties.lCurrentPeriod));
+        try
+        {
+            Assert.True(BudgetInfoT.gbUpdateTurnoverBudget(oClientInfo, "Customers", "12212", 2024, 2, "XBQ", "<Values><M2024005>40</M2024005></Values>"));
+            Assert.Equal(40m, DataMethods.gcGetDBValue(oClientInfo, "QuantityBudget", "tdBudgetSalesCustomers", "CustomerID=12212 AND SalesPeriod=2024005", 0m));
+        }
+        finally
+        {
+            DataMethods2.glDBDelete(oClientInfo, "tdBudgetSalesCustomers", "CustomerID=12212 AND SalesPeriod=2024005");
+            DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdCurrencyRates WHERE CurrUnit='XBQ'");
+        }
+    }
+
     // 087: the direct import (server process by its row) creates a new address with its contact
     // and reports a staged address that matches an existing one as a duplicate.
     [Fact]

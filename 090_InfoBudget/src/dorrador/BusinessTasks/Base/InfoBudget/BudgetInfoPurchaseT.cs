@@ -95,8 +95,9 @@ namespace dorrador.BusinessTasks.Base.InfoBudget
 					// inserts a row.
 					if (DataTypeFunctions.IsNumeric(xNode.text)) cVal = DataTypeFunctions.gcCCur(xNode.text); else cVal = 0M;
 					// Entered values arrive in sCurrUnit and are converted to the internal
-					// currency at the booking date before storing.
-					if (cVal != 0) cVal = Currencies.gcCurrConvert(oClientInfo, cVal, dtBookingDate, sCurrUnit, 0, "", 0, true);
+					// currency at the booking date before storing; quantities (lBudget 2) are not
+					// converted.
+					if (cVal != 0 && lBudget != 2) cVal = Currencies.gcCurrConvert(oClientInfo, cVal, dtBookingDate, sCurrUnit, 0, "", 0, true);
 				
 					vsSQL = vsEntityClause + " AND PurchasePeriod=" + lPosPeriod;
 					if (sEntity != "Divisions") vsSQL += " AND DivisionNr=" + lDivisionNr;

@@ -108,8 +108,8 @@ namespace dorrador.BusinessTasks.Base.InfoBudget
 					// never inserted.
 					if (DataTypeFunctions.IsNumeric(xNode.text)) cVal = DataTypeFunctions.gcCCur(xNode.text); else cVal = 0M;
 					// Converts from sCurrUnit into the internal currency using the booking date;
-					// this applies to quantities too when lBudget is 2.
-					if (cVal != 0) cVal = Currencies.gcCurrConvert(oClientInfo, cVal, dtBookingDate, sCurrUnit, 0, "", 0, true);
+					// quantities (lBudget 2) are not converted.
+					if (cVal != 0 && lBudget != 2) cVal = Currencies.gcCurrConvert(oClientInfo, cVal, dtBookingDate, sCurrUnit, 0, "", 0, true);
 				
 					vsSQL = vsEntityClause + " AND SalesPeriod=" + lPosPeriod;
 					if (sEntity != "Divisions") vsSQL += " AND DivisionNr=" + lDivisionNr;
