@@ -47,12 +47,12 @@ namespace dorrador.BusinessTasks.Base.MailTools
                 // then delete all mails within the subfolders
 
                 rsSearch = FolderFunctions.grsGetSubFolders(oClientInfo, lFolderID);
-                // Only direct subfolders are listed here; deeper levels are reached by raising the
+                // Only direct subfolders are listed here; deeper levels are reached by handling the
                 // same event again for each subfolder.
                 while (!rsSearch.EOF)
                 {
                     int lMailFolderID = rsSearch[0].lValue;
-                    // Each subfolder's mails are removed before the event is raised for that
+                    // Each subfolder's mails are removed before the event is handled for that
                     // subfolder.
                     Recordset rsSearch2 = DataMethods.grsGetDBRecordset(oClientInfo, "MailID", "tdMailInfos", $"FolderID={lMailFolderID}", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     while (!rsSearch2.EOF)
@@ -69,9 +69,11 @@ namespace dorrador.BusinessTasks.Base.MailTools
                     }
 
                     // may have their own subfolders, too => go recursive here
-                    if (!SysEvents.gbRaiseAfterEvent(oClientInfo, "EntityDelete", "IncomeFolders", lMailFolderID.ToString(), ref sMsg))
+                    bool bSubCancel = false;
+                    OnBefore(oClientInfo, "EntityDelete", "IncomeFolders", lMailFolderID.ToString(), ref bSubCancel, ref sMsg);
+                    if (bSubCancel)
                     {
-                        // If the raised event reports failure, the whole delete is cancelled and
+                        // If the nested handling cancels, the whole delete is cancelled and
                         // the remaining subfolders are left untouched; sMsg carries the reason.
                         bCancel = true;
                         return;

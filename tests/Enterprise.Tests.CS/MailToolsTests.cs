@@ -159,6 +159,21 @@ public class MailToolsTests : IDisposable
     }
 
     [Fact]
+    public void DeletingAFolderTakesTheMailsOfDeeperSubfoldersAlong()
+    {
+        var oClientInfo = goSession();
+        mFolder(oClientInfo, 9943, "mfIncome");
+        mFolder(oClientInfo, 9944, "mfIncome", "MT1", 9943);
+        mFolder(oClientInfo, 9945, "mfIncome", "MT1", 9944);
+        goSaveMail(oClientInfo, 9945, "a@x.test", "Deep");
+
+        string sMsg = "";
+        Assert.True(SysEvents.gbRaiseBeforeEvent(oClientInfo, "EntityDelete", "IncomeFolders", "9943", ref sMsg));
+
+        Assert.Equal("", FolderFunctions.gsGetFolderMailIDs(oClientInfo, 9945));
+    }
+
+    [Fact]
     public void TimerPushesTheTickOnWhenNoFolderSyncsByItself()
     {
         var oClientInfo = goSession();
