@@ -45,7 +45,11 @@ namespace dorrador.BusinessTasks.Base.MailTools
         // Whether to UPDATE or INSERT depends on the cached oDyn, not on the table. oDyn must
         // therefore mirror the rows loaded in the constructor.
         if (oDyn.bPropExists(sPropertyName))
-          return (Sys.Data.DataMethods2.glDBUpdatePQ(moClientInfo, "tdMailDefaultProperties", "PropertyValue=@PropertyValue", msClause, moParams) == 1);
+        {
+          bool bUpdated = (Sys.Data.DataMethods2.glDBUpdatePQ(moClientInfo, "tdMailDefaultProperties", "PropertyValue=@PropertyValue", msClause, moParams) == 1);
+          if (bUpdated) oDyn.set_Prop(sPropertyName, sPropertyValue);
+          return bUpdated;
+        }
         else
         {
           string sSql = "INSERT tdMailDefaultProperties (UserID,PropertyName,PropertyValue) VALUES (@UserID,@PropertyName,@PropertyValue)";
