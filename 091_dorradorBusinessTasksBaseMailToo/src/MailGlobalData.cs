@@ -106,6 +106,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
             this.sFrom = sFrom;
             this.sTo = sTo;
             this.sSubject = sSubject;
+            this.sContent = sContent;
             this.bSend = bSend;
             // The notification flags are taken from the target folder, overwriting any earlier
             // values, so call this before setting them by hand.

@@ -223,6 +223,20 @@ public class MailToolsTests : IDisposable
     }
 
     [Fact]
+    public void MailSavedFromInitialisedParamsKeepsItsBody()
+    {
+        var oClientInfo = goSession();
+        mFolder(oClientInfo, 9953, "mfOutgoing", "ADM");
+        var oParams = new SaveMailParams();
+        Assert.True(oParams.bInit(oClientInfo, 0, 9953, "adm@127.0.0.1", "to@127.0.0.1", "Draft 9953", "<p>Body 9953</p>", false));
+        Assert.True(MailTools.gbSaveMail(oClientInfo, oParams));
+
+        var oMail = new EMail();
+        Assert.True(oMail.gbLoadInfo(oClientInfo, oParams.lMailID));
+        Assert.Contains("Body 9953", oMail.sContentBody("text/html"));
+    }
+
+    [Fact]
     public void MailThatCannotBeSentIsNotKept()
     {
         var oClientInfo = goSession();
