@@ -308,7 +308,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
                         if (oSaveParams.oDynParams != null)
                         {
                             dorrador.Sys.Xml.XmlDocument oDocXMLParams = (dorrador.Sys.Xml.XmlDocument)oSaveParams.oDynParams.get_oProp("DlgParamsXML");
-                            dorrador.Sys.Xml.XmlNode oNode = oDocXMLParams.selectSingleNode("//Call/Params/DlgParams/cboMailCertificates");
+                            dorrador.Sys.Xml.XmlNode oNode = oDocXMLParams?.selectSingleNode("//Call/Params/DlgParams/cboMailCertificates");
 
                             if (oNode != null)
                             {
@@ -321,7 +321,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
                                 }
                             }
 
-                            oNode = oDocXMLParams.selectSingleNode("//Call/Params/DlgParams/chkEncryptMessage");
+                            oNode = oDocXMLParams?.selectSingleNode("//Call/Params/DlgParams/chkEncryptMessage");
                             if (oNode != null)
                                 bEncrypt = DataTypeFunctions.gbCBool(oNode.text);
                         }
