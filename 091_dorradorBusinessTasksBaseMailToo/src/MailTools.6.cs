@@ -756,8 +756,8 @@ namespace dorrador.BusinessTasks.Base.MailTools
 		{
 			// The order overloads only forward to the parameter-object version. Defaults are 0,
 			// empty strings, false, and null for sContactDesc. lContactResult is copied into the
-			// params, and nothing is written back to the ref argument here.
-			return glSendOrderAsMailWithPdf(oClientInfo, new SendOrderAsMailWithPdfParams
+			// params, and read back into the ref argument after the call.
+			var oOrderParams = new SendOrderAsMailWithPdfParams
 			{
 				sOrderIDs = sOrderIDs,
 				sFormIDs2 = sFormIDs2,
@@ -781,7 +781,10 @@ namespace dorrador.BusinessTasks.Base.MailTools
 				sMailBCC = sMailBCC,
 				lTemplateID = lTemplateID,
 				bAddOrderDocuments = bAddOrderDocuments
-			});
+			};
+			int lResult = glSendOrderAsMailWithPdf(oClientInfo, oOrderParams);
+			lContactResult = oOrderParams.lContactResult;
+			return lResult;
 		}
 	}
 }
