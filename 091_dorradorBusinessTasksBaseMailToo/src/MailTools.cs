@@ -333,8 +333,8 @@ namespace dorrador.BusinessTasks.Base.MailTools
                 sbAdditional.Append("0");
             sbAdditional.Append("</CheckContact>");
             sbAdditional.Append("<ContactDesc>");
-            // The description is appended as text exactly as passed.
-            sbAdditional.Append(sContactDesc);
+            // The description is appended as XML-escaped text.
+            sbAdditional.Append(System.Security.SecurityElement.Escape(sContactDesc));
             sbAdditional.Append("</ContactDesc>");
             sbAdditional.Append("<ContactType>");
             sbAdditional.Append(lContactType);
