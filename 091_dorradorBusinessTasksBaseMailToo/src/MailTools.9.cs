@@ -732,6 +732,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
 				rstMailConditions = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdMailRuleConditions", "MailRuleID=" + rstMailRule["MailRuleID"].lValue.ToString() + " AND UseCondition=-1");
 				while (!rstMailConditions.EOF)
 				{
+					oRule = null;
 					// The condition name is resolved to a business task class that is created at
 					// runtime to evaluate the condition.
 					rstCondition = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tsMailRuleConditions", "MailRuleConditionName=" + DataTools.gsStr2Sql(rstMailConditions["MailConditionName"].sValue));

@@ -201,6 +201,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
 
 			while (!oRSActions.EOF)
 			{
+				oMailAction = null;
 				// Action classes are resolved by name from the dictionary table and then created
 				// through reflection.
 				oRSActionDefs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tsMailRuleActions", "MailRuleActionName=" + DataTools.gsStr2Sql(oRSActions["MailActionName"].sValue), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
@@ -210,8 +211,8 @@ namespace dorrador.BusinessTasks.Base.MailTools
 				else
 					oClientInfo.LogSysEvent(Dictionary.gsTranslate(oClientInfo, "Regelaktion unbekannt:") + oRSActions["MailActionName"].sValue);
 
-				// oMailAction is not reset on each pass, so an unknown action name reuses the
-				// object created on the previous pass.
+				// oMailAction is reset on each pass, so an unknown action name is skipped
+				// rather than reusing the object created on the previous pass.
 				if (oMailAction != null)
 				{
 					if (oMailAction.gbRunAction(oClientInfo, lMailRuleID, oRSActions["MailActionName"].sValue, oMail) == false)

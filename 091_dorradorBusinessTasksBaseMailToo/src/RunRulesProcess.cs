@@ -153,6 +153,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
 				// actions, and a successful run ends the checks for this rule.
 				while (!oRSConditions.EOF)
 				{
+					oMailCondition = null;
 					oRSConditionDef = DataMethods.grsGetDBRecordset(oClientInfo,
 						"*",
 						"tsMailRuleConditions",
@@ -166,8 +167,8 @@ namespace dorrador.BusinessTasks.Base.MailTools
 					else
 						oClientInfo.LogSysEvent(Dictionary.gsTranslate(oClientInfo, "Regelbedingung unbekannt:") + oRSConditions["MailConditionName"].sValue);
 
-					// oMailCondition carries over from earlier passes, so an unknown condition
-					// name reuses the previous evaluator.
+					// oMailCondition is reset on each pass, so an unknown condition name is
+					// skipped rather than reusing the previous evaluator.
 					if (oMailCondition != null)
 					{
 						if (oMailCondition.gbMatchRule(oClientInfo, oRS["MailRuleID"].lValue, oRSConditions["MailConditionName"].sValue, oMail))
