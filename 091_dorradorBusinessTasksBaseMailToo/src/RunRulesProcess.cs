@@ -39,12 +39,12 @@ namespace dorrador.BusinessTasks.Base.MailTools
 			switch (lReadMode)
 			{
 				// Because of the left join, a mail with several read rows can appear more than
-				// once in the list.
+				// once in the unread list.
 				case 1://nur gelesene
 					oRS = DataMethods.grsGetDBRecordset(oClientInfo,
 						"tdMailInfos.MailID",
-						"tdMailInfos left join tdMailReads on tdMailReads.MailID = tdMailInfos.MailID",
-						"FolderID=" + lMailFolderID + " and   not ReadDate is null",
+						"tdMailInfos",
+						"FolderID=" + lMailFolderID + " and tdMailInfos.MailID in (select tdMailReads.MailID from tdMailReads where not tdMailReads.ReadDate is null)",
 						"",
 						"MailID desc",
 						PublicEnums.wfEnumDataSources.wfDataSourceData);
