@@ -181,9 +181,9 @@ namespace dorrador.BusinessTasks.Base.MailTools
                         // no row exists for this folder (HAVING COUNT(*)=0); a nonzero affected
                         // count is the signal that this run took the folder.
                         string sSql = "INSERT INTO tdMailFolderProperties(MailFolderID,PropertyName,PropertyValue) SELECT " + lFolderID.ToString() + ",'AutoSynchronProcess','-1' FROM tdMailFolderProperties WHERE PropertyName='AutoSynchronProcess' AND MailFolderID=" + lFolderID.ToString() + " HAVING COUNT(*)=0";
-                        // The marker is cleared right before the conditional insert, so the insert
-                        // normally finds no row and succeeds.
-                        DataMethods2.glDBDelete(oClientInfo, "tdMailFolderProperties", "PropertyName='AutoSynchronProcess' AND MailFolderID=" + lFolderID.ToString());
+                        // An inactive marker row is cleared right before the conditional insert, so
+                        // the insert only fails while another run holds an active marker.
+                        DataMethods2.glDBDelete(oClientInfo, "tdMailFolderProperties", "PropertyName='AutoSynchronProcess' AND PropertyValue<>'-1' AND MailFolderID=" + lFolderID.ToString());
                         if (DataMethods2.glDBExecute(oClientInfo, sSql) != 0)
                         {
                             int lValue = dorrador.Sys.Email.FolderFunctions.glGetMailFolderProperty(oClientInfo, lFolderID, "FailureCount");
