@@ -138,6 +138,8 @@ namespace dorrador.BusinessTasks.Base.RestApi
 						{
 
                             ClientInfo oClient = dorrador.Sys.Data.ClientLogin.goGetClientInfo(sClientID,sApp);
+							try
+							{
 							string sPwdHash = UserPwd.gsGetPWDHash(oClient, oIdentity.Name, oIdentity.sPassword);
 
 							int lApiConnectionID = 0;
@@ -277,6 +279,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
 								catch (Exception ex)
 								{
                                         oClient.LogSysEvent("IDataAccess: "+ex.Message);
+									throw;
 								}
 
 								if (bPagingEnabled && colEntityCollection.Count >= lRowsPerPage)
@@ -292,10 +295,14 @@ namespace dorrador.BusinessTasks.Base.RestApi
 								}
 								else oRequest.ODataProperties().TotalCount = colEntityCollection.Count;
 
+							}
+							else BasicFunctions.LogSysEvent("API", "No valid connection found", "");
+							}
+							finally
+							{
 								if( oClient != null)
 									ClientLogin.gbLogoff(oClient);
 							}
-							else BasicFunctions.LogSysEvent("API", "No valid connection found", "");
 						}
 					}
 					else BasicFunctions.LogSysEvent("API", "IDataAccess goCreateEDM Identity ist nicht BasicAuthenticationIdentity", "");
