@@ -174,7 +174,7 @@ LEFT OUTER JOIN tdWarehouses wspd WITH (NOLOCK) ON sp.WarehouseDevice = wspd.War
 
                 // Paging needs a stable order; PosID alone may tie across the several warehouse
                 // rows of one position.
-                string sOrderBy = " sp.PosID";
+                string sOrderBy = " sp.PosID, sjw.JournalWarehouseID";
 
                 return DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sColumns, sTables, sClause, sGroupBy, sOrderBy, oQueryParams));
             }
