@@ -64,8 +64,8 @@ namespace dorrador.BusinessTasks.Base.RestApi
             " LEFT JOIN tdSupportCasePriorities AS sPrio WITH (NOLOCK)  ON sc.CasePriority=sPrio.PriorityID " + StringFunctions.vbCrLf() +
             " LEFT JOIN tdSupportDepartments AS sDep WITH (NOLOCK)  ON sc.SupportDepartment=sDep.DepartmentID " + StringFunctions.vbCrLf() +
             " LEFT JOIN tdSupportSources AS sSrc WITH (NOLOCK)  ON sc.SupportSource=sSrc.SourceID " + StringFunctions.vbCrLf() +
-            " LEFT JOIN tdSupportCaseCompletedSigns AS sCompSign WITH (NOLOCK)  ON sc.SupportSource=sCompSign.SignID " + StringFunctions.vbCrLf() +
-            " LEFT JOIN tdSupportCaseCompletedTypes AS sComType WITH (NOLOCK)  ON sc.SupportSource=sComType.TypeID " + StringFunctions.vbCrLf() +
+            " LEFT JOIN tdSupportCaseCompletedSigns AS sCompSign WITH (NOLOCK)  ON sc.CompletedSign=sCompSign.SignID " + StringFunctions.vbCrLf() +
+            " LEFT JOIN tdSupportCaseCompletedTypes AS sComType WITH (NOLOCK)  ON sc.CompletedType=sComType.TypeID " + StringFunctions.vbCrLf() +
             " LEFT JOIN tdSupportCustomerStates AS sCustState WITH (NOLOCK)  ON sc.CustomerState=sCustState.StateID ";
         // Paging is ordered by CaseID so the page boundaries stay stable.
         sSqlO = " sc.CaseID ";
