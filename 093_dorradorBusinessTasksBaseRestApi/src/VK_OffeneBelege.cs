@@ -59,7 +59,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
         sSqlF = " tdSalesOrders so WITH (NOLOCK)  " + StringFunctions.vbCrLf() +
             " INNER JOIN tdSalesOrderMainPos somp WITH (NOLOCK) ON so.OrderID=somp.InitialOrderID " + StringFunctions.vbCrLf() +
             " INNER JOIN tdSalesOrderPos sop WITH (NOLOCK) ON (somp.InitialOrderID=sop.OrderID) AND (sop.MainPosID=somp.MainPositionID) ";
-        sSqlO = "so.OrderID";
+        sSqlO = "so.OrderID, sop.OrderPosID";
         Recordset rsR = DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sSqlL, sSqlF, sSqlClause, "", sSqlO, oQueryParams));
         return rsR;
       }
