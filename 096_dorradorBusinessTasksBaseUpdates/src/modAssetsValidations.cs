@@ -419,9 +419,8 @@ if (oUpdate.sRecordID == "") return true;
 dtValidFromDate = dorrador.Sys.Tools.DataTypeFunctions.gdtCDate(gsGetXMLText(oUpdate.sXmlNewValues, "txtValidFromDate", ""));
 dtValidToDate	= dorrador.Sys.Tools.DataTypeFunctions.gdtCDate(gsGetXMLText(oUpdate.sXmlNewValues, "txtValidToDate", ""));
 
-// An empty end date converts to DateTime.MinValue and is then earlier than any start date, so this
-// rejects an open end even though the asset check treats MinValue as open-ended.
-if (dtValidToDate < dtValidFromDate)
+// An empty end date converts to DateTime.MinValue and counts as open-ended, as in the asset check.
+if (dtValidToDate != System.DateTime.MinValue && dtValidToDate < dtValidFromDate)
 {
 	oClientInfo.oErrors.bAdd(dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Validierungsfehler beim Speichern der Abschreibungsvariante." + dorrador.Sys.Tools.StringFunctions.vbCrLf() + "Die Gültigkeitsdauer ist ungültig."));
 	return false;
@@ -430,9 +429,8 @@ if (dtValidToDate < dtValidFromDate)
 cAmountFrom = dorrador.Sys.Tools.DataTypeFunctions.gcCCur(gsGetXMLText(oUpdate.sXmlNewValues, "txtValidFromAmount", ""));
 cAmountTo	= dorrador.Sys.Tools.DataTypeFunctions.gcCCur(gsGetXMLText(oUpdate.sXmlNewValues, "txtValidToAmount", ""));
 
-// Amounts that are zero or missing as the upper bound fail when a lower bound above zero is set,
-// although a zero upper bound means unlimited in the asset check.
-if (cAmountTo < cAmountFrom)
+// A zero or missing upper bound means unlimited, as in the asset check.
+if (cAmountTo != 0 && cAmountTo < cAmountFrom)
 {
 	oClientInfo.oErrors.bAdd(dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Validierungsfehler beim Speichern der Abschreibungsvariante." + dorrador.Sys.Tools.StringFunctions.vbCrLf() + "Die Anschaffungspreisspanne ist ungültig."));
 	return false;

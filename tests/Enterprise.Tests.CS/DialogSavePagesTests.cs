@@ -223,6 +223,20 @@ public class DialogSavePagesTests : IClassFixture<AspSystemTests.WebApp>
         DataMethods2.glDBDelete(oClientInfo, "tdAssetBookingTypes", "TypeID IN (3500001, 3500002)");
     }
 
+    // 096: a zero upper price limit of a depreciation variant means no limit, so a lower limit
+    // above zero is saved with it.
+    [Fact]
+    public void AssetVariantSaveTakesAnOpenUpperPriceLimit()
+    {
+        var oClientInfo = goSession();
+        DataMethods2.glDBDelete(oClientInfo, "tdAssetAccrualVariants", "AssetAccrualVariantID=3500004");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdAssetAccrualVariants (AssetAccrualVariantID, AssetAccrualVariantName, AccrualType, BookingInterval) VALUES (3500004, 'Variante 35 C', 0, 0)");
+        Assert.Equal("3500004", gsSaved("AssetAccrualVariants", "<txtValidFromAmount>500</txtValidFromAmount><txtValidToAmount>0</txtValidToAmount>", "3500004",
+            "<txtValidFromAmount>0</txtValidFromAmount><txtValidToAmount>0</txtValidToAmount>"));
+        Assert.Equal(500m, DataMethods.gcGetDBValue(oClientInfo, "ValidFromAmount", "tdAssetAccrualVariants", "AssetAccrualVariantID=3500004", 0m));
+        DataMethods2.glDBDelete(oClientInfo, "tdAssetAccrualVariants", "AssetAccrualVariantID=3500004");
+    }
+
     // 096 Assets: accounts and purchase date checked on every save, the unique number by the
     // definition on a new asset and by the plug-in on an edit, before the General save.
     [Fact]
