@@ -24,8 +24,12 @@ namespace dorrador.BusinessTasks.Base.Updates.BaseData
             sOwnerNew = XmlFunctions.gsGetXMLText(oUpdate.sXmlNewValues, "cboOwner", "*");
             sOwnerOld = XmlFunctions.gsGetXMLText(oUpdate.sXmlOrigValues, "cboOwner", "*");
 
-            // The result and error text are ignored, and the save always succeeds.
-            gbUpdateOwner(oClientInfo, DataTypeFunctions.glCInt(sRecordID), sOwnerNew, sOwnerOld, ref sErrMsg);
+            // A failed owner update makes the save fail.
+            if (!gbUpdateOwner(oClientInfo, DataTypeFunctions.glCInt(sRecordID), sOwnerNew, sOwnerOld, ref sErrMsg))
+            {
+                oClientInfo.oErrors.bAdd(sErrMsg);
+                return false;
+            }
 
             oUpdate.bReload = false;
 
