@@ -41,7 +41,7 @@ namespace dorrador.BusinessTasks.Base.Updates.BaseData
             String sWebShopEMail = XmlFunctions.gsGetXMLText(sXmlNew, "txtWebShopEMail", "");
     
             // Wurde was geändert?
-            if (sValueNew != "-1" || sValueOrig != "-1")
+            if (sValueNew != sValueOrig)
             {
                 // Only going from "-1" (checked) to "0" deletes the account. Every other change
                 // inserts a row.
@@ -86,7 +86,7 @@ namespace dorrador.BusinessTasks.Base.Updates.BaseData
                     DataMethods2.glDBDelete(oClientInfo, "tdWebShopCustomers", "WebShopID="+DataTypeFunctions.glCInt(sShopID)+" AND CustomerID="+DataTypeFunctions.glCInt(sRecordID));
                 }
             }
-            else
+            else if (sValueNew == "-1")
             { // Normaler Kunde
 
                 if (TableDefFunctions.gbBuildUpdateExpression(oClientInfo ,sXmlOrig, sXmlNew, oUpdate.sAppPath + 

@@ -205,6 +205,19 @@ public class AddressSavesTests : IClassFixture<AspSystemTests.WebApp>
         Assert.Contains("Missing;WebShopEMail", msSave("BaseCustomers", "12213", "<chkWebShopCustomerID>0</chkWebShopCustomerID>", "<chkWebShopCustomerID>-1</chkWebShopCustomerID>", 1));
         DataMethods2.glDBDelete(oClientInfo, "tdWebShopCustomers", "CustomerID IN (12211, 12212, 12213)");
     }
+
+    // 097 WebShopCustomers: a customer left unticked is saved and stays out of the shop, even with
+    // an e-mail typed on the page.
+    [Fact]
+    public void WebShopPageLeavesAnUntickedCustomerOut()
+    {
+        var oClientInfo = goSession();
+        DataMethods2.glDBDelete(oClientInfo, "tdWebShopCustomers", "CustomerID=12213");
+        Assert.Equal("OK;12213", msSave("BaseCustomers", "12213", "<chkWebShopCustomerID>0</chkWebShopCustomerID>",
+            "<chkWebShopCustomerID>0</chkWebShopCustomerID><txtWebShopEMail>k12213@example.org</txtWebShopEMail>", 1));
+        Assert.False(DataMethods.gbDBExists(oClientInfo, "CustomerID", "tdWebShopCustomers", "CustomerID=12213"));
+        DataMethods2.glDBDelete(oClientInfo, "tdWebShopCustomers", "CustomerID=12213");
+    }
 }
 
 // The IDs that the saves of issue 27's tests draw (RecordID) come from 2750000 on, apart from the
