@@ -149,18 +149,17 @@ namespace dorrador.BusinessTasks.Base.Updates.General
 
 				}
 
-				// "$;$" is placed only between two non-empty parts, so the three lists keep their
-				// positions in step.
-				if ( sFields.bIsNotNullOrEmpty() && sListFields.bIsNotNullOrEmpty() )
+				// "$;$" is placed between the field lists of two templates and added to both value
+				// lists at the same point, so the three lists keep their positions in step.
+				if ( sFields.bIsNotNullOrEmpty() && sListFields.bIsNotNullOrEmpty() ) {
 					sFields += "$;$";
+					sNewValues += "$;$";
+					sOldValues += "$;$";
+				}
 				sFields += sListFields;
 
-				if ( sNewValues.bIsNotNullOrEmpty() && sListValues.bIsNotNullOrEmpty() )
-					sNewValues += "$;$";
 				sNewValues += sListValues;
 
-				if ( sOldValues.bIsNotNullOrEmpty() && sListOldValues.bIsNotNullOrEmpty() )
-					sOldValues += "$;$";
 				sOldValues += sListOldValues;
 
 				#endregion
