@@ -132,7 +132,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Products
             // A master page key that differs from the record ID means this update belongs to
             // another object. The only exception is when txtOrigProductID points at that key, for
             // example a copied product.
-            if (sMasterkeyforhistory.bIsNotNullOrEmpty() || oUpdate.sRecordID.bIsNotNullOrEmpty())
+            if (sMasterkeyforhistory.bIsNotNullOrEmpty())
             {
                 if (sMasterkeyforhistory != oUpdate.sRecordID)
                 {

@@ -62,4 +62,20 @@ public class SaveHooksTests
         Assert.Equal(0, glCount(oClientInfo, "tdProductUnits", "ProductID=2700402"));
     }
 
+    // 100 ProductValuation: an existing product saved while the page of the master key is not
+    // enabled (the dialog sends no txtXmlMasterPageRecordID7) still gets its stock settings.
+    [Fact]
+    public void ProductValuationSaveWithoutTheMasterKeyWritesStockSettings()
+    {
+        var oClientInfo = goSession();
+        string[] asTables = { "tdProductStockInfo", "tdProductUnits", "tdProducts" };
+        foreach (string sTable in asTables) DataMethods2.glDBDelete(oClientInfo, sTable, "ProductID=2700403");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdProducts (ProductID, ProductNumber, Name1, BaseUnit, AllowNegative) VALUES (2700403, 'P27V-3', 'Scheibe', 'Stk', 0)");
+        gsSaved(oClientInfo, new BaseUpdateInfo { sEditName = "BaseProducts", lPageIndex = 1, sAppPath = msAppPath, sRecordID = "2700403", sXmlOrigValues = "<DlgParams/>",
+            sXmlNewValues = "<DlgParams><cboRevenueBase>5</cboRevenueBase><txtCalcPurchasePrice>4</txtCalcPurchasePrice><cboStockUnit>Stk</cboStockUnit><cboAllowNegative>-1</cboAllowNegative></DlgParams>" });
+        Assert.Equal(-1, DataMethods.glGetDBValue(oClientInfo, "AllowNegative", "tdProducts", "ProductID=2700403"));
+        Assert.Equal(4m, DataMethods.gcGetDBValue(oClientInfo, "CalcPurchasePrice", "tdProductStockInfo", "ProductID=2700403 AND VariantID=0 AND DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr));
+        foreach (string sTable in asTables) DataMethods2.glDBDelete(oClientInfo, sTable, "ProductID=2700403");
+    }
+
 }
