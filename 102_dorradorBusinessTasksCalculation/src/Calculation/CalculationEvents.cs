@@ -39,12 +39,14 @@ namespace dorrador.BusinessTasks.Calculation.Calculation
                 if (nCalculationSchemeID > 0)
                 {
                     CalculationDefinition oCalculationDefinition = new CalculationDefinition();
-                    oCalculationDefinition.gbLoad(oClientInfo, nCalculationSchemeID);
+                    if (!oCalculationDefinition.gbLoad(oClientInfo, nCalculationSchemeID))
+                        return;
                     
                     // The definition is loaded and bound to the order before gbCalculate runs, and
                     // the quantity is only applied at that step.
                     CalculationMethods.gbInitProductionOrder(oClientInfo, oCalculationDefinition, nID);
-                    oCalculationDefinition.gbCalculate(oClientInfo, cQuantity);
+                    if (!oCalculationDefinition.gbCalculate(oClientInfo, cQuantity))
+                        return;
                     decimal cCalcPrice = 0;
                     foreach(CalculationPos oPos in oCalculationDefinition.oPositions)
                         cCalcPrice = oPos.oMembers.get_cProp("Quantity" + cQuantity.ToString(), 0);
