@@ -41,9 +41,8 @@ namespace dorrador.BusinessTasks.Calculation.Calculation
 			}
 			catch(Exception)
 			{
-			    // The created detail keeps lRessourceID 0 even though the key carries the
-			    // resource.
-			    CalculationPosDetails o		= new CalculationPosDetails(oObject, lCostTypeID);
+			    // The created detail carries the resource, matching the key.
+			    CalculationPosDetails o		= new CalculationPosDetails(oObject, lCostTypeID, lRessourceID);
 			    oDetails.Add(o, oObject.sEntityID + "_" + oObject.sEntitySubType + "_" + oObject.sRecordID + "_" + lCostTypeID.ToString() + "_" + lRessourceID.ToString());
 			    return o;
 			}
