@@ -371,8 +371,8 @@ namespace dorrador.BusinessTasks.Calculation
                                                             // The cost-state rows are averaged per unit:
                                                             // CalcPrice 300 and 200 over quantities 10 and 15
                                                             // give 500 / 25 = 20 per unit. If every Quantity is
-                                                            // 0, this divides by zero.
-                                                            cCostValue = cCostValue / cTotalQuantity;
+                                                            // 0, the per-unit value is 0.
+                                                            cCostValue = cTotalQuantity != 0 ? cCostValue / cTotalQuantity : 0;
                                                             // Mit der Anzahl (Kalkulierte Anzahl) multiplizieren
                                                             cCostValue = cQuantity * cCostValue;
                                                         }
@@ -726,14 +726,15 @@ namespace dorrador.BusinessTasks.Calculation
                                 cValue = oPos.oMembers.get_cProp("TempQuantity" + cQuantity.ToString());
                                 cValueIndirect = oPos.oMembers.get_cProp("IndirectTempQuantity" + cQuantity.ToString());
 
-                                // bFromTemp is never reset inside the loop. After one missing or
+                                // bFromTemp is never reset inside the loop. After one pending or
                                 // provisional value, every later Sum position in this pass is
                                 // stored as provisional.
                                 bFromTemp = true;
                             }
                             else
                             {
-                                bFromTemp = true;
+                                if (oPos.oMembers.get_sProp("PosType") != "Group" && oPos.oMembers.get_sProp("PosType") != "DirectCost")
+                                    bFromTemp = true;
                                 cValue = 0;
                                 cValueIndirect = 0;
                             }
