@@ -136,7 +136,7 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                 }
                 // The XML snapshot taken after loading is what gbSave compares against to build
                 // the update expression and the change log. It has to be refreshed after every
-                // load or save.
+                // load or successful save.
                 msXMLLoadValues = sXml();
                 return true;
             }
@@ -205,9 +205,9 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                             // because they are stored under lComponentID.
                             oMember.set_Prop("ComponentID", lID);
                             Functions.gbCreateComponentAttributeValues(oClientInfo, lID, oMember.get_lProp("SrcComponentID", 0));
-                            // With positions, bRet is set only in the loop below. That means a
-                            // failed header insert can still return true if every position saves.
-                            if (!bWithPositions) bRet = true;
+                            // bRet marks the header as saved. With positions, the loop below can
+                            // still reset it when a position fails.
+                            bRet = true;
                             ChangeLogMethods.gbWriteChangeLogNew(oClientInfo, "Components", lID.ToString(), "", "", "");
                         }
                         else
@@ -237,7 +237,7 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                     {
                         if (sValues.bIsNullOrEmpty() || DataMethods2.glDBUpdate(oClientInfo, "tdComponents", sValues, "ComponentID=" + lComponentID.ToString()) > 0)
                         {
-                            if (!bWithPositions) bRet = true;
+                            bRet = true;
                             // History is written only when something actually changed and change
                             // logging is enabled for 2500.
                             if (!string.IsNullOrEmpty(sValues) && ChangeLogMethods.gbChangeLog(oClientInfo, 2500))
@@ -276,7 +276,7 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                     }
                 }
 
-                if (bWithPositions)
+                if (bWithPositions && bRet)
                 {
                     bRet = true;
                     foreach (var oPosition in Positions)
@@ -306,9 +306,9 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                 bRet = false;
             }
 
-            // The snapshot is refreshed even after a failed save or an exception, so the next
-            // update compares against the current values rather than the stored ones.
-            msXMLLoadValues = sXml();
+            // The snapshot is refreshed only after a successful save, so the next update
+            // compares against the stored values.
+            if (bRet) msXMLLoadValues = sXml();
             return bRet;
         }
 

@@ -386,8 +386,8 @@ namespace dorrador.BusinessTasks.Manufacturing.Components {
                 oClientInfo.oErrors.bAdd(0, "Fehler beim Speichern der Stücklistenposition:" + e.Message, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                 lbRetVal = false;
             }
-            //Stand setzen (notwendig, weil im SaveFehlerfall dieser Zeiger noch auf dem alten stand ist)
-            msXMLLoadValues = this.sXml();
+            //Stand setzen, nur nach erfolgreichem Speichern (sonst fehlen einem erneuten Speichern die Änderungen)
+            if (lbRetVal) msXMLLoadValues = this.sXml();
             return lbRetVal;
         }
 
