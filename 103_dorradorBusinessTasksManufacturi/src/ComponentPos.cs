@@ -364,7 +364,9 @@ namespace dorrador.BusinessTasks.Manufacturing.Components {
                     foreach (object loPosition in Positions) {
                         //wenn referenzierte Stückliste aufgelöst wird, kann nur der Bezug neu angelegt/gelöscht, aber nicht verändert werden
                         if (loPosition.GetType().Name != "Component") {
-                            ((ComponentPos)loPosition).gbSave(oClientInfo, lComponentID, lComponentPosID, true, true);
+                            if (!((ComponentPos)loPosition).gbSave(oClientInfo, lComponentID, lComponentPosID, true, true)) {
+                                lbRetVal = false;
+                            }
                         }
                     }
                 }
