@@ -34,7 +34,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
             string sXMLDynTargetGroup;
 
             TargetsAssignments.gGetBaseTargetClause(oClientInfo, lTargetGroupID, ref sWhere, ref sTables);
-            sWhere = "a.AddressID IN (SELECT tdAddresses.AddressID FROM tdAddresses " + sTables + " WHERE " + sWhere + ")";
+            sWhere = "a.AddressID IN (SELECT tdAddresses.AddressID FROM tdAddresses " + sTables + (bIsNotNullOrEmpty(sWhere) ? " WHERE " + sWhere : "") + ")";
 
             
 
@@ -46,9 +46,9 @@ namespace dorrador.BusinessTasks.CRM.Marketing
                 // consider only the document elem
                 XmlNode xDynTargetGroups = oXMLDynTargetGroups.documentElement;
 
-                string sNewsletterRegistrationState = XmlFunctions.gsGetXMLSubNodeText(xDynTargetGroups, "NewsletterRegistrationState", "");
-                // "-1" means any state. A missing node gives "" rather than "-1", so the state
-                // filter is still applied with whatever glCInt makes of "".
+                string sNewsletterRegistrationState = XmlFunctions.gsGetXMLSubNodeText(xDynTargetGroups, "NewsletterRegistrationState", "-1");
+                // "-1" means any state. A missing node gives "-1", so the state
+                // filter is skipped.
                 if (sNewsletterRegistrationState != "-1")
                     sWhere = DataTools.gsClauseAnd(sWhere, "a.NewsletterRegistrationState = " + DataTypeFunctions.glCInt(sNewsletterRegistrationState));
 

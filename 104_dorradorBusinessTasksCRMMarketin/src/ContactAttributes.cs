@@ -55,7 +55,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
 
             // Wrapping the base query as a subselect lets the final query run against the aliased
             // table "tdAddresses a", which the EXISTS clauses refer to through a.AddressID.
-            sSQLClause = "a.AddressID IN (SELECT tdAddresses.AddressID FROM tdAddresses " + sSQLFrom + " WHERE " + sSQLClause + ")";
+            sSQLClause = "a.AddressID IN (SELECT tdAddresses.AddressID FROM tdAddresses " + sSQLFrom + (sSQLClause.bIsNotNullOrEmpty() ? " WHERE " + sSQLClause : "") + ")";
 
             sXMLAttribute = DataMethods.gsGetDBValue(oClientInfo, "Params", "tdMarketingTargetGroupsDynamic", "TargetGroupID=" + lTargetGroupID.ToString() + " AND DynamicGroupName=" + DataTools.gsStr2Sql("ContactAttributes"));
 

@@ -36,7 +36,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
             TargetsAssignments.gGetBaseTargetClause(oClientInfo, lTargetGroupID, ref sWhere, ref sTables);
             // Kept unwrapped so the contact insert below can reuse the bare base clause.
             var sAddressFilter = sWhere;
-            sWhere = "a.AddressID IN (SELECT tdAddresses.AddressID FROM tdAddresses " + sTables + " WHERE " + sWhere + ")";
+            sWhere = "a.AddressID IN (SELECT tdAddresses.AddressID FROM tdAddresses " + sTables + (sWhere.bIsNotNullOrEmpty() ? " WHERE " + sWhere : "") + ")";
 
             sXMLDynTargetGroup = DataMethods.gsGetDBValue(oClientInfo, "Params", "tdMarketingTargetGroupsDynamic", "TargetGroupID=" + lTargetGroupID + " AND DynamicGroupName=" + DataTools.gsStr2Sql("ContactNewsletter"), "", wfEnumDataSources.wfDataSourceData);
             if (bIsNotNullOrEmpty(sXMLDynTargetGroup))
@@ -52,9 +52,9 @@ namespace dorrador.BusinessTasks.CRM.Marketing
                 if (bMarkContacts)
                     DataMethods2.glDBDelete(oClientInfo, "tdMarketingTargetGroupContacts", "TargetGroupID=" + lTargetGroupID);
 
-                string sNewsletterRegistrationState = XmlFunctions.gsGetXMLSubNodeText(xDynTargetGroups, "NewsletterRegistrationState", "");
-                // "-1" means any state. A missing node gives "", which still adds a state
-                // condition.
+                string sNewsletterRegistrationState = XmlFunctions.gsGetXMLSubNodeText(xDynTargetGroups, "NewsletterRegistrationState", "-1");
+                // "-1" means any state. A missing node gives "-1", so no state condition is
+                // added.
                 if (sNewsletterRegistrationState != "-1")
                     sAddWhere = DataTools.gsClauseAnd(sAddWhere, "c.NewsletterRegistrationState = " + DataTypeFunctions.glCInt(sNewsletterRegistrationState));
 

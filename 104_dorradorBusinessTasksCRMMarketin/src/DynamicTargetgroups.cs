@@ -52,7 +52,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
 
             //create sub query for exists clause
             sWhere = "a.AddressID IN (SELECT tdAddresses.AddressID FROM tdAddresses " + sTables
-                + " WHERE " + sWhere + ")";
+                + (sWhere.bIsNotNullOrEmpty() ? " WHERE " + sWhere : "") + ")";
 
 
             //read the additional filter configuration
@@ -213,7 +213,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
 
             //create sub query for exists clause
             sWhere = "a.AddressID IN (SELECT tdAddresses.AddressID FROM tdAddresses " + sTables
-                + " WHERE " + sWhere + ")";
+                + (sWhere.bIsNotNullOrEmpty() ? " WHERE " + sWhere : "") + ")";
 
 
             //read the additional filter configuration
@@ -497,7 +497,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
 
             //create sub query for exists clause
             sWhere = "a.AddressID IN (SELECT tdAddresses.AddressID FROM tdAddresses " + sTables
-                + " WHERE " + sWhere + ")";
+                + (sWhere.bIsNotNullOrEmpty() ? " WHERE " + sWhere : "") + ")";
 
 
             //read the additional filter configuration
