@@ -194,9 +194,13 @@ namespace dorrador.BusinessTasks.CRM.Marketing
                 rsMarketingAddresses.MoveNext();
             }
 
-            // lNewTargetGroupID is 0 or lower on a fresh manager, so a new ID is drawn. If
-            // creation fails, the field keeps its previous value.
-            gbCreateTargetGroup(oClientInfo, sAddIDs, sTargetGroupDesc, ref lNewTargetGroupID);
+            // lNewTargetGroupID is reset to 0, so a new ID is drawn. If creation fails, the
+            // field is set back to 0.
+            lNewTargetGroupID = 0;
+            if (!gbCreateTargetGroup(oClientInfo, sAddIDs, sTargetGroupDesc, ref lNewTargetGroupID))
+            {
+                lNewTargetGroupID = 0;
+            }
 
             QueryParams qp = new QueryParams();
             qp.AddParamInt("CampaignID", lCampaignID);
