@@ -159,12 +159,13 @@ namespace dorrador.BusinessTasks.CRM.Marketing
 
                 if (sSQLAttributeClause.bIsNotNullOrEmpty() || sSQLNotExistsAttributeClause.bIsNotNullOrEmpty())
                 {
-                    // Contacts are marked using the include and exclude conditions as positive
-                    // filters. The exclude part is not negated here, unlike in the address query.
+                    // Contacts are marked using the include condition as a positive filter and the
+                    // exclude condition negated per contact, as in the address query.
                     sClauseTemp = sSQLAttributeClause;
-                    sClauseTemp = sClauseTemp.gsClauseAnd(sNotTargetGroupContacts);
+                    if (sNotTargetGroupContacts.bIsNotNullOrEmpty())
+                        sClauseTemp = sClauseTemp.gsClauseAnd("NOT EXISTS (SELECT v.RecordID FROM tdAttributeValues v WHERE v.EntityID=1050 AND v.RecordID=c.ContactID AND " + sNotTargetGroupContacts + ")");
                     sClauseTemp = sClauseTemp.gsClauseAnd("tdAttributeValues.EntityID=1050");
-                    sClauseTemp = sClauseTemp.gsClauseAnd("c.AddressID IN (SELECT tdAddresses.AddressID FROM tdAddresses " + sSQLFrom + " WHERE " + sSQLBaseClause + ")");
+                    sClauseTemp = sClauseTemp.gsClauseAnd("c.AddressID IN (SELECT tdAddresses.AddressID FROM tdAddresses " + sSQLFrom + (sSQLBaseClause.bIsNotNullOrEmpty() ? " WHERE " + sSQLBaseClause : "") + ")");
 
                     if (bMarkContacts)
                     {
