@@ -52,10 +52,10 @@ namespace dorrador.BusinessTasks.CRM.Marketing
             objParams.AddParam("AddressScore", cAddressScore);
             DataMethods2.glDBUpdatePQ(oClientInfo, "tdAddresses", "MarketingScore=@AddressScore", "AddressID=@AddressID", objParams);
             decimal cTaskCreateMarketingScore = DataTypeFunctions.gcCCur(GeneralProperties.gsGetGeneralProperty(oClientInfo, "MarketingScore_TaskCreateValue", null, 0, 0));
-            // A task is created only when this value moves the total from below the limit to above
-            // it, e.g. limit 100, old 90, new 110. Reaching exactly 100 or staying above does not
+            // A task is created only when this value moves the total from below the limit to the
+            // limit or above it, e.g. limit 100, old 90, new 100 or 110. Staying at or above does not
             // trigger again.
-            if (cTaskCreateMarketingScore > 0m && cOriginalAddressScore < cTaskCreateMarketingScore && cAddressScore > cTaskCreateMarketingScore)
+            if (cTaskCreateMarketingScore > 0m && cOriginalAddressScore < cTaskCreateMarketingScore && cAddressScore >= cTaskCreateMarketingScore)
             {
                 // Folgeaufgabe an entsprechende User(Gruppe) anlegen
                 string sTaskUserInitials = GeneralProperties.gsGetGeneralProperty(oClientInfo, "MarketingScore_TaskUserInitials", null, 0, 0);
