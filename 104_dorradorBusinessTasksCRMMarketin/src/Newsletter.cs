@@ -290,8 +290,8 @@ namespace dorrador.BusinessTasks.CRM.Marketing
 					{
 						// Semicolons in the URL are masked because ';' separates the tracking
 						// fields. They are restored at 316 after decryption.
-						sOrig = StringFunctions.Replace(sOrig, ";", "$MFSEMI$", true);
-						string sClickLink = sClickParams + sOrig;
+						string sMasked = StringFunctions.Replace(sOrig, ";", "$MFSEMI$", true);
+						string sClickLink = sClickParams + sMasked;
 						sClickLink = XmlFunctions.gsXMLEncrypt(sClickLink, "NEWSLETTER_TRACK_KEY");
 						sClickLink = StringFunctions.Replace(sClickLink, "<wfXML>", "");
 						sClickLink = StringFunctions.Replace(sClickLink, "</wfXML>", "");
