@@ -247,7 +247,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
 			sEMailFormat = xmlFields.selectSingleNode("//*/chkEMailFormat").text;
 			sEMailImportance = xmlFields.selectSingleNode("//*/cboEMailPriority").text;
 			XmlNode tXMLSubject;
-			string sEMailText1 = xmlFields.selectSingleNode("//*/Param").text;
+			string sEMailText1 = "";
 
 			// The element named after the current language holds the mail body, and
 			// MailTemplateSubject plus the language code holds the subject. These values go into

@@ -122,9 +122,8 @@ namespace dorrador.BusinessTasks.CRM.Marketing
             oNode = xmlDoc.selectSingleNode("//*/MailTemplateSubject" + oClientInfo.oClientProperties.sCurrentLanguage);
             if (oNode != null) sEMailSubject = oNode.text;
 
-            // Reads .text directly, so a missing Param node throws here before the null check on
-            // the next lines is ever reached.
-            string sEMailParamNode = xmlDoc.selectSingleNode("//*/Param").text;
+            // Without a Param node, the memo is written empty.
+            string sEMailParamNode = "";
             oNode = xmlDoc.selectSingleNode("//*/Param");
             if (oNode != null) sEMailParamNode = oNode.xml;
 
