@@ -34,7 +34,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
             string sXMLDynTargetGroup;
 
             TargetsAssignments.gGetBaseTargetClause(oClientInfo, lTargetGroupID, ref sWhere, ref sTables);
-            sWhere = "a.AddressID IN (SELECT tdAddresses.AddressID FROM tdAddresses " + sTables + (bIsNotNullOrEmpty(sWhere) ? " WHERE " + sWhere : "") + ")";
+            sWhere = "a.AddressID IN (SELECT tdAddresses.AddressID FROM tdAddresses " + sTables + " WHERE " + (bIsNotNullOrEmpty(sWhere) ? sWhere : "1=2") + ")";
 
             
 

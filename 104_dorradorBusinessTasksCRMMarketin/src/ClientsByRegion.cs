@@ -24,7 +24,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
             XmlDocument objOutput = new XmlDocument();
             TargetsAssignments.gGetBaseTargetClause(oClientInfo, lTargetGroupID, ref sClause, ref sTables);
             // Base selection of the target group; the district filter narrows it further.
-            sClause = "a.AddressID IN (SELECT tdAddresses.AddressID FROM tdAddresses " + sTables + (sClause.bIsNotNullOrEmpty() ? " WHERE " + sClause : "") + ")";
+            sClause = "a.AddressID IN (SELECT tdAddresses.AddressID FROM tdAddresses " + sTables + " WHERE " + (sClause.bIsNotNullOrEmpty() ? sClause : "1=2") + ")";
             string sConfig = DataMethods.gsGetDBValue(oClientInfo, "Params", "tdMarketingTargetGroupsDynamic", "TargetGroupID=" + lTargetGroupID.ToString() + " AND DynamicGroupName=" + DataTools.gsStr2Sql("ClientsByRegion"), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (sConfig.bIsNotNullOrEmpty())
             {

@@ -55,7 +55,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
 
             // Wrapping the base query as a subselect lets the final query run against the aliased
             // table "tdAddresses a", which the EXISTS clauses refer to through a.AddressID.
-            sSQLClause = "a.AddressID IN (SELECT tdAddresses.AddressID FROM tdAddresses " + sSQLFrom + (sSQLClause.bIsNotNullOrEmpty() ? " WHERE " + sSQLClause : "") + ")";
+            sSQLClause = "a.AddressID IN (SELECT tdAddresses.AddressID FROM tdAddresses " + sSQLFrom + " WHERE " + (sSQLClause.bIsNotNullOrEmpty() ? sSQLClause : "1=2") + ")";
 
             sXMLAttribute = DataMethods.gsGetDBValue(oClientInfo, "Params", "tdMarketingTargetGroupsDynamic", "TargetGroupID=" + lTargetGroupID.ToString() + " AND DynamicGroupName=" + DataTools.gsStr2Sql("ContactAttributes"));
 
@@ -165,7 +165,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
                     if (sNotTargetGroupContacts.bIsNotNullOrEmpty())
                         sClauseTemp = sClauseTemp.gsClauseAnd("NOT EXISTS (SELECT v.RecordID FROM tdAttributeValues v WHERE v.EntityID=1050 AND v.RecordID=c.ContactID AND " + sNotTargetGroupContacts + ")");
                     sClauseTemp = sClauseTemp.gsClauseAnd("tdAttributeValues.EntityID=1050");
-                    sClauseTemp = sClauseTemp.gsClauseAnd("c.AddressID IN (SELECT tdAddresses.AddressID FROM tdAddresses " + sSQLFrom + (sSQLBaseClause.bIsNotNullOrEmpty() ? " WHERE " + sSQLBaseClause : "") + ")");
+                    sClauseTemp = sClauseTemp.gsClauseAnd("c.AddressID IN (SELECT tdAddresses.AddressID FROM tdAddresses " + sSQLFrom + " WHERE " + (sSQLBaseClause.bIsNotNullOrEmpty() ? sSQLBaseClause : "1=2") + ")");
 
                     if (bMarkContacts)
                     {

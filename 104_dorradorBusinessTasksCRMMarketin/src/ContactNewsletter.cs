@@ -36,7 +36,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
             TargetsAssignments.gGetBaseTargetClause(oClientInfo, lTargetGroupID, ref sWhere, ref sTables);
             // Kept unwrapped so the contact insert below can reuse the bare base clause.
             var sAddressFilter = sWhere;
-            sWhere = "a.AddressID IN (SELECT tdAddresses.AddressID FROM tdAddresses " + sTables + (sWhere.bIsNotNullOrEmpty() ? " WHERE " + sWhere : "") + ")";
+            sWhere = "a.AddressID IN (SELECT tdAddresses.AddressID FROM tdAddresses " + sTables + " WHERE " + (sWhere.bIsNotNullOrEmpty() ? sWhere : "1=2") + ")";
 
             sXMLDynTargetGroup = DataMethods.gsGetDBValue(oClientInfo, "Params", "tdMarketingTargetGroupsDynamic", "TargetGroupID=" + lTargetGroupID + " AND DynamicGroupName=" + DataTools.gsStr2Sql("ContactNewsletter"), "", wfEnumDataSources.wfDataSourceData);
             if (bIsNotNullOrEmpty(sXMLDynTargetGroup))

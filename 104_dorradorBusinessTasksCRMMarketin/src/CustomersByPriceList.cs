@@ -38,7 +38,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
             XmlNode oXMLNode;
 
             TargetsAssignments.gGetBaseTargetClause(oClientInfo, lTargetGroupID, ref sWhere, ref sTables);
-            sWhere = "a.AddressID IN (SELECT tdAddresses.AddressID FROM tdAddresses " + sTables + (sWhere.bIsNotNullOrEmpty() ? " WHERE " + sWhere : "") + ")";
+            sWhere = "a.AddressID IN (SELECT tdAddresses.AddressID FROM tdAddresses " + sTables + " WHERE " + (sWhere.bIsNotNullOrEmpty() ? sWhere : "1=2") + ")";
 
             string sXMLDynTargetGroup = DataMethods.gsGetDBValue(oClientInfo, "Params", "tdMarketingTargetGroupsDynamic", "TargetGroupID=" + lTargetGroupID + " AND DynamicGroupName=" + DataTools.gsStr2Sql("CustomersByPriceList"), "", wfEnumDataSources.wfDataSourceData);
             if (bIsNotNullOrEmpty(sXMLDynTargetGroup))

@@ -33,7 +33,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
             // The base clause refers to tdAddresses by its own name and comes with its own join
             // text, so it is wrapped in an IN subquery over tdAddresses. That keeps it apart from
             // the alias "a" that the outer query and every EXISTS subclause below rely on.
-            sTargetClause = "a.AddressID IN (SELECT tdAddresses.AddressID FROM tdAddresses " + sStandardFilter + (sTargetClause.bIsNotNullOrEmpty() ? " WHERE " + sTargetClause : "") + ")";
+            sTargetClause = "a.AddressID IN (SELECT tdAddresses.AddressID FROM tdAddresses " + sStandardFilter + " WHERE " + (sTargetClause.bIsNotNullOrEmpty() ? sTargetClause : "1=2") + ")";
 
             // Settings are stored per target group and per DynamicGroupName. This class always
             // reads the row named "SalesProductGroups", whatever name was passed to gbUpdate or
@@ -213,7 +213,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
             string sVal = "";
 
             TargetsAssignments.gGetBaseTargetClause(oClientInfo, lTargetGroupID, ref sTargetClause, ref sStandardFilter);
-            sTargetClause = "a.AddressID IN (SELECT tdAddresses.AddressID FROM tdAddresses " + sStandardFilter + (sTargetClause.bIsNotNullOrEmpty() ? " WHERE " + sTargetClause : "") + ")";
+            sTargetClause = "a.AddressID IN (SELECT tdAddresses.AddressID FROM tdAddresses " + sStandardFilter + " WHERE " + (sTargetClause.bIsNotNullOrEmpty() ? sTargetClause : "1=2") + ")";
 
             sResult = DataMethods.gsGetDBValue(oClientInfo, "Params", "tdMarketingTargetGroupsDynamic", "TargetGroupID=" + lTargetGroupID.ToString() + " AND DynamicGroupName=" + DataTools.gsStr2Sql("SalesProducts"), "", wfEnumDataSources.wfDataSourceData);
 
@@ -371,7 +371,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
             XmlDocument oXmlVals = new XmlDocument();
 
             TargetsAssignments.gGetBaseTargetClause(oClientInfo, lTargetGroupID, ref sTargetClause, ref sStandardFilter);
-            sTargetClause = "a.AddressID IN (SELECT tdAddresses.AddressID FROM tdAddresses " + sStandardFilter + (sTargetClause.bIsNotNullOrEmpty() ? " WHERE " + sTargetClause : "") + ")";
+            sTargetClause = "a.AddressID IN (SELECT tdAddresses.AddressID FROM tdAddresses " + sStandardFilter + " WHERE " + (sTargetClause.bIsNotNullOrEmpty() ? sTargetClause : "1=2") + ")";
 
             sResult = DataMethods.gsGetDBValue(oClientInfo, "Params", "tdMarketingTargetGroupsDynamic", "TargetGroupID=" + lTargetGroupID.ToString() + " AND DynamicGroupName=" + DataTools.gsStr2Sql("SalesSerialNumbers"), "", wfEnumDataSources.wfDataSourceData);
 
@@ -473,7 +473,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
             XmlDocument oXmlVals = new XmlDocument();
 
             TargetsAssignments.gGetBaseTargetClause(oClientInfo, lTargetGroupID, ref sTargetClause, ref sStandardFilter);
-            sTargetClause = "a.AddressID IN (SELECT tdAddresses.AddressID FROM tdAddresses " + sStandardFilter + (sTargetClause.bIsNotNullOrEmpty() ? " WHERE " + sTargetClause : "") + ")";
+            sTargetClause = "a.AddressID IN (SELECT tdAddresses.AddressID FROM tdAddresses " + sStandardFilter + " WHERE " + (sTargetClause.bIsNotNullOrEmpty() ? sTargetClause : "1=2") + ")";
 
             // Unlike the other variants, the turnover variant adds no EXISTS here. The subclauses
             // below return ready-made comparisons, not subqueries.

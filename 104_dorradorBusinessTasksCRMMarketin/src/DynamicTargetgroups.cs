@@ -52,7 +52,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
 
             //create sub query for exists clause
             sWhere = "a.AddressID IN (SELECT tdAddresses.AddressID FROM tdAddresses " + sTables
-                + (sWhere.bIsNotNullOrEmpty() ? " WHERE " + sWhere : "") + ")";
+                + " WHERE " + (sWhere.bIsNotNullOrEmpty() ? sWhere : "1=2") + ")";
 
 
             //read the additional filter configuration
@@ -213,7 +213,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
 
             //create sub query for exists clause
             sWhere = "a.AddressID IN (SELECT tdAddresses.AddressID FROM tdAddresses " + sTables
-                + (sWhere.bIsNotNullOrEmpty() ? " WHERE " + sWhere : "") + ")";
+                + " WHERE " + (sWhere.bIsNotNullOrEmpty() ? sWhere : "1=2") + ")";
 
 
             //read the additional filter configuration
@@ -497,7 +497,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
 
             //create sub query for exists clause
             sWhere = "a.AddressID IN (SELECT tdAddresses.AddressID FROM tdAddresses " + sTables
-                + (sWhere.bIsNotNullOrEmpty() ? " WHERE " + sWhere : "") + ")";
+                + " WHERE " + (sWhere.bIsNotNullOrEmpty() ? sWhere : "1=2") + ")";
 
 
             //read the additional filter configuration

@@ -21,7 +21,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
             TargetsAssignments.gGetBaseTargetClause(oClientInfo, lTargetGroupID, ref sClause, ref sTables);
             // Restricts the result to addresses of the group's base selection before the distance
             // filter is applied.
-            sClause = "a.AddressID IN (SELECT tdAddresses.AddressID FROM tdAddresses " + sTables + (sClause.bIsNotNullOrEmpty() ? " WHERE " + sClause : "") + ")";
+            sClause = "a.AddressID IN (SELECT tdAddresses.AddressID FROM tdAddresses " + sTables + " WHERE " + (sClause.bIsNotNullOrEmpty() ? sClause : "1=2") + ")";
             string sConfig = DataMethods.gsGetDBValue(oClientInfo, "Params", "tdMarketingTargetGroupsDynamic", "TargetGroupID=" + lTargetGroupID.ToString() + " AND DynamicGroupName=" + DataTools.gsStr2Sql("GeodataDistance"), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             // Without a stored configuration the base selection is returned unfiltered.
             if (sConfig.bIsNotNullOrEmpty())

@@ -41,7 +41,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
             TargetsAssignments.gGetBaseTargetClause(oClientInfo, lTargetGroupID, ref sLocalWhere, ref sLocalSource);
 
             // aus der WHERE-Clause einen Subselect bauen
-            sLocalWhere = "a.AddressID IN (SELECT tdAddresses.AddressID FROM tdAddresses " + sLocalSource + (sLocalWhere.bIsNotNullOrEmpty() ? " WHERE " + sLocalWhere : "") + ")";
+            sLocalWhere = "a.AddressID IN (SELECT tdAddresses.AddressID FROM tdAddresses " + sLocalSource + " WHERE " + (sLocalWhere.bIsNotNullOrEmpty() ? sLocalWhere : "1=2") + ")";
             #endregion Grundwerte
 
             #region "Daten der dynamischen Gruppe laden"

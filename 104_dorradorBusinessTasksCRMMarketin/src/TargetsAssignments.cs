@@ -458,6 +458,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
 					
 			}
 				
+			if (lAdditive != 0 && sClause.bIsNotNullOrEmpty()) sClause = "(" + sClause + ")";
 			switch (lFilter)
 			{
 				case 0:
@@ -468,8 +469,8 @@ namespace dorrador.BusinessTasks.CRM.Marketing
 					if (!bCustomers) sFrom = sFrom + " LEFT JOIN tdCustomers ON tdCustomers.AddressID = tdAddresses.AddressID " +
 						" LEFT JOIN tdTours ON tdCustomers.TourID = tdTours.TourID "+
 						"LEFT JOIN tdSalesDistricts ON tdSalesDistricts.SalesDistrictID = tdCustomers.SalesDistrictID ";
-					// The type restriction is always ANDed, even in additive mode, so the OR chain
-					// built so far is not wrapped in parentheses.
+					// The type restriction is always ANDed, even in additive mode, onto the OR chain
+					// built so far, which is wrapped in parentheses above.
 					sClause = msClause(sClause,"tdAddresses.AddressID IN (SELECT AddressID FROM tdCustomers WHERE tdCustomers.Inactive=0)",0);
 					break;
 				case 2:
@@ -562,7 +563,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
 			// The permission clause is ANDed after the criteria, so it also applies in additive
 			// mode.
 			sAdrClause = EntityPermissions.gsGetEntityPermissionClause(oClientInfo,"Addresses"); 
-			sClause = DataTools.gsClauseAnd(sClause,sAdrClause);
+			sClause = DataTools.gsClauseAnd(sClause.bIsNotNullOrEmpty() ? "(" + sClause + ")" : sClause, sAdrClause);
 				
 
 			// An empty clause becomes 1=1 so that the following wraps and appends still give valid
