@@ -145,8 +145,8 @@ namespace dorrador.BusinessTasks.CRM.Sales
 			isCompleted = dynamicObject.get_bProp("ProjectCompleted", false);
 			num3 = dynamicObject.get_lProp("SetOppCompleted", 0);
 			bool bProp = dynamicObject.get_bProp("SetOfferCompleted", false);
-			// Nothing is left to complete once the handlers have cleared both options.
-			if (num3 == 0 && !bProp)
+			// Nothing is left to complete once the handlers have cleared the completed flag or both options.
+			if (!isCompleted || (num3 == 0 && !bProp))
 			{
 				return true;
 			}
