@@ -768,8 +768,8 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences
         {
             // Sums every approved (status 2) request of the employee whose start is strictly after
             // dtMinDate, across all years. The total is written only to the row for lCalendarYear.
-            var rs = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "AbsenceDayCount, AbsenceStartDate", "tdEmployeeLeaveRequests",
-                    "EmployeeID=@EmployeeID AND EmployeeLeaveRequestStatusID=2",
+            var rs = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "r.AbsenceDayCount, r.AbsenceStartDate, t.SubstractFromTotal", "tdEmployeeLeaveRequests r INNER JOIN tdAbsenteeismTypes t ON r.AbsenteeismTypeID=t.AbsenteeismTypeID",
+                    "r.EmployeeID=@EmployeeID AND r.EmployeeLeaveRequestStatusID=2",
                     new QueryParams("EmployeeID", lEmployeeID), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             // With no approved request at all, the stored value stays untouched and 0 is returned.
             if (rs.RecordCount > 0)
@@ -777,7 +777,7 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences
                 decimal cVacationDays = 0;
                 while (!rs.EOF)
                 {
-                    if (rs["AbsenceStartDate"].dtValue > dtMinDate )
+                    if (rs["AbsenceStartDate"].dtValue > dtMinDate && rs["SubstractFromTotal"].lValue == -1)
                         cVacationDays += rs["AbsenceDayCount"].cValue;
                     rs.MoveNext();
                 }
@@ -818,8 +818,8 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences
 
         public static decimal gcGetApprovedVacationDays (ClientInfo oClientInfo, int lEmployeeID, int lCalendarYear)
         {
-            // Flag 1 selects the types counted as vacation here.
-            return gcGetApprovedVacationDays(oClientInfo, lEmployeeID, lCalendarYear, 1);
+            // Flag -1 selects the types counted as vacation here.
+            return gcGetApprovedVacationDays(oClientInfo, lEmployeeID, lCalendarYear, -1);
         }
 
         public static decimal gcGetApprovedSpecialLeaveDays(ClientInfo oClientInfo, int lEmployeeID, int lCalendarYear)
