@@ -175,9 +175,7 @@ namespace dorrador.BusinessTasks.Accounting.Konfipay {
                 webRequest.ContentType = "text/xml";
                 webRequest.Accept = "text/xml";
                 string sBody = moCredentials.ToString(mlVersion);
-                // ContentLength is the character count; the body is normally ASCII-only, but
-                // non-ASCII characters in credentials would make the byte length differ.
-                webRequest.ContentLength = sBody.Length;
+                webRequest.ContentLength = System.Text.Encoding.UTF8.GetByteCount(sBody);
                 using (StreamWriter streamWriter = new StreamWriter(webRequest.GetRequestStream())) {
                     streamWriter.Write(sBody);
                 }
@@ -230,7 +228,7 @@ namespace dorrador.BusinessTasks.Accounting.Konfipay {
                 webRequest.ContentType = "text/xml";
                 webRequest.Accept = "text/xml";
                 string sBody = moCredentials.ToString(mlVersion);
-				webRequest.ContentLength = sBody.Length;
+				webRequest.ContentLength = System.Text.Encoding.UTF8.GetByteCount(sBody);
                 using (StreamWriter streamWriter = new StreamWriter(webRequest.GetRequestStream())) {
                     streamWriter.Write(sBody);
                 }
