@@ -138,7 +138,14 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Imap
                 {
                     int lmainFolderID = FolderFunctionsImap.glGetMainFolder(oClientInfo, lFolderID);
                     if(lmainFolderID != lFolderID)
+                    {
                         bSynchronEntireMailbox = FolderFunctions.gbGetMailFolderProperty(oClientInfo, lmainFolderID, "SynchronEntireMailbox");
+                        if(bSynchronEntireMailbox)
+                        {
+                            lFolderID = lmainFolderID;
+                            oFolder = FolderFunctionsImap.goLoadFolderProperties(oClientInfo, lFolderID);
+                        }
+                    }
                 }
                 ArrayList oFolders = new ArrayList();
 
@@ -341,7 +348,15 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Imap
         {
             try
             {
-                return mbInsertFolder(oClientInfo, lBaseFolderID, lInsertFolderID, lInsertMode, oParams.get_sProp("MailFolderName", ""));
+                bool bResult = mbInsertFolder(oClientInfo, lBaseFolderID, lInsertFolderID, lInsertMode, oParams.get_sProp("MailFolderName", ""));
+                if(!bResult)
+                {
+                    string sDeleteMsg = null;
+                    if(!OutEvents.gbRaiseAfterEvent(oClientInfo, "EntityDelete", "IncomeFolders", lInsertFolderID.ToString(), ref sDeleteMsg))
+                        oClientInfo.oErrors.bAdd(sDeleteMsg);
+                }
+
+                return bResult;
             }
             catch (Exception ex)
             {
