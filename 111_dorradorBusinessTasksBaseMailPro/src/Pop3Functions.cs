@@ -84,8 +84,8 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Pop3
 
       #region versenden einer TestMail
       String sMailAddress = oFolderInfo.get_sProp("EMail");
-      // Without an address no test mail can be sent, so the check stops with a type 2 entry and
-      // never reaches the logout below.
+      // Without an address no test mail can be sent, so the check logs out and stops with a type 2
+      // entry.
       if (sMailAddress.bIsNotNullOrEmpty())
       {
         EmailClient oEmailClient = DataMethods.gbGetDBValue(oClientInfo, "PropertyValue", "tdMailDefaultProperties", "PropertyName='MailSendUseRebex' AND UserID='ALL'", false, wfEnumDataSources.wfDataSourceData) ? new EmailClientRebex() : new EmailClient();
@@ -102,9 +102,9 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Pop3
         if (!oEmailClient.bSendDirect(oClientInfo, sMailAddress, oEmailClient.sSender, Dictionary.gsTranslate(oClientInfo, "Test Postfachkonfiguration"), sMessage, wfEnumBodyFormat.wfeHTML, true, true, wfEnumImportance.wfeImportanceLow))
         {
           sCheckResultText = Dictionary.gsTranslate(oClientInfo, "Die Testmail konnte nicht versendet werden.");
-          // A failed test mail returns before the logout, so the POP3 session is not closed by
-          // QUIT on this path.
+          // A failed test mail closes the POP3 session by QUIT before returning.
           mbAddResultEntry(oClientInfo, ref lCheckStep, lFolderID, sCheckResultText, 2);
+          oPOPStreamHandler.Logout();
           return true;
         }
       }
@@ -112,13 +112,14 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Pop3
       {
         sCheckResultText = Dictionary.gsTranslate(oClientInfo, "Es wurde keine E-Mail Adresse angegeben. Es kann daher keine Testmail versendet werden.");
         mbAddResultEntry(oClientInfo, ref lCheckStep, lFolderID, sCheckResultText, 2);
+        oPOPStreamHandler.Logout();
         return true;
       }
       sCheckResultText = Dictionary.gsTranslate(oClientInfo, "Die Testmail wurde erfolgreich versendet.");
       mbAddResultEntry(oClientInfo, ref lCheckStep, lFolderID, sCheckResultText, 0);
       #endregion
 
-      // QUIT is only sent when every step has passed.
+      // QUIT is sent here once every step has passed.
       oPOPStreamHandler.Logout();
       sCheckResultText = Dictionary.gsTranslate(oClientInfo, "Ende der Konfigurationsprüfung");
       mbAddResultEntry(oClientInfo, ref lCheckStep, lFolderID, sCheckResultText, 0);
