@@ -576,7 +576,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Pop3
           + "Zeitraum:\t" + dtTimerStart.AddMinutes(lTimerRange).ToString() + StringFunctions.vbCrLf()
           + "Jetzt:\t\t" + DateTime.Now.ToString()
           + StringFunctions.vbCrLf() + StringFunctions.vbCrLf() 
-          + "oHandler.Status:\t\t" + oHandler.Status 
+          + "oHandler.Status:\t\t" + oHandler?.Status 
                                    + StringFunctions.vbCrLf() + "Exception.Message:\t" + ex.Message
                                    + StringFunctions.vbCrLf() + "Exception.StackTrace: " + StringFunctions.vbCrLf() + ex.StackTrace);
         // Any unhandled failure cancels the timer thread.
