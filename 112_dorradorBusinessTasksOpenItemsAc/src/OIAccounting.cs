@@ -360,6 +360,8 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
                 int lDivNr;
                 if (bAllDivNr)  lDivNr = 0; else   lDivNr = oClientInfo.oClientProperties.lDivisionNr;
                 oClientInfo.oDataConn.gbBeginTrans(oClientInfo);
+                try
+                {
 
                 // The text is cut to 50 characters so it fits DocumentNr.
                 string sDocNr = Sys.Main.Dictionary.gsTranslate(oClientInfo, "Umbuchung nach") + " " + rs1.get_Item("OpenItemNr").sValue;
@@ -452,6 +454,12 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 
                     }
                 }
+                }
+                catch
+                {
+                    oClientInfo.oDataConn.gbRollbackTrans(oClientInfo);
+                    throw;
+                }
             }
         }
 
@@ -507,6 +515,8 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
                             // Both entries are deleted and both items updated inside one
                             // transaction, so the pair never exists only half.
                             oClientInfo.oDataConn.gbBeginTrans(oClientInfo);
+                            try
+                            {
 
                             DataMethods2.glDBDelete(oClientInfo, "tdOpenItemsImpAcSub", "OpenItemSubID=" + lOpenItemSubID.ToString());
                             DataMethods2.glDBDelete(oClientInfo, "tdOpenItemsImpAcSub", "OpenItemSubID=" + lOpenItemSubIDSec.ToString());
@@ -558,6 +568,12 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
                                     oClientInfo.oDataConn.gbCommitTrans(oClientInfo);
                                     return true;                                  
                                 }
+                            }
+                            }
+                            catch
+                            {
+                                oClientInfo.oDataConn.gbRollbackTrans(oClientInfo);
+                                throw;
                             }
                         }
                     }
