@@ -1155,10 +1155,11 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
             oDynRet.set_Prop("SubSourceID", lNewOpenItemSubID);
 
             SysEvents.gbRaiseAfterEventObject(oClientInfo, "OpenItemAccountingCred", "CombineOpenItems", "", oDynRet);
-            // When a handler cancels, its Result is returned without commit or rollback, so the
-            // open transaction is left to the caller.
+            // When a handler cancels, the transaction is rolled back and the handler's Result is
+            // returned.
             if (oDynRet.get_bProp("Cancel", false))
             {
+                oClientInfo.oDataConn.gbRollbackTrans(oClientInfo);
                 return oDynRet.get_bProp("Result", false);
             }
 

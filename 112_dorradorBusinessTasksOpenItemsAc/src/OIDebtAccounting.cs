@@ -1447,10 +1447,11 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 			//ohne Kommit:
 			SysEvents.gbRaiseAfterEventObject(oClientInfo, "OpenItemAccountingDebt",
 				"CombineOpenItems", "", oResult);
-			// On the Cancel path the method returns without committing or rolling back. The open
-			// transaction is left to the caller or the handler.
+			// When a handler cancels, the transaction is rolled back and the handler's Result is
+			// returned.
 			if (oResult.get_bProp("Cancel", false))
 			{
+				oClientInfo.oDataConn.gbRollbackTrans(oClientInfo);
 				return oResult.get_bProp("Result", false);
 			}
 
