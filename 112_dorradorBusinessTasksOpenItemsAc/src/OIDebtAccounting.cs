@@ -305,7 +305,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 										// the converted amount. For example, -100 at the item rate
 										// gives -110, and -105 converted, so -5 goes to
 										// InvoicedInternal.
-										cInvoicedInternalOfOrder -= cInternal;
+										cInvoicedInternalOfOrder -= oOpenItem.cInvoiceInternal;
 									}
 									if (cInvoicedInternalOfOrder != 0)
 									{
@@ -680,8 +680,12 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
 					}
 
 					if (lOpenItemID != 0 && DataTypeFunctions.gbDate(dtPaymentDate) && sCurrUnit.bIsNotNullOrEmpty() && (cPayment + cCashDiscount) != 0)
-						gbAddPaymentEx(oClientInfo, lOpenItemID, dtPaymentDate, sCurrUnit
-							, cPayment, cCashDiscount, bCompleted, lAccountID);
+						if (!gbAddPaymentEx(oClientInfo, lOpenItemID, dtPaymentDate, sCurrUnit
+							, cPayment, cCashDiscount, bCompleted, lAccountID) && cPayment != 0)
+						{
+							oClientInfo.oDataConn.gbRollbackTrans(oClientInfo);
+							return false;
+						}
 				}
 
 				return oClientInfo.oDataConn.gbCommitTrans(oClientInfo);
