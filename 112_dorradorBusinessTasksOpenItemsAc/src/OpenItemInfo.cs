@@ -179,14 +179,12 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
             if (cCashDiscount <= Decimal.Zero)
                 return Decimal.Zero;
 
-            // The discount is derived as the base minus the converted net amount (base minus
-            // discount). Note that this converts the net but not the base.
-            cCashDiscount = cSumInvCashDiscount - Currencies.gcCurrConvert(this.moClientInfo, cSumInvCashDiscount-cCashDiscount, 
+            // The net amount (base minus discount) is first converted into the requested currency.
+            cCashDiscount = Currencies.gcCurrConvert(this.moClientInfo, cSumInvCashDiscount-cCashDiscount, 
                 moClientInfo.oClientProperties.dtBookingDate, oMember.get_sProp("CurrUnit", ""), 0, sCurrUnit, 0, true);
-            // The result above is then converted again from the document currency into the
-            // requested currency.
-            cCashDiscount = Currencies.gcCurrConvert(this.moClientInfo, cCashDiscount, moClientInfo.oClientProperties.dtBookingDate, 
-            oMember.get_sProp("CurrUnit", ""), 0, sCurrUnit, 0, true);
+            // The discount is then the converted base minus the converted net amount.
+            cCashDiscount = Currencies.gcCurrConvert(this.moClientInfo, cSumInvCashDiscount, moClientInfo.oClientProperties.dtBookingDate, 
+            oMember.get_sProp("CurrUnit", ""), 0, sCurrUnit, 0, true) - cCashDiscount;
 
             return cCashDiscount;
         }
