@@ -225,7 +225,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
                 oDyn.set_Prop("Order", DataTypeFunctions.gdtCDate(aParams[2]));
 
             if (BasicFunctions.UBound(aParams) > 2)
-                oDyn.set_Prop("AllDivisions", DataTypeFunctions.gdtCDate(aParams[3]));
+                oDyn.set_Prop("AllDivisions", DataTypeFunctions.gbCBool(aParams[3]));
         }
 
         /// <summary>
