@@ -184,10 +184,9 @@ namespace dorrador.BusinessTasks.OpenItems.Reminders
                                     else
                                         dtDueDateTo = oClientInfo.oClientProperties.dtBookingDate;
 
-                                    // This assignment starts the clause anew. Conditions appended
-                                    // by elements read before it are discarded. Credit items pass
-                                    // whatever their due date.
-                                    sClause = " AND ((DueDate<=" + DataTools.gsDate2Sql(dtDueDateTo) + " AND SumInvoiced-SumPayed>0) OR SumInvoiced-SumPayed<0)";
+                                    // The due-date condition is appended to the clause. Credit
+                                    // items pass whatever their due date.
+                                    sClause += " AND ((DueDate<=" + DataTools.gsDate2Sql(dtDueDateTo) + " AND SumInvoiced-SumPayed>0) OR SumInvoiced-SumPayed<0)";
                                 }
                                 break;
                             }
@@ -498,6 +497,7 @@ namespace dorrador.BusinessTasks.OpenItems.Reminders
                         cPayed = 0;
                         cBalanceInternal = 0;
                         cInterest = 0;
+                        bCreateReminder = (lReminderType == 1);
                         sCurr = rsRS.get_Fields("CurrUnit").sValue;
                     }
 
@@ -795,7 +795,7 @@ namespace dorrador.BusinessTasks.OpenItems.Reminders
                 // logged. Already frozen customers are skipped.
                 if (ChangeLogMethods.gbChangeLogWithValues(oClientInfo, 1100))
                 {
-                    string sJoin = "tdCustomers c INNER JOIN tdReminderSources s ON c.CustomerID=s.CustomerID INNER JOIN tdReminderLevels l ON l.LevelID=s.ReminderLevel";
+                    string sJoin = "tdCustomers c INNER JOIN tdReminderSources s ON c.CustomerID=s.CustomerID INNER JOIN tdReminderLevels l ON l.LevelNumber=s.ReminderLevel AND l.ReminderCondition=s.ConditionID";
                     string sWhere = "c.IsFreezed=0 AND s.CreateReminder=-1 AND (s.SumInvoiced-s.SumPayed)>0 AND l.DeliveryFreeze=-1 "
                     + " AND s.BatchID=" + lBatchID;
                     FastRecordset frs = DataMethods.gfrsGetFastRecordset(oClientInfo, "c.CustomerID", sJoin, sWhere, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
@@ -812,7 +812,7 @@ namespace dorrador.BusinessTasks.OpenItems.Reminders
                     sSql = "UPDATE tdCustomers "
                         + " SET IsFreezed=-1 FROM tdCustomers "
                         + " INNER JOIN tdReminderSources ON tdCustomers.CustomerID=tdReminderSources.CustomerID "
-                        + " INNER JOIN tdReminderLevels ON tdReminderLevels.LevelID=tdReminderSources.ReminderLevel "
+                        + " INNER JOIN tdReminderLevels ON tdReminderLevels.LevelNumber=tdReminderSources.ReminderLevel AND tdReminderLevels.ReminderCondition=tdReminderSources.ConditionID "
                         + " WHERE tdReminderSources.CreateReminder=-1 AND (tdReminderSources.SumInvoiced-tdReminderSources.SumPayed)>0 AND tdReminderLevels.DeliveryFreeze=-1 "
                         + " AND tdReminderSources.BatchID=" + lBatchID;
                     DataMethods2.glDBExecute(oClientInfo, sSql);

@@ -44,6 +44,35 @@ public class RemindersTests
         foreach (string sSql in Cleanup) DataMethods2.glDBExecute(oClientInfo, sSql);
     }
 
+    // A customer range read before the due date stays in force: the run for K-11302 leaves the
+    // overdue item of K-11301 alone.
+    [Fact]
+    public void CustomerRangeBeforeTheDueDateStillFiltersTheRun()
+    {
+        ClientInfo oClientInfo = goSession();
+        string[] asBaseRows = { "DELETE FROM tdOpenItemsDebtMain WHERE OpenItemID=11301", "DELETE FROM tdCustomers WHERE CustomerID=11301",
+            "DELETE FROM tdAddresses WHERE AddressID=11301", "DELETE FROM tdCollectionTypes WHERE CollectionTypeID='M113'",
+            "DELETE FROM tdReminderConditions WHERE ConditionID=11301", "DELETE FROM tdReminderLevels WHERE LevelID=11301" };
+        foreach (string sSql in Cleanup.Concat(asBaseRows).Concat(new[] {
+            "INSERT INTO tdAddresses (AddressID) VALUES (11301)", "INSERT INTO tdCollectionTypes (CollectionTypeID, SendReminder) VALUES ('M113', -1)",
+            "INSERT INTO tdReminderConditions (ConditionID, ConditionDesc, ReminderType, RemindUntilLevel, MaxReminderLevel, CurrUnit) VALUES (11301, 'Standard', 1, 3, 3, 'EUR')",
+            "INSERT INTO tdReminderLevels (LevelID, LevelNumber, ReminderCondition, PaymentPeriod, ReminderFee) VALUES (11301, 1, 11301, 14, 5)",
+            "INSERT INTO tdCustomers (CustomerID, AddressID, CustomerNumber, ReminderCondition) VALUES (11301, 11301, 'K-11301', 11301)",
+            "INSERT INTO tdOpenItemsDebtMain (OpenItemID, OpenItemNr, CustomerID, AddressID, DivisionNr, CurrUnit, CollectionType, DueDate, SumInvoiced, SumInvoicedInternal)" +
+            " VALUES (11301, 'RE-11301', 11301, 11301, " + oClientInfo.oClientProperties.lDivisionNr + ", 'EUR', 'M113', '2026-01-15', 119, 119)" }))
+            DataMethods2.glDBExecute(oClientInfo, sSql);
+        try
+        {
+            Reminders.gbCreateBatchesAndSources(oClientInfo, "<Dialog><txtCustomerFromExt>K-11302</txtCustomerFromExt><txtCustomerToExt>K-11302</txtCustomerToExt>" +
+                "<txtDueDateTo>2026-02-01</txtDueDateTo><txtPaymentDateTo>2026-02-01</txtPaymentDateTo></Dialog>");
+            Assert.False(DataMethods.gbDBExists(oClientInfo, "ReminderID", "tdReminderSources", "CustomerID=11301"));
+        }
+        finally
+        {
+            foreach (string sSql in Cleanup.Concat(asBaseRows)) DataMethods2.glDBExecute(oClientInfo, sSql);
+        }
+    }
+
     [Fact]
     public void PrintOfTheReminderDataSourceFillsThePaymentPeriod()
     {
