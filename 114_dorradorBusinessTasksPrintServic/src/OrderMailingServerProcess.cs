@@ -385,9 +385,9 @@ namespace dorrador.BusinessTasks.PrintServices.OrderMailing
                                     {
                                         // Archive entries are split on ';'. The combined
                                         // "$"-joined string from the multiple-order case is
-                                        // therefore read as one entry here. Entries prefixed "SR"
+                                        // first split on '$' to take this order's entry. Entries prefixed "SR"
                                         // are smart report IDs, and the rest are document IDs.
-                                        string[] arrArchivIDs = sFormsToPrint.sString.Split(';');
+                                        string[] arrArchivIDs = sFormsToPrint.sString.Split('$')[i].Split(';');
                                         for (int j = 0; j <= BasicFunctions.UBound(arrArchivIDs); j++)
                                         {
                                             string sArchivID = arrArchivIDs[j];
@@ -476,7 +476,7 @@ namespace dorrador.BusinessTasks.PrintServices.OrderMailing
             // The "-1" item is turned into the real selected IDs, so a combined mail logs one row
             // for each order it covered. IDs that parse to 0 or less are skipped. The same qParams
             // object is reused across rows, with PosID and OrderID added again on each pass.
-            string[] aOrderIDs = sItemIDs.Split('$');
+            string[] aOrderIDs = (sItemIDs ?? sItemID ?? string.Empty).Split('$');
             foreach (string s in aOrderIDs)
             {
                 lOrderID = DataTypeFunctions.glCInt(s);
