@@ -262,7 +262,7 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
 				{
 					decimal cSeconds = Sys.Data.DataMethods.gcGetDBValue(oClientInfo, "SUM(BaseTimeValue)", "tdPPSJournalTimes", "PPSOrderPosID=" + recPos["PPSOrderPosID"].lValue.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 					// A zero or negative span skips type 3 positions so no division by zero
-					// occurs; the type 2 branch below does not check the span.
+					// occurs; the type 2 branch below checks the span as well.
 					if (recPos["Duration"].cValue > 0 && tsOrder.TotalSeconds > 0)
 						cValue += Sys.Tools.DataTypeFunctions.gcCCur(cSeconds / recPos["Duration"].cValue * (recPos["Duration"].cValue / (decimal) tsOrder.TotalSeconds));
 				}
@@ -270,7 +270,7 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
 				{
 					decimal cPos = Sys.Data.DataMethods.gcGetDBValue(oClientInfo, "SUM(State4)", "tdPPSOrderPosStates", "PPSOrderPosID=" + recPos["PPSOrderPosID"].lValue.ToString(), 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 					if (recPos["Duration"].cValue > 0)
-						cValue += Sys.Tools.DataTypeFunctions.gcCCur(cPos / recPos["PosQuantity"].cValue * (recPos["Duration"].cValue / (decimal)tsOrder.TotalSeconds));
+						cValue += tsOrder.TotalSeconds > 0 ? Sys.Tools.DataTypeFunctions.gcCCur(cPos / recPos["PosQuantity"].cValue * (recPos["Duration"].cValue / (decimal)tsOrder.TotalSeconds)) : 0;
 					else
 						cValue += Sys.Tools.DataTypeFunctions.gcCCur(cPos / recPos["PosQuantity"].cValue * (decimal)(1.0 / recPos.RecordCount));
 				}
@@ -288,7 +288,8 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
 					TimeSpan tsOrderPos = dtMaxDate - dtMinDate;
 					// Example: a sub-order 50% done spanning 2 of the order's 10 days adds 0.5 *
 					// 2/10 = 0.1.
-					cValue += Sys.Tools.DataTypeFunctions.gcCCur(cOrderValue *	(decimal) (tsOrderPos.TotalSeconds / tsOrder.TotalSeconds));
+					if (tsOrder.TotalSeconds > 0)
+						cValue += Sys.Tools.DataTypeFunctions.gcCCur(cOrderValue *	(decimal) (tsOrderPos.TotalSeconds / tsOrder.TotalSeconds));
 				}
 				recPos.MoveNext();
 				
