@@ -201,7 +201,10 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
 
 					// Booked time over planned duration, times planned duration over span; this
 					// reduces to booked time divided by the span.
-					cCompl = cCompl + DataTypeFunctions.gcCCur((cEffTime / oRs["Duration"].cValue) * (oRs["Duration"].cValue / (decimal)oTimeSpan.TotalSeconds));
+					if (oRs["Duration"].cValue > 0 && oTimeSpan.TotalSeconds > 0)
+					{
+						cCompl = cCompl + DataTypeFunctions.gcCCur((cEffTime / oRs["Duration"].cValue) * (oRs["Duration"].cValue / (decimal)oTimeSpan.TotalSeconds));
+					}
 
 				}
 				else if (oRs["ComponentPosTypeID"].lValue == 2 )
@@ -212,7 +215,7 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
 					// A material position with no planned duration is weighted by an equal share
 					// of all positions instead, because with zero duration it would contribute
 					// nothing.
-					if (oRs["Duration"].cValue > 0)
+					if (oRs["Duration"].cValue > 0 && oTimeSpan.TotalSeconds > 0)
 					{
 						cCompl = cCompl + DataTypeFunctions.gcCCur((cEffQuantity / oRs["PosQuantity"].cValue) * (oRs["Duration"].cValue / (decimal)oTimeSpan.TotalSeconds));
 					}
@@ -244,7 +247,10 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
 
 					// The sub-order counts by the length of its own span relative to the parent's
 					// span, so a sub-order running for half the parent's time can add at most 0.5.
-					cCompl = cCompl + DataTypeFunctions.gcCCur(cSubOrderCompl * (decimal)(oSubTimeSpan.TotalSeconds / oTimeSpan.TotalSeconds));
+					if (oTimeSpan.TotalSeconds > 0)
+					{
+						cCompl = cCompl + DataTypeFunctions.gcCCur(cSubOrderCompl * (decimal)(oSubTimeSpan.TotalSeconds / oTimeSpan.TotalSeconds));
+					}
 
 				}
 

@@ -1,4 +1,5 @@
 using System;
+using System.Linq;
 using static TestSession;
 using dorrador.Sys.Data;
 using dorrador.BusinessTasks.Reporting.PlanningTable;
@@ -22,6 +23,29 @@ public class PlanningTableTests
 
         Assert.Equal(dtFrom1.AddHours(6), DataMethods.gdtGetDBValue(oClientInfo, "AllocFrom", "tsTempPPSPlanning", "EntryID=11501"));
         Assert.Equal(dtTo2.AddHours(6), DataMethods.gdtGetDBValue(oClientInfo, "AllocTo", "tsTempPPSPlanning", "EntryID=11502"));
+    }
+
+    // An order with a labour position but no work plan yet has a zero span; its bar is still
+    // built.
+    [Fact]
+    public void AnOrderWithoutWorkPlansStillGetsItsBar()
+    {
+        var oClientInfo = goSession();
+        string[] asCleanUp = { "DELETE FROM tdPPSOrderPositions WHERE PPSOrderPosID=11500001", "DELETE FROM tdPPSOrders WHERE PPSOrderID=11500001" };
+        foreach (string sSql in asCleanUp.Concat(new[] {
+            "INSERT INTO tdPPSOrders (PPSOrderID, PPSOrderNumber, DivisionNr) VALUES (11500001, 'PA-115', 1)",
+            "INSERT INTO tdPPSOrderPositions (PPSOrderPosID, PPSOrderID, PosIndex, ComponentPosTypeID, DescriptionText) VALUES (11500001, 11500001, 1, 3, 'Fräsen')" }))
+            DataMethods2.glDBExecute(oClientInfo, sSql);
+        try
+        {
+            var oTable = PlanningTable.goGetPlanningTableObject(oClientInfo, "PPSSubOrders");
+            Assert.True(oTable.gbInit(oClientInfo, "PPSSubOrders", null));
+            Assert.Equal("PA-115", oTable.gsGetBarParameter(oClientInfo, "week", new DateTime(2037, 6, 1), "11500001", 1000).Split(';')[1]);
+        }
+        finally
+        {
+            foreach (string sSql in asCleanUp) DataMethods2.glDBExecute(oClientInfo, sSql);
+        }
     }
 
     [Fact]
