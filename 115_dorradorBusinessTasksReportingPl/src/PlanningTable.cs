@@ -697,7 +697,7 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
 
                 for (int lLength = 0; lLength <= 2; lLength++)
                 {
-                    ofs.bAppend("<div ondblclick=mOpenMonth('" + dtStartDate.AddMonths(lLength).ToString() + "') class=\"divMonthLabel\" style=\"cursor:hand;left:" + DataTypeFunctions.glCInt(lLeft + lLength * ldMonthWidth).ToString() + "px\">");
+                    ofs.bAppend("<div ondblclick=\"mOpenMonth('" + dtStartDate.AddMonths(lLength).ToString() + "')\" class=\"divMonthLabel\" style=\"cursor:hand;left:" + DataTypeFunctions.glCInt(lLeft + lLength * ldMonthWidth).ToString() + "px\">");
                     ofs.bAppend(msGetMonthLabel(oClientInfo, dtStartDate.AddMonths(lLength)));
                     ofs.bAppend(" " + dtStartDate.Year.ToString());
                     ofs.bAppend("</div>");
@@ -710,7 +710,7 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
 
                 for (int lLength = 0; lLength <= 5; lLength++)
                 {
-                    ofs.bAppend("<div ondblclick=mOpenMonth('" + dtStartDate.AddMonths(lLength).ToString() + "') class=\"divMonthLabelSmall\" style=\"cursor:hand;left:" + DataTypeFunctions.glCInt(lLeft + lLength * ldMonthWidth).ToString() + "px\">");
+                    ofs.bAppend("<div ondblclick=\"mOpenMonth('" + dtStartDate.AddMonths(lLength).ToString() + "')\" class=\"divMonthLabelSmall\" style=\"cursor:hand;left:" + DataTypeFunctions.glCInt(lLeft + lLength * ldMonthWidth).ToString() + "px\">");
                     ofs.bAppend(msGetMonthLabel(oClientInfo, dtStartDate.AddMonths(lLength)));
                     ofs.bAppend("</div>");
                 }
@@ -727,7 +727,7 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
 
                 for (int lLength = 0; lLength <= 11; lLength++)
                 {
-                    ofs.bAppend("<div ondblclick=mOpenMonth('" + dtStartDate.AddMonths(lLength).ToString() + "') class=\"divMonthLabelTiny\" style=\"cursor:hand;left:" + DataTypeFunctions.glCInt(lLeft + lLength * ldMonthWidth).ToString() + "px\">");
+                    ofs.bAppend("<div ondblclick=\"mOpenMonth('" + dtStartDate.AddMonths(lLength).ToString() + "')\" class=\"divMonthLabelTiny\" style=\"cursor:hand;left:" + DataTypeFunctions.glCInt(lLeft + lLength * ldMonthWidth).ToString() + "px\">");
                     ofs.bAppend(msGetMonthLabel(oClientInfo, dtStartDate.AddMonths(lLength)));
                     ofs.bAppend("</div>");
                 }
@@ -1382,7 +1382,7 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
             string sDayLength;
 
             ofs.bAppend("<div class=\"divWeekDay\" style=\"top:-2px;left:" + lPos.ToString() + "px;width:" + lWidth.ToString() + "px;");
-            ofs.bAppend("cursor:hand;\" ondblclick=mOpenWeek('" + dtDate.ToString() + "')>");
+            ofs.bAppend("cursor:hand;\" ondblclick=\"mOpenWeek('" + dtDate.ToString() + "')\">");
 
             ofs.bAppend(StringFunctions.Format(dtDate.Day, "00"));
             ofs.bAppend("</div>");
@@ -1545,7 +1545,7 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
             // instance.
             if (DataTypeFunctions.glCInt(sWeek) != mlLastQuarterWeek)
             {
-                ofs.bAppend("cursor:hand;\" ondblclick=mOpenWeek('" + dtDate.ToString() + "')>");
+                ofs.bAppend("cursor:hand;\" ondblclick=\"mOpenWeek('" + dtDate.ToString() + "')\">");
                 ofs.bAppend("<NOBR>" + Dictionary.gsTranslate(oClientInfo, "KW") + " " + DataTypeFunctions.glCInt(sWeek).ToString() + "</NOBR>");
                 mlLastQuarterWeek = DataTypeFunctions.glCInt(sWeek);
             }
