@@ -155,8 +155,8 @@ namespace dorrador.BusinessTasks.PPS.PPSOrderTools
 
                     // The sub-order's buildable quantity is divided by the component quantity per
                     // parent unit. Example: 50 buildable at 2 per unit allows 25. A
-                    // ComponentQuantity of 0 throws a DivideByZeroException.
-                    if (cOrderQty > cQtyPoss / oPPSOrderPos.oMember.get_cProp("ComponentQuantity", 0m))
+                    // ComponentQuantity of 0 sets no limit here.
+                    if (oPPSOrderPos.oMember.get_cProp("ComponentQuantity", 0m) != 0m && cOrderQty > cQtyPoss / oPPSOrderPos.oMember.get_cProp("ComponentQuantity", 0m))
                         cOrderQty = cQtyPoss / oPPSOrderPos.oMember.get_cProp("ComponentQuantity", 0m);
 
                     // The limit can never exceed the sub-order's own OrderQuantity.
@@ -184,10 +184,13 @@ namespace dorrador.BusinessTasks.PPS.PPSOrderTools
 
                         // Example: 30 in stock at 4 per unit allows 7.5. Rounding happens later in
                         // bProcessItem.
-                        cQtyPoss = cStock / oPPSOrderPos.oMember.get_cProp("ComponentQuantity", 0m);
+                        if (oPPSOrderPos.oMember.get_cProp("ComponentQuantity", 0m) != 0m)
+                        {
+                            cQtyPoss = cStock / oPPSOrderPos.oMember.get_cProp("ComponentQuantity", 0m);
 
-                        if (cQtyPoss < cOrderQty)
-                            cOrderQty = cQtyPoss;
+                            if (cQtyPoss < cOrderQty)
+                                cOrderQty = cQtyPoss;
+                        }
                     }
                 }
 
