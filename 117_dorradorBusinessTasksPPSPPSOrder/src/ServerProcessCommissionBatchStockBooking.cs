@@ -21,6 +21,11 @@ namespace dorrador.BusinessTasks.PPS.PPSOrderTools
         const int STOCKMOVEMENTTYPE_PPS_TRANSFER = 20;
 
         /// <summary>
+        /// Set by mlSaveMovement when the physical booking of the last position did not succeed.
+        /// </summary>
+        private bool mbBookingFailed;
+
+        /// <summary>
         /// Einen Stapelvorgang schliessen
         /// </summary>
         /// <param name="oClientInfo">Clientinfo</param>
@@ -204,7 +209,7 @@ namespace dorrador.BusinessTasks.PPS.PPSOrderTools
             DataMethods2.glDBUpdate(oClientInfo, "tdPPSCommissionBatchPos",
                                         "StockPosID=" + lStockPosID.ToString(),
                                         "CommissionBatchPosID=" + lPosID.ToString());
-            return true;
+            return !mbBookingFailed;
         }
 
         private int mlSaveMovement(ClientInfo oclientinfo, int lStockSessionID, int lProductID, string sVariantInfo, int lSourceWarehouseID, int lTargetWarehouseID, decimal cQuantity, string sUnit, int lCommissionPosID)
@@ -233,15 +238,19 @@ namespace dorrador.BusinessTasks.PPS.PPSOrderTools
             // even if that booking throws.
             int sPosID = oPos.oProperties.get_lProp("PosID", 0);
 
+            mbBookingFailed = false;
+
             try
             {
-                // This books the position physically. Any exception is swallowed, so the position
-                // stays saved and the caller still gets its ID.
-                oPos.bSavePositionDirect(oclientinfo, lStockSessionID, dorrador.BusinessTasks.Stock.StockMovement.PublicEnums.wfEnumStockProcessModes.lPhysical);
+                // This books the position physically. A failure is recorded, the position stays
+                // saved and the caller still gets its ID.
+                if (!oPos.bSavePositionDirect(oclientinfo, lStockSessionID, dorrador.BusinessTasks.Stock.StockMovement.PublicEnums.wfEnumStockProcessModes.lPhysical))
+                    mbBookingFailed = true;
             }
-            catch
+            catch (Exception ex)
             {
-
+                oclientinfo.oErrors.bAdd(ex.Message);
+                mbBookingFailed = true;
             }
 
             return sPosID;
