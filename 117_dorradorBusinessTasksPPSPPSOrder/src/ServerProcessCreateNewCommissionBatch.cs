@@ -524,9 +524,11 @@ namespace dorrador.BusinessTasks.PPS.PPSOrderTools
 				// Noch freier Bestand im Bereitstellungslager
                 decimal cDiffQuantity = cBaseQuantity;
                 // cDiffQuantity can go to zero or below here, because free stock is not capped at
-                // the need. The batch position is still created with that value.
+                // the need. No batch position is created in that case.
                 if (PPSOrderFunctions.glGetPPSProperty(oClientInfo, "PPSUseFreeCommissionStock", -1, oPPSOrder.oMember.get_lProp("PPSOrderConfigID", 0)) != 0)
                     cDiffQuantity -= mcGetFreeCommissionStockQuantity(oClientInfo, lCommissionStockWarehouseID, oPos.oMember.get_lProp("ReferenceKeyID", 0), oPos.oMember.get_lProp("ReferenceKeyVariantID", 0));
+                if (cDiffQuantity <= 0)
+                    return true;
 
                 lMainWarehouseID = StockProductInfo.glGetMainWarehouseID(oClientInfo, oPos.oMember.get_lProp("ReferenceKeyID", 0), oPos.oMember.get_lProp("ReferenceKeyVariantID", 0));
 
