@@ -242,9 +242,9 @@ namespace dorrador.BusinessTasks.PPS.PPSOrderTools
 			if (rsPos["ResourceID"].lValue > 0)
 			{
 				// The interval checked starts one second after the predecessor's AllocTo and spans
-				// the predecessor's AllocAmount. The row's AllocAmount must fit into the
+				// the row's AllocAmount. The row's AllocAmount must fit into the
 				// availability found there.
-				cAvailableQuantity = ToolFunctions.gdGetAvailableAmountInIntervall(oClientInfo, rsPos["ResourceID"].lValue, rsPos2[2].dtValue.AddSeconds(1), rsPos2[2].dtValue.AddSeconds((double)rsPos2[3].lValue + 1), "100", true, true, rsPos["AllocationPlanID"].lValue, false);
+				cAvailableQuantity = ToolFunctions.gdGetAvailableAmountInIntervall(oClientInfo, rsPos["ResourceID"].lValue, rsPos2[2].dtValue.AddSeconds(1), rsPos2[2].dtValue.AddSeconds((double)rsPos["AllocAmount"].lValue + 1), "100", true, true, rsPos["AllocationPlanID"].lValue, false);
 				if (cAvailableQuantity < rsPos["AllocAmount"].cValue)
 					return DataTypeFunctions.dtNull;
 			}
@@ -774,8 +774,8 @@ namespace dorrador.BusinessTasks.PPS.PPSOrderTools
             oParams.AddParam("ResourceGroupID", rsPos["ResourceGroupID"].lValue);
             oParams.AddParam("ResourceCatalogID", rsPos["ResourceCatalogID"].lValue);
             oParams.AddParam("PPSOrderPosID", rsPos["PPSOrderPosID"].lValue);
-            oParams.AddParamDateTime("NewEndDateFrom", dtNewEndDate);
-            oParams.AddParamDateTime("NewEndDateTo", dtNewEndDate.AddSeconds(rsPos["AllocAmount"].dValue * -1));
+            oParams.AddParamDateTime("NewEndDateFrom", dtNewEndDate.AddSeconds(rsPos["AllocAmount"].dValue));
+            oParams.AddParamDateTime("NewEndDateTo", dtNewEndDate);
 
 			if (rsPos["ResourceGroupID"].lValue > 0)
 				rsPos2 = DataMethods.gfrsGetFastRecordsetPQ(oClientInfo, "ResourceID", "tdResources", "InActive=0 AND ResourceGroupID=@ResourceGroupID", oParams);
@@ -806,6 +806,7 @@ namespace dorrador.BusinessTasks.PPS.PPSOrderTools
 				}
 			}
 
+			rsPos2.MoveFirst();
 			while (!rsPos2.EOF)
 			{
                 oParams.AddParam("ResourceID", rsPos2[0].lValue);
