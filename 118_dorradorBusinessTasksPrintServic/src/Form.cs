@@ -97,13 +97,6 @@ namespace dorrador.BusinessTasks.PrintServices
       // An empty design type is treated as "0", the same default as gnCreateNewForm.
       if (sDesignType.bIsNullOrEmpty()) sDesignType = "0";
 
-      // A form ID of zero means the form is created here first. bOverride is then forced true so
-      // the XML overload reuses this ID instead of creating a second form.
-      if (lFormID== 0)
-      {
-        lFormID = gnCreateNewForm(oClientInfo, sNewFormDesc, sDesignType);
-        bOverride = true;
-      }
       FileReader oF = FileSystem.OpenTextFileANSI(sFileName);
       if (oF == null) return false;
       string sText = oF.ReadAll();
@@ -111,6 +104,14 @@ namespace dorrador.BusinessTasks.PrintServices
       XmlDocument oXml = new XmlDocument();
       // Returns false when the file cannot be opened or its text does not parse as XML.
       if (!oXml.loadXML(sText)) return false;
+      // A form ID of zero means the form is created here first. bOverride is then forced true so
+      // the XML overload reuses this ID instead of creating a second form.
+      if (lFormID== 0)
+      {
+        if (sNewFormDesc.bIsNullOrEmpty()) sNewFormDesc = oXml.selectSingleNode("//FormDesc").text + "_" + System.DateTime.Now;
+        lFormID = gnCreateNewForm(oClientInfo, sNewFormDesc, sDesignType);
+        bOverride = true;
+      }
       return gbFormImport(oClientInfo, oXml , lFormID, bOverride, sNewFormDesc);
       
     }
