@@ -597,7 +597,7 @@
                     MyLen = StringFunctions.Len(aOJ[0]);
                     for (int Position = 1; Position <= MyLen; Position++)
                     {
-                        if (DataTypeFunctions.IsNumeric(StringFunctions.Mid(MyString, 1, 1)) == true)
+                        if (DataTypeFunctions.IsNumeric(StringFunctions.Mid(MyString, 1, 1)) == true || StringFunctions.Mid(MyString, 1, 1) == ".")
                             MyString = StringFunctions.Replace(MyString, StringFunctions.Mid(MyString, 1, 1), "", true);
                     }
                     sUnit = MyString;

@@ -33,6 +33,12 @@ public class PrintServicesTests
             "tdPrintFormsSettings s INNER JOIN tdPrintFormsMemberContent c ON c.MemberID=s.MemberID", "s.Sequence=2 AND c.Row=2 AND s.FormID=" + lFormID));
     }
 
+    [Fact]
+    public void SummedSpanWithDecimalsKeepsItsUnit()
+    {
+        Assert.Equal("4cm", Section.gsGetSpanSumString("1.5cm+2.5cm"));
+    }
+
     // The class a batch type names (tsPrintBatchTypes); it keeps the batch it was told of.
     public class BatchPrinted : IBatchPrintState
     {
