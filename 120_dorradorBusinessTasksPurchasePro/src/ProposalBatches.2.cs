@@ -395,6 +395,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
                         {
                         cTargetQuantity = cBaseQuantity;
                         sBaseUnit = sProductUnit;
+                        cConversion = 1;
                         }
                     else
                         {
