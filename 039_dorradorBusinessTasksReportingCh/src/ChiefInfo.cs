@@ -2239,8 +2239,8 @@ namespace dorrador.BusinessTasks.Reporting.ChiefInfo
 			sCurrMult = msGetCurrencyMultiplier(oClientInfo, sParams);
 			sRowOrder = XmlFunctions.gsGetXMLText(sParams, "cboOrder", "");
 			// sRowOrder is pasted into ORDER BY, so only identifier characters are accepted.
-			// Anything else falls back to ordering by key. A null value keeps its null.
-			if (sRowOrder != null && !System.Text.RegularExpressions.Regex.IsMatch(sRowOrder, "^[A-Za-z0-9_]*$"))
+			// Anything else, or nothing, falls back to ordering by key. A null value keeps its null.
+			if (sRowOrder != null && !System.Text.RegularExpressions.Regex.IsMatch(sRowOrder, "^[A-Za-z0-9_]+$"))
 				sRowOrder = "Key";
 
 			// Matrix mode shows no comparison columns, so the comparison joins are suppressed.

@@ -94,7 +94,7 @@ namespace dorrador.BusinessTasks.Reporting.CMS
 			Dictionary.gbTranslateArray(oClientInfo, ref Translate); 
 			// The access column gets the translated "Ja" when the address itself has portal
 			// access, and "Nein" when it is listed only because of its contacts.
-			string SQL = "SELECT a.AddressID AS ENTITYAddresses,a.AddressNumber,a.Matchcode,'' As Contact,CASE WHEN (a.InActive=0 AND a.CMSEntry=-1) THEN '$01' ELSE '$02' END AS CMSEntry FROM tdAddresses a WHERE " + Clause + " ORDER BY " + Order;
+			string SQL = "SELECT a.AddressID AS ENTITYAddresses,a.AddressNumber,a.Matchcode,'' As Contact,CASE WHEN (a.InActive=0 AND a.CMSEntry=-1) THEN '$01' ELSE '$02' END AS CMSEntry FROM tdAddresses a WHERE " + Clause + (Order.Length > 0 ? " ORDER BY " + Order : "");
 			SQL = dorrador.Sys.Tools.StringFunctions.Replace(SQL, "$01", Translate[1], true);
 			SQL = dorrador.Sys.Tools.StringFunctions.Replace(SQL, "$02", Translate[0], true);
 			rsReturn = dorrador.Sys.Data.DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, PageSize, SQL);

@@ -103,6 +103,7 @@ namespace dorrador.BusinessTasks.Reporting.Manufacturing
 
 
             sOrdernumberClause = XmlFunctions.gsGetXMLText(sParams, "cboOrder", "");
+            if (!System.Text.RegularExpressions.Regex.IsMatch(sOrdernumberClause ?? "", @"^[\w\.\s,\[\]\(\)]*$")) sOrdernumberClause = "";
 
             rsRes = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sFields, sTable, sClause, sSort, sOrdernumberClause);
 

@@ -58,7 +58,8 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 			sSQL += BasicFunctions.IIf(sClause.bIsNotNullOrEmpty(), " WHERE " + sClause, "");
 
 			string sOrder = XmlFunctions.gsGetXMLText(sParams, "cboOrder");
-			sSQL += " ORDER BY " + sOrder;
+			if (sOrder.bIsNotNullOrEmpty() && System.Text.RegularExpressions.Regex.IsMatch(sOrder, @"^[\w\.\,\s\[\]]+$"))
+				sSQL += " ORDER BY " + sOrder;
 			
 			Recordset rsData = DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, System.Convert.ToInt32(lPageSize), sSQL);
 			while (!rsData.EOF)

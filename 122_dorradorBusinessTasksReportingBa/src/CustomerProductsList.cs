@@ -141,6 +141,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 
 			// Sortierung
 			string sOrder = XmlFunctions.gsGetXMLText(sParams, "cboOrder", "");
+			if (!System.Text.RegularExpressions.Regex.IsMatch(sOrder ?? "", @"^[\w\.\s,\[\]]+$")) sOrder = "tdProducts.ProductNumber";
 
 			if(mbNoGroups(oClientInfo, sParams))
 				sOrder += ", tdProducts.ProductID, tdProductCustomers.CustomerID";

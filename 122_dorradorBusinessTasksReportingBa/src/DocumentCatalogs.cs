@@ -68,7 +68,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
             sTable = "tdDocumentCatalogs DC LEFT OUTER JOIN tdDocumentCatalogDocuments DCD ON DCD.CatalogID=DC.CatalogID INNER JOIN tdDocuments D ON D.DocumentID=DCD.DocumentID LEFT OUTER JOIN tsDocumentTypes DT ON DT.DocumentTypeID=D.DocumentType LEFT OUTER JOIN tsDatabaseUsers DU ON DU.UserInitials=D.UserName";
             
             sOrder = XmlFunctions.gsGetXMLText(sParams, "cboOrder");
-            if (!Regex.IsMatch(sOrder ?? "", @"^[\w\.\s,]*$")) sOrder = "D.DocumentDesc";
+            if (!Regex.IsMatch(sOrder ?? "", @"^[\w\.\s,]+$")) sOrder = "D.DocumentDesc";
             sGroupField = sGroupField + ", " + sOrder;
             sClause = msGetClause(oClientInfo, sParams);
 

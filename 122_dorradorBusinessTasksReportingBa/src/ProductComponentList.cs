@@ -92,6 +92,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
             sClause = msGetClause(oClientInfo, sParams);
 
             sSortClause = XmlFunctions.gsGetXMLText(sParams, "cboOrder");
+            if (!System.Text.RegularExpressions.Regex.IsMatch(sSortClause ?? "", @"^[\w\.\s,\[\]]*$")) sSortClause = "";
 
             // Records holen
             oRst = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sFields,

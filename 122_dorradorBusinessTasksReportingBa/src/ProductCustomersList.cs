@@ -117,6 +117,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
                 sSQL += " WHERE " + sClause;
 
             sSortClause = XmlFunctions.gsGetXMLText(sParams, "cboOrder");
+            if (!System.Text.RegularExpressions.Regex.IsMatch(sSortClause ?? "", @"^[\w\.\s,\[\]]+$")) sSortClause = "tdCustomers.CustomerNumber";
             if (mbNoGroups(oClientInfo, sParams))
             {
                 //Bei 1. Konkarz. Preis sortiert ebenfalls die Artikel

@@ -94,6 +94,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
                 sSQL = sSQL + " WHERE " + sClause;
             // Order-Klausel
             sOrder = XmlFunctions.gsGetXMLText(sParams, "cboOrder");
+            if (!System.Text.RegularExpressions.Regex.IsMatch(sOrder ?? "", @"^[\w\.\s,\[\]]*$")) sOrder = "";
             sClause = " ORDER BY RptGroupValue" + BasicFunctions.IIf((sOrder).bIsNotNullOrEmpty(), ", " + sOrder, "");
             if ((sClause).bIsNotNullOrEmpty())
                 sSQL += sClause;

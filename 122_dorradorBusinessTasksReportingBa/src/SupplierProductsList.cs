@@ -110,6 +110,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
            strClause = msGetClause(oClientInfo, sParams) is var withBlock && withBlock.bIsNotNullOrEmpty() ? strClause + " WHERE " + withBlock : strClause;
 
            strOrderClause = XmlFunctions.gsGetXMLText(sParams, "cboOrder");
+           if (!System.Text.RegularExpressions.Regex.IsMatch(strOrderClause ?? "", @"^[\w\.\s,\[\]]*$")) strOrderClause = "";
 
            strOrderClause = " ORDER BY RptGroupValue " + BasicFunctions.IIf((strOrderClause.bIsNotNullOrEmpty()), ", " + strOrderClause, "");
 

@@ -282,6 +282,7 @@ namespace dorrador.BusinessTasks.Reporting
 
                 sClause = msGetClause(oClientInfo, sParams);
                 sOrder = XmlFunctions.gsGetXMLText(sParams, "cboOrder");
+                if (!System.Text.RegularExpressions.Regex.IsMatch(sOrder ?? "", @"^[\w\.\s,\[\]]*$")) sOrder = "";
 
                 //Übersetzte Texte als Array speichern
                 string[] OpWon_0 = new string[] {"offen", "Gewonnen", "Verloren"};

@@ -160,6 +160,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             sSql += msAttributesTablePart2;
 
             sOrder = XmlFunctions.gsGetXMLText(sParams, "cboOrder", "");
+            if (!System.Text.RegularExpressions.Regex.IsMatch(sOrder ?? "", @"^[\w\.\s,\[\]]*$")) sOrder = "";
 
             sClause = msGetClause(oClientInfo, sParams);
             if (sClause.bIsNotNullOrEmpty())
@@ -175,9 +176,9 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             sSql += msAttributesFieldsPart2;
 
             if (XmlFunctions.gsGetXMLText(sParams, "chkGroupAddresses", "").bIsNullOrEmpty())
-                sSql += " ORDER BY " + sOrder;
+                sSql += sOrder.bIsNotNullOrEmpty() ? " ORDER BY " + sOrder : "";
             else
-                sSql += " ORDER BY tdAddresses.AddressID, " + sOrder;
+                sSql += " ORDER BY tdAddresses.AddressID" + (sOrder.bIsNotNullOrEmpty() ? ", " + sOrder : "");
 
             oRs = DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, System.Convert.ToInt32(sPageSize), sSql);
 

@@ -82,12 +82,13 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 
             string szOrderClause;
             szOrderClause = XmlFunctions.gsGetXMLText(sParams, "cboOrder");
+            if (!System.Text.RegularExpressions.Regex.IsMatch(szOrderClause ?? "", @"^[\w\.\s,\[\]]*$")) szOrderClause = "";
 
             string szClause;
             szClause = msGetClause(oClientInfo, sParams);
             if (szClause.bIsNotNullOrEmpty()) sSQL += " WHERE " + msGetClause(oClientInfo, sParams);
 
-            sSQL += " ORDER BY " + szOrderClause;
+            if (szOrderClause.bIsNotNullOrEmpty()) sSQL += " ORDER BY " + szOrderClause;
             rsRecordset = DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, Convert.ToInt32(szTemp), sSQL);
 
             return rsRecordset;

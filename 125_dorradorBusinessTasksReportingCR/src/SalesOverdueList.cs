@@ -69,6 +69,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
                 + "SC.ContactDesc, T.TourDesc, VI.IntervalDesc, SC.ContactDate, V.NextVisitDate";
             string sClause = this.msGetClause(oClientInfo, sParams);
             string gsGetXmlText = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboOrder");
+            if (!System.Text.RegularExpressions.Regex.IsMatch(gsGetXmlText ?? "", @"^[\w\.\s,\[\]]*$")) gsGetXmlText = "";
             return dorrador.Sys.Data.DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting), sFields, sTables, sClause, sGroups, gsGetXmlText, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
         }
 

@@ -58,6 +58,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             string str3 = " tdSalesContacts AS SC LEFT JOIN tdSalesContactResults AS SCR ON SCR.ResultID = SC.ContactResult  INNER Join tdVisits V ON SC.ContactID = V.SalesContactID" + " LEFT OUTER JOIN tdSalesContactTopics SCTO ON SC.ContactTopic = SCTO.TopicID" + " LEFT OUTER JOIN tdAddresses A" + " RIGHT OUTER JOIN tdRepresentatives R ON A.AddressID = R.AddressID ON SC.RepresentativeID = R.RepresentativeID" + " LEFT OUTER JOIN tdSalesContactTypes SCTY ON SC.ContactType = SCTY.TypeID" + " LEFT JOIN tdAddresses adr ON adr.AddressID=sc.AddressID" + " LEFT JOIN tdContacts c ON c.ContactID=sc.ContactPartner " + this.sAttrTables;
             string sClause = this.msGetClause(oClientInfo, sParams, "");
             string gsGetXmlText = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboOrder", "");
+            if (!System.Text.RegularExpressions.Regex.IsMatch(gsGetXmlText ?? "", @"^[\w\.\s,\[\]]*$")) gsGetXmlText = "";
             return dorrador.Sys.Data.DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, Convert.ToInt32(str1), str2, str3, sClause, "", gsGetXmlText, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
         }
 

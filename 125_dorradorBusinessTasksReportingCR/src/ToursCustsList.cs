@@ -61,10 +61,11 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 				" LEFT JOIN tdRepresentatives r ON tdCustomers.Representative=r.RepresentativeID " +
 				" LEFT JOIN tdAddresses ar ON r.AddressID=ar.AddressID" + sAttrTables;
 			string sOrder = Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboOrder");
+			if (!System.Text.RegularExpressions.Regex.IsMatch(sOrder ?? "", @"^[\w\.\s,\[\]]*$")) sOrder = "";
 
 			var sClause = msGetClause(oClientInfo, sParams);
 			if (sClause != "") sSQL += " WHERE " + msGetClause(oClientInfo, sParams);
-			sSQL += " ORDER BY tdTours.TourDesc, " + sOrder;
+			sSQL += " ORDER BY tdTours.TourDesc" + (sOrder != "" ? ", " + sOrder : "");
 			var oRs = Sys.Data.DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, Convert.ToInt32(sPageSize), sSQL);
 			return oRs;
 		}

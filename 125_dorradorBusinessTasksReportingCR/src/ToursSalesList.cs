@@ -86,6 +86,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 					"INNER JOIN tdSalesOrderPos ON tdSalesOrders.OrderID = tdSalesOrderPos.OrderID WHERE OrderState <> 0 ";
 			}
 			string sOrder = Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboOrder");
+			if (!System.Text.RegularExpressions.Regex.IsMatch(sOrder ?? "", @"^[\w\.\s,\[\]]+$")) sOrder = "tdSalesOrders.OrderNumber";
 
 			var sClause = msGetClause(oClientInfo, sParams, true);
 			if (sClause != "") sSQL += " AND " + msGetClause(oClientInfo, sParams, true);

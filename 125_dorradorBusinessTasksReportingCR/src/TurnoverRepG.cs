@@ -147,6 +147,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 
             sWhereClauses = "cboPeriodFrom:s.SalesPeriod>=$1;cboPeriodTo:s.SalesPeriod<=$1;cboComparePeriodFrom:b.SalesPeriod>=$1;cboComparePeriodTo:b.SalesPeriod<=$1";
             sOrderBy = XmlFunctions.gsGetXMLText(sParams, "cboOrder", "");
+            if (!System.Text.RegularExpressions.Regex.IsMatch(sOrderBy ?? "", @"^[\w\.\s,\[\]]*$")) sOrderBy = "";
 
             sCurrencyMultiplier = msGetCurrencyMultiplier(oClientInfo, sParams);
 
@@ -157,7 +158,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
                         + "FROM tdStatSalesRepresentativeGroups AS s, tdRepresentativeGroups AS p "
                          + "WHERE " + msGetClause(oClientInfo, sParams, false, true)
                          + " GROUP BY p.RepresentativeGroupName, p.RepresentativeGroupDesc "
-                         + "ORDER BY " + sOrderBy;
+                         + (sOrderBy.bIsNotNullOrEmpty() ? "ORDER BY " + sOrderBy : "");
                     break;
                 case "1":
                 case "2":
@@ -202,7 +203,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
                          + ")) ON p.RepresentativeGroupName=ISNULL(s.RepresentativeGroup, b.RepresentativeGroup) "
                          + "WHERE " + msGetClause(oClientInfo, sParams, true, true)
                          + " GROUP BY p.RepresentativeGroupName, p.RepresentativeGroupDesc "
-                         + "ORDER BY " + sOrderBy;
+                         + (sOrderBy.bIsNotNullOrEmpty() ? "ORDER BY " + sOrderBy : "");
                     break;
             }
 

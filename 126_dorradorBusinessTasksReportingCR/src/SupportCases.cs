@@ -87,6 +87,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSupportLists
             sClause = msGetClause(oClientInfo, sParams);
 
             sOrderBy = XmlFunctions.gsGetXMLText(sParams, "cboOrder");
+            if (!System.Text.RegularExpressions.Regex.IsMatch(sOrderBy ?? "", @"^[\w\.\s,\[\]]*$")) sOrderBy = "";
 
             sFields += BasicFunctions.IIf(sClause.bIsNotNullOrEmpty(),  " WHERE "+sClause, "");
             sFields += BasicFunctions.IIf(sOrderBy.bIsNotNullOrEmpty(), " ORDER BY "+sOrderBy, "");

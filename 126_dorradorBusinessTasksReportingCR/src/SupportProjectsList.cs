@@ -55,6 +55,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSupportLists
 
             //..sortierung mit Select-Befehl mitgeben
             sOrderBy = XmlFunctions.gsGetXMLText(sParams, "cboOrderBy");
+            if (!System.Text.RegularExpressions.Regex.IsMatch(sOrderBy ?? "", @"^[\w\.\s,\[\]]*$")) sOrderBy = "";
             
             rsData = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, Convert.ToInt32(sPageSize), sFields, sFrom, sClause, "", sOrderBy);
 

@@ -119,6 +119,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseHistory
 
 
             var sOrder = XmlFunctions.gsGetXMLText(sParams, "cboOrder", "PurchaseDate");
+            if (!System.Text.RegularExpressions.Regex.IsMatch(sOrder ?? "", @"^[\w\.\s,\[\]]*$")) sOrder = "";
             if (sOrder == "Matchcode")
                 sOrder = "p.Matchcode";
 

@@ -142,6 +142,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
                 }
 
             sOrder = XmlFunctions.gsGetXMLText(sParams, "cboOrder");
+            if (!System.Text.RegularExpressions.Regex.IsMatch(sOrder ?? "", @"^[\w\.\s,\[\]]*$")) sOrder = "";
             if (sOrder == "SupplierNumber") sOrder = "tdPurchaseOrders.SupplierNumber";
             if (sOrder == "DeliveryDate")
                 {

@@ -63,6 +63,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
 
             sTable = msGetTables(oClientInfo, sParams);
             sOrderBy = XmlFunctions.gsGetXMLText(sParams, "cboOrder", "");
+            if (!System.Text.RegularExpressions.Regex.IsMatch(sOrderBy ?? "", @"^[\w\.\s,\[\]]*$")) sOrderBy = "";
             rs = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sColumns, sTable, msGetClause(oClientInfo, sParams), "", sOrderBy);
 
             while (!rs.EOF)

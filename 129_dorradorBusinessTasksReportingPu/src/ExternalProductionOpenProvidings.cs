@@ -76,6 +76,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
 
             string sTables = msGetTables(oClientInfo, sParams);
             string sOrder = XmlFunctions.gsGetXMLText(sParams, "cboOrder");
+            if (!System.Text.RegularExpressions.Regex.IsMatch(sOrder ?? "", @"^[\w\.\s,\[\]]*$")) sOrder = "";
             oRs = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lLinesOnPage, sSelect, sTables, msGetClause(oClientInfo, sParams), "", sOrder, wfEnumDataSources.wfDataSourceData);
 
             {

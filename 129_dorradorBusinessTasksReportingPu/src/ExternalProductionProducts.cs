@@ -107,6 +107,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             }
 
             sOrder = Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboOrder", "");
+            if (!System.Text.RegularExpressions.Regex.IsMatch(sOrder ?? "", @"^[\w\.\s,\[\]]*$")) sOrder = "";
 
             // get records
             var oReturn = Sys.Data.DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sSelect, sTables, msGetClause(oClientInfo, sParams), sOrderBy, sOrder, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);

@@ -112,6 +112,7 @@ $FieldWarehouseOut$,tdStockJournalWarehouse.VariantID as HIDDENVariantID, '' as 
 
             // Sortierung - BEGIN
             strSortFields = XmlFunctions.gsGetXMLText(sParams, "cboOrder");
+            if (!System.Text.RegularExpressions.Regex.IsMatch(strSortFields ?? "", @"^[\w\.\s,\[\]]+$")) strSortFields = "tdProducts.ProductNumber";
             if (ReportingTools.gbSettingShowCol(oClientInfo, "ExternalProductionPurchaseOrderStock", "Abgangslager"))
             {
                 sFields = StringFunctions.Replace(sFields, "$FieldWarehouseOut$", "(SELECT WarehouseDesc FROM tdWarehouses WHERE WarehouseID=tdStockJournalWarehouse.WarehouseID) as WarehouseOutDesc", true);

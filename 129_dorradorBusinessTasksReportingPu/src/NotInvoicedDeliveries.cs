@@ -238,6 +238,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
 			string Order;
 			string cboOrder;
 			cboOrder = Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboOrder", "");
+			if (!System.Text.RegularExpressions.Regex.IsMatch(cboOrder ?? "", @"^[\w\.\s,\[\]]*$")) cboOrder = "";
 			Order = cboOrder;
 			if (Order == "SupplierNumber")
 				Order = "po.SupplierNumber";

@@ -81,7 +81,9 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
             sMultiplier = msGetCurrencyMultiplier(oClientInfo, sParams);
 
 			sQuery = "SELECT tdStatPurchaseDetail.SupplierID AS EntitySuppliers, MIN(tdSuppliers.SupplierNumber), MIN(tdAddresses.Matchcode), MIN(tdPurchaseOrderPos.PurchaseNumber), SUM(tdStatPurchaseDetail.Quantity) AS SumQuantity, CONVERT(Money,SUM(tdStatPurchaseDetail.Turnover) " + sMultiplier + ") AS SumTurnover FROM tdStatPurchaseDetail LEFT JOIN tdSuppliers ON tdStatPurchaseDetail.SupplierID=tdSuppliers.SupplierID LEFT JOIN tdPurchaseOrderPos ON tdPurchaseOrderPos.OrderPosID= tdStatPurchaseDetail.OrderPosID LEFT JOIN tdAddresses ON tdSuppliers.AddressID=tdAddresses.AddressID  WHERE " + msGetClause(oClientInfo, sParams);
-			sQuery = sQuery + " GROUP BY tdStatPurchaseDetail.SupplierID ORDER BY " + XmlFunctions.gsGetXMLText(sParams, "cboOrder", "MIN(tdSuppliers.SupplierNumber)");
+			string sOrder = XmlFunctions.gsGetXMLText(sParams, "cboOrder", "MIN(tdSuppliers.SupplierNumber)");
+			if (!System.Text.RegularExpressions.Regex.IsMatch(sOrder ?? "", @"^[\w\.\s,\[\]()]+$")) sOrder = "MIN(tdSuppliers.SupplierNumber)";
+			sQuery = sQuery + " GROUP BY tdStatPurchaseDetail.SupplierID ORDER BY " + sOrder;
 			
 			rs = DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, lPageSize, sQuery);	
 			grsGetRptBodyRetVal = rs;

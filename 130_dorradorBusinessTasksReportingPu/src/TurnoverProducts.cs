@@ -167,6 +167,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
             sValueClause = "cboPeriodFrom:s.PurchasePeriod>=$1;cboPeriodTo:s.PurchasePeriod<=$1;cboComparePeriodFrom:b.PurchasePeriod>=$1;cboComparePeriodTo:b.PurchasePeriod<=$1";
 
             sOrderClause = XmlFunctions.gsGetXMLText(sParams, "cboOrder", "");
+            if (!System.Text.RegularExpressions.Regex.IsMatch(sOrderClause ?? "", @"^[\w\.\s,\[\]]+$")) sOrderClause = "p.ProductNumber";
 
             sCurrencyMultiplier = msGetCurrencyMultiplier(oClientInfo, sParams);
 

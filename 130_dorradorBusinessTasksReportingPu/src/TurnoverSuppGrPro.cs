@@ -78,8 +78,10 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 			// identifizieren, noetige Werte in die Klammern(aggregierte Feldnamen muessen identifiziert sein, 
 			// sonst wird als Grund die doppelte Felddeklaration(SumQuantity) angegeben)
 
+			string sOrder = XmlFunctions.gsGetXMLText(sParams, "cboOrder", "MIN(ProductNumber)");
+			if (!System.Text.RegularExpressions.Regex.IsMatch(sOrder ?? "", @"^[\w\.\s,\[\]()]+$")) sOrder = "MIN(ProductNumber)";
 			sSql = "SELECT tdStatPurchaseDetail.ProductID AS EntityProducts,    MIN(ProductNumber),MIN(Matchcode),    SUM(Quantity) AS SumQuantity,   CONVERT(Money,SUM(Turnover) " + sCurrencyMultiplier + ") AS SumTurnover FROM tdStatPurchaseDetail LEFT JOIN tdProducts ON       tdStatPurchaseDetail.ProductID=tdProducts.ProductID  WHERE " + msGetClause(oClientInfo, sParams) + " GROUP BY "
-			+ "tdStatPurchaseDetail.ProductID ORDER BY " + XmlFunctions.gsGetXMLText(sParams, "cboOrder", "MIN(ProductNumber)");
+			+ "tdStatPurchaseDetail.ProductID ORDER BY " + sOrder;
 
 			oRs = DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, lPageSize, sSql);
 

@@ -190,6 +190,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
       bWWS = Editions.gbCheckUserEditions(oClientInfo,"KFM2,WWS,FIL");
       sPageSize = Convert.ToString(Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting));
       sOrder = XmlFunctions.gsGetXMLText(sParams, "cboOrder");
+      if (!System.Text.RegularExpressions.Regex.IsMatch(sOrder ?? "", @"^[\w\.\s,\[\]]+$")) sOrder = "p.ProductNumber";
       sClause = msGetClause(oClientInfo, sParams);
       if (System.String.IsNullOrEmpty(sClause) == false)
         sClause = " WHERE " + sClause;

@@ -150,6 +150,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesHistory {
                 sFields += " ,sop.OrderPosID AS HiddenOrderPosID, (SELECT TOP 1 VariantID FROM tdSalesOrderPosVariants sopv WHERE sopv.OrderPosID=sop.OrderPosID) AS HiddenHasVariants";
             }
             sOrder = Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboOrder", "SalesDate");
+            if (!System.Text.RegularExpressions.Regex.IsMatch(sOrder ?? "", @"^[\w\.\s,\[\]]*$")) sOrder = "";
             if(sOrder.bIsNotNullOrEmpty())
                 sOrder += ",";
             sOrder += "h.OrderID DESC";

@@ -167,6 +167,8 @@ namespace dorrador.BusinessTasks.Reporting.SalesHistory
                 extraFields = " ,'' AS ValuationPrice" + extraFields;
             }
 
+            string sOrder = gsGetXMLText(sParams, "cboOrder", "SalesDate");
+            if (!System.Text.RegularExpressions.Regex.IsMatch(sOrder ?? "", @"^[\w\.\s,\[\]]+$")) sOrder = "SalesDate";
             sQry += " hp.Quantity, hp.Unit, hp.Price, " +
                       "  CASE hp.OrderPosCombID WHEN 0 THEN h.CurrencyUnit ELSE NULL END AS CurrencyUnit,  " +
                       "  CONVERT(float,hp.PriceUnit) AS PriceUnit, hp.Discount,  " +
@@ -187,7 +189,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesHistory
                         "  LEFT JOIN tdAddresses adr ON adr.AddressID=r.AddressID  " +
                         "  LEFT JOIN tdSalesOrderPos sop ON hp.OrderPosID = sop.OrderPosID " + extraJoins + sAttrTables +
                         " WHERE " + msGetClause(oClientInfo, sParams) +
-                        " ORDER BY " + gsGetXMLText(sParams, "cboOrder", "SalesDate");
+                        " ORDER BY " + sOrder;
 
             DynamicObject oEventObject = new DynamicObject();
             oEventObject.set_Prop("Params", sParams);

@@ -110,6 +110,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesHistory
 			sClause = msGetClause(oClientInfo, sParams);
 
 			sOrder = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboOrder", "SalesDate");
+			if (!System.Text.RegularExpressions.Regex.IsMatch(sOrder ?? "", @"^[\w\.\s,\[\]]*$")) sOrder = "";
 			if (sOrder.bIsNotNullOrEmpty()) sOrder += ",";
 			sOrder += "h.OrderID DESC";
 

@@ -93,6 +93,8 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 
             string sCurrencyMultiplier = msGetCurrencyMultiplier(oClientInfo, sParams);
  
+            string sOrder = wfSysXml.XmlFunctions.gsGetXMLText(sParams, "cboOrder", "MIN(ProductNumber)");
+            if (!System.Text.RegularExpressions.Regex.IsMatch(sOrder ?? "", @"^[\w\.\s,\[\]\(\)]+$")) sOrder = "MIN(ProductNumber)";
             sSql = "SELECT tdStatSalesDetail.ProductID AS EntityProducts,    MIN(ProductNumber)," +
                 "MIN(Matchcode),    MIN(tdProducts.Name1), MIN(tdProducts.Name2)," +
                 "MIN(tdProducts.ManufacturerNumber),   SUM(Quantity) AS SumQuantity,   MIN(tdProducts.BaseUnit),    CONVERT(Money,SUM(Turnover) " +
@@ -102,7 +104,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
                 sAttrTables +
                 " LEFT JOIN tdProducts ON  tdStatSalesDetail.ProductID=tdProducts.ProductID  WHERE " +
                 msGetClause(oClientInfo, sParams) + " GROUP BY tdStatSalesDetail.ProductID " + sAttrGroupFields + " ORDER BY " +
-                wfSysXml.XmlFunctions.gsGetXMLText(sParams, "cboOrder", "MIN(ProductNumber)");
+                sOrder;
 
             orsRetVal = wfSysData.DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, lPageSize, sSql);
 

@@ -84,6 +84,8 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 
             string sCurrencyMultiplier = msGetCurrencyMultiplier(oClientInfo, sParams);
 
+            string sOrder = wfSysXml.XmlFunctions.gsGetXMLText(sParams, "cboOrder", "ProductGroup");
+            if (!System.Text.RegularExpressions.Regex.IsMatch(sOrder ?? "", @"^[\w\.\s,\[\]]+$")) sOrder = "ProductGroup";
             sSql = "SELECT tdStatSalesDetail.ProductGroup AS EntityProductGroups," +
                 "    ProductGroup," + 
                 "MIN(ProductGroupDesc),    SUM(Quantity) AS SumQuantity,   CONVERT(Money,SUM(Turnover) " + sCurrencyMultiplier +
@@ -91,7 +93,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
                 ") AS SumRevenue "+
                 "FROM tdStatSalesDetail LEFT JOIN tdProductGroups ON       tdStatSalesDetail.ProductGroup=tdProductGroups.ProductGroupName  WHERE " +
                 msGetClause(oClientInfo, sParams) + " GROUP BY tdStatSalesDetail.ProductGroup ORDER BY " +
-                wfSysXml.XmlFunctions.gsGetXMLText(sParams, "cboOrder", "ProductGroup");
+                sOrder;
 
             orsRetVal = wfSysData.DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, lPageSize, sSql);
 

@@ -102,6 +102,8 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             string sMultiplier = msGetCurrencyMultiplier(oClientInfo, sParams);
 
+            string sOrder = XmlFunctions.gsGetXMLText(sParams, "cboOrder", "ProductNumber");
+            if (!System.Text.RegularExpressions.Regex.IsMatch(sOrder ?? "", @"^[\w\.\s,\[\]\(\)]+$")) sOrder = "MIN(ProductNumber)";
             Qry = "SELECT tdStatSalesDetail.ProductID AS EntityProducts, "
                 + "MIN(ProductNumber), "
                 + "MIN(Matchcode), "
@@ -128,7 +130,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
                 + " WHERE " + msGetClause(oClientInfo, sParams)
                 + " GROUP BY tdStatSalesDetail.ProductID, tdProducts.EANNumber,tdProducts.DutyRateNumber, tdProducts.OriginCountry,tdCountries.CountryDesc, "
                 + " tdProducts.BaseUnit, tdProducts.BaseDecimals " + sAttrGroupFields
-                + " ORDER BY " + XmlFunctions.gsGetXMLText(sParams, "cboOrder", "ProductNumber");
+                + " ORDER BY " + sOrder;
 
             DynamicObject oEvParam = new DynamicObject();
             oEvParam.set_Prop("Params", sParams);

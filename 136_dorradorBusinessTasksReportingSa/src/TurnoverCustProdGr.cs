@@ -83,6 +83,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 			string sOrder=XmlFunctions.gsGetXMLText(sParams,"cboOrder","ProductGroup");
 			if (sOrder!=null && (sOrder.IndexOfAny(new char[]{';','\''})>=0 || sOrder.Contains("--") || sOrder.Contains("/*")))
 				sOrder="ProductGroup";
+			if (!System.Text.RegularExpressions.Regex.IsMatch(sOrder ?? "", @"^[\w\.\s,\[\]]+$")) sOrder="ProductGroup";
 				
 			sSQL="SELECT tdStatSalesDetail.ProductGroup AS EntityProductGroups, " +
 				"ProductGroup,MIN(ProductGroupDesc), " +

@@ -253,6 +253,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 			sCompareValue = gsGetXMLText(sParams, "cboCompareValues", "0");
 			sCompareMode = gsGetXMLText(sParams, "cboCompareMode", "0");
 			sOrder = gsGetXMLText(sParams, "cboOrder", "CustomerNumber");
+			if (!System.Text.RegularExpressions.Regex.IsMatch(sOrder ?? "", @"^[\w\.\s,\[\]]+$")) sOrder = "CustomerNumber";
 
 			sCurrMultiplier = msGetCurrencyMultiplier(oClientInfo, sParams);
 

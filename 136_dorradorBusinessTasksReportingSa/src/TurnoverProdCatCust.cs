@@ -78,6 +78,8 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 			int lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			string sCurrencyMulitplier = msGetCurrencyMultiplier(oClientInfo, sParams);
 			
+			string sOrder = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboOrder", "MIN(CustomerNumber)");
+			if (!System.Text.RegularExpressions.Regex.IsMatch(sOrder ?? "", @"^[\w\.\s,\[\]\(\)]+$")) sOrder = "MIN(CustomerNumber)";
 			sSQLSelect = "SELECT tdStatSalesDetail.CustomerID AS EntityCustomers," + 
 							"   MIN(CustomerNumber),MIN(Matchcode)," + 
 							"   SUM(Quantity) AS SumQuantity," + 
@@ -89,7 +91,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 							"        tdCustomers.AddressID=tdAddresses.AddressID " +
 							" WHERE " + msGetClause(oClientInfo, sParams) +
 							" GROUP BY tdStatSalesDetail.CustomerID" +
-							" ORDER BY " + dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboOrder", "MIN(CustomerNumber)");
+							" ORDER BY " + sOrder;
 			
 			functionReturnValue = dorrador.Sys.Data.DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, lPageSize, sSQLSelect);
 			

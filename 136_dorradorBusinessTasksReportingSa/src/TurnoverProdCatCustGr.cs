@@ -78,6 +78,8 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 			int lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			string sCurrencyMulitplier = msGetCurrencyMultiplier(oClientInfo, sParams);
 			
+			string sOrder = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboOrder", "CustomerGroup");
+			if (!System.Text.RegularExpressions.Regex.IsMatch(sOrder ?? "", @"^[\w\.\s,\[\]]+$")) sOrder = "CustomerGroup";
 			sSQLSelect = "SELECT tdStatSalesDetail.CustomerGroup AS EntityCustomerGroups," + 
 							"   CustomerGroup,MIN(CustomerGroupDesc)," + 
 							"   SUM(Quantity) AS SumQuantity," + 
@@ -87,7 +89,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 							"      tdStatSalesDetail.CustomerGroup=tdCustomerGroups.CustomerGroupName " +
 							" WHERE " + msGetClause(oClientInfo, sParams) +
 							" GROUP BY tdStatSalesDetail.CustomerGroup" +
-							" ORDER BY " + dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboOrder", "CustomerGroup");
+							" ORDER BY " + sOrder;
 			
 			functionReturnValue = dorrador.Sys.Data.DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, lPageSize, sSQLSelect);
 			

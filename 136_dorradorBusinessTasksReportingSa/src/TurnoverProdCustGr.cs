@@ -92,6 +92,8 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 
             // Select in String zusammenbauen und alle Lookups explizit angeben
 
+            string sOrder = wfXML.gsGetXMLText(sParams, "cboOrder", "CustomerGroup");
+            if (!System.Text.RegularExpressions.Regex.IsMatch(sOrder ?? "", @"^[\w\.\s,\[\]]+$")) sOrder = "CustomerGroup";
             sSql = "SELECT tdStatSalesDetail.CustomerGroup AS EntityCustomerGroups," +
                 "    CustomerGroup,MIN(CustomerGroupDesc)," +
                 "    SUM(Quantity) AS SumQuantity," +
@@ -102,7 +104,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
                 "       tdStatSalesDetail.CustomerGroup=tdCustomerGroups.CustomerGroupName " +
                 " WHERE " + msGetClause(oClientInfo, sParams) +
                 " GROUP BY tdStatSalesDetail.CustomerGroup" +
-                " ORDER BY " + wfXML.gsGetXMLText(sParams, "cboOrder", "CustomerGroup");
+                " ORDER BY " + sOrder;
 
              oRs = wfMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, (int)lPageSize, sSql);
             return oRs;

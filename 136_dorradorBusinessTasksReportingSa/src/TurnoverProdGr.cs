@@ -130,6 +130,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 
 			string sCompareBudgetCondition;
 			string sOrder = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboOrder", "");
+			if (!System.Text.RegularExpressions.Regex.IsMatch(sOrder ?? "", @"^[\w\.\s,\[\]]+$")) sOrder = "p.ProductGroupName";
 			//multiplier for converting the values to the selected currency
 			string sCurrencyMultiplier = this.msGetCurrencyMultiplier(oClientInfo, sParams);
 

@@ -92,6 +92,8 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 
             // Select in String zusammenbauen und alle Lookups explizit angeben
 
+            string sOrder = wfXML.gsGetXMLText(sParams, "cboOrder", "MIN(CustomerNumber)");
+            if (!System.Text.RegularExpressions.Regex.IsMatch(sOrder ?? "", @"^[\w\.\s,\[\]\(\)]+$")) sOrder = "MIN(CustomerNumber)";
             sSql =
                 "SELECT tdStatSalesDetail.CustomerID AS EntityCustomers," +
                 "    MIN(CustomerNumber)," + // Omit order by problem
@@ -106,7 +108,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
                         "        LEFT JOIN tdAddresses ON tdCustomers.AddressID=tdAddresses.AddressID " +
                       " WHERE " + msGetClause(oClientInfo, sParams) +
                         " GROUP BY tdStatSalesDetail.CustomerID" +
-                        " ORDER BY " + wfXML.gsGetXMLText(sParams, "cboOrder", "MIN(CustomerNumber)");
+                        " ORDER BY " + sOrder;
 
             oRs = wfMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, (int)lPageSize, sSql);
             return oRs;

@@ -124,7 +124,9 @@ namespace dorrador.BusinessTasks.Reporting.StockInventory
             sTables = sTables + sVariantJoin + " INNER JOIN tdWarehouses ON tdInventoryPos.WarehouseID = tdWarehouses.WarehouseID  INNER JOIN tdInventory ON tdInventoryPos.InventoryID = tdInventory.InventoryID  INNER JOIN tdProducts  LEFT OUTER JOIN tdProductGroups ON tdProducts.ProductGroup = tdProductGroups.ProductGroupName " + sJoin + " ON tdInventoryPos.ProductID = tdProducts.ProductID  LEFT JOIN tdProductVariants as FixVariants ON FixVariants.VariantID = tdInventoryPos.FixVariantID";
 
             sClause = msGetClause(oClientInfo, sParams);
-            sOrder = " RptGroupValue, " + XmlFunctions.gsGetXMLText(sParams, "cboOrder") + sOrder;
+            string sOrderParam = XmlFunctions.gsGetXMLText(sParams, "cboOrder");
+            if (!System.Text.RegularExpressions.Regex.IsMatch(sOrderParam ?? "", @"^[\w\.\s,\[\]]*$")) sOrderParam = "";
+            sOrder = " RptGroupValue" + (sOrderParam.Trim() == "" ? "" : ", " + sOrderParam) + sOrder;
 
             if (!bVariant)
                 sOrder = StringFunctions.Replace(sOrder, ",tdProductVariants.VariantDesc", "", true);

@@ -115,7 +115,9 @@ namespace dorrador.BusinessTasks.Reporting.StockInventory
                 " INNER JOIN tdWarehouses ON tdInventoryPos.WarehouseID = tdWarehouses.WarehouseID";
 
             sClause = msGetClause(oClientInfo, sParams);
-            sOrderByItems = " tdWarehouses.WarehouseDesc, " + dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboOrder");
+            string sOrderParam = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboOrder");
+            if (!System.Text.RegularExpressions.Regex.IsMatch(sOrderParam ?? "", @"^[\w\.\s,\[\]]*$")) sOrderParam = "";
+            sOrderByItems = " tdWarehouses.WarehouseDesc" + (sOrderParam.Trim() == "" ? "" : ", " + sOrderParam);
 
             rsRetValue = dorrador.Sys.Data.DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sSelect, sFrom, sClause, "", sOrderByItems, wfData.PublicEnums.wfEnumDataSources.wfDataSourceData);
 

@@ -87,6 +87,7 @@ namespace dorrador.BusinessTasks.Reporting.WebPortal
             string sClause = msGetClause(oClientInfo, sParams);
 			string sSortFields = "";
 			string sOrder = XmlFunctions.gsGetXMLText(sParams, "cboOrder", "");
+			if (!System.Text.RegularExpressions.Regex.IsMatch(sOrder ?? "", @"^[\w\.\s,\[\]]*$")) sOrder = "";
 
 			switch (mlEntityID)
 			{
@@ -310,6 +311,7 @@ namespace dorrador.BusinessTasks.Reporting.WebPortal
 			string sFields = "";
 			string sTables;
 			string sOrder = XmlFunctions.gsGetXMLText(sParams, "cboOrder", "");
+			if (!System.Text.RegularExpressions.Regex.IsMatch(sOrder ?? "", @"^[\w\.\s,\[\]]*$")) sOrder = "";
 
 			sTables = "tdRatings ";
 			

@@ -113,7 +113,8 @@ namespace dorrador.BusinessTasks.Reporting.WebPortal
             string sClause = msGetClause(oClientInfo, sParams);
 
             string sOrderby = gsGetXMLText(sParams, "cboOrder", "");
-            sOrderby += ", tdSalesOrders.OrderID";
+            if (!System.Text.RegularExpressions.Regex.IsMatch(sOrderby ?? "", @"^[\w\.\s,\[\]]*$")) sOrderby = "";
+            sOrderby += (sOrderby.Trim() == "" ? "" : ", ") + "tdSalesOrders.OrderID";
             if (mbWithProducts)
             {
                 sFields = "tdSalesOrderPos.OrderID AS RptGroupOrderID,tdSalesOrderPos.PosNumber,tdSalesOrderPos.ProductID AS EntityProducts,tdSalesOrderPos.ProductNumber,tdSalesOrderPos.Name1,tdRepresentatives.RepresentativeNumber,"

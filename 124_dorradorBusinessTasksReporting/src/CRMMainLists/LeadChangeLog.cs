@@ -147,6 +147,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMMainLists
 
             sClause = msGetClause(oClientInfo, sParams);
             sOrder = XmlFunctions.gsGetXMLText(sParams, "cboOrder", "");
+            if (!System.Text.RegularExpressions.Regex.IsMatch(sOrder ?? "", @"^[\w\.\s,\[\]]*$")) sOrder = "";
 
             asLanguage = new string[] { "Erster Kontakt", "Letzter Kontakt", "Nächster Kontakt", "Priorität", "Ergebnis", "Status", "Leadherkunft", "Angelegt von", "Lead von", "Bearbeiter", "Vertreter", "Auftragschance", "Verlustgrund", "Verlust an", "Mitbewerbertext", "Kommentar", "Partnerübermittlung", "Kontakte", "Änderungen", "Alt", "Neu" };
             Dictionary.gbTranslateArray(oClientInfo, ref asLanguage);
