@@ -60,7 +60,8 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 			if (sClause.bIsNotNullOrEmpty() == true)
 				sSQL += " WHERE " + sClause;
 			sSearch = msSafeOrder(XmlFunctions.gsGetXMLText(sParams, "cboOrder", ""));
-			sSQL += " ORDER BY " + sSearch;
+			if (sSearch.Trim().bIsNotNullOrEmpty() == true)
+				sSQL += " ORDER BY " + sSearch;
 			rs = DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, lPageSize, sSQL);
 			return rs;
 		}

@@ -60,7 +60,10 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 			if (sClause.bIsNotNullOrEmpty() == true)
 				sSQL += " WHERE " + sClause;
 			sOrder = msSafeOrder(XmlFunctions.gsGetXMLText(sParams, "cboOrder", ""));
-			sSQL += " ORDER BY sp." + sOrder + ",RptGroupValue,pm." + sOrder + ", pm.ProductID";
+			if (sOrder.Trim().bIsNotNullOrEmpty() == true)
+				sSQL += " ORDER BY sp." + sOrder + ",RptGroupValue,pm." + sOrder + ", pm.ProductID";
+			else
+				sSQL += " ORDER BY RptGroupValue, pm.ProductID";
 			rs = DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, lPageSize, sSQL);
 			return rs;
 		}

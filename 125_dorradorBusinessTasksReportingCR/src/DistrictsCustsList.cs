@@ -68,7 +68,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
       if (sOrder != null && !Regex.IsMatch(sOrder, @"^[\w\.\s,\[\]]*$")) sOrder = "";
       sClause = msGetClause(oClientInfo, sParams);
       if (sClause.bIsNotNullOrEmpty()) sSql = sSql + " WHERE " + msGetClause(oClientInfo, sParams);
-      sSql = sSql + " ORDER BY tdSalesDistricts.SalesDistrictDesc, " + sOrder;
+      sSql = sSql + " ORDER BY tdSalesDistricts.SalesDistrictDesc" + (sOrder.Trim().bIsNotNullOrEmpty() ? ", " + sOrder : "");
 
       //'Recordset selektieren
       rs= DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, System.Convert.ToInt32(iSelSize), sSql);

@@ -124,7 +124,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             }
             string sOrder;
             sOrder = XmlFunctions.gsGetXMLText(sParams, "cboOrder", "");
-            if (!System.Text.RegularExpressions.Regex.IsMatch(sOrder, "^[A-Za-z0-9_]*$")) sOrder = "OrderID";
+            if (!System.Text.RegularExpressions.Regex.IsMatch(sOrder, "^[A-Za-z0-9_]+$")) sOrder = "OrderID";
 
             string sClause;
             sClause = msGetClause(oClientInfo, sParams);

@@ -218,8 +218,11 @@ public class OppsList : IRptInterface
             sql.Append(" WHERE ");
             sql.Append(oSettings.SQLClause);
         }
-        sql.Append(" ORDER BY ");
-        sql.Append(oSettings.SQLOrder);
+        if (oSettings.SQLOrder.bIsNotNullOrEmpty())
+        {
+            sql.Append(" ORDER BY ");
+            sql.Append(oSettings.SQLOrder);
+        }
         functionReturnValue = DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, Convert.ToInt32(sPageSize), sql.ToString());
 
         if (oSettings.ShowSalesState)

@@ -136,7 +136,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             // The sort value comes from the request and is spliced into ORDER BY, so only word
             // characters, spaces, dots, commas and brackets are let through; anything else keeps
             // the plain grouping order.
-            if (System.Text.RegularExpressions.Regex.IsMatch(sOrderValue ?? "", @"^[\w\s\.,\[\]]*$"))
+            if (System.Text.RegularExpressions.Regex.IsMatch(sOrderValue ?? "", @"^[\w\s\.,\[\]]+$"))
                 sOrder = sOrder + "," + sOrderValue;
 
 

@@ -127,7 +127,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseDispo
             // cboOrder is appended directly after ORDER BY, so only comma-separated column names,
             // each with an optional ASC or DESC, are accepted. Anything else falls back to
             // ordering by batch.
-            if (!string.IsNullOrEmpty(tmpStr7) && !Regex.IsMatch(tmpStr7, @"^\s*[\w\.\[\]]+(\s+(ASC|DESC))?(\s*,\s*[\w\.\[\]]+(\s+(ASC|DESC))?)*\s*$", RegexOptions.IgnoreCase))
+            if (!Regex.IsMatch(tmpStr7, @"^\s*[\w\.\[\]]+(\s+(ASC|DESC))?(\s*,\s*[\w\.\[\]]+(\s+(ASC|DESC))?)*\s*$", RegexOptions.IgnoreCase))
             {
                 tmpStr7 = "PPB.BatchID";
             }

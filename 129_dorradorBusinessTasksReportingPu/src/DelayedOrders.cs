@@ -261,13 +261,13 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
         
         /// <summary>
         /// Returns the sort text unchanged only if it contains nothing but letters, digits,
-        /// underscore, dot, comma and space. Any other character falls back to OrderNumber. Null or
-        /// empty input is returned as is.
+        /// underscore, dot, comma and space. Any other character, and null, empty or blank input,
+        /// falls back to OrderNumber.
         /// </summary>
         private string msGetSafeOrder(string sOrder)
         {
-            if (string.IsNullOrEmpty(sOrder))
-                return sOrder;
+            if (string.IsNullOrWhiteSpace(sOrder))
+                return "OrderNumber";
             foreach (char ch in sOrder)
             {
                 if (!char.IsLetterOrDigit(ch) && ch != '_' && ch != '.' && ch != ',' && ch != ' ')

@@ -107,9 +107,8 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             if (sOrderParam == null || !Regex.IsMatch(sOrderParam, @"^[A-Za-z0-9_.,\[\] ]*$"))
                 sOrderParam = "";
             // The project number always sorts first so that rows of one project stay together as
-            // one group. With an empty sOrderParam the string ends in a comma, which is passed on
-            // as is.
-            string sOrder = "p.ProjectNumber," + sOrderParam;
+            // one group. An empty sOrderParam leaves the project number alone.
+            string sOrder = "p.ProjectNumber" + (sOrderParam.Trim().Length > 0 ? "," + sOrderParam : "");
             rsRptBody = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sFields, sTables, msGetClause(oClientInfo, sParams), "", sOrder);
 
             // Wenn alle Seiten benötigt, dann kompletten Datenbestand zurückgeben

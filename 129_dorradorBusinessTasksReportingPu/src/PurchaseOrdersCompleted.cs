@@ -114,9 +114,8 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             // set the reverse order descending flag 
             if (DataTypeFunctions.gbCBool(XmlFunctions.gsGetXMLText(sParams, "chkOrderDesc", "")))
             {
-                // The flag is appended after the alias is replaced. With an empty sort column this
-                // leaves just " desc".
-                sOrderBy = sOrderBy + " desc";
+                // The flag is appended after the alias is replaced, and only to a sort column.
+                if (sOrderBy.Trim().Length > 0) sOrderBy = sOrderBy + " desc";
             }
 
             // Abfrage an DB senden.

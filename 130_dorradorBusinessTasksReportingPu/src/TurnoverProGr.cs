@@ -117,7 +117,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 			
 			sConditions = "cboPeriodFrom:s.PurchasePeriod>=$1;cboPeriodTo:s.PurchasePeriod<=$1;cboComparePeriodFrom:b.PurchasePeriod>=$1;cboComparePeriodTo:b.PurchasePeriod<=$1";
 			sGroupBY = XmlFunctions.gsGetXMLText(sParams, "cboOrder", "");
-			if (!Regex.IsMatch(sGroupBY, @"^[\w\.\, ]*$"))
+			if (!Regex.IsMatch(sGroupBY, @"^[\w\.\, ]+$"))
 				sGroupBY = "p.ProductGroupName";
 			sOwnCurrencyMultiplier = this.msGetCurrencyMultiplier(oClientInfo, sParams);
 

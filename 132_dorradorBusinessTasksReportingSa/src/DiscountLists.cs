@@ -92,7 +92,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
 			string sProductComment;
 			
 			sOrder = XmlFunctions.gsGetXMLText(sParams, "cboOrder");
-			if (sOrder != null && !Regex.IsMatch(sOrder, @"^[A-Za-z0-9_ .,]*$"))
+			if (sOrder != null && !Regex.IsMatch(sOrder, @"^[A-Za-z0-9_ .,]+$"))
 				sOrder = "ProductNumber";
 			sClause = msGetClause(oClientInfo, sParams);
 

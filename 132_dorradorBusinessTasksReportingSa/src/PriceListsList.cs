@@ -76,7 +76,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
             // The order-by text goes straight into the SQL. Only word characters, whitespace,
             // dots, commas and square brackets are accepted, and anything else falls back to
             // ordering by ID.
-            if (!System.Text.RegularExpressions.Regex.IsMatch(myStrOrderBy ?? "", @"^[\w\s.,\[\]]*$"))
+            if (!System.Text.RegularExpressions.Regex.IsMatch(myStrOrderBy ?? "", @"^[\w\s.,\[\]]+$"))
                 myStrOrderBy = "pl.PriceListID";
             myStrWhere = msGetClause(oClientInfo, sParams);
             if(dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(myStrWhere)) myStrWhere = " WHERE " + myStrWhere;

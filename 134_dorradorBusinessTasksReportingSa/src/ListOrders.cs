@@ -293,10 +293,9 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
 			// leaves the order empty.
 			if (sOrder != null && !System.Text.RegularExpressions.Regex.IsMatch(sOrder, @"^[\w\.\s,]*$")) sOrder = "";
 
-			// Order lines are always kept in their stored sequence within the chosen sort; the
-			// leading comma assumes the framework accepts an order string that starts with it when
-			// no sort was chosen.
-			if (Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "chkShowOrderPos").bIsNotNullOrEmpty()) sOrder = sOrder + ",sop.PosIndex";
+			// Order lines are always kept in their stored sequence within the chosen sort, or on
+			// their own when no sort was chosen.
+			if (Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "chkShowOrderPos").bIsNotNullOrEmpty()) sOrder = (sOrder.Trim().bIsNotNullOrEmpty() ? sOrder + "," : "") + "sop.PosIndex";
 
 			return sOrder;
 		}

@@ -111,7 +111,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesHistory
             // The sort text is placed directly into ORDER BY. Only word characters, dots,
             // whitespace and commas are allowed, and anything else falls back to the document
             // number.
-            if (!Regex.IsMatch(Order ?? "", @"^[\w\.\s,]*$"))
+            if (!Regex.IsMatch(Order ?? "", @"^[\w\.\s,]+$"))
                 Order = "so.OrderNumber";
             // In per-line mode the document number must sort first so lines of one document stay
             // together under one group; any chosen sort becomes secondary. For example,

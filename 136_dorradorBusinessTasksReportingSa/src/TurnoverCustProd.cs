@@ -102,7 +102,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             string sMultiplier = msGetCurrencyMultiplier(oClientInfo, sParams);
 
-            string sOrder = XmlFunctions.gsGetXMLText(sParams, "cboOrder", "ProductNumber");
+            string sOrder = XmlFunctions.gsGetXMLText(sParams, "cboOrder", "MIN(ProductNumber)");
             if (!System.Text.RegularExpressions.Regex.IsMatch(sOrder ?? "", @"^[\w\.\s,\[\]\(\)]+$")) sOrder = "MIN(ProductNumber)";
             Qry = "SELECT tdStatSalesDetail.ProductID AS EntityProducts, "
                 + "MIN(ProductNumber), "

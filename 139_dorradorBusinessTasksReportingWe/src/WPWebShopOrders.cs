@@ -155,8 +155,8 @@ namespace dorrador.BusinessTasks.Reporting.WebPortal
 			}
 			// The order ID is always appended as a tiebreaker so that paging stays stable and the
 			// positions of one order stay together for grouping. When no sort order was chosen,
-			// the text starts with a comma.
-			sOrder += ", tdSalesOrders.OrderID";
+			// the order ID stands alone.
+			sOrder += (sOrder.Trim().bIsNotNullOrEmpty() ? ", " : "") + "tdSalesOrders.OrderID";
 
 			if (this.mbWithProducts)
 			{

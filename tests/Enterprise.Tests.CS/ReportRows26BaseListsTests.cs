@@ -167,6 +167,18 @@ public class ReportRows26BaseListsTests : IDisposable
         Assert.Equal(new[] { "", "", "Gesamt", "2" }, masFooter(oCI, "CMSEntry", sPortal));
     }
 
+    // 122 set lists without a sort option: the parts of the set and where they are used.
+    [Fact]
+    public void CombinationListsShowTheirRowsWithoutASortOption()
+    {
+        var oCI = moClientInfo;
+        const string sProducts = "<txtProductFromExt>P-h1</txtProductFromExt><txtProductToExt>P-h1-9</txtProductToExt>";
+        string[] asParts = gasColumn(mrsRun(oCI, "CombinationsList", "<cboOrder></cboOrder>" + sProducts), "ProductNumber");
+        Array.Sort(asParts);
+        Assert.Equal(new[] { "P-h1-2", "P-h1-3" }, asParts);
+        Assert.Equal(new[] { "26100002", "26100003" }, gasColumn(mrsRun(oCI, "CombinationsUsageList", "<cboOrder></cboOrder>" + sProducts), "RptGroupValue"));
+    }
+
     // 122 product lists: a set's parts and where a part is used, a customer's products with
     // their scaled prices, a supplier's conditions with the cost price after discount, extra
     // products both ways, and manufacturers with their products.

@@ -103,7 +103,7 @@ public class CompetitorHitList : wfIRptInterface.IRptInterface
 		// The filter goes after HAVING, not WHERE, because its first term tests the COUNT
 		// aggregate. The FirstContactDate terms are valid there only because L.FirstContactDate is
 		// in the GROUP BY list.
-		oRecordset = DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, Convert.ToInt32(sPageSize), sSQLFrom + " Having " + sSQLWhere + " ORDER BY " + sSQLOrderBy);
+		oRecordset = DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, Convert.ToInt32(sPageSize), sSQLFrom + " Having " + sSQLWhere + (sSQLOrderBy.Trim().Length > 0 ? " ORDER BY " + sSQLOrderBy : ""));
 		
 		
 		
@@ -400,7 +400,7 @@ public class DueDateList : wfIRptInterface.IRptInterface
 		if (bGroupByPartner)
 		{
 			// Rows are sorted by partner first so that each group's rows are contiguous.
-			sSQLOrderBy = "A_1.Matchcode," + sSQLOrderBy;
+			sSQLOrderBy = "A_1.Matchcode" + (sSQLOrderBy.Trim().Length > 0 ? "," + sSQLOrderBy : "");
 		}
 		
 		
