@@ -19,7 +19,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
             int lCount, lPageSize;
             int lRetCount = 0;
 
-            lCount = DataMethods.glGetDBCount(oClientInfo, "tdDocumentCatalogs DC", msGetClause(oClientInfo, sParams));
+            lCount = DataMethods.glGetDBCount(oClientInfo, "tdDocumentCatalogs DC LEFT OUTER JOIN tdDocumentCatalogDocuments DCD ON DCD.CatalogID=DC.CatalogID INNER JOIN tdDocuments D ON D.DocumentID=DCD.DocumentID", msGetClause(oClientInfo, sParams));
             if (lCount > 0)
             {
                 lPageSize = Settings.glGetPageSize(oClientInfo, Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);

@@ -305,6 +305,11 @@ public class ReportRows26BaseListsTests : IDisposable
         rs = mrsRun(oCI, "DocumentCatalogs", "<cboOrder>D.DocumentDesc</cboOrder><txtCatalog>26100001</txtCatalog><chkSubCatalogs>-1</chkSubCatalogs>");
         Assert.Equal(new[] { "Dok h1 A", "Dok h1 B" }, gasColumn(rs, "DocumentDesc"));
         Assert.Equal(new[] { "Administrator", "Administrator" }, gasColumn(rs, "UserName"));
+        // a catalog's pages count its documents: two documents at one row a page are two pages
+        Exec(oCI, "INSERT INTO tdDocumentCatalogDocuments (CatalogID, DocumentID) VALUES (26100001, 26100002)");
+        string sInfo = "";
+        oCI.oSessionCache.gbSetValue("System", "MainSettings", "ReportPageSize", 1);
+        Assert.Equal(2, goReport(oCI, "DocumentCatalogs").glGetRptPageCount(oCI, "<DlgParams><txtCatalog>26100001</txtCatalog></DlgParams>", ref sInfo));
 
         rs = mrsRun(oCI, "GroupsList", "<cboMode>2</cboMode><cboOrder>GroupName</cboOrder>");
         Assert.Equal("Kunden h1", gasColumn(rs, "CustomerGroupDesc")[Array.IndexOf(gasColumn(rs, "CustomerGroupName"), "KG h1")]);
