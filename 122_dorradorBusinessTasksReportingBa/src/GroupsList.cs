@@ -129,7 +129,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
                             default:
                                 {
                                     var sOrderColumn = msGetOrderColumn(sOrder, "", "CustomerGroupName", "CustomerGroupDesc", "PriceListDesc", "DiscountListDesc");
-                                    sOrder = sOrderColumn.Length > 0 ? sOrderColumn + ", CustomerGroupName" : "CustomerGroupName";
+                                    sOrder = sOrderColumn.Length > 0 && sOrderColumn != "CustomerGroupName" ? sOrderColumn + ", CustomerGroupName" : "CustomerGroupName";
                                     break;
                                 }
                         }
