@@ -81,7 +81,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
             string sSQL =
                 "SELECT r.RepresentativeID AS RptGroupValue, c.CustomerID AS EntityCustomers, c.CustomerNumber, " +
                 "ac.Matchcode, ac.Name1, ac.Name2, ac.Street, ac.PostalCode, ac.City, ac.PhoneNr, ac.EMail, ac.AddrTitle, " +
-                "ac.ContactName, ac.FormOfAddress " +
+                "ac.FormOfAddress, ac.ContactName " +
                 "FROM tdRepresentatives r " +
                 "INNER JOIN tdAddresses ar ON ar.AddressID = r.AddressID " +
                 "INNER JOIN tdCustomers c ON c.Representative = r.RepresentativeID " +
