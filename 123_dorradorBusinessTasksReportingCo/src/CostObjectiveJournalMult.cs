@@ -387,7 +387,7 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting
                 // A user sort list is only appended when it holds just word characters, dots,
                 // whitespace and commas. Anything else falls back to sorting by cost-object number
                 // alone.
-                if (sSorting != null && !Regex.IsMatch(sSorting, @"^[\w\.\s,]*$"))
+                if (string.IsNullOrWhiteSpace(sSorting) || !Regex.IsMatch(sSorting, @"^[\w\.\s,]*$"))
                     return "CostObjectiveNumber";
                 return "CostObjectiveNumber," + sSorting;
             }

@@ -376,6 +376,8 @@ public class ReportRows26HRMCostCRMTests
             Assert.Equal(new[] { "2630001", "2630001", "2630002" }, gasColumn(rs, "rptGroupValue"));
             Assert.Equal(new[] { "100,00", "10,00", "90,00" }, masGroupFooter(oClientInfo, "CostObjectiveJournalMult", sObjects + "<chkSubGroups>-1</chkSubGroups>", 2630001, out _).Skip(7));
             Assert.Equal(new[] { "2630002" }, gasColumn(mrsRun(oClientInfo, "CostObjectiveJournalMult", sObjects), "rptGroupValue"));
+            // the detail view with no sort chosen sorts by cost object alone
+            Assert.Equal(new[] { "2630002" }, gasColumn(mrsRun(oClientInfo, "CostObjectiveJournalMult", "<cboView>Detail</cboView><cboCostObjectiveGroup>OG26h3</cboCostObjectiveGroup>"), "rptGroupValue"));
             rs = mrsRun(oClientInfo, "CostObjectiveJournalMult", "<cboView>Compact</cboView><cboCostObjectiveGroup>OG26h3U</cboCostObjectiveGroup><txtAccountingCostType>2630001</txtAccountingCostType>");
             Assert.Equal(new[] { "100" }, gasColumn(rs, "SumDebitAmountInternal"));
             Assert.Equal(new[] { "10" }, gasColumn(rs, "SumCreditAmountInternal"));
