@@ -201,12 +201,12 @@ namespace dorrador.BusinessTasks.Reporting.CRMMainLists
                 sStr.bAppend("<td style=\"background-Color:#EEE;\">" + asLanguage[11] + "</td><td>" + rs["hiddenOpportunity"].sValue + "</td>");
                 sStr.bAppend("</tr>" + StringFunctions.vbCrLf());
                 sStr.bAppend("<tr>" + StringFunctions.vbCrLf());
-                sStr.bAppend("<td style=\"background-Color:#EEE;\">" + asLanguage[12] + "</td><td>" + rs["hiddenLostReasonText"].sValue + "</td>");
+                sStr.bAppend("<td style=\"background-Color:#EEE;\">" + asLanguage[12] + "</td><td>" + System.Net.WebUtility.HtmlEncode(rs["hiddenLostReasonText"].sValue) + "</td>");
                 sStr.bAppend("<td style=\"background-Color:#EEE;\">" + asLanguage[13] + "</td><td>" + rs["hiddenLostCompetitor"].sValue + "</td>");
-                sStr.bAppend("<td style=\"background-Color:#EEE;\">" + asLanguage[14] + "</td><td>" + rs["hiddenLostCompetitorText"].sValue + "</td>");
+                sStr.bAppend("<td style=\"background-Color:#EEE;\">" + asLanguage[14] + "</td><td>" + System.Net.WebUtility.HtmlEncode(rs["hiddenLostCompetitorText"].sValue) + "</td>");
                 sStr.bAppend("</tr>" + StringFunctions.vbCrLf());
                 sStr.bAppend("<tr>" + StringFunctions.vbCrLf());
-                sStr.bAppend("<td style=\"background-Color:#EEE;\">" + asLanguage[15] + "</td><td colspan=\"5\">" + rs["hiddenMemoText"].sValue + "</td>");
+                sStr.bAppend("<td style=\"background-Color:#EEE;\">" + asLanguage[15] + "</td><td colspan=\"5\">" + System.Net.WebUtility.HtmlEncode(rs["hiddenMemoText"].sValue) + "</td>");
                 sStr.bAppend("</tr>" + StringFunctions.vbCrLf());
                 sStr.bAppend("</table>" + StringFunctions.vbCrLf());
                 rs2 = DataMethods.grsGetDBRecordset(oClientInfo, "lt.TransferDate,a.Matchcode,lts.StateDesc", "tdLeadTransfers lt LEFT JOIN tdPartners p ON lt.PartnerID=p.PartnerID " +
@@ -302,8 +302,8 @@ namespace dorrador.BusinessTasks.Reporting.CRMMainLists
                         sStr.bAppend("<td>" + rs2["ChangeDate"].sValue + "</td>");
                         sStr.bAppend("<td>" + rs2["UserName"].sValue + "</td>");
                         sStr.bAppend("<td>" + sFieldName + "</td>");
-                        sStr.bAppend("<td>" + sValueOld + "</td>");
-                        sStr.bAppend("<td>" + sValueNew + "</td>");
+                        sStr.bAppend("<td>" + System.Net.WebUtility.HtmlEncode(sValueOld) + "</td>");
+                        sStr.bAppend("<td>" + System.Net.WebUtility.HtmlEncode(sValueNew) + "</td>");
                         sStr.bAppend("</tr>" + StringFunctions.vbCrLf());
                         rs2.MoveNext();
                     }
