@@ -321,7 +321,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
                 sClause = DataTools.gsClauseAnd(sClause, "tdSalesContacts.UserName = " + DataTools.gsStr2Sql(sTmpClause));
 
             //Verwendung nach x
-            iUse = System.Convert.ToInt16(XmlFunctions.gsGetXMLText(sParams, "cboUse", ""));
+            iUse = (short)DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sParams, "cboUse", ""));
             switch (iUse)
             {
                 case 1:

@@ -173,7 +173,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
                 szClause = szClause.gsClauseAnd("EXISTS (SELECT i.AddressID FROM tdAddressSectors i WHERE i.AddressID=tdAddresses.AddressID AND i.IndustrySectorID = " + sIndustry.glCInt().ToString() + ")");
 
             // Adresskategorie nur als Nummer vom DropDown holen
-            nTemp = Convert.ToInt16(XmlFunctions.gsGetXMLText(sParams, "cboUse"));
+            nTemp = (short)DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sParams, "cboUse"));
             switch (nTemp)
             {
                 case 1: // Alle Adressen
