@@ -309,8 +309,8 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 		    string sDateFrom, sDateTo;
             sDateFrom = XmlFunctions.gsGetXMLText(sParams, "txtBookingDateFrom", "");
             sDateTo = XmlFunctions.gsGetXMLText(sParams, "txtBookingDateTo", "");
-            if (DataTypeFunctions.IsDate(sDateFrom)) sClause = DataTools.gsClauseAnd(sClause, "tdSalesOrders.DeliveryDate >=" + DataTools.gsDate2Sql(sDateFrom));
-            if (DataTypeFunctions.IsDate(sDateTo)) sClause = DataTools.gsClauseAnd(sClause, "tdSalesOrders.DeliveryDate <=" + DataTools.gsDate2Sql(sDateTo));
+            if (DataTypeFunctions.IsDate(sDateFrom)) sClause = DataTools.gsClauseAnd(sClause, "tdSalesOrders.BookingDate >=" + DataTools.gsDate2Sql(sDateFrom));
+            if (DataTypeFunctions.IsDate(sDateTo)) sClause = DataTools.gsClauseAnd(sClause, "tdSalesOrders.BookingDate <=" + DataTools.gsDate2Sql(sDateTo));
             sDateFrom = XmlFunctions.gsGetXMLText(sParams, "txtOrderDateFrom", "");
             sDateTo = XmlFunctions.gsGetXMLText(sParams, "txtOrderDateTo", "");
             if (DataTypeFunctions.IsDate(sDateFrom)) sClause = DataTools.gsClauseAnd(sClause, "tdSalesOrders.OrderDate >=" + DataTools.gsDate2Sql(sDateFrom));

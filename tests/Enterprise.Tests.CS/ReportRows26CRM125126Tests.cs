@@ -206,6 +206,8 @@ public class ReportRows26CRM125126Tests
             Assert.Equal("AB-12551|Auftrag|119|100;RE-12552|Rechnung|238|200;", msRows(rs, "OrderNumber", "TypeDesc", "OwnOrderSumGross", "OwnOrderSumNet"));
             rs = ReportRows26Tests.mrsRun(oClientInfo, "DistrictsSalesList", "<cboSalesDistrictID>2612551</cboSalesDistrictID><cboOrder>OrderNumber</cboOrder><cboOrderType2>4</cboOrderType2>");
             Assert.Equal("RE-12552;", msRows(rs, "OrderNumber"));
+            Assert.Equal("RE-12552;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "DistrictsSalesList", "<cboSalesDistrictID>2612551</cboSalesDistrictID><cboOrder>OrderNumber</cboOrder>" +
+                "<txtBookingDateFrom>03.05.2033</txtBookingDateFrom><txtBookingDateTo>03.05.2033</txtBookingDateTo>"), "OrderNumber"));
             rs = ReportRows26Tests.mrsRun(oClientInfo, "DistrictsSalesList", "<cboSalesDistrictID>2612551</cboSalesDistrictID><cboOrder>OrderNumber</cboOrder><chkDetails>-1</chkDetails>");
             Assert.Equal("2612552|P-12521|4;2612552|P-12522|6;", msRows(rs, "rptGroupOrderID", "ProductNumber", "Quantity"));
             rs = ReportRows26Tests.mrsRun(oClientInfo, "ToursSalesList", "<cboTourID>2612551</cboTourID><cboOrder>tdSalesOrders.OrderNumber</cboOrder>");
