@@ -45,7 +45,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 				// Without the SalesRevenue permission, sorting by margin is refused. Otherwise the
 				// row order could reveal the hidden margin values. This check must stay in sync
 				// with the one in glGetRptPageCount.
-				if (StringFunctions.Left(sOrder, 10) == "SumRevenue")
+				if (Regex.IsMatch(sOrder, @"(^|,)\s*(SumRevenue|0*7)\b", RegexOptions.IgnoreCase))
 				{
 					return Dictionary.gsTranslate(oClientInfo, "Sie haben keine Berechtigung für diese Sortierung");
 				}
@@ -153,7 +153,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 			if (!Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue"))
 			{
 				sOrder = XmlFunctions.gsGetXMLText(sParams, "cboOrder", "");
-				if (StringFunctions.Left(sOrder, 10) == "SumRevenue")
+				if (Regex.IsMatch(sOrder, @"(^|,)\s*(SumRevenue|0*7)\b", RegexOptions.IgnoreCase))
 				{
 					return 0;
 				}
