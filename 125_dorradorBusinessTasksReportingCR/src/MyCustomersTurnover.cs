@@ -38,7 +38,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
       {
         // Any sort starting with SumRevenue is refused without revenue permission; the other
         // revenue columns are not tested here.
-        if (StringFunctions.Left(order, 10) == "SumRevenue")
+        if (Regex.IsMatch(order, @"(^|,)\s*SumRevenue\b", RegexOptions.IgnoreCase))
           return Dictionary.gsTranslate(oClientInfo, "Sie haben keine Berechtigung für diese Sortierung");
       }
       return "";
@@ -147,30 +147,29 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
       oFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfRight, "");
 
       // Hole Summen für letztes Jahr und Plan
-      var fields = " SUM(s.Turnover) AS SumTurnover ";
-      fields += " ,SUM(s1.Turnover) AS SumLastTurnover ";
-      fields += " ,SUM(b1.TurnoverBudget) AS SumBudgetTurnover ";
-      fields += " ,SUM(s.Revenue) AS SumRevenue ";
-      fields += " ,SUM(s1.Revenue) AS SumLastRevenue ";
-      fields += " ,SUM(b1.RevenueBudget) AS SumBudgetRevenue ";
-
+      int lPeriodTo = DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sParams, "cboPeriodTo", ""));
+      int lPeriodFrom = DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sParams, "cboPeriodFrom", ""));
       string tables = msGetTables(oClientInfo, sParams);
-      string clause = "s1.CustomerID=s.CustomerID";
-      clause = clause.gsClauseAnd("s1.DivisionNr=") + oClientInfo.oClientProperties.lDivisionNr.ToString();
-      // Footer joins previous-year and budget rows per statistics row instead of using subqueries,
-      // so its totals come from a different calculation than the body rows; the condition is added
-      // twice with no effect on the result.
-      clause = clause.gsClauseAnd("s1.SalesPeriod=s.SalesPeriod-1000");
-      clause = clause.gsClauseAnd("s1.SalesPeriod=s.SalesPeriod-1000");
-      tables += " LEFT JOIN tdStatSalesCustomers s1 ON " + clause;
-
-      clause = "b1.CustomerID=s.CustomerID";
-      clause = clause.gsClauseAnd("b1.DivisionNr=") + oClientInfo.oClientProperties.lDivisionNr.ToString();
-      clause = clause.gsClauseAnd("b1.SalesPeriod=s.SalesPeriod");
-      clause = clause.gsClauseAnd("b1.SalesPeriod=s.SalesPeriod");
-      tables += " LEFT JOIN tdBudgetSalesCustomers b1 ON " + clause;
-
       string where = msGetClause(oClientInfo, sParams);
+      // Previous-year and budget totals use the same period ranges as the body subqueries, summed
+      // over the customers listed in the body.
+      string customers = "SELECT c.CustomerID FROM " + tables + (where.bIsNotNullOrEmpty() ? " WHERE " + where : "");
+      string clause = "s1.CustomerID IN (" + customers + ")";
+      clause = clause.gsClauseAnd("s1.DivisionNr=") + oClientInfo.oClientProperties.lDivisionNr.ToString();
+      clause = clause.gsClauseAnd("s1.SalesPeriod>=") + (lPeriodFrom - 1000).ToString();
+      clause = clause.gsClauseAnd("s1.SalesPeriod<=") + (lPeriodTo - 1000).ToString();
+
+      string budget = "b1.CustomerID IN (" + customers + ")";
+      budget = budget.gsClauseAnd("b1.DivisionNr=") + oClientInfo.oClientProperties.lDivisionNr.ToString();
+      budget = budget.gsClauseAnd("b1.SalesPeriod>=") + lPeriodFrom.ToString();
+      budget = budget.gsClauseAnd("b1.SalesPeriod<=") + lPeriodTo.ToString();
+
+      var fields = " SUM(s.Turnover) AS SumTurnover ";
+      fields += " ,(SELECT SUM(s1.Turnover) FROM tdStatSalesCustomers s1 WHERE " + clause + ") AS SumLastTurnover ";
+      fields += " ,(SELECT SUM(b1.TurnoverBudget) FROM tdBudgetSalesCustomers b1 WHERE " + budget + ") AS SumBudgetTurnover ";
+      fields += " ,SUM(s.Revenue) AS SumRevenue ";
+      fields += " ,(SELECT SUM(s1.Revenue) FROM tdStatSalesCustomers s1 WHERE " + clause + ") AS SumLastRevenue ";
+      fields += " ,(SELECT SUM(b1.RevenueBudget) FROM tdBudgetSalesCustomers b1 WHERE " + budget + ") AS SumBudgetRevenue ";
       string groupby = "";
       Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, fields, tables, where, groupby, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
       // With no rows the footer holds only the label and empty cells.
@@ -214,7 +213,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
       {
         // Mirrors the refusal in gsGetRptInfoString, so a forbidden sort yields no pages while the
         // info string tells the user why.
-        if (StringFunctions.Left(order, 10) == "SumRevenue")
+        if (Regex.IsMatch(order, @"(^|,)\s*SumRevenue\b", RegexOptions.IgnoreCase))
           return 0;
       }
 

@@ -1,4 +1,6 @@
 using static TestSession;
+using System.Linq;
+using dorrador.BusinessTasks.Reporting.wfIRptInterface;
 using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 using Xunit;
@@ -28,6 +30,15 @@ public class ReportRows26CRM125126Tests
     }
 
     static string msValue(Field f) => f.Value is decimal c ? c.ToString("0.##", System.Globalization.CultureInfo.InvariantCulture) : f.sValue;
+
+    // The cells of the footer (vntGroup null) or of a group's footer, from cell lSkip on: "a|b".
+    static string msFooter(ClientInfo oClientInfo, string sReport, string sDialog, object vntGroup, int lSkip = 0, int lTake = 99)
+    {
+        string sParams = "<DlgParams><REPORT>" + sReport + "</REPORT>" + sDialog + "</DlgParams>", sRepeat = "";
+        IRptInterface oRpt = goReport(oClientInfo, sReport);
+        var oFooter = vntGroup == null ? oRpt.goGetRptFooter(oClientInfo, sParams, ref sRepeat) : oRpt.goGetRptGroupFooter(oClientInfo, sParams, vntGroup);
+        return string.Join("|", oFooter.gcolGetItems().Cast<clsRptFooterItem>().Select(o => o.sDesc).Skip(lSkip).Take(lTake));
+    }
 
     const string sRemoveSales = "DELETE FROM tdStatSalesDetail WHERE StatID BETWEEN 2612500 AND 2612599;" +
         "DELETE FROM tdStatSalesRepresentatives WHERE RepresentativeID BETWEEN 2612500 AND 2612599;" +
@@ -96,6 +107,10 @@ public class ReportRows26CRM125126Tests
             // The user's own customers (the employee's representative 1), whoever sold to them; last year beside.
             Assert.Equal("P-12521|5|220;P-12522|6|130;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "MyCustomerProdTurnover", sDialog + "<cboOrder>MIN(ProductNumber)</cboOrder>"), 1, 4, 5));
             Assert.Equal("K-12511|150|70;K-12512|200|;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "MyCustomersTurnover", sDialog + "<cboOrder>CustomerNumber</cboOrder>"), 1, 8, 9));
+            // Last year's total holds K-12512's February too, a month without sales in 2033.
+            mExec(oClientInfo, "INSERT INTO tdStatSalesCustomers (CustomerID, SalesPeriod, DivisionNr, Quantity, Turnover, Revenue) VALUES (2612512, 2032002, 1, 1, 30, 5)");
+            Assert.Equal("350,00|100,00", msFooter(oClientInfo, "MyCustomersTurnover", sDialog, null, 7, 2));
+            mExec(oClientInfo, "DELETE FROM tdStatSalesCustomers WHERE CustomerID = 2612512 AND SalesPeriod = 2032002");
             // A user who is no representative's employee has no customers of his own.
             mExec(oClientInfo, "DELETE FROM tdEmployees WHERE EmployeeID = 2612501");
             string sNone = "";
