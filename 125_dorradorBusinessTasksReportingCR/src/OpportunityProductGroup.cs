@@ -157,14 +157,14 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 				{
 					arrSplit = System.Convert.ToString(vntGroupValue).Split(';');
 					sSql += " AND YEAR(tdSalesOpportunities.OpportunityDate) = " + arrSplit[0].gs2Sql() + " AND MONTH(tdSalesOpportunities.OpportunityDate) = " + arrSplit[1].gs2Sql();
-					sSql += " AND " + sProdGroupField + "=" + DataTools.gsStr2Sql(arrSplit[2]);
+					sSql += " AND ISNULL(" + sProdGroupField + ",'')=ISNULL(" + DataTools.gsStr2Sql(arrSplit[2]) + ",'')";
 				}
 			}
 			else if(System.Convert.ToString(vntGroupValue).bIsNotNullOrEmpty())
 			{
 				arrSplit = System.Convert.ToString(vntGroupValue).Split(';');
 				sSql += " WHERE YEAR(tdSalesOpportunities.OpportunityDate) = " + arrSplit[0].gs2Sql() + " AND MONTH(tdSalesOpportunities.OpportunityDate) = " + arrSplit[1].gs2Sql();
-				sSql += " AND " + sProdGroupField + "=" + DataTools.gsStr2Sql(arrSplit[2]);
+				sSql += " AND ISNULL(" + sProdGroupField + ",'')=ISNULL(" + DataTools.gsStr2Sql(arrSplit[2]) + ",'')";
 			}
 			
 			sSql += " GROUP BY STR(YEAR(tdSalesOpportunities.OpportunityDate)) + ';' + STR(MONTH(tdSalesOpportunities.OpportunityDate)), tdSalesOpportunities.OpportunityDate, OpportunityID, tdSalesOpportunities.DivisionNr, tdSalesOpportunities.OpportunityDesc, tdSalesOrders.OrderID, tdSalesOrders.OrderNumber, tdSalesOrders.Matchcode, tdRepresentatives.RepresentativeID, tdRepresentatives.RepresentativeNumber, tdSalesOpportunities.OrderSum, tdSalesOpportunities.CurrUnit, tdSalesOpportunities.OrderSumInternal, tdSalesOpportunityRatings.RatingDesc, tdSalesOpportunitySalesPhases.PhaseRatingValue, tdSalesOpportunityRatings.RatingValue,tdSalesOpportunities.OrderSumInternal, tdSalesOrders.OrderSum";

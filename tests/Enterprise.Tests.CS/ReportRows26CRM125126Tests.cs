@@ -333,6 +333,9 @@ public class ReportRows26CRM125126Tests
             rs = ReportRows26Tests.mrsRun(oClientInfo, "OpportunityProductGroup", sAddress + "<cboUseProductGroup>0</cboUseProductGroup>");
             Assert.Equal("AB-12565|600|240;AB-12565|400|160;", msRows(rs, "OrderNumber", "hiddenEvaluation2", "Evaluation"));
             Assert.Equal(new[] { "2033;4;PGA", "2033;4;PGB" }, System.Array.ConvertAll(gasColumn(rs, "RptGroup"), x => x.Replace(" ", "")));
+            // A position without product group: its group's footer sums it too.
+            mExec(oClientInfo, "UPDATE tdSalesOrderPos SET ProductGroup = NULL WHERE OrderPosID = 2612566");
+            Assert.Equal("Summe|160,00", msFooter(oClientInfo, "OpportunityProductGroup", sAddress + "<cboUseProductGroup>0</cboUseProductGroup>", "2033;4;", 6, 2));
         }
         finally { mExec(oClientInfo, sRemoveOpps); }
     }
