@@ -302,8 +302,9 @@ public class OppsList : IRptInterface
         {
             bSubtotals = false;
         }
-        dbSum = DataMethods.gdGetDBValue(oClientInfo, "SUM(tdSalesOpportunities.OrderSumInternal)", oSettings.SQLTables, oSettings.SQLClause + sFilter);
-        dbSumChance = DataMethods.gdGetDBValue(oClientInfo, "SUM((isnull(tdSalesOpportunitySalesPhases.PhaseRatingValue,100)/100)* (tdSalesOpportunityRatings.RatingValue/100) * tdSalesOpportunities.OrderSumInternal)", oSettings.SQLTables, oSettings.SQLClause + sFilter);
+        string sSumClause = (oSettings.SQLClause.bIsNotNullOrEmpty() || sFilter.Length == 0 ? oSettings.SQLClause : "1=1") + sFilter;
+        dbSum = DataMethods.gdGetDBValue(oClientInfo, "SUM(tdSalesOpportunities.OrderSumInternal)", oSettings.SQLTables, sSumClause);
+        dbSumChance = DataMethods.gdGetDBValue(oClientInfo, "SUM((isnull(tdSalesOpportunitySalesPhases.PhaseRatingValue,100)/100)* (tdSalesOpportunityRatings.RatingValue/100) * tdSalesOpportunities.OrderSumInternal)", oSettings.SQLTables, sSumClause);
 
         if (oSettings.AllDivisions)
             functionReturnValue.gAddItem("", PublicEnums.wfEnumAligns.wfEnumAlignRight);
@@ -323,6 +324,7 @@ public class OppsList : IRptInterface
 
         functionReturnValue.gAddItem(StringFunctions.Format(Math.Round(dbSum, 2), "#,##0.00"), PublicEnums.wfEnumAligns.wfEnumAlignRight, "SumInternal");
         functionReturnValue.gAddItem("", PublicEnums.wfEnumAligns.wfEnumAlignRight);
+        functionReturnValue.gAddItem("", PublicEnums.wfEnumAligns.wfEnumAlignRight);
         functionReturnValue.gAddItem(StringFunctions.Format(Math.Round(dbSumChance, 2), "#,##0.00"), PublicEnums.wfEnumAligns.wfEnumAlignRight, "SumChance");
         if (oSettings.ShowOrderSum)
         {
@@ -338,7 +340,6 @@ public class OppsList : IRptInterface
             functionReturnValue.gAddItem("", PublicEnums.wfEnumAligns.wfEnumAlignRight);
             functionReturnValue.gAddItem("", PublicEnums.wfEnumAligns.wfEnumAlignRight);
         }
-        functionReturnValue.gAddItem("", PublicEnums.wfEnumAligns.wfEnumAlignRight);
         functionReturnValue.gAddItem("", PublicEnums.wfEnumAligns.wfEnumAlignRight);
         functionReturnValue.gAddItem("", PublicEnums.wfEnumAligns.wfEnumAlignRight);
         functionReturnValue.gAddItem("", PublicEnums.wfEnumAligns.wfEnumAlignRight);

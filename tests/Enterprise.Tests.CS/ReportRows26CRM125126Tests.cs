@@ -214,7 +214,8 @@ public class ReportRows26CRM125126Tests
             "(2612552, 'RE-12552', 4, 'RE', 2612551, 2612551, 'K-12551', 'Bezirkskunde', 2612551, 2612551, 1, 238, 38, '" + sCurr + "', 2033005, '2033-05-03', '2033-05-11', 1), " +
             "(2612553, 'AB-12553', 2, 'AB', 2612551, 2612551, 'K-12551', 'Bezirkskunde', 2612551, 2612551, 0, 50, 0, '" + sCurr + "', 2033005, '2033-05-04', '2033-05-12', 1)",
             "INSERT INTO tdSalesOrderPos (OrderPosID, OrderID, PosIndex, PosNumber, PosType, ProductNumber, Name1, Quantity, Unit, DeliveryDate, WeightS, WeightUnit) VALUES " +
-            "(2612552, 2612552, 1, '1', 1, 'P-12521', 'Schraube', 4, 'Stk', '2033-05-11', 2, 'kg'), (2612553, 2612552, 2, '2', 1, 'P-12522', 'Mutter', 6, 'Stk', '2033-05-11', 1, 'kg')");
+"(2612552, 2612552, 1, '1', 1, 'P-12521', 'Schraube', 4, 'Stk', '2033-05-11', 2, 'kg'), (2612553, 2612552, 2, '2', 1, 'P-12522', 'Mutter', 6, 'Stk', '2033-05-11', 1, 'kg'), " +
+            "(2612554, 2612553, 1, '1', 2, 'P-12521', 'Schraube', 9, 'Stk', '2033-05-12', 2, 'kg')");
         try
         {
             var rs = ReportRows26Tests.mrsRun(oClientInfo, "DistrictsSalesList", "<cboSalesDistrictID>2612551</cboSalesDistrictID><cboOrder>OrderNumber</cboOrder>");
@@ -329,6 +330,11 @@ public class ReportRows26CRM125126Tests
             Assert.Equal("Neue Halle;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "OppsList", sAddress + "<cboOrder>OpportunityDate</cboOrder><cboCompleted>0</cboCompleted>"), "OpportunityDesc"));
             rs = ReportRows26Tests.mrsRun(oClientInfo, "Ratings", sAddress);
             Assert.Equal("Neue Halle|Angebot 125|400|offen;Dach||400|erledigt;", msRows(rs, "OpportunityDesc", "PhaseDesc", "Evaluation", "SalesState"));
+            Assert.Equal("Neue Halle;Dach;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "Ratings", sAddress + "<txtEvaluationTo>500</txtEvaluationTo>"), "OpportunityDesc"));
+            // April's sums of all divisions, unfiltered: the worth under "Bewertung", as many cells as the header has.
+            const string sAll = "<chkAllDivisions>-1</chkAllDivisions><cboOrder>OpportunityDate</cboOrder>";
+            Assert.Equal("Summe|1.000,00|||400,00", msFooter(oClientInfo, "OppsList", sAll, "2033;4", 8, 5));
+            Assert.Equal(goReport(oClientInfo, "OppsList").goGetRptHeader(oClientInfo, "<DlgParams>" + sAll + "</DlgParams>").gcolGetItems().Count(), msFooter(oClientInfo, "OppsList", sAll, "2033;4").Split('|').Length);
             // The order's product groups share the opportunity's worth by their turnover.
             rs = ReportRows26Tests.mrsRun(oClientInfo, "OpportunityProductGroup", sAddress + "<cboUseProductGroup>0</cboUseProductGroup>");
             Assert.Equal("AB-12565|600|240;AB-12565|400|160;", msRows(rs, "OrderNumber", "hiddenEvaluation2", "Evaluation"));
