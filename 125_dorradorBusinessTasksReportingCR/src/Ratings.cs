@@ -168,8 +168,8 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 			sRet = DataTools.gsClauseAnd(sRet,StringFunctions.Replace(XmlFunctions.gsBuildClauseFromXML(sMask,sParams),",",".",true));
 			if (bWithEvaluation)
 			{
-				sMask = "txtEvaluationFrom:((tdSalesOpportunityRatings.RatingValue/100)"+
-					"*tdSalesOpportunities.OrderSumInternal)>=$1;"+"txtEvaluationTo:((tdSalesOpportunityRatings.RatingValue"+
+				sMask = "txtEvaluationFrom:((isnull(tdSalesOpportunitySalesPhases.PhaseRatingValue,100)/100)*(tdSalesOpportunityRatings.RatingValue/100)"+
+					"*tdSalesOpportunities.OrderSumInternal)>=$1;"+"txtEvaluationTo:((isnull(tdSalesOpportunitySalesPhases.PhaseRatingValue,100)/100)*(tdSalesOpportunityRatings.RatingValue"+
 					"/100)*tdSalesOpportunities.OrderSumInternal)<=$1";
 				sRet = DataTools.gsClauseAnd(sRet,XmlFunctions.gsBuildClauseFromXML(sMask,sParams));
 			}
