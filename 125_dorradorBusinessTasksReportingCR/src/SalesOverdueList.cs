@@ -105,7 +105,8 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
                 + " LEFT OUTER JOIN tdTours T  "
                 + " INNER Join tdSalesOrders SO ON T.TourID = SO.TourID ON A.AddressID = SO.AddressID";
             string str3 = this.msGetClause(oClientInfo, sParams);
-            string str4 = " SC.ContactID ";
+            string str4 = " SC.ContactID, A.AddressNumber, A.Matchcode, A.Street, A.PostalCode, A.City, "
+                + "SC.ContactDesc, T.TourDesc, VI.IntervalDesc, SC.ContactDate, V.NextVisitDate ";
             int num = dorrador.Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, str1, str2, str3, str4, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData).RecordCount;
             if (num > 0)
                 return checked((num - 1) / pageSize + 1);
