@@ -142,7 +142,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
                              " SC.ContactDate AS Datum, " +
                              " SC.ContactDesc AS Beschreibung, " +
                              " SCTO.TopicDesc AS Thema, " +
-                             " CONVERT(nvarchar,SC.ContactDescText) AS Text, " +
+                             " CONVERT(nvarchar(max),SC.ContactDescText) AS Text, " +
                              "SCTY.TypeDesc AS Kontaktart, " +
                              "A.Matchcode AS Vertreter, " +
                              " SCR.ResultDesc AS Ergebnis, "+
