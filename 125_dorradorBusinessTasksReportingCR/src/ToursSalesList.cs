@@ -238,7 +238,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 					var sWhere = sRet;
 					string sRet1 = Sys.Data.DataTools.gsClauseAnd(sRet, sWhere + " AND (((tdSalesOrderPos.PosType)=1))");
 					string sRet2 = Sys.Data.DataTools.gsClauseAnd(sRet, sWhere + " AND (((tdSalesOrderPos.PosType)=2))");
-					sRet = sRet1 + " OR " + sRet2;
+					sRet = "(" + sRet1 + " OR " + sRet2 + ")";
 				}
 			}
 			return sRet;
