@@ -354,6 +354,8 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
                     break;
             }
 
+            if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "chkWithCustomers", "")))
+                sSQL = dorrador.Sys.Tools.StringFunctions.Replace(sSQL, "COUNT(DISTINCT c.CustomerID)", "COUNT(DISTINCT c.SalesDistrictID)");
             dorrador.Sys.Data.Recordset recordset = dorrador.Sys.Data.DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL);
             int num2 = System.Convert.ToInt32(recordset.get_Fields(0).Value);
             recordset.Close();
@@ -425,13 +427,16 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
                     clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(mcCompare(recordset.get_Fields("SumTurnover").cValue, ref sCompare2, ref str2), "#,##0.00"), (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2);
             }
 
-            clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset.get_Fields("SumRevenue").cValue, "#,##0.00"), (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2);
-            if (str != "0")
+            if (dorrador.Sys.Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", ""))
             {
-                decimal sCompare3 = recordset2.get_Fields("SumRevenue").cValue;
-                clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset2.get_Fields("SumRevenue").cValue, "#,##0.00"), (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2);
-                if (str2 != "0")
-                    clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(mcCompare(recordset.get_Fields("SumRevenue").cValue, ref sCompare3, ref str2), "#,##0.00"), (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2);
+                clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset.get_Fields("SumRevenue").cValue, "#,##0.00"), (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2);
+                if (str != "0")
+                {
+                    decimal sCompare3 = recordset2.get_Fields("SumRevenue").cValue;
+                    clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset2.get_Fields("SumRevenue").cValue, "#,##0.00"), (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2);
+                    if (str2 != "0")
+                        clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(mcCompare(recordset.get_Fields("SumRevenue").cValue, ref sCompare3, ref str2), "#,##0.00"), (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2);
+                }
             }
 
             return clsRptFooter;
