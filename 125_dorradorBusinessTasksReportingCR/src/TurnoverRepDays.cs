@@ -398,7 +398,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 
             sClause = msGetClauseSub(oClientInfo, sParams);
 
-            sSQL = " SELECT SUM(" + sField + ") FROM " + sTabSuffix + " AS tdSub";
+            sSQL = " SELECT SUM(" + sField + ")" + (sField.StartsWith("Quantity") ? "" : msGetCurrencyMultiplier(oClientInfo, sParams)) + " FROM " + sTabSuffix + " AS tdSub";
 
             if (bPeriods)
             {
