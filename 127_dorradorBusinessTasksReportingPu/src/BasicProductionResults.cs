@@ -223,8 +223,8 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseDispo
         private string msGetTables(ClientInfo oClientInfo, string sParams)
         {
             string sRetVal, sInternalCountry;
-            // With no InternalLanguage the tdProductDesc join is left out, and the pd alias the
-            // body selects is then undefined.
+            // With no InternalLanguage the tdProductDesc join matches no row, so the pd columns the
+            // body selects are empty.
             sInternalCountry = GeneralProperties.gsGetGeneralProperty(oClientInfo, "InternalLanguage");
 
             sRetVal = " tdBasicProductionResultPos bprp \n" +
@@ -238,6 +238,10 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseDispo
             if (sInternalCountry.bIsNotNullOrEmpty())
             {
                 sRetVal += " LEFT JOIN tdProductDesc pd ON ps.ProductID=pd.ProductID AND pd.Language=" + sInternalCountry.gs2Sql();
+            }
+            else
+            {
+                sRetVal += " LEFT JOIN tdProductDesc pd ON ps.ProductID=pd.ProductID AND 1=0";
             }
 
             return sRetVal;

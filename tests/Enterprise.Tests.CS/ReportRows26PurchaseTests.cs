@@ -208,6 +208,38 @@ public class ReportRows26PurchaseTests
         Assert.Equal(new[] { "70" }, gasColumn(mrsRun(oClientInfo, "TurnoverSuppProdGr", sYear + "<txtSupplier>2600001</txtSupplier>"), "SumTurnover"));
     }
 
+    // Issue 104: with no product or supplier group chosen, the statistics cover all groups (not
+    // a group "0").
+    [Fact]
+    public void PurchaseStatisticsWithoutAGroupCoverAllGroups()
+    {
+        var oClientInfo = goSession();
+        Assert.True(ReorgStat.gbReorgPurchaseStat(oClientInfo, 2019001, true, true, false), oClientInfo.oErrors.sErrText());
+        const string sYear = "<cboCompareValues>0</cboCompareValues><cboCompareMode>0</cboCompareMode><cboYear>2019</cboYear><cboPeriodFrom>2019001</cboPeriodFrom>" +
+            "<cboPeriodTo>2019012</cboPeriodTo><cboCurrency>EUR</cboCurrency>";
+        Assert.Equal(new[] { "70", "36" }, gasColumn(mrsRun(oClientInfo, "TurnoverProGrSupp", sYear), "SumTurnover"));
+        Assert.Equal(new[] { "106" }, gasColumn(mrsRun(oClientInfo, "TurnoverProGrSuppGr", sYear), "SumTurnover"));
+        Assert.Equal(new[] { "56", "50" }, gasColumn(mrsRun(oClientInfo, "TurnoverSuppGrPro", sYear), "SumTurnover"));
+        Assert.Equal(new[] { "106" }, gasColumn(mrsRun(oClientInfo, "TurnoverSuppGrProGr", sYear), "SumTurnover"));
+        var rs = mrsRun(oClientInfo, "TurnoverSuppGrPer", sYear);
+        rs.MoveFirst();
+        Assert.Equal("56", rs["SumTurnover"].sValue);
+    }
+
+    // Issue 104: without the internal language, the production result lists its positions.
+    [Fact]
+    public void BasicProductionResultWithoutInternalLanguage()
+    {
+        var oClientInfo = goSession();
+        DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdGeneralProperties WHERE PropertyName='InternalLanguage'");
+        try
+        {
+            var rs = mrsRun(oClientInfo, "BasicProductionResults", "<txtResultID>26500001</txtResultID>");
+            Assert.Equal(new[] { "P-26b2", "P-26b3" }, gasColumn(rs, "ProductNumber"));
+        }
+        finally { DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdGeneralProperties (PropertyName, DivisionNr, FiscalYear, PropertyValue) VALUES ('InternalLanguage', 0, 0, 'D')"); }
+    }
+
     // 119 blanket purchase orders: the schedule of one agreement (a line called off by order
     // B-26452, one still planned with its remark) and the open agreements of a supplier with the
     // quantity not yet called off.
