@@ -332,7 +332,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 			string sProductGroups;
 			string sProductGroupsFrom;
 
-			sProductGroups = gsGetXMLText(sParams, "cboProductGroup", Convert.ToString(0));
+			sProductGroups = gsGetXMLText(sParams, "cboProductGroup", "");
 			if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(sProductGroups)) {
 				if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(gsGetXMLText(sParams, "chkSubGroups", ""))) {
 					sReturn = " AND tdSub.ProductGroup=" + dorrador.Sys.Data.Extensions.gs2Sql(sProductGroups);
