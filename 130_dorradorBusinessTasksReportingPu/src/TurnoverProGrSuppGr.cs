@@ -143,7 +143,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
             {
                 string p_sProdGroup;
 
-                p_sProdGroup = XmlFunctions.gsGetXMLText(sParams, "cboProductGroup", Convert.ToString(0));
+                p_sProdGroup = XmlFunctions.gsGetXMLText(sParams, "cboProductGroup", "");
                 if (p_sProdGroup.bIsNotNullOrEmpty())
                 {
                     if (XmlFunctions.gsGetXMLText(sParams, "chkSubGroups").bIsNullOrEmpty())
@@ -176,7 +176,9 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
         {
             // only column expressions are accepted as sort order
             string p_sOrder = XmlFunctions.gsGetXMLText(sParams, "cboOrder", sDefaultOrder);
-            if (p_sOrder == null || !Regex.IsMatch(p_sOrder, @"^[A-Za-z0-9_.,() ]+$"))
+            const string sCol = @"(?:[A-Za-z_][A-Za-z0-9_]*(?:\.[A-Za-z_][A-Za-z0-9_]*)*|[0-9]+)";
+            const string sItem = @"(?:(?:MIN|MAX|SUM|COUNT|AVG)\(\s*" + sCol + @"\s*\)|" + sCol + @")(?:\s+(?:ASC|DESC))?";
+            if (p_sOrder == null || !Regex.IsMatch(p_sOrder, @"^\s*" + sItem + @"(?:\s*,\s*" + sItem + @")*\s*$", RegexOptions.IgnoreCase))
                 return sDefaultOrder;
             return p_sOrder;
         }

@@ -82,7 +82,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 
 			sQuery = "SELECT tdStatPurchaseDetail.SupplierID AS EntitySuppliers, MIN(tdSuppliers.SupplierNumber), MIN(tdAddresses.Matchcode), MIN(tdPurchaseOrderPos.PurchaseNumber), SUM(tdStatPurchaseDetail.Quantity) AS SumQuantity, CONVERT(Money,SUM(tdStatPurchaseDetail.Turnover) " + sMultiplier + ") AS SumTurnover FROM tdStatPurchaseDetail LEFT JOIN tdSuppliers ON tdStatPurchaseDetail.SupplierID=tdSuppliers.SupplierID LEFT JOIN tdPurchaseOrderPos ON tdPurchaseOrderPos.OrderPosID= tdStatPurchaseDetail.OrderPosID LEFT JOIN tdAddresses ON tdSuppliers.AddressID=tdAddresses.AddressID  WHERE " + msGetClause(oClientInfo, sParams);
 			string sOrder = XmlFunctions.gsGetXMLText(sParams, "cboOrder", "MIN(tdSuppliers.SupplierNumber)");
-			if (!System.Text.RegularExpressions.Regex.IsMatch(sOrder ?? "", @"^[\w\.\s,\[\]()]+$")) sOrder = "MIN(tdSuppliers.SupplierNumber)";
+			if (!System.Text.RegularExpressions.Regex.IsMatch(sOrder ?? "", @"^\s*((MIN|MAX|SUM|COUNT|AVG)\(\s*[\w\.\[\]]+\s*\)|[\w\.\[\]]+)(\s+(ASC|DESC))?(\s*,\s*((MIN|MAX|SUM|COUNT|AVG)\(\s*[\w\.\[\]]+\s*\)|[\w\.\[\]]+)(\s+(ASC|DESC))?)*\s*$", System.Text.RegularExpressions.RegexOptions.IgnoreCase)) sOrder = "MIN(tdSuppliers.SupplierNumber)";
 			sQuery = sQuery + " GROUP BY tdStatPurchaseDetail.SupplierID ORDER BY " + sOrder;
 			
 			rs = DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, lPageSize, sQuery);	

@@ -79,7 +79,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 			// sonst wird als Grund die doppelte Felddeklaration(SumQuantity) angegeben)
 
 			string sOrder = XmlFunctions.gsGetXMLText(sParams, "cboOrder", "MIN(ProductNumber)");
-			if (!System.Text.RegularExpressions.Regex.IsMatch(sOrder ?? "", @"^[\w\.\s,\[\]()]+$")) sOrder = "MIN(ProductNumber)";
+			if (!System.Text.RegularExpressions.Regex.IsMatch(sOrder ?? "", @"^\s*((MIN|MAX|SUM|COUNT|AVG)\(\s*[\w\.\[\]]+\s*\)|[\w\.\[\]]+)(\s+(ASC|DESC))?(\s*,\s*((MIN|MAX|SUM|COUNT|AVG)\(\s*[\w\.\[\]]+\s*\)|[\w\.\[\]]+)(\s+(ASC|DESC))?)*\s*$", System.Text.RegularExpressions.RegexOptions.IgnoreCase)) sOrder = "MIN(ProductNumber)";
 			sSql = "SELECT tdStatPurchaseDetail.ProductID AS EntityProducts,    MIN(ProductNumber),MIN(Matchcode),    SUM(Quantity) AS SumQuantity,   CONVERT(Money,SUM(Turnover) " + sCurrencyMultiplier + ") AS SumTurnover FROM tdStatPurchaseDetail LEFT JOIN tdProducts ON       tdStatPurchaseDetail.ProductID=tdProducts.ProductID  WHERE " + msGetClause(oClientInfo, sParams) + " GROUP BY "
 			+ "tdStatPurchaseDetail.ProductID ORDER BY " + sOrder;
 
