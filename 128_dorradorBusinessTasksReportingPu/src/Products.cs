@@ -21,7 +21,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseHistory
 
 			if (sProductExt.bIsNotNullOrEmpty())
 			{
-				sCaption = sCaption + " " + Sys.Main.Dictionary.gsTranslate(oClientInfo, "für Artikel") + " " + sProductExt;
+				sCaption = sCaption + " " + Sys.Main.Dictionary.gsTranslate(oClientInfo, "für Artikel") + " " + System.Net.WebUtility.HtmlEncode(sProductExt);
 			}
 			else
 			{

@@ -33,7 +33,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 			else
 			{
 				gsRetVal = Dictionary.gsTranslate(oClientInfo, "Umsätze für Artikel im Einkauf");
-				gsRetVal = gsRetVal + " " + sProductNumberExt + "<br>" + Dictionary.gsTranslate(oClientInfo, "nach Perioden");
+				gsRetVal = gsRetVal + " " + System.Net.WebUtility.HtmlEncode(sProductNumberExt) + "<br>" + Dictionary.gsTranslate(oClientInfo, "nach Perioden");
 			}
 
             if (sCompareValues != "0")

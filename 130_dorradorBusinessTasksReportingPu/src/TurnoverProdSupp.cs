@@ -21,7 +21,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 			sProductNumberExt = XmlFunctions.gsGetXMLText(sParams, "txtProductExt", "");
 
 			if (sProductNumberExt.bIsNotNullOrEmpty())
-				gsRetVal = StringFunctions.Replace(Dictionary.gsTranslate(oClientInfo, "Umsätze Artikel $1 nach Lieferanten "), "$1", sProductNumberExt, true);
+				gsRetVal = StringFunctions.Replace(Dictionary.gsTranslate(oClientInfo, "Umsätze Artikel $1 nach Lieferanten "), "$1", System.Net.WebUtility.HtmlEncode(sProductNumberExt), true);
 			else
 				gsRetVal = Dictionary.gsTranslate(oClientInfo, "Umsätze aller Artikel nach Lieferanten");
 

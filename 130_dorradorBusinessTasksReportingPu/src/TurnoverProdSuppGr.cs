@@ -18,7 +18,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
             string sReturn;
             string productExt = XmlFunctions.gsGetXMLText(sParams, "txtProductExt");
             if(productExt.bIsNotNullOrEmpty())
-                sReturn = StringFunctions.Replace(Dictionary.gsTranslate(oClientInfo, "Umsätze Artikel $1 nach Lieferantengruppen "), "$1", productExt, true);
+                sReturn = StringFunctions.Replace(Dictionary.gsTranslate(oClientInfo, "Umsätze Artikel $1 nach Lieferantengruppen "), "$1", System.Net.WebUtility.HtmlEncode(productExt), true);
             else
                 sReturn = Dictionary.gsTranslate(oClientInfo, "Umsätze aller Artikel nach Lieferantengruppen");
             string currencyCode = XmlFunctions.gsGetXMLText(sParams, "cboCurrency");        
