@@ -251,7 +251,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
             string sTree;
             string sClause = "";
             
-            sSupplierGroup = XmlFunctions.gsGetXMLText(sParams, "cboSupplierGroup", Convert.ToString(0));
+            sSupplierGroup = XmlFunctions.gsGetXMLText(sParams, "cboSupplierGroup", "");
             if (sSupplierGroup.bIsNotNullOrEmpty())
             {
                 if (XmlFunctions.gsGetXMLText(sParams, "chkSubGroups", "").bIsNullOrEmpty())

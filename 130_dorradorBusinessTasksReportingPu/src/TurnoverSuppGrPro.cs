@@ -160,7 +160,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 			sClause = DataTools.gsClauseAnd(sClause, XmlFunctions.gsBuildClauseFromXML(sClauseBase, sParams));
 
 			// ---- ############################################################################################
-			string sSupplierGroup = XmlFunctions.gsGetXMLText(sParams, "cboSupplierGroup", Convert.ToString(0));
+			string sSupplierGroup = XmlFunctions.gsGetXMLText(sParams, "cboSupplierGroup", "");
 
 			// Supplier Clause;auswerten
 			if (sSupplierGroup.bIsNotNullOrEmpty())
