@@ -117,7 +117,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
             sClause = XmlFunctions.gsGetXMLText(sParams, "FilterClause", "");
             sFilter = "cboPeriodFrom:PurchasePeriod>='$1';cboPeriodTo:PurchasePeriod<='$1'";
             sClause = DataTools.gsClauseAnd(sClause, XmlFunctions.gsBuildClauseFromXML(sFilter, sParams));
-            sSupplierGroup = XmlFunctions.gsGetXMLText(sParams, "cboSupplierGroup", Convert.ToString(0));
+            sSupplierGroup = XmlFunctions.gsGetXMLText(sParams, "cboSupplierGroup", "");
             if (sSupplierGroup.bIsNotNullOrEmpty())
             {
                 if (XmlFunctions.gsGetXMLText(sParams, "chkSubGroups", "").bIsNullOrEmpty())
