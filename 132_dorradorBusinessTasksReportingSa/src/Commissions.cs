@@ -128,7 +128,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
 				}
 			}
 
-			sSql += " ORDER BY " + sOrderBy;
+			sSql += " ORDER BY " + sOrderBy.TrimEnd(' ', ',');
 
       Recordset rs = DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, Convert.ToInt32(sPageSize), sSql);
       return rs;

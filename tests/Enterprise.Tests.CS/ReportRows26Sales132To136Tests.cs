@@ -207,6 +207,20 @@ public class ReportRows26Sales132To136Tests
         }
     }
 
+    // Issue 104: the commission rates with no sort option chosen (the ORDER BY ended in a comma).
+    [Fact]
+    public void SalesBasicsCommissionsWithoutASortOption()
+    {
+        var oClientInfo = goSession();
+        mExecute(oClientInfo, "DELETE FROM tdCommissions WHERE CommissionGroup = 'PROV104'",
+            "INSERT INTO tdCommissions (CommissionGroup, CustomerGroup, ProductGroup, CommissionRate) VALUES ('PROV104', '*', 'PG2605', 2)");
+        try
+        {
+            Assert.Equal(new[] { "2" }, gasColumn(mrsRun(oClientInfo, "SalesBasicsCommissions", "<cboViewBy>0</cboViewBy><cboCommissionGroup>PROV104</cboCommissionGroup>"), "CommissionRate"));
+        }
+        finally { mExecute(oClientInfo, "DELETE FROM tdCommissions WHERE CommissionGroup = 'PROV104'"); }
+    }
+
     // Sales documents of 2036 for the commission, clerk and history reports: an invoice to customer
     // A (two positions, from order source WEB2605) and a credit note to B, both with commissions of
     // representative V-2605 (the first partly paid in batch 26050501, the second due only on full
