@@ -116,7 +116,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
 				" ORDER BY dl.DiscountListDesc ,p." + sOrder + ", pv.VariantID, HIDDENQuantity";
 
 			sInternalLanguage = GeneralProperties.gsGetGeneralProperty(oClientInfo, "InternalLanguage", null, 0, 0);
-			rstData = DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, Convert.ToInt32(lPageSize), sSelect);
+			rstData = DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, Convert.ToInt32(lPageSize), sSelect, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceExternal2);
 
 			while (!rstData.EOF)
 			{

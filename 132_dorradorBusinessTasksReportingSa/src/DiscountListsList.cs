@@ -62,7 +62,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
 				" FROM tdDiscountLists as dl" + sClause + " ORDER BY " + sOrder; 
 
 
-			rstData = DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, Convert.ToInt32(lPageSize), sSelect);
+			rstData = DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, Convert.ToInt32(lPageSize), sSelect, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceExternal2);
 			bool bHasRows = !rstData.EOF;
 
 			while (!rstData.EOF)
