@@ -276,7 +276,8 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
 
         rs.get_Fields("ProductName").Value =  sQty;
 
-        rs[("Unit")].Value =  Dictionary.gsTranslateUserLanguage(oClientInfo, rs[("Unit")].sValue, sLanguage);
+        string sRawUnit = rs[("Unit")].sValue;
+        rs[("Unit")].Value =  Dictionary.gsTranslateUserLanguage(oClientInfo, sRawUnit, sLanguage);
 
         if (rs[("HIDDENPriceDecimals")].lValue < 0)
           rs.get_Fields("Price").Value = Currencies.gsCurrFormat(oClientInfo, rs.get_Fields("HIDDENPrice").cValue, rs.get_Fields("CurrUnit").sValue, -1);
@@ -286,7 +287,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
 
         if (bNetAndDifferences)
         {
-          decimal cConvPrice = rs[("Price")].cValue;
+          decimal cConvPrice = rs[("HIDDENPrice")].cValue;
           decimal cConvPriceValuation = rs[("ValuationPrice")].cValue;
           decimal cDiff = 0;
           cConvPrice = Currencies.gcCurrConvert(oClientInfo, cConvPrice, oClientInfo.oClientProperties.dtBookingDate, rs[("CurrUnit")].sValue, 0, "", 0, true);
@@ -300,9 +301,9 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
             cConvPrice = cConvPrice - cTax;
           }
 
-          if (rs[("Unit")].sValue != rs[("HiddenBaseUnit")].sValue)
+          if (sRawUnit != rs[("HiddenBaseUnit")].sValue)
           {
-            Base.ProductUnits.ProductUnit.gbConvertToBaseUnit(oClientInfo, cConvPriceValuation, rs[("Unit")].sValue, rs[("HIDDENProductID")].lValue, ref cConvPriceValuation);
+            Base.ProductUnits.ProductUnit.gbConvertToBaseUnit(oClientInfo, cConvPriceValuation, sRawUnit, rs[("HIDDENProductID")].lValue, ref cConvPriceValuation);
           }
 
           rs[("ValuationPrice")].Value = DataTypeFunctions.gsFormatNumber(cConvPriceValuation, 2);
