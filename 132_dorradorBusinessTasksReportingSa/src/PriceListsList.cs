@@ -102,6 +102,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
             rsBodyRecordset = grsGetDBRecordsetPageDirect(oClientInfo, lPage,
                Convert.ToInt32(sPageSize), myStrSQLStatement);
 
+            bool bHasRows = !rsBodyRecordset.EOF;
             // Convert number values to strings
             while (!rsBodyRecordset.EOF)
             {
@@ -147,7 +148,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
 
             // The loop leaves the cursor at EOF. Rewinding lets the caller read from the first
             // row, and an empty set is left as it is.
-            if (!rsBodyRecordset.EOF) rsBodyRecordset.MoveFirst();
+            if (bHasRows) rsBodyRecordset.MoveFirst();
             return rsBodyRecordset;
 
         }
