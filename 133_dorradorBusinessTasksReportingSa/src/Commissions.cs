@@ -436,12 +436,12 @@ namespace dorrador.BusinessTasks.Reporting.SalesCommissions
             sSQL = Sys.Data.DataTools.gsClauseAnd(sSQL, msGetClause(oClientInfo, sParams));
             int lReportMode = Sys.Tools.DataTypeFunctions.glCInt(Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboReportMode", ""));
             // The count matches each mode's rows: distinct representatives for mode 0, distinct
-            // documents for mode 1 and commission lines for mode 2. For mode 1, a document shared
-            // by two representatives gives two rows but is counted once.
+            // representative and document pairs for mode 1 and commission lines for mode 2. For
+            // mode 1, a document shared by two representatives gives two rows and is counted twice.
             if(lReportMode == 0)
                sSQL = "SELECT COUNT(distinct tdSalesOrderPosCommissions.Representative) " + sSQL;
             else if(lReportMode == 1)
-               sSQL = "SELECT COUNT(distinct tdSalesOrderPosCommissions.OrderID) " + sSQL;
+               sSQL = "SELECT COUNT(*) FROM (SELECT tdSalesOrderPosCommissions.Representative " + sSQL + " GROUP BY tdSalesOrderPosCommissions.Representative,tdSalesOrderPosCommissions.OrderID) AS tCountRows";
             else
                sSQL = "SELECT COUNT(*) " + sSQL;
             rstData = Sys.Data.DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL);

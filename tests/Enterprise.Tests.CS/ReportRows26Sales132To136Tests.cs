@@ -300,8 +300,16 @@ public class ReportRows26Sales132To136Tests
             rs = mrsRun(oClientInfo, "TurnoverUsers", sDates + "<cboMode>1</cboMode><cboUser>ADM</cboUser>");
             Assert.Equal(new[] { "PG2605" }, gasColumn(rs, "EntityProductGroups"));
             Assert.Equal(new[] { "130" }, gasColumn(rs, "SUM"));
+            // A document shared by a second representative is a row of each: with one row a
+            // page, the document view has three pages.
+            mExecute(oClientInfo, "INSERT INTO tdRepresentatives (RepresentativeID, RepresentativeNumber, AddressID, CommissionFactor) VALUES (26050302, 'V-2605-2', 26050003, 1)",
+                "INSERT INTO tdSalesOrderPosCommissions (CommissionID, OrderID, OrderPosID, Representative, Commission, CommissionDueType, PaymentCompleted, CustomerPaymentRate, " +
+                "PaymentSum, GroupRate, IndividualRate) VALUES (26050404, 26050201, 26050211, 26050302, 3, 0, 0, 0, 0, 10, 0)");
+            oClientInfo.oSessionCache.gbSetValue("System", "MainSettings", "ReportPageSize", 1);
+            string sInfo = "";
+            Assert.Equal(3, goReport(oClientInfo, "Commissions").glGetRptPageCount(oClientInfo, "<DlgParams><cboOrder>0</cboOrder><cboReportMode>1</cboReportMode>" + sDates + "</DlgParams>", ref sInfo));
         }
-        finally { mRemoveSalesOrders(oClientInfo); mRemoveSalesStat(oClientInfo); }
+        finally { mExecute(oClientInfo, "DELETE FROM tdRepresentatives WHERE RepresentativeID = 26050302"); mRemoveSalesOrders(oClientInfo); mRemoveSalesStat(oClientInfo); }
     }
 
     // 135 sales history: a product's and a customer's history lines, the positions of an order
