@@ -3753,6 +3753,9 @@ CREATE TABLE IF NOT EXISTS tdSalesOrderPosCombinations (OrderPosCombID integer P
   BaseQuantity numeric(19,4) NOT NULL DEFAULT 0, BaseQuantityS numeric(19,4) NOT NULL DEFAULT 0, CombinationsMark smallint NOT NULL DEFAULT 0,
   ConsumptionConversion numeric(19,6) NOT NULL DEFAULT 0, ConsumptionDecimals integer NOT NULL DEFAULT 0, ConsumptionUnit varchar(50),
   HasMainVariants smallint NOT NULL DEFAULT 0, PPSCreated smallint NOT NULL DEFAULT 0, ReservationPosID integer NOT NULL DEFAULT 0);
+-- A bundle's parts as the order shows them: nesting (ParentID, PosIndex per level), quantity, unit and name (134's order lists).
+ALTER TABLE tdSalesOrderPosCombinations ADD COLUMN IF NOT EXISTS ParentID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS PosIndex integer NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS Name1 varchar(255), ADD COLUMN IF NOT EXISTS Quantity numeric(19,4) NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS Unit varchar(20);
 CREATE TABLE IF NOT EXISTS tdSalesOrderPosSerialNumbers (OrderPosID integer, OrderID integer, VariantID integer NOT NULL DEFAULT 0, IdentGroup integer);
 CREATE TABLE IF NOT EXISTS tdSalesOrderPosCombVariants (OrderPosID integer, OrderPosCombID integer, VariantID integer NOT NULL DEFAULT 0,
   Quantity numeric(19,4) NOT NULL DEFAULT 0);

@@ -136,6 +136,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
 
 			if (Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "chkShowCombinations").bIsNotNullOrEmpty())
 			{
+				oRS.MoveFirst();
 				while (!oRS.EOF)
 				{
 					// Only order lines flagged as bundles get the nested part list appended under
