@@ -165,7 +165,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
 					break;
 			}
 			if (XmlFunctions.gsGetXMLText(sParams, "chkShowOrderPos", "").bIsNotNullOrEmpty())
-				sSort += ", tdSalesOrderPos.PosIndex ";
+				sSort += ", tdSalesOrders.OrderID, tdSalesOrderPos.PosIndex ";
 			
 			sClause=(sClause).gsClauseAnd(msGetClause(oClientInfo, sParams));
 			sSQL += " WHERE " + sClause + " ORDER BY " + sSort;
@@ -282,6 +282,8 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
 			else
 				sSQL="SELECT Count(DISTINCT tdSalesOrderPos.OrderPosID) AS Anzahl FROM tdSalesOrderPos INNER JOIN tdSalesOrders ON tdSalesOrderPos.OrderID = tdSalesOrders.OrderID ";
 			sSQL=sSQL + " WHERE "+ msGetClause(oClientInfo, sParams);
+			if (XmlFunctions.gsGetXMLText(sParams, "chkShowOrderPos", "").bIsNotNullOrEmpty())
+				sSQL += " AND (tdSalesOrderPos.PosType=1 OR tdSalesOrderPos.PosType=2)";
 			 
 			rs=DataMethods.grsGetDBRecordsetDirect(oClientInfo,sSQL);
 			// With no result row, the count stays 0 and the report has no pages.
