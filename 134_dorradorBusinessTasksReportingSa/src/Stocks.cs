@@ -235,10 +235,9 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
                             lYearTo = DataTypeFunctions.Year(dtDay);
 
 
-                            // Slot index of the first day is counted from dtPeriodFrom, 1-based,
-                            // with 365 days per year crossed. Example: dtPeriodFrom on day 360,
-                            // contract from day 3 of the next year gives 3 - 360 + 1 + 365 = 9.
-                            lDayFrom = lDayFrom - lDayTo + 1 + (365 * (lYearTo - lYearFrom));
+                            // Slot index of the first day is counted in days from dtPeriodFrom,
+                            // 1-based, so leap years are counted with their real length.
+                            lDayFrom = (DataTypeFunctions.DateDiff("d", dtPeriodFrom, dtDay)) + 1;
 
 
                             while (dtDay <= dtPeriodTo)
@@ -292,6 +291,9 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
                             lDayTo = DataTypeFunctions.DatePart("ww", dtPeriodFrom);
                             lYearFrom = DataTypeFunctions.Year(dtPeriodFrom);
                             lYearTo = DataTypeFunctions.Year(dtDay);
+                            // Late December days in week 1 count as week 53, as in mlGetTimeRange.
+                            if (lDayFrom == 1 && DataTypeFunctions.Year(DataTypeFunctions.DateAdd("d", 4, dtDay)) != lYearTo) lDayFrom += 52;
+                            if (lDayTo == 1 && DataTypeFunctions.Year(DataTypeFunctions.DateAdd("d", 4, dtPeriodFrom)) != lYearFrom) lDayTo += 52;
 
 
                             // Slot index relative to the report start: week of the start date
@@ -327,7 +329,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
                                         cValue = cDeltaValue * iEmpty;
                                         cRevenueSum = cDeltaRevenue * iEmpty;
                                     }
-                                    else if (dtDay == mdtEndOfWeek(dtDay))
+                                    else if (dtDay == DataTypeFunctions.DateAdd("d", -6, mdtEndOfWeek(dtDay)))
                                     {
                                         cValue = OrderSumGrossWeek;
                                         cRevenueSum = RevenueWeek;
@@ -638,7 +640,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
                                         cValue = cDeltaValue * iEmpty;
                                         cRevenueSum = cDeltaRevenue * iEmpty;
                                     }
-                                    else if (dtDay == mdtYearLastDay(ref dtDay))
+                                    else if (dtDay == DataTypeFunctions.DateSerial(DataTypeFunctions.Year(dtDay), 1, 1))
                                     {
                                         cValue = OrderSumGrossY;
                                         cRevenueSum = RevenueY;

@@ -21,6 +21,13 @@ public class ReportRows26Sales132To136Tests
         return a.ToArray();
     }
 
+    static decimal[] masValues(Recordset rs)
+    {
+        var a = new System.Collections.Generic.List<decimal>();
+        for (rs.MoveFirst(); !rs.EOF; rs.MoveNext()) a.Add(System.Math.Round(rs["Value"].cValue, 2));
+        return a.ToArray();
+    }
+
     static void mExecute(ClientInfo oClientInfo, params string[] asSql)
     {
         foreach (string sSql in asSql) Assert.True(DataMethods2.glDBExecute(oClientInfo, sSql) >= 0, sSql + oClientInfo.oErrors.sErrText());
@@ -434,6 +441,18 @@ public class ReportRows26Sales132To136Tests
             Assert.Equal(new[] { "140", "140", "140" }, gasColumn(rs, "Value"));
             Assert.Equal(new[] { "40", "40", "40" }, gasColumn(rs, "Revenue"));
             Assert.Equal(new[] { "0", "150", "0" }, gasColumn(mrsRun(oClientInfo, "Turnovers", sQuarter), "Value"));
+
+            // The year 2036 holds a whole year of the second contract (the first one ends on 31
+            // December: 366 days); a range from Sunday 6 January starts with one day; a daily range
+            // across 31 December puts a start on 2 January 2037 on its day.
+            const string sContracts = "<cboContractTypeName>ABO2605</cboContractTypeName><cboCurrency>EUR</cboCurrency>";
+            rs = mrsRun(oClientInfo, "Stocks", "<cboTimerange>4</cboTimerange><txtDateFrom>01.01.2036</txtDateFrom><txtDateTo>31.12.2036</txtDateTo>" + sContracts);
+            Assert.Equal(new[] { 1683.29m }, masValues(rs));
+            rs = mrsRun(oClientInfo, "Stocks", "<cboTimerange>1</cboTimerange><txtDateFrom>06.01.2036</txtDateFrom><txtDateTo>19.01.2036</txtDateTo>" + sContracts);
+            Assert.Equal(new[] { 4.6m, 32.31m, 27.62m }, masValues(rs));
+            mExecute(oClientInfo, "UPDATE tdSalesOrderContracts SET StartDate = '2037-01-02' WHERE ContractID = 26050802");
+            rs = mrsRun(oClientInfo, "Stocks", "<cboTimerange>0</cboTimerange><txtDateFrom>30.12.2036</txtDateFrom><txtDateTo>03.01.2037</txtDateTo>" + sContracts);
+            Assert.Equal(new[] { 3.29m, 3.29m, 0m, 1.32m, 1.32m }, masValues(rs));
         }
         finally
         {
