@@ -167,7 +167,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
                     case "1":
                         // Weeks are counted as week-of-year difference plus 52 per year. Example:
                         // start in week 10, date in week 12 of the same year gives column 3.
-                        lTimeColumn = DatePart("ww", dtDate) - DatePart("ww", dtRangeStart) + 1 + 52 * (Year(dtDate) - Year(dtRangeStart));
+                        lTimeColumn = mlWeek(dtDate) - mlWeek(dtRangeStart) + 1 + 52 * (Year(dtDate) - Year(dtRangeStart));
                         break;
                     case "2":
                         // Example: start March 2023, date February 2024 gives 2 - 3 + 1 + 12 = 12.
@@ -418,6 +418,15 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
                 return 0;
         }
 
+
+        /// <summary>
+        /// Week of the year; late December dates reported as week 1 count as week 53, as in
+        /// mlGetTimeRange.
+        /// </summary>
+        private static int mlWeek(DateTime dtDate)
+        {
+            return DatePart("ww", dtDate) + ((DatePart("ww", dtDate) == 1 && Year(DateAdd("d", 4, dtDate)) != Year(dtDate)) ? 52 : 0);
+        }
 
         /// <summary>
         /// Returns the number of periods between the range ends in the chosen unit. Without entered

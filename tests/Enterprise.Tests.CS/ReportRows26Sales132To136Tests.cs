@@ -453,6 +453,11 @@ public class ReportRows26Sales132To136Tests
             mExecute(oClientInfo, "UPDATE tdSalesOrderContracts SET StartDate = '2037-01-02' WHERE ContractID = 26050802");
             rs = mrsRun(oClientInfo, "Stocks", "<cboTimerange>0</cboTimerange><txtDateFrom>30.12.2036</txtDateFrom><txtDateTo>03.01.2037</txtDateTo>" + sContracts);
             Assert.Equal(new[] { 3.29m, 3.29m, 0m, 1.32m, 1.32m }, masValues(rs));
+            // A batch of 30 December 2036 (week 1 of 2037) lies in the last week of 2036.
+            mExecute(oClientInfo, "UPDATE tdSalesOrderContractBatches SET CreationDate = '2036-12-30' WHERE ContractBatchID = 26050831");
+            string[] asWeeks = gasColumn(goReport(oClientInfo, "Turnovers").grsGetRptBody(oClientInfo, "<DlgParams><cboTimerange>1</cboTimerange><txtDateFrom>01.01.2036</txtDateFrom>" +
+                "<txtDateTo>31.12.2036</txtDateTo>" + sContracts + "</DlgParams>", -1), "Value");
+            Assert.Equal(new[] { "0", "150" }, new[] { asWeeks[0], asWeeks[asWeeks.Length - 1] });
         }
         finally
         {
