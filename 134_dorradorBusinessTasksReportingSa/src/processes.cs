@@ -172,8 +172,8 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
                 strSQL = strSQL + "FROM ((tdSalesOrderContractBatches INNER JOIN tdSalesOrderContractResults ON tdSalesOrderContractBatches.ContractBatchID = tdSalesOrderContractResults.ContractBatchID) LEFT JOIN tdSalesOrders ON tdSalesOrderContractResults.OrderID = tdSalesOrders.OrderID) INNER JOIN tdSalesOrderContracts ON tdSalesOrderContractResults.ContractID = tdSalesOrderContracts.ContractID ";
 
 
-                // With an unknown or empty cboSort strSort stays empty and the ORDER BY ends with
-                // a trailing comma after BatchDesc DESC.
+                // With an unknown or empty cboSort strSort stays empty and the ORDER BY ends
+                // after BatchDesc DESC.
                 switch (XmlFunctions.gsGetXMLText(sParams, "cboSort", ""))
                 {
                     case "0":
@@ -190,7 +190,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
                         break;
                 }
                 // BatchDesc comes first in the sort so rows stay grouped by batch.
-                strSQL = strSQL + " WHERE " + msGetClause(oClientInfo, sParams) + " ORDER BY tdSalesOrderContractBatches.BatchDesc DESC, " + strSort;
+                strSQL = strSQL + " WHERE " + msGetClause(oClientInfo, sParams) + " ORDER BY tdSalesOrderContractBatches.BatchDesc DESC" + (strSort.bIsNullOrEmpty() ? "" : ", " + strSort);
 
             }
 
@@ -302,8 +302,8 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
 
         #region local  Functions
         /// <summary>
-        /// Builds the WHERE text shared by body and page count; may return an empty string, in
-        /// which case the callers still append WHERE.
+        /// Builds the WHERE text shared by body and page count; returns 1=1 when no filter is
+        /// set, because the callers always append WHERE.
         /// </summary>
         private string msGetClause(ClientInfo oClientInfo, string sParams)
         {
@@ -360,6 +360,8 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
                         break;
                 }
 
+            if (strSQL.bIsNullOrEmpty())
+                strSQL = "1=1";
 
             return strSQL;
 

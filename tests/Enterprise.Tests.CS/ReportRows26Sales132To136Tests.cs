@@ -458,6 +458,9 @@ public class ReportRows26Sales132To136Tests
             string[] asWeeks = gasColumn(goReport(oClientInfo, "Turnovers").grsGetRptBody(oClientInfo, "<DlgParams><cboTimerange>1</cboTimerange><txtDateFrom>01.01.2036</txtDateFrom>" +
                 "<txtDateTo>31.12.2036</txtDateTo>" + sContracts + "</DlgParams>", -1), "Value");
             Assert.Equal(new[] { "0", "150" }, new[] { asWeeks[0], asWeeks[asWeeks.Length - 1] });
+            // No filter at all, and details without a sort choice.
+            Assert.Equal(new[] { "2" }, masColumnWhere(mrsRun(oClientInfo, "Processes", "<cboCurrency>EUR</cboCurrency>"), "Anzahl", "BatchDesc", "Lauf 2605"));
+            Assert.Equal(new[] { "V-2605-1", "V-2605-2" }, gasColumn(mrsRun(oClientInfo, "Processes", sRun.Replace("<cboSort>0</cboSort>", "") + "<chkDetails>1</chkDetails>"), "ContractNumber").OrderBy(s => s));
         }
         finally
         {
