@@ -53,9 +53,9 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
         {
             int lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             string sCurrencyMultiplier = msGetCurrencyMultiplier(oClientInfo, sParams);
-            string sOrder = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboOrder", "CustomerGroup");
+            string sOrder = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboOrder", "p.ProductNumber");
             if (sOrder != null && !System.Text.RegularExpressions.Regex.IsMatch(sOrder, @"^[\w\.\s,]*$"))
-                sOrder = "CustomerGroup";
+                sOrder = "p.ProductNumber";
             string sSQL2 = "SELECT v1.PosProductID As EntityProducts, p.ProductNumber,p.Matchcode, pg.ProductGroupDesc, v1.VariantDesc, "
                 + " ISNULL(pv.EANNumber, p.EANNUmber) AS EANNUmber,SUM(Quantity) As SumQuantity, p.BaseUnit,CONVERT(Money,SUM(Turnover) "
                 + sCurrencyMultiplier + ") As SumTurnover,CONVERT(Money,SUM(Revenue) " + sCurrencyMultiplier + ") As SumRevenue, p.BaseDecimals"

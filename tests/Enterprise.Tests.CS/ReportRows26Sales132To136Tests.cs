@@ -152,6 +152,36 @@ public class ReportRows26Sales132To136Tests
         finally { mRemoveSalesStat(oClientInfo); }
     }
 
+    // Issue 104 (136): the variants without a chosen sort, all product groups when none is chosen,
+    // a variant's compare value from the year before, and the day report's plan values in a currency.
+    [Fact]
+    public void SalesStatisticsDefaultsAndComparisons()
+    {
+        var oClientInfo = goSession();
+        mMakeSalesStat(oClientInfo);
+        string[] asCleanUp = { "DELETE FROM tdCurrencyRates WHERE CurrUnit='T104'", "DELETE FROM tdCurrencies WHERE CurrUnit='T104'",
+            "DELETE FROM tdBudgetSalesDivisions WHERE SalesPeriod=2036001" };
+        try
+        {
+            Assert.Equal(new[] { "P-2605-1", "P-2605-1", "P-2605-2" }, gasColumn(mrsRun(oClientInfo, "TurnoverCustProdVariants", Period2036 + "<txtCustomer>26050001</txtCustomer>"), "ProductNumber"));
+            Assert.Equal(new[] { "KG2605A", "KG2605B" }, gasColumn(mrsRun(oClientInfo, "TurnoverProdGrCustGr", Period2036), "CustomerGroup"));
+            Assert.Equal(new[] { "90", "80" }, gasColumn(mrsRun(oClientInfo, "TurnoverProdGrCust", Period2036), "SumTurnover"));
+            mExecute(oClientInfo, "INSERT INTO tdStatSalesDetail (StatID, OrderPosID, SalesDate, SalesPeriod, CustomerID, ProductID, CombinationsMark, Quantity, Turnover, Revenue) VALUES " +
+                "(26050005, 26050105, '2035-01-10', 2035001, 26050001, 26050011, 0, 5, 25, 10)",
+                "INSERT INTO tdSalesOrderPosVariants (OrderPosID, VariantID, Quantity) VALUES (26050105, 26050021, 2), (26050105, 26050022, 3)");
+            var rs = mrsRun(oClientInfo, "TurnoverPeriodProdVariants", "<cboCompareValues>1</cboCompareValues><cboYear>2036</cboYear><cboCurrency>EUR</cboCurrency><txtProduct>26050011</txtProduct>");
+            Assert.Equal(new[] { "gelb", "grün" }, gasColumn(rs, "VariantDesc"));
+            Assert.Equal(new[] { "15", "10" }, gasColumn(rs, "SumTurnoverCompare"));
+            mExecute(oClientInfo, "INSERT INTO tdCurrencies (CurrUnit, CurrDecimals) VALUES ('T104', 2)",
+                "INSERT INTO tdCurrencyRates (CurrUnit, FinancialPeriod, CurrRate) VALUES ('T104', " + oClientInfo.oClientProperties.lCurrentPeriod + ", 0.5)",
+                "INSERT INTO tdBudgetSalesDivisions (DivisionNr, SalesPeriod, TurnoverBudget) VALUES (" + oClientInfo.oClientProperties.lDivisionNr + ", 2036001, 100)");
+            rs = mrsRun(oClientInfo, "TurnoverDays", "<cboCompareValues>2</cboCompareValues><cboCompareMode>0</cboCompareMode><txtDateFrom>01.01.2036</txtDateFrom><txtDateTo>31.12.2036</txtDateTo><cboCurrency>T104</cboCurrency><cboOrder>0</cboOrder>");
+            Assert.Equal(new[] { "100", "160", "80" }, gasColumn(rs, "DayValue"));
+            Assert.Equal(new[] { "200", "200", "" }, gasColumn(rs, "PeriodCompare"));
+        }
+        finally { foreach (string s in asCleanUp) DataMethods2.glDBExecute(oClientInfo, s); mRemoveSalesStat(oClientInfo); }
+    }
+
     // 132 sales basics: the ABC classes of customers, products and suppliers with their turnover,
     // the group discounts of customers, a discount matrix by product and by customer price group,
     // a price list's prices and the lists themselves (action list, inactive, decimals as the
