@@ -197,13 +197,13 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
                         "SalesPeriod AS RptGroup," +
                         " CONVERT(Money,SUM(" + sField + ")" + sCurrency + ") AS DayValue," +
                         " CONVERT(Money,0.0) AS SumPeriod," +
-                        " CONVERT(Money,(" + msGetQuerySub(oClientInfo, sParams, sCompareValues, sField, true) + ") ) AS PeriodCompare,";
+                        " CONVERT(Money,(" + msGetQuerySub(oClientInfo, sParams, sCompareValues, sField, true) + ")" + sCurrency + " ) AS PeriodCompare,";
 
                     if (sCompareMode != "0")
                         sSQL += " CONVERT(Money,0.0) AS PeriodPercent,";
 
                     sSQL += " CONVERT(Money,0.0) AS SumYear," +
-                        " CONVERT(Money,(" + msGetQuerySub(oClientInfo, sParams, sCompareValues, sField, false) + ") ) AS YearCompare";
+                        " CONVERT(Money,(" + msGetQuerySub(oClientInfo, sParams, sCompareValues, sField, false) + ")" + sCurrency + " ) AS YearCompare";
 
                     if (sCompareMode != "0")
                         sSQL += " ,CONVERT(Money,0.0) AS YearPercent";
