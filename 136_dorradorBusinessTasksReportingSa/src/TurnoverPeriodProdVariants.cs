@@ -177,18 +177,17 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 					sSql = dorrador.Sys.Tools.StringFunctions.Replace(sSql, "$RevenueCompare$", string.Empty, true);
 					break;
 
-				// Each compare subquery reads the same SalesPeriod as v1 but with the
-				// previous-year clause, so it yields a value only for rows taken from the previous
-				// year.
+				// Each compare subquery reads the previous-year period of the row's group
+				// (rptGroupValue - 1000) with the previous-year clause.
 				case "1":
 					string sSqlCompare = "(SELECT Sum(Quantity) FROM vwStatSalesVariants v5 " +
 						"LEFT JOIN tdProducts p ON p.ProductID=v5.PosProductID WHERE v5.PosProductID=v1.PosProductID AND v5.MainVariantID=v1.MainVariantID " +
-						" AND (v5.SalesPeriod=v1.SalesPeriod) AND " + msGetClause(oClientInfo, sParams, true, "v5.", false) + ") As SumQuantityCompare,$Compare$";
+						" AND (v5.SalesPeriod=CASE WHEN v1.SalesPeriod<=" + lCompYear.ToString() + "000 THEN v1.SalesPeriod ELSE v1.SalesPeriod - 1000 END) AND " + msGetClause(oClientInfo, sParams, true, "v5.", false) + ") As SumQuantityCompare,$Compare$";
 					string sSqlCompareT = "(SELECT CONVERT(Money,Sum(TurnOver) " + sCurrencyMultiplier + ") FROM vwStatSalesVariants v6 " +
-						"LEFT JOIN tdProducts p ON p.ProductID=v6.PosProductID WHERE v6.PosProductID=v1.PosProductID AND v6.MainVariantID=v1.MainVariantID AND (v6.SalesPeriod=v1.SalesPeriod) AND " +
+						"LEFT JOIN tdProducts p ON p.ProductID=v6.PosProductID WHERE v6.PosProductID=v1.PosProductID AND v6.MainVariantID=v1.MainVariantID AND (v6.SalesPeriod=CASE WHEN v1.SalesPeriod<=" + lCompYear.ToString() + "000 THEN v1.SalesPeriod ELSE v1.SalesPeriod - 1000 END) AND " +
 						msGetClause(oClientInfo, sParams, true, "v6.", false) + ") As SumTurnoverCompare,$Compare$";
 					string sSqlCompareR = ",(SELECT CONVERT(Money,Sum(Revenue) " + sCurrencyMultiplier + ") FROM vwStatSalesVariants v7 " +
-						"LEFT JOIN tdProducts p ON p.ProductID=v7.PosProductID WHERE v7.PosProductID=v1.PosProductID AND v7.MainVariantID=v1.MainVariantID AND (v7.SalesPeriod=v1.SalesPeriod) AND " +
+						"LEFT JOIN tdProducts p ON p.ProductID=v7.PosProductID WHERE v7.PosProductID=v1.PosProductID AND v7.MainVariantID=v1.MainVariantID AND (v7.SalesPeriod=CASE WHEN v1.SalesPeriod<=" + lCompYear.ToString() + "000 THEN v1.SalesPeriod ELSE v1.SalesPeriod - 1000 END) AND " +
 						msGetClause(oClientInfo, sParams, true, "v7.", false) + ") As SumRevenueCompare$Compare$";
 
 					// Modes "1" and "2" add empty placeholder columns that the loop below fills
