@@ -103,7 +103,7 @@ namespace dorrador.BusinessTasks.Reporting.Manufacturing
 
 
             sOrdernumberClause = XmlFunctions.gsGetXMLText(sParams, "cboOrder", "");
-            if (!System.Text.RegularExpressions.Regex.IsMatch(sOrdernumberClause ?? "", @"^[\w\.\s,\[\]\(\)]*$")) sOrdernumberClause = "";
+            if (!System.Text.RegularExpressions.Regex.IsMatch(sOrdernumberClause ?? "", @"^([\w\.\s,\[\]]|\b(MIN|MAX|SUM|AVG|COUNT)\(\s*[\w\.\[\]]+\s*\))*$", System.Text.RegularExpressions.RegexOptions.IgnoreCase)) sOrdernumberClause = "";
 
             rsRes = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sFields, sTable, sClause, sSort, sOrdernumberClause);
 

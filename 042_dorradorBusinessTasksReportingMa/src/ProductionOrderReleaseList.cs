@@ -91,7 +91,7 @@ namespace dorrador.BusinessTasks.Reporting.Manufacturing
                 " having(min(pos1.Quantity) > sum(IsNull(pos2.Quantity, 0)))";
 
 			var sSortFilter = XmlFunctions.gsGetXMLText(sParams, "cboOrder", "");
-			if (!System.Text.RegularExpressions.Regex.IsMatch(sSortFilter ?? "", @"^[\w\.\s,\[\]\(\)]*$")) sSortFilter = "";
+			if (!System.Text.RegularExpressions.Regex.IsMatch(sSortFilter ?? "", @"^([\w\.\s,\[\]]|\b(MIN|MAX|SUM|AVG|COUNT)\(\s*[\w\.\[\]]+\s*\))*$", System.Text.RegularExpressions.RegexOptions.IgnoreCase)) sSortFilter = "";
 		    
             // Paging
             rsDBData = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageLength, sFields, sTables,

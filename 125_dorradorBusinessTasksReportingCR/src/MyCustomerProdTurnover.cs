@@ -87,7 +87,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 			string sOrder = XmlFunctions.gsGetXMLText(sParams, "cboOrder", "MIN(ProductNumber)");
 			// A sort value must consist only of word characters, brackets, dots, commas and
 			// spaces, or it falls back to the product number.
-			if (sOrder.bIsNullOrEmpty() || !Regex.IsMatch(sOrder, @"^[\w\.\,() ]+$")) sOrder = "MIN(ProductNumber)";
+			if (sOrder.bIsNullOrEmpty() || !Regex.IsMatch(sOrder, @"^([\w\.\s,\[\]]|\b(MIN|MAX|SUM|AVG|COUNT)\(\s*[\w\.\[\]]+\s*\))+$", RegexOptions.IgnoreCase)) sOrder = "MIN(ProductNumber)";
 
 			sSQL = "SELECT tdStatSalesDetail.ProductID AS EntityProducts, MIN(ProductNumber), MIN(Matchcode), "
 				+ " MIN(tdProducts.ManufacturerNumber) , "

@@ -77,7 +77,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
                 if (Sys.Tools.StringFunctions.Left(rsOrder, 10) == "SumRevenue")
                     rsOrder = "MIN(CustomerNumber)";
             }
-            if (rsOrder != null && !Regex.IsMatch(rsOrder, @"^[\w\s.,()]*$"))
+            if (rsOrder != null && !Regex.IsMatch(rsOrder, @"^([\w\.\s,\[\]]|\b(MIN|MAX|SUM|AVG|COUNT)\(\s*[\w\.\[\]]+\s*\))*$", RegexOptions.IgnoreCase))
                 rsOrder = "MIN(CustomerNumber)";
 
             sSQLCommand = "SELECT tdStatSalesDetail.CustomerID AS EntityCustomers," +

@@ -79,7 +79,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             sSQLCommand += " GROUP BY tdStatSalesDetail.CustomerGroup";
 
             string sOrder = Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboOrder", "CustomerGroup");
-            if (sOrder != null && !Regex.IsMatch(sOrder, @"^[\w\s.,()]*$"))
+            if (sOrder != null && !Regex.IsMatch(sOrder, @"^([\w\.\s,\[\]]|\b(MIN|MAX|SUM|AVG|COUNT)\(\s*[\w\.\[\]]+\s*\))*$", RegexOptions.IgnoreCase))
                 sOrder = "CustomerGroup";
             sSQLCommand += " ORDER BY " + sOrder;
 

@@ -194,7 +194,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
         private string msGetOrder(string sParams, string sDefault)
         {
             string sOrder = XmlFunctions.gsGetXMLText(sParams, "cboOrder", sDefault);
-            if (sOrder == null || !System.Text.RegularExpressions.Regex.IsMatch(sOrder, @"^[\w\s\(\),\.]+$"))
+            if (sOrder == null || !System.Text.RegularExpressions.Regex.IsMatch(sOrder, @"^([\w\.\s,\[\]]|\b(MIN|MAX|SUM|AVG|COUNT)\(\s*[\w\.\[\]]+\s*\))+$", System.Text.RegularExpressions.RegexOptions.IgnoreCase))
                 return sDefault;
             return sOrder;
         }

@@ -69,7 +69,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             int lPgSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             string sCurMult = msGetCurrencyMultiplier(oClientInfo, sParams);
             string sOrderBy = XmlFunctions.gsGetXMLText(sParams, "cboOrder", "MIN(tdProducts.ProductNumber)");
-            if (sOrderBy == null || !System.Text.RegularExpressions.Regex.IsMatch(sOrderBy, @"^[\w\.\s,()]+$")) { sOrderBy = "MIN(tdProducts.ProductNumber)"; }
+            if (sOrderBy == null || !System.Text.RegularExpressions.Regex.IsMatch(sOrderBy, @"^([\w\.\s,\[\]]|\b(MIN|MAX|SUM|AVG|COUNT)\(\s*[\w\.\[\]]+\s*\))+$", System.Text.RegularExpressions.RegexOptions.IgnoreCase)) { sOrderBy = "MIN(tdProducts.ProductNumber)"; }
             string sQry = "SELECT tdStatSalesDetail.ProductID AS EntityProducts,   " 
                         + " MIN(tdProducts.ProductNumber),MIN(tdProducts.Matchcode)," 
                         + "  SUM(Quantity) AS SumQuantity," 

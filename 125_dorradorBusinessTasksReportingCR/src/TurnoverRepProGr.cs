@@ -73,7 +73,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             string sPgSize = System.Convert.ToString(Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting));
             string sCurMult = msGetCurrencyMultiplier(oClientInfo, sParams);
             string sOrderBy = XmlFunctions.gsGetXMLText(sParams, "cboOrder", "ProductGroup");
-            if (sOrderBy == null || !System.Text.RegularExpressions.Regex.IsMatch(sOrderBy, @"^[\w\.\s,()]+$")) { sOrderBy = "ProductGroup"; }
+            if (sOrderBy == null || !System.Text.RegularExpressions.Regex.IsMatch(sOrderBy, @"^([\w\.\s,\[\]]|\b(MIN|MAX|SUM|AVG|COUNT)\(\s*[\w\.\[\]]+\s*\))+$", System.Text.RegularExpressions.RegexOptions.IgnoreCase)) { sOrderBy = "ProductGroup"; }
             string sQry = "SELECT tdStatSalesDetail.ProductGroup AS EntityProductGroups," 
                         + " ProductGroup,MIN(ProductGroupDesc),"
                         + " SUM(Quantity) AS SumQuantity,"

@@ -92,7 +92,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 			string sOrder=XmlFunctions.gsGetXMLText(sParams,"cboOrder","MIN(CustomerNumber)");
 			if (sOrder!=null && (sOrder.IndexOfAny(new char[]{';','\''})>=0 || sOrder.Contains("--") || sOrder.Contains("/*")))
 				sOrder="MIN(CustomerNumber)";
-			if (!System.Text.RegularExpressions.Regex.IsMatch(sOrder ?? "", @"^[\w\.\s,\[\]\(\)]+$")) sOrder="MIN(CustomerNumber)";
+			if (!System.Text.RegularExpressions.Regex.IsMatch(sOrder ?? "", @"^([\w\.\s,\[\]]|\b(MIN|MAX|SUM|AVG|COUNT)\(\s*[\w\.\[\]]+\s*\))+$", System.Text.RegularExpressions.RegexOptions.IgnoreCase)) sOrder="MIN(CustomerNumber)";
 				
 			sSQL = "SELECT tdStatSalesDetail.CustomerID AS EntityCustomers, "+
 				"MIN(CustomerNumber),MIN(tdAddresses.Matchcode), "+ 
