@@ -149,7 +149,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             sClause=DataTools.gsClauseAnd(sClause, sLocalClause);
 
 
-            sProductGroup=XmlFunctions.gsGetXMLText(sParams,"cboProductGroup","0");
+            sProductGroup=XmlFunctions.gsGetXMLText(sParams,"cboProductGroup","");
             if (sProductGroup.bIsNotNullOrEmpty())
             {   
                if (XmlFunctions.gsGetXMLText(sParams,"chkSubGroups","").bIsNullOrEmpty())

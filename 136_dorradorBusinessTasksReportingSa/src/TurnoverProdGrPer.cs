@@ -426,7 +426,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             string invariantGroupName, invariantChildreen;
             string invariantClause = "";
             
-            invariantGroupName = XmlFunctions.gsGetXMLText(invariantParams, "cboProductGroup", "0");
+            invariantGroupName = XmlFunctions.gsGetXMLText(invariantParams, "cboProductGroup", "");
             if (invariantGroupName.bIsNotNullOrEmpty())
             {
                 // Without the sub-group checkbox, only the exact group matches. With it, every
