@@ -271,7 +271,7 @@ namespace dorrador.BusinessTasks.Reporting.StockInventory
         // Only letters, digits, underscore, dot, comma and space are allowed in the sort text,
         // because it goes into the query unquoted. Anything else falls back to sorting by product
         // number.
-        if (!System.Text.RegularExpressions.Regex.IsMatch(sOrderParam, @"^[A-Za-z0-9_., ]*$"))
+        if (string.IsNullOrWhiteSpace(sOrderParam) || !System.Text.RegularExpressions.Regex.IsMatch(sOrderParam, @"^[A-Za-z0-9_., ]*$"))
             sOrderParam = "tdProducts.ProductNumber";
 
         // The warehouse always comes first in the sort, so rows stay grouped by RptGroupValue for
@@ -441,6 +441,7 @@ namespace dorrador.BusinessTasks.Reporting.StockInventory
         {
             sJoinStatementSplitVariants = " left JOIN tdProductVariants " +
                                     "ON tdProductVariants.ProductID  = tdInventoryPos.ProductID " +
+                                    "and (tdProductVariants.MainVariantID=tdInventoryPos.FixVariantID OR tdInventoryPos.FixVariantID=0) "+
                                 " left JOIN tdInventoryPosVariant " +
                                     "ON tdInventoryPosVariant.PosID = tdInventoryPos.PosID " +
                                     "and tdProductVariants.VariantID = tdInventoryPosVariant.VariantID ";
