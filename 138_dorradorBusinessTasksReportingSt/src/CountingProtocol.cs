@@ -170,7 +170,7 @@ namespace dorrador.BusinessTasks.Reporting.StockInventory
             sOrder = " RptGroupValue" + (sOrderParam.Trim() == "" ? "" : ", " + sOrderParam);
             // Without variant joins tdProductVariants is not in the query, so that sort column has
             // to be removed.
-            if (!bShowVariants) sOrder = dorrador.Sys.Tools.StringFunctions.Replace(sOrder, ",tdProductVariants.VariantDesc", "", true);
+            if (!bShowVariants) sOrder = dorrador.Sys.Tools.StringFunctions.Replace(dorrador.Sys.Tools.StringFunctions.Replace(sOrder, ", tdProductVariants.VariantDesc", "", true), ",tdProductVariants.VariantDesc", "", true);
 
             dorrador.Sys.Tools.DynamicObject oVars = new dorrador.Sys.Tools.DynamicObject();
             string sReport = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "Report", "");

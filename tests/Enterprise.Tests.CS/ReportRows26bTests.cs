@@ -96,6 +96,8 @@ public class ReportRows26bTests
         Assert.Equal(new[] { "Administrator", "Administrator" }, gasColumn(rs, "UserName"));
         // Without a sort choice, and sorted by the variant while no variants are shown.
         Assert.Equal(new[] { "P-26b2", "P-26b3" }, gasColumn(mrsRun(oClientInfo, "CountingList", "<txtInventory>26500001</txtInventory>"), "ProductNumber"));
+        Assert.Equal(new[] { "4", "8" }, gasColumn(mrsRun(oClientInfo, "CountingProtocol", "<txtInventory>26500001</txtInventory><cboOrder>tdProductVariants.VariantDesc</cboOrder>" +
+            "<cboUnitType>InventoryUnit</cboUnitType>"), "BalanceCount").OrderBy(s => s));
         rs = mrsRun(oClientInfo, "ValuationList", sInventory);
         Assert.Equal(new[] { "25,0000", "4,0000" }, gasColumn(rs, "PriceOpenSum"));
         Assert.Equal(new[] { "20,0000", "4,0000" }, gasColumn(rs, "PriceCloseSum"));
