@@ -49,9 +49,9 @@ namespace dorrador.BusinessTasks.Purchase.BlanketOrders
                         "ProductID=" + lProductID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 sInfoText += ", " + DataMethods.gsGetDBValue(oClientInfo, "Matchcode", "tdProducts",
                     "ProductID=" + lProductID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
-                // The group line shows the quantity of the initial purchase order position
+                // The group line shows the base quantity of the initial purchase order position
                 // followed by the product's base unit, e.g. "4711, Schraube, 500 Stk".
-                sInfoText += ", " + DataMethods.gsGetDBValue(oClientInfo, "Quantity", "tdPurchaseOrderPos",
+                sInfoText += ", " + DataMethods.gsGetDBValue(oClientInfo, "BaseQuantity", "tdPurchaseOrderPos",
                     "OrderPosID=" + lOrderPosID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 sInfoText += " " + DataMethods.gsGetDBValue(oClientInfo, "BaseUnit", "tdProducts",
                     "ProductID=" + lProductID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);

@@ -44,7 +44,7 @@ namespace dorrador.BusinessTasks.Sales.BlanketOrders
                 sInfo += ", " + DataMethods.gsGetDBValue(oClientInfo, "Matchcode", "tdProducts", "ProductID=" + lPorductID.ToString());
                 // The quantity comes from the initial sales order position, not from the framework
                 // product row.
-                sInfo += ", " + DataMethods.gsGetDBValue(oClientInfo, "Quantity", "tdSalesOrderPos", "OrderPosID=" + lOrderPosID.ToString());
+                sInfo += ", " + DataMethods.gsGetDBValue(oClientInfo, "BaseQuantity", "tdSalesOrderPos", "OrderPosID=" + lOrderPosID.ToString());
                 sInfo += " " + DataMethods.gsGetDBValue(oClientInfo, "BaseUnit", "tdProducts", "ProductID=" + lPorductID.ToString());
                 return sInfo;
             }
