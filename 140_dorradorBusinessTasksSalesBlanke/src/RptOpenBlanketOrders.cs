@@ -198,7 +198,7 @@ namespace dorrador.BusinessTasks.Sales.BlanketOrders
 
             clsRptFooter oRptFooter = new clsRptFooter();
             // The first footer item sits under the product column and the label under the short
-            // description, followed by six blanks, placing the sum under the remaining value
+            // description, followed by seven blanks, placing the sum under the remaining value
             // column.
             oRptFooter.gAddItem("", PublicEnums.wfEnumAligns.AlignRight);
             if (lBlanketOrderID == 0)
@@ -209,6 +209,7 @@ namespace dorrador.BusinessTasks.Sales.BlanketOrders
             {
                 oRptFooter.gAddItem(Dictionary.gsTranslate(oClientInfo, "Summe"), PublicEnums.wfEnumAligns.AlignRight);
             }
+            oRptFooter.gAddItem("", PublicEnums.wfEnumAligns.AlignRight);
             oRptFooter.gAddItem("", PublicEnums.wfEnumAligns.AlignRight);
             oRptFooter.gAddItem("", PublicEnums.wfEnumAligns.AlignRight);
             oRptFooter.gAddItem("", PublicEnums.wfEnumAligns.AlignRight);

@@ -59,7 +59,7 @@ public class WebPages45Tests : IClassFixture<AspSystemTests.WebApp>
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdVisits (VisitID, SalesContactID) VALUES (4500101, 4500101)");
         try
         {
-            Assert.Contains("<tr class=\"RptGroupFooter\"><td></td><td>Summe</td><td></td><td></td><td></td><td></td><td></td><td></td><td>120,00</td></tr>",
+            Assert.Contains("<tr class=\"RptGroupFooter\"><td></td><td>Summe</td><td></td><td></td><td></td><td></td><td></td><td></td><td></td><td>120,00</td></tr>",
                 msReport("SalesOpenBlanketOrders", "<cboBlanketOrderGroup>Rahmen 26f</cboBlanketOrderGroup><chkOrderSubGroups>-1</chkOrderSubGroups>"));
             // The visits without a representative come first (NULL first, as SQL Server sorts), under no title.
             string sPage = msReport("SalesVisitsListRepresentative", "<txtDateFrom>01.03.2026</txtDateFrom><txtDateTo>31.03.2026</txtDateTo><cboOrder>SC.ContactDate</cboOrder>");
