@@ -307,14 +307,16 @@ namespace dorrador.BusinessTasks.Sales.BlanketOrders
         }
 
         /// <summary>
-        /// Links each live delivery line to the first planning row with the same MainPosID whose
+        /// Links each live delivery line that is not linked yet to the first planning row with the same MainPosID whose
         /// delivery link is empty or points to an order position that no longer exists.
         /// </summary>
         private void mSaveDelivery(ClientInfo oClientInfo, SalesOrder oOrder)
         {
             foreach (SalesOrderPos pos in oOrder.Positions)
             {
-                if (pos.oMember.get_lProp("PosType") == 1 && !pos.oMember.get_bProp("PosDeleted"))
+                if (pos.oMember.get_lProp("PosType") == 1 && !pos.oMember.get_bProp("PosDeleted") &&
+                    !DataMethods.gbDBExists(oClientInfo, "ProductPosID", "tdBlanketOrderProductPos",
+                        "SalesOrderPosIDDelivery=" + pos.oMember.get_lProp("OrderPosID").ToString()))
                 {
                     int lProductPosID = DataMethods.glGetDBValue(oClientInfo, "bp.ProductPosID", "tdBlanketOrderProductPos bp "+
                                                                   " LEFT JOIN tdSalesOrderPos sop ON bp.SalesOrderPosIDDelivery = sop.OrderPosID", "bp.MainPosID=" + pos.oMember.get_lProp("MainPosID").ToString() + " AND sop.OrderPosID IS NULL");
