@@ -436,7 +436,7 @@ namespace dorrador.BusinessTasks.Sales.CollInvoices
 
                     if (bCalcWithValueOfDeliveries)
                     {
-                        Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "sop.PriceS+sop.DiscountS*OpenQuantity/sop.BaseQuantity as Amount,sop.TaxKey"
+                        Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "(sop.PriceS+sop.DiscountS)*OpenQuantity/sop.BaseQuantity as Amount,sop.TaxKey"
                                                             , "tdCollectiveDeliveryBatches cdb "
                                                             + " INNER JOIN tdCollectiveDeliveryBatchPos cdbp ON cdb.BatchID=cdbp.BatchID "
                                                             + " INNER JOIN tdSalesOrderPos sop ON cdbp.OrderPosID=sop.OrderPosID"
@@ -448,7 +448,7 @@ namespace dorrador.BusinessTasks.Sales.CollInvoices
                             rs.MoveNext();
                         }
 
-                        Recordset rs2 = DataMethods.grsGetDBRecordset(oClientInfo, "sop.PriceS+sop.DiscountS*" + cOpenQuantity + "/sop.BaseQuantity as Amount,sop.TaxKey"
+                        Recordset rs2 = DataMethods.grsGetDBRecordset(oClientInfo, "(sop.PriceS+sop.DiscountS)*" + DataTypeFunctions.Str(cOpenQuantity) + "/sop.BaseQuantity as Amount,sop.TaxKey"
                                                            , "tdSalesOrderPos sop", "sop.OrderPosID=" + rsSalesOrderPos["OrderPosID"].lValue, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                         while (!rs2.EOF)
                         {
