@@ -257,7 +257,7 @@ namespace dorrador.BusinessTasks.Sales.CollInvoices
                 int lLastCustomerID = rs.get_Fields("CustomerID").lValue;
                 // The group key is seeded from the first row so that this row does not count as a
                 // change of recipient.
-                if (rs.get_Item("InvoiceTo").lValue != 0) lLastCustomerID = rs.get_Item("InvoiceTo").lValue;
+                if (rs.get_Item("InvoiceTo").lValue != 0 && !bCheckOrderCustomer) lLastCustomerID = rs.get_Item("InvoiceTo").lValue;
                 while (!rs.EOF)
                 {
                     sCustomerGroup = rs.get_Fields("CustomerGroup").sValue;
@@ -299,6 +299,7 @@ namespace dorrador.BusinessTasks.Sales.CollInvoices
                                 sSourceOrders = lOrderID.gsCStr();
                             }
                             else sSourceOrders = lOrderID.gsCStr();
+                            lLastCustomerID = lCustomerID;
                         }
                     }
                     rs.MoveNext();
@@ -897,6 +898,7 @@ namespace dorrador.BusinessTasks.Sales.CollInvoices
                 " FROM tdCollectiveInvoiceSources cs " +
                 " INNER JOIN tdSalesOrders so ON cs.OrderID=so.OrderID" +
                 " LEFT JOIN tdSalesOrderPayments soPay ON so.OrderID=soPay.orderid AND soPay.IsDefault=-1" +
+                " LEFT JOIN tdSalesOrders so2 ON so.ReferenceOrderID = so2.OrderID" +
                 " WHERE cs.CreateCollectiveInvoice=-1" +
                 "   AND cs.BatchID=" + (DataTypeFunctions.glCInt(sBatchID)).ToString() +
                 "   AND so.CurrUnit=" + sCurrUnit.gs2Sql() +
@@ -904,7 +906,7 @@ namespace dorrador.BusinessTasks.Sales.CollInvoices
             if (lPaymentConditionID != 0)
                 sSQL += "   AND isNull(sopay.PaymentCondition,0)=" + lPaymentConditionID.ToString();
             if (lContactID != -1) 
-                sSQL += "   AND ISNULL(so.ContactID,0)=" + lContactID.ToString();
+                sSQL += "   AND ISNULL(ISNULL(NULLIF(so2.ContactID,0),so.ContactID),0)=" + lContactID.ToString();
             if (lCustomerID != 0)
                 sSQL += "   AND so.CustomerID=" + lCustomerID.ToString();
             if (lInvoiceTo == 0)

@@ -83,4 +83,29 @@ public class SalesCollInvoicesTests
             DataMethods2.glDBExecute(oClientInfo, "UPDATE tdSalesOrders SET Completed=-1 WHERE OrderID=" + lDelivery);
         }
     }
+
+    // Issue 104: with CheckOrderCustomer, the deliveries of one ordering customer that names an
+    // invoice recipient form one group; together they reach a minimum gross sum that each alone misses.
+    [Fact]
+    public void DeliveriesOfTheOrderingCustomerReachTheMinimumSumTogether()
+    {
+        var oClientInfo = goSession();
+        int lDelivery1 = glNewDelivery(oClientInfo, 2);
+        int lDelivery2 = glNewDelivery(oClientInfo, 3);
+        string sOrders = lDelivery1 + "," + lDelivery2;
+        DataMethods2.glDBExecute(oClientInfo, "UPDATE tdSalesOrders SET CollectiveInvoiceTypeOrder='SR104', InvoiceTo=1401 WHERE OrderID IN (" + sOrders + ")");
+        try
+        {
+            decimal cMax = DataMethods.gcGetDBValue(oClientInfo, "MAX(OrderSumGross)", "tdSalesOrders", "OrderID IN (" + sOrders + ")");
+            Assert.True(CollInvoices.gbCreateBatchesAndSources(oClientInfo, "<Params><txtCustomerFromExt>K-9470</txtCustomerFromExt><txtCustomerToExt>K-9470</txtCustomerToExt>" +
+                "<chkCheckOrderCustomer>-1</chkCheckOrderCustomer><txtInvoiceSumGross>" + ((int)cMax + 1) + "</txtInvoiceSumGross></Params>", "SR104"));
+            Assert.Equal(2, DataMethods.glGetDBCount(oClientInfo, "tdCollectiveInvoiceSources", "OrderID IN (" + sOrders + ")"));
+        }
+        finally
+        {
+            DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdCollectiveInvoiceBatches WHERE BatchID IN (SELECT BatchID FROM tdCollectiveInvoiceSources WHERE OrderID IN (" + sOrders + "))");
+            DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdCollectiveInvoiceSources WHERE OrderID IN (" + sOrders + ")");
+            DataMethods2.glDBExecute(oClientInfo, "UPDATE tdSalesOrders SET Completed=-1 WHERE OrderID IN (" + sOrders + ")");
+        }
+    }
 }
