@@ -1003,7 +1003,7 @@ namespace dorrador.BusinessTasks.Sales.Contracts
                 sParams += "<OrderType>Sales</OrderType>";
                 sParams += "<RecordID>" + sRecordID + "</RecordID>";
                 sParams += "<BatchID>" + sBatchID + "</BatchID>";
-                sParams += "<BatchDataDesc>" + sType + "</BatchDataDesc>";
+                sParams += "<BatchDataDesc>" + XmlFunctions.gsXMLEncode(sType) + "</BatchDataDesc>";
                 sParams += "<FormID>" + sFormsUser[i] + "</FormID>";
 
                 sParams += "</Params></Call>";
