@@ -382,7 +382,7 @@ namespace dorrador.BusinessTasks.Sales.Contracts
 										
 									}
 
-									cMonth[lMonth1] += cValue * lMonths;
+									cMonth[lMonth2] += cValue * lMonths;
 
 								}
 
@@ -570,7 +570,7 @@ namespace dorrador.BusinessTasks.Sales.Contracts
 													cMonth[i + 5] += cValue * lMonths;
 
 												}
-											} else {
+											} else if (lMonth2 < 13) {
 												cMonth[lMonth2] += cValue * lMonths;
 
 											}

@@ -58,4 +58,33 @@ public class SalesContractRunTests
         glRun(oClientInfo, sToDate);
         Assert.Equal(1, DataMethods.glGetDBCount(oClientInfo, "tdSalesOrderContractResults", "ContractID=2800001"));
     }
+
+    // Issue 104: a contract's sales values of 2030 (template line of 120 a month, billed at the period's end
+    // by invoices): a yearly contract from 15 April 2029 bills its 12 months in March, when its year closes;
+    // a half-yearly one from October 2030 to February 2031 bills nothing in 2030.
+    [Fact]
+    public void ContractsBilledAtTheEndBookTheirValueInTheClosingMonth()
+    {
+        var oClientInfo = goSession();
+        foreach (string sSql in new[] {
+            "INSERT INTO tdSalesOrderPos (OrderPosID, OrderID, PosType, InternalTurnover) VALUES (10400001, 10400001, 1, 120)",
+            "INSERT INTO tdSalesOrderContractTerms (TermID, TermDesc, IntervallType) VALUES (10400001, 'jaehrlich', 5), (10400002, 'halbjaehrlich', 4)",
+            "INSERT INTO tdSalesOrderContractOrders (ContractOrderID, ContractID, ContractTermID, OrderType) VALUES (10400001, 10400001, 10400001, 4), (10400002, 10400002, 10400002, 4)",
+            "INSERT INTO tdSalesOrderContracts (ContractID, OrderID, PositionType, StartDate, EndDate) VALUES (10400001, 10400001, 2, '2029-04-15', NULL), (10400002, 10400001, 2, '2030-10-01', '2031-02-28')" })
+            DataMethods2.glDBExecute(oClientInfo, sSql);
+        try
+        {
+            decimal[] cYearly = dorrador.BusinessTasks.Sales.Contracts.SalesValues.GetSalesContractValues(oClientInfo, 10400001, 2030);
+            Assert.Equal(1440m, cYearly[3]);
+            Assert.Equal(0m, cYearly[4]);
+            Assert.All(dorrador.BusinessTasks.Sales.Contracts.SalesValues.GetSalesContractValues(oClientInfo, 10400002, 2030), c => Assert.Equal(0m, c));
+        }
+        finally
+        {
+            DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdSalesOrderContracts WHERE ContractID IN (10400001, 10400002)");
+            DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdSalesOrderContractOrders WHERE ContractID IN (10400001, 10400002)");
+            DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdSalesOrderContractTerms WHERE TermID IN (10400001, 10400002)");
+            DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdSalesOrderPos WHERE OrderPosID=10400001");
+        }
+    }
 }
