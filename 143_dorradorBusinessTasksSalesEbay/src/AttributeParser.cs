@@ -128,11 +128,11 @@ namespace dorrador.BusinessTasks.Sales.Ebay
 									break;
 							}
 						}
-						DateTime dtAttr = new DateTime(lYear, lMonth, lDay);
-						if (dtAttr.Day != 0
-							&& dtAttr.Month != 0
-							&& dtAttr.Year != 0)
+						if (lDay != 0
+							&& lMonth != 0
+							&& lYear != 0)
 						{
+							DateTime dtAttr = new DateTime(lYear, lMonth, lDay);
 							// The date parts are replaced by one ATTR_TEXT_DATE entry. It takes
 							// its ids from the first part and its value from year, month and day
 							// joined together.
@@ -157,6 +157,8 @@ namespace dorrador.BusinessTasks.Sales.Ebay
 					// same date-to-text path as a full date.
 					if (oAttributeInfo.oType == AttributeInfo.wfAttributeType.ATTR_DATE_Y)
 					{
+						if (DataTypeFunctions.glCInt(oAttributeInfo.asValues[0]) == 0)
+							continue;
 						DateTime dtAttr = new DateTime(DataTypeFunctions.glCInt(oAttributeInfo.asValues[0]), 1, 1);
 						oAttributeInfo = new AttributeInfo(oAttributeInfo.sCsId, 
 							oAttributeInfo.sAttributeId,
@@ -355,7 +357,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
 			else if (oInfo.oType == AttributeInfo.wfAttributeType.ATTR_TEXT)
 			{
 				oHtml.bAppend("<Value><Name>");
-				oHtml.bAppend(oInfo.asValues[0]);
+				oHtml.bAppend(System.Security.SecurityElement.Escape(oInfo.asValues[0]));
 				oHtml.bAppend("</Name></Value>");
 			}
 			else if (oInfo.oType == AttributeInfo.wfAttributeType.ATTR_DATE_D)
@@ -506,6 +508,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
 			oAttributeType.attributeIDSpecified = true;
             com.ebay.developer.ValType oValType = new com.ebay.developer.ValType();
 			oValType.ValueID = DataTypeFunctions.glCInt(oInfo1.asValues[0]);
+			oValType.ValueIDSpecified = true;
 			oValType.ValueLiteral = oInfo2.asValues[0];
             oAttributeType.Value = new com.ebay.developer.ValType[1];
             oAttributeType.Value[0] = oValType;
