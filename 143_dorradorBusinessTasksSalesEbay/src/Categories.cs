@@ -109,7 +109,7 @@ public class Categories {
 		int iSiteId = ToolFunctions.glGetCurrentSiteId(oClientInfo);
 		// A site-wide set is skipped when its exclusion list for this site names the requested
 		// category.
-		string sClause = DataTools.gsStr2Sql(sCategoryID) + " NOT IN (SELECT ExcludeCategoryID FROM tdebayExcludeCategories ec WHERE ec.AttributeSetID=sw.AttributeSetID AND SiteID=" + System.Convert.ToString(iSiteId) + ")";
+		string sClause = "sw.SiteID=" + System.Convert.ToString(iSiteId) + " AND " + DataTools.gsStr2Sql(sCategoryID) + " NOT IN (SELECT ExcludeCategoryID FROM tdebayExcludeCategories ec WHERE ec.AttributeSetID=sw.AttributeSetID AND ec.SiteID=" + System.Convert.ToString(iSiteId) + ")";
 		// Without the return policy flag, the return policy set is filtered out by both its ID and
 		// its name.
 		if (!bReturnPolicy) sClause = DataTools.gsClauseAnd(sClause, "AttributeSetID<>2136 AND AttributeSetName<>" + DataTools.gsStr2Sql("Return Policy"));
