@@ -42,9 +42,9 @@ namespace dorrador.BusinessTasks.Sales.Ebay
         public bool gbInit(XmlNode oNode)
         {
             cAmount = ToolFunctions.mcGetXmlText(oNode, "Amount");
-            // The element name here is "CurrencyId" while gsXml writes "CurrencyID"; a change to
+            // The element name here matches the "CurrencyID" that gsXml writes; a change to
             // either name affects what is read back.
-            lCurrencyID = ToolFunctions.mlGetXmlText(oNode, "CurrencyId");
+            lCurrencyID = ToolFunctions.mlGetXmlText(oNode, "CurrencyID");
             sName = ToolFunctions.msGetXmlText(oNode, "Name");
             return true;
         }
