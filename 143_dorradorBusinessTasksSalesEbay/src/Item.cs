@@ -935,7 +935,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                 ShipmentCondition tmpForEach11;
                 foreach (ShipmentCondition tmpForEach11Ele in oShipmentConditions)
                 {
-                    tmpForEach11 = tmpForEach11Ele;
+                    tmpForEach11 = moGetShippmentCondition(oClientInfo, lSiteID, tmpForEach11Ele);
                     if (tmpForEach11.bShippingServiceInternational) lShippingInternational++;
                     else lShippingNatiational++;
                 }
@@ -959,7 +959,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
 
                         // The stored condition is replaced by the one valid for the current site,
                         // so whether it counts as international is taken from the mapped service.
-                        // The counts from the first pass come from the unmapped conditions.
+                        // The counts from the first pass use the same mapped conditions.
                         oShipmentCondition = moGetShippmentCondition(oClientInfo, lSiteID, oShipmentCondition);
 
                         if (oShipmentCondition.bShippingServiceInternational)//Internationaler Shipping
@@ -1881,7 +1881,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
             sQueryFrom = "tdProducts p LEFT JOIN tdProductDesc pd ON p.ProductID=pd.ProductID AND pd.Language=" + Sys.Data.DataTools.gsStr2Sql(oClientInfo.oClientProperties.sCurrentLanguage);
             sQueryFrom = sQueryFrom + " LEFT JOIN tdProductVariants pv ON pv.ProductID=p.ProductID";
             sQueryFrom = sQueryFrom + " LEFT JOIN tdAttributeValues pav ON pav.EntityID=2000 AND pav.RecordID=p.ProductID";
-            sQueryFrom = sQueryFrom + " LEFT JOIN tdAttributeValues pvav ON pvav.EntityID=2200 AND pav.RecordID=ISNULL(pv.VariantID,0)";
+            sQueryFrom = sQueryFrom + " LEFT JOIN tdAttributeValues pvav ON pvav.EntityID=2200 AND pvav.RecordID=ISNULL(pv.VariantID,0)";
             sQueryFrom = sQueryFrom + " LEFT JOIN tdManufacturers m ON m.ManufacturerID=p.ManufacturerID";
 
             oBuilder = new Sys.Tools.FastString();
