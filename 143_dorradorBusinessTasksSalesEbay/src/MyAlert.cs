@@ -191,9 +191,9 @@ namespace dorrador.BusinessTasks.Sales.Ebay {
 		/// </summary>
 		public bool gbInit( XmlNode oNode ) {
 		    mbRead            =  ToolFunctions.mbGetXmlText( oNode , "Read" )                                ;
-		    // The creation date is read from CreatedTime, while gsXml writes CreationDate, so it
-		    // does not round-trip through gsXml output.
-		    mdtCreationDate   =  DataTypeFunctions.gdtCDate( ToolFunctions.msGetXmlText( oNode , "CreatedTime" ) )          ;
+		    // The creation date is read from CreationDate, the same element that gsXml writes,
+		    // so it round-trips through gsXml output.
+		    mdtCreationDate   =  DataTypeFunctions.gdtCDate( ToolFunctions.msGetXmlText( oNode , "CreationDate" ) )          ;
 		    mdtExpirationDate =  DataTypeFunctions.gdtCDate( ToolFunctions.msGetXmlText( oNode , "ExpirationDate" ) )       ;
 		    mdtLastReadDate   =  DataTypeFunctions.gdtCDate( ToolFunctions.msGetXmlText( oNode , "LastReadDate" ) )         ;
 		    mdtReceiveDate    =  DataTypeFunctions.gdtCDate( ToolFunctions.msGetXmlText( oNode , "ReceiveDate" ) )          ;
