@@ -31,6 +31,8 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                 return;
             }
 
+            try
+            {
             // The row for today and this site marks the refresh as done, so later timer events on
             // the same day skip it.
             if (!DataMethods.gbDBExists(oClientInfo, "UpdateDate", "tdebayTimerUpdate", "UpdateDate=" + DataTools.gsDate2Sql(System.DateTime.Today) + " AND SiteID=" + nSiteID.ToString(), Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
@@ -44,8 +46,11 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                 sSQL = StringFunctions.Replace(sSQL, "$02", nSiteID, true);
                 DataMethods2.glDBExecute(oClientInfo, sSQL, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             }
-
-            Sys.Main.SysLocks.gReleaseSysLock(oClientInfo, "TimerUpdateEbay", nSiteID.ToString());
+            }
+            finally
+            {
+                Sys.Main.SysLocks.gReleaseSysLock(oClientInfo, "TimerUpdateEbay", nSiteID.ToString());
+            }
         }
 
         public void OnInfo(ClientInfo oClientInfo, string sPublisher, string sEventName, string sParams, ref string sMsg)
