@@ -176,7 +176,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                           $"INNER JOIN tsTempGeneral on dr.ReferenceID = tsTempGeneral.ID2 " +
                           $"INNER JOIN tdDimensionCombinations As dc ON tsTempGeneral.ID2 = dc.VariantID " +
                           $"INNER JOIN tdDimensions as dim ON dim.DimensionID = dc.DimensionID INNER JOIN tdDimensionValues As dv ON dv.ValueID = dc.DimensionValueID " +
-                          $"WHERE d.documentgroup = {eBayDocumentGroups.gs2Sql()} and tsTempGeneral.TempType = 'eBayAddVariations' and d.documenttype in (9, 7, 5, 15, 1, 24, 25, 26, 27, 28) and ISNULL(D.PrivateDocID, 0) <= 0 " +
+                          $"WHERE d.documentgroup = {eBayDocumentGroups.gs2Sql()} and tsTempGeneral.TempType = 'eBayAddVariations' and tsTempGeneral.UserInitials = {oClientInfo.oClientProperties.sCurrentUser.gs2Sql()} and d.documenttype in (9, 7, 5, 15, 1, 24, 25, 26, 27, 28) and ISNULL(D.PrivateDocID, 0) <= 0 " +
                                    $" AND LEFT(d.DocumentPath,5) = 'https' " +
                           $"UNION SELECT dim.DimensionName as VariationSpecificName,dv.ValueDesc as VariationSpecificValue,DocumentTypeDesc,d.DocumentID,DocumentPath " +
                           $"FROM tdDocumentCatalogDocuments as dcd " +
@@ -185,7 +185,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                           $"INNER JOIN tsTempGeneral on dr.ReferenceID = tsTempGeneral.ID2 " +
                           $"INNER JOIN tdDimensionCombinations As dc ON tsTempGeneral.ID2 = dc.VariantID " +
                           $"INNER JOIN tdDimensions as dim ON dim.DimensionID = dc.DimensionID INNER JOIN tdDimensionValues As dv ON dv.ValueID = dc.DimensionValueID " +
-                          $"WHERE dcd.catalogId = {eBayDocumentCatalogue.ToString()} and tsTempGeneral.TempType = 'eBayAddVariations' " +
+                          $"WHERE dcd.catalogId = {eBayDocumentCatalogue.ToString()} and tsTempGeneral.TempType = 'eBayAddVariations' and tsTempGeneral.UserInitials = {oClientInfo.oClientProperties.sCurrentUser.gs2Sql()} " +
                           $" AND  d.documenttype in (9, 7, 5, 15, 1, 24, 25, 26, 27, 28) and ISNULL(D.PrivateDocID, 0) <= 0" +
                           $" AND  LEFT(d.DocumentPath,5) = 'https')" +
                           $"  as PictureData ORDER BY VariationSpecificName, VariationSpecificValue";
@@ -251,7 +251,10 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                     maoPictures[lRunNewDim].VariationSpecificPictureSet[lRunVarSpec].PictureURL = new string[12];
                 }
 
-                maoPictures[lRunNewDim].VariationSpecificPictureSet[lRunVarSpec].PictureURL[lRunDoc] = sPictureURL;
+                if (lRunDoc < maoPictures[lRunNewDim].VariationSpecificPictureSet[lRunVarSpec].PictureURL.Length)
+                {
+                    maoPictures[lRunNewDim].VariationSpecificPictureSet[lRunVarSpec].PictureURL[lRunDoc] = sPictureURL;
+                }
                 lRunDoc++;
                 rsD.MoveNext();
 
