@@ -104,9 +104,9 @@ namespace dorrador.BusinessTasks.Sales.Orders
 					return true;
 			}
 
-			// Read again here, this overrides the value the event returned above. From this point
-			// only the general property decides.
-			bForceOpenItems = Sys.Main.GeneralProperties.gbGetGeneralProperty(oClientInfo, "Sales_ForceOpenItems", false,0,0);
+			// Read again here, the general property adds to the value the event returned above.
+			// From this point either of them can force open items.
+			bForceOpenItems = bForceOpenItems || Sys.Main.GeneralProperties.gbGetGeneralProperty(oClientInfo, "Sales_ForceOpenItems", false,0,0);
             //Fincancials nur für KFM
 			if ((Sys.Permissions.Editions.gbCheckDBEditions(oClientInfo, "KFM,WWS16"))|bForceOpenItems)
 			{
