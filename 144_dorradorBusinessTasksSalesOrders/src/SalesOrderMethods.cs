@@ -393,6 +393,8 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 {
                     return false;
                 }
+                if (lProspectID == -1) lProspectID = oSalesOrder.oMember.get_lProp("ProspectID", 0);
+
                 // Template customer search order: prospect, prospect group, division, country,
                 // country group, web shop property.
                 int lCustID = DataMethods.glGetDBValue(oClientInfo, "TemplateCustomer", "tdProspects", "ProspectID=" + lProspectID, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
@@ -2949,7 +2951,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                     return false;
                 }
 
-                cMaxQuantity = cTargetPrice / (decimal)lQuantityCount;
+                cMaxQuantity = (cTargetPrice - cUnDiscountableSum) / (decimal)lQuantityCount;
 
                 foreach (SalesOrderPos oPos in oSalesOrder.Positions)
                 {

@@ -99,4 +99,62 @@ public class SalesOrdersTests
         Assert.True(dorrador.BusinessTasks.Stock.StockReservation.ReservationFunctions.gbDeleteProduct(oClientInfo, lReservationPosID));
         Assert.False(DataMethods.gbDBExists(oClientInfo, "ReservationPosID", "tdStockReservationPositions", "ReservationPosID=" + lReservationPosID));
     }
+
+    [Fact]
+    public void OrderWithoutBookingDateIsBookedInThePeriodOfItsOrderDate()
+    {
+        var oClientInfo = goSession();
+        SalesOrder oOrder = goNewOrder(oClientInfo, 2, 1);
+        oOrder.oMember.set_Prop("OrderDate", System.DateTime.Today);
+        oOrder.oMember.set_Prop("BookingDate", new System.DateTime(0L));
+        int lOrderID = SalesOrderMethodsT.glSaveSalesOrder(oClientInfo, oOrder, true);
+        Assert.True(lOrderID > 0, oClientInfo.oErrors.sErrText() + oOrder.oMember.get_sProp("Message", ""));
+        Assert.Equal(dorrador.Sys.Main.Period.glDate2Period(oClientInfo, System.DateTime.Today),
+            DataMethods.glGetDBValue(oClientInfo, "BookingPeriod", "tdSalesOrders", "OrderID=" + lOrderID));
+    }
+
+    [Fact]
+    public void TargetPriceLeavesTheSumOfTheFixedPositionsOutOfTheSpread()
+    {
+        var oClientInfo = goSession();
+        // 5 at 10 net that get no discount, and 2 at price 0 that do.
+        SalesOrder oOrder = goNewOrder(oClientInfo, 2, 5);
+        foreach (SalesOrderPos oFixed in oOrder.Positions) oFixed.oMember.set_Prop("GetsDiscount", false);
+        var oPos = new SalesOrderPos();
+        Assert.True(oPos.gbNew(oClientInfo, dorrador.BusinessTasks.Sales.Orders.PublicEnums.wfEnumSalesPosTypes.wfSalesPosTypeProduct));
+        Assert.True(SalesOrderPosMethods.gbSetProduct(oClientInfo, oOrder, oPos, 9471, true));
+        oPos.oMember.set_Prop("Quantity", 2m);
+        oPos.oMember.set_Prop("Price", 0m);
+        oPos.oMember.set_Prop("GetsDiscount", true);
+        oOrder.Positions.bAdd(oPos, -1);
+        Assert.True(SalesOrderMethods.gbRecalcOrder(oClientInfo, oOrder));
+        // A net target of 70 leaves 20 for the 2 pieces beside the fixed 50.
+        Assert.True(SalesOrderMethods.gbSetTargetPrice(oClientInfo, oOrder, 70m, false, true), oOrder.oMember.get_sProp("Message", ""));
+        Assert.True(SalesOrderMethods.gbRecalcOrder(oClientInfo, oOrder));
+        Assert.Equal(10m, oPos.oMember["Price", 0m]);
+        Assert.Equal(70m, oOrder.oMember["OrderSumGross", 0m] - oOrder.oMember["TaxSum", 0m]);
+    }
+
+    [Fact]
+    public void CombinationStockCountsWholeSetsOnly()
+    {
+        var oClientInfo = goSession();
+        // 2 pieces of a stock product with 3 in stock per set: 1.5 sets, of which 1 can be built.
+        string sClean = "DELETE FROM tdProductStockInfo WHERE ProductID=1440001;DELETE FROM tdProducts WHERE ProductID=1440001";
+        DataMethods2.glDBExecute(oClientInfo, sClean);
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdProducts (ProductID, ProductNumber, BaseUnit, ProductType) VALUES (1440001, 'P-1440001', 'Stk', 1);" +
+            "INSERT INTO tdProductStockInfo (ProductID, VariantID, DivisionNr, Stock) VALUES (1440001, 0, 0, 3)");
+        var oPos = new SalesOrderPos();
+        Assert.True(oPos.gbNew(oClientInfo, dorrador.BusinessTasks.Sales.Orders.PublicEnums.wfEnumSalesPosTypes.wfSalesPosTypeProduct));
+        oPos.oMember.set_Prop("BaseQuantity", 1m);
+        oPos.oMember.set_Prop("QuantityDecimals", 0);
+        var oComb = new SalesOrderPosComb();
+        oComb.oMember.set_Prop("ProductID", 1440001);
+        oComb.oMember.set_Prop("BaseQuantityS", 2m);
+        oPos.Combinations.Add(oComb, "", -1, -1);
+        decimal cStock = 0;
+        Assert.True(SalesOrderTools.gbGetCombinationsStock(oClientInfo, null, oPos, ref cStock, false));
+        DataMethods2.glDBExecute(oClientInfo, sClean);
+        Assert.Equal(1m, cStock);
+    }
 }
