@@ -873,7 +873,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                         //Mengen aus Storno-Belegen vormerken
                         foreach (SalesOrderPos oPos in cOrder.Positions)
                         {
-                            if (!oPos.oMember.get_bProp("tmpOffer", false) && !oPos.oMember.get_bProp("tmpKeepPos", false) && !oPos.oMember.get_bProp("tmpCompleted", false) && oPos.oMember.get_bProp("tmpReverse", false))
+                            if (!oPos.oMember.get_bProp("tmpOffer", false) && !oPos.oMember.get_bProp("tmpKeepPos", false) && !oPos.oMember.get_bProp("tmpComplete", false) && oPos.oMember.get_bProp("tmpReverse", false))
                             {
                                 if (oOrderType.lStateOutput > 0 && oPos.oMember.get_bProp("tmpReverseDelivery", false))
                                 {
@@ -896,7 +896,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                             if (oPos.oMember.get_bProp("tmpOffer", false) || oPos.oMember.get_bProp("tmpKeepPos", false))
                             {
                             }
-                            else if (oPos.oMember.get_bProp("tmpCompleted", false))
+                            else if (oPos.oMember.get_bProp("tmpComplete", false))
                                 oPos.oMember.set_Prop("tmpRemove", -1);
                             else
                             {

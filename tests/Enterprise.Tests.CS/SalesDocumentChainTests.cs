@@ -108,6 +108,18 @@ public class SalesDocumentChainTests
         }
     }
 
+    [Fact]
+    public void OrderClosedByHandGivesNoDelivery()
+    {
+        var oClientInfo = goSession();
+        gSetUpData(oClientInfo);
+        int lOrder = glSaveOrder(oClientInfo, 2, 2800001, 2, 5);
+        DataMethods2.glDBUpdate(oClientInfo, "tdSalesOrders", "Completed=-1", "OrderID=" + lOrder);
+        // The positions of a completed source document are not taken over.
+        SalesOrder oNext = SalesOrderMethods2.goCreateSalesOrder(oClientInfo, 3, lOrder.ToString(), 2800001);
+        Assert.True(oNext == null || DataTypeFunctions_Sum(oNext) == 0);
+    }
+
     static decimal DataTypeFunctions_Sum(SalesOrder oOrder)
     {
         decimal c = 0;
