@@ -161,9 +161,9 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 // Read again because a before-event handler may have assigned or changed OrderID
                 // on the object. From here on, nOrderID == 0 means "insert".
                 nOrderID = oSalesOrder.oMember.get_lProp("OrderID", 0);
-                // The write permission is checked only for existing records on a final save. A new
+                // The write permission is checked for existing records on every save. A new
                 // order has no entity yet to check against.
-                if (bFinal && nOrderID != 0)
+                if (nOrderID != 0)
                 {
                     if (!EntityPermissions.gbGetEntityWritePermission(oClientInfo, "SalesOrders", nOrderID))
                     {
@@ -205,7 +205,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 }
                 if (!DataTypeFunctions.gbDate(dtOrderDate))
                     oSalesOrder.oMember.set_Prop("BookingDate", oSalesOrder.oMember.get_dtProp("OrderDate", new DateTime(0L)));
-                oSalesOrder.oMember.set_Prop("BookingPeriod", Period.glDate2Period(oClientInfo, dtOrderDate));
+                oSalesOrder.oMember.set_Prop("BookingPeriod", Period.glDate2Period(oClientInfo, oSalesOrder.oMember.get_dtProp("BookingDate", new DateTime(0L))));
                 // Evlt. Liefertermin anpassen bei Final Save
                 if (bFinal)
                 {
