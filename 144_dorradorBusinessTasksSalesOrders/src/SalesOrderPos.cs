@@ -345,6 +345,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                     newComb.oMember.set_Prop("ParentID", 0);
                     newComb.oMember.set_Prop("MainPosQuantity", 0);
                     newComb.oMember.set_Prop("StockPosID", 0);
+                    newComb.oMember.set_Prop("ReservationPosID", 0);
                 }
                 colComb.Add(newComb);
             }
@@ -400,8 +401,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                     newComb.oMember.set_Prop("ParentID", 0);
                     newComb.oMember.set_Prop("MainPosQuantity", 0);
                     newComb.oMember.set_Prop("StockPosID", 0);
-                    // The XML path also zeroes ReservationPosID, which the database path above
-                    // leaves as loaded.
+                    // The XML path also zeroes ReservationPosID, like the database path above.
                     newComb.oMember.set_Prop("ReservationPosID", 0);
                 }
                 colComb.Add(newComb);
@@ -617,10 +617,12 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 }
                 if (bOnlyInfos)
                 {
-                    // Only the keys are reset here; payment fields read from XML keep their
-                    // values.
+                    // Payment state is reset along with the keys, so a copied commission starts
+                    // unpaid with a payment sum of 0.
                     newComm.oMember.set_Prop("CommissionID", 0);
                     newComm.oMember.set_Prop("OrderPosID", 0);
+                    newComm.oMember.set_Prop("PaymentCompleted", 0);
+                    newComm.oMember.set_Prop("PaymentSum", 0);
                 }
                 Commissions.Add(newComm);
             }
