@@ -922,7 +922,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
     }
 
     /// <summary>
-    /// This string is built as "dimensionID-valueID" pairs joined with ";", again without charge
+    /// This string is built as "dimensionID-valueID" pairs joined with "_", again without charge
     /// and serial number dimensions.
     /// </summary>
     private static string msGetVariantMainString(ClientInfo oClientInfo, int lVariantID)
@@ -935,7 +935,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
         if (bFirst)
           bFirst = false;
         else
-          sVariant.bAppend(";");
+          sVariant.bAppend("_");
 
         sVariant.bAppend(oFRs[0].lValue.ToString() + "-" + oFRs[1].lValue.ToString());
 
