@@ -1045,9 +1045,9 @@ namespace dorrador.BusinessTasks.Sales.Orders {
             }
 
 
-            // Rounds up to the position's quantity decimals. Example: 3.5 with 0 decimals gives 4.
+            // Rounds down to the position's quantity decimals. Example: 3.5 with 0 decimals gives 3.
             // If no component is held in stock, the result is 0.
-            cStock = DataTypeFunctions.gcRound(cStockNeed, oPos.oMember.get_lProp("QuantityDecimals", 0), DataTypeFunctions.wfEnumRoundMode.wfRoundAlwaysUp);
+            cStock = DataTypeFunctions.gcRound(cStockNeed, oPos.oMember.get_lProp("QuantityDecimals", 0), DataTypeFunctions.wfEnumRoundMode.wfRoundModeDown);
 
             return true;
 
