@@ -2187,8 +2187,8 @@ namespace dorrador.BusinessTasks.Sales.OrderTools.ZUGFeRD1
 				int lPosType;
 				// Only the first leftover allowance whose basis equals the article sum becomes a
 				// percent discount over all positions. Any further one becomes a plain position.
-				// Once the flag is set it stays true, so later positions also take the discount
-				// branch at 2062.
+				// The flag stays true once set, but only that discount position takes the
+				// discount branch below.
 				if(cBasisAmount == oArtikelSum && !lblSuppressAddPaymentDisc)
 					{
 					lPosType = (int)ZUGFeRDEnums.wfPosType.Discount;
@@ -2206,7 +2206,7 @@ namespace dorrador.BusinessTasks.Sales.OrderTools.ZUGFeRD1
 				lPosCount++;
 				oPos.oMember.set_Prop("name1", oTradeAllowanceCharge.Reason.Value);
 				ZUGFeRDImport.mSetPosPrice(oClientInfo, oPos.oMember, cActualAmount, 1m);
-				if(lblSuppressAddPaymentDisc)
+				if(lPosType == (int)ZUGFeRDEnums.wfPosType.Discount)
 					{
 					if(blChargeIndicator)
 						{
