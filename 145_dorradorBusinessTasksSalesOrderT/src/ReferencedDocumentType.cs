@@ -135,9 +135,9 @@ namespace dorrador.BusinessTasks.Sales.OrderTools.ZUGFeRD1
                 return DateTime.MinValue;
 
             DateTime dtDate;
-            // Only eight-digit yyyyMMdd text parses; text written by SetIssueDateTime in the
-            // sortable "s" format does not and yields MinValue.
-            DateTime.TryParseExact(_issueDateTime, "yyyyMMdd", ZUGFeRDHelper.oCulture, System.Globalization.DateTimeStyles.None, out dtDate);
+            // Text in the sortable "s" format written by SetIssueDateTime parses, as does
+            // eight-digit yyyyMMdd text.
+            DateTime.TryParseExact(_issueDateTime, new string[] { "s", "yyyyMMdd" }, ZUGFeRDHelper.oCulture, System.Globalization.DateTimeStyles.None, out dtDate);
             return dtDate;
         }
 

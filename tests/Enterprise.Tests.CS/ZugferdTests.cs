@@ -79,4 +79,17 @@ public class ZugferdTests
         Assert.Equal(59.5m, DataMethods.gcGetDBValue(oClientInfo, "OrderSumGross", "tdPurchaseOrders", sWhere, 0m));
         Assert.Equal(5m, DataMethods.gcGetDBValue(oClientInfo, "Quantity", "tdPurchaseOrderPos", sWhere, 0m));
     }
+
+    // A delivery note referenced with its date (written in the sortable format) gives the delivery date.
+    [Fact]
+    public void DeliveryNoteReferenceGivesTheDeliveryDate()
+    {
+        var oClientInfo = goSession();
+        SalesOrder oOrder = SalesOrderMethods2.goCreateSalesOrder(oClientInfo, 2, "", 9470);
+        oOrder.oMember.set_Prop("DeliveryDate", System.DateTime.Today);
+        var oDoc = new Document(oClientInfo, oOrder);
+        oDoc.CrossIndustryDocumentType.SpecifiedSupplyChainTradeTransaction.ApplicableSupplyChainTradeDelivery.DeliveryNoteReferencedDocument =
+            new ReferencedDocumentType("L-4711", new System.DateTime(2026, 11, 2));
+        Assert.Equal(new System.DateTime(2026, 11, 2), oDoc.DeliveryDate);
+    }
 }
