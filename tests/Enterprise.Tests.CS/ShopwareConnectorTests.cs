@@ -99,6 +99,23 @@ public class ShopwareConnectorTests
         }
     }
 
+    [Fact]
+    public void V6VariantsAreCreatedUnderTheirParentOnce()
+    {
+        var oClientInfo = goSession("wf00000000-0000-0000-0000-000000000089");
+        using (var oShop = goShop(oClientInfo, 949))
+        {
+            var oAdapter = new dorrador.FrontendApp.ShopConnectorShopware.V6.Adapter.ProductAdapter(new RestService());
+            var oParent = oAdapter.Export(oClientInfo, null, 949, 9481);
+            Assert.True(oParent != null, msLastLog(oClientInfo, 949));
+            Assert.Equal(new[] { "9481-94811", "9481-94812" },
+                oShop.Of("product").Values.Where(p => (string)p["parentId"] == oParent.Id).Select(p => (string)p["productNumber"]).OrderBy(s => s));
+            // Exported again, the shop gets no second copy of a variant.
+            oAdapter.Export(oClientInfo, null, 949, 9481);
+            Assert.Equal(3, oShop.Of("product").Count);
+        }
+    }
+
     /// <summary>An order in the shop of 2 pieces of product P-9471 by the shop customer (null: a guest).</summary>
     static string msPlaceOrder(ShopwareServer.ShopwareServer oShop, string sShopCustomerID)
     {

@@ -200,12 +200,11 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6.Adapter
             oProduct.SalesChannelIds = new List<ProductEntity.Visibility>();
             oProduct.SalesChannelIds.Add(visibility);
 
-            // get_lProp reads ShopProductID as a number. For an ID that is not numeric this check
-            // depends on how get_lProp converts it, unlike the string check used in Export.
-            if (oShopConnectorProduct.oMember.get_lProp("ShopProductID", 0) > 0)
+            // The stored ShopVariantID is checked as a string, like the check used in Export.
+            if (!String.IsNullOrEmpty(oShopConnectorProduct.oMember.get_sProp("ShopVariantID", "")))
             {
                 bIsUpdate = true;
-                oProduct.Id = oShopConnectorProduct.oMember.get_sProp("ShopProductID", "");
+                oProduct.Id = oShopConnectorProduct.oMember.get_sProp("ShopVariantID", "");
             }
             else
             {
@@ -217,7 +216,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6.Adapter
             // Existing variants are left alone when the profile forbids updates. Id is cleared so
             // the caller sees that nothing was sent, and the caller still reads Stock from the
             // result.
-            if (oShopConnectorProduct.oMember.get_lProp("ShopProductID", 0) > 0 &&
+            if (bIsUpdate &&
                  !bUpdateExistingProducts)
             {
                 oProduct.Id = null;
@@ -326,8 +325,8 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6.Adapter
                 // oProduct.Id, which the parent compares against its existing variants.
                 string sShopProductID = returnEntity.ParentId;
                 string sShopVariantID = returnEntity.Id;
-                // After this, oProduct.Id holds the parent ID, not the variant ID.
-                oProduct.Id = sShopProductID;
+                // After this, oProduct.Id holds the variant ID, not the parent ID.
+                oProduct.Id = sShopVariantID;
 
                 oShopConnectorProduct.oMember.set_Prop("ShopProductID", sShopProductID);
                 oShopConnectorProduct.oMember.set_Prop("ShopVariantID", sShopVariantID);
@@ -524,8 +523,8 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6.Adapter
             {
                 bConfigurableProduct = true;
             }
-            // Here the stored ShopProductID is checked as a string. The later skip check reads it
-            // through get_lProp.
+            // Here the stored ShopProductID is checked as a string. The later skip check uses the
+            // resulting bIsUpdate.
             if (!String.IsNullOrEmpty(oShopConnectorProduct.oMember.get_sProp("ShopProductID", "")))
             {
                 bIsUpdate = true;
@@ -566,7 +565,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6.Adapter
 
             // Updates are skipped when the profile disallows them. Id is cleared so the caller
             // sees that nothing was sent.
-            if (oShopConnectorProduct.oMember.get_lProp("ShopProductID", 0) > 0 &&
+            if (bIsUpdate &&
                 !bUpdateExistingProducts)
             {
                 oProduct.Id = null;
@@ -645,7 +644,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6.Adapter
                 // This uploads every document again as new media on each run. Only the
                 // product-media links are compared below.
                 oProduct.Media = moGetProductImages(oClientInfo, lShopID, lProductID, oProduct.Id, sProductMediaFolderID);
-                if (bIsUpdate)
+                if (bIsUpdate && oProduct.Media != null)
                 {
                     SearchResource<ProductEntity.ProductMedia> productMediaResource = new(restService, "product-media");
                     var searchResultProductMedia = productMediaResource.Search(oClientInfo, lShopID, new SearchRequestBody()
@@ -677,7 +676,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6.Adapter
                 }
                 // Positions start at 0 in document order (pd.PosID). For example, 3 images get 0,
                 // 1 and 2, and the cover is the one at 0.
-                if (oProduct.Media.Count() > 0)
+                if (oProduct.Media != null && oProduct.Media.Count() > 0)
                 {
                     int position = 0;
                     foreach (var media in oProduct.Media)
@@ -778,10 +777,12 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6.Adapter
                         try
                         {
                             var variantEntity = VariantExport(oClientInfo, oProduct, lProductProfileID, lProductID, rec.get_Item("VariantID").lValue);
-                            exportedVariants.Add(variantEntity);
+                            // A variant skipped because updates are off comes back without an Id
+                            // and is neither linked nor compared.
+                            if (variantEntity.Id != null) exportedVariants.Add(variantEntity);
                             // stock is summed but not used. The parent stock below is computed
                             // again by gcGetProductAvailableStock for variant 0.
-                            stock += variantEntity.Stock.Value;
+                            stock += variantEntity.Stock.GetValueOrDefault();
                         }
                         catch (Exception e)
                         {
@@ -821,7 +822,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6.Adapter
                         List<ProductEntity> oVariants = resource.GetVariants(oClientInfo, lShopID, oProduct.Id);
                         //create list of variants that need to be created
                         List<ProductEntity> missing = new();
-                        foreach (var oVariantProduct in oVariants)
+                        foreach (var oVariantProduct in exportedVariants)
                         {
                             if (!oVariants.Any(x => x.Id == oVariantProduct.Id))
                             {
@@ -832,7 +833,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6.Adapter
                         foreach (var variant in oVariants)
                         {
                             // exportedVariants holds the entities returned by VariantExport, whose
-                            // Id was set to the parent ID. Comparisons here therefore use those
+                            // Id was set to the variant ID. Comparisons here therefore use those
                             // IDs.
                             if (!exportedVariants.Any(o => o.Id == variant.Id))
                             {
@@ -866,9 +867,9 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6.Adapter
             List<ProductEntity.ProductMedia> entities = new List<ProductEntity.ProductMedia>();
 
             List<MediaEntity> medias = moGetProductMedia(oClientInfo, lShopID, lProductID, sProductMediaFolderID);
-            // moGetProductMedia returns null both for no images and on error. Both cases give an
-            // empty list here.
-            if (medias == null) return entities;
+            // moGetProductMedia returns an empty list for no images and null on error, which is
+            // passed on, so the shop's images are kept.
+            if (medias == null) return null;
 
             foreach (var entity in medias)
             {
@@ -1173,7 +1174,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6.Adapter
                 Recordset productImages = DataMethods.grsGetDBRecordset(oClientInfo,
                                                                fields, tables, where, "", "pd.PosID",
                                                              PublicEnums.wfEnumDataSources.wfDataSourceData);
-                if (productImages.EOF) return null;
+                if (productImages.EOF) return new List<MediaEntity>();
 
                 entities = new List<MediaEntity>();
                 while (!productImages.EOF)
@@ -1210,10 +1211,11 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6.Adapter
                                 }
                             }
                             mediaResource.Delete(oClientInfo, lShopID, mediaId);
+                            mediaId = mediaIDByFilename;
                         }
                     }
-                    // The returned ID is always the new mediaId, even after the duplicate branch
-                    // has deleted that entry.
+                    // The returned ID is the new mediaId, or the existing media's ID after the
+                    // duplicate branch has deleted the new entry.
                     MediaEntity entity = new MediaEntity()
                     {
                         Id = mediaId,
