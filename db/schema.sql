@@ -5103,7 +5103,8 @@ CREATE TABLE IF NOT EXISTS tdSCShopLanguages (ShopID integer NOT NULL, LanguageI
 CREATE TABLE IF NOT EXISTS tdSCShopTaxTypes (ShopID integer NOT NULL, Taxation integer NOT NULL, ShopTaxType varchar(50));
 CREATE TABLE IF NOT EXISTS tdSCOrderStates (ShopID integer NOT NULL, OrderState integer NOT NULL, ShopOrderState varchar(50));
 CREATE TABLE IF NOT EXISTS tdSCProductProfiles (ProductProfileID integer PRIMARY KEY, ShopID integer NOT NULL DEFAULT 0,
-  PriceListID integer NOT NULL DEFAULT 0, LanguageID varchar(10));
+  PriceListID integer NOT NULL DEFAULT 0, LanguageID varchar(10),
+  UpdateExistingProducts smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdSCProductProfileProperties (ProductProfileID integer NOT NULL, PropertyName varchar(100) NOT NULL, PropertyValue varchar(500),
   PRIMARY KEY (ProductProfileID, PropertyName));
 -- 097 (issue 27): a profile's field assignments (copied with a copied profile, SCProductProfiles) and its name.

@@ -334,7 +334,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
                 {
                     entityToExport.Media = moGetProductImages(oClientInfo, lShopID, lProductID, lVariantID, entityToExport.Id, "");
 
-                    if (bIsUpdate)
+                    if (bIsUpdate && entityToExport.Media != null)
                     {
                         // On update the product's current media rows are fetched to compare them
                         // with the freshly built list.
@@ -369,7 +369,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
 
                     // Positions run 1..n in list order, e.g. three rows get 1, 2, 3. The first row
                     // becomes the cover.
-                    if (entityToExport.Media.Count() > 0)
+                    if (entityToExport.Media != null && entityToExport.Media.Count() > 0)
                     {
                         int iLocalPosition = 1;
 
@@ -726,7 +726,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
             
 
             // Update all parameters?
-            if (oShopConnectorProduct.oMember.get_lProp("ShopProductID", 0) > 0 && !bUpdateData)
+            if (bIsUpdate && !bUpdateData)
             {
                 entityToExport.Id = null;
                 ShopConnectorGeneral.CreateLogEntry(oClientInfo, "Artikelupdate nicht aktiv (" + sProductNumber + ")", null, lShopID, wfEnumEventLogEntryTypes.Error);
@@ -916,7 +916,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
                     // folder.
                     entityToExport.Media = moGetProductImages(oClientInfo, lShopID, lProductID, entityToExport.Id, mediaFolderId);
 
-                    if (bIsUpdate)
+                    if (bIsUpdate && entityToExport.Media != null)
                     {
                         SearchResource<ProductEntity.ProductMedia> oMemberResource = new SearchResource<ProductEntity.ProductMedia>(restService, ProductEntity.ProductMedia.apiPath);
                         SearchSuccess<ProductEntity.ProductMedia> oMembers = oMemberResource.Search(oClientInfo, lShopID, new SearchRequestBody() { Filter = new List<Filter> { new EqualsFilter<string> ( "productId", entityToExport.Id) } });
@@ -940,7 +940,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
                     }
 
                     // Positions run 1..n in list order, and the first row becomes the cover.
-                    if (entityToExport.Media.Count() > 0)
+                    if (entityToExport.Media != null && entityToExport.Media.Count() > 0)
                     {
                         int iLocalPosition = 1;
 
@@ -1110,7 +1110,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
                                 if (oV != null)
                                 {
                                     variants.Add(oV);
-                                    iConfigSuccess += oV.Stock.Value;
+                                    iConfigSuccess += oV.Stock.GetValueOrDefault();
                                 }
                             }
                             catch (Exception ex)
@@ -1129,7 +1129,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
                         {
                             // One configurator setting per distinct option id over all exported
                             // variants. IDOnlyComparer decides which ids count as equal.
-                            var distinctObjects = variants.SelectMany(v => v.OptionIds).Distinct(new IDOnlyComparer());
+                            var distinctObjects = variants.SelectMany(v => v.OptionIds ?? Enumerable.Empty<IDOnly>()).Distinct(new IDOnlyComparer());
                             foreach (IDOnly optionIds in distinctObjects)
                             {
                                 try
@@ -1226,14 +1226,14 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
         private List<ProductEntity.ProductMedia> moGetProductImages(ClientInfo oClientInfo, int lShopID, int lProductID, int lVariantID, string sShopProductId, string sProductMediaFolderID)
         {
             // Wraps each uploaded media item in a product media row with its own new id. Without
-            // media the result is an empty list, never null.
+            // media the result is an empty list; null means an upload step failed.
             List<ProductEntity.ProductMedia> oMediaDict = new List<ProductEntity.ProductMedia>();
 
             // Vorschaubilder bestimmen
             List<MediaEntity> oMedia = moGetProductMedia(oClientInfo, lShopID, lProductID, lVariantID, sProductMediaFolderID);
-            // null means no media was found or an upload step failed.
+            // null means an upload step failed.
             if (oMedia == null)
-                return oMediaDict;
+                return null;
 
             foreach (MediaEntity media in oMedia)
             {
@@ -1679,8 +1679,8 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
                     oRs = DataMethods.grsGetDBRecordset(oClientInfo, gsProductTableFields, gsProductTables, gsWhereClause, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 }
 
-                // null, not an empty list, signals "no pictures".
-                if (oRs.EOF) return null;
+                // An empty list signals "no pictures"; null is kept for failures.
+                if (oRs.EOF) return new List<MediaEntity>();
 
                 oMedia = new List<MediaEntity>();
                 
@@ -1741,6 +1741,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
 
                              //delete new file
                             oMediaResource.Delete(oClientInfo, lShopID, sShopMediaId);
+                            sShopMediaId = sShopExistingMediaId;
                         }
                     }
 
@@ -2010,7 +2011,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
             {
                 gsSKU = DataMethods.gsGetDBValue(oClientInfo, "ProductNumber", "tdProducts", "ProductID=" + lProductID.ToString(), "",
                         PublicEnums.wfEnumDataSources.wfDataSourceData);
-                sShopProductID = DataMethods.gsGetDBValue(oClientInfo, "ShopProductID", "tdSCProducts", "ProductID=" + lProductID.ToString(), "",
+                sShopProductID = DataMethods.gsGetDBValue(oClientInfo, "ShopProductID", "tdSCProducts", "ProductID=" + lProductID.ToString() + " AND VariantID=0 AND ShopID=" + lShopID.ToString(), "",
                         PublicEnums.wfEnumDataSources.wfDataSourceData);
             }
             else
@@ -2018,7 +2019,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
                 // This SKU is only used in the log line, e.g. product 12 and variant 3 give
                 // "12-3".
                 gsSKU = lProductID.ToString() + "-" + lVariantID.ToString();
-                sShopProductID = DataMethods.gsGetDBValue(oClientInfo, "ShopVariantID", "tdSCProducts", "ProductID=" + lProductID.ToString(), "",
+                sShopProductID = DataMethods.gsGetDBValue(oClientInfo, "ShopVariantID", "tdSCProducts", "ProductID=" + lProductID.ToString() + " AND VariantID=" + lVariantID.ToString() + " AND ShopID=" + lShopID.ToString(), "",
                         PublicEnums.wfEnumDataSources.wfDataSourceData);
             }
             ShopConnectorGeneral.CreateLogEntry(oClientInfo, "Update SKU: " + gsSKU, null, lShopID, dorrador.Sys.Tools.wfEnumEventLogEntryTypes.Information);
