@@ -74,9 +74,11 @@ namespace dorrador.BusinessTasks.Stock.StockInventory
                 }
                 catch(Exception e)
                 {
-                    // If this lookup throws, the error is only logged and the cancel goes on as if
-                    // no session existed.
+                    // If this lookup throws, the error is logged, the transaction is rolled back
+                    // and the cancel is refused.
                     oClientinfo.LogSysEvent("Inventursession konnte nicht bei der Inventur nicht abgefragt werden. Fehler:" + e.Message);
+                    oClientinfo.oDataConn.gbRollbackTrans(oClientinfo);
+                    return str[1];
                 }
 
                 // The stock lock is released inside the same transaction, so a later failed delete
