@@ -238,6 +238,7 @@ namespace dorrador.BusinessTasks.Stock.StockInventory
             var sUnitBME = DataMethods.gsGetDBValue(oClientinfo, "BaseUnit", "tdProducts", "ProductID=" + lProductID.ToString());
             decimal cFaktor = 0;
             bool bIsTarget = false;
+            decimal cPriceBase = cPrice;
 
             oSessPos = new StockSessionPos();
             var oSessProps = oSessPos.oProperties;
@@ -334,13 +335,13 @@ namespace dorrador.BusinessTasks.Stock.StockInventory
                 oSessProps1.set_Prop("ProductInfo", sProductInfo);
 
                 cQuantityFinal = cVarQuantity;
-                // The conversion flag is forced to true before the call, and the already converted
-                // price from the first position is multiplied again by the factor.
+                // The conversion flag is forced to true before the call, and the incoming base
+                // price is converted again in the direction the conversion reports.
                 if (sUnit != sUnitBME) // Preis umrechnen
                 {
                     bool bTarget = true;
                     ProductUnit.gbGetUnitConversion(oClientinfo, lProductID, ref cFaktor, ref bTarget, sUnitBME, sUnit, sUnitBME);
-                    cPrice = cPrice * cFaktor;
+                    cPrice = bTarget ? cPriceBase / (cFaktor == 0 ? 1 : cFaktor) : cPriceBase * cFaktor;
 
                 }
                 oSessProps1.set_Prop("Quantity", cQuantityFinal);
