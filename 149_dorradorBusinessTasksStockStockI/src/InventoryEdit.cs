@@ -87,6 +87,7 @@ namespace dorrador.BusinessTasks.Stock.StockInventory
 						else
 						{
 							sUpdate = "BalanceCount=null";
+							cBalanceCount = 0;
 							bBalanceCountSet = false;
 						}
 						
