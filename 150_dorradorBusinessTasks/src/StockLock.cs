@@ -368,12 +368,13 @@ namespace dorrador.BusinessTasks
 				        sClause = "";
 				        sTable = "tdProducts as p";
 
-				        // An empty bound is still passed to gsClauseAnd. How an empty operand is
-				        // handled depends on that helper.
-				        sClause = DataTools.gsClauseAnd(sClause,
-				            " p.ProductNumber <= " + DataTools.gsStr2Sql(sProductNumberTo));
-				        sClause = DataTools.gsClauseAnd(sClause,
-				            " p.ProductNumber >= " + DataTools.gsStr2Sql(sProductNumberFrom));
+				        // An empty bound adds no condition, so that end of the range stays open.
+				        if (Extensions.bIsNotNullOrEmpty(sProductNumberTo))
+				            sClause = DataTools.gsClauseAnd(sClause,
+				                " p.ProductNumber <= " + DataTools.gsStr2Sql(sProductNumberTo));
+				        if (Extensions.bIsNotNullOrEmpty(sProductNumberFrom))
+				            sClause = DataTools.gsClauseAnd(sClause,
+				                " p.ProductNumber >= " + DataTools.gsStr2Sql(sProductNumberFrom));
 				        // The group filter is applied only when the group name resolved to a tree.
 				        // An unknown group adds no product restriction here.
 				        if (Extensions.bIsNotNullOrEmpty(sProductGroupTree))
@@ -523,10 +524,12 @@ namespace dorrador.BusinessTasks
 			            var sClause = "";
 			            var sTable = "tdProducts as p";
 
-			            sClause = DataTools.gsClauseAnd(sClause,
-			                " p.ProductNumber <= " + DataTools.gsStr2Sql(sProductIDTo));
-			            sClause = DataTools.gsClauseAnd(sClause,
-			                " p.ProductNumber >= " + DataTools.gsStr2Sql(sProductIDFrom));
+			            if (Extensions.bIsNotNullOrEmpty(sProductIDTo))
+			                sClause = DataTools.gsClauseAnd(sClause,
+			                    " p.ProductNumber <= " + DataTools.gsStr2Sql(sProductIDTo));
+			            if (Extensions.bIsNotNullOrEmpty(sProductIDFrom))
+			                sClause = DataTools.gsClauseAnd(sClause,
+			                    " p.ProductNumber >= " + DataTools.gsStr2Sql(sProductIDFrom));
 
 			            var rs = DataMethods.grsGetDBRecordset(oClientInfo, "p.ProductID", sTable, sClause);
 

@@ -58,4 +58,16 @@ public class StockLockTests
         Assert.False(Lock.gbLocked(oClientInfo, "", 9102, 9202));
         Lock.gbResetLock(oClientInfo, 9201, "Products");
     }
+
+    // A range with only one bound given stays open at the other end.
+    [Fact]
+    public void ProductLockWithOneBoundLeavesTheOtherEndOpen()
+    {
+        var oClientInfo = goPrepare();
+        Assert.NotEqual(0, Lock.glSetLock(oClientInfo, 9201, "Products", "INVENTORY", 0, "SL-9202", "", "*"));
+
+        Assert.True(Lock.gbLocked(oClientInfo, "", 9102, 9202));
+        Assert.False(Lock.gbLocked(oClientInfo, "", 9102, 9201));
+        Lock.gbResetLock(oClientInfo, 9201, "Products");
+    }
 }
