@@ -588,7 +588,17 @@ namespace dorrador.BusinessTasks.Stock.StockMain
             // taken off here. When it is nonzero, gcGetProductStock has already taken it off.
             // Either way it is subtracted exactly once.
             if (GeneralProperties.glGetGeneralProperty(oClientInfo, "SalesShowStockWithoutLocked", 0) == 0)
-                cStock = cStock - gcGetWarehouseStockNoDispo(oClientInfo, lProductID, lVariantID, lDivisionNr);
+            {
+                decimal cNoDispo = gcGetWarehouseStockNoDispo(oClientInfo, lProductID, lVariantID, lDivisionNr);
+                if (sUnit.bIsNotNullOrEmpty())
+                {
+                    string sUnitRelNoDispo = "";
+                    decimal cRelNoDispo = 0;
+                    int lFoundTypeNoDispo = 4;
+                    ProductUnit.gbConvertToTargetUnit(oClientInfo, cNoDispo, sUnit, lProductID, ref cNoDispo, ref sUnitRelNoDispo, ref cRelNoDispo, ref lFoundTypeNoDispo);
+                }
+                cStock = cStock - cNoDispo;
+            }
             
             // Planned quantities carry their own sign, so subtracting their sum from stock gives
             // what stays available. Example: stock 100 and planning rows +30 and -10 give a sum of

@@ -100,6 +100,30 @@ public class StockMovementTests
         Assert.Equal(-2m, gcStock(oClientInfo, 9523, 9522));
     }
 
+    // The available stock in another unit is the available stock in the base unit converted.
+    [Fact]
+    public void AvailableStockInAnotherUnitIsTheBaseQuantityConverted()
+    {
+        var oClientInfo = goPrepare(9526);
+        DataMethods2.glDBDelete(oClientInfo, "tdProductUnits", "ProductID=9526");
+        DataMethods2.glDBDelete(oClientInfo, "tdProducts", "ProductID=9526");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdProducts (ProductID, ProductNumber, BaseUnit, ProductType, StockWithDrawalProcedure) VALUES (9526, 'P-9526', 'Stk', 0, 1)");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdProductUnits (ProductID, Unit, UnitConversion, UnitDecimals) VALUES (9526, 'Ktn', 10, 2)");
+        try
+        {
+            Assert.True(gbBook(oClientInfo, 95261, 1, 9526, 9521, 20m, 1m));
+            oClientInfo = goSession();
+            Assert.Equal(dorrador.BusinessTasks.Stock.StockMain.StockProductInfo.gcGetProductAvailableStock(oClientInfo, 9526, 0, ""),
+                dorrador.BusinessTasks.Stock.StockMain.StockProductInfo.gcGetProductAvailableStock(oClientInfo, 9526, 0, "Ktn") * 10);
+        }
+        finally
+        {
+            goPrepare(9526);
+            DataMethods2.glDBDelete(oClientInfo, "tdProductUnits", "ProductID=9526");
+            DataMethods2.glDBDelete(oClientInfo, "tdProducts", "ProductID=9526");
+        }
+    }
+
     [Fact]
     public void ALockedWarehouseIsNotWithdrawnFrom()
     {
