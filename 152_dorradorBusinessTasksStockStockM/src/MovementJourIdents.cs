@@ -171,7 +171,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                 if (oTemp.lStockWarehouseIDStock == 0) oTemp.lStockWarehouseIDStock = DataMethods.glGetDBValue(oStockInfo.oClientInfo,
                 "tdStockSerialNumbers.StockWarehouseID",
                 "tdStockSerialNumbers    inner join tdStockWarehouses        inner join tdStockMain        on tdStockMain.StockMainID = tdStockWarehouses.StockMainID   on tdStockWarehouses.StockWarehouseID = tdStockSerialNumbers.StockWarehouseID",
-                "ProductID=" + oStockInfo.lCurrentProductID.ToString() + "and identgroup=" + oTemp.lIdentGroup.ToString(),
+                "ProductID=" + oStockInfo.lCurrentProductID.ToString() + " and identgroup=" + oTemp.lIdentGroup.ToString(),
                 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 
