@@ -337,6 +337,9 @@ namespace dorrador.BusinessTasks.Stock.StockMovement {
             // never used, and the third is handed on as the warehouse list.
             asIDs = StringFunctions.Split(oStockInfo.sPossibleIDsToAdd, ";");
             for (i = 0;  i  <= BasicFunctions.UBound(asIDs);  i++) {
+                if (string.IsNullOrEmpty(asIDs[i])) {
+                    continue;
+                }
                 //Bestand versuchen
                 asID = StringFunctions.Split(asIDs[i], ":");
                 lStockMainID = DataTypeFunctions.glCInt(asID[0]);
@@ -380,10 +383,12 @@ namespace dorrador.BusinessTasks.Stock.StockMovement {
             decimal cQuantityRemoved;
 
             // Each entry has the form StockMainID:WarehouseID:WarehouseIDs with the warehouse IDs
-            // joined by "_"; an empty list still yields one element, which must parse without
-            // failing.
+            // joined by "_"; an empty list still yields one empty element, which is skipped.
             asIDs = StringFunctions.Split(oStockInfo.sPossibleIDsToRemove, ";");
             for (i = 0;  i  <= BasicFunctions.UBound(asIDs);  i++) {
+                if (string.IsNullOrEmpty(asIDs[i])) {
+                    continue;
+                }
                 //Bestand versuchen
                 asID = StringFunctions.Split(asIDs[i], ":");
                 lStockMainID = DataTypeFunctions.glCInt(asID[0]);
