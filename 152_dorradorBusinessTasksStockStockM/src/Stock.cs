@@ -932,7 +932,10 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
 
                 // wenn beider Strings nicht identisch, Wertungsfindung anstoßen (bRecalcWarehouse)
                 if (sOldWarehouseDivisions != sNewWarehouseDivisions)
-                    moValuation.bRecalcWarehouse(oStockInfo.oClientInfo, lWarehouseDevice, -1, false);
+                {
+                    if (!moValuation.bRecalcWarehouse(oStockInfo.oClientInfo, lWarehouseDevice, -1, false))
+                        return false;
+                }
                 return true;
             }
             else
