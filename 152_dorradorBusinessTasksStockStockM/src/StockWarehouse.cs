@@ -410,7 +410,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                                     NativeRecordset rs = DataMethods.grsGetDBRecordset(oStockInfo.oClientInfo, "BaseQuantity,MainVariantID", "tdStockReservationPositionVariants", "ReservationPosID=" + oStockInfo.lNewReservationPosID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                                     while (!rs.EOF)
                                     {
-                                        cReservationAssignQuantity = DataMethods.glGetDBValue(oStockInfo.oClientInfo, "sum(tdStockReservationAssignStocks.QuantityRemoved)", "tdStockReservationPosAssignments " +
+                                        cReservationAssignQuantity = DataMethods.gcGetDBValue(oStockInfo.oClientInfo, "sum(tdStockReservationAssignStocks.QuantityRemoved)", "tdStockReservationPosAssignments " +
                                                                             "LEFT JOIN tdStockReservationAssignStocks on tdStockReservationAssignStocks.ReservationPosAssignID = tdStockReservationPosAssignments.ReservationPosAssignID " +
                                                                             "left join  tdProductVariants on tdProductVariants.VariantID = tdStockReservationAssignStocks.VariantID", "ReservationPosID=" + oStockInfo.lNewReservationPosID + " AND (tdProductVariants.MainVariantID=" + rs.get_Item("MainVariantID").lValue
                                                                             + " OR tdProductVariants.VariantID=" + rs.get_Item("MainVariantID").lValue + ")", 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
