@@ -307,8 +307,9 @@ namespace dorrador.BusinessTasks.Stock.StockReservation
             // removed and committed only if every position deletes; any failure rolls back
             // everything.
             oClientInfo.oDataConn.gbBeginTrans(oClientInfo);
-            // Only positions already loaded into oPositions are deleted here. If they were never
-            // loaded the list is empty and only the header row is deleted.
+            // The positions are reloaded from the database first, so every stored position is
+            // deleted even if they were never loaded.
+            bLoadPosititions(oClientInfo);
             foreach(ReservationPosition oReservPos in oPositions)
             {
                 if(!oReservPos.bDelete(oClientInfo))
