@@ -331,7 +331,17 @@ namespace dorrador.BusinessTasks.Stock.StockReservation
 				{
                     ReservationPosVariant oResPosVariant;
                     oResPosVariant = oReservationPosition.oVariants["ID" + lMainVariantID.ToString()];
-					// oResPosVariant is not checked for null here, unlike the lookup above.
+					// An unknown variant ID cancels the assignment and rolls back the transaction.
+					if (oResPosVariant == null)
+					{
+						oClientInfo.oErrors.bAdd(Sys.Main.Dictionary.gsTranslate(oClientInfo, "Fehler beim Lesen der Reservierungsposition"));
+						if (!oClientInfo.oDataConn.gbRollbackTrans(oClientInfo))
+						{
+							oClientInfo.oErrors.bAdd(Sys.Main.Dictionary.gsTranslate(oClientInfo, "Die Transaktion konnte nicht zurückgesetzt werden"));
+							return false;
+						}
+						return false;
+					}
 					cAssignedDefaultVariant = oResPosVariant.cQuantityAssigned(oClientInfo);
 				}
 				
@@ -489,6 +499,8 @@ namespace dorrador.BusinessTasks.Stock.StockReservation
 					else
 					{
 						lMainVariantID = DataMethods.glGetDBValue(oClientInfo, "MainVariantID", "tdProductVariants","VariantID=" + lVariantID.ToString());
+						// The cap is stored under the main variant, or under the variant itself when it has none.
+						int lCapVariantID = lMainVariantID != 0 ? lMainVariantID : lVariantID;
 						
 						// A variant without its own main variant falls back to the one passed in
 						// by the caller.
@@ -503,8 +515,8 @@ namespace dorrador.BusinessTasks.Stock.StockReservation
 							"tdStockReservationPositions.ReservationPosID=" + lReservationPosID.ToString() + " AND tdStockReservationPositions.ProductID=" + lProductID.ToString() + " AND tdProductVariants.MainVariantID = " + lMainVariantID.ToString());
 						
 						// Max-Menge ermitteln
-						if (DataMethods.gbDBExists(oClientInfo, "BaseQuantity", "tdStockReservationPositionVariants", "ReservationPosID = " + lReservationPosID.ToString() + " AND MainVariantID = " + lVariantID.ToString()))
-							cMaxBaseQuantity = DataMethods.gcGetDBValue(oClientInfo, "BaseQuantity", "tdStockReservationPositionVariants", "ReservationPosID = " + lReservationPosID.ToString() + " AND MainVariantID = " + lVariantID.ToString());
+						if (DataMethods.gbDBExists(oClientInfo, "BaseQuantity", "tdStockReservationPositionVariants", "ReservationPosID = " + lReservationPosID.ToString() + " AND MainVariantID = " + lCapVariantID.ToString()))
+							cMaxBaseQuantity = DataMethods.gcGetDBValue(oClientInfo, "BaseQuantity", "tdStockReservationPositionVariants", "ReservationPosID = " + lReservationPosID.ToString() + " AND MainVariantID = " + lCapVariantID.ToString());
 						else if (DataMethods.gbDBExists(oClientInfo, "BaseQuantity", "tdStockReservationPosAssignments", "ReservationPosID = " + lReservationPosID.ToString() + " AND VariantID = " + lVariantID.ToString()))
 							cMaxBaseQuantity = DataMethods.gcGetDBValue(oClientInfo, "BaseQuantity", "tdStockReservationPosAssignments", "ReservationPosID = " + lReservationPosID.ToString() + " AND VariantID = " + lVariantID.ToString());
 						else if (DataMethods.gbDBExists(oClientInfo, "BaseQuantity", "tdStockReservationPositions", "ReservationPosID = " + lReservationPosID.ToString() + " AND ProductID = " + lProductID.ToString()))
@@ -685,7 +697,7 @@ namespace dorrador.BusinessTasks.Stock.StockReservation
 						if (cPossible > 0)
 						{
 							DataMethods2.glDBUpdate(oClientInfo, "tdStockReservationAssignStocks","BaseQuantity=BaseQuantity - " + DataTypeFunctions.Str(cAssignQuant),
-						                        "StockWarehouseID=" + rsDBRecordset.get_Item("StockWarehouseID").lValue.ToString() + "and ReservationPosAssignID=" + rsDBRecordset.get_Item("ReservationPosAssignID").lValue.ToString());
+						                        "StockWarehouseID=" + rsDBRecordset.get_Item("StockWarehouseID").lValue.ToString() + " and ReservationPosAssignID=" + rsDBRecordset.get_Item("ReservationPosAssignID").lValue.ToString());
 							
 							cSubQuantity -= cAssignQuant;
 						}
@@ -1318,11 +1330,11 @@ namespace dorrador.BusinessTasks.Stock.StockReservation
 			sXml = sXml + "</ProductID>";
 			
 			sXml = sXml + "<ProductNumber>";
-			sXml = sXml + sProductNumber;
+			sXml = sXml + System.Security.SecurityElement.Escape(sProductNumber);
 			sXml = sXml + "</ProductNumber>";
 			
 			sXml = sXml + "<Matchcode>";
-			sXml = sXml + sMatchcode;
+			sXml = sXml + System.Security.SecurityElement.Escape(sMatchcode);
 			sXml = sXml + "</Matchcode>";
 			
 			sXml = sXml + "<Quantity>";

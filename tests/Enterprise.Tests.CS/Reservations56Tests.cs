@@ -92,4 +92,31 @@ public class Reservations56Tests : IClassFixture<AspSystemTests.WebApp>
             else GeneralProperties.gbSetGeneralProperty(oClientInfo, "UseReservation", sUseReservation);
         }
     }
+
+    // An assignment for a variant the position lacks is refused, and a reservation loaded without
+    // its positions is deleted with them.
+    [Fact]
+    public void UnknownVariantIsRefusedAndTheReservationDeletedWithItsPositions()
+    {
+        var oClientInfo = goSession();
+        string sPositions = "ReservationID IN (SELECT ReservationID FROM tdStockReservations WHERE AddressID=56002)";
+        string[] asCleanUp = { "DELETE FROM tdProductPlanning WHERE OrderPosID IN (SELECT ReservationPosID FROM tdStockReservationPositions WHERE " + sPositions + ")",
+            "DELETE FROM tdStockReservationPositions WHERE " + sPositions, "DELETE FROM tdStockReservations WHERE AddressID=56002",
+            "DELETE FROM tdProducts WHERE ProductID=56003" };
+        Exec(oClientInfo, asCleanUp);
+        Exec(oClientInfo, "INSERT INTO tdProducts (ProductID, ProductNumber, BaseUnit) VALUES (56003, 'P56-03', 'Stk')");
+        try
+        {
+            int lPosID = ReservationFunctions.glInsertProduct(oClientInfo, 56002, 56003, 0, "");
+            Assert.False(ReservationFunctions.gbAssignReservation(oClientInfo, lPosID, 9521, 56099, ""));
+
+            var oReservation = new Reservation();
+            Assert.True(oReservation.bLoad(oClientInfo, DataMethods.glGetDBValue(oClientInfo, "ReservationID", "tdStockReservationPositions", "ReservationPosID=" + lPosID)) && oReservation.bDelete(oClientInfo), oClientInfo.oErrors.sErrText());
+            Assert.Equal(0, DataMethods.glGetDBCount(oClientInfo, "tdStockReservationPositions", "ReservationPosID=" + lPosID));
+        }
+        finally
+        {
+            Exec(oClientInfo, asCleanUp);
+        }
+    }
 }
