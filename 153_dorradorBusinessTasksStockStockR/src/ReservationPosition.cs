@@ -234,9 +234,9 @@ namespace dorrador.BusinessTasks.Stock.StockReservation
                 // derived from it.
                 ProductUnits.ProductUnit.gbConvertToBaseUnit(oClientInfo, oMember.get_cProp("Quantity", 0), oMember.get_sProp("Unit", ""), oMember.get_lProp("ProductID"), ref cBaseQuantity);
                 oMember.set_Prop("BaseQuantity", cBaseQuantity);
-                // Loads with quantities 0. Only the variant with ID 0 receives the new base
+                // Loads with the stored quantities. Only the variant with ID 0 receives the new base
                 // quantity below, and the others are not saved here.
-                mbLoadVariants(oClientInfo);
+                mbLoadVariants(oClientInfo, true);
                 if (oVariants.lCount() > 0)
                 {
                     // Variant 0 is the single placeholder variant that bInsert creates for
@@ -339,7 +339,8 @@ namespace dorrador.BusinessTasks.Stock.StockReservation
                 oVariantInfo = new VariantInfo();
                 oVariantInfo.bSetXml(oMember.get_sProp("VariantInfo", ""));
                 // With variant XML, the selected total overrides any entered quantity.
-                oMember.set_Prop("Quantity", oVariantInfo.oMember.get_sProp("QuantitySelected", ""));
+                oMember.set_Prop("BaseQuantity", oVariantInfo.oMember.get_sProp("QuantitySelected", ""));
+                oMember.set_Prop("Quantity", 0);
             }
             // A non-zero Quantity wins and BaseQuantity is derived from it. Only when Quantity is
             // 0 is it derived back from BaseQuantity.
@@ -388,7 +389,7 @@ namespace dorrador.BusinessTasks.Stock.StockReservation
                 oVariant = new ReservationPosVariant();
                 oVariant.oMember.set_Prop("ReservationPosID", oMember.get_lProp("ReservationPosID"));
                 oVariant.oMember.set_Prop("MainVariantID", 0);
-                oVariant.oMember.set_Prop("BaseQuantity", oMember.get_cProp("Quantity", 0));
+                oVariant.oMember.set_Prop("BaseQuantity", oMember.get_cProp("BaseQuantity", 0));
                 oVariants.bAdd(oVariant);
                 if (!oVariant.bInsert(oClientInfo))
                     return false;

@@ -93,26 +93,37 @@ public class Reservations56Tests : IClassFixture<AspSystemTests.WebApp>
         }
     }
 
-    // An assignment for a variant the position lacks is refused, and a reservation loaded without
-    // its positions is deleted with them.
+    // An assignment for a variant the position lacks is refused, a position entered in another unit
+    // keeps the base quantity on its variant, and a reservation loaded without its positions is
+    // deleted with them.
     [Fact]
-    public void UnknownVariantIsRefusedAndTheReservationDeletedWithItsPositions()
+    public void UnknownVariantIsRefusedAndPositionsKeepTheirBaseQuantity()
     {
         var oClientInfo = goSession();
         string sPositions = "ReservationID IN (SELECT ReservationID FROM tdStockReservations WHERE AddressID=56002)";
-        string[] asCleanUp = { "DELETE FROM tdProductPlanning WHERE OrderPosID IN (SELECT ReservationPosID FROM tdStockReservationPositions WHERE " + sPositions + ")",
+        string[] asCleanUp = { "DELETE FROM tdStockReservationPositionVariants WHERE ReservationPosID IN (SELECT ReservationPosID FROM tdStockReservationPositions WHERE " + sPositions + ")",
+            "DELETE FROM tdProductPlanning WHERE OrderPosID IN (SELECT ReservationPosID FROM tdStockReservationPositions WHERE " + sPositions + ")",
             "DELETE FROM tdStockReservationPositions WHERE " + sPositions, "DELETE FROM tdStockReservations WHERE AddressID=56002",
-            "DELETE FROM tdProducts WHERE ProductID=56003" };
+            "DELETE FROM tdProductDimensions WHERE ProductID=56003", "DELETE FROM tdProductUnits WHERE ProductID=56003", "DELETE FROM tdProducts WHERE ProductID=56003" };
         Exec(oClientInfo, asCleanUp);
-        Exec(oClientInfo, "INSERT INTO tdProducts (ProductID, ProductNumber, BaseUnit) VALUES (56003, 'P56-03', 'Stk')");
+        Exec(oClientInfo, "INSERT INTO tdProducts (ProductID, ProductNumber, BaseUnit) VALUES (56003, 'P56-03', 'Stk')",
+            "INSERT INTO tdProductDimensions (ProductID, DimensionID) VALUES (56003, 56003)", "INSERT INTO tdProductUnits (ProductID, Unit, UnitConversion, UnitDecimals) VALUES (56003, 'Ktn', 10, 2)");
         try
         {
             int lPosID = ReservationFunctions.glInsertProduct(oClientInfo, 56002, 56003, 0, "");
             Assert.False(ReservationFunctions.gbAssignReservation(oClientInfo, lPosID, 9521, 56099, ""));
+            int lReservationID = DataMethods.glGetDBValue(oClientInfo, "ReservationID", "tdStockReservationPositions", "ReservationPosID=" + lPosID);
+            var oPos = new ReservationPosition();
+            oPos.oMember.set_Prop("ReservationID", lReservationID);
+            oPos.oMember.set_Prop("ProductID", 56003);
+            oPos.oMember.set_Prop("Unit", "Ktn");
+            oPos.oMember.set_Prop("Quantity", 2);
+            Assert.True(oPos.bInsert(oClientInfo), oClientInfo.oErrors.sErrText());
+            Assert.Equal(20m, DataMethods.gcGetDBValue(oClientInfo, "BaseQuantity", "tdStockReservationPositionVariants", "ReservationPosID=" + oPos.oMember.get_lProp("ReservationPosID", 0), 0m));
 
             var oReservation = new Reservation();
-            Assert.True(oReservation.bLoad(oClientInfo, DataMethods.glGetDBValue(oClientInfo, "ReservationID", "tdStockReservationPositions", "ReservationPosID=" + lPosID)) && oReservation.bDelete(oClientInfo), oClientInfo.oErrors.sErrText());
-            Assert.Equal(0, DataMethods.glGetDBCount(oClientInfo, "tdStockReservationPositions", "ReservationPosID=" + lPosID));
+            Assert.True(oReservation.bLoad(oClientInfo, lReservationID) && oReservation.bDelete(oClientInfo), oClientInfo.oErrors.sErrText());
+            Assert.Equal(0, DataMethods.glGetDBCount(oClientInfo, "tdStockReservationPositions", "ReservationID=" + lReservationID));
         }
         finally
         {
