@@ -187,6 +187,7 @@ namespace dorrador.Sys.Permissions
                     // rules would inherit the previous field's users.
                     sItemUserClause = "";
                 }
+                if (bIsNotNullOrEmpty(sFieldName) && sFieldName != rs[0].sValue) sItemUserClause = "";
 
                 sFieldName = rs[0].sValue;
                 if (bIsNotNullOrEmpty(sItemUserClause)) sItemUserClause = sItemUserClause + " OR ";
