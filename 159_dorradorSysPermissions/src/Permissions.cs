@@ -383,6 +383,8 @@ namespace dorrador.Sys.Permissions
                 return true;
             }
 
+            if (nRet == Permissions.wfEnumPermissions.wfPermissionReadOnly) return false;
+
             // Gruppen prüfen auf Erlaubnis
             if (sGroups.bIsNotNullOrEmpty())
             {
@@ -392,7 +394,6 @@ namespace dorrador.Sys.Permissions
                     return true;
                 }
             }
-            if (nRet == Permissions.wfEnumPermissions.wfPermissionReadOnly) return false;
 
             // Gruppen prüfen auf Nur-Lesen
             if (sGroups.bIsNotNullOrEmpty())

@@ -166,6 +166,28 @@ public class FrameworkTests
         Assert.Equal(new[] { "Task24Report", "2024" }, gasColumn(rs, "PermissionName"));
     }
 
+    // A user's own ReadOnly row for a year is not lifted by a group's Allowed row.
+    [Fact]
+    public void UsersReadOnlyYearIsNotLiftedByAGroupsAllowed()
+    {
+        ClientInfo oAdmin = goSession();
+        string[] asCleanUp = { "DELETE FROM tsSecYearPermissionUsers WHERE UserName IN ('U24Y','G24Y')", "DELETE FROM tsUserGroupMembers WHERE UserGroup='G24Y'",
+            "DELETE FROM tsUserGroups WHERE UserGroupInitials='G24Y'" };
+        foreach (string sSQL in asCleanUp) DataMethods2.glDBExecute(oAdmin, sSQL);
+        DataMethods2.glDBExecute(oAdmin, "INSERT INTO tsUserGroups (UserGroupInitials, UserGroupName) VALUES ('G24Y', 'Gruppe 24')");
+        DataMethods2.glDBExecute(oAdmin, "INSERT INTO tsUserGroupMembers (UserGroup, MemberName, MemberType) VALUES ('G24Y', 'U24Y', 0)");
+        DataMethods2.glDBExecute(oAdmin, "INSERT INTO tsSecYearPermissionUsers (FinancialYear, UserName, UserType, UserRight) VALUES (2024, 'U24Y', 0, 3), (2024, 'G24Y', -1, 1), (2025, 'G24Y', -1, 1)");
+        try
+        {
+            Assert.False(dorrador.Sys.Permissions.Permissions.gbCheckYearPermissionWrite(goSession(), 2024, "U24Y"));
+            Assert.True(dorrador.Sys.Permissions.Permissions.gbCheckYearPermissionWrite(goSession(), 2025, "U24Y"));
+        }
+        finally
+        {
+            foreach (string sSQL in asCleanUp) DataMethods2.glDBExecute(oAdmin, sSQL);
+        }
+    }
+
     [Fact]
     public void BuiltInComboListAndUserCombosComeFromTheirRows()
     {
