@@ -248,7 +248,7 @@ namespace dorrador.Sys.Xml
 
                 using (var ms = new MemoryStream())
                 {
-                    using (var writer = new XmlTextWriter(ms, System.Text.Encoding.UTF8))
+                    using (var writer = new XmlTextWriter(ms, new System.Text.UTF8Encoding(false)))
                     {
                         writer.Formatting = Formatting.Indented;
                         this.moXml.WriteContentTo(writer);
