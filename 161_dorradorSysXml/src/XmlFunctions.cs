@@ -360,7 +360,7 @@ namespace dorrador.Sys.Xml
         }
         public static string gsGetNodeTextCData(string sNode, string sText)
         {
-            return "<" + sNode + "><![CDATA[" + XmlFunctions.gsXMLEncode(sText) + "]]></" + sNode + ">" + StringFunctions.vbCrLf();
+            return "<" + sNode + "><![CDATA[" + (string.IsNullOrEmpty(sText) ? sText : StringFunctions.Replace(sText, "]]>", "]]]]><![CDATA[>", true)) + "]]></" + sNode + ">" + StringFunctions.vbCrLf();
         }
 
         private static string msXmlConvertFromDialogNode(XmlNode oParent)

@@ -121,6 +121,14 @@ public class SysXmlTests
         Assert.Equal("", XmlFunctions.gsBuildClauseFromXML("All:Div = $AllDivisions$", "<p><All>True</All></p>"));
     }
 
+    // A CDATA node keeps the text as it is, and the indented form starts with the document.
+    [Fact]
+    public void CDataTextAndIndentedXmlKeepTheirCharacters()
+    {
+        Assert.Equal("a<b>&'\"", Load(XmlFunctions.gsGetNodeTextCData("n", "a<b>&'\"")).documentElement.text);
+        Assert.Equal('<', Load(Order).formatedXml[0]);
+    }
+
     [Fact]
     public void DialogXmlLosesControlPrefixes()
     {
