@@ -140,7 +140,8 @@ namespace dorrador.BusinessTasks.OpenItems.TransferAccounting.Asc
 			if (oTransferData.sFilePath.bIsNullOrEmpty())
 				return false;
 			// Types 1 and 2 are postings and take their date range from the properties. Master
-			// data uses the booking date and goes to Stamm.txt.
+			// data uses the booking date and goes to Stamm.txt; payments (8, 9) use the booking
+			// date too but go to Buchung.txt.
 			if (lTransferType == 1 || lTransferType == 2)
 			{
 				dtDateFrom = oProperties.get_dtProp("DateFrom", new DateTime());
@@ -151,7 +152,7 @@ namespace dorrador.BusinessTasks.OpenItems.TransferAccounting.Asc
 			{
 				dtDateFrom = oClientInfo.oClientProperties.dtBookingDate;
 				dtDateTo = dtDateFrom;
-				sFileName = "Stamm.txt";
+				sFileName = (lTransferType == 8 || lTransferType == 9) ? "Buchung.txt" : "Stamm.txt";
 			}
 			if (!DataTypeFunctions.gbDate(dtDateFrom) || !DataTypeFunctions.gbDate(dtDateTo))
 			{

@@ -71,4 +71,31 @@ public class AscTransferTests
             if (Directory.Exists(sDocPath)) Directory.Delete(sDocPath, true);
         }
     }
+
+    // A payment run (type 8, no date range) writes into the posting file Buchung.txt.
+    [Fact]
+    public void PaymentTransferWritesThePostingFile()
+    {
+        ClientInfo oClientInfo = goSession();
+        string sDocPath = Path.Combine(Path.GetTempPath(), "asc" + Guid.NewGuid().ToString("N"));
+        oClientInfo.sDocPath = sDocPath;
+        int lLastGroupID = DataMethods.glGetDBValue(oClientInfo, "MAX(FileGroupID)", "tdTransferAccountingFileGroups", "");
+        var oInterface = new dorrador.BusinessTasks.OpenItems.TransferAccounting.Asc.AccInterface();
+        object oTransfer = oInterface.goInitTransfer(oClientInfo, oClientInfo.oClientProperties.lDivisionNr);
+        var oProperties = new dorrador.Sys.Tools.DynamicObject();
+        oProperties.set_Prop("TransferType", 8);
+        try
+        {
+            Assert.True(oInterface.gbStartTransfer(oClientInfo, oTransfer, oProperties, true), oClientInfo.oErrors.sErrText());
+            oInterface.gCloseTransfer(oClientInfo, oTransfer);
+            oInterface.gCloseTransfer(oClientInfo, null);
+            Assert.Equal("Buchung.txt", DataMethods.gsGetDBValue(oClientInfo, "FileName", "tdTransferAccountingFiles", "FileGroupID>" + lLastGroupID));
+        }
+        finally
+        {
+            DataMethods2.glDBDelete(oClientInfo, "tdTransferAccountingFiles", "FileGroupID>" + lLastGroupID);
+            DataMethods2.glDBDelete(oClientInfo, "tdTransferAccountingFileGroups", "FileGroupID>" + lLastGroupID);
+            if (Directory.Exists(sDocPath)) Directory.Delete(sDocPath, true);
+        }
+    }
 }
