@@ -52,7 +52,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             sOrder = XmlFunctions.gsGetXMLText(sParams, "cboOrder", "");
             if (!Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", ""))
             {
-                if (StringFunctions.Left(sOrder, 10) == "SumRevenue")
+                if (mbOrderByRevenue(sParams))
                     return Dictionary.gsTranslate(oClientInfo, "Sie haben keine Berechtigung für diese Sortierung");
             }
             return "";
@@ -300,7 +300,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             sOrder = XmlFunctions.gsGetXMLText(sParams, "cboOrder", "");
             if (!Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", ""))
             {
-                if (StringFunctions.Left(sOrder, 10) == "SumRevenue")
+                if (mbOrderByRevenue(sParams))
                     return 0;
             }
             int lPageSize, lRecordCount;
@@ -338,6 +338,15 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
         clsRptFooter IRptInterface.goGetRptGroupFooter(ClientInfo oClientInfo, string sParams, object vntGroupValue)
         {
             return null;
+        }
+
+        // Whether the sort names the margin column SumRevenue, in any case, after another column or
+        // by its position in the body (6, or 8 and 10 beside a comparison).
+        private static bool mbOrderByRevenue(string sParams)
+        {
+            string sCompareMode = XmlFunctions.gsGetXMLText(sParams, "cboCompareMode", "0");
+            string sPosition = XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0") == "0" ? "6" : sCompareMode == "1" || sCompareMode == "2" ? "10" : "8";
+            return Regex.IsMatch(XmlFunctions.gsGetXMLText(sParams, "cboOrder", ""), @"(^|,)\s*(SumRevenue|0*" + sPosition + @")\b", RegexOptions.IgnoreCase);
         }
 
         private string msGetClause(ClientInfo oClientInfo, string sParams, bool bComparePeriods, bool bBody)
