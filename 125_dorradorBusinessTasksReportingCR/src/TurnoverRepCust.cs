@@ -34,7 +34,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             string rsOrder = Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboOrder", "CustomerNumber");
             if (!Sys.Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", ""))
             {
-                if (Sys.Tools.StringFunctions.Left(rsOrder, 10) == "SumRevenue")
+                if (Regex.IsMatch(rsOrder, @"(^|,)\s*(SumRevenue|0*6)\b", RegexOptions.IgnoreCase))
                     return Dictionary.gsTranslate(oClientInfo, "Sie haben keine Berechtigung für diese Sortierung");
             }
 
@@ -74,7 +74,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             string rsOrder = Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboOrder", "MIN(CustomerNumber)");
             if (!Sys.Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", ""))
             {
-                if (Sys.Tools.StringFunctions.Left(rsOrder, 10) == "SumRevenue")
+                if (Regex.IsMatch(rsOrder, @"(^|,)\s*(SumRevenue|0*6)\b", RegexOptions.IgnoreCase))
                     rsOrder = "MIN(CustomerNumber)";
             }
             if (rsOrder != null && !Regex.IsMatch(rsOrder, @"^([\w\.\s,\[\]]|\b(MIN|MAX|SUM|AVG|COUNT)\(\s*[\w\.\[\]]+\s*\))*$", RegexOptions.IgnoreCase))
@@ -139,7 +139,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             string rsOrder = Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboOrder", "CustomerNumber");
             if (!Sys.Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", ""))
             {
-                if (Sys.Tools.StringFunctions.Left(rsOrder, 10) == "SumRevenue")
+                if (Regex.IsMatch(rsOrder, @"(^|,)\s*(SumRevenue|0*6)\b", RegexOptions.IgnoreCase))
                     return 0;
             }
 
