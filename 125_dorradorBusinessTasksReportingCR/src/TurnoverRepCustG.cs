@@ -35,7 +35,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             string rsOrder = Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboOrder", "");
             if (!Sys.Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", ""))
             {
-                if (Sys.Tools.StringFunctions.Left(rsOrder, 10) == "SumRevenue")
+                if (Regex.IsMatch(rsOrder, @"(^|,)\s*(SumRevenue|0*6)\b", RegexOptions.IgnoreCase))
                     return Dictionary.gsTranslate(oClientInfo, "Sie haben keine Berechtigung für diese Sortierung");
             }
 
@@ -122,7 +122,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             string rsOrder = Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboOrder", "");
             if (!Sys.Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", ""))
             {
-                if (Sys.Tools.StringFunctions.Left(rsOrder, 10) == "SumRevenue")
+                if (Regex.IsMatch(rsOrder, @"(^|,)\s*(SumRevenue|0*6)\b", RegexOptions.IgnoreCase))
                     return 0;
             }
 
