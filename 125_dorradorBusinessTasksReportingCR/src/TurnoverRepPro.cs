@@ -40,7 +40,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             string sOrder = XmlFunctions.gsGetXMLText(sParams, "cboOrder", "");
             if (!(Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", "")))
             {
-                if (StringFunctions.Left(sOrder, 10) == "SumRevenue") { return Dictionary.gsTranslate(oClientInfo, "Sie haben keine Berechtigung für diese Sortierung"); }
+                if (System.Text.RegularExpressions.Regex.IsMatch(sOrder, @"(^|,)\s*(SumRevenue|0*6)\b", System.Text.RegularExpressions.RegexOptions.IgnoreCase)) { return Dictionary.gsTranslate(oClientInfo, "Sie haben keine Berechtigung für diese Sortierung"); }
             }
 
             return "";
@@ -112,7 +112,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             string sOrder = XmlFunctions.gsGetXMLText(sParams, "cboOrder", "");
             if (!(Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", "")))
             {
-                if (StringFunctions.Left(sOrder, 10) == "SumRevenue") { return 0; }
+                if (System.Text.RegularExpressions.Regex.IsMatch(sOrder, @"(^|,)\s*(SumRevenue|0*6)\b", System.Text.RegularExpressions.RegexOptions.IgnoreCase)) { return 0; }
             }
 
             int lPgSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
