@@ -663,6 +663,8 @@ namespace dorrador.BusinessTasks.Reporting.WebPortal
                 // first part is an OR clause for all wanted agentStrings
                 foreach (var agent in agentString)
                 {
+                    if (string.IsNullOrEmpty(agent))
+                        continue;
                     var agentString2 = "%" + agent + "%";
                     sAgentClause = sAgentClause.gsClauseOr("tdWPLog.UserAgent LIKE " + agentString2.gs2Sql());
                 }
@@ -682,8 +684,9 @@ namespace dorrador.BusinessTasks.Reporting.WebPortal
                     sClause = sClause.gsClauseAnd(" tdWPLog.UserAgent NOT LIKE " + agentString2.gs2Sql());
                 }
 
-                // update all matching entries
-                DataMethods2.glDBUpdate(oClientInfo, "tdWPLog", "BrowserType = " + frsUserAgents[0].lValue, 
+                // update all matching entries; a type without any wanted agent string matches none
+                if (!string.IsNullOrEmpty(sAgentClause))
+                    DataMethods2.glDBUpdate(oClientInfo, "tdWPLog", "BrowserType = " + frsUserAgents[0].lValue, 
 					sBaseClause.gsClauseAnd(sClause));
 
                 frsUserAgents.MoveNext();
