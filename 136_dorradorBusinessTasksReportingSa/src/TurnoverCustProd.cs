@@ -103,7 +103,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             string sMultiplier = msGetCurrencyMultiplier(oClientInfo, sParams);
 
             string sOrder = XmlFunctions.gsGetXMLText(sParams, "cboOrder", "MIN(ProductNumber)");
-            if (!System.Text.RegularExpressions.Regex.IsMatch(sOrder ?? "", @"^[\w\.\s,\[\]\(\)]+$")) sOrder = "MIN(ProductNumber)";
+            if (!System.Text.RegularExpressions.Regex.IsMatch(sOrder ?? "", @"^([\w\.\s,\[\]]|\b(MIN|MAX|SUM|AVG|COUNT)\(\s*[\w\.\[\]]+\s*\))+$", System.Text.RegularExpressions.RegexOptions.IgnoreCase)) sOrder = "MIN(ProductNumber)";
             Qry = "SELECT tdStatSalesDetail.ProductID AS EntityProducts, "
                 + "MIN(ProductNumber), "
                 + "MIN(Matchcode), "
