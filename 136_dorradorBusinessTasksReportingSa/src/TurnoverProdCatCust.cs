@@ -79,7 +79,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 			string sCurrencyMulitplier = msGetCurrencyMultiplier(oClientInfo, sParams);
 			
 			string sOrder = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboOrder", "MIN(CustomerNumber)");
-			if (!System.Text.RegularExpressions.Regex.IsMatch(sOrder ?? "", @"^[\w\.\s,\[\]\(\)]+$")) sOrder = "MIN(CustomerNumber)";
+			if (!System.Text.RegularExpressions.Regex.IsMatch(sOrder ?? "", @"^([\w\.\s,\[\]]|\b(MIN|MAX|SUM|AVG|COUNT)\(\s*[\w\.\[\]]+\s*\))+$", System.Text.RegularExpressions.RegexOptions.IgnoreCase)) sOrder = "MIN(CustomerNumber)";
 			sSQLSelect = "SELECT tdStatSalesDetail.CustomerID AS EntityCustomers," + 
 							"   MIN(CustomerNumber),MIN(Matchcode)," + 
 							"   SUM(Quantity) AS SumQuantity," + 
