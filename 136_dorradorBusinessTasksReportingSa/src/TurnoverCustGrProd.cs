@@ -94,7 +94,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             string sCurrencyMultiplier = msGetCurrencyMultiplier(oClientInfo, sParams);
  
             string sOrder = wfSysXml.XmlFunctions.gsGetXMLText(sParams, "cboOrder", "MIN(ProductNumber)");
-            if (!System.Text.RegularExpressions.Regex.IsMatch(sOrder ?? "", @"^[\w\.\s,\[\]\(\)]+$")) sOrder = "MIN(ProductNumber)";
+            if (!System.Text.RegularExpressions.Regex.IsMatch(sOrder ?? "", @"^([\w\.\s,\[\]]|\b(MIN|MAX|SUM|AVG|COUNT)\(\s*[\w\.\[\]]+\s*\))+$", System.Text.RegularExpressions.RegexOptions.IgnoreCase)) sOrder = "MIN(ProductNumber)";
             sSql = "SELECT tdStatSalesDetail.ProductID AS EntityProducts,    MIN(ProductNumber)," +
                 "MIN(Matchcode),    MIN(tdProducts.Name1), MIN(tdProducts.Name2)," +
                 "MIN(tdProducts.ManufacturerNumber),   SUM(Quantity) AS SumQuantity,   MIN(tdProducts.BaseUnit),    CONVERT(Money,SUM(Turnover) " +
