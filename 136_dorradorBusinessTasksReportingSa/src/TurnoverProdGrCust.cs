@@ -93,7 +93,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             // Select in String zusammenbauen und alle Lookups explizit angeben
 
             string sOrder = wfXML.gsGetXMLText(sParams, "cboOrder", "MIN(CustomerNumber)");
-            if (!System.Text.RegularExpressions.Regex.IsMatch(sOrder ?? "", @"^[\w\.\s,\[\]\(\)]+$")) sOrder = "MIN(CustomerNumber)";
+            if (!System.Text.RegularExpressions.Regex.IsMatch(sOrder ?? "", @"^([\w\.\s,\[\]]|\b(MIN|MAX|SUM|AVG|COUNT)\(\s*[\w\.\[\]]+\s*\))+$", System.Text.RegularExpressions.RegexOptions.IgnoreCase)) sOrder = "MIN(CustomerNumber)";
             sSql =
                 "SELECT tdStatSalesDetail.CustomerID AS EntityCustomers," +
                 "    MIN(CustomerNumber)," + // Omit order by problem
@@ -204,7 +204,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             sSel = wfData.gsClauseAnd(sReportClause, sSel);
 
             // Artikelgruppe
-            string sGroupValue=wfXML.gsGetXMLText(sParams, "cboProductGroup", "0");
+            string sGroupValue=wfXML.gsGetXMLText(sParams, "cboProductGroup", "");
             string sValueTree="";
             if (wfExt.bIsNotNullOrEmpty(sGroupValue))
             {
