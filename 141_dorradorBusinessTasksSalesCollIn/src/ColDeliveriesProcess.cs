@@ -395,14 +395,14 @@ namespace dorrador.BusinessTasks.Sales.CollInvoices
             // is not checked and the method always returns true.
             for (int iFormIDArrayIndex = 0; iFormIDArrayIndex <= loopTo; iFormIDArrayIndex++)
             {
-                // The values are concatenated into the XML without escaping.
+                // The batch description is escaped for the XML; the other values are numbers.
                 sDataXML = string.Concat(new object[]
                 {
                 "<Call><Params>",
                 "<OrderType>Sales</OrderType>",
                 "<RecordID>" + sOrderID + "</RecordID>",
                 "<BatchID>" + sBatchID + "</BatchID>",
-                "<BatchDataDesc>" + sDesc + "</BatchDataDesc>",
+                "<BatchDataDesc>" + XmlFunctions.gsXMLEncode(sDesc) + "</BatchDataDesc>",
                 "<FormID>" + sFormIDArray[iFormIDArrayIndex] + "</FormID>",
                 "</Params></Call>"
                 });
