@@ -222,7 +222,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                     oStockInfoIdentGroup.lStockWarehouseIDStock = DataMethods.glGetDBValue(oStockInfo.oClientInfo,
                     "tdStockSerialNumbers.StockWarehouseID",
                     "tdStockSerialNumbers    inner join tdStockWarehouses        inner join tdStockMain        on tdStockMain.StockMainID = tdStockWarehouses.StockMainID   on tdStockWarehouses.StockWarehouseID = tdStockSerialNumbers.StockWarehouseID",
-                    "ProductID=" + oStockInfo.lCurrentProductID.ToString() + "and identgroup=" + oStockInfoIdentGroup.lIdentGroup.ToString(),
+                    "ProductID=" + oStockInfo.lCurrentProductID.ToString() + " and identgroup=" + oStockInfoIdentGroup.lIdentGroup.ToString(),
                     0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                 
                     // A lookup that finds no row leaves the stock location at 0, so the group is
