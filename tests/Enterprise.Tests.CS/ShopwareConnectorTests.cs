@@ -180,4 +180,21 @@ public class ShopwareConnectorTests
             Assert.Equal("Berlin", DataMethods.gsGetDBValue(oClientInfo, "City", "tdAddresses", "AddressID=" + lAddressID));
         }
     }
+
+    [Fact]
+    public void V6_4OrderWithALineItemWithoutAProductIsImported()
+    {
+        var oClientInfo = goSession("wf00000000-0000-0000-0000-000000000089");
+        using (var oShop = goShop(oClientInfo, 948))
+        {
+            string sOrderID = msPlaceOrder(oShop, "a5b2d6e8f0134c6f9e1d2c3b4a596870");
+            ((JArray)oShop.Of("order")[sOrderID]["lineItems"]).Add(JObject.FromObject(new { type = "custom", position = 2, description = "Montage", quantity = 1,
+                unitPrice = 5m, price = new { unitPrice = 5m, totalPrice = 5m } }));
+            var oAdapter = new dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter.OrderAdapter(new RestService());
+            // Without an assignment field the unknown product stays unmatched.
+            int lConnectorOrderID = oAdapter.Import(oClientInfo, 948, sOrderID, 0, 0, false);
+            Assert.True(lConnectorOrderID > 0, msLastLog(oClientInfo, 948));
+            Assert.Equal(2, DataMethods.glGetDBCount(oClientInfo, "tdSCOrderPositions", "ConnectorOrderID=" + lConnectorOrderID));
+        }
+    }
 }

@@ -539,7 +539,7 @@ public class OrderAdapter {
 							shopProductID = "voucher";
 
 						}
-						else
+						else if (item.product != null)
 						{
 							shopProductID = item.product.ProductNumber;
 
@@ -554,11 +554,11 @@ public class OrderAdapter {
 						}
 
 						/* No assignment - match by productmatchrule */
-						if (productId == 0)
+						if (productId == 0 && item.product != null)
 						{
 							ShopConnectorProduct oSCProduct = new ShopConnectorProduct();
 
-							if (sAssignmentField.Equals("ProductNumber"))
+							if (sAssignmentField == "ProductNumber")
                             {
 								productId = DataMethods.glGetDBValue(oClientInfo, "ProductID", "tdProducts", "ProductNumber = " + item.product.ProductNumber.gs2Sql());
 
@@ -581,7 +581,7 @@ public class OrderAdapter {
                                     {
 										ShopConnectorGeneral.CreateLogEntry(oClientInfo, $"Fehler Bestellimport ({item.product.ProductNumber}) - Matching über ProductNumber nicht möglich.", null, lShopID, wfEnumEventLogEntryTypes.Information);
 									}
-							}else if (sAssignmentField.Equals("Attribute"))
+							}else if (sAssignmentField == "Attribute")
                             {
 								if (string.IsNullOrEmpty(sAttribute))
                                 {
