@@ -448,9 +448,9 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             // CombinationsMark 0 or NULL rows are always kept. Unchecked keeps mark 1 and checked
             // keeps mark 2, so set rows are counted in only one of the two forms.
             if (XmlFunctions.gsGetXMLText(invariantParams, "chkSplitSets", "").bIsNullOrEmpty())
-            	invariantClause = DataTools.gsClauseAnd(invariantClause, "(tdSub.CombinationsMark=0 OR tdSub.CombinationsMark=1 OR tdSub.CombinationsMark IS NULL)");
+            	invariantClause = invariantClause + " AND (tdSub.CombinationsMark=0 OR tdSub.CombinationsMark=1 OR tdSub.CombinationsMark IS NULL)";
             else
-            	invariantClause = DataTools.gsClauseAnd(invariantClause, "(tdSub.CombinationsMark=0 OR tdSub.CombinationsMark=2 OR tdSub.CombinationsMark IS NULL)");
+            	invariantClause = invariantClause + " AND (tdSub.CombinationsMark=0 OR tdSub.CombinationsMark=2 OR tdSub.CombinationsMark IS NULL)";
                     
             // consider divisions?
             if (XmlFunctions.gsGetXMLText(invariantParams, "chkAllDivisions", "").bIsNullOrEmpty())

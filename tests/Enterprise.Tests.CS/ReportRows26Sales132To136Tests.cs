@@ -85,6 +85,8 @@ public class ReportRows26Sales132To136Tests
             rs = mrsRun(oClientInfo, "TurnoverProdGrPer", Year2036 + "<cboProductGroup>PG2605</cboProductGroup>");
             Assert.Equal(new[] { "130" }, masColumnWhere(rs, "SumTurnover", "Period", "2036001"));
             Assert.Equal(new[] { "1" }, masColumnWhere(rs, "SumQuantity", "Period", "2036003"));
+            // Without a product group every group counts.
+            Assert.Equal(new[] { "130" }, masColumnWhere(mrsRun(oClientInfo, "TurnoverProdGrPer", Year2036), "SumTurnover", "Period", "2036001"));
             rs = mrsRun(oClientInfo, "TurnoverProdPer", Year2036 + "<txtProduct>26050011</txtProduct>");
             Assert.Equal(new[] { "5" }, masColumnWhere(rs, "SumQuantity", "Period", "2036001"));
             Assert.Equal(new[] { "" }, masColumnWhere(rs, "SumQuantity", "Period", "2036003"));
