@@ -214,7 +214,7 @@ public class ReportRows26CRM125126Tests
             "(2612552, 'RE-12552', 4, 'RE', 2612551, 2612551, 'K-12551', 'Bezirkskunde', 2612551, 2612551, 1, 238, 38, '" + sCurr + "', 2033005, '2033-05-03', '2033-05-11', 1), " +
             "(2612553, 'AB-12553', 2, 'AB', 2612551, 2612551, 'K-12551', 'Bezirkskunde', 2612551, 2612551, 0, 50, 0, '" + sCurr + "', 2033005, '2033-05-04', '2033-05-12', 1)",
             "INSERT INTO tdSalesOrderPos (OrderPosID, OrderID, PosIndex, PosNumber, PosType, ProductNumber, Name1, Quantity, Unit, DeliveryDate, WeightS, WeightUnit) VALUES " +
-"(2612552, 2612552, 1, '1', 1, 'P-12521', 'Schraube', 4, 'Stk', '2033-05-11', 2, 'kg'), (2612553, 2612552, 2, '2', 1, 'P-12522', 'Mutter', 6, 'Stk', '2033-05-11', 1, 'kg'), " +
+            "(2612552, 2612552, 1, '1', 1, 'P-12521', 'Schraube', 4, 'Stk', '2033-05-11', 2, 'kg'), (2612553, 2612552, 2, '2', 1, 'P-12522', 'Mutter', 6, 'Stk', '2033-05-11', 1, 'kg'), " +
             "(2612554, 2612553, 1, '1', 2, 'P-12521', 'Schraube', 9, 'Stk', '2033-05-12', 2, 'kg')");
         try
         {
