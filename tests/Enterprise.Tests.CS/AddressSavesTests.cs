@@ -35,7 +35,7 @@ public class AddressSavesTests : IClassFixture<AspSystemTests.WebApp>
     public void CustomerDialogSavesAddressAndCustomerChecksTheVATIdAndLogsTheChange()
     {
         var oClientInfo = goSession();
-        Issue27IDs.mFromOwnRange(oClientInfo, "tdAddresses", "tdCustomers", "tsChangeLog");
+        SaveTestIDs.mFromOwnRange(oClientInfo, "tdAddresses", "tdCustomers", "tsChangeLog");
         GeneralProperties.gbSetGeneralProperty(oClientInfo, "BaseCustomers_AutoCustomerNumber", 0);
         mDeleteRoles(oClientInfo, "tdCustomers", "CustomerNumber", "K27-%");
         DataMethods2.glDBDelete(oClientInfo, "tdTaxEUCountries", "CountryID IN ('DE','AT')");
@@ -87,7 +87,7 @@ public class AddressSavesTests : IClassFixture<AspSystemTests.WebApp>
     public void SupplierDialogSavesAddressAndSupplierAndRefusesABadEMail()
     {
         var oClientInfo = goSession();
-        Issue27IDs.mFromOwnRange(oClientInfo, "tdAddresses", "tdSuppliers");
+        SaveTestIDs.mFromOwnRange(oClientInfo, "tdAddresses", "tdSuppliers");
         GeneralProperties.gbSetGeneralProperty(oClientInfo, "BaseAddresses_DontCheckEMail", 0);
         mDeleteRoles(oClientInfo, "tdSuppliers", "SupplierNumber", "L27-%");
 
@@ -113,7 +113,7 @@ public class AddressSavesTests : IClassFixture<AspSystemTests.WebApp>
     public void RoleDialogsSaveAddressAndRoleRow()
     {
         var oClientInfo = goSession();
-        Issue27IDs.mFromOwnRange(oClientInfo, "tdAddresses", "tdProspects", "tdPartners", "tdCompetitors", "tdEmployees", "tdResources");
+        SaveTestIDs.mFromOwnRange(oClientInfo, "tdAddresses", "tdProspects", "tdPartners", "tdCompetitors", "tdEmployees", "tdResources");
         var oRoles = new[] {
             new[] { "BaseProspects", "tdProspects", "ProspectID", "ProspectNumber" },
             new[] { "BasePartners", "tdPartners", "PartnerID", "PartnerNumber" },
@@ -143,7 +143,7 @@ public class AddressSavesTests : IClassFixture<AspSystemTests.WebApp>
     public void RepresentativeDialogGivesTheRepresentativeTheFactorOfHisCommissionGroup()
     {
         var oClientInfo = goSession();
-        Issue27IDs.mFromOwnRange(oClientInfo, "tdAddresses", "tdRepresentatives");
+        SaveTestIDs.mFromOwnRange(oClientInfo, "tdAddresses", "tdRepresentatives");
         mDeleteRoles(oClientInfo, "tdRepresentatives", "RepresentativeNumber", "V35-%");
         DataMethods2.glDBDelete(oClientInfo, "tdCommissionFactors", "CommissionGroup='G35'");
         DataMethods2.glDBDelete(oClientInfo, "tdCommissionGroups", "CommissionGroupName='G35'");
@@ -176,7 +176,7 @@ public class AddressSavesTests : IClassFixture<AspSystemTests.WebApp>
     public void ContactsPageSavesTheContactsOfTheCustomersAddress()
     {
         var oClientInfo = goSession();
-        Issue27IDs.mFromOwnRange(oClientInfo, "tdContacts");
+        SaveTestIDs.mFromOwnRange(oClientInfo, "tdContacts");
         DataMethods2.glDBDelete(oClientInfo, "tdContacts", "AddressID=12212");
         Assert.Equal("OK;12212", msSave("BaseCustomers", "12212", "", "<ContactMatchcode_R0>Schmidt, Anna</ContactMatchcode_R0><ContactDepartment_R0>Einkauf</ContactDepartment_R0>" +
             "<ContactMatchcode_R1>Schmidt, Ben</ContactMatchcode_R1><EMail_R1>ben@example.org</EMail_R1>", 2));
@@ -220,9 +220,9 @@ public class AddressSavesTests : IClassFixture<AspSystemTests.WebApp>
     }
 }
 
-// The IDs that the saves of issue 27's tests draw (RecordID) come from 2750000 on, apart from the
+// The IDs that the saves of these tests draw (RecordID) come from 2750000 on, apart from the
 // fixed IDs of the other tests.
-static class Issue27IDs
+static class SaveTestIDs
 {
     internal static void mFromOwnRange(ClientInfo oClientInfo, params string[] sTables)
     {

@@ -28,7 +28,7 @@ public class BaseDataPagesTests : IClassFixture<AspSystemTests.WebApp>
     public void ResourcePlanningSaveCreatesPlanningsWithTheirValues()
     {
         var oClientInfo = goSession();
-        Issue27IDs.mFromOwnRange(oClientInfo, "tdResourcePlannings");
+        SaveTestIDs.mFromOwnRange(oClientInfo, "tdResourcePlannings");
         DataMethods2.glDBDelete(oClientInfo, "tdResourcePlannings", "PlanningDesc LIKE 'Plan 27%'");
         string sFirst = BaseEditPage.gsID(msSave("ResourcePlannings", "", "<txtPlanningDesc>Plan 27 A</txtPlanningDesc><cboPlanningTypeID>2</cboPlanningTypeID><txtPlanningNumber>PL-27</txtPlanningNumber>"));
         string sSecond = BaseEditPage.gsID(msSave("ResourcePlannings", "", "<txtPlanningDesc>Plan 27 B</txtPlanningDesc>"));
@@ -46,7 +46,7 @@ public class BaseDataPagesTests : IClassFixture<AspSystemTests.WebApp>
     public void LiquiditySchemaAndBankImportTemplateSaves()
     {
         var oClientInfo = goSession();
-        Issue27IDs.mFromOwnRange(oClientInfo, "tdLiquiditySchema", "tdImportTemplates");
+        SaveTestIDs.mFromOwnRange(oClientInfo, "tdLiquiditySchema", "tdImportTemplates");
         string sSchemas = "SchemaID IN (SELECT SchemaID FROM tdLiquiditySchema WHERE SchemaDesc LIKE 'Plan 27%')";
         DataMethods2.glDBDelete(oClientInfo, "tdLiquidityManualValues", sSchemas);
         DataMethods2.glDBDelete(oClientInfo, "tdLiquiditySchemaPos", sSchemas);
@@ -82,7 +82,7 @@ public class BaseDataPagesTests : IClassFixture<AspSystemTests.WebApp>
     public void ReminderLevelSaveRefusesATakenLevelAndOneBeyondTheConditionsMaximumAndCopiesTexts()
     {
         var oClientInfo = goSession();
-        Issue27IDs.mFromOwnRange(oClientInfo, "tdReminderLevels");
+        SaveTestIDs.mFromOwnRange(oClientInfo, "tdReminderLevels");
         DataMethods2.glDBDelete(oClientInfo, "tdReminderTexts", "LevelID IN (SELECT LevelID FROM tdReminderLevels WHERE ReminderCondition=2700001)");
         DataMethods2.glDBDelete(oClientInfo, "tdReminderLevels", "ReminderCondition=2700001");
         DataMethods2.glDBDelete(oClientInfo, "tdReminderConditions", "ConditionID=2700001");
@@ -108,7 +108,7 @@ public class BaseDataPagesTests : IClassFixture<AspSystemTests.WebApp>
     public void DocumentSaveAddsDocumentsWithTheirFieldsAndRefusesOneWithoutDescription()
     {
         var oClientInfo = goSession();
-        Issue27IDs.mFromOwnRange(oClientInfo, "tdDocuments");
+        SaveTestIDs.mFromOwnRange(oClientInfo, "tdDocuments");
         string sDocuments = "DocumentID IN (SELECT DocumentID FROM tdDocuments WHERE DocumentDesc LIKE 'Dokument 27%')";
         DataMethods2.glDBDelete(oClientInfo, "tdDocumentsUserSettings", sDocuments);
         DataMethods2.glDBDelete(oClientInfo, "tdDocuments", "DocumentDesc LIKE 'Dokument 27%'");
@@ -138,7 +138,7 @@ public class BaseDataPagesTests : IClassFixture<AspSystemTests.WebApp>
     public void CRMEventSaveStoresTheEventAndItsDescriptions()
     {
         var oClientInfo = goSession();
-        Issue27IDs.mFromOwnRange(oClientInfo, "tdCRMEvents");
+        SaveTestIDs.mFromOwnRange(oClientInfo, "tdCRMEvents");
         DataMethods2.glDBDelete(oClientInfo, "tdCRMEvents", "CRMEventName LIKE 'Messe 35%'");
         string Event(string sName, string sShort) => "<txtCRMEventName>" + sName + "</txtCRMEventName><txtCRMEventCity>Ulm</txtCRMEventCity>" +
             "<txtXmlMasterPage2><DlgParams><![CDATA[" + sShort + "]]></DlgParams></txtXmlMasterPage2><txtXmlMasterPage3><DlgParams><![CDATA[Programm " + sShort + "]]></DlgParams></txtXmlMasterPage3>";
@@ -159,7 +159,7 @@ public class BaseDataPagesTests : IClassFixture<AspSystemTests.WebApp>
     public void OpportunitySaveStoresTheCompetitorsPricesAndCompletesTheOrder()
     {
         var oClientInfo = goSession();
-        Issue27IDs.mFromOwnRange(oClientInfo, "tdSalesOpportunities");
+        SaveTestIDs.mFromOwnRange(oClientInfo, "tdSalesOpportunities");
         DataMethods2.glDBDelete(oClientInfo, "tdOpportunityCompetitors", "OpportunityID IN (SELECT OpportunityID FROM tdSalesOpportunities WHERE OpportunityDesc LIKE 'Chance 35%')");
         DataMethods2.glDBDelete(oClientInfo, "tdSalesOpportunities", "OpportunityDesc LIKE 'Chance 35%'");
         DataMethods2.glDBDelete(oClientInfo, "tdSalesOrders", "OrderID=3500001");
@@ -201,7 +201,7 @@ public class BaseDataPagesTests : IClassFixture<AspSystemTests.WebApp>
     public void ProjectSaveCopiesTheOrderPositionsAndCompletesTheOpportunities()
     {
         var oClientInfo = goSession();
-        Issue27IDs.mFromOwnRange(oClientInfo, "tdProjects", "tdProjectOrderPos");
+        SaveTestIDs.mFromOwnRange(oClientInfo, "tdProjects", "tdProjectOrderPos");
         string sProjects = "ProjectID IN (SELECT ProjectID FROM tdProjects WHERE ProjectNumber LIKE 'PR35-%')";
         DataMethods2.glDBDelete(oClientInfo, "tdProjectOrderPos", sProjects);
         DataMethods2.glDBDelete(oClientInfo, "tdSalesOpportunities", "OpportunityID=3500001");

@@ -14,7 +14,7 @@ public class BaseDataSavesTests
     static ClientInfo goOwnIDs()
     {
         var oClientInfo = goSession();
-        Issue27IDs.mFromOwnRange(oClientInfo, "tdPurchaseOrderStates", "tdSalesOrderStates", "tdOrderPosTexts", "tdImpersonalAccounts", "tdUserLanguages");
+        SaveTestIDs.mFromOwnRange(oClientInfo, "tdPurchaseOrderStates", "tdSalesOrderStates", "tdOrderPosTexts", "tdImpersonalAccounts", "tdUserLanguages");
         return oClientInfo;
     }
 

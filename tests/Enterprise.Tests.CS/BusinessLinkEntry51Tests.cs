@@ -19,7 +19,7 @@ public class BusinessLinkEntry51Tests : IClassFixture<AspSystemTests.WebApp>, Sy
     public BusinessLinkEntry51Tests(AspSystemTests.WebApp oApp)
     {
         moApp = oApp;
-        Issue27IDs.mFromOwnRange(moClientInfo, "tdContacts", "tdSalesContacts", "tsTasks");
+        SaveTestIDs.mFromOwnRange(moClientInfo, "tdContacts", "tdSalesContacts", "tsTasks");
         Dispose();
         mExecute("INSERT INTO tdAddresses (AddressID, Matchcode) VALUES (51001, 'Partner 5101'), (51002, 'Kunde 5102')");
         mExecute("INSERT INTO tdPartners (PartnerID, AddressID, PartnerNumber) VALUES (51001, 51001, 'P-5101')");

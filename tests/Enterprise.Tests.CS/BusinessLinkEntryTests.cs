@@ -36,7 +36,7 @@ public class BusinessLinkEntryTests : IClassFixture<AspSystemTests.WebApp>
     public void PartnerCallIsRefusedWithoutLicenceAndAJournalledCallReachesItsHandler()
     {
         var oClientInfo = goSession();
-        Issue27IDs.mFromOwnRange(oClientInfo, "tdContacts", "tdSalesContacts");
+        SaveTestIDs.mFromOwnRange(oClientInfo, "tdContacts", "tdSalesContacts");
         foreach (string s in new[] { "tdSalesContacts WHERE AddressID=3100001", "tdContacts WHERE AddressID=3100001", "tdPartners WHERE PartnerID=3100001",
             "tdAddresses WHERE AddressID=3100001", "tdBusinessLinkPasswords WHERE RecordID=3100001" })
             DataMethods2.glDBExecute(oClientInfo, "DELETE FROM " + s);

@@ -22,7 +22,7 @@ public class BusinessLinkTransferProductsTests : IClassFixture<AspSystemTests.We
     {
         var oClientInfo = goSession();
         // The imported product takes the next product ID: from a range of its own, not a seeded ID.
-        Issue27IDs.mFromOwnRange(oClientInfo, "tdProducts");
+        SaveTestIDs.mFromOwnRange(oClientInfo, "tdProducts");
         string sCopies = "ProductID IN (SELECT ProductID FROM tdProducts WHERE ProductERPID IN ('3100101','3100109'))";
         foreach (string s in new[] { "tdProductSupplierPrices WHERE SupplierID=3100001", "tdProductSuppliers WHERE SupplierID=3100001", "tdProductUnits WHERE " + sCopies,
             "tdProductDesc WHERE " + sCopies, "tdProducts WHERE " + sCopies, "tdPriceListProducts WHERE PriceListID=3100001", "tdProductUnits WHERE ProductID=3100101",

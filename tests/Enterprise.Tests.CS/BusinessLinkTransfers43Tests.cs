@@ -22,7 +22,7 @@ public class BusinessLinkTransfers43Tests : IClassFixture<AspSystemTests.WebApp>
     static ClientInfo goPartner()
     {
         var oClientInfo = goSession();
-        Issue27IDs.mFromOwnRange(oClientInfo, "tdAddresses", "tdContacts", "tdLeads", "tdCustomers", "tdProspects", "tdSalesOpportunities", "tdCompetitors",
+        SaveTestIDs.mFromOwnRange(oClientInfo, "tdAddresses", "tdContacts", "tdLeads", "tdCustomers", "tdProspects", "tdSalesOpportunities", "tdCompetitors",
             "tdLeadCompetitors", "tdLeadTransfers", "tdSalesOrderContracts", "tdSalesOrders", "tdBankData", "tdHosting", "tdSalesContacts", "tdLeadStates", "tdLeadSources",
             "tdSalesOpportunityRatings", "tdSalesContactTypes", "tdSalesContactTopics", "tdSalesContactResults", "tdPriceLists", "tdPaymentConditions",
             "tdSalesOrderContractCancel", "tdSalesOrderContractOrders");

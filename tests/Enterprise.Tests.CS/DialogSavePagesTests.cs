@@ -72,7 +72,7 @@ public class DialogSavePagesTests : IClassFixture<AspSystemTests.WebApp>
     public void NewRecordsAreStoredAndOneWithoutItsRequiredFieldIsRefused(string sEdit, int lPage, string sTable, string sID, string sField, string sExtra)
     {
         var oClientInfo = goSession();
-        Issue27IDs.mFromOwnRange(oClientInfo, sTable);
+        SaveTestIDs.mFromOwnRange(oClientInfo, sTable);
         DataMethods2.glDBDelete(oClientInfo, sTable, sField + " LIKE 'Satz 35%'");
         foreach (string sNo in new[] { "A", "B" })
         {
@@ -106,7 +106,7 @@ public class DialogSavePagesTests : IClassFixture<AspSystemTests.WebApp>
     public void ImpersonalAccountSaveChecksNumberAndSubAccountAroundTheSave()
     {
         var oClientInfo = goSession();
-        Issue27IDs.mFromOwnRange(oClientInfo, "tdImpersonalAccounts");
+        SaveTestIDs.mFromOwnRange(oClientInfo, "tdImpersonalAccounts");
         GeneralProperties.gbSetGeneralProperty(oClientInfo, "Accounting_AccountDivisions", 0);
         GeneralProperties.gbSetGeneralProperty(oClientInfo, "Accounting_CheckAccountNumberLength", 0);
         GeneralProperties.gbSetGeneralProperty(oClientInfo, "Accounting_CheckAccountNumberLength", 0, oClientInfo.oClientProperties.lDivisionNr);
@@ -163,7 +163,7 @@ public class DialogSavePagesTests : IClassFixture<AspSystemTests.WebApp>
     public void MarketingSavesWriteContactsTargetGroupsAndTemplateTexts()
     {
         var oClientInfo = goSession();
-        Issue27IDs.mFromOwnRange(oClientInfo, "tdSalesContacts", "tdMarketingTargetGroups", "tdMailTemplates");
+        SaveTestIDs.mFromOwnRange(oClientInfo, "tdSalesContacts", "tdMarketingTargetGroups", "tdMailTemplates");
         foreach (string sNo in new[] { "A", "B" })
         {
             string sContact = gsSaved("SalesContacts", "<ContactDesc>Besuch 35 " + sNo + "</ContactDesc><AddressID>12211</AddressID>" +
@@ -243,7 +243,7 @@ public class DialogSavePagesTests : IClassFixture<AspSystemTests.WebApp>
     public void AssetSaveChecksAccountsDatesAndTheUniqueNumber()
     {
         var oClientInfo = goSession();
-        Issue27IDs.mFromOwnRange(oClientInfo, "tdAssets");
+        SaveTestIDs.mFromOwnRange(oClientInfo, "tdAssets");
         DataMethods2.glDBDelete(oClientInfo, "tdAssets", "AssetNumber LIKE 'AN35-%'");
         const string Accounts = "<txtAssetAccountID>1</txtAssetAccountID><txtAccrualAccountID>2</txtAccrualAccountID><txtRetirementAccountID>3</txtRetirementAccountID>";
         string sFirst = gsSaved("Assets", Accounts + "<txtAssetNumber>AN35-1</txtAssetNumber><txtPurchaseDate>01.03.2024</txtPurchaseDate><txtPurchasePrice>1200</txtPurchasePrice>");
@@ -271,7 +271,7 @@ public class DialogSavePagesTests : IClassFixture<AspSystemTests.WebApp>
     {
         var oClientInfo = goSession();
         string sTable = "td" + sEdit;
-        Issue27IDs.mFromOwnRange(oClientInfo, sTable);
+        SaveTestIDs.mFromOwnRange(oClientInfo, sTable);
         string Field(string sName, string sValue) => "<txt" + sName + ">" + sValue + "</txt" + sName + ">";
         string sA = gsSaved(sEdit, Field(sDesc, "Liste 35 A"));
         string sB = gsSaved(sEdit, Field(sDesc, "Liste 35 B") + Field(sBase, sA));
@@ -295,7 +295,7 @@ public class DialogSavePagesTests : IClassFixture<AspSystemTests.WebApp>
     public void CopiedPriceGroupsAndExportFormatsTakeTheRowsOfTheirSource()
     {
         var oClientInfo = goSession();
-        Issue27IDs.mFromOwnRange(oClientInfo, "tdPriceMatrix", "tdDiscountMatrix");
+        SaveTestIDs.mFromOwnRange(oClientInfo, "tdPriceMatrix", "tdDiscountMatrix");
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdPriceMatrix (MatrixID, PriceGroupProduct, PriceGroupCustomer, Quantity, Price) VALUES " +
             "(3500001, 'A35-0', 'K35-0', 0, 10), (3500002, 'A35-0', 'K35-0', 50, 9)");
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdDiscountMatrix (MatrixID, PriceGroupProduct, PriceGroupCustomer, Quantity, Discount, MainMatrixID) VALUES (3500001, 'A35-0', 'K35-0', 0, 3, 0)");
@@ -328,7 +328,7 @@ public class DialogSavePagesTests : IClassFixture<AspSystemTests.WebApp>
     public void WarehouseSaveGivesTheDivisionAndTheLockOfItsType()
     {
         var oClientInfo = goSession();
-        Issue27IDs.mFromOwnRange(oClientInfo, "tdWarehouses", "tdStockLockInfo");
+        SaveTestIDs.mFromOwnRange(oClientInfo, "tdWarehouses", "tdStockLockInfo");
         DataMethods2.glDBDelete(oClientInfo, "tdWarehouseTypes", "WarehouseTypeID=3500001");
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdWarehouseTypes (WarehouseTypeID, WarehouseTypeDesc, MovementExclusion) VALUES (3500001, 'Sperrlager 35', 'Stock')");
         string sFree = gsSaved("Warehouses", "<txtWarehouseDesc>Lager 35 A</txtWarehouseDesc><cboWarehouseType>1</cboWarehouseType>");
@@ -355,7 +355,7 @@ public class DialogSavePagesTests : IClassFixture<AspSystemTests.WebApp>
     public void ClearingARequiredFieldOfASavedRecordIsRefused()
     {
         var oClientInfo = goSession();
-        Issue27IDs.mFromOwnRange(oClientInfo, "tdWarehouses", "tdCalculationSchemes");
+        SaveTestIDs.mFromOwnRange(oClientInfo, "tdWarehouses", "tdCalculationSchemes");
         string sWarehouse = gsSaved("Warehouses", "<txtWarehouseDesc>Lager 60</txtWarehouseDesc><cboWarehouseType>1</cboWarehouseType>");
         string sScheme = gsSaved("CalculationSchemes", "<txtSchemeDesc>Schema 60</txtSchemeDesc>");
         try
@@ -381,7 +381,7 @@ public class DialogSavePagesTests : IClassFixture<AspSystemTests.WebApp>
     public void ProductCatalogSaveKeepsDirectNamesUniqueAndCopiesTheProducts()
     {
         var oClientInfo = goSession();
-        Issue27IDs.mFromOwnRange(oClientInfo, "tdProductCatalogs");
+        SaveTestIDs.mFromOwnRange(oClientInfo, "tdProductCatalogs");
         string sA = gsSaved("WPProductCatalogs", "<txtCatalogName>Katalog 35 A</txtCatalogName><txtDirectCallName>katalog-35-a</txtDirectCallName>");
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdProductCatalogProducts (CatalogID, ProductID, ProductSortOrder) VALUES (" + sA + ", 9211, 1), (" + sA + ", 9212, 2)");
         string sB = gsSaved("WPProductCatalogs", "<txtCatalogName>Katalog 35 B</txtCatalogName><txtDirectCallName>katalog-35-b</txtDirectCallName>", sCopySourceID: sA);
@@ -402,7 +402,7 @@ public class DialogSavePagesTests : IClassFixture<AspSystemTests.WebApp>
     public void SavedShopCatalogGetsOneCachedDetailPerShopLanguage()
     {
         var oClientInfo = goSession();
-        Issue27IDs.mFromOwnRange(oClientInfo, "tdProductCatalogs");
+        SaveTestIDs.mFromOwnRange(oClientInfo, "tdProductCatalogs");
         DataMethods2.glDBDelete(oClientInfo, "tdWebshopLanguages", "WebShopID=1");
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdWebshopLanguages(WebShopID,ShopLanguage) VALUES (1,'D')");
         foreach (string sNo in new[] { "A", "B" })
@@ -428,7 +428,7 @@ public class DialogSavePagesTests : IClassFixture<AspSystemTests.WebApp>
     public void CopiedDimensionsAndTextsTakeTheirSourcesRowsAndEntriesTheirMemos()
     {
         var oClientInfo = goSession();
-        Issue27IDs.mFromOwnRange(oClientInfo, "tdDimensions", "tdDimensionValues", "tdOrderTexts", "tdKnowledgeBase");
+        SaveTestIDs.mFromOwnRange(oClientInfo, "tdDimensions", "tdDimensionValues", "tdOrderTexts", "tdKnowledgeBase");
         DataMethods2.glDBDelete(oClientInfo, "tdDimensionTypes", "DimensionTypeID=3500001");
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdDimensionTypes (DimensionTypeID, DimensionTypeDesc, IsSerialNumber) VALUES (3500001, 'Seriennummer 35', -1)");
         foreach (string sNo in new[] { "1", "2" })
@@ -470,7 +470,7 @@ public class DialogSavePagesTests : IClassFixture<AspSystemTests.WebApp>
     {
         var oClientInfo = goSession();
         string sPos = "td" + sEdit.TrimEnd('s') + "Pos";
-        Issue27IDs.mFromOwnRange(oClientInfo, "td" + sEdit, sPos);
+        SaveTestIDs.mFromOwnRange(oClientInfo, "td" + sEdit, sPos);
         DataMethods2.glDBDelete(oClientInfo, sPos, "AllocationID=3500001");
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO " + sPos + " (PosID, AllocationID, CostID, PosValue) VALUES (3500001, 3500001, 11, 60), (3500002, 3500001, 12, 40)");
         string sCopy = gsSaved(sEdit, "<txtAllocationDesc>Umlage 35</txtAllocationDesc>", sCopySourceID: "3500001");
@@ -487,7 +487,7 @@ public class DialogSavePagesTests : IClassFixture<AspSystemTests.WebApp>
     public void CopiedContractsAndDataViewsTakeTheirSourcesRows()
     {
         var oClientInfo = goSession();
-        Issue27IDs.mFromOwnRange(oClientInfo, "tdSalesOrderContracts", "tdSalesOrderContractOrders");
+        SaveTestIDs.mFromOwnRange(oClientInfo, "tdSalesOrderContracts", "tdSalesOrderContractOrders");
         DataMethods2.glDBDelete(oClientInfo, "tdSalesOrderContractOrders", "ContractID=3500001");
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdSalesOrderContractOrders (ContractOrderID, ContractID, OrderType, PrintQuantity) VALUES (3500001, 3500001, 2, 3)");
         foreach (string sNo in new[] { "1", "2" })
@@ -522,7 +522,7 @@ public class DialogSavePagesTests : IClassFixture<AspSystemTests.WebApp>
     public void CopiedShopProductProfilesTakeTheirSourcesAssignmentsAndProperties()
     {
         var oClientInfo = goSession();
-        Issue27IDs.mFromOwnRange(oClientInfo, "tdSCProductProfiles", "tdSCProductProfileFieldAssignments");
+        SaveTestIDs.mFromOwnRange(oClientInfo, "tdSCProductProfiles", "tdSCProductProfileFieldAssignments");
         string sSource = gsSaved("SCProductProfiles", "<txtProfileDesc>Profil 35 Quelle</txtProfileDesc><cboShopID>947</cboShopID>");
         Assert.Equal(947, DataMethods.glGetDBValue(oClientInfo, "ShopID", "tdSCProductProfiles", "ProductProfileID=" + sSource));
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdSCProductProfileFieldAssignments (ProductProfileFieldAssignmentID, ProductProfileID, FieldID, MaxFieldLength, ShopFieldName) " +
@@ -548,7 +548,7 @@ public class DialogSavePagesTests : IClassFixture<AspSystemTests.WebApp>
     public void MailFolderSaveSetsTheOwnerAndTakesTheFolderOutOfTheOldOwnersTree()
     {
         var oClientInfo = goSession();
-        Issue27IDs.mFromOwnRange(oClientInfo, "tdMailFolders");
+        SaveTestIDs.mFromOwnRange(oClientInfo, "tdMailFolders");
         string sFirst = gsSaved("MailFolders", "<txtMailFolderName>Postfach 35 A</txtMailFolderName><cboOwner>U35A</cboOwner>");
         string sSecond = gsSaved("MailFolders", "<txtMailFolderName>Postfach 35 B</txtMailFolderName><cboOwner></cboOwner>");
         Assert.Equal("U35A", DataMethods.gsGetDBValue(oClientInfo, "Owner", "tdMailFolders", "MailFolderID=" + sFirst));
@@ -573,7 +573,7 @@ public class DialogSavePagesTests : IClassFixture<AspSystemTests.WebApp>
     public void WebPortalTextCopyTakesTheSourcesContentsDocumentsAndCatalogs()
     {
         var oClientInfo = goSession();
-        Issue27IDs.mFromOwnRange(oClientInfo, "tdWPTexts");
+        SaveTestIDs.mFromOwnRange(oClientInfo, "tdWPTexts");
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdWPTexts (TextID, TextDesc) VALUES (3500101, 'Text 35 Quelle')");
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdWPTextContents (TextID, LanguageID, TextHeader, TextLong) VALUES (3500101, 'DE', 'Willkommen', 'Langer Text'), (3500101, 'EN', 'Welcome', 'Long text')");
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdWPTextDocuments (TextID, DocumentID, PosIndex, ShowImage) VALUES (3500101, 3500199, 2, -1)");
@@ -600,8 +600,8 @@ public class DialogSavePagesTests : IClassFixture<AspSystemTests.WebApp>
         var oClientInfo = goSession();
         string[] sTables = { "tdSCShopProperties", "tdSCDimensions", "tdSCProductGroups", "tdSCShopPriceGroupsCustomers", "tdSCShopOrderStates", "tdSCShopUnits",
             "tdSCShopCountries", "tdSCShopLanguages", "tdSCShopPaymentConditions", "tdSCShopShipmentConditions", "tdSCShopTaxProducts", "tdSCShopCurrencies", "tdSCAddressTitles" };
-        Issue27IDs.mFromOwnRange(oClientInfo, sTables);
-        Issue27IDs.mFromOwnRange(oClientInfo, "tdSCShops");
+        SaveTestIDs.mFromOwnRange(oClientInfo, sTables);
+        SaveTestIDs.mFromOwnRange(oClientInfo, "tdSCShops");
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdSCShopProperties (ShopID, PropertyName, PropertyValue) VALUES (3500201, 'APIURL', 'http://shop35'), (3500201, 'Timeout', '30')");
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdSCDimensions (ShopDimensionID, DimensionID, ShopID, ShopValue, ShopValueCode) VALUES (3500201, 4, 3500201, 'Farbe', 'color')");
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdSCProductGroups (ProductGroupName, ShopID, ShopAttributeSetID) VALUES ('Schrauben', 3500201, 7)");
@@ -750,7 +750,7 @@ public class DialogSavePagesTests : IClassFixture<AspSystemTests.WebApp>
         DataMethods2.glDBDelete(oClientInfo, "tdCountries", "CountryID IN ('Q1','Q2')");
         if (sDefaults != "") DataMethods2.glDBUpdate(oClientInfo, "tdCountries", "Webshopdefault=-1", "CountryID IN ('" + sDefaults.Replace(",", "','") + "')");
 
-        Issue27IDs.mFromOwnRange(oClientInfo, "tdSalesOrderPosAlternativeTypes");
+        SaveTestIDs.mFromOwnRange(oClientInfo, "tdSalesOrderPosAlternativeTypes");
         string sDefaultTypes = DataMethods.gsGetDBValue(oClientInfo, "STRING_AGG(CAST(TypeID AS varchar), ',')", "tdSalesOrderPosAlternativeTypes", "DefaultType<>0");
         string sA = gsSaved("SalesAlternativePosTypes", "<txtTypeDesc>Alternative 35 A</txtTypeDesc><chkDefaultType>-1</chkDefaultType>");
         string sB = gsSaved("SalesAlternativePosTypes", "<txtTypeDesc>Alternative 35 B</txtTypeDesc><chkDefaultType>-1</chkDefaultType>");
@@ -783,7 +783,7 @@ public class DialogSavePagesTests : IClassFixture<AspSystemTests.WebApp>
     public void VariantPageRefusesAnEANNumberAProductHolds()
     {
         var oClientInfo = goSession();
-        Issue27IDs.mFromOwnRange(oClientInfo, "tdProductVariants");
+        SaveTestIDs.mFromOwnRange(oClientInfo, "tdProductVariants");
         int lCheckEAN = GeneralProperties.glGetGeneralProperty(oClientInfo, "CheckEAN");
         GeneralProperties.gbSetGeneralProperty(oClientInfo, "CheckEAN", -1);
         DataMethods2.glDBDelete(oClientInfo, "tdProducts", "ProductID=3500001");

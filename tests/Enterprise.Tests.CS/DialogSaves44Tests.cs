@@ -76,7 +76,7 @@ public class DialogSaves44Tests : IClassFixture<AspSystemTests.WebApp>
     public void NewOpportunityStoresTheCompetitorsOfItsPage()
     {
         var oClientInfo = goSession();
-        Issue27IDs.mFromOwnRange(oClientInfo, "tdSalesOpportunities");
+        SaveTestIDs.mFromOwnRange(oClientInfo, "tdSalesOpportunities");
         string sClean = "DELETE FROM tdOpportunityCompetitors WHERE CompetitorID BETWEEN 4441 AND 4443; DELETE FROM tdSalesOpportunities WHERE OpportunityDesc LIKE 'Chance 44%'; " +
             "DELETE FROM tdCompetitors WHERE CompetitorID BETWEEN 4441 AND 4443";
         DataMethods2.glDBExecute(oClientInfo, sClean);

@@ -36,7 +36,7 @@ public class ProductSavesTests : IClassFixture<AspSystemTests.WebApp>
     public void ProductDialogSavesNewAndCopiedProductsAndRefusesATakenOrMissingNumber()
     {
         var oClientInfo = goSession();
-        Issue27IDs.mFromOwnRange(oClientInfo, "tdProducts", "tdProductSupplierPrices", "tdProductCustomerPrices", "tdPriceListProducts", "tdProductCustomerDiscounts");
+        SaveTestIDs.mFromOwnRange(oClientInfo, "tdProducts", "tdProductSupplierPrices", "tdProductCustomerPrices", "tdPriceListProducts", "tdProductCustomerDiscounts");
         GeneralProperties.gbSetGeneralProperty(oClientInfo, "CheckEAN", 0);
         mDeleteProducts(oClientInfo, "P27-");
         mDeleteProducts(oClientInfo, "P27C-");
@@ -80,7 +80,7 @@ public class ProductSavesTests : IClassFixture<AspSystemTests.WebApp>
     public void ProductAndVariantPagesRefuseAnEANNumberGivenElsewhere()
     {
         var oClientInfo = goSession();
-        Issue27IDs.mFromOwnRange(oClientInfo, "tdProducts");
+        SaveTestIDs.mFromOwnRange(oClientInfo, "tdProducts");
         GeneralProperties.gbSetGeneralProperty(oClientInfo, "CheckEAN", -1);
         mDeleteProducts(oClientInfo, "P27-E");
         DataMethods2.glDBDelete(oClientInfo, "tdProductVariants", "VariantID=2700001");

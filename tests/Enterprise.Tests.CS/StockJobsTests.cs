@@ -117,7 +117,7 @@ public class StockJobsTests
         DataMethods2.glDBDelete(oClientInfo, "tdWarehouseDimensions", "WarehouseID=2700010");
         DataMethods2.glDBDelete(oClientInfo, "tdWarehouses", "MainParentID=2700010 OR WarehouseID=2700010");
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdWarehouses (WarehouseID, WarehouseDesc, MainParentID, WarehouseType) VALUES (2700010, 'Halle 27', 2700010, 1)");
-        Issue27IDs.mFromOwnRange(oClientInfo, "tdWarehouses");
+        SaveTestIDs.mFromOwnRange(oClientInfo, "tdWarehouses");
         GeneralProperties.gbSetGeneralProperty(oClientInfo, "WarehouseLocationsShortDesc", 0);
 
         string sErr = "";
@@ -151,7 +151,7 @@ public class StockJobsTests
         DataMethods2.glDBDelete(oClientInfo, "tdWarehouseDimensions", "WarehouseID=2700020");
         DataMethods2.glDBDelete(oClientInfo, "tdWarehouses", "MainParentID=2700020 OR WarehouseID=2700020");
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdWarehouses (WarehouseID, WarehouseDesc, MainParentID, WarehouseType) VALUES (2700020, 'Lager Nord', 2700020, 1)");
-        Issue27IDs.mFromOwnRange(oClientInfo, "tdWarehouses");
+        SaveTestIDs.mFromOwnRange(oClientInfo, "tdWarehouses");
         GeneralProperties.gbSetGeneralProperty(oClientInfo, "WarehouseLocationsShortDesc", 0);
         try
         {
