@@ -483,7 +483,6 @@ Partial Public Class DataFunctions
         Return sTaxText
     End Function
 
-    'BOL-1420
     Private Shared Function msGetCountryPostal(ByVal oClientInfo As ClientInfo, ByVal sCountry As String, ByVal lDivisionNr As Integer) As String
         ' A division-specific postal name takes precedence. The country table is used only
         ' when that is empty.
@@ -538,7 +537,6 @@ Partial Public Class DataFunctions
 
 
     Private Sub mCheckForBreakInTable(ByRef sCurrPageText As String, ByRef sNextPageText As String)
-        'Ticket:137:29.06.2011
 
         If sCurrPageText = "" Or sNextPageText = "" Then Exit Sub
         ' A cell is cut when the last "<td" comes after the last "</td>". The current page is

@@ -209,7 +209,6 @@ Partial Public Class DataFunctions
                     nLen = StringFunctions.Len(sBrText)
 
                     ' maximal mögliches auftreten vor einem BR vor abfallen muss so ermittelt werden..
-                    ' hs18022011#5635
                     Dim nMaxCharBreak As Integer = Math.Max(10, nRows \ 3)
 
                     'sp 20130305
@@ -258,7 +257,7 @@ Partial Public Class DataFunctions
                 End If
                 'next List
 
-                'hs 20100927, #8795 wir setzen den text ab dieser stelle neu, da es offenbar zu grossen
+                'hs 20100927, wir setzen den text ab dieser stelle neu, da es offenbar zu grossen
                 'ungenauigkeit kommt in der bisherigen berechnungsmethode
 
                 ' hs 20050218, bei <LI> aufteilung, um ohne zu grosse ungenauigkeit unzuzählen
@@ -307,14 +306,12 @@ Partial Public Class DataFunctions
 
                 End If
                 If StringFunctions.InStr(1, sText, "<UL>", False) > 0 Then
-                    'Hs, 20071121, #5000
                     Dim nAspPrintExtraLineForLI As Decimal = gcCCur(GeneralProperties.gsGetGeneralProperty(moClientInfo, "FormPrintExtraLinesUL", 1, 0, 0))
                     ' Extra rows per list, default 1 from the settings.
                     nDYNLI = nDYNLI + CType(mlCountChar(sText, "<UL>", False), Decimal) * nAspPrintExtraLineForLI
                 End If
 
                 If StringFunctions.InStr(1, sText, "<OL>", False) > 0 Then
-                    'Hs, 20071121, #5000
                     Dim nAspPrintExtraLineForLI As Decimal = gcCCur(GeneralProperties.gsGetGeneralProperty(moClientInfo, "FormPrintExtraLinesOL", 1, 0, 0))
 
                     nDYNLI = nDYNLI + CType(mlCountChar(sText, "<OL>", False), Decimal) * nAspPrintExtraLineForLI
@@ -359,7 +356,7 @@ Partial Public Class DataFunctions
                     End If
 
 
-                    'sr20180521 #23160, #23137 berechne die zeilen für tr zeilen zählen könnte
+                    'sr20180521 berechne die zeilen für tr zeilen zählen könnte
                     If bCheckCROverFlow = True And (StringFunctions.InStr(1, sText, "<TR id=""trSerialNumbers"">", True) > 0 Or StringFunctions.InStr(1, sText, "id='trSerialNumbers'", True) > 0) Then
                         If Not bTrySerialNumberCalcWithBR Then
                             ' Row ends are turned into "$§$§$" before tags are cut, so the TR
@@ -376,7 +373,7 @@ Partial Public Class DataFunctions
                     End If
                 End If
 
-                'sr 20180514 #23137 'table s n zähle zeilen 
+                'sr 20180514 'table s n zähle zeilen 
                 If mbHeightCalcWithDiv And StringFunctions.Left(sText, 6) = "<TABLE" Then
                     lLIIndex = StringFunctions.InStr(1, sText, "<TR id=""trSerialNumbers"">", True)
                     If lLIIndex <= 0 Then
@@ -401,7 +398,7 @@ Partial Public Class DataFunctions
                                 nBreakRows = nBreakRows + (StringFunctions.Len(nTextSN) \ nRows)
                             End If
 
-                            ' hs 20180824 #24391 es kann auch eine </td><BR> tabellen zeile geben.. erhöhen entsprechend der <BR> rows..
+                            ' hs 20180824 es kann auch eine </td><BR> tabellen zeile geben.. erhöhen entsprechend der <BR> rows..
                             Dim lHasTDBRFink As Integer = StringFunctions.InStr(1, sText, "<BR>", True)
                             If lHasTDBRFink > 0 Then
                                 ' multi </td><BR> tabs? most likely in summe..
@@ -572,7 +569,6 @@ Partial Public Class DataFunctions
                     End If
                 End If
 
-                ' sr +hs 20190920 #25806
                 If bTrySerialNumberCalcWithBR Then
                     nBrRows = 0
                 End If
@@ -597,7 +593,7 @@ Partial Public Class DataFunctions
                     nBrRows = 1
                 End If
 
-                'und Imagehöhe... 'hs 20110309, #5366
+                'und Imagehöhe... 'hs 20110309
                 nBrRows = nBrRows + nImgRows + nBreakRows
 
 
@@ -615,7 +611,6 @@ Partial Public Class DataFunctions
                 'sp 01.03.00 - unbedingt ausschalten, oder beim umbruch (Blöcke) gibt es zu grosse Zeilenzähler
                 If GeneralProperties.gbGetGeneralPropertyCache(moClientInfo, "OrderPrintCutTDDIV", 0) Then
                     'jz 21.02.01 - bei dieser Type nicht berechnen, ist falsch
-                    ' hs 20070706, #4683
                     If sTextType <> "CustomTableHTML" Then nBrRows = nBrRows + nTabIfTR
                 End If
 
@@ -628,11 +623,11 @@ Partial Public Class DataFunctions
                     'jz 0005001 - mehr Platz nach PR-Text sonst überschreibt Serialnumber
                     nBrRows = nBrRows + nPRows * 2
                 Else
-                    nBrRows = nBrRows + nPRows * 1.02 'hs 20041209, #4551
+                    nBrRows = nBrRows + nPRows * 1.02 'hs 20041209
                 End If
                 nBrRows = nBrRows + nSupRows
 
-                'hs 20110921, #8485 minima auf BRRows nur needed..
+                'hs 20110921, minima auf BRRows nur needed..
                 If nBrRows < nBrCount Then nBrRows = nBrCount
 
                 ' Rows are converted to height with the possibly adjusted row height; fixed image
@@ -789,7 +784,7 @@ Partial Public Class DataFunctions
                     nPercentLittleChar = 1
                 End If
 
-                'hs 20150424 #18085 statsiche klein zeichentoleranz
+                'hs 20150424 statsiche klein zeichentoleranz
                 If nPercentLittleChar <= mlLittleCharTolerance Then
                     nLittleCharTolerance = mlLittleCharTolerance
                 Else
@@ -902,7 +897,7 @@ Partial Public Class DataFunctions
                     End If
 
                     '=========
-                    ' Hs 20071012, #4959, alle LF prüfen, nicht nur erste und letzten...
+                    ' Hs 20071012, alle LF prüfen, nicht nur erste und letzten...
                     If (lIndex - nAbsolutOffSet) > lRowHight Then
                         Try
                             'lIndex - absolutOffSet kann kleiner als lRowHight sein!sonst Crash

@@ -254,7 +254,6 @@ Partial Public Class ToolFunctions
             l5 = InStr(l1 + 2, sActionText, "|IF|")
             l4 = InStr(l1 + 2, sActionText, "|END|")
 
-            'WFSES-71
             If l5 > 0 AndAlso l5 < l4 Then
                 Dim l6 = InStr(l4 + 2, sActionText, "|ELSE|")
                 If l6 > 0 Then
@@ -559,7 +558,6 @@ Partial Public Class ToolFunctions
         Dim sMemberType As String
         Dim sGroupID As String
 
-        'WFSW-241
         Try
 
             'exklusiver dbLock bei Fehler kein true
