@@ -187,13 +187,13 @@ Public Class PDFDocument
     ''' <summary>Height (cm) the HTML takes when laid out in the given width (cm).</summary>
     Public Function gdGetHTMLHeight(sHTML As String, dWidth As Decimal) As Double
         Dim oFont As XFont = moFont()
-        Dim oGfx As XGraphics = XGraphics.CreateMeasureContext(New XSize(mdPt(CDbl(dWidth)), 10000), XGraphicsUnit.Point, XPageDirection.Downwards)
+        Dim oGfx As XGraphics = XGraphics.CreateMeasureContext(New XSize(mdPt(dWidth), 10000), XGraphicsUnit.Point, XPageDirection.Downwards)
         Dim lLines As Integer = 0
         For Each sRow As String In masHTMLRows(sHTML)
             Dim asCells As String() = sRow.Split(ControlChars.Tab)
             Dim lMax As Integer = 1
             For Each sCell As String In asCells
-                lMax = Math.Max(lMax, mlstWrap(sCell.Trim(), oFont, mdPt(CDbl(dWidth)) / asCells.Length - 4, oGfx).Count)
+                lMax = Math.Max(lMax, mlstWrap(sCell.Trim(), oFont, mdPt(dWidth) / asCells.Length - 4, oGfx).Count)
             Next
             lLines += lMax
         Next

@@ -54,7 +54,7 @@ Partial Public Class DataFunctions
 
         Do Until nSectionRecset.EOF
 
-            msSectionFooter = msSectionFooter & gsGetSectionHTML(oClientInfo, CType(nSectionRecset.Fields("MemberID").lValue, Integer), sFormID, sPreview) & StringFunctions.vbCrLf
+            msSectionFooter = msSectionFooter & gsGetSectionHTML(oClientInfo, nSectionRecset.Fields("MemberID").lValue, sFormID, sPreview) & StringFunctions.vbCrLf
             nSectionRecset.MoveNext()
 
         Loop
@@ -283,7 +283,7 @@ Partial Public Class DataFunctions
             ' Each type 4 header section is included only if its PageDisplayParams allow it on
             ' this page.
             If (mbCheckSectionPageDisplay(moClientInfo, nMemberId, sFormID, nSectionRecset.Fields("PageDisplayParams").sValue)) Then
-                sectionHtml = gsGetSectionHTML(moClientInfo, CType(nSectionRecset.Fields("MemberID").lValue, Integer), sFormID, sPreview) & StringFunctions.vbCrLf
+                sectionHtml = gsGetSectionHTML(moClientInfo, nSectionRecset.Fields("MemberID").lValue, sFormID, sPreview) & StringFunctions.vbCrLf
                 If (bPdf1_1) Then
                     sectionHeaderHtml = sectionHeaderHtml & "<TR height='1px'>"
                 Else

@@ -308,13 +308,13 @@ Partial Public Class DataFunctions
                 If StringFunctions.InStr(1, sText, "<UL>", False) > 0 Then
                     Dim nAspPrintExtraLineForLI As Decimal = gcCCur(GeneralProperties.gsGetGeneralProperty(moClientInfo, "FormPrintExtraLinesUL", 1, 0, 0))
                     ' Extra rows per list, default 1 from the settings.
-                    nDYNLI = nDYNLI + CType(mlCountChar(sText, "<UL>", False), Decimal) * nAspPrintExtraLineForLI
+                    nDYNLI = nDYNLI + mlCountChar(sText, "<UL>", False) * nAspPrintExtraLineForLI
                 End If
 
                 If StringFunctions.InStr(1, sText, "<OL>", False) > 0 Then
                     Dim nAspPrintExtraLineForLI As Decimal = gcCCur(GeneralProperties.gsGetGeneralProperty(moClientInfo, "FormPrintExtraLinesOL", 1, 0, 0))
 
-                    nDYNLI = nDYNLI + CType(mlCountChar(sText, "<OL>", False), Decimal) * nAspPrintExtraLineForLI
+                    nDYNLI = nDYNLI + mlCountChar(sText, "<OL>", False) * nAspPrintExtraLineForLI
                 End If
 
                 'jz 20.06.00 - für jeden <P> 1.7 drauf geben
@@ -739,7 +739,7 @@ Partial Public Class DataFunctions
         '      Row width for text in cm
         '    Column withd for pritners in 1/10 engl. zoll
 
-        Dim lCharPerRow As Integer = DataTypeFunctions.glCInt(CType(dFieldWidth, Double) / nMyCharWidth)
+        Dim lCharPerRow As Integer = DataTypeFunctions.glCInt(dFieldWidth / nMyCharWidth)
 
         If StringFunctions.LCase(msFormFontFamilyName) = "courier" Then
             ' evtl. noch implementieren..

@@ -403,7 +403,7 @@ Partial Public Class ToolFunctions
                             If oSmart.bInitReport(oClientInfo, lReportID, False) Then
 
                                 Call FrontendSystem.AspReports.SmartReportFunctions.gbSetFixParamForAllSections(oClientInfo, oSmart, sPrintField, sRecordID)
-                                oSmart.sPrintLanguage = ToolFunctions.gsGetLanguage(oClientInfo, sOrderType, CType(lValue, Integer))
+                                oSmart.sPrintLanguage = ToolFunctions.gsGetLanguage(oClientInfo, sOrderType, lValue)
                                 gsCreateServerPrintSmartReport(oClientInfo, lReportID, oSmart.gsGetHTML(), lPrintType, lValue)
                             End If
 
@@ -540,10 +540,10 @@ Partial Public Class ToolFunctions
 
                                     'Factorys fertig mit Schrittänderung
                                     If Sys.Main.GeneralProperties.gbGetGeneralProperty(oClientInfo, "MakeOrderDocuments") And Not Sys.Main.GeneralProperties.gbGetGeneralProperty(oClientInfo, "NoServerPrint_MakeOrderDocuments") Then
-                                        gbCreateOrderArchiveDocument(oClientInfo, sOrderType, CType(lValue, Integer), sServerPrintString, CInt(sFormID), lReportID)
+                                        gbCreateOrderArchiveDocument(oClientInfo, sOrderType, lValue, sServerPrintString, CInt(sFormID), lReportID)
                                     End If
 
-                                    gbCreatePrintFileDirFile(oClientInfo, sOrderType, CType(lValue, Integer), sServerPrintString, CInt(sFormID), lReportID)
+                                    gbCreatePrintFileDirFile(oClientInfo, sOrderType, lValue, sServerPrintString, CInt(sFormID), lReportID)
 
                                     lCnt = lCnt + 1
 
