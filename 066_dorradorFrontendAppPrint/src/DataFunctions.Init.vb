@@ -560,7 +560,6 @@ Partial Public Class DataFunctions
     ''' </summary>
     Private Function mbCheckPageBreak(ByRef sFormID As String, ByRef nMemberTypeID As Integer) As Boolean
         'checking, if there must be pagebreaks
-        Dim tVar As Boolean = True
         Try
             'only if automatic pagebreak options true, parse the pagebreaks
             If mbUseAutoPB Then
@@ -582,8 +581,7 @@ Partial Public Class DataFunctions
                                     mbCheckPageBreak = True
                                     mnCurrPageRestHeight = 0
                                 End If
-                            ' tVar is always True, so this branch handles the last position.
-                            Case tVar
+                            Case True
                                 If mnCurrPageSize + 0 < myVal(msFormHeight) - mnGetCurrPageRestHeight(sFormID) Then
                                     mbCheckPageBreak = False
                                 Else
