@@ -44,7 +44,7 @@ Partial Public Class ToolFunctions
                     sDocumentDesc = DataMethods.gsGetDBValue(oClientInfo, "OrderNumber", "tdSalesOrders", "OrderID=" & lOrderID)
                 End If
 
-                iOrderType = 1
+                iOrderType = wfEnumOrderType.Sales
                 bOrderOK = True
 
             Case "Purchase", "PurchaseOrders"
@@ -54,7 +54,7 @@ Partial Public Class ToolFunctions
                     sDocumentDesc = DataMethods.gsGetDBValue(oClientInfo, "OrderNumber", "tdPurchaseOrders", "OrderID=" & lOrderID)
                 End If
 
-                iOrderType = 2
+                iOrderType = wfEnumOrderType.Purchase
                 bOrderOK = True
 
             Case "Report"
@@ -138,17 +138,17 @@ Partial Public Class ToolFunctions
 
             'DocRef anlegen
             If GeneralProperties.gbGetGeneralProperty(oClientInfo, "OrderDocumentRefToOrder", False, 0, 0) Then
-                If iOrderType = 1 Then
+                If iOrderType = wfEnumOrderType.Sales Then
                     'Sales
                     DocDocumentsT.gbAddDocumentRef(oClientInfo, lNewDocumentID, lOrderID, 8)
-                ElseIf iOrderType = 2 Then
+                ElseIf iOrderType = wfEnumOrderType.Purchase Then
                     'Purchase
                     DocDocumentsT.gbAddDocumentRef(oClientInfo, lNewDocumentID, lOrderID, 12)
                 End If
             End If
 
             If GeneralProperties.gbGetGeneralProperty(oClientInfo, "OrderDocumentRefToCustomer", False, 0, 0) Then
-                If iOrderType = 1 Then
+                If iOrderType = wfEnumOrderType.Sales Then
                     Dim lCustomerID As Integer
                     Dim lOrderAddressID As Integer
                     Dim lCustomerAddressID As Integer
@@ -170,7 +170,7 @@ Partial Public Class ToolFunctions
 
                     End If
 
-                ElseIf iOrderType = 2 Then
+                ElseIf iOrderType = wfEnumOrderType.Purchase Then
                     Dim lSupplierID As Integer
 
                     lSupplierID = DataMethods.glGetDBValue(oClientInfo, "SupplierID", "tdPurchaseOrders", "OrderID=" & lOrderID)
@@ -185,10 +185,10 @@ Partial Public Class ToolFunctions
             If GeneralProperties.gbGetGeneralProperty(oClientInfo, "OrderDocumentRefToProject", False, 0, 0) Then
                 Dim lProjectID As Integer = 0
 
-                If iOrderType = 1 Then
+                If iOrderType = wfEnumOrderType.Sales Then
                     'Sales
                     lProjectID = DataMethods.glGetDBValue(oClientInfo, "ProjectID", "tdSalesOrders", "OrderID=" & lOrderID)
-                ElseIf iOrderType = 2 Then
+                ElseIf iOrderType = wfEnumOrderType.Purchase Then
                     'Purchase
                     lProjectID = DataMethods.glGetDBValue(oClientInfo, "ProjectID", "tdPurchaseOrders", "OrderID=" & lOrderID)
                 End If
@@ -341,7 +341,7 @@ Partial Public Class ToolFunctions
                     End If
                 End If
                 sTable = "tdSalesOrders so INNER JOIN tdSalesOrderTypes sot ON so.OrderType=sot.OrderType"
-                iOrderType = 1
+                iOrderType = wfEnumOrderType.Sales
                 ' NumberB carries the prospect number only for prospect orders
                 ' (IsProspect=-1). Otherwise it is empty and $6 falls back to the customer
                 ' number.
@@ -361,14 +361,14 @@ Partial Public Class ToolFunctions
                     End If
                 End If
                 sTable = "tdPurchaseOrders po INNER JOIN tdPurchaseOrderTypes pot ON po.OrderType=pot.OrderType"
-                iOrderType = 2
+                iOrderType = wfEnumOrderType.Purchase
                 ' Purchase orders have no NumberB, so $6 is always the supplier number.
                 sFields = sFields & ",SupplierNumber AS NumberA, '' AS NumberB"
             Case "Reminder"
                 If GeneralProperties.gbGetGeneralProperty(oClientInfo, "PrintFileDir_SaveReminderFiles") = False Then
                     Return True
                 End If
-                iOrderType = 4
+                iOrderType = wfEnumOrderType.Reminder
             Case Else
                 Return True
         End Select
@@ -421,7 +421,7 @@ Partial Public Class ToolFunctions
             Return False
         End If
 
-        If iOrderType = 2 OrElse iOrderType = 1 Then
+        If iOrderType = wfEnumOrderType.Purchase OrElse iOrderType = wfEnumOrderType.Sales Then
 
             oQueryResult = DataMethods.grsGetDBRecordset(oClientInfo, sFields, sTable, "OrderID=" & lOrderID)
 

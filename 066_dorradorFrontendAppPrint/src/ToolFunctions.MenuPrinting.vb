@@ -12,7 +12,7 @@ Partial Public Class ToolFunctions
 
 #Region "wfEnumOrderType"
 	''' <summary>
-	''' These values are also used as plain integers in this file (1 to 5), so they must not change.
+	''' These values are also used as plain integers (1 to 5), so they must not change.
 	''' </summary>
 	Public Enum wfEnumOrderType
 		Sales = 1
@@ -105,16 +105,16 @@ Partial Public Class ToolFunctions
 
 		' Report (3) uses the session language and the client's division. Any other type leaves
 		' the language empty, so only the form or report defaults are used.
-		If lOrderType = 1 Then
+		If lOrderType = wfEnumOrderType.Sales Then
 			sLanguageID = gsGetDBValue(oClientInfo, "Language", "tdSalesOrders", "OrderID=" & lOrderID)
 			lDivisionNr = glGetDBValue(oClientInfo, "DivisionNr", "tdSalesOrders", "OrderID=" & lOrderID, 0)
-		ElseIf lOrderType = 2 Then
+		ElseIf lOrderType = wfEnumOrderType.Purchase Then
 			sLanguageID = gsGetDBValue(oClientInfo, "Language", "tdPurchaseOrders", "OrderID=" & lOrderID)
 			lDivisionNr = glGetDBValue(oClientInfo, "DivisionNr", "tdPurchaseOrders", "OrderID=" & lOrderID, 0)
-		ElseIf lOrderType = 4 Then
+		ElseIf lOrderType = wfEnumOrderType.Reminder Then
 			sLanguageID = gsGetDBValue(oClientInfo, "Language", "tdReminderResults", "ReminderID=" & lOrderID)
 			lDivisionNr = glGetDBValue(oClientInfo, "b.DivisionNr", "tdReminderResults r INNER JOIN tdReminderBatches b ON r.BatchID=b.BatchID", "r.ReminderID=" & lOrderID, 0)
-		ElseIf lOrderType = 3 Then
+		ElseIf lOrderType = wfEnumOrderType.Report Then
 			sLanguageID = oClientInfo.oClientProperties.sCurrentLanguage
 		End If
 
@@ -227,11 +227,11 @@ Partial Public Class ToolFunctions
 
 		Dim sLanguage As String = ""
 		Select Case lOrderType
-			Case 2
+			Case wfEnumOrderType.Purchase
 				sLanguage = gsGetDBValue(oClientInfo, "Language", "tdPurchaseOrders", "OrderID=" & lOrderID)
-			Case 1
+			Case wfEnumOrderType.Sales
 				sLanguage = gsGetDBValue(oClientInfo, "Language", "tdSalesOrders", "OrderID=" & lOrderID)
-			Case 4
+			Case wfEnumOrderType.Reminder
 				sLanguage = gsGetDBValue(oClientInfo, "Language", "tdReminderResults", "ReminderID=" & lOrderID)
 		End Select
 		' Types without their own table, and orders with no stored language, fall back to the
@@ -278,13 +278,13 @@ Partial Public Class ToolFunctions
 	Public Shared Function goGetOrderPDF(ByVal oClientInfo As ClientInfo, ByVal bSales As Boolean, ByVal lOrderID As Integer, ByVal lFormID As Integer, ByVal lSmartReportID As Integer) As PDFDocument
 
 		Dim sOrderType As String = "Sales"
-		Dim lOrderType As Integer = 1
+		Dim lOrderType As Integer = wfEnumOrderType.Sales
 		If bSales Then
 			sOrderType = "Sales"
-			lOrderType = 1
+			lOrderType = wfEnumOrderType.Sales
 		Else
 			sOrderType = "Purchase"
-			lOrderType = 2
+			lOrderType = wfEnumOrderType.Purchase
 		End If
 
 		' With neither form nor report given, this tries the e-mail as PDF, then e-mail default,
@@ -388,11 +388,11 @@ Partial Public Class ToolFunctions
 		' The order's own division is used only when the property is -1. Types other than 1, 2 and
 		' 5, or an order whose division is 0, fall back to the client's division.
 		If glGetGeneralProperty(oClientInfo, "ServerPrintTransferDivision") = -1 Then
-			If lOrderType = 1 Then
+			If lOrderType = wfEnumOrderType.Sales Then
 				lDestDivisionNr = glGetDBValue(oClientInfo, "DivisionNr", "tdSalesOrders", "OrderID=" & lOrderID)
-			ElseIf lOrderType = 2 Then
+			ElseIf lOrderType = wfEnumOrderType.Purchase Then
 				lDestDivisionNr = glGetDBValue(oClientInfo, "DivisionNr", "tdPurchaseOrders", "OrderID=" & lOrderID)
-			ElseIf lOrderType = 5 Then
+			ElseIf lOrderType = wfEnumOrderType.PPSOrder Then
 				lDestDivisionNr = glGetDBValue(oClientInfo, "DivisionNr", "tdPPSOrders", "PPSOrderID=" & lOrderID)
 			End If
 		End If

@@ -40,14 +40,14 @@ Partial Public Class ToolFunctions
             ' Sales (1) and purchase (2) orders are only processed when the general property
             ' ServerPrint_AddOrderDocuments or the active variant's
             ' AddOrderDocumentsServerPrint is set. PPS orders (5) pass without this gate.
-            If (lOrderType = 1 Or lOrderType = 2) AndAlso Not GeneralProperties.gbGetGeneralProperty(oClientInfo, "ServerPrint_AddOrderDocuments", False, 0, 0) Then
+            If (lOrderType = wfEnumOrderType.Sales Or lOrderType = wfEnumOrderType.Purchase) AndAlso Not GeneralProperties.gbGetGeneralProperty(oClientInfo, "ServerPrint_AddOrderDocuments", False, 0, 0) Then
                 If Not bAddOrderDocumentsServerPrint Then
                     Return ""
                 End If
             End If
-            If lOrderType = 1 Then sTypeEntityName = "SalesOrders"
-            If lOrderType = 2 Then sTypeEntityName = "PurchaseOrders"
-            If lOrderType = 5 Then sTypeEntityName = "PPSOrders"
+            If lOrderType = wfEnumOrderType.Sales Then sTypeEntityName = "SalesOrders"
+            If lOrderType = wfEnumOrderType.Purchase Then sTypeEntityName = "PurchaseOrders"
+            If lOrderType = wfEnumOrderType.PPSOrder Then sTypeEntityName = "PPSOrders"
 
             Dim sMainFileName As String = FileObjects.FileSystem.GetFileName(sMainFile)
             Dim sDirectory As String = FileObjects.FileSystem.GetDirectoryName(sMainFile)
@@ -425,9 +425,9 @@ Partial Public Class ToolFunctions
         'Create order archive document
         If GeneralProperties.gbGetGeneralProperty(oClientInfo, "MakeOrderDocuments") And Not GeneralProperties.gbGetGeneralProperty(oClientInfo, "NoServerPrint_MakeOrderDocuments") Then
             Dim sOrderType As String = ""
-            If lOrderType = 1 Then
+            If lOrderType = wfEnumOrderType.Sales Then
                 sOrderType = "Sales"
-            ElseIf lOrderType = 2 Then
+            ElseIf lOrderType = wfEnumOrderType.Purchase Then
                 sOrderType = "Purchase"
             End If
             If sOrderType <> "" Then
@@ -444,9 +444,9 @@ Partial Public Class ToolFunctions
         Dim bDoSave As Boolean = dorrador.Sys.Main.GeneralProperties.gbGetGeneralProperty(oClientInfo, "PrintFileDir_SaveFiles")
         If bDoSave Then
             Dim sOrderType As String = ""
-            If lOrderType = 1 Then
+            If lOrderType = wfEnumOrderType.Sales Then
                 sOrderType = "Sales"
-            ElseIf lOrderType = 2 Then
+            ElseIf lOrderType = wfEnumOrderType.Purchase Then
                 sOrderType = "Purchase"
             End If
             If sOrderType <> "" Then
