@@ -554,7 +554,7 @@ Partial Public Class ToolFunctions
         Dim sSql As String, sLockID As String = ""
         Dim lActionID As Integer
         Dim sAttributeText As String
-        Dim opp As Recordset
+        Dim rsAttributes As Recordset
         Dim sMemberType As String
         Dim sGroupID As String
 
@@ -597,15 +597,15 @@ Partial Public Class ToolFunctions
             sSql = sSql & " WHERE  tdAttributeTargets.AttributeName=tdAttributes.AttributeName "
             sSql = sSql & " AND AttributeEntity IN " & sEntityList
 
-            opp = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSql)
+            rsAttributes = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSql)
 
             sSql = ""
-            Do Until opp.EOF
+            Do Until rsAttributes.EOF
                 'Action Name "Attribute_xyz"
-                Dim sAttName As String = "Attribute_" & opp.Fields("AttributeName").sValue
+                Dim sAttName As String = "Attribute_" & rsAttributes.Fields("AttributeName").sValue
 
                 'Params
-                Select Case opp.Item("AttributeType").lValue
+                Select Case rsAttributes.Item("AttributeType").lValue
                     Case 8 'Case of Boolean
                         sAttributeText = "1"
                     Case Else
@@ -614,7 +614,7 @@ Partial Public Class ToolFunctions
 
                 'GroupID z. B. Kennzeichen Feldname Verkauf 993
                 sGroupID = "0"
-                Select Case opp.Fields("AttributeEntity").lValue
+                Select Case rsAttributes.Fields("AttributeEntity").lValue
                     Case 4000 'ekarti
                         sGroupID = "991"
                         sMemberType = "1"
@@ -637,16 +637,16 @@ Partial Public Class ToolFunctions
                 sSql = "INSERT tdPrintFormsActions (ActionID,MemberTypeID,ActionDesc,ActionText,ShowParams,GroupID) " & _
                        "VALUES ( " & DataTypeFunctions.gsCStr(lActionID) & " ," & _
                        sMemberType & "," & _
-                       gs2Sql(opp.Fields("AttributeDesc").sValue) & "," & _
+                       gs2Sql(rsAttributes.Fields("AttributeDesc").sValue) & "," & _
                        gsStr2Sql("$" & sAttName & "," & sAttributeText & "$") & ",''," & _
                        sGroupID & " )"
                 lActionID = lActionID + 1
                 DataMethods2.glDBExecute(oClientInfo, sSql)
 
-                opp.MoveNext()
+                rsAttributes.MoveNext()
             Loop
 
-            opp.Close()
+            rsAttributes.Close()
 
             SysLocks.gReleaseSysLock(oClientInfo, "PrintFormActions", "AddUserField")
 
