@@ -210,10 +210,10 @@ Partial Public Class DataFunctions
           sFormID = sFormToPrint
         End If
         If InStr(1, sFormToPrint, ";", True) > 0 Then
-          Dim sss() As String
-          sss = Split(sFormToPrint, ";")
-          If IsNumeric(sss(0)) Then
-            sFormID = sss(0)
+          Dim asFormsToPrint() As String
+          asFormsToPrint = Split(sFormToPrint, ";")
+          If IsNumeric(asFormsToPrint(0)) Then
+            sFormID = asFormsToPrint(0)
           Else
             sFormID = "1"
           End If
