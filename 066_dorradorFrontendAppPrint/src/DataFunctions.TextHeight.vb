@@ -223,15 +223,15 @@ Partial Public Class DataFunctions
                             ' is found. An empty setting keeps the current field value.
                             If Not mbShortBRRowCalcRead Then
                                 'br row calc factor
-                                Dim xGen As String = GeneralProperties.gsGetGeneralProperty(moClientInfo, "PrintFormShortBRRowCalc", Nothing, 0, 0)
-                                If xGen <> "" Then
-                                    mcShortBRRowCalc = gcCCur(xGen)
+                                Dim sRowCalcFactor As String = GeneralProperties.gsGetGeneralProperty(moClientInfo, "PrintFormShortBRRowCalc", Nothing, 0, 0)
+                                If sRowCalcFactor <> "" Then
+                                    mcShortBRRowCalc = gcCCur(sRowCalcFactor)
                                 End If
                                 mbShortBRRowCalcRead = True
 
-                                xGen = GeneralProperties.gsGetGeneralProperty(moClientInfo, "PrintFormNormalBRRowCalc", Nothing, 0, 0)
-                                If xGen <> "" Then
-                                    mcNormalBRRowCalc = gcCCur(xGen)
+                                sRowCalcFactor = GeneralProperties.gsGetGeneralProperty(moClientInfo, "PrintFormNormalBRRowCalc", Nothing, 0, 0)
+                                If sRowCalcFactor <> "" Then
+                                    mcNormalBRRowCalc = gcCCur(sRowCalcFactor)
                                 End If
                             End If
 
