@@ -399,16 +399,16 @@ Partial Public Class DataFunctions
                             End If
 
                             ' hs 20180824 es kann auch eine </td><BR> tabellen zeile geben.. erhöhen entsprechend der <BR> rows..
-                            Dim lHasTDBRFink As Integer = StringFunctions.InStr(1, sText, "<BR>", True)
-                            If lHasTDBRFink > 0 Then
+                            Dim lBRPos As Integer = StringFunctions.InStr(1, sText, "<BR>", True)
+                            If lBRPos > 0 Then
                                 ' multi </td><BR> tabs? most likely in summe..
                                 Dim arsZText As String() = sText.Split(New String() {"<BR>"}, StringSplitOptions.None)
                                 If arsZText.Length > 2 Then
                                     ' array anpassung
                                     bTrySerialNumberCalcWithBR = True
                                     nBreakRows = 0
-                                    For Each nROTx As String In arsZText
-                                        nBreakRows += StringFunctions.Len(msCutHTMLFromText(nROTx)) \ nRows
+                                    For Each sRowText As String In arsZText
+                                        nBreakRows += StringFunctions.Len(msCutHTMLFromText(sRowText)) \ nRows
                                     Next
                                 End If
                             End If
