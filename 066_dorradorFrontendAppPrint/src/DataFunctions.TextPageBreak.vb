@@ -676,11 +676,11 @@ Partial Public Class DataFunctions
                                                        ' keeps the cut from landing in the middle of a tag.
                                                        Do
                                                            lEndPos = InStr(lEndPos + 1, sText, " ") + 1
-                                                           Dim lTest1, ltest2 As Integer
-                                                           lTest1 = InStr(lEndPos - 1, sText, ">", True)
-                                                           ltest2 = InStr(lEndPos - 1, sText, "<", True)
-                                                           If lTest1 > 0 AndAlso lTest1 <= ltest2 Then
-                                                               lEndPos = lTest1
+                                                           Dim lNextTagEnd, lNextTagStart As Integer
+                                                           lNextTagEnd = InStr(lEndPos - 1, sText, ">", True)
+                                                           lNextTagStart = InStr(lEndPos - 1, sText, "<", True)
+                                                           If lNextTagEnd > 0 AndAlso lNextTagEnd <= lNextTagStart Then
+                                                               lEndPos = lNextTagEnd
                                                            Else
                                                                Exit Do
                                                            End If
