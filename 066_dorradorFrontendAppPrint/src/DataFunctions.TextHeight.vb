@@ -822,13 +822,13 @@ Partial Public Class DataFunctions
 
             Dim lLowerPercent As Integer = 100 - lUpperPercent
 
-            Dim lCharPerRowUpperme As Integer
-            lCharPerRowUpperme = DataTypeFunctions.glCInt(lCharPerRow * (lLowerPercent / 100))
+            Dim lLowerCharsAdd As Integer
+            lLowerCharsAdd = DataTypeFunctions.glCInt(lCharPerRow * (lLowerPercent / 100))
 
             'sp 02042008, correct lcase characters
-            lCharPerRowUpperme = DataTypeFunctions.glCInt((lCharPerRowUpperme + 1) / 4)
+            lLowerCharsAdd = DataTypeFunctions.glCInt((lLowerCharsAdd + 1) / 4)
 
-            lCharPerRow = lCharPerRow + lCharPerRowUpperme
+            lCharPerRow = lCharPerRow + lLowerCharsAdd
 
             'sp 20091209 -> you can now change the charperow on each new print form by a production factor
             Dim sF As String = GeneralProperties.gsGetGeneralPropertyCache(oClientInfo, "PrintForm_CharPerRowFactor", 0)
