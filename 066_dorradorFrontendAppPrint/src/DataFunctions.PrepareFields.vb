@@ -443,7 +443,7 @@ Partial Public Class DataFunctions
                 mnGetFieldWidth = ((myVal(sColWidth) / 100) * mnGetPageRestWidth())
             End If
 
-            Debug.Print("mnGetFieldWidth:" & CStr(mnGetFieldWidth))
+            Debug.Print("mnGetFieldWidth:" & mnGetFieldWidth)
         Catch ex As Exception
             moClientInfo.LogSysEvent("Error in mnGetFieldWidth:" & vbCrLf & ex.Message)
             Throw ex

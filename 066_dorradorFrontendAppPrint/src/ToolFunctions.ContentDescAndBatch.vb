@@ -21,7 +21,7 @@ Partial Public Class ToolFunctions
 
         gsGetContentDesc = ""
 
-        lDT = Sys.Tools.DataTypeFunctions.glCInt(Sys.Data.DataMethods.gsGetDBValueCache(oClientInfo, "MemberTypeID", "tdPrintFormMembers", "MemberID=" & CStr(lMemberID),, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
+        lDT = Sys.Tools.DataTypeFunctions.glCInt(Sys.Data.DataMethods.gsGetDBValueCache(oClientInfo, "MemberTypeID", "tdPrintFormMembers", "MemberID=" & lMemberID,, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
         lDesignType = Sys.Data.DataMethods.glGetDBValue(oClientInfo, "DesignType", "tdPrintFormsMemberTypes", "MemberTypeID=" & lDT,, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
         sSQL = "SELECT * FROM tdPrintFormsMemberContent WHERE MemberID=" & lMemberID & " AND Row=" & lRow & " AND Col=" & lCol

@@ -76,9 +76,9 @@ Partial Public Class ToolFunctions
         ' The lock is two tdGeneralProperties rows: "ServPrintTrans"+user holds the FileID and
         ' "ServPrintTransStart"+user holds DateTime ticks. If either read or conversion fails, the
         ' catch returns False and both rows stay.
-        If gbDBExists(oClientInfo, "PropertyValue", "tdGeneralProperties", "PropertyName=" & gsStr2Sql("ServPrintTrans" & oClientInfo.oClientProperties.sCurrentUser) & " AND DivisionNr=" & CStr(oClientInfo.oClientProperties.lDivisionNr)) Then
+        If gbDBExists(oClientInfo, "PropertyValue", "tdGeneralProperties", "PropertyName=" & gsStr2Sql("ServPrintTrans" & oClientInfo.oClientProperties.sCurrentUser) & " AND DivisionNr=" & oClientInfo.oClientProperties.lDivisionNr) Then
             Try
-                Dim sTicks As String = gsGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", "PropertyName=" & gsStr2Sql("ServPrintTransStart" & oClientInfo.oClientProperties.sCurrentUser) & " AND DivisionNr=" & CStr(oClientInfo.oClientProperties.lDivisionNr))
+                Dim sTicks As String = gsGetDBValue(oClientInfo, "PropertyValue", "tdGeneralProperties", "PropertyName=" & gsStr2Sql("ServPrintTransStart" & oClientInfo.oClientProperties.sCurrentUser) & " AND DivisionNr=" & oClientInfo.oClientProperties.lDivisionNr)
                 Dim oCheckTicks As New DateTime(CLng(sTicks))
                 Dim lMinutes As Integer = glCInt(gsGetSetting(oClientInfo, "ServerPrintTransWaitMin", ""))
                 If lMinutes < 1 Then lMinutes = 15
@@ -86,8 +86,8 @@ Partial Public Class ToolFunctions
                 ' 1. With a start of 10:00 and 15 minutes, the lock is removed from 10:15 on and
                 ' this call continues.
                 If oCheckTicks.AddMinutes(lMinutes) <= DateTime.Now Then
-                    glDBDelete(oClientInfo, "tdGeneralProperties", "PropertyName=" & gsStr2Sql("ServPrintTrans" & oClientInfo.oClientProperties.sCurrentUser) & " AND DivisionNr=" & CStr(oClientInfo.oClientProperties.lDivisionNr))
-                    glDBDelete(oClientInfo, "tdGeneralProperties", "PropertyName=" & gsStr2Sql("ServPrintTransStart" & oClientInfo.oClientProperties.sCurrentUser) & " AND DivisionNr=" & CStr(oClientInfo.oClientProperties.lDivisionNr))
+                    glDBDelete(oClientInfo, "tdGeneralProperties", "PropertyName=" & gsStr2Sql("ServPrintTrans" & oClientInfo.oClientProperties.sCurrentUser) & " AND DivisionNr=" & oClientInfo.oClientProperties.lDivisionNr)
+                    glDBDelete(oClientInfo, "tdGeneralProperties", "PropertyName=" & gsStr2Sql("ServPrintTransStart" & oClientInfo.oClientProperties.sCurrentUser) & " AND DivisionNr=" & oClientInfo.oClientProperties.lDivisionNr)
                 Else
                     Return False
                 End If
@@ -170,19 +170,19 @@ Partial Public Class ToolFunctions
             If lMaxFileSize > 0 Then
                 Dim lSize As Integer = glGetDocumentSize(oClientInfo, lDocumentID)
                 If lSize > lMaxFileSize Then
-                    Call glDBUpdate(oClientInfo, "tsServerPrintWeb", "Submitted=2", "FileID=" & CStr(lFileID))
+                    Call glDBUpdate(oClientInfo, "tsServerPrintWeb", "Submitted=2", "FileID=" & lFileID)
                     Return False
                 End If
             End If
             Try
                 sDel = "INSERT INTO tdGeneralProperties(PropertyName,FiscalYear,DivisionNr,PropertyValue)" &
                        "VALUES (" & gsStr2Sql("ServPrintTrans" & oClientInfo.oClientProperties.sCurrentUser) & ",0," &
-                       CStr(oClientInfo.oClientProperties.lDivisionNr) & "," & CStr(lFileID) & ")"
+                       oClientInfo.oClientProperties.lDivisionNr & "," & lFileID & ")"
                 glDBExecute(oClientInfo, sDel)
                 Dim sNowTicks As String = DateTime.Now.Ticks.ToString
                 sDel = "INSERT INTO tdGeneralProperties(PropertyName,FiscalYear,DivisionNr,PropertyValue)" &
                        "VALUES (" & gsStr2Sql("ServPrintTransStart" & oClientInfo.oClientProperties.sCurrentUser) & ",0," &
-                       CStr(oClientInfo.oClientProperties.lDivisionNr) & "," & sNowTicks & ")"
+                       oClientInfo.oClientProperties.lDivisionNr & "," & sNowTicks & ")"
                 glDBExecute(oClientInfo, sDel)
             Catch ex As Exception
                 oClientInfo.LogSysEvent("ServerPrintTransfer-Error writing tdGeneralProperties:" & sDel)
@@ -235,7 +235,7 @@ Partial Public Class ToolFunctions
     ''' </summary>
     Public Shared Sub gSetFileSubmitted(ByVal oClientInfo As ClientInfo, ByVal lFileID As Integer)
         Dim sWhere As String
-        sWhere = "FileID=" & CStr(lFileID)
+        sWhere = "FileID=" & lFileID
         Dim lDocumentID As Integer = glGetDBValue(oClientInfo, "DocumentID", "tsServerPrintWeb", sWhere, 0, wfWebDocuments)
         Dim bDoNotDelDoc As Boolean
         If lDocumentID > 0 Then
@@ -253,9 +253,9 @@ Partial Public Class ToolFunctions
         End If
         Dim sDel As String
         ' Releases the lock for the current user and division, whatever lFileID was passed.
-        sDel = "PropertyName=" & gsStr2Sql("ServPrintTrans" & oClientInfo.oClientProperties.sCurrentUser) & " AND DivisionNr=" & CStr(oClientInfo.oClientProperties.lDivisionNr)
+        sDel = "PropertyName=" & gsStr2Sql("ServPrintTrans" & oClientInfo.oClientProperties.sCurrentUser) & " AND DivisionNr=" & oClientInfo.oClientProperties.lDivisionNr
         Call glDBDelete(oClientInfo, "tdGeneralProperties", sDel)
-        sDel = "PropertyName=" & gsStr2Sql("ServPrintTransStart" & oClientInfo.oClientProperties.sCurrentUser) & " AND DivisionNr=" & CStr(oClientInfo.oClientProperties.lDivisionNr)
+        sDel = "PropertyName=" & gsStr2Sql("ServPrintTransStart" & oClientInfo.oClientProperties.sCurrentUser) & " AND DivisionNr=" & oClientInfo.oClientProperties.lDivisionNr
         Call glDBDelete(oClientInfo, "tdGeneralProperties", sDel)
         If lDocumentID > 0 AndAlso Not bDoNotDelDoc Then
             Call gbDeleteDocument(oClientInfo, lDocumentID)
@@ -306,7 +306,7 @@ Partial Public Class ToolFunctions
         If oFastString Is Nothing Then Return ""
         Dim sMultiPage As String = ""
         If lFormID <> 0 Then
-            sMultiPage = gsGetDBValue(oClientInfo, "PageDisplayParams", "tdPrintForms", "FormID=" & CStr(lFormID))
+            sMultiPage = gsGetDBValue(oClientInfo, "PageDisplayParams", "tdPrintForms", "FormID=" & lFormID)
         End If
         ' For a form printed from the second page (">1"), output without the main table marker
         ' yields a translated message instead of file names. Callers cannot tell it apart from a
@@ -418,7 +418,7 @@ Partial Public Class ToolFunctions
             sPrinterPath = PrintFormPrinter.msGetPrinterPath(oClientInfo, 0, "")
         End If
 
-        sPPSOrderNumber = gsGetDBValue(oClientInfo, "PPSOrderNumber", "tdPPSOrders", "PPSOrderID=" & CStr(lPPSOrderID))
+        sPPSOrderNumber = gsGetDBValue(oClientInfo, "PPSOrderNumber", "tdPPSOrders", "PPSOrderID=" & lPPSOrderID)
         sFileName = sServerPrintPath & "\" & "ServerPrint" & gsCStr(DateTime.Now.Ticks) & "_" & sPPSOrderNumber & ".pdf"
         Return gsCreateServerPrintOrderDocuments(oClientInfo, sFileName, sPrinterPath, True, 5, lPPSOrderID, sFilterDocumentID)
     End Function
