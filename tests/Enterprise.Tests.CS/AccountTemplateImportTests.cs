@@ -4,7 +4,7 @@ using dorrador.Sys.Main;
 using Xunit;
 using static TestSession;
 
-// Issue 29: 058's chart-of-accounts import: a template's accounts (numbers padded to the length
+// 058's chart-of-accounts import: a template's accounts (numbers padded to the length
 // asked for), booking and tax accounts into the division, default accounts under division 0; an existing account is only
 // changed when overwriting; a template without accounts is refused.
 [Collection("Accounting")]

@@ -8,7 +8,7 @@ using dorrador.Sys.DataConnection;
 using dorrador.Sys.Main;
 using Xunit;
 
-// Accounting (issue 13), third part, on the database that db/setup.sh prepares: 056 payment
+// Accounting on the database that db/setup.sh prepares: 056 payment
 // proposals made by their server process and run into 057's SEPA file.
 [Collection("Accounting")]
 public class Accounting3Tests

@@ -18,7 +18,7 @@ using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using Xunit;
 
-// Accounting (issue 13) on the database that db/setup.sh prepares: 053 cost bookings from a KKS40
+// Accounting on the database that db/setup.sh prepares: 053 cost bookings from a KKS40
 // document and their undo process, 086 balance date ranges, 057 the SEPA file written by the
 // payment proposal's batch event, 109 the Konfipay and PayPal clients against a listener on
 // 127.0.0.1 that the user preferences name.

@@ -6,7 +6,7 @@ using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using Xunit;
 
-// Issue 29: 058's periodic bookings, GDPdU export and Elster transfer on data of their own
+// 058's periodic bookings, GDPdU export and Elster transfer on data of their own
 // (records from 2900000 up, periods of 2029).
 [Collection("Accounting")]
 public class AccountingToolsJobsTests

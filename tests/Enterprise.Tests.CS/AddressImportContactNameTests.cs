@@ -7,7 +7,7 @@ using Xunit;
 // staged addresses are imported, an empty contact name and form of address are filled from the
 // template of the address title, its placeholders replaced by the staged names and the contact
 // title (one UPDATE ... FROM the staging table under an alias, joined to the titles); a name the
-// row brings stays. Run in the employee's session, whose staged rows these are. Issue 23's records.
+// row brings stays. Run in the employee's session, whose staged rows these are.
 public class AddressImportContactNameTests
 {
     [Fact]

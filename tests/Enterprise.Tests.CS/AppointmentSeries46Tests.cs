@@ -8,7 +8,7 @@ using Microsoft.Exchange.WebServices.Data;
 using Xunit;
 using General = dorrador.BusinessTasks.Base.General;
 
-// Issue 44.4 and 42 (tsTaskSeries): a weekly series goes to Exchange with the recurrence of its
+// A weekly series goes to Exchange with the recurrence of its
 // tsTaskSeries row (089, TimerService/Timer); 158's Appointment.gbDel raises Appointment/Delete
 // before it deletes, where 089's AppointmentDelete marks the Exchange appointments for deletion:
 // an occurrence only its own, the series' first task the others too; the next run removes them.

@@ -8,7 +8,7 @@ using static TestSession;
 
 // 162 the "Asc" plug-in of the accounting transfer: 112's transfer run hands it a purchase
 // invoice from the queue; the ASCII file goes into the client's document folder and from there
-// into tdTransferAccountingFiles. Issue 78: the seeded invoice type 2602 (Fincancials -1) books as
+// into tdTransferAccountingFiles. The seeded invoice type 2602 (Fincancials -1) books as
 // "Eingangsrechnung", the credit note type 2603 (1) as "Gutschrift" with the supplier debited; the
 // run's batch items keep their time and a failure's message (129's OrderStates).
 [Collection("OpenItems")]

@@ -6,7 +6,7 @@ using dorrador.Sys.Tools;
 using Xunit;
 using static TestSession;
 
-// Issue 29: a camt.053 statement imported by 054 and its record booked into a booking session
+// A camt.053 statement imported by 054 and its record booked into a booking session
 // (glCreateBookings), the payment against the customer's open item, and journaled, which pays the
 // open item; a record is booked once.
 [Collection("OpenItems")]

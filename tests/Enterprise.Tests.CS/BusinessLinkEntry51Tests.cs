@@ -3,7 +3,7 @@ using dorrador.Sys.Data;
 using dorrador.Sys.Tools;
 using Xunit;
 
-// 075's business-link entry behind the licence (issue 51): web/BusinessLink.aspx with the seeded
+// 075's business-link entry behind the licence: web/BusinessLink.aspx with the seeded
 // session's ClientID runs the entry's own steps after its login in that session: the caller by type
 // and number (its RecordID in the journal), the password (plain or encrypted), the method grant (own
 // or general), direct or deferred processing, the follow-up task; refusals are journalled with their

@@ -3,7 +3,7 @@ using System.Linq;
 using dorrador.Sys.Data;
 using Xunit;
 
-// 010's partner transfers (issue 43), each posted as a partner's call to web/BusinessLink.aspx in the
+// 010's partner transfers, each posted as a partner's call to web/BusinessLink.aspx in the
 // seeded session and run from its BusinessLink2 row with the table definitions web/ie50 ships:
 // the partner's IDs kept on our records, a second call with the same IDs finding them again, and
 // unreadable parameters refused. Partner P-4391 (4391001); every address of the tests has "4391" in

@@ -4,8 +4,8 @@ using dorrador.Sys.Main;
 using Xunit;
 
 // 102 calculation through its server process row 'ComponentBatchCalc': scheme 2800001 (material
-// costs of cost element 2800001, 10 % overhead on them, their sum as the purchase price) on issue
-// 28's bill 2800031 (3 pieces of material 2800032 at 2.50 a piece) writes the calculated
+// costs of cost element 2800001, 10 % overhead on them, their sum as the purchase price) on
+// bill 2800031 (3 pieces of material 2800032 at 2.50 a piece) writes the calculated
 // purchase price 8.25 of product 2800031.
 public class CalculationBatchTests
 {

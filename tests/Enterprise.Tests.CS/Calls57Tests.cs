@@ -5,7 +5,7 @@ using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 using Xunit;
 
-// Issue 57, first-commit calls in their own form: 072's print of a sales position's parts. With PPS
+// 072's print of a sales position's parts. With PPS
 // orders in use (general property UsePPSOrders), a bill of materials (harness 2600093, product type
 // 2601) whose PPS order was made prints that order's material positions (116). IDs 57xxx.
 public class Calls57Tests

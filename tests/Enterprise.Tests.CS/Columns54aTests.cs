@@ -5,7 +5,7 @@ using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 using Xunit;
 
-// Issue 54: jobs of 028, 056, 066/069/072, 097 and 102 that work since the schema holds the columns
+// Jobs of 028, 056, 066/069/072, 097 and 102 that work since the schema holds the columns
 // their statements read and write. Records 54000-54499.
 public class Columns54aTests : IClassFixture<AspSystemTests.WebApp>
 {

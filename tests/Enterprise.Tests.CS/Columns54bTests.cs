@@ -12,7 +12,7 @@ using dorrador.Sys.Main;
 using Microsoft.Exchange.WebServices.Data;
 using Xunit;
 
-// Issue 54, the jobs that the columns of parts 035-121 let work, each from its start on the web
+// The jobs that the columns of parts 035-121 let work, each from its start on the web
 // start's pages (BaseEditMain.aspx, ServerProcess.aspx) or the timer's event. IDs 54500-54999.
 public class Columns54bTests : IClassFixture<AspSystemTests.WebApp>
 {
@@ -203,7 +203,7 @@ public class Columns54bTests : IClassFixture<AspSystemTests.WebApp>
     }
 }
 
-// Issue 54's mail jobs: a newsletter's coupon numbers (104) and the timer's sync of a whole
+// Mail jobs: a newsletter's coupon numbers (104) and the timer's sync of a whole
 // mailbox, which takes a folder only when it is marked for synchronising (035 EWS, 110 IMAP).
 [Collection("Mail")]
 public class Columns54bMailTests : IClassFixture<AspSystemTests.WebApp>

@@ -4,7 +4,7 @@ using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 using Xunit;
 
-// Issue 54 (c): jobs of 142/144 that work since the columns they read and write are in the schema.
+// Jobs of 142/144 that work since the columns they read and write are in the schema.
 // Records 55001-55999; each test removes what it made.
 public class Columns54cTests
 {

@@ -6,7 +6,7 @@ using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using Xunit;
 
-// Issue 29: 106's transfer of an order's PDF to the DATEV document store (bOrderTransfer), against
+// 106's transfer of an order's PDF to the DATEV document store (bOrderTransfer), against
 // the stand-in of the DATEV hosts (stubs/DatevOnline). Sales order 2900001 prints with form 6601.
 public class DatevOrderTransferTests
 {

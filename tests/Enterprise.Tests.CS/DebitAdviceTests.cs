@@ -6,7 +6,7 @@ using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 using Xunit;
 
-// Issue 29: 056's debit advice proposal made by its server process (CreateDebitAdviceProposal)
+// 056's debit advice proposal made by its server process (CreateDebitAdviceProposal)
 // from a customer's due open item with a mandate, and its batch run, which raises 057's
 // SEPAAdvice through its row: the SEPA direct-debit file of the batch, refused without the
 // division's creditor identifier, the advice mailed to the customer; a customer's credit paid out by CreatePaymentDebtProposal and

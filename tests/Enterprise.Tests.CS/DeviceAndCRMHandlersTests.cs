@@ -5,7 +5,7 @@ using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using Xunit;
 
-// Issue 29: 034's device handlers and 105's sales-order handler raised through their tsSysEvents
+// 034's device handlers and 105's sales-order handler raised through their tsSysEvents
 // rows: a saved serial number of a device dimension becomes a device (once), a second creation of
 // that number is refused before it is saved, a saved sales order gives the order's device its
 // customer and logs a CRM contact when the setting asks for it.
@@ -59,7 +59,7 @@ public class DeviceAndCRMHandlersTests
     }
 }
 
-// Issue 29: 010's business-link inventory methods raised through their rows (BusinessLink, the
+// 010's business-link inventory methods raised through their rows (BusinessLink, the
 // names their code checks): the open inventories with their warehouses, one warehouse's positions,
 // the counted quantities saved; a closed inventory is not offered.
 public class BusinessLinkInventoryTests
@@ -93,7 +93,7 @@ public class BusinessLinkInventoryTests
     }
 }
 
-// Issue 29: 104's mail contact handler (MailTools AddContact, its row): a mail's CRM contact is
+// 104's mail contact handler (MailTools AddContact, its row): a mail's CRM contact is
 // created once and its ID handed back, a second call for the same mail updates it.
 [Collection("Mail")]
 public class MailContactHandlerTests
@@ -112,7 +112,7 @@ public class MailContactHandlerTests
     }
 }
 
-// Issue 29: 104's mail-sequence check on the timer service (its TimerService row): a due sequence
+// 104's mail-sequence check on the timer service (its TimerService row): a due sequence
 // with nothing to send is checked again the next day at its start time and left idle.
 [Collection("Mail")]
 public class MailSequenceTimerTests

@@ -4,7 +4,7 @@ using dorrador.BusinessTasks.Sales.Orders;
 using dorrador.Sys.Data;
 using Xunit;
 
-// 034 CRM.Devices (issues 35, 36) over HTTP (web/ run by web/host): the device dialog's save
+// 034 CRM.Devices over HTTP (web/ run by web/host): the device dialog's save
 // (BaseEditMain.aspx, edit BaseDevices: BaseUpdateDevice, then the generic save by
 // web/ie50/crm/devices/table.xml) and the device service list (ReportingPage.aspx, DevicesService)
 // over the sales orders that carry a device; customers 3634001-3634002 and their products.

@@ -348,7 +348,7 @@ public class DialogSavePagesTests : IClassFixture<AspSystemTests.WebApp>
         DataMethods2.glDBDelete(oClientInfo, "tdWarehouseTypes", "WarehouseTypeID=3500001");
     }
 
-    // Issue 60: a saved record's required field (the table definition's REQUIRED with its MESSAGE)
+    // A saved record's required field (the table definition's REQUIRED with its MESSAGE)
     // cannot be cleared: a warehouse's description posted empty and a calculation scheme's left out
     // of the new values are refused with Missing;<field>, and the stored values stay.
     [Fact]

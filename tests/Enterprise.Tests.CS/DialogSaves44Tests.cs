@@ -2,7 +2,7 @@ using static TestSession;
 using dorrador.Sys.Data;
 using Xunit;
 
-// Issue 44: the dialog pages that stored nothing, posted to web/BaseEditMain.aspx with the table
+// The dialog pages that stored nothing, posted to web/BaseEditMain.aspx with the table
 // definitions web/ie50 ships: the API connections (General, then 093 APIUpdate's checks and hash),
 // the commission groups (General, then 072 CommissionBase), and 105's competitor page of a new
 // opportunity.

@@ -5,7 +5,7 @@ using Xunit;
 // 132 SalesBasics, the discount lists (tsReportingPage 'DiscountListsList') and a list's products
 // with their discounts (tsReportingPage 'DiscountLists'). Their counts and look-ups read the data
 // source External2, whose connection string the session keeps as client value ExternalDatabase2
-// (the stand-in's "pgsql:" server like the session's own). Records of issue 23 (2300xxx).
+// (the stand-in's "pgsql:" server like the session's own). Records 2300xxx.
 public class DiscountListsReportsTests
 {
     [Fact]

@@ -4,7 +4,7 @@ using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 using Xunit;
 
-// Issue 36's rows that the jobs of a sales order read, on issue 28's customer and products: the
+// The rows that the jobs of a sales order read, on the document chain's customer and products: the
 // opportunity entity (105's offer delete) and the workflow event parameters (160's rules on event
 // 100, the saved order).
 [Collection("SalesData28")]

@@ -4,7 +4,7 @@ using dorrador.Sys.Data;
 using dorrador.Sys.Document;
 using Xunit;
 
-// Issue 36's tsEntities rows as the code reads them: reports created from their tsReportingPage rows
+// The tsEntities rows as the code reads them: reports created from their tsReportingPage rows
 // describe an employee and a representative by their address (158 Entities, DescriptionTable), an
 // unknown one by nothing; a private document that 066 files for a user group (approvals under entity
 // 6000) is open to that group's member through 009 DocPermissions (the Documents entity's number).

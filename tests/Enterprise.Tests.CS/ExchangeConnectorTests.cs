@@ -60,7 +60,7 @@ public class ExchangeConnectorTests
 
             Assert.True(SysEvents.gbRaiseBeforeEvent(oClientInfo, "TimerService", "Timer", sParams, ref sMsg));
 
-            // Taken back as the owner's change of the company address it was (issue 44.6: no title of the owner's initials).
+            // Taken back as the owner's change of the company address it was (no title of the owner's initials).
             Assert.Equal(1, DataMethods.glGetDBCount(oClientInfo, "tdAddresses", "AddressID=8901 AND PhoneNr='040 999' AND COALESCE(AddrTitle,'')='' AND ChangeUser='ADM'"));
             Assert.Equal("Exchange Termin verschoben", DataMethods.gsGetDBValue(oClientInfo, "TaskDesc", "tsTasks", "TaskID=8901"));
             Assert.Equal("Raum 2", DataMethods.gsGetDBValue(oClientInfo, "TaskLocation", "tsTasks", "TaskID=8901"));

@@ -9,7 +9,7 @@ using dorrador.Sys.Main;
 using Microsoft.Exchange.WebServices.Data;
 using Xunit;
 
-// Issue 29: mail in an Exchange inbox (the EWS stand-in) arrives in the program's mfEWS folder,
+// Mail in an Exchange inbox (the EWS stand-in) arrives in the program's mfEWS folder,
 // through the timer service's mail sync (091 TimerGetMails, tsSysEvents) and through
 // MailTools.gbGetMails, which takes 035's EwsClient from the folder type's row; a mail deleted in
 // Exchange leaves the folder on the next sync.

@@ -9,7 +9,7 @@ using Xunit;
 using PublicEnums = dorrador.Sys.Data.PublicEnums;
 using static TestSession;
 
-// Issue 24, the framework: the login behind the licence, general properties, translations,
+// The framework: the login behind the licence, general properties, translations,
 // placeholders, permissions and their report, built-in and user combos, and the framework tables
 // (help texts, custom dialog parts, constants, field descriptions, document folders). Records of
 // these tests are numbered 2400001 on, names carry "24".

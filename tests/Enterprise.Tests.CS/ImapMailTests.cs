@@ -12,7 +12,7 @@ using dorrador.Sys.Email;
 using dorrador.Sys.Main;
 using Xunit;
 
-// Issue 29: 110's IMAP provider against an IMAP server on 127.0.0.1 (a small listener here, as
+// 110's IMAP provider against an IMAP server on 127.0.0.1 (a small listener here, as
 // the POP3 and SMTP tests have): the timer service's mail sync (091 TimerGetMails) logs in,
 // selects the folder's server folder and stores its new mails once in the mfIMAP folder; a mail
 // gone from the server leaves the folder; a wrong password brings nothing.

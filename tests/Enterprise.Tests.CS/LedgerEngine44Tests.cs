@@ -7,7 +7,7 @@ using dorrador.Sys.Tools;
 using Xunit;
 using static TestSession;
 
-// Issue 44: 058's booking engine as its callers run it: the cash book transfer books a taxed entry's
+// 058's booking engine as its callers run it: the cash book transfer books a taxed entry's
 // tax row and the amounts of its cost allocation, which 055's liquidity method SalesTax (8) and the
 // adjustment bookings read; a journal row that fails leaves nothing of its position booked. Accounts
 // 4444xx, cash book and schema 4444 are this class's own; each test removes what it made.

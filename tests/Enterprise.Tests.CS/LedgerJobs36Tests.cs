@@ -14,7 +14,7 @@ using dorrador.Sys.Tools;
 using Xunit;
 using static TestSession;
 
-// Issues 36 and 37: the ledger engine's handing on (open items paid by a fixed session, a booking
+// The ledger engine's handing on (open items paid by a fixed session, a booking
 // on a cash book's account mirrored into the cash book and taken back with its undo), the cash
 // book transfer and the adjustment bookings from their rows, 055's project and favourite-account
 // methods and periodic values, 054's template file, 053's record in no period, and the PayPal

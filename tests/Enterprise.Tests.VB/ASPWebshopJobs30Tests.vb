@@ -256,7 +256,7 @@ Public Class ASPWebshopJobs30Tests
         End Try
     End Sub
 
-    ' Issue 60: the seeded customer 12212 (group Industrie), here without a condition of his own, made a
+    ' The seeded customer 12212 (group Industrie), here without a condition of his own, made a
     ' shop customer with a password, logs in: the session keeps him with his group's payment condition.
     <Fact>
     Public Sub SeededCustomerLogsInWithHisGroupsPaymentCondition()
@@ -489,9 +489,9 @@ Public Class ASPWebshopJobs30Tests
         End Try
     End Sub
 
-    ' Issue 64: the seeded customer 12211, made a shop customer with a password, logs in and orders: the
+    ' The seeded customer 12211, made a shop customer with a password, logs in and orders: the
     ' address step shows his stored address (street, postal code, country), which it takes on to the
-    ' delivery address step, and the thanks page names his order and the shop (WebShopName); issue 69: priced from his price list
+    ' delivery address step, and the thanks page names his order and the shop (WebShopName); the order is priced from his price list
     ' (1401) with his taxation's tax.
     <Fact>
     Public Sub SeededCustomersLoggedInOrderReachesTheThanksPage()

@@ -2,7 +2,7 @@ Imports Xunit
 Imports dorrador.Sys.Data
 Imports dorrador.FrontendSystem.AspTools
 
-' 077 AspTools (issue 42), which no page of the repository calls: the text editor's DEFAULT
+' 077 AspTools, which no page of the repository calls: the text editor's DEFAULT
 ' template (web/ie50/system/tools/TextEdit/defaultEditorTemplate.xml), the entity context menu as
 ' the user's settings for an entity shape it (tsBaseEditSettings with its methods and dialog pages).
 Public Class AspTools42Tests

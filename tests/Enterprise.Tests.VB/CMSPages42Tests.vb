@@ -2,7 +2,7 @@ Imports Xunit
 Imports dorrador.Sys.Data
 Imports dorrador.FrontendApp.CMS.ASPCMS
 
-' Issue 42 on the CMS pages, posted as CMS.aspx posts them (ASPCMSMain.gsGetPage): the cart's
+' The CMS pages, posted as CMS.aspx posts them (ASPCMSMain.gsGetPage): the cart's
 ' prices from 147's price cache with the discount of a replaced list.
 Public Class CMSPages42Tests
 

@@ -2,7 +2,7 @@ Imports Xunit
 Imports dorrador.Sys.Data
 Imports dorrador.FrontendApp.CMS.ASPCMS
 
-' Issue 42: 028's registration page (site 28) of a site type that names a CRM event enters each
+' 028's registration page (site 28) of a site type that names a CRM event enters each
 ' new prospect as a participant who took part (tdCRMEventParticipants.Participated -1).
 Public Class CRMEventParticipation42Tests
 

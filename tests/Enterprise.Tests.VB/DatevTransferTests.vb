@@ -41,7 +41,7 @@ Public Class DatevTransferTests
         End Try
     End Sub
 
-    ' Issue 60, behind the licence check: the plug-in refuses the transfer's start for want of the
+    ' Behind the licence check: the plug-in refuses the transfer's start for want of the
     ' edition (the check stays first); the run goes on from there as after a start, with the
     ' writer open: two customers and a supplier become master records. Customer 6031's payment
     ' condition has the numeric DATEV code 12 (Kennziffer 123) and its domestic bank account the

@@ -5,7 +5,7 @@ Imports PO = dorrador.BusinessTasks.Manufacturing.ProductionOrders
 Imports WP = dorrador.BusinessTasks.Manufacturing.Workprocesses
 Imports dorrador.BusinessTasks.Manufacturing.WorkCenters
 
-' Issue 49: 038's states that plan (a head state with CreateResourcePlan writes the order's work
+' 038's states that plan (a head state with CreateResourcePlan writes the order's work
 ' plan, its material state with InsertInPlanning the material's demand row), 052's work process
 ' saved with its times and costs and copied, 051's work center's resource with its type. No page
 ' of the repository sets a state or saves these, so they are run directly.

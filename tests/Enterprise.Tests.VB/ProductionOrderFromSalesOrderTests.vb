@@ -3,7 +3,7 @@ Imports dorrador.Sys.Data
 Imports dorrador.BusinessTasks.Sales.Orders
 
 ' 038 ProductionOrderEvents through its tsSysEvents rows (SalesOrder/Save after, SalesOrder/Delete
-' before): a saved sales order (type 2) of a manufactured product (issue 28's product 2800021,
+' before): a saved sales order (type 2) of a manufactured product (product 2800021,
 ' ProductType 8, released bill 2800021 with 2 pieces of material 2800022 and the sub-assembly 2800024
 ' of its own released bill) gets its production order, whose sub-assembly position keeps the
 ' sub-assembly's production order; the order's delete removes both; a product without a released
@@ -79,7 +79,7 @@ Public Class ProductionOrderFromSalesOrderTests
         End Try
     End Sub
 
-    ' Issue 60: the production order of a sales order keeps its outside work step's supplier and
+    ' The production order of a sales order keeps its outside work step's supplier and
     ' product (work process 6000021 of an external production type, bought as product 6000023 from
     ' supplier 9661); a state that releases (the seeded Freigegeben 26600002, with its work-step
     ' state 6000022) buys it: a purchase order of that supplier whose position names the work

@@ -4,7 +4,7 @@ Imports dorrador.Sys.Data
 Imports dorrador.BusinessTasks.Sales.Orders
 Imports dorrador.BusinessTasks.Manufacturing.ProductionOrders
 
-' Issue 41: 038's production order of a sales order whose product (type 8) has a released bill
+' 038's production order of a sales order whose product (type 8) has a released bill
 ' with two materials (2 boards at 15.85, 12 screws at 0.50) and work process AG-41 (10 min setup,
 ' 45 s a piece, 30 s a piece on press 41; wages 36.00 and 60.00 an hour; 12.50 fixed setup cost).
 ' The head states are the seeded Angelegt (9381) and Freigegeben (26600002) and Fertig 41 (stock
