@@ -9,7 +9,7 @@ Imports dorrador.FrontendApp.Webshop.ASPWebshop
 ' 014's shop jobs through its page (web/Shop/Shop.aspx hands the request to
 ' ASPWebShopTable.gbWriteTable): shop 14 (online, language D) with its start action, texts,
 ' product detail and the password mail; the password server process from its row.
-Public Class ASPWebshopJobs30Tests
+Public Class ASPWebshopJobsTests
     Private Const sClient = "wf00000000-0000-0000-0000-000000003014"
 
     ' Removes the outgoing folders of the shop's address with their mails: an order's mail makes one where

@@ -7,7 +7,7 @@ Imports dorrador.BusinessTasks.CMS.CMSAddIn.CMSAddInLogin
 ' put 2 x 4.50 and 1 x 7.00 into the cart (site 29) and order it (site 291). The shipment position of the
 ' default condition VERS30h2 costs what the country's scale price (H2B: 3.50 from 15), else its country group's
 ' scale price (H2A: 5.50 from 10) says; a country with neither (H2C) ships for 0.
-Public Class CMSCartShipmentCosts30Tests
+Public Class CMSCartShipmentCostsTests
 
     <Fact>
     Public Sub ShipmentPositionIsPricedByTheCountryElseItsGroupAndTheOrderTakesIt()

@@ -7,11 +7,11 @@ Imports dorrador.FrontendApp.Webshop.ASPWebshop
 ' 014: the product list's form posts its step (HIDDENCurrentAction) with the add button, so the cart
 ' it leads to shows the product, no payment notice and its order button enabled; a payment add-in's failure return
 ' (cmdShopPaymentError) still shows the notice.
-Public Class ASPWebshopListAdd30Tests
+Public Class ASPWebshopListAddTests
     Private Const sClient = "wf00000000-0000-0000-0000-000000003014"
 
     Private Shared Function msPage(sQuery As String, Optional sForm As String = Nothing) As String
-        Dim oWriter As New IO.StringWriter, oContext As New HttpContext(New ASPWebshopJobs30Tests.ShopRequest(sQuery, sForm))
+        Dim oWriter As New IO.StringWriter, oContext As New HttpContext(New ASPWebshopJobsTests.ShopRequest(sQuery, sForm))
         Assert.True(New ASPWebShopTable().gbWriteTable(goSession(sClient), oContext.Request, oContext.Server, New HttpResponse(oWriter)))
         Return oWriter.ToString()
     End Function

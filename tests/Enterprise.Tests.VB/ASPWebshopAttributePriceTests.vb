@@ -5,7 +5,7 @@ Imports dorrador.Sys.Main
 ' 014 server process CreateAttibutePrice from its tsServerProcesses row: every shop product gets the
 ' price of the price list named in the parameters in its attribute (Webpreis30, decimal); a second
 ' run updates the value it wrote.
-Public Class ASPWebshop30Tests
+Public Class ASPWebshopAttributePriceTests
 
     Private Shared Sub mRun(ByVal oClientInfo As ClientInfo)
         Dim sProcess = "CreateAttibutePrice"
