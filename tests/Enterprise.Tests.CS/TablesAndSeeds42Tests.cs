@@ -13,7 +13,7 @@ using Xunit;
 // roundings, 159's entity permissions and named editions, 160's calendar action on a sales order,
 // 017's day view of the own session, 108's entity-reference attribute, the entities' and periods'
 // descriptions, and the stand-in's time alone (121's standard model). The CMS cart's price cache
-// is in CMSPages42Tests (VB), whose project holds the CMS.
+// is in CMSCartPriceCacheTests (VB), whose project holds the CMS.
 public class TablesAndSeeds42Tests : IClassFixture<AspSystemTests.WebApp>
 {
     readonly AspSystemTests.WebApp moApp;

@@ -9,7 +9,7 @@ Imports dorrador.BusinessTasks.Manufacturing.WorkCenters
 ' plan, its material state with InsertInPlanning the material's demand row), 052's work process
 ' saved with its times and costs and copied, 051's work center's resource with its type. No page
 ' of the repository sets a state or saves these, so they are run directly.
-Public Class Manufacturing49Tests
+Public Class ManufacturingPlanningAndSavesTests
 
     Private Const sClientID As String = "wf00000000-0000-0000-0000-000000000001"
 

@@ -4,7 +4,7 @@ Imports dorrador.FrontendApp.CMS.ASPCMS
 
 ' The CMS pages, posted as CMS.aspx posts them (ASPCMSMain.gsGetPage): the cart's
 ' prices from 147's price cache with the discount of a replaced list.
-Public Class CMSPages42Tests
+Public Class CMSCartPriceCacheTests
 
     Private Shared Sub mExec(oClientInfo As ClientInfo, ParamArray asSQL() As String)
         For Each sSQL In asSQL

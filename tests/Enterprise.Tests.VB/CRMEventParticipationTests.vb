@@ -4,7 +4,7 @@ Imports dorrador.FrontendApp.CMS.ASPCMS
 
 ' 028's registration page (site 28) of a site type that names a CRM event enters each
 ' new prospect as a participant who took part (tdCRMEventParticipants.Participated -1).
-Public Class CRMEventParticipation42Tests
+Public Class CRMEventParticipationTests
 
     <Fact>
     Public Sub RegistrationOfTheEventsSiteEntersTheVisitorAsParticipant()

@@ -5,7 +5,7 @@ Imports dorrador.FrontendSystem.AspTools
 ' 077 AspTools, which no page of the repository calls: the text editor's DEFAULT
 ' template (web/ie50/system/tools/TextEdit/defaultEditorTemplate.xml), the entity context menu as
 ' the user's settings for an entity shape it (tsBaseEditSettings with its methods and dialog pages).
-Public Class AspTools42Tests
+Public Class AspToolsTemplateAndContextMenuTests
 
     Private Const sAdmin As String = "wf00000000-0000-0000-0000-000000000001"
 
