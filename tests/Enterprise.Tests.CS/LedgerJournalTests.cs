@@ -10,7 +10,7 @@ using Xunit;
 // database that db/setup.sh prepares: a session's position journalled when the session is fixed,
 // the balance read from the journal, and the rules on locked periods and journalled positions.
 [Collection("OpenItems")]
-public class Accounting2Tests
+public class LedgerJournalTests
 {
     const string ClientID = "wf00000000-0000-0000-0000-000000000001";
     const int BankAccount = 5801, RevenueAccount = 5802, LockedPeriod = 1999012;

@@ -21,7 +21,7 @@ using static TestSession;
 // transactions that the stand-in reports to 109's reader and 054's import. Period 2041003 and the
 // rows 4471xx are this class's own; each test removes what it made.
 [Collection("OpenItems")]
-public class LedgerJobs36Tests
+public class LedgerJobsTests
 {
     const int Journal = 4471, CashBook = 4471, Cash = 447101, Expense = 447102, Bank = 447104, Customer = 447111;
 

@@ -8,7 +8,7 @@ using Xunit;
 
 // 022 BusinessTasks.Base.Updates.Users: the save of a base-data dialog
 // page reaches the plug-in that tsBaseEditUpdates names for it (BaseUpdateData.gbBaseUpdate of 098).
-public class BaseUpdates2Tests
+public class BaseUpdatesUsersTests
 {
     const string ClientID = "wf00000000-0000-0000-0000-000000000001";
 

@@ -12,7 +12,7 @@ using static TestSession;
 // adjustment bookings read; a journal row that fails leaves nothing of its position booked. Accounts
 // 4444xx, cash book and schema 4444 are this class's own; each test removes what it made.
 [Collection("OpenItems")]
-public class LedgerEngine44Tests
+public class LedgerEngineCallersTests
 {
     const int Cash = 444401, Expense = 444402;
 

@@ -11,7 +11,7 @@ using Xunit;
 // Accounting on the database that db/setup.sh prepares: 056 payment
 // proposals made by their server process and run into 057's SEPA file.
 [Collection("Accounting")]
-public class Accounting3Tests
+public class PaymentProposalRunTests
 {
     const string ClientID = "wf00000000-0000-0000-0000-000000000001";
 
