@@ -6,7 +6,7 @@ using Xunit;
 
 // Jobs of 142/144 that work since the columns they read and write are in the schema.
 // Records 55001-55999; each test removes what it made.
-public class Columns54cTests
+public class SchemaColumnSalesJobsTests
 {
     static void gExecute(ClientInfo oClientInfo, params string[] asSql)
     {

@@ -7,11 +7,11 @@ using Xunit;
 
 // Jobs of 028, 056, 066/069/072, 097 and 102 that work since the schema holds the columns
 // their statements read and write. Records 54000-54499.
-public class Columns54aTests : IClassFixture<AspSystemTests.WebApp>
+public class SchemaColumnJobsTests : IClassFixture<AspSystemTests.WebApp>
 {
     readonly AspSystemTests.WebApp moApp;
 
-    public Columns54aTests(AspSystemTests.WebApp oApp)
+    public SchemaColumnJobsTests(AspSystemTests.WebApp oApp)
     {
         moApp = oApp;
     }

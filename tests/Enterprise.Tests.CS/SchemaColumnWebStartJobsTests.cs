@@ -14,11 +14,11 @@ using Xunit;
 
 // The jobs that the columns of parts 035-121 let work, each from its start on the web
 // start's pages (BaseEditMain.aspx, ServerProcess.aspx) or the timer's event. IDs 54500-54999.
-public class Columns54bTests : IClassFixture<AspSystemTests.WebApp>
+public class SchemaColumnWebStartJobsTests : IClassFixture<AspSystemTests.WebApp>
 {
     readonly AspSystemTests.WebApp moApp;
 
-    public Columns54bTests(AspSystemTests.WebApp oApp)
+    public SchemaColumnWebStartJobsTests(AspSystemTests.WebApp oApp)
     {
         moApp = oApp;
     }
@@ -206,11 +206,11 @@ public class Columns54bTests : IClassFixture<AspSystemTests.WebApp>
 // Mail jobs: a newsletter's coupon numbers (104) and the timer's sync of a whole
 // mailbox, which takes a folder only when it is marked for synchronising (035 EWS, 110 IMAP).
 [Collection("Mail")]
-public class Columns54bMailTests : IClassFixture<AspSystemTests.WebApp>
+public class SchemaColumnMailJobsTests : IClassFixture<AspSystemTests.WebApp>
 {
     readonly AspSystemTests.WebApp moApp;
 
-    public Columns54bMailTests(AspSystemTests.WebApp oApp)
+    public SchemaColumnMailJobsTests(AspSystemTests.WebApp oApp)
     {
         moApp = oApp;
     }
