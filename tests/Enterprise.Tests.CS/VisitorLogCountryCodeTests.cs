@@ -9,7 +9,7 @@ using Xunit;
 // pause): each IP is looked up at the IP-location service that the general property
 // WebportalReportCountryCodeURL names (stubs/IpLocation), at most the given number of rows a run; an
 // address the service places nowhere gets an empty code and is not asked again.
-public class CountryCode53Tests
+public class VisitorLogCountryCodeTests
 {
     [Fact]
     public void VisitorLogRowsGetTheCountryOfTheirAddress()

@@ -8,7 +8,7 @@ using Xunit;
 // 072's print of a sales position's parts. With PPS
 // orders in use (general property UsePPSOrders), a bill of materials (harness 2600093, product type
 // 2601) whose PPS order was made prints that order's material positions (116). IDs 57xxx.
-public class Calls57Tests
+public class SalesPositionPartsPrintTests
 {
     static void Exec(ClientInfo oClientInfo, params string[] asSQL)
     {

@@ -9,14 +9,14 @@ using Xunit;
 // or general), direct or deferred processing, the follow-up task; refusals are journalled with their
 // reason, and the session stays open. Partner P-5101 (51001, own grants), customer K5102 (51002,
 // general grants).
-public class BusinessLinkEntry51Tests : IClassFixture<AspSystemTests.WebApp>, System.IDisposable
+public class BusinessLinkEntryStepsTests : IClassFixture<AspSystemTests.WebApp>, System.IDisposable
 {
     readonly AspSystemTests.WebApp moApp;
     readonly ClientInfo moClientInfo = goSession();
 
     const string Refused = "Der angegebene Zugang ist nicht freigegeben.";
 
-    public BusinessLinkEntry51Tests(AspSystemTests.WebApp oApp)
+    public BusinessLinkEntryStepsTests(AspSystemTests.WebApp oApp)
     {
         moApp = oApp;
         SaveTestIDs.mFromOwnRange(moClientInfo, "tdContacts", "tdSalesContacts", "tsTasks");

@@ -8,11 +8,11 @@ using Xunit;
 // the partner's IDs kept on our records, a second call with the same IDs finding them again, and
 // unreadable parameters refused. Partner P-4391 (4391001); every address of the tests has "4391" in
 // its name.
-public class BusinessLinkTransfers43Tests : IClassFixture<AspSystemTests.WebApp>, System.IDisposable
+public class BusinessLinkPartnerTransfersTests : IClassFixture<AspSystemTests.WebApp>, System.IDisposable
 {
     readonly AspSystemTests.WebApp moApp;
 
-    public BusinessLinkTransfers43Tests(AspSystemTests.WebApp oApp)
+    public BusinessLinkPartnerTransfersTests(AspSystemTests.WebApp oApp)
     {
         moApp = oApp;
     }

@@ -12,7 +12,7 @@ using General = dorrador.BusinessTasks.Base.General;
 // tsTaskSeries row (089, TimerService/Timer); 158's Appointment.gbDel raises Appointment/Delete
 // before it deletes, where 089's AppointmentDelete marks the Exchange appointments for deletion:
 // an occurrence only its own, the series' first task the others too; the next run removes them.
-public class AppointmentSeries46Tests
+public class AppointmentSeriesExchangeTests
 {
     const string sParams = "<Params><DBName>enterprise</DBName></Params>";
 

@@ -8,12 +8,12 @@ using Xunit;
 // (BaseEditMain.aspx, edit BaseDevices: BaseUpdateDevice, then the generic save by
 // web/ie50/crm/devices/table.xml) and the device service list (ReportingPage.aspx, DevicesService)
 // over the sales orders that carry a device; customers 3634001-3634002 and their products.
-public class Devices36Tests : IClassFixture<AspSystemTests.WebApp>
+public class DeviceDialogAndServiceListTests : IClassFixture<AspSystemTests.WebApp>
 {
     const string Form = "application/x-www-form-urlencoded";
     readonly AspSystemTests.WebApp moApp;
 
-    public Devices36Tests(AspSystemTests.WebApp oApp)
+    public DeviceDialogAndServiceListTests(AspSystemTests.WebApp oApp)
     {
         moApp = oApp;
     }
