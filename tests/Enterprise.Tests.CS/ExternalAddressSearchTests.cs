@@ -7,7 +7,7 @@ using Xunit;
 // 146 Sales.POS external address search, as the POS client calls it: a search of fewer than 3 characters
 // lists the user's hits of his last search (tdPOSTempExternalAddressSearch) by their position; a longer
 // one without the search service's key clears them and answers with the missing key.
-public class ExternalAddressSearch30Tests
+public class ExternalAddressSearchTests
 {
     [Fact]
     public void ShortSearchListsTheLastHitsAndASearchWithoutKeyClearsThem()

@@ -9,7 +9,7 @@ using Xunit;
 // 143 EventOpenItemAddPaymentDebt from its tsSysEvents row (after OpenItemAccounting/AddPaymentDebt,
 // as 112 raises it with the payment): a payment that settles the open item of sales order
 // AB-3000001 marks its eBay sale paid (CompleteSale to stubs/EbayTradingServer); a partial payment does not.
-public class Ebay30Tests
+public class EbayPaidSaleTests
 {
     static void mPay(ClientInfo oClientInfo, decimal cPayed)
     {

@@ -7,7 +7,7 @@ using Xunit;
 // 061 FrontendApp.AspFastChange: the price-list change runs through its server process row
 // 'PriceListFastChange' and logs each changed price (tdPriceListFastChangeLog/Pos); the prospects'
 // selection of a prospect group takes in its subgroups by the group tree (tdProspectGroups).
-public class FastChangeLog30Tests
+public class FastChangeLogTests
 {
     const string Call = "<Call><Params><DlgParams>{0}</DlgParams></Params></Call>";
 

@@ -8,7 +8,7 @@ using Xunit;
 // opportunity entity (105's offer delete) and the workflow event parameters (160's rules on event
 // 100, the saved order).
 [Collection("SalesData28")]
-public class EntityAndWorkflowRows36Tests
+public class EntityAndWorkflowRowsTests
 {
     // With SalesOpportunitiesDeleteOppsOnOffers, deleting an offer deletes its opportunities
     // (105 EventSalesOrderDelete, through the SalesOpportunities entity); an order is no offer.

@@ -8,7 +8,7 @@ using Xunit;
 // describe an employee and a representative by their address (158 Entities, DescriptionTable), an
 // unknown one by nothing; a private document that 066 files for a user group (approvals under entity
 // 6000) is open to that group's member through 009 DocPermissions (the Documents entity's number).
-public class EntityRows36Tests
+public class EntityRowsTests
 {
     [Fact]
     public void ReportsDescribeTheirEntitiesAndDocumentApprovalsMeetTheirChecks()

@@ -6,11 +6,11 @@ using Xunit;
 // definitions web/ie50 ships: the API connections (General, then 093 APIUpdate's checks and hash),
 // the commission groups (General, then 072 CommissionBase), and 105's competitor page of a new
 // opportunity.
-public class DialogSaves44Tests : IClassFixture<AspSystemTests.WebApp>
+public class ApiCommissionCompetitorDialogTests : IClassFixture<AspSystemTests.WebApp>
 {
     readonly AspSystemTests.WebApp moApp;
 
-    public DialogSaves44Tests(AspSystemTests.WebApp oApp)
+    public ApiCommissionCompetitorDialogTests(AspSystemTests.WebApp oApp)
     {
         moApp = oApp;
     }
