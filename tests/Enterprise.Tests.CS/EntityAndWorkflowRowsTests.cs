@@ -7,7 +7,7 @@ using Xunit;
 // The rows that the jobs of a sales order read, on the document chain's customer and products: the
 // opportunity entity (105's offer delete) and the workflow event parameters (160's rules on event
 // 100, the saved order).
-[Collection("SalesData28")]
+[Collection("SalesData")]
 public class EntityAndWorkflowRowsTests
 {
     // With SalesOpportunitiesDeleteOppsOnOffers, deleting an offer deletes its opportunities

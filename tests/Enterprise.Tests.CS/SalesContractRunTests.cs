@@ -7,7 +7,7 @@ using Xunit;
 // 2800001 (customer group K28, contract type K28) bills its template order monthly from the
 // first of this month; the run up to this month's end makes one invoice (order type 4) of the
 // template's positions and logs it; a second run finds the month billed.
-[Collection("SalesData28")]
+[Collection("SalesData")]
 public class SalesContractRunTests
 {
     static int glRun(ClientInfo oClientInfo, string sToDate)

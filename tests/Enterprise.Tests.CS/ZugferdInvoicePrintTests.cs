@@ -7,7 +7,7 @@ using Xunit;
 // 066 print of an invoice (order type 4, AddZugferd) with the general property ZUGFeRD_Embedding:
 // the PDF embeds the CII XML that 145's ZUGFeRDExport gives (066 calls it by name),
 // and that XML reads back as the invoice.
-[Collection("SalesData28")]
+[Collection("SalesData")]
 public class ZugferdInvoicePrintTests
 {
     [Fact]
