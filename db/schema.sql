@@ -379,7 +379,7 @@ CREATE TABLE tdMailContents (ContentID integer PRIMARY KEY, PrivateDocID integer
 -- What deleting a document clears besides its own rows.
 CREATE TABLE IF NOT EXISTS tdWebShopProductDocuments (ProductID integer, DocumentID integer, PRIMARY KEY (ProductID, DocumentID));
 CREATE TABLE IF NOT EXISTS tdProductCatalogs (CatalogID integer PRIMARY KEY);
--- 097 (issue 27): a catalog's direct name, also per language, which WPProductCatalogs keeps unique.
+-- 097: a catalog's direct name, also per language, which WPProductCatalogs keeps unique.
 ALTER TABLE tdProductCatalogs ADD COLUMN IF NOT EXISTS DirectCallName varchar(255);
 CREATE TABLE IF NOT EXISTS tdProductCatalogDesc (CatalogID integer, Language varchar(10), CatalogDesc varchar(255), DirectCallName varchar(255),
   PRIMARY KEY (CatalogID, Language));
@@ -789,7 +789,7 @@ INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessCom
   ('Assets', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Assets', 'dorrador.BusinessTasks.Base.Updates.Assets.Assets_UniqueNumberValidation', 'accounting/assets/table.xml', 'tdAssets', 'AssetID', 1, 1),
   ('Assets', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Assets', 'dorrador.BusinessTasks.Base.Updates.Assets.Assets_AccrualDataValidation', 'accounting/assets/table.xml', 'tdAssets', 'AssetID', 1, 1),
   ('Assets', 0, 3, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'accounting/assets/table.xml', 'tdAssets', 'AssetID', 1, 1);
--- The depreciation variants that the variant checks read (issue 27).
+-- The depreciation variants that the variant checks read.
 CREATE TABLE IF NOT EXISTS tdAssetAccrualVariants (AssetAccrualVariantID integer PRIMARY KEY, AssetAccrualVariantName varchar(100),
   AccrualType integer NOT NULL DEFAULT 0, BookingInterval integer NOT NULL DEFAULT 0, ValidFromDate timestamp, ValidToDate timestamp,
   ValidFromAmount numeric(19,4) NOT NULL DEFAULT 0, ValidToAmount numeric(19,4) NOT NULL DEFAULT 0, LinearVariantName varchar(100));
@@ -798,7 +798,7 @@ CREATE TABLE IF NOT EXISTS tdAssetBookingTypes (TypeID integer PRIMARY KEY, Type
   BookingTemplate varchar(255), IsSystem smallint NOT NULL DEFAULT 0);
 
 -- ---------------------------------------------------------------------------------------------
--- Accounting (issue 13): 086 Balance, 053 Cost, 057 PaymentSEPA, 109 Konfipay. Periods and user
+-- Accounting: 086 Balance, 053 Cost, 057 PaymentSEPA, 109 Konfipay. Periods and user
 -- preferences as 158 Period and User read them; master data shared with the sales parts.
 -- ---------------------------------------------------------------------------------------------
 CREATE TABLE IF NOT EXISTS tdPeriods (Period integer PRIMARY KEY, PeriodDesc varchar(50), StartDate timestamp, EndDate timestamp,
@@ -935,7 +935,7 @@ $$;
 
 INSERT INTO tdDimensionTypes (DimensionTypeID, DimensionTypeDesc, IsSerialNumber) VALUES (3, 'Seriennummer', -1);
 INSERT INTO tdDimensions (DimensionID, DimensionName, DimensionType, Mandetory, DimensionFormat) VALUES (3, 'Seriennummer', 3, 0, 'SN-####');
--- The dimension dialog numbers a new dimension after these (issue 35).
+-- The dimension dialog numbers a new dimension after these.
 INSERT INTO tsRecordIDs (TableName, MaxRecordID) VALUES ('tdDimensions', 3) ON CONFLICT (TableName) DO NOTHING;
 INSERT INTO tdProducts (ProductID, ProductNumber, BaseUnit, BaseDecimals) VALUES (9541, 'P-9541', 'Stk', 0);
 
@@ -1113,7 +1113,7 @@ CREATE TABLE IF NOT EXISTS tdSalesOrderPosAlternativeTypes (TypeID integer PRIMA
 INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessComponent, BusinessTask, GeneralTemplate, GeneralTable, GeneralIndex, GeneralIndexType, GeneralIndexAuto) VALUES
   ('SalesAlternativePosTypes', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'sales/alternativepostypes/table.xml', 'tdSalesOrderPosAlternativeTypes', 'TypeID', 1, 1),
   ('SalesAlternativePosTypes', 0, 2, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.SalesAlternativePosTypes', 'sales/alternativepostypes/table.xml', 'tdSalesOrderPosAlternativeTypes', 'TypeID', 1, 1);
--- The other save plug-ins of 021, 094-101 (issue 27), each on the page of its dialog. A plug-in
+-- The other save plug-ins of 021, 094-101, each on the page of its dialog. A plug-in
 -- that works on the record the page saved (sNewRecordID) follows the General save of its table.
 -- 094: liquidity schemas (their positions: 055) and the lines of cost objective allocations.
 CREATE TABLE IF NOT EXISTS tdLiquiditySchema (SchemaID integer PRIMARY KEY, SchemaDesc varchar(255), CreationDate timestamp, CreationUser varchar(50),
@@ -1193,7 +1193,7 @@ INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessCom
   ('BaseSalesOrderStates', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.OrderStates'),
   ('PosTexts', 0, 1, 'dorrador.BusinessTasks.Base.Updates.Sales', 'dorrador.BusinessTasks.Base.Updates.Sales.PosTexts')
 ON CONFLICT DO NOTHING;
--- The dialogs whose page General saves (issue 35): a check of the stored record or of the posted
+-- The dialogs whose page General saves: a check of the stored record or of the posted
 -- values before the save, a plug-in that works on the new record (sNewRecordID) after it; the tables
 -- named after their entity that no other part reads.
 CREATE TABLE IF NOT EXISTS tdCostObjectiveAllocations (AllocationID integer PRIMARY KEY, AllocationDesc varchar(255));
@@ -1373,7 +1373,7 @@ INSERT INTO tsUserCombo (UserComboName, BusinessComponent, BusinessTaskFullName)
 ALTER TABLE tsUsers ADD COLUMN IF NOT EXISTS UserEMail varchar(255);
 UPDATE tsUsers SET UserEMail = 'employee@example.org' WHERE UserInitials = 'EMP';
 -- An address's and a contact's mail compare without case (nocase), as SQL Server compares them: a
--- mail's sender is found in other capitals (158 EMailAddress.SetInfoFromEMail) (issue 58).
+-- mail's sender is found in other capitals (158 EMailAddress.SetInfoFromEMail).
 ALTER TABLE tdAddresses ADD COLUMN IF NOT EXISTS EMail varchar(255) COLLATE nocase, ADD COLUMN IF NOT EXISTS Matchcode varchar(100);
 CREATE TABLE IF NOT EXISTS tdEmployees (EmployeeID integer PRIMARY KEY, AddressID integer, UserAccount varchar(50),
   -- the HRM master data that 041's employee lists read
@@ -1627,7 +1627,7 @@ CREATE TABLE IF NOT EXISTS tdCMSTreeview (ContentID integer PRIMARY KEY, TreeSou
 CREATE TABLE IF NOT EXISTS tdCMSRSSFeeds (ContentID integer PRIMARY KEY, RSSURL varchar(1000), RSSRecords integer NOT NULL DEFAULT 0,
   FormatID integer NOT NULL DEFAULT 0, FormatIDTitle integer NOT NULL DEFAULT 0, FormatIDDesc integer NOT NULL DEFAULT 0, FormatIDLink integer NOT NULL DEFAULT 0,
   LayoutID integer NOT NULL DEFAULT 0, AlternativeText varchar(255));
--- Two pages of issue 30's tries and tests: site 30001 with a checkbox, an input and a link that
+-- Two pages of the tries and tests: site 30001 with a checkbox, an input and a link that
 -- carries product 3000002 in status 3000 to site 30002, whose SQL content shows that product's name.
 INSERT INTO tdCMSSiteTypeFields (SiteTypeFieldID, SiteTypeID, InternalName) VALUES (30001, 1, 'chkNews'), (30002, 1, 'txtMenge');
 INSERT INTO tdCMSSites (SiteID, SiteDesc, MainSiteGroupID, SiteTypeID) VALUES (30001, 'Produktwahl', 1, 1), (30002, 'Produkt', 1, 1);
@@ -1790,7 +1790,7 @@ ALTER TABLE tsEntities ADD COLUMN IF NOT EXISTS GroupTreeField varchar(100), ADD
   ADD COLUMN IF NOT EXISTS EntityID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS DBIndexFieldType integer NOT NULL DEFAULT 0;
 INSERT INTO tsEntities (EntityName, EntityID, DBTableName, DBIndexField, DBIndexFieldType, ExternalIndexField, DescriptionField, GroupTreeField)
   VALUES ('CMSSiteGroups', 5200, 'tdCMSSiteGroups', 'SiteGroupID', 1, 'SiteGroupDesc', 'Title', 'SiteGroupTree') ON CONFLICT DO NOTHING;
--- Issue 30's tries and tests (site type, sites, contents, layouts 30800-30899): site 30801 lists the
+-- The tries and tests (site type, sites, contents, layouts 30800-30899): site 30801 lists the
 -- products of catalog 3000 (status -7, user data view 30801) by name under a sort heading, 5 a page,
 -- each with a link to its detail (site 30004, product in status -8); site 30802 in group 30800 (tree
 -- 3080.; the first site of each of its subgroups too) holds the menu of its subgroups and sites, the tree of the groups and the group menu;
@@ -1905,7 +1905,7 @@ INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, Actio
   ('CMSSiteTypes', 'Delete', 1, 1, 3, 'dorrador.FrontendApp.CMS.ASPCMSTools.dll', 'dorrador.FrontendApp.CMS.ASPCMSTools.CMSSiteType');
 
 -- ---------------------------------------------------------------------------------------------
--- Report lists (issue 7): the report engines (071 SmartReportTools.goGenerateReportPageObject,
+-- Report lists: the report engines (071 SmartReportTools.goGenerateReportPageObject,
 -- 066 DataFunctions) create a report class from its tsReportingPage row (BusinessComponent =
 -- assembly, BusinessTaskFullName = class) through BasicFunctions.CreateObject.
 -- ---------------------------------------------------------------------------------------------
@@ -2168,7 +2168,7 @@ CREATE TABLE IF NOT EXISTS tdDiscountLists (DiscountListID integer PRIMARY KEY, 
 CREATE TABLE IF NOT EXISTS tdPaymentConditions (ConditionID integer PRIMARY KEY, ConditionDesc varchar(255));
 CREATE TABLE IF NOT EXISTS tdPriceGroupsCustomers (PriceGroupName varchar(50) PRIMARY KEY, PriceGroupDesc varchar(100), CurrUnit varchar(10),
   PriceType integer NOT NULL DEFAULT 0);
--- 101 (issue 27): a price or discount list's type (0 normal, else an action list), the list it
+-- 101: a price or discount list's type (0 normal, else an action list), the list it
 -- is based on and its action list; discount matrices likewise; the price and discount matrices of
 -- product and customer price groups; delivery export formats and their columns; the orders a
 -- contract creates (copied with a copied contract).
@@ -2357,13 +2357,13 @@ INSERT INTO tdProducts (ProductID, ProductNumber, BaseUnit, StockWithDrawalProce
 -- show the validity of each variant.
 ALTER TABLE tdDimensionValues ADD COLUMN IF NOT EXISTS IsExpired smallint NOT NULL DEFAULT 0;
 ALTER TABLE tdProductVariants ADD COLUMN IF NOT EXISTS ValidFrom timestamp, ADD COLUMN IF NOT EXISTS ValidTo timestamp;
--- 100 (issue 27): the EAN numbers that a product's and a variant's save keep unique (CheckEAN).
+-- 100: the EAN numbers that a product's and a variant's save keep unique (CheckEAN).
 ALTER TABLE tdProductVariants ADD COLUMN IF NOT EXISTS EANNumber varchar(50);
 CREATE TABLE IF NOT EXISTS tdProductUnitVariants (VariantID integer, ProductID integer, Unit varchar(50), UnitEANNumber varchar(50));
--- 100 (issue 27): a product's lock type (ProductValuation, product page 1) and memo text (copied
+-- 100: a product's lock type (ProductValuation, product page 1) and memo text (copied
 -- with a copied product).
 ALTER TABLE tdProducts ADD COLUMN IF NOT EXISTS LockTypes integer, ADD COLUMN IF NOT EXISTS MemoText text;
--- 100 (issue 27): the tables that a product copy (ProductMain) copies beside those made elsewhere:
+-- 100: the tables that a product copy (ProductMain) copies beside those made elsewhere:
 -- a set's parts, the customer discounts, the sales and purchase budgets of a product; the lock types.
 CREATE TABLE IF NOT EXISTS tdProductCombinations (MainProductID integer, SubProductID integer, Quantity numeric(19,4) NOT NULL DEFAULT 1,
   ComponentID integer, ProductID integer, VersionID integer NOT NULL DEFAULT 0, Unit varchar(50), DrawingNumber varchar(100), DescriptionText text, Status integer NOT NULL DEFAULT 0, ChangeReason varchar(255), CreationDate timestamp, ChangeDate timestamp);
@@ -2372,7 +2372,7 @@ CREATE TABLE IF NOT EXISTS tdBudgetSalesProducts (ProductID integer, DivisionNr 
 CREATE TABLE IF NOT EXISTS tdBudgetPurchaseProducts (ProductID integer, DivisionNr integer NOT NULL DEFAULT 0, PurchasePeriod integer,
   QuantityBudget numeric(19,4) NOT NULL DEFAULT 0, TurnoverBudget numeric(19,4) NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdProductLockTypes (LockID integer PRIMARY KEY, LockDesc varchar(100), MovementExclusion varchar(255));
--- Issue 27, the other tables that these parts' SQL reads: 013/156 the prices, discounts and price
+-- The other tables that these parts' SQL reads: 013/156 the prices, discounts and price
 -- settings of a product in a sales or purchase project (the variant price dialog); 156 a variant's
 -- stock notification; 155 the variants of purchase order positions; 151 external production
 -- orders (a supplier's warehouse stock); 153 the inventory of a stock reservation; 017/087 the
@@ -2411,7 +2411,7 @@ CREATE TABLE IF NOT EXISTS tdBookingImportTaxCodes (Code varchar(20), Descriptio
 CREATE TABLE IF NOT EXISTS tdProductCatalogAttributes (CatalogID integer, AttributeName varchar(100));
 CREATE TABLE IF NOT EXISTS tdProductGroupAttributes (ProductGroup varchar(50), AttributeName varchar(100));
 CREATE TABLE IF NOT EXISTS tdReminderTexts (LevelID integer, LanguageID varchar(10), ReminderText text);
--- 097 (issue 27): a dimension value's picture (copied with a copied dimension), the document texts
+-- 097: a dimension value's picture (copied with a copied dimension), the document texts
 -- with their languages (OrderTexts), the knowledge base entries (question and reply memo), the
 -- customers and products of the web shop (pages of the customer and product dialogs).
 ALTER TABLE tdDimensionValues ADD COLUMN IF NOT EXISTS DocumentID integer NOT NULL DEFAULT 0;
@@ -2426,7 +2426,7 @@ CREATE TABLE IF NOT EXISTS tdWebShopProductDesc (ProductID integer, Language var
 ALTER TABLE tdWebShopProductDocuments ADD COLUMN IF NOT EXISTS WebShopID integer NOT NULL DEFAULT 1, ADD COLUMN IF NOT EXISTS PosID integer NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS Master integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS Detail integer NOT NULL DEFAULT 0,
   ADD COLUMN IF NOT EXISTS ShopImage integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ebay integer NOT NULL DEFAULT 0;
--- 097 (issue 27): a mail folder's place in the folder tree of its owner (MailFolder moves it on a
+-- 097: a mail folder's place in the folder tree of its owner (MailFolder moves it on a
 -- new owner); the web portal's texts with their contents, documents and catalogs (WPTexts copies
 -- them to a copied text); who changed a document last and whose favourite it is (Documents).
 ALTER TABLE tdDocuments ADD COLUMN IF NOT EXISTS ChangeUser varchar(50), ADD COLUMN IF NOT EXISTS ChangeDate timestamp;
@@ -2740,7 +2740,7 @@ CREATE TABLE IF NOT EXISTS tdBookingDefaultAccounts (AccID integer PRIMARY KEY, 
   SalesReceivedPrePayments integer NOT NULL DEFAULT 0);
 
 -- ---------------------------------------------------------------------------------------------
--- Report lists, part 2 (issue 8): the report classes of 127-131, 133, 134, 136, 138, 139 by their
+-- Report lists, part 2: the report classes of 127-131, 133, 134, 136, 138, 139 by their
 -- reporting names (the purchase twins of 136's classes and 139's Ratings under a prefix; 139's shop
 -- orders under the two names its code tells apart).
 -- ---------------------------------------------------------------------------------------------
@@ -3064,7 +3064,7 @@ ALTER TABLE tdShipmentConditions ADD COLUMN IF NOT EXISTS ShipmentCondDesc varch
 ALTER TABLE tdWebShopProductDocuments ADD COLUMN IF NOT EXISTS Detail smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS PosID integer NOT NULL DEFAULT 0;
 ALTER TABLE tdDocuments ADD COLUMN IF NOT EXISTS DocumentDate timestamp;
 -- 081 jQuery and 084 shop elements that no page used yet: their types (8102-8114, 8402-8425) and
--- a portal page for each (pages 3001 on, elements 30001 on), issue 30's tries.
+-- a portal page for each (pages 3001 on, elements 30001 on), for the tries.
 INSERT INTO tdWPElementTypes (ElementTypeID, TypeName, AssemblyName, ClassName) VALUES
   (8102, 'Accordion', 'dorrador.FrontendApp.WebPortal.Elements.JQuery', 'dorrador.FrontendApp.WebPortal.Elements.JQuery.Accordion'),
   (8103, 'AccordionEntry', 'dorrador.FrontendApp.WebPortal.Elements.JQuery', 'dorrador.FrontendApp.WebPortal.Elements.JQuery.AccordionEntry'),
@@ -3531,7 +3531,7 @@ CREATE TABLE IF NOT EXISTS tdSalesOrderContracts (ContractID integer PRIMARY KEY
   PositionType integer NOT NULL DEFAULT 0, PreserveCustomer smallint NOT NULL DEFAULT 0, FactorCalcMode integer NOT NULL DEFAULT 0,
   AddHeadText text, OrderReferenceText varchar(255),
   ContractDesc varchar(255), Representative integer, CancelDate timestamp, DocumentsReceived timestamp, DocumentsSent timestamp, MemoText text, ChangeDate timestamp, ChangeUser varchar(50), OrderDate timestamp);
--- 101 LinkedContract: the contract a contract is linked to (the contract dialog, issue 35).
+-- 101 LinkedContract: the contract a contract is linked to (the contract dialog).
 ALTER TABLE tdSalesOrderContracts ADD COLUMN IF NOT EXISTS LinkedContractID integer NOT NULL DEFAULT 0;
 -- The contract run: a contract's order rows (order type, the term's interval: value, type, standard
 -- interval, split orders), its pauses, the batches of a run and each order's result.
@@ -3811,7 +3811,7 @@ ALTER TABLE tdInventoryPos ADD COLUMN IF NOT EXISTS CountDate timestamp, ADD COL
 -- A supplier's order number of one variant of a product (the counting list's all-variants mode).
 CREATE TABLE IF NOT EXISTS tdProductSupplierVariants (ProductID integer NOT NULL, VariantID integer NOT NULL, SupplierID integer NOT NULL DEFAULT 0,
   ProductPurchaseNumber varchar(100));
--- Issue 26's inventory 26f of P-26f3 (variants rot 26f, blau 26f; main supplier 26600001 orders it as
+-- The inventory 26f of P-26f3 (variants rot 26f, blau 26f; main supplier 26600001 orders it as
 -- LN-26f3, the red one as LN-26f3-rot).
 INSERT INTO tdProducts (ProductID, ProductNumber, Matchcode, BaseUnit, MainSupplier) VALUES (26600003, 'P-26f3', 'Kappe 26f', 'Stk', 26600001)
   ON CONFLICT DO NOTHING;
@@ -3954,7 +3954,7 @@ INSERT INTO tsSysEvents (EventPublisher, EventName, EventType, EventIndex, Actio
   ('PurchaseOrder', 'Delete', 2, 1, 4, 'dorrador.BusinessTasks.Purchase.BlanketOrders', 'dorrador.BusinessTasks.Purchase.BlanketOrders.DeletePurchaseOrder');
 
 -- ---------------------------------------------------------------------------------------------
--- 127 (issue 8): an order generated by the dispo run that still needs rework (OrderState 0),
+-- 127: an order generated by the dispo run that still needs rework (OrderState 0),
 -- below its supplier's minimum order value, for the GeneratedOrders report.
 -- ---------------------------------------------------------------------------------------------
 ALTER TABLE tdPurchaseOrders ADD COLUMN IF NOT EXISTS OrderState integer NOT NULL DEFAULT 0;
@@ -4262,7 +4262,7 @@ CREATE TABLE IF NOT EXISTS tdLiquiditySchemaPos (PosID integer, SchemaID integer
   Bold smallint NOT NULL DEFAULT 0, Italic smallint NOT NULL DEFAULT 0, Underline smallint NOT NULL DEFAULT 0, BottomLine smallint NOT NULL DEFAULT 0,
   TopLine smallint NOT NULL DEFAULT 0, ShowPos smallint NOT NULL DEFAULT -1, Color varchar(20), ColorNegativeValues varchar(20),
   PRIMARY KEY (SchemaID, PosID));
--- 094: the manual values of a schema's positions (copied with a copied schema, issue 27).
+-- 094: the manual values of a schema's positions (copied with a copied schema).
 CREATE TABLE IF NOT EXISTS tdLiquidityManualValues (SchemaID integer, PosID integer, Value numeric(19,4) NOT NULL DEFAULT 0, Date timestamp,
   Description varchar(255));
 CREATE TABLE IF NOT EXISTS tdLiquidityMethods (MethodID integer PRIMARY KEY, MethodDescription varchar(255), Edition varchar(255),
@@ -4292,7 +4292,7 @@ ALTER TABLE tdAddresses ADD COLUMN IF NOT EXISTS MarketingAttribute varchar(100)
   ADD COLUMN IF NOT EXISTS PortalID varchar(50), ADD COLUMN IF NOT EXISTS NoNewsletters smallint NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS tdProspects (ProspectID integer PRIMARY KEY, AddressID integer, ProspectNumber varchar(50), ProspectGroup varchar(50),
   Representative integer NOT NULL DEFAULT 0, ProspectSource varchar(100));
--- 095: who created and changed the rows that the role dialogs save (issue 27).
+-- 095: who created and changed the rows that the role dialogs save.
 ALTER TABLE tdProspects ADD COLUMN IF NOT EXISTS CreationDate timestamp, ADD COLUMN IF NOT EXISTS CreationUser varchar(50),
   ADD COLUMN IF NOT EXISTS ChangeDate timestamp, ADD COLUMN IF NOT EXISTS ChangeUser varchar(50);
 ALTER TABLE tdRepresentatives ADD COLUMN IF NOT EXISTS CreationDate timestamp, ADD COLUMN IF NOT EXISTS CreationUser varchar(50),
@@ -4498,7 +4498,7 @@ CREATE TABLE IF NOT EXISTS tdShipmentCountryScalePrices (ShipmentCondName varcha
 CREATE TABLE IF NOT EXISTS tdShipmentCountryGroupPrices (ShipmentCondName varchar(50) NOT NULL, CountryGroupName varchar(50) NOT NULL,
   ScaleAmount numeric(19,4) NOT NULL DEFAULT 0, PurchaseAmount numeric(19,4) NOT NULL DEFAULT 0, SalesAmount numeric(19,4) NOT NULL DEFAULT 0,
   PRIMARY KEY (ShipmentCondName, CountryGroupName, ScaleAmount));
--- two products of the shop (issue 30's tries and tests: 3000001, 3000002)
+-- two products of the shop (the tries and tests: 3000001, 3000002)
 INSERT INTO tdProducts (ProductID, ProductNumber, Name1, ProductGroup, BaseUnit, SalesUnit, ProductType, Taxation) VALUES
   (3000001, 'P-3000001', 'Tasse', 'Waren', 'Stk', 'Stk', 1, 1), (3000002, 'P-3000002', 'Teller', 'Waren', 'Stk', 'Stk', 1, 1);
 INSERT INTO tdWebShopProducts (ProductID) VALUES (3000001), (3000002);
@@ -4996,7 +4996,7 @@ CREATE TABLE IF NOT EXISTS tdWorkProcessTimes (WorkProcessTimeID integer PRIMARY
 CREATE TABLE IF NOT EXISTS tdWorkProcessResourceTimes (WorkProcessResourceTimeID integer PRIMARY KEY, WorkProcessID integer NOT NULL DEFAULT 0,
   ResourceID integer NOT NULL DEFAULT 0, TimeTypeID integer NOT NULL DEFAULT 0, BaseTimeValue numeric(19,4) NOT NULL DEFAULT 0,
   CostTypeID integer NOT NULL DEFAULT 0, WagePerTime numeric(19,4) NOT NULL DEFAULT 0, WageTimeUnit varchar(20));
--- Issue 26's bill S-26f1 (product P-26f1): 4 pieces of P-26f2 and work process AG-26f1 (milling on
+-- The bill S-26f1 (product P-26f1): 4 pieces of P-26f2 and work process AG-26f1 (milling on
 -- resource Fräse 26f at work center AP-26f1) with a fixed time of 60 s, 10 s a process and 5 s a piece, and 2 s a piece on
 -- the resource; bill S-26f2 holds P-26f2 alone.
 INSERT INTO tdProducts (ProductID, ProductNumber, Matchcode, BaseUnit) VALUES (26600001, 'P-26f1', 'Gehäuse 26f', 'Stk'),
@@ -5062,7 +5062,7 @@ INSERT INTO tsReportingPage (ReportingName, BusinessComponent, BusinessTask, Bus
   ('SalesBlanketOrder', 'dorrador.BusinessTasks.Sales.BlanketOrders', 'RptBlanketOrder', 'dorrador.BusinessTasks.Sales.BlanketOrders.RptBlanketOrder'),
   ('SalesOpenBlanketOrders', 'dorrador.BusinessTasks.Sales.BlanketOrders', 'RptOpenBlanketOrders', 'dorrador.BusinessTasks.Sales.BlanketOrders.RptOpenBlanketOrders')
   ON CONFLICT DO NOTHING;
--- Issue 26's blanket orders 26f of customer 9470 (group Rahmen 26f): RA-26f1 over 10 P-26f1 (200) with
+-- The blanket orders 26f of customer 9470 (group Rahmen 26f): RA-26f1 over 10 P-26f1 (200) with
 -- call-off 1 (4, ordered by AU-26f12) and call-off 2 (6, open); RA-26f2 over 5 P-26f2, all called
 -- off and delivered.
 INSERT INTO tdBlanketOrderGroups VALUES ('Rahmen 26f', '26f;') ON CONFLICT DO NOTHING;
@@ -5107,7 +5107,7 @@ CREATE TABLE IF NOT EXISTS tdSCProductProfiles (ProductProfileID integer PRIMARY
   UpdateExistingProducts smallint NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdSCProductProfileProperties (ProductProfileID integer NOT NULL, PropertyName varchar(100) NOT NULL, PropertyValue varchar(500),
   PRIMARY KEY (ProductProfileID, PropertyName));
--- 097 (issue 27): a profile's field assignments (copied with a copied profile, SCProductProfiles) and its name.
+-- 097: a profile's field assignments (copied with a copied profile, SCProductProfiles) and its name.
 ALTER TABLE tdSCProductProfiles ADD COLUMN IF NOT EXISTS ProfileDesc varchar(255);
 CREATE TABLE IF NOT EXISTS tdSCProductProfileFieldAssignments (ProductProfileFieldAssignmentID integer PRIMARY KEY, ProductProfileID integer,
   FieldID integer NOT NULL DEFAULT 0, MaxFieldLength integer NOT NULL DEFAULT 0, Decimals integer NOT NULL DEFAULT 0, Param1Name varchar(100),
@@ -5223,7 +5223,7 @@ INSERT INTO tdPrintFormsMemberContent (MemberID, Row, Col, ActionID, ActionText,
 -- transfer client; with MakeOrderDocuments each print is kept in the order archive
 -- (tdOrderArchiveDocuments); a form font's character size factors (tdPrintFormFonts, also the
 -- fonts that 071's and 077's font choices offer).
--- Issue 26's report 2605001 prints sales orders of order type 2605 (069's section): the header
+-- Report 2605001 prints sales orders of order type 2605 (069's section): the header
 -- with the order's delivery condition and footer text, a row per position with its duty rate
 -- number; order type 2605 server-prints with form 2605001 and report 2605001.
 -- The order's header and footer texts, which 071 hands the report as columns of the order.
@@ -5375,7 +5375,7 @@ ALTER TABLE tdCountries ADD COLUMN IF NOT EXISTS CountryPostal varchar(20);
 -- The delivery condition's description (cf_deliveryconddesc, 066's DELIVERYCONDITIONTRANSLATED)
 -- and the duty rate numbers per product or variant and target country or country group
 -- (cf_dutyratenumber*, 066's DUTYRATENUMBER*), the source country being the country of the
--- position's warehouse address. Issue 26's order 2605001 of condition LK2605 goes from warehouse
+-- position's warehouse address. Order 2605001 of condition LK2605 goes from warehouse
 -- 2605001 (country C265A, group G265) to C265B: P-2605001 has a number for C265B, P-2605002 only
 -- its own; order 2605002 goes to C265C of the same group and prints none.
 CREATE TABLE IF NOT EXISTS tdDutyRateNumbers (ProductID integer NOT NULL DEFAULT 0, VariantID integer NOT NULL DEFAULT 0, CountryID varchar(10),
@@ -5504,7 +5504,7 @@ CREATE TABLE IF NOT EXISTS tdPOSCloseSalesOrders (CloseID integer NOT NULL, Orde
 -- A closing's amounts per payment condition and currency: the till's, the counted and the removed.
 CREATE TABLE IF NOT EXISTS tdPOSCloseResults (CloseID integer NOT NULL, PaymentConditionID integer NOT NULL, CurrUnit varchar(10),
   AmountPOS numeric(19,4) NOT NULL DEFAULT 0, AmountCounted numeric(19,4) NOT NULL DEFAULT 0, AmountRemoved numeric(19,4) NOT NULL DEFAULT 0);
--- Issue 26's closings 26f of till 9460 (payment condition Bar 26f): the day before 500 counted,
+-- The closings 26f of till 9460 (payment condition Bar 26f): the day before 500 counted,
 -- 300 removed; the day 450 in the till, 440 counted, 100 removed, with 50 paid in and 20 paid out
 -- (and 7 paid in after the closing).
 INSERT INTO tdPaymentConditions (ConditionID, ConditionDesc) VALUES (26600001, 'Bar 26f') ON CONFLICT DO NOTHING;
@@ -5670,7 +5670,7 @@ INSERT INTO tdAddresses (AddressID, AddressNumber, Name1, Country) VALUES (1401,
 INSERT INTO tdCustomers (CustomerID, AddressID, CustomerNumber, CurrencyUnit, PriceType, Taxation, TaxEUCountry, PricelistID, PaymentConditions) VALUES (1401, 1401, 'K-1401', 'EUR', 0, 1, 'DE', 1401, 1401) ON CONFLICT DO NOTHING;
 INSERT INTO tdGeneralProperties (PropertyName, PropertyValue) VALUES ('Template_WebShopCustomer', '1401') ON CONFLICT DO NOTHING;
 -- The server process that writes a price list's prices into a product attribute of each shop
--- product (attribute Webpreis30, decimal, issue 30's tries).
+-- product (attribute Webpreis30, decimal, for the tries).
 INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, BatchSize) VALUES
   ('CreateAttibutePrice', 'dorrador.FrontendApp.Webshop.ASPWebshop', 'dorrador.FrontendApp.Webshop.ASPWebshop.CreateAttibutePrice', 50) ON CONFLICT DO NOTHING;
 INSERT INTO tdAttributes (AttributeName, AttributeDesc, AttributeType) VALUES ('Webpreis30', 'Webpreis', 1) ON CONFLICT DO NOTHING;
@@ -5801,7 +5801,7 @@ INSERT INTO tsServerProcesses (ProcessName, BusinessComponent, BusinessTask, Bat
 CREATE TABLE IF NOT EXISTS tdOrderMailingLog (BatchID integer PRIMARY KEY, CreationUser varchar(50), CreationDate timestamp, EntityID integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdOrderMailingLogPos (PosID integer PRIMARY KEY, BatchID integer, OrderID integer, MailID integer NOT NULL DEFAULT 0,
   EMail varchar(80), ErrorText text);
--- Issue 26's mailing batch 26f of February 2037 (user ADM, sales orders): WS-26f1 mailed, AU-26f3
+-- The mailing batch 26f of February 2037 (user ADM, sales orders): WS-26f1 mailed, AU-26f3
 -- refused for want of an address.
 INSERT INTO tdOrderMailingLog (BatchID, CreationUser, CreationDate, EntityID) VALUES (26600001, 'ADM', '2037-02-01 09:00', 3000) ON CONFLICT DO NOTHING;
 INSERT INTO tdOrderMailingLogPos (PosID, BatchID, OrderID, EMail, ErrorText) VALUES (26600001, 26600001, 26600001, 'kunde26f@example.org', NULL),
@@ -5833,7 +5833,7 @@ CREATE TABLE IF NOT EXISTS tdMarketingTargetGroups (TargetGroupID integer PRIMAR
   TargetGroupFilterAll integer NOT NULL DEFAULT 0, Additive integer NOT NULL DEFAULT 0, ContactMethod integer NOT NULL DEFAULT 0,
   OnlyContacts integer NOT NULL DEFAULT 0, AddressAttributesClause text, ContactAttributesClause text, ContactFilterClause text,
   ContactGroups varchar(255), CRMEventID integer NOT NULL DEFAULT 0, CRMEventType integer NOT NULL DEFAULT 0, AutoRecalcDynamic smallint NOT NULL DEFAULT 0);
--- 099: who created and changed a target group (TargetGroups save, issue 27).
+-- 099: who created and changed a target group (TargetGroups save).
 ALTER TABLE tdMarketingTargetGroups ADD COLUMN IF NOT EXISTS CreationDate timestamp, ADD COLUMN IF NOT EXISTS CreationUser varchar(50),
   ADD COLUMN IF NOT EXISTS ChangeDate timestamp, ADD COLUMN IF NOT EXISTS ChangeUser varchar(50);
 CREATE TABLE IF NOT EXISTS tdMarketingTargetGroupFilter (TargetGroupID integer, AddressID integer, AdditionalAddress smallint NOT NULL DEFAULT 0,
@@ -5993,7 +5993,7 @@ INSERT INTO tsTempPPSPlanning (EntryID, UserInitials, PPSOrderID, AllocDesc, All
 INSERT INTO tsTempPPSPlanning (EntryID, UserInitials, PPSOrderID, AllocDesc, AllocFrom, AllocTo, AllocAmount, IsReadOnly) VALUES
   (11503, 'ADM', 9602, 'Montage', '2026-03-03 08:00', '2026-03-03 09:00', 3600, 1) ON CONFLICT DO NOTHING;
 -- The boards' planned times of a PPS order position per work process, the times booked on it in
--- PPS journals, resource groups (a comprehensive survey one names its group on a bar). Issue 26:
+-- PPS journals, resource groups (a comprehensive survey one names its group on a bar). Test data:
 -- board PPSWorkProcesses of order PA-26g1 (AG-26g1 half done, AG-26g2 overbooked); planning
 -- entries of its work plan positions on group 26610001 (comprehensive) and resource 26610001.
 CREATE TABLE IF NOT EXISTS tdPPSOrderPosTimes (PPSOrderPosTimeID integer PRIMARY KEY, PPSOrderPosID integer NOT NULL DEFAULT 0,
@@ -6097,7 +6097,7 @@ CREATE TABLE IF NOT EXISTS tdProductionOrderPositionTimes (OrderPosTimeID intege
   TimeTypeID integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdProductionOrderPositionCosts (OrderPosCostID integer PRIMARY KEY, ProductionOrderPosID integer NOT NULL DEFAULT 0,
   CostTypeID integer NOT NULL DEFAULT 0, CostValue numeric(19,4) NOT NULL DEFAULT 0);
--- Issue 26's production order PA-26f1 (042's reports) of bill S-26f1 for 2 pieces: 8 P-26f2 and work
+-- The production order PA-26f1 (042's reports) of bill S-26f1 for 2 pieces: 8 P-26f2 and work
 -- process AG-26f1 with 120 s setup and 20 s piece time in all, and 25.00 wages.
 INSERT INTO tdProductionOrders (ProductionOrderID, OrderNumber, ComponentID, ComponentUnit, BaseUnit) VALUES (26600001, 'PA-26f1', 26600001, 'Stk', 'Stk')
   ON CONFLICT DO NOTHING;
@@ -6150,7 +6150,7 @@ CREATE TABLE IF NOT EXISTS tdProductionOrderCosts (ProductionCostID integer PRIM
   ProductionOrderPosID integer NOT NULL DEFAULT 0, ProductionOrderPosStateID integer NOT NULL DEFAULT 0, CostTypeID integer NOT NULL DEFAULT 0,
   CostValue numeric(19,4) NOT NULL DEFAULT 0, Quantity numeric(19,4) NOT NULL DEFAULT 0, ResourceID integer NOT NULL DEFAULT 0);
 INSERT INTO tdCostTypes (CostTypeID, CostTypeDesc, IsCostPerUnit) VALUES (9381, 'Material', -1) ON CONFLICT DO NOTHING;
--- The wages of issue 26's production order PA-26f1 (042).
+-- The wages of the production order PA-26f1 (042).
 INSERT INTO tdCostTypes (CostTypeID, CostTypeDesc, CostDesc) VALUES (26600001, 'Lohn 26f', 'Lohn 26f') ON CONFLICT DO NOTHING;
 INSERT INTO tdProductionOrderPositionCosts (OrderPosCostID, ProductionOrderPosID, CostTypeID, CostValue) VALUES (26600001, 26600002, 26600001, 25)
   ON CONFLICT DO NOTHING;
@@ -6234,7 +6234,7 @@ INSERT INTO tdWPElementProperties (ElementID, PropertyName, PropertyValue) VALUE
 INSERT INTO tdWPElementTexts (ElementID, TextName, Language, TextValue) VALUES (73, 'InfoTextOK', '', 'Gutschein hinzugefügt'),
   (73, 'ErrTextUsed', '', 'Gutschein schon verwendet') ON CONFLICT DO NOTHING;
 INSERT INTO tdCouponNumbers (NumberID, CouponID, CouponNumber) VALUES (96111, 9611, 'GS-96111') ON CONFLICT DO NOTHING;
--- 084 elements over HTTP (issue 30): what the filter tree, shipment and image elements read: a catalog's title, the
+-- 084 elements over HTTP: what the filter tree, shipment and image elements read: a catalog's title, the
 -- shipment conditions' exemption amounts by country and country group, hidden conditions, the countries combo.
 ALTER TABLE tdProductCatalogs ADD COLUMN IF NOT EXISTS CatalogTitle varchar(255);
 ALTER TABLE tdShipmentConditions ADD COLUMN IF NOT EXISTS UseForType integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS CalculationBase integer NOT NULL DEFAULT 0;
@@ -6305,7 +6305,7 @@ CREATE TABLE IF NOT EXISTS tdSCShopCurrencies (ShopID integer NOT NULL, CurrUnit
 CREATE TABLE IF NOT EXISTS tdSCShopTaxProducts (ShopID integer NOT NULL, TaxID integer NOT NULL, ShopValue varchar(50));
 CREATE TABLE IF NOT EXISTS tdSCShopCountries (ShopID integer NOT NULL, CountryID varchar(10), ShopValue varchar(50));
 CREATE TABLE IF NOT EXISTS tdSCAddressTitles (ShopID integer NOT NULL, AddressTitleID integer NOT NULL, ShopValue varchar(50));
--- 097 (issue 27): the keys of the shop connector's mapping tables, which SCShops copies to a copied shop.
+-- 097: the keys of the shop connector's mapping tables, which SCShops copies to a copied shop.
 ALTER TABLE tdSCDimensions ADD COLUMN IF NOT EXISTS ShopDimensionID integer;
 ALTER TABLE tdSCShopLanguages ADD COLUMN IF NOT EXISTS ShopLanguageID integer, ADD COLUMN IF NOT EXISTS ShopValue varchar(50);
 ALTER TABLE tdSCShopCountries ADD COLUMN IF NOT EXISTS ShopCountryID integer, ADD COLUMN IF NOT EXISTS B2CTemplateCustomerID integer NOT NULL DEFAULT 0,
@@ -6440,7 +6440,7 @@ DECLARE t text[]; BEGIN
       GROUP BY %2$s, SalesPeriod, DivisionNr, CombinationsMark', t[1], t[2]) USING lStartPeriod;
   END LOOP;
 END $$;
--- Report data of the year 2019 (issue 26's tests): products 2600011/2600012 of group G26, bought from
+-- Report data of the year 2019 (for the report tests): products 2600011/2600012 of group G26, bought from
 -- suppliers 2600001/2600002 (group L26) and sold to customers 12211/12212; the first sales
 -- position was delivered in two colour variants.
 INSERT INTO tdPeriods (Period, PeriodDesc, StartDate, EndDate) SELECT 2019000 + m, 'Periode ' || m, make_date(2019, m, 1),
@@ -6521,7 +6521,7 @@ INSERT INTO tsBaseEditUpdates (BaseEditName, PageIndex, UpdateIndex, BusinessCom
   ('Projects', 0, 1, 'dorrador.BusinessTasks.Base.Updates.General', 'dorrador.BusinessTasks.Base.Updates.General.General', 'crm/projects/table.xml', 'tdProjects', 'ProjectID', 1, 1),
   ('Projects', 0, 2, 'dorrador.BusinessTasks.Sales.Orders', 'dorrador.BusinessTasks.CRM.Sales.BaseProject', 'crm/projects/table.xml', 'tdProjects', 'ProjectID', 1, 1)
 ON CONFLICT DO NOTHING;
--- Issue 26's CRM list data: customers 2600031/2600032 in sales district and tour 2601, the first
+-- CRM list data: customers 2600031/2600032 in sales district and tour 2601, the first
 -- in visit group 2601 (every 14 days); two opportunities lost for price, one for delivery time.
 INSERT INTO tdSalesDistricts VALUES (2601, 'Bezirk Nord') ON CONFLICT DO NOTHING;
 INSERT INTO tdTours VALUES (2601, 'Tour Nord') ON CONFLICT DO NOTHING;
@@ -6561,11 +6561,11 @@ CREATE OR REPLACE VIEW vwPurchaseOrderPosFinancialList AS SELECT po.OrderID, po.
   FROM tdPurchaseOrderPos pop INNER JOIN tdPurchaseOrders po ON po.OrderID = pop.OrderID INNER JOIN tdPurchaseOrderTypes t ON t.OrderType = po.OrderType
   LEFT JOIN tdCostCenter cc ON cc.CostCenterID = pop.CostCenter LEFT JOIN tdCostObjectives co ON co.CostObjectiveID = pop.CostObjective
   LEFT JOIN tdImpersonalAccounts ia ON ia.AccountID = pop.PurchaseAccountID WHERE t.Fincancials <> 0;
--- Issue 26's purchase orders in 2019: an order (type 2601, output state 1) to supplier 26001 with
+-- Purchase orders in 2019: an order (type 2601, output state 1) to supplier 26001 with
 -- two positions, an invoice (type 2602, output state 4) from supplier 26002 with its tax row.
 INSERT INTO tdPurchaseOrderTypes (OrderType, TypeDesc, TypeInitials, StateOutput, Fincancials) VALUES (2601, 'Bestellung 26', 'BE', 1, 0), (2602, 'Rechnung 26', 'ER', 4, -1)
   ON CONFLICT DO NOTHING;
--- Issue 78: a purchase credit note. A financial purchase type's sign is read as on the sales side: -1 an invoice
+-- A purchase credit note. A financial purchase type's sign is read as on the sales side: -1 an invoice
 -- (162 books it as "Eingangsrechnung", 050 credits the supplier), 1 a credit note (162's "Gutschrift", accounts swapped;
 -- 050 debits the supplier), 2 a cancellation.
 INSERT INTO tdPurchaseOrderTypes (OrderType, TypeDesc, TypeInitials, StateOutput, Fincancials) VALUES (2603, 'Gutschrift 26', 'GU', 4, 1) ON CONFLICT DO NOTHING;
@@ -6676,7 +6676,7 @@ ALTER TABLE tdProjectGroups ADD COLUMN IF NOT EXISTS ProjectGroupTree varchar(25
 -- ---------------------------------------------------------------------------------------------
 -- 118 BusinessTasks.PrintServices: which forms print for a document (gsGetFormsToPrint): per
 -- entity, order type and print type, limited to customers, a customer group, a print group, a
--- division, a user or a collection type. Issue 26's sales order 2600061 (order type 2601) of
+-- division, a user or a collection type. The sales order 2600061 (order type 2601) of
 -- customer group Fachhandel prints form 6601; form 2600081 is for the group Industrie.
 -- ---------------------------------------------------------------------------------------------
 CREATE TABLE IF NOT EXISTS tdPrintVariantsConfig (JobID integer PRIMARY KEY, EntityName varchar(50), OrderTypeID integer NOT NULL DEFAULT 0,
@@ -6693,7 +6693,7 @@ INSERT INTO tdPrintVariantsConfig (JobID, EntityName, OrderTypeID, PrintType, Fo
   (2605001, 'SalesOrders', 2605, 'Server', 2605001, 0), (2605002, 'SalesOrders', 2605, 'Server', 0, 2605001) ON CONFLICT DO NOTHING;
 
 -- ---------------------------------------------------------------------------------------------
--- Issue 26: the reporting page rows of the reports nothing named yet: 041's HRM lists, 045's
+-- The reporting page rows of the reports nothing named yet: 041's HRM lists, 045's
 -- coupon lists (built into the sales-order assembly), 119's purchase blanket orders, 114's
 -- order-mailing log, 129's completed purchase orders
 -- ---------------------------------------------------------------------------------------------
@@ -6721,7 +6721,7 @@ ON CONFLICT DO NOTHING;
 -- ---------------------------------------------------------------------------------------------
 -- 043 BusinessTasks.Reporting.ManufacturingBaseLists: the server process that collects, per
 -- user, the bills of material a part goes into (directly or through other bills), which the
--- report FinalProductUsage lists. Issue 26's cable 2600011 is in the bill of harness 2600093,
+-- report FinalProductUsage lists. The cable 2600011 is in the bill of harness 2600093,
 -- which is in the bill of device 2600094.
 -- ---------------------------------------------------------------------------------------------
 CREATE TABLE IF NOT EXISTS tsTempComponentProductUsage (UserInitials varchar(50), ComponentID integer, IsDirectIn smallint NOT NULL DEFAULT 0);
@@ -6740,7 +6740,7 @@ INSERT INTO tdComponentPos (ComponentPosID, ComponentID, PosIndex, ComponentPosT
 -- 066 FrontendApp.Print, 139 Reporting.WebPortal: the handlers joined by their system events: the
 -- smart reports an entity's menus offer (EntityMethod/BuildMenuCombo), the custom and smart
 -- reports under the workplace tree's report node (Workplace_Permissions/MainTree), the timer that
--- fills the web-portal log's country codes. Issue 26's smart report 2600101 is in the context
+-- fills the web-portal log's country codes. The smart report 2600101 is in the context
 -- menu of the sales orders and in the report menu; its group 2601 is empty.
 -- ---------------------------------------------------------------------------------------------
 CREATE TABLE IF NOT EXISTS tdSmartReportAppCalls (ReportID integer, EntityName varchar(50), ShowInContextMenu smallint NOT NULL DEFAULT 0,
@@ -6762,7 +6762,7 @@ CREATE TABLE IF NOT EXISTS tdWPLog (LogID integer PRIMARY KEY, AddressID integer
 CREATE TABLE IF NOT EXISTS tdMarketingKeys (MarketingKeyID integer PRIMARY KEY, MarketingKeyTree varchar(255));
 CREATE TABLE IF NOT EXISTS tdWPReportRegions (RegionName varchar(100) PRIMARY KEY, CountryCodes varchar(500));
 CREATE TABLE IF NOT EXISTS tdWPLogStatBrowserTypes (BrowserTypeID integer PRIMARY KEY, UserAgentString varchar(500), UserAgentNotString varchar(500));
--- Issue 26's orders 26f of March 2037: web-shop order (type 7) WS-26f1 from a shopping cart (2 P-26f1
+-- The orders 26f of March 2037: web-shop order (type 7) WS-26f1 from a shopping cart (2 P-26f1
 -- and 1 P-26f2), WS-26f2 without a cart (1 P-26f1), and completed order AU-26f3 from a cart; WS-26f1's P-26f2
 -- redeemed coupon number GS-26f1 of coupon 26600001.
 INSERT INTO tdSalesOrderTypes (OrderType, TypeDesc, TypeInitials, NumberRange) VALUES (7, 'Webshop-Bestellung', 'WS', 'SalesOrder')
@@ -6786,7 +6786,7 @@ INSERT INTO tdSmartReports (ReportID, ReportDesc, ReportWidth, ReportHeight, Rep
 INSERT INTO tdSmartReportAppCalls (ReportID, EntityName, ShowInContextMenu) SELECT 2600101, 'SalesOrders', -1
   WHERE NOT EXISTS (SELECT 1 FROM tdSmartReportAppCalls WHERE ReportID = 2600101);
 INSERT INTO tdCustomReportGroups VALUES (2601, 'Leere Gruppe 26') ON CONFLICT DO NOTHING;
--- Issue 26's production order 2600111 of component 9381: a text position (type 4) besides its
+-- The production order 2600111 of component 9381: a text position (type 4) besides its
 -- material position.
 INSERT INTO tdComponentPosTypes (ComponentPosTypeID, DescriptionText) VALUES (4, 'Text') ON CONFLICT DO NOTHING;
 INSERT INTO tdProductionOrders (ProductionOrderID, OrderNumber, ComponentID, ComponentUnit, BaseUnit) VALUES (2600111, 'PA-26111', 9381, 'Stk', 'Stk')
@@ -6806,7 +6806,7 @@ CREATE TABLE IF NOT EXISTS tdSupportCategories (CategoryID integer, CategoryType
 CREATE OR REPLACE VIEW vwSupportDatabaseUsers AS SELECT UserInitials, UserName AS UserDesc FROM tsDatabaseUsers;
 CREATE TABLE IF NOT EXISTS tdSupportCaseComments (CommentID integer PRIMARY KEY, CaseID integer, AddressID integer, ContactID integer, CommentText text,
   CreationDate timestamp, ChangeDate timestamp);
--- Issue 26's support cases: two of address 2600031 about cable 2600011 from supplier 2600001, the
+-- The support cases: two of address 2600031 about cable 2600011 from supplier 2600001, the
 -- first open and urgent, the second closed.
 INSERT INTO tdSupportCaseStates VALUES (2601, 'Offen 26'), (2602, 'Erledigt 26') ON CONFLICT DO NOTHING;
 INSERT INTO tdSupportCasePriorities VALUES (2601, 'Dringend 26') ON CONFLICT DO NOTHING;
@@ -6826,7 +6826,7 @@ CREATE TABLE IF NOT EXISTS tdStatPurchaseOrderPosHistory (OrderID integer, Order
   Discount numeric(19,4) NOT NULL DEFAULT 0, InternalPrice numeric(19,4) NOT NULL DEFAULT 0);
 -- A purchase order's delivery address (SA...: shipping address).
 CREATE TABLE IF NOT EXISTS tdPurchaseOrderAddresses (OrderID integer PRIMARY KEY, SAPostalCode varchar(20), SACity varchar(100), SACountry varchar(10));
--- Issue 26's purchase history: supplier 2600001's order 2600051 with its two positions.
+-- The purchase history: supplier 2600001's order 2600051 with its two positions.
 INSERT INTO tdStatPurchaseOrderHistory (OrderID, OrderNumber, OrderType, SupplierID, PurchaseDate, PurchasePeriod, DivisionNr, OrderSum, TaxSum,
   InternalSum, CurrencyUnit) SELECT 2600051, 'B-26051', 2601, 2600001, '2019-01-10', 2019001, 1, 70, 13.3, 70, 'EUR'
   WHERE NOT EXISTS (SELECT 1 FROM tdStatPurchaseOrderHistory WHERE OrderID = 2600051);
@@ -6842,7 +6842,7 @@ CREATE TABLE IF NOT EXISTS tdSalesOrderContractTypes (ContractTypeName varchar(5
 CREATE TABLE IF NOT EXISTS tdSalesOrderContractsAdminReport (ReportID integer PRIMARY KEY, ReportDesc varchar(255), UserName varchar(50),
   CreationDate timestamp);
 CREATE TABLE IF NOT EXISTS tdSalesOrderContractsAdminReportPos (ReportPosID integer PRIMARY KEY, ReportID integer, OrderID integer, OrderPosID integer);
--- Issue 26's contracts of customer 2600031 (type WART26): a maintenance contract and a rental.
+-- The contracts of customer 2600031 (type WART26): a maintenance contract and a rental.
 INSERT INTO tdSalesOrderContractTypes VALUES ('WART26', 'Wartung 26') ON CONFLICT DO NOTHING;
 INSERT INTO tdSalesOrderContracts (ContractID, ContractNumber, ContractDesc, ContractTypeName, CustomerID, StartDate, EndDate) VALUES
   (2600131, 'V-26131', 'Wartung Kabelanlage', 'WART26', 2600031, '2019-01-01', '2019-12-31'),
@@ -6862,7 +6862,7 @@ CREATE TABLE IF NOT EXISTS tdHRMBatchNumbers (BatchNumberID integer PRIMARY KEY,
 CREATE TABLE IF NOT EXISTS tdBankIdentifiers (BankID integer PRIMARY KEY, GuideNumber varchar(20));
 CREATE TABLE IF NOT EXISTS tdHRMCalculationBatches (BatchID integer PRIMARY KEY, BatchPeriod integer, BatchDate timestamp);
 CREATE TABLE IF NOT EXISTS tdHRMCalculationResults (BatchID integer, EntityID integer, RecordID integer, TimeTypeID integer, Amount numeric(19,4) NOT NULL DEFAULT 0);
--- Issue 26's employees 2600141/2600142 of group MONT26 (agency 2601), the second one left.
+-- The employees 2600141/2600142 of group MONT26 (agency 2601), the second one left.
 INSERT INTO tdEmployeeGroups VALUES ('MONT26', 'Montage 26') ON CONFLICT DO NOTHING;
 INSERT INTO tdHRMPersonalServiceAgencies (PSAID, PSANumber, PSAName) VALUES (2601, 'PSA-26', 'Agentur 26') ON CONFLICT DO NOTHING;
 INSERT INTO tdAddresses (AddressID, Matchcode, Name1, Name2, City) VALUES (2600141, 'Berg', 'Anna', 'Berg', 'Kiel'), (2600142, 'Tal', 'Ben', 'Tal', 'Husum')
@@ -6891,7 +6891,7 @@ INSERT INTO tdSmartReportFieldTypes (TypeID, TypeDesc, BusinessComponent, Busine
   (2605, 'DataSourceParam', 'dorrador.FrontendSystem.AspReportFieldTypes', 'dorrador.FrontendSystem.AspReportFieldTypes.DataSourceParam')
   ON CONFLICT DO NOTHING;
 -- ---------------------------------------------------------------------------------------------
--- 093 BusinessTasks.Base.RestApi (issue 30): the columns that the entity sets read of rows other
+-- 093 BusinessTasks.Base.RestApi: the columns that the entity sets read of rows other
 -- parts make (support cases, devices, time entries, contacts, production orders, sales order
 -- positions, resources).
 -- ---------------------------------------------------------------------------------------------
@@ -7204,7 +7204,7 @@ CREATE TABLE IF NOT EXISTS tdProductionProposalReferences (ProposalID integer NO
   ReferenceID integer NOT NULL DEFAULT 0);
 CREATE TABLE IF NOT EXISTS tdPPSGeneralProperties (PropertyName varchar(100) PRIMARY KEY, PropertyValue varchar(255));
 
--- 42 (tables, columns and seed values of issue 42, h42b): 041's batch-number description (the
+-- Tables, columns and seed values: 041's batch-number description (the
 -- group title of EmployeeBatchNumbers); 147's replaced discount lists (DiscountListID replaced by
 -- ReplaceListID from DateFrom to DateTo), the price cache (general property UsePriceCache) and the
 -- rounding bands of a threshold price list; 159's entity permissions: a user's auto permission (his
@@ -7278,7 +7278,7 @@ CREATE TABLE IF NOT EXISTS tsTaskSeries (TaskSeriesID integer PRIMARY KEY, TaskI
   SeriesYearWeekID integer NOT NULL DEFAULT 0, SeriesYearDayID integer NOT NULL DEFAULT 0, SeriesYearMonthID integer NOT NULL DEFAULT 0);
 
 -- ---------------------------------------------------------------------------------------------
--- Issue 54 (columns, 035-121): the change log's source table of a change (098); a bill position's
+-- Columns (035-121): the change log's source table of a change (098); a bill position's
 -- base decimals, carried from its product's save to the positions of a type that checks stock (a
 -- product position) (100); the calculation positions flagged as the
 -- price list's source and the scheme's sales-unit flag, which ProductEKBatchCalc and
@@ -7302,7 +7302,7 @@ ALTER TABLE tdPurchaseProposalBatches ADD COLUMN IF NOT EXISTS AllDivisions smal
 ALTER TABLE tdPurchaseProposalVariants ADD COLUMN IF NOT EXISTS Quantity numeric(19,4) NOT NULL DEFAULT 0;
 
 -- ---------------------------------------------------------------------------------------------
--- Issue 54 (columns the SQL of 141-159 names, share c): 144's project cost center and objective,
+-- Columns that the SQL of 141-159 names: 144's project cost center and objective,
 -- order texts' own text, product-state locks of offers, orders and deliveries, variant weights
 -- and the quantities and weights of position (and combination) variants, the central
 -- transactor's open items, a prospect's template customer, the shipment time; 147's project
@@ -7344,7 +7344,7 @@ ALTER TABLE tdStockReservationPosAssignments ADD COLUMN IF NOT EXISTS BaseQuanti
 ALTER TABLE tdCurrencies ADD COLUMN IF NOT EXISTS EMU smallint NOT NULL DEFAULT 0;
 ALTER TABLE tsMenuTree ADD COLUMN IF NOT EXISTS EditionGO varchar(100);
 
--- Issue 54 (columns of 009-077 that jobs reach): the documents database's access key (009, read when
+-- Columns of 009-077 that jobs reach: the documents database's access key (009, read when
 -- a document is stored and the documents database is missing); a CMS registration's lead creator (028);
 -- a country's DATEV code (050's customer/supplier transfer); a customer bank's comment ($6 of 056's
 -- debit advice texts); a product's calculation scheme (061's price-list change, 102's purchase price
@@ -7369,7 +7369,7 @@ ALTER TABLE tdSalesOrderPos ADD COLUMN IF NOT EXISTS HasVariants smallint NOT NU
 ALTER TABLE tdSalesOrderTypes ADD COLUMN IF NOT EXISTS NoValutaDatePrint smallint NOT NULL DEFAULT 0;
 ALTER TABLE tdWarehouses ADD COLUMN IF NOT EXISTS InActive smallint NOT NULL DEFAULT 0;
 
--- Issue 53 (mail sequences' send log): 104's MailSequence.gbSendAddress logs each sent entry with
+-- Mail sequences' send log: 104's MailSequence.gbSendAddress logs each sent entry with
 -- its mail template and, for a failed send, the error text as a memo.
 ALTER TABLE tdMailSequenceSendLog ADD COLUMN IF NOT EXISTS MailTemplateID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS ErrText text;
 
@@ -7379,7 +7379,7 @@ ALTER TABLE tdMailSequenceSendLog ADD COLUMN IF NOT EXISTS MailTemplateID intege
 -- PPSComponentUpdate exchanging a product).
 INSERT INTO tdComponentPosExternalProductionTypes (ExternalProductionTypeID, DescriptionText) VALUES (0, 'Eigenfertigung') ON CONFLICT DO NOTHING;
 
--- Issue 49 (manufacturing: work plans, material planning, print designs, work centers): the state, start
+-- Manufacturing (work plans, material planning, print designs, work centers): the state, start
 -- and end a planning state writes to its order's work plan (038); the state whose planning row a
 -- material state books (038, read by ProductionTools); the custom reports' form, owner, data
 -- source, data view and reporting page that 066 writes and 065's print designs read; whether a
@@ -7393,7 +7393,7 @@ ALTER TABLE tdCustomReports ADD COLUMN IF NOT EXISTS FormID integer NOT NULL DEF
 ALTER TABLE tdResourceTypes ADD COLUMN IF NOT EXISTS AllowSplitting smallint NOT NULL DEFAULT 0;
 
 -- ---------------------------------------------------------------------------------------------
--- Issue 50 (columns, seed counters and settings of running jobs): 077's URL filter reads the
+-- Columns, seed counters and settings of running jobs: 077's URL filter reads the
 -- parameters a page lets through unchecked (ParamName '*': all of the page's); a customer group's
 -- payment condition (144's order, 014's shop) and its price list per division (147); the order
 -- mailing of purchase orders (114/118 -> 091, 066): the supplier's print group, the mail template
@@ -7425,7 +7425,7 @@ INSERT INTO tdPrintVariantsConfig (JobID, EntityName, OrderTypeID, PrintType, Fo
   ON CONFLICT DO NOTHING;
 
 -- ---------------------------------------------------------------------------------------------
--- Issue 57 (first-commit calls): a sales position's mark that its PPS order was made, that it is a
+-- First-commit calls: a sales position's mark that its PPS order was made, that it is a
 -- bill of materials and how it shows its parts (144 sets -1 and 2 at such a product's entry), which
 -- 072's print of the position's component positions reads (the PPS order's, 116); the purchase
 -- orders' entity with its description, which 129's invoice line list names in an order's caption
@@ -7438,7 +7438,7 @@ INSERT INTO tsEntities (EntityName, EntityID, DBTableName, DBIndexField, DBIndex
 UPDATE tsEntities SET ItemDescription = 'Bestellungen' WHERE EntityName = 'PurchaseOrders' AND ItemDescription IS NULL;
 
 -- ---------------------------------------------------------------------------------------------
--- Issue 57 (an entity's description in the form asked for, 158 Entities.gsGetEntityDesc): the
+-- An entity's description in the form asked for (158 Entities.gsGetEntityDesc): the
 -- number field (ExternalIndexField) of the entities whose records the reports give with their
 -- number or code (customers, products, cost centers and objectives, support cases).
 -- ---------------------------------------------------------------------------------------------
@@ -7447,7 +7447,7 @@ UPDATE tsEntities e SET ExternalIndexField = v.f FROM (VALUES ('Customers', 'Cus
   WHERE e.EntityName = v.n AND COALESCE(e.ExternalIndexField, '') = '';
 
 -- ---------------------------------------------------------------------------------------------
--- Issue 60 (columns behind the licence and of a releasing state, seeded customers that can order): a
+-- Columns behind the licence and of a releasing state, seeded customers that can order: a
 -- payment condition's DATEV code, a customer's or supplier's bank country and a supplier's default
 -- bank (050's customer and supplier transfer); a work process's description, the text of an outside
 -- work step's purchase position (038, a state with IsRelease); the seeded customer groups' payment
