@@ -12,7 +12,7 @@ using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using Xunit;
 
-// Issue 58: a fetched mail's sender written in other capitals is found by its address's or
+// A fetched mail's sender written in other capitals is found by its address's or
 // contact's mail (tdAddresses.EMail, tdContacts.EMail compare without case, as on SQL Server), so
 // the timer's IMAP sync (ImapMailTests' listener) stores its AddressID/ContactID and 104's
 // MailCreateContact makes its sales contact; the mails the program sends end as files of the SMTP

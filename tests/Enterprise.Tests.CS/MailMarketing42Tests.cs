@@ -12,7 +12,7 @@ using dorrador.Sys.Email;
 using dorrador.Sys.Main;
 using Xunit;
 
-// Issue 42, mail, CRM and marketing: a mail rule's forward with the header block of
+// Mail, CRM and marketing: a mail rule's forward with the header block of
 // web/IE50/Mail/MailEditor/MailEditorHeaderRulePrint.xml and a newsletter emission, both on
 // ServerProcess.aspx; the newsletter's placeholders in 158's texts; the timer's newsletter send; a
 // fetched folder's mailing list; a target group over marketing groups and an event's participants.

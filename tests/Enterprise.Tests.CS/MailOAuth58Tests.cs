@@ -14,7 +14,7 @@ using dorrador.Sys.Tools;
 using IdentityPlatform;
 using Xunit;
 
-// Issue 58: an OAuth2 folder (AuthMethod 9) of 111's POP3 provider asks the identity platform's token
+// An OAuth2 folder (AuthMethod 9) of 111's POP3 provider asks the identity platform's token
 // endpoint (the option OAuth2TokenURL, here the stand-in stubs/IdentityPlatform) for its user's token
 // (158 EmailClient.gsGetTokenForApplication) and logs in with it (AUTH XOAUTH2) to a POP3 server on
 // 127.0.0.1 that takes only the token the stand-in issued to that user; a wrong password gets no token

@@ -8,7 +8,7 @@ using dorrador.Sys.Email;
 using dorrador.Sys.Main;
 using Xunit;
 
-// Issue 29: 091's mail rules that answer and forward a saved mail (RuleCheckCondition on the
+// 091's mail rules that answer and forward a saved mail (RuleCheckCondition on the
 // Mail/SaveInfo row, the actions of tsMailRuleActions), sent by SMTP to a listener on 127.0.0.1.
 // Folders and rules from 2900001 up, owner MT29.
 [Collection("Mail")]

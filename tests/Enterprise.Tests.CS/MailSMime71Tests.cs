@@ -19,7 +19,7 @@ using Org.BouncyCastle.Security;
 using Org.BouncyCastle.X509;
 using Xunit;
 
-// Issue 71: 091's send with the mail dialog's certificate (cboMailCertificates, an ID of 077's
+// 091's send with the mail dialog's certificate (cboMailCertificates, an ID of 077's
 // upload MailCertificates.glAddCert), its password (txtPWD) and chkEncryptMessage goes through
 // 158's EmailClientRebex as S/MIME; the sent mail's stored copy names its attachment by its file and keeps its type
 // (a document without one goes as application/octet-stream).

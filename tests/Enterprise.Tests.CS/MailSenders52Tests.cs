@@ -11,7 +11,7 @@ using dorrador.Sys.Email;
 using dorrador.Sys.Main;
 using Xunit;
 
-// Issue 52: mails that the timer's mail sync fetches by POP3 (a listener on 127.0.0.1) into a
+// Mails that the timer's mail sync fetches by POP3 (a listener on 127.0.0.1) into a
 // folder with CreateContact -1 are stored with their sender's address and contact (158
 // EMail.gbSaveInfo), which 104's MailCreateContact (Mail/SaveInfo) makes its sales contact of; the
 // report page writes a body cell as the print engine does (CountingList's empty list). IDs 520xx.
@@ -107,7 +107,7 @@ public class MailSenders52Tests : IClassFixture<AspSystemTests.WebApp>
 
     // The empty list's 25 rows are blank cells (&nbsp;) and a tall cell (a table) for handwriting (its last
     // two cells fall under the hidden columns),
-    // for an inventory with positions (the seeded one of issue 26).
+    // for an inventory with positions (the seeded one).
     [Fact]
     public void EmptyCountingListPrintsItsBlankCells()
     {

@@ -13,7 +13,7 @@ using dorrador.Sys.Main;
 using Microsoft.Exchange.WebServices.Data;
 using Xunit;
 
-// Issue 53: 104's mail sequence on the timer sends each due mail once (by SMTP to a listener on
+// 104's mail sequence on the timer sends each due mail once (by SMTP to a listener on
 // 127.0.0.1) and logs it in tdMailSequenceSendLog. IDs 521xx.
 [Collection("Mail")]
 public class MailSequence53Tests
@@ -64,7 +64,7 @@ public class MailSequence53Tests
     }
 }
 
-// Issue 53: an IMAP folder (a listener on 127.0.0.1 that refuses the login) and an EWS folder (the
+// An IMAP folder (a listener on 127.0.0.1 that refuses the login) and an EWS folder (the
 // stand-in's mailbox, its password set by a first login here) with a wrong password, synced by the
 // web start's timer (web/Global.asax, every 2 seconds), are reported as 111's POP3 login reports it:
 // the folder's error log, FailureCount and FailureDate, which the timer's back-off reads; the date

@@ -5,7 +5,7 @@ using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 using Xunit;
 
-// Issue 49: 065's print design of a production order rendered as HTML (its report by its reporting
+// 065's print design of a production order rendered as HTML (its report by its reporting
 // page and form, tdCustomReports), the tree's position quantity from the states of the position's
 // type; 102's batch calculation with a bill's work-process costs; 120's proposal run making a
 // production for a manufactured product (type 8).

@@ -3,10 +3,10 @@ using System;
 using dorrador.Sys.Data;
 using Xunit;
 
-// Issue 64: 125's opportunity lists title their month groups with the system constant
+// 125's opportunity lists title their month groups with the system constant
 // PeriodNames, run from ReportingPage.aspx (web/, run by web/host as AspSystemTests does) on two
 // opportunities of address A-64001 (IDs 64000xx), in March and December 2034, each with its order;
-// issue 69: OpportunityProductGroup titles the group by its description (the seeded WS14's) and its
+// OpportunityProductGroup titles the group by its description (the seeded WS14's) and its
 // caption names the session's division.
 public class MonthNames64Tests : IClassFixture<AspSystemTests.WebApp>
 {

@@ -11,7 +11,7 @@ using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using Xunit;
 
-// Issue 29: 091's order mailed as PDF (glSendOrderAsMailWithPdf), reached through 114's
+// 091's order mailed as PDF (glSendOrderAsMailWithPdf), reached through 114's
 // order-mailing batch (tsServerProcesses 'OrderMailing'): a copy to the order's representative, and
 // an order without a receiver address. Records from 2900001 up; SMTP to a listener on 127.0.0.1.
 [Collection("Mail")]

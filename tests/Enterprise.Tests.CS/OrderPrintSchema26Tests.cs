@@ -4,7 +4,7 @@ using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 using Xunit;
 
-// Issue 26, the print tables of 066 and 069 (their sections in db/schema.sql): sales orders 2605001
+// The print tables of 066 and 069 (their sections in db/schema.sql): sales orders 2605001
 // and 2605002 (order type 2605) printed through SmartReport 2605001 and print form 2605001, and
 // server-printed in the "web" mode of ServerPrintPath.
 public class OrderPrintSchema26Tests

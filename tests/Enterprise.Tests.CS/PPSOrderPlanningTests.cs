@@ -4,8 +4,8 @@ using dorrador.FrontendApp.AspScheduler;
 using dorrador.Sys.Data;
 using Xunit;
 
-// 116 work plan of issue 28's PPS order 2800001 (its work process 'Drehen' scheduled by journal
-// 2800001 on issue 28's resource 2800001, 12 March 2026 08:00-10:00): the work plan books the time on the
+// 116 work plan of the PPS order 2800001 (its work process 'Drehen' scheduled by journal
+// 2800001 on the resource 2800001, 12 March 2026 08:00-10:00): the work plan books the time on the
 // resource (121 planning allocation, then the resource's allocation), and 073's scheduler shows it.
 public class PPSOrderPlanningTests
 {

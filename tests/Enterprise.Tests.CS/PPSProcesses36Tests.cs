@@ -4,7 +4,7 @@ using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 using Xunit;
 
-// 117 PPS.PPSOrderTools (issue 36): its server processes by name from their tsServerProcesses rows,
+// 117 PPS.PPSOrderTools: its server processes by name from their tsServerProcesses rows,
 // run as web/ServerProcess.aspx runs them, on resources, planning rows, PPS orders and stock of the
 // tests' own (IDs 3611xxx), which they remove again.
 public class PPSProcesses36Tests

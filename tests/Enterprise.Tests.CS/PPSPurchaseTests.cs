@@ -140,7 +140,7 @@ public class PPSPurchaseTests
         Assert.Equal(lOrderID, OrderFunctions.glCreateOrder(oCI, 968111));
     }
 
-    // Issue 85: a call-off of 20 Stk on an agreement position of 10 Karton (10 Stk each, 50 less 10 %)
+    // A call-off of 20 Stk on an agreement position of 10 Karton (10 Stk each, 50 less 10 %)
     // orders 2 Karton, base 20, at 90 (100 before the discount of 10).
     [Fact]
     public void CallOffInTheBaseUnitBecomesTheAgreementsOrderUnit()

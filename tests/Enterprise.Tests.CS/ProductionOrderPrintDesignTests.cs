@@ -4,7 +4,7 @@ using dorrador.FrontendApp.ASPManufacturing;
 using dorrador.Sys.Data;
 using Xunit;
 
-// Issue 41: 065's print design of production orders, saved with its reports through the table
+// 065's print design of production orders, saved with its reports through the table
 // definitions of the web start (web/ie50/manufacturing/basedata/ProductionOrders) and loaded
 // back with its reports in their order; no page of the repository calls it, so it is run directly.
 public class ProductionOrderPrintDesignTests

@@ -3,7 +3,7 @@ using dorrador.FrontendApp.ASPManufacturing;
 using dorrador.Sys.Data;
 using Xunit;
 
-// 065 production-order tree: issue 28's production order 2800041 with a material position of
+// 065 production-order tree: the production order 2800041 with a material position of
 // 2.5 kg per piece, its quantity shown with the position's decimals (ComponentPosDecimals 2).
 public class ProductionOrderTreeTests
 {

@@ -4,9 +4,9 @@ using dorrador.BusinessTasks.Purchase.Orders;
 using dorrador.Sys.Data;
 using Xunit;
 
-// Issue 78 (067): a purchase invoice (order type 7081, Fincancials -1 as the seeded 2602) saved complete
+// 067: a purchase invoice (order type 7081, Fincancials -1 as the seeded 2602) saved complete
 // through glSavePurchaseOrder keeps its positions' turnover and, as its default payment, its supplier's
-// payment condition, which goCreatePurchaseOrder gives it (issue 82), as it gives its address (issue 85). Its
+// payment condition, which goCreatePurchaseOrder gives it, as it gives its address. Its
 // supplier's open items need licence edition KFM or WWS16 and its transfer queue WWS1 or KFM, which the
 // seeded session lacks: behind that check (gbAddOpenItems) the item comes from its payment; saved back
 // incomplete, the item goes. A complete order in a currency without a rate for its period is refused.
@@ -91,7 +91,7 @@ public class PurchaseOrderFinancialsTests
         finally { mDelete(oClientInfo); }
     }
 
-    // Issue 85: the order keeps its supplier's address, whose e-mail 114's order mailing sends it to.
+    // The order keeps its supplier's address, whose e-mail 114's order mailing sends it to.
     [Fact]
     public void OrderMadeForASupplierIsMailedToTheSuppliersAddress()
     {

@@ -5,8 +5,8 @@ using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 using Xunit;
 
-// 067 PurchaseOrderInfo: the payment text of a saved purchase order of supplier 9455 with issue
-// 28's payment condition 2800001 (collection type UE28 printing cash discounts: 2 % in 10 days, 30 days
+// 067 PurchaseOrderInfo: the payment text of a saved purchase order of supplier 9455 with the
+// payment condition 2800001 (collection type UE28 printing cash discounts: 2 % in 10 days, 30 days
 // net), read back after the save.
 public class PurchaseOrderInfoTests
 {

@@ -4,7 +4,7 @@ using dorrador.BusinessTasks.Purchase.Stat;
 using dorrador.Sys.Data;
 using Xunit;
 
-// 067 purchase statistics (issue 70): orders of suppliers 70701/70702 (IDs 7070xxx) saved
+// 067 purchase statistics: orders of suppliers 70701/70702 (IDs 7070xxx) saved
 // complete through glSavePurchaseOrder are listed by 128's history lists and summed by 130's
 // supplier turnover in their period (the tsReportingPage rows, as the report viewer runs them);
 // order type 7071 has revenue statistics, 7072 none, 7073 the negative sign (a credit).
@@ -146,7 +146,7 @@ public class PurchaseStatTests
         finally { mDelete(oClientInfo); }
     }
 
-    // Issue 85: a save keeps each position's base quantity (3 Karton of 10 Stk: 30), its sum before the
+    // A save keeps each position's base quantity (3 Karton of 10 Stk: 30), its sum before the
     // discount and the discount (4 x 10 less 25 %: 40 and -10), which 129's order journal sums and lists.
     [Fact]
     public void SavedOrderKeepsBaseQuantitiesAndPositionSumsForTheOrderJournal()
@@ -186,7 +186,7 @@ public class PurchaseStatTests
         finally { mDelete(oClientInfo); }
     }
 
-    // Issue 88: a unit takes its decimals (the base unit the product's BaseDecimals, another unit its UnitDecimals) before the
+    // A unit takes its decimals (the base unit the product's BaseDecimals, another unit its UnitDecimals) before the
     // quantity is rounded up to them, and a conversion of 0 counts as 1.
     [Fact]
     public void OrderUnitRoundsToItsDecimalsAndAConversionOfZeroCountsAsOne()
@@ -210,7 +210,7 @@ public class PurchaseStatTests
         finally { mDelete(oClientInfo); }
     }
 
-    // Issue 88: the supplier's price is per its price unit: 50 Stk at 310 per 100 less 10 % are 155 before the discount, 139,50 after it.
+    // The supplier's price is per its price unit: 50 Stk at 310 per 100 less 10 % are 155 before the discount, 139,50 after it.
     [Fact]
     public void SuppliersPricePerPriceUnitGivesThePositionsSum()
     {
@@ -234,7 +234,7 @@ public class PurchaseStatTests
         finally { mDelete(oClientInfo); }
     }
 
-    // Issue 89: a complete save marks the order processed (OrderState 1), not closed (OrderCompleted). Issue 96: saved incomplete then,
+    // A complete save marks the order processed (OrderState 1), not closed (OrderCompleted). Saved incomplete then,
     // it is changed (2), as 144; complete again, processed, its quantity booked once. A new order saved incomplete is 0.
     [Fact]
     public void CompleteSaveMarksTheOrderProcessedNotClosed()
@@ -257,7 +257,7 @@ public class PurchaseStatTests
         finally { mDelete(oClientInfo); }
     }
 
-    // Issue 89: an order's complete save books its base quantity as ordered (State1) on a new main position, a second one only the
+    // An order's complete save books its base quantity as ordered (State1) on a new main position, a second one only the
     // change, one incomplete nothing; a delivery made from the order books what it delivers (State2) on the same main position.
     [Fact]
     public void OrderAndDeliveryBookTheirQuantitiesOnTheMainPosition()
@@ -287,7 +287,7 @@ public class PurchaseStatTests
         finally { mDelete(oClientInfo); }
     }
 
-    // Issues 96, 99: a document made by goCreatePurchaseOrder has its type's initials and its supplier's name, address, language,
+    // A document made by goCreatePurchaseOrder has its type's initials and its supplier's name, address, language,
     // group, representative, cost center, cost objective and delivery condition (093, 114, 123, 129 read them); one made from it
     // keeps the source's ReferenceOrderNumber, the supplier's document number. An unknown supplier is refused with a message.
     [Fact]
@@ -314,7 +314,7 @@ public class PurchaseStatTests
         finally { mDelete(oClientInfo); }
     }
 
-    // Issue 92: a purchase invoice saved complete keeps its tax per key in tdPurchaseOrderTaxes, a second save in place of the
+    // A purchase invoice saved complete keeps its tax per key in tdPurchaseOrderTaxes, a second save in place of the
     // first, and 129's invoice journal lists it with that tax.
     [Fact]
     public void SavedPurchaseInvoiceIsListedWithItsTaxInTheInvoiceJournal()

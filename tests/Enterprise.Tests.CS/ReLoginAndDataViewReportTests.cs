@@ -38,7 +38,7 @@ public class ReLoginAndDataViewReportTests : IClassFixture<AspSystemTests.WebApp
         Assert.Contains("<a href=\"/Login.aspx\">", sPage);
         Assert.Contains(ReLogin, moApp.sRequest("ReportingPage.aspx?ClientID=wf-unknown&Report=Leadlists"));
         Assert.Contains(ReLogin, moApp.sRequest("BaseEditMain.aspx?ClientID=&EditName=ProductGroups&PageIndex=1", "RecordID=1", null, "application/x-www-form-urlencoded"));
-        // A phone page goes to the phone's error page; the CMS and the web shop show the re-login page too (issue 45).
+        // A phone page goes to the phone's error page; the CMS and the web shop show the re-login page too.
         Assert.Contains(ReLogin, moApp.sRequest("phone/Dashboard.aspx?ClientID=" + OwnID));
         Assert.Contains(ReLogin, moApp.sRequest("CMS/CMS.aspx?ClientID=" + OwnID + "&SiteID=1&GroupID=1"));
         Assert.Contains(ReLogin, moApp.sRequest("Shop/Shop.aspx?ClientID=" + OwnID + "&Shop=14&Type=0&Language=D"));

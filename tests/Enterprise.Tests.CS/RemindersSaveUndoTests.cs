@@ -7,7 +7,7 @@ using static TestSession;
 // 113 Reminders: saving a batch raises the level of its open items (capped at the condition's
 // maximum; one UPDATE ... FROM the joined item, source position and source), dates the customer's
 // last reminder, writes the reminder with its positions and removes the sources; undoing it takes
-// the item back to the level before and marks the reminder undone. Records of issue 23 (2300xxx).
+// the item back to the level before and marks the reminder undone. Records 2300xxx.
 public class RemindersSaveUndoTests
 {
     [Fact]

@@ -4,7 +4,7 @@ using dorrador.BusinessTasks.Reporting.wfIRptInterface;
 using dorrador.Sys.Data;
 using Xunit;
 
-// Issue 26: the report rows of 122 (base lists), 040 (portal entries), 044 (shop connector log)
+// The report rows of 122 (base lists), 040 (portal entries), 044 (shop connector log)
 // and 039 (chief info per order source) run as the report viewer runs them, on the "h1" data
 // each test makes (IDs 26100001..26100099, year 2032) and removes again.
 public class ReportRows26BaseListsTests : IDisposable

@@ -5,7 +5,7 @@ using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 using Xunit;
 
-// Issue 26, parts 125 (CRMSalesLists) and 126 (CRMSupportLists): their report rows run as the
+// Parts 125 (CRMSalesLists) and 126 (CRMSupportLists): their report rows run as the
 // report viewer runs them (ReportRows26Tests.mrsRun) on data of their own (IDs 26125xx/26126xx,
 // sales periods of 2033), which each test makes and removes again.
 public class ReportRows26CRM125126Tests

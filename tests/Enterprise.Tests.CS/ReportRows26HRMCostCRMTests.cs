@@ -3,7 +3,7 @@ using dorrador.Sys.Data;
 using System.Linq;
 using Xunit;
 
-// Issue 26 (helper 3's parts): the report rows of 041 HRM, 123 cost accounting, 124 CRM lists,
+// The report rows of 041 HRM, 123 cost accounting, 124 CRM lists,
 // 131 reminders and the payment batch reports of 056/057 run as the report viewer runs them
 // (ReportRows26Tests.mrsRun), with the dialog values their own code reads, on data of their own
 // (IDs 2630001 and up, names with "26h3").

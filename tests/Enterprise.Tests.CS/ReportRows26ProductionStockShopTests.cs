@@ -4,7 +4,7 @@ using dorrador.Sys.Data;
 using System.Linq;
 using Xunit;
 
-// Issue 26 (continued): the report rows of 042, 114, 138, 139, 140, 144 and 146 run as the report
+// The report rows of 042, 114, 138, 139, 140, 144 and 146 run as the report
 // viewer runs them (ReportRows26Tests.mrsRun) on the "26f" data of db/schema.sql (2037).
 public class ReportRows26ProductionStockShopTests
 {

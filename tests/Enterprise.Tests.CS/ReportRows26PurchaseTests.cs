@@ -4,7 +4,7 @@ using dorrador.BusinessTasks.Reporting.wfIRptInterface;
 using dorrador.Sys.Data;
 using Xunit;
 
-// Issue 26 (119, 127-130): the purchase report rows of tsReportingPage run as the report viewer
+// 119, 127-130: the purchase report rows of tsReportingPage run as the report viewer
 // runs them, with the values their dialogs hand in. The purchase orders are made here in 2035
 // (IDs 2604xxx, suppliers 26401/26402) and removed again, so no other report reads them.
 public class ReportRows26PurchaseTests
@@ -163,7 +163,7 @@ public class ReportRows26PurchaseTests
         finally { mDelete(oClientInfo); }
     }
 
-    // 130 purchase statistics of 2019 (db/schema.sql's issue-26 details, their totals rebuilt by
+    // 130 purchase statistics of 2019 (db/schema.sql's details of 2019, their totals rebuilt by
     // 016's reorganisation): per period of a product, product group, supplier group, supplier and
     // division, per supplier group, and each cross of supplier, supplier group, product and
     // product group for the one asked for.
@@ -208,7 +208,7 @@ public class ReportRows26PurchaseTests
         Assert.Equal(new[] { "70" }, gasColumn(mrsRun(oClientInfo, "TurnoverSuppProdGr", sYear + "<txtSupplier>2600001</txtSupplier>"), "SumTurnover"));
     }
 
-    // Issue 104: with no product or supplier group chosen, the statistics cover all groups (not
+    // With no product or supplier group chosen, the statistics cover all groups (not
     // a group "0").
     [Fact]
     public void PurchaseStatisticsWithoutAGroupCoverAllGroups()
@@ -226,7 +226,7 @@ public class ReportRows26PurchaseTests
         Assert.Equal("56", rs["SumTurnover"].sValue);
     }
 
-    // Issue 104: without the internal language, the production result lists its positions.
+    // Without the internal language, the production result lists its positions.
     [Fact]
     public void BasicProductionResultWithoutInternalLanguage()
     {

@@ -4,7 +4,7 @@ using dorrador.BusinessTasks.Base.DataReorg;
 using dorrador.Sys.Data;
 using Xunit;
 
-// Issue 26 (parts 132-136): the sales report rows of tsReportingPage run as the report viewer runs
+// Parts 132-136: the sales report rows of tsReportingPage run as the report viewer runs
 // them (ReportRows26Tests.mrsRun) with their dialogs' values, on data of the year 2036 made here
 // (records 26050001 ff.), which is taken away again at the end.
 public class ReportRows26Sales132To136Tests
@@ -154,7 +154,7 @@ public class ReportRows26Sales132To136Tests
         finally { mRemoveSalesStat(oClientInfo); }
     }
 
-    // Issue 104 (136): the variants without a chosen sort, all product groups when none is chosen,
+    // 136: the variants without a chosen sort, all product groups when none is chosen,
     // a variant's compare value from the year before, and the day report's plan values in a currency.
     [Fact]
     public void SalesStatisticsDefaultsAndComparisons()
@@ -246,7 +246,7 @@ public class ReportRows26Sales132To136Tests
         }
     }
 
-    // Issue 104: the commission rates with no sort option chosen (the ORDER BY ended in a comma).
+    // The commission rates with no sort option chosen (the ORDER BY ended in a comma).
     [Fact]
     public void SalesBasicsCommissionsWithoutASortOption()
     {

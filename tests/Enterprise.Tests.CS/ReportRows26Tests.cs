@@ -6,7 +6,7 @@ using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 using Xunit;
 
-// Issue 26: report rows of tsReportingPage run as the report viewer runs them (caption, header,
+// Report rows of tsReportingPage run as the report viewer runs them (caption, header,
 // page count, first page, footers) on the 2019 data of db/schema.sql's section "130 ... 039".
 public class ReportRows26Tests
 {

@@ -4,7 +4,7 @@ using dorrador.Sys.Data;
 using System.Linq;
 using Xunit;
 
-// Issue 26 (continued): further report rows of tsReportingPage run as the report viewer runs
+// Further report rows of tsReportingPage run as the report viewer runs
 // them (caption, header, page count, first page, footers) on the "26b" data of db/schema.sql.
 public class ReportRows26bTests
 {

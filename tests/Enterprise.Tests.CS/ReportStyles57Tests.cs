@@ -4,7 +4,7 @@ using dorrador.Sys.Data;
 using dorraDor.FrontendSystem.Permission;
 using Xunit;
 
-// Issue 57 (items 2, 3) over HTTP: a report's column styles under the names its code gives them
+// Over HTTP: a report's column styles under the names its code gives them
 // (108 wfEnumStyles), as the report page (web/ReportingPage.aspx) shows them: a column of the hidden
 // style is left out. 136's customer turnover keeps its profit columns from a user without the task
 // permission SalesRevenue (the employee's seeded session), and shows them to the administrator;

@@ -8,7 +8,7 @@ using dorrador.FrontendSystem.AspReports;
 using dorrador.Sys.Data;
 using Xunit;
 
-// Issue 26's report tables: a SmartReport printing a sales order (business object) with the report's
+// Report tables: a SmartReport printing a sales order (business object) with the report's
 // footer texts per language (tdSmartReportDocuments), 070's data source dialog field with the
 // template of its report data source (tsReportingPageDialogs), and 115's planning boards reading
 // planned and booked times (tdPPSOrderPosTimes, tdPPSJournalTimes) and resource groups.

@@ -57,7 +57,7 @@ public class SalesCollInvoicesTests
         Assert.False(DataMethods.gbDBExists(oClientInfo, "OrderID", "tdCollectiveInvoiceSources", "BatchID=" + lBatchID));
     }
 
-    // Issue 93: a delivery mailed with OrderMailSetOrderPrinted (066's path, which 114's order mailing takes) is printed
+    // A delivery mailed with OrderMailSetOrderPrinted (066's path, which 114's order mailing takes) is printed
     // (OrderState 3), and a printed delivery is still a source of a collective invoice.
     [Fact]
     public void MailedDeliveryIsPrintedAndStaysACollectiveInvoiceSource()
@@ -84,7 +84,7 @@ public class SalesCollInvoicesTests
         }
     }
 
-    // Issue 104: with CheckOrderCustomer, the deliveries of one ordering customer that names an
+    // With CheckOrderCustomer, the deliveries of one ordering customer that names an
     // invoice recipient form one group; together they reach a minimum gross sum that each alone misses.
     [Fact]
     public void DeliveriesOfTheOrderingCustomerReachTheMinimumSumTogether()

@@ -3,7 +3,7 @@ using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 using Xunit;
 
-// 142 contract run (tsServerProcesses 'SalesContracts'): contract 2800001 of issue 28's customer
+// 142 contract run (tsServerProcesses 'SalesContracts'): contract 2800001 of the customer
 // 2800001 (customer group K28, contract type K28) bills its template order monthly from the
 // first of this month; the run up to this month's end makes one invoice (order type 4) of the
 // template's positions and logs it; a second run finds the month billed.
@@ -59,7 +59,7 @@ public class SalesContractRunTests
         Assert.Equal(1, DataMethods.glGetDBCount(oClientInfo, "tdSalesOrderContractResults", "ContractID=2800001"));
     }
 
-    // Issue 104: a contract's sales values of 2030 (template line of 120 a month, billed at the period's end
+    // A contract's sales values of 2030 (template line of 120 a month, billed at the period's end
     // by invoices): a yearly contract from 15 April 2029 bills its 12 months in March, when its year closes;
     // a half-yearly one from October 2030 to February 2031 bills nothing in 2030.
     [Fact]

@@ -4,7 +4,7 @@ using dorrador.Sys.Data;
 using Xunit;
 
 // 144 document chain (quote -> order -> delivery -> invoice, order types of section 144) with 147's
-// prices, discounts and taxes, for two customers of issue 28 (2800001 without, 2800002 with a
+// prices, discounts and taxes, for two customers (2800001 without, 2800002 with a
 // customer discount on product 2800011) and two products (2800011 at 19 %, 2800012 at 7 %).
 [Collection("SalesData")]
 public class SalesDocumentChainTests

@@ -8,7 +8,7 @@ using dorrador.Sys.Data;
 using dorrador.Sys.Tools;
 using Xunit;
 
-// Issue 36 on sales orders: 045's coupon ledger as receipts of the point of sale of user ADM (146
+// Sales orders: 045's coupon ledger as receipts of the point of sale of user ADM (146
 // OrderTools, as the POS client calls them; db/schema.sql section 146) sell and redeem a coupon of
 // floating value, the till's movements report of the day (146), and 144's change of an order's
 // customer, which a lock or a central-transactor settlement stops. Coupon 3645005, customer 3644001.

@@ -5,7 +5,7 @@ using dorrador.Sys.Data;
 using dorrador.Sys.DataConnection;
 using Xunit;
 
-// Sales (issue 11): 147 prices, 046 commissions, 045 coupons, 144 orders, 153 reservations,
+// Sales: 147 prices, 046 commissions, 045 coupons, 144 orders, 153 reservations,
 // through their own calls against the PostgreSQL stand-in (rows in db/schema.sql).
 public class SalesTests
 {

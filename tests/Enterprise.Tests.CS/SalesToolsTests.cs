@@ -7,7 +7,7 @@ using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using Xunit;
 
-// Sales tools (issue 11): 142 contracts.
+// Sales tools: 142 contracts.
 public class SalesToolsTests
 {
     const string ClientID = "wf00000000-0000-0000-0000-000000000001";

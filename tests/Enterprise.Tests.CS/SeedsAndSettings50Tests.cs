@@ -12,7 +12,7 @@ using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using Xunit;
 
-// Issue 50: the URL filter's white list (077), a customer group's payment condition and division
+// The URL filter's white list (077), a customer group's payment condition and division
 // price list (144, 147), the order mailing of purchase orders (114/118 -> 091), the ID counters
 // past the seeds, 010's hosting settings, the print variant of the portal's order type 2 (066)
 // and the version file web/dorrador.xml (109). Records 50000-50999.
@@ -82,7 +82,7 @@ public class SeedsAndSettings50Tests : IClassFixture<AspSystemTests.WebApp>
         }
     }
 
-    // Issue 60: the seeded customer 12211 orders: here without a condition of its own it takes its group's
+    // The seeded customer 12211 orders: here without a condition of its own it takes its group's
     // (Fachhandel's seeded 9470) and its seeded currency, and its order is saved.
     [Fact]
     public void SeededCustomerOrdersWithItsGroupsPaymentConditionAndItsCurrency()

@@ -5,7 +5,7 @@ using Xunit;
 // 128 PurchaseHistory and 135 SalesHistory, the serial-number cards (tsReportingPage
 // 'PurchaseSerialNumbers', 'SalesSerialNumbers'): a serial number's stock booking leads through the
 // stock journal to the session position and the order that its reference names; positions whose
-// reference is no number (ISNUMERIC) stay out. Records of issue 23 (2300xxx).
+// reference is no number (ISNUMERIC) stay out. Records 2300xxx.
 public class SerialNumberCardsTests
 {
     static void mBook(ClientInfo oClientInfo, int lID, string sEntity, string sReference)

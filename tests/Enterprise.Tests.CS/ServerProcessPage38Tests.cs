@@ -4,7 +4,7 @@ using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 using Xunit;
 
-// Server processes through web/ServerProcess.aspx (issue 38): a process that throws is cancelled and
+// Server processes through web/ServerProcess.aspx: a process that throws is cancelled and
 // leaves no lock, so that it runs again; a range without items counts none; 142's contract sales
 // values of a year. On the tests' own resources and contracts (IDs 3899xxx), which they remove again.
 public class ServerProcessPage38Tests : IClassFixture<AspSystemTests.WebApp>

@@ -7,7 +7,7 @@ using dorrador.Sys.Main;
 using Xunit;
 using PublicEnums = dorrador.Sys.Data.PublicEnums;
 
-// Issue 57: 056's DTAUS file of a payment batch reads DTAUS_Replace_Chars and DTAUS_Replace_DescText
+// 056's DTAUS file of a payment batch reads DTAUS_Replace_Chars and DTAUS_Replace_DescText
 // at the division's level (the division's row, else the row for all divisions); 158's entity
 // descriptions in the form the callers ask for, as the web-portal ratings report shows them.
 [Collection("Accounting")]

@@ -2,7 +2,7 @@ using static TestSession;
 using dorrador.Sys.Data;
 using Xunit;
 
-// Issue 69: the start (web/Global.asax, run by web/host as AspSystemTests does) has 014's shop
+// The start (web/Global.asax, run by web/host as AspSystemTests does) has 014's shop
 // configuration save build the page caches of a shop whose caches are empty, as on a fresh database:
 // shop 14's page then shows the customer login and the product groups, not the caches' placeholders.
 public class ShopStart69Tests

@@ -11,7 +11,7 @@ using dorrador.Sys.Main;
 using dorrador.Sys.Tools;
 using Xunit;
 
-// Stock and base-data jobs of issue 27 on data of their own (IDs from 2700001): 152's shelf-life
+// Stock and base-data jobs on data of their own (IDs from 2700001): 152's shelf-life
 // list (server process), 149's taking over of the counts, 074's warehouse structure and 151's
 // delete of its locations (EntityDelete row), 016's purchase statistics reorganisation, 088's
 // attribute events (their tsSysEvents rows) and 013's variant stock dialog.

@@ -7,7 +7,7 @@ using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 using Xunit;
 
-// Issue 29: supplier invoices into 112's open items, paid through 056's payment proposal, its
+// Supplier invoices into 112's open items, paid through 056's payment proposal, its
 // batch booked in mode 1 (cash-transfer account) and mode 2 (the house bank's account); 055's
 // supplier open items in the liquidity forecast; 112's clean-up and payment-tax processes by their
 // rows; the payment advice mailed to the supplier by 056's mailing process.
@@ -166,7 +166,7 @@ public class SupplierOpenItemsTests
         [Fact]
         public void CleanUpProcessSettlesEachMarkedItemByItsOwnDifference()
         {
-            // Issue 78: the first item is settled in part and stays open; the second still takes its own difference.
+            // The first item is settled in part and stays open; the second still takes its own difference.
             ClientInfo oClientInfo = goSupplier();
             string sError = "";
             OpenItem oFirst = goInvoice("ER-29007", 100m, new DateTime(2026, 3, 20)), oSecond = goInvoice("ER-29008", 50m, new DateTime(2026, 3, 20));

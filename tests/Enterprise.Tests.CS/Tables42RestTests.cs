@@ -6,12 +6,12 @@ using dorrador.Sys.Main;
 using Xunit;
 using PublicEnums = dorrador.Sys.Data.PublicEnums;
 
-// Issue 42, the rest of tables.txt: 142's price change of marked contract positions (server process
+// More tables: 142's price change of marked contract positions (server process
 // SalesContractsPriceChange) with its report; 144's order versions, the shipment position priced by
 // the postal-code zones of its condition before the country's prices, and the representatives'
 // commissions of a position; 069's quantity formula of a sales position in a SmartReport
 // (ReportPrint.aspx); 143's listings numbered at the login's workplace start; 117's bill refresh by
-// the PPS property. On issue 28's customers and products (SalesDocumentChainTests), records from
+// the PPS property. On the customers and products (SalesDocumentChainTests), records from
 // 4299001 up.
 public class Tables42RestTests : IClassFixture<AspSystemTests.WebApp>
 {

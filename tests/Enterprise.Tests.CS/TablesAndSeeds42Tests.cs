@@ -7,7 +7,7 @@ using dorrador.BusinessTasks.Sales.Orders;
 using dorrador.Sys.Data;
 using Xunit;
 
-// Issue 42's tables, columns and seed values, each job from its page on web/ (run by web/host, as
+// Tables, columns and seed values, each job from its page on web/ (run by web/host, as
 // AspSystemTests does), on records of their own numbered 42xx: 041's batch-number titles, 129's
 // invoice journal by tax key, 147's replaced discount lists (portal price) and threshold
 // roundings, 159's entity permissions and named editions, 160's calendar action on a sales order,

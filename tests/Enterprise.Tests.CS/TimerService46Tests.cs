@@ -9,10 +9,10 @@ using dorrador.Sys.Main;
 using Microsoft.Exchange.WebServices.Data;
 using Xunit;
 
-// Issue 46: the web application's timer service (web/Global.asax, on TIMER_SERVICE_INTERVAL as
+// The web application's timer service (web/Global.asax, on TIMER_SERVICE_INTERVAL as
 // web/start.sh sets it) raises TimerService/Timer for the seeded session with its database's name:
 // an appointment saved here (158 Appointment, 09:15-10:45) reaches the mailbox of a calendar
-// connection with its times of day (issue 44.5), which the EWS stand-in keeps in the folder of
+// connection with its times of day, which the EWS stand-in keeps in the folder of
 // EWS_MAILBOX_FOLDER, shared by the web host and this process.
 public class TimerService46Tests : IClassFixture<TimerService46Tests.TimerApp>
 {

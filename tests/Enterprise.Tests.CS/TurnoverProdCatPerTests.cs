@@ -5,7 +5,7 @@ using Xunit;
 
 // 136 SalesStat, turnover of a product catalog per period (tsReportingPage 'TurnoverProdCatPer'):
 // each period of the year sums the sales statistics of the catalog's products in a correlated
-// subquery over tdStatSalesDetail AS tdSub; the year before stands beside it. Records of issue 23.
+// subquery over tdStatSalesDetail AS tdSub; the year before stands beside it. Records 2300xxx.
 public class TurnoverProdCatPerTests
 {
     [Fact]

@@ -9,7 +9,7 @@ using dorrador.Sys.Document;
 using Print = dorrador.FrontendApp.Print;
 using Xunit;
 
-// Issue 45 over HTTP (web/ run by web/host): the report page writes a report's texts as the print
+// Over HTTP (web/ run by web/host): the report page writes a report's texts as the print
 // engine does and passes the group values as it does (140, 125); an order numbered by its number
 // range (AB-...) gets its form and archive document (118, 066); 009's document output page serves
 // a private document to whom 009 allows it. Records 4500xxx.

@@ -9,7 +9,7 @@ using dorrador.Sys.Data;
 using dorrador.Sys.Document;
 using Xunit;
 
-// Issue 38 over HTTP (web/ run by web/host, as AspSystemTests does): the report page shows the
+// Over HTTP (web/ run by web/host, as AspSystemTests does): the report page shows the
 // report's group titles, group footers and hint as the print engine reads them; the portal's
 // document links reach the stored document.
 public class WebStart38Tests : IClassFixture<AspSystemTests.WebApp>

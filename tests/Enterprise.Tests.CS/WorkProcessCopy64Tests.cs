@@ -3,7 +3,7 @@ using dorrador.Sys.Data;
 using dorrador.Sys.Main;
 using Xunit;
 
-// Issue 64, item 4: 117's PPSComponentUpdate (server process) making a released bill's new version
+// 117's PPSComponentUpdate (server process) making a released bill's new version
 // copies its outside work step through 052's mlCopyWorkprocess. IDs 6440001 up.
 public class WorkProcessCopy64Tests : IClassFixture<AspSystemTests.WebApp>
 {
