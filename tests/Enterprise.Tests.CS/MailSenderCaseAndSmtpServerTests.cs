@@ -18,7 +18,7 @@ using Xunit;
 // MailCreateContact makes its sales contact; the mails the program sends end as files of the SMTP
 // server that the web start runs (stubs/SmtpMailServer, on a free port here). IDs 58xxx.
 [Collection("Mail")]
-public class Mail58Tests
+public class MailSenderCaseAndSmtpServerTests
 {
     static void Exec(ClientInfo oClientInfo, params string[] asSql)
     {
