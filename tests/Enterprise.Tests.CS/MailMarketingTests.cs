@@ -18,14 +18,14 @@ using Xunit;
 // fetched folder's mailing list; a target group over marketing groups and an event's participants.
 // Mails go by SMTP to a listener of the test on 127.0.0.1. IDs 42xxxxx, mail folders of ADM.
 [Collection("Mail")]
-public class MailMarketing42Tests : IClassFixture<AspSystemTests.WebApp>, IDisposable
+public class MailMarketingTests : IClassFixture<AspSystemTests.WebApp>, IDisposable
 {
     readonly AspSystemTests.WebApp moApp;
 
     // The folders go with each test: the outgoing ones, sending to a listener since closed, would take other tests' mails.
     public void Dispose() => gRemoveMailFolders(goSession(), "MailFolderID BETWEEN 4200000 AND 4299999 OR MailFolderName='Newsletter 42'");
 
-    public MailMarketing42Tests(AspSystemTests.WebApp oApp)
+    public MailMarketingTests(AspSystemTests.WebApp oApp)
     {
         moApp = oApp;
     }
