@@ -20,14 +20,14 @@ using Xunit;
 // 127.0.0.1 that takes only the token the stand-in issued to that user; a wrong password gets no token
 // and is reported as a failed login is. Folder 58301.
 [Collection("Mail")]
-public class MailOAuth58Tests : IDisposable
+public class MailOAuthTests : IDisposable
 {
     const int FolderID = 58301;
     const string ClientApp = "5d0a58c1-7e42-4f0b-9c3a-2b6e1f8d4a58", User = "pop58@example.onmicrosoft.com";
     readonly TokenEndpoint moTokens = new TokenEndpoint();
     readonly string msOldURL = "";
 
-    public MailOAuth58Tests()
+    public MailOAuthTests()
     {
         RegistryFunctions.gbGetRegistryValueString("Options", "OAuth2TokenURL", ref msOldURL, true);
         RegistryFunctions.gbSetRegistryValueString("Options", "OAuth2TokenURL", moTokens.sURL, true);
