@@ -25,7 +25,7 @@ using Xunit;
 // (a document without one goes as application/octet-stream).
 // Outgoing folder 7101 of ADM, SMTP to a listener on 127.0.0.1.
 [Collection("Mail")]
-public class MailSMime71Tests
+public class MailSMimeTests
 {
     // A self-signed certificate of sMail: as PKCS#12 locked with sPassword (abyPfx) and alone (abyCert).
     static void mMakeCertificate(string sMail, string sPassword, out byte[] abyPfx, out byte[] abyCert)
