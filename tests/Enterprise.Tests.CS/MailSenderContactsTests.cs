@@ -16,12 +16,12 @@ using Xunit;
 // EMail.gbSaveInfo), which 104's MailCreateContact (Mail/SaveInfo) makes its sales contact of; the
 // report page writes a body cell as the print engine does (CountingList's empty list). IDs 520xx.
 [Collection("Mail")]
-public class MailSenders52Tests : IClassFixture<AspSystemTests.WebApp>
+public class MailSenderContactsTests : IClassFixture<AspSystemTests.WebApp>
 {
     const int FolderID = 52001;
     readonly AspSystemTests.WebApp moApp;
 
-    public MailSenders52Tests(AspSystemTests.WebApp oApp)
+    public MailSenderContactsTests(AspSystemTests.WebApp oApp)
     {
         moApp = oApp;
     }
