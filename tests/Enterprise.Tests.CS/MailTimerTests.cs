@@ -16,7 +16,7 @@ using Xunit;
 // 104's mail sequence on the timer sends each due mail once (by SMTP to a listener on
 // 127.0.0.1) and logs it in tdMailSequenceSendLog. IDs 521xx.
 [Collection("Mail")]
-public class MailSequence53Tests
+public class MailSequenceSendLogTests
 {
     [Fact]
     public void DueSequenceSendsEachMailOnceAndLogsIt()
@@ -70,7 +70,7 @@ public class MailSequence53Tests
 // the folder's error log, FailureCount and FailureDate, which the timer's back-off reads; the date
 // is written in the application's culture (de-DE). IDs 521xx.
 [Collection("Mail")]
-public class MailLoginFailure53Tests : IClassFixture<TimerService46Tests.TimerApp>
+public class MailLoginFailureTests : IClassFixture<TimerService46Tests.TimerApp>
 {
     static int mlLogins;
 
