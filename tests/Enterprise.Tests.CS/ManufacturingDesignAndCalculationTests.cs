@@ -9,7 +9,7 @@ using Xunit;
 // page and form, tdCustomReports), the tree's position quantity from the states of the position's
 // type; 102's batch calculation with a bill's work-process costs; 120's proposal run making a
 // production for a manufactured product (type 8).
-public class Manufacturing49Tests
+public class ManufacturingDesignAndCalculationTests
 {
     static void mExecute(ClientInfo oClientInfo, params string[] asSql)
     {
