@@ -8,11 +8,11 @@ using Xunit;
 // opportunities of address A-64001 (IDs 64000xx), in March and December 2034, each with its order;
 // OpportunityProductGroup titles the group by its description (the seeded WS14's) and its
 // caption names the session's division.
-public class MonthNames64Tests : IClassFixture<AspSystemTests.WebApp>
+public class OpportunityMonthNamesTests : IClassFixture<AspSystemTests.WebApp>
 {
     readonly AspSystemTests.WebApp moApp;
 
-    public MonthNames64Tests(AspSystemTests.WebApp oApp)
+    public OpportunityMonthNamesTests(AspSystemTests.WebApp oApp)
     {
         moApp = oApp;
     }
