@@ -7,7 +7,7 @@ using Xunit;
 // The print tables of 066 and 069 (their sections in db/schema.sql): sales orders 2605001
 // and 2605002 (order type 2605) printed through SmartReport 2605001 and print form 2605001, and
 // server-printed in the "web" mode of ServerPrintPath.
-public class OrderPrintSchema26Tests
+public class OrderPrintTablesTests
 {
     // 069 answers the report's cf_* fields: the delivery condition's description, the duty rate
     // number for the target country (a country row, else the product's own); none where source and
