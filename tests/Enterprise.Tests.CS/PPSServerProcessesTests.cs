@@ -7,7 +7,7 @@ using Xunit;
 // 117 PPS.PPSOrderTools: its server processes by name from their tsServerProcesses rows,
 // run as web/ServerProcess.aspx runs them, on resources, planning rows, PPS orders and stock of the
 // tests' own (IDs 3611xxx), which they remove again.
-public class PPSProcesses36Tests
+public class PPSServerProcessesTests
 {
     static string msRun(ClientInfo oClientInfo, string sProcess, string sParams)
     {
