@@ -13,13 +13,13 @@ using Xunit;
 // and the search preview through AJAXTools.aspx, the visit log that an anonymous rating (product
 // page 2, element 74) is keyed by, and the PayPal PLUS return and order (stubs/PayPalServer): also through the
 // schema's payment page 82 and order button 821, whose mail carries its template's document and whose refusal the page shows.
-public class PortalCart30hTests : IClassFixture<AspSystemTests.WebApp>
+public class PortalCartTests : IClassFixture<AspSystemTests.WebApp>
 {
     const string Portal = "Portal.aspx?ClientID=wf00000000-0000-0000-0000-000000000001&PortalID=1&PageID=";
     const string Ajax = "ie50/webportal/elementtypes/AJAXTools/AJAXTools.aspx?Key=shop/&ClientID=wf00000000-0000-0000-0000-000000000001";
     readonly AspSystemTests.WebApp moApp;
 
-    public PortalCart30hTests(AspSystemTests.WebApp oApp)
+    public PortalCartTests(AspSystemTests.WebApp oApp)
     {
         moApp = oApp;
     }
