@@ -71,7 +71,7 @@ public class PayPalPlusTests
     internal static WPPage goReturn(ClientInfo oClientInfo, Uri oReturn)
     {
         string sQuery = oReturn.Query.TrimStart('?');
-        return PortalElements30gTests.goPage(oClientInfo, int.Parse(HttpUtility.ParseQueryString(sQuery)["PageID"]), sQuery);
+        return PortalShopElementsTests.goPage(oClientInfo, int.Parse(HttpUtility.ParseQueryString(sQuery)["PageID"]), sQuery);
     }
 
     // The visitor's current cart of 3 screws at the customer's gross price (the order's gross sum), the
@@ -117,8 +117,8 @@ public class PayPalPlusTests
         mWithCart((oClientInfo, oServer, lCartID) =>
         {
             // The wall drawn twice (the visitor came back to the payment page) creates two payments; he approves the second.
-            Assert.True(PortalElements30gTests.goPage(oClientInfo, 82, "").bDrawElements(new FastString(), 0));
-            Assert.True(PortalElements30gTests.goPage(oClientInfo, 82, "").bDrawElements(new FastString(), 0));
+            Assert.True(PortalShopElementsTests.goPage(oClientInfo, 82, "").bDrawElements(new FastString(), 0));
+            Assert.True(PortalShopElementsTests.goPage(oClientInfo, 82, "").bDrawElements(new FastString(), 0));
             Uri oReturn = goApprove(oServer.Payments["PAY-2"]);
             // PayPal returns him to the confirmation page 83, which creates no payment and shows the order button.
             WPPage oPage = goReturn(oClientInfo, oReturn);
@@ -126,7 +126,7 @@ public class PayPalPlusTests
             var osHTML = new FastString();
             Assert.True(oPage.bDrawElements(osHTML, 0));
             Assert.Contains("id=\"PPPlusExecute\"", osHTML.sString);
-            Assert.True(PortalElements30gTests.goPage(oClientInfo, 83, "").bExecuteCommand(821));
+            Assert.True(PortalShopElementsTests.goPage(oClientInfo, 83, "").bExecuteCommand(821));
             int lOrderID = DataMethods.glGetDBValue(oClientInfo, "OrderID", "tdWPShoppingCarts", "ShoppingCartID=" + lCartID + " AND CartType=4");
             Assert.Equal("SALE-PAY-2", DataMethods.gsGetDBValue(oClientInfo, "PaymentRefInfo", "tdSalesOrders", "OrderID=" + lOrderID));
             Assert.Equal(2, oServer.Payments.Count);
@@ -140,17 +140,17 @@ public class PayPalPlusTests
     {
         mWithCart((oClientInfo, oServer, lCartID) =>
         {
-            Assert.True(PortalElements30gTests.goPage(oClientInfo, 82, "").bDrawElements(new FastString(), 0));
+            Assert.True(PortalShopElementsTests.goPage(oClientInfo, 82, "").bDrawElements(new FastString(), 0));
             // The return link called without PayPal's approval: PayPal refuses to execute, no order is kept.
-            Assert.True(PortalElements30gTests.goPage(oClientInfo, 83, "URLTYPE=RETURN&paymentId=PAY-1&PayerID=" + oServer.PayerID).bDrawElements(new FastString(), 0));
-            Assert.True(PortalElements30gTests.goPage(oClientInfo, 83, "").bExecuteCommand(821));
+            Assert.True(PortalShopElementsTests.goPage(oClientInfo, 83, "URLTYPE=RETURN&paymentId=PAY-1&PayerID=" + oServer.PayerID).bDrawElements(new FastString(), 0));
+            Assert.True(PortalShopElementsTests.goPage(oClientInfo, 83, "").bExecuteCommand(821));
             Assert.Contains("nicht durch PayPal autorisiert", oClientInfo.oErrors.sErrText());
             Assert.Equal(0, DataMethods.glGetDBValue(oClientInfo, "OrderID", "tdWPShoppingCarts", "ShoppingCartID=" + lCartID));
             // Approved, but returned with another payer's ID: refused too.
             oClientInfo.oErrors.bClear();
             goApprove(oServer.Payments["PAY-1"]);
-            Assert.True(PortalElements30gTests.goPage(oClientInfo, 83, "URLTYPE=RETURN&paymentId=PAY-1&PayerID=PAYER-2").bDrawElements(new FastString(), 0));
-            Assert.True(PortalElements30gTests.goPage(oClientInfo, 83, "").bExecuteCommand(821));
+            Assert.True(PortalShopElementsTests.goPage(oClientInfo, 83, "URLTYPE=RETURN&paymentId=PAY-1&PayerID=PAYER-2").bDrawElements(new FastString(), 0));
+            Assert.True(PortalShopElementsTests.goPage(oClientInfo, 83, "").bExecuteCommand(821));
             Assert.Contains("nicht abgeschlossen werden", oClientInfo.oErrors.sErrText());
             Assert.Equal(0, DataMethods.glGetDBValue(oClientInfo, "OrderID", "tdWPShoppingCarts", "ShoppingCartID=" + lCartID));
             Assert.Equal("created", (string)oServer.Payments["PAY-1"]["state"]);

@@ -65,7 +65,7 @@ public class PortalShop30bTests
         }
     }
 
-    static WPPage goPost(ClientInfo oClientInfo, int lPageID, params string[] asForm) => PortalElements30gTests.goPage(oClientInfo, lPageID, "", asForm);
+    static WPPage goPost(ClientInfo oClientInfo, int lPageID, params string[] asForm) => PortalShopElementsTests.goPage(oClientInfo, lPageID, "", asForm);
 
     [Fact]
     public void DeliveryAddressFormSavesANewAddressIntoTheCart()
@@ -120,7 +120,7 @@ public class PortalShop30bTests
             Assert.True(goPost(oClientInfo, 3016, "Name1", "", "City", "Ulm 30b", "txtEditAddressID", "30500020", "txtWebPortalCmd", "30016").bExecuteCommand(30016));
             Assert.Contains("Bitte geben Sie einen Wert", oClientInfo.oErrors.sErrText());
             var osHTML = new FastString();
-            PortalElements30gTests.goPage(oClientInfo, 3016, "").bDrawElements(osHTML, 0);
+            PortalShopElementsTests.goPage(oClientInfo, 3016, "").bDrawElements(osHTML, 0);
             Assert.Contains("name=\"txtEditAddressID\" value=\"30500020\"", osHTML.sString);
         }
         finally

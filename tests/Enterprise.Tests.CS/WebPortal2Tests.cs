@@ -19,7 +19,7 @@ public class WebPortal2Tests : IClassFixture<AspSystemTests.WebApp>
         moApp = oApp;
     }
 
-    static WPPage goPage(ClientInfo oClientInfo, int lPageID, string sQuery) => PortalElements30gTests.goPage(oClientInfo, lPageID, sQuery);
+    static WPPage goPage(ClientInfo oClientInfo, int lPageID, string sQuery) => PortalShopElementsTests.goPage(oClientInfo, lPageID, sQuery);
 
     [Fact]
     public void CacheContainerServesTheDrawnPriceUntilItExpires()
@@ -195,7 +195,7 @@ public class WebPortal2Tests : IClassFixture<AspSystemTests.WebApp>
             msClause(oClientInfo, "SearchText=P-9471", "ShopProductClause")));
     }
     // A page whose request carries the posted form fields (name, value, ...), as the elements read them.
-    static WPPage goPost(ClientInfo oClientInfo, int lPageID, params string[] asForm) => PortalElements30gTests.goPage(oClientInfo, lPageID, "", asForm);
+    static WPPage goPost(ClientInfo oClientInfo, int lPageID, params string[] asForm) => PortalShopElementsTests.goPage(oClientInfo, lPageID, "", asForm);
 
     [Fact]
     public void CouponElementPutsTheCouponIntoTheCartOnce()

@@ -13,12 +13,12 @@ using Xunit;
 // and average elements, shipment costs and free-shipment text, coupon sale with its layouts, the default variant's text
 // and price, the image of a cart position; 006 WebPortal.Shop's data sources (tsSysEvents rows DataSourceClause and
 // DataSourceGeneralClause) run as the lists' queries.
-public class PortalElements30gTests : IClassFixture<AspSystemTests.WebApp>
+public class PortalShopElementsTests : IClassFixture<AspSystemTests.WebApp>
 {
     const string ClientID = "wf00000000-0000-0000-0000-000000000001";
     readonly AspSystemTests.WebApp moApp;
 
-    public PortalElements30gTests(AspSystemTests.WebApp oApp)
+    public PortalShopElementsTests(AspSystemTests.WebApp oApp)
     {
         moApp = oApp;
     }
