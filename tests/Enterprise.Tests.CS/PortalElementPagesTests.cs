@@ -8,7 +8,7 @@ using Xunit;
 // The 081 jQuery and 084 shop elements, each on its own portal page (3001-3037) from its
 // tdWPElementTypes row; 083 ProductPrice on portal page 2 (under its cache container 20) for a product the shop's template
 // customer 9470 has no price of his own for: 147 takes the price list of the session's division.
-public class PortalJobs30Tests
+public class PortalElementPagesTests
 {
     static string msDrawPage(ClientInfo oClientInfo, int lPageID, string sQuery)
     {
