@@ -11,7 +11,7 @@ using Xunit;
 // Portal.aspx posts them. 006 WebPortal.Shop's sort orders of the shop's product list (tsSysEvents row DataSourceOrder): the
 // list's order field and joins as the handler sets them, run as the list's query over two products of
 // their own (shop 30500000 with its order price list, catalog 30500000, a visit's clicks).
-public class PortalShop30bTests
+public class PortalShopTests
 {
     static string msOrderedList(ClientInfo oClientInfo, int lOrderFieldID, string sQuery, int lLogID = 0)
     {
