@@ -6,7 +6,7 @@ using Xunit;
 // 063 product import with a product-group column and a header line: a group named in the file is
 // made once (key from its text) and the products are put into it; a line without a group is an
 // error line, written after the header line into the import's protocol.
-public class ProductImport30Tests
+public class ProductImportGroupsTests
 {
     static dorrador.FrontendApp.ASPImport.ProductImport moImport(ClientInfo oClientInfo, string sCsv)
     {
