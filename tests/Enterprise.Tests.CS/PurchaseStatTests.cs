@@ -66,7 +66,7 @@ public class PurchaseStatTests
     static string msPeriod(ClientInfo oClientInfo) => "<cboPeriodFrom>" + oClientInfo.oClientProperties.lCurrentPeriod + "</cboPeriodFrom><cboPeriodTo>" +
         oClientInfo.oClientProperties.lCurrentPeriod + "</cboPeriodTo>";
 
-    static Recordset mrsTurnover(ClientInfo oClientInfo) => ReportRows26Tests.mrsRun(oClientInfo, "TurnoverSuppliers",
+    static Recordset mrsTurnover(ClientInfo oClientInfo) => ReportRowsTests.mrsRun(oClientInfo, "TurnoverSuppliers",
         "<cboCompareValues>0</cboCompareValues><cboCurrency>EUR</cboCurrency><cboOrder>c.SupplierNumber</cboOrder>" + Suppliers + msPeriod(oClientInfo));
 
     [Fact]
@@ -80,14 +80,14 @@ public class PurchaseStatTests
             int lOrderB = glSave(oClientInfo, 7071, 7070002, true, (7070011, 2m, 15m), (7070012, 1m, 5m));
             Assert.Equal(lOrderB, glSaveAgain(oClientInfo, lOrderB, true));
 
-            var rs = ReportRows26Tests.mrsRun(oClientInfo, "SupplierOrders", "<txtSupplier>7070002</txtSupplier><cboOrder>h.OrderNumber</cboOrder>" + msPeriod(oClientInfo));
+            var rs = ReportRowsTests.mrsRun(oClientInfo, "SupplierOrders", "<txtSupplier>7070002</txtSupplier><cboOrder>h.OrderNumber</cboOrder>" + msPeriod(oClientInfo));
             Assert.Equal(new[] { lOrderB.ToString() }, gasColumn(rs, "OrderNumber"));
             Assert.Equal(new[] { "41,65" }, gasColumn(rs, "OrderSum"));
             Assert.Equal(new[] { "35" }, gasColumn(rs, "InternalSum"));
-            rs = ReportRows26Tests.mrsRun(oClientInfo, "SupplierProducts", "<txtSupplier>7070002</txtSupplier><cboOrder>hp.OrderPosID</cboOrder>" + msPeriod(oClientInfo));
+            rs = ReportRowsTests.mrsRun(oClientInfo, "SupplierProducts", "<txtSupplier>7070002</txtSupplier><cboOrder>hp.OrderPosID</cboOrder>" + msPeriod(oClientInfo));
             Assert.Equal(new[] { "P-70701", "P-70702" }, gasColumn(rs, "ProductNumber"));
             Assert.Equal(new[] { "2", "1" }, gasColumn(rs, "Quantity"));
-            rs = ReportRows26Tests.mrsRun(oClientInfo, "PurchaseProducts", "<txtProduct>7070011</txtProduct><cboOrder>c.SupplierNumber</cboOrder>" + Suppliers + msPeriod(oClientInfo));
+            rs = ReportRowsTests.mrsRun(oClientInfo, "PurchaseProducts", "<txtProduct>7070011</txtProduct><cboOrder>c.SupplierNumber</cboOrder>" + Suppliers + msPeriod(oClientInfo));
             Assert.Equal(new[] { "70701", "70702" }, gasColumn(rs, "SupplierNumber"));
             Assert.Equal(new[] { "10", "15" }, gasColumn(rs, "Price"));
 
@@ -111,7 +111,7 @@ public class PurchaseStatTests
             DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tdCurrencyRates (CurrUnit, FinancialPeriod, CurrRate) VALUES ('XPM', @Period, 0.5)",
                 new QueryParams("Period", oClientInfo.oClientProperties.lCurrentPeriod));
             glSave(oClientInfo, 7071, 7070002, true, (7070011, 6m, 100m));
-            var rs = ReportRows26Tests.mrsRun(oClientInfo, "SupplierOrders", "<txtSupplier>7070002</txtSupplier><cboOrder>h.OrderNumber</cboOrder>" + msPeriod(oClientInfo));
+            var rs = ReportRowsTests.mrsRun(oClientInfo, "SupplierOrders", "<txtSupplier>7070002</txtSupplier><cboOrder>h.OrderNumber</cboOrder>" + msPeriod(oClientInfo));
             Assert.Equal(new[] { "300" }, gasColumn(rs, "InternalSum"));
             Assert.Equal(new[] { "300" }, gasColumn(mrsTurnover(oClientInfo), "SumTurnover"));
         }
@@ -135,7 +135,7 @@ public class PurchaseStatTests
 
             int lOrderB = glSave(oClientInfo, 7072, 7070002, true, (7070011, 2m, 15m));
             glSave(oClientInfo, 7073, 7070002, true, (7070012, 1m, 5m));
-            var rs = ReportRows26Tests.mrsRun(oClientInfo, "SupplierOrders", "<txtSupplier>7070002</txtSupplier><cboOrder>h.OrderID</cboOrder>" + msPeriod(oClientInfo));
+            var rs = ReportRowsTests.mrsRun(oClientInfo, "SupplierOrders", "<txtSupplier>7070002</txtSupplier><cboOrder>h.OrderID</cboOrder>" + msPeriod(oClientInfo));
             Assert.Equal(lOrderB.ToString(), gasColumn(rs, "OrderNumber")[0]);
             Assert.Equal(2, rs.RecordCount);
             rs = mrsTurnover(oClientInfo);
@@ -174,11 +174,11 @@ public class PurchaseStatTests
             Assert.Equal(new[] { "10", "25" }, gasColumn(rs, "Price"));
             Assert.Equal(new[] { "40", "75" }, gasColumn(rs, "PriceS"));
             Assert.Equal(new[] { "-10", "0" }, gasColumn(rs, "DiscountS"));
-            rs = ReportRows26Tests.mrsRun(oClientInfo, "OrderJournal", "<cboPrintMode>1</cboPrintMode><cboOrder>1</cboOrder>" + Suppliers);
+            rs = ReportRowsTests.mrsRun(oClientInfo, "OrderJournal", "<cboPrintMode>1</cboPrintMode><cboOrder>1</cboOrder>" + Suppliers);
             Assert.Equal(new[] { lOrderID.ToString() }, gasColumn(rs, "EntityPurchaseOrders"));
             Assert.Equal(new[] { "105" }, gasColumn(rs, "OrderSum"));
             // Its positions (in no fixed order) with their discount and their sum after it (unnamed columns, the 15th and 16th).
-            rs = ReportRows26Tests.mrsRun(oClientInfo, "OrderJournal", "<cboPrintMode>2</cboPrintMode><cboOrder>1</cboOrder>" + Suppliers);
+            rs = ReportRowsTests.mrsRun(oClientInfo, "OrderJournal", "<cboPrintMode>2</cboPrintMode><cboOrder>1</cboOrder>" + Suppliers);
             var asPositions = new System.Collections.Generic.List<string>();
             for (rs.MoveFirst(); !rs.EOF; rs.MoveNext()) asPositions.Add(rs.get_Fields(14).sValue + " " + rs.get_Fields(15).cValue.ToString("0.##"));
             Assert.Equal(new[] { "0.0000 % 75", "25.0000 % 30" }, System.Linq.Enumerable.OrderBy(asPositions, x => x));
@@ -328,7 +328,7 @@ public class PurchaseStatTests
             Assert.Equal(lOrderID, glSaveAgain(oClientInfo, lOrderID, true));
             Assert.Equal(1, DataMethods.glGetDBCount(oClientInfo, "tdPurchaseOrderTaxes", "OrderID=" + lOrderID));
             string sNumber = DataMethods.gsGetDBValue(oClientInfo, "OrderNumber", "tdPurchaseOrders", "OrderID=" + lOrderID);
-            var rs = ReportRows26Tests.mrsRun(oClientInfo, "InvoiceJournal", "<cboPrintMode>1</cboPrintMode><cboYear>" + oClientInfo.oClientProperties.lCurrentPeriod / 1000 +
+            var rs = ReportRowsTests.mrsRun(oClientInfo, "InvoiceJournal", "<cboPrintMode>1</cboPrintMode><cboYear>" + oClientInfo.oClientProperties.lCurrentPeriod / 1000 +
                 "</cboYear><txtOrderNrFromExt>" + sNumber + "</txtOrderNrFromExt><txtOrderNrToExt>" + sNumber + "</txtOrderNrToExt>");
             Assert.Equal(new[] { sNumber }, gasColumn(rs, "OrderNumber"));
             Assert.Equal(new[] { "40" }, gasColumn(rs, "TaxBase"));

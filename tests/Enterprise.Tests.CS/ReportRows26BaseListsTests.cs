@@ -9,7 +9,7 @@ using Xunit;
 // each test makes (IDs 26100001..26100099, year 2032) and removes again.
 public class ReportRows26BaseListsTests : IDisposable
 {
-    static Recordset mrsRun(ClientInfo oClientInfo, string sReport, string sDialog) => ReportRows26Tests.mrsRun(oClientInfo, sReport, sDialog);
+    static Recordset mrsRun(ClientInfo oClientInfo, string sReport, string sDialog) => ReportRowsTests.mrsRun(oClientInfo, sReport, sDialog);
 
     static void Exec(ClientInfo oClientInfo, string sSql) => DataMethods2.glDBExecute(oClientInfo, sSql);
 

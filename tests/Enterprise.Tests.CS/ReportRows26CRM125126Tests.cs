@@ -6,7 +6,7 @@ using dorrador.Sys.Main;
 using Xunit;
 
 // Parts 125 (CRMSalesLists) and 126 (CRMSupportLists): their report rows run as the
-// report viewer runs them (ReportRows26Tests.mrsRun) on data of their own (IDs 26125xx/26126xx,
+// report viewer runs them (ReportRowsTests.mrsRun) on data of their own (IDs 26125xx/26126xx,
 // sales periods of 2033), which each test makes and removes again.
 public class ReportRows26CRM125126Tests
 {
@@ -97,16 +97,16 @@ public class ReportRows26CRM125126Tests
             string sRep1 = sDialog + "<txtRepresentative>2612501</txtRepresentative>";
             string sGroup = sDialog + "<cboRepresentativeGroup>RG125</cboRepresentativeGroup>";
             // Representative 1's customers, products, customer and product groups; the set's part is left out.
-            Assert.Equal("K-12511|3|150|60;K-12512|3|120|45;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "TurnoverRepCust", sRep1 + "<cboOrder>MIN(CustomerNumber)</cboOrder>"), 1, 3, 4, 5));
-            Assert.Equal("P-12521|5|220|85;P-12522|1|50|20;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "TurnoverRepPro", sRep1), 1, 3, 4, 5));
-            Assert.Equal("KG125A|150;KG125B|120;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "TurnoverRepCustG", sRep1 + "<cboOrder>CustomerGroup</cboOrder>"), 1, 4));
-            Assert.Equal("PG125|6|270|105;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "TurnoverRepProGr", sRep1 + "<cboOrder>ProductGroup</cboOrder>"), 1, 3, 4, 5));
-            Assert.Equal("10.01.2033|100|100;10.02.2033|50|150;10.03.2033|120|270;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "TurnoverRepDays",
+            Assert.Equal("K-12511|3|150|60;K-12512|3|120|45;", msRows(ReportRowsTests.mrsRun(oClientInfo, "TurnoverRepCust", sRep1 + "<cboOrder>MIN(CustomerNumber)</cboOrder>"), 1, 3, 4, 5));
+            Assert.Equal("P-12521|5|220|85;P-12522|1|50|20;", msRows(ReportRowsTests.mrsRun(oClientInfo, "TurnoverRepPro", sRep1), 1, 3, 4, 5));
+            Assert.Equal("KG125A|150;KG125B|120;", msRows(ReportRowsTests.mrsRun(oClientInfo, "TurnoverRepCustG", sRep1 + "<cboOrder>CustomerGroup</cboOrder>"), 1, 4));
+            Assert.Equal("PG125|6|270|105;", msRows(ReportRowsTests.mrsRun(oClientInfo, "TurnoverRepProGr", sRep1 + "<cboOrder>ProductGroup</cboOrder>"), 1, 3, 4, 5));
+            Assert.Equal("10.01.2033|100|100;10.02.2033|50|150;10.03.2033|120|270;", msRows(ReportRowsTests.mrsRun(oClientInfo, "TurnoverRepDays",
                 sRep1 + "<txtDateFrom>01.01.2033</txtDateFrom><txtDateTo>31.12.2033</txtDateTo>"), 0, 2, 4));
-            Assert.Equal("2033001|100;2033002|50;2033003|120;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "TurnoverRepPer", sRep1), 0, 3).Substring(0, 35));
+            Assert.Equal("2033001|100;2033002|50;2033003|120;", msRows(ReportRowsTests.mrsRun(oClientInfo, "TurnoverRepPer", sRep1), 0, 3).Substring(0, 35));
             // The user's own customers (the employee's representative 1), whoever sold to them; last year beside.
-            Assert.Equal("P-12521|5|220;P-12522|6|130;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "MyCustomerProdTurnover", sDialog + "<cboOrder>MIN(ProductNumber)</cboOrder>"), 1, 4, 5));
-            Assert.Equal("K-12511|150|70;K-12512|200|;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "MyCustomersTurnover", sDialog + "<cboOrder>CustomerNumber</cboOrder>"), 1, 8, 9));
+            Assert.Equal("P-12521|5|220;P-12522|6|130;", msRows(ReportRowsTests.mrsRun(oClientInfo, "MyCustomerProdTurnover", sDialog + "<cboOrder>MIN(ProductNumber)</cboOrder>"), 1, 4, 5));
+            Assert.Equal("K-12511|150|70;K-12512|200|;", msRows(ReportRowsTests.mrsRun(oClientInfo, "MyCustomersTurnover", sDialog + "<cboOrder>CustomerNumber</cboOrder>"), 1, 8, 9));
             // Last year's total holds K-12512's February too, a month without sales in 2033.
             mExec(oClientInfo, "INSERT INTO tdStatSalesCustomers (CustomerID, SalesPeriod, DivisionNr, Quantity, Turnover, Revenue) VALUES (2612512, 2032002, 1, 1, 30, 5)");
             Assert.Equal("350,00|100,00", msFooter(oClientInfo, "MyCustomersTurnover", sDialog, null, 7, 2));
@@ -118,21 +118,21 @@ public class ReportRows26CRM125126Tests
             // Both representatives, their group, its customers and products, and their commission
             // (5 % of the turnover, 10 % of the revenue).
             string sBoth = sDialog + "<txtRepresentativeFromExt>V-12501</txtRepresentativeFromExt><txtRepresentativeToExt>V-12502</txtRepresentativeToExt>";
-            Assert.Equal("V-12501|270;V-12502|80;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "TurnoverRep", sBoth + "<cboOrder>RepresentativeNumber</cboOrder>"), 1, 4));
+            Assert.Equal("V-12501|270;V-12502|80;", msRows(ReportRowsTests.mrsRun(oClientInfo, "TurnoverRep", sBoth + "<cboOrder>RepresentativeNumber</cboOrder>"), 1, 4));
             // Against the budget (300 for representative 1, none for 2), in per cent.
-            Assert.Equal("V-12501|270|300|90;V-12502|80||;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "TurnoverRep", sBoth.Replace("<cboCompareValues>0", "<cboCompareValues>2") +
+            Assert.Equal("V-12501|270|300|90;V-12502|80||;", msRows(ReportRowsTests.mrsRun(oClientInfo, "TurnoverRep", sBoth.Replace("<cboCompareValues>0", "<cboCompareValues>2") +
                 "<cboCompareMode>1</cboCompareMode><cboOrder>RepresentativeNumber</cboOrder>"), 1, "SumTurnover", "SumTurnoverBudget", "CompTurnover"));
-            Assert.Equal("V-12501|270|13.5;V-12502|10|1;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "CommisionsList", sBoth), 0, 7, 9));
-            Assert.Equal("RG125|11|350|115;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "TurnoverRepG", sDialog + "<cboOrder>p.RepresentativeGroupName</cboOrder>"), 1, 3, 4, 5));
-            Assert.Equal("2033001|180;2033002|50;2033003|120;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "TurnoverRepGPer", sGroup), 0, 3).Substring(0, 35));
-            Assert.Equal("K-12511|150;K-12512|200;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "TurnoverRepGCus", sGroup + "<cboOrder>MIN(CustomerNumber)</cboOrder>"), 1, 4));
-            Assert.Equal("KG125A|150;KG125B|200;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "TurnoverRepGCusG", sGroup + "<cboOrder>CustomerGroup</cboOrder>"), 1, 4));
-            Assert.Equal("P-12521|220;P-12522|130;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "TurnoverRepGPro", sGroup + "<cboOrder>MIN(ProductNumber)</cboOrder>"), 1, 4));
-            Assert.Equal("PG125|350;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "TurnoverRepGProG", sGroup + "<cboOrder>ProductGroup</cboOrder>"), 1, 4));
+            Assert.Equal("V-12501|270|13.5;V-12502|10|1;", msRows(ReportRowsTests.mrsRun(oClientInfo, "CommisionsList", sBoth), 0, 7, 9));
+            Assert.Equal("RG125|11|350|115;", msRows(ReportRowsTests.mrsRun(oClientInfo, "TurnoverRepG", sDialog + "<cboOrder>p.RepresentativeGroupName</cboOrder>"), 1, 3, 4, 5));
+            Assert.Equal("2033001|180;2033002|50;2033003|120;", msRows(ReportRowsTests.mrsRun(oClientInfo, "TurnoverRepGPer", sGroup), 0, 3).Substring(0, 35));
+            Assert.Equal("K-12511|150;K-12512|200;", msRows(ReportRowsTests.mrsRun(oClientInfo, "TurnoverRepGCus", sGroup + "<cboOrder>MIN(CustomerNumber)</cboOrder>"), 1, 4));
+            Assert.Equal("KG125A|150;KG125B|200;", msRows(ReportRowsTests.mrsRun(oClientInfo, "TurnoverRepGCusG", sGroup + "<cboOrder>CustomerGroup</cboOrder>"), 1, 4));
+            Assert.Equal("P-12521|220;P-12522|130;", msRows(ReportRowsTests.mrsRun(oClientInfo, "TurnoverRepGPro", sGroup + "<cboOrder>MIN(ProductNumber)</cboOrder>"), 1, 4));
+            Assert.Equal("PG125|350;", msRows(ReportRowsTests.mrsRun(oClientInfo, "TurnoverRepGProG", sGroup + "<cboOrder>ProductGroup</cboOrder>"), 1, 4));
             // The sales district, and its customers with their representative.
             string sDistrict = sDialog + "<cboSalesDistrictID>2612501</cboSalesDistrictID>";
-            Assert.Equal("Bezirk 125|11|350;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "TurnoverCusts", sDistrict), 0, 1, 2));
-            Assert.Equal("K-12511|Vertreter Eins|150;K-12512|Vertreter Eins|200;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "TurnoverCusts",
+            Assert.Equal("Bezirk 125|11|350;", msRows(ReportRowsTests.mrsRun(oClientInfo, "TurnoverCusts", sDistrict), 0, 1, 2));
+            Assert.Equal("K-12511|Vertreter Eins|150;K-12512|Vertreter Eins|200;", msRows(ReportRowsTests.mrsRun(oClientInfo, "TurnoverCusts",
                 sDistrict + "<chkWithCustomers>-1</chkWithCustomers><cboOrder>CustomerNumber</cboOrder>"), 2, 4, 6));
         }
         finally { mExec(oClientInfo, sRemoveSales); }
@@ -172,23 +172,23 @@ public class ReportRows26CRM125126Tests
         try
         {
             string sAddresses = "<cboUse>1</cboUse><txtAddressFromExt>A-12531</txtAddressFromExt><txtAddressToExt>A-12533</txtAddressToExt>";
-            var rs = ReportRows26Tests.mrsRun(oClientInfo, "ContactsList", sAddresses + "<cboOrder>tdSalesContacts.ContactDate</cboOrder>");
+            var rs = ReportRowsTests.mrsRun(oClientInfo, "ContactsList", sAddresses + "<cboOrder>tdSalesContacts.ContactDate</cboOrder>");
             Assert.Equal("A-12531|Angebot besprochen|Frau Meier|0431-1;A-12531|Nachgefasst||;A-12532|Erstbesuch||;A-12532|Vorfuehrung||;", msRows(rs, "AddressNumber", "ContactDesc", "ContactPartnerMatchcode", "ContactPartnerPhoneNr"));
             Assert.Equal(new[] { "Telefonat", "Telefonat", "Besuch", "Besuch" }, gasColumn(rs, "TypeDesc"));
             Assert.Equal(new[] { "", "", "V-12541", "V-12541" }, gasColumn(rs, "RepresentativeNumber"));
-            rs = ReportRows26Tests.mrsRun(oClientInfo, "ContactsAddressList", "<txtAddressIDExt>A-12531</txtAddressIDExt><cboOrder>tdSalesContacts.ContactDate</cboOrder>");
+            rs = ReportRowsTests.mrsRun(oClientInfo, "ContactsAddressList", "<txtAddressIDExt>A-12531</txtAddressIDExt><cboOrder>tdSalesContacts.ContactDate</cboOrder>");
             Assert.Equal("Angebot besprochen|Frau Meier|Administrator|Interesse;Nachgefasst||Administrator|Interesse;", msRows(rs, 2, 3, 4, 7));
             // Without contacts: A-12533 at all, A-12531 and A-12533 in the days after June 1st.
-            Assert.Equal("A-12533|Ohne Kontakt;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "NoContactsList", sAddresses + "<cboOrder>tdAddresses.AddressNumber</cboOrder>"), 1, 2));
-            Assert.Equal("A-12531;A-12533;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "NoContactsList", sAddresses +
+            Assert.Equal("A-12533|Ohne Kontakt;", msRows(ReportRowsTests.mrsRun(oClientInfo, "NoContactsList", sAddresses + "<cboOrder>tdAddresses.AddressNumber</cboOrder>"), 1, 2));
+            Assert.Equal("A-12531;A-12533;", msRows(ReportRowsTests.mrsRun(oClientInfo, "NoContactsList", sAddresses +
                 "<txtContactDateFrom>02.06.2033</txtContactDateFrom><cboOrder>tdAddresses.AddressNumber</cboOrder>"), 1));
             // The representative's visits (the contacts of type "Besuch"), all or those about the product.
             string sVisits = "<txtRepresentativeID>2612541</txtRepresentativeID><txtDateFrom>01.01.2033</txtDateFrom><txtDateTo>31.12.2033</txtDateTo>";
-            Assert.Equal("Erstbesuch|Besuch|Kontakt Zwei;Vorfuehrung|Besuch|Kontakt Zwei;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "SalesVisitsListRepresentative",
+            Assert.Equal("Erstbesuch|Besuch|Kontakt Zwei;Vorfuehrung|Besuch|Kontakt Zwei;", msRows(ReportRowsTests.mrsRun(oClientInfo, "SalesVisitsListRepresentative",
                 sVisits + "<cboOrder>SC.ContactDate</cboOrder>"), 2, 5, 8));
-            Assert.Equal("Erstbesuch|Vertreter Vier|Kontakt Zwei;Vorfuehrung|Vertreter Vier|Kontakt Zwei;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "SalesVisitsList",
+            Assert.Equal("Erstbesuch|Vertreter Vier|Kontakt Zwei;Vorfuehrung|Vertreter Vier|Kontakt Zwei;", msRows(ReportRowsTests.mrsRun(oClientInfo, "SalesVisitsList",
                 sVisits + "<cboOrder>SC.ContactDate</cboOrder>"), "Beschreibung", "Vertreter", 9));
-            Assert.Equal("Vorfuehrung;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "SalesVisitsList", sVisits + "<txtProductID>2612521</txtProductID>"), "Beschreibung"));
+            Assert.Equal("Vorfuehrung;", msRows(ReportRowsTests.mrsRun(oClientInfo, "SalesVisitsList", sVisits + "<txtProductID>2612521</txtProductID>"), "Beschreibung"));
         }
         finally { mExec(oClientInfo, sRemoveContacts); }
     }
@@ -218,17 +218,17 @@ public class ReportRows26CRM125126Tests
             "(2612554, 2612553, 1, '1', 2, 'P-12521', 'Schraube', 9, 'Stk', '2033-05-12', 2, 'kg')");
         try
         {
-            var rs = ReportRows26Tests.mrsRun(oClientInfo, "DistrictsSalesList", "<cboSalesDistrictID>2612551</cboSalesDistrictID><cboOrder>OrderNumber</cboOrder>");
+            var rs = ReportRowsTests.mrsRun(oClientInfo, "DistrictsSalesList", "<cboSalesDistrictID>2612551</cboSalesDistrictID><cboOrder>OrderNumber</cboOrder>");
             Assert.Equal("AB-12551|Auftrag|119|100;RE-12552|Rechnung|238|200;", msRows(rs, "OrderNumber", "TypeDesc", "OwnOrderSumGross", "OwnOrderSumNet"));
-            rs = ReportRows26Tests.mrsRun(oClientInfo, "DistrictsSalesList", "<cboSalesDistrictID>2612551</cboSalesDistrictID><cboOrder>OrderNumber</cboOrder><cboOrderType2>4</cboOrderType2>");
+            rs = ReportRowsTests.mrsRun(oClientInfo, "DistrictsSalesList", "<cboSalesDistrictID>2612551</cboSalesDistrictID><cboOrder>OrderNumber</cboOrder><cboOrderType2>4</cboOrderType2>");
             Assert.Equal("RE-12552;", msRows(rs, "OrderNumber"));
-            Assert.Equal("RE-12552;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "DistrictsSalesList", "<cboSalesDistrictID>2612551</cboSalesDistrictID><cboOrder>OrderNumber</cboOrder>" +
+            Assert.Equal("RE-12552;", msRows(ReportRowsTests.mrsRun(oClientInfo, "DistrictsSalesList", "<cboSalesDistrictID>2612551</cboSalesDistrictID><cboOrder>OrderNumber</cboOrder>" +
                 "<txtBookingDateFrom>03.05.2033</txtBookingDateFrom><txtBookingDateTo>03.05.2033</txtBookingDateTo>"), "OrderNumber"));
-            rs = ReportRows26Tests.mrsRun(oClientInfo, "DistrictsSalesList", "<cboSalesDistrictID>2612551</cboSalesDistrictID><cboOrder>OrderNumber</cboOrder><chkDetails>-1</chkDetails>");
+            rs = ReportRowsTests.mrsRun(oClientInfo, "DistrictsSalesList", "<cboSalesDistrictID>2612551</cboSalesDistrictID><cboOrder>OrderNumber</cboOrder><chkDetails>-1</chkDetails>");
             Assert.Equal("2612552|P-12521|4;2612552|P-12522|6;", msRows(rs, "rptGroupOrderID", "ProductNumber", "Quantity"));
-            rs = ReportRows26Tests.mrsRun(oClientInfo, "ToursSalesList", "<cboTourID>2612551</cboTourID><cboOrder>tdSalesOrders.OrderNumber</cboOrder>");
+            rs = ReportRowsTests.mrsRun(oClientInfo, "ToursSalesList", "<cboTourID>2612551</cboTourID><cboOrder>tdSalesOrders.OrderNumber</cboOrder>");
             Assert.Equal("AB-12551|AB|119;RE-12552|RE|238;", msRows(rs, "OrderNumber", "OrderTypeInitials", "OwnOrderSumGross"));
-            rs = ReportRows26Tests.mrsRun(oClientInfo, "ToursSalesList", "<cboTourID>2612551</cboTourID><cboOrder>tdSalesOrders.OrderNumber</cboOrder><chkDetails>-1</chkDetails>");
+            rs = ReportRowsTests.mrsRun(oClientInfo, "ToursSalesList", "<cboTourID>2612551</cboTourID><cboOrder>tdSalesOrders.OrderNumber</cboOrder><chkDetails>-1</chkDetails>");
             Assert.Equal("2612552|P-12521|4|2.0000 kg;2612552|P-12522|6|1.0000 kg;", msRows(rs, "rptGroupOrderID", "ProductNumber", "Quantity", "Weight"));
         }
         finally { mExec(oClientInfo, sRemoveOrders); }
@@ -269,25 +269,25 @@ public class ReportRows26CRM125126Tests
         {
             const string sOpen = "<txtCaseState>2612601</txtCaseState>";
             // Each priority a column (pri + its position by description), the total last.
-            var rs = ReportRows26Tests.mrsRun(oClientInfo, "StateCategory1", sOpen);
+            var rs = ReportRowsTests.mrsRun(oClientInfo, "StateCategory1", sOpen);
             Assert.Equal("Hardware 126|2;Software 126|1;", msRows(rs, 0, "sumall"));
             int lHigh = 0;
             for (var frs = DataMethods.gfrsGetFastRecordset(oClientInfo, "PriorityID", "tdSupportCasePriorities", "", "", "PriorityDesc"); frs[0].lValue != 2612601; frs.MoveNext()) lHigh++;
             Assert.Equal(new[] { "2", "0" }, gasColumn(rs, "pri" + lHigh));
             // The reporting name's last digit picks the category type: type 2, with the cases of none.
-            Assert.Equal("|2;Drucker 126|1;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "StateCategory2", sOpen), 0, "sumall"));
-            Assert.Equal("Administrator|2;Employee|1;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "StateUser", sOpen), "HandlingUser", "sumall"));
-            rs = ReportRows26Tests.mrsRun(oClientInfo, "SupportCaseList", sOpen + "<cboOrder>SC.CaseNumber</cboOrder>");
+            Assert.Equal("|2;Drucker 126|1;", msRows(ReportRowsTests.mrsRun(oClientInfo, "StateCategory2", sOpen), 0, "sumall"));
+            Assert.Equal("Administrator|2;Employee|1;", msRows(ReportRowsTests.mrsRun(oClientInfo, "StateUser", sOpen), "HandlingUser", "sumall"));
+            rs = ReportRowsTests.mrsRun(oClientInfo, "SupportCaseList", sOpen + "<cboOrder>SC.CaseNumber</cboOrder>");
             Assert.Equal("SC-12601|Herr Berg|Offen 126|&lt;b&gt;Papierstau&lt;/b&gt;;SC-12602|Herr Berg|Offen 126|Kein Strom;SC-12603|Herr Berg|Offen 126|Version?;",
                 msRows(rs, "CaseNumber", "Ansprechpartner", "CaseStateDesc", "SupportQuestion"));
-            Assert.Equal("SC-12601|Hardware 126;SC-12602|Hardware 126;SC-12604|Software 126;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "SupportProjectsList",
+            Assert.Equal("SC-12601|Hardware 126;SC-12602|Hardware 126;SC-12604|Software 126;", msRows(ReportRowsTests.mrsRun(oClientInfo, "SupportProjectsList",
                 "<txtProjectID>2612601</txtProjectID><txtCasePriority>-1</txtCasePriority><cboOrderBy>sc.CaseNumber</cboOrderBy>"), "CaseNumber", "CategoryDesc"));
             // The supplier's cases opened on a day, or of a category.
-            rs = ReportRows26Tests.mrsRun(oClientInfo, "SupportSuppliersList", "<txtCreationDateFrom>01.07.2033</txtCreationDateFrom><txtCreationDateTo>01.07.2033</txtCreationDateTo>");
+            rs = ReportRowsTests.mrsRun(oClientInfo, "SupportSuppliersList", "<txtCreationDateFrom>01.07.2033</txtCreationDateFrom><txtCreationDateTo>01.07.2033</txtCreationDateTo>");
             Assert.Equal("L-12601|Lieferant 126|2;", msRows(rs, 1, 2, "sumall"));
             Assert.Equal(new[] { "2" }, gasColumn(rs, "pri" + lHigh));
-            Assert.Equal("L-12601|1;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "SupportSuppliersList", "<txtCategory1>2612602</txtCategory1>"), 1, "sumall"));
-            rs = ReportRows26Tests.mrsRun(oClientInfo, "Comments", "<txtSupportCaseFromExt>SC-12601</txtSupportCaseFromExt><txtSupportCaseToExt>SC-12604</txtSupportCaseToExt><cboOrder>scc.CreationDate</cboOrder>");
+            Assert.Equal("L-12601|1;", msRows(ReportRowsTests.mrsRun(oClientInfo, "SupportSuppliersList", "<txtCategory1>2612602</txtCategory1>"), 1, "sumall"));
+            rs = ReportRowsTests.mrsRun(oClientInfo, "Comments", "<txtSupportCaseFromExt>SC-12601</txtSupportCaseFromExt><txtSupportCaseToExt>SC-12604</txtSupportCaseToExt><cboOrder>scc.CreationDate</cboOrder>");
             Assert.Equal("SC-12601|A-12601|Herr Berg|Techniker informiert;SC-12601|||Teil bestellt;", msRows(rs, 0, 2, 4, 7));
         }
         finally { mExec(oClientInfo, sRemoveSupport); }
@@ -323,20 +323,20 @@ public class ReportRows26CRM125126Tests
         try
         {
             const string sAddress = "<txtAddressFromExt>A-12561</txtAddressFromExt><txtAddressToExt>A-12561</txtAddressToExt>";
-            var rs = ReportRows26Tests.mrsRun(oClientInfo, "OppsList", sAddress + "<cboOrder>OpportunityDate</cboOrder>");
+            var rs = ReportRowsTests.mrsRun(oClientInfo, "OppsList", sAddress + "<cboOrder>OpportunityDate</cboOrder>");
             Assert.Equal("Neue Halle|V-12561|Vertreter Fuenf|1000|40|400|offen;Dach|V-12561|Vertreter Fuenf|500|80|400|erledigt;",
                 msRows(rs, "OpportunityDesc", "RepresentativeNumber", 10, "OrderSumInternal", 16, 17, "SalesState"));
             Assert.Equal(new[] { "2033;4", "2033;5" }, System.Array.ConvertAll(gasColumn(rs, "RptGroupMonth"), x => x.Replace(" ", "")));
-            Assert.Equal("Neue Halle;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "OppsList", sAddress + "<cboOrder>OpportunityDate</cboOrder><cboCompleted>0</cboCompleted>"), "OpportunityDesc"));
-            rs = ReportRows26Tests.mrsRun(oClientInfo, "Ratings", sAddress);
+            Assert.Equal("Neue Halle;", msRows(ReportRowsTests.mrsRun(oClientInfo, "OppsList", sAddress + "<cboOrder>OpportunityDate</cboOrder><cboCompleted>0</cboCompleted>"), "OpportunityDesc"));
+            rs = ReportRowsTests.mrsRun(oClientInfo, "Ratings", sAddress);
             Assert.Equal("Neue Halle|Angebot 125|400|offen;Dach||400|erledigt;", msRows(rs, "OpportunityDesc", "PhaseDesc", "Evaluation", "SalesState"));
-            Assert.Equal("Neue Halle;Dach;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "Ratings", sAddress + "<txtEvaluationTo>500</txtEvaluationTo>"), "OpportunityDesc"));
+            Assert.Equal("Neue Halle;Dach;", msRows(ReportRowsTests.mrsRun(oClientInfo, "Ratings", sAddress + "<txtEvaluationTo>500</txtEvaluationTo>"), "OpportunityDesc"));
             // April's sums of all divisions, unfiltered: the worth under "Bewertung", as many cells as the header has.
             const string sAll = "<chkAllDivisions>-1</chkAllDivisions><cboOrder>OpportunityDate</cboOrder>";
             Assert.Equal("Summe|1.000,00|||400,00", msFooter(oClientInfo, "OppsList", sAll, "2033;4", 8, 5));
             Assert.Equal(goReport(oClientInfo, "OppsList").goGetRptHeader(oClientInfo, "<DlgParams>" + sAll + "</DlgParams>").gcolGetItems().Count(), msFooter(oClientInfo, "OppsList", sAll, "2033;4").Split('|').Length);
             // The order's product groups share the opportunity's worth by their turnover.
-            rs = ReportRows26Tests.mrsRun(oClientInfo, "OpportunityProductGroup", sAddress + "<cboUseProductGroup>0</cboUseProductGroup>");
+            rs = ReportRowsTests.mrsRun(oClientInfo, "OpportunityProductGroup", sAddress + "<cboUseProductGroup>0</cboUseProductGroup>");
             Assert.Equal("AB-12565|600|240;AB-12565|400|160;", msRows(rs, "OrderNumber", "hiddenEvaluation2", "Evaluation"));
             Assert.Equal(new[] { "2033;4;PGA", "2033;4;PGB" }, System.Array.ConvertAll(gasColumn(rs, "RptGroup"), x => x.Replace(" ", "")));
             // A position without product group: its group's footer sums it too.
@@ -370,9 +370,9 @@ public class ReportRows26CRM125126Tests
         {
             const string sRep = "<txtRepresentativeID>2612571</txtRepresentativeID><cboOrder>DelayDesc</cboOrder>";
             // The offer of five days ago is no order (its type puts nothing out).
-            Assert.Equal("K-12571|V-12571|30|50|20;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "CustomerOrderCycleList", sRep), 1, 7, 9, 11, 12));
-            Assert.Equal("K-12573|70;K-12571|20;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "CustomerOrderCycleList", sRep + "<chkShowDelay>-1</chkShowDelay>"), 1, 12));
-            Assert.Equal("K-12573;K-12571;K-12572;", msRows(ReportRows26Tests.mrsRun(oClientInfo, "CustomerOrderCycleList",
+            Assert.Equal("K-12571|V-12571|30|50|20;", msRows(ReportRowsTests.mrsRun(oClientInfo, "CustomerOrderCycleList", sRep), 1, 7, 9, 11, 12));
+            Assert.Equal("K-12573|70;K-12571|20;", msRows(ReportRowsTests.mrsRun(oClientInfo, "CustomerOrderCycleList", sRep + "<chkShowDelay>-1</chkShowDelay>"), 1, 12));
+            Assert.Equal("K-12573;K-12571;K-12572;", msRows(ReportRowsTests.mrsRun(oClientInfo, "CustomerOrderCycleList",
                 sRep + "<chkShowDelay>-1</chkShowDelay><chkShowAll>-1</chkShowAll>"), 1));
         }
         finally { mExec(oClientInfo, sRemoveCycle); }

@@ -5,11 +5,11 @@ using Xunit;
 
 // The report rows of 041 HRM, 123 cost accounting, 124 CRM lists,
 // 131 reminders and the payment batch reports of 056/057 run as the report viewer runs them
-// (ReportRows26Tests.mrsRun), with the dialog values their own code reads, on data of their own
+// (ReportRowsTests.mrsRun), with the dialog values their own code reads, on data of their own
 // (IDs 2630001 and up, names with "26h3").
 public class ReportRows26HRMCostCRMTests
 {
-    static Recordset mrsRun(ClientInfo oClientInfo, string sReport, string sDialog) => ReportRows26Tests.mrsRun(oClientInfo, sReport, sDialog);
+    static Recordset mrsRun(ClientInfo oClientInfo, string sReport, string sDialog) => ReportRowsTests.mrsRun(oClientInfo, sReport, sDialog);
     static void Exec(ClientInfo oClientInfo, string sSql) => DataMethods2.glDBExecute(oClientInfo, sSql);
 
     // Two agencies; agency 2630001 with a job office in Kiel, two contracts and four employees

@@ -5,10 +5,10 @@ using System.Linq;
 using Xunit;
 
 // The report rows of 042, 114, 138, 139, 140, 144 and 146 run as the report
-// viewer runs them (ReportRows26Tests.mrsRun) on the "26f" data of db/schema.sql (2037).
+// viewer runs them (ReportRowsTests.mrsRun) on the "26f" data of db/schema.sql (2037).
 public class ReportRows26ProductionStockShopTests
 {
-    static Recordset mrsRun(ClientInfo oClientInfo, string sReport, string sDialog) => ReportRows26Tests.mrsRun(oClientInfo, sReport, sDialog);
+    static Recordset mrsRun(ClientInfo oClientInfo, string sReport, string sDialog) => ReportRowsTests.mrsRun(oClientInfo, sReport, sDialog);
 
     static string[] masColumn(Recordset rs, int lField)
     {

@@ -9,7 +9,7 @@ using Xunit;
 // (IDs 2604xxx, suppliers 26401/26402) and removed again, so no other report reads them.
 public class ReportRows26PurchaseTests
 {
-    static Recordset mrsRun(ClientInfo oClientInfo, string sReport, string sDialog) => ReportRows26Tests.mrsRun(oClientInfo, sReport, sDialog);
+    static Recordset mrsRun(ClientInfo oClientInfo, string sReport, string sDialog) => ReportRowsTests.mrsRun(oClientInfo, sReport, sDialog);
 
     const string Suppliers = "<txtSupplierFromExt>26401</txtSupplierFromExt><txtSupplierToExt>26402</txtSupplierToExt>";
 

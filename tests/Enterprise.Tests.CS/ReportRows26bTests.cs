@@ -8,7 +8,7 @@ using Xunit;
 // them (caption, header, page count, first page, footers) on the "26b" data of db/schema.sql.
 public class ReportRows26bTests
 {
-    static Recordset mrsRun(ClientInfo oClientInfo, string sReport, string sDialog) => ReportRows26Tests.mrsRun(oClientInfo, sReport, sDialog);
+    static Recordset mrsRun(ClientInfo oClientInfo, string sReport, string sDialog) => ReportRowsTests.mrsRun(oClientInfo, sReport, sDialog);
 
     static string[] masColumnWhere(Recordset rs, string sField, string sKeyField, string sKey)
     {

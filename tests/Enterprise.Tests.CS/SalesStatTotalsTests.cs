@@ -51,7 +51,7 @@ public class SalesStatTotalsTests
             Assert.Equal(cProduct + cTurnover, mcTotal(oClientInfo, "tdStatSalesProducts", "ProductID=9471", lPeriod));
             Assert.Equal(5m, DataMethods.gcGetDBValue(oClientInfo, "SUM(Quantity)", "tdStatSalesDetail", "OrderID IN (" + alOrders[0] + "," + alOrders[1] + ")", 0));
 
-            var rs = ReportRows26Tests.mrsRun(oClientInfo, "TurnoverCustomers", "<cboCompareValues>0</cboCompareValues><cboPeriodFrom>" + lPeriod + "</cboPeriodFrom><cboPeriodTo>" +
+            var rs = ReportRowsTests.mrsRun(oClientInfo, "TurnoverCustomers", "<cboCompareValues>0</cboCompareValues><cboPeriodFrom>" + lPeriod + "</cboPeriodFrom><cboPeriodTo>" +
                 lPeriod + "</cboPeriodTo><cboCurrency>EUR</cboCurrency><cboOrder>CustomerNumber</cboOrder>");
             string sSum = "";
             for (rs.MoveFirst(); !rs.EOF; rs.MoveNext()) if (rs["EntityCustomers"].lValue == 9470) sSum = rs["SumTurnover"].sValue;

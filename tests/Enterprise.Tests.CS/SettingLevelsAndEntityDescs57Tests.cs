@@ -87,7 +87,7 @@ public class SettingLevelsAndEntityDescs57Tests
                 "INSERT INTO tdRatings (RatingID, EntityID, RecordID, AddressID, Rating, RatingDate) VALUES (5700001, 2000, 5700001, 5700011, 4, '2038-05-03'), " +
                 "(5700002, 7600, 5700001, 5700011, 2, '2038-05-04'), (5700003, 5700, 5700001, 5700011, 5, '2038-05-05'), (5700004, 2000, 5700099, 5700011, 1, '2038-05-06')" })
                 Exec(oClientInfo, sSql);
-            var rs = ReportRows26Tests.mrsRun(oClientInfo, "WPRatings", "<txtEntityID>0</txtEntityID><txtDateFrom>01.05.2038</txtDateFrom><txtDateTo>31.05.2038</txtDateTo><cboOrder>RatingDate</cboOrder>");
+            var rs = ReportRowsTests.mrsRun(oClientInfo, "WPRatings", "<txtEntityID>0</txtEntityID><txtDateFrom>01.05.2038</txtDateFrom><txtDateTo>31.05.2038</txtDateTo><cboOrder>RatingDate</cboOrder>");
             Assert.Equal(new[] { "P-57-1, SCHRAUBE 57", "SC-57-1, Drucker defekt 57", "Willkommen 57", "" }, gasColumn(rs, "RecDesc"));
         }
         finally { mDropData(oClientInfo); }

@@ -8,7 +8,7 @@ using Xunit;
 
 // Report rows of tsReportingPage run as the report viewer runs them (caption, header,
 // page count, first page, footers) on the 2019 data of db/schema.sql's section "130 ... 039".
-public class ReportRows26Tests
+public class ReportRowsTests
 {
     const string Year2019 = "<cboCompareValues>0</cboCompareValues><cboYear>2019</cboYear><cboPeriodFrom>2019001</cboPeriodFrom><cboPeriodTo>2019012</cboPeriodTo>";
 
