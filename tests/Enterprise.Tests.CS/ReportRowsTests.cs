@@ -12,7 +12,7 @@ public class ReportRowsTests
 {
     const string Year2019 = "<cboCompareValues>0</cboCompareValues><cboYear>2019</cboYear><cboPeriodFrom>2019001</cboPeriodFrom><cboPeriodTo>2019012</cboPeriodTo>";
 
-    // The viewer's order of calls on a report row; ReportRows26bTests runs its rows through it too.
+    // The viewer's order of calls on a report row; ReportRowsFurtherTests runs its rows through it too.
     internal static Recordset mrsRun(ClientInfo oClientInfo, string sReport, string sDialog)
     {
         IRptInterface oRpt = goReport(oClientInfo, sReport);

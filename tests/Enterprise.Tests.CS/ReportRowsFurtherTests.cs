@@ -6,7 +6,7 @@ using Xunit;
 
 // Further report rows of tsReportingPage run as the report viewer runs
 // them (caption, header, page count, first page, footers) on the "26b" data of db/schema.sql.
-public class ReportRows26bTests
+public class ReportRowsFurtherTests
 {
     static Recordset mrsRun(ClientInfo oClientInfo, string sReport, string sDialog) => ReportRowsTests.mrsRun(oClientInfo, sReport, sDialog);
 
