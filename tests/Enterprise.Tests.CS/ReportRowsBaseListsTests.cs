@@ -7,7 +7,7 @@ using Xunit;
 // The report rows of 122 (base lists), 040 (portal entries), 044 (shop connector log)
 // and 039 (chief info per order source) run as the report viewer runs them, on the "h1" data
 // each test makes (IDs 26100001..26100099, year 2032) and removes again.
-public class ReportRows26BaseListsTests : IDisposable
+public class ReportRowsBaseListsTests : IDisposable
 {
     static Recordset mrsRun(ClientInfo oClientInfo, string sReport, string sDialog) => ReportRowsTests.mrsRun(oClientInfo, sReport, sDialog);
 
@@ -102,7 +102,7 @@ public class ReportRows26BaseListsTests : IDisposable
 
     readonly ClientInfo moClientInfo = goSession();
 
-    public ReportRows26BaseListsTests()
+    public ReportRowsBaseListsTests()
     {
         foreach (string s in masDelete) Exec(moClientInfo, s);
         foreach (string s in masInsert) Exec(moClientInfo, s);
