@@ -8,7 +8,7 @@ using Xunit;
 // Parts 125 (CRMSalesLists) and 126 (CRMSupportLists): their report rows run as the
 // report viewer runs them (ReportRowsTests.mrsRun) on data of their own (IDs 26125xx/26126xx,
 // sales periods of 2033), which each test makes and removes again.
-public class ReportRows26CRM125126Tests
+public class ReportRowsCRM125126Tests
 {
     const string Year2033 = "<cboCompareValues>0</cboCompareValues><cboYear>2033</cboYear><cboPeriodFrom>2033001</cboPeriodFrom><cboPeriodTo>2033012</cboPeriodTo>";
 
