@@ -7,7 +7,7 @@ using Xunit;
 // 131 reminders and the payment batch reports of 056/057 run as the report viewer runs them
 // (ReportRowsTests.mrsRun), with the dialog values their own code reads, on data of their own
 // (IDs 2630001 and up, names with "26h3").
-public class ReportRows26HRMCostCRMTests
+public class ReportRowsHRMCostCRMTests
 {
     static Recordset mrsRun(ClientInfo oClientInfo, string sReport, string sDialog) => ReportRowsTests.mrsRun(oClientInfo, sReport, sDialog);
     static void Exec(ClientInfo oClientInfo, string sSql) => DataMethods2.glDBExecute(oClientInfo, sSql);
