@@ -6,7 +6,7 @@ using Xunit;
 
 // The report rows of 042, 114, 138, 139, 140, 144 and 146 run as the report
 // viewer runs them (ReportRowsTests.mrsRun) on the "26f" data of db/schema.sql (2037).
-public class ReportRows26ProductionStockShopTests
+public class ReportRowsProductionStockShopTests
 {
     static Recordset mrsRun(ClientInfo oClientInfo, string sReport, string sDialog) => ReportRowsTests.mrsRun(oClientInfo, sReport, sDialog);
 
