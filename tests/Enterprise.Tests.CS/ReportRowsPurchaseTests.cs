@@ -7,7 +7,7 @@ using Xunit;
 // 119, 127-130: the purchase report rows of tsReportingPage run as the report viewer
 // runs them, with the values their dialogs hand in. The purchase orders are made here in 2035
 // (IDs 2604xxx, suppliers 26401/26402) and removed again, so no other report reads them.
-public class ReportRows26PurchaseTests
+public class ReportRowsPurchaseTests
 {
     static Recordset mrsRun(ClientInfo oClientInfo, string sReport, string sDialog) => ReportRowsTests.mrsRun(oClientInfo, sReport, sDialog);
 
