@@ -7,7 +7,7 @@ using Xunit;
 // Parts 132-136: the sales report rows of tsReportingPage run as the report viewer runs
 // them (ReportRowsTests.mrsRun) with their dialogs' values, on data of the year 2036 made here
 // (records 26050001 ff.), which is taken away again at the end.
-public class ReportRows26Sales132To136Tests
+public class ReportRowsSales132To136Tests
 {
     const string Period2036 = "<cboPeriodFrom>2036001</cboPeriodFrom><cboPeriodTo>2036012</cboPeriodTo><cboCurrency>EUR</cboCurrency>";
     const string Year2036 = "<cboCompareValues>0</cboCompareValues><cboYear>2036</cboYear><cboCurrency>EUR</cboCurrency>";
