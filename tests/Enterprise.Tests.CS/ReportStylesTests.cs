@@ -9,12 +9,12 @@ using Xunit;
 // style is left out. 136's customer turnover keeps its profit columns from a user without the task
 // permission SalesRevenue (the employee's seeded session), and shows them to the administrator;
 // its customer's product groups hide the quantity column while single quantities are off.
-public class ReportStyles57Tests : IClassFixture<AspSystemTests.WebApp>
+public class ReportStylesTests : IClassFixture<AspSystemTests.WebApp>
 {
     const string EmployeeID = "wf00000000-0000-0000-0000-000000000009";
     readonly AspSystemTests.WebApp moApp;
 
-    public ReportStyles57Tests(AspSystemTests.WebApp oApp)
+    public ReportStylesTests(AspSystemTests.WebApp oApp)
     {
         moApp = oApp;
     }
