@@ -12,7 +12,7 @@ using Xunit;
 // footer texts per language (tdSmartReportDocuments), 070's data source dialog field with the
 // template of its report data source (tsReportingPageDialogs), and 115's planning boards reading
 // planned and booked times (tdPPSOrderPosTimes, tdPPSJournalTimes) and resource groups.
-public class ReportTables26gTests
+public class ReportTablesTests
 {
     static string msPrint(ClientInfo oClientInfo, int lReportID)
     {
