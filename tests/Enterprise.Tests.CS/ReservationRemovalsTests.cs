@@ -8,11 +8,11 @@ using Xunit;
 // Stock removals against reservations (153, with UseReservation on): 151's ProcessStockSession
 // (ServerProcess.aspx) takes each position's reserved stock and completes its reservation
 // position. IDs 56000-56999.
-public class Reservations56Tests : IClassFixture<AspSystemTests.WebApp>
+public class ReservationRemovalsTests : IClassFixture<AspSystemTests.WebApp>
 {
     readonly AspSystemTests.WebApp moApp;
 
-    public Reservations56Tests(AspSystemTests.WebApp oApp)
+    public ReservationRemovalsTests(AspSystemTests.WebApp oApp)
     {
         moApp = oApp;
     }
