@@ -13,7 +13,7 @@ using QueryParams = dorrador.Sys.Data.QueryParams;
 
 // 093: the web-shop products entity set (Webshopartikel) by its registration, for an API login
 // whose Products setting is active; the API connection dialog's save (APIUpdate, tsBaseEditUpdates).
-public class RestApi30Tests
+public class RestApiProductsAndConnectionTests
 {
     [Fact]
     public void WebshopProductsEntitySetListsTheShopsProducts()
