@@ -9,7 +9,7 @@ using QueryParams = dorrador.Sys.Data.QueryParams;
 // SalesOpportunities setting is active: a rated opportunity with its weighted order value (phase
 // 50% x rating 40% x 10000) and its rating text (ISNULL(RatingValue, '') on a number); one
 // without a rating row is left out (the rating join is inner).
-public class RestApiOpportunities30Tests
+public class RestApiOpportunitiesTests
 {
     [Fact]
     public void OpportunitiesEntitySetWeighsTheRatedOpportunities()
