@@ -12,7 +12,7 @@ using Xunit;
 // OrderTools, as the POS client calls them; db/schema.sql section 146) sell and redeem a coupon of
 // floating value, the till's movements report of the day (146), and 144's change of an order's
 // customer, which a lock or a central-transactor settlement stops. Coupon 3645005, customer 3644001.
-public class SalesOrders36Tests
+public class SalesOrderReceiptsAndCustomerChangeTests
 {
     static void Exec(ClientInfo oClientInfo, params string[] asSQL)
     {
