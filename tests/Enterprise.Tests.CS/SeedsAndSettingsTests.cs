@@ -17,11 +17,11 @@ using Xunit;
 // past the seeds, 010's hosting settings, the print variant of the portal's order type 2 (066)
 // and the version file web/dorrador.xml (109). Records 50000-50999.
 [Collection("Mail")]
-public class SeedsAndSettings50Tests : IClassFixture<AspSystemTests.WebApp>
+public class SeedsAndSettingsTests : IClassFixture<AspSystemTests.WebApp>
 {
     readonly AspSystemTests.WebApp moApp;
 
-    public SeedsAndSettings50Tests(AspSystemTests.WebApp oApp)
+    public SeedsAndSettingsTests(AspSystemTests.WebApp oApp)
     {
         moApp = oApp;
     }
