@@ -7,11 +7,11 @@ using Xunit;
 // Server processes through web/ServerProcess.aspx: a process that throws is cancelled and
 // leaves no lock, so that it runs again; a range without items counts none; 142's contract sales
 // values of a year. On the tests' own resources and contracts (IDs 3899xxx), which they remove again.
-public class ServerProcessPage38Tests : IClassFixture<AspSystemTests.WebApp>
+public class ServerProcessPageTests : IClassFixture<AspSystemTests.WebApp>
 {
     readonly AspSystemTests.WebApp moApp;
 
-    public ServerProcessPage38Tests(AspSystemTests.WebApp oApp)
+    public ServerProcessPageTests(AspSystemTests.WebApp oApp)
     {
         moApp = oApp;
     }
