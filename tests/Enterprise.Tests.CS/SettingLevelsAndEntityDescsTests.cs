@@ -11,7 +11,7 @@ using PublicEnums = dorrador.Sys.Data.PublicEnums;
 // at the division's level (the division's row, else the row for all divisions); 158's entity
 // descriptions in the form the callers ask for, as the web-portal ratings report shows them.
 [Collection("Accounting")]
-public class SettingLevelsAndEntityDescs57Tests
+public class SettingLevelsAndEntityDescsTests
 {
     static void Exec(ClientInfo oClientInfo, string sSql) => DataMethods2.glDBExecute(oClientInfo, sSql);
 
