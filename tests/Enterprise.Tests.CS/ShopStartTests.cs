@@ -5,7 +5,7 @@ using Xunit;
 // The start (web/Global.asax, run by web/host as AspSystemTests does) has 014's shop
 // configuration save build the page caches of a shop whose caches are empty, as on a fresh database:
 // shop 14's page then shows the customer login and the product groups, not the caches' placeholders.
-public class ShopStart69Tests
+public class ShopStartTests
 {
     [Fact]
     public void StartBuildsTheCachesOfAShopThatHasNone()
