@@ -13,11 +13,11 @@ using PublicEnums = dorrador.Sys.Data.PublicEnums;
 // (ReportPrint.aspx); 143's listings numbered at the login's workplace start; 117's bill refresh by
 // the PPS property. On the customers and products (SalesDocumentChainTests), records from
 // 4299001 up.
-public class Tables42RestTests : IClassFixture<AspSystemTests.WebApp>
+public class MoreTablesTests : IClassFixture<AspSystemTests.WebApp>
 {
     readonly AspSystemTests.WebApp moApp;
 
-    public Tables42RestTests(AspSystemTests.WebApp oApp)
+    public MoreTablesTests(AspSystemTests.WebApp oApp)
     {
         moApp = oApp;
     }
