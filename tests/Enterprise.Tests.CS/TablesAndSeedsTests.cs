@@ -14,11 +14,11 @@ using Xunit;
 // 017's day view of the own session, 108's entity-reference attribute, the entities' and periods'
 // descriptions, and the stand-in's time alone (121's standard model). The CMS cart's price cache
 // is in CMSCartPriceCacheTests (VB), whose project holds the CMS.
-public class TablesAndSeeds42Tests : IClassFixture<AspSystemTests.WebApp>
+public class TablesAndSeedsTests : IClassFixture<AspSystemTests.WebApp>
 {
     readonly AspSystemTests.WebApp moApp;
 
-    public TablesAndSeeds42Tests(AspSystemTests.WebApp oApp)
+    public TablesAndSeedsTests(AspSystemTests.WebApp oApp)
     {
         moApp = oApp;
     }
