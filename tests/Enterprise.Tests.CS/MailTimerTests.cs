@@ -70,7 +70,7 @@ public class MailSequenceSendLogTests
 // the folder's error log, FailureCount and FailureDate, which the timer's back-off reads; the date
 // is written in the application's culture (de-DE). IDs 521xx.
 [Collection("Mail")]
-public class MailLoginFailureTests : IClassFixture<TimerService46Tests.TimerApp>
+public class MailLoginFailureTests : IClassFixture<TimerServiceTests.TimerApp>
 {
     static int mlLogins;
 

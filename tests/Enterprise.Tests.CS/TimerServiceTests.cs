@@ -14,7 +14,7 @@ using Xunit;
 // an appointment saved here (158 Appointment, 09:15-10:45) reaches the mailbox of a calendar
 // connection with its times of day, which the EWS stand-in keeps in the folder of
 // EWS_MAILBOX_FOLDER, shared by the web host and this process.
-public class TimerService46Tests : IClassFixture<TimerService46Tests.TimerApp>
+public class TimerServiceTests : IClassFixture<TimerServiceTests.TimerApp>
 {
     public class TimerApp : IDisposable
     {
