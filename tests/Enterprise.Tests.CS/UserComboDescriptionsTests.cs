@@ -8,7 +8,7 @@ using static TestSession;
 // 078 user combos, reached by their tsUserCombo rows: the data permissions with their entities'
 // descriptions (tsEntities.ItemDescription), the eBay site's currencies that tdCurrencies describes,
 // and the site-group templates that web/Template/CMS/<template>/SiteGroups holds.
-public class UserCombo36Tests
+public class UserComboDescriptionsTests
 {
     [Fact]
     public void DataPermissionComboDescribesEachPermissionByItsEntity()
