@@ -13,12 +13,12 @@ using Xunit;
 // engine does and passes the group values as it does (140, 125); an order numbered by its number
 // range (AB-...) gets its form and archive document (118, 066); 009's document output page serves
 // a private document to whom 009 allows it. Records 4500xxx.
-public class WebPages45Tests : IClassFixture<AspSystemTests.WebApp>
+public class WebPagesTests : IClassFixture<AspSystemTests.WebApp>
 {
     const string Employee = "wf00000000-0000-0000-0000-000000000009";
     readonly AspSystemTests.WebApp moApp;
 
-    public WebPages45Tests(AspSystemTests.WebApp oApp)
+    public WebPagesTests(AspSystemTests.WebApp oApp)
     {
         moApp = oApp;
     }
@@ -125,7 +125,7 @@ public class WebPages45Tests : IClassFixture<AspSystemTests.WebApp>
 
 // ServerProcess.aspx writes the exception of a process that throws to the event log (Mono's local
 // store in a folder of the test's own, MONO_EVENTLOG_TYPE of the web host).
-public class ServerProcessLog45Tests : IClassFixture<ServerProcessLog45Tests.LoggedWebApp>
+public class ServerProcessLogTests : IClassFixture<ServerProcessLogTests.LoggedWebApp>
 {
     public class LoggedWebApp : IDisposable
     {
@@ -148,7 +148,7 @@ public class ServerProcessLog45Tests : IClassFixture<ServerProcessLog45Tests.Log
 
     readonly LoggedWebApp moApp;
 
-    public ServerProcessLog45Tests(LoggedWebApp oApp)
+    public ServerProcessLogTests(LoggedWebApp oApp)
     {
         moApp = oApp;
     }
