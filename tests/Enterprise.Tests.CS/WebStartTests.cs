@@ -12,11 +12,11 @@ using Xunit;
 // Over HTTP (web/ run by web/host, as AspSystemTests does): the report page shows the
 // report's group titles, group footers and hint as the print engine reads them; the portal's
 // document links reach the stored document.
-public class WebStart38Tests : IClassFixture<AspSystemTests.WebApp>
+public class WebStartTests : IClassFixture<AspSystemTests.WebApp>
 {
     readonly AspSystemTests.WebApp moApp;
 
-    public WebStart38Tests(AspSystemTests.WebApp oApp)
+    public WebStartTests(AspSystemTests.WebApp oApp)
     {
         moApp = oApp;
     }
@@ -119,7 +119,7 @@ public class WebStart38Tests : IClassFixture<AspSystemTests.WebApp>
 // A server process whose lock is held waits for it (158 SysLocks, through 003 BasicFunctions.DoEvents,
 // which needs the X display the web start gives the host) and refuses after the timeout: a lock its
 // process takes on opening leaves no lock behind, so the next call runs.
-public class LockWait38Tests : IClassFixture<LockWait38Tests.DisplayWebApp>
+public class LockWaitTests : IClassFixture<LockWaitTests.DisplayWebApp>
 {
     // The web application with a virtual X display (Xvfb, as web/start.sh runs it), when none is set.
     public class DisplayWebApp : IDisposable
@@ -150,7 +150,7 @@ public class LockWait38Tests : IClassFixture<LockWait38Tests.DisplayWebApp>
 
     readonly AspSystemTests.WebApp moApp;
 
-    public LockWait38Tests(DisplayWebApp oFixture)
+    public LockWaitTests(DisplayWebApp oFixture)
     {
         moApp = oFixture.oApp;
     }
