@@ -5,11 +5,11 @@ using Xunit;
 
 // 117's PPSComponentUpdate (server process) making a released bill's new version
 // copies its outside work step through 052's mlCopyWorkprocess. IDs 6440001 up.
-public class WorkProcessCopy64Tests : IClassFixture<AspSystemTests.WebApp>
+public class WorkProcessCopyTests : IClassFixture<AspSystemTests.WebApp>
 {
     readonly AspSystemTests.WebApp moApp;
 
-    public WorkProcessCopy64Tests(AspSystemTests.WebApp oApp)
+    public WorkProcessCopyTests(AspSystemTests.WebApp oApp)
     {
         moApp = oApp;
     }
