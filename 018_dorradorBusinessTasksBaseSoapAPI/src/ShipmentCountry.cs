@@ -14,7 +14,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
             }
             set
             {
-                oDyn.set_Prop("CountryID", (object)value);
+                oDyn.set_Prop("CountryID", value);
             }
         }
 
@@ -26,7 +26,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
             }
             set
             {
-                oDyn.set_Prop("ExemptAmount", (object)value);
+                oDyn.set_Prop("ExemptAmount", value);
             }
         }
 
@@ -36,15 +36,15 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
             {
                 // Creates and stores an empty list on first read, so callers can add prices
                 // without a null check and later reads return the same list instance.
-                if (oDyn.get_oProp("ShipmentCountryPrices", (object)null) == null)
-                    oDyn.set_Prop("ShipmentCountryPrices", (object)new System.Collections.Generic.List<ShipmentCountryPrice>());
-                return (System.Collections.Generic.List<ShipmentCountryPrice>)oDyn.get_oProp("ShipmentCountryPrices", (object)null);
+                if (oDyn.get_oProp("ShipmentCountryPrices", null) == null)
+                    oDyn.set_Prop("ShipmentCountryPrices", new System.Collections.Generic.List<ShipmentCountryPrice>());
+                return (System.Collections.Generic.List<ShipmentCountryPrice>)oDyn.get_oProp("ShipmentCountryPrices", null);
             }
             set
             {
                 // Assigning null is stored as is, but the next read replaces it with a new empty
                 // list.
-                oDyn.set_Prop("ShipmentCountryPrices", (object)value);
+                oDyn.set_Prop("ShipmentCountryPrices", value);
             }
         }
 
