@@ -16,7 +16,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
             }
             set
             {
-                oDyn.set_Prop("CountryGroupName", (object)value);
+                oDyn.set_Prop("CountryGroupName", value);
             }
         }
 
@@ -29,7 +29,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
             }
             set
             {
-                oDyn.set_Prop("ExemptAmount", (object)value);
+                oDyn.set_Prop("ExemptAmount", value);
             }
         }
 
@@ -39,15 +39,15 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
             {
                 // The first read stores a new empty list, so this getter never returns null and
                 // items added to the returned list stay on the object.
-                if (oDyn.get_oProp("ShipmentCountryGroupPrices", (object)null) == null)
-                    oDyn.set_Prop("ShipmentCountryGroupPrices", (object)new System.Collections.Generic.List<ShipmentCountryGroupPrice>());
-                return (System.Collections.Generic.List<ShipmentCountryGroupPrice>)oDyn.get_oProp("ShipmentCountryGroupPrices", (object)null);
+                if (oDyn.get_oProp("ShipmentCountryGroupPrices", null) == null)
+                    oDyn.set_Prop("ShipmentCountryGroupPrices", new System.Collections.Generic.List<ShipmentCountryGroupPrice>());
+                return (System.Collections.Generic.List<ShipmentCountryGroupPrice>)oDyn.get_oProp("ShipmentCountryGroupPrices", null);
             }
             set
             {
                 // Setting null is kept only until the next read, which replaces it with an empty
                 // list.
-                oDyn.set_Prop("ShipmentCountryGroupPrices", (object)value);
+                oDyn.set_Prop("ShipmentCountryGroupPrices", value);
             }
         }
 
