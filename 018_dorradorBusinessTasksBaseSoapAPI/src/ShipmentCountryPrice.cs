@@ -15,7 +15,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
             }
             set
             {
-                oDyn.set_Prop("Quantity", (object)value);
+                oDyn.set_Prop("Quantity", value);
             }
         }
 
@@ -27,7 +27,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
             }
             set
             {
-                oDyn.set_Prop("Price", (object)value);
+                oDyn.set_Prop("Price", value);
             }
         }
 
