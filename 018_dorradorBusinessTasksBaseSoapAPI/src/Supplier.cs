@@ -13,7 +13,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
             }
             set
             {
-                oDyn.set_Prop("SupplierID", (object)value);
+                oDyn.set_Prop("SupplierID", value);
             }
         }
 
@@ -30,7 +30,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
             }
             set
             {
-                oDyn.set_Prop("SupplierIDSpecified", (object)value);
+                oDyn.set_Prop("SupplierIDSpecified", value);
             }
         }
 
@@ -42,7 +42,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
             }
             set
             {
-                oDyn.set_Prop("SupplierNumber", (object)value);
+                oDyn.set_Prop("SupplierNumber", value);
             }
         }
 
@@ -54,7 +54,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
             }
             set
             {
-                oDyn.set_Prop("SupplierGroupName", (object)value);
+                oDyn.set_Prop("SupplierGroupName", value);
             }
         }
 
@@ -66,7 +66,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
             }
             set
             {
-                oDyn.set_Prop("SupplierGroupDesc", (object)value);
+                oDyn.set_Prop("SupplierGroupDesc", value);
             }
         }
 
@@ -78,7 +78,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
             }
             set
             {
-                oDyn.set_Prop("CurrencyUnit", (object)value);
+                oDyn.set_Prop("CurrencyUnit", value);
             }
         }
 
@@ -90,7 +90,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
             }
             set
             {
-                oDyn.set_Prop("Taxation", (object)value);
+                oDyn.set_Prop("Taxation", value);
             }
         }
 
@@ -102,7 +102,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
             }
             set
             {
-                oDyn.set_Prop("IsMainSupplier", (object)value);
+                oDyn.set_Prop("IsMainSupplier", value);
             }
         }
 
@@ -114,7 +114,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
             }
             set
             {
-                oDyn.set_Prop("InvoiceFrom", (object)value);
+                oDyn.set_Prop("InvoiceFrom", value);
             }
         }
 
@@ -132,7 +132,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
             }
             set
             {
-                oDyn.set_Prop("InvoiceFromSpecified", (object)value);
+                oDyn.set_Prop("InvoiceFromSpecified", value);
             }
         }
 
@@ -144,7 +144,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
             }
             set
             {
-                oDyn.set_Prop("ShipmentCondition", (object)value);
+                oDyn.set_Prop("ShipmentCondition", value);
             }
         }
 
@@ -158,7 +158,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
             }
             set
             {
-                oDyn.set_Prop("PaymentConditions", (object)value);
+                oDyn.set_Prop("PaymentConditions", value);
             }
         }
 
@@ -176,7 +176,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
             }
             set
             {
-                oDyn.set_Prop("PaymentConditionIDSpecified", (object)value);
+                oDyn.set_Prop("PaymentConditionIDSpecified", value);
             }
         }
 
@@ -188,7 +188,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
             }
             set
             {
-                oDyn.set_Prop("GroupAccount", (object)value);
+                oDyn.set_Prop("GroupAccount", value);
             }
         }
 
@@ -203,7 +203,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
             {
                 // Stored as the enum value, while the getter reads it back through the integer
                 // accessor.
-                oDyn.set_Prop("PriceType", (object)value);
+                oDyn.set_Prop("PriceType", value);
             }
         }
 
@@ -221,7 +221,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
             }
             set
             {
-                oDyn.set_Prop("PriceTypeSpecified", (object)value);
+                oDyn.set_Prop("PriceTypeSpecified", value);
             }
         }
 
@@ -231,13 +231,13 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
             {
                 // The first read stores an empty list, so bank entries added to the returned list
                 // are kept.
-                if (oDyn.get_oProp("BankDatas", (object)null) == null)
-                    oDyn.set_Prop("BankDatas", (object)new System.Collections.Generic.List<BankData>());
-                return (System.Collections.Generic.List<BankData>)oDyn.get_oProp("BankDatas", (object)null);
+                if (oDyn.get_oProp("BankDatas", null) == null)
+                    oDyn.set_Prop("BankDatas", new System.Collections.Generic.List<BankData>());
+                return (System.Collections.Generic.List<BankData>)oDyn.get_oProp("BankDatas", null);
             }
             set
             {
-                oDyn.set_Prop("BankDatas", (object)value);
+                oDyn.set_Prop("BankDatas", value);
             }
         }
 
@@ -249,7 +249,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
             }
             set
             {
-                oDyn.set_Prop("TaxEUCountry", (object)value);
+                oDyn.set_Prop("TaxEUCountry", value);
             }
         }
 
@@ -261,7 +261,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
             }
             set
             {
-                oDyn.set_Prop("EUVATNumber", (object)value);
+                oDyn.set_Prop("EUVATNumber", value);
             }
         }
 
