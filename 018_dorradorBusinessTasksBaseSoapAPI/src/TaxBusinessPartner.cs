@@ -14,7 +14,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
             }
             set
             {
-                oDyn.set_Prop("TaxID", (object)value);
+                oDyn.set_Prop("TaxID", value);
             }
         }
 
@@ -26,7 +26,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
             }
             set
             {
-                oDyn.set_Prop("TaxDesc", (object)value);
+                oDyn.set_Prop("TaxDesc", value);
             }
         }
 
@@ -38,7 +38,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
             }
             set
             {
-                oDyn.set_Prop("PrintText", (object)value);
+                oDyn.set_Prop("PrintText", value);
             }
         }
 
