@@ -12,7 +12,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
             }
             set
             {
-                oDyn.set_Prop("TaxProduct", (object)value);
+                oDyn.set_Prop("TaxProduct", value);
             }
         }
 
@@ -24,7 +24,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
             }
             set
             {
-                oDyn.set_Prop("TaxBusinessPartner", (object)value);
+                oDyn.set_Prop("TaxBusinessPartner", value);
             }
         }
 
@@ -36,7 +36,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
             }
             set
             {
-                oDyn.set_Prop("TaxGroup", (object)value);
+                oDyn.set_Prop("TaxGroup", value);
             }
         }
 
@@ -48,7 +48,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
             }
             set
             {
-                oDyn.set_Prop("TaxKey", (object)value);
+                oDyn.set_Prop("TaxKey", value);
             }
         }
 
@@ -60,7 +60,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
             }
             set
             {
-                oDyn.set_Prop("TaxRate", (object)value);
+                oDyn.set_Prop("TaxRate", value);
             }
         }
 
@@ -74,7 +74,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
             }
             set
             {
-                oDyn.set_Prop("StartDate", (object)value);
+                oDyn.set_Prop("StartDate", value);
             }
         }
 
