@@ -14,7 +14,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
             }
             set
             {
-                oDyn.set_Prop("PosID", (object)value);
+                oDyn.set_Prop("PosID", value);
             }
         }
 
@@ -30,7 +30,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
             }
             set
             {
-                oDyn.set_Prop("Master", (object)value);
+                oDyn.set_Prop("Master", value);
             }
         }
 
@@ -42,7 +42,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
             }
             set
             {
-                oDyn.set_Prop("Detail", (object)value);
+                oDyn.set_Prop("Detail", value);
             }
         }
     }
