@@ -25,9 +25,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
 		{
 			get
 			{
-				// Convert.ToInt32 is used here where other classes use Conversions.ToInteger. Both
-				// turn the stored value into an int.
-				return Convert.ToInt32(base.oDyn.get_lProp("AddressID"));
+				return base.oDyn.get_lProp("AddressID");
 			}
 
 			set
@@ -878,7 +876,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
 		{
 			get
 			{
-				return Convert.ToInt32(base.oDyn.get_lProp("NewsletterReferenceID"));
+				return base.oDyn.get_lProp("NewsletterReferenceID");
 			}
 
 			set
@@ -969,9 +967,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
 		{
 			get
 			{
-				// Conversions.ToInteger is the Visual Basic runtime conversion. Here it normalises
-				// whatever get_lProp returns into an int.
-				return Conversions.ToInteger(base.oDyn.get_lProp("TextID"));
+				return base.oDyn.get_lProp("TextID");
 			}
 
 			set
@@ -1025,7 +1021,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
 		{
 			get
 			{
-				return Conversions.ToInteger(base.oDyn.get_lProp("DivisionNr"));
+				return base.oDyn.get_lProp("DivisionNr");
 			}
 
 			set
@@ -1070,7 +1066,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
 		{
 			get
 			{
-				return Conversions.ToInteger(base.oDyn.get_lProp("InventoryID"));
+				return base.oDyn.get_lProp("InventoryID");
 			}
 
 			set
@@ -1176,7 +1172,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
 		{
 			get
 			{
-				return Conversions.ToInteger(base.oDyn.get_lProp("MovementID"));
+				return base.oDyn.get_lProp("MovementID");
 			}
 
 			set
@@ -1472,7 +1468,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
 		{
 			get
 			{
-				return Conversions.ToInteger(base.oDyn.get_lProp("DeviceID"));
+				return base.oDyn.get_lProp("DeviceID");
 			}
 
 			set
@@ -1498,7 +1494,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
 		{
 			get
 			{
-				return Conversions.ToInteger(base.oDyn.get_lProp("ProductID"));
+				return base.oDyn.get_lProp("ProductID");
 			}
 
 			set
@@ -1511,7 +1507,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
 		{
 			get
 			{
-				return Conversions.ToInteger(base.oDyn.get_lProp("CustomerID"));
+				return base.oDyn.get_lProp("CustomerID");
 			}
 
 			set
@@ -1524,7 +1520,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
 		{
 			get
 			{
-				return Conversions.ToInteger(base.oDyn.get_lProp("SupplierID"));
+				return base.oDyn.get_lProp("SupplierID");
 			}
 
 			set
@@ -1537,7 +1533,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
 		{
 			get
 			{
-				return Conversions.ToInteger(base.oDyn.get_lProp("LocationAddressID"));
+				return base.oDyn.get_lProp("LocationAddressID");
 			}
 
 			set
@@ -1550,7 +1546,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
 		{
 			get
 			{
-				return Conversions.ToInteger(base.oDyn.get_lProp("ProjectID"));
+				return base.oDyn.get_lProp("ProjectID");
 			}
 
 			set
@@ -1563,7 +1559,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
 		{
 			get
 			{
-				return Conversions.ToInteger(base.oDyn.get_lProp("DimensionID"));
+				return base.oDyn.get_lProp("DimensionID");
 			}
 
 			set
@@ -1576,7 +1572,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
 		{
 			get
 			{
-				return Conversions.ToInteger(base.oDyn.get_lProp("DeviceStateID"));
+				return base.oDyn.get_lProp("DeviceStateID");
 			}
 
 			set
@@ -1654,7 +1650,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
 		{
 			get
 			{
-				return Conversions.ToInteger(base.oDyn.get_lProp("SalesOrderContractID"));
+				return base.oDyn.get_lProp("SalesOrderContractID");
 			}
 
 			set
@@ -1696,7 +1692,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
 		{
 			get
 			{
-				return Conversions.ToInteger(base.oDyn.get_lProp("GuaranteeTimeMonth"));
+				return base.oDyn.get_lProp("GuaranteeTimeMonth");
 			}
 
 			set
@@ -1722,7 +1718,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
 		{
 			get
 			{
-				return Conversions.ToInteger(base.oDyn.get_lProp("ServiceIntervalDays"));
+				return base.oDyn.get_lProp("ServiceIntervalDays");
 			}
 
 			set
@@ -1758,7 +1754,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
 		{
 			get
 			{
-				return Conversions.ToInteger(base.oDyn.get_lProp("MainMatrixID"));
+				return base.oDyn.get_lProp("MainMatrixID");
 			}
 
 			set
@@ -1784,7 +1780,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
 		{
 			get
 			{
-				return Conversions.ToInteger(base.oDyn.get_lProp("DiscountMatrixType"));
+				return base.oDyn.get_lProp("DiscountMatrixType");
 			}
 
 			set
