@@ -66,9 +66,7 @@ namespace dorrador.FrontendApp.ASPImport
 		public bool gbTemplateExists(ClientInfo oClientInfo, string sFile)
 		{
 			// prüft, ob Template schon existiert
-			bool gbTemplateExistsRet = default;
-			gbTemplateExistsRet = DataMethods.gbDBExists(oClientInfo, "TemplateName", "tdBaseImportTemplates", "TemplateName=" + DataTools.gsStr2Sql(sFile),  wfEnumDataSources.wfDataSourceData);
-			return gbTemplateExistsRet;
+			return DataMethods.gbDBExists(oClientInfo, "TemplateName", "tdBaseImportTemplates", "TemplateName=" + DataTools.gsStr2Sql(sFile),  wfEnumDataSources.wfDataSourceData);
 		}
 		public bool gbSaveTemplate(ClientInfo oClientInfo, string sFile)
 		{
@@ -165,7 +163,6 @@ namespace dorrador.FrontendApp.ASPImport
 		public string gsGetTemplateList(ClientInfo oClientInfo, string sImportType)
 		{
 			// Templates lesen
-			string gsGetTemplateListRet = default;
 			string lsList = string.Empty;
 			Recordset loRs = default;
             loRs = DataMethods.grsGetDBRecordset(oClientInfo, "TemplateName", "tdBaseImportTemplates", "ImportType=" + DataTools.gsStr2Sql(sImportType), "", "TemplateName",  wfEnumDataSources.wfDataSourceData);
@@ -175,8 +172,7 @@ namespace dorrador.FrontendApp.ASPImport
 				loRs.MoveNext();
 			}
 			loRs.Close();
-			gsGetTemplateListRet = lsList;
-			return gsGetTemplateListRet;
+			return lsList;
 		}
 		// Interne Methoden
 		private void gLogBaseDataCreated(ClientInfo oClientInfo, string sEntity, string sKey, string sDisplay)
@@ -200,7 +196,6 @@ namespace dorrador.FrontendApp.ASPImport
 		}
 		private XmlDocument moLoadConfig(ClientInfo oClientInfo, string sKey)
 		{
-			XmlDocument moLoadConfigRet = default;
 			string sXml = "";
 			try
 			{
@@ -211,8 +206,7 @@ namespace dorrador.FrontendApp.ASPImport
 			}
 			XmlDocument loDoc = new XmlDocument();
 			loDoc.loadXML(sXml);
-			moLoadConfigRet = loDoc;
-			return moLoadConfigRet;
+			return loDoc;
 		}
 		private Collection moGetColTypes(ClientInfo oClientInfo)
 		{
