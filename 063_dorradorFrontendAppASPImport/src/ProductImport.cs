@@ -57,7 +57,7 @@ namespace dorrador.FrontendApp.ASPImport
 			{
                 var qp = new QueryParams("ImportID", mlImportID);
                 qp.AddParamDateTime("ImportEndDate", DateTime.Now);
-                // nicht ohne Params! GotoSQL 63418: Conversion failed when converting date and/or time from character string. in ASPImport Import Durchlauf nach 47 Sekunden.
+                // nicht ohne Params! Conversion failed when converting date and/or time from character string. in ASPImport Import Durchlauf nach 47 Sekunden.
                 DataMethods2.glDBUpdatePQ(oClientInfo, "tdBaseImports", "ImportEndDate=@ImportEndDate", "ImportID=@ImportID", qp);
 			}
 			ImportFile.mDeleteSourceFiles(oClientInfo, loDoc);
