@@ -118,9 +118,7 @@ Public Class ASPWebShopMemos
     ''' <param name="lMemoID">ID des Memos</param>
     ''' <returns></returns>
     Public Shared Function gsGetMemo(ByVal oItem As ASPWebShopItem, ByVal lMemoID As Integer) As String
-        Dim sReturn As String
-        sReturn = Data.DataMethods.gsGetDBValue(oItem.oClientInfo, "MemoContent", "tdWebShopMemos", "MemoID=" & lMemoID, , wfEnumDataSources.wfDataSourceData)
-        Return sReturn
+        Return Data.DataMethods.gsGetDBValue(oItem.oClientInfo, "MemoContent", "tdWebShopMemos", "MemoID=" & lMemoID, , wfEnumDataSources.wfDataSourceData)
     End Function
 
     ''' <summary>
