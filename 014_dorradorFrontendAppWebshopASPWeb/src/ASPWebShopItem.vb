@@ -2114,15 +2114,15 @@ Public Class ASPWebShopItem
 	  ByVal sName2 As String, ByVal sMatchcode As String) As String
 
 
-		If gsCStr(sWebDescription) = "" Then
-			If gsCStr(sName1) = "" Then
-				If gsCStr(sName2) = "" Then
+		If sWebDescription = "" Then
+			If sName1 = "" Then
+				If sName2 = "" Then
 					Return sMatchcode
 				Else
 					Return sName2
 				End If
 			Else
-				If gsCStr(sName2) <> "" Then
+				If sName2 <> "" Then
 					Return sName1 & ", " & sName2
 				Else
 					Return sName1
