@@ -214,10 +214,10 @@ namespace dorrador.FrontendApp.ASPImport
 			moGetColTypesRet = new Collection();
 			var rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProducts", "0=1", "", "",  wfEnumDataSources.wfDataSourceData);
 			foreach (Field loField in rs.Fields)
-				moGetColTypesRet.Add(DataTypeFunctions.gsCStr(((int) loField.Type).ToString() + ":" + loField.Size), "tdProducts." + loField.Name, -1, -1);
+				moGetColTypesRet.Add(((int) loField.Type).ToString() + ":" + loField.Size, "tdProducts." + loField.Name, -1, -1);
 			rs = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdAttributeValues", "0=1", "", "",  wfEnumDataSources.wfDataSourceData);
 			foreach (Field loField in rs.Fields)
-				moGetColTypesRet.Add(DataTypeFunctions.gsCStr(((int) loField.Type).ToString() + ":" + loField.Size), "tdAttributeValues." + loField.Name, -1, -1);
+				moGetColTypesRet.Add(((int) loField.Type).ToString() + ":" + loField.Size, "tdAttributeValues." + loField.Name, -1, -1);
 			return moGetColTypesRet;
 		}
 
