@@ -224,8 +224,7 @@ Public Class FileUpload
 		Try
 			oFileInfo = New System.IO.FileInfo(sFileName)
 		Catch localError As Exception
-			gsGetFilenameExtension = String.Empty
-			Return gsGetFilenameExtension
+			Return String.Empty
 		End Try
 
 		If oBadExtensions.Contains(oFileInfo.Extension.ToLower) Then
