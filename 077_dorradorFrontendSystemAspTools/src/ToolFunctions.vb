@@ -194,7 +194,7 @@ Public Class ToolFunctions
             sGroupByCol = sColName1
          End If
          'Bool übergibt immer Type 0 und 1
-         If bReplaceBoolWithX AndAlso lType = 4 Then
+         If bReplaceBoolWithX AndAlso lType = dorrador.Sys.Main.PublicEnums.wfEnumAttributeTypes.wfAttributeBoolean Then
             sColName = "(CASE " & sColName1 & " WHEN -1 THEN 'x' ELSE '' END)" & " AS " & sColName2
          End If
 
