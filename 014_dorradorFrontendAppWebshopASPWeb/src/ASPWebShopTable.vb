@@ -172,7 +172,7 @@ Public Class ASPWebShopTable
                 Select Case .lType
                     Case ASPWebShopEnum.wfEnumActionType.wfActionProductDetails, ASPWebShopEnum.wfEnumActionType.wfActionProduct
                         If .sParam = "" Then
-                            .sParam = gsCStr(glGetDBValue(oClientInfo, "tdProducts.ProductID", "tdProducts inner join tdWebshopProducts on tdProducts.productID = tdWebshopProducts.ProductID", "tdProducts.ProductNumber=" & gsStr2Sql(sDeep), 0, 2))
+                            .sParam = gsCStr(glGetDBValue(oClientInfo, "tdProducts.ProductID", "tdProducts inner join tdWebshopProducts on tdProducts.productID = tdWebshopProducts.ProductID", "tdProducts.ProductNumber=" & gsStr2Sql(sDeep), 0, wfEnumDataSources.wfDataSourceData))
                             If .sParam = "0" Then
                                 .lType = ASPWebShopEnum.wfEnumActionType.wfActionStart
                                 .sParam = ""
@@ -182,7 +182,7 @@ Public Class ASPWebShopTable
                         End If
                     Case ASPWebShopEnum.wfEnumActionType.wfActionProducts
                         If .sParam = "" Then
-                            .sParam = gsCStr(glGetDBValue(oClientInfo, "CatalogID", "tdProductCatalogs", "CatalogName=" & gsStr2Sql(sDeep), 0, 2))
+                            .sParam = gsCStr(glGetDBValue(oClientInfo, "CatalogID", "tdProductCatalogs", "CatalogName=" & gsStr2Sql(sDeep), 0, wfEnumDataSources.wfDataSourceData))
                             ' sGroup takes the looked-up value even when it is "0"; only
                             ' sParam is cleared on a miss.
                             .sGroup = .sParam
@@ -201,7 +201,7 @@ Public Class ASPWebShopTable
             ' else to the start page.
             Select Case .lType
                 Case ASPWebShopEnum.wfEnumActionType.wfActionProductDetails
-                    .sParam = gsCStr(glGetDBValue(oClientInfo, "tdProducts.ProductID", "tdProducts inner join tdWebshopProducts on tdProducts.productID = tdWebshopProducts.ProductID", "tdProducts.ProductID=" & glCInt(.sParam), 0, 2))
+                    .sParam = gsCStr(glGetDBValue(oClientInfo, "tdProducts.ProductID", "tdProducts inner join tdWebshopProducts on tdProducts.productID = tdWebshopProducts.ProductID", "tdProducts.ProductID=" & glCInt(.sParam), 0, wfEnumDataSources.wfDataSourceData))
                     If .sParam = "0" Then
                         If .sGroup <> "" Then
                             .lType = ASPWebShopEnum.wfEnumActionType.wfActionProducts
@@ -225,7 +225,7 @@ Public Class ASPWebShopTable
                     If sLanguage = "" Then
                         .sLanguage = gsGetDBValue(oClientInfo, "ShopLanguage", _
                                                   "tdWebShopLanguages", "", _
-                                                  "", 2)
+                                                  "", wfEnumDataSources.wfDataSourceData)
                     End If
                 Catch
 
@@ -239,7 +239,7 @@ Public Class ASPWebShopTable
                         If sLanguage = "" Then
                             .sLanguage = gsGetDBValue(oClientInfo, "ShopLanguage", _
                                                       "tdWebShopLanguages", "", _
-                                                      "", 2)
+                                                      "", wfEnumDataSources.wfDataSourceData)
                         End If
                     Catch
 
@@ -287,12 +287,12 @@ Public Class ASPWebShopTable
         If oItem.sCustomerCountry = "" Then
             oItem.sCustomerCountry = gsGetDBValue(oItem.oClientInfo, "CountryID", _
                                                   "tdCountries", "Webshopdefault=-1", _
-                                                  "", 2)
+                                                  "", wfEnumDataSources.wfDataSourceData)
         End If
         If oItem.sCustomerCountry = "" Then
             oItem.sCustomerCountry = gsGetDBValue(oItem.oClientInfo, "CountryID", _
                                                   "tdCountries order by CountryDesc", "", _
-                                                  "", 2)
+                                                  "", wfEnumDataSources.wfDataSourceData)
         End If
 
         colFormParam = Nothing
@@ -376,7 +376,7 @@ Public Class ASPWebShopTable
             ' page goes straight to the product list of the default group when that property
             ' is set.
             If oItem.lType = ASPWebShopEnum.wfEnumActionType.wfActionStart Then
-                oItem.lStartAction = glGetDBValue(oItem.oClientInfo, "ActionID", "tdWebShopStartAction", "WebShopID=" & CStr(oItem.lShopID), 0, 2)
+                oItem.lStartAction = glGetDBValue(oItem.oClientInfo, "ActionID", "tdWebShopStartAction", "WebShopID=" & CStr(oItem.lShopID), 0, wfEnumDataSources.wfDataSourceData)
                 If oItem.lStartAction = ASPWebShopEnum.wfEnumStartActionType.wfStartActionSubGroups Then
                     oItem.sParam = oItem.oProp.gsGetProperty(oItem, ASPWebShopEnum.wfEnumShopProperties.wfPropWebshopDefaultGroupID, 0)
                     If oItem.sParam <> "" Then
@@ -803,7 +803,7 @@ Public Class ASPWebShopTable
             If bUSTConditionActivated Then
                 sCustomerCategory = oItem.oProp.gsGetProperty(oItem, ASPWebShopEnum.wfEnumShopProperties.wfPropcboCustomerCategory)
                 If sCustomerCategory <> "" Then
-                    If gbDBExists(oItem.oClientInfo, "CustomerID", "tdCustomers", "CustomerID=" & oItem.lCustomerID & " AND " & sCustomerCategory, 2) Then
+                    If gbDBExists(oItem.oClientInfo, "CustomerID", "tdCustomers", "CustomerID=" & oItem.lCustomerID & " AND " & sCustomerCategory, wfEnumDataSources.wfDataSourceData) Then
                         bUSTConditionActivated = False
                     End If
                 End If
@@ -1050,7 +1050,7 @@ Public Class ASPWebShopTable
         Dim sTmp As String
         Dim sSiteUrl As String
         sHTML = ""
-        sSiteUrl = gsGetDBValue(oItem.oClientInfo, "SiteUrl", "tdWebShopExternalSites", "SiteID=" & lSiteID.ToString, "", 2)
+        sSiteUrl = gsGetDBValue(oItem.oClientInfo, "SiteUrl", "tdWebShopExternalSites", "SiteID=" & lSiteID.ToString, "", wfEnumDataSources.wfDataSourceData)
 
         sTmp = BasicFunctions.gsWebRequest(sSiteUrl)
 
@@ -1085,7 +1085,7 @@ Public Class ASPWebShopTable
         End Select
 
         If Not nWebEntity = ASPWebShopEnum.wfEnumWebEntity.wfWebEntityNo Then
-            rs = grsGetDBRecordset(oItem.oClientInfo, "SiteIDLinkList,SiteIDDetail", "tdWebShopEntitySites", "ShopID=" & CStr(oItem.lShopID) & " AND WebEntity=" & CStr(nWebEntity), "", "", 2)
+            rs = grsGetDBRecordset(oItem.oClientInfo, "SiteIDLinkList,SiteIDDetail", "tdWebShopEntitySites", "ShopID=" & CStr(oItem.lShopID) & " AND WebEntity=" & CStr(nWebEntity), "", "", wfEnumDataSources.wfDataSourceData)
             If Not rs.EOF Then
                 If Not rs.Fields("SiteIDLinkList").lValue = 0 Then
                     oItem.lExternalLinkList = rs.Fields("SiteIDLinkList").lValue
@@ -1171,7 +1171,7 @@ Public Class ASPWebShopTable
     Private Shared Function msGetMetatag(ByVal oItem As ASPWebShopItem) As String
         Dim sHTML As String = ""
         If gbCBool(oItem.oProp.gsGetProperty(oItem, ASPWebShopEnum.wfEnumShopProperties.wfPropTagsAuto)) Then
-            Dim rs As Recordset = grsGetDBRecordset(oItem.oClientInfo, "*", "tdWebshopMetatags", "Metatagtype=0", "", "", 2)
+            Dim rs As Recordset = grsGetDBRecordset(oItem.oClientInfo, "*", "tdWebshopMetatags", "Metatagtype=0", "", "", wfEnumDataSources.wfDataSourceData)
             While Not rs.EOF
                 If Not DataTypeFunctions.IsDBNull(rs.Fields("TagValue").Value) Then
                     sHTML &= "<meta Name=""" & rs.Fields("tagName").sValue & """ CONTENT=""" & rs.Fields("TagValue").sValue & """ > " & StringFunctions.vbCrLf
@@ -1352,7 +1352,7 @@ Public Class ASPWebShopTable
         Dim sParam As String
 
         sID = oItem.oProp.gsGetProperty(oItem, ASPWebShopEnum.wfEnumShopProperties.wfPropWebshopDefaultGroupID)
-        sCatalogTree = gsGetDBValue(oItem.oClientInfo, "CatalogTree", "tdProductCatalogs", "CatalogID=" & CStr(glCInt(sID)), "", 2)
+        sCatalogTree = gsGetDBValue(oItem.oClientInfo, "CatalogTree", "tdProductCatalogs", "CatalogID=" & CStr(glCInt(sID)), "", wfEnumDataSources.wfDataSourceData)
         ' LIKE "_" matches exactly one character. The pattern takes every catalogue whose tree
         ' is the parent tree followed by four characters and a ".", plus anything after that,
         ' so deeper levels are included.
