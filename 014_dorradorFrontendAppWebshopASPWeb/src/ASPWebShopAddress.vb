@@ -85,7 +85,7 @@ Public Class ASPWebShopAddress
 
         rsData = DataMethods.grsGetDBRecordset(oItem.oClientInfo, "CustomerNumber,PostalCode", _
                                                "tdAddresses inner join tdCustomers on tdAddresses.AddressID = tdCustomers.AddressID", _
-                                               "CustomerID=" & lDoubleCheck, "", "", 2)
+                                               "CustomerID=" & lDoubleCheck, "", "", wfEnumDataSources.wfDataSourceData)
 
         If rsData.EOF Then
             gsGetDouble = ""
@@ -552,17 +552,17 @@ Public Class ASPWebShopAddress
             .bAppend("<TD colspan=""2"" Class=""" & oItem.wfStyleDetailShoppingCartProduct & """ width=""70%"">" & vbCrLf)
             If ClientValues.gsGetClientValue(oItem.oClientInfo, oItem.wfClientValueCustomerCountry, "") = "" Then
                 If bPayStep Then
-                    .bAppend(oItem.gsConvertInputValue2(DataMethods.gsGetDBValue(oItem.oClientInfo, "CountryDesc", "tdCountries", "CountryID='" & Replace(oItem.oAddressInfo.sCountry, "'", "''") & "'", "", 2)))
+                    .bAppend(oItem.gsConvertInputValue2(DataMethods.gsGetDBValue(oItem.oClientInfo, "CountryDesc", "tdCountries", "CountryID='" & Replace(oItem.oAddressInfo.sCountry, "'", "''") & "'", "", wfEnumDataSources.wfDataSourceData)))
                 Else
                     If oItem.oAddressInfo.sCountry <> "" Then
                         .bAppend(AspTools.AspCombo.gsWriteDataCombo(oItem.oClientInfo, "cboCountries", "WebshopCountries", "", "", oItem.gsConvertInputValue(oItem.oAddressInfo.sCountry), False, "", "", oItem.sLanguage))
                     Else
-                        .bAppend(AspTools.AspCombo.gsWriteDataCombo(oItem.oClientInfo, "cboCountries", "WebshopCountries", "", "", oItem.gsConvertInputValue(DataMethods.gsGetDBValue(oItem.oClientInfo, "CountryID", "tdCountries", "Webshopdefault=-1", "", 2)), False, "", "", oItem.sLanguage))
+                        .bAppend(AspTools.AspCombo.gsWriteDataCombo(oItem.oClientInfo, "cboCountries", "WebshopCountries", "", "", oItem.gsConvertInputValue(DataMethods.gsGetDBValue(oItem.oClientInfo, "CountryID", "tdCountries", "Webshopdefault=-1", "", wfEnumDataSources.wfDataSourceData)), False, "", "", oItem.sLanguage))
                     End If
                 End If
             Else
                 If bPayStep Then
-                    .bAppend(oItem.gsConvertInputValue2(DataMethods.gsGetDBValue(oItem.oClientInfo, "CountryDesc", "tdCountries", "CountryID='" & Replace(oItem.oAddressInfo.sCountry, "'", "''") & "'", "", 2)))
+                    .bAppend(oItem.gsConvertInputValue2(DataMethods.gsGetDBValue(oItem.oClientInfo, "CountryDesc", "tdCountries", "CountryID='" & Replace(oItem.oAddressInfo.sCountry, "'", "''") & "'", "", wfEnumDataSources.wfDataSourceData)))
                 Else
                     .bAppend(AspTools.AspCombo.gsWriteDataCombo(oItem.oClientInfo, "cboCountries", "WebshopCountries", "  ", "", oItem.oAddressInfo.sCountry, False, "", "", oItem.sLanguage))
                 End If
@@ -718,7 +718,7 @@ Public Class ASPWebShopAddress
                                 End If
                             End If
                         Case ASPWebShopAttrib.wfEnumAttributeTypes.atList
-                            rsData = DataMethods.grsGetDBRecordset(oItem.oClientInfo, "ListValue", "tdAttributesLists", "AttributeName= '" & Replace(oAttrib.sKey, "'", "''") & "'", "", "", 2)
+                            rsData = DataMethods.grsGetDBRecordset(oItem.oClientInfo, "ListValue", "tdAttributesLists", "AttributeName= '" & Replace(oAttrib.sKey, "'", "''") & "'", "", "", wfEnumDataSources.wfDataSourceData)
                             sKeyValues = ""
                             sDescValues = ""
                             Do While Not rsData.EOF
