@@ -334,8 +334,8 @@ Partial Public Class ASPShopConfigMain
         ' Rebuilds the stored HTML blocks for every language row of the shop in
         ' tdWebshopLanguages. With no language rows nothing is written, and the result is still
         ' True.
-        oShopItem.sModulation = DataMethods.gsGetDBValue(oShopItem.oClientInfo, "Modulation", "tdWebshop", "WebShopID=" & oShopItem.lShopID, "", 2)
-        Dim rsLanguages As Recordset = DataMethods.grsGetDBRecordset(oShopItem.oClientInfo, "ShopLanguage", "tdWebshopLanguages", "WebShopID=" & oShopItem.lShopID, "", "", 2)
+        oShopItem.sModulation = DataMethods.gsGetDBValue(oShopItem.oClientInfo, "Modulation", "tdWebshop", "WebShopID=" & oShopItem.lShopID, "", wfEnumDataSources.wfDataSourceData)
+        Dim rsLanguages As Recordset = DataMethods.grsGetDBRecordset(oShopItem.oClientInfo, "ShopLanguage", "tdWebshopLanguages", "WebShopID=" & oShopItem.lShopID, "", "", wfEnumDataSources.wfDataSourceData)
 
         Do While Not rsLanguages.EOF
             oShopItem.sLanguage = DataTypeFunctions.gsCStr(rsLanguages.Fields("ShopLanguage").Value)
