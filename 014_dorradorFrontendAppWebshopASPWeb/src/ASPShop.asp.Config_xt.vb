@@ -366,7 +366,7 @@ Partial Public Class ASPShopConfigMain
 
             ' When property 20 is empty, the subgroup cache is overwritten with "" rather than
             ' left holding a previous block.
-            If oShopItem.oProp.gsGetProperty(oShopItem, 20, 0, False) = "" Then
+            If oShopItem.oProp.gsGetProperty(oShopItem, wfEnumShopProperties.wfShopPropertiesProductCatalog, 0, False) = "" Then
                 sHTML = ""
             Else
                 sHTML = ASPWebShopSubGroups.gsGetSubGroupEntry(oShopItem)

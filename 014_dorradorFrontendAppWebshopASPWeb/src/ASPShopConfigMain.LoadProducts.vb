@@ -44,7 +44,7 @@ Partial Public Class ASPShopConfigMain
 
         'optCatalog
         oOption = oXML.createElement("optCatalog")
-        sValue = oShopItem.oProp.gsGetProperty(oShopItem, 20, 0, False)
+        sValue = oShopItem.oProp.gsGetProperty(oShopItem, ASPWebShopEnum.wfEnumShopProperties.wfShopPropertiesProductCatalog, 0, False)
         ' An empty catalogue property selects the text option, and any value selects the combo
         ' option. cboCatalog below is written in both cases, empty or not.
         If sValue = "" Then
@@ -62,7 +62,7 @@ Partial Public Class ASPShopConfigMain
 
         'cboLinkList
         oOption = oXML.createElement("cboLinkList")
-        oOption.text = oShopItem.oProp.gsGetProperty(oShopItem, 21, 0, False)
+        oOption.text = oShopItem.oProp.gsGetProperty(oShopItem, ASPWebShopEnum.wfEnumShopProperties.wfShopPropertiesShowCatalog, 0, False)
         oDlg.appendChild(oOption)
 
         'cboPositionType1 - cboPositionType3
@@ -108,17 +108,17 @@ Partial Public Class ASPShopConfigMain
 
         'txtCatalogHeight
         oOption = oXML.createElement("txtCatalogHeight")
-        oOption.text = oShopItem.oProp.gsGetProperty(oShopItem, 60, 0, False)
+        oOption.text = oShopItem.oProp.gsGetProperty(oShopItem, ASPWebShopEnum.wfEnumShopProperties.wfShopPropertiesCatalogImageHeight, 0, False)
         oDlg.appendChild(oOption)
 
         'txtCatalogWidth
         oOption = oXML.createElement("txtCatalogWidth")
-        oOption.text = oShopItem.oProp.gsGetProperty(oShopItem, 61, 0, False)
+        oOption.text = oShopItem.oProp.gsGetProperty(oShopItem, ASPWebShopEnum.wfEnumShopProperties.wfShopPropertiesCatalogImageWidth, 0, False)
         oDlg.appendChild(oOption)
 
         'chkB2BKatalogs
         oOption = oXML.createElement("chkB2BKatalogs")
-        oOption.text = oShopItem.oProp.gsGetProperty(oShopItem, 70, 0, False)
+        oOption.text = oShopItem.oProp.gsGetProperty(oShopItem, ASPWebShopEnum.wfEnumShopProperties.wfShopPropertiesShowB2BKatalogs, 0, False)
         oDlg.appendChild(oOption)
 
 
@@ -171,7 +171,7 @@ Partial Public Class ASPShopConfigMain
 
         'chkLayout
         oNode = oXML.createElement("chkLayout")
-        oNode.text = oShopItem.oProp.gsGetProperty(oShopItem, 34, 0, False)
+        oNode.text = oShopItem.oProp.gsGetProperty(oShopItem, ASPWebShopEnum.wfEnumShopProperties.wfShopPropertiesListLayoutEnabled, 0, False)
         oDlg.appendChild(oNode)
 
         'cboPosition1 - cboPosition18
@@ -200,12 +200,12 @@ Partial Public Class ASPShopConfigMain
 
         'chkSpaceLine
         oNode = oXML.createElement("chkSpaceLine")
-        oNode.text = oShopItem.oProp.gsGetProperty(oShopItem, 23, 0, False)
+        oNode.text = oShopItem.oProp.gsGetProperty(oShopItem, ASPWebShopEnum.wfEnumShopProperties.wfShopPropertiesProductListSpaceLine, 0, False)
         oDlg.appendChild(oNode)
 
         'cboSortList
         oNode = oXML.createElement("cboSortList")
-        oNode.text = oShopItem.oProp.gsGetProperty(oShopItem, 51, 0, False)
+        oNode.text = oShopItem.oProp.gsGetProperty(oShopItem, ASPWebShopEnum.wfEnumShopProperties.wfShopPropertiesSortList, 0, False)
 
         ' If no sort property is stored, the dialog gets "ProductNumber" so that it never
         ' receives an empty sort field.
@@ -216,12 +216,12 @@ Partial Public Class ASPShopConfigMain
 
         'txtListHeight
         oNode = oXML.createElement("txtListHeight")
-        oNode.text = oShopItem.oProp.gsGetProperty(oShopItem, 56, 0, False)
+        oNode.text = oShopItem.oProp.gsGetProperty(oShopItem, ASPWebShopEnum.wfEnumShopProperties.wfShopPropertiesListImageHeight, 0, False)
         oDlg.appendChild(oNode)
 
         'txtListWidth
         oNode = oXML.createElement("txtListWidth")
-        oNode.text = oShopItem.oProp.gsGetProperty(oShopItem, 57, 0, False)
+        oNode.text = oShopItem.oProp.gsGetProperty(oShopItem, ASPWebShopEnum.wfEnumShopProperties.wfShopPropertiesListImageWidth, 0, False)
         oDlg.appendChild(oNode)
 
         Return True
@@ -260,7 +260,7 @@ Partial Public Class ASPShopConfigMain
 
         'cboTemplate
         oNode = oXML.createElement("cboTemplate")
-        oNode.text = oShopItem.oProp.gsGetProperty(oShopItem, 8, 0, False)
+        oNode.text = oShopItem.oProp.gsGetProperty(oShopItem, ASPWebShopEnum.wfEnumShopProperties.wfShopPropertiesTemplateProduct, 0, False)
         oDlg.appendChild(oNode)
         oNode = Nothing
 
@@ -273,13 +273,13 @@ Partial Public Class ASPShopConfigMain
 
         'txtDetailHeight
         oNode = oXML.createElement("txtDetailHeight")
-        oNode.text = oShopItem.oProp.gsGetProperty(oShopItem, 58, 0, False)
+        oNode.text = oShopItem.oProp.gsGetProperty(oShopItem, ASPWebShopEnum.wfEnumShopProperties.wfShopPropertiesDetailImageHeight, 0, False)
         oDlg.appendChild(oNode)
         oNode = Nothing
 
         'txtDetailWidth
         oNode = oXML.createElement("txtDetailWidth")
-        oNode.text = oShopItem.oProp.gsGetProperty(oShopItem, 59, 0, False)
+        oNode.text = oShopItem.oProp.gsGetProperty(oShopItem, ASPWebShopEnum.wfEnumShopProperties.wfShopPropertiesDetailImageWidth, 0, False)
         oDlg.appendChild(oNode)
         oNode = Nothing
 
@@ -316,7 +316,7 @@ Partial Public Class ASPShopConfigMain
 
         'cboTemplate
         oNode = oXML.createElement("cboTemplate")
-        oNode.text = oShopItem.oProp.gsGetProperty(oShopItem, 19, 0, False)
+        oNode.text = oShopItem.oProp.gsGetProperty(oShopItem, ASPWebShopEnum.wfEnumShopProperties.wfShopPropertiesB2BLoginTemplate, 0, False)
         oDlg.appendChild(oNode)
         oNode = Nothing
 
