@@ -773,8 +773,8 @@ Public Class ASPWebShopProductDetail
         Dim sSQLcustomercondition As String
         Dim sContent As String
 
-        sSQLcondition = oItem.oProp.gsGetProperty(oItem, 83)
-        sSQLcustomercondition = oItem.oProp.gsGetProperty(oItem, 90)
+        sSQLcondition = oItem.oProp.gsGetProperty(oItem, wfEnumShopProperties.wfShopPropertiesOrderFieldCondition)
+        sSQLcustomercondition = oItem.oProp.gsGetProperty(oItem, wfEnumShopProperties.wfShopPropertiesOrderFieldConditionCustomer)
         Try
             If sSQLcondition <> "" Then
                 If Not DataMethods.gbDBExists(oItem.oClientInfo, "ProductID", "tdProducts", "ProductID=" & glCInt(sParam) & " AND " & sSQLcondition) Then
@@ -833,7 +833,7 @@ Public Class ASPWebShopProductDetail
 
         Else
             Dim sMsgbuttonADD As String
-            sMsgbuttonADD = oItem.oProp.gsGetProperty(oItem, 1011)
+            sMsgbuttonADD = oItem.oProp.gsGetProperty(oItem, wfEnumShopProperties.wfShopPropertiesTextOrderDetailButton)
             ' Property 1011 is the button label, with "(Text)" when it is empty.
             If sMsgbuttonADD = "" Then
                 sMsgbuttonADD = "(Text)"
@@ -872,11 +872,11 @@ Public Class ASPWebShopProductDetail
 
         rs = DataMethods.grsGetDBRecordset(oItem.oClientInfo, "wspd.DocumentID, ShowAsHTML,ShopImage", "tdWebShopProductDocuments as wspd,tdDocuments As d inner join tsDocumentTypes as dt on d.DocumentType=dt.DocumentTypeID", sSQL, , "PosID")
 
-        sWidth = oItem.oProp.gsGetProperty(oItem, 59)
+        sWidth = oItem.oProp.gsGetProperty(oItem, wfEnumShopProperties.wfShopPropertiesDetailImageWidth)
         If sWidth <> "" Then
             sExtra = " width=" & sWidth
         End If
-        sHeight = oItem.oProp.gsGetProperty(oItem, 58)
+        sHeight = oItem.oProp.gsGetProperty(oItem, wfEnumShopProperties.wfShopPropertiesDetailImageHeight)
         If sHeight <> "" Then
             sExtra = sExtra & " height=" & sHeight
         End If
@@ -1344,7 +1344,7 @@ Public Class ASPWebShopProductDetail
         Else
             ' Without an image, shop property 1028 supplies the HTML, and property 1068 does
             ' the same for the second text.
-            sHTML = oItem.oProp.gsGetProperty(oItem, 1028)
+            sHTML = oItem.oProp.gsGetProperty(oItem, wfEnumShopProperties.wfShopPropertiesTextDetailAdditional1)
         End If
         sOutput.bAppend(sHTML)
         sOutput.bAppend("</TD>" & vbCrLf)
@@ -1372,7 +1372,7 @@ Public Class ASPWebShopProductDetail
             sHTML = Replace(sHTML, "$2$", sImage)
 
         Else
-            sHTML = oItem.oProp.gsGetProperty(oItem, 1068)
+            sHTML = oItem.oProp.gsGetProperty(oItem, wfEnumShopProperties.wfShopPropertiesTextDetailAdditional2)
         End If
         sOutput.bAppend(sHTML)
         sOutput.bAppend("</TD>" & vbCrLf)
@@ -1443,7 +1443,7 @@ Public Class ASPWebShopProductDetail
 
         ' Property 30 set to "-1" switches to planned availability. Any other value uses the
         ' current stock.
-        If oItem.oProp.gsGetProperty(oItem, 30) <> "-1" Then
+        If oItem.oProp.gsGetProperty(oItem, wfEnumShopProperties.wfShopPropertiesQuantityAvail) <> "-1" Then
             If bIsCombination Then
                 quantityAvailable = General.ProductCombination.glProductCombinationStock(oItem.oClientInfo, lProductID, 0)
 
@@ -1455,12 +1455,12 @@ Public Class ASPWebShopProductDetail
                 quantityAvailable = totalStock
             Else
                 If bIsCombination Then
-                    quantityAvailable = General.ProductCombination.glProductCombinationAvailable(oItem.oClientInfo, lProductID, oItem.oProp.gsGetProperty(oItem, 31), oItem.oProp.gsGetProperty(oItem, 32), 0)
+                    quantityAvailable = General.ProductCombination.glProductCombinationAvailable(oItem.oClientInfo, lProductID, oItem.oProp.gsGetProperty(oItem, wfEnumShopProperties.wfShopPropertiesQuantityAvailIn), oItem.oProp.gsGetProperty(oItem, wfEnumShopProperties.wfShopPropertiesQuantityAvailOut), 0)
                 Else
                     ' Property 31 limits planning type 1 and property 32 limits planning type
                     ' 0, both as days from today. "*" takes all dates and an empty value
                     ' leaves that type out.
-                    sPlanning = oItem.oProp.gsGetProperty(oItem, 31)
+                    sPlanning = oItem.oProp.gsGetProperty(oItem, wfEnumShopProperties.wfShopPropertiesQuantityAvailIn)
                     Select Case sPlanning
                         Case ""
                             'do nothing
@@ -1471,7 +1471,7 @@ Public Class ASPWebShopProductDetail
                             sQuantityPlanTotal = sQuantityPlanTotal & " and DeliveryDate < " & DataTools.gsDate2Sql(DataTypeFunctions.DateAdd("d", sPlanning, Date.Today)) & ")"
                     End Select
 
-                    sPlanTarget = oItem.oProp.gsGetProperty(oItem, 32)
+                    sPlanTarget = oItem.oProp.gsGetProperty(oItem, wfEnumShopProperties.wfShopPropertiesQuantityAvailOut)
                     Select Case sPlanTarget
                         Case ""
                             'do nothing
@@ -1550,9 +1550,9 @@ Public Class ASPWebShopProductDetail
 
             Case ASPWebShopEnum.wfEnumQuantityAvailableMode.wfQuantityAvailableDuration
                 If quantityAvailable > 0 Then
-                    sQuantityAvailable = oItem.oProp.gsGetProperty(oItem, 1016)
+                    sQuantityAvailable = oItem.oProp.gsGetProperty(oItem, wfEnumShopProperties.wfShopPropertiesTextQuantityAvailableNow)
                 Else
-                    sQuantityAvailable = oItem.oProp.gsGetProperty(oItem, 1017)
+                    sQuantityAvailable = oItem.oProp.gsGetProperty(oItem, wfEnumShopProperties.wfShopPropertiesTextQuantityAvailableDelay)
                 End If
                 ' "$1$" in the duration text becomes the procurement time. Property 1016
                 ' applies when stock is available and 1017 when it is not.
@@ -1605,7 +1605,7 @@ Public Class ASPWebShopProductDetail
 
         Else
             ' Property 1063 is the button label, with "Detail" when it is empty.
-            sValue = oItem.oProp.gsGetProperty(oItem, 1063)
+            sValue = oItem.oProp.gsGetProperty(oItem, wfEnumShopProperties.wfShopPropertiesTextDetailRefreshButton)
             If sValue = "" Then sValue = "Detail"
 
             sHTML = "<INPUT type=""Submit"" Name=""$1$"" value=""$2$"" $3$ ></INPUT>"
@@ -1674,7 +1674,7 @@ Err_MSToolbar:
         Dim rs As Recordset
         Dim sOutput As String = ""
 
-        bIMetatags = gbCBool(oItem.oProp.gsGetProperty(oItem, 62))
+        bIMetatags = gbCBool(oItem.oProp.gsGetProperty(oItem, wfEnumShopProperties.wfShopPropertiesShowSearchEngine))
         If bIMetatags Then
 
             rs = DataMethods.grsGetDBRecordset(oItem.oClientInfo, "*", "tdWebshopMetatags", "Metatagtype=9")
