@@ -52,20 +52,20 @@ Partial Public Class Functions
       If oRs.Fields("IsFixedPerProcess").bValue Then
         ' Per process scales only by the order quantity. Example: cQuantity 10 and TimeValue 3
         ' give 30.
-        oProductionOrderPositionTime.oMember.Prop("TimeValue") = CDec(cQuantity * oRs.Fields("TimeValue").cValue)
-        oProductionOrderPositionTime.oMember.Prop("BaseTimeValue") = CDec(cQuantity * oRs.Fields("BaseTimeValue").cValue)
+        oProductionOrderPositionTime.oMember.Prop("TimeValue") = cQuantity * oRs.Fields("TimeValue").cValue
+        oProductionOrderPositionTime.oMember.Prop("BaseTimeValue") = cQuantity * oRs.Fields("BaseTimeValue").cValue
       End If
       If oRs.Fields("IsTimePerUnit").bValue Then
         ' Per unit means order quantity times position quantity times unit time. Example:
         ' cQuantity 10, Quantity 2, TimeValue 3 gives 60.
-        oProductionOrderPositionTime.oMember.Prop("TimeValue") = CDec(CDec(cQuantity * oRs.Fields("Quantity").cValue) * oRs.Fields("TimeValue").cValue)
-        oProductionOrderPositionTime.oMember.Prop("BaseTimeValue") = CDec(CDec(cQuantity * oRs.Fields("Quantity").cValue) * oRs.Fields("BaseTimeValue").cValue)
+        oProductionOrderPositionTime.oMember.Prop("TimeValue") = cQuantity * oRs.Fields("Quantity").cValue * oRs.Fields("TimeValue").cValue
+        oProductionOrderPositionTime.oMember.Prop("BaseTimeValue") = cQuantity * oRs.Fields("Quantity").cValue * oRs.Fields("BaseTimeValue").cValue
       End If
       If oRs.Fields("IsCalculated").bValue Then
-        oProductionOrderPositionTime.oMember.Prop("TimeValue") = gcCalculateFormula(oClientInfo, oRs.Fields("TimeCalculation").sValue, cQuantity, CDec(cQuantity * oRs.Fields("Quantity").cValue))
+        oProductionOrderPositionTime.oMember.Prop("TimeValue") = gcCalculateFormula(oClientInfo, oRs.Fields("TimeCalculation").sValue, cQuantity, cQuantity * oRs.Fields("Quantity").cValue)
         ' The formula result is converted with the unit named in the row's BaseTimeUnit field. The
         ' unit stored on the record is still set to "s" further down.
-        oProductionOrderPositionTime.oMember.Prop("BaseTimeValue") = gcBaseTimeValue(oClientInfo, gcCalculateFormula(oClientInfo, oRs.Fields("TimeCalculation").sValue, cQuantity, CDec(cQuantity * oRs.Fields("Quantity").cValue)), oRs.Fields("BaseTimeUnit").sValue)
+        oProductionOrderPositionTime.oMember.Prop("BaseTimeValue") = gcBaseTimeValue(oClientInfo, gcCalculateFormula(oClientInfo, oRs.Fields("TimeCalculation").sValue, cQuantity, cQuantity * oRs.Fields("Quantity").cValue), oRs.Fields("BaseTimeUnit").sValue)
         oProductionOrderPositionTime.oMember.Prop("TimeCalculation") = oRs.Fields("TimeCalculation").sValue
       End If
       oProductionOrderPositionTime.oMember.Prop("TimeTypeID") = oRs.Fields("TimeTypeID").lValue
@@ -117,17 +117,17 @@ Partial Public Class Functions
         oProductionOrderPositionTime.oMember.Prop("BaseTimeValue") = oRs.Fields("BaseTimeValue").cValue
       End If
       If oRs.Fields("IsFixedPerProcess").bValue Then
-        oProductionOrderPositionTime.oMember.Prop("TimeValue") = CDec(cQuantity * oRs.Fields("TimeValue").cValue)
-        oProductionOrderPositionTime.oMember.Prop("BaseTimeValue") = CDec(cQuantity * oRs.Fields("BaseTimeValue").cValue)
+        oProductionOrderPositionTime.oMember.Prop("TimeValue") = cQuantity * oRs.Fields("TimeValue").cValue
+        oProductionOrderPositionTime.oMember.Prop("BaseTimeValue") = cQuantity * oRs.Fields("BaseTimeValue").cValue
       End If
       If oRs.Fields("IsTimePerUnit").bValue Then
-        oProductionOrderPositionTime.oMember.Prop("TimeValue") = CDec(CDec(cQuantity * oRs.Fields("Quantity").cValue) * oRs.Fields("TimeValue").cValue)
-        oProductionOrderPositionTime.oMember.Prop("BaseTimeValue") = CDec(CDec(cQuantity * oRs.Fields("Quantity").cValue) * oRs.Fields("BaseTimeValue").cValue)
+        oProductionOrderPositionTime.oMember.Prop("TimeValue") = cQuantity * oRs.Fields("Quantity").cValue * oRs.Fields("TimeValue").cValue
+        oProductionOrderPositionTime.oMember.Prop("BaseTimeValue") = cQuantity * oRs.Fields("Quantity").cValue * oRs.Fields("BaseTimeValue").cValue
       End If
       If oRs.Fields("IsCalculated").bValue Then
         oProductionOrderPositionTime.oMember.Prop("TimeCalculation") = oRs.Fields("TimeCalculation").sValue
-        oProductionOrderPositionTime.oMember.Prop("TimeValue") = gcCalculateFormula(oClientInfo, oRs.Fields("TimeCalculation").sValue, cQuantity, CDec(cQuantity * oRs.Fields("Quantity").cValue))
-        oProductionOrderPositionTime.oMember.Prop("BaseTimeValue") = gcBaseTimeValue(oClientInfo, gcCalculateFormula(oClientInfo, oRs.Fields("TimeCalculation").sValue, cQuantity, CDec(cQuantity * oRs.Fields("Quantity").cValue)), oRs.Fields("BaseTimeUnit").sValue)
+        oProductionOrderPositionTime.oMember.Prop("TimeValue") = gcCalculateFormula(oClientInfo, oRs.Fields("TimeCalculation").sValue, cQuantity, cQuantity * oRs.Fields("Quantity").cValue)
+        oProductionOrderPositionTime.oMember.Prop("BaseTimeValue") = gcBaseTimeValue(oClientInfo, gcCalculateFormula(oClientInfo, oRs.Fields("TimeCalculation").sValue, cQuantity, cQuantity * oRs.Fields("Quantity").cValue), oRs.Fields("BaseTimeUnit").sValue)
       End If
       oProductionOrderPositionTime.oMember.Prop("TimeTypeID") = oRs.Fields("TimeTypeID").lValue
       oProductionOrderPositionTime.oMember.Prop("TimeUnit") = oRs.Fields("TimeUnit").sValue
@@ -278,9 +278,9 @@ Partial Public Class Functions
         Exit Function
       End If
       If oRs.Fields("IsDivide").bValue Then
-        gcBaseTimeValue = CDec(cTimeValue / oRs.Fields("UnitFactor").lValue)
+        gcBaseTimeValue = cTimeValue / oRs.Fields("UnitFactor").lValue
       Else
-        gcBaseTimeValue = CDec(cTimeValue * oRs.Fields("UnitFactor").lValue)
+        gcBaseTimeValue = cTimeValue * oRs.Fields("UnitFactor").lValue
       End If
 
     Else
@@ -305,9 +305,9 @@ Partial Public Class Functions
         Exit Function
       End If
       If oRs.Fields("IsDivide").bValue Then
-        gcTimeValue = CDec(cBaseTimeValue * oRs.Fields("UnitFactor").lValue)
+        gcTimeValue = cBaseTimeValue * oRs.Fields("UnitFactor").lValue
       Else
-        gcTimeValue = CDec(cBaseTimeValue / oRs.Fields("UnitFactor").lValue)
+        gcTimeValue = cBaseTimeValue / oRs.Fields("UnitFactor").lValue
       End If
     Else
       ' An unknown unit is only logged, and the result is 0.
