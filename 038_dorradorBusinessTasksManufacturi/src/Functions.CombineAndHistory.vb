@@ -392,7 +392,7 @@ Partial Public Class Functions
                         ' Replans with the quantity of the state being undone, which was read
                         ' before its state record is deleted.
                         gbDoProductionPlanning(oClientInfo, rsHistory.Fields("ProductionOrderID").lValue, rsHistory.Fields("ProductionOrderPosID").lValue, _
-                                               lStateID, Date.MinValue, CDec(dPlannedQuantity), rsHistory.Fields("ProductionStateID").lValue, True)
+                                               lStateID, Date.MinValue, dPlannedQuantity, rsHistory.Fields("ProductionStateID").lValue, True)
 
                         ' The history row and its state record are deleted only after every
                         ' undo step for it succeeded.

@@ -123,7 +123,7 @@ Partial Public Class Functions
         oRs = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo,
             "ProductionOrderID,ProductionOrderPosID",
             "tdProductionOrderPositionStateTimes inner join tdProductionOrderPositionStates on tdProductionOrderPositionStateTimes.ProductionOrderPosStateID = tdProductionOrderPositionStates.ProductionOrderPositionStateID",
-            "StatePosTimeID = " & CInt(lOldStateTimeID),
+            "StatePosTimeID = " & lOldStateTimeID,
             "", "", PublicEnums.wfEnumDataSources.wfDataSourceData)
         ' If recalculating the costs fails, the function returns False, but the time rows
         ' written above stay as saved.
@@ -456,8 +456,8 @@ Partial Public Class Functions
                 ' These updates run only after the position was saved. They mark the charges
                 ' and serial numbers of this order and position as booked. When
                 ' lProductionOrderPosID is 0, they match rows whose OrderPosID is 0.
-                DataMethods2.glDBUpdate(oClientInfo, "tdProductionOrderPosCharges", "Booked=-1", "OrderID=" & CInt(lProductionOrderID) & " AND OrderPosID=" & CInt(lProductionOrderPosID))
-                DataMethods2.glDBUpdate(oClientInfo, "tdProductionOrderPosSerialNumbers", "Booked=-1", "OrderID=" & CInt(lProductionOrderID) & " AND OrderPosID=" & CInt(lProductionOrderPosID))
+                DataMethods2.glDBUpdate(oClientInfo, "tdProductionOrderPosCharges", "Booked=-1", "OrderID=" & lProductionOrderID & " AND OrderPosID=" & lProductionOrderPosID)
+                DataMethods2.glDBUpdate(oClientInfo, "tdProductionOrderPosSerialNumbers", "Booked=-1", "OrderID=" & lProductionOrderID & " AND OrderPosID=" & lProductionOrderPosID)
             Else
                 ' If saving fails, the half-made position is removed. Errors from the removal
                 ' are swallowed so that the result stays False.
