@@ -572,8 +572,8 @@ MyEXITFUNCTION:
                                             Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
             ' Uses the -1/0 truth convention written into the XML below, since CInt(True) is
             ' -1.
-            bVariant = CInt(BasicFunctions.IIf(rs.Fields("HasVariants").lValue > 0, CInt(-1), CInt(0)))
-            bSerial = CInt(BasicFunctions.IIf(rs.Fields("HasSerialNumbers").lValue > 0, CInt(-1), CInt(0)))
+            bVariant = BasicFunctions.IIf(rs.Fields("HasVariants").lValue > 0, -1, 0)
+            bSerial = BasicFunctions.IIf(rs.Fields("HasSerialNumbers").lValue > 0, -1, 0)
 
             sVariantXml = "<Params>"
             sVariantXml = sVariantXml & "<ProductID>" & oMember.lProp("ReferenceKeyID") & "</ProductID>"
