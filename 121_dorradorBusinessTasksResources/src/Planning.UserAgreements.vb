@@ -76,7 +76,7 @@ Partial Public Class Planning
 																	"tdResources",
 																	"ResourceID=" & rs.Item("ResourceID").sValue,
 																	"",
-																	CType(2, PublicEnums.wfEnumDataSources)) & "&nbsp" & Date.Today.ToShortDateString(),
+																	PublicEnums.wfEnumDataSources.wfDataSourceData) & "&nbsp" & Date.Today.ToShortDateString(),
 															 -1,
 															 -1)
 								sLog = Sys.Main.Dictionary.gsTranslate(Me.moClientInfo, "Von-/Bis Planung: Die Ressourcenbelegung kollidiert mit den Plandaten.")
@@ -132,7 +132,7 @@ Partial Public Class Planning
 								"               AND " & DataTools.gsDateTime2Sql(rs.Fields("ToTime").dtValue) & " )" &
 								" OR  ( AllocTo  BETWEEN " & DataTools.gsDateTime2Sql(rs.Fields("FromTime").dtValue) &
 								"                   AND " & DataTools.gsDateTime2Sql(rs.Fields("ToTime").dtValue) & " ) )"
-						rs2 = Sys.Data.DataMethods.grsGetDBRecordset(Me.moClientInfo, "AllocationPlanID", "tdResourceAllocation", sSQL, "AllocationPlanID", "", CType(2, PublicEnums.wfEnumDataSources))
+						rs2 = Sys.Data.DataMethods.grsGetDBRecordset(Me.moClientInfo, "AllocationPlanID", "tdResourceAllocation", sSQL, "AllocationPlanID", "", PublicEnums.wfEnumDataSources.wfDataSourceData)
 						sLog = ""
 						' The tokens are replaced after translation, so the translated text must
 						' keep $1$, $2$, $3$ and $Reason$ unchanged.
@@ -153,7 +153,7 @@ Partial Public Class Planning
 												"tdResources",
 												"ResourceID=" & rs.Item("ResourceID").sValue,
 												"",
-												CType(2, PublicEnums.wfEnumDataSources)) & "&nbsp" & Date.Today.ToShortDateString(),
+												PublicEnums.wfEnumDataSources.wfDataSourceData) & "&nbsp" & Date.Today.ToShortDateString(),
 									 -1,
 									 -1)
 						sLog = Sys.Main.Dictionary.gsTranslate(Me.moClientInfo, "Die Ressource $1$ wird noch in folgenden Plänen verwendet:&nbsp")
@@ -163,7 +163,7 @@ Partial Public Class Planning
 												"tdResources",
 												"ResourceID=" & rs.Item("ResourceID").sValue,
 												"",
-												CType(2, PublicEnums.wfEnumDataSources)) & "</b>", True)
+												PublicEnums.wfEnumDataSources.wfDataSourceData) & "</b>", True)
 						Call bAddLog(Me.moClientInfo,
 									 sLog,
 									 -1,
@@ -175,7 +175,7 @@ Partial Public Class Planning
 												 "tdResourcePlannings",
 												 "PlanningID=" & rs2.Item("AllocationPlanID").lValue,
 												 "",
-												 CType(2, PublicEnums.wfEnumDataSources))
+												 PublicEnums.wfEnumDataSources.wfDataSourceData)
 							Call bAddLog(Me.moClientInfo,
 										 "<br>"" " & sLog & " "" ",
 										 -1,
@@ -207,7 +207,7 @@ Partial Public Class Planning
 														  "tdResourcePlanningAllocation",
 														  "PlanningAllocationID=" & lPlanningAllocationID,
 														  0,
-														  CType(2, PublicEnums.wfEnumDataSources)) = 0
+														  PublicEnums.wfEnumDataSources.wfDataSourceData) = 0
 				If bCalendarEntry Then
 					lCheck = True
 					Exit Try
@@ -259,7 +259,7 @@ Partial Public Class Planning
 														 "tdResources",
 														 "ResourceID=" & rs.Item("ResourceID").sValue,
 														 "",
-														 CType(2, PublicEnums.wfEnumDataSources))
+														 PublicEnums.wfEnumDataSources.wfDataSourceData)
 				' Resources without UserInitials get no task.
 				If sUserInitials <> "" Then
 					' The same Task object is reused, and gbNew prepares it for each resource.
@@ -358,7 +358,7 @@ Partial Public Class Planning
 														 "tdResources",
 														 "ResourceID=" & rs.Item("ResourceID").sValue,
 														 "",
-														 CType(2, PublicEnums.wfEnumDataSources))
+														 PublicEnums.wfEnumDataSources.wfDataSourceData)
 				If sUserInitials <> "" Then
 					' The planning description is cut to 50 characters plus "...". TaskDate and
 					' TaskDueDate both combine the booking date with the current time of day, and
@@ -477,7 +477,7 @@ Partial Public Class Planning
 		' Despite the names, sNewList holds the list stored in tsTasks and becomes tCurrentList,
 		' while the caller's sCurrentAttendees becomes tNewList. Both names are reused as loop
 		' variables below.
-		sNewList = Sys.Data.DataMethods.gsGetDBValue(Me.moClientInfo, "ExtAttendeesInvited", "tsTasks", "ResourcePlanningID = " & mlPlanningID, "", CType(2, PublicEnums.wfEnumDataSources))
+		sNewList = Sys.Data.DataMethods.gsGetDBValue(Me.moClientInfo, "ExtAttendeesInvited", "tsTasks", "ResourcePlanningID = " & mlPlanningID, "", PublicEnums.wfEnumDataSources.wfDataSourceData)
 		tCurrentList = New List(Of String)(sNewList.Split(New String() {CSListSeparator}, StringSplitOptions.RemoveEmptyEntries))
 		tNewList = New List(Of String)(sCurrentAttendees.Split(New String() {CSListSeparator}, StringSplitOptions.RemoveEmptyEntries))
 
@@ -512,7 +512,7 @@ Partial Public Class Planning
 
 			mbSendUserAgreementMails(sBCC, mlPlanningID, 0, bCancel, bExternal)
 
-			Return "OK;" & Sys.Data.DataMethods.gsGetDBValue(moClientInfo, "ExtAttendeesInvited", "tsTasks", "ResourcePlanningID = " & mlPlanningID, "", CType(2, PublicEnums.wfEnumDataSources))
+			Return "OK;" & Sys.Data.DataMethods.gsGetDBValue(moClientInfo, "ExtAttendeesInvited", "tsTasks", "ResourcePlanningID = " & mlPlanningID, "", PublicEnums.wfEnumDataSources.wfDataSourceData)
 
 		Catch ex As Exception
 			Return "ERR;" & ex.Message
@@ -537,7 +537,7 @@ Partial Public Class Planning
 				 "tss.TaskCycleCount, tss.SeriesEndDate "
 		sTable = " tsTasks ts LEFT JOIN tsTaskSeries tss ON ts.TaskSeriesID = tss.TaskSeriesID "
 
-		rs = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, sFields, sTable, "ResourcePlanningID = " & lResourcePlanningID, "", "", CType(2, PublicEnums.wfEnumDataSources))
+		rs = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, sFields, sTable, "ResourcePlanningID = " & lResourcePlanningID, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData)
 
 		If rs.EOF = False Then
 			rs.Item("TaskDate").Value = rs.Item("TaskDate").dtValue.ToShortDateString
@@ -585,7 +585,7 @@ Partial Public Class Planning
 		sFields = "PlaceholderDesc, PlaceholderField"
 		' Only placeholders without a PartnerID are read.
 		sWhere = "PartnerID IS NULL AND PlaceholderTable = " & Sys.Data.Extensions.gs2Sql(sPlaceholderTable)
-		rs = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, sFields, "tsPlaceholders", sWhere, "", "", CType(1, PublicEnums.wfEnumDataSources))
+		rs = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, sFields, "tsPlaceholders", sWhere, "", "", PublicEnums.wfEnumDataSources.wfDataSourceSystem)
 
 		Do Until rs.EOF
 			With dicPlaceholders
