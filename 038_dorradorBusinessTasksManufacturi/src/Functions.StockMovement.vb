@@ -390,7 +390,7 @@ Partial Public Class Functions
                 ' With type 18 the target warehouse is cleared and the source warehouse is
                 ' kept, so this movement only takes stock out. That source warehouse is later
                 ' passed to the position's variant XML.
-                If lStockMovementType = 18 Then
+                If lStockMovementType = wfEnumStockMovements.wfProduced Then
                     .Prop("TargetWarehouseID") = 0
                     lSourceWarehouseID = .lProp("SourceWarehouseID")
                 End If
@@ -398,7 +398,7 @@ Partial Public Class Functions
                 ' as the source for the variant XML. cCalcPrice is a total, and the position
                 ' gets a unit price. For example, 150 over a converted quantity of 12 gives
                 ' 12.5. When cCalcPrice is 0, no price is set.
-                If lStockMovementType = 19 Then
+                If lStockMovementType = wfEnumStockMovements.wfPoduced2 Then
                     If cCalcPrice <> 0 Then
                         .Prop("Price") = cCalcPrice / cQuantity
                     End If
