@@ -415,7 +415,7 @@ Partial Public Class ToolFunctions
                 Case wfEnumRecurrence.wfRecursDaily
 
                     ' TaskCycle codes used here are 1 daily, 2 weekly, 4 monthly and 6 yearly.
-                    lTypeOf = 1
+                    lTypeOf = dorrador.FrontendSystem.Calendar.ToolFunctions.wfEnumCalendarItemTypes.wfApp_Day
 
                     lSeriesDayCount = lInterval
 
@@ -425,7 +425,7 @@ Partial Public Class ToolFunctions
                 Case wfEnumRecurrence.wfRecursMonthly
 
                     ' Monat
-                    lTypeOf = 4
+                    lTypeOf = dorrador.FrontendSystem.Calendar.ToolFunctions.wfEnumCalendarItemTypes.wfApp_Month
 
                     lSeriesMonthCount = lInterval
                     lSeriesMonthDayCount = lDayOfMonth
@@ -436,7 +436,7 @@ Partial Public Class ToolFunctions
                 Case wfEnumRecurrence.wfRecursMonthNth
 
                     ' Monat
-                    lTypeOf = 4
+                    lTypeOf = dorrador.FrontendSystem.Calendar.ToolFunctions.wfEnumCalendarItemTypes.wfApp_Month
 
                     lSeriesMonthCount = lInterval
                     lSeriesMonthWeekID = lInstance
@@ -447,7 +447,7 @@ Partial Public Class ToolFunctions
                 Case wfEnumRecurrence.wfRecursWeekly
 
                     ' Woche
-                    lTypeOf = 2
+                    lTypeOf = dorrador.FrontendSystem.Calendar.ToolFunctions.wfEnumCalendarItemTypes.wfapp_Week
 
                     lSeriesWeekCount = lInterval
                     bSetWeekDays = True
@@ -455,7 +455,7 @@ Partial Public Class ToolFunctions
                     ' Jährlich wiederkehrend
                 Case wfEnumRecurrence.wfRecursYearly
 
-                    lTypeOf = 6
+                    lTypeOf = dorrador.FrontendSystem.Calendar.ToolFunctions.wfEnumCalendarItemTypes.wfApp_Year
 
                     lSeriesYearDayCount = lDayOfMonth
                     lSeriesYearMonthID = lMonthOfYear
@@ -465,7 +465,7 @@ Partial Public Class ToolFunctions
                     ' Jährlich wiederkehrend (an bestimmtem Wochentag)
                 Case wfEnumRecurrence.wfRecursYearNth
 
-                    lTypeOf = 6
+                    lTypeOf = dorrador.FrontendSystem.Calendar.ToolFunctions.wfEnumCalendarItemTypes.wfApp_Year
 
                     ' Only a single-day mask matches. A mask with several days matches no case,
                     ' and the day ID keeps its default of 1.
