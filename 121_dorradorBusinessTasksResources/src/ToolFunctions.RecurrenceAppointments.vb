@@ -359,7 +359,7 @@ Partial Public Class ToolFunctions
         Dim sSQL As String
         Dim sSQLWhere As String
         Dim sSQLFields As String
-        Dim lTypeOf As Integer
+        Dim lTaskCycle As Integer
 
         lWeekDayCount = 0
 
@@ -415,7 +415,7 @@ Partial Public Class ToolFunctions
                 Case wfEnumRecurrence.wfRecursDaily
 
                     ' TaskCycle codes used here are 1 daily, 2 weekly, 4 monthly and 6 yearly.
-                    lTypeOf = dorrador.FrontendSystem.Calendar.ToolFunctions.wfEnumCalendarItemTypes.wfApp_Day
+                    lTaskCycle = dorrador.FrontendSystem.Calendar.ToolFunctions.wfEnumCalendarItemTypes.wfApp_Day
 
                     lSeriesDayCount = lInterval
 
@@ -425,7 +425,7 @@ Partial Public Class ToolFunctions
                 Case wfEnumRecurrence.wfRecursMonthly
 
                     ' Monat
-                    lTypeOf = dorrador.FrontendSystem.Calendar.ToolFunctions.wfEnumCalendarItemTypes.wfApp_Month
+                    lTaskCycle = dorrador.FrontendSystem.Calendar.ToolFunctions.wfEnumCalendarItemTypes.wfApp_Month
 
                     lSeriesMonthCount = lInterval
                     lSeriesMonthDayCount = lDayOfMonth
@@ -436,7 +436,7 @@ Partial Public Class ToolFunctions
                 Case wfEnumRecurrence.wfRecursMonthNth
 
                     ' Monat
-                    lTypeOf = dorrador.FrontendSystem.Calendar.ToolFunctions.wfEnumCalendarItemTypes.wfApp_Month
+                    lTaskCycle = dorrador.FrontendSystem.Calendar.ToolFunctions.wfEnumCalendarItemTypes.wfApp_Month
 
                     lSeriesMonthCount = lInterval
                     lSeriesMonthWeekID = lInstance
@@ -447,7 +447,7 @@ Partial Public Class ToolFunctions
                 Case wfEnumRecurrence.wfRecursWeekly
 
                     ' Woche
-                    lTypeOf = dorrador.FrontendSystem.Calendar.ToolFunctions.wfEnumCalendarItemTypes.wfapp_Week
+                    lTaskCycle = dorrador.FrontendSystem.Calendar.ToolFunctions.wfEnumCalendarItemTypes.wfapp_Week
 
                     lSeriesWeekCount = lInterval
                     bSetWeekDays = True
@@ -455,7 +455,7 @@ Partial Public Class ToolFunctions
                     ' Jährlich wiederkehrend
                 Case wfEnumRecurrence.wfRecursYearly
 
-                    lTypeOf = dorrador.FrontendSystem.Calendar.ToolFunctions.wfEnumCalendarItemTypes.wfApp_Year
+                    lTaskCycle = dorrador.FrontendSystem.Calendar.ToolFunctions.wfEnumCalendarItemTypes.wfApp_Year
 
                     lSeriesYearDayCount = lDayOfMonth
                     lSeriesYearMonthID = lMonthOfYear
@@ -465,7 +465,7 @@ Partial Public Class ToolFunctions
                     ' Jährlich wiederkehrend (an bestimmtem Wochentag)
                 Case wfEnumRecurrence.wfRecursYearNth
 
-                    lTypeOf = dorrador.FrontendSystem.Calendar.ToolFunctions.wfEnumCalendarItemTypes.wfApp_Year
+                    lTaskCycle = dorrador.FrontendSystem.Calendar.ToolFunctions.wfEnumCalendarItemTypes.wfApp_Year
 
                     ' Only a single-day mask matches. A mask with several days matches no case,
                     ' and the day ID keeps its default of 1.
@@ -557,7 +557,7 @@ Partial Public Class ToolFunctions
                 ' Counts the occurrences between the pattern start and end dates. A weekly step
                 ' adds one occurrence for each chosen weekday, so Monday and Wednesday over 3
                 ' weeks gives 6.
-                Select Case lTypeOf
+                Select Case lTaskCycle
                     Case dorrador.FrontendSystem.Calendar.ToolFunctions.wfEnumCalendarItemTypes.wfApp_Day
                         dtAppDate = dtAppDate.AddDays(lInterval)
                         lTaskCycleCount = lTaskCycleCount + 1
@@ -593,7 +593,7 @@ Partial Public Class ToolFunctions
             oTaskSeries.oMember.Prop("TaskTimeFrom") = dtStartTime
             oTaskSeries.oMember.Prop("TaskTimeTo") = dtEndTime
             oTaskSeries.oMember.Prop("TaskSeriesID") = 0
-            oTaskSeries.oMember.Prop("TaskCycle") = lTypeOf
+            oTaskSeries.oMember.Prop("TaskCycle") = lTaskCycle
             oTaskSeries.oMember.Prop("TaskCycleCount") = lTaskCycleCount
 
             ' Serieneinstellungen
