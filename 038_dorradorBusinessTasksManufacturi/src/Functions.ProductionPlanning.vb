@@ -403,8 +403,7 @@ Partial Public Class Functions
 
             Dim ProductTypeID As Integer = glGetDBValue(oClientInfo, "ProductType", "tdProducts", "ProductID=" & lProductID)
 
-            Dim retval = gbGetDBValue(oClientInfo, "IsStock", "tdProductTypes", "ProductTypeID=" & ProductTypeID)
-            Return retval
+            Return gbGetDBValue(oClientInfo, "IsStock", "tdProductTypes", "ProductTypeID=" & ProductTypeID)
         Catch ex As Exception
             oClientInfo.LogSysEvent("Error in wfProductionOrders.Functions.gbIsStockProduct ProductID:" & lProductID & " - " & ex.Message)
             Return False
