@@ -1021,9 +1021,7 @@ Public Class Resource
     End Property
 
     Public Function sGetSubResourcesTreeXML(Optional ByVal bUtilizationInputTags As Boolean = True) As String 'groupnames
-        Dim sResourcesTreeTreeXML As String
-        sResourcesTreeTreeXML = "<wfTreeView>" & Me.sTreeNodeXML(bUtilizationInputTags) & "</wfTreeView>"
-        Return sResourcesTreeTreeXML
+        Return "<wfTreeView>" & Me.sTreeNodeXML(bUtilizationInputTags) & "</wfTreeView>"
     End Function
 
     Public ReadOnly Property lResourceTypeID() As Integer
