@@ -458,8 +458,7 @@ Partial Public Class ToolFunctions
         Dim oTimeLine As TimeLine = New TimeLine
         oTimeLine.bInit(oClientInfo, TimeLine.wfTimeLineInterval.Seconds, 100, True)
 
-        Dim rsTimeLine As Recordset = oTimeLine.grsGetAvailables(oClientInfo, lResourceID, dtCurrentDate, bForward, DataTypeFunctions.glCInt(sUtilization), bCheckUtilization, bCheckSpecialDayes, bIgnoreTimeModel)
-        Return rsTimeLine
+        Return oTimeLine.grsGetAvailables(oClientInfo, lResourceID, dtCurrentDate, bForward, DataTypeFunctions.glCInt(sUtilization), bCheckUtilization, bCheckSpecialDayes, bIgnoreTimeModel)
     End Function
 
     ''' <summary> Get Temtaktmodell von Resource or Ressourcengruppe </summary>
