@@ -242,8 +242,7 @@ Partial Public Class Planning
                 Case wfEnumPlanningState.Planned
                     sDesc = "möglich"
             End Select
-            sDesc = gsTranslate(moClientInfo, sDesc)
-            Return sDesc
+            Return gsTranslate(moClientInfo, sDesc)
         End Get
     End Property
 
