@@ -202,7 +202,7 @@ Partial Public Class Functions
                 ' Labour positions (type 3) get their planned times and costs only when they enter
                 ' the start state. These are scaled by quantity per component base quantity; for
                 ' example, a quantity of 50 with a base of 10 gives a factor of 5.
-                If rsPos("ComponentPosTypeID").lValue = 3 And bIsStart Then
+                If rsPos("ComponentPosTypeID").lValue = wfEnumComponentPosTypes.wfComponentPosWorkProcess And bIsStart Then
                     gbCreateProductionOrderPositionTimes(oClientInfo, rsPos("ComponentPosID").lValue, lProductionOrderPosID, cQuantity / rsPos("ComponentBaseQuantity").cValue)
                     gbCreateProductionOrderPositionCosts(oClientInfo, rsPos("ComponentPosID").lValue, lProductionOrderPosID, cQuantity / rsPos("ComponentBaseQuantity").cValue)
                 End If

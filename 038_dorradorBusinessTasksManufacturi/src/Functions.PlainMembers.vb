@@ -278,7 +278,7 @@ EndOfFunction:
                 ' would drop it, but only if the sub-order is not dissolved, bComponentAsProduct
                 ' is set and the position type is 1.
                 If (lOnlyPosTypes = 0 Or lOnlyPosTypes = rsData.Fields("ComponentPosTypeID").lValue Or _
-                                                                (rsData.Fields("ReferenceProductionOrderID").lValue <> Nothing And Not bDisolveSubProductionOrders And bComponentAsProduct And rsData.Fields("ComponentPosTypeID").lValue = 1)) Then
+                                                                (rsData.Fields("ReferenceProductionOrderID").lValue <> Nothing And Not bDisolveSubProductionOrders And bComponentAsProduct And rsData.Fields("ComponentPosTypeID").lValue = wfEnumComponentPosTypes.wfComponentPosComponent)) Then
 
                     Dim oOrderMember As New Sys.Tools.DynamicObject
                     cTreeStateQuantity = gcGetDBValue(oClientInfo, "SUM(Quantity)", "tdProductionOrderPositionStates", "StateID=" & lReleasedStateID & " AND ProductionOrderPosID=" & rsData.Fields("ProductionOrderPosID").lValue)

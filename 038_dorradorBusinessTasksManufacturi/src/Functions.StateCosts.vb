@@ -137,7 +137,7 @@ Partial Public Class Functions
 
                         ' Type 1 children are costed without dissolving their own children. Every
                         ' other type dissolves further down.
-                        If rs.Fields("ComponentPosTypeID").lValue = 1 Then
+                        If rs.Fields("ComponentPosTypeID").lValue = wfEnumComponentPosTypes.wfComponentPosComponent Then
                             'Teilefertigungsauftrag
                             cCalcQuantity = cCalcQuantity + gcGetProductionOrderStateCosts(oClientInfo, lProductionOrderID, rs.Fields("ProductionOrderPosID").lValue, (cQuantity * rs.Fields("ComponentBaseQuantity").cValue), lPosTypeStateID, False)
                         Else
