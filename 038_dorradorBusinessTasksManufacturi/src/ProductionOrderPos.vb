@@ -381,7 +381,7 @@ MyEXITFUNCTION:
             If lProductionOrderPosID = 0 Then
                 ' For type 3 the ReferenceKeyID is a WorkProcessID, and the work center is
                 ' taken from that work process.
-                If oMember.lProp("ComponentPosTypeID") = 3 Then
+                If oMember.lProp("ComponentPosTypeID") = wfEnumComponentPosTypes.wfComponentPosWorkProcess Then
                     oMember.Prop("WorkcenterID") = DataMethods.glGetDBValue(oClientInfo, "WorkcenterID", "tdWorkProcesses", "WorkProcessID=" & oMember.lProp("ReferenceKeyID"))
                 End If
                 ' A PosIndex of 0 means none was set. The new index is the number of existing
@@ -547,7 +547,7 @@ MyEXITFUNCTION:
         sUniqueSerial = ""
 
         'Varianten Dialog aufrufen
-        If oMember.lProp("ComponentPosTypeID") = 1 Or oMember.lProp("ComponentPosTypeID") = 2 Then
+        If oMember.lProp("ComponentPosTypeID") = wfEnumComponentPosTypes.wfComponentPosComponent Or oMember.lProp("ComponentPosTypeID") = wfEnumComponentPosTypes.wfComponentPosMaterial Then
             'Produkte und ProductionOrders
             bCharge = DataMethods.gbDBExists(oClientInfo, "ProductID", _
                                               "tdProductDimensions pd INNER JOIN tdDimensions d ON pd.DimensionID=d.DimensionID INNER JOIN tdDimensionTypes dt ON d.DimensionType=dt.DimensionTypeID", _
