@@ -266,7 +266,7 @@ Partial Public Class Planning
                    " ToTime=" & DataTools.gsDateTime2Sql(ToDate) & _
                    " WHERE PlanningID=" & mlPlanningID
                         glDBExecute(moClientInfo, sSql)
-                    Case 2  'From To
+                    Case wfEnumPlanningDirection.FromTo  'From To
                         sSql = " UPDATE tdResourcePlanningAllocation " & _
                          " SET " & _
                          " FromTime=" & DataTools.gsDateTime2Sql(FromDate) & _
