@@ -630,11 +630,11 @@ Public Class Calendar
                                              "tdResourceAllocation", _
                                              msMainClause, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
-                Case 2
+                Case ToolFunctions.wfEnumAllocationPriority.High
                     Priority = ToolFunctions.wfEnumAllocationPriority.High
-                Case 1
+                Case ToolFunctions.wfEnumAllocationPriority.Middle
                     Priority = ToolFunctions.wfEnumAllocationPriority.Middle
-                Case 0
+                Case ToolFunctions.wfEnumAllocationPriority.Low
                     Priority = ToolFunctions.wfEnumAllocationPriority.Low
             End Select
 
