@@ -246,7 +246,7 @@ Partial Public Class ToolFunctions
                     ' Only before anything is allocated, and on the given date's day of month,
                     ' is the first slot clipped to start at the given time; a slot clipped to
                     ' zero length is removed.
-                    If CDec(lAmountSeconds) = CDec(0) And gdtTime(rsTimeLine("FromTime").dtValue) < gdtTime(dtCurrentDate) And dtDateGiven.Day = dtCurrentDate.Day Then
+                    If lAmountSeconds = 0 And gdtTime(rsTimeLine("FromTime").dtValue) < gdtTime(dtCurrentDate) And dtDateGiven.Day = dtCurrentDate.Day Then
                         rsTimeLine("FromTime").Value = gdtTime(dtCurrentDate)
                         If rsTimeLine("FromTime").dtValue = rsTimeLine("ToTime").dtValue Then
                             rsTimeLine.Delete()
