@@ -232,8 +232,8 @@ Public Class ProductionOrderEvents
                                             sMsg = gsTranslate(oClientInfo, "Für die Stückliste $1$: $2$ gibt es keine freigegebene Version.")
                                             Dim rs As Recordset = grsGetDBRecordset(oClientInfo, "ProductNumber, Matchcode", "tdProducts", "ProductID=" & oOrderPos.oMember.lProp("ProductID"))
                                             If rs.EOF = False Then
-                                                sMsg = StringFunctions.Replace(sMsg, "$1$", CStr(rs.Item("ProductNumber").sValue), True)
-                                                sMsg = StringFunctions.Replace(sMsg, "$2$", CStr(rs.Item("Matchcode").sValue), True)
+                                                sMsg = StringFunctions.Replace(sMsg, "$1$", rs.Item("ProductNumber").sValue, True)
+                                                sMsg = StringFunctions.Replace(sMsg, "$2$", rs.Item("Matchcode").sValue, True)
                                             End If
                                             Exit Sub
                                         End If
