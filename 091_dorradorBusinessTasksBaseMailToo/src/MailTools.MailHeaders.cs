@@ -24,19 +24,17 @@ namespace dorrador.BusinessTasks.Base.MailTools
 			// longer matches as a fixed table layout when the HTML is displayed. It runs before
 			// the emptiness check, so the HTML flag is set whether or not the replace hit
 			// anything.
-			sMailHTML = StringFunctions.Replace(sMailHTML, "TABLE-LAYOUT: fixed", "TABLE - LAYOUT: fixed",true);  // BugFix 5G18263, 9M1564284
+			sMailHTML = StringFunctions.Replace(sMailHTML, "TABLE-LAYOUT: fixed", "TABLE - LAYOUT: fixed",true);
 			if(sMailHTML.bIsNotNullOrEmpty())
 				bHTMLDefault = true;
 			
 			sMailText = oMail.sContentBody("text/plain");
-			// 6JT16589
 			if (sMailText.bIsNullOrEmpty() & bHTMLDefault)
 			{
 				sMailText = gsConvertMailText(sMailHTML, false);
 			}
 			else
 			{
-				// Bugfix 5G10838
 				// Falls TextBody enthalten ist, so behalten trotzdem die HTML als default behalten
 				sMailText = XmlFunctions.gsXMLEncode(sMailText);
 			}
@@ -755,7 +753,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
 			sLink += " style='width:15px;height:15px;' ";
 			sLink += (" onclick='mShowContext" + sType + "(" + sVal + "," + (DataTypeFunctions.glCInt(bWrite)).ToString() + "," + lType.ToString() + "); return false;' ");
 			sLink += ("><img src='" + oclientinfo.sWebPageRoot + "/images/button_menu.gif'></button>");
-			//6K11230 nur noch Addressbuch
+			//nur noch Addressbuch
 			bool bShowLink = bWrite || sType != "Unknown";
 			if (bShowLink)
 			{
