@@ -346,7 +346,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 			// Top-level call only (parent 0): clears all serial numbers, variants and combinations
 			// of the position in child-to-parent order before re-inserting, so nested calls never
 			// delete rows written earlier in the same save.
-			if (System.Convert.ToDouble("0") == lParentID)
+			if (0 == lParentID)
 			{
 				DataMethods2.glDBDelete(oClientInfo, "tdSalesOrderPosCombSerialNumbers", "OrderPosID=" + oSalesPos.oMember.get_lProp("OrderPosID").ToString());
 				DataMethods2.glDBDelete(oClientInfo, "tdSalesOrderPosCombVariants", "OrderPosID=" + oSalesPos.oMember.get_lProp("OrderPosID").ToString());
@@ -390,8 +390,8 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
 				// Variants are saved when either flag is non-zero, because serial numbers are
 				// stored per variant and need that loop even when HasVariants is 0.
-				if (System.Convert.ToDouble("0") != oSalesOrderPosComb.oMember.get_lProp("HasVariants") ||
-					System.Convert.ToDouble("0") != oSalesOrderPosComb.oMember.get_lProp("HasSerialNumbers"))
+				if (0 != oSalesOrderPosComb.oMember.get_lProp("HasVariants") ||
+					0 != oSalesOrderPosComb.oMember.get_lProp("HasSerialNumbers"))
 					mbSavePosCombVariants(oClientInfo, oSalesOrder, oSalesPos, oSalesOrderPosComb);
 			}
 
@@ -427,7 +427,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
 				// Serial numbers are only written when the position flags them; each entry is
 				// converted with glCInt and stored as IdentGroup.
-				if (System.Convert.ToDouble("0") != oSalesPos.oMember.get_lProp("HasSerialNumbers"))
+				if (0 != oSalesPos.oMember.get_lProp("HasSerialNumbers"))
 				{
 					foreach( object vvar in oSalesPosVar.SerialNumbers)
 					{
@@ -472,7 +472,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
 				// Serial numbers follow the combination's HasSerialNumbers flag, not the
 				// variant's, so every variant of a flagged combination writes its list.
-				if (System.Convert.ToDouble("0") != oSalesPosComb.oMember.get_lProp("HasSerialNumbers"))
+				if (0 != oSalesPosComb.oMember.get_lProp("HasSerialNumbers"))
 				{
 					foreach(object vvar in oSalesCombPosVar.SerialNumbers)
 					{
