@@ -181,7 +181,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                       // bReset records that the old movement is already gone, so the deletion
                       // branch later must not remove it a second time.
                       bReset = true;
-                      oSalesPos.oMember.set_Prop("StockPosID", (object)0);
+                      oSalesPos.oMember.set_Prop("StockPosID", 0);
                       // A zero quantity after removal means the line is fully reversed, so nothing
                       // new is booked.
                       if (oSalesPos.oMember.get_cProp("Quantity") == 0m)
@@ -249,9 +249,9 @@ namespace dorrador.BusinessTasks.Sales.Orders
                   if (oSalesPos.oMember.get_lProp("CustomizedStockMovementType") != 0)
                       dynamicObject.set_Prop("MovementType", oSalesPos.oMember.get_lProp("CustomizedStockMovementType"));
                   oParams = new DynamicObject();
-                  oParams.set_Prop("SalesOrder", (object)oSalesOrder);
-                  oParams.set_Prop("SalesPos", (object)oSalesPos);
-                  oParams.set_Prop("SessionPos", (object)oStockSessionPos);
+                  oParams.set_Prop("SalesOrder", oSalesOrder);
+                  oParams.set_Prop("SalesPos", oSalesPos);
+                  oParams.set_Prop("SessionPos", oStockSessionPos);
                   // Handlers may set Return to cancel the default booking. The method then returns
                   // ReturnValue without touching stock.
                   SysEvents.gbRaiseBeforeEventObject(oClientInfo, "SalesOrders", "SavePositionStock", "", oParams);
@@ -269,7 +269,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                       else
                           bResult = oStockSessionPos.bRemovePositionDirect(oClientInfo);
                       if (bResult)
-                          oSalesPos.oMember.set_Prop("StockPosID", (object)0);
+                          oSalesPos.oMember.set_Prop("StockPosID", 0);
                   }
                   else
                   {
@@ -278,7 +278,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                       // even if the save reported a failure.
                       if (oStockSessionPos.oProperties.get_lProp("PosID") != 0)
                       {
-                          oSalesPos.oMember.set_Prop("StockPosID", (object)oStockSessionPos.oProperties.get_lProp("PosID"));
+                          oSalesPos.oMember.set_Prop("StockPosID", oStockSessionPos.oProperties.get_lProp("PosID"));
                           bool bFromStock = DataMethods.gbGetDBValue(oClientInfo, "SalesValuationPriceFromStock", "tdProducts", "ProductID=" + oSalesPos.oMember.get_lProp("ProductID").ToString(), false, PublicEnums.wfEnumDataSources.wfDataSourceData);
                           // With valuation price from stock, the price actually booked on the
                           // movement is converted back to the line's unit and internal revenue is
