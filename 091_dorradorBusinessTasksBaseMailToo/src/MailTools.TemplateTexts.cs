@@ -503,7 +503,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
 			int lMyAddressID = 0;
 			int lMyContactID = 0;
 			string sMyMailAddress = string.Empty;
-			if ((object)oAddressTo != null)
+			if (oAddressTo != null)
 			{
 				lMyAddressID = oAddressTo.lAddressID;
 				sMyMailAddress = oAddressTo.sEMail;
@@ -570,9 +570,9 @@ namespace dorrador.BusinessTasks.Base.MailTools
 
 			// Null collections are created, so callers may pass null. Only valid addresses are
 			// added, and address types other than 1, 2 and 3 are dropped.
-			if ((object)colTo == null) colTo = new Collection();
-			if ((object)colCC == null) colCC = new Collection();
-			if ((object)colBCC == null) colBCC = new Collection();
+			if (colTo == null) colTo = new Collection();
+			if (colCC == null) colCC = new Collection();
+			if (colBCC == null) colBCC = new Collection();
 
 			dorrador.Sys.Email.EMailAddress oAddress;
 
