@@ -73,50 +73,50 @@ namespace dorrador.BusinessTasks.Sales.Orders
                   if (oSalesPos.oMember.get_lProp("PosDeleted") != 0 && oSalesPos.oMember.get_lProp("StockPosID") == 0)
                       return bReturnn;
                   oStockSessionPos = new StockSessionPos();
-                  DynamicObject dynamicObject = oStockSessionPos.oProperties;
-                  dynamicObject.set_Prop("PosID", oSalesPos.oMember.get_lProp("StockPosID"));
-                  dynamicObject.set_Prop("SessionID", oSalesOrder.oMember.get_lProp("StockSessionID"));
+                  DynamicObject oStockPosProps = oStockSessionPos.oProperties;
+                  oStockPosProps.set_Prop("PosID", oSalesPos.oMember.get_lProp("StockPosID"));
+                  oStockPosProps.set_Prop("SessionID", oSalesOrder.oMember.get_lProp("StockSessionID"));
                   // The division comes either from the current session or from the order,
                   // depending on the general property.
                   if (GeneralProperties.gbGetGeneralPropertyCache(oClientInfo, "OrderStockBooking_UseSessionDivision", false))
-                      dynamicObject.set_Prop("DivisionNr", oClientInfo.oClientProperties.lDivisionNr);
+                      oStockPosProps.set_Prop("DivisionNr", oClientInfo.oClientProperties.lDivisionNr);
                   else
-                      dynamicObject.set_Prop("DivisionNr", oSalesOrder.oMember.get_lProp("DivisionNr"));
-                  dynamicObject.set_Prop("ProductID", oSalesPos.oMember.get_lProp("ProductID"));
-                  dynamicObject.set_Prop("Quantity", oSalesPos.oMember.get_cProp("Quantity"));
-                  dynamicObject.set_Prop("Unit", oSalesPos.oMember.get_sProp("Unit"));
-                  dynamicObject.set_Prop("EditDate", oClientInfo.oClientProperties.dtBookingDate);
-                  dynamicObject.set_Prop("MovementDate", oSalesOrder.oMember.get_dtProp("BookingDate"));
-                  dynamicObject.set_Prop("ReferenceInfo", oSalesOrder.lOrderID);
-                  dynamicObject.set_Prop("ReferenceEntity", "SalesOrders");
-                  dynamicObject.set_Prop("PosState", 0);
-                  dynamicObject.set_Prop("ReservationPosID", oSalesPos.oMember.get_lProp("ReservationPosID"));
-                  dynamicObject.set_Prop("SourceWarehouseID", oSalesPos.oMember.get_lProp("WarehouseID"));
-                  dynamicObject.set_Prop("TargetWarehouseID", oSalesPos.oMember.get_lProp("WarehouseID"));
+                      oStockPosProps.set_Prop("DivisionNr", oSalesOrder.oMember.get_lProp("DivisionNr"));
+                  oStockPosProps.set_Prop("ProductID", oSalesPos.oMember.get_lProp("ProductID"));
+                  oStockPosProps.set_Prop("Quantity", oSalesPos.oMember.get_cProp("Quantity"));
+                  oStockPosProps.set_Prop("Unit", oSalesPos.oMember.get_sProp("Unit"));
+                  oStockPosProps.set_Prop("EditDate", oClientInfo.oClientProperties.dtBookingDate);
+                  oStockPosProps.set_Prop("MovementDate", oSalesOrder.oMember.get_dtProp("BookingDate"));
+                  oStockPosProps.set_Prop("ReferenceInfo", oSalesOrder.lOrderID);
+                  oStockPosProps.set_Prop("ReferenceEntity", "SalesOrders");
+                  oStockPosProps.set_Prop("PosState", 0);
+                  oStockPosProps.set_Prop("ReservationPosID", oSalesPos.oMember.get_lProp("ReservationPosID"));
+                  oStockPosProps.set_Prop("SourceWarehouseID", oSalesPos.oMember.get_lProp("WarehouseID"));
+                  oStockPosProps.set_Prop("TargetWarehouseID", oSalesPos.oMember.get_lProp("WarehouseID"));
                   // For consignment orders the consignment store replaces the line warehouse,
                   // except when the absolute stock factor is 2. In that case it becomes the
                   // counterpart of a transfer further down.
                   if (oSalesOrder.oMember.get_lProp("ConsignmentWarehouse") != 0 && DataTypeFunctions.Abs((decimal)oType.lWarehouseStock) != 2m)
                   {
-                      dynamicObject.set_Prop("SourceWarehouseID", oSalesOrder.oMember.get_lProp("ConsignmentWarehouse"));
-                      dynamicObject.set_Prop("TargetWarehouseID", oSalesOrder.oMember.get_lProp("ConsignmentWarehouse"));
+                      oStockPosProps.set_Prop("SourceWarehouseID", oSalesOrder.oMember.get_lProp("ConsignmentWarehouse"));
+                      oStockPosProps.set_Prop("TargetWarehouseID", oSalesOrder.oMember.get_lProp("ConsignmentWarehouse"));
                   }
                   if (GeneralProperties.gbGetGeneralPropertyCache(oClientInfo, "OrderStockBooking_UseDeliveryDate", false))
-                      dynamicObject.set_Prop("MovementDate", oSalesPos.oMember.get_dtProp("DeliveryDate"));
+                      oStockPosProps.set_Prop("MovementDate", oSalesPos.oMember.get_dtProp("DeliveryDate"));
                   // A consumption quantity overrides the sales quantity and unit. A single variant
                   // is kept in step so that its quantity matches the booked quantity.
                   if (oSalesPos.oMember.get_cProp("ConsumptionQuantity") != 0m)
                   {
-                      dynamicObject.set_Prop("Quantity", oSalesPos.oMember.get_cProp("ConsumptionQuantity"));
-                      dynamicObject.set_Prop("Unit", oSalesPos.oMember.get_sProp("ConsumptionUnit"));
+                      oStockPosProps.set_Prop("Quantity", oSalesPos.oMember.get_cProp("ConsumptionQuantity"));
+                      oStockPosProps.set_Prop("Unit", oSalesPos.oMember.get_sProp("ConsumptionUnit"));
                       if (oSalesPos.Variants.Count() == 1)
                       {
                           oPosVar = (SalesOrderPosVar)oSalesPos.Variants[0];
-                          oPosVar.oMember.set_Prop("Quantity", dynamicObject.get_cProp("Quantity", 0m));
+                          oPosVar.oMember.set_Prop("Quantity", oStockPosProps.get_cProp("Quantity", 0m));
                       }
                   }
                   if (oSalesPos.oMember.get_lProp("StockInfoID") != 0)
-                      dynamicObject.set_Prop("StockInfoID", oSalesPos.oMember.get_lProp("StockInfoID"));
+                      oStockPosProps.set_Prop("StockInfoID", oSalesPos.oMember.get_lProp("StockInfoID"));
                   // bReturn means "remove the existing movement first". In warning mode this
                   // always happens. Otherwise it happens when the sign changed between the
                   // previously booked quantity and the current one, e.g. 0 or positive now versus
@@ -191,17 +191,17 @@ namespace dorrador.BusinessTasks.Sales.Orders
                       }
                       // PosID 0 makes the save below create a new movement instead of updating the
                       // removed one.
-                      dynamicObject.set_Prop("PosID", 0);
-                      dynamicObject.set_Prop("PosState", 0);
+                      oStockPosProps.set_Prop("PosID", 0);
+                      oStockPosProps.set_Prop("PosState", 0);
                   }
 
                   // A negative stock factor books into stock. A negative quantity is booked as its
                   // absolute value in the opposite direction, e.g. factor -1 with quantity -5
                   // gives an outgoing movement of 5.
                   bool bInWarehouse = oType.lWarehouseStock < 0;
-                  if (dynamicObject.get_cProp("Quantity", 0m) < 0m)
+                  if (oStockPosProps.get_cProp("Quantity", 0m) < 0m)
                   {
-                      dynamicObject.set_Prop("Quantity", -dynamicObject.get_cProp("Quantity", 0m));
+                      oStockPosProps.set_Prop("Quantity", -oStockPosProps.get_cProp("Quantity", 0m));
                       bInWarehouse = !bInWarehouse;
                   }
                   // Absolute factor 2 is a transfer (movement type 2) with the consignment store
@@ -211,43 +211,43 @@ namespace dorrador.BusinessTasks.Sales.Orders
                   {
                       if (DataTypeFunctions.Abs((decimal)oType.lWarehouseStock) != 2m)
                       {
-                          dynamicObject.set_Prop("MovementType", 13);
-                          dynamicObject.set_Prop("TargetWarehouseID", 0);
+                          oStockPosProps.set_Prop("MovementType", 13);
+                          oStockPosProps.set_Prop("TargetWarehouseID", 0);
                       }
                       else
                       {
-                          dynamicObject.set_Prop("MovementType", 2);
-                          dynamicObject.set_Prop("TargetWarehouseID", oSalesOrder.oMember.get_lProp("ConsignmentWarehouse"));
+                          oStockPosProps.set_Prop("MovementType", 2);
+                          oStockPosProps.set_Prop("TargetWarehouseID", oSalesOrder.oMember.get_lProp("ConsignmentWarehouse"));
                       }
                   }
                   else
                   {
                       if (DataTypeFunctions.Abs((decimal)oType.lWarehouseStock) != 2m)
                       {
-                          dynamicObject.set_Prop("MovementType", 14);
-                          dynamicObject.set_Prop("SourceWarehouseID", 0);
+                          oStockPosProps.set_Prop("MovementType", 14);
+                          oStockPosProps.set_Prop("SourceWarehouseID", 0);
                       }
                       else
                       {
-                          dynamicObject.set_Prop("MovementType", 2);
-                          dynamicObject.set_Prop("SourceWarehouseID", oSalesOrder.oMember.get_lProp("ConsignmentWarehouse"));
+                          oStockPosProps.set_Prop("MovementType", 2);
+                          oStockPosProps.set_Prop("SourceWarehouseID", oSalesOrder.oMember.get_lProp("ConsignmentWarehouse"));
                       }
                       // The valuation price is per base unit. It is scaled to the booked unit by
                       // the consumption conversion first, then the unit conversion. For example,
                       // price 2.50 with conversion 12 gives 30.00.
                       if (oSalesPos.oMember.get_cProp("ConsumptionConversion") != 0m)
-                          dynamicObject.set_Prop("Price", oSalesPos.oMember.get_cProp("ValuationPrice") * oSalesPos.oMember.get_cProp("ConsumptionConversion"));
+                          oStockPosProps.set_Prop("Price", oSalesPos.oMember.get_cProp("ValuationPrice") * oSalesPos.oMember.get_cProp("ConsumptionConversion"));
                       else if (oSalesPos.oMember.get_cProp("UnitConversion") != 0m)
-                          dynamicObject.set_Prop("Price", oSalesPos.oMember.get_cProp("ValuationPrice") * oSalesPos.oMember.get_cProp("UnitConversion"));
+                          oStockPosProps.set_Prop("Price", oSalesPos.oMember.get_cProp("ValuationPrice") * oSalesPos.oMember.get_cProp("UnitConversion"));
                       else
-                          dynamicObject.set_Prop("Price", oSalesPos.oMember.get_cProp("ValuationPrice"));
+                          oStockPosProps.set_Prop("Price", oSalesPos.oMember.get_cProp("ValuationPrice"));
                   }
                   if (oSalesPos.oMember.get_lProp("HasVariants") != 0 || oSalesPos.oMember.get_lProp("HasSerialNumbers") != 0)
-                      dynamicObject.set_Prop("ProductInfo", SalesOrderPosTools.gsGetStockVariantXml(oClientInfo, oSalesOrder, oSalesPos, true));
+                      oStockPosProps.set_Prop("ProductInfo", SalesOrderPosTools.gsGetStockVariantXml(oClientInfo, oSalesOrder, oSalesPos, true));
                   // A customised movement type on the line always wins over the direction computed
                   // above.
                   if (oSalesPos.oMember.get_lProp("CustomizedStockMovementType") != 0)
-                      dynamicObject.set_Prop("MovementType", oSalesPos.oMember.get_lProp("CustomizedStockMovementType"));
+                      oStockPosProps.set_Prop("MovementType", oSalesPos.oMember.get_lProp("CustomizedStockMovementType"));
                   oParams = new DynamicObject();
                   oParams.set_Prop("SalesOrder", oSalesOrder);
                   oParams.set_Prop("SalesPos", oSalesPos);
