@@ -36,12 +36,11 @@ namespace dorrador.BusinessTasks.Sales.Orders
               decimal cValue;
               int lResult;
               bool bResult;
-              bool bReturnn = true;
               int lPosType = oSalesPos.oMember.get_lProp("PosType");
               // A warehouse stock factor of zero means this order type does not touch stock, and
               // only position type 1 is booked. Everything else succeeds without a movement.
               if (oType.lWarehouseStock == 0 || lPosType != 1)
-                  return bReturnn;
+                  return true;
               // The product type is refreshed from the product record so the IsStock check below
               // uses the current value, not whatever was stored on the line.
               oSalesPos.oMember.set_Prop("ProductType", DataMethods.glGetDBValue(oClientInfo, "ProductType", "tdProducts", "ProductID=" + oSalesPos.oMember.get_lProp("ProductID").ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData));
@@ -54,11 +53,11 @@ namespace dorrador.BusinessTasks.Sales.Orders
               }
               bResult = true;
               if (DataTypeFunctions.glCInt(DataMethods.gsGetDBValueCache(oClientInfo, "IsStock", "tdProductTypes", "ProductTypeID=" + oSalesPos.oMember.get_lProp("ProductType").ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData)) == 0)
-                  return bReturnn;
+                  return true;
               // A line whose current and previously booked quantities are both zero has nothing to
               // book or reverse.
               if (oSalesPos.oMember.get_cProp("Quantity") == 0m && oSalesPos.oMember.get_cProp("MainPosQuantity") == 0m)
-                  return bReturnn;
+                  return true;
               if (Editions.gbCheckDBEditions(oClientInfo, "WWS,KFM"))
               {
                   // Only when no reservation is set yet: the oldest open reservation for this
@@ -71,7 +70,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                       oSalesPos.oMember.set_Prop("StockPosID", 0);
                   // A deleted line that was never booked needs no reversal.
                   if (oSalesPos.oMember.get_lProp("PosDeleted") != 0 && oSalesPos.oMember.get_lProp("StockPosID") == 0)
-                      return bReturnn;
+                      return true;
                   oStockSessionPos = new StockSessionPos();
                   DynamicObject oStockPosProps = oStockSessionPos.oProperties;
                   oStockPosProps.set_Prop("PosID", oSalesPos.oMember.get_lProp("StockPosID"));
@@ -167,7 +166,6 @@ namespace dorrador.BusinessTasks.Sales.Orders
                       bResult = oStockSessionPos.bRemovePositionDirect(oClientInfo);
                       if (!bResult)
                       {
-                          bReturnn = false;
                           string text = Dictionary.gsTranslate(oClientInfo, "Position $1 ( $2, $3 ):");
                           text = StringFunctions.Replace(text, "$1", oSalesPos.oMember.get_sProp("PosNumber"), true);
                           text = StringFunctions.Replace(text, "$2", oSalesPos.oMember.get_sProp("ProductNumber"), true);
@@ -176,7 +174,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                               oSalesOrder.oMember.set_Prop("Message", oSalesOrder.oMember.get_sProp("Message") + text + " " + oClientInfo.oErrors.oItem(0).sText + "\\n");
                           else
                               oSalesOrder.oMember.set_Prop("Message", oSalesOrder.oMember.get_sProp("Message") + text + " " + Dictionary.gsTranslate(oClientInfo, "Fehler bei Lagerbuchung") + "\\n");
-                          return bReturnn;
+                          return false;
                       }
                       // bReset records that the old movement is already gone, so the deletion
                       // branch later must not remove it a second time.
@@ -186,8 +184,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                       // new is booked.
                       if (oSalesPos.oMember.get_cProp("Quantity") == 0m)
                       {
-                          bReturnn = true;
-                          return bReturnn;
+                          return true;
                       }
                       // PosID 0 makes the save below create a new movement instead of updating the
                       // removed one.
@@ -326,15 +323,13 @@ namespace dorrador.BusinessTasks.Sales.Orders
                           oSalesOrder.oMember.set_Prop("Message", oSalesOrder.oMember.get_sProp("Message", "") + text + " " + oClientInfo.oErrors.oItem(0).sText + "\\n");
                       else
                           oSalesOrder.oMember.set_Prop("Message", oSalesOrder.oMember.get_sProp("Message", "") + text + " " + Dictionary.gsTranslate(oClientInfo, "Fehler bei Lagerbuchung") + "\\n");
-                      bReturnn = false;
-                      return bReturnn;
+                      return false;
                   }
                   // Marketing score is added only after a successful booking, under score type 6
                   // for this order line.
                   if (oSalesPos.oMember.get_cProp("MarketingScore") != 0m)
                       MarketingScore.glAddScoreValue(oClientInfo, oSalesOrder.oMember.get_lProp("AddressID"), oSalesOrder.oMember.get_lProp("ContactID"), 6, oSalesPos.oMember.get_lProp("OrderPosID"), oSalesPos.oMember.get_cProp("MarketingScore"), true);
-                  bReturnn = bResult;
-                  return bReturnn;
+                  return bResult;
               }
               // Editions without warehouse movements change the product's Stock column directly by
               // the delta against the previously booked quantity, signed by the stock factor. For
@@ -361,8 +356,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                       oSalesOrder.oMember.set_Prop("Message", oSalesOrder.oMember.get_sProp("Message") + text2 + "\\n");
                   }
               }
-              bReturnn = bResult;
-              return bReturnn;
+              return bResult;
               }
               catch (Exception ex)
               {
