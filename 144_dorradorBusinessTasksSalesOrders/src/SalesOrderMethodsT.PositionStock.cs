@@ -48,8 +48,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
               // which books their components.
               if (oSalesPos.oMember.get_lProp("CombinationsMark") == 1)
               {
-                  bool mbSavePositionStockComb = SalesOrderMethodsT.mbSavePositionStockComb(oClientInfo, oSalesOrder, oSalesPos, oType, oSalesPos.Combinations);
-                  return mbSavePositionStockComb;
+                  return SalesOrderMethodsT.mbSavePositionStockComb(oClientInfo, oSalesOrder, oSalesPos, oType, oSalesPos.Combinations);
               }
               bResult = true;
               if (DataTypeFunctions.glCInt(DataMethods.gsGetDBValueCache(oClientInfo, "IsStock", "tdProductTypes", "ProductTypeID=" + oSalesPos.oMember.get_lProp("ProductType").ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData)) == 0)
