@@ -165,14 +165,14 @@ namespace dorrador.BusinessTasks.Sales.Orders
                       bResult = oStockSessionPos.bRemovePositionDirect(oClientInfo);
                       if (!bResult)
                       {
-                          string text = Dictionary.gsTranslate(oClientInfo, "Position $1 ( $2, $3 ):");
-                          text = StringFunctions.Replace(text, "$1", oSalesPos.oMember.get_sProp("PosNumber"), true);
-                          text = StringFunctions.Replace(text, "$2", oSalesPos.oMember.get_sProp("ProductNumber"), true);
-                          text = StringFunctions.Replace(text, "$3", StringFunctions.Replace(oSalesPos.oMember.get_sProp("Name1", ""), "'", "\\'", true), true);
+                          string sMsg = Dictionary.gsTranslate(oClientInfo, "Position $1 ( $2, $3 ):");
+                          sMsg = StringFunctions.Replace(sMsg, "$1", oSalesPos.oMember.get_sProp("PosNumber"), true);
+                          sMsg = StringFunctions.Replace(sMsg, "$2", oSalesPos.oMember.get_sProp("ProductNumber"), true);
+                          sMsg = StringFunctions.Replace(sMsg, "$3", StringFunctions.Replace(oSalesPos.oMember.get_sProp("Name1", ""), "'", "\\'", true), true);
                           if (oClientInfo.oErrors.lCount() > 0)
-                              oSalesOrder.oMember.set_Prop("Message", oSalesOrder.oMember.get_sProp("Message") + text + " " + oClientInfo.oErrors.oItem(0).sText + "\\n");
+                              oSalesOrder.oMember.set_Prop("Message", oSalesOrder.oMember.get_sProp("Message") + sMsg + " " + oClientInfo.oErrors.oItem(0).sText + "\\n");
                           else
-                              oSalesOrder.oMember.set_Prop("Message", oSalesOrder.oMember.get_sProp("Message") + text + " " + Dictionary.gsTranslate(oClientInfo, "Fehler bei Lagerbuchung") + "\\n");
+                              oSalesOrder.oMember.set_Prop("Message", oSalesOrder.oMember.get_sProp("Message") + sMsg + " " + Dictionary.gsTranslate(oClientInfo, "Fehler bei Lagerbuchung") + "\\n");
                           return false;
                       }
                       // bReset records that the old movement is already gone, so the deletion
@@ -284,11 +284,11 @@ namespace dorrador.BusinessTasks.Sales.Orders
                           {
                               if (lProcessMode == StockMovement.PublicEnums.wfEnumStockProcessModes.ProcessWarnings)
                               {
-                                  string text = Dictionary.gsTranslate(oClientInfo, "Pos $1: Beim Artikel $2 $3 wurde die Option \"Roherlösermittlung auf Basis Lagerwert\" gesetzt. Diese kann nicht in Verbindung mit der Grundlagenoption \"Belege trotz Warnungen speichern\" verwendet werden. Bitte ändern Sie eine der beiden Optionen.");
-                                  text = StringFunctions.Replace(text, "$1", oSalesPos.oMember.get_sProp("PosNumber"), true);
-                                  text = StringFunctions.Replace(text, "$2", oSalesPos.oMember.get_sProp("ProductNumber"), true);
-                                  text = StringFunctions.Replace(text, "$3", StringFunctions.Replace(oSalesPos.oMember.get_sProp("Name1", ""), "'", "\\'", true), true);
-                                  oSalesOrder.oMember.set_Prop("Message", oSalesOrder.oMember.get_sProp("Message") + text);
+                                  string sMsg = Dictionary.gsTranslate(oClientInfo, "Pos $1: Beim Artikel $2 $3 wurde die Option \"Roherlösermittlung auf Basis Lagerwert\" gesetzt. Diese kann nicht in Verbindung mit der Grundlagenoption \"Belege trotz Warnungen speichern\" verwendet werden. Bitte ändern Sie eine der beiden Optionen.");
+                                  sMsg = StringFunctions.Replace(sMsg, "$1", oSalesPos.oMember.get_sProp("PosNumber"), true);
+                                  sMsg = StringFunctions.Replace(sMsg, "$2", oSalesPos.oMember.get_sProp("ProductNumber"), true);
+                                  sMsg = StringFunctions.Replace(sMsg, "$3", StringFunctions.Replace(oSalesPos.oMember.get_sProp("Name1", ""), "'", "\\'", true), true);
+                                  oSalesOrder.oMember.set_Prop("Message", oSalesOrder.oMember.get_sProp("Message") + sMsg);
                                   return false;
                               }
 
@@ -314,14 +314,14 @@ namespace dorrador.BusinessTasks.Sales.Orders
                   }
                   if (!bResult)
                   {
-                      string text = Dictionary.gsTranslate(oClientInfo, "Position $1 ( $2, $3 ):");
-                      text = StringFunctions.Replace(text, "$1", oSalesPos.oMember.get_sProp("PosNumber", ""), true);
-                      text = StringFunctions.Replace(text, "$2", oSalesPos.oMember.get_sProp("ProductNumber", ""), true);
-                      text = StringFunctions.Replace(text, "$3", StringFunctions.Replace(oSalesPos.oMember.get_sProp("Name1", ""), "'", "\\'", true), true);
+                      string sMsg = Dictionary.gsTranslate(oClientInfo, "Position $1 ( $2, $3 ):");
+                      sMsg = StringFunctions.Replace(sMsg, "$1", oSalesPos.oMember.get_sProp("PosNumber", ""), true);
+                      sMsg = StringFunctions.Replace(sMsg, "$2", oSalesPos.oMember.get_sProp("ProductNumber", ""), true);
+                      sMsg = StringFunctions.Replace(sMsg, "$3", StringFunctions.Replace(oSalesPos.oMember.get_sProp("Name1", ""), "'", "\\'", true), true);
                       if (oClientInfo.oErrors.lCount() > 0)
-                          oSalesOrder.oMember.set_Prop("Message", oSalesOrder.oMember.get_sProp("Message", "") + text + " " + oClientInfo.oErrors.oItem(0).sText + "\\n");
+                          oSalesOrder.oMember.set_Prop("Message", oSalesOrder.oMember.get_sProp("Message", "") + sMsg + " " + oClientInfo.oErrors.oItem(0).sText + "\\n");
                       else
-                          oSalesOrder.oMember.set_Prop("Message", oSalesOrder.oMember.get_sProp("Message", "") + text + " " + Dictionary.gsTranslate(oClientInfo, "Fehler bei Lagerbuchung") + "\\n");
+                          oSalesOrder.oMember.set_Prop("Message", oSalesOrder.oMember.get_sProp("Message", "") + sMsg + " " + Dictionary.gsTranslate(oClientInfo, "Fehler bei Lagerbuchung") + "\\n");
                       return false;
                   }
                   // Marketing score is added only after a successful booking, under score type 6
@@ -341,18 +341,18 @@ namespace dorrador.BusinessTasks.Sales.Orders
                   else
                       cValue = oSalesPos.oMember.get_cProp("BaseQuantity") - oSalesPos.oMember.get_cProp("MainPosQuantity");
                   cValue = (decimal)oType.lWarehouseStock * cValue;
-                  string text = "Stock = Stock + " + DataTypeFunctions.Str(cValue);
-                  bResult = DataMethods2.glDBUpdate(oClientInfo, "tdProducts", text, "ProductID=" + oSalesPos.oMember.get_lProp("ProductID").ToString()) != 0;
+                  string sStockUpdate = "Stock = Stock + " + DataTypeFunctions.Str(cValue);
+                  bResult = DataMethods2.glDBUpdate(oClientInfo, "tdProducts", sStockUpdate, "ProductID=" + oSalesPos.oMember.get_lProp("ProductID").ToString()) != 0;
                   // Only outgoing order types warn, and only when the Sales_StockWarning property
                   // is set and the stock has dropped below its notification level. The warning is
                   // appended but does not fail the save.
                   if (oType.lWarehouseStock < 0 && GeneralProperties.glGetGeneralProperty(oClientInfo, "Sales_StockWarning", 0, 0, 0) != 0 && 0m > DataMethods.gcGetDBValue(oClientInfo, "Stock-StockNotification", "tdProducts", "ProductID=" + oSalesPos.oMember.get_lProp("ProductID").ToString(), 0m, PublicEnums.wfEnumDataSources.wfDataSourceData))
                   {
-                      string text2 = Dictionary.gsTranslate(oClientInfo, "Position $1 ( $2, $3 ): Meldebestand unterschritten");
-                      text2 = StringFunctions.Replace(text2, "$1", DataTypeFunctions.gsCStr(oSalesPos.oMember.get_lProp("PosNumber")), true);
-                      text2 = StringFunctions.Replace(text2, "$2", oSalesPos.oMember.get_sProp("ProductNumber"), true);
-                      text2 = StringFunctions.Replace(text2, "$3", StringFunctions.Replace(oSalesPos.oMember.get_sProp("Name1", ""), "'", "\\'", true), true);
-                      oSalesOrder.oMember.set_Prop("Message", oSalesOrder.oMember.get_sProp("Message") + text2 + "\\n");
+                      string sMsg = Dictionary.gsTranslate(oClientInfo, "Position $1 ( $2, $3 ): Meldebestand unterschritten");
+                      sMsg = StringFunctions.Replace(sMsg, "$1", DataTypeFunctions.gsCStr(oSalesPos.oMember.get_lProp("PosNumber")), true);
+                      sMsg = StringFunctions.Replace(sMsg, "$2", oSalesPos.oMember.get_sProp("ProductNumber"), true);
+                      sMsg = StringFunctions.Replace(sMsg, "$3", StringFunctions.Replace(oSalesPos.oMember.get_sProp("Name1", ""), "'", "\\'", true), true);
+                      oSalesOrder.oMember.set_Prop("Message", oSalesOrder.oMember.get_sProp("Message") + sMsg + "\\n");
                   }
               }
               return bResult;
