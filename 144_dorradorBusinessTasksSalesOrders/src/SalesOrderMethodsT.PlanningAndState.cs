@@ -48,7 +48,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 bIsCompleted = oSalesPos.oMember.get_bProp("PosCompleted", false) || oSalesOrder.oMember.get_bProp("OrderCompleted", false) || oSalesPos.oMember.get_bProp("PosCompleted1", false) || oSalesOrder.oMember.get_bProp("OrderCompleted1", false);
                 if (bDeleted) bIsCompleted = false;
                 lPosType = oSalesPos.oMember.get_lProp("PosType", 0);
-                if (lPosType != 1 && lPosType != 2) return true;
+                if (lPosType != (int)PublicEnums.wfEnumSalesPosTypes.wfSalesPosTypeProduct && lPosType != (int)PublicEnums.wfEnumSalesPosTypes.wfSalesPosTypeManual) return true;
 
                 // A deleted line, or an order whose manual state has ProductPlanningLock set, adds
                 // nothing of its own. The other lines on the same main position are still summed

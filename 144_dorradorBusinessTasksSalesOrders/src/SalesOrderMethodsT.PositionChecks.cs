@@ -42,7 +42,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 if (!blnEmpty)
                 {
                     // Only positions of type 1 are checked; every other position type is skipped.
-                    if (oSalesOrderPos.oMember.get_lProp("PosType", 0) != 1) blnEmpty = true;
+                    if (oSalesOrderPos.oMember.get_lProp("PosType", 0) != (int)PublicEnums.wfEnumSalesPosTypes.wfSalesPosTypeProduct) blnEmpty = true;
                 }
 
                 if (!blnEmpty)

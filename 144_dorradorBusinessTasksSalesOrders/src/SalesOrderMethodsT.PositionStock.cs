@@ -39,7 +39,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
               int lPosType = oSalesPos.oMember.get_lProp("PosType");
               // A warehouse stock factor of zero means this order type does not touch stock, and
               // only position type 1 is booked. Everything else succeeds without a movement.
-              if (oType.lWarehouseStock == 0 || lPosType != 1)
+              if (oType.lWarehouseStock == 0 || lPosType != (int)PublicEnums.wfEnumSalesPosTypes.wfSalesPosTypeProduct)
                   return true;
               // The product type is refreshed from the product record so the IsStock check below
               // uses the current value, not whatever was stored on the line.
