@@ -626,7 +626,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 			oStockSessionProperties.set_Prop("DivisionNr", oSalesOrder.oMember.get_lProp("DivisionNr"));
 			// The movement type depends on the sign of lWarehouseStock: 14 when positive, 13 when
 			// negative.
-			oStockSessionProperties.set_Prop("MovementType", BasicFunctions.IIf(oType.lWarehouseStock > 0, 14, 13));
+			oStockSessionProperties.set_Prop("MovementType", BasicFunctions.IIf(oType.lWarehouseStock > 0, (int)dorrador.BusinessTasks.Stock.StockMovement.PublicEnums.wfEnumStockMovementTypes.wfMovementTypeLeafin, (int)dorrador.BusinessTasks.Stock.StockMovement.PublicEnums.wfEnumStockMovementTypes.wfMovementTypeInward));
 			oStockSessionProperties.set_Prop("ProcessMode", BasicFunctions.IIf(oSalesOrder.oMember.get_bProp("mbSaveOnWarning"), 1, 0));
 			oStockSessionProperties.set_Prop("ReadOnly", -1);
 

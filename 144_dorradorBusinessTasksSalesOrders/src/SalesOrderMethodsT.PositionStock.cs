@@ -207,12 +207,12 @@ namespace dorrador.BusinessTasks.Sales.Orders
                   {
                       if (DataTypeFunctions.Abs((decimal)oType.lWarehouseStock) != 2m)
                       {
-                          oStockPosProps.set_Prop("MovementType", 13);
+                          oStockPosProps.set_Prop("MovementType", (int)StockMovement.PublicEnums.wfEnumStockMovementTypes.wfMovementTypeInward);
                           oStockPosProps.set_Prop("TargetWarehouseID", 0);
                       }
                       else
                       {
-                          oStockPosProps.set_Prop("MovementType", 2);
+                          oStockPosProps.set_Prop("MovementType", (int)StockMovement.PublicEnums.wfEnumStockMovementTypes.wfMovementTypeTransfer);
                           oStockPosProps.set_Prop("TargetWarehouseID", oSalesOrder.oMember.get_lProp("ConsignmentWarehouse"));
                       }
                   }
@@ -220,12 +220,12 @@ namespace dorrador.BusinessTasks.Sales.Orders
                   {
                       if (DataTypeFunctions.Abs((decimal)oType.lWarehouseStock) != 2m)
                       {
-                          oStockPosProps.set_Prop("MovementType", 14);
+                          oStockPosProps.set_Prop("MovementType", (int)StockMovement.PublicEnums.wfEnumStockMovementTypes.wfMovementTypeLeafin);
                           oStockPosProps.set_Prop("SourceWarehouseID", 0);
                       }
                       else
                       {
-                          oStockPosProps.set_Prop("MovementType", 2);
+                          oStockPosProps.set_Prop("MovementType", (int)StockMovement.PublicEnums.wfEnumStockMovementTypes.wfMovementTypeTransfer);
                           oStockPosProps.set_Prop("SourceWarehouseID", oSalesOrder.oMember.get_lProp("ConsignmentWarehouse"));
                       }
                       // The valuation price is per base unit. It is scaled to the booked unit by
