@@ -138,19 +138,19 @@ Partial Public Class StockVariant
                                                 Select Case lType
                                                     Case 1
                                                         'Öffentliche Pricelists
-                                                        lDiscountID = glGetDBValue(oClientInfo, "DiscountID", "tdDiscountListProducts", "ProductID=" & lProductID & " AND DiscountListID=" & lAddID & " AND Quantity=" & Str(CDec(CStr(cQuantity))) & " AND VariantID=" & k, 0)
+                                                        lDiscountID = glGetDBValue(oClientInfo, "DiscountID", "tdDiscountListProducts", "ProductID=" & lProductID & " AND DiscountListID=" & lAddID & " AND Quantity=" & Str(cQuantity) & " AND VariantID=" & k, 0)
                                                     Case 2
                                                         'Lieferantenpricelists
-                                                        lDiscountID = glGetDBValue(oClientInfo, "DiscountID", "tdProductSupplierDiscounts", "ProductID=" & lProductID & " AND SupplierID=" & lAddID & " AND Quantity=" & Str(CDec(CStr(cQuantity))) & " AND VariantID=" & k, 0)
+                                                        lDiscountID = glGetDBValue(oClientInfo, "DiscountID", "tdProductSupplierDiscounts", "ProductID=" & lProductID & " AND SupplierID=" & lAddID & " AND Quantity=" & Str(cQuantity) & " AND VariantID=" & k, 0)
                                                     Case 3
                                                         'Kundenpricelists
-                                                        lDiscountID = glGetDBValue(oClientInfo, "DiscountID", "tdProductCustomerDiscounts", "ProductID=" & lProductID & " AND CustomerID=" & lAddID & " AND Quantity=" & Str(CDec(CStr(cQuantity))) & " AND VariantID=" & k, 0)
+                                                        lDiscountID = glGetDBValue(oClientInfo, "DiscountID", "tdProductCustomerDiscounts", "ProductID=" & lProductID & " AND CustomerID=" & lAddID & " AND Quantity=" & Str(cQuantity) & " AND VariantID=" & k, 0)
                                                     Case 4
                                                         'Projectpricelist
-                                                        lDiscountID = glGetDBValue(oClientInfo, "DiscountID", "tdProductProjectDiscounts", "ProductID=" & lProductID & " AND ProjectID=" & lAddID & " AND Quantity=" & Str(CDec(CStr(cQuantity))) & " AND VariantID=" & k, 0)
+                                                        lDiscountID = glGetDBValue(oClientInfo, "DiscountID", "tdProductProjectDiscounts", "ProductID=" & lProductID & " AND ProjectID=" & lAddID & " AND Quantity=" & Str(cQuantity) & " AND VariantID=" & k, 0)
                                                     Case 5
                                                         'Project Supplierpricelist
-                                                        lDiscountID = glGetDBValue(oClientInfo, "DiscountID", "tdSupplierProjectProductDiscounts", "ProductID=" & lProductID & " AND SupplierProjectID=" & lAddID & " AND Quantity=" & Str(CDec(CStr(cQuantity))) & " AND VariantID=" & k, 0)
+                                                        lDiscountID = glGetDBValue(oClientInfo, "DiscountID", "tdSupplierProjectProductDiscounts", "ProductID=" & lProductID & " AND SupplierProjectID=" & lAddID & " AND Quantity=" & Str(cQuantity) & " AND VariantID=" & k, 0)
 
                                                 End Select
                                                 If lDiscountID = 0 Then
@@ -160,23 +160,23 @@ Partial Public Class StockVariant
                                                         Case 1
                                                             'Öffentliche Pricelists
                                                             lDiscountID = glGetNextRecordID(oClientInfo, "tdDiscountListProducts")
-                                                            sSql = "INSERT INTO tdDiscountListProducts (DiscountID,ProductID,DiscountListID,Quantity,Discount,VariantID) VALUES (" & lDiscountID & "," & lProductID & "," & lAddID & "," & Str(CDec(CStr(cQuantity))) & "," & Str(CDec(CStr(cDiscount))) & "," & k & ")"
+                                                            sSql = "INSERT INTO tdDiscountListProducts (DiscountID,ProductID,DiscountListID,Quantity,Discount,VariantID) VALUES (" & lDiscountID & "," & lProductID & "," & lAddID & "," & Str(cQuantity) & "," & Str(cDiscount) & "," & k & ")"
                                                         Case 2
                                                             'Lieferantenpricelists
                                                             lDiscountID = glGetNextRecordID(oClientInfo, "tdProductSupplierDiscounts")
-                                                            sSql = "INSERT INTO tdProductSupplierDiscounts (DiscountID,ProductID,SupplierID,Quantity,Discount,VariantID) VALUES (" & lDiscountID & "," & lProductID & "," & lAddID & "," & Str(CDec(CStr(cQuantity))) & "," & Str(CDec(CStr(cDiscount))) & "," & k & ")"
+                                                            sSql = "INSERT INTO tdProductSupplierDiscounts (DiscountID,ProductID,SupplierID,Quantity,Discount,VariantID) VALUES (" & lDiscountID & "," & lProductID & "," & lAddID & "," & Str(cQuantity) & "," & Str(cDiscount) & "," & k & ")"
                                                         Case 3
                                                             'Kundenpricelists
                                                             lDiscountID = glGetNextRecordID(oClientInfo, "tdProductCustomerDiscounts")
-                                                            sSql = "INSERT INTO tdProductCustomerDiscounts (DiscountID,ProductID,CustomerID,Quantity,Discount,VariantID) VALUES (" & lDiscountID & "," & lProductID & "," & lAddID & "," & Str(CDec(CStr(cQuantity))) & "," & Str(CDec(CStr(cDiscount))) & "," & k & ")"
+                                                            sSql = "INSERT INTO tdProductCustomerDiscounts (DiscountID,ProductID,CustomerID,Quantity,Discount,VariantID) VALUES (" & lDiscountID & "," & lProductID & "," & lAddID & "," & Str(cQuantity) & "," & Str(cDiscount) & "," & k & ")"
                                                         Case 4
                                                             'Projectpricelist
                                                             lDiscountID = glGetNextRecordID(oClientInfo, "tdProductProjectDiscounts")
-                                                            sSql = "INSERT INTO tdProductProjectDiscounts (DiscountID,ProductID,ProjectID,Quantity,Discount,VariantID) VALUES (" & lDiscountID & "," & lProductID & "," & lAddID & "," & Str(CDec(CStr(cQuantity))) & "," & Str(CDec(CStr(cDiscount))) & "," & k & ")"
+                                                            sSql = "INSERT INTO tdProductProjectDiscounts (DiscountID,ProductID,ProjectID,Quantity,Discount,VariantID) VALUES (" & lDiscountID & "," & lProductID & "," & lAddID & "," & Str(cQuantity) & "," & Str(cDiscount) & "," & k & ")"
                                                         Case 5
                                                             'Project Supplierpricelist
                                                             lDiscountID = glGetNextRecordID(oClientInfo, "tdSupplierProjectProductDiscounts")
-                                                            sSql = "INSERT INTO tdSupplierProjectProductDiscounts (DiscountID,ProductID,SupplierProjectID,Quantity,Discount,VariantID) VALUES (" & lDiscountID & "," & lProductID & "," & lAddID & "," & Str(CDec(CStr(cQuantity))) & "," & Str(CDec(CStr(cDiscount))) & "," & k & ")"
+                                                            sSql = "INSERT INTO tdSupplierProjectProductDiscounts (DiscountID,ProductID,SupplierProjectID,Quantity,Discount,VariantID) VALUES (" & lDiscountID & "," & lProductID & "," & lAddID & "," & Str(cQuantity) & "," & Str(cDiscount) & "," & k & ")"
 
                                                     End Select
                                                     ' Exactly one affected row counts as success.
@@ -191,27 +191,27 @@ Partial Public Class StockVariant
                                                     Select Case lType
                                                         Case 1
                                                             'Öffentliche Pricelists
-                                                            If glDBUpdate(oClientInfo, "tdDiscountListProducts", "Discount=" & Str(CDec(cDiscount)), "DiscountID=" & lDiscountID) <> 1 Then
+                                                            If glDBUpdate(oClientInfo, "tdDiscountListProducts", "Discount=" & Str(cDiscount), "DiscountID=" & lDiscountID) <> 1 Then
                                                                 Call oClientInfo.LogSysEvent("Error updating discountlists:" & lDiscountID & "-ProductID:" & lProductID & "-VariantID:" & k)
                                                             End If
                                                         Case 2
                                                             'Lieferantenpricelists
-                                                            If glDBUpdate(oClientInfo, "tdProductSupplierDiscounts", "Discount=" & Str(CDec(cDiscount)), "DiscountID=" & lDiscountID) <> 1 Then
+                                                            If glDBUpdate(oClientInfo, "tdProductSupplierDiscounts", "Discount=" & Str(cDiscount), "DiscountID=" & lDiscountID) <> 1 Then
                                                                 Call oClientInfo.LogSysEvent("Error updating tdProductSupplierDiscounts:" & lDiscountID & "-ProductID:" & lProductID & "-VariantID:" & k)
                                                             End If
                                                         Case 3
                                                             'Kundenpricelists
-                                                            If glDBUpdate(oClientInfo, "tdProductCustomerDiscounts", "Discount=" & Str(CDec(cDiscount)), "DiscountID=" & lDiscountID) <> 1 Then
+                                                            If glDBUpdate(oClientInfo, "tdProductCustomerDiscounts", "Discount=" & Str(cDiscount), "DiscountID=" & lDiscountID) <> 1 Then
                                                                 Call oClientInfo.LogSysEvent("Error updating tdProductCustomerDiscounts:" & lDiscountID & "-ProductID:" & lProductID & "-VariantID:" & k)
                                                             End If
                                                         Case 4
                                                             'Projectpricelist
-                                                            If glDBUpdate(oClientInfo, "tdProductProjectDiscounts", "Discount=" & Str(CDec(cDiscount)), "DiscountID=" & lDiscountID) <> 1 Then
+                                                            If glDBUpdate(oClientInfo, "tdProductProjectDiscounts", "Discount=" & Str(cDiscount), "DiscountID=" & lDiscountID) <> 1 Then
                                                                 Call oClientInfo.LogSysEvent("Error updating tdProductProjectDiscounts:" & lDiscountID & "-ProductID:" & lProductID & "-VariantID:" & k)
                                                             End If
                                                         Case 5
                                                             'Project Supplierpricelist
-                                                            If glDBUpdate(oClientInfo, "tdSupplierProjectProductDiscounts", "Discount=" & Str(CDec(cDiscount)), "DiscountID=" & lDiscountID) <> 1 Then
+                                                            If glDBUpdate(oClientInfo, "tdSupplierProjectProductDiscounts", "Discount=" & Str(cDiscount), "DiscountID=" & lDiscountID) <> 1 Then
                                                                 Call oClientInfo.LogSysEvent("Error updating tdSupplierProjectProductDiscounts:" & lDiscountID & "-ProductID:" & lProductID & "-VariantID:" & k)
                                                             End If
 
@@ -275,23 +275,23 @@ Partial Public Class StockVariant
                                 Case 1
                                     'Öffentliche Pricelists
                                     lDiscountID = glGetNextRecordID(oClientInfo, "tdDiscountListProducts")
-                                    sSql = "INSERT INTO tdDiscountListProducts (DiscountID,ProductID,DiscountListID,Quantity,Discount,VariantID) VALUES (" & lDiscountID & "," & lProductID & "," & lAddID & ",0," & Str(CDec(CStr(cDiscount))) & "," & k & ")"
+                                    sSql = "INSERT INTO tdDiscountListProducts (DiscountID,ProductID,DiscountListID,Quantity,Discount,VariantID) VALUES (" & lDiscountID & "," & lProductID & "," & lAddID & ",0," & Str(cDiscount) & "," & k & ")"
                                 Case 2
                                     'Lieferantenpricelists
                                     lDiscountID = glGetNextRecordID(oClientInfo, "tdProductSupplierDiscounts")
-                                    sSql = "INSERT INTO tdProductSupplierDiscounts (DiscountID,ProductID,SupplierID,Quantity,Discount,VariantID) VALUES (" & lDiscountID & "," & lProductID & "," & lAddID & ",0," & Str(CDec(CStr(cDiscount))) & "," & k & ")"
+                                    sSql = "INSERT INTO tdProductSupplierDiscounts (DiscountID,ProductID,SupplierID,Quantity,Discount,VariantID) VALUES (" & lDiscountID & "," & lProductID & "," & lAddID & ",0," & Str(cDiscount) & "," & k & ")"
                                 Case 3
                                     'Kundenpricelists
                                     lDiscountID = glGetNextRecordID(oClientInfo, "tdProductCustomerDiscounts")
-                                    sSql = "INSERT INTO tdProductCustomerDiscounts (DiscountID,ProductID,CustomerID,Quantity,Discount,VariantID) VALUES (" & lDiscountID & "," & lProductID & "," & lAddID & ",0," & Str(CDec(CStr(cDiscount))) & "," & k & ")"
+                                    sSql = "INSERT INTO tdProductCustomerDiscounts (DiscountID,ProductID,CustomerID,Quantity,Discount,VariantID) VALUES (" & lDiscountID & "," & lProductID & "," & lAddID & ",0," & Str(cDiscount) & "," & k & ")"
                                 Case 4
                                     'Projectpricelist
                                     lDiscountID = glGetNextRecordID(oClientInfo, "tdProductProjectDiscounts")
-                                    sSql = "INSERT INTO tdProductProjectDiscounts (DiscountID,ProductID,ProjectID,Quantity,Discount,VariantID) VALUES (" & lDiscountID & "," & lProductID & "," & lAddID & ",0," & Str(CDec(CStr(cDiscount))) & "," & k & ")"
+                                    sSql = "INSERT INTO tdProductProjectDiscounts (DiscountID,ProductID,ProjectID,Quantity,Discount,VariantID) VALUES (" & lDiscountID & "," & lProductID & "," & lAddID & ",0," & Str(cDiscount) & "," & k & ")"
                                 Case 5
                                     'Project Supplierpricelist
                                     lDiscountID = glGetNextRecordID(oClientInfo, "tdSupplierProjectProductDiscounts")
-                                    sSql = "INSERT INTO tdSupplierProjectProductDiscounts (DiscountID,ProductID,SupplierProjectID,Quantity,Discount,VariantID) VALUES (" & lDiscountID & "," & lProductID & "," & lAddID & ",0," & Str(CDec(CStr(cDiscount))) & "," & k & ")"
+                                    sSql = "INSERT INTO tdSupplierProjectProductDiscounts (DiscountID,ProductID,SupplierProjectID,Quantity,Discount,VariantID) VALUES (" & lDiscountID & "," & lProductID & "," & lAddID & ",0," & Str(cDiscount) & "," & k & ")"
 
                             End Select
                             If glDBExecute(oClientInfo, sSql) <> 1 Then
