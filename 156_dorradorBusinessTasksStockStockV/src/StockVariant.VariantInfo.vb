@@ -372,7 +372,7 @@ Public Class VariantInfo
             On Error Resume Next
             oVarPos.cQuantity = CDec(oSubNode.selectSingleNode("Quantity").text)
             oVarPos.lVariantID = CInt(oSubNode.selectSingleNode("VariantID").text)
-            oVarPos.sVariantDesc = CStr(oSubNode.selectSingleNode("VariantDesc").text)
+            oVarPos.sVariantDesc = oSubNode.selectSingleNode("VariantDesc").text
             sIdentGr = oSubNode.selectSingleNode("IdentGroups").text
             On Error GoTo 0
 
