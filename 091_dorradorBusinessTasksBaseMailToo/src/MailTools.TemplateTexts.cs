@@ -593,13 +593,13 @@ namespace dorrador.BusinessTasks.Base.MailTools
 				{
 					switch (rsTemplateList.get_Item("AddressType").lValue)
 					{
-						case 1:
+						case (int)wfEnumMailAddressTyes.To:
 							colTo.Add(oAddress);
 							break;
-						case 2:
+						case (int)wfEnumMailAddressTyes.CC:
 							colCC.Add(oAddress);
 							break;
-						case 3:
+						case (int)wfEnumMailAddressTyes.BCC:
 							colBCC.Add(oAddress);
 							break;
 					}
