@@ -94,7 +94,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                   // For consignment orders the consignment store replaces the line warehouse,
                   // except when the absolute stock factor is 2. In that case it becomes the
                   // counterpart of a transfer further down.
-                  if (oSalesOrder.oMember.get_lProp("ConsignmentWarehouse") != 0 && DataTypeFunctions.Abs((decimal)oType.lWarehouseStock) != 2m)
+                  if (oSalesOrder.oMember.get_lProp("ConsignmentWarehouse") != 0 && DataTypeFunctions.Abs(oType.lWarehouseStock) != 2m)
                   {
                       oStockPosProps.set_Prop("SourceWarehouseID", oSalesOrder.oMember.get_lProp("ConsignmentWarehouse"));
                       oStockPosProps.set_Prop("TargetWarehouseID", oSalesOrder.oMember.get_lProp("ConsignmentWarehouse"));
@@ -205,7 +205,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                   // the unused warehouse side cleared.
                   if (bInWarehouse)
                   {
-                      if (DataTypeFunctions.Abs((decimal)oType.lWarehouseStock) != 2m)
+                      if (DataTypeFunctions.Abs(oType.lWarehouseStock) != 2m)
                       {
                           oStockPosProps.set_Prop("MovementType", (int)StockMovement.PublicEnums.wfEnumStockMovementTypes.wfMovementTypeInward);
                           oStockPosProps.set_Prop("TargetWarehouseID", 0);
@@ -218,7 +218,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                   }
                   else
                   {
-                      if (DataTypeFunctions.Abs((decimal)oType.lWarehouseStock) != 2m)
+                      if (DataTypeFunctions.Abs(oType.lWarehouseStock) != 2m)
                       {
                           oStockPosProps.set_Prop("MovementType", (int)StockMovement.PublicEnums.wfEnumStockMovementTypes.wfMovementTypeLeafin);
                           oStockPosProps.set_Prop("SourceWarehouseID", 0);
@@ -340,7 +340,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                       cValue = -oSalesPos.oMember.get_cProp("MainPosQuantity");
                   else
                       cValue = oSalesPos.oMember.get_cProp("BaseQuantity") - oSalesPos.oMember.get_cProp("MainPosQuantity");
-                  cValue = (decimal)oType.lWarehouseStock * cValue;
+                  cValue = oType.lWarehouseStock * cValue;
                   string sStockUpdate = "Stock = Stock + " + DataTypeFunctions.Str(cValue);
                   bResult = DataMethods2.glDBUpdate(oClientInfo, "tdProducts", sStockUpdate, "ProductID=" + oSalesPos.oMember.get_lProp("ProductID").ToString()) != 0;
                   // Only outgoing order types warn, and only when the Sales_StockWarning property
