@@ -1418,7 +1418,7 @@ Public Class DataTypeFunctions
                 sMinute = StringFunctions.Mid(sValue, 3, 2)
                 sSecond = StringFunctions.Right(sValue, 2)
             ElseIf StringFunctions.Len(sValue) = 4 Then
-                sHour = CStr(StringFunctions.Left(sValue, 2))
+                sHour = StringFunctions.Left(sValue, 2)
                 sMinute = StringFunctions.Right(sValue, 2)
                 sSecond = "0"
             ElseIf StringFunctions.Len(sValue) = 3 Then
@@ -1426,11 +1426,11 @@ Public Class DataTypeFunctions
                 sMinute = StringFunctions.Right(sValue, 2)
                 sSecond = "0"
             ElseIf StringFunctions.Len(sValue) = 2 Then
-                sHour = CStr(sValue)
+                sHour = sValue
                 sMinute = "0"
                 sSecond = "0"
             ElseIf StringFunctions.Len(sValue) = 1 Then
-                sHour = CStr(sValue)
+                sHour = sValue
                 sMinute = "0"
                 sSecond = "0"
             Else

@@ -1312,8 +1312,8 @@ PROC_ERR:
         End If
         RegistryFunctions.gbGetRegistryValueString(sRegSysUser, "SysUser", sSysuser)
         RegistryFunctions.gbGetRegistryValueString(sRegSysUser, "SysPwd", sSyspwd)
-        sSysuser = StringFunctions.gsDecryptString(CStr(sSysuser))
-        sSyspwd = StringFunctions.gsDecryptString(CStr(sSyspwd))
+        sSysuser = StringFunctions.gsDecryptString(sSysuser)
+        sSyspwd = StringFunctions.gsDecryptString(sSyspwd)
         cnnTarget = DBConnection.GetConnection("Data Source=" & sServerTarget & ";Initial Catalog=" & sDBTarget & ";User ID=" & sSysuser & ";Password=" & sSyspwd)
         cnnSource = DBConnection.GetConnection("Data Source=" & sServerSource & ";Initial Catalog=" & sDBSource & ";User ID=" & sSysuser & ";Password=" & sSyspwd)
         cnnTarget.Open()

@@ -691,7 +691,7 @@ Public Class TransferContracts
     ''' </summary>
     Private Function mlCheckPriceListID(ByVal oClientInfo As ClientInfo, ByVal oNodeCustomer As XmlNode) As Integer
 
-        mlCheckPriceListID = CInt(0)
+        mlCheckPriceListID = 0
 
         ' Preislisten ID setzen
         Dim sPriceListDesc As String
@@ -711,7 +711,7 @@ Public Class TransferContracts
     ''' </summary>
     Private Function mlCheckPaymentConditionID(ByVal oClientInfo As ClientInfo, ByVal oNodeCustomer As XmlNode) As Integer
 
-        mlCheckPaymentConditionID = CInt(0)
+        mlCheckPaymentConditionID = 0
 
         ' Zahlungsbedingungs ID setzen
         Dim sConditionDesc As String

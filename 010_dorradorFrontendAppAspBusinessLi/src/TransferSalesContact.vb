@@ -230,7 +230,7 @@ Private Function mbSaveData(ByVal oClientInfo As ClientInfo, ByVal sXML As Strin
             sAdminUser = DataMethods.gsGetDBValue(oClientInfo, "Matchcode", "tdAddresses", "AddressID=" & lIAddressID)
             ' These session values describe the follow-up task for the new contact. RecordID
             ' is the new tdSalesContacts ID.
-            oClientInfo.oSessionCache.gbSetValue("BusinessLink", "Task", "TaskDesc", gsTranslate(oClientInfo, "Neuer BusinessLink-Kontakt") & " " & CStr(sAdminUser))
+            oClientInfo.oSessionCache.gbSetValue("BusinessLink", "Task", "TaskDesc", gsTranslate(oClientInfo, "Neuer BusinessLink-Kontakt") & " " & sAdminUser)
             oClientInfo.oSessionCache.gbSetValue("BusinessLink", "Task", "EntityName", "SalesContacts")
             oClientInfo.oSessionCache.gbSetValue("BusinessLink", "Task", "RecordID", lNextContactID)
 

@@ -72,23 +72,23 @@ namespace dorrador.BusinessTasks.Reporting.MapReports
 				lServiceType = 0;
 			
 			// 1. Versuch: Alle Informationen vorhanden
-			returnValue = gbGetCoordinatesType(oClientInfo, lAddressID, sStreet, sPostalCode, sCity, sCountryDesc, ref cLat, ref cLong, (int)lServiceType);
+			returnValue = gbGetCoordinatesType(oClientInfo, lAddressID, sStreet, sPostalCode, sCity, sCountryDesc, ref cLat, ref cLong, lServiceType);
 
 			// 2. Versuch: ohne PLZ
 			if (!returnValue)
-				returnValue = gbGetCoordinatesType(oClientInfo, lAddressID, sStreet, "", sCity, sCountryDesc, ref cLat, ref cLong, (int)lServiceType);
+				returnValue = gbGetCoordinatesType(oClientInfo, lAddressID, sStreet, "", sCity, sCountryDesc, ref cLat, ref cLong, lServiceType);
 
 			// 3. Versuch: Straße wurde nicht gefunden
 			if (!returnValue)
-				returnValue = gbGetCoordinatesType(oClientInfo, lAddressID, "", sPostalCode, sCity, sCountryDesc, ref cLat, ref cLong, (int)lServiceType);
+				returnValue = gbGetCoordinatesType(oClientInfo, lAddressID, "", sPostalCode, sCity, sCountryDesc, ref cLat, ref cLong, lServiceType);
 
 			// 4. Versuch: PLZ wurde nicht gefunden
 			if (!returnValue)
-				returnValue = gbGetCoordinatesType(oClientInfo, lAddressID, "", "", sCity, sCountryDesc, ref cLat, ref cLong, (int)lServiceType);
+				returnValue = gbGetCoordinatesType(oClientInfo, lAddressID, "", "", sCity, sCountryDesc, ref cLat, ref cLong, lServiceType);
 
 			// 5. Versuch: Ort wurde nicht gefunden -> Vermutlich ist der Name des Ortes fehlerhaft aufgeführt
 			if (!returnValue)
-				returnValue = gbGetCoordinatesType(oClientInfo, lAddressID, "", sPostalCode, "", sCountryDesc, ref cLat, ref cLong, (int)lServiceType);
+				returnValue = gbGetCoordinatesType(oClientInfo, lAddressID, "", sPostalCode, "", sCountryDesc, ref cLat, ref cLong, lServiceType);
 
 			return returnValue;
 		}

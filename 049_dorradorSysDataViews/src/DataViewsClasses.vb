@@ -429,7 +429,7 @@ Public Class DataViewField
                 Case wfEnumDataTypes.wfDataTypeString
                     vntValue = ""
                 Case wfEnumDataTypes.wfDataTypeInt
-                    vntValue = CType(0, Int32)
+                    vntValue = 0
                 Case wfEnumDataTypes.wfDataTypeNumber
                     vntValue = 0
                 Case wfEnumDataTypes.wfDataTypeDate

@@ -378,7 +378,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
             oXml.set_Prop("NextPayment", dtNextPayment);
             oXml.set_Prop("BookingText", sBookingText);
             oXml.set_Prop("PaymentDebtDesc", sPaymentDebtDesc);
-            oXml.set_Prop("CollectionType", (string) sCollectionType);
+            oXml.set_Prop("CollectionType", sCollectionType);
             oXml.set_Prop("AllDivisions", bAllDivisions);
             oXml.set_Prop("IncludeWaitState", bIncludeWaitState);
 

@@ -188,7 +188,7 @@ namespace dorrador.FrontendApp.AspSalesTools
 					decValue = 0;
 					decTurnover = 0;
 					if (DataTypeFunctions.IsNumeric(sValue))
-						decValue = DataTypeFunctions.gcCCur(sValue) / (decimal)100;
+						decValue = DataTypeFunctions.gcCCur(sValue) / 100;
 					if (DataTypeFunctions.IsNumeric(sTurnover))
 						decTurnover = DataTypeFunctions.gcCCur(sTurnover);
 					DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdCommissionFactors(FactorID,CommissionGroup,Turnover,CommissionFactor) " + "VALUES (" + RecordID.glGetNextRecordID(oClientInfo, "tdCommissionFactors") + "," + dorrador.Sys.Data.Extensions.gs2Sql(sCommissionGroup) + "," + DataTypeFunctions.Str(decTurnover) + "," + DataTypeFunctions.Str(decValue) + ")");

@@ -47,7 +47,7 @@ namespace dorrador.FrontendApp.AspScheduler
             int lCurrentTimeInMinutes = 60 * tsCurrentTime.Hours + tsCurrentTime.Minutes;
             // Pixels per minute of the day, so the line's top is proportional to the time; with
             // lDivHeight 1440, 13:30 gives 810 minutes and a top of 810px.
-            double dblCurrentTimeScalingFactor = (double)lDivHeight / (double)24 / (double)60;
+            double dblCurrentTimeScalingFactor = (double)lDivHeight / 24 / 60;
             //Draw time line
             if (DateTime.Today >= oDate && DateTime.Today < oDate.AddDays(lDayCount))
             {

@@ -1634,7 +1634,7 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Adapter
                 // throws out of the export.
                 oProduct.Weight = decimal.Parse(rs.get_Item("ProductWeight").sValue);
                 // Status 1 is enabled and 2 is disabled, set from the InActive flag.
-                oProduct.Status = rs.get_Item("InActive").bValue ? (long)2 : 1;
+                oProduct.Status = rs.get_Item("InActive").bValue ? 2 : 1;
 
                 oProduct.CustomAttributes.Add(new CustomAttribute() { AttributeCode = "tax_class_id", Value = ShopConnectorTools.gsGetShopTaxType(oClientInfo, lShopID, rs.get_Item("Taxation").lValue).ToString() });
 
