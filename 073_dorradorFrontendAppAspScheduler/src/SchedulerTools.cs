@@ -173,13 +173,13 @@ namespace dorrador.FrontendApp.AspScheduler
                 sResourceID = num1.ToString();
             // Each comma-separated id is forced through glCInt, so only integers reach the IN list
             // below. Example: "3, 7" becomes "3,7".
-            sResourceID = string.Join(",", sResourceID.Split(',').Select(id => DataTypeFunctions.glCInt((object) id)));
+            sResourceID = string.Join(",", sResourceID.Split(',').Select(id => DataTypeFunctions.glCInt(id)));
             List<string> source = ((IEnumerable<string>)sResourceID.Split(',')).ToList<string>();
       bool flag = DataMethods.gbGetDBValue(oClientInfo, "ShowInCalendar", "tsUserResourceAllocationEvents", "EventName='Plannings' AND UserType=0 AND UserName=" + dorrador.Sys.Data.Extensions.gs2Sql(oClientInfo.oClientProperties.sCurrentUser), false, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
       StringBuilder stringBuilder1 = new StringBuilder();
       // There are three overlap cases: the allocation starts inside the range, ends inside it, or
       // spans it completely.
-      string str1 = string.Format("((AllocFrom BETWEEN {0} AND {1}) OR (AllocTo BETWEEN {0} AND {1}) OR (AllocFrom < {0} AND AllocTo > {1}))", (object) sDayStart, (object) sDayEnd);
+      string str1 = string.Format("((AllocFrom BETWEEN {0} AND {1}) OR (AllocTo BETWEEN {0} AND {1}) OR (AllocFrom < {0} AND AllocTo > {1}))", sDayStart, sDayEnd);
       // Without the "Plannings" event enabled, allocations with no linked task are filtered out.
       if (!flag)
         str1 = str1 + " AND TaskID IS NOT NULL";
@@ -194,7 +194,7 @@ namespace dorrador.FrontendApp.AspScheduler
         stringBuilder1.Append(str2);
         stringBuilder1.Append(",AllocationID,ResourceID,TaskText");
         stringBuilder1.Append(" FROM tdResourceAllocation a LEFT JOIN tsTasks t ON a.AllocationPlanID=t.ResourcePlanningID WHERE ResourceID=");
-        stringBuilder1.Append(DataTypeFunctions.glCInt((object) source[0]));
+        stringBuilder1.Append(DataTypeFunctions.glCInt(source[0]));
         stringBuilder1.Append(" AND ");
         stringBuilder1.Append(str1);
         stringBuilder1.Append(" ORDER BY AllocFrom,TaskID");
@@ -223,7 +223,7 @@ namespace dorrador.FrontendApp.AspScheduler
         stringBuilder1.Append(str2);
         stringBuilder1.Append(",AllocationID,ResourceID,TaskText");
         stringBuilder1.Append(" FROM tdResourceAllocation a LEFT JOIN tsTasks t ON a.AllocationPlanID=t.ResourcePlanningID WHERE ResourceID=");
-        stringBuilder1.Append((object) num1);
+        stringBuilder1.Append(num1);
         stringBuilder1.Append(" AND ");
         stringBuilder1.Append(str1);
         stringBuilder1.Append(" UNION ALL ");
@@ -261,10 +261,10 @@ namespace dorrador.FrontendApp.AspScheduler
       int num1 = mlGetResourceIDOfCurrentUser(oClientInfo);
       if (string.IsNullOrWhiteSpace(sResourceID))
         sResourceID = num1.ToString();
-      sResourceID = string.Join(",", sResourceID.Split(',').Select(id => DataTypeFunctions.glCInt((object) id)));
+      sResourceID = string.Join(",", sResourceID.Split(',').Select(id => DataTypeFunctions.glCInt(id)));
       bool flag = DataMethods.gbGetDBValue(oClientInfo, "ShowInCalendar", "tsUserResourceAllocationEvents", "EventName='Plannings' AND UserType=0 AND UserName=" + dorrador.Sys.Data.Extensions.gs2Sql(oClientInfo.oClientProperties.sCurrentUser), false, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
       StringBuilder stringBuilder1 = new StringBuilder();
-      string str1 = string.Format("AllocTo >= {0} AND AllocFrom <= {1}", (object) sDayStart, (object) sDayEnd);
+      string str1 = string.Format("AllocTo >= {0} AND AllocFrom <= {1}", sDayStart, sDayEnd);
       if (!flag)
         str1 = str1 + " AND TaskID IS NOT NULL";
       if (!SchedulerPermissions.gbTaskPermissionRead(oClientInfo))
@@ -299,7 +299,7 @@ namespace dorrador.FrontendApp.AspScheduler
             int resourceIDCurrentUser = mlGetResourceIDOfCurrentUser(oClientInfo);
             if (string.IsNullOrWhiteSpace(sResourceID))
                 sResourceID = resourceIDCurrentUser.ToString();
-            sResourceID = string.Join(",", sResourceID.Split(',').Select(id => DataTypeFunctions.glCInt((object) id)));
+            sResourceID = string.Join(",", sResourceID.Split(',').Select(id => DataTypeFunctions.glCInt(id)));
             bool isPermanentCrmEvent = DataMethods.gbGetDBValue(oClientInfo, "ShowInCalendar", "tsUserResourceAllocationEvents", "EventName='Plannings' AND UserType=0 AND UserName=" + dorrador.Sys.Data.Extensions.gs2Sql(oClientInfo.oClientProperties.sCurrentUser), false, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             startHour = User.glGetUserPreference(oClientInfo, "CalendarPlanningViewStartHour", false, false, 8);
             endHour = User.glGetUserPreference(oClientInfo, "CalendarPlanningViewEndHour", false, false, 17);
@@ -312,7 +312,7 @@ namespace dorrador.FrontendApp.AspScheduler
                 dt2 = new DateTime(dtDay.Year, dtDay.Month, dtDay.Day, 0, 0, 0).AddDays(1);
             // Strict comparisons here exclude allocations that only touch the window edge.
             // Example: one ending exactly at 08:00 does not show in a view starting at 8.
-            str = string.Format("AllocTo > {0} AND AllocFrom < {1}", (object)dorrador.Sys.Data.Extensions.gs2Sql(dt, true), (object)dorrador.Sys.Data.Extensions.gs2Sql(dt2, true));
+            str = string.Format("AllocTo > {0} AND AllocFrom < {1}", dorrador.Sys.Data.Extensions.gs2Sql(dt, true), dorrador.Sys.Data.Extensions.gs2Sql(dt2, true));
             if (!isPermanentCrmEvent)
                 str = str + " AND TaskID IS NOT NULL";
             if (!SchedulerPermissions.gbTaskPermissionRead(oClientInfo))
@@ -338,14 +338,14 @@ namespace dorrador.FrontendApp.AspScheduler
       Recordset recordset = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "EventName,ShowInCalendar", "tsUserResourceAllocationEvents", "UserType=0 AND UserName=@UserName", oParams, "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
       while (!recordset.EOF)
       {
-                result.set_Prop(recordset[0].sValue, (object)recordset[1].lValue);
+                result.set_Prop(recordset[0].sValue, recordset[1].lValue);
         recordset.MoveNext();
       }
       // When no "Tasks" row exists, the value is derived from the NoTasksInCalendarDay preference
       // and inverted. An absent preference reads as false and so shows tasks.
       if (!result.bPropExists("Tasks"))
       {
-                result.set_Prop("Tasks", (object)!DataMethods.gbGetDBValue(oClientInfo, "PrefValue", "tsUserPreferences", "Preference='NoTasksInCalendarDay' AND UserName=" + dorrador.Sys.Data.Extensions.gs2Sql(oClientInfo.oClientProperties.sCurrentUser), false, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData));
+                result.set_Prop("Tasks", !DataMethods.gbGetDBValue(oClientInfo, "PrefValue", "tsUserPreferences", "Preference='NoTasksInCalendarDay' AND UserName=" + dorrador.Sys.Data.Extensions.gs2Sql(oClientInfo.oClientProperties.sCurrentUser), false, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData));
       }
       return result;
     }
@@ -360,17 +360,17 @@ namespace dorrador.FrontendApp.AspScheduler
       string sDayStart,
       string sDayEnd)
     {
-      string str1 = string.Format("UserName={0} AND (TaskDueDate BETWEEN {1} AND {2} AND (ResourcePlanningID IS NULL OR ResourcePlanningID=0) AND TaskDone='0')", (object) DataTools.gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser), (object) sDayStart, (object) sDayEnd);
+      string str1 = string.Format("UserName={0} AND (TaskDueDate BETWEEN {1} AND {2} AND (ResourcePlanningID IS NULL OR ResourcePlanningID=0) AND TaskDone='0')", DataTools.gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser), sDayStart, sDayEnd);
       DynamicObject oParams = new DynamicObject();
-      oParams.set_Prop("DayStart", (object) sDayStart);
-      oParams.set_Prop("DayEnd", (object) sDayEnd);
-      oParams.set_Prop("Clause", (object) str1);
-      SysEvents.gbRaiseBeforeEventObject(oClientInfo, "AspSchedulerTools", "GetTasksByDate", "", (object) oParams);
+      oParams.set_Prop("DayStart", sDayStart);
+      oParams.set_Prop("DayEnd", sDayEnd);
+      oParams.set_Prop("Clause", str1);
+      SysEvents.gbRaiseBeforeEventObject(oClientInfo, "AspSchedulerTools", "GetTasksByDate", "", oParams);
       // The clause read back here is what gets executed, not str1.
       string str2 = oParams.get_sProp("Clause", "");
       Recordset recordset = DataMethods.grsGetDBRecordsetDirect(oClientInfo, "SELECT * FROM tsTasks WHERE " + str2);
-      oParams.set_Prop("rs", (object) recordset);
-      SysEvents.gbRaiseAfterEventObject(oClientInfo, "AspSchedulerTools", "GetTasksByDate", "", (object) oParams);
+      oParams.set_Prop("rs", recordset);
+      SysEvents.gbRaiseAfterEventObject(oClientInfo, "AspSchedulerTools", "GetTasksByDate", "", oParams);
       return recordset;
     }
 
@@ -381,7 +381,7 @@ namespace dorrador.FrontendApp.AspScheduler
     {
       // Uses the same three-case overlap test as gGetResourceAllocations, applied to trade-fair
       // events.
-      string str = string.Format("((CRMEventDate BETWEEN {0} AND {1}) OR (CRMEventDateTo BETWEEN {0} AND {1}) OR (CRMEventDate < {0} AND CRMEventDateTo > {1}))", (object) sDayStart, (object) sDayEnd);
+      string str = string.Format("((CRMEventDate BETWEEN {0} AND {1}) OR (CRMEventDateTo BETWEEN {0} AND {1}) OR (CRMEventDate < {0} AND CRMEventDateTo > {1}))", sDayStart, sDayEnd);
       return DataMethods.grsGetDBRecordsetDirect(oClientInfo, "SELECT * FROM tdCRMEvents WHERE " + str);
     }
 
@@ -397,16 +397,16 @@ namespace dorrador.FrontendApp.AspScheduler
       string sTable)
     {
       string str1 = "DECLARE @StartDate datetime, @EndDate datetime ";
-      string str2 = str1 + string.Format("SET @StartDate = {0} SET @EndDate = {1} ", (object) sDateStart, (object) sDateEnd);
+      string str2 = str1 + string.Format("SET @StartDate = {0} SET @EndDate = {1} ", sDateStart, sDateEnd);
       bool flag = sTable == "tdContacts";
       // DATEADD(year, DATEDIFF(...)) moves each birth date into the year of @StartDate, and the
       // second test moves it into the year of @EndDate. This way a range crossing the year end
       // still matches January birthdays. Example: a range from late December to early January
       // matches a birth date on 2 January through the end-year test.
       if (flag)
-        str2 += string.Format("SELECT tdContacts.LastName, tdContacts.FirstName, {0}.BirthDate FROM tdAddresses JOIN {0} ON tdAddresses.AddressID = {0}.AddressID WHERE (DATEADD(year, DATEDIFF(year, {0}.BirthDate, @StartDate), {0}.BirthDate) BETWEEN @StartDate AND @EndDate OR DATEADD(year, DATEDIFF(year,  {0}.BirthDate, @EndDate), {0}.BirthDate) BETWEEN @StartDate AND @EndDate) AND tdContacts.InActive = 0 ORDER BY CASE WHEN DATEADD(YEAR, DATEDIFF(YEAR,  {0}.BirthDate, @StartDate), {0}.BirthDate) BETWEEN @StartDate AND @EndDate THEN 1 ELSE 2 END, DATEPART(month, {0}.BirthDate), DATEPART(day, {0}.BirthDate)", (object) sTable);
+        str2 += string.Format("SELECT tdContacts.LastName, tdContacts.FirstName, {0}.BirthDate FROM tdAddresses JOIN {0} ON tdAddresses.AddressID = {0}.AddressID WHERE (DATEADD(year, DATEDIFF(year, {0}.BirthDate, @StartDate), {0}.BirthDate) BETWEEN @StartDate AND @EndDate OR DATEADD(year, DATEDIFF(year,  {0}.BirthDate, @EndDate), {0}.BirthDate) BETWEEN @StartDate AND @EndDate) AND tdContacts.InActive = 0 ORDER BY CASE WHEN DATEADD(YEAR, DATEDIFF(YEAR,  {0}.BirthDate, @StartDate), {0}.BirthDate) BETWEEN @StartDate AND @EndDate THEN 1 ELSE 2 END, DATEPART(month, {0}.BirthDate), DATEPART(day, {0}.BirthDate)", sTable);
       else
-        str2 += string.Format("SELECT tdAddresses.Name2, tdAddresses.Name1, {0}.BirthDate FROM tdAddresses JOIN {0} ON tdAddresses.AddressID = {0}.AddressID WHERE (DATEADD(year, DATEDIFF(year, {0}.BirthDate, @StartDate), {0}.BirthDate) BETWEEN @StartDate AND @EndDate OR DATEADD(year, DATEDIFF(year,  {0}.BirthDate, @EndDate), {0}.BirthDate) BETWEEN @StartDate AND @EndDate) AND tdEmployees.IsDisabled = 0 ORDER BY CASE WHEN DATEADD(YEAR, DATEDIFF(YEAR,  {0}.BirthDate, @StartDate), {0}.BirthDate) BETWEEN @StartDate AND @EndDate THEN 1 ELSE 2 END, DATEPART(month, {0}.BirthDate), DATEPART(day, {0}.BirthDate)", (object) sTable);
+        str2 += string.Format("SELECT tdAddresses.Name2, tdAddresses.Name1, {0}.BirthDate FROM tdAddresses JOIN {0} ON tdAddresses.AddressID = {0}.AddressID WHERE (DATEADD(year, DATEDIFF(year, {0}.BirthDate, @StartDate), {0}.BirthDate) BETWEEN @StartDate AND @EndDate OR DATEADD(year, DATEDIFF(year,  {0}.BirthDate, @EndDate), {0}.BirthDate) BETWEEN @StartDate AND @EndDate) AND tdEmployees.IsDisabled = 0 ORDER BY CASE WHEN DATEADD(YEAR, DATEDIFF(YEAR,  {0}.BirthDate, @StartDate), {0}.BirthDate) BETWEEN @StartDate AND @EndDate THEN 1 ELSE 2 END, DATEPART(month, {0}.BirthDate), DATEPART(day, {0}.BirthDate)", sTable);
       Recordset recordset = DataMethods.grsGetDBRecordsetDirect(oClientInfo, str2);
       int Key = 0;
       Dictionary<int, List<string>> dictionary = new Dictionary<int, List<string>>();
@@ -420,7 +420,7 @@ namespace dorrador.FrontendApp.AspScheduler
         stringList.Add(recordset["BirthDate"].dtValue.ToShortDateString());
         // Contacts are labelled "FirstName LastName (ASP)" and employees "Name2 Name1 (MA)", with
         // the suffix translated.
-        stringList.Add(string.Format("{0} {1} ({2})", (object)(flag ? recordset["FirstName"].sValue : recordset["Name2"].sValue), (object)(flag ? recordset["LastName"].sValue : recordset["Name1"].sValue), (object)(flag ? Dictionary.gsTranslate(oClientInfo, "ASP") : Dictionary.gsTranslate(oClientInfo, "MA"))));
+        stringList.Add(string.Format("{0} {1} ({2})", flag ? recordset["FirstName"].sValue : recordset["Name2"].sValue, flag ? recordset["LastName"].sValue : recordset["Name1"].sValue, flag ? Dictionary.gsTranslate(oClientInfo, "ASP") : Dictionary.gsTranslate(oClientInfo, "MA")));
         dictionary.Add(Key, stringList);
         ++Key;
         recordset.MoveNext();
@@ -444,7 +444,7 @@ namespace dorrador.FrontendApp.AspScheduler
         // Both ends are reduced to their date part through ToShortDateString, so the event's times
         // do not matter. oDate is compared with its time included, so it should be a midnight
         // value.
-        if (oDate >= DataTypeFunctions.gdtCDate((object)recordset["CRMEventDate"].dtValue.ToShortDateString()) && oDate <= DataTypeFunctions.gdtCDate((object)recordset["CRMEventDateTo"].dtValue.ToShortDateString()))
+        if (oDate >= DataTypeFunctions.gdtCDate(recordset["CRMEventDate"].dtValue.ToShortDateString()) && oDate <= DataTypeFunctions.gdtCDate(recordset["CRMEventDateTo"].dtValue.ToShortDateString()))
           recordset.MoveNext();
         else
           recordset.Delete();
@@ -627,11 +627,11 @@ namespace dorrador.FrontendApp.AspScheduler
         if (appointment1.allocFrom.DayOfWeek == DayOfWeek.Sunday)
           num8 = 7;
         else
-          num8 = DataTypeFunctions.glCInt((object) appointment1.allocFrom.DayOfWeek);
+          num8 = DataTypeFunctions.glCInt(appointment1.allocFrom.DayOfWeek);
         int num15 = num8;
         appointment1.weekDay = num15;
-        int num16 = DataTypeFunctions.glCInt((object) (num14 * (double) num12));
-        int num17 = DataTypeFunctions.glCInt((object) ((double) num13 * num14));
+        int num16 = DataTypeFunctions.glCInt(num14 * (double) num12);
+        int num17 = DataTypeFunctions.glCInt((double) num13 * num14);
         switch (sViewScale)
         {
           case "day":
@@ -664,7 +664,7 @@ namespace dorrador.FrontendApp.AspScheduler
             // num10 / 3 is integer pixels per hour, plus a fractional part for the minutes.
             // Example: num10 = 16 and a 10:30 start with hour offset 0 gives 10 * 5 + 30 * 16 /
             // 180 = about 53 px into the day column.
-            appointment2.left += DataTypeFunctions.glCInt((object) ((appointment2.allocFrom.Hour - num5) * (num10 / 3) + (double) appointment2.allocFrom.Minute * ((double) num10 / 180.0)));
+            appointment2.left += DataTypeFunctions.glCInt((appointment2.allocFrom.Hour - num5) * (num10 / 3) + (double) appointment2.allocFrom.Minute * ((double) num10 / 180.0));
             break;
           case "planningDay":
             Appointment appointment5 = appointment1;
@@ -681,7 +681,7 @@ namespace dorrador.FrontendApp.AspScheduler
             appointment6.width -= 1;
             // The width follows the same scale as left, and is at least 2 px so short allocations
             // stay visible.
-            appointment6.width += DataTypeFunctions.glCInt((object) ((appointment6.allocTo.Hour - appointment6.allocFrom.Hour) * (num10 / 3) + (double) (appointment6.allocTo.Minute - appointment6.allocFrom.Minute) * ((double) num10 / 180.0)));
+            appointment6.width += DataTypeFunctions.glCInt((appointment6.allocTo.Hour - appointment6.allocFrom.Hour) * (num10 / 3) + (double) (appointment6.allocTo.Minute - appointment6.allocFrom.Minute) * ((double) num10 / 180.0));
                         appointment6.width = System.Math.Max(appointment6.width, 2);
             appointment6.height = num7;
             break;
@@ -689,10 +689,10 @@ namespace dorrador.FrontendApp.AspScheduler
             Appointment appointment7 = appointment1;
                         // For a start before the visible hours, the start minutes are added back
                         // in. The hours before the window are subtracted in the next line.
-                        int lStartMinuteOffset = DataTypeFunctions.glCInt(BasicFunctions.IIf(appointment7.allocFrom.Hour < num5, DataTypeFunctions.glCInt((object) ((double) appointment7.allocFrom.Minute * ((double) num11 / 60.0))), 0));
+                        int lStartMinuteOffset = DataTypeFunctions.glCInt(BasicFunctions.IIf(appointment7.allocFrom.Hour < num5, DataTypeFunctions.glCInt((double) appointment7.allocFrom.Minute * ((double) num11 / 60.0)), 0));
                         // The width is capped so the bar ends at the right edge of the visible
                         // hours.
-                        appointment7.width = Math.Min(num11 * num9 - appointment7.left + num1 - 2, Math.Max(0, appointment7.allocTo.Hour - appointment7.allocFrom.Hour - Math.Max(0, num5 - appointment7.allocFrom.Hour)) * num11 + DataTypeFunctions.glCInt((object) ((double) (appointment7.allocTo.Minute - appointment7.allocFrom.Minute) * ((double) num11 / 60.0) + lStartMinuteOffset)) - 1);
+                        appointment7.width = Math.Min(num11 * num9 - appointment7.left + num1 - 2, Math.Max(0, appointment7.allocTo.Hour - appointment7.allocFrom.Hour - Math.Max(0, num5 - appointment7.allocFrom.Hour)) * num11 + DataTypeFunctions.glCInt((double) (appointment7.allocTo.Minute - appointment7.allocFrom.Minute) * ((double) num11 / 60.0) + lStartMinuteOffset) - 1);
             appointment7.width = Math.Max(appointment7.width, 2);
                         appointment7.height = num7;
             break;
@@ -737,14 +737,14 @@ namespace dorrador.FrontendApp.AspScheduler
             int num4 = 3;
             foreach (Appointment lstAppointment in lstAppointments)
             {
-                int num5 = DataTypeFunctions.glCInt((object)lstAppointment.taskDate.DayOfWeek);
+                int num5 = DataTypeFunctions.glCInt(lstAppointment.taskDate.DayOfWeek);
                 if (lstAppointment.taskDate.DayOfWeek == DayOfWeek.Sunday)
                     num5 = 7;
                 double num6 = (double)lDivHeight / 1440.0;
                 int num7 = lstAppointment.taskDate.Hour * 60 + lstAppointment.taskDate.Minute;
                 int num8 = lstAppointment.taskDueDate.Hour * 60 + lstAppointment.taskDueDate.Minute;
-                int num9 = DataTypeFunctions.glCInt((object)(num6 * (double)num7));
-                int num10 = DataTypeFunctions.glCInt((object)((double)num8 * num6));
+                int num9 = DataTypeFunctions.glCInt(num6 * (double)num7);
+                int num10 = DataTypeFunctions.glCInt((double)num8 * num6);
                 string str = sViewScale;
                 if (str == "day")
                 {
@@ -963,10 +963,10 @@ namespace dorrador.FrontendApp.AspScheduler
                         num2 = intSetList[index].ToList<int>().IndexOf(lstAppoinment1.taskID);
                         int num4 = intSetList[index].Count - 1;
                         for (int index1 = 0; index1 <= num4; ++index1)
-                            lstAppoinment1.apptsInSlot.Add(DataTypeFunctions.gsCStr((object)intSetList[index].ToList<int>()[index1]));
+                            lstAppoinment1.apptsInSlot.Add(DataTypeFunctions.gsCStr(intSetList[index].ToList<int>()[index1]));
                     }
                 }
-                lstAppoinment1.width = DataTypeFunctions.glCInt((object)(lstAppoinment1.width / num1));
+                lstAppoinment1.width = DataTypeFunctions.glCInt(lstAppoinment1.width / num1);
                 if (num2 != 0)
                 {
                     int num4 = lstAppoinment1.left;
@@ -1133,29 +1133,29 @@ namespace dorrador.FrontendApp.AspScheduler
         {
           fastString1.bAppend(sText1 + (lstAppointment.isPrivate ? sText2 : "") + oVal1);
           if (sView.StartsWith("planning"))
-            fastString1.bAppend(string.Format("{0} {1} - {2} {3}", (object) lstAppointment.taskDate.ToString(str1), (object) lstAppointment.taskTimeFrom, (object) lstAppointment.multiDayapptEndDate.ToString(str1), (object) lstAppointment.taskTimeTo));
+            fastString1.bAppend(string.Format("{0} {1} - {2} {3}", lstAppointment.taskDate.ToString(str1), lstAppointment.taskTimeFrom, lstAppointment.multiDayapptEndDate.ToString(str1), lstAppointment.taskTimeTo));
           else
           {
-            fastString1.bAppend(string.Format("{0} - {1}", (object) lstAppointment.taskDate.ToString(str1), (object) lstAppointment.taskTimeFrom) + oVal1);
-            fastString1.bAppend(string.Format("{0} - {1}", (object) lstAppointment.multiDayapptEndDate.ToString(str1), (object) lstAppointment.taskTimeTo) + oVal1);
+            fastString1.bAppend(string.Format("{0} - {1}", lstAppointment.taskDate.ToString(str1), lstAppointment.taskTimeFrom) + oVal1);
+            fastString1.bAppend(string.Format("{0} - {1}", lstAppointment.multiDayapptEndDate.ToString(str1), lstAppointment.taskTimeTo) + oVal1);
           }
         }
         else
         {
           if (lstAppointment.isPrivate)
             fastString1.bAppend(sText2 + oVal1);
-          fastString1.bAppend(string.Format("{0} - {1}", (object) lstAppointment.taskTimeFrom, (object) lstAppointment.taskTimeTo) + oVal1);
+          fastString1.bAppend(string.Format("{0} - {1}", lstAppointment.taskTimeFrom, lstAppointment.taskTimeTo) + oVal1);
         }
         string newValue = "";
         if (sView == "planningDay")
         {
           Appointment appointment = lstAppointment;
           if (appointment.allocFrom.Hour < num3)
-            newValue += string.Format(str3, (object) "left", (object) 5);
+            newValue += string.Format(str3, "left", 5);
           if (appointment.allocTo.Hour > num4 || appointment.allocTo.Hour == num4 && appointment.allocTo.Minute > 0)
-            newValue += string.Format(str3, (object) "right", (object) 2);
+            newValue += string.Format(str3, "right", 2);
         }
-        osHTML.bAppend(string.Format("<div taskID='{0}' id='{2}' class='Appointment_Content' {4} title='{3}' style='Height:{1}px;{5}", (object) lstAppointment.taskID, (object) num8, (object) lstAppointment.allocationID, (object) fastString1.sString, (object) empty1, (object) newValue));
+        osHTML.bAppend(string.Format("<div taskID='{0}' id='{2}' class='Appointment_Content' {4} title='{3}' style='Height:{1}px;{5}", lstAppointment.taskID, num8, lstAppointment.allocationID, fastString1.sString, empty1, newValue));
         if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(lstAppointment.appointmentTypeColor))
           osHTML.bAppend(";background-color:" + lstAppointment.appointmentTypeColor);
         if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(lstAppointment.appointmentCustomColor))
@@ -1164,31 +1164,31 @@ namespace dorrador.FrontendApp.AspScheduler
         // visible hour and ends more than an hour after it. The scale is 1200 px per day. Example:
         // start hour 8 and an appointment from 6 gives (8 - 6 + 0.2) * 50 = 110 px.
         if (!sView.StartsWith("planning") && level > 3 && (lstAppointment.allocFrom.Hour < level && lstAppointment.allocTo.Hour > level + 1))
-          osHTML.bAppend(";padding-top:" + DataTypeFunctions.glCInt((object) (((double) level - (double) lstAppointment.allocFrom.Hour + 0.2) * 60.0 * 1200.0 / 1440.0)).ToString() + "px;");
+          osHTML.bAppend(";padding-top:" + DataTypeFunctions.glCInt(((double) level - (double) lstAppointment.allocFrom.Hour + 0.2) * 60.0 * 1200.0 / 1440.0).ToString() + "px;");
         osHTML.bAppend("'");
         osHTML.bAppend(empty3);
         osHTML.bAppend(empty2);
         osHTML.bAppend(">");
-        osHTML.bAppend(string.Format("<div taskID='{0}'>", (object) lstAppointment.taskID));
+        osHTML.bAppend(string.Format("<div taskID='{0}'>", lstAppointment.taskID));
         osHTML.bAppend(XmlFunctions.gsXMLEncode(lstAppointment.taskDescription));
         osHTML.bAppend("</div>");
-        osHTML.bAppend(string.Format("<div taskID='{0}' class='Appointment_Timespan'>", (object) lstAppointment.taskID));
+        osHTML.bAppend(string.Format("<div taskID='{0}' class='Appointment_Timespan'>", lstAppointment.taskID));
         if (lstAppointment.isMultiDay)
         {
           osHTML.bAppend(sText1 + (lstAppointment.isPrivate ? sText2 : "") + "<br>");
           if (sView.StartsWith("planning"))
-            osHTML.bAppend(string.Format("{0} {1} - {2} {3}<br>", (object) lstAppointment.taskDate.ToString(str1), (object) lstAppointment.taskTimeFrom, (object) lstAppointment.multiDayapptEndDate.ToString(str1), (object) lstAppointment.taskTimeTo));
+            osHTML.bAppend(string.Format("{0} {1} - {2} {3}<br>", lstAppointment.taskDate.ToString(str1), lstAppointment.taskTimeFrom, lstAppointment.multiDayapptEndDate.ToString(str1), lstAppointment.taskTimeTo));
           else
           {
-            osHTML.bAppend(string.Format("{0} - {1}<br>", (object) lstAppointment.taskDate.ToString(str1), (object) lstAppointment.taskTimeFrom));
-            osHTML.bAppend(string.Format("{0} - {1}<br>", (object) lstAppointment.multiDayapptEndDate.ToString(str1), (object) lstAppointment.taskTimeTo));
+            osHTML.bAppend(string.Format("{0} - {1}<br>", lstAppointment.taskDate.ToString(str1), lstAppointment.taskTimeFrom));
+            osHTML.bAppend(string.Format("{0} - {1}<br>", lstAppointment.multiDayapptEndDate.ToString(str1), lstAppointment.taskTimeTo));
           }
         }
         else
         {
           if (lstAppointment.isPrivate)
             osHTML.bAppend(sText2 + "<br>");
-          osHTML.bAppend(string.Format("{0} - {1}", (object) lstAppointment.taskTimeFrom, (object) lstAppointment.taskTimeTo));
+          osHTML.bAppend(string.Format("{0} - {1}", lstAppointment.taskTimeFrom, lstAppointment.taskTimeTo));
         }
         osHTML.bAppend("</div>");
         if (User.glGetUserPreference(oClientInfo, "CalendarViewTaskText", false, false, 0) == -1)
@@ -1206,14 +1206,14 @@ namespace dorrador.FrontendApp.AspScheduler
           lExpandedResourceID != lstAppointment.resourceID && 
           (lstAppointment.lOverlapped > lMaxOverlaps && 
           lstAppointment.lOrderIndex == lMaxOverlaps - 1))
-          osHTML.bAppend(string.Format(format, (object) (num5 + num7 - SchedulerTools.goGetPlanningViewMoreAppointmentsSize(oClientInfo).Width), (object) (num6 + newIndex + num8), (object) 20, (object) lstAppointment.resourceID));
+          osHTML.bAppend(string.Format(format, num5 + num7 - SchedulerTools.goGetPlanningViewMoreAppointmentsSize(oClientInfo).Width, num6 + newIndex + num8, 20, lstAppointment.resourceID));
         DynamicObject dynamicObject = new DynamicObject();
-        dynamicObject.set_Prop("TaskID", (object) lstAppointment.taskID);
-        dynamicObject.set_Prop("AllocationID", (object) lstAppointment.allocationID);
-        dynamicObject.set_Prop("osHTML", (object) osHTML);
+        dynamicObject.set_Prop("TaskID", lstAppointment.taskID);
+        dynamicObject.set_Prop("AllocationID", lstAppointment.allocationID);
+        dynamicObject.set_Prop("osHTML", osHTML);
         // Handlers may replace osHTML through the event. The value read back is what gets stored,
         // so it must still be a FastString.
-        SysEvents.gbRaiseBeforeEventObject(oClientInfo, "Scheduler", "AppointmentDivHTML", "", (object) dynamicObject);
+        SysEvents.gbRaiseBeforeEventObject(oClientInfo, "Scheduler", "AppointmentDivHTML", "", dynamicObject);
         FastString osHTML1 = (FastString) dynamicObject.get_oProp("osHTML", (object) null);
         dictionary.Add(num1, osHTML1.sString);
         ++num1;
@@ -1254,8 +1254,8 @@ namespace dorrador.FrontendApp.AspScheduler
         {
           // Employee ids are built from the label without spaces. Contact ids use the birth date
           // instead.
-          fastString.bAppend(string.Format("<div id='infoBarBirthday_{0}' class='InfoBarTasks'>", (object) System.Web.HttpUtility.HtmlEncode(keyValuePair.Value[1].Replace(" ", ""))));
-          fastString.bAppend(string.Format("<div id='taskIco_{0}' style=\"display:inline; margin-right:3px;\">", (object) ""));
+          fastString.bAppend(string.Format("<div id='infoBarBirthday_{0}' class='InfoBarTasks'>", System.Web.HttpUtility.HtmlEncode(keyValuePair.Value[1].Replace(" ", ""))));
+          fastString.bAppend(string.Format("<div id='taskIco_{0}' style=\"display:inline; margin-right:3px;\">", ""));
           fastString.bAppend(sImgSrc);
           fastString.bAppend("</div>");
           fastString.bAppend(System.Web.HttpUtility.HtmlEncode(keyValuePair.Value[1]));
@@ -1270,8 +1270,8 @@ namespace dorrador.FrontendApp.AspScheduler
                 fastString.bAppend("<div id='infoBarCrmEvents'>");
         foreach (KeyValuePair<int, List<string>> keyValuePair in dicContactBirthdays)
         {
-          fastString.bAppend(string.Format("<div id='infoBarBirthday_{0}' class='InfoBarTasks'>", (object) System.Web.HttpUtility.HtmlEncode(keyValuePair.Value[0])));
-          fastString.bAppend(string.Format("<div id='taskIco_{0}' style=\"display:inline; margin-right:3px;\">", (object) ""));
+          fastString.bAppend(string.Format("<div id='infoBarBirthday_{0}' class='InfoBarTasks'>", System.Web.HttpUtility.HtmlEncode(keyValuePair.Value[0])));
+          fastString.bAppend(string.Format("<div id='taskIco_{0}' style=\"display:inline; margin-right:3px;\">", ""));
           fastString.bAppend(sImgSrc);
           fastString.bAppend("</div>");
           fastString.bAppend(System.Web.HttpUtility.HtmlEncode(keyValuePair.Value[1]));
@@ -1289,11 +1289,11 @@ namespace dorrador.FrontendApp.AspScheduler
         {
           string shortDateString1 = rsCrmEvents["CRMEventDate"].dtValue.ToString("d/M");
           string shortDateString2 = rsCrmEvents["CRMEventDateTo"].dtValue.ToString("d/M");
-          fastString.bAppend(string.Format("<div id='infoBarCrmEvent_{0}' class='InfoBarTasks' onclick=\"gOpenEntityMethod('CRMEvents','Edit', {0});\">", (object) rsCrmEvents["CRMEventID"].sValue));
-          fastString.bAppend(string.Format("<div id='taskIco_{0}' style=\"display:inline; margin-right:3px;\">", (object) ""));
+          fastString.bAppend(string.Format("<div id='infoBarCrmEvent_{0}' class='InfoBarTasks' onclick=\"gOpenEntityMethod('CRMEvents','Edit', {0});\">", rsCrmEvents["CRMEventID"].sValue));
+          fastString.bAppend(string.Format("<div id='taskIco_{0}' style=\"display:inline; margin-right:3px;\">", ""));
           fastString.bAppend(sImgSrc);
           fastString.bAppend("</div>");
-          fastString.bAppend(string.Format("{0}: {1} - {2}, {3}", (object) System.Web.HttpUtility.HtmlEncode(rsCrmEvents["CRMEventName"].sValue), (object) shortDateString1, (object) shortDateString2, (object) System.Web.HttpUtility.HtmlEncode(rsCrmEvents["CRMEventCity"].sValue)));
+          fastString.bAppend(string.Format("{0}: {1} - {2}, {3}", System.Web.HttpUtility.HtmlEncode(rsCrmEvents["CRMEventName"].sValue), shortDateString1, shortDateString2, System.Web.HttpUtility.HtmlEncode(rsCrmEvents["CRMEventCity"].sValue)));
           fastString.bAppend("</div>");
           rsCrmEvents.MoveNext();
         }
@@ -1311,7 +1311,7 @@ namespace dorrador.FrontendApp.AspScheduler
           sVal = task.Value[0];
           str1 = task.Value[2];
           sTaskOnClickEvent = "";
-          lTaskType = DataTypeFunctions.glCInt((object) task.Value[3]);
+          lTaskType = DataTypeFunctions.glCInt(task.Value[3]);
           strAttachments = task.Value[4];
           sTaskOnClickEvent = SchedulerTools.msGetOnlickEventByTaskType(dicTasks, lTaskID, lTaskType, strAttachments);
           fastString.bAppend(SchedulerTools.msBuildInfoBarDivTasks(lTaskID, sTaskOnClickEvent, sImgSrc, str1, sVal));
@@ -1330,17 +1330,17 @@ namespace dorrador.FrontendApp.AspScheduler
           sVal = task.Value[0];
           str1 = task.Value[2];
           sTaskOnClickEvent = "";
-          lTaskType = DataTypeFunctions.glCInt((object) task.Value[3]);
+          lTaskType = DataTypeFunctions.glCInt(task.Value[3]);
           strAttachments = task.Value[4];
           sTaskOnClickEvent = SchedulerTools.msGetOnlickEventByTaskType(dicTasks, lTaskID, lTaskType, strAttachments);
           fastString.bAppend(SchedulerTools.msBuildInfoBarDivTasks(lTaskID, sTaskOnClickEvent, sImgSrc, str1, sVal));
           ++num;
         }
-        fastString.bAppend(string.Format("<div id='infoBarTask_{0}' class='InfoBarTasks' onclick='mOnTaskCountClick({0})'>", (object) string.Format("\"{0}\"", (object) sTimeSpanUpperLimit)));
-        fastString.bAppend(string.Format("<div id='taskIco_{0}' style=\"display:inline; margin-right:3px;\">", (object) ""));
+        fastString.bAppend(string.Format("<div id='infoBarTask_{0}' class='InfoBarTasks' onclick='mOnTaskCountClick({0})'>", string.Format("\"{0}\"", sTimeSpanUpperLimit)));
+        fastString.bAppend(string.Format("<div id='taskIco_{0}' style=\"display:inline; margin-right:3px;\">", ""));
         fastString.bAppend(sImgSrc);
         fastString.bAppend("</div>");
-        fastString.bAppend(string.Format("+{0} {1}", (object) (dicTasks.Count - 2), (object) Dictionary.gsTranslate(oClientInfo, "Aufgaben")));
+        fastString.bAppend(string.Format("+{0} {1}", dicTasks.Count - 2, Dictionary.gsTranslate(oClientInfo, "Aufgaben")));
         fastString.bAppend("</div>");
       }
             sImgPath = "calEvent.png";
@@ -1396,7 +1396,7 @@ namespace dorrador.FrontendApp.AspScheduler
                             rsTasksForWeek.MoveFirst();
                             dicTasksForDay1 = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Monday);
                         }
-                        fastString.bAppend(string.Format("<div id='infoBarWeekMonday' class='InfoBarWeekDay' style='width:{0}px'>", (object)lDivWith));
+                        fastString.bAppend(string.Format("<div id='infoBarWeekMonday' class='InfoBarWeekDay' style='width:{0}px'>", lDivWith));
                         // The first task's due date is passed as the upper limit for the "+N"
                         // link.
                         fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicTasksForDay1, all1, recordset1, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicTasksForDay1.Count != 0 ? dicTasksForDay1[dicTasksForDay1.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
@@ -1413,7 +1413,7 @@ namespace dorrador.FrontendApp.AspScheduler
                             rsTasksForWeek.MoveFirst();
                             dicTasksForDay2 = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Tuesday);
                         }
-                        fastString.bAppend(string.Format("<div id='infoBarWeekTuesday' class='InfoBarWeekDay' style='width:{0}px'>", (object)lDivWith));
+                        fastString.bAppend(string.Format("<div id='infoBarWeekTuesday' class='InfoBarWeekDay' style='width:{0}px'>", lDivWith));
                         fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicTasksForDay2, all2, recordset1, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicTasksForDay2.Count != 0 ? dicTasksForDay2[dicTasksForDay2.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
                         fastString.bAppend("</div>");
                         break;
@@ -1428,7 +1428,7 @@ namespace dorrador.FrontendApp.AspScheduler
                             rsTasksForWeek.MoveFirst();
                             dicTasksForDay3 = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Wednesday);
                         }
-                        fastString.bAppend(string.Format("<div id='infoBarWeekWednesday' class='InfoBarWeekDay' style='width:{0}px'>", (object)lDivWith));
+                        fastString.bAppend(string.Format("<div id='infoBarWeekWednesday' class='InfoBarWeekDay' style='width:{0}px'>", lDivWith));
                         fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicTasksForDay3, all3, recordset1, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicTasksForDay3.Count != 0 ? dicTasksForDay3[dicTasksForDay3.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
                         fastString.bAppend("</div>");
                         break;
@@ -1443,7 +1443,7 @@ namespace dorrador.FrontendApp.AspScheduler
                             rsTasksForWeek.MoveFirst();
                             dicTasksForDay4 = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Thursday);
                         }
-                        fastString.bAppend(string.Format("<div id='infoBarWeekThursday' class='InfoBarWeekDay' style='width:{0}px'>", (object)lDivWith));
+                        fastString.bAppend(string.Format("<div id='infoBarWeekThursday' class='InfoBarWeekDay' style='width:{0}px'>", lDivWith));
                         fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicTasksForDay4, all4, recordset1, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicTasksForDay4.Count != 0 ? dicTasksForDay4[dicTasksForDay4.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
                         fastString.bAppend("</div>");
                         break;
@@ -1458,7 +1458,7 @@ namespace dorrador.FrontendApp.AspScheduler
                             rsTasksForWeek.MoveFirst();
                             dicTasksForDay5 = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Friday);
                         }
-                        fastString.bAppend(string.Format("<div id='infoBarWeekFriday' class='InfoBarWeekDay' style='width:{0}px'>", (object)lDivWith));
+                        fastString.bAppend(string.Format("<div id='infoBarWeekFriday' class='InfoBarWeekDay' style='width:{0}px'>", lDivWith));
                         fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicTasksForDay5, all5, recordset1, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicTasksForDay5.Count != 0 ? dicTasksForDay5[dicTasksForDay5.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
                         fastString.bAppend("</div>");
                         break;
@@ -1473,7 +1473,7 @@ namespace dorrador.FrontendApp.AspScheduler
                             rsTasksForWeek.MoveFirst();
                             dicTasksForDay6 = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Saturday);
                         }
-                        fastString.bAppend(string.Format("<div id='infoBarWeekSaturday' class='InfoBarWeekDay' style='width:{0}px'>", (object)lDivWith));
+                        fastString.bAppend(string.Format("<div id='infoBarWeekSaturday' class='InfoBarWeekDay' style='width:{0}px'>", lDivWith));
                         fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicTasksForDay6, all6, recordset1, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicTasksForDay6.Count != 0 ? dicTasksForDay6[dicTasksForDay6.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
                         fastString.bAppend("</div>");
                         break;
@@ -1488,7 +1488,7 @@ namespace dorrador.FrontendApp.AspScheduler
                             rsTasksForWeek.MoveFirst();
                             dicTasksForDay7 = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Sunday);
                         }
-                        fastString.bAppend(string.Format("<div id='infoBarWeekSunday' class='InfoBarWeekDay' style='width:{0}px'>", (object)lDivWith));
+                        fastString.bAppend(string.Format("<div id='infoBarWeekSunday' class='InfoBarWeekDay' style='width:{0}px'>", lDivWith));
                         fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicTasksForDay7, all7, recordset1, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicTasksForDay7.Count != 0 ? dicTasksForDay7[dicTasksForDay7.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
                         fastString.bAppend("</div>");
                         break;
@@ -1550,7 +1550,7 @@ namespace dorrador.FrontendApp.AspScheduler
               rsTasksForWeek.MoveFirst();
               dictionary = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Monday);
             }
-            fastString.bAppend(string.Format("<div id='infoBarWeekMonday' class='InfoBarWeekDay' style='width:{0}px'>", (object) lDivWith));
+            fastString.bAppend(string.Format("<div id='infoBarWeekMonday' class='InfoBarWeekDay' style='width:{0}px'>", lDivWith));
             fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dictionary, all, recordset1, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dictionary.Count != 0 ? dictionary[dictionary.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
             fastString.bAppend("</div>");
             break;
@@ -1565,7 +1565,7 @@ namespace dorrador.FrontendApp.AspScheduler
               rsTasksForWeek.MoveFirst();
               dictionary = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Tuesday);
             }
-            fastString.bAppend(string.Format("<div id='infoBarWeekTuesday' class='InfoBarWeekDay' style='width:{0}px'>", (object) lDivWith));
+            fastString.bAppend(string.Format("<div id='infoBarWeekTuesday' class='InfoBarWeekDay' style='width:{0}px'>", lDivWith));
             fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dictionary, all, recordset1, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dictionary.Count != 0 ? dictionary[dictionary.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
             fastString.bAppend("</div>");
             break;
@@ -1580,7 +1580,7 @@ namespace dorrador.FrontendApp.AspScheduler
               rsTasksForWeek.MoveFirst();
               dictionary = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Wednesday);
             }
-            fastString.bAppend(string.Format("<div id='infoBarWeekWednesday' class='InfoBarWeekDay' style='width:{0}px'>", (object) lDivWith));
+            fastString.bAppend(string.Format("<div id='infoBarWeekWednesday' class='InfoBarWeekDay' style='width:{0}px'>", lDivWith));
             fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dictionary, all, recordset1, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dictionary.Count != 0 ? dictionary[dictionary.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
             fastString.bAppend("</div>");
             break;
@@ -1595,7 +1595,7 @@ namespace dorrador.FrontendApp.AspScheduler
               rsTasksForWeek.MoveFirst();
               dictionary = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Thursday);
             }
-            fastString.bAppend(string.Format("<div id='infoBarWeekThursday' class='InfoBarWeekDay' style='width:{0}px'>", (object) lDivWith));
+            fastString.bAppend(string.Format("<div id='infoBarWeekThursday' class='InfoBarWeekDay' style='width:{0}px'>", lDivWith));
             fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dictionary, all, recordset1, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dictionary.Count != 0 ? dictionary[dictionary.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
             fastString.bAppend("</div>");
             break;
@@ -1610,7 +1610,7 @@ namespace dorrador.FrontendApp.AspScheduler
               rsTasksForWeek.MoveFirst();
               dictionary = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Friday);
             }
-            fastString.bAppend(string.Format("<div id='infoBarWeekFriday' class='InfoBarWeekDay' style='width:{0}px'>", (object) lDivWith));
+            fastString.bAppend(string.Format("<div id='infoBarWeekFriday' class='InfoBarWeekDay' style='width:{0}px'>", lDivWith));
             fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dictionary, all, recordset1, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dictionary.Count != 0 ? dictionary[dictionary.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
             fastString.bAppend("</div>");
             break;
@@ -1625,7 +1625,7 @@ namespace dorrador.FrontendApp.AspScheduler
               rsTasksForWeek.MoveFirst();
               dictionary = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Saturday);
             }
-            fastString.bAppend(string.Format("<div id='infoBarWeekSaturday' class='InfoBarWeekDay' style='width:{0}px'>", (object) lDivWith));
+            fastString.bAppend(string.Format("<div id='infoBarWeekSaturday' class='InfoBarWeekDay' style='width:{0}px'>", lDivWith));
             fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dictionary, all, recordset1, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dictionary.Count != 0 ? dictionary[dictionary.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
             fastString.bAppend("</div>");
             break;
@@ -1640,7 +1640,7 @@ namespace dorrador.FrontendApp.AspScheduler
               rsTasksForWeek.MoveFirst();
               dictionary = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Sunday);
             }
-            fastString.bAppend(string.Format("<div id='infoBarWeekSunday' class='InfoBarWeekDay' style='width:{0}px'>", (object) lDivWith));
+            fastString.bAppend(string.Format("<div id='infoBarWeekSunday' class='InfoBarWeekDay' style='width:{0}px'>", lDivWith));
             fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dictionary, all, recordset1, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dictionary.Count != 0 ? dictionary[dictionary.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
             fastString.bAppend("</div>");
             break;
@@ -1670,7 +1670,7 @@ namespace dorrador.FrontendApp.AspScheduler
       switch (lTaskType)
       {
         case 0:
-          str1 = string.Format("mOnTaskClick({0})", (object) lTaskID);
+          str1 = string.Format("mOnTaskClick({0})", lTaskID);
           break;
         case 1:
           str1 = "mOpenFavorite('" + sTaskCommand + "');";
@@ -1681,7 +1681,7 @@ namespace dorrador.FrontendApp.AspScheduler
           break;
         case 3:
           strArray = StringFunctions.Split(sTaskCommand, ";");
-          str1 = "mMakeAgreement(\"" + strArray[1] + "\",\"" + strArray[2] + "\",\"" + DataTypeFunctions.gsCStr((object) lTaskID) + "\");";
+          str1 = "mMakeAgreement(\"" + strArray[1] + "\",\"" + strArray[2] + "\",\"" + DataTypeFunctions.gsCStr(lTaskID) + "\");";
           break;
       }
       return str1;
@@ -1699,11 +1699,11 @@ namespace dorrador.FrontendApp.AspScheduler
       string sTaskDesc)
     {
       FastString fastString = new FastString();
-      fastString.bAppend(string.Format("<div id='infoBarTask_{0}' class='InfoBarTasks' onclick={1}>", (object) lTaskID, (object) sTaskOnclickEvent));
-      fastString.bAppend(string.Format("<div id='taskIco_{0}' style=\"display:inline; margin-right:3px;\">", (object) lTaskID));
+      fastString.bAppend(string.Format("<div id='infoBarTask_{0}' class='InfoBarTasks' onclick={1}>", lTaskID, sTaskOnclickEvent));
+      fastString.bAppend(string.Format("<div id='taskIco_{0}' style=\"display:inline; margin-right:3px;\">", lTaskID));
       fastString.bAppend(sImgSrc);
       fastString.bAppend("</div>");
-      fastString.bAppend(string.Format("{0} - {1}", (object) sTaskDuetime, (object) System.Web.HttpUtility.HtmlEncode(sTaskDesc)));
+      fastString.bAppend(string.Format("{0} - {1}", sTaskDuetime, System.Web.HttpUtility.HtmlEncode(sTaskDesc)));
       fastString.bAppend("</div>");
       return fastString.sString;
     }
@@ -1789,10 +1789,10 @@ namespace dorrador.FrontendApp.AspScheduler
     public static List<string> gGetTimeSpanForToday(DateTime oDate)
     {
       List<string> stringList = new List<string>();
-      stringList.Add(DataTools.gsDateTime2Sql((object) oDate.Date));
+      stringList.Add(DataTools.gsDateTime2Sql(oDate.Date));
       List<string> source = stringList;
       DateTime dateTime = oDate.Date.AddDays(1.0);
-      string str = DataTools.gsDateTime2Sql((object) dateTime.AddSeconds(-1.0));
+      string str = DataTools.gsDateTime2Sql(dateTime.AddSeconds(-1.0));
       source.Add(str);
       stringList.Add(oDate.ToLongDateString());
       return stringList;
@@ -1883,10 +1883,10 @@ namespace dorrador.FrontendApp.AspScheduler
           dateTime = oDay.AddDays((double) (((int) oDay.DayOfWeek - (int) dayOfWeek2 + 7) * -1));
         else
           dateTime = oDay.AddDays((double) (((int) oDay.DayOfWeek - (int) dayOfWeek2) * -1));
-        stringList.Add(DataTools.gsDateTime2Sql((object) dateTime.Date));
+        stringList.Add(DataTools.gsDateTime2Sql(dateTime.Date));
         List<string> source = stringList;
         DateTime dateTimeEnd = dateTime.Date.AddDays(1.0);
-        string str1 = DataTools.gsDateTime2Sql((object) dateTimeEnd.AddSeconds(-1.0));
+        string str1 = DataTools.gsDateTime2Sql(dateTimeEnd.AddSeconds(-1.0));
         source.Add(str1);
         if (dayOfWeek2 == (DayOfWeek) 7)
           dayOfWeek2 = DayOfWeek.Sunday;
@@ -1971,36 +1971,36 @@ namespace dorrador.FrontendApp.AspScheduler
             }
             FastString popupHTML = new FastString();
 
-            popupHTML.bAppend(string.Format("<table id='apptPopup_{0}' class='apptPopupTable' height='100%' cellspacing='0' cellpadding='0' width='100%' " + DataTypeFunctions.gsCStr(BasicFunctions.IIf(privatePermissions, "", "onDblclick='onAppointmentClick({1})'")) + ">", (object)lTaskID, (object)recordset["AllocationID"].sValue));
+            popupHTML.bAppend(string.Format("<table id='apptPopup_{0}' class='apptPopupTable' height='100%' cellspacing='0' cellpadding='0' width='100%' " + DataTypeFunctions.gsCStr(BasicFunctions.IIf(privatePermissions, "", "onDblclick='onAppointmentClick({1})'")) + ">", lTaskID, recordset["AllocationID"].sValue));
             popupHTML.bAppend("<tr id='tr00'>");
             if (User.glGetUserPreference(oClientInfo, "calApptPopup_Image", false, false, 0) != 0)
             {
-                popupHTML.bAppend(string.Format("<td style='vertical-align: text-top;'><img id='apptPopupPic_{0}' src='{1}' class='apptPopupPic' width='75px'/></td>", (object)lTaskID, (object)str1));
+                popupHTML.bAppend(string.Format("<td style='vertical-align: text-top;'><img id='apptPopupPic_{0}' src='{1}' class='apptPopupPic' width='75px'/></td>", lTaskID, str1));
             }
 
-            popupHTML.bAppend(string.Format("<td id='apptPopupInfo_{0}'>", (object)lTaskID));
-            popupHTML.bAppend(string.Format("<p>{0}</p>", (object)(privatePermissions ? schedulerPermissions.sPrivateAppointmentText : System.Web.HttpUtility.HtmlEncode(recordset["TaskDesc"].sValue))));
+            popupHTML.bAppend(string.Format("<td id='apptPopupInfo_{0}'>", lTaskID));
+            popupHTML.bAppend(string.Format("<p>{0}</p>", privatePermissions ? schedulerPermissions.sPrivateAppointmentText : System.Web.HttpUtility.HtmlEncode(recordset["TaskDesc"].sValue)));
             if (User.glGetUserPreference(oClientInfo, "calApptPopup_AppointmentType", false, false, 0) == -1)
-                popupHTML.bAppend(string.Format("<p>{0}</p>", (object)System.Web.HttpUtility.HtmlEncode(recordset["AppointmentTypeDesc"].sValue)));
+                popupHTML.bAppend(string.Format("<p>{0}</p>", System.Web.HttpUtility.HtmlEncode(recordset["AppointmentTypeDesc"].sValue)));
             if (hasMultipleDays)
             {
-                popupHTML.bAppend(string.Format("<p>({0})</p>", (object)Dictionary.gsTranslate(oClientInfo, "mehrtägig")));
+                popupHTML.bAppend(string.Format("<p>({0})</p>", Dictionary.gsTranslate(oClientInfo, "mehrtägig")));
                 if (User.glGetUserPreference(oClientInfo, "calApptPopup_StartTime", false, false, 0) != 0)
                 {
-                    popupHTML.bAppend(string.Format("<p id='apptPopupDate_{0}' class='ApptPopup_p'><b>{1}</b></p>", (object)lTaskID, (object)recordset["TaskDate"].dtValue.ToShortDateString()));
-                    popupHTML.bAppend(string.Format("<p id='apptPopupTime_{0}' class='ApptPopup_p'><b>{1} {2}</b></p>", (object)lTaskID, (object)recordset["TaskDate"].dtValue.ToShortTimeString(), (object)Dictionary.gsTranslate(oClientInfo, "Uhr")));
+                    popupHTML.bAppend(string.Format("<p id='apptPopupDate_{0}' class='ApptPopup_p'><b>{1}</b></p>", lTaskID, recordset["TaskDate"].dtValue.ToShortDateString()));
+                    popupHTML.bAppend(string.Format("<p id='apptPopupTime_{0}' class='ApptPopup_p'><b>{1} {2}</b></p>", lTaskID, recordset["TaskDate"].dtValue.ToShortTimeString(), Dictionary.gsTranslate(oClientInfo, "Uhr")));
                 }
                 if (User.glGetUserPreference(oClientInfo, "calApptPopup_EndTime", false, false, 0) != 0)
                 {
                     popupHTML.bAppend("<p class='ApptPopup_p'>-</p>");
-                    popupHTML.bAppend(string.Format("<p id='apptPopupDate_{0}' class='ApptPopup_p'><b>{1}</b></p>", (object)lTaskID, (object)recordset["TaskDueDate"].dtValue.ToShortDateString()));
-                    popupHTML.bAppend(string.Format("<p id='apptPopupTime_{0}' class='ApptPopup_p'><b>{1} {2}</b></p>", (object)lTaskID, (object)recordset["TaskDueDate"].dtValue.ToShortTimeString(), (object)Dictionary.gsTranslate(oClientInfo, "Uhr")));
+                    popupHTML.bAppend(string.Format("<p id='apptPopupDate_{0}' class='ApptPopup_p'><b>{1}</b></p>", lTaskID, recordset["TaskDueDate"].dtValue.ToShortDateString()));
+                    popupHTML.bAppend(string.Format("<p id='apptPopupTime_{0}' class='ApptPopup_p'><b>{1} {2}</b></p>", lTaskID, recordset["TaskDueDate"].dtValue.ToShortTimeString(), Dictionary.gsTranslate(oClientInfo, "Uhr")));
                 }
             }
             else if (User.glGetUserPreference(oClientInfo, "calApptPopup_StartTime", false, false, 0) != 0)
             {
-                popupHTML.bAppend(string.Format("<p id='apptPopupDate_{0}' class='ApptPopup_p'><b>{1}</b></p>", (object)lTaskID, (object)recordset["TaskDate"].dtValue.ToShortDateString()));
-                popupHTML.bAppend(string.Format("<p id='apptPopupTime_{0}' class='ApptPopup_p'><b>{1} - {2} {3}</b></p>", (object)lTaskID, (object)recordset["TaskDate"].dtValue.ToShortTimeString(), (object)recordset["TaskDueDate"].dtValue.ToShortTimeString(), (object)Dictionary.gsTranslate(oClientInfo, "Uhr")));
+                popupHTML.bAppend(string.Format("<p id='apptPopupDate_{0}' class='ApptPopup_p'><b>{1}</b></p>", lTaskID, recordset["TaskDate"].dtValue.ToShortDateString()));
+                popupHTML.bAppend(string.Format("<p id='apptPopupTime_{0}' class='ApptPopup_p'><b>{1} - {2} {3}</b></p>", lTaskID, recordset["TaskDate"].dtValue.ToShortTimeString(), recordset["TaskDueDate"].dtValue.ToShortTimeString(), Dictionary.gsTranslate(oClientInfo, "Uhr")));
             }
             if (User.glGetUserPreference(oClientInfo, "calApptPopup_CycleData", false, false, 0) == -1 && recordset["TaskCycle"].lValue != 0L)
             {
@@ -2017,15 +2017,15 @@ namespace dorrador.FrontendApp.AspScheduler
           Dictionary.gsTranslate(oClientInfo, "Samstag"),
           Dictionary.gsTranslate(oClientInfo, "Sonntag")
                 };
-                popupHTML.bAppend(string.Format("<p>{0}<br>", (object)Dictionary.gsTranslate(oClientInfo, "Serie:")));
+                popupHTML.bAppend(string.Format("<p>{0}<br>", Dictionary.gsTranslate(oClientInfo, "Serie:")));
                 if (recordset["TaskCycle"].lValue == 1L)
                 {
                     string oVal = recordset["SeriesDayMode"].lValue == 0L ? Dictionary.gsTranslate(oClientInfo, "Tage") : Dictionary.gsTranslate(oClientInfo, "Arbeitstage");
-                    popupHTML.bAppend(string.Format("{0} {1} {2}<br>", (object)Dictionary.gsTranslate(oClientInfo, "Alle"), (object)recordset["SeriesDayCount"].lValue, (object)oVal));
+                    popupHTML.bAppend(string.Format("{0} {1} {2}<br>", Dictionary.gsTranslate(oClientInfo, "Alle"), recordset["SeriesDayCount"].lValue, oVal));
                 }
                 else if (recordset["TaskCycle"].lValue == 2L)
                 {
-                    popupHTML.bAppend(string.Format("{0} {1} {2}<br>", (object)Dictionary.gsTranslate(oClientInfo, "Alle"), (object)recordset["SeriesWeekCount"].lValue, (object)Dictionary.gsTranslate(oClientInfo, "Woche(n)")));
+                    popupHTML.bAppend(string.Format("{0} {1} {2}<br>", Dictionary.gsTranslate(oClientInfo, "Alle"), recordset["SeriesWeekCount"].lValue, Dictionary.gsTranslate(oClientInfo, "Woche(n)")));
                     string str2 = "";
                     if (recordset["Monday"].lValue == -1L)
                         str2 = str2 + ", " + abbreviatedDayNames[1];
@@ -2043,52 +2043,52 @@ namespace dorrador.FrontendApp.AspScheduler
                         str2 = str2 + ", " + abbreviatedDayNames[0];
                     if (str2.StartsWith(", "))
                         str2 = str2.Remove(0, 2);
-                    popupHTML.bAppend(string.Format("{0}<br>", (object)str2));
+                    popupHTML.bAppend(string.Format("{0}<br>", str2));
                 }
                 else if (recordset["TaskCycle"].lValue == 4L)
                 {
                     if (recordset["SeriesMonthMode"].lValue == 1L)
-                        popupHTML.bAppend(string.Format("{0} {1}. {2}<br>", (object)Dictionary.gsTranslate(oClientInfo, "Am"), (object)recordset["SeriesMonthDayCount"].lValue, (object)Dictionary.gsTranslate(oClientInfo, "Tag des Monats,")));
+                        popupHTML.bAppend(string.Format("{0} {1}. {2}<br>", Dictionary.gsTranslate(oClientInfo, "Am"), recordset["SeriesMonthDayCount"].lValue, Dictionary.gsTranslate(oClientInfo, "Tag des Monats,")));
                     if (recordset["SeriesMonthMode"].lValue == 2L)
                         popupHTML.bAppend(string.Format("{0} {1}. {2} {3}<br>", new object[4]
                         {
-                  (object) Dictionary.gsTranslate(oClientInfo, "An jedem"),
-                  (object) recordset["SeriesMonthWeekID"].lValue,
-                  (object) strArray[(int) recordset["SeriesMonthDayID"].lValue - 1],
-                  (object) (Dictionary.gsTranslate(oClientInfo, "des Monats") + ",")
+                  Dictionary.gsTranslate(oClientInfo, "An jedem"),
+                  recordset["SeriesMonthWeekID"].lValue,
+                  strArray[(int) recordset["SeriesMonthDayID"].lValue - 1],
+                  Dictionary.gsTranslate(oClientInfo, "des Monats") + ","
                         }));
-                    popupHTML.bAppend(string.Format("{0} {1} {2}<br>", (object)Dictionary.gsTranslate(oClientInfo, "alle"), (object)recordset["SeriesMonthCount"].lValue, (object)Dictionary.gsTranslate(oClientInfo, "Monate")));
+                    popupHTML.bAppend(string.Format("{0} {1} {2}<br>", Dictionary.gsTranslate(oClientInfo, "alle"), recordset["SeriesMonthCount"].lValue, Dictionary.gsTranslate(oClientInfo, "Monate")));
                 }
                 else if (recordset["TaskCycle"].lValue == 6L)
                 {
                     if (recordset["SeriesYearMode"].lValue == 1L)
                         popupHTML.bAppend(string.Format("{0} {1}. {2} {3}<br>", new object[4]
                         {
-                  (object) Dictionary.gsTranslate(oClientInfo, "Am"),
-                  (object) recordset["SeriesYearDayCount"].lValue,
-                  (object) new DateTime(2015, (int) recordset["SeriesYearMonthID"].lValue, 1).ToString("MMMM", (IFormatProvider) CultureInfo.CurrentCulture),
-                  (object) Dictionary.gsTranslate(oClientInfo, "des Jahres")
+                  Dictionary.gsTranslate(oClientInfo, "Am"),
+                  recordset["SeriesYearDayCount"].lValue,
+                  new DateTime(2015, (int) recordset["SeriesYearMonthID"].lValue, 1).ToString("MMMM", (IFormatProvider) CultureInfo.CurrentCulture),
+                  Dictionary.gsTranslate(oClientInfo, "des Jahres")
                         }));
                     if (recordset["SeriesYearMode"].lValue == 2L)
                         popupHTML.bAppend(string.Format("{0} {1}. {2} {3} {4}<br>", new object[5]
                         {
-                  (object) Dictionary.gsTranslate(oClientInfo, "An jedem"),
-                  (object) recordset["SeriesYearWeekID"].lValue,
-                  (object) strArray[(int) recordset["SeriesYearDayID"].lValue - 1],
-                  (object) Dictionary.gsTranslate(oClientInfo, "im"),
-                  (object) new DateTime(2015, (int) recordset["SeriesYearMonthID"].lValue, 1).ToString("MMMM", (IFormatProvider) CultureInfo.CurrentCulture)
+                  Dictionary.gsTranslate(oClientInfo, "An jedem"),
+                  recordset["SeriesYearWeekID"].lValue,
+                  strArray[(int) recordset["SeriesYearDayID"].lValue - 1],
+                  Dictionary.gsTranslate(oClientInfo, "im"),
+                  new DateTime(2015, (int) recordset["SeriesYearMonthID"].lValue, 1).ToString("MMMM", (IFormatProvider) CultureInfo.CurrentCulture)
                         }));
                 }
-                popupHTML.bAppend(string.Format("{0} {1}</p>", (object)Dictionary.gsTranslate(oClientInfo, "bis zum"), (object)recordset["SeriesEndDate"].dtValue.ToShortDateString()));
+                popupHTML.bAppend(string.Format("{0} {1}</p>", Dictionary.gsTranslate(oClientInfo, "bis zum"), recordset["SeriesEndDate"].dtValue.ToShortDateString()));
             }
             if (User.glGetUserPreference(oClientInfo, "calApptPopup_ReminderTime", false, false, 0) == -1 && dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(recordset["ReminderDate"].sValue))
             {
-                popupHTML.bAppend(string.Format("<p id='apptPopupReminderDate_{0}' class='ApptPopup_p'>{1}</p>", (object)lTaskID, (object)Dictionary.gsTranslate(oClientInfo, "Erinnern ab:")));
-                popupHTML.bAppend(string.Format("<p id='apptPopupReminderDate_{0}' class='ApptPopup_p'>{1}</p>", (object)lTaskID, (object)recordset["ReminderDate"].dtValue.ToShortDateString()));
-                popupHTML.bAppend(string.Format("<p id='apptPopupReminderTime_{0}' class='ApptPopup_p'>{1} {2}</p>", (object)lTaskID, (object)recordset["ReminderDate"].dtValue.ToShortTimeString(), (object)Dictionary.gsTranslate(oClientInfo, "Uhr")));
+                popupHTML.bAppend(string.Format("<p id='apptPopupReminderDate_{0}' class='ApptPopup_p'>{1}</p>", lTaskID, Dictionary.gsTranslate(oClientInfo, "Erinnern ab:")));
+                popupHTML.bAppend(string.Format("<p id='apptPopupReminderDate_{0}' class='ApptPopup_p'>{1}</p>", lTaskID, recordset["ReminderDate"].dtValue.ToShortDateString()));
+                popupHTML.bAppend(string.Format("<p id='apptPopupReminderTime_{0}' class='ApptPopup_p'>{1} {2}</p>", lTaskID, recordset["ReminderDate"].dtValue.ToShortTimeString(), Dictionary.gsTranslate(oClientInfo, "Uhr")));
             }
             if (User.glGetUserPreference(oClientInfo, "calApptPopup_Location", false, false, 0) != 0)
-                popupHTML.bAppend(string.Format("<p id='apptPopupLocation_{0}'>{1}</p>", (object)lTaskID, (object)(privatePermissions ? schedulerPermissions.sPrivateAppointmentText : System.Web.HttpUtility.HtmlEncode(recordset["TaskLocation"].sValue))));
+                popupHTML.bAppend(string.Format("<p id='apptPopupLocation_{0}'>{1}</p>", lTaskID, privatePermissions ? schedulerPermissions.sPrivateAppointmentText : System.Web.HttpUtility.HtmlEncode(recordset["TaskLocation"].sValue)));
 
             popupHTML.bAppend("</td>");
             popupHTML.bAppend("<td id='closeApptPopup' style='vertical-align: top;' class='CloseApptPopup' onclick='closeApptPopup(event)'>");
@@ -2129,7 +2129,7 @@ namespace dorrador.FrontendApp.AspScheduler
                         {
                             ++num4;
                             str2 = recordset["ResourceDesc"].sValue;
-                            oVal2 = oVal2 + string.Format("<li>{0}</li>", (object)System.Web.HttpUtility.HtmlEncode(str2));
+                            oVal2 = oVal2 + string.Format("<li>{0}</li>", System.Web.HttpUtility.HtmlEncode(str2));
                         }
                         recordset.MoveNext();
                     }
@@ -2152,7 +2152,7 @@ namespace dorrador.FrontendApp.AspScheduler
                 popupHTML.bAppend(string.Format("<tr id='tr01'>", Array.Empty<object>()));
                 popupHTML.bAppend(string.Format("<td id='apptPopupParticipant' colspan='2'>", Array.Empty<object>()));
                 popupHTML.bAppend(string.Format("<hr>", Array.Empty<object>()));
-                popupHTML.bAppend(string.Format("<p>{0}</p>", (object)Dictionary.gsTranslate(oClientInfo, "Teilnehmer")));
+                popupHTML.bAppend(string.Format("<p>{0}</p>", Dictionary.gsTranslate(oClientInfo, "Teilnehmer")));
                 if (!string.IsNullOrEmpty(oVal2))
                 {
                     popupHTML.bAppend(string.Format("<ul style='list-style-type: circle'>", Array.Empty<object>()));
@@ -2164,11 +2164,11 @@ namespace dorrador.FrontendApp.AspScheduler
             popupHTML.bAppend(string.Format("</td>", Array.Empty<object>()));
             popupHTML.bAppend(string.Format("</table>", Array.Empty<object>()));
             DynamicObject dynamicObject = new DynamicObject();
-            dynamicObject.set_Prop("TaskID", (object)lTaskID);
-            dynamicObject.set_Prop("AllocationID", (object)lAllocationID);
-            dynamicObject.set_Prop("osHTML", (object)popupHTML);
+            dynamicObject.set_Prop("TaskID", lTaskID);
+            dynamicObject.set_Prop("AllocationID", lAllocationID);
+            dynamicObject.set_Prop("osHTML", popupHTML);
             // Handlers may replace osHTML. The returned HTML is what they leave behind.
-            SysEvents.gbRaiseBeforeEventObject(oClientInfo, "Scheduler", "AppointmentPopupHTML", "", (object)dynamicObject);
+            SysEvents.gbRaiseBeforeEventObject(oClientInfo, "Scheduler", "AppointmentPopupHTML", "", dynamicObject);
             FastString fastString2 = (FastString)dynamicObject.get_oProp("osHTML", (object)null);
             return fastString2.sString;
         }
@@ -2222,7 +2222,7 @@ namespace dorrador.FrontendApp.AspScheduler
             string format = "ddd, d.MM";
       string str = "";
       string calendarHighDayColorCode = gsGetCalendarHighDayColorCode(oClientInfo);
-      fastString.bAppend(string.Format("<div id='dayNameRow_{0}' style='left:{2}px;' class='DayNameRow'>", (object) "1", (object) lDivWidth, (object) lAbsolutLeft));
+      fastString.bAppend(string.Format("<div id='dayNameRow_{0}' style='left:{2}px;' class='DayNameRow'>", "1", lDivWidth, lAbsolutLeft));
       foreach (DayOfWeek key in dicWeekTimeSpan.Keys)
       {
         string s = dicWeekTimeSpan[key][2];
@@ -2231,13 +2231,13 @@ namespace dorrador.FrontendApp.AspScheduler
         // year, month and day.
         string dateString = dicWeekTimeSpan[key][1].ToString().Insert(5, "-").Insert(8, "-").Replace("'", "");
         string str2 = DateTime.Parse(dateString).ToString(format, (IFormatProvider) oGetCultureInfo(oClientInfo));
-                if (!string.IsNullOrWhiteSpace(ToolFunctions.gsGetHighDay(oClientInfo, DataTypeFunctions.gdtCDate((object) DateTime.Parse(dateString).ToShortDateString()))))
+                if (!string.IsNullOrWhiteSpace(ToolFunctions.gsGetHighDay(oClientInfo, DataTypeFunctions.gdtCDate(DateTime.Parse(dateString).ToShortDateString()))))
                     str = "background-color: " + calendarHighDayColorCode + ";";
         else
           str = "";
-        fastString.bAppend(string.Format("<div id='{0}' style='width: {1}px;" + str + "' class='DayNameItem' onclick='onDaySlotClick(\"{2}\")' onmouseover='this.style.color={3}' onmouseout='this.style.color={4}'>", (object) ("DayNameItem_" + DateTime.Parse(dateString).ToShortDateString()), (object) lDivWidth, (object) DateTime.Parse(dateString).ToShortDateString(), (object) "\"#a0d0ff\"", (object) "\"\""));
+        fastString.bAppend(string.Format("<div id='{0}' style='width: {1}px;" + str + "' class='DayNameItem' onclick='onDaySlotClick(\"{2}\")' onmouseover='this.style.color={3}' onmouseout='this.style.color={4}'>", "DayNameItem_" + DateTime.Parse(dateString).ToShortDateString(), lDivWidth, DateTime.Parse(dateString).ToShortDateString(), "\"#a0d0ff\"", "\"\""));
         if (!(sViewType == "month"))
-          fastString.bAppend(string.Format("{0} {1}", (object) str2, (object) string.Format("{0}", (object) ToolFunctions.gsGetHighDay(oClientInfo, DataTypeFunctions.gdtCDate((object) DateTime.Parse(dateString).ToShortDateString())))));
+          fastString.bAppend(string.Format("{0} {1}", str2, string.Format("{0}", ToolFunctions.gsGetHighDay(oClientInfo, DataTypeFunctions.gdtCDate(DateTime.Parse(dateString).ToShortDateString())))));
         fastString.bAppend("</div>");
       }
       return fastString.sString;
@@ -2256,7 +2256,7 @@ namespace dorrador.FrontendApp.AspScheduler
       string sViewType = "")
     {
       FastString fastString = new FastString();
-      fastString.bAppend(string.Format("<div id='dayNameRow_{0}' style='left:{2}px;' class='DayNameRow'>", (object) "1", (object) lDivWidth, (object) lAbsolutLeft));
+      fastString.bAppend(string.Format("<div id='dayNameRow_{0}' style='left:{2}px;' class='DayNameRow'>", "1", lDivWidth, lAbsolutLeft));
       int lDayNumber;
       int lHour;
       int lHourStart = User.glGetUserPreference(oClientInfo, "CalendarPlanningViewStartHour", false, false, 8);
@@ -2323,10 +2323,10 @@ namespace dorrador.FrontendApp.AspScheduler
       List<int> lstResourceIDs,
       Dictionary<int, List<DateTime>> dicDays)
     {
-      string sDayStart = DataTools.gsDateTime2Sql((object) dicDays[0][0]);
+      string sDayStart = DataTools.gsDateTime2Sql(dicDays[0][0]);
       DateTime dateTime = dicDays[41][0];
       dateTime = dateTime.AddDays(1.0);
-      string sDayEnd = DataTools.gsDateTime2Sql((object) dateTime.AddSeconds(-1.0));
+      string sDayEnd = DataTools.gsDateTime2Sql(dateTime.AddSeconds(-1.0));
       string sResourceID = string.Join<int>(",", (IEnumerable<int>) ((IEnumerable<int>) ((IEnumerable<int>) lstResourceIDs).Where<int>((Func<int, bool>) (id => id != 0))).ToArray<int>());
       return SchedulerTools.gGetResourceAllocations(oClientInfo, sDayStart, sDayEnd, sResourceID);
     }
@@ -2385,7 +2385,7 @@ namespace dorrador.FrontendApp.AspScheduler
         string sValue = recordset["Preference"].sValue;
         // The id is the text after the first underscore. Text that is not a number yields whatever
         // glCInt makes of it.
-        int lID = DataTypeFunctions.glCInt((object) sValue.Substring(sValue.IndexOf("_") + 1));
+        int lID = DataTypeFunctions.glCInt(sValue.Substring(sValue.IndexOf("_") + 1));
         if (ItemApprovals.gbCheckItemPermission(oClientInfo, 9500, lID, Permissions.wfEnumPermissions.wfPermissionReadOnly, "", 0))
           intList1.Add(lID);
         recordset.MoveNext();
