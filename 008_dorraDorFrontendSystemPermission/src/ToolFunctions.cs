@@ -226,8 +226,8 @@ namespace dorraDor.FrontendSystem.Permission
 				if (iInsert)
 				{
 					dorrador.Sys.Tools.DynamicObject oParameters = new dorrador.Sys.Tools.DynamicObject();
-					oParameters.set_Prop("UserInitials", (object) sUserInitials);
-					oParameters.set_Prop("UserGroup", (object) sGroup);
+					oParameters.set_Prop("UserInitials", sUserInitials);
+					oParameters.set_Prop("UserGroup", sGroup);
 					
 					dorrador.Sys.Main.SysEvents.gbRaiseAfterEventObject(oClientInfo, "PermissionToolFunctions", "AddUserInitialsToGroup", "", oParameters);
 				}
@@ -287,8 +287,8 @@ namespace dorraDor.FrontendSystem.Permission
 				if (iInsert)
 				{
 					dorrador.Sys.Tools.DynamicObject oParameters = new dorrador.Sys.Tools.DynamicObject();
-					oParameters.set_Prop("NewGroupUserInitials", (object) sNewGroupUserInitials);
-					oParameters.set_Prop("UserGroup", (object) sGroup);
+					oParameters.set_Prop("NewGroupUserInitials", sNewGroupUserInitials);
+					oParameters.set_Prop("UserGroup", sGroup);
 					
 					dorrador.Sys.Main.SysEvents.gbRaiseAfterEventObject(oClientInfo, "PermissionToolFunctions", "AddUserToGroup", "", oParameters);
 				}
@@ -338,8 +338,8 @@ namespace dorraDor.FrontendSystem.Permission
 			if (iInsert)
 			{
 				dorrador.Sys.Tools.DynamicObject oParameters = new dorrador.Sys.Tools.DynamicObject();
-				oParameters.set_Prop("NewGroupUserName", (object) sNewGroupUserName);
-				oParameters.set_Prop("UserGroup", (object) sGroup);
+				oParameters.set_Prop("NewGroupUserName", sNewGroupUserName);
+				oParameters.set_Prop("UserGroup", sGroup);
 				
 				dorrador.Sys.Main.SysEvents.gbRaiseAfterEventObject(oClientInfo, "PermissionToolFunctions", "AddGroupToGroup", "", oParameters);
 			}
@@ -487,8 +487,8 @@ namespace dorraDor.FrontendSystem.Permission
 			}
 			
 			dorrador.Sys.Tools.DynamicObject oParameters = new dorrador.Sys.Tools.DynamicObject();
-			oParameters.set_Prop("NewGroupInitials", (object) sNewGroupUserInitials);
-			oParameters.set_Prop("UserGroupDesc", (object) sNewGroupUserName);
+			oParameters.set_Prop("NewGroupInitials", sNewGroupUserInitials);
+			oParameters.set_Prop("UserGroupDesc", sNewGroupUserName);
 			
 			dorrador.Sys.Main.SysEvents.gbRaiseAfterEventObject(oClientInfo, "PermissionToolFunctions", "AddNewGroup", "", oParameters);
 
@@ -517,10 +517,10 @@ namespace dorraDor.FrontendSystem.Permission
 			bool iInsert = dorrador.Sys.Data.DataMethods2.glDBExecute(oClientInfo, sSql) > 0;
 			
 			dorrador.Sys.Tools.DynamicObject oParameters = new dorrador.Sys.Tools.DynamicObject();
-            oParameters.set_Prop("NewGroupUserName", (object)sNewGroupUserName);
+            oParameters.set_Prop("NewGroupUserName", sNewGroupUserName);
             
 
-			oParameters.set_Prop("UserGroup", (object) sGroup);
+			oParameters.set_Prop("UserGroup", sGroup);
 
 			
 			dorrador.Sys.Main.SysEvents.gbRaiseAfterEventObject(oClientInfo, "PermissionToolFunctions", "RenameGroup", "", oParameters);
@@ -703,8 +703,8 @@ namespace dorraDor.FrontendSystem.Permission
             if (berg)
 			{
 				dorrador.Sys.Tools.DynamicObject oParameters = new dorrador.Sys.Tools.DynamicObject();
-				oParameters.set_Prop("UserInitials", (object) sUser);
-				oParameters.set_Prop("UserGroup", (object) sGroup);
+				oParameters.set_Prop("UserInitials", sUser);
+				oParameters.set_Prop("UserGroup", sGroup);
 				
 				dorrador.Sys.Main.SysEvents.gbRaiseAfterEventObject(oClientInfo, "PermissionToolFunctions", "DeleteUserInitialsFromGroup", "", oParameters);
 			}
@@ -745,8 +745,8 @@ namespace dorraDor.FrontendSystem.Permission
 			if (bdel)
 			{
 				dorrador.Sys.Tools.DynamicObject oParameters = new dorrador.Sys.Tools.DynamicObject();
-				oParameters.set_Prop("ParentString", (object) sParentString);
-				oParameters.set_Prop("UserGroup", (object) sGroup);
+				oParameters.set_Prop("ParentString", sParentString);
+				oParameters.set_Prop("UserGroup", sGroup);
 				
 				dorrador.Sys.Main.SysEvents.gbRaiseAfterEventObject(oClientInfo, "PermissionToolFunctions", "DeleteUserFromGroup", "", oParameters);
 			}
@@ -775,7 +775,7 @@ namespace dorraDor.FrontendSystem.Permission
             dorrador.Sys.Data.DataMethods2.glDBDelete(oClientInfo, "tsUserGroupMembers", "MemberName=" + sGroup.gs2Sql());
 
             dorrador.Sys.Tools.DynamicObject oParameters = new dorrador.Sys.Tools.DynamicObject();
-			oParameters.set_Prop("UserGroup", (object) sGroup);
+			oParameters.set_Prop("UserGroup", sGroup);
 			
 			dorrador.Sys.Main.SysEvents.gbRaiseAfterEventObject(oClientInfo, "PermissionToolFunctions", "DeleteGroup", "", oParameters);
 			
@@ -813,9 +813,9 @@ namespace dorraDor.FrontendSystem.Permission
 					dorrador.Sys.Data.DataMethods2.glDBDelete(oClientInfo, "tsSecItemApprovals", sCond, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 				dorrador.Sys.Tools.DynamicObject oParameters = new dorrador.Sys.Tools.DynamicObject();
-				oParameters.set_Prop("UserGroupInitials", (object) sUserGroupInitials);
-				oParameters.set_Prop("UserType", (object) nUserType);
-				oParameters.set_Prop("SubGroups", (object) sGroups);
+				oParameters.set_Prop("UserGroupInitials", sUserGroupInitials);
+				oParameters.set_Prop("UserType", nUserType);
+				oParameters.set_Prop("SubGroups", sGroups);
 				
 				dorrador.Sys.Main.SysEvents.gbRaiseAfterEventObject(oClientInfo, "PermissionToolFunctions", "DeletePermEntries", "", oParameters);
 			}

@@ -204,7 +204,7 @@ namespace dorrador.BusinessTasks.Base.DataView.DataViews
                         }
                         if (sData.bIsNotNullOrEmpty())
                         {
-                            cResultValue = DataTypeFunctions.gcCCur((object)sData);
+                            cResultValue = DataTypeFunctions.gcCCur(sData);
                             oDataView.rsData.get_Fields("Balance_MainValue_All").Value = StringFunctions.Replace(sStyle, "$1$", DataTypeFunctions.gsFormatNumber(cResultValue, 2) );
                         }
 
@@ -237,7 +237,7 @@ namespace dorrador.BusinessTasks.Base.DataView.DataViews
                             }
                             if (sData.bIsNotNullOrEmpty())
                             {
-                                cResultValue = DataTypeFunctions.gcCCur((object)sData);
+                                cResultValue = DataTypeFunctions.gcCCur(sData);
 
                                 oDataView.rsData.get_Fields("Balance_CompareValue_All").Value = StringFunctions.Replace(sStyle, "$1$", DataTypeFunctions.gsFormatNumber(cResultValue, 2) );
                             }

@@ -689,7 +689,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
                     bool bValue = oFolder.get_bProp("EwsDeletedFolder", false);
                     foreach (string str2 in sMailIDs.Split(new char[] { Convert.ToChar(";") }))
                     {
-                        int num = DataTypeFunctions.glCInt((object)str2);
+                        int num = DataTypeFunctions.glCInt(str2);
                         // Entries that do not convert to a positive ID, such as an empty part
                         // after a trailing ';', are skipped.
                         if (num > 0)

@@ -510,7 +510,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
 				mEmptyOldLiquidityCalculations(moClientInfo);
 				CalcID = mlAddLiquidityCalculation(moClientInfo);
 				ClientValues.gbSetClientValue(moClientInfo, "AccountingLiquidityCalculationWarning", warning);
-				ClientValues.gbSetClientValue(moClientInfo, "AccountingLiquidity_CalcID", (object)CalcID);
+				ClientValues.gbSetClientValue(moClientInfo, "AccountingLiquidity_CalcID", CalcID);
 				if (CalcID > -1)
 				{
 					mAddLiquidityCalcColumns(moClientInfo, Intervals);

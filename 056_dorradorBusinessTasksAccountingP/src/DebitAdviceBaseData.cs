@@ -81,25 +81,25 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
 
         public static wfEnumDebitAdviceDateMethod get_lDateMethod(ClientInfo oClientInfo) => lDateMethod(oClientInfo);
 
-        public static wfEnumDebitAdviceDateMethod lDateMethod(ClientInfo oClientInfo) => (wfEnumDebitAdviceDateMethod)DataTypeFunctions.glCInt((object)DebitAdviceBaseData.msGetBaseData(oClientInfo, "DateMethod"));
+        public static wfEnumDebitAdviceDateMethod lDateMethod(ClientInfo oClientInfo) => (wfEnumDebitAdviceDateMethod)DataTypeFunctions.glCInt(DebitAdviceBaseData.msGetBaseData(oClientInfo, "DateMethod"));
 
         public static wfEnumDebitAdviceDateMethod get_lDiscountMethod(ClientInfo oClientInfo) => lDiscountMethod(oClientInfo);
 
-        public static wfEnumDebitAdviceDateMethod lDiscountMethod(ClientInfo oClientInfo) => (wfEnumDebitAdviceDateMethod)DataTypeFunctions.glCInt((object)DebitAdviceBaseData.msGetBaseData(oClientInfo, "DiscountMethod"));
+        public static wfEnumDebitAdviceDateMethod lDiscountMethod(ClientInfo oClientInfo) => (wfEnumDebitAdviceDateMethod)DataTypeFunctions.glCInt(DebitAdviceBaseData.msGetBaseData(oClientInfo, "DiscountMethod"));
 
         public static int get_lBookingNumberType(ClientInfo oClientInfo) => lBookingNumberType(oClientInfo);
 
-        public static int lBookingNumberType(ClientInfo oClientInfo) => DataTypeFunctions.glCInt((object)DebitAdviceBaseData.msGetBaseData(oClientInfo, "BookingNumberType"));
+        public static int lBookingNumberType(ClientInfo oClientInfo) => DataTypeFunctions.glCInt(DebitAdviceBaseData.msGetBaseData(oClientInfo, "BookingNumberType"));
 
         public static int get_lMailTemplateId(ClientInfo oClientInfo) => lMailTemplateId(oClientInfo);
 
-        public static int lMailTemplateId(ClientInfo oClientInfo) => DataTypeFunctions.glCInt((object)DebitAdviceBaseData.msGetBaseData(oClientInfo, "MailTemplateID"));
+        public static int lMailTemplateId(ClientInfo oClientInfo) => DataTypeFunctions.glCInt(DebitAdviceBaseData.msGetBaseData(oClientInfo, "MailTemplateID"));
 
         public static int get_lOutputType(ClientInfo oClientInfo) => lOutputType(oClientInfo);
 
         public static int lOutputType(ClientInfo oClientInfo)
         {
-            int num = DataTypeFunctions.glCInt((object)DebitAdviceBaseData.msGetBaseData(oClientInfo, "OutputType"));
+            int num = DataTypeFunctions.glCInt(DebitAdviceBaseData.msGetBaseData(oClientInfo, "OutputType"));
             // A missing or non-positive setting falls back to output type 2.
             if (num < 1)
                 num = 2;
@@ -111,6 +111,6 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
         /// </summary>
         private static string msGetBaseData(ClientInfo oClientInfo, string sBaseDataName, string sDefault = "") => DataMethods.gsGetDBValue(oClientInfo, "BaseDataValue", "tdDebitAdviceBaseData", "DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr.ToString() + " AND BaseDataName=" + sBaseDataName.gs2Sql(), sDefault);
 
-        public static bool bAttachDebitAdviceProposalList(ClientInfo oClientInfo) => DataTypeFunctions.gbCBool((object)DebitAdviceBaseData.msGetBaseData(oClientInfo, "AttachDebitAdviceProposalList"));
+        public static bool bAttachDebitAdviceProposalList(ClientInfo oClientInfo) => DataTypeFunctions.gbCBool(DebitAdviceBaseData.msGetBaseData(oClientInfo, "AttachDebitAdviceProposalList"));
     }
 }

@@ -39,8 +39,8 @@ namespace dorrador.BusinessTasks.Accounting.Tools {
                 // FMSBookingMode 1 forbids booking directly to the account, so the whole event
                 // aborts with a message.
                 if (lBookingMode == 1) {
-                    oDynParams.set_Prop("Exit", (object) -1);
-                    oDynParams.set_Prop("ErrText", (object)Dictionary.gsTranslate(oClientInfo, "Das Konto kann nicht direkt bebucht werden, da es als Kassenbuch geführt wird."));
+                    oDynParams.set_Prop("Exit", -1);
+                    oDynParams.set_Prop("ErrText", Dictionary.gsTranslate(oClientInfo, "Das Konto kann nicht direkt bebucht werden, da es als Kassenbuch geführt wird."));
                     return;
                 }
                 // A line with both debit and credit at zero is never copied, even for mode 0.
@@ -51,7 +51,7 @@ namespace dorrador.BusinessTasks.Accounting.Tools {
                     // A closed period blocks the posting. Entries already saved for earlier lines
                     // in this loop are not removed here.
                     if (CashBookFunctions.gbCashBookClosed(oClientInfo, lCashBookID, set["BookingPeriod"].lValue)) {
-                        oDynParams.set_Prop("Exit", (object)-1);
+                        oDynParams.set_Prop("Exit", -1);
                         oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Das Kassenbuch für diese Periode wurde bereits abgeschlossen"));
                         return;
                     }
@@ -114,7 +114,7 @@ namespace dorrador.BusinessTasks.Accounting.Tools {
                         oCashBookPosDynObj.set_Prop("BookingDirection", 0);
                     }
                     if (!oCashBookPos.bSave(oClientInfo)) {
-                        oDynParams.set_Prop("Exit", (object)-1);
+                        oDynParams.set_Prop("Exit", -1);
                         return;
                     }
                 }

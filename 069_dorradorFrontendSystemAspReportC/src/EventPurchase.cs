@@ -298,7 +298,7 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                     break;
                 case "cf_deliverydatetext":
                     DateTime dtDeliveryDate=oPos.oMember.get_dtProp("DeliveryDate");
-                    if (DataTypeFunctions.gbDate((object)dtDeliveryDate)) {
+                    if (DataTypeFunctions.gbDate(dtDeliveryDate)) {
                         if (oPos.oMember.get_dtProp("DeliveryDate") != mdtGetOrderDate(oOrder.oMember)) {
                             sValue = Dictionary.gsTranslateUserLanguage(oClientInfo, "Liefertermin", sLanguage) + ": " + dtDeliveryDate.ToShortDateString();
                         }
@@ -309,7 +309,7 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                     break;
                 case "cf_deliverydatepostext":
                     DateTime dt1DeliveryDate=oPos.oMember.get_dtProp("DeliveryDate");
-                    if (DataTypeFunctions.gbDate((object)dt1DeliveryDate)) {
+                    if (DataTypeFunctions.gbDate(dt1DeliveryDate)) {
                         // Unlike cf_deliverydatetext, this compares against the order's own
                         // DeliveryDate, so a position due on the header's delivery date prints
                         // nothing.
@@ -320,13 +320,13 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                     break;
                 case "cf_deliveryweek":
                     DateTime dt2DeliveryDate=oPos.oMember.get_dtProp("DeliveryDate");
-                    if (DataTypeFunctions.gbDate((object)dt2DeliveryDate)) {
+                    if (DataTypeFunctions.gbDate(dt2DeliveryDate)) {
                         sValue = DataTypeFunctions.gsDateToWeek(dt2DeliveryDate, 4);
                     }
                     break;
                 case "cf_deliveryweekauto":
                     DateTime dtDeliveryDate3=oPos.oMember.get_dtProp("DeliveryDate");
-                    if (DataTypeFunctions.gbDate((object)dtDeliveryDate3)) {
+                    if (DataTypeFunctions.gbDate(dtDeliveryDate3)) {
                         // The order's ShowDeliveryWeek flag chooses between week format and short
                         // date; it defaults to false.
                         if (oOrder.oMember.get_bProp("ShowDeliveryWeek", false)) {
@@ -800,7 +800,7 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
 
         private DateTime mdtGetOrderDate(DynamicObject oDynOrder) {
             DateTime dtOrderDate=oDynOrder.get_dtProp("OrderDate");
-            if (!DataTypeFunctions.gbDate((object)dtOrderDate)) {
+            if (!DataTypeFunctions.gbDate(dtOrderDate)) {
                 dtOrderDate = oDynOrder.get_dtProp("BookingDate");
             }
             return dtOrderDate;    

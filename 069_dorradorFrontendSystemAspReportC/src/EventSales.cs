@@ -402,7 +402,7 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                         // The position delivery date is printed only when it differs from the
                         // order date, or from the booking date when there is no order date.
                         DateTime dDelDate = oPos.oMember.get_dtProp("DeliveryDate", DateTime.MinValue);
-                        if( DataTypeFunctions.gbDate((object)dDelDate) )
+                        if( DataTypeFunctions.gbDate(dDelDate) )
                             if (oPos.oMember.get_dtProp("DeliveryDate", DateTime.MinValue) != mdtGetOrderDate(oOrder.oMember))
                             {
                                 sValue = Dictionary.gsTranslateUserLanguage(oClientInfo, "Liefertermin", sLanguage) + ": " + dDelDate.ToShortDateString();
@@ -414,7 +414,7 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                         // Here the comparison is against the order's own delivery date instead of
                         // the order date.
                         DateTime dDelDate = oPos.oMember.get_dtProp("DeliveryDate", DateTime.MinValue);
-                        if (DataTypeFunctions.gbDate((object)dDelDate))
+                        if (DataTypeFunctions.gbDate(dDelDate))
                             if (oPos.oMember.get_dtProp("DeliveryDate", DateTime.MinValue) != oOrder.oMember.get_dtProp("DeliveryDate", DateTime.MinValue))
                             {
                                 sValue = Dictionary.gsTranslateUserLanguage(oClientInfo, "Liefertermin", sLanguage) + ": " + dDelDate.ToShortDateString();
@@ -425,7 +425,7 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                     {
                         DateTime dDelDate = oPos.oMember.get_dtProp("DeliveryDate", DateTime.MinValue);
 
-                        if (DataTypeFunctions.gbDate((object)dDelDate))
+                        if (DataTypeFunctions.gbDate(dDelDate))
                         {
                             sValue = DataTypeFunctions.gsDateToWeek(dDelDate, 4);
                         }
@@ -437,7 +437,7 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                     {
                         DateTime dDelDate = oPos.oMember.get_dtProp("DeliveryDate", DateTime.MinValue);
 
-                        if (DataTypeFunctions.gbDate((object)dDelDate))
+                        if (DataTypeFunctions.gbDate(dDelDate))
                         {
                             // ShowDeliveryWeek switches between the week format and the short
                             // date.
@@ -1153,7 +1153,7 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
         {
             DateTime dDate = oDynOrder.get_dtProp("OrderDate", new DateTime(0));
 
-            if (!DataTypeFunctions.gbDate((object)dDate))
+            if (!DataTypeFunctions.gbDate(dDate))
             {
                 dDate = oDynOrder.get_dtProp("BookingDate", new DateTime(0));
             }
@@ -1296,7 +1296,7 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
             }
 
             DateTime dDelivery = oPos.oMember.get_dtProp("DeliveryDate", new DateTime(0));
-            if (!DataTypeFunctions.gbDate((object)dDelivery))
+            if (!DataTypeFunctions.gbDate(dDelivery))
             {
                 return "";
             }
@@ -1305,9 +1305,9 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
             if (bUseOrderDeliveryDate)
             {
                 DateTime dOrderDel = oOrder.oMember.get_dtProp("DeliveryDate", new DateTime(0));
-                if (DataTypeFunctions.gbDate((object)dOrderDel)) dBase = dOrderDel;
+                if (DataTypeFunctions.gbDate(dOrderDel)) dBase = dOrderDel;
             }
-            if (!DataTypeFunctions.gbDate((object)dBase))
+            if (!DataTypeFunctions.gbDate(dBase))
             {
                 dBase = oOrder.oMember.get_dtProp("BookingDate", new DateTime(0));
             }
