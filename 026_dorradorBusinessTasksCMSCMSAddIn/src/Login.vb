@@ -461,7 +461,7 @@ Err_gbRunAction:
         Dim oRstUsers As Recordset
 
         Const wfSiteClassModeIDLoggedIn As Integer = 1
-        If oInfo.oCMSInfos.lProp("FormMode_" & CStr(CInt(3)), 0) = wfSiteClassModeIDLoggedIn Then
+        If oInfo.oCMSInfos.lProp("FormMode_" & CStr(CInt(wfMySiteTypeClassID)), 0) = wfSiteClassModeIDLoggedIn Then
             mbSetInfo(oInfo, True)
             bResult = True
             Return bResult
@@ -876,7 +876,7 @@ Err_gbRunAction:
         Dim oRstUsers As Recordset
 
         Const wfSiteClassModeIDLoggedIn As Integer = 1
-        If oInfo.oCMSInfos.lProp("FormMode_" & CStr(CInt(3)), 0) = wfSiteClassModeIDLoggedIn Then
+        If oInfo.oCMSInfos.lProp("FormMode_" & CStr(CInt(wfMySiteTypeClassID)), 0) = wfSiteClassModeIDLoggedIn Then
             mbSetInfo(oInfo, True)
             bResult = True
             Return bResult
@@ -1122,7 +1122,7 @@ Err_gbRunAction:
             oInfo.oCMSInfos.Prop("AddressSubID") = lAddressSubID
             sAccountPermissionGroups = CMSPermissions.Permission.sGetPermissionGroupsAddress(oInfo.oClientInfo, lAddressID, lContactID)
             oInfo.oCMSInfos.Prop("AccountPermissionGroups") = sAccountPermissionGroups
-            oInfo.oCMSInfos.Prop("FormMode_" & CStr(CInt(3))) = wfEnumSiteClassModeID.wfSiteClassModeIDLoggedIn
+            oInfo.oCMSInfos.Prop("FormMode_" & CStr(CInt(wfMySiteTypeClassID))) = wfEnumSiteClassModeID.wfSiteClassModeIDLoggedIn
 
 
             oInfo.oCMSInfos.Prop("Login_Entity") = sEntity
@@ -1294,7 +1294,7 @@ Err_gbRunAction:
         End If
 
         If Not bResult Then 'nicht verarbeitet aus Simple-login
-            oInfo.oCMSInfos.Prop("FormMode_" & CStr(CInt(3))) = wfEnumSiteClassModeID.wfSiteClassModeIDLoginError
+            oInfo.oCMSInfos.Prop("FormMode_" & CStr(CInt(wfMySiteTypeClassID))) = wfEnumSiteClassModeID.wfSiteClassModeIDLoginError
             mbLogin = True
             Exit Function
         End If
@@ -1379,7 +1379,7 @@ Err_gbRunAction:
 
         gbClearClientValue(oInfo.oClientInfo, "WebShopCustomerID")
 
-        oInfo.oCMSInfos.Prop("FormMode_" & CStr(CInt(3))) = wfEnumSiteClassModeID.wfSiteClassModeIDLoggedOff
+        oInfo.oCMSInfos.Prop("FormMode_" & CStr(CInt(wfMySiteTypeClassID))) = wfEnumSiteClassModeID.wfSiteClassModeIDLoggedOff
 
         oRst = grsGetDBRecordset(oInfo.oClientInfo, "*", "tdCMSLogin", "SiteTypeID=" & oInfo.lCurrentSiteTypeID)
         If Not oRst.EOF Then
@@ -2024,7 +2024,7 @@ Err_gbRunAction:
                     End If
                     oInfo.lCurrentSiteTypeID = 0
                 Else
-                    oInfo.oCMSInfos.Prop("FormMode_" & CStr(CInt(3))) = wfEnumSiteClassModeID.wfSiteClassModeIDLoggedOff
+                    oInfo.oCMSInfos.Prop("FormMode_" & CStr(CInt(wfMySiteTypeClassID))) = wfEnumSiteClassModeID.wfSiteClassModeIDLoggedOff
                 End If
             Else
                 oInfo.oCMSInfos.Prop("Login_SaveState") = "0"
