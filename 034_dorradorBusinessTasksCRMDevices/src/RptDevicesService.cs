@@ -110,16 +110,14 @@ namespace dorrador.BusinessTasks.CRM.Devices
 
 		string IRptInterface.gsGetRptCaption(ClientInfo oClientInfo, string sParams)
 		{
-			string oReturnValue = Dictionary.gsTranslate(oClientInfo, "Geräte-Service");
-			return oReturnValue;
+			return Dictionary.gsTranslate(oClientInfo, "Geräte-Service");
 		}
 
 		string IRptInterface.gsGetRptInfoString(ClientInfo oClientInfo, string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString)
 		{
 			if (nInfoString == PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
 			{
-				string oReturnValue = XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", "");
-				return oReturnValue;
+				return XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", "");
 			}
 			else
 			{

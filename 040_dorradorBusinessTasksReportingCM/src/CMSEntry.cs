@@ -23,8 +23,7 @@ namespace dorrador.BusinessTasks.Reporting.CMS
 		//===================================================================================
 		public string gsGetRptCaption(ClientInfo oClientInfo, string sParams )
 		{
-			string retVal = Dictionary.gsTranslate(oClientInfo, "Portalzugang aktive Addressen / Ansprechpartner");
-			return retVal;
+			return Dictionary.gsTranslate(oClientInfo, "Portalzugang aktive Addressen / Ansprechpartner");
 		}
 		//===================================================================================
 		// gsGetRptInfoString

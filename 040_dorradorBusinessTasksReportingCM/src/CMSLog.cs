@@ -19,8 +19,7 @@ namespace dorrador.BusinessTasks.Reporting.CMS
 		//===================================================================================
 		public string gsGetRptCaption(ClientInfo oClientInfo, string sParams )
 		{
-			string retVal = Dictionary.gsTranslate(oClientInfo , "Klick Folge");
-			return retVal;
+			return Dictionary.gsTranslate(oClientInfo , "Klick Folge");
 		}
 		//===================================================================================
 		// gsGetRptInfoString

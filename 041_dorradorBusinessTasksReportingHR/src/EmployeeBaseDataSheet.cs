@@ -23,8 +23,7 @@ namespace dorrador.BusinessTasks.Reporting.HRM
     {
         public string gsGetRptCaption(ClientInfo oClientInfo, string sParams)
         {
-            var sRetVal = Dictionary.gsTranslate(oClientInfo, "Personalmanagement - Mitarbeiter-Stammdatenblatt");
-            return sRetVal;
+            return Dictionary.gsTranslate(oClientInfo, "Personalmanagement - Mitarbeiter-Stammdatenblatt");
         }
 
         /// <summary>

@@ -21,8 +21,7 @@ namespace dorrador.BusinessTasks.Reporting.HRM
     {
         public string gsGetRptCaption(ClientInfo oClientInfo, string sParams)
         {
-            var sRetVal = Dictionary.gsTranslate(oClientInfo, "Personalmanagement - Mitarbeiter in Verträgen");
-            return sRetVal;
+            return Dictionary.gsTranslate(oClientInfo, "Personalmanagement - Mitarbeiter in Verträgen");
         }
 
         public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString)

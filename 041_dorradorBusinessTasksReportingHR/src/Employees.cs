@@ -16,8 +16,7 @@ namespace dorrador.BusinessTasks.Reporting.HRM
         /// </summary>
         public string gsGetRptCaption(ClientInfo oClientInfo, string sParams)
         {
-            string sCaption = dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Personalmanagement - Mitarbeiter");
-            return sCaption;
+            return dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Personalmanagement - Mitarbeiter");
         }
 
         public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)

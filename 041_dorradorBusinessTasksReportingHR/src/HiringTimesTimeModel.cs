@@ -14,8 +14,7 @@ namespace dorrador.BusinessTasks.Reporting.HRM
       // AddInfos zurückgeben
       public string gsGetRptCaption(ClientInfo oClientInfo, string sParams)
       {
-         string sRptCaption = Dictionary.gsTranslate(oClientInfo, "Tages-Differenz Zeiteingaben und Zeitmodell");
-         return sRptCaption;
+         return Dictionary.gsTranslate(oClientInfo, "Tages-Differenz Zeiteingaben und Zeitmodell");
       }
 
       // Infos zurückgeben

@@ -14,8 +14,7 @@ namespace dorrador.BusinessTasks.Reporting.HRM
       public string gsGetRptCaption(ClientInfo oClientInfo, string sParams)
       {
 
-         string sRptCaption = Dictionary.gsTranslate(oClientInfo, "Stunden-Abrechnung");
-         return sRptCaption;
+         return Dictionary.gsTranslate(oClientInfo, "Stunden-Abrechnung");
       }
 
       // Infos zurückgeben
@@ -27,8 +26,7 @@ namespace dorrador.BusinessTasks.Reporting.HRM
             string sEmployeeID = XmlFunctions.gsGetXMLText(sParams, "RptGroupValue");
 
             int lAddressID = DataMethods.glGetDBValue(oClientInfo, "AddressID", "tdEmployees", "EmployeeID=" + DataTypeFunctions.glCInt(sEmployeeID).ToString());
-            var sName = DataMethods.gsGetDBValue(oClientInfo, "Matchcode", "tdAddresses", "AddressID=" + lAddressID);
-            return sName;
+            return DataMethods.gsGetDBValue(oClientInfo, "Matchcode", "tdAddresses", "AddressID=" + lAddressID);
          }
 
          return "";

@@ -17,8 +17,7 @@ namespace dorrador.BusinessTasks.Reporting.Manufacturing
 
         public string gsGetRptCaption(ClientInfo oClientInfo, string sParams)
         {
-            var sRes = Dictionary.gsTranslate(oClientInfo, "Produktionsauftragrückstandsliste");
-            return sRes;
+            return Dictionary.gsTranslate(oClientInfo, "Produktionsauftragrückstandsliste");
         }
 
         public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)

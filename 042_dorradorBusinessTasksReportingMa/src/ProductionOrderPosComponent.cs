@@ -16,8 +16,7 @@ namespace dorrador.BusinessTasks.Reporting.Manufacturing
 
         public string gsGetRptCaption(ClientInfo oClientInfo, string sParams)
         {
-            var sRes = Dictionary.gsTranslate(oClientInfo, "Produktionsauftragspositionen");
-            return sRes;
+            return Dictionary.gsTranslate(oClientInfo, "Produktionsauftragspositionen");
         }
 
         public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)

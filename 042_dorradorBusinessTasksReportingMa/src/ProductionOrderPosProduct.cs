@@ -18,8 +18,7 @@ namespace dorrador.BusinessTasks.Reporting.Manufacturing
 	{
 		public string gsGetRptCaption(ClientInfo oClientInfo, string sParams)
 		{
-			string sGetRptCaption = Dictionary.gsTranslate(oClientInfo, "Produktionsauftragspositionen");
-			return sGetRptCaption;
+			return Dictionary.gsTranslate(oClientInfo, "Produktionsauftragspositionen");
 		}
 
 		public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)

@@ -12,8 +12,7 @@ namespace dorrador.BusinessTasks.Reporting.Manufacturing
 
 		public string gsGetRptCaption(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams)
 		{
-			string sTmp = dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo,"Produktionsauftragspositionszeiten");
-			return sTmp;
+			return dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo,"Produktionsauftragspositionszeiten");
 		}
 
 		public string gsGetRptInfoString(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams, dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)

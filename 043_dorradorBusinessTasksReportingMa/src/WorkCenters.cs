@@ -10,8 +10,7 @@ namespace dorrador.BusinessTasks.Reporting.ManufacturingBaseLists
         public string gsGetRptCaption(ClientInfo oClientInfo,
                                       string sParams)
         {
-            string gsGetRptCaption = Dictionary.gsTranslate(oClientInfo, "Arbeitsplätze");
-            return gsGetRptCaption;
+            return Dictionary.gsTranslate(oClientInfo, "Arbeitsplätze");
         }
 
         public string gsGetRptInfoString(ClientInfo oClientInfo,

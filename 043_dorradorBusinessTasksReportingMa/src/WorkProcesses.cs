@@ -10,8 +10,7 @@ namespace dorrador.BusinessTasks.Reporting.ManufacturingBaseLists
         public string gsGetRptCaption(ClientInfo oClientInfo,
                                       string sParams)
         {
-            string gsGetRptCaption = Dictionary.gsTranslate(oClientInfo, "Arbeitsgänge");
-            return gsGetRptCaption;
+            return Dictionary.gsTranslate(oClientInfo, "Arbeitsgänge");
         }
 
         public string gsGetRptInfoString(ClientInfo oClientInfo,

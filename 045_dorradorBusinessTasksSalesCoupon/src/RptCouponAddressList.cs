@@ -60,8 +60,7 @@ namespace dorrador.BusinessTasks.Sales.Coupons
             // Sorting only by UseDate; rows with equal dates may change order between pages.
             sSortBy = " UseDate";
 
-            Recordset rRecordset = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sSelect, sTables, sClause, "", sSortBy);
-            return rRecordset;
+            return DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sSelect, sTables, sClause, "", sSortBy);
         }
         public clsRptFooter goGetRptFooter(ClientInfo oClientInfo, string sParams, ref string sRepeatParam)
         {

@@ -118,8 +118,7 @@ namespace dorrador.BusinessTasks.Sales.Coupons
 			sClause = this.msGetClause(oClientInfo, sParams);
 			// Sorting is fixed to the booking date. This report reads no sort parameter.
 			sOrder = " so.BookingDate";
-			Recordset rsBody = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sFields, sTables, sClause, "", sOrder, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
-			return rsBody;
+			return DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sFields, sTables, sClause, "", sOrder, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 		}
 		/// <summary>
 		/// Builds the filter from the XML parameters. Without a voucher ID the clause is "0=1", so
@@ -188,8 +187,7 @@ namespace dorrador.BusinessTasks.Sales.Coupons
 			// The join condition on AddressID sits in the ON clause of the coupon join, so numbers
 			// without an address stay in the result but get no voucher columns. The filter on
 			// c.CouponID then drops those rows again.
-			string functionReturnValue = "tdCouponNumbers  cn left join tdCoupons  c on c.CouponID = cn.CouponID and cn.AddressID is not null" + " left join tdSalesOrderPos sop on sop.CouponNumberID = cn.NumberID" + " left join tdSalesOrders so on so.OrderID = sop.OrderID" + " left join tdRepresentatives r on r.RepresentativeID = so.RepresentativeID" + " left join tdAddresses a on a.AddressID = r.AddressID" + " left JOIN tdSalesOrderTypes t ON so.OrderType = t.OrderType ";
-			return functionReturnValue;
+			return "tdCouponNumbers  cn left join tdCoupons  c on c.CouponID = cn.CouponID and cn.AddressID is not null" + " left join tdSalesOrderPos sop on sop.CouponNumberID = cn.NumberID" + " left join tdSalesOrders so on so.OrderID = sop.OrderID" + " left join tdRepresentatives r on r.RepresentativeID = so.RepresentativeID" + " left join tdAddresses a on a.AddressID = r.AddressID" + " left JOIN tdSalesOrderTypes t ON so.OrderType = t.OrderType ";
 		}
 		public string gsGetRptCaption(ClientInfo oClientInfo, string sParams)
 		{

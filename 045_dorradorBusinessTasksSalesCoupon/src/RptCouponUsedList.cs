@@ -63,8 +63,7 @@ namespace dorrador.BusinessTasks.Sales.Coupons
             string sOrder = XmlFunctions.gsGetXMLText(sParams, "cboOrder", "");
             if (sOrder != null && !System.Text.RegularExpressions.Regex.IsMatch(sOrder, @"^[A-Za-z0-9_., ]*$"))
                 sOrder = "";
-            Recordset rsBody = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sFields, sTables, sClause, "", sOrder, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
-            return rsBody;
+            return DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sFields, sTables, sClause, "", sOrder, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
         }
 
