@@ -44,32 +44,25 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3
         public OrderAdapter goGetOrderAdapter(ClientInfo oClientInfo, int lShopID)
         {
             var client = goGetClient(oClientInfo, lShopID);
-            var oOrderAdapter = new OrderAdapter(client);
-
-            return oOrderAdapter;
+            return new OrderAdapter(client);
         }
 
         public ProductAdapter goGetProductAdapter(ClientInfo oClientInfo, int lShopID)
         {
             var client = goGetClient(oClientInfo, lShopID);
-            var oProductAdapter = new ProductAdapter(client);
-
-            return oProductAdapter;
+            return new ProductAdapter(client);
         }
 
         public CategoryAdapter goGetCategoryAdapter(ClientInfo oClientInfo, int lShopID)
         {
             var client = goGetClient(oClientInfo, lShopID);
-            var oCategoryAdapter = new CategoryAdapter(client);
-
-            return oCategoryAdapter;
+            return new CategoryAdapter(client);
         }
 
         public GeneralAdapter goGetGeneralAdapter(ClientInfo oClientInfo, int lShopID)
         {
             var client = goGetClient(oClientInfo, lShopID);
-            var generalAdapter = new GeneralAdapter(client);
-            return generalAdapter;
+            return new GeneralAdapter(client);
         }
         #endregion
         #region interface-methods
@@ -377,8 +370,7 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3
 
             try
             {
-                var bIsAssociationTransferValid = goGetProductAdapter(oClientInfo, lShopID).ExportProductLinks(oClientInfo, lShopID, lProductProfileID, lProductCatalogID, bExportSubcatalogProducts, lProductID, bAddSalesOrderDependendRelations);
-                return bIsAssociationTransferValid;
+                return goGetProductAdapter(oClientInfo, lShopID).ExportProductLinks(oClientInfo, lShopID, lProductProfileID, lProductCatalogID, bExportSubcatalogProducts, lProductID, bAddSalesOrderDependendRelations);
             }
             catch (Exception ex2)
             {

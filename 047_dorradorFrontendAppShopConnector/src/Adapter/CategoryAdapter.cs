@@ -251,8 +251,7 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Adapter
             string sFrom = " CatalogDesc, DescriptionText, DescriptionTextLong, MetaDescription, MetaKeywords, CatalogTitle ";
             string sWhere = DataTools.gsClauseAnd(string.Empty, "tdProductCatalogDesc.CatalogID=" + lProductID.ToString());
             sWhere = DataTools.gsClauseAnd(sWhere, "tdProductCatalogDesc.[Language] = " + DataTools.gsStr2Sql(sLanguage));
-            Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, sFrom, sFields, sWhere, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
-            return rs;
+            return DataMethods.grsGetDBRecordset(oClientInfo, sFrom, sFields, sWhere, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
         }
         protected Category moGetCatalogTranslation(ClientInfo oClientInfo, int lCatalogID, int lShopID, string sLanguage, string sStoreViewCode, int lShopCatalogID)
         {

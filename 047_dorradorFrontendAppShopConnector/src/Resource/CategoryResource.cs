@@ -40,8 +40,7 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Resource
 
             if (response.IsSuccessful)
             {
-                Category responseresult = JsonConvert.DeserializeObject<Category>(response.Content);
-                return responseresult;
+                return JsonConvert.DeserializeObject<Category>(response.Content);
             }
             else
             {
@@ -165,8 +164,7 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Resource
 
             if (response.IsSuccessful)
             {
-                Category responseresult = JsonConvert.DeserializeObject<Category>(response.Content);
-                return responseresult;
+                return JsonConvert.DeserializeObject<Category>(response.Content);
             }
             else
             {
@@ -209,8 +207,7 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Resource
             if (response.IsSuccessful)
             {
                 // The move endpoint answers with a bare JSON boolean, which is returned as is.
-                bool responseresult = JsonConvert.DeserializeObject<bool>(response.Content);
-                return responseresult;
+                return JsonConvert.DeserializeObject<bool>(response.Content);
             }
             else
             {
@@ -264,8 +261,7 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Resource
 
             if (response.IsSuccessful)
             {
-                Category responseresult = JsonConvert.DeserializeObject<Category>(response.Content);
-                return responseresult;
+                return JsonConvert.DeserializeObject<Category>(response.Content);
             }
             else
             {

@@ -146,8 +146,7 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Resource
             if (response.IsSuccessful)
             {
                 // On success the server returns the new shipment id as a bare integer.
-                int responseresult = JsonConvert.DeserializeObject<int>(response.Content);
-                return responseresult;
+                return JsonConvert.DeserializeObject<int>(response.Content);
             }
             else
             {
@@ -185,8 +184,7 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Resource
             if (response.IsSuccessful)
             {
                 // On success the server returns the new invoice id as a bare integer.
-                int responseresult = JsonConvert.DeserializeObject<int>(response.Content);
-                return responseresult;
+                return JsonConvert.DeserializeObject<int>(response.Content);
             }
             else
             {

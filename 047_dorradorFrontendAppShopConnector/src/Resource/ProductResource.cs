@@ -58,8 +58,7 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Resource
             content = response.Content;
             if (response.IsSuccessful)
             {
-                var entity = JsonConvert.DeserializeObject<Product>(response.Content);
-                return entity;
+                return JsonConvert.DeserializeObject<Product>(response.Content);
             }
             else
             {
@@ -143,8 +142,7 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Resource
             IRestResponse response = restClient.Execute(request);
             if (response.IsSuccessful)
             {
-                var result = JsonConvert.DeserializeObject<Product>(response.Content);
-                return result;
+                return JsonConvert.DeserializeObject<Product>(response.Content);
             }
             else
             {
@@ -328,8 +326,7 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Resource
             IRestResponse response = restClient.Execute(request);
             if (response.IsSuccessful)
             {
-                var result = JsonConvert.DeserializeObject<ProductAttribute>(response.Content);
-                return result;
+                return JsonConvert.DeserializeObject<ProductAttribute>(response.Content);
             }
             else
             {
@@ -351,8 +348,7 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Resource
                     response = restClient.Execute(request);
                     if (response.IsSuccessful)
                     {
-                        var result = JsonConvert.DeserializeObject<ProductAttribute>(response.Content);
-                        return result;
+                        return JsonConvert.DeserializeObject<ProductAttribute>(response.Content);
                     }
                 }
                 throw new Exception(sResponseMessage);
@@ -367,8 +363,7 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Resource
             IRestResponse response = restClient.Execute(request);
             if (response.IsSuccessful)
             {
-                var result = JsonConvert.DeserializeObject<ProductAttributeValue[]>(response.Content);
-                return result;
+                return JsonConvert.DeserializeObject<ProductAttributeValue[]>(response.Content);
             }
             else
             {
@@ -517,8 +512,7 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Resource
             ShopConnectorGeneral.CreateLogEntry(oClientInfo, "Update Request Ende", null, lShopID);
             if (response.IsSuccessful)
             {
-                var result = JsonConvert.DeserializeObject<Product>(response.Content);
-                return result;
+                return JsonConvert.DeserializeObject<Product>(response.Content);
             }
             else
             {
