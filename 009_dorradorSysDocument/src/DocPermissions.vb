@@ -291,9 +291,7 @@ Public Class DocPermissions
 
 	Public Shared Function gsGetDocOwnerInitials(ByVal oClientInfo As ClientInfo, ByVal lDocumentID As Integer) As String
 		Try
-			Dim sUserInitials As String = DataMethods.gsGetDBValue(oClientInfo, "UserName", "tdDocuments", " DocumentID=" & lDocumentID, "", wfEnumDataSources.wfDataSourceData)
-
-			Return sUserInitials
+			Return DataMethods.gsGetDBValue(oClientInfo, "UserName", "tdDocuments", " DocumentID=" & lDocumentID, "", wfEnumDataSources.wfDataSourceData)
 
 		Catch ex As Exception
 			oClientInfo.LogSysEvent("Error in gsGetDocOwnerInitials: " & ex.Message)
@@ -304,9 +302,7 @@ Public Class DocPermissions
 	Public Shared Function gsGetDocOwnerName(ByVal oClientInfo As ClientInfo, ByVal lDocumentID As Integer) As String
 		Try
 			Dim sUserInitials As String = DataMethods.gsGetDBValue(oClientInfo, "UserName", "tdDocuments", " DocumentID=" & lDocumentID, "", wfEnumDataSources.wfDataSourceData)
-			Dim sUserName As String = DataMethods.gsGetDBValue(oClientInfo, "UserName", "tsUsers", " UserInitials=" & sUserInitials.gs2Sql, "", wfEnumDataSources.wfDataSourceData)
-
-			Return sUserName
+			Return DataMethods.gsGetDBValue(oClientInfo, "UserName", "tsUsers", " UserInitials=" & sUserInitials.gs2Sql, "", wfEnumDataSources.wfDataSourceData)
 
 		Catch ex As Exception
 			oClientInfo.LogSysEvent("Error in gsGetDocOwnerName: " & ex.Message)
@@ -317,9 +313,7 @@ Public Class DocPermissions
 	Public Shared Function gsGetDocOwnerDesc(ByVal oClientInfo As ClientInfo, ByVal lDocumentID As Integer) As String
 		Try
 			Dim sUserInitials As String = DataMethods.gsGetDBValue(oClientInfo, "UserName", "tdDocuments", " DocumentID=" & lDocumentID, "", wfEnumDataSources.wfDataSourceData)
-			Dim sUserDesc As String = DataMethods.gsGetDBValue(oClientInfo, "UserDesc", "tsUsers", " UserInitials=" & sUserInitials.gs2Sql, "", wfEnumDataSources.wfDataSourceData)
-
-			Return sUserDesc
+			Return DataMethods.gsGetDBValue(oClientInfo, "UserDesc", "tsUsers", " UserInitials=" & sUserInitials.gs2Sql, "", wfEnumDataSources.wfDataSourceData)
 
 		Catch ex As Exception
 			oClientInfo.LogSysEvent("Error in gsGetDocOwnerDesc: " & ex.Message)

@@ -16,8 +16,7 @@ namespace dorrador.BusinessTasks.CRM.Devices
         /// <returns></returns>
         public static bool gbIsDeviceDimension(ClientInfo oClientInfo, Int32 lDimensionID)
         {
-            Boolean bIsDevice = DataMethods.gbGetDBValue(oClientInfo, "IsDevice", "tdDimensions", "DimensionID=" + lDimensionID.ToString(),false,PublicEnums.wfEnumDataSources.wfDataSourceData);
-            return bIsDevice;
+            return DataMethods.gbGetDBValue(oClientInfo, "IsDevice", "tdDimensions", "DimensionID=" + lDimensionID.ToString(),false,PublicEnums.wfEnumDataSources.wfDataSourceData);
         }
 
         /// <summary>
@@ -166,8 +165,7 @@ namespace dorrador.BusinessTasks.CRM.Devices
             // No serial row means nothing to create and returns 0, like the skip cases in
             // glCreateDevice.
             if (rs.EOF) return 0;
-            Int32 lDeviceID=glCreateDevice(oClientInfo, lIdentGroup, lProductID, rs["VariantID"].lValue, rs["DimensionID"].lValue, rs["SerialNumber"].sValue);
-            return lDeviceID;
+            return glCreateDevice(oClientInfo, lIdentGroup, lProductID, rs["VariantID"].lValue, rs["DimensionID"].lValue, rs["SerialNumber"].sValue);
         }
 
         /// <summary>

@@ -15,8 +15,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
 		{
 			// The default Rebex verification decides on its own. Its result is passed on
 			// unchanged.
-			TlsCertificateAcceptance result = CertificateVerifier.Default.Verify(socket, commonName, certificateChain);
-			return result;
+			return CertificateVerifier.Default.Verify(socket, commonName, certificateChain);
 		}
 	}
 }

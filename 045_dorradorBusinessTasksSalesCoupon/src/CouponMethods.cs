@@ -238,8 +238,7 @@ namespace dorrador.BusinessTasks.Sales.Coupons
 		{
 			// Returns 0 when no row has this number; callers treat 0 as "code unknown / still
 			// free".
-			int lID = DataMethods.glGetDBValue(oClientInfo, "NumberID", "tdCouponNumbers", "CouponNumber=" + DataTools.gsStr2Sql(sNumber), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
-			return lID;
+			return DataMethods.glGetDBValue(oClientInfo, "NumberID", "tdCouponNumbers", "CouponNumber=" + DataTools.gsStr2Sql(sNumber), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 		}
 
 		/// <summary>
@@ -247,8 +246,7 @@ namespace dorrador.BusinessTasks.Sales.Coupons
 		/// </summary>
 		public static string gsGetNumber(ClientInfo oClientInfo, int lNumberID)
 		{
-			string sNumber = DataMethods.gsGetDBValue(oClientInfo, "CouponNumber", "tdCouponNumbers", "NumberID=" + lNumberID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
-			return sNumber;
+			return DataMethods.gsGetDBValue(oClientInfo, "CouponNumber", "tdCouponNumbers", "NumberID=" + lNumberID, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 		}
 
 		/// <summary>

@@ -21,8 +21,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
                 sClause = Sys.Data.DataTools.gsClauseAnd(sClause, "BookingDate>=" + dtDateFrom.gs2Sql());
             sClause = Sys.Data.DataTools.gsClauseAnd(sClause, "BookingDate<" + dtDateTo.gs2Sql());
 
-            decimal cValue = Sys.Data.DataMethods.gcGetDBValue(oClientInfo, sField, sTable, sClause);
-            return cValue;
+            return Sys.Data.DataMethods.gcGetDBValue(oClientInfo, sField, sTable, sClause);
         }
     }
 }

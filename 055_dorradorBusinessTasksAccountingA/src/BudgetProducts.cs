@@ -27,8 +27,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
             int lPeriodTo = Sys.Main.Period.glDate2Period(oClientInfo, dtDateTo);
             sClause = Sys.Data.DataTools.gsClauseAnd(sClause, Field + "<" + lPeriodTo.ToString());
 
-            decimal cValue = Sys.Data.DataMethods.gcGetDBValue(oClientInfo, sField, Tables, sClause);
-            return cValue;
+            return Sys.Data.DataMethods.gcGetDBValue(oClientInfo, sField, Tables, sClause);
 
         }
     }

@@ -108,8 +108,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
         {
             // Looks up the supplier bank data flagged with BankCollection=-1. The result is 0 when
             // there is none.
-            int lBankID = DataMethods.glGetDBValue(oClientInfo, "BankDataID", "tdBankDataS", "BankCollection=-1 AND SupplierID=" + lSupplierID, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
-            return lBankID;
+            return DataMethods.glGetDBValue(oClientInfo, "BankDataID", "tdBankDataS", "BankCollection=-1 AND SupplierID=" + lSupplierID, 0, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
         }
 
         /// <summary>

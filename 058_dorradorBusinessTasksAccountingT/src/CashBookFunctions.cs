@@ -142,8 +142,7 @@ namespace dorrador.BusinessTasks.Accounting.Tools {
         /// Returns the CloseID of the active close, or 0 when the period is open.
         /// </summary>
         public static int glCashBookClosed(ClientInfo oClientInfo, int lCashBookID, int lPeriod) {
-            int lRes = DataMethods.glGetDBValue(oClientInfo, "CloseID", "tdCashBookClose", "CashBookID=" + lCashBookID.ToString() + " AND Period=" + lPeriod.ToString() + " AND IsClosed=-1", 0, wfEnumDataSources.wfDataSourceData);
-            return lRes;
+            return DataMethods.glGetDBValue(oClientInfo, "CloseID", "tdCashBookClose", "CashBookID=" + lCashBookID.ToString() + " AND Period=" + lPeriod.ToString() + " AND IsClosed=-1", 0, wfEnumDataSources.wfDataSourceData);
         }
     }
 }

@@ -298,8 +298,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingYearClose
             //Stapel anlegen
             string sDescSession = Dictionary.gsTranslate(oClientInfo, "Saldovortrag") + " " + lFiscalYear + " " + Entities.gsGetEntityDesc(oClientInfo, "Divisions", oClientInfo.oClientProperties.lDivisionNr);
             bool bLocked = false;
-            int lSessionID = SessionMethods.glCreateNewSession(oClientInfo, sDescSession, 6, oClientInfo.oClientProperties.lDivisionNr, lJournalID, dtBookingDate, lPeriod, "", ref bLocked, wfEnumProcessTypes.wfProcessTypeImmediate,true);
-            return lSessionID;
+            return SessionMethods.glCreateNewSession(oClientInfo, sDescSession, 6, oClientInfo.oClientProperties.lDivisionNr, lJournalID, dtBookingDate, lPeriod, "", ref bLocked, wfEnumProcessTypes.wfProcessTypeImmediate,true);
         }
 
         /// <summary>

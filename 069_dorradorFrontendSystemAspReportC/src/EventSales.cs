@@ -1106,8 +1106,7 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
                     sCity1_2 = oDynOrderMember.get_sProp("City", "");
                     break;
             }
-            bool bequal = sName1_1 == sName1_2 && sName2_1 == sName2_2 && sStreet1_1 == sStreet1_2 && sStreet2_1 == sStreet2_2 && sCity1_1 == sCity1_2;
-            return bequal;
+            return sName1_1 == sName1_2 && sName2_1 == sName2_2 && sStreet1_1 == sStreet1_2 && sStreet2_1 == sStreet2_2 && sCity1_1 == sCity1_2;
 
         }
 

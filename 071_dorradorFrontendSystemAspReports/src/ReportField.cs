@@ -530,8 +530,7 @@ namespace dorrador.FrontendSystem.AspReports
 
             // This assumes the HTML is a single outer element that ends with "</div>". The text
             // between the first '>' and the last "</div>" is returned.
-            var sRet = sFieldHTML.Substring(index + 1, sFieldHTML.LastIndexOf("</div>") - index - 1);
-            return sRet;
+            return sFieldHTML.Substring(index + 1, sFieldHTML.LastIndexOf("</div>") - index - 1);
         }
         
         internal void mReplaceTop(ref string sHTML, decimal cNewTopInMM)

@@ -71,8 +71,7 @@ namespace dorrador.FrontendSystem.AspSystem
 
             oCtx.Server.Execute(sListViewDatapage, oOutputStream);
 
-            string sOutput = oOutputStream.ToString();
-            return sOutput;
+            return oOutputStream.ToString();
         }
 
 
