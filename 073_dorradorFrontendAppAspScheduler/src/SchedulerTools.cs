@@ -166,85 +166,85 @@ namespace dorrador.FrontendApp.AspScheduler
       string sDayEnd,
       string sResourceID)
     {
-            int num1 = mlGetResourceIDOfCurrentUser(oClientInfo);
+            int lCurrentUserResourceID = mlGetResourceIDOfCurrentUser(oClientInfo);
             // An empty selection falls back to the current user's resource. If the user has no
             // resource, that is 0.
             if (string.IsNullOrEmpty(sResourceID))
-                sResourceID = num1.ToString();
+                sResourceID = lCurrentUserResourceID.ToString();
             // Each comma-separated id is forced through glCInt, so only integers reach the IN list
             // below. Example: "3, 7" becomes "3,7".
             sResourceID = string.Join(",", sResourceID.Split(',').Select(id => DataTypeFunctions.glCInt(id)));
-            List<string> source = ((IEnumerable<string>)sResourceID.Split(',')).ToList<string>();
-      bool flag = DataMethods.gbGetDBValue(oClientInfo, "ShowInCalendar", "tsUserResourceAllocationEvents", "EventName='Plannings' AND UserType=0 AND UserName=" + dorrador.Sys.Data.Extensions.gs2Sql(oClientInfo.oClientProperties.sCurrentUser), false, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
-      StringBuilder stringBuilder1 = new StringBuilder();
+            List<string> lstResourceIDs = ((IEnumerable<string>)sResourceID.Split(',')).ToList<string>();
+      bool bShowPlannings = DataMethods.gbGetDBValue(oClientInfo, "ShowInCalendar", "tsUserResourceAllocationEvents", "EventName='Plannings' AND UserType=0 AND UserName=" + dorrador.Sys.Data.Extensions.gs2Sql(oClientInfo.oClientProperties.sCurrentUser), false, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+      StringBuilder sbSQL = new StringBuilder();
       // There are three overlap cases: the allocation starts inside the range, ends inside it, or
       // spans it completely.
-      string str1 = string.Format("((AllocFrom BETWEEN {0} AND {1}) OR (AllocTo BETWEEN {0} AND {1}) OR (AllocFrom < {0} AND AllocTo > {1}))", sDayStart, sDayEnd);
+      string sRangeClause = string.Format("((AllocFrom BETWEEN {0} AND {1}) OR (AllocTo BETWEEN {0} AND {1}) OR (AllocFrom < {0} AND AllocTo > {1}))", sDayStart, sDayEnd);
       // Without the "Plannings" event enabled, allocations with no linked task are filtered out.
-      if (!flag)
-        str1 = str1 + " AND TaskID IS NOT NULL";
+      if (!bShowPlannings)
+        sRangeClause = sRangeClause + " AND TaskID IS NOT NULL";
       // "1 = 2" keeps the query valid but returns no rows for users without read permission on
       // tasks.
       if (!SchedulerPermissions.gbTaskPermissionRead(oClientInfo))
-        str1 += " AND 1 = 2";
-      string str2 = "TaskID,TaskType,TaskDesc,AllocDesc,TaskDueDate,TaskDate,TaskTimeFrom,TaskTimeTo,AllocFrom,AllocTo,IsPrivate,Remind,AppointmentTypeID,CreatorName";
-      if (source.Count == 1)
+        sRangeClause += " AND 1 = 2";
+      string sFields = "TaskID,TaskType,TaskDesc,AllocDesc,TaskDueDate,TaskDate,TaskTimeFrom,TaskTimeTo,AllocFrom,AllocTo,IsPrivate,Remind,AppointmentTypeID,CreatorName";
+      if (lstResourceIDs.Count == 1)
       {
-        stringBuilder1.Append("SELECT ");
-        stringBuilder1.Append(str2);
-        stringBuilder1.Append(",AllocationID,ResourceID,TaskText");
-        stringBuilder1.Append(" FROM tdResourceAllocation a LEFT JOIN tsTasks t ON a.AllocationPlanID=t.ResourcePlanningID WHERE ResourceID=");
-        stringBuilder1.Append(DataTypeFunctions.glCInt(source[0]));
-        stringBuilder1.Append(" AND ");
-        stringBuilder1.Append(str1);
-        stringBuilder1.Append(" ORDER BY AllocFrom,TaskID");
+        sbSQL.Append("SELECT ");
+        sbSQL.Append(sFields);
+        sbSQL.Append(",AllocationID,ResourceID,TaskText");
+        sbSQL.Append(" FROM tdResourceAllocation a LEFT JOIN tsTasks t ON a.AllocationPlanID=t.ResourcePlanningID WHERE ResourceID=");
+        sbSQL.Append(DataTypeFunctions.glCInt(lstResourceIDs[0]));
+        sbSQL.Append(" AND ");
+        sbSQL.Append(sRangeClause);
+        sbSQL.Append(" ORDER BY AllocFrom,TaskID");
       }
-      else if (!source.Contains(num1.ToString()))
+      else if (!lstResourceIDs.Contains(lCurrentUserResourceID.ToString()))
       {
-        stringBuilder1.Append("SELECT ");
-        stringBuilder1.Append(str2);
-        stringBuilder1.Append(",MAX(AllocationID) AS AllocationID,MAX(ResourceID) AS ResourceID,CAST(TaskText AS nvarchar(MAX)) AS TaskText");
-                stringBuilder1.Append(" FROM tdResourceAllocation a LEFT JOIN tsTasks t ON a.AllocationPlanID=t.ResourcePlanningID WHERE ResourceID IN (");
-                stringBuilder1.Append(sResourceID);
-                stringBuilder1.Append(") AND ");
-        stringBuilder1.Append(str1);
-        stringBuilder1.Append(" GROUP BY ");
-        stringBuilder1.Append(str2);
-        stringBuilder1.Append(",CAST(TaskText AS nvarchar(MAX))");
-        stringBuilder1.Append(" ORDER BY AllocFrom, MAX(ResourceID),TaskID");
+        sbSQL.Append("SELECT ");
+        sbSQL.Append(sFields);
+        sbSQL.Append(",MAX(AllocationID) AS AllocationID,MAX(ResourceID) AS ResourceID,CAST(TaskText AS nvarchar(MAX)) AS TaskText");
+                sbSQL.Append(" FROM tdResourceAllocation a LEFT JOIN tsTasks t ON a.AllocationPlanID=t.ResourcePlanningID WHERE ResourceID IN (");
+                sbSQL.Append(sResourceID);
+                sbSQL.Append(") AND ");
+        sbSQL.Append(sRangeClause);
+        sbSQL.Append(" GROUP BY ");
+        sbSQL.Append(sFields);
+        sbSQL.Append(",CAST(TaskText AS nvarchar(MAX))");
+        sbSQL.Append(" ORDER BY AllocFrom, MAX(ResourceID),TaskID");
       }
       else
       {
         // The current user's own rows come first unaggregated. Tasks the current user is also
         // allocated to are excluded from the grouped part by NOT EXISTS, so each task appears
         // once, and preferably as the user's own allocation.
-        stringBuilder1.Append("SELECT * FROM (");
-        stringBuilder1.Append("SELECT ");
-        stringBuilder1.Append(str2);
-        stringBuilder1.Append(",AllocationID,ResourceID,TaskText");
-        stringBuilder1.Append(" FROM tdResourceAllocation a LEFT JOIN tsTasks t ON a.AllocationPlanID=t.ResourcePlanningID WHERE ResourceID=");
-        stringBuilder1.Append(num1);
-        stringBuilder1.Append(" AND ");
-        stringBuilder1.Append(str1);
-        stringBuilder1.Append(" UNION ALL ");
-        stringBuilder1.Append("SELECT ");
-        stringBuilder1.Append(str2);
-        stringBuilder1.Append(",MAX(AllocationID) AS AllocationID,MAX(ResourceID) AS ResourceID,CAST(TaskText AS nvarchar(MAX)) AS TaskText");
-                stringBuilder1.Append(" FROM tdResourceAllocation a LEFT JOIN tsTasks t ON a.AllocationPlanID=t.ResourcePlanningID WHERE ");
-                stringBuilder1.Append("ResourceID IN (" + sResourceID + ")");
-        stringBuilder1.Append(" AND ");
-        stringBuilder1.Append(str1);
-        stringBuilder1.Append(" AND NOT EXISTS (SELECT 1 FROM tdResourceAllocation a2 WHERE ResourceID=" + num1.ToString());
-        stringBuilder1.Append(" AND a.AllocationPlanID=a2.AllocationPlanID AND " + str1 + ")");
-        stringBuilder1.Append(" GROUP BY ");
-        stringBuilder1.Append(str2);
-        stringBuilder1.Append(",CAST(TaskText AS nvarchar(MAX))");
-        stringBuilder1.Append(") t ");
+        sbSQL.Append("SELECT * FROM (");
+        sbSQL.Append("SELECT ");
+        sbSQL.Append(sFields);
+        sbSQL.Append(",AllocationID,ResourceID,TaskText");
+        sbSQL.Append(" FROM tdResourceAllocation a LEFT JOIN tsTasks t ON a.AllocationPlanID=t.ResourcePlanningID WHERE ResourceID=");
+        sbSQL.Append(lCurrentUserResourceID);
+        sbSQL.Append(" AND ");
+        sbSQL.Append(sRangeClause);
+        sbSQL.Append(" UNION ALL ");
+        sbSQL.Append("SELECT ");
+        sbSQL.Append(sFields);
+        sbSQL.Append(",MAX(AllocationID) AS AllocationID,MAX(ResourceID) AS ResourceID,CAST(TaskText AS nvarchar(MAX)) AS TaskText");
+                sbSQL.Append(" FROM tdResourceAllocation a LEFT JOIN tsTasks t ON a.AllocationPlanID=t.ResourcePlanningID WHERE ");
+                sbSQL.Append("ResourceID IN (" + sResourceID + ")");
+        sbSQL.Append(" AND ");
+        sbSQL.Append(sRangeClause);
+        sbSQL.Append(" AND NOT EXISTS (SELECT 1 FROM tdResourceAllocation a2 WHERE ResourceID=" + lCurrentUserResourceID.ToString());
+        sbSQL.Append(" AND a.AllocationPlanID=a2.AllocationPlanID AND " + sRangeClause + ")");
+        sbSQL.Append(" GROUP BY ");
+        sbSQL.Append(sFields);
+        sbSQL.Append(",CAST(TaskText AS nvarchar(MAX))");
+        sbSQL.Append(") t ");
                 // Sorting the current user's ResourceID as 0 puts the user's rows first among
                 // allocations with the same start.
-                stringBuilder1.Append(" ORDER BY AllocFrom,(case when ResourceID=" + num1.ToString() + " then 0 else ResourceID end),TaskID");
+                sbSQL.Append(" ORDER BY AllocFrom,(case when ResourceID=" + lCurrentUserResourceID.ToString() + " then 0 else ResourceID end),TaskID");
       }
-      return DataMethods.grsGetDBRecordsetDirect(oClientInfo, stringBuilder1.ToString());
+      return DataMethods.grsGetDBRecordsetDirect(oClientInfo, sbSQL.ToString());
     }
 
     /// <summary>
@@ -258,26 +258,26 @@ namespace dorrador.FrontendApp.AspScheduler
       string sDayEnd,
       string sResourceID)
     {
-      int num1 = mlGetResourceIDOfCurrentUser(oClientInfo);
+      int lCurrentUserResourceID = mlGetResourceIDOfCurrentUser(oClientInfo);
       if (string.IsNullOrWhiteSpace(sResourceID))
-        sResourceID = num1.ToString();
+        sResourceID = lCurrentUserResourceID.ToString();
       sResourceID = string.Join(",", sResourceID.Split(',').Select(id => DataTypeFunctions.glCInt(id)));
-      bool flag = DataMethods.gbGetDBValue(oClientInfo, "ShowInCalendar", "tsUserResourceAllocationEvents", "EventName='Plannings' AND UserType=0 AND UserName=" + dorrador.Sys.Data.Extensions.gs2Sql(oClientInfo.oClientProperties.sCurrentUser), false, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
-      StringBuilder stringBuilder1 = new StringBuilder();
-      string str1 = string.Format("AllocTo >= {0} AND AllocFrom <= {1}", sDayStart, sDayEnd);
-      if (!flag)
-        str1 = str1 + " AND TaskID IS NOT NULL";
+      bool bShowPlannings = DataMethods.gbGetDBValue(oClientInfo, "ShowInCalendar", "tsUserResourceAllocationEvents", "EventName='Plannings' AND UserType=0 AND UserName=" + dorrador.Sys.Data.Extensions.gs2Sql(oClientInfo.oClientProperties.sCurrentUser), false, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+      StringBuilder sbSQL = new StringBuilder();
+      string sRangeClause = string.Format("AllocTo >= {0} AND AllocFrom <= {1}", sDayStart, sDayEnd);
+      if (!bShowPlannings)
+        sRangeClause = sRangeClause + " AND TaskID IS NOT NULL";
       if (!SchedulerPermissions.gbTaskPermissionRead(oClientInfo))
-        str1 += " AND 1 = 2";
-      string str2 = "TaskID,TaskType,TaskDesc,AllocDesc,TaskDueDate,TaskDate,TaskTimeFrom,TaskTimeTo,AllocFrom,AllocTo,IsPrivate,Remind,AppointmentTypeID,CreatorName,AllocationID,ResourceID,TaskText";
-      stringBuilder1.Append("SELECT ");
-      stringBuilder1.Append(str2);
-      stringBuilder1.Append(" FROM tdResourceAllocation a LEFT JOIN tsTasks t ON a.AllocationPlanID=t.ResourcePlanningID WHERE ResourceID IN (");
-      stringBuilder1.Append(sResourceID);
-      stringBuilder1.Append(") AND ");
-      stringBuilder1.Append(str1);
-      stringBuilder1.Append(" ORDER BY AllocationID");
-      return DataMethods.grsGetDBRecordsetDirect(oClientInfo, stringBuilder1.ToString());
+        sRangeClause += " AND 1 = 2";
+      string sFields = "TaskID,TaskType,TaskDesc,AllocDesc,TaskDueDate,TaskDate,TaskTimeFrom,TaskTimeTo,AllocFrom,AllocTo,IsPrivate,Remind,AppointmentTypeID,CreatorName,AllocationID,ResourceID,TaskText";
+      sbSQL.Append("SELECT ");
+      sbSQL.Append(sFields);
+      sbSQL.Append(" FROM tdResourceAllocation a LEFT JOIN tsTasks t ON a.AllocationPlanID=t.ResourcePlanningID WHERE ResourceID IN (");
+      sbSQL.Append(sResourceID);
+      sbSQL.Append(") AND ");
+      sbSQL.Append(sRangeClause);
+      sbSQL.Append(" ORDER BY AllocationID");
+      return DataMethods.grsGetDBRecordsetDirect(oClientInfo, sbSQL.ToString());
     }
 
         /// <summary>
@@ -289,43 +289,43 @@ namespace dorrador.FrontendApp.AspScheduler
       DateTime dtDay,
       string sResourceID)
         {
-            StringBuilder stringBuilder1 = new StringBuilder();
-            string str;
-            string str1;
-            DateTime dt;
-            DateTime dt2;
+            StringBuilder sbSQL = new StringBuilder();
+            string sRangeClause;
+            string sFields;
+            DateTime dtFrom;
+            DateTime dtTo;
             int startHour;
             int endHour;
             int resourceIDCurrentUser = mlGetResourceIDOfCurrentUser(oClientInfo);
             if (string.IsNullOrWhiteSpace(sResourceID))
                 sResourceID = resourceIDCurrentUser.ToString();
             sResourceID = string.Join(",", sResourceID.Split(',').Select(id => DataTypeFunctions.glCInt(id)));
-            bool isPermanentCrmEvent = DataMethods.gbGetDBValue(oClientInfo, "ShowInCalendar", "tsUserResourceAllocationEvents", "EventName='Plannings' AND UserType=0 AND UserName=" + dorrador.Sys.Data.Extensions.gs2Sql(oClientInfo.oClientProperties.sCurrentUser), false, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+            bool bShowPlannings = DataMethods.gbGetDBValue(oClientInfo, "ShowInCalendar", "tsUserResourceAllocationEvents", "EventName='Plannings' AND UserType=0 AND UserName=" + dorrador.Sys.Data.Extensions.gs2Sql(oClientInfo.oClientProperties.sCurrentUser), false, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             startHour = User.glGetUserPreference(oClientInfo, "CalendarPlanningViewStartHour", false, false, 8);
             endHour = User.glGetUserPreference(oClientInfo, "CalendarPlanningViewEndHour", false, false, 17);
-            dt = new DateTime(dtDay.Year, dtDay.Month, dtDay.Day, startHour, 0, 0);
+            dtFrom = new DateTime(dtDay.Year, dtDay.Month, dtDay.Day, startHour, 0, 0);
             // An end hour of 24 or more cannot be built as a DateTime hour, so it becomes midnight
             // of the next day.
             if (endHour < 24)
-                dt2 = new DateTime(dtDay.Year, dtDay.Month, dtDay.Day, endHour, 0, 0);
+                dtTo = new DateTime(dtDay.Year, dtDay.Month, dtDay.Day, endHour, 0, 0);
             else
-                dt2 = new DateTime(dtDay.Year, dtDay.Month, dtDay.Day, 0, 0, 0).AddDays(1);
+                dtTo = new DateTime(dtDay.Year, dtDay.Month, dtDay.Day, 0, 0, 0).AddDays(1);
             // Strict comparisons here exclude allocations that only touch the window edge.
             // Example: one ending exactly at 08:00 does not show in a view starting at 8.
-            str = string.Format("AllocTo > {0} AND AllocFrom < {1}", dorrador.Sys.Data.Extensions.gs2Sql(dt, true), dorrador.Sys.Data.Extensions.gs2Sql(dt2, true));
-            if (!isPermanentCrmEvent)
-                str = str + " AND TaskID IS NOT NULL";
+            sRangeClause = string.Format("AllocTo > {0} AND AllocFrom < {1}", dorrador.Sys.Data.Extensions.gs2Sql(dtFrom, true), dorrador.Sys.Data.Extensions.gs2Sql(dtTo, true));
+            if (!bShowPlannings)
+                sRangeClause = sRangeClause + " AND TaskID IS NOT NULL";
             if (!SchedulerPermissions.gbTaskPermissionRead(oClientInfo))
-                str += " AND 1 = 2";
-            str1 = "TaskID,TaskType,TaskDesc,AllocDesc,TaskDueDate,TaskDate,TaskTimeFrom,TaskTimeTo,AllocFrom,AllocTo,IsPrivate,Remind,AppointmentTypeID,CreatorName,AllocationID,ResourceID,TaskText";
-            stringBuilder1.Append("SELECT ");
-            stringBuilder1.Append(str1);
-            stringBuilder1.Append(" FROM tdResourceAllocation a LEFT JOIN tsTasks t ON a.AllocationPlanID=t.ResourcePlanningID WHERE ResourceID IN (");
-            stringBuilder1.Append(sResourceID);
-            stringBuilder1.Append(") AND ");
-            stringBuilder1.Append(str);
-            stringBuilder1.Append(" ORDER BY AllocationID");
-            return DataMethods.grsGetDBRecordsetDirect(oClientInfo, stringBuilder1.ToString());
+                sRangeClause += " AND 1 = 2";
+            sFields = "TaskID,TaskType,TaskDesc,AllocDesc,TaskDueDate,TaskDate,TaskTimeFrom,TaskTimeTo,AllocFrom,AllocTo,IsPrivate,Remind,AppointmentTypeID,CreatorName,AllocationID,ResourceID,TaskText";
+            sbSQL.Append("SELECT ");
+            sbSQL.Append(sFields);
+            sbSQL.Append(" FROM tdResourceAllocation a LEFT JOIN tsTasks t ON a.AllocationPlanID=t.ResourcePlanningID WHERE ResourceID IN (");
+            sbSQL.Append(sResourceID);
+            sbSQL.Append(") AND ");
+            sbSQL.Append(sRangeClause);
+            sbSQL.Append(" ORDER BY AllocationID");
+            return DataMethods.grsGetDBRecordsetDirect(oClientInfo, sbSQL.ToString());
         }
 
         /// <summary>
@@ -360,15 +360,15 @@ namespace dorrador.FrontendApp.AspScheduler
       string sDayStart,
       string sDayEnd)
     {
-      string str1 = string.Format("UserName={0} AND (TaskDueDate BETWEEN {1} AND {2} AND (ResourcePlanningID IS NULL OR ResourcePlanningID=0) AND TaskDone='0')", DataTools.gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser), sDayStart, sDayEnd);
+      string sDefaultClause = string.Format("UserName={0} AND (TaskDueDate BETWEEN {1} AND {2} AND (ResourcePlanningID IS NULL OR ResourcePlanningID=0) AND TaskDone='0')", DataTools.gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser), sDayStart, sDayEnd);
       DynamicObject oParams = new DynamicObject();
       oParams.set_Prop("DayStart", sDayStart);
       oParams.set_Prop("DayEnd", sDayEnd);
-      oParams.set_Prop("Clause", str1);
+      oParams.set_Prop("Clause", sDefaultClause);
       SysEvents.gbRaiseBeforeEventObject(oClientInfo, "AspSchedulerTools", "GetTasksByDate", "", oParams);
-      // The clause read back here is what gets executed, not str1.
-      string str2 = oParams.get_sProp("Clause", "");
-      Recordset recordset = DataMethods.grsGetDBRecordsetDirect(oClientInfo, "SELECT * FROM tsTasks WHERE " + str2);
+      // The clause read back here is what gets executed, not sDefaultClause.
+      string sClause = oParams.get_sProp("Clause", "");
+      Recordset recordset = DataMethods.grsGetDBRecordsetDirect(oClientInfo, "SELECT * FROM tsTasks WHERE " + sClause);
       oParams.set_Prop("rs", recordset);
       SysEvents.gbRaiseAfterEventObject(oClientInfo, "AspSchedulerTools", "GetTasksByDate", "", oParams);
       return recordset;
@@ -381,8 +381,8 @@ namespace dorrador.FrontendApp.AspScheduler
     {
       // Uses the same three-case overlap test as gGetResourceAllocations, applied to trade-fair
       // events.
-      string str = string.Format("((CRMEventDate BETWEEN {0} AND {1}) OR (CRMEventDateTo BETWEEN {0} AND {1}) OR (CRMEventDate < {0} AND CRMEventDateTo > {1}))", sDayStart, sDayEnd);
-      return DataMethods.grsGetDBRecordsetDirect(oClientInfo, "SELECT * FROM tdCRMEvents WHERE " + str);
+      string sRangeClause = string.Format("((CRMEventDate BETWEEN {0} AND {1}) OR (CRMEventDateTo BETWEEN {0} AND {1}) OR (CRMEventDate < {0} AND CRMEventDateTo > {1}))", sDayStart, sDayEnd);
+      return DataMethods.grsGetDBRecordsetDirect(oClientInfo, "SELECT * FROM tdCRMEvents WHERE " + sRangeClause);
     }
 
     /// <summary>
@@ -396,36 +396,36 @@ namespace dorrador.FrontendApp.AspScheduler
       string sDateEnd,
       string sTable)
     {
-      string str1 = "DECLARE @StartDate datetime, @EndDate datetime ";
-      string str2 = str1 + string.Format("SET @StartDate = {0} SET @EndDate = {1} ", sDateStart, sDateEnd);
-      bool flag = sTable == "tdContacts";
+      string sDeclare = "DECLARE @StartDate datetime, @EndDate datetime ";
+      string sSQL = sDeclare + string.Format("SET @StartDate = {0} SET @EndDate = {1} ", sDateStart, sDateEnd);
+      bool bContacts = sTable == "tdContacts";
       // DATEADD(year, DATEDIFF(...)) moves each birth date into the year of @StartDate, and the
       // second test moves it into the year of @EndDate. This way a range crossing the year end
       // still matches January birthdays. Example: a range from late December to early January
       // matches a birth date on 2 January through the end-year test.
-      if (flag)
-        str2 += string.Format("SELECT tdContacts.LastName, tdContacts.FirstName, {0}.BirthDate FROM tdAddresses JOIN {0} ON tdAddresses.AddressID = {0}.AddressID WHERE (DATEADD(year, DATEDIFF(year, {0}.BirthDate, @StartDate), {0}.BirthDate) BETWEEN @StartDate AND @EndDate OR DATEADD(year, DATEDIFF(year,  {0}.BirthDate, @EndDate), {0}.BirthDate) BETWEEN @StartDate AND @EndDate) AND tdContacts.InActive = 0 ORDER BY CASE WHEN DATEADD(YEAR, DATEDIFF(YEAR,  {0}.BirthDate, @StartDate), {0}.BirthDate) BETWEEN @StartDate AND @EndDate THEN 1 ELSE 2 END, DATEPART(month, {0}.BirthDate), DATEPART(day, {0}.BirthDate)", sTable);
+      if (bContacts)
+        sSQL += string.Format("SELECT tdContacts.LastName, tdContacts.FirstName, {0}.BirthDate FROM tdAddresses JOIN {0} ON tdAddresses.AddressID = {0}.AddressID WHERE (DATEADD(year, DATEDIFF(year, {0}.BirthDate, @StartDate), {0}.BirthDate) BETWEEN @StartDate AND @EndDate OR DATEADD(year, DATEDIFF(year,  {0}.BirthDate, @EndDate), {0}.BirthDate) BETWEEN @StartDate AND @EndDate) AND tdContacts.InActive = 0 ORDER BY CASE WHEN DATEADD(YEAR, DATEDIFF(YEAR,  {0}.BirthDate, @StartDate), {0}.BirthDate) BETWEEN @StartDate AND @EndDate THEN 1 ELSE 2 END, DATEPART(month, {0}.BirthDate), DATEPART(day, {0}.BirthDate)", sTable);
       else
-        str2 += string.Format("SELECT tdAddresses.Name2, tdAddresses.Name1, {0}.BirthDate FROM tdAddresses JOIN {0} ON tdAddresses.AddressID = {0}.AddressID WHERE (DATEADD(year, DATEDIFF(year, {0}.BirthDate, @StartDate), {0}.BirthDate) BETWEEN @StartDate AND @EndDate OR DATEADD(year, DATEDIFF(year,  {0}.BirthDate, @EndDate), {0}.BirthDate) BETWEEN @StartDate AND @EndDate) AND tdEmployees.IsDisabled = 0 ORDER BY CASE WHEN DATEADD(YEAR, DATEDIFF(YEAR,  {0}.BirthDate, @StartDate), {0}.BirthDate) BETWEEN @StartDate AND @EndDate THEN 1 ELSE 2 END, DATEPART(month, {0}.BirthDate), DATEPART(day, {0}.BirthDate)", sTable);
-      Recordset recordset = DataMethods.grsGetDBRecordsetDirect(oClientInfo, str2);
+        sSQL += string.Format("SELECT tdAddresses.Name2, tdAddresses.Name1, {0}.BirthDate FROM tdAddresses JOIN {0} ON tdAddresses.AddressID = {0}.AddressID WHERE (DATEADD(year, DATEDIFF(year, {0}.BirthDate, @StartDate), {0}.BirthDate) BETWEEN @StartDate AND @EndDate OR DATEADD(year, DATEDIFF(year,  {0}.BirthDate, @EndDate), {0}.BirthDate) BETWEEN @StartDate AND @EndDate) AND tdEmployees.IsDisabled = 0 ORDER BY CASE WHEN DATEADD(YEAR, DATEDIFF(YEAR,  {0}.BirthDate, @StartDate), {0}.BirthDate) BETWEEN @StartDate AND @EndDate THEN 1 ELSE 2 END, DATEPART(month, {0}.BirthDate), DATEPART(day, {0}.BirthDate)", sTable);
+      Recordset recordset = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL);
       int Key = 0;
-      Dictionary<int, List<string>> dictionary = new Dictionary<int, List<string>>();
+      Dictionary<int, List<string>> dicBirthdays = new Dictionary<int, List<string>>();
       // Without the DSGVO_Birthday permission the result is always empty, even though the query
       // has already run.
       if (!Permissions.gbCheckTaskPermission(oClientInfo, "DSGVO_Birthday", ""))
-                return dictionary;
+                return dicBirthdays;
       while (!recordset.EOF)
       {
         List<string> stringList = new List<string>();
         stringList.Add(recordset["BirthDate"].dtValue.ToShortDateString());
         // Contacts are labelled "FirstName LastName (ASP)" and employees "Name2 Name1 (MA)", with
         // the suffix translated.
-        stringList.Add(string.Format("{0} {1} ({2})", flag ? recordset["FirstName"].sValue : recordset["Name2"].sValue, flag ? recordset["LastName"].sValue : recordset["Name1"].sValue, flag ? Dictionary.gsTranslate(oClientInfo, "ASP") : Dictionary.gsTranslate(oClientInfo, "MA")));
-        dictionary.Add(Key, stringList);
+        stringList.Add(string.Format("{0} {1} ({2})", bContacts ? recordset["FirstName"].sValue : recordset["Name2"].sValue, bContacts ? recordset["LastName"].sValue : recordset["Name1"].sValue, bContacts ? Dictionary.gsTranslate(oClientInfo, "ASP") : Dictionary.gsTranslate(oClientInfo, "MA")));
+        dicBirthdays.Add(Key, stringList);
         ++Key;
         recordset.MoveNext();
       }
-      return dictionary;
+      return dicBirthdays;
     }
 
     /// <summary>
@@ -580,131 +580,131 @@ namespace dorrador.FrontendApp.AspScheduler
       string sBrowserName = "")
     {
       // 60 is the width in pixels of the time column to the left of the day columns.
-      int num1 = 60;
-      int num2 = 0;
+      int lTimeColumnWidth = 60;
+      int lColumnWidth = 0;
       // Extra top offset in the work week for the "msie" browser name.
-      int num3 = 3;
+      int lMsieTopOffset = 3;
       rs.MoveFirst();
       List<Appointment> appointmentObjects = new List<Appointment>();
-      int num4 = SchedulerTools.mlGetResourceIDOfCurrentUser(oClientInfo);
-      int num5 = 0;
+      int lCurrentUserResourceID = SchedulerTools.mlGetResourceIDOfCurrentUser(oClientInfo);
+      int lStartHour = 0;
       // The default hour span is 0 to 24. The planningDay view narrows it to the user's planning
       // hours.
-      int b = 24;
-      int num6 = lDivWidth;
-      int num7 = SchedulerTools.glGetPlanningViewResourceHeight(oClientInfo);
-      int num8;
+      int lEndHour = 24;
+      int lDayWidth = lDivWidth;
+      int lResourceHeight = SchedulerTools.glGetPlanningViewResourceHeight(oClientInfo);
+      int lWeekDay;
       switch (sViewScale)
       {
         case "planning":
-          num1 = 59;
+          lTimeColumnWidth = 59;
           // Each planning day column is rounded down to a multiple of 8. Example: width 1000 gives
           // (1000 - 59) / 7 = 134, and 134 - 134 % 8 = 128.
-          num6 = (lDivWidth - num1) / 7;
-          num6 = num6 - num6 % 8;
+          lDayWidth = (lDivWidth - lTimeColumnWidth) / 7;
+          lDayWidth = lDayWidth - lDayWidth % 8;
           break;
         case "planningDay":
-          num5 = User.glGetUserPreference(oClientInfo, "CalendarPlanningViewStartHour", false, false, 8);
-          b = User.glGetUserPreference(oClientInfo, "CalendarPlanningViewEndHour", false, false, 17);
-          num6 = lDivWidth - num1 - 22;
+          lStartHour = User.glGetUserPreference(oClientInfo, "CalendarPlanningViewStartHour", false, false, 8);
+          lEndHour = User.glGetUserPreference(oClientInfo, "CalendarPlanningViewEndHour", false, false, 17);
+          lDayWidth = lDivWidth - lTimeColumnWidth - 22;
           break;
       }
-      // num10 is the pixel width of three hours and num11 the width of one hour. The hour span
-      // must be at least 3. Otherwise num9 / 3 is 0 and the division throws DivideByZeroException.
-      // Example: the full span 24 with a 128 px column gives num10 = 16.
-      int num9 = b - num5;
-      int num10 = num6 / (num9 / 3);
-      int num11 = num6 / num9;
+      // lThreeHoursWidth is the pixel width of three hours and lHourWidth the width of one hour. The hour span
+      // must be at least 3. Otherwise lHourSpan / 3 is 0 and the division throws DivideByZeroException.
+      // Example: the full span 24 with a 128 px column gives lThreeHoursWidth = 16.
+      int lHourSpan = lEndHour - lStartHour;
+      int lThreeHoursWidth = lDayWidth / (lHourSpan / 3);
+      int lHourWidth = lDayWidth / lHourSpan;
       while (!rs.EOF)
       {
-        Appointment appointment1 = new Appointment(oClientInfo, rs, num4);
-        int num12 = appointment1.allocFrom.Hour * 60 + appointment1.allocFrom.Minute;
-        int num13 = appointment1.allocTo.Hour * 60 + appointment1.allocTo.Minute;
+        Appointment oAppointment = new Appointment(oClientInfo, rs, lCurrentUserResourceID);
+        int lFromMinutes = oAppointment.allocFrom.Hour * 60 + oAppointment.allocFrom.Minute;
+        int lToMinutes = oAppointment.allocTo.Hour * 60 + oAppointment.allocTo.Minute;
         // Pixels per minute. Example: a 1200 px day gives about 0.833, so 09:30 (570 min) maps to
         // a top of 475 px.
-        double num14 = (double) lDivHeight / 1440.0;
+        double dPixelsPerMinute = (double) lDivHeight / 1440.0;
         // Sunday becomes 7 so that Monday..Sunday map to columns 1..7.
-        if (appointment1.allocFrom.DayOfWeek == DayOfWeek.Sunday)
-          num8 = 7;
+        if (oAppointment.allocFrom.DayOfWeek == DayOfWeek.Sunday)
+          lWeekDay = 7;
         else
-          num8 = DataTypeFunctions.glCInt(appointment1.allocFrom.DayOfWeek);
-        int num15 = num8;
-        appointment1.weekDay = num15;
-        int num16 = DataTypeFunctions.glCInt(num14 * (double) num12);
-        int num17 = DataTypeFunctions.glCInt((double) num13 * num14);
+          lWeekDay = DataTypeFunctions.glCInt(oAppointment.allocFrom.DayOfWeek);
+        int lDayColumn = lWeekDay;
+        oAppointment.weekDay = lDayColumn;
+        int lTop = DataTypeFunctions.glCInt(dPixelsPerMinute * (double) lFromMinutes);
+        int lBottom = DataTypeFunctions.glCInt((double) lToMinutes * dPixelsPerMinute);
         switch (sViewScale)
         {
           case "day":
-            num2 = lDivWidth - num1 - 22;
-            appointment1.left = num1;
-            appointment1.top = num16;
+            lColumnWidth = lDivWidth - lTimeColumnWidth - 22;
+            oAppointment.left = lTimeColumnWidth;
+            oAppointment.top = lTop;
             break;
           case "workWeek":
             // The 20 and 10 reserve space beside the five columns. The + 1 leaves a one-pixel gap
             // between columns.
-            num2 = (lDivWidth - num1 - 20 - 10) / 5;
-            appointment1.left = num1 + (num2 + 1) * (num15 - 1);
+            lColumnWidth = (lDivWidth - lTimeColumnWidth - 20 - 10) / 5;
+            oAppointment.left = lTimeColumnWidth + (lColumnWidth + 1) * (lDayColumn - 1);
             if (sBrowserName == "msie")
-              appointment1.top = num16 + appointment1.allocFrom.Hour + num3;
+              oAppointment.top = lTop + oAppointment.allocFrom.Hour + lMsieTopOffset;
             else
-              appointment1.top = num16;
+              oAppointment.top = lTop;
             break;
           case "week":
-            num2 = (lDivWidth - num1 - 20 - 10) / 7;
-            appointment1.left = num1 + (num2 + 1) * (num15 - 1);
+            lColumnWidth = (lDivWidth - lTimeColumnWidth - 20 - 10) / 7;
+            oAppointment.left = lTimeColumnWidth + (lColumnWidth + 1) * (lDayColumn - 1);
             if (sBrowserName == "msie")
-              appointment1.top = num16 + appointment1.allocFrom.Hour + 1;
+              oAppointment.top = lTop + oAppointment.allocFrom.Hour + 1;
             else
-              appointment1.top = num16;
+              oAppointment.top = lTop;
             break;
           case "planning":
-            Appointment appointment2 = appointment1;
-            appointment2.left = num1 - 1;
-            appointment2.left += System.Math.Max(num15 - 1, 0) * num6;
-            // num10 / 3 is integer pixels per hour, plus a fractional part for the minutes.
-            // Example: num10 = 16 and a 10:30 start with hour offset 0 gives 10 * 5 + 30 * 16 /
+            Appointment appointment2 = oAppointment;
+            appointment2.left = lTimeColumnWidth - 1;
+            appointment2.left += System.Math.Max(lDayColumn - 1, 0) * lDayWidth;
+            // lThreeHoursWidth / 3 is integer pixels per hour, plus a fractional part for the minutes.
+            // Example: lThreeHoursWidth = 16 and a 10:30 start with hour offset 0 gives 10 * 5 + 30 * 16 /
             // 180 = about 53 px into the day column.
-            appointment2.left += DataTypeFunctions.glCInt((appointment2.allocFrom.Hour - num5) * (num10 / 3) + (double) appointment2.allocFrom.Minute * ((double) num10 / 180.0));
+            appointment2.left += DataTypeFunctions.glCInt((appointment2.allocFrom.Hour - lStartHour) * (lThreeHoursWidth / 3) + (double) appointment2.allocFrom.Minute * ((double) lThreeHoursWidth / 180.0));
             break;
           case "planningDay":
-            Appointment appointment5 = appointment1;
+            Appointment appointment5 = oAppointment;
             // The bar never starts left of the time column. Example: hours 8-17, width 1000 gives
-            // num11 = (1000 - 82) / 9 = 102. A 10:30 start is then 60 + 2 * 102 + 51 = 315, minus
+            // lHourWidth = (1000 - 82) / 9 = 102. A 10:30 start is then 60 + 2 * 102 + 51 = 315, minus
             // 1 outside "msie".
-            appointment5.left = System.Math.Max(num1, num1 + (appointment5.allocFrom.Hour - num5) * num11 + DataTypeFunctions.glCInt((object) ((double) appointment5.allocFrom.Minute * ((double) num11 / 60.0)))) - DataTypeFunctions.glCInt(BasicFunctions.IIf(sBrowserName == "msie", 2, 1));
+            appointment5.left = System.Math.Max(lTimeColumnWidth, lTimeColumnWidth + (appointment5.allocFrom.Hour - lStartHour) * lHourWidth + DataTypeFunctions.glCInt((object) ((double) appointment5.allocFrom.Minute * ((double) lHourWidth / 60.0)))) - DataTypeFunctions.glCInt(BasicFunctions.IIf(sBrowserName == "msie", 2, 1));
             break;
         }
         switch (sViewScale)
         {
           case "planning":
-            Appointment appointment6 = appointment1;
+            Appointment appointment6 = oAppointment;
             appointment6.width -= 1;
             // The width follows the same scale as left, and is at least 2 px so short allocations
             // stay visible.
-            appointment6.width += DataTypeFunctions.glCInt((appointment6.allocTo.Hour - appointment6.allocFrom.Hour) * (num10 / 3) + (double) (appointment6.allocTo.Minute - appointment6.allocFrom.Minute) * ((double) num10 / 180.0));
+            appointment6.width += DataTypeFunctions.glCInt((appointment6.allocTo.Hour - appointment6.allocFrom.Hour) * (lThreeHoursWidth / 3) + (double) (appointment6.allocTo.Minute - appointment6.allocFrom.Minute) * ((double) lThreeHoursWidth / 180.0));
                         appointment6.width = System.Math.Max(appointment6.width, 2);
-            appointment6.height = num7;
+            appointment6.height = lResourceHeight;
             break;
           case "planningDay":
-            Appointment appointment7 = appointment1;
+            Appointment appointment7 = oAppointment;
                         // For a start before the visible hours, the start minutes are added back
                         // in. The hours before the window are subtracted in the next line.
-                        int lStartMinuteOffset = DataTypeFunctions.glCInt(BasicFunctions.IIf(appointment7.allocFrom.Hour < num5, DataTypeFunctions.glCInt((double) appointment7.allocFrom.Minute * ((double) num11 / 60.0)), 0));
+                        int lStartMinuteOffset = DataTypeFunctions.glCInt(BasicFunctions.IIf(appointment7.allocFrom.Hour < lStartHour, DataTypeFunctions.glCInt((double) appointment7.allocFrom.Minute * ((double) lHourWidth / 60.0)), 0));
                         // The width is capped so the bar ends at the right edge of the visible
                         // hours.
-                        appointment7.width = Math.Min(num11 * num9 - appointment7.left + num1 - 2, Math.Max(0, appointment7.allocTo.Hour - appointment7.allocFrom.Hour - Math.Max(0, num5 - appointment7.allocFrom.Hour)) * num11 + DataTypeFunctions.glCInt((double) (appointment7.allocTo.Minute - appointment7.allocFrom.Minute) * ((double) num11 / 60.0) + lStartMinuteOffset) - 1);
+                        appointment7.width = Math.Min(lHourWidth * lHourSpan - appointment7.left + lTimeColumnWidth - 2, Math.Max(0, appointment7.allocTo.Hour - appointment7.allocFrom.Hour - Math.Max(0, lStartHour - appointment7.allocFrom.Hour)) * lHourWidth + DataTypeFunctions.glCInt((double) (appointment7.allocTo.Minute - appointment7.allocFrom.Minute) * ((double) lHourWidth / 60.0) + lStartMinuteOffset) - 1);
             appointment7.width = Math.Max(appointment7.width, 2);
-                        appointment7.height = num7;
+                        appointment7.height = lResourceHeight;
             break;
           default:
             // Height in the day and week views is the pixel difference between end and start
             // minutes. Holiday text is attached for shading.
-            appointment1.height = num17 - num16;
-            appointment1.width = num2;
-            appointment1.holiday = ToolFunctions.gsGetHighDay(oClientInfo, appointment1.allocFrom);
+            oAppointment.height = lBottom - lTop;
+            oAppointment.width = lColumnWidth;
+            oAppointment.holiday = ToolFunctions.gsGetHighDay(oClientInfo, oAppointment.allocFrom);
             break;
         }
-        appointmentObjects.Add(appointment1);
+        appointmentObjects.Add(oAppointment);
         rs.MoveNext();
       }
       return appointmentObjects;
@@ -716,12 +716,12 @@ namespace dorrador.FrontendApp.AspScheduler
     /// </summary>
     internal static int mlGetStartHour(ClientInfo oClientInfo)
     {
-            int num = User.glGetUserPreference(oClientInfo, "WorkplaceCalendarStartHour", false, false, 8);
-            if (num == -2)
-                num = 8;
-            else if ((num == -1))
-                num = DateTime.Now.Hour - 3;
-            return num;
+            int lStartHour = User.glGetUserPreference(oClientInfo, "WorkplaceCalendarStartHour", false, false, 8);
+            if (lStartHour == -2)
+                lStartHour = 8;
+            else if ((lStartHour == -1))
+                lStartHour = DateTime.Now.Hour - 3;
+            return lStartHour;
     }
 
         /// <summary>
@@ -731,51 +731,51 @@ namespace dorrador.FrontendApp.AspScheduler
         /// </summary>
         public static void gAdjustAppointmentProps(List<Appointment> lstAppointments, string sViewScale, int lDivWidth, int lDivHeight, string sBrowserName = "")
         {
-            int num1 = 200;
-            int num2 = 60;
-            int num3 = 0;
-            int num4 = 3;
+            int lReserveWidth = 200;
+            int lTimeColumnWidth = 60;
+            int lColumnWidth = 0;
+            int lMsieTopOffset = 3;
             foreach (Appointment lstAppointment in lstAppointments)
             {
-                int num5 = DataTypeFunctions.glCInt(lstAppointment.taskDate.DayOfWeek);
+                int lDayColumn = DataTypeFunctions.glCInt(lstAppointment.taskDate.DayOfWeek);
                 if (lstAppointment.taskDate.DayOfWeek == DayOfWeek.Sunday)
-                    num5 = 7;
-                double num6 = (double)lDivHeight / 1440.0;
-                int num7 = lstAppointment.taskDate.Hour * 60 + lstAppointment.taskDate.Minute;
-                int num8 = lstAppointment.taskDueDate.Hour * 60 + lstAppointment.taskDueDate.Minute;
-                int num9 = DataTypeFunctions.glCInt(num6 * (double)num7);
-                int num10 = DataTypeFunctions.glCInt((double)num8 * num6);
-                string str = sViewScale;
-                if (str == "day")
+                    lDayColumn = 7;
+                double dPixelsPerMinute = (double)lDivHeight / 1440.0;
+                int lFromMinutes = lstAppointment.taskDate.Hour * 60 + lstAppointment.taskDate.Minute;
+                int lToMinutes = lstAppointment.taskDueDate.Hour * 60 + lstAppointment.taskDueDate.Minute;
+                int lTop = DataTypeFunctions.glCInt(dPixelsPerMinute * (double)lFromMinutes);
+                int lBottom = DataTypeFunctions.glCInt((double)lToMinutes * dPixelsPerMinute);
+                string sScale = sViewScale;
+                if (sScale == "day")
                 {
-                    num3 = lDivWidth - num1;
-                    lstAppointment.left = num2;
-                    lstAppointment.top = num9;
+                    lColumnWidth = lDivWidth - lReserveWidth;
+                    lstAppointment.left = lTimeColumnWidth;
+                    lstAppointment.top = lTop;
                 }
-                else if (str == "workWeek")
+                else if (sScale == "workWeek")
                 {
-                    num3 = (lDivWidth - num1 - num2) / 5;
-                    lstAppointment.left = num2 + (num3 + 1) * (num5 - 1);
+                    lColumnWidth = (lDivWidth - lReserveWidth - lTimeColumnWidth) / 5;
+                    lstAppointment.left = lTimeColumnWidth + (lColumnWidth + 1) * (lDayColumn - 1);
                     if (sBrowserName == "msie")
                     {
-                        lstAppointment.top = num9 + lstAppointment.taskDate.Hour + num4;
+                        lstAppointment.top = lTop + lstAppointment.taskDate.Hour + lMsieTopOffset;
                     }
                     else
-                        lstAppointment.top = num9;
+                        lstAppointment.top = lTop;
                 }
-                else if (str == "week")
+                else if (sScale == "week")
                 {
-                    num3 = (lDivWidth - num1 - num2) / 7;
-                    lstAppointment.left = num2 + (num3 + 1) * (num5 - 1);
+                    lColumnWidth = (lDivWidth - lReserveWidth - lTimeColumnWidth) / 7;
+                    lstAppointment.left = lTimeColumnWidth + (lColumnWidth + 1) * (lDayColumn - 1);
                     if (sBrowserName == "msie")
                     {
-                        lstAppointment.top = num9 + lstAppointment.taskDate.Hour + 1;
+                        lstAppointment.top = lTop + lstAppointment.taskDate.Hour + 1;
                     }
                     else
-                        lstAppointment.top = num9;
+                        lstAppointment.top = lTop;
                 }
-                lstAppointment.height = num10 - num9;
-                lstAppointment.width = num3;
+                lstAppointment.height = lBottom - lTop;
+                lstAppointment.width = lColumnWidth;
             }
         }
 
@@ -811,27 +811,27 @@ namespace dorrador.FrontendApp.AspScheduler
                         // not collide.
                         if ((dayAppointment2.allocFrom >= dayAppointment1.allocFrom && dayAppointment2.allocFrom < dayAppointment1.allocTo || dayAppointment2.allocTo > dayAppointment1.allocFrom && dayAppointment2.allocTo <= dayAppointment1.allocTo || dayAppointment2.allocFrom <= dayAppointment1.allocFrom && dayAppointment2.allocTo >= dayAppointment1.allocTo))
                         {
-                            bool flag = true;
+                            bool bNewGroup = true;
                             // An appointment joins the first group that already holds either
                             // partner, so chains of overlaps merge into one group.
-                            foreach (List<Appointment> list in lstApptColliding)
+                            foreach (List<Appointment> lstGroup in lstApptColliding)
                             {
-                                if (list.Contains(dayAppointment1))
+                                if (lstGroup.Contains(dayAppointment1))
                                 {
-                                    flag = false;
-                                    if (!list.Contains(dayAppointment2))
-                                        list.Add(dayAppointment2);
+                                    bNewGroup = false;
+                                    if (!lstGroup.Contains(dayAppointment2))
+                                        lstGroup.Add(dayAppointment2);
                                     break;
                                 }
-                                if (list.Contains(dayAppointment2))
+                                if (lstGroup.Contains(dayAppointment2))
                                 {
-                                    flag = false;
-                                    if (!list.Contains(dayAppointment1))
-                                        list.Add(dayAppointment1);
+                                    bNewGroup = false;
+                                    if (!lstGroup.Contains(dayAppointment1))
+                                        lstGroup.Add(dayAppointment1);
                                     break;
                                 }
                             }
-                            if (flag)
+                            if (bNewGroup)
                             {
                                 List<Appointment> lstOverlappedAppos = new List<Appointment>();
                                 lstOverlappedAppos.Add(dayAppointment1);
@@ -942,37 +942,37 @@ namespace dorrador.FrontendApp.AspScheduler
             }
             foreach (Appointment lstAppoinment in lstAppoinments)
             {
-                int num1 = lstAppoinment.top + lstAppoinment.height;
+                int lLastSlot = lstAppoinment.top + lstAppoinment.height;
                 // The range is inclusive, so an appointment also claims the slot at its end.
                 // Example: top 0 and height 60 mark slots 0 to 60.
-                for (int index = lstAppoinment.top; index <= num1; ++index)
+                for (int index = lstAppoinment.top; index <= lLastSlot; ++index)
                     intSetList[index].Add(lstAppoinment.taskID);
             }
             foreach (Appointment lstAppoinment1 in lstAppoinments)
             {
-                int num1 = 1;
-                int num2 = 0;
-                int num3 = lstAppoinment1.top + lstAppoinment1.height;
-                for (int index = lstAppoinment1.top; index <= num3; ++index)
+                int lSlotCount = 1;
+                int lSlotPosition = 0;
+                int lLastSlot = lstAppoinment1.top + lstAppoinment1.height;
+                for (int index = lstAppoinment1.top; index <= lLastSlot; ++index)
                 {
                     // Only the busiest slot an appointment touches sets its width divisor and its
                     // position within that slot.
-                    if (intSetList[index].Contains(lstAppoinment1.taskID) && intSetList[index].Count > num1)
+                    if (intSetList[index].Contains(lstAppoinment1.taskID) && intSetList[index].Count > lSlotCount)
                     {
-                        num1 = intSetList[index].Count;
-                        num2 = intSetList[index].ToList<int>().IndexOf(lstAppoinment1.taskID);
+                        lSlotCount = intSetList[index].Count;
+                        lSlotPosition = intSetList[index].ToList<int>().IndexOf(lstAppoinment1.taskID);
                         int num4 = intSetList[index].Count - 1;
                         for (int index1 = 0; index1 <= num4; ++index1)
                             lstAppoinment1.apptsInSlot.Add(DataTypeFunctions.gsCStr(intSetList[index].ToList<int>()[index1]));
                     }
                 }
-                lstAppoinment1.width = DataTypeFunctions.glCInt(lstAppoinment1.width / num1);
-                if (num2 != 0)
+                lstAppoinment1.width = DataTypeFunctions.glCInt(lstAppoinment1.width / lSlotCount);
+                if (lSlotPosition != 0)
                 {
-                    int num4 = lstAppoinment1.left;
-                    int num5 = lstAppoinment1.width * num2;
-                    int num6 = num4 + num5;
-                    lstAppoinment1.left = num6;
+                    int lLeft = lstAppoinment1.left;
+                    int lShift = lstAppoinment1.width * lSlotPosition;
+                    int lNewLeft = lLeft + lShift;
+                    lstAppoinment1.left = lNewLeft;
                 }
             }
         }
@@ -993,10 +993,10 @@ namespace dorrador.FrontendApp.AspScheduler
     public static Size goGetPlanningViewMoreAppointmentsSize(ClientInfo oClientInfo)
     {
       Size size = new Size();
-      int num1 = 20;
-      size.Width = num1;
-      int num2 = 8;
-      size.Height = num2;
+      int lWidth = 20;
+      size.Width = lWidth;
+      int lHeight = 8;
+      size.Height = lHeight;
       return size;
     }
 
@@ -1035,127 +1035,127 @@ namespace dorrador.FrontendApp.AspScheduler
       List<int> lstResourcIDs = null,
       string sBrowserName = "")
     {
-      int level = SchedulerTools.mlGetStartHour(oClientInfo);
-      Dictionary<int, string> dictionary = new Dictionary<int, string>();
-      int num1 = 0;
-      int newIndex;
-      int num2 = 0;
-      string oVal1 = "&#10;";
-      string str1 = "dd.MM.";
+      int lStartHour = SchedulerTools.mlGetStartHour(oClientInfo);
+      Dictionary<int, string> dicDivs = new Dictionary<int, string>();
+      int lKey = 0;
+      int lTopOffset;
+      int lResourceIndex = 0;
+      string sTitleBreak = "&#10;";
+      string sDayFormat = "dd.MM.";
       string sText1 = "(" + Dictionary.gsTranslate(oClientInfo, "mehrtägig") + ")";
       string sText2 = "(" + Dictionary.gsTranslate(oClientInfo, "privat") + ")";
-      string str3 = "border-{0}: dotted cornflowerblue {1}px;";
+      string sBorderFormat = "border-{0}: dotted cornflowerblue {1}px;";
       int lResourceHeight = SchedulerTools.glGetPlanningViewResourceHeight(oClientInfo);
       int lMaxOverlaps = SchedulerTools.glGetPlanningViewMaxOverlaps(oClientInfo);
       int lExpandedResourceID = oClientInfo.oSessionCache.glGetValue("Calendar", "PlanningView", "ExpandedRessourceID", 0);
-      string format = "<div style='z-index:10; position: relative; Left:{0}px;Top:{1}px;Width:{2}px'><img src='" + oClientInfo.sWebPageRoot + "/images/more.png' style='position: absolute' title='" + Dictionary.gsTranslate(oClientInfo, "restliche Termine anzeigen") + "' onclick='mExpandPlanningViewForResource({3})'/></div>";
-      int num3 = User.glGetUserPreference(oClientInfo, "CalendarPlanningViewStartHour", false, false, 8);
-      int num4 = User.glGetUserPreference(oClientInfo, "CalendarPlanningViewEndHour", false, false, 17);
-      bool flag = User.glGetUserPreference(oClientInfo, "CalendarAppointmentsAllowMoveStep", false, false, 30) != 0;
+      string sMoreIconFormat = "<div style='z-index:10; position: relative; Left:{0}px;Top:{1}px;Width:{2}px'><img src='" + oClientInfo.sWebPageRoot + "/images/more.png' style='position: absolute' title='" + Dictionary.gsTranslate(oClientInfo, "restliche Termine anzeigen") + "' onclick='mExpandPlanningViewForResource({3})'/></div>";
+      int lPlanningStartHour = User.glGetUserPreference(oClientInfo, "CalendarPlanningViewStartHour", false, false, 8);
+      int lPlanningEndHour = User.glGetUserPreference(oClientInfo, "CalendarPlanningViewEndHour", false, false, 17);
+      bool bAllowMove = User.glGetUserPreference(oClientInfo, "CalendarAppointmentsAllowMoveStep", false, false, 30) != 0;
       foreach (Appointment lstAppointment in lstAppointments)
       {
         // In planning views the bars beyond the overlap limit are hidden unless the user has
         // expanded that resource.
         if (sView.StartsWith("planning") && lExpandedResourceID != lstAppointment.resourceID && lstAppointment.lOrderIndex > lMaxOverlaps - 1)
           continue;
-        string empty1 = string.Empty;
-        string empty2 = string.Empty;
-        string empty3 = string.Empty;
-        string empty4 = string.Empty;
+        string sOnClick = string.Empty;
+        string sOnDblClick = string.Empty;
+        string sMouseAttributes = string.Empty;
+        string sOpacityStyle = string.Empty;
         if (lstAppointment.disablePopup)
-          empty4 = " opacity:0.5;filter:Alpha(opacity=50);";
+          sOpacityStyle = " opacity:0.5;filter:Alpha(opacity=50);";
         if (lstAppointment.taskID != 0)
         {
           SchedulerPermissions schedulerPermissions = new SchedulerPermissions(oClientInfo, lstAppointment.taskID);
           SchedulerPermissions oPerm = schedulerPermissions;
           // Private appointments where the user is not an attendee get no double-click handler, so
           // they cannot be opened.
-          bool flag1 = oPerm.bIsPrivate && !oPerm.bIsAttendee;
-          if (flag1)
-            empty2 = "";
+          bool bPrivateNotAttendee = oPerm.bIsPrivate && !oPerm.bIsAttendee;
+          if (bPrivateNotAttendee)
+            sOnDblClick = "";
           else
-            empty2 = " onDblclick='onAppointmentClick(" + lstAppointment.allocationID.ToString() + ", event)'";
+            sOnDblClick = " onDblclick='onAppointmentClick(" + lstAppointment.allocationID.ToString() + ", event)'";
           if (User.glGetUserPreference(oClientInfo, "calApptPopup_Mouseover", false, false, 0) == -1)
-            empty3 = " onmouseover='mOnApptSingleClick(event," + lstAppointment.allocationID.ToString() + ")'";
+            sMouseAttributes = " onmouseover='mOnApptSingleClick(event," + lstAppointment.allocationID.ToString() + ")'";
 
           // onclick for apptPopup
-          empty1 = " onclick='mOnApptSingleClick(event," + lstAppointment.allocationID.ToString() + ")'";
+          sOnClick = " onclick='mOnApptSingleClick(event," + lstAppointment.allocationID.ToString() + ")'";
 
           // Dragging is offered only for single-day appointments outside planning views, when
           // CalendarAppointmentsAllowMoveStep is not 0 and the user may update the task.
-          if (!lstAppointment.isMultiDay & flag && !sView.StartsWith("planning"))
+          if (!lstAppointment.isMultiDay & bAllowMove && !sView.StartsWith("planning"))
           {
             if (oPerm.gbTaskPermissionUpdate())
-              empty3 += " draggable='true' ondragstart='drag(event)'";
+              sMouseAttributes += " draggable='true' ondragstart='drag(event)'";
           }
         }
         FastString osHTML = new FastString();
-        newIndex = 0;
-        int num5 = lstAppointment.left;
-        int num6 = lstAppointment.top;
-        int num7 = lstAppointment.width;
-        int num8 = lstAppointment.height;
+        lTopOffset = 0;
+        int lLeft = lstAppointment.left;
+        int lTop = lstAppointment.top;
+        int lWidth = lstAppointment.width;
+        int lHeight = lstAppointment.height;
         if (!sView.StartsWith("planning"))
         {
           if (sView.ToLower().Contains("week") && sBrowserName == "msie")
           {
             // Narrows by the weekday index to absorb the per-column border offset under "msie".
             // The height also gains one pixel per hour spanned.
-            num5 = lstAppointment.left + 1 - lstAppointment.weekDay;
+            lLeft = lstAppointment.left + 1 - lstAppointment.weekDay;
             if (sView == "workWeek")
-              newIndex = -2;
-            num8 = lstAppointment.height + lstAppointment.allocTo.Hour - lstAppointment.allocFrom.Hour;
+              lTopOffset = -2;
+            lHeight = lstAppointment.height + lstAppointment.allocTo.Hour - lstAppointment.allocFrom.Hour;
           }
           // Leaves a right margin of 15% minus 5 px, but at least 4 px. Example: width 100 gives
           // 90, and width 40 gives 36.
-          num7 = lstAppointment.width - Math.Max(Convert.ToInt32(Math.Ceiling((double) lstAppointment.width * 0.15 - 5.0)), 4);
+          lWidth = lstAppointment.width - Math.Max(Convert.ToInt32(Math.Ceiling((double) lstAppointment.width * 0.15 - 5.0)), 4);
         }
         else
         {                    
           if (lstResourcIDs != null)
           {
-            num2 = lstResourcIDs.IndexOf(lstAppointment.resourceID);
+            lResourceIndex = lstResourcIDs.IndexOf(lstAppointment.resourceID);
             // Each resource row is offset by its index in lstResourcIDs times the row height.
             // Under "msie" it is offset by one more pixel per row.
-            newIndex = num2 * lResourceHeight + DataTypeFunctions.glCInt(BasicFunctions.IIf(sBrowserName == "msie", num2, 0));
+            lTopOffset = lResourceIndex * lResourceHeight + DataTypeFunctions.glCInt(BasicFunctions.IIf(sBrowserName == "msie", lResourceIndex, 0));
             if (lstAppointment.isMultiDay && sView.EndsWith("Day"))
-              num6 -= DataTypeFunctions.glCInt(BasicFunctions.IIf(sBrowserName == "msie", num2, 0));
+              lTop -= DataTypeFunctions.glCInt(BasicFunctions.IIf(sBrowserName == "msie", lResourceIndex, 0));
           }
-          num8 -= DataTypeFunctions.glCInt(BasicFunctions.IIf(sBrowserName == "msie", -1, 0));
+          lHeight -= DataTypeFunctions.glCInt(BasicFunctions.IIf(sBrowserName == "msie", -1, 0));
         }
         // Own appointments get z-index 4 and those of other resources 3, so the user's own bars
         // sit on top.
-        osHTML.bAppend(string.Format("<div taskID='{0}' id='{8}' class='Appointment' style='Top:{1}px;Left:{2}px;Height:{3}px;Width:{4}px;z-index:{7};{6}'{5}{9}>", (object) lstAppointment.taskID, (object) (num6 + newIndex), (object) num5, (object) num8, (object) num7, (object) empty1, (object) empty4, lstAppointment.resourceID != lResourceID_currentUser ? (object) '3' : (object) '4', (object) lstAppointment.allocationID, (object) empty3));
-        FastString fastString1 = new FastString();
+        osHTML.bAppend(string.Format("<div taskID='{0}' id='{8}' class='Appointment' style='Top:{1}px;Left:{2}px;Height:{3}px;Width:{4}px;z-index:{7};{6}'{5}{9}>", (object) lstAppointment.taskID, (object) (lTop + lTopOffset), (object) lLeft, (object) lHeight, (object) lWidth, (object) sOnClick, (object) sOpacityStyle, lstAppointment.resourceID != lResourceID_currentUser ? (object) '3' : (object) '4', (object) lstAppointment.allocationID, (object) sMouseAttributes));
+        FastString osTitle = new FastString();
         // The tooltip text uses "&#10;" as a line break inside the title attribute.
-        fastString1.bAppend(System.Web.HttpUtility.HtmlEncode(lstAppointment.taskDescription) + oVal1);
+        osTitle.bAppend(System.Web.HttpUtility.HtmlEncode(lstAppointment.taskDescription) + sTitleBreak);
         if (lstAppointment.isMultiDay)
         {
-          fastString1.bAppend(sText1 + (lstAppointment.isPrivate ? sText2 : "") + oVal1);
+          osTitle.bAppend(sText1 + (lstAppointment.isPrivate ? sText2 : "") + sTitleBreak);
           if (sView.StartsWith("planning"))
-            fastString1.bAppend(string.Format("{0} {1} - {2} {3}", lstAppointment.taskDate.ToString(str1), lstAppointment.taskTimeFrom, lstAppointment.multiDayapptEndDate.ToString(str1), lstAppointment.taskTimeTo));
+            osTitle.bAppend(string.Format("{0} {1} - {2} {3}", lstAppointment.taskDate.ToString(sDayFormat), lstAppointment.taskTimeFrom, lstAppointment.multiDayapptEndDate.ToString(sDayFormat), lstAppointment.taskTimeTo));
           else
           {
-            fastString1.bAppend(string.Format("{0} - {1}", lstAppointment.taskDate.ToString(str1), lstAppointment.taskTimeFrom) + oVal1);
-            fastString1.bAppend(string.Format("{0} - {1}", lstAppointment.multiDayapptEndDate.ToString(str1), lstAppointment.taskTimeTo) + oVal1);
+            osTitle.bAppend(string.Format("{0} - {1}", lstAppointment.taskDate.ToString(sDayFormat), lstAppointment.taskTimeFrom) + sTitleBreak);
+            osTitle.bAppend(string.Format("{0} - {1}", lstAppointment.multiDayapptEndDate.ToString(sDayFormat), lstAppointment.taskTimeTo) + sTitleBreak);
           }
         }
         else
         {
           if (lstAppointment.isPrivate)
-            fastString1.bAppend(sText2 + oVal1);
-          fastString1.bAppend(string.Format("{0} - {1}", lstAppointment.taskTimeFrom, lstAppointment.taskTimeTo) + oVal1);
+            osTitle.bAppend(sText2 + sTitleBreak);
+          osTitle.bAppend(string.Format("{0} - {1}", lstAppointment.taskTimeFrom, lstAppointment.taskTimeTo) + sTitleBreak);
         }
-        string newValue = "";
+        string sBorderStyle = "";
         if (sView == "planningDay")
         {
           Appointment appointment = lstAppointment;
-          if (appointment.allocFrom.Hour < num3)
-            newValue += string.Format(str3, "left", 5);
-          if (appointment.allocTo.Hour > num4 || appointment.allocTo.Hour == num4 && appointment.allocTo.Minute > 0)
-            newValue += string.Format(str3, "right", 2);
+          if (appointment.allocFrom.Hour < lPlanningStartHour)
+            sBorderStyle += string.Format(sBorderFormat, "left", 5);
+          if (appointment.allocTo.Hour > lPlanningEndHour || appointment.allocTo.Hour == lPlanningEndHour && appointment.allocTo.Minute > 0)
+            sBorderStyle += string.Format(sBorderFormat, "right", 2);
         }
-        osHTML.bAppend(string.Format("<div taskID='{0}' id='{2}' class='Appointment_Content' {4} title='{3}' style='Height:{1}px;{5}", lstAppointment.taskID, num8, lstAppointment.allocationID, fastString1.sString, empty1, newValue));
+        osHTML.bAppend(string.Format("<div taskID='{0}' id='{2}' class='Appointment_Content' {4} title='{3}' style='Height:{1}px;{5}", lstAppointment.taskID, lHeight, lstAppointment.allocationID, osTitle.sString, sOnClick, sBorderStyle));
         if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(lstAppointment.appointmentTypeColor))
           osHTML.bAppend(";background-color:" + lstAppointment.appointmentTypeColor);
         if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(lstAppointment.appointmentCustomColor))
@@ -1163,11 +1163,11 @@ namespace dorrador.FrontendApp.AspScheduler
         // Pushes the text down into the visible area when the appointment starts before the first
         // visible hour and ends more than an hour after it. The scale is 1200 px per day. Example:
         // start hour 8 and an appointment from 6 gives (8 - 6 + 0.2) * 50 = 110 px.
-        if (!sView.StartsWith("planning") && level > 3 && (lstAppointment.allocFrom.Hour < level && lstAppointment.allocTo.Hour > level + 1))
-          osHTML.bAppend(";padding-top:" + DataTypeFunctions.glCInt(((double) level - (double) lstAppointment.allocFrom.Hour + 0.2) * 60.0 * 1200.0 / 1440.0).ToString() + "px;");
+        if (!sView.StartsWith("planning") && lStartHour > 3 && (lstAppointment.allocFrom.Hour < lStartHour && lstAppointment.allocTo.Hour > lStartHour + 1))
+          osHTML.bAppend(";padding-top:" + DataTypeFunctions.glCInt(((double) lStartHour - (double) lstAppointment.allocFrom.Hour + 0.2) * 60.0 * 1200.0 / 1440.0).ToString() + "px;");
         osHTML.bAppend("'");
-        osHTML.bAppend(empty3);
-        osHTML.bAppend(empty2);
+        osHTML.bAppend(sMouseAttributes);
+        osHTML.bAppend(sOnDblClick);
         osHTML.bAppend(">");
         osHTML.bAppend(string.Format("<div taskID='{0}'>", lstAppointment.taskID));
         osHTML.bAppend(XmlFunctions.gsXMLEncode(lstAppointment.taskDescription));
@@ -1177,11 +1177,11 @@ namespace dorrador.FrontendApp.AspScheduler
         {
           osHTML.bAppend(sText1 + (lstAppointment.isPrivate ? sText2 : "") + "<br>");
           if (sView.StartsWith("planning"))
-            osHTML.bAppend(string.Format("{0} {1} - {2} {3}<br>", lstAppointment.taskDate.ToString(str1), lstAppointment.taskTimeFrom, lstAppointment.multiDayapptEndDate.ToString(str1), lstAppointment.taskTimeTo));
+            osHTML.bAppend(string.Format("{0} {1} - {2} {3}<br>", lstAppointment.taskDate.ToString(sDayFormat), lstAppointment.taskTimeFrom, lstAppointment.multiDayapptEndDate.ToString(sDayFormat), lstAppointment.taskTimeTo));
           else
           {
-            osHTML.bAppend(string.Format("{0} - {1}<br>", lstAppointment.taskDate.ToString(str1), lstAppointment.taskTimeFrom));
-            osHTML.bAppend(string.Format("{0} - {1}<br>", lstAppointment.multiDayapptEndDate.ToString(str1), lstAppointment.taskTimeTo));
+            osHTML.bAppend(string.Format("{0} - {1}<br>", lstAppointment.taskDate.ToString(sDayFormat), lstAppointment.taskTimeFrom));
+            osHTML.bAppend(string.Format("{0} - {1}<br>", lstAppointment.multiDayapptEndDate.ToString(sDayFormat), lstAppointment.taskTimeTo));
           }
         }
         else
@@ -1206,7 +1206,7 @@ namespace dorrador.FrontendApp.AspScheduler
           lExpandedResourceID != lstAppointment.resourceID && 
           (lstAppointment.lOverlapped > lMaxOverlaps && 
           lstAppointment.lOrderIndex == lMaxOverlaps - 1))
-          osHTML.bAppend(string.Format(format, num5 + num7 - SchedulerTools.goGetPlanningViewMoreAppointmentsSize(oClientInfo).Width, num6 + newIndex + num8, 20, lstAppointment.resourceID));
+          osHTML.bAppend(string.Format(sMoreIconFormat, lLeft + lWidth - SchedulerTools.goGetPlanningViewMoreAppointmentsSize(oClientInfo).Width, lTop + lTopOffset + lHeight, 20, lstAppointment.resourceID));
         DynamicObject dynamicObject = new DynamicObject();
         dynamicObject.set_Prop("TaskID", lstAppointment.taskID);
         dynamicObject.set_Prop("AllocationID", lstAppointment.allocationID);
@@ -1214,11 +1214,11 @@ namespace dorrador.FrontendApp.AspScheduler
         // Handlers may replace osHTML through the event. The value read back is what gets stored,
         // so it must still be a FastString.
         SysEvents.gbRaiseBeforeEventObject(oClientInfo, "Scheduler", "AppointmentDivHTML", "", dynamicObject);
-        FastString osHTML1 = (FastString) dynamicObject.get_oProp("osHTML", (object) null);
-        dictionary.Add(num1, osHTML1.sString);
-        ++num1;
+        FastString osEventHTML = (FastString) dynamicObject.get_oProp("osHTML", (object) null);
+        dicDivs.Add(lKey, osEventHTML.sString);
+        ++lKey;
       }
-      return dictionary;
+      return dicDivs;
     }
 
     /// <summary>
@@ -1239,7 +1239,7 @@ namespace dorrador.FrontendApp.AspScheduler
       FastString fastString = new FastString();
       int lTaskID = 0;
       string sTaskOnClickEvent = "";
-      string str1 = "";
+      string sTaskDuetime = "";
       int lTaskType = 0;
       string sImgSrc = "";
       string sImgPath = "";
@@ -1287,13 +1287,13 @@ namespace dorrador.FrontendApp.AspScheduler
         rsCrmEvents.MoveFirst();
         while (!rsCrmEvents.EOF)
         {
-          string shortDateString1 = rsCrmEvents["CRMEventDate"].dtValue.ToString("d/M");
-          string shortDateString2 = rsCrmEvents["CRMEventDateTo"].dtValue.ToString("d/M");
+          string sDateFrom = rsCrmEvents["CRMEventDate"].dtValue.ToString("d/M");
+          string sDateTo = rsCrmEvents["CRMEventDateTo"].dtValue.ToString("d/M");
           fastString.bAppend(string.Format("<div id='infoBarCrmEvent_{0}' class='InfoBarTasks' onclick=\"gOpenEntityMethod('CRMEvents','Edit', {0});\">", rsCrmEvents["CRMEventID"].sValue));
           fastString.bAppend(string.Format("<div id='taskIco_{0}' style=\"display:inline; margin-right:3px;\">", ""));
           fastString.bAppend(sImgSrc);
           fastString.bAppend("</div>");
-          fastString.bAppend(string.Format("{0}: {1} - {2}, {3}", System.Web.HttpUtility.HtmlEncode(rsCrmEvents["CRMEventName"].sValue), shortDateString1, shortDateString2, System.Web.HttpUtility.HtmlEncode(rsCrmEvents["CRMEventCity"].sValue)));
+          fastString.bAppend(string.Format("{0}: {1} - {2}, {3}", System.Web.HttpUtility.HtmlEncode(rsCrmEvents["CRMEventName"].sValue), sDateFrom, sDateTo, System.Web.HttpUtility.HtmlEncode(rsCrmEvents["CRMEventCity"].sValue)));
           fastString.bAppend("</div>");
           rsCrmEvents.MoveNext();
         }
@@ -1309,32 +1309,32 @@ namespace dorrador.FrontendApp.AspScheduler
         {
           lTaskID = task.Key;
           sVal = task.Value[0];
-          str1 = task.Value[2];
+          sTaskDuetime = task.Value[2];
           sTaskOnClickEvent = "";
           lTaskType = DataTypeFunctions.glCInt(task.Value[3]);
           strAttachments = task.Value[4];
           sTaskOnClickEvent = SchedulerTools.msGetOnlickEventByTaskType(dicTasks, lTaskID, lTaskType, strAttachments);
-          fastString.bAppend(SchedulerTools.msBuildInfoBarDivTasks(lTaskID, sTaskOnClickEvent, sImgSrc, str1, sVal));
+          fastString.bAppend(SchedulerTools.msBuildInfoBarDivTasks(lTaskID, sTaskOnClickEvent, sImgSrc, sTaskDuetime, sVal));
         }
       }
       else if (dicTasks.Count > 3)
       {
                 sImgPath = "calTask.png";
                 sImgSrc = "<img src=\"" + oClientInfo.sWebPageRoot + "/images/button/" + sImgPath + "\" class=\"InfoBarIco\" >";
-                int num = 0;
+                int lListed = 0;
         foreach (KeyValuePair<int, List<string>> task in dicTasks)
         {
-          if (num > 1)
+          if (lListed > 1)
             break;
           lTaskID = task.Key;
           sVal = task.Value[0];
-          str1 = task.Value[2];
+          sTaskDuetime = task.Value[2];
           sTaskOnClickEvent = "";
           lTaskType = DataTypeFunctions.glCInt(task.Value[3]);
           strAttachments = task.Value[4];
           sTaskOnClickEvent = SchedulerTools.msGetOnlickEventByTaskType(dicTasks, lTaskID, lTaskType, strAttachments);
-          fastString.bAppend(SchedulerTools.msBuildInfoBarDivTasks(lTaskID, sTaskOnClickEvent, sImgSrc, str1, sVal));
-          ++num;
+          fastString.bAppend(SchedulerTools.msBuildInfoBarDivTasks(lTaskID, sTaskOnClickEvent, sImgSrc, sTaskDuetime, sVal));
+          ++lListed;
         }
         fastString.bAppend(string.Format("<div id='infoBarTask_{0}' class='InfoBarTasks' onclick='mOnTaskCountClick({0})'>", string.Format("\"{0}\"", sTimeSpanUpperLimit)));
         fastString.bAppend(string.Format("<div id='taskIco_{0}' style=\"display:inline; margin-right:3px;\">", ""));
@@ -1372,7 +1372,7 @@ namespace dorrador.FrontendApp.AspScheduler
       int lDivWith)
     {
       Recordset rsTasksForWeek = DataTools.grsCopyRecordset(rsTasksWeek);
-      Recordset recordset1 = new Recordset();
+      Recordset rsCrmEventsForDay = new Recordset();
       Dictionary<int, List<string>> dicEmployeeBirthdaysForDay = new Dictionary<int, List<string>>();
       Dictionary<int, List<string>> dicContactBirthdaysForDay = new Dictionary<int, List<string>>();
       --lDivWith;
@@ -1386,110 +1386,110 @@ namespace dorrador.FrontendApp.AspScheduler
                     case 1:
                         dicEmployeeBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicEmployeeBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Monday][4]));
                         dicContactBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicContactBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Monday][4]));
-                        recordset1 = SchedulerTools.gGetCrmEventsByDay(oClientInfo, rsCrmEvents, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Monday][4]));
-                        List<Appointment> all1 = lstEvents.FindAll(new Predicate<Appointment>(SchedulerTools.sFindAppointmentsForMonday));
-                        Dictionary<int, List<string>> dicTasksForDay1 = new Dictionary<int, List<string>>();
+                        rsCrmEventsForDay = SchedulerTools.gGetCrmEventsByDay(oClientInfo, rsCrmEvents, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Monday][4]));
+                        List<Appointment> lstMondayEvents = lstEvents.FindAll(new Predicate<Appointment>(SchedulerTools.sFindAppointmentsForMonday));
+                        Dictionary<int, List<string>> dicMondayTasks = new Dictionary<int, List<string>>();
                         if (rsTasksWeek.RecordCount != 0)
                         {
                             // The task copy is rewound before each day, because
                             // mGetDicOfTasksByRecordset reads to EOF.
                             rsTasksForWeek.MoveFirst();
-                            dicTasksForDay1 = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Monday);
+                            dicMondayTasks = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Monday);
                         }
                         fastString.bAppend(string.Format("<div id='infoBarWeekMonday' class='InfoBarWeekDay' style='width:{0}px'>", lDivWith));
                         // The first task's due date is passed as the upper limit for the "+N"
                         // link.
-                        fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicTasksForDay1, all1, recordset1, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicTasksForDay1.Count != 0 ? dicTasksForDay1[dicTasksForDay1.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
+                        fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicMondayTasks, lstMondayEvents, rsCrmEventsForDay, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicMondayTasks.Count != 0 ? dicMondayTasks[dicMondayTasks.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
                         fastString.bAppend("</div>");
                         break;
                     case 2:
                         dicEmployeeBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicEmployeeBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Tuesday][4]));
                         dicContactBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicContactBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Tuesday][4]));
-                        recordset1 = SchedulerTools.gGetCrmEventsByDay(oClientInfo, rsCrmEvents, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Tuesday][4]));
-                        List<Appointment> all2 = lstEvents.FindAll(new Predicate<Appointment>(SchedulerTools.sFindAppointmentsForTuesday));
-                        Dictionary<int, List<string>> dicTasksForDay2 = new Dictionary<int, List<string>>();
+                        rsCrmEventsForDay = SchedulerTools.gGetCrmEventsByDay(oClientInfo, rsCrmEvents, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Tuesday][4]));
+                        List<Appointment> lstTuesdayEvents = lstEvents.FindAll(new Predicate<Appointment>(SchedulerTools.sFindAppointmentsForTuesday));
+                        Dictionary<int, List<string>> dicTuesdayTasks = new Dictionary<int, List<string>>();
                         if (rsTasksWeek.RecordCount != 0)
                         {
                             rsTasksForWeek.MoveFirst();
-                            dicTasksForDay2 = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Tuesday);
+                            dicTuesdayTasks = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Tuesday);
                         }
                         fastString.bAppend(string.Format("<div id='infoBarWeekTuesday' class='InfoBarWeekDay' style='width:{0}px'>", lDivWith));
-                        fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicTasksForDay2, all2, recordset1, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicTasksForDay2.Count != 0 ? dicTasksForDay2[dicTasksForDay2.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
+                        fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicTuesdayTasks, lstTuesdayEvents, rsCrmEventsForDay, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicTuesdayTasks.Count != 0 ? dicTuesdayTasks[dicTuesdayTasks.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
                         fastString.bAppend("</div>");
                         break;
                     case 3:
                         dicEmployeeBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicEmployeeBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Wednesday][4]));
                         dicContactBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicContactBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Wednesday][4]));
-                        recordset1 = SchedulerTools.gGetCrmEventsByDay(oClientInfo, rsCrmEvents, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Wednesday][4]));
-                        List<Appointment> all3 = lstEvents.FindAll(new Predicate<Appointment>(SchedulerTools.sFindAppointmentsForWednesday));
-                        Dictionary<int, List<string>> dicTasksForDay3 = new Dictionary<int, List<string>>();
+                        rsCrmEventsForDay = SchedulerTools.gGetCrmEventsByDay(oClientInfo, rsCrmEvents, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Wednesday][4]));
+                        List<Appointment> lstWednesdayEvents = lstEvents.FindAll(new Predicate<Appointment>(SchedulerTools.sFindAppointmentsForWednesday));
+                        Dictionary<int, List<string>> dicWednesdayTasks = new Dictionary<int, List<string>>();
                         if (rsTasksWeek.RecordCount != 0)
                         {
                             rsTasksForWeek.MoveFirst();
-                            dicTasksForDay3 = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Wednesday);
+                            dicWednesdayTasks = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Wednesday);
                         }
                         fastString.bAppend(string.Format("<div id='infoBarWeekWednesday' class='InfoBarWeekDay' style='width:{0}px'>", lDivWith));
-                        fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicTasksForDay3, all3, recordset1, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicTasksForDay3.Count != 0 ? dicTasksForDay3[dicTasksForDay3.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
+                        fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicWednesdayTasks, lstWednesdayEvents, rsCrmEventsForDay, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicWednesdayTasks.Count != 0 ? dicWednesdayTasks[dicWednesdayTasks.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
                         fastString.bAppend("</div>");
                         break;
                     case 4:
                         dicEmployeeBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicEmployeeBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Thursday][4]));
                         dicContactBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicContactBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Thursday][4]));
-                        recordset1 = SchedulerTools.gGetCrmEventsByDay(oClientInfo, rsCrmEvents, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Thursday][4]));
-                        List<Appointment> all4 = lstEvents.FindAll(new Predicate<Appointment>(SchedulerTools.sFindAppointmentsForThursday));
-                        Dictionary<int, List<string>> dicTasksForDay4 = new Dictionary<int, List<string>>();
+                        rsCrmEventsForDay = SchedulerTools.gGetCrmEventsByDay(oClientInfo, rsCrmEvents, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Thursday][4]));
+                        List<Appointment> lstThursdayEvents = lstEvents.FindAll(new Predicate<Appointment>(SchedulerTools.sFindAppointmentsForThursday));
+                        Dictionary<int, List<string>> dicThursdayTasks = new Dictionary<int, List<string>>();
                         if (rsTasksWeek.RecordCount != 0)
                         {
                             rsTasksForWeek.MoveFirst();
-                            dicTasksForDay4 = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Thursday);
+                            dicThursdayTasks = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Thursday);
                         }
                         fastString.bAppend(string.Format("<div id='infoBarWeekThursday' class='InfoBarWeekDay' style='width:{0}px'>", lDivWith));
-                        fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicTasksForDay4, all4, recordset1, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicTasksForDay4.Count != 0 ? dicTasksForDay4[dicTasksForDay4.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
+                        fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicThursdayTasks, lstThursdayEvents, rsCrmEventsForDay, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicThursdayTasks.Count != 0 ? dicThursdayTasks[dicThursdayTasks.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
                         fastString.bAppend("</div>");
                         break;
                     case 5:
                         dicEmployeeBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicEmployeeBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Friday][4]));
                         dicContactBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicContactBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Friday][4]));
-                        recordset1 = SchedulerTools.gGetCrmEventsByDay(oClientInfo, rsCrmEvents, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Friday][4]));
-                        List<Appointment> all5 = lstEvents.FindAll(new Predicate<Appointment>(SchedulerTools.sFindAppointmentsForFriday));
-                        Dictionary<int, List<string>> dicTasksForDay5 = new Dictionary<int, List<string>>();
+                        rsCrmEventsForDay = SchedulerTools.gGetCrmEventsByDay(oClientInfo, rsCrmEvents, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Friday][4]));
+                        List<Appointment> lstFridayEvents = lstEvents.FindAll(new Predicate<Appointment>(SchedulerTools.sFindAppointmentsForFriday));
+                        Dictionary<int, List<string>> dicFridayTasks = new Dictionary<int, List<string>>();
                         if (rsTasksWeek.RecordCount != 0)
                         {
                             rsTasksForWeek.MoveFirst();
-                            dicTasksForDay5 = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Friday);
+                            dicFridayTasks = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Friday);
                         }
                         fastString.bAppend(string.Format("<div id='infoBarWeekFriday' class='InfoBarWeekDay' style='width:{0}px'>", lDivWith));
-                        fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicTasksForDay5, all5, recordset1, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicTasksForDay5.Count != 0 ? dicTasksForDay5[dicTasksForDay5.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
+                        fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicFridayTasks, lstFridayEvents, rsCrmEventsForDay, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicFridayTasks.Count != 0 ? dicFridayTasks[dicFridayTasks.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
                         fastString.bAppend("</div>");
                         break;
                     case 6:
                         dicEmployeeBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicEmployeeBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Saturday][4]));
                         dicContactBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicContactBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Saturday][4]));
-                        recordset1 = SchedulerTools.gGetCrmEventsByDay(oClientInfo, rsCrmEvents, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Saturday][4]));
-                        List<Appointment> all6 = lstEvents.FindAll(new Predicate<Appointment>(SchedulerTools.sFindAppointmentsForSaturday));
-                        Dictionary<int, List<string>> dicTasksForDay6 = new Dictionary<int, List<string>>();
+                        rsCrmEventsForDay = SchedulerTools.gGetCrmEventsByDay(oClientInfo, rsCrmEvents, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Saturday][4]));
+                        List<Appointment> lstSaturdayEvents = lstEvents.FindAll(new Predicate<Appointment>(SchedulerTools.sFindAppointmentsForSaturday));
+                        Dictionary<int, List<string>> dicSaturdayTasks = new Dictionary<int, List<string>>();
                         if (rsTasksWeek.RecordCount != 0)
                         {
                             rsTasksForWeek.MoveFirst();
-                            dicTasksForDay6 = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Saturday);
+                            dicSaturdayTasks = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Saturday);
                         }
                         fastString.bAppend(string.Format("<div id='infoBarWeekSaturday' class='InfoBarWeekDay' style='width:{0}px'>", lDivWith));
-                        fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicTasksForDay6, all6, recordset1, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicTasksForDay6.Count != 0 ? dicTasksForDay6[dicTasksForDay6.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
+                        fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicSaturdayTasks, lstSaturdayEvents, rsCrmEventsForDay, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicSaturdayTasks.Count != 0 ? dicSaturdayTasks[dicSaturdayTasks.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
                         fastString.bAppend("</div>");
                         break;
                     case 7:
                         dicEmployeeBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicEmployeeBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Sunday][4]));
                         dicContactBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicContactBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Sunday][4]));
-                        recordset1 = SchedulerTools.gGetCrmEventsByDay(oClientInfo, rsCrmEvents, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Sunday][4]));
-                        List<Appointment> all7 = lstEvents.FindAll(new Predicate<Appointment>(SchedulerTools.sFindAppointmentsForSunday));
-                        Dictionary<int, List<string>> dicTasksForDay7 = new Dictionary<int, List<string>>();
+                        rsCrmEventsForDay = SchedulerTools.gGetCrmEventsByDay(oClientInfo, rsCrmEvents, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Sunday][4]));
+                        List<Appointment> lstSundayEvents = lstEvents.FindAll(new Predicate<Appointment>(SchedulerTools.sFindAppointmentsForSunday));
+                        Dictionary<int, List<string>> dicSundayTasks = new Dictionary<int, List<string>>();
                         if (rsTasksWeek.RecordCount != 0)
                         {
                             rsTasksForWeek.MoveFirst();
-                            dicTasksForDay7 = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Sunday);
+                            dicSundayTasks = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Sunday);
                         }
                         fastString.bAppend(string.Format("<div id='infoBarWeekSunday' class='InfoBarWeekDay' style='width:{0}px'>", lDivWith));
-                        fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicTasksForDay7, all7, recordset1, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicTasksForDay7.Count != 0 ? dicTasksForDay7[dicTasksForDay7.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
+                        fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicSundayTasks, lstSundayEvents, rsCrmEventsForDay, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicSundayTasks.Count != 0 ? dicSundayTasks[dicSundayTasks.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
                         fastString.bAppend("</div>");
                         break;
                 }
@@ -1510,7 +1510,7 @@ namespace dorrador.FrontendApp.AspScheduler
       int lDivWith)
     {
       Recordset rsTasksForWeek = DataTools.grsCopyRecordset(rsTasksWeek);
-      Recordset recordset1 = new Recordset();
+      Recordset rsCrmEventsForDay = new Recordset();
       Dictionary<int, List<string>> dicEmployeeBirthdaysForDay = new Dictionary<int, List<string>>();
       Dictionary<int, List<string>> dicContactBirthdaysForDay = new Dictionary<int, List<string>>();
       --lDivWith;
@@ -1524,7 +1524,7 @@ namespace dorrador.FrontendApp.AspScheduler
           DayOfWeek oDayOfWeek = enumerator.Current;
           dicEmployeeBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicEmployeeBirthdays, DateTime.Parse(dicWeekTimeSpan[oDayOfWeek][4]));
           dicContactBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicContactBirthdays, DateTime.Parse(dicWeekTimeSpan[oDayOfWeek][4]));
-          recordset1 = SchedulerTools.gGetCrmEventsByDay(oClientInfo, rsCrmEvents, DateTime.Parse(dicWeekTimeSpan[oDayOfWeek][4]));
+          rsCrmEventsForDay = SchedulerTools.gGetCrmEventsByDay(oClientInfo, rsCrmEvents, DateTime.Parse(dicWeekTimeSpan[oDayOfWeek][4]));
           IEnumerable<Appointment> source = lstEvents.Where<Appointment>((Func<Appointment, bool>) (a => a.weekDay == (int) oDayOfWeek));
           List<Appointment> lstAppointmentsForWeek = (List<Appointment>) null;
           if (source != null)
@@ -1533,115 +1533,115 @@ namespace dorrador.FrontendApp.AspScheduler
         }
       }
       int num1 = lDayCount;
-            List<Appointment> all;
+            List<Appointment> lstDayEvents;
       for (int index = 1; index <= num1; ++index)
       {
-        Dictionary<int, List<string>> dictionary;
+        Dictionary<int, List<string>> dicDayTasks;
         switch (index)
         {
           case 1:
             dicEmployeeBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicEmployeeBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Monday][4]));
             dicContactBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicContactBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Monday][4]));
-            recordset1 = SchedulerTools.gGetCrmEventsByDay(oClientInfo, rsCrmEvents, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Monday][4]));
-            all = lstEvents.FindAll(new Predicate<Appointment>(SchedulerTools.sFindAppointmentsForMonday));
-            dictionary = new Dictionary<int, List<string>>();
+            rsCrmEventsForDay = SchedulerTools.gGetCrmEventsByDay(oClientInfo, rsCrmEvents, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Monday][4]));
+            lstDayEvents = lstEvents.FindAll(new Predicate<Appointment>(SchedulerTools.sFindAppointmentsForMonday));
+            dicDayTasks = new Dictionary<int, List<string>>();
             if (rsTasksWeek.RecordCount != 0)
             {
               rsTasksForWeek.MoveFirst();
-              dictionary = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Monday);
+              dicDayTasks = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Monday);
             }
             fastString.bAppend(string.Format("<div id='infoBarWeekMonday' class='InfoBarWeekDay' style='width:{0}px'>", lDivWith));
-            fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dictionary, all, recordset1, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dictionary.Count != 0 ? dictionary[dictionary.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
+            fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicDayTasks, lstDayEvents, rsCrmEventsForDay, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicDayTasks.Count != 0 ? dicDayTasks[dicDayTasks.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
             fastString.bAppend("</div>");
             break;
           case 2:
             dicEmployeeBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicEmployeeBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Tuesday][4]));
             dicContactBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicContactBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Tuesday][4]));
-            recordset1 = SchedulerTools.gGetCrmEventsByDay(oClientInfo, rsCrmEvents, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Tuesday][4]));
-            all = lstEvents.FindAll(new Predicate<Appointment>(SchedulerTools.sFindAppointmentsForTuesday));
-            dictionary = new Dictionary<int, List<string>>();
+            rsCrmEventsForDay = SchedulerTools.gGetCrmEventsByDay(oClientInfo, rsCrmEvents, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Tuesday][4]));
+            lstDayEvents = lstEvents.FindAll(new Predicate<Appointment>(SchedulerTools.sFindAppointmentsForTuesday));
+            dicDayTasks = new Dictionary<int, List<string>>();
             if (rsTasksWeek.RecordCount != 0)
             {
               rsTasksForWeek.MoveFirst();
-              dictionary = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Tuesday);
+              dicDayTasks = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Tuesday);
             }
             fastString.bAppend(string.Format("<div id='infoBarWeekTuesday' class='InfoBarWeekDay' style='width:{0}px'>", lDivWith));
-            fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dictionary, all, recordset1, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dictionary.Count != 0 ? dictionary[dictionary.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
+            fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicDayTasks, lstDayEvents, rsCrmEventsForDay, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicDayTasks.Count != 0 ? dicDayTasks[dicDayTasks.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
             fastString.bAppend("</div>");
             break;
           case 3:
             dicEmployeeBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicEmployeeBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Wednesday][4]));
             dicContactBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicContactBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Wednesday][4]));
-            recordset1 = SchedulerTools.gGetCrmEventsByDay(oClientInfo, rsCrmEvents, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Wednesday][4]));
-            all = lstEvents.FindAll(new Predicate<Appointment>(SchedulerTools.sFindAppointmentsForWednesday));
-            dictionary = new Dictionary<int, List<string>>();
+            rsCrmEventsForDay = SchedulerTools.gGetCrmEventsByDay(oClientInfo, rsCrmEvents, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Wednesday][4]));
+            lstDayEvents = lstEvents.FindAll(new Predicate<Appointment>(SchedulerTools.sFindAppointmentsForWednesday));
+            dicDayTasks = new Dictionary<int, List<string>>();
             if (rsTasksWeek.RecordCount != 0)
             {
               rsTasksForWeek.MoveFirst();
-              dictionary = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Wednesday);
+              dicDayTasks = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Wednesday);
             }
             fastString.bAppend(string.Format("<div id='infoBarWeekWednesday' class='InfoBarWeekDay' style='width:{0}px'>", lDivWith));
-            fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dictionary, all, recordset1, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dictionary.Count != 0 ? dictionary[dictionary.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
+            fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicDayTasks, lstDayEvents, rsCrmEventsForDay, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicDayTasks.Count != 0 ? dicDayTasks[dicDayTasks.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
             fastString.bAppend("</div>");
             break;
           case 4:
             dicEmployeeBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicEmployeeBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Thursday][4]));
             dicContactBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicContactBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Thursday][4]));
-            recordset1 = SchedulerTools.gGetCrmEventsByDay(oClientInfo, rsCrmEvents, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Thursday][4]));
-            all = lstEvents.FindAll(new Predicate<Appointment>(SchedulerTools.sFindAppointmentsForThursday));
-            dictionary = new Dictionary<int, List<string>>();
+            rsCrmEventsForDay = SchedulerTools.gGetCrmEventsByDay(oClientInfo, rsCrmEvents, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Thursday][4]));
+            lstDayEvents = lstEvents.FindAll(new Predicate<Appointment>(SchedulerTools.sFindAppointmentsForThursday));
+            dicDayTasks = new Dictionary<int, List<string>>();
             if (rsTasksWeek.RecordCount != 0)
             {
               rsTasksForWeek.MoveFirst();
-              dictionary = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Thursday);
+              dicDayTasks = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Thursday);
             }
             fastString.bAppend(string.Format("<div id='infoBarWeekThursday' class='InfoBarWeekDay' style='width:{0}px'>", lDivWith));
-            fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dictionary, all, recordset1, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dictionary.Count != 0 ? dictionary[dictionary.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
+            fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicDayTasks, lstDayEvents, rsCrmEventsForDay, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicDayTasks.Count != 0 ? dicDayTasks[dicDayTasks.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
             fastString.bAppend("</div>");
             break;
           case 5:
             dicEmployeeBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicEmployeeBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Friday][4]));
             dicContactBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicContactBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Friday][4]));
-            recordset1 = SchedulerTools.gGetCrmEventsByDay(oClientInfo, rsCrmEvents, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Friday][4]));
-            all = lstEvents.FindAll(new Predicate<Appointment>(SchedulerTools.sFindAppointmentsForFriday));
-            dictionary = new Dictionary<int, List<string>>();
+            rsCrmEventsForDay = SchedulerTools.gGetCrmEventsByDay(oClientInfo, rsCrmEvents, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Friday][4]));
+            lstDayEvents = lstEvents.FindAll(new Predicate<Appointment>(SchedulerTools.sFindAppointmentsForFriday));
+            dicDayTasks = new Dictionary<int, List<string>>();
             if (rsTasksWeek.RecordCount != 0)
             {
               rsTasksForWeek.MoveFirst();
-              dictionary = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Friday);
+              dicDayTasks = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Friday);
             }
             fastString.bAppend(string.Format("<div id='infoBarWeekFriday' class='InfoBarWeekDay' style='width:{0}px'>", lDivWith));
-            fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dictionary, all, recordset1, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dictionary.Count != 0 ? dictionary[dictionary.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
+            fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicDayTasks, lstDayEvents, rsCrmEventsForDay, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicDayTasks.Count != 0 ? dicDayTasks[dicDayTasks.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
             fastString.bAppend("</div>");
             break;
           case 6:
             dicEmployeeBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicEmployeeBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Saturday][4]));
             dicContactBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicContactBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Saturday][4]));
-            recordset1 = SchedulerTools.gGetCrmEventsByDay(oClientInfo, rsCrmEvents, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Saturday][4]));
-            all = lstEvents.FindAll(new Predicate<Appointment>(SchedulerTools.sFindAppointmentsForSaturday));
-            dictionary = new Dictionary<int, List<string>>();
+            rsCrmEventsForDay = SchedulerTools.gGetCrmEventsByDay(oClientInfo, rsCrmEvents, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Saturday][4]));
+            lstDayEvents = lstEvents.FindAll(new Predicate<Appointment>(SchedulerTools.sFindAppointmentsForSaturday));
+            dicDayTasks = new Dictionary<int, List<string>>();
             if (rsTasksWeek.RecordCount != 0)
             {
               rsTasksForWeek.MoveFirst();
-              dictionary = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Saturday);
+              dicDayTasks = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Saturday);
             }
             fastString.bAppend(string.Format("<div id='infoBarWeekSaturday' class='InfoBarWeekDay' style='width:{0}px'>", lDivWith));
-            fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dictionary, all, recordset1, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dictionary.Count != 0 ? dictionary[dictionary.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
+            fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicDayTasks, lstDayEvents, rsCrmEventsForDay, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicDayTasks.Count != 0 ? dicDayTasks[dicDayTasks.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
             fastString.bAppend("</div>");
             break;
           case 7:
             dicEmployeeBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicEmployeeBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Sunday][4]));
             dicContactBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicContactBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Sunday][4]));
-            recordset1 = SchedulerTools.gGetCrmEventsByDay(oClientInfo, rsCrmEvents, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Sunday][4]));
-            all = lstEvents.FindAll(new Predicate<Appointment>(SchedulerTools.sFindAppointmentsForSunday));
-            dictionary = new Dictionary<int, List<string>>();
+            rsCrmEventsForDay = SchedulerTools.gGetCrmEventsByDay(oClientInfo, rsCrmEvents, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Sunday][4]));
+            lstDayEvents = lstEvents.FindAll(new Predicate<Appointment>(SchedulerTools.sFindAppointmentsForSunday));
+            dicDayTasks = new Dictionary<int, List<string>>();
             if (rsTasksWeek.RecordCount != 0)
             {
               rsTasksForWeek.MoveFirst();
-              dictionary = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Sunday);
+              dicDayTasks = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Sunday);
             }
             fastString.bAppend(string.Format("<div id='infoBarWeekSunday' class='InfoBarWeekDay' style='width:{0}px'>", lDivWith));
-            fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dictionary, all, recordset1, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dictionary.Count != 0 ? dictionary[dictionary.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
+            fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicDayTasks, lstDayEvents, rsCrmEventsForDay, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicDayTasks.Count != 0 ? dicDayTasks[dicDayTasks.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
             fastString.bAppend("</div>");
             break;
         }
@@ -1664,27 +1664,27 @@ namespace dorrador.FrontendApp.AspScheduler
     {
       if (lTaskID == 0)
         return string.Empty;
-      string str1 = string.Empty;
-      string[] strArray = new string[0];
-      Array.Clear((Array) strArray, 0, strArray.Length);
+      string sOnClick = string.Empty;
+      string[] asCommandParts = new string[0];
+      Array.Clear((Array) asCommandParts, 0, asCommandParts.Length);
       switch (lTaskType)
       {
         case 0:
-          str1 = string.Format("mOnTaskClick({0})", lTaskID);
+          sOnClick = string.Format("mOnTaskClick({0})", lTaskID);
           break;
         case 1:
-          str1 = "mOpenFavorite('" + sTaskCommand + "');";
+          sOnClick = "mOpenFavorite('" + sTaskCommand + "');";
           break;
         case 2:
-          strArray = StringFunctions.Split(sTaskCommand, ";");
-          str1 = "gOpenEntityMethod(\"" + strArray[0] + "\",'Edit',\"" + strArray[1] + "\");";
+          asCommandParts = StringFunctions.Split(sTaskCommand, ";");
+          sOnClick = "gOpenEntityMethod(\"" + asCommandParts[0] + "\",'Edit',\"" + asCommandParts[1] + "\");";
           break;
         case 3:
-          strArray = StringFunctions.Split(sTaskCommand, ";");
-          str1 = "mMakeAgreement(\"" + strArray[1] + "\",\"" + strArray[2] + "\",\"" + DataTypeFunctions.gsCStr(lTaskID) + "\");";
+          asCommandParts = StringFunctions.Split(sTaskCommand, ";");
+          sOnClick = "mMakeAgreement(\"" + asCommandParts[1] + "\",\"" + asCommandParts[2] + "\",\"" + DataTypeFunctions.gsCStr(lTaskID) + "\");";
           break;
       }
-      return str1;
+      return sOnClick;
     }
 
     /// <summary>
@@ -1716,7 +1716,7 @@ namespace dorrador.FrontendApp.AspScheduler
       Recordset rsTasksForWeek,
       DayOfWeek dDayOfWeek)
     {
-      Dictionary<int, List<string>> dictionary = new Dictionary<int, List<string>>();
+      Dictionary<int, List<string>> dicTasks = new Dictionary<int, List<string>>();
       while (!rsTasksForWeek.EOF)
       {
         if (rsTasksForWeek["TaskDueDate"].dtValue.DayOfWeek == dDayOfWeek)
@@ -1727,18 +1727,18 @@ namespace dorrador.FrontendApp.AspScheduler
           stringList.Add(rsTasksForWeek["TaskDueDate"].dtValue.ToShortTimeString());
           stringList.Add(rsTasksForWeek["TaskType"].sValue);
           stringList.Add(rsTasksForWeek["TaskCommand"].sValue);
-          dictionary.Add(Convert.ToInt32(rsTasksForWeek["TaskID"].sValue), stringList);
+          dicTasks.Add(Convert.ToInt32(rsTasksForWeek["TaskID"].sValue), stringList);
         }
         rsTasksForWeek.MoveNext();
       }
-      return dictionary;
+      return dicTasks;
     }
 
     public static Dictionary<int, List<string>> mGetDicOfTasksByRecordset(
       Recordset rsTasksForWeek,
       DateTime dtDay)
     {
-      Dictionary<int, List<string>> dictionary = new Dictionary<int, List<string>>();
+      Dictionary<int, List<string>> dicTasks = new Dictionary<int, List<string>>();
       if (rsTasksForWeek != null)
       {
         rsTasksForWeek.MoveFirst();
@@ -1754,12 +1754,12 @@ namespace dorrador.FrontendApp.AspScheduler
             stringList.Add(rsTasksForWeek["TaskDueDate"].dtValue.ToShortTimeString());
             stringList.Add(rsTasksForWeek["TaskType"].sValue);
             stringList.Add(rsTasksForWeek["TaskCommand"].sValue);
-            dictionary.Add(Convert.ToInt32(rsTasksForWeek["TaskID"].sValue), stringList);
+            dicTasks.Add(Convert.ToInt32(rsTasksForWeek["TaskID"].sValue), stringList);
           }
           rsTasksForWeek.MoveNext();
         }
       }
-      return dictionary;
+      return dicTasks;
     }
 
     /// <summary>
@@ -1770,17 +1770,17 @@ namespace dorrador.FrontendApp.AspScheduler
       Dictionary<int, List<string>> dicBirthdays,
       DateTime dDate)
     {
-      Dictionary<int, List<string>> dictionary = new Dictionary<int, List<string>>();
-      int num = 0;
+      Dictionary<int, List<string>> dicBirthdaysForDay = new Dictionary<int, List<string>>();
+      int lKey = 0;
       foreach (KeyValuePair<int, List<string>> keyValuePair in dicBirthdays)
       {
         if (DateTime.Parse(keyValuePair.Value[0]).Day == dDate.Day)
         {
-          dictionary.Add(num, keyValuePair.Value);
-          ++num;
+          dicBirthdaysForDay.Add(lKey, keyValuePair.Value);
+          ++lKey;
         }
       }
-      return dictionary;
+      return dicBirthdaysForDay;
     }
 
     /// <summary>
@@ -1792,8 +1792,8 @@ namespace dorrador.FrontendApp.AspScheduler
       stringList.Add(DataTools.gsDateTime2Sql(oDate.Date));
       List<string> source = stringList;
       DateTime dateTime = oDate.Date.AddDays(1.0);
-      string str = DataTools.gsDateTime2Sql(dateTime.AddSeconds(-1.0));
-      source.Add(str);
+      string sDayEnd = DataTools.gsDateTime2Sql(dateTime.AddSeconds(-1.0));
+      source.Add(sDayEnd);
       stringList.Add(oDate.ToLongDateString());
       return stringList;
     }
@@ -1826,18 +1826,18 @@ namespace dorrador.FrontendApp.AspScheduler
       CultureInfo oCultureInfo,
       string sScale)
     {
-      DayOfWeek[] dayOfWeekArray;
+      DayOfWeek[] aScaleDays;
       switch (sScale)
       {
         case "day":
         case "planningDay":
-          dayOfWeekArray = new DayOfWeek[1]
+          aScaleDays = new DayOfWeek[1]
           {
             oDay.DayOfWeek
           };
           break;
         case "workWeek":
-          dayOfWeekArray = new DayOfWeek[5]
+          aScaleDays = new DayOfWeek[5]
           {
             DayOfWeek.Monday,
             DayOfWeek.Tuesday,
@@ -1848,7 +1848,7 @@ namespace dorrador.FrontendApp.AspScheduler
           break;
         case "week":
         case "planning":
-          dayOfWeekArray = new DayOfWeek[7]
+          aScaleDays = new DayOfWeek[7]
           {
             DayOfWeek.Monday,
             DayOfWeek.Tuesday,
@@ -1860,46 +1860,46 @@ namespace dorrador.FrontendApp.AspScheduler
           };
           break;
         case "month":
-          dayOfWeekArray = new DayOfWeek[1]
+          aScaleDays = new DayOfWeek[1]
           {
             oDay.DayOfWeek
           };
           break;
         default:
-          dayOfWeekArray = new DayOfWeek[0];
+          aScaleDays = new DayOfWeek[0];
           break;
       }
-      Dictionary<DayOfWeek, List<string>> dictionary = new Dictionary<DayOfWeek, List<string>>();
-      foreach (DayOfWeek dayOfWeek1 in dayOfWeekArray)
+      Dictionary<DayOfWeek, List<string>> dicTimeSpan = new Dictionary<DayOfWeek, List<string>>();
+      foreach (DayOfWeek oScaleDay in aScaleDays)
       {
         List<string> stringList = new List<string>();
-        DayOfWeek dayOfWeek2 = dayOfWeek1;
+        DayOfWeek oWeekDay = oScaleDay;
         // Sunday is counted as 7 so it falls at the end of the week. Example: from a Wednesday
         // (3), Monday is 2 days back and Sunday is 4 days ahead.
-        if (dayOfWeek2 == DayOfWeek.Sunday)
-          dayOfWeek2 = (DayOfWeek) 7;
-        DateTime dateTime;
+        if (oWeekDay == DayOfWeek.Sunday)
+          oWeekDay = (DayOfWeek) 7;
+        DateTime dtDay;
         if (oDay.DayOfWeek == DayOfWeek.Sunday)
-          dateTime = oDay.AddDays((double) (((int) oDay.DayOfWeek - (int) dayOfWeek2 + 7) * -1));
+          dtDay = oDay.AddDays((double) (((int) oDay.DayOfWeek - (int) oWeekDay + 7) * -1));
         else
-          dateTime = oDay.AddDays((double) (((int) oDay.DayOfWeek - (int) dayOfWeek2) * -1));
-        stringList.Add(DataTools.gsDateTime2Sql(dateTime.Date));
+          dtDay = oDay.AddDays((double) (((int) oDay.DayOfWeek - (int) oWeekDay) * -1));
+        stringList.Add(DataTools.gsDateTime2Sql(dtDay.Date));
         List<string> source = stringList;
-        DateTime dateTimeEnd = dateTime.Date.AddDays(1.0);
-        string str1 = DataTools.gsDateTime2Sql(dateTimeEnd.AddSeconds(-1.0));
-        source.Add(str1);
-        if (dayOfWeek2 == (DayOfWeek) 7)
-          dayOfWeek2 = DayOfWeek.Sunday;
-        stringList.Add(oCultureInfo.DateTimeFormat.GetDayName(dayOfWeek2));
+        DateTime dateTimeEnd = dtDay.Date.AddDays(1.0);
+        string sDayEnd = DataTools.gsDateTime2Sql(dateTimeEnd.AddSeconds(-1.0));
+        source.Add(sDayEnd);
+        if (oWeekDay == (DayOfWeek) 7)
+          oWeekDay = DayOfWeek.Sunday;
+        stringList.Add(oCultureInfo.DateTimeFormat.GetDayName(oWeekDay));
         // The month name comes from oDay and not from each computed day, so all entries of a week
         // share it.
         stringList.Add(oCultureInfo.DateTimeFormat.GetMonthName(oDay.Month));
         List<string> stringList1 = stringList;
-        string shortDateString = dateTime.Date.ToShortDateString();
+        string shortDateString = dtDay.Date.ToShortDateString();
         stringList1.Add(shortDateString);
-        dictionary.Add(dayOfWeek2, stringList);
+        dicTimeSpan.Add(oWeekDay, stringList);
       }
-      return dictionary;
+      return dicTimeSpan;
     }
 
         /// <summary>
@@ -1915,31 +1915,31 @@ namespace dorrador.FrontendApp.AspScheduler
             bool privatePermissions = false;
 
             SchedulerPermissions schedulerPermissions = (SchedulerPermissions)null;
-            StringBuilder stringBuilder1 = new StringBuilder();
-            stringBuilder1.Append("SELECT DISTINCT ");
-            stringBuilder1.Append("tsTasks.TaskID,AllocationID,CAST(tdResources.ResourceDesc as nvarchar(max)) AS ResourceDesc,tsTasks.AddressID,AllocationPlanID,");
-            stringBuilder1.Append("CAST(TaskDesc as nvarchar(max)) AS TaskDesc, CAST(CreatorName as nvarchar(max)) AS CreatorName, TaskDate, TaskDueDate,");
-            stringBuilder1.Append("CAST(TaskText as nvarchar(max)) AS TaskText, CAST(TaskLocation as nvarchar(max)) as TaskLocation,");
-            stringBuilder1.Append("Importance,IsPrivate,AllocationReminderDate,AppointmentTypeDesc,ReminderDate,");
-            stringBuilder1.Append("tsTasks.TaskCycle,SeriesEndDate,SeriesDayMode,SeriesDayCount,SeriesWeekCount,Monday,Tuesday,WednesDay,Thursday,Friday,Saturday,Sunday,");
-            stringBuilder1.Append("SeriesMonthMode,SeriesMonthDayCount,SeriesMonthWeekID,SeriesMonthDayID,SeriesMonthCount,");
-            stringBuilder1.Append("SeriesYearMode,SeriesYearDayCount,SeriesYearDayID,SeriesYearMonthID,SeriesYearWeekID");
-            stringBuilder1.Append(" FROM tsTasks");
-            stringBuilder1.Append(" RIGHT JOIN tdResourceAllocation ON tsTasks.ResourcePlanningID = tdResourceAllocation.AllocationPlanID");
-            stringBuilder1.Append(" LEFT JOIN tdAppointmentTypes ON tsTasks.AppointmentTypeID = tdAppointmentTypes.AppointmentTypeID");
-            stringBuilder1.Append(" LEFT JOIN tsTaskSeries ON tsTaskSeries.TaskID = tsTasks.TaskID");
-            stringBuilder1.Append(" INNER JOIN tdResources ON tdResourceAllocation.ResourceID = tdResources.ResourceID WHERE ");
+            StringBuilder sbSQL = new StringBuilder();
+            sbSQL.Append("SELECT DISTINCT ");
+            sbSQL.Append("tsTasks.TaskID,AllocationID,CAST(tdResources.ResourceDesc as nvarchar(max)) AS ResourceDesc,tsTasks.AddressID,AllocationPlanID,");
+            sbSQL.Append("CAST(TaskDesc as nvarchar(max)) AS TaskDesc, CAST(CreatorName as nvarchar(max)) AS CreatorName, TaskDate, TaskDueDate,");
+            sbSQL.Append("CAST(TaskText as nvarchar(max)) AS TaskText, CAST(TaskLocation as nvarchar(max)) as TaskLocation,");
+            sbSQL.Append("Importance,IsPrivate,AllocationReminderDate,AppointmentTypeDesc,ReminderDate,");
+            sbSQL.Append("tsTasks.TaskCycle,SeriesEndDate,SeriesDayMode,SeriesDayCount,SeriesWeekCount,Monday,Tuesday,WednesDay,Thursday,Friday,Saturday,Sunday,");
+            sbSQL.Append("SeriesMonthMode,SeriesMonthDayCount,SeriesMonthWeekID,SeriesMonthDayID,SeriesMonthCount,");
+            sbSQL.Append("SeriesYearMode,SeriesYearDayCount,SeriesYearDayID,SeriesYearMonthID,SeriesYearWeekID");
+            sbSQL.Append(" FROM tsTasks");
+            sbSQL.Append(" RIGHT JOIN tdResourceAllocation ON tsTasks.ResourcePlanningID = tdResourceAllocation.AllocationPlanID");
+            sbSQL.Append(" LEFT JOIN tdAppointmentTypes ON tsTasks.AppointmentTypeID = tdAppointmentTypes.AppointmentTypeID");
+            sbSQL.Append(" LEFT JOIN tsTaskSeries ON tsTaskSeries.TaskID = tsTasks.TaskID");
+            sbSQL.Append(" INNER JOIN tdResources ON tdResourceAllocation.ResourceID = tdResources.ResourceID WHERE ");
             if (lTaskID == 0)
             {
-                stringBuilder1.Append("AllocationID=");
-                stringBuilder1.Append(lAllocationID);
+                sbSQL.Append("AllocationID=");
+                sbSQL.Append(lAllocationID);
             }
             else
             {
-                stringBuilder1.Append("tsTasks.TaskID=");
-                stringBuilder1.Append(lTaskID);
+                sbSQL.Append("tsTasks.TaskID=");
+                sbSQL.Append(lTaskID);
             }
-            Recordset recordset = DataMethods.grsGetDBRecordsetDirect(oClientInfo, stringBuilder1.ToString());
+            Recordset recordset = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sbSQL.ToString());
 
             if (recordset.EOF)
                 return string.Empty;
@@ -1947,19 +1947,19 @@ namespace dorrador.FrontendApp.AspScheduler
             // Example: a task from Monday evening to Wednesday morning counts, one ending Tuesday
             // does not.
             bool hasMultipleDays = DataTypeFunctions.DateDiff("d", recordset["TaskDate"].dtValue, recordset["TaskDueDate"].dtValue) > 1L;
-            string str1 = (string)null;
+            string sPictureSrc = (string)null;
             int lVal = recordset["AddressID"].lValue;
             if (lVal > 0)
             {
-                int num4 = DataMethods.glGetDBValue(oClientInfo, "r.DocumentID", "tdDocumentReferences r", "r.IsMainPicture=-1 AND r.ReferenceID=" + lVal.ToString(), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
-                if (num4 != 0)
+                int lPictureDocumentID = DataMethods.glGetDBValue(oClientInfo, "r.DocumentID", "tdDocumentReferences r", "r.IsMainPicture=-1 AND r.ReferenceID=" + lVal.ToString(), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+                if (lPictureDocumentID != 0)
                 {
                     string contentType = "";
-                    str1 = DocDocumentsT.gsGetDocumentLink(oClientInfo, false, num4, false, "", ref contentType);
+                    sPictureSrc = DocDocumentsT.gsGetDocumentLink(oClientInfo, false, lPictureDocumentID, false, "", ref contentType);
                 }
             }
-            if (string.IsNullOrEmpty(str1))
-                str1 = "../../../images/button/profile_male_150.png";
+            if (string.IsNullOrEmpty(sPictureSrc))
+                sPictureSrc = "../../../images/button/profile_male_150.png";
             int lPermTaskID = lTaskID > 0 ? lTaskID : recordset["TaskID"].lValue;
             if (lPermTaskID > 0)
             {
@@ -1975,7 +1975,7 @@ namespace dorrador.FrontendApp.AspScheduler
             popupHTML.bAppend("<tr id='tr00'>");
             if (User.glGetUserPreference(oClientInfo, "calApptPopup_Image", false, false, 0) != 0)
             {
-                popupHTML.bAppend(string.Format("<td style='vertical-align: text-top;'><img id='apptPopupPic_{0}' src='{1}' class='apptPopupPic' width='75px'/></td>", lTaskID, str1));
+                popupHTML.bAppend(string.Format("<td style='vertical-align: text-top;'><img id='apptPopupPic_{0}' src='{1}' class='apptPopupPic' width='75px'/></td>", lTaskID, sPictureSrc));
             }
 
             popupHTML.bAppend(string.Format("<td id='apptPopupInfo_{0}'>", lTaskID));
@@ -2004,10 +2004,10 @@ namespace dorrador.FrontendApp.AspScheduler
             }
             if (User.glGetUserPreference(oClientInfo, "calApptPopup_CycleData", false, false, 0) == -1 && recordset["TaskCycle"].lValue != 0L)
             {
-                // AbbreviatedDayNames is Sunday-first (index 0). The translated strArray is
+                // AbbreviatedDayNames is Sunday-first (index 0). The translated asDayNames is
                 // Monday-first, so ids 1 to 7 index it with - 1.
                 string[] abbreviatedDayNames = oGetCultureInfo(oClientInfo).DateTimeFormat.AbbreviatedDayNames;
-                string[] strArray = new string[7]
+                string[] asDayNames = new string[7]
                 {
           Dictionary.gsTranslate(oClientInfo, "Montag"),
           Dictionary.gsTranslate(oClientInfo, "Dienstag"),
@@ -2020,30 +2020,30 @@ namespace dorrador.FrontendApp.AspScheduler
                 popupHTML.bAppend(string.Format("<p>{0}<br>", Dictionary.gsTranslate(oClientInfo, "Serie:")));
                 if (recordset["TaskCycle"].lValue == 1L)
                 {
-                    string oVal = recordset["SeriesDayMode"].lValue == 0L ? Dictionary.gsTranslate(oClientInfo, "Tage") : Dictionary.gsTranslate(oClientInfo, "Arbeitstage");
-                    popupHTML.bAppend(string.Format("{0} {1} {2}<br>", Dictionary.gsTranslate(oClientInfo, "Alle"), recordset["SeriesDayCount"].lValue, oVal));
+                    string sDayUnit = recordset["SeriesDayMode"].lValue == 0L ? Dictionary.gsTranslate(oClientInfo, "Tage") : Dictionary.gsTranslate(oClientInfo, "Arbeitstage");
+                    popupHTML.bAppend(string.Format("{0} {1} {2}<br>", Dictionary.gsTranslate(oClientInfo, "Alle"), recordset["SeriesDayCount"].lValue, sDayUnit));
                 }
                 else if (recordset["TaskCycle"].lValue == 2L)
                 {
                     popupHTML.bAppend(string.Format("{0} {1} {2}<br>", Dictionary.gsTranslate(oClientInfo, "Alle"), recordset["SeriesWeekCount"].lValue, Dictionary.gsTranslate(oClientInfo, "Woche(n)")));
-                    string str2 = "";
+                    string sWeekDays = "";
                     if (recordset["Monday"].lValue == -1L)
-                        str2 = str2 + ", " + abbreviatedDayNames[1];
+                        sWeekDays = sWeekDays + ", " + abbreviatedDayNames[1];
                     if (recordset["Tuesday"].lValue == -1L)
-                        str2 = str2 + ", " + abbreviatedDayNames[2];
+                        sWeekDays = sWeekDays + ", " + abbreviatedDayNames[2];
                     if (recordset["WednesDay"].lValue == -1L)
-                        str2 = str2 + ", " + abbreviatedDayNames[3];
+                        sWeekDays = sWeekDays + ", " + abbreviatedDayNames[3];
                     if (recordset["Thursday"].lValue == -1L)
-                        str2 = str2 + ", " + abbreviatedDayNames[4];
+                        sWeekDays = sWeekDays + ", " + abbreviatedDayNames[4];
                     if (recordset["Friday"].lValue == -1L)
-                        str2 = str2 + ", " + abbreviatedDayNames[5];
+                        sWeekDays = sWeekDays + ", " + abbreviatedDayNames[5];
                     if (recordset["Saturday"].lValue == -1L)
-                        str2 = str2 + ", " + abbreviatedDayNames[6];
+                        sWeekDays = sWeekDays + ", " + abbreviatedDayNames[6];
                     if (recordset["Sunday"].lValue == -1L)
-                        str2 = str2 + ", " + abbreviatedDayNames[0];
-                    if (str2.StartsWith(", "))
-                        str2 = str2.Remove(0, 2);
-                    popupHTML.bAppend(string.Format("{0}<br>", str2));
+                        sWeekDays = sWeekDays + ", " + abbreviatedDayNames[0];
+                    if (sWeekDays.StartsWith(", "))
+                        sWeekDays = sWeekDays.Remove(0, 2);
+                    popupHTML.bAppend(string.Format("{0}<br>", sWeekDays));
                 }
                 else if (recordset["TaskCycle"].lValue == 4L)
                 {
@@ -2054,7 +2054,7 @@ namespace dorrador.FrontendApp.AspScheduler
                         {
                   Dictionary.gsTranslate(oClientInfo, "An jedem"),
                   recordset["SeriesMonthWeekID"].lValue,
-                  strArray[(int) recordset["SeriesMonthDayID"].lValue - 1],
+                  asDayNames[(int) recordset["SeriesMonthDayID"].lValue - 1],
                   Dictionary.gsTranslate(oClientInfo, "des Monats") + ","
                         }));
                     popupHTML.bAppend(string.Format("{0} {1} {2}<br>", Dictionary.gsTranslate(oClientInfo, "alle"), recordset["SeriesMonthCount"].lValue, Dictionary.gsTranslate(oClientInfo, "Monate")));
@@ -2074,7 +2074,7 @@ namespace dorrador.FrontendApp.AspScheduler
                         {
                   Dictionary.gsTranslate(oClientInfo, "An jedem"),
                   recordset["SeriesYearWeekID"].lValue,
-                  strArray[(int) recordset["SeriesYearDayID"].lValue - 1],
+                  asDayNames[(int) recordset["SeriesYearDayID"].lValue - 1],
                   Dictionary.gsTranslate(oClientInfo, "im"),
                   new DateTime(2015, (int) recordset["SeriesYearMonthID"].lValue, 1).ToString("MMMM", (IFormatProvider) CultureInfo.CurrentCulture)
                         }));
@@ -2095,68 +2095,68 @@ namespace dorrador.FrontendApp.AspScheduler
             popupHTML.bAppend("<img id='closeApptPopupIco' src='../../../images/button/ClosePopup_16x16.png' width='10px'/>");
             popupHTML.bAppend("</td>");
             popupHTML.bAppend("</tr>");
-            string oVal1 = string.Empty;
+            string sIcons = string.Empty;
             if (User.glGetUserPreference(oClientInfo, "calApptPopup_Symbols", false, false, 0) != 0)
             {
                 switch (recordset["Importance"].lValue)
                 {
                     case 1:
-                        oVal1 = oVal1 + "<img src=\"" + oClientInfo.sWebPageRoot + "/images/priority_arrow_down.gif\" class=\"InfoBarIco\">";
+                        sIcons = sIcons + "<img src=\"" + oClientInfo.sWebPageRoot + "/images/priority_arrow_down.gif\" class=\"InfoBarIco\">";
                         break;
                     case 2:
-                        oVal1 = oVal1 + "<img src=\"" + oClientInfo.sWebPageRoot + "/images/exclamation_mark.gif\" class=\"InfoBarIco\">";
+                        sIcons = sIcons + "<img src=\"" + oClientInfo.sWebPageRoot + "/images/exclamation_mark.gif\" class=\"InfoBarIco\">";
                         break;
                 }
                 if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(recordset["AllocationReminderDate"].sValue))
-                    oVal1 = oVal1 + "<img src=\"" + oClientInfo.sWebPageRoot + "/images/remind.gif\" class=\"InfoBarIco\">";
+                    sIcons = sIcons + "<img src=\"" + oClientInfo.sWebPageRoot + "/images/remind.gif\" class=\"InfoBarIco\">";
                 if (recordset["IsPrivate"].lValue == -1L)
-                    oVal1 = oVal1 + "<img src=\"" + oClientInfo.sWebPageRoot + "/images/isPrivate.gif\" class=\"InfoBarIco\">";
+                    sIcons = sIcons + "<img src=\"" + oClientInfo.sWebPageRoot + "/images/isPrivate.gif\" class=\"InfoBarIco\">";
                 if (hasMultipleDays)
-                    oVal1 = oVal1 + "<img src=\"" + oClientInfo.sWebPageRoot + "/images/clock.gif\" class=\"InfoBarIco\">";
+                    sIcons = sIcons + "<img src=\"" + oClientInfo.sWebPageRoot + "/images/clock.gif\" class=\"InfoBarIco\">";
             }
             if (User.glGetUserPreference(oClientInfo, "calApptPopup_Participants", false, false, 0) != 0)
             {
-                string str2 = string.Empty;
-                string oVal2 = string.Empty;
-                int num4 = 0;
+                string sLastResource = string.Empty;
+                string sParticipants = string.Empty;
+                int lParticipantCount = 0;
                 if (!privatePermissions)
                 {
                     // The participant list walks the remaining rows and adds a name only when
                     // ResourceDesc changes from the previous row.
                     while (!recordset.EOF)
                     {
-                        if (str2 != recordset["ResourceDesc"].sValue)
+                        if (sLastResource != recordset["ResourceDesc"].sValue)
                         {
-                            ++num4;
-                            str2 = recordset["ResourceDesc"].sValue;
-                            oVal2 = oVal2 + string.Format("<li>{0}</li>", System.Web.HttpUtility.HtmlEncode(str2));
+                            ++lParticipantCount;
+                            sLastResource = recordset["ResourceDesc"].sValue;
+                            sParticipants = sParticipants + string.Format("<li>{0}</li>", System.Web.HttpUtility.HtmlEncode(sLastResource));
                         }
                         recordset.MoveNext();
                     }
                 }
                 else
-                    oVal2 = schedulerPermissions.sPrivateAppointmentText;
+                    sParticipants = schedulerPermissions.sPrivateAppointmentText;
                 // The two-persons icon appears only when more than one distinct resource was
                 // listed.
-                if (num4 > 1)
-                    oVal1 = oVal1 + "<img src=\"" + oClientInfo.sWebPageRoot + "/images/twoPersons.gif\" class=\"InfoBarIco\">";
-                if (!string.IsNullOrEmpty(oVal1))
+                if (lParticipantCount > 1)
+                    sIcons = sIcons + "<img src=\"" + oClientInfo.sWebPageRoot + "/images/twoPersons.gif\" class=\"InfoBarIco\">";
+                if (!string.IsNullOrEmpty(sIcons))
                 {
                     popupHTML.bAppend("<tr style=\"margin-bottom:2px;margin-top:2px;\">");
                     popupHTML.bAppend("<td>");
                     popupHTML.bAppend("</td>");
                     popupHTML.bAppend("<td colspan='2'>");
-                    popupHTML.bAppend(oVal1);
+                    popupHTML.bAppend(sIcons);
                     popupHTML.bAppend("</td></tr>");
                 }
                 popupHTML.bAppend(string.Format("<tr id='tr01'>", Array.Empty<object>()));
                 popupHTML.bAppend(string.Format("<td id='apptPopupParticipant' colspan='2'>", Array.Empty<object>()));
                 popupHTML.bAppend(string.Format("<hr>", Array.Empty<object>()));
                 popupHTML.bAppend(string.Format("<p>{0}</p>", Dictionary.gsTranslate(oClientInfo, "Teilnehmer")));
-                if (!string.IsNullOrEmpty(oVal2))
+                if (!string.IsNullOrEmpty(sParticipants))
                 {
                     popupHTML.bAppend(string.Format("<ul style='list-style-type: circle'>", Array.Empty<object>()));
-                    popupHTML.bAppend(oVal2);
+                    popupHTML.bAppend(sParticipants);
                     popupHTML.bAppend(string.Format("</ul>", Array.Empty<object>()));
                 }
             }
@@ -2169,8 +2169,8 @@ namespace dorrador.FrontendApp.AspScheduler
             dynamicObject.set_Prop("osHTML", popupHTML);
             // Handlers may replace osHTML. The returned HTML is what they leave behind.
             SysEvents.gbRaiseBeforeEventObject(oClientInfo, "Scheduler", "AppointmentPopupHTML", "", dynamicObject);
-            FastString fastString2 = (FastString)dynamicObject.get_oProp("osHTML", (object)null);
-            return fastString2.sString;
+            FastString osPopupHTML = (FastString)dynamicObject.get_oProp("osHTML", (object)null);
+            return osPopupHTML.sString;
         }
 
         public static bool sFindAppointmentsForMonday(Appointment oAppointment)
@@ -2219,8 +2219,8 @@ namespace dorrador.FrontendApp.AspScheduler
       string sViewType = "")
     {
       FastString fastString = new FastString();
-            string format = "ddd, d.MM";
-      string str = "";
+            string sDayFormat = "ddd, d.MM";
+      string sHighDayStyle = "";
       string calendarHighDayColorCode = gsGetCalendarHighDayColorCode(oClientInfo);
       fastString.bAppend(string.Format("<div id='dayNameRow_{0}' style='left:{2}px;' class='DayNameRow'>", "1", lDivWidth, lAbsolutLeft));
       foreach (DayOfWeek key in dicWeekTimeSpan.Keys)
@@ -2230,14 +2230,14 @@ namespace dorrador.FrontendApp.AspScheduler
         // 8 and stripping quotes. The positions assume an opening quote followed by a four-digit
         // year, month and day.
         string dateString = dicWeekTimeSpan[key][1].ToString().Insert(5, "-").Insert(8, "-").Replace("'", "");
-        string str2 = DateTime.Parse(dateString).ToString(format, (IFormatProvider) oGetCultureInfo(oClientInfo));
+        string sDayText = DateTime.Parse(dateString).ToString(sDayFormat, (IFormatProvider) oGetCultureInfo(oClientInfo));
                 if (!string.IsNullOrWhiteSpace(ToolFunctions.gsGetHighDay(oClientInfo, DataTypeFunctions.gdtCDate(DateTime.Parse(dateString).ToShortDateString()))))
-                    str = "background-color: " + calendarHighDayColorCode + ";";
+                    sHighDayStyle = "background-color: " + calendarHighDayColorCode + ";";
         else
-          str = "";
-        fastString.bAppend(string.Format("<div id='{0}' style='width: {1}px;" + str + "' class='DayNameItem' onclick='onDaySlotClick(\"{2}\")' onmouseover='this.style.color={3}' onmouseout='this.style.color={4}'>", "DayNameItem_" + DateTime.Parse(dateString).ToShortDateString(), lDivWidth, DateTime.Parse(dateString).ToShortDateString(), "\"#a0d0ff\"", "\"\""));
+          sHighDayStyle = "";
+        fastString.bAppend(string.Format("<div id='{0}' style='width: {1}px;" + sHighDayStyle + "' class='DayNameItem' onclick='onDaySlotClick(\"{2}\")' onmouseover='this.style.color={3}' onmouseout='this.style.color={4}'>", "DayNameItem_" + DateTime.Parse(dateString).ToShortDateString(), lDivWidth, DateTime.Parse(dateString).ToShortDateString(), "\"#a0d0ff\"", "\"\""));
         if (!(sViewType == "month"))
-          fastString.bAppend(string.Format("{0} {1}", str2, string.Format("{0}", ToolFunctions.gsGetHighDay(oClientInfo, DataTypeFunctions.gdtCDate(DateTime.Parse(dateString).ToShortDateString())))));
+          fastString.bAppend(string.Format("{0} {1}", sDayText, string.Format("{0}", ToolFunctions.gsGetHighDay(oClientInfo, DataTypeFunctions.gdtCDate(DateTime.Parse(dateString).ToShortDateString())))));
         fastString.bAppend("</div>");
       }
       return fastString.sString;
@@ -2262,13 +2262,13 @@ namespace dorrador.FrontendApp.AspScheduler
       int lHourStart = User.glGetUserPreference(oClientInfo, "CalendarPlanningViewStartHour", false, false, 8);
       int lHourEnd = User.glGetUserPreference(oClientInfo, "CalendarPlanningViewEndHour", false, false, 17);
       int lHours = lHourEnd - lHourStart;
-      int num = lDayCount - 1;
+      int lLastDay = lDayCount - 1;
       lDayNumber = 0;
-      while (lDayNumber <= num)
+      while (lDayNumber <= lLastDay)
       {
-        int num2 = lHourEnd;
+        int lLastHour = lHourEnd;
         lHour = lHourStart;
-        while (lHour <= num2)
+        while (lHour <= lLastHour)
         {
           fastString.bAppend(string.Format("<div id='{0}' style='text-align: left; width: {1};' class='DayNameItem'>", (object)("DayNameItem_" + lDayNumber.ToString()), BasicFunctions.IIf(lHour == lHourEnd, "auto", ((lDivWidth / lHours).ToString() + "px"))));
           fastString.bAppend(lHour.ToString("00"));
@@ -2324,9 +2324,9 @@ namespace dorrador.FrontendApp.AspScheduler
       Dictionary<int, List<DateTime>> dicDays)
     {
       string sDayStart = DataTools.gsDateTime2Sql(dicDays[0][0]);
-      DateTime dateTime = dicDays[41][0];
-      dateTime = dateTime.AddDays(1.0);
-      string sDayEnd = DataTools.gsDateTime2Sql(dateTime.AddSeconds(-1.0));
+      DateTime dtEnd = dicDays[41][0];
+      dtEnd = dtEnd.AddDays(1.0);
+      string sDayEnd = DataTools.gsDateTime2Sql(dtEnd.AddSeconds(-1.0));
       string sResourceID = string.Join<int>(",", (IEnumerable<int>) ((IEnumerable<int>) ((IEnumerable<int>) lstResourceIDs).Where<int>((Func<int, bool>) (id => id != 0))).ToArray<int>());
       return SchedulerTools.gGetResourceAllocations(oClientInfo, sDayStart, sDayEnd, sResourceID);
     }
@@ -2377,7 +2377,7 @@ namespace dorrador.FrontendApp.AspScheduler
     /// </summary>
     public static List<int> gGetResourceIDs(ClientInfo oClientInfo)
     {
-      List<int> intList1 = new List<int>();
+      List<int> lstResourceIDs = new List<int>();
       string sWhere = "Preference LIKE 'calCheckbox_%' AND PrefValue like '-1' AND UserName=" + dorrador.Sys.Data.Extensions.gs2Sql(oClientInfo.oClientProperties.sCurrentUser);
       Recordset recordset = DataMethods.grsGetDBRecordset(oClientInfo, "Preference", "tsUserPreferences", sWhere, "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
       while (!recordset.EOF)
@@ -2387,10 +2387,10 @@ namespace dorrador.FrontendApp.AspScheduler
         // glCInt makes of it.
         int lID = DataTypeFunctions.glCInt(sValue.Substring(sValue.IndexOf("_") + 1));
         if (ItemApprovals.gbCheckItemPermission(oClientInfo, 9500, lID, Permissions.wfEnumPermissions.wfPermissionReadOnly, "", 0))
-          intList1.Add(lID);
+          lstResourceIDs.Add(lID);
         recordset.MoveNext();
       }
-      return intList1;
+      return lstResourceIDs;
     }
   }
 }
