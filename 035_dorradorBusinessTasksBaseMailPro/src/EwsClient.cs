@@ -83,9 +83,9 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
                 // The main folder is locked before queuing so a second request arriving before the
                 // worker starts sees it as busy; the worker unlocks it when it finishes.
                 this.mLockFolder(oClientInfo, mainFolderId);
-                DynamicObject obj2 = new DynamicObject();
-                obj2.set_Prop("TimerService", bTimerService);
-                object[] objArray = new object[] { info, lFolderID, obj2 };
+                DynamicObject oSyncParams = new DynamicObject();
+                oSyncParams.set_Prop("TimerService", bTimerService);
+                object[] objArray = new object[] { info, lFolderID, oSyncParams };
                 ThreadPool.QueueUserWorkItem(new WaitCallback(this.mSyncFolderMails), objArray);
             }
             catch (Exception exception)
@@ -111,28 +111,28 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
                 oClientInfo = (ClientInfo)array.GetValue(0);
                 lFolderID = (int)array.GetValue(1);
                 DynamicObject oParams = (DynamicObject)array.GetValue(2);
-                DynamicObject obj3 = EwsDBFunctions.goLoadFolderProperties(oClientInfo, lFolderID);
-                bool bValue = obj3.get_bProp("SynchronEntireMailbox", false);
+                DynamicObject oFolderProperties = EwsDBFunctions.goLoadFolderProperties(oClientInfo, lFolderID);
+                bool bEntireMailbox = oFolderProperties.get_bProp("SynchronEntireMailbox", false);
                 bool bTimerService = (oParams != null) && oParams.get_bProp("TimerService", false);
                 // A folder without its own SynchronEntireMailbox flag inherits it from its main
                 // folder, but only for interactive runs; timer runs use the folder's own setting.
-                if (!bValue && !bTimerService)
+                if (!bEntireMailbox && !bTimerService)
                 {
-                    int num3 = EwsDBFunctions.glGetMainFolder(oClientInfo, lFolderID);
-                    if (num3 != lFolderID)
+                    int lMainFolderID = EwsDBFunctions.glGetMainFolder(oClientInfo, lFolderID);
+                    if (lMainFolderID != lFolderID)
                     {
-                        bValue = FolderFunctions.gbGetMailFolderProperty(oClientInfo, num3, "SynchronEntireMailbox");
+                        bEntireMailbox = FolderFunctions.gbGetMailFolderProperty(oClientInfo, lMainFolderID, "SynchronEntireMailbox");
                     }
                 }
-                ArrayList list = new ArrayList();
-                if (bValue)
+                ArrayList colFolders = new ArrayList();
+                if (bEntireMailbox)
                 {
                     // For a timer-driven run the selected folder itself is only synced when its
                     // own Synchronize column is set; subfolders are always filtered by that column
                     // below.
                     if (!bTimerService || DataMethods.gbGetDBValue(oClientInfo, "Synchronize", "tdMailFolders", "MailFolderID=" + lFolderID.ToString(), false, wfEnumDataSources.wfDataSourceData))
                     {
-                        list.Add(obj3);
+                        colFolders.Add(oFolderProperties);
                     }
                     Recordset recordset = FolderFunctions.grsGetSubFolders(oClientInfo, lFolderID);
                     if (recordset != null)
@@ -143,7 +143,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
                             // with -1 are added to the sync list.
                             if (recordset.get_Item("Synchronize").lValue == -1)
                             {
-                                list.Add(EwsDBFunctions.goLoadFolderProperties(oClientInfo, recordset.get_Fields("MailFolderID").lValue));
+                                colFolders.Add(EwsDBFunctions.goLoadFolderProperties(oClientInfo, recordset.get_Fields("MailFolderID").lValue));
                             }
                             recordset.MoveNext();
                         }
@@ -151,14 +151,14 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
                 }
                 else
                 {
-                    list.Add(obj3);
+                    colFolders.Add(oFolderProperties);
                 }
-                if (list.Count > 0)
+                if (colFolders.Count > 0)
                 {
                     handler = new EwsHandler(oClientInfo);
-                    if (handler.gbLogin(obj3))
+                    if (handler.gbLogin(oFolderProperties))
                     {
-                        handler.mbSyncFolderMails(list, oParams);
+                        handler.mbSyncFolderMails(colFolders, oParams);
                     }
                     else if (bTimerService)
                     {
@@ -208,11 +208,11 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
                 EwsHandler handler = null;
                 try
                 {
-                    DynamicObject obj3 = EwsDBFunctions.goLoadFolderProperties(oClientInfo, lFolderID);
+                    DynamicObject oFolderProperties = EwsDBFunctions.goLoadFolderProperties(oClientInfo, lFolderID);
                     handler = new EwsHandler(oClientInfo);
-                    if (handler.gbLogin(obj3))
+                    if (handler.gbLogin(oFolderProperties))
                     {
-                        return handler.mbRefreshFolderStructure(obj3);
+                        return handler.mbRefreshFolderStructure(oFolderProperties);
                     }
                 }
                 catch (Exception exception)
@@ -389,10 +389,10 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
                 // A folder configured elsewhere as the sent folder of an outgoing mailbox
                 // (IMAPOutgoingMailFolderID) may not be removed; the check only counts when that
                 // referencing folder still exists.
-                int num = DataMethods.glGetDBValue(oClientInfo, "MailFolderID", "tdMailFolderProperties", "PropertyName='IMAPOutgoingMailFolderID' AND PropertyValue=" + lFolderID.gs2Sql(), 0, wfEnumDataSources.wfDataSourceData);
-                if (((num > 0) && DataMethods.gbDBExists(oClientInfo, "MailFolderID", "tdMailFolders", "MailFolderID=" + num.ToString(), wfEnumDataSources.wfDataSourceData)))
+                int lOutgoingFolderID = DataMethods.glGetDBValue(oClientInfo, "MailFolderID", "tdMailFolderProperties", "PropertyName='IMAPOutgoingMailFolderID' AND PropertyValue=" + lFolderID.gs2Sql(), 0, wfEnumDataSources.wfDataSourceData);
+                if (((lOutgoingFolderID > 0) && DataMethods.gbDBExists(oClientInfo, "MailFolderID", "tdMailFolders", "MailFolderID=" + lOutgoingFolderID.ToString(), wfEnumDataSources.wfDataSourceData)))
                 {
-                    oFolder = EwsDBFunctions.goLoadFolderProperties(oClientInfo, num);
+                    oFolder = EwsDBFunctions.goLoadFolderProperties(oClientInfo, lOutgoingFolderID);
                     oClientInfo.oErrors.bAdd(string.Format(Dictionary.gsTranslate(oClientInfo, "Der Ordner '{0}' ist beim Postausgang '{1}' als Gesendet-Postfach hinterlegt und kann deshalb nicht enfernt werden."), oFolder.get_sProp("MailFolderName", ""), oFolder.get_sProp("EMail", "")));
                     return false;
                 }
@@ -652,8 +652,8 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
             int lBaseFolderID = (int)array.GetValue(1);
             int lInsertFolderID = (int)array.GetValue(2);
             int lInsertMode = (int)array.GetValue(3);
-            DynamicObject obj2 = (DynamicObject)array.GetValue(4);
-            return this.mbInsertFolder(oClientInfo, lBaseFolderID, lInsertFolderID, lInsertMode, obj2.get_sProp("MailFolderName", ""));
+            DynamicObject oParams = (DynamicObject)array.GetValue(4);
+            return this.mbInsertFolder(oClientInfo, lBaseFolderID, lInsertFolderID, lInsertMode, oParams.get_sProp("MailFolderName", ""));
         }
 
         /// <summary>
@@ -686,23 +686,23 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
                     string sOwner = DBFunctions.gsGetMailFolderOwner(oClientInfo, lFolderID);
                     // In a folder marked EwsDeletedFolder messages are removed permanently;
                     // elsewhere they are moved on the server.
-                    bool bValue = oFolder.get_bProp("EwsDeletedFolder", false);
-                    foreach (string str2 in sMailIDs.Split(new char[] { Convert.ToChar(";") }))
+                    bool bDeletePermanently = oFolder.get_bProp("EwsDeletedFolder", false);
+                    foreach (string sMailID in sMailIDs.Split(new char[] { Convert.ToChar(";") }))
                     {
-                        int num = DataTypeFunctions.glCInt(str2);
+                        int lMailID = DataTypeFunctions.glCInt(sMailID);
                         // Entries that do not convert to a positive ID, such as an empty part
                         // after a trailing ';', are skipped.
-                        if (num > 0)
+                        if (lMailID > 0)
                         {
-                            string sMessageUid = DBFunctions.gsGetMailMessageProviderID(oClientInfo, num);
-                            handler.bDeleteMessage(sMessageUid, bValue);
-                            DBFunctions.gbDeleteMailComplete(oClientInfo, num, sOwner);
+                            string sMessageUid = DBFunctions.gsGetMailMessageProviderID(oClientInfo, lMailID);
+                            handler.bDeleteMessage(sMessageUid, bDeletePermanently);
+                            DBFunctions.gbDeleteMailComplete(oClientInfo, lMailID, sOwner);
                         }
                     }
                     // After a non-permanent delete the deleted-items folder is synced so the moved
                     // messages appear locally, unless a sync of the mailbox root is already
                     // running.
-                    if (!bValue && !FolderFunctions.gbGetMailFolderProperty(oClientInfo, handler.lEwsRootFolder, "SyncFolderInProgress"))
+                    if (!bDeletePermanently && !FolderFunctions.gbGetMailFolderProperty(oClientInfo, handler.lEwsRootFolder, "SyncFolderInProgress"))
                     {
                         int lDeletedFolderID = FolderFunctionsEws.glGetDeletedFolderId(oClientInfo, handler.lEwsRootFolder);
                         if (lDeletedFolderID > 0)
@@ -1130,11 +1130,11 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
                 handler = new EwsHandler(oClientInfo);
                 if (handler.bTryLoginSelectFolder(oFolder, 3))
                 {
-                    foreach (string str2 in sMailIDs.Split(new char[] { Convert.ToChar(";") }))
+                    foreach (string sMailID in sMailIDs.Split(new char[] { Convert.ToChar(";") }))
                     {
                         // Each entry is sent to the handler as converted, without a check for an
                         // ID above zero.
-                        int lMailID = DataTypeFunctions.glCInt(str2);
+                        int lMailID = DataTypeFunctions.glCInt(sMailID);
                         string sMessageUid = DBFunctions.gsGetMailMessageProviderID(oClientInfo, lMailID);
                         handler.mbUploadMessageFlags(oFolder, lMailID, sMessageUid);
                     }
@@ -1187,27 +1187,27 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
         private bool mbMainFolderIsLocked(ClientInfo oClientInfo, int lFolderId, ref int lMainFolderID)
         {
             lMainFolderID = EwsDBFunctions.glGetMainFolder(oClientInfo, lFolderId);
-            bool flag = DataTypeFunctions.gbCBool(FolderFunctions.gsGetMailFolderProperty(oClientInfo, lMainFolderID, "SyncFolderInProgress"));
-            if (flag)
+            bool bSyncInProgress = DataTypeFunctions.gbCBool(FolderFunctions.gsGetMailFolderProperty(oClientInfo, lMainFolderID, "SyncFolderInProgress"));
+            if (bSyncInProgress)
             {
-                DateTime time = DataTypeFunctions.gdtCDate(FolderFunctions.gsGetMailFolderProperty(oClientInfo, lMainFolderID, "SyncFolderStartTime"));
+                DateTime dtSyncStart = DataTypeFunctions.gdtCDate(FolderFunctions.gsGetMailFolderProperty(oClientInfo, lMainFolderID, "SyncFolderStartTime"));
                 // A missing or unreadable start time leaves the lock in place, since there is
                 // nothing to measure its age against.
-                if (DataTypeFunctions.gbDate(time))
+                if (DataTypeFunctions.gbDate(dtSyncStart))
                 {
-                    int num = DataTypeFunctions.glCInt(Settings.gsGetSetting(oClientInfo, "MailSynchronTime", "30"));
-                    if (num < 5)
+                    int lSyncMinutes = DataTypeFunctions.glCInt(Settings.gsGetSetting(oClientInfo, "MailSynchronTime", "30"));
+                    if (lSyncMinutes < 5)
                     {
-                        num = 30;
+                        lSyncMinutes = 30;
                     }
-                    if (time.AddMinutes((double)num) <= DateTime.Now)
+                    if (dtSyncStart.AddMinutes((double)lSyncMinutes) <= DateTime.Now)
                     {
                         this.mUnlockFolder(oClientInfo, lMainFolderID);
                         return false;
                     }
                 }
             }
-            return flag;
+            return bSyncInProgress;
         }
 
         public bool gbStartDeleteMail(ClientInfo oClientInfo, int lFolderID, int lMailID, DynamicObject oParams)
@@ -1387,9 +1387,9 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
                 handler = new EwsHandler(oClientInfo);
                 if (handler.bTryLoginSelectFolder(oFolder, 3))
                 {
-                    foreach (string str2 in sMailIDs.Split(new char[] { Convert.ToChar(";") }))
+                    foreach (string sMailID in sMailIDs.Split(new char[] { Convert.ToChar(";") }))
                     {
-                        handler.mbStoreMessage(oFolder, DataTypeFunctions.glCInt(str2), oParams);
+                        handler.mbStoreMessage(oFolder, DataTypeFunctions.glCInt(sMailID), oParams);
                     }
                     return true;
                 }
@@ -1533,8 +1533,8 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
             {
                 // Send failures from the background thread cannot reach the caller, so they are
                 // also written to the folder's mail error log with the subject.
-                string str2 = Dictionary.gsTranslate(oClientInfo, "Betreff") + ": " + oMailMessage.Subject + StringFunctions.vbCrLf() + Dictionary.gsTranslate(oClientInfo, "Fehler") + ": " + exception.Message;
-                MailTools.MailTools.gbAddMailErrorLog(oClientInfo, lFolderID, str2, Dictionary.gsTranslate(oClientInfo, "Fehler bei Mailversand"));
+                string sErrorText = Dictionary.gsTranslate(oClientInfo, "Betreff") + ": " + oMailMessage.Subject + StringFunctions.vbCrLf() + Dictionary.gsTranslate(oClientInfo, "Fehler") + ": " + exception.Message;
+                MailTools.MailTools.gbAddMailErrorLog(oClientInfo, lFolderID, sErrorText, Dictionary.gsTranslate(oClientInfo, "Fehler bei Mailversand"));
                 oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.Error);
                 oClientInfo.oErrors.bAdd(exception.Message);
             }
