@@ -1020,7 +1020,7 @@ namespace dorrador.FrontendApp.AspScheduler
       List<Appointment> lstAppointments,
       int lResourceID_currentUser = 0)
     {
-      return SchedulerTools.gBuildAppointmentDivs(oClientInfo, lstAppointments, lResourceID_currentUser, "", (List<int>) null, "");
+      return SchedulerTools.gBuildAppointmentDivs(oClientInfo, lstAppointments, lResourceID_currentUser, "", null, "");
     }
 
     /// <summary>
@@ -1525,8 +1525,8 @@ namespace dorrador.FrontendApp.AspScheduler
           dicEmployeeBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicEmployeeBirthdays, DateTime.Parse(dicWeekTimeSpan[oDayOfWeek][4]));
           dicContactBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicContactBirthdays, DateTime.Parse(dicWeekTimeSpan[oDayOfWeek][4]));
           rsCrmEventsForDay = SchedulerTools.gGetCrmEventsByDay(oClientInfo, rsCrmEvents, DateTime.Parse(dicWeekTimeSpan[oDayOfWeek][4]));
-          IEnumerable<Appointment> source = lstEvents.Where<Appointment>((Func<Appointment, bool>) (a => a.weekDay == (int) oDayOfWeek));
-          List<Appointment> lstAppointmentsForWeek = (List<Appointment>) null;
+          IEnumerable<Appointment> source = lstEvents.Where<Appointment>(a => a.weekDay == (int) oDayOfWeek);
+          List<Appointment> lstAppointmentsForWeek = null;
           if (source != null)
             lstAppointmentsForWeek = source.ToList<Appointment>();
           SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, oDayOfWeek);
@@ -1666,7 +1666,7 @@ namespace dorrador.FrontendApp.AspScheduler
         return string.Empty;
       string sOnClick = string.Empty;
       string[] asCommandParts = new string[0];
-      Array.Clear((Array) asCommandParts, 0, asCommandParts.Length);
+      Array.Clear(asCommandParts, 0, asCommandParts.Length);
       switch (lTaskType)
       {
         case 0:
@@ -1805,10 +1805,10 @@ namespace dorrador.FrontendApp.AspScheduler
         public static string gsTranslateLongDateString(ClientInfo oClientInfo, string sLongDateString)
         {
             CultureInfo cultureInfo = CultureInfo.CurrentCulture;
-            DayOfWeek dayOfWeek = DateTime.Parse(sLongDateString, (IFormatProvider) cultureInfo).DayOfWeek;
+            DayOfWeek dayOfWeek = DateTime.Parse(sLongDateString, cultureInfo).DayOfWeek;
             string dayName = DateTimeFormatInfo.CurrentInfo.GetDayName(dayOfWeek);
             string translatedDayName = Dictionary.gsTranslate(oClientInfo, dayName);
-            int month = DateTime.Parse(sLongDateString, (IFormatProvider) cultureInfo).Month;
+            int month = DateTime.Parse(sLongDateString, cultureInfo).Month;
             string monthName = DateTimeFormatInfo.CurrentInfo.GetMonthName(month);
             string translatedMonthName = Dictionary.gsTranslate(oClientInfo, monthName);
             sLongDateString = sLongDateString.Replace(dayName, translatedDayName);
@@ -1947,7 +1947,7 @@ namespace dorrador.FrontendApp.AspScheduler
             // Example: a task from Monday evening to Wednesday morning counts, one ending Tuesday
             // does not.
             bool hasMultipleDays = DataTypeFunctions.DateDiff("d", recordset["TaskDate"].dtValue, recordset["TaskDueDate"].dtValue) > 1L;
-            string sPictureSrc = (string)null;
+            string sPictureSrc = null;
             int lVal = recordset["AddressID"].lValue;
             if (lVal > 0)
             {
@@ -2054,7 +2054,7 @@ namespace dorrador.FrontendApp.AspScheduler
                         {
                   Dictionary.gsTranslate(oClientInfo, "An jedem"),
                   recordset["SeriesMonthWeekID"].lValue,
-                  asDayNames[(int) recordset["SeriesMonthDayID"].lValue - 1],
+                  asDayNames[recordset["SeriesMonthDayID"].lValue - 1],
                   Dictionary.gsTranslate(oClientInfo, "des Monats") + ","
                         }));
                     popupHTML.bAppend(string.Format("{0} {1} {2}<br>", Dictionary.gsTranslate(oClientInfo, "alle"), recordset["SeriesMonthCount"].lValue, Dictionary.gsTranslate(oClientInfo, "Monate")));
@@ -2066,7 +2066,7 @@ namespace dorrador.FrontendApp.AspScheduler
                         {
                   Dictionary.gsTranslate(oClientInfo, "Am"),
                   recordset["SeriesYearDayCount"].lValue,
-                  new DateTime(2015, (int) recordset["SeriesYearMonthID"].lValue, 1).ToString("MMMM", (IFormatProvider) CultureInfo.CurrentCulture),
+                  new DateTime(2015, recordset["SeriesYearMonthID"].lValue, 1).ToString("MMMM", CultureInfo.CurrentCulture),
                   Dictionary.gsTranslate(oClientInfo, "des Jahres")
                         }));
                     if (recordset["SeriesYearMode"].lValue == 2L)
@@ -2074,9 +2074,9 @@ namespace dorrador.FrontendApp.AspScheduler
                         {
                   Dictionary.gsTranslate(oClientInfo, "An jedem"),
                   recordset["SeriesYearWeekID"].lValue,
-                  asDayNames[(int) recordset["SeriesYearDayID"].lValue - 1],
+                  asDayNames[recordset["SeriesYearDayID"].lValue - 1],
                   Dictionary.gsTranslate(oClientInfo, "im"),
-                  new DateTime(2015, (int) recordset["SeriesYearMonthID"].lValue, 1).ToString("MMMM", (IFormatProvider) CultureInfo.CurrentCulture)
+                  new DateTime(2015, recordset["SeriesYearMonthID"].lValue, 1).ToString("MMMM", CultureInfo.CurrentCulture)
                         }));
                 }
                 popupHTML.bAppend(string.Format("{0} {1}</p>", Dictionary.gsTranslate(oClientInfo, "bis zum"), recordset["SeriesEndDate"].dtValue.ToShortDateString()));
@@ -2230,7 +2230,7 @@ namespace dorrador.FrontendApp.AspScheduler
         // 8 and stripping quotes. The positions assume an opening quote followed by a four-digit
         // year, month and day.
         string dateString = dicWeekTimeSpan[key][1].ToString().Insert(5, "-").Insert(8, "-").Replace("'", "");
-        string sDayText = DateTime.Parse(dateString).ToString(sDayFormat, (IFormatProvider) oGetCultureInfo(oClientInfo));
+        string sDayText = DateTime.Parse(dateString).ToString(sDayFormat, oGetCultureInfo(oClientInfo));
                 if (!string.IsNullOrWhiteSpace(ToolFunctions.gsGetHighDay(oClientInfo, DataTypeFunctions.gdtCDate(DateTime.Parse(dateString).ToShortDateString()))))
                     sHighDayStyle = "background-color: " + calendarHighDayColorCode + ";";
         else
@@ -2327,7 +2327,7 @@ namespace dorrador.FrontendApp.AspScheduler
       DateTime dtEnd = dicDays[41][0];
       dtEnd = dtEnd.AddDays(1.0);
       string sDayEnd = DataTools.gsDateTime2Sql(dtEnd.AddSeconds(-1.0));
-      string sResourceID = string.Join<int>(",", (IEnumerable<int>) ((IEnumerable<int>) ((IEnumerable<int>) lstResourceIDs).Where<int>((Func<int, bool>) (id => id != 0))).ToArray<int>());
+      string sResourceID = string.Join<int>(",", lstResourceIDs.Where<int>((Func<int, bool>) (id => id != 0)).ToArray<int>());
       return SchedulerTools.gGetResourceAllocations(oClientInfo, sDayStart, sDayEnd, sResourceID);
     }
 
