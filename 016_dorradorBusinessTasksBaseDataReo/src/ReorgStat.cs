@@ -82,19 +82,19 @@ namespace dorrador.BusinessTasks.Base.DataReorg
                 bResult = oClientInfo.oDataConn.gbCommitTrans(oClientInfo);
 
                 {
-                    var withBlock = new DynamicObject();
-                    withBlock.set_Prop("Result", bResult);
-                    withBlock.set_Prop("StartPeriod", lStartPeriod);
-                    withBlock.set_Prop("Customers", bCustomers);
-                    withBlock.set_Prop("Products", bProducts);
-                    withBlock.set_Prop("Representatives", bRepresentatives);
+                    var oEventArgs = new DynamicObject();
+                    oEventArgs.set_Prop("Result", bResult);
+                    oEventArgs.set_Prop("StartPeriod", lStartPeriod);
+                    oEventArgs.set_Prop("Customers", bCustomers);
+                    oEventArgs.set_Prop("Products", bProducts);
+                    oEventArgs.set_Prop("Representatives", bRepresentatives);
 
-                    SysEvents.gbRaiseAfterEventObject(oClientInfo, "SalesStat", "Reorg", "", withBlock);
+                    SysEvents.gbRaiseAfterEventObject(oClientInfo, "SalesStat", "Reorg", "", oEventArgs);
                     // The after-event handler can overwrite "Result", so the value returned is
                     // whatever it left there, defaulting to false if the property is missing. The
                     // transaction is already committed at this point, so a false here does not
                     // undo the database changes.
-                    bResult = withBlock.get_bProp("Result", false);
+                    bResult = oEventArgs.get_bProp("Result", false);
                 }
 
                 return bResult;
