@@ -198,7 +198,7 @@ Public Class DynamicObject
             ' An index out of range yields Nothing instead of an error. gbNew reads indexes 0 to
             ' lPropertyCount - 1.
             On Error Resume Next
-            Return mcol(CInt(lProperty))
+            Return mcol(lProperty)
         End Get
     End Property
 

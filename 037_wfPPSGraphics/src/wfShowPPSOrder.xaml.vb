@@ -973,7 +973,7 @@ Public Class wfShowPPSOrder
                 ' A short span is stretched so the scroll area always fills the window width.
                 mdWidthEntrys = canMain.Width - mdWidthEntryDesc
             End If
-            canEntries.SetValue(Canvas.LeftProperty, CDbl(mdWidthEntryDesc))
+            canEntries.SetValue(Canvas.LeftProperty, mdWidthEntryDesc)
 
             myScrollViewer.Width = canMain.Width
             'canvas Svroll Breite mindestens mit Width auf width setzen
