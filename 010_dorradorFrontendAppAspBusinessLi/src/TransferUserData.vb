@@ -103,7 +103,7 @@ Public Class TransferUserData
             End If
             If sInsertFields <> "" Then
                 sQuery = "INSERT INTO tdHostingUserEditions(" & sInsertFields & ")VALUES (" & sSelect & ")"
-                glDBExecute(oClientInfo, sQuery, 3)
+                glDBExecute(oClientInfo, sQuery, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceGlobal)
             End If
             sInsertFields = ""
             sSelect = ""
@@ -136,7 +136,7 @@ Public Class TransferUserData
     Private Function msCheckUserID(ByVal oClientInfo As ClientInfo, ByVal sUserID As String) As String
         Dim iNewID As Integer
         msCheckUserID = sUserID
-        If gbDBExists(oClientInfo, "UserName", "tdHostingUsers", "UserName=" & gsStr2Sql(sUserID), 3) Then
+        If gbDBExists(oClientInfo, "UserName", "tdHostingUsers", "UserName=" & gsStr2Sql(sUserID), Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceGlobal) Then
             ' The trailing digit is incremented and the new name checked again, so "meier1" taken
             ' gives "meier2", and "meier9" gives "meier10". A taken name that does not end in a
             ' digit is returned unchanged.

@@ -87,7 +87,7 @@ Public Class ConfigShoppingCartCreateOrder
             Else
 
                 'Get the records
-                oRS = grsGetDBRecordset(oClientInfo, "*", "tdCMSSiteTypeShoppingCartCreateOrder", "SiteTypeID=" & lSiteTypeID, "", "", 2)
+                oRS = grsGetDBRecordset(oClientInfo, "*", "tdCMSSiteTypeShoppingCartCreateOrder", "SiteTypeID=" & lSiteTypeID, "", "", wfEnumDataSources.wfDataSourceData)
 
                 If Not oRS.EOF Then  'There are records
 
@@ -267,7 +267,7 @@ Public Class ConfigShoppingCartCreateOrder
 
 
             ' At most one row is expected, because bUpdate deletes before it inserts.
-            oRS = grsGetDBRecordset(oClientInfo, "*", "tdCMSSiteTypeDynamicForms", "SiteTypeID=" & lSiteTypeID, "", "", 2)
+            oRS = grsGetDBRecordset(oClientInfo, "*", "tdCMSSiteTypeDynamicForms", "SiteTypeID=" & lSiteTypeID, "", "", wfEnumDataSources.wfDataSourceData)
             If Not oRS.EOF Then
                 sTableName = oRS.Item("TableName").sValue
                 lPKStatusID = oRS.Item("PKStatusID").lValue
