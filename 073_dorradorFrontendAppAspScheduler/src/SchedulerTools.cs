@@ -671,7 +671,7 @@ namespace dorrador.FrontendApp.AspScheduler
             // The bar never starts left of the time column. Example: hours 8-17, width 1000 gives
             // lHourWidth = (1000 - 82) / 9 = 102. A 10:30 start is then 60 + 2 * 102 + 51 = 315, minus
             // 1 outside "msie".
-            appointment5.left = System.Math.Max(lTimeColumnWidth, lTimeColumnWidth + (appointment5.allocFrom.Hour - lStartHour) * lHourWidth + DataTypeFunctions.glCInt((object) ((double) appointment5.allocFrom.Minute * ((double) lHourWidth / 60.0)))) - DataTypeFunctions.glCInt(BasicFunctions.IIf(sBrowserName == "msie", 2, 1));
+            appointment5.left = System.Math.Max(lTimeColumnWidth, lTimeColumnWidth + (appointment5.allocFrom.Hour - lStartHour) * lHourWidth + DataTypeFunctions.glCInt((double) appointment5.allocFrom.Minute * ((double) lHourWidth / 60.0))) - DataTypeFunctions.glCInt(BasicFunctions.IIf(sBrowserName == "msie", 2, 1));
             break;
         }
         switch (sViewScale)
@@ -1125,7 +1125,7 @@ namespace dorrador.FrontendApp.AspScheduler
         }
         // Own appointments get z-index 4 and those of other resources 3, so the user's own bars
         // sit on top.
-        osHTML.bAppend(string.Format("<div taskID='{0}' id='{8}' class='Appointment' style='Top:{1}px;Left:{2}px;Height:{3}px;Width:{4}px;z-index:{7};{6}'{5}{9}>", (object) lstAppointment.taskID, (object) (lTop + lTopOffset), (object) lLeft, (object) lHeight, (object) lWidth, (object) sOnClick, (object) sOpacityStyle, lstAppointment.resourceID != lResourceID_currentUser ? (object) '3' : (object) '4', (object) lstAppointment.allocationID, (object) sMouseAttributes));
+        osHTML.bAppend(string.Format("<div taskID='{0}' id='{8}' class='Appointment' style='Top:{1}px;Left:{2}px;Height:{3}px;Width:{4}px;z-index:{7};{6}'{5}{9}>", lstAppointment.taskID, lTop + lTopOffset, lLeft, lHeight, lWidth, sOnClick, sOpacityStyle, lstAppointment.resourceID != lResourceID_currentUser ? '3' : '4', lstAppointment.allocationID, sMouseAttributes));
         FastString osTitle = new FastString();
         // The tooltip text uses "&#10;" as a line break inside the title attribute.
         osTitle.bAppend(System.Web.HttpUtility.HtmlEncode(lstAppointment.taskDescription) + sTitleBreak);
@@ -2270,7 +2270,7 @@ namespace dorrador.FrontendApp.AspScheduler
         lHour = lHourStart;
         while (lHour <= lLastHour)
         {
-          fastString.bAppend(string.Format("<div id='{0}' style='text-align: left; width: {1};' class='DayNameItem'>", (object)("DayNameItem_" + lDayNumber.ToString()), BasicFunctions.IIf(lHour == lHourEnd, "auto", ((lDivWidth / lHours).ToString() + "px"))));
+          fastString.bAppend(string.Format("<div id='{0}' style='text-align: left; width: {1};' class='DayNameItem'>", "DayNameItem_" + lDayNumber.ToString(), BasicFunctions.IIf(lHour == lHourEnd, "auto", ((lDivWidth / lHours).ToString() + "px"))));
           fastString.bAppend(lHour.ToString("00"));
           fastString.bAppend("</div>");
           ++lHour;
