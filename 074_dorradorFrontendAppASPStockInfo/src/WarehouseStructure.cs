@@ -200,7 +200,7 @@ namespace dorrador.FrontendApp.ASPStockInfo
 
             // The type is read after the update so that a WarehouseType changed in this call
             // decides the lock.
-            lWarehouseType = (int) DataMethods.glGetDBValue(oClientInfo, "WarehouseType", "tdWarehouses", "WarehouseID=" + lWarehouseID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+            lWarehouseType = DataMethods.glGetDBValue(oClientInfo, "WarehouseType", "tdWarehouses", "WarehouseID=" + lWarehouseID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             sOldMovementExclusion = DataMethods.gsGetDBValue(oClientInfo, "MovementExclusion", "tdWarehouseTypes", "WarehouseTypeID=" + lWarehouseType, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (sOldMovementExclusion.bIsNotNullOrEmpty())
                 StockLock.glSetLock(oClientInfo, lWarehouseID, "Warehouse", sOldMovementExclusion, lWarehouseID);
