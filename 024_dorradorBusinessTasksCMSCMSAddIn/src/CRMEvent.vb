@@ -63,13 +63,13 @@ Public Class CRMEvent
         If bInheritStatusFromShop = True Then
             ' Status aus aktuellem Account übernehmen
             Dim lAccountType As Integer = 0
-            lAccountType = CInt(oInfo.oCMSInfos.lProp("AccountType", 0))
+            lAccountType = oInfo.oCMSInfos.lProp("AccountType", 0)
 
             If lAccountType = 1000 Then
-                lAddressID = CInt(oInfo.oCMSInfos.lProp("AccountID", 0))
+                lAddressID = oInfo.oCMSInfos.lProp("AccountID", 0)
             Else
 
-                lAccountSubID = CInt(oInfo.oCMSInfos.lProp("AccountSubID", 0))
+                lAccountSubID = oInfo.oCMSInfos.lProp("AccountSubID", 0)
                 lAddressID = DataMethods.glGetDBValue(oInfo.oClientInfo, "AddressID", "tdContacts", "ContactID=" & lAccountSubID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData)
 
             End If
