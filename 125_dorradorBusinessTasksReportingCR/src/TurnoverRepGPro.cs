@@ -150,7 +150,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             string sClause;
 
             // Standardabfragen  
-            sClause = (string)Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "FilterClause", "");
+            sClause = Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "FilterClause", "");
             sClause = sClause.gsClauseAnd("tdStatSalesDetail.RepresentativeGroup IS NOT NULL");
 
             // Artikelnummer von, Zeitraum von

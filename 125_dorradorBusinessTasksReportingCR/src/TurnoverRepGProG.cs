@@ -148,7 +148,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             string sClause;
 
             // Standardabfragen  
-            sClause = (string)Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "FilterClause", "");
+            sClause = Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "FilterClause", "");
             sClause = sClause.gsClauseAnd("tdStatSalesDetail.RepresentativeID IS NOT NULL");
 
             // Zeitraum von    

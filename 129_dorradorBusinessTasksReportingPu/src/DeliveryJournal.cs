@@ -98,8 +98,8 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
                 if (!(oRetRS.get_Fields("hiddenCurrUnit").sValue == sCurrencyUnit))
                 {
                     double dExchangeRate = DataTypeFunctions.IsDBNull(oRetRS.get_Fields("hiddenCurrRate").Value) ? 0 : oRetRS.get_Fields("hiddenCurrRate").dValue;
-                    oRetRS.get_Fields("OrderSum").Value = Currencies.gcCurrConvert(oClientInfo, (decimal)oRetRS.get_Fields("OrderSum").cValue, oRetRS.get_Fields("BookingDate").dtValue, oRetRS.get_Fields("hiddenCurrUnit").sValue, dExchangeRate, sCurrencyUnit, 0, true);
-                    oRetRS.get_Fields("OrderSumGross").Value = Currencies.gcCurrConvert(oClientInfo, (decimal)oRetRS.get_Fields("OrderSumGross").cValue, oRetRS.get_Fields("BookingDate").dtValue, oRetRS.get_Fields("hiddenCurrUnit").sValue, dExchangeRate, sCurrencyUnit, 0, true);
+                    oRetRS.get_Fields("OrderSum").Value = Currencies.gcCurrConvert(oClientInfo, oRetRS.get_Fields("OrderSum").cValue, oRetRS.get_Fields("BookingDate").dtValue, oRetRS.get_Fields("hiddenCurrUnit").sValue, dExchangeRate, sCurrencyUnit, 0, true);
+                    oRetRS.get_Fields("OrderSumGross").Value = Currencies.gcCurrConvert(oClientInfo, oRetRS.get_Fields("OrderSumGross").cValue, oRetRS.get_Fields("BookingDate").dtValue, oRetRS.get_Fields("hiddenCurrUnit").sValue, dExchangeRate, sCurrencyUnit, 0, true);
                 }
 
                 oRetRS.MoveNext();
@@ -135,14 +135,14 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
                 // only if same currency?
                 if (oRS.get_Fields("CurrUnit").sValue == sCurrencyUnit)
                 {
-                    dOrderSum = dOrderSum + (decimal)oRS.get_Fields("OrderSum").cValue;
-                    dOrderSumGross = dOrderSumGross + (decimal)oRS.get_Fields("OrderSumGross").cValue;
+                    dOrderSum = dOrderSum + oRS.get_Fields("OrderSum").cValue;
+                    dOrderSumGross = dOrderSumGross + oRS.get_Fields("OrderSumGross").cValue;
                 }
                 else
                 {
                     dExchangeRate = DataTypeFunctions.IsDBNull(oRS.get_Fields("CurrRate").Value) ? 0 : oRS.get_Fields("CurrRate").dValue;
-                    dOrderSum = dOrderSum + Currencies.gcCurrConvert(oClientInfo, (decimal)oRS.get_Fields("OrderSum").cValue, oRS.get_Fields("BookingDate").dtValue, oRS.get_Fields("CurrUnit").sValue, dExchangeRate, sCurrencyUnit, 0, true);
-                    dOrderSumGross = dOrderSumGross + Currencies.gcCurrConvert(oClientInfo, (decimal)oRS.get_Fields("OrderSumGross").cValue, oRS.get_Fields("BookingDate").dtValue, oRS.get_Fields("CurrUnit").sValue, dExchangeRate, sCurrencyUnit, 0, true);
+                    dOrderSum = dOrderSum + Currencies.gcCurrConvert(oClientInfo, oRS.get_Fields("OrderSum").cValue, oRS.get_Fields("BookingDate").dtValue, oRS.get_Fields("CurrUnit").sValue, dExchangeRate, sCurrencyUnit, 0, true);
+                    dOrderSumGross = dOrderSumGross + Currencies.gcCurrConvert(oClientInfo, oRS.get_Fields("OrderSumGross").cValue, oRS.get_Fields("BookingDate").dtValue, oRS.get_Fields("CurrUnit").sValue, dExchangeRate, sCurrencyUnit, 0, true);
                 }
                 oRS.MoveNext();
             }

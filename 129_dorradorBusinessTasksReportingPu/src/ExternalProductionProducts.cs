@@ -186,7 +186,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
 
             // Ceiling division: for example, 45 grouped rows at a page size of 20 give (44 / 20) +
             // 1 = 3 pages; zero rows give zero pages.
-            if (lCount > 0) return (int)((lCount - 1) / lPageSize + 1); else return 0;
+            if (lCount > 0) return (lCount - 1) / lPageSize + 1; else return 0;
         }
 
 

@@ -190,11 +190,11 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
                 // times the order net of tax. Example: month position (12), IntervallValue 1,
                 // gross 119, tax 19 gives 12 * 1 * 100 = 1200 per year.
                 cOrderSumGross = System.Convert.ToDecimal(
-                    (cTerm * (Convert.ToDecimal(rsSQL.get_Fields("IntervallValue").cValue)) * ((decimal)rsSQL.get_Item("OrderSumGross").cValue - (decimal)rsSQL.get_Item("TaxSum").cValue)));
+                    (cTerm * (Convert.ToDecimal(rsSQL.get_Fields("IntervallValue").cValue)) * (rsSQL.get_Item("OrderSumGross").cValue - rsSQL.get_Item("TaxSum").cValue)));
 
                 // Gross margin is scaled by the same yearly factor as the turnover so both stay
                 // comparable per period.
-                cRevenue = System.Convert.ToDecimal((cTerm * (Convert.ToDecimal(rsSQL.get_Fields("IntervallValue").cValue)) * ((decimal)rsSQL.get_Item("Revenue").cValue)));
+                cRevenue = System.Convert.ToDecimal((cTerm * (Convert.ToDecimal(rsSQL.get_Fields("IntervallValue").cValue)) * (rsSQL.get_Item("Revenue").cValue)));
 
 
                 // A missing stored rate is passed as 0 to the conversion.
@@ -262,7 +262,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
                                 // without an EndDate it runs to dtPeriodTo.
                                 if (DataTypeFunctions.gbDate(rsSQL.get_Fields("EndDate").Value))
                                     if (DataTypeFunctions.DateAdd("d", 1, dtDay) >
-                                        (DateTime)(DataTypeFunctions.gdtCDate(rsSQL.get_Fields("EndDate").Value)))
+                                        DataTypeFunctions.gdtCDate(rsSQL.get_Fields("EndDate").Value))
                                         break;
 
                                 dtDay = DataTypeFunctions.DateAdd("d", 1, dtDay);
@@ -308,7 +308,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
                                 // Last week of a contract: only the days from dtDay to EndDate,
                                 // capped at dtPeriodTo, are counted. Example: 3 days at 3.29 gives
                                 // 9.87.
-                                if (DataTypeFunctions.gbDate(rsSQL.get_Fields("EndDate").Value) && DataTypeFunctions.DateAdd("ww", 1, dtDay) > (DateTime)(DataTypeFunctions.gdtCDate(rsSQL.get_Fields("EndDate").Value)))
+                                if (DataTypeFunctions.gbDate(rsSQL.get_Fields("EndDate").Value) && DataTypeFunctions.DateAdd("ww", 1, dtDay) > DataTypeFunctions.gdtCDate(rsSQL.get_Fields("EndDate").Value))
                                 {
                                     dtEnd = (DateTime)rsSQL.get_Fields("EndDate").Value;
                                     if (dtEnd > dtPeriodTo) dtEnd = dtPeriodTo;
@@ -370,7 +370,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
 
                                 if (DataTypeFunctions.gbDate(rsSQL.get_Fields("EndDate").Value))
                                     if (DataTypeFunctions.DateAdd("ww", 1, dtDay) >
-                                        (DateTime)(DataTypeFunctions.gdtCDate(rsSQL.get_Fields("EndDate").Value)))
+                                        DataTypeFunctions.gdtCDate(rsSQL.get_Fields("EndDate").Value))
                                         break;
                                 // The next period starts the day after the one just booked, so
                                 // consecutive slots never overlap.
@@ -413,7 +413,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
                             while (dtDay <= dtPeriodTo)
                             {
 
-                                if (DataTypeFunctions.gbDate(rsSQL.get_Fields("EndDate").Value) && DataTypeFunctions.DateAdd("m", 1, dtDay) > (DateTime)(DataTypeFunctions.gdtCDate(rsSQL.get_Fields("EndDate").Value)))
+                                if (DataTypeFunctions.gbDate(rsSQL.get_Fields("EndDate").Value) && DataTypeFunctions.DateAdd("m", 1, dtDay) > DataTypeFunctions.gdtCDate(rsSQL.get_Fields("EndDate").Value))
                                 {
                                     dtEnd = (DateTime)rsSQL.get_Fields("EndDate").Value;
 
@@ -487,7 +487,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
 
                                 if (DataTypeFunctions.gbDate(rsSQL.get_Fields("EndDate").Value))
                                     if (DataTypeFunctions.DateAdd("m", 1, dtDay) >
-                                        (DateTime)(DataTypeFunctions.gdtCDate(rsSQL.get_Fields("EndDate").Value)))
+                                        DataTypeFunctions.gdtCDate(rsSQL.get_Fields("EndDate").Value))
                                         break;
                                 dtDay = DataTypeFunctions.DateAdd("d", 1, dtEnd);
                             }
@@ -525,7 +525,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
 
                             while (dtDay <= dtPeriodTo)
                             {
-                                if (DataTypeFunctions.gbDate(rsSQL.get_Fields("EndDate").Value) && DataTypeFunctions.DateAdd("q", 1, dtDay) > (DateTime)(DataTypeFunctions.gdtCDate(rsSQL.get_Fields("EndDate").Value)))
+                                if (DataTypeFunctions.gbDate(rsSQL.get_Fields("EndDate").Value) && DataTypeFunctions.DateAdd("q", 1, dtDay) > DataTypeFunctions.gdtCDate(rsSQL.get_Fields("EndDate").Value))
                                 {
                                     dtEnd = (DateTime)rsSQL.get_Fields("EndDate").Value;
                                     if (dtEnd > dtPeriodTo) dtEnd = dtPeriodTo;
@@ -586,7 +586,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
 
                                 if (DataTypeFunctions.gbDate(rsSQL.get_Fields("EndDate").Value))
                                     if (DataTypeFunctions.DateAdd("q", 1, dtDay) >
-                                        (DateTime)(DataTypeFunctions.gdtCDate(rsSQL.get_Fields("EndDate").Value)))
+                                        DataTypeFunctions.gdtCDate(rsSQL.get_Fields("EndDate").Value))
                                         break;
                                 dtDay = DataTypeFunctions.DateAdd("d", 1, dtEnd);
                             }
@@ -618,7 +618,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
 
                             while (dtDay <= dtPeriodTo)
                             {
-                                if (DataTypeFunctions.gbDate(rsSQL.get_Fields("EndDate").Value) && DataTypeFunctions.DateAdd("yyyy", 1, dtDay) > (DateTime)(DataTypeFunctions.gdtCDate(rsSQL.get_Fields("EndDate").Value)))
+                                if (DataTypeFunctions.gbDate(rsSQL.get_Fields("EndDate").Value) && DataTypeFunctions.DateAdd("yyyy", 1, dtDay) > DataTypeFunctions.gdtCDate(rsSQL.get_Fields("EndDate").Value))
                                 {
                                     dtEnd = (DateTime)rsSQL.get_Fields("EndDate").Value;
 
@@ -681,7 +681,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
 
                                 if (DataTypeFunctions.gbDate(rsSQL.get_Fields("EndDate").Value))
                                     if (DataTypeFunctions.DateAdd("yyyy", 1, dtDay) >
-                                        (DateTime)(DataTypeFunctions.gdtCDate(rsSQL.get_Fields("EndDate").Value)))
+                                        DataTypeFunctions.gdtCDate(rsSQL.get_Fields("EndDate").Value))
                                         break;
                                 dtDay = DataTypeFunctions.DateAdd("d", 1, dtEnd);
                             }

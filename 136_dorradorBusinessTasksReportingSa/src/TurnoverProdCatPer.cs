@@ -24,7 +24,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 			string sCurrency;
 			string sCurrRateInfo;
 			
-			lCatalogID = (int)DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sParams, "txtProductCatalog", ""));
+			lCatalogID = DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sParams, "txtProductCatalog", ""));
 			sCatalogDesc = DataMethods.gsGetDBValue(oClientInfo, "CatalogDesc", "tdProductCatalogs", "CatalogID=" + lCatalogID, "").ToString();
 			sResult = StringFunctions.Replace(Dictionary.gsTranslate(oClientInfo, "Umsätze Artikelkatalog $1 nach Perioden "), "$1", sCatalogDesc);
 			
@@ -57,7 +57,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 		{
 			int lCatalogID;
 			
-			lCatalogID = (int)DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sParams, "txtProductCatalog", ""));
+			lCatalogID = DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sParams, "txtProductCatalog", ""));
 			if (lCatalogID == 0)
 				return Dictionary.gsTranslate(oClientInfo, "Bitte wählen Sie einen Artikelkatalog aus");
 			
@@ -300,7 +300,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 			int lRecordCnt;
 			int lCatalogID;
 			
-			lCatalogID = (int)DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sParams, "txtProductCatalog", ""));
+			lCatalogID = DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sParams, "txtProductCatalog", ""));
 			if (lCatalogID == 0)
 				return 0;
 			
@@ -332,7 +332,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 		{
 			int lYear;
 			
-			lYear = (int)DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sParams, "cboYear", ""));
+			lYear = DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sParams, "cboYear", ""));
 			if (bPrevYear)
 				lYear--;
 			
@@ -381,7 +381,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 			int lCatalogID;
 			string sTreeCode;
 			
-			lCatalogID = (int)DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sParams, "txtProductCatalog", ""));
+			lCatalogID = DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sParams, "txtProductCatalog", ""));
 			if (lCatalogID != 0)
 			{
 				if (XmlFunctions.gsGetXMLText(sParams, "chkSubCatalogs", "").bIsNullOrEmpty())

@@ -106,7 +106,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
                 " GROUP BY tdStatSalesDetail.CustomerGroup" +
                 " ORDER BY " + sOrder;
 
-             oRs = wfMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, (int)lPageSize, sSql);
+             oRs = wfMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, lPageSize, sSql);
             return oRs;
         }
         public wfRpt.clsRptFooter goGetRptFooter(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams, ref string sRepeatParam)
@@ -157,7 +157,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
                 msGetClause(oClientInfo, sParams), "DISTINCT tdStatSalesDetail.CustomerGroup");
 
             if (lRecords > 0)
-                return ((lRecords - 1) / (int)lPageSize) + 1;
+                return ((lRecords - 1) / lPageSize) + 1;
             else
                 return 0;
         }

@@ -217,7 +217,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
                     invariantSQL =
                         "SELECT Period,PeriodDesc,  " +
                         "CONVERT(Money,(" + msGetQuerySub(oClientInfo, sParams, "Quantity", 0) + ") ) AS SumQuantity, " +
-                        "CONVERT(Money,(" + msGetQuerySub(oClientInfo, sParams, "Quantity", (Int16)Convert.ToInt16(compareValuesMode)) + ") ) AS SumQuantityBudget,";
+                        "CONVERT(Money,(" + msGetQuerySub(oClientInfo, sParams, "Quantity", Convert.ToInt16(compareValuesMode)) + ") ) AS SumQuantityBudget,";
                     // The Comp* columns are placeholders of type Money with value 0.0. They are
                     // filled in row by row after the query because the percentage is computed in
                     // C#. Their order must match the header's "%" columns.
@@ -226,13 +226,13 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
                     // Vorjahres-SOLL-Turnover
                     invariantSQL +=
                         " CONVERT(Money,(" + msGetQuerySub(oClientInfo, sParams, "Turnover", 0) + ") " + currencyMultiplier + ") AS SumTurnover, " +
-                        "CONVERT(Money,(" + msGetQuerySub(oClientInfo, sParams, "Turnover", (Int16)Convert.ToInt16(compareValuesMode)) + ") " + currencyMultiplier + ") AS SumTurnoverBudget,";
+                        "CONVERT(Money,(" + msGetQuerySub(oClientInfo, sParams, "Turnover", Convert.ToInt16(compareValuesMode)) + ") " + currencyMultiplier + ") AS SumTurnoverBudget,";
                     if (compareRiseMode != "0")
                         invariantSQL += " CONVERT(Money,0.0) AS CompTurnover,";
                     // Vorjahres-SOLL-Revenue
                     invariantSQL +=
                         " CONVERT(Money,(" + msGetQuerySub(oClientInfo, sParams, "Revenue", 0) + ") " + currencyMultiplier + ") AS SumRevenue, " +
-                        "CONVERT(Money,(" + msGetQuerySub(oClientInfo, sParams, "Revenue", (Int16)Convert.ToInt16(compareValuesMode)) + ") " + currencyMultiplier + ") AS SumRevenueBudget";
+                        "CONVERT(Money,(" + msGetQuerySub(oClientInfo, sParams, "Revenue", Convert.ToInt16(compareValuesMode)) + ") " + currencyMultiplier + ") AS SumRevenueBudget";
                     if (compareRiseMode != "0")
                         invariantSQL += ", CONVERT(Money,0.0) AS CompRevenue";
                     invariantSQL += " FROM tdPeriods WHERE " + msGetPeriodClause(oClientInfo, sParams, false, false)  + " ORDER BY Period";

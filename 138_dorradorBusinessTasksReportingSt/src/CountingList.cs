@@ -360,7 +360,7 @@ namespace dorrador.BusinessTasks.Reporting.StockInventory
             // above.
             if (bShowInLME && sBalanceSystemHidden.bIsNotNullOrEmpty())
             {
-                ProductUnit.gbConvertToTargetUnit(oClientInfo, (decimal)rsEntities.get_Fields("BalanceSystem").cValue, (string)rsEntities.get_Fields("Unit").sValue, lProductID, ref sBalance);
+                ProductUnit.gbConvertToTargetUnit(oClientInfo, rsEntities.get_Fields("BalanceSystem").cValue, rsEntities.get_Fields("Unit").sValue, lProductID, ref sBalance);
                 rsEntities.get_Fields("BalanceSystem").Value = sBalance;
             }
 
