@@ -1117,7 +1117,7 @@ namespace dorrador.BusinessTasks.Sales.CollInvoices
                 if (nShipmentStateID != 0)
                     oOrder.oMember.set_Prop("ManualOrderState", nShipmentStateID);
 
-                int nCustomerStateID = SalesOrderType.glCustomerOrderState(oClientInfo, (int)oOrder.oMember.get_lProp("CustomerID"), 
+                int nCustomerStateID = SalesOrderType.glCustomerOrderState(oClientInfo, oOrder.oMember.get_lProp("CustomerID"), 
                     oOrder.oMember.get_lProp("OrderType"));
                 if (nCustomerStateID != 0)
                     oOrder.oMember.set_Prop("ManualOrderState", nCustomerStateID);

@@ -512,8 +512,8 @@ namespace dorrador.BusinessTasks.Sales.OrderTools.ZUGFeRD1
 			if(dt == DateTime.MinValue)
 				dt = oMember.get_dtProp("BookingDate", new DateTime(0));
 			ExchangedDocumentType oHeaderExchangedDocument = this.CrossIndustryDocumentType.HeaderExchangedDocument;
-			oHeaderExchangedDocument.ID.Value = (String)oMember.get_sProp("OrderNumber", "");
-			oHeaderExchangedDocument.Name.Add(new TextType((String)oMember.get_sProp("OrderTypeDesc", "")));
+			oHeaderExchangedDocument.ID.Value = oMember.get_sProp("OrderNumber", "");
+			oHeaderExchangedDocument.Name.Add(new TextType(oMember.get_sProp("OrderTypeDesc", "")));
 			// Order type 24 gets a different document type code than all others.
 			if(oMember.get_lProp("OrderType", 0) == 24)
 				{
@@ -589,7 +589,7 @@ namespace dorrador.BusinessTasks.Sales.OrderTools.ZUGFeRD1
 
 			mSetTradePartyAddress(oClientInfo, oTradeParty, oMember, String.Empty);
 
-			mAddSpecifiedTaxRegistration(oTradeParty, dorrador.Sys.Data.Extensions.gsNzl((String)oMember.get_sProp("VATNumber", "")), ZUGFeRDEnums.wfTaxCodes.VA);
+			mAddSpecifiedTaxRegistration(oTradeParty, dorrador.Sys.Data.Extensions.gsNzl(oMember.get_sProp("VATNumber", "")), ZUGFeRDEnums.wfTaxCodes.VA);
 
 			oSupplyChainTradeAgreement.ApplicableTradeDeliveryTerms = null;
 			oSupplyChainTradeAgreement.ProductEndUserTradeParty = null;
@@ -667,7 +667,7 @@ namespace dorrador.BusinessTasks.Sales.OrderTools.ZUGFeRD1
 					}
 				r.MoveNext();
 				}
-			if(string.IsNullOrEmpty((string) oSupplyChainTradeDelivery.DeliveryNoteReferencedDocument.IssueDateTime))
+			if(string.IsNullOrEmpty(oSupplyChainTradeDelivery.DeliveryNoteReferencedDocument.IssueDateTime))
 				oSupplyChainTradeDelivery.DeliveryNoteReferencedDocument = null;
 			}
 		/// <summary>
@@ -1271,8 +1271,8 @@ namespace dorrador.BusinessTasks.Sales.OrderTools.ZUGFeRD1
 						oTradeSettlementPaymentMeansType.PayerSpecifiedDebtorFinancialInstitution = null;
 					else
 						{
-						oTradeSettlementPaymentMeansType.PayerSpecifiedDebtorFinancialInstitution.Name.Value = (string)oCustomerBankData.get_sProp("Bank", "");
-						oTradeSettlementPaymentMeansType.PayerSpecifiedDebtorFinancialInstitution.GermanBankleitzahlID.Value = (string)sCustomerBLZ;
+						oTradeSettlementPaymentMeansType.PayerSpecifiedDebtorFinancialInstitution.Name.Value = oCustomerBankData.get_sProp("Bank", "");
+						oTradeSettlementPaymentMeansType.PayerSpecifiedDebtorFinancialInstitution.GermanBankleitzahlID.Value = sCustomerBLZ;
 						oTradeSettlementPaymentMeansType.PayerSpecifiedDebtorFinancialInstitution.BICID.Value = oCustomerBankData.get_sProp("BankBIC", "");
 						}
 					}
@@ -1565,11 +1565,11 @@ namespace dorrador.BusinessTasks.Sales.OrderTools.ZUGFeRD1
 					// if its a credit note we need to te the qunatity negative!
 					if(oOrder.oMember.get_lProp("Fincancials", 0) > 0)
 						{
-						oSupplyChainTradeLineItem.SpecifiedSupplyChainTradeDelivery.BilledQuantity.Value = (Decimal)(-cQuantity);
+						oSupplyChainTradeLineItem.SpecifiedSupplyChainTradeDelivery.BilledQuantity.Value = -cQuantity;
 						}
 					else
 						{
-						oSupplyChainTradeLineItem.SpecifiedSupplyChainTradeDelivery.BilledQuantity.Value = (Decimal)(cQuantity);
+						oSupplyChainTradeLineItem.SpecifiedSupplyChainTradeDelivery.BilledQuantity.Value = cQuantity;
 						}
 					}
 				}

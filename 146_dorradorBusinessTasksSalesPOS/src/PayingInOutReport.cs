@@ -174,7 +174,7 @@ namespace dorrador.BusinessTasks.Sales.POS
                 lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfLargePageSize);
                 // Rounds the page count up. 45 rows at a page size of 20 gives (44 / 20) + 1 = 3
                 // pages. With 0 rows the count stays 0 and no page size is read.
-                lCount = (int)((lCount - 1) / lPageSize) + 1;
+                lCount = (lCount - 1) / lPageSize + 1;
             }
             return lCount;
         }

@@ -71,11 +71,11 @@ namespace dorrador.BusinessTasks.Sales.Prices
                cQuantity *= cCustomerConversion;
             }
 
-         sPriceCurrUnit = (string) oRecordset.get_Fields("CurrUnit").sValue;
+         sPriceCurrUnit = oRecordset.get_Fields("CurrUnit").sValue;
          // The net/gross flag of a customer price comes from the customer master, not from the
          // price row.
          bCustomerPriceType = DataMethods.glGetDBValue(oClientInfo, "PriceType", "tdCustomers", "CustomerID=" + lCustomerID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData) != 0;
-         lDecimals = (int) oRecordset.get_Fields("PriceDecimals").lValue;
+         lDecimals = oRecordset.get_Fields("PriceDecimals").lValue;
          oRecordset.Close();
 
          // Both 0 and -1 mean no variant, so only real variant IDs query variant prices.
@@ -91,7 +91,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
                                                         PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (!oRecordset.EOF)
                {
-               cReturnPrice = (decimal) oRecordset.get_Fields("Price").cValue;
+               cReturnPrice = oRecordset.get_Fields("Price").cValue;
                // Universeller Hook -> Javascript Einstiegspunkt!
                DynamicObject oObject = new DynamicObject();
                oObject.set_Prop("CustomerID", lCustomerID);
@@ -125,7 +125,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
          oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Price, PriceID", "tdProductCustomerPrices", sFilter, "", "Quantity DESC", PublicEnums.wfEnumDataSources.wfDataSourceData);
          if (!oRecordset.EOF)
             {
-            cReturnPrice = (decimal) oRecordset.get_Fields("Price").cValue;
+            cReturnPrice = oRecordset.get_Fields("Price").cValue;
             // Universeller Hook -> Javascript Einstiegspunkt!
             DynamicObject oObject = new DynamicObject();
             oObject.set_Prop("CustomerID", lCustomerID);
@@ -252,7 +252,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
 
          // The net/gross flag is read from the customer record, not from the project.
          bool bProductPriceType = DataMethods.glGetDBValue(oClientInfo, "PriceType", "tdCustomers", "CustomerID=" + lCustomerID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData) != 0;
-         lDecimals = (int) oRecordset.get_Fields("PriceDecimals").lValue;
+         lDecimals = oRecordset.get_Fields("PriceDecimals").lValue;
 
          oRecordset.Close();
 
@@ -264,7 +264,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
             oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Price", "tdProductProjectPrices", sFilter + " AND VariantID=" + lVariantID.ToString(), "", "Quantity DESC", PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (!oRecordset.EOF)
                {
-               cReturnPrice = (decimal) oRecordset.get_Fields("Price").cValue;
+               cReturnPrice = oRecordset.get_Fields("Price").cValue;
                oRecordset.Close();
                oRecordset = null;
                if (cReturnPrice != 0)
@@ -286,7 +286,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
          oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Price", "tdProductProjectPrices", sFilter, "", "Quantity DESC", PublicEnums.wfEnumDataSources.wfDataSourceData);
          if (!oRecordset.EOF)
             {
-            cReturnPrice = (decimal) oRecordset.get_Fields("Price").cValue;
+            cReturnPrice = oRecordset.get_Fields("Price").cValue;
             oRecordset.Close();
             oRecordset = null;
             if (cReturnPrice != 0)
@@ -520,7 +520,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
 
                if (!oRecordset.EOF)
                   {
-                  cReturnPrice = (decimal) oRecordset.get_Fields("Price").cValue;
+                  cReturnPrice = oRecordset.get_Fields("Price").cValue;
                   oClientInfo.oSessionCache.gbSetValue("SalesPrices", "ProductPrice", "Type", "PriceList");
                   oClientInfo.oSessionCache.gbSetValue("SalesPrices", "ProductPrice", "PriceList", lPriceList);
                   }
@@ -537,7 +537,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
                oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Price", "tdPriceListProducts", sFilter, "", "Quantity DESC", PublicEnums.wfEnumDataSources.wfDataSourceData);
                if (!oRecordset.EOF)
                   {
-                  cReturnPrice = (decimal) oRecordset.get_Fields("Price").cValue;
+                  cReturnPrice = oRecordset.get_Fields("Price").cValue;
                   oClientInfo.oSessionCache.gbSetValue("SalesPrices", "ProductPrice", "Type", "PriceList");
                   oClientInfo.oSessionCache.gbSetValue("SalesPrices", "ProductPrice", "PriceList", lPriceList);
                   }
@@ -553,8 +553,8 @@ namespace dorrador.BusinessTasks.Sales.Prices
                oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "PriceType,CurrUnit,PriceDecimals,GrossTaxKey", "tdPriceLists", "PriceListID=" + lPriceList.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                if (!oRecordset.EOF)
                   {
-                  lDecimals = (int) oRecordset.get_Fields("PriceDecimals").lValue;
-                  sPriceCurrUnit = (string) oRecordset.get_Fields("CurrUnit").sValue;
+                  lDecimals = oRecordset.get_Fields("PriceDecimals").lValue;
+                  sPriceCurrUnit = oRecordset.get_Fields("CurrUnit").sValue;
                   bPriceListPriceType = oRecordset.get_Fields("PriceType").lValue != 0;
                      
                   // Der vom Produkt vorgegebene Steuerschlüssel ist nur für Nettopreise vorgesehen
@@ -750,7 +750,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
                // pricing method can run.
                if (!DataTypeFunctions.IsDBNull(oRecordset.get_Fields("Price").Value))
                   {
-                  decimal cReturnPrice = (decimal) oRecordset.get_Fields("Price").cValue;
+                  decimal cReturnPrice = oRecordset.get_Fields("Price").cValue;
                   oClientInfo.oSessionCache.gbSetValue("SalesPrices", "ProductPrice", "Type", "PriceMatrix");
                   oClientInfo.oSessionCache.gbSetValue("SalesPrices", "ProductPrice", "PriceGroupCustomer", sPriceGroupCustomer);
                   oClientInfo.oSessionCache.gbSetValue("SalesPrices", "ProductPrice", "PriceGroupProduct", sPriceGroupProduct);
@@ -847,7 +847,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
          if (oRecordset.EOF)
             return 0;
 
-         lTaxation = (int) oRecordset["Taxation"].lValue;
+         lTaxation = oRecordset["Taxation"].lValue;
          lTaxGroup = Sys.Main.Tax.glGetTaxGroup(oClientInfo, true, lProductID, lTaxation, oRecordset["TaxEUCountry"].sValue);
          lTaxKey = Sys.Main.Tax.glGetTaxKey(oClientInfo, lTaxGroup, oRecordset["TaxEUCountry"].sValue, oClientInfo.oClientProperties.dtBookingDate);
          // With no unit given, the product's sales unit is used for the break lookup.
@@ -855,7 +855,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
             sUnit = DataMethods.gsGetDBValue(oClientInfo, "SalesUnit", "tdProducts", "ProductID=" + lProductID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
          lDecimals = 2;
-         return gcGetProductPrice(oClientInfo, lCustomerID, lProductID, cQuantity, oRecordset["CurrencyUnit"].sValue, (bool) oRecordset["PriceType"].bValue,
+         return gcGetProductPrice(oClientInfo, lCustomerID, lProductID, cQuantity, oRecordset["CurrencyUnit"].sValue, oRecordset["PriceType"].bValue,
             oClientInfo.oClientProperties.dtBookingDate, lTaxKey, ref lDecimals, 0, sUnit, lVariantID);
          }
 
@@ -1054,7 +1054,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
                   oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Price", "tdPriceListProducts", sFilter, "", "Quantity DESC", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                   if (!oRecordset.EOF)
-                     cReturnPrice = (decimal) oRecordset.get_Fields("Price").cValue;
+                     cReturnPrice = oRecordset.get_Fields("Price").cValue;
 
                   oRecordset.Close();
                   oRecordset = null;
@@ -1069,7 +1069,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
                             " AND VariantID=0";
                   oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Price", "tdPriceListProducts", sFilter, "", "Quantity DESC", PublicEnums.wfEnumDataSources.wfDataSourceData);
                   if (!oRecordset.EOF)
-                     cReturnPrice = (decimal) oRecordset.get_Fields("Price").cValue;
+                     cReturnPrice = oRecordset.get_Fields("Price").cValue;
 
                   oRecordset.Close();
                   oRecordset = null;
@@ -1080,7 +1080,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
                   oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "PriceType,CurrUnit,PriceDecimals", "tdPriceLists", "PriceListID=" + lPriceList.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                   if (!oRecordset.EOF)
                      {
-                     lDecimals = (int) oRecordset.get_Fields("PriceDecimals").lValue;
+                     lDecimals = oRecordset.get_Fields("PriceDecimals").lValue;
                      sPriceCurrUnit = oRecordset.get_Fields("CurrUnit").sValue;
                      bPriceListPriceType = oRecordset.get_Fields("PriceType").bValue;
                      }
@@ -1547,7 +1547,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
                                " AND Quantity<=" + DataTypeFunctions.Str(cQuantity) + " AND VariantID=" + lVariantID.ToString();
                      oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Discount", "tdProductProjectDiscounts", sFilter, "", "Quantity DESC", PublicEnums.wfEnumDataSources.wfDataSourceData);
                      if (!oRecordset.EOF)
-                        cDiscount = (decimal) oRecordset.get_Fields("Discount").cValue;
+                        cDiscount = oRecordset.get_Fields("Discount").cValue;
 
                      oRecordset.Close();
                      oRecordset = null;
@@ -1568,7 +1568,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
                      oClientInfo.oSessionCache.gbSetValue("SalesPrices", "ProductDiscount", "Type", "ProjectDiscount");
                      // The first row with the largest break not above the quantity wins, even if
                      // its discount is 0.
-                     return gcGetCustomerAddDiscount(oClientInfo, lCustomerID, (decimal) oRecordset.get_Fields("Discount").cValue);
+                     return gcGetCustomerAddDiscount(oClientInfo, lCustomerID, oRecordset.get_Fields("Discount").cValue);
                      }
                   oRecordset.Close();
                   oRecordset = null;
@@ -1600,7 +1600,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
                          " AND Quantity<=" + DataTypeFunctions.Str(cCustomerQuantity) + " AND VariantID=" + lVariantID.ToString();
                oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Discount", "tdProductCustomerDiscounts", sFilter, "", "Quantity DESC", PublicEnums.wfEnumDataSources.wfDataSourceData);
                if (!oRecordset.EOF)
-                  cDiscount = (decimal) oRecordset.get_Fields("Discount").cValue;
+                  cDiscount = oRecordset.get_Fields("Discount").cValue;
 
                oRecordset.Close();
                oRecordset = null;
@@ -1621,7 +1621,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
                oClientInfo.oSessionCache.gbSetValue("SalesPrices", "ProductDiscount", "Type", "CustomerProductDiscount");
                // A customer discount row without a variant applies even if its discount is 0. This
                // ends the search with only the extra discount.
-               return gcGetCustomerAddDiscount(oClientInfo, lCustomerID, (decimal) oRecordset.get_Fields("Discount").cValue);
+               return gcGetCustomerAddDiscount(oClientInfo, lCustomerID, oRecordset.get_Fields("Discount").cValue);
                }
 
             oRecordset.Close();
@@ -1656,7 +1656,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
                // Processing then goes on to the next source.
                if (oRecordset["Discount"].sValue.bIsNotNullOrEmpty())
                   {
-                  cDiscount = (decimal) oRecordset.get_Fields("Discount").cValue;
+                  cDiscount = oRecordset.get_Fields("Discount").cValue;
                   oRecordset.Close();
                   oRecordset = null;
                   oClientInfo.oSessionCache.gbSetValue("SalesPrices", "ProductDiscount", "Type", "CustomerProductGroupDiscount");
@@ -1729,7 +1729,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
                   oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Discount", "tdDiscountListProducts", sFilter, "", "Quantity DESC", PublicEnums.wfEnumDataSources.wfDataSourceData);
                   if (!oRecordset.EOF)
                      {
-                     cDiscount = (decimal) oRecordset.get_Fields("Discount").cValue;
+                     cDiscount = oRecordset.get_Fields("Discount").cValue;
                      oRecordset.Close();
                      oRecordset = null;
                      // Only the Default display settings take their visibility from the discount
@@ -1753,7 +1753,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
                oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Discount", "tdDiscountListProducts", sFilter, "", "Quantity DESC", PublicEnums.wfEnumDataSources.wfDataSourceData);
                if (!oRecordset.EOF)
                   {
-                  cDiscount = (decimal) oRecordset.get_Fields("Discount").cValue;
+                  cDiscount = oRecordset.get_Fields("Discount").cValue;
                   oRecordset.Close();
                   oRecordset = null;
                   oClientInfo.oSessionCache.gbSetValue("SalesPrices", "ProductDiscount", "Type", "DiscountList");
@@ -1881,7 +1881,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
                      oClientInfo.oSessionCache.gbSetValue("SalesPrices", "ProductDiscount", "PriceGroupProduct", sSavePriceGroupProduct);
                      oClientInfo.oSessionCache.gbSetValue("SalesPrices", "ProductDiscount", "DiscountMatrix", lMainMatrixID);
 
-                     cDiscount = (decimal)oRecordset.get_Fields("Discount").cValue;
+                     cDiscount = oRecordset.get_Fields("Discount").cValue;
                      return gcGetCustomerAddDiscount(oClientInfo, lCustomerID, cDiscount);
                      }
                   }
@@ -1993,7 +1993,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
             oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Discount", "tdDiscountListProducts", sFilter, "",  "Quantity DESC", PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (!oRecordset.EOF)
                {
-               cDiscount = (decimal) oRecordset.get_Fields("Discount").cValue;
+               cDiscount = oRecordset.get_Fields("Discount").cValue;
                if ((nShowDiscount == SalesPrices.wfEnumShowDiscountMethod.DefaultNo) ||
                    (nShowDiscount == SalesPrices.wfEnumShowDiscountMethod.DefaultYes))
                   bExternal = DataMethods.glGetDBValue(oClientInfo, "ExternalDiscount", "tdDiscountLists", "DiscountListID=" + lDiscountList.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData) != 0;
@@ -2011,7 +2011,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
          oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "Discount", "tdDiscountListProducts", sFilter, "",  "Quantity DESC", PublicEnums.wfEnumDataSources.wfDataSourceData);
          if (!oRecordset.EOF)
             {
-            cDiscount = (decimal) oRecordset.get_Fields("Discount").cValue;
+            cDiscount = oRecordset.get_Fields("Discount").cValue;
             oClientInfo.oSessionCache.gbSetValue("SalesPrices", "ProductDiscount", "Type", "DiscountList");
             oClientInfo.oSessionCache.gbSetValue("SalesPrices", "ProductDiscount", "DiscountList", lDiscountList);
             if ((nShowDiscount == SalesPrices.wfEnumShowDiscountMethod.DefaultNo) || (nShowDiscount == SalesPrices.wfEnumShowDiscountMethod.DefaultYes))
@@ -2053,7 +2053,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
          string sPriceType = oClientInfo.oSessionCache.gsGetValue("SalesPrices", "ProductPrice", "Type", "");
          if (sPriceType == "PriceList")
             {
-            int lPriceList = oClientInfo.oSessionCache.glGetValue("SalesPrices", "ProductPrice", "PriceList", (int)0);
+            int lPriceList = oClientInfo.oSessionCache.glGetValue("SalesPrices", "ProductPrice", "PriceList", 0);
             if (lPriceList != 0)
                {
                if (DataMethods.gbGetDBValue(oClientInfo, "NoDiscounts", "tdPriceLists", "PriceListID=" + lPriceList.ToString(), System.Convert.ToBoolean(0), PublicEnums.wfEnumDataSources.wfDataSourceData))
@@ -2099,7 +2099,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
             {
             // Die Artikelgruppe des Herstellers
             int lManufacturerID = DataMethods.glGetDBValue(oClientInfo, "ManufacturerID", "tdProducts", "ProductID=" + lProductID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
-            if (lManufacturerID != (int)0)
+            if (lManufacturerID != 0)
                sPriceGroupProduct = DataMethods.gsGetDBValue(oClientInfo, "PriceGroup", "tdManufacturers", "ManufacturerID=" + lManufacturerID.ToString(), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
             }
 
@@ -2154,7 +2154,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
                   oClientInfo.oSessionCache.gbSetValue("SalesPrices", "ProductDiscount", "PriceGroupCustomer", sSavePriceGroupCustomer);
                   oClientInfo.oSessionCache.gbSetValue("SalesPrices", "ProductDiscount", "PriceGroupProduct", sSavePriceGroupProduct);
                   oClientInfo.oSessionCache.gbSetValue("SalesPrices", "ProductDiscount", "DiscountMatrix", lMainMatrixID);
-                  return (decimal)oRecordset.get_Fields("Discount").cValue;
+                  return oRecordset.get_Fields("Discount").cValue;
                   }
                }
             oRecordset.Close();
@@ -2348,13 +2348,13 @@ namespace dorrador.BusinessTasks.Sales.Prices
          oRecordset = DataMethods.grsGetDBRecordset(oClientInfo, "BaseUnit,SalesUnit,SalesPriceUnit", "tdProducts", "ProductID=" + lProductID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
          if (oRecordset.EOF)
             return false;
-         sBaseUnit = (string) oRecordset.get_Fields("BaseUnit").sValue;
+         sBaseUnit = oRecordset.get_Fields("BaseUnit").sValue;
 
          // The price unit is the sales price unit, or else the sales unit, or else the base unit.
          if (!DataTypeFunctions.IsDBNull(oRecordset.get_Fields("SalesPriceUnit").Value))
-            sPriceUnit = (string) oRecordset.get_Fields("SalesPriceUnit").sValue;
+            sPriceUnit = oRecordset.get_Fields("SalesPriceUnit").sValue;
          else if (!DataTypeFunctions.IsDBNull(oRecordset.get_Fields("SalesUnit").Value))
-            sPriceUnit = (string) oRecordset.get_Fields("SalesUnit").sValue;
+            sPriceUnit = oRecordset.get_Fields("SalesUnit").sValue;
          else
             sPriceUnit = sBaseUnit;
 

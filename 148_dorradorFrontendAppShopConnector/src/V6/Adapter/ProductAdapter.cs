@@ -266,7 +266,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6.Adapter
             oProduct.PriceNet = new List<ProductEntity.Price>();
             oProduct.PriceNet.Add(new ProductEntity.Price()
             {
-                net = (decimal)dPrice,
+                net = dPrice,
                 currencyId = sCurrency,
                 linked = true,
             });
@@ -605,12 +605,12 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6.Adapter
 
             // dPrice is already net at this point. Gross = net + tax on net. For example, net
             // 100.00 with a tax value of 19.00 gives 119.00.
-            decimal priceGross = (decimal)dPrice + Tax.gcGetTaxValue2(oClientInfo, taxKey, (decimal)dPrice, true);
+            decimal priceGross = dPrice + Tax.gcGetTaxValue2(oClientInfo, taxKey, dPrice, true);
 
             oProduct.PriceNet = new List<ProductEntity.Price>();
             oProduct.PriceNet.Add(new ProductEntity.Price()
             {
-                net = (decimal)dPrice,
+                net = dPrice,
                 gross = priceGross,// brutto needed since ShopVersion 6.2.0
                 linked = true,
                 currencyId = sCurrency,
@@ -977,9 +977,9 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6.Adapter
                             var translation = oProduct.Translations[shopLanguage];
                             translation.Description = oDataProduct.get_Item("pdDescText").sValue;
                             // Empty meta values are sent as null, not as "".
-                            translation.MetaDescription = ((object)oDataProduct.get_Item("MetaDescription").Value).ToString().bIsNullOrEmpty() ? null : ((object)oDataProduct.get_Item("MetaDescription").Value).ToString();
-                            translation.Keywords = ((object)oDataProduct.get_Item("MetaKeywords").Value).ToString().bIsNullOrEmpty() ? null : ((object)oDataProduct.get_Item("MetaKeywords").Value).ToString();
-                            translation.MetaTitle = ((object)oDataProduct.get_Item("MetaTitle").Value).ToString().bIsNullOrEmpty() ? null : ((object)oDataProduct.get_Item("MetaTitle").Value).ToString();
+                            translation.MetaDescription = oDataProduct.get_Item("MetaDescription").Value.ToString().bIsNullOrEmpty() ? null : oDataProduct.get_Item("MetaDescription").Value.ToString();
+                            translation.Keywords = oDataProduct.get_Item("MetaKeywords").Value.ToString().bIsNullOrEmpty() ? null : oDataProduct.get_Item("MetaKeywords").Value.ToString();
+                            translation.MetaTitle = oDataProduct.get_Item("MetaTitle").Value.ToString().bIsNullOrEmpty() ? null : oDataProduct.get_Item("MetaTitle").Value.ToString();
                             oProduct.Translations[shopLanguage] = translation;
                         }
                     }

@@ -853,7 +853,7 @@ public class OrderAdapter {
 				sStreet2 = address.additionalAddressLine1;
 				// The country is first looked up in the shop country mapping by shop country id or
 				// by ISO code. Without a mapping the raw ISO code is used.
-				string addrCountryID = DataMethods.gsGetDBValue(oClientInfo, "CountryID", "tdSCShopCountries", "ShopID=" + lShopID.ToString() + " AND (ShopValue=" + DataTools.gsStr2Sql((string)address.country.Id) + " OR ShopValue=" + DataTools.gsStr2Sql((string)address.country.Iso) + ")");
+				string addrCountryID = DataMethods.gsGetDBValue(oClientInfo, "CountryID", "tdSCShopCountries", "ShopID=" + lShopID.ToString() + " AND (ShopValue=" + DataTools.gsStr2Sql(address.country.Id) + " OR ShopValue=" + DataTools.gsStr2Sql(address.country.Iso) + ")");
 
 				if (addrCountryID.Length > 0)
 				{
@@ -880,7 +880,7 @@ public class OrderAdapter {
 				sLastname = shippingAddress.lastName;
 				sStreet = shippingAddress.street;
 				sStreet2 = shippingAddress.additionalAddressLine1;
-				string addrCountryID = DataMethods.gsGetDBValue(oClientInfo, "CountryID", "tdSCShopCountries", "ShopID=" + lShopID.ToString() + " AND (ShopValue=" + DataTools.gsStr2Sql((string)address.country.Id) + " OR ShopValue=" + DataTools.gsStr2Sql((string)address.country.Iso) + ")");
+				string addrCountryID = DataMethods.gsGetDBValue(oClientInfo, "CountryID", "tdSCShopCountries", "ShopID=" + lShopID.ToString() + " AND (ShopValue=" + DataTools.gsStr2Sql(address.country.Id) + " OR ShopValue=" + DataTools.gsStr2Sql(address.country.Iso) + ")");
 
 				if (addrCountryID.Length > 0)
 				{
