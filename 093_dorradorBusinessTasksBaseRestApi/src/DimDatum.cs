@@ -41,11 +41,11 @@ namespace dorrador.BusinessTasks.Base.RestApi
                 if (!oQueryParams.bHeaderOnly) // im Header hole ich die Felddefinition. Damit nicht laden
                 {
                     // Daten einfügen
-                    DateTime OldestDate = (DateTime)DataMethods.gdtGetDBValue(oClientInfo, "MIN(StartDate)", "tdPeriods", "", new DateTime(),PublicEnums.wfEnumDataSources.wfDataSourceData);                                                                                                                                                                                 
-                    int iLowestPeriod = (int)DataMethods.glGetDBValue(oClientInfo, "MIN(Period)", "tdPeriods", "", 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+                    DateTime OldestDate = DataMethods.gdtGetDBValue(oClientInfo, "MIN(StartDate)", "tdPeriods", "", new DateTime(),PublicEnums.wfEnumDataSources.wfDataSourceData);                                                                                                                                                                                 
+                    int iLowestPeriod = DataMethods.glGetDBValue(oClientInfo, "MIN(Period)", "tdPeriods", "", 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     // Example: a last StartDate of 1 March plus one month minus one day gives 31
                     // March.
-                    DateTime NewestDate = ((DateTime)DataMethods.gdtGetDBValue(oClientInfo, "MAX(StartDate)", "tdPeriods", "", new DateTime(), PublicEnums.wfEnumDataSources.wfDataSourceData)).AddMonths(1).AddDays(-1);//Ende des aktuellen Monats der letzten Periode
+                    DateTime NewestDate = DataMethods.gdtGetDBValue(oClientInfo, "MAX(StartDate)", "tdPeriods", "", new DateTime(), PublicEnums.wfEnumDataSources.wfDataSourceData).AddMonths(1).AddDays(-1);//Ende des aktuellen Monats der letzten Periode
                     int iMonth = 0;
                     int iPeriod = iLowestPeriod;
                     string sMonthName="";

@@ -119,7 +119,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
                 if (!Permissions.gbCheckTaskPermission(oClientInfo, "TimeInputAllRessources", oConnectionConfig.get_sProp("Owner", ""), "Zeitverfolgung (Alle Ressourcen sichtbar)"))
                 {
                     //Ressource des aktuellen Nutzers ermitteln
-                    int iResourceID = (int) DataMethods.glGetDBValue(oClientInfo, "ResourceID", "tdResources", "UserInitials=" + DataTools.gsStr2Sql(oConnectionConfig.get_sProp("Owner", "")), -1, PublicEnums.wfEnumDataSources.wfDataSourceData);
+                    int iResourceID = DataMethods.glGetDBValue(oClientInfo, "ResourceID", "tdResources", "UserInitials=" + DataTools.gsStr2Sql(oConnectionConfig.get_sProp("Owner", "")), -1, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     //nur die vom Owner
                     sWhere = DataTools.gsClauseAnd(sWhere, "powp.ResourceID=" + iResourceID.ToString());

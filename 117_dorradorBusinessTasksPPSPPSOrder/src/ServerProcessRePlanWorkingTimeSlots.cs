@@ -650,7 +650,7 @@ namespace dorrador.BusinessTasks.PPS.PPSOrderTools
 						bAvailable = true;
 						if (dtEndDate < dtNewStartDate)
 						{
-							lNewResourceID = (int)rsPos2[0].lValue;
+							lNewResourceID = rsPos2[0].lValue;
 							dtNewStartDate = dtEndDate;
 							dtNewEndDate = dtStartDate;
 						}
@@ -729,7 +729,7 @@ namespace dorrador.BusinessTasks.PPS.PPSOrderTools
 							{
 								dtNewStartDate = dtEndDate;
 								dtNewEndDate = dtNextAvail;
-								lNewResourceID = (int)rsPos2[0].lValue;
+								lNewResourceID = rsPos2[0].lValue;
 							}
 							break;
 						}
@@ -812,7 +812,7 @@ namespace dorrador.BusinessTasks.PPS.PPSOrderTools
                 oParams.AddParam("ResourceID", rsPos2[0].lValue);
 				if (!DataMethods.gbDBExistsPQ(oClientInfo, "*", "tsTempPPSPlanning", "UserInitials=@UserInitials AND ResourceID=@ResourceID AND AllocFrom<=@NewEndDateFrom AND AllocTo>@NewEndDateTo", oParams))
 				{
-					return (int)rsPos2[0].lValue;
+					return rsPos2[0].lValue;
 				}
 
 				rsPos2.MoveNext();

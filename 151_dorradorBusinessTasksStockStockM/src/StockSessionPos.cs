@@ -1357,8 +1357,8 @@ namespace dorrador.BusinessTasks.Stock.StockMain
                 "smt.RemovePosition, smt.TransferWarehouse, ssp.Unit, ssp.ProductID",
                 "tdStockSessionPos ssp  WITH (NOLOCK)  inner join tdStockMovementTypes smt WITH (NOLOCK) on ssp.MovementType =smt.MovementID",
                 "PosID=" + lPosID.ToString());
-            bool bRemove = (bool)oRs["RemovePosition"].bValue;
-            bool bTransferWarehouse = (bool)oRs["TransferWarehouse"].bValue;
+            bool bRemove = oRs["RemovePosition"].bValue;
+            bool bTransferWarehouse = oRs["TransferWarehouse"].bValue;
             // A price is derived only for removals and transfers, from the removed quantities in
             // the journal.
             if (bRemove | bTransferWarehouse)
@@ -1372,7 +1372,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
                 string sPackSizePrefix = "";
                 Decimal cFactor = 0;
                 int lPackingTypeID = 0;
-                ProductUnit.gbConvertToBaseUnit(oClientInfo, cPrice, oRs["Unit"].sValue, (int)oRs["ProductID"].lValue,
+                ProductUnit.gbConvertToBaseUnit(oClientInfo, cPrice, oRs["Unit"].sValue, oRs["ProductID"].lValue,
                                          ref cPrice, ref sPackSizePrefix, ref cFactor, ref lPackingTypeID, true);
                 DataMethods2.glDBUpdate(oClientInfo, "tdStockSessionPos", "Price=" + DataTypeFunctions.Str(cPrice), "PosID=" + lPosID.ToString());
                 oProperties.set_Prop("Price", cPrice);

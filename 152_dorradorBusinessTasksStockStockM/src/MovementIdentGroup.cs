@@ -28,7 +28,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
             // Counts down as new groups are stored and up as old ones are taken back, so only as
             // many groups are assigned as the requested quantity; e.g. 3 to add stops new
             // assignments after three.
-            int lQuantity = (int)DataTypeFunctions.glCInt(oStockInfoWarehouse.cQuantityToAdd);
+            int lQuantity = DataTypeFunctions.glCInt(oStockInfoWarehouse.cQuantityToAdd);
             foreach (StockInfoIdentGroup oStockInfoIdentGroup in oStockInfo.oCurrentVariant.oStockInfoIdentGroups)
             {
                 //Shipping (abbuchen von einem Lager, oder einlagern)

@@ -42,7 +42,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                 lProductIDLoad = ostockinfo.lCurrentProductID;
 
             string[] lIdentsArr = wfSysTools.StringFunctions.Split(sIdents, ";");
-            int lUpperBound = (int)wfSysTools.BasicFunctions.UBound(lIdentsArr);
+            int lUpperBound = wfSysTools.BasicFunctions.UBound(lIdentsArr);
             for (int nID = 0; nID <= lUpperBound; nID++)
             {
                 if (ostockinfo.bUseReservation)

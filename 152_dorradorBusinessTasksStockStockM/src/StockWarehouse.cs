@@ -229,7 +229,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
             {
                 // The SQL text built so far is logged to help locate the failing statement. Any
                 // exception ends the movement with false.
-                oStockInfo.oClientInfo.oErrors.bAdd((int)1, "SQL Error - " + sSql, "StockWarehouse.bSave", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
+                oStockInfo.oClientInfo.oErrors.bAdd(1, "SQL Error - " + sSql, "StockWarehouse.bSave", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                 return false;
             }
         }
@@ -449,7 +449,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
             }
             catch
             {
-                oStockInfo.oClientInfo.oErrors.bAdd((int)1, "SQL Error - " + setClause + "-" + whereClause, "StockMain.bUpdate", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
+                oStockInfo.oClientInfo.oErrors.bAdd(1, "SQL Error - " + setClause + "-" + whereClause, "StockMain.bUpdate", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                 return false;
             }
 		}
@@ -466,7 +466,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
             }
             catch
             {
-                oStockInfo.oClientInfo.oErrors.bAdd((int)1, "SQL Error", "StockWarehouse.bRemoveEmptyEntry", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
+                oStockInfo.oClientInfo.oErrors.bAdd(1, "SQL Error", "StockWarehouse.bRemoveEmptyEntry", PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                 return false;
             }
         }

@@ -44,7 +44,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                     // 10, 2).
                     if (cQuantity != rs["Stock"].cValue)
                     {
-                        mbAddErrorProduct(oClientInfo, (int)rs["ProductID"].lValue, cQuantity, rs["Stock"].cValue, 2);
+                        mbAddErrorProduct(oClientInfo, rs["ProductID"].lValue, cQuantity, rs["Stock"].cValue, 2);
                         bOk = false;
                     }
                     rs.MoveNext();
@@ -57,7 +57,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                 {
                     // Check type 4 does not clear bOk, so these rows are logged but the method can
                     // still return true.
-                    mbAddErrorProduct(oClientInfo, (int)rs["tdStockMain.Stockmainid"].lValue, rs["SumMain"].cValue, rs["SumWarehouse"].cValue, 4);
+                    mbAddErrorProduct(oClientInfo, rs["tdStockMain.Stockmainid"].lValue, rs["SumMain"].cValue, rs["SumWarehouse"].cValue, 4);
                     rs.MoveNext();
                 }
 
@@ -86,7 +86,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                 {
                     // Check type -1 stores the JournalMainID with the header's added and removed
                     // quantities. Like type 4, it leaves bOk unchanged.
-                    mbAddErrorProduct(oClientInfo, (int)rs["tdStockJournalMain.JournalMainID"].lValue, rs["tdStockJournalMain.QuantityAdded"].cValue, rs["tdStockJournalMain.QuantityRemoved"].cValue, -1);
+                    mbAddErrorProduct(oClientInfo, rs["tdStockJournalMain.JournalMainID"].lValue, rs["tdStockJournalMain.QuantityAdded"].cValue, rs["tdStockJournalMain.QuantityRemoved"].cValue, -1);
                     rs.MoveNext();
                 }
                 return bOk;

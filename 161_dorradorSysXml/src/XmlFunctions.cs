@@ -381,7 +381,7 @@ namespace dorrador.Sys.Xml
                         break;
                 }
 
-                if ((int)oNode.nodeType == (int)System.Xml.XmlNodeType.CDATA)
+                if (oNode.nodeType == (int)System.Xml.XmlNodeType.CDATA)
                     oFast.bAppend(oNode.xml);
                 else if (mbHasChildNodes(oNode))
                     oFast.bAppend("     <" + sNodeName + ">" + StringFunctions.vbCrLf() + msXmlConvertFromDialogNode(oNode) + "     </" + sNodeName + ">" + StringFunctions.vbCrLf());
@@ -398,7 +398,7 @@ namespace dorrador.Sys.Xml
                 return true;
             if (oNode.childNodes().length < 1)
                 return false;
-            if ((int)oNode.firstChild().nodeType == (int)System.Xml.XmlNodeType.Text)
+            if (oNode.firstChild().nodeType == (int)System.Xml.XmlNodeType.Text)
                 return false;
             return true;
         }

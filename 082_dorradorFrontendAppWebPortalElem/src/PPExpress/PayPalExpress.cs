@@ -951,7 +951,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.PPExpress
             if (!bOk) return true;
 
             string sOrderCurrency = oOrder.oMember.get_sProp("CurrUnit", "");
-            decimal cAmount = (decimal)oOrder.oMember.get_cProp("OrderSumGross", 0);
+            decimal cAmount = oOrder.oMember.get_cProp("OrderSumGross", 0);
             // The displayed amount is fixed when the page is drawn. If the cart changes later, the
             // check against OrderSumGross in gProcessExecute rejects the payment.
             string sAmount = PPPlusTools.gsGetCurrency(cAmount);
