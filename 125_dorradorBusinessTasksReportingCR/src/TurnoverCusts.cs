@@ -51,7 +51,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptHeader clsRptHeader = new dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptHeader();
             if (!dorrador.Sys.Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", ""))
             {
-                nStyle = (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumStyles)8;
+                nStyle = dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumStyles.wfStyleHidden;
             }
             switch (dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0"))
             {
@@ -64,12 +64,12 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
                     {
                         clsRptHeader.gAddItem("100", "Kundennummer");
                         clsRptHeader.gAddItem("*", "Kurzbezeichnung");
-                        clsRptHeader.gAddItem("200", "Kundenvertreter", (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)0, "", 512);
+                        clsRptHeader.gAddItem("200", "Kundenvertreter", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", 512);
                     }
 
-                    clsRptHeader.gAddItem("100", "Menge", (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2, "", mnQuantityStyle(oClientInfo));
-                    clsRptHeader.gAddItem("100", "Umsatz", (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2, "", 0);
-                    clsRptHeader.gAddItem("100", "Roherlös", (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2, "", (int)nStyle);
+                    clsRptHeader.gAddItem("100", "Menge", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", mnQuantityStyle(oClientInfo));
+                    clsRptHeader.gAddItem("100", "Umsatz", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", 0);
+                    clsRptHeader.gAddItem("100", "Roherlös", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", (int)nStyle);
                     break;
                 case "1":
                     if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "chkWithCustomers", "")))
@@ -80,22 +80,22 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
                     {
                         clsRptHeader.gAddItem("70", "KundenNr");
                         clsRptHeader.gAddItem("*", "Kurzbezeichnung");
-                        clsRptHeader.gAddItem("200", "Kundenvertreter", (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)0, "", 512);
+                        clsRptHeader.gAddItem("200", "Kundenvertreter", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", 512);
                     }
 
-                    clsRptHeader.gAddItem("70", "Menge", (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2, "", mnQuantityStyle(oClientInfo));
-                    clsRptHeader.gAddItem("70", "Vergl.Menge", (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2, "", mnQuantityStyle(oClientInfo));
+                    clsRptHeader.gAddItem("70", "Menge", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", mnQuantityStyle(oClientInfo));
+                    clsRptHeader.gAddItem("70", "Vergl.Menge", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", mnQuantityStyle(oClientInfo));
                     if (flag)
-                        clsRptHeader.gAddItem("60", "%", (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2, "", mnQuantityStyle(oClientInfo));
-                    clsRptHeader.gAddItem("70", "Umsatz", (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2, "", 0);
-                    clsRptHeader.gAddItem("70", "Vergl.Umsatz", (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2, "", 0);
+                        clsRptHeader.gAddItem("60", "%", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", mnQuantityStyle(oClientInfo));
+                    clsRptHeader.gAddItem("70", "Umsatz", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", 0);
+                    clsRptHeader.gAddItem("70", "Vergl.Umsatz", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", 0);
                     if (flag)
-                        clsRptHeader.gAddItem("60", "%", (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2, "", 0);
+                        clsRptHeader.gAddItem("60", "%", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", 0);
 
-                    clsRptHeader.gAddItem("70", "Roherlös", (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2, "", (int)nStyle);
-                    clsRptHeader.gAddItem("70", "Vergl.Erlös", (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2, "", (int)nStyle);
+                    clsRptHeader.gAddItem("70", "Roherlös", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", (int)nStyle);
+                    clsRptHeader.gAddItem("70", "Vergl.Erlös", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", (int)nStyle);
                     if (flag)
-                        clsRptHeader.gAddItem("60", "%", (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2, "", (int)nStyle);
+                        clsRptHeader.gAddItem("60", "%", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", (int)nStyle);
                     break;
                 case "2":
                     if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "chkWithCustomers", "")))
@@ -106,22 +106,22 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
                     {
                         clsRptHeader.gAddItem("70", "KundenNr");
                         clsRptHeader.gAddItem("*", "Kurzbezeichnung");
-                        clsRptHeader.gAddItem("200", "Kundenvertreter", (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)0, "", 512);
+                        clsRptHeader.gAddItem("200", "Kundenvertreter", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", 512);
                     }
 
-                    clsRptHeader.gAddItem("70", "Menge", (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2, "", mnQuantityStyle(oClientInfo));
-                    clsRptHeader.gAddItem("70", "Planmenge", (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2, "", mnQuantityStyle(oClientInfo));
+                    clsRptHeader.gAddItem("70", "Menge", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", mnQuantityStyle(oClientInfo));
+                    clsRptHeader.gAddItem("70", "Planmenge", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", mnQuantityStyle(oClientInfo));
                     if (flag)
-                        clsRptHeader.gAddItem("60", "%", (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2, "", mnQuantityStyle(oClientInfo));
-                    clsRptHeader.gAddItem("70", "Umsatz", (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2, "", 0);
-                    clsRptHeader.gAddItem("70", "Planumsatz", (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2, "", 0);
+                        clsRptHeader.gAddItem("60", "%", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", mnQuantityStyle(oClientInfo));
+                    clsRptHeader.gAddItem("70", "Umsatz", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", 0);
+                    clsRptHeader.gAddItem("70", "Planumsatz", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", 0);
                     if (flag)
-                        clsRptHeader.gAddItem("60", "%", (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2, "", 0);
+                        clsRptHeader.gAddItem("60", "%", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", 0);
 
-                    clsRptHeader.gAddItem("70", "Roherlös", (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2, "", (int)nStyle);
-                    clsRptHeader.gAddItem("70", "Planerlös", (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2, "", (int)nStyle);
+                    clsRptHeader.gAddItem("70", "Roherlös", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", (int)nStyle);
+                    clsRptHeader.gAddItem("70", "Planerlös", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", (int)nStyle);
                     if (flag)
-                        clsRptHeader.gAddItem("60", "%", (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2, "", (int)nStyle);
+                        clsRptHeader.gAddItem("60", "%", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", (int)nStyle);
                     break;
             }
 
@@ -286,45 +286,45 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             clsRptFooter = new dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptFooter();
             if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "chkWithCustomers", "")))
             {
-                clsRptFooter.gAddItem("", (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2);
+                clsRptFooter.gAddItem("", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
             }
 
-            clsRptFooter.gAddItem(dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Gesamt"), (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2);
+            clsRptFooter.gAddItem(dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Gesamt"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
             if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "chkWithCustomers", "")))
             {
-                clsRptFooter.gAddItem("", (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2);
+                clsRptFooter.gAddItem("", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
             }
 
             if (mbQuantity(oClientInfo))
             {
-                clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset.get_Fields("SumQuantity").cValue, "#,##0.00"), (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2);
+                clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset.get_Fields("SumQuantity").cValue, "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
                 if (str != "0")
                 {
                     decimal sCompare = recordset2.get_Fields("SumQuantity").cValue;
-                    clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(sCompare, "#,##0.00"), (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2);
+                    clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(sCompare, "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
                     if (str2 != "0")
-                        clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(mcCompare(recordset.get_Fields("SumQuantity").cValue, ref sCompare, ref str2), "#,##0.00"), (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2);
+                        clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(mcCompare(recordset.get_Fields("SumQuantity").cValue, ref sCompare, ref str2), "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
                 }
             }
 
-            clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset.get_Fields("SumTurnover").cValue, "#,##0.00"), (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2);
+            clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset.get_Fields("SumTurnover").cValue, "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
             if (str != "0")
             {
                 decimal sCompare2 = recordset2.get_Fields("SumTurnover").cValue;
-                clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset2.get_Fields("SumTurnover").cValue, "#,##0.00"), (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2);
+                clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset2.get_Fields("SumTurnover").cValue, "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
                 if (str2 != "0")
-                    clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(mcCompare(recordset.get_Fields("SumTurnover").cValue, ref sCompare2, ref str2), "#,##0.00"), (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2);
+                    clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(mcCompare(recordset.get_Fields("SumTurnover").cValue, ref sCompare2, ref str2), "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
             }
 
             if (dorrador.Sys.Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", ""))
             {
-                clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset.get_Fields("SumRevenue").cValue, "#,##0.00"), (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2);
+                clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset.get_Fields("SumRevenue").cValue, "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
                 if (str != "0")
                 {
                     decimal sCompare3 = recordset2.get_Fields("SumRevenue").cValue;
-                    clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset2.get_Fields("SumRevenue").cValue, "#,##0.00"), (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2);
+                    clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset2.get_Fields("SumRevenue").cValue, "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
                     if (str2 != "0")
-                        clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(mcCompare(recordset.get_Fields("SumRevenue").cValue, ref sCompare3, ref str2), "#,##0.00"), (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2);
+                        clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(mcCompare(recordset.get_Fields("SumRevenue").cValue, ref sCompare3, ref str2), "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
                 }
             }
 
@@ -403,39 +403,39 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             }
 
             clsRptFooter = new dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptFooter();
-            clsRptFooter.gAddItem("", (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2);
-            clsRptFooter.gAddItem(dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Gebietssumme"), (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2);
-            clsRptFooter.gAddItem("", (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2);
+            clsRptFooter.gAddItem("", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
+            clsRptFooter.gAddItem(dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Gebietssumme"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
+            clsRptFooter.gAddItem("", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
             if (mbQuantity(oClientInfo))
             {
-                clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset.get_Fields("SumQuantity").cValue, "#,##0.00"), (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2);
+                clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset.get_Fields("SumQuantity").cValue, "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
                 if (str != "0")
                 {
                     decimal sCompare = recordset2.get_Fields("SumQuantity").cValue;
-                    clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset2.get_Fields("SumQuantity").cValue, "#,##0.00"), (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2);
+                    clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset2.get_Fields("SumQuantity").cValue, "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
                     if (str2 != "0")
-                        clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(mcCompare(recordset.get_Fields("SumQuantity").cValue, ref sCompare, ref str2), "#,##0.00"), (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2);
+                        clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(mcCompare(recordset.get_Fields("SumQuantity").cValue, ref sCompare, ref str2), "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
                 }
             }
 
-            clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset.get_Fields("SumTurnover").cValue, "#,##0.00"), (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2);
+            clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset.get_Fields("SumTurnover").cValue, "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
             if (str != "0")
             {
                 decimal sCompare2 = recordset2.get_Fields("SumTurnover").cValue;
-                clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset2.get_Fields("SumTurnover").cValue, "#,##0.00"), (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2);
+                clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset2.get_Fields("SumTurnover").cValue, "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
                 if (str2 != "0")
-                    clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(mcCompare(recordset.get_Fields("SumTurnover").cValue, ref sCompare2, ref str2), "#,##0.00"), (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2);
+                    clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(mcCompare(recordset.get_Fields("SumTurnover").cValue, ref sCompare2, ref str2), "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
             }
 
             if (dorrador.Sys.Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", ""))
             {
-                clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset.get_Fields("SumRevenue").cValue, "#,##0.00"), (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2);
+                clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset.get_Fields("SumRevenue").cValue, "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
                 if (str != "0")
                 {
                     decimal sCompare3 = recordset2.get_Fields("SumRevenue").cValue;
-                    clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset2.get_Fields("SumRevenue").cValue, "#,##0.00"), (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2);
+                    clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset2.get_Fields("SumRevenue").cValue, "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
                     if (str2 != "0")
-                        clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(mcCompare(recordset.get_Fields("SumRevenue").cValue, ref sCompare3, ref str2), "#,##0.00"), (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns)2);
+                        clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(mcCompare(recordset.get_Fields("SumRevenue").cValue, ref sCompare3, ref str2), "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
                 }
             }
 

@@ -66,10 +66,10 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 			// and footer add their matching values under the same condition.
 			bCompare = (XmlFunctions.gsGetXMLText(sParams, "cboCompareMode", "0") != "0");
 			nConfStyle = 0;
-			// Without SalesRevenue permission, the revenue columns get style 8.
+			// Without SalesRevenue permission, the revenue columns get wfStyleHidden.
 			if (!Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", ""))
 			{
-				nConfStyle = (wfEnumStyles)8;
+				nConfStyle = wfEnumStyles.wfStyleHidden;
 			}
 			oHeader = new clsRptHeader();
 			switch (XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0"))

@@ -82,7 +82,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             wfEnumStyles nStyle = (wfEnumStyles)0;
             if (!dorrador.Sys.Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue"))
             {
-                nStyle = (wfEnumStyles)8;
+                nStyle = wfEnumStyles.wfStyleHidden;
             }
 
             switch (XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0"))
