@@ -107,7 +107,7 @@ namespace dorrador.BusinessTasks.Calculation
                             // added before that point stay in oPositions.
                             if (!dorrador.Sys.Main.SysEvents.gbRaiseBeforeEventObject(oClientInfo, "Calculation", "LoadDefinition", oPos.oMembers.get_sProp("PosType"), oPos, ref sErrorMessage))
                             {
-                                oClientInfo.oErrors.bAdd(0, sErrorMessage, "", (PublicEnums.wfEnumErrorTypes)1, 0);
+                                oClientInfo.oErrors.bAdd(0, sErrorMessage, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                                 return false;
                             }
 
@@ -143,7 +143,7 @@ namespace dorrador.BusinessTasks.Calculation
                 // before calculate
                 if (!dorrador.Sys.Main.SysEvents.gbRaiseBeforeEventObject(oClientInfo, "Calculation", "CalculateDirect", Tools.DataTypeFunctions.gsCStr(cQuantity), this, ref sErrorMessage))
                 {
-                    oClientInfo.oErrors.bAdd(0, sErrorMessage, "", (PublicEnums.wfEnumErrorTypes)1, 0);
+                    oClientInfo.oErrors.bAdd(0, sErrorMessage, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                     return false;
                 }
 
@@ -153,7 +153,7 @@ namespace dorrador.BusinessTasks.Calculation
 
                 if (!dorrador.Sys.Main.SysEvents.gbRaiseAfterEventObject(oClientInfo, "Calculation", "CalculateDirect", Tools.DataTypeFunctions.gsCStr(cQuantity), this, ref sErrorMessage))
                 {
-                    oClientInfo.oErrors.bAdd(0, sErrorMessage, "", (PublicEnums.wfEnumErrorTypes)1, 0);
+                    oClientInfo.oErrors.bAdd(0, sErrorMessage, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                     return false;
                 }
 
@@ -173,7 +173,7 @@ namespace dorrador.BusinessTasks.Calculation
 
                     if (!dorrador.Sys.Main.SysEvents.gbRaiseBeforeEventObject(oClientInfo, "Calculation", "CalculateInDirect", Tools.DataTypeFunctions.gsCStr(cQuantity), this, ref sErrorMessage))
                     {
-                        oClientInfo.oErrors.bAdd(0, sErrorMessage, "", (PublicEnums.wfEnumErrorTypes)1, 0);
+                        oClientInfo.oErrors.bAdd(0, sErrorMessage, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                         return false;
                     }
 
@@ -181,7 +181,7 @@ namespace dorrador.BusinessTasks.Calculation
 
                     if (!dorrador.Sys.Main.SysEvents.gbRaiseAfterEventObject(oClientInfo, "Calculation", "CalculateInDirect", Tools.DataTypeFunctions.gsCStr(cQuantity), this, ref sErrorMessage))
                     {
-                        oClientInfo.oErrors.bAdd(0, sErrorMessage, "", (PublicEnums.wfEnumErrorTypes)1, 0);
+                        oClientInfo.oErrors.bAdd(0, sErrorMessage, "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                         return false;
                     }
 
