@@ -68,8 +68,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
                 
                 // Sorting by variant and dimension gives a fixed order for paging.
                 string sSort = " dc.VariantID,dc.DimensionID";
-                Recordset oQueryRS=DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sColumns, sTables, sWhere, "", sSort, oQueryParams));
-                return oQueryRS;
+                return DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sColumns, sTables, sWhere, "", sSort, oQueryParams));
                 
             }
             catch (Exception ex)

@@ -60,8 +60,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
                 // RelationType is part of the sort, so links between the same two products with
                 // different purposes stay in a fixed order for paging.
                 string sSort = " pp.MainProductID,SubProductID,pp.RelationType";
-                Recordset oQueryRS=DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sColumns, sTables, sWhere, "", sSort, oQueryParams));
-                return oQueryRS;
+                return DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sColumns, sTables, sWhere, "", sSort, oQueryParams));
                 
             }
             catch (Exception ex)

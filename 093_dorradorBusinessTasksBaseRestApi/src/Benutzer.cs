@@ -48,8 +48,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
                 string sTables = " tsDatabaseUsers  WITH (NOLOCK)";
                 // Sorting by the initials gives a stable order for paging.
                 string sSort= " UserInitials";
-                Recordset oQueryRS=DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sColumns, sTables, sWhere, "", sSort, oQueryParams));
-                return oQueryRS;
+                return DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sColumns, sTables, sWhere, "", sSort, oQueryParams));
             }
             catch (Exception ex)
             {

@@ -48,8 +48,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
                 string sColumns = "DivisionID as PK_BetriebsstaetteID,DivisionDesc as BetriebsstaetteBezeichnung ";
                 string sTables = " tdDivisions  WITH (NOLOCK) ";
                 string sSort = " DivisionID";
-                Recordset oQueryRS=DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sColumns, sTables, sWhere, "", sSort, oQueryParams));
-                return oQueryRS;
+                return DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sColumns, sTables, sWhere, "", sSort, oQueryParams));
             }
             catch (Exception ex)
             {

@@ -83,8 +83,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
                     " \tLEFT JOIN tdebayAuctions ea WITH (NOLOCK)  ON pp.MainPosID=ea.EbayAuctionID  AND pp.PlanningType IN (9) " + vbCrLf();
 
                 string sPrimaryKey = " pp.PlanningID";
-                Recordset oRecordset = grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sColumns, sTables, sClause, "", sPrimaryKey, oQueryParams));
-                return oRecordset;
+                return grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sColumns, sTables, sClause, "", sPrimaryKey, oQueryParams));
             }
             catch (Exception e)
             {

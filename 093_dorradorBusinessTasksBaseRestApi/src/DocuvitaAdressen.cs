@@ -65,8 +65,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
                                 "LEFT JOIN tdDivisions ON tdDivisions.DivisionID = a.DivisionNr";
                 string sSort = " a.AddressID";
                
-                Recordset oRstd = DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sSQL, sTable, sClause, "", sSort, oQueryParams));
-                return oRstd;
+                return DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sSQL, sTable, sClause, "", sSort, oQueryParams));
             }
             catch (Exception ex)
             {

@@ -63,8 +63,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
                                 " LEFT JOIN tdDeviceStates ds  WITH (NOLOCK) ON d.DeviceStateID=ds.StateID ";
                 string sSort= " DeviceID";
                 
-				Recordset oRstd = DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sSQL, sTable, sClause, "", sSort, oQueryParams));
-                return oRstd;
+				return DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sSQL, sTable, sClause, "", sSort, oQueryParams));
             }
             catch (Exception ex)
             {

@@ -44,8 +44,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
 				string sTable = " tdSalesContacts sc WITH (NOLOCK)  INNER JOIN tdSalesContactTypes sct WITH (NOLOCK) ON sc.ContactType=sct.TypeID  INNER JOIN tdSalesContactResults scr WITH (NOLOCK) ON sc.ContactResult=scr.ResultID  INNER JOIN tdSalesContactTopics scto WITH (NOLOCK) ON sc.ContactTopic=scto.TopicID  LEFT JOIN tdVisits v WITH (NOLOCK) ON sc.ContactID=v.SalesContactID ";
                 string sSort= " sc.ContactID";
                 
-				Recordset oRstd = DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sSQL, sTable, sClause, "", sSort, oQueryParams));
-                return oRstd;
+				return DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sSQL, sTable, sClause, "", sSort, oQueryParams));
             }
             catch (Exception ex)
             {

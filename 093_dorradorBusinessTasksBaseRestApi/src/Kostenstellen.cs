@@ -39,8 +39,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
                     " CostCenterDesc as KostenstelleBezeichnung,CostCenterGroup as KostenstelleGruppe, CostManager as FK_VerantwortlicherBenutzerKurz " + StringFunctions.vbCrLf();
                 string sFrom = " tdCostCenter  WITH (NOLOCK) " + StringFunctions.vbCrLf();
                 string sOrderBy = " CostCenterID ";
-                Recordset rs = DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sSql, sFrom, sClause, "", sOrderBy, oQueryParams));
-                return rs;
+                return DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sSql, sFrom, sClause, "", sOrderBy, oQueryParams));
             }
             catch (Exception ex)
             {

@@ -38,8 +38,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
                     " CostObjectiveGroup as KostentraegerGruppe, CostManager as FK_VerantwortlicherBenutzerKurz   " + StringFunctions.vbCrLf();
                 string sFrom = " tdCostObjectives  WITH (NOLOCK) " + StringFunctions.vbCrLf();
                 string sOrderBy = " CostObjectiveID ";
-                Recordset rs = DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sSql, sFrom, sClause, "", sOrderBy, oQueryParams));
-                return rs;
+                return DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sSql, sFrom, sClause, "", sOrderBy, oQueryParams));
             }
             catch (Exception ex)
             {

@@ -72,8 +72,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
 
                 // BaseUnit is part of the grouping, so it is also included in the paging key.
                 string sPrimaryKey = " w.WarehouseID, p.ProductID, sw.VariantID,p.BaseUnit";
-                Recordset oRecordset = grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sColumns, sTables, sClause, sGroupedBy, sPrimaryKey, oQueryParams));
-                return oRecordset;
+                return grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sColumns, sTables, sClause, sGroupedBy, sPrimaryKey, oQueryParams));
             }
             catch (Exception e)
             {

@@ -51,8 +51,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
                 // tiebreaker.
                 string sOrderBy = " sg.SupplierGroupTree,sg.SupplierGroupName";
 
-                var oReturn = DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sColumns, sTables, sClause, "", sOrderBy, oQueryParams));
-                return oReturn;
+                return DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sColumns, sTables, sClause, "", sOrderBy, oQueryParams));
             }
             catch (Exception ex)
             {

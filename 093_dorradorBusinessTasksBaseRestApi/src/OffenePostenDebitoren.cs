@@ -53,8 +53,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
                    " INNER JOIN tdCustomers c ON oidm.CustomerID=c.CustomerID  " + StringFunctions.vbCrLf() +
                    " INNER JOIN tdAddresses a ON c.AddressID=a.AddressID  " + StringFunctions.vbCrLf();
                 string sOrderBy = " OpenItemID";
-                Recordset rs = DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sSql, sFrom, sClause, "", sOrderBy, oQueryParams));
-                return rs;
+                return DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sSql, sFrom, sClause, "", sOrderBy, oQueryParams));
             }
             catch (Exception ex)
             {

@@ -50,8 +50,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
                     " INNER JOIN tdSuppliers s ON oicm.SupplierID=s.SupplierID  " + StringFunctions.vbCrLf() +
                     " INNER JOIN tdAddresses a ON s.AddressID=a.AddressID  " + StringFunctions.vbCrLf();
                 string sOrderBy = " OpenItemID";
-                Recordset rs = DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sSql, sFrom, sClause, "", sOrderBy, oQueryParams));
-                return rs;
+                return DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sSql, sFrom, sClause, "", sOrderBy, oQueryParams));
             }
             catch (Exception ex)
             {

@@ -40,8 +40,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
                 // The inner join drops accounts whose AccountType has no entry in the type table.
                 string sFrom = " tdImpersonalAccounts ia  WITH (NOLOCK) INNER JOIN tdImpersonalAccountTypes iat  WITH (NOLOCK) ON ia.AccountType=iat.TypeID " + StringFunctions.vbCrLf();
                 string sOrderBy = " ia.AccountID ";
-                Recordset rs = DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sSql, sFrom, sClause, "", sOrderBy, oQueryParams));
-                return rs;
+                return DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sSql, sFrom, sClause, "", sOrderBy, oQueryParams));
             }
             catch (Exception ex)
             {

@@ -69,8 +69,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
             " LEFT JOIN tdSupportCustomerStates AS sCustState WITH (NOLOCK)  ON sc.CustomerState=sCustState.StateID ";
         // Paging is ordered by CaseID so the page boundaries stay stable.
         sSqlO = " sc.CaseID ";
-        Recordset rsR = DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sSqlL, sSqlF, sSqlClause, "", sSqlO, oQueryParams));
-        return rsR;
+        return DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sSqlL, sSqlF, sSqlClause, "", sSqlO, oQueryParams));
       }
       catch (Exception e)
       {

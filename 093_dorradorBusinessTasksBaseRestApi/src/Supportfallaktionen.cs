@@ -48,8 +48,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
         // The order by case and then action keeps the actions of a case together and the paging
         // stable.
         sSqlO = " scp.CaseID,scp.PosID ";
-        Recordset rsR = DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sSqlL, sSqlF, sSqlClause, "", sSqlO, oQueryParams));
-        return rsR;
+        return DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sSqlL, sSqlF, sSqlClause, "", sSqlO, oQueryParams));
       }
       catch (Exception e)
       {

@@ -60,8 +60,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
             " INNER JOIN tdSalesOrderMainPos somp WITH (NOLOCK) ON so.OrderID=somp.InitialOrderID " + StringFunctions.vbCrLf() +
             " INNER JOIN tdSalesOrderPos sop WITH (NOLOCK) ON (somp.InitialOrderID=sop.OrderID) AND (sop.MainPosID=somp.MainPositionID) ";
         sSqlO = "so.OrderID, sop.OrderPosID";
-        Recordset rsR = DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sSqlL, sSqlF, sSqlClause, "", sSqlO, oQueryParams));
-        return rsR;
+        return DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sSqlL, sSqlF, sSqlClause, "", sSqlO, oQueryParams));
       }
       catch (Exception e)
       {

@@ -18,15 +18,12 @@ namespace dorrador.BusinessTasks.Base.RestApi
         }
         public override string gsGetSummary()
         {
-            var vbFeld = "alle VerkaufAuftragschancen mit definierten Filtern/Datensatzberechtigungen";
-            return vbFeld;
+            return "alle VerkaufAuftragschancen mit definierten Filtern/Datensatzberechtigungen";
         }
 
         public override DataAccessMethods.wfEnumConnectionDataTypes goGetConfigDataType()
         {
-            DataAccessMethods.wfEnumConnectionDataTypes vbPrüfen = DataAccessMethods.wfEnumConnectionDataTypes.SalesOpportunities;
-            var vbFeld = vbPrüfen;
-            return vbFeld;
+            return DataAccessMethods.wfEnumConnectionDataTypes.SalesOpportunities;
         }
 
         protected override Recordset oGetRecordset(ClientInfo oClientInfo, DynamicObject oConnectionConfig, QueryParams oQueryParams)
@@ -121,8 +118,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
                 vbPrüfen = "1=2";
             }
 
-            var vbFeld = vbPrüfen;
-            return vbFeld;
+            return vbPrüfen;
         }
     }
 }

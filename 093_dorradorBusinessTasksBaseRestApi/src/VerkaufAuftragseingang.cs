@@ -18,15 +18,12 @@ namespace dorrador.BusinessTasks.Base.RestApi
         }
         public override string gsGetSummary()
         {
-            var vbFeld = "Verkauf-Auftragseingang mit definierten Filtern/Datensatzberechtigungen";
-            return vbFeld;
+            return "Verkauf-Auftragseingang mit definierten Filtern/Datensatzberechtigungen";
         }
 
         public override DataAccessMethods.wfEnumConnectionDataTypes goGetConfigDataType()
         {
-            DataAccessMethods.wfEnumConnectionDataTypes vbPrüfen = DataAccessMethods.wfEnumConnectionDataTypes.SalesInputJournal;
-            var vbFeld = vbPrüfen;
-            return vbFeld;
+            return DataAccessMethods.wfEnumConnectionDataTypes.SalesInputJournal;
         }
 
         protected override Recordset oGetRecordset(ClientInfo oClientInfo, DynamicObject oConnectionConfig, QueryParams oQueryParams)
@@ -85,8 +82,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
                 vbPrüfen = "1=2";
             }
 
-            var vbFeld = vbPrüfen;
-            return vbFeld;
+            return vbPrüfen;
         }
     }
 }

@@ -52,8 +52,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
                 // refer to product columns. Budget rows with no product are dropped.
                 string sTables = "tdBudgetSalesProducts " + " WITH (NOLOCK) INNER JOIN tdProducts " + " WITH (NOLOCK) ON tdBudgetSalesProducts.ProductID=tdProducts.ProductID ";
                 string sSort = "tdBudgetSalesProducts.SalesPeriod,tdBudgetSalesProducts.ProductID,tdBudgetSalesProducts.DivisionNr";
-                Recordset oQueryRS=DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sColumns, sTables, sWhere, "", sSort, oQueryParams));
-                return oQueryRS;
+                return DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sColumns, sTables, sWhere, "", sSort, oQueryParams));
             }
             catch (Exception ex)
             {

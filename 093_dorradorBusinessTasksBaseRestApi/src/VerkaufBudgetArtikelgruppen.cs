@@ -48,8 +48,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
                 string sColumns = " SalesPeriod as Periode,ProductGroup as FK_ArtikelgruppeKurz,DivisionNr as FK_BetriebsstaetteID, TurnoverBudget as BudgetUmsatz,QuantityBudget as BudgetMenge,RevenueBudget as BudgetRoherloes" + StringFunctions.vbCrLf();
                 string sTables = " tdBudgetSalesProductGroups " + " WITH (NOLOCK) ";
                 string sSort = "SalesPeriod,ProductGroup,DivisionNr";
-                Recordset oQueryRS=DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sColumns, sTables, sWhere, "", sSort, oQueryParams));
-                return oQueryRS;
+                return DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sColumns, sTables, sWhere, "", sSort, oQueryParams));
             }
             catch (Exception ex)
             {

@@ -48,8 +48,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
                 string sTables = " tdBudgetSalesDivisions " + " WITH (NOLOCK) ";
                 // Sorting by period and site gives a stable order for paging.
                 string sSort = "SalesPeriod,DivisionNr";
-                Recordset oQueryRS=DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sColumns, sTables, sWhere, "", sSort, oQueryParams));
-                return oQueryRS;
+                return DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sColumns, sTables, sWhere, "", sSort, oQueryParams));
                 
             }
             catch (Exception ex)

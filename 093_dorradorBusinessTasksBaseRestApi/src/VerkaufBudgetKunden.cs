@@ -50,8 +50,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
                 // can refer to customer columns. Budget rows with no customer are dropped.
                 string sTables = "tdBudgetSalesCustomers " + " WITH (NOLOCK) INNER JOIN tdCustomers  " + " WITH (NOLOCK) ON tdBudgetSalesCustomers.CustomerID=tdCustomers.CustomerID ";
                 string sSort = "tdBudgetSalesCustomers.SalesPeriod,tdBudgetSalesCustomers.CustomerID,tdBudgetSalesCustomers.DivisionNr";
-                Recordset oQueryRS=DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sColumns, sTables, sWhere, "", sSort, oQueryParams));
-                return oQueryRS;
+                return DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sColumns, sTables, sWhere, "", sSort, oQueryParams));
             }
             catch (Exception ex)
             {

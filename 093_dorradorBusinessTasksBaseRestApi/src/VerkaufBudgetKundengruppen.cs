@@ -45,8 +45,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
 				
 				// Paging and sorting are applied inside gsCreatePagedSQL, so the sort list must
 				// name real columns of the table.
-				Recordset oRstd = DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sSQL, sTable, sClause, "", sSort, oQueryParams));
-                return oRstd;
+				return DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sSQL, sTable, sClause, "", sSort, oQueryParams));
             }
             catch (Exception ex)
             {

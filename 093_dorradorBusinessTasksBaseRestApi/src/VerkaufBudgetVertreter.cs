@@ -45,8 +45,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
                 string sTable = "tdBudgetSalesRepresentatives  WITH (NOLOCK) INNER JOIN tdRepresentatives  WITH (NOLOCK)  ON tdBudgetSalesRepresentatives.RepresentativeID=tdRepresentatives.RepresentativeID ";
                 string sSort = "tdBudgetSalesRepresentatives.SalesPeriod,tdBudgetSalesRepresentatives.RepresentativeID,tdBudgetSalesRepresentatives.DivisionNr";
 
-				Recordset oRstd = DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sSQL, sTable, sClause, "", sSort, oQueryParams));
-                return oRstd;
+				return DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sSQL, sTable, sClause, "", sSort, oQueryParams));
             }
             catch (Exception ex)
             {

@@ -41,8 +41,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
                 string sSort = "SalesPeriod,RepresentativeGroup,DivisionNr";
 				
 				// The sort keys give the stable order that paging relies on.
-				Recordset oRstd = DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sSQL, sTable, sClause, "", sSort, oQueryParams));
-                return oRstd;
+				return DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sSQL, sTable, sClause, "", sSort, oQueryParams));
             }
             catch (Exception ex)
             {

@@ -86,8 +86,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
         // plain table; MainVariantID is added only when the subquery provides it.
         sSqlO = " OrderPosID,OrderPosCombID" + DataTypeFunctions.gsCStr(BasicFunctions.IIf(bPosVarianteExists, ",MainVariantID", ""));
 
-        Recordset rsR = DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sSqlL, sSqlF, sSqlClause, "", sSqlO, oQueryParams));
-        return rsR;
+        return DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sSqlL, sSqlF, sSqlClause, "", sSqlO, oQueryParams));
       }
       catch (Exception e)
       {

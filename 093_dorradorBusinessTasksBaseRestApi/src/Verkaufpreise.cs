@@ -35,8 +35,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
                 // never overlap or skip rows.
                 string sOrderBy = " pl.PriceListID, plp.ProductID, plp.VariantID, plp.Quantity";
 
-                Recordset oRecSet = DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sSelect, sFrom, sClause, "", sOrderBy, oQueryParams));
-                return oRecSet;
+                return DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sSelect, sFrom, sClause, "", sOrderBy, oQueryParams));
             }
             catch (Exception e)
             {

@@ -108,8 +108,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
         // Paging is ordered by OrderPosID; the paged SQL needs a stable order so that pages do not
         // overlap.
         sSqlO = "sop.OrderPosID";
-        Recordset rsR = DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sSqlL, sSqlF, sSqlClause, "", sSqlO, oQueryParams));
-        return rsR;
+        return DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sSqlL, sSqlF, sSqlClause, "", sSqlO, oQueryParams));
       }
       catch (Exception e)
       {

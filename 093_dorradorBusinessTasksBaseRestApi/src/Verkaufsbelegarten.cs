@@ -19,8 +19,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
 
         public override string gsGetSummary()
         {
-            var vbFeld = "Verkaufsbelegarten mit Infos zu Beleglogik";
-            return vbFeld;
+            return "Verkaufsbelegarten mit Infos zu Beleglogik";
         }
 
         /// <summary>
@@ -59,9 +58,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
 
         public override DataAccessMethods.wfEnumConnectionDataTypes goGetConfigDataType()
         {
-            DataAccessMethods.wfEnumConnectionDataTypes vbPrüfen = DataAccessMethods.wfEnumConnectionDataTypes.SalesOrder_Pos;
-            var vbFeld = vbPrüfen;
-            return vbFeld;
+            return DataAccessMethods.wfEnumConnectionDataTypes.SalesOrder_Pos;
         }
 
         protected override Recordset oGetRecordset(ClientInfo oClientInfo, DynamicObject oConnectionConfig, QueryParams oQueryParams)
@@ -115,8 +112,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
             {
             }
 
-            var vbFeld = vbPrüfen;
-            return vbFeld;
+            return vbPrüfen;
         }
     }
 }

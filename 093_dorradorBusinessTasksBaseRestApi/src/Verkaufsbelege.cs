@@ -21,8 +21,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
 
         public override string gsGetSummary()
         {
-            var vbFeld = "alle Verkaufsbelege mit definierten Filtern/Datensatzberechtigungen";
-            return vbFeld;
+            return "alle Verkaufsbelege mit definierten Filtern/Datensatzberechtigungen";
         }
 
         /// <summary>
@@ -57,9 +56,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
 
         public override DataAccessMethods.wfEnumConnectionDataTypes goGetConfigDataType()
         {
-            DataAccessMethods.wfEnumConnectionDataTypes vbPrüfen = DataAccessMethods.wfEnumConnectionDataTypes.SalesOrder_Pos;
-            var vbFeld = vbPrüfen;
-            return vbFeld;
+            return DataAccessMethods.wfEnumConnectionDataTypes.SalesOrder_Pos;
         }
 
         protected override Recordset oGetRecordset(ClientInfo oClientInfo, DynamicObject oConnectionConfig, QueryParams oQueryParams)
@@ -216,8 +213,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
             }
 
 
-            var vbFeld = vbPrüfen;
-            return vbFeld;
+            return vbPrüfen;
         }
     }
 }

@@ -48,8 +48,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
                                 + " LEFT JOIN tdCommissionGroups cg WITH (NOLOCK) on r.CommissionGroup=cg.CommissionGroupName ";
                 string sOrderBy = " RepresentativeID";
 
-                Recordset oRecSet = DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sSelect, sFrom, sClause, "", sOrderBy, oQueryParams));
-                return oRecSet;
+                return DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sSelect, sFrom, sClause, "", sOrderBy, oQueryParams));
             }
             catch (Exception e)
             {

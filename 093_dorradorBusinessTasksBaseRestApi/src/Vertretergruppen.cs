@@ -40,8 +40,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
                 // so paging stays stable.
                 string sOrderBy = " rg.RepresentativeGroupTree,rg.RepresentativeGroupName";
 
-                Recordset oRecSet = DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sSelect, sFrom, sClause, "", sOrderBy, oQueryParams));
-                return oRecSet;
+                return DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sSelect, sFrom, sClause, "", sOrderBy, oQueryParams));
             }
             catch (Exception e)
             {

@@ -30,8 +30,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
                 // fixed order between pages.
                 string sOrderBy = " ProductID";
 
-                Recordset oRecSet = DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sSelect, sFrom, sClause, "", sOrderBy, oQueryParams));
-                return oRecSet;
+                return DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sSelect, sFrom, sClause, "", sOrderBy, oQueryParams));
             }
             catch (Exception e)
             {

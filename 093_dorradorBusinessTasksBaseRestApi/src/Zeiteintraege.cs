@@ -59,8 +59,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
                              + "LEFT JOIN tdSupportCases sc WITH (NOLOCK)  ON ht.RecordID=sc.CaseID AND ht.EntityID=7600 ";
                 string sOrderBy = " ht.EntryID";
 
-                Recordset oRecSet = DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sSelect, sFrom, sClause, "", sOrderBy, oQueryParams));
-                return oRecSet;
+                return DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sSelect, sFrom, sClause, "", sOrderBy, oQueryParams));
             }
             catch (Exception e)
             {

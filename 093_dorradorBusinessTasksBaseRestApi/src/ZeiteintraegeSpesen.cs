@@ -37,8 +37,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
                 // Ordering uses the add-on's own EntryID, which keeps paging stable.
                 string sOrderBy = " dtao.EntryID";
 
-                Recordset oRecSet = DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sSelect, sFrom, sClause, "", sOrderBy, oQueryParams));
-                return oRecSet;
+                return DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sSelect, sFrom, sClause, "", sOrderBy, oQueryParams));
             }
             catch (Exception e)
             {

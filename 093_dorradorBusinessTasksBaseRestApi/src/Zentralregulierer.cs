@@ -30,8 +30,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
                 string sFrom = " tdCentralTransactors WITH (NOLOCK)  ";
                 string sOrderBy = " TransactorID";
 
-                Recordset oRecSet = DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sSelect, sFrom, sClause, "", sOrderBy, oQueryParams));
-                return oRecSet;
+                return DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(sSelect, sFrom, sClause, "", sOrderBy, oQueryParams));
             }
             catch (Exception e)
             {
