@@ -15,8 +15,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 	{
 		string IRptInterface.gsGetRptCaption(ClientInfo oClientInfo, string sParams)
 		{
-			string sReportCaption = Dictionary.gsTranslate(oClientInfo,@"Anschriftenliste");
-			return sReportCaption;
+			return Dictionary.gsTranslate(oClientInfo,@"Anschriftenliste");
 		}
 
 		string IRptInterface.gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)

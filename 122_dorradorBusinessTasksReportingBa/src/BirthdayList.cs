@@ -15,8 +15,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 	{
 		string IRptInterface.gsGetRptCaption(ClientInfo oClientInfo, string sParams)
 		{
-			string sReportCaption = Dictionary.gsTranslate(oClientInfo,@"Geburtstagsliste");
-			return sReportCaption;
+			return Dictionary.gsTranslate(oClientInfo,@"Geburtstagsliste");
 		}
 
 		string IRptInterface.gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
@@ -92,8 +91,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 			sDateToCompare = @"DATEADD(yy,datediff(month,tdContacts.BirthDate," + str + ")/12,tdContacts.BirthDate)";
 			osQry.bAppend(@" ORDER BY  " + sDateToCompare + ", LastName, FirstName");
 
-			Recordset rsData = DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, lPageSize, osQry.sString);
-			return rsData;
+			return DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, lPageSize, osQry.sString);
 		}
 
 		private void mCreateSELECT(ClientInfo oClientInfo, FastString osQry, string sParams)

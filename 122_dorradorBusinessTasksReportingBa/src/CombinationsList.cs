@@ -12,8 +12,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 
 		string wfIRptInterface.IRptInterface.gsGetRptCaption(ClientInfo oClientInfo, string sParams)
 		{
-			string functionReturnValue = Dictionary.gsTranslate(oClientInfo, "Handelsset-Liste");
-			return functionReturnValue;
+			return Dictionary.gsTranslate(oClientInfo, "Handelsset-Liste");
 		}
 
 		string dorrador.BusinessTasks.Reporting.wfIRptInterface.IRptInterface.gsGetRptInfoString(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams, dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)

@@ -14,8 +14,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 
         string IRptInterface.gsGetRptCaption(ClientInfo oClientInfo, string sParams)
         {
-            string sResult = Dictionary.gsTranslate(oClientInfo, "Herstellerliste");
-            return sResult;
+            return Dictionary.gsTranslate(oClientInfo, "Herstellerliste");
         }
 
         string IRptInterface.gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfEnumRptInfoStrings nInfoString)

@@ -134,8 +134,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
                 sSQL += sClause;
 
             // Records holen
-            Recordset oRst = DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, lPageSize, sSQL);
-            return oRst;
+            return DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, lPageSize, sSQL);
         }
 
         clsRptFooter IRptInterface.goGetRptFooter(ClientInfo oClientInfo, string sParams, ref string sRepeatParam)

@@ -406,8 +406,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
             }
             else
             {
-                decimal cGetDecValue = (cBase / 100) * (100 - cPercentage);
-                return cGetDecValue;
+                return (cBase / 100) * (100 - cPercentage);
             }
 
         }

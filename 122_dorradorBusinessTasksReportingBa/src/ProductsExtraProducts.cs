@@ -18,8 +18,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
             if (lItemCount > 0)
             {
                 int lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
-                int lPageCount = (lItemCount - 1) / lPageSize + 1;
-                return lPageCount;
+                return (lItemCount - 1) / lPageSize + 1;
             }
             else
                 return 0;

@@ -402,8 +402,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
                 return Convert.ToDecimal(0);
             else
             {
-                var cResult = cBase / 100 * (100 - cPercentage);
-                return cResult;
+                return cBase / 100 * (100 - cPercentage);
             }
         }
     }

@@ -21,8 +21,7 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting
 	{
 		public string gsGetRptCaption(ClientInfo oClientInfo, string sParams)
 		{
-			string gsGetRptCaption = Dictionary.gsTranslate(oClientInfo, "Rechnungseingangsbelege nach Kostenstelle");
-			return gsGetRptCaption;
+			return Dictionary.gsTranslate(oClientInfo, "Rechnungseingangsbelege nach Kostenstelle");
 		}
 
 		public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfEnumRptInfoStrings nInfoString)
@@ -30,8 +29,7 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting
 			// Only the group summary asks for text; the group value is the cost center ID returned
 			// as rptGroupValue by the body query.
 			if (nInfoString == wfEnumRptInfoStrings.wfRptInfoGroupTitle) {
-				string gsGetRptInfoString = Entities.gsGetEntityDesc(oClientInfo, "CostCenter", XmlFunctions.gsGetXMLText(sParams, "RptGroupValue"));
-				return gsGetRptInfoString;
+				return Entities.gsGetEntityDesc(oClientInfo, "CostCenter", XmlFunctions.gsGetXMLText(sParams, "RptGroupValue"));
 			} else {
 				return "";
 			}

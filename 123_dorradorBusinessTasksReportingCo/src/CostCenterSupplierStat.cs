@@ -20,8 +20,7 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting
 	{
 		public string gsGetRptCaption(ClientInfo oClientInfo, string sParams)
 		{
-			string gsGetRptCaption = Dictionary.gsTranslate(oClientInfo, "Lieferantenumsätze nach Kostenstelle");
-			return gsGetRptCaption;
+			return Dictionary.gsTranslate(oClientInfo, "Lieferantenumsätze nach Kostenstelle");
 		}
 
 		public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfEnumRptInfoStrings nInfoString)
@@ -29,8 +28,7 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting
 			if (nInfoString == wfEnumRptInfoStrings.wfRptInfoGroupTitle) {
 				// The group value is the effective cost center ID from rptGroupValue in the body
 				// query.
-				string gsGetRptInfoString = Entities.gsGetEntityDesc(oClientInfo, "CostCenter", XmlFunctions.gsGetXMLText(sParams, "RptGroupValue"));
-				return gsGetRptInfoString;
+				return Entities.gsGetEntityDesc(oClientInfo, "CostCenter", XmlFunctions.gsGetXMLText(sParams, "RptGroupValue"));
 			} else {
 				return "";
 			}
@@ -148,8 +146,7 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting
 		{
 			// The LEFT joins let a position without a cost center fall back to the document's cost
 			// center through ISNULL.
-			string msGetTables = "tdPurchaseOrders po " + " INNER JOIN tdPurchaseOrderPos pop ON pop.OrderID=po.OrderID " + " INNER JOIN tdPurchaseOrderTypes pot ON po.OrderType = pot.OrderType" + " INNER JOIN tdSuppliers s ON po.SupplierID=s.SupplierID " + " LEFT JOIN tdCostCenter cc1 ON pop.CostCenter=cc1.CostCenterID " + " LEFT JOIN tdCostCenter cc2 ON po.CostCenter=cc2.CostCenterID " + " INNER JOIN tdAddresses a ON s.AddressID=a.AddressID ";
-			return msGetTables;
+			return "tdPurchaseOrders po " + " INNER JOIN tdPurchaseOrderPos pop ON pop.OrderID=po.OrderID " + " INNER JOIN tdPurchaseOrderTypes pot ON po.OrderType = pot.OrderType" + " INNER JOIN tdSuppliers s ON po.SupplierID=s.SupplierID " + " LEFT JOIN tdCostCenter cc1 ON pop.CostCenter=cc1.CostCenterID " + " LEFT JOIN tdCostCenter cc2 ON po.CostCenter=cc2.CostCenterID " + " INNER JOIN tdAddresses a ON s.AddressID=a.AddressID ";
 		}
 
 		private string msGetClause(ClientInfo oClientInfo, string vParams)

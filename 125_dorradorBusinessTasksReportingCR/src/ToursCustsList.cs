@@ -11,8 +11,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 
 		string IRptInterface.gsGetRptCaption(Sys.Data.ClientInfo oClientInfo, string sParams)
 		{
-			var sRet = Sys.Main.Dictionary.gsTranslate(oClientInfo, "Touren-/Kundenliste");
-			return sRet;
+			return Sys.Main.Dictionary.gsTranslate(oClientInfo, "Touren-/Kundenliste");
 		}
 
 		string IRptInterface.gsGetRptInfoString(Sys.Data.ClientInfo oClientInfo, string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString)
@@ -66,8 +65,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 			var sClause = msGetClause(oClientInfo, sParams);
 			if (sClause != "") sSQL += " WHERE " + msGetClause(oClientInfo, sParams);
 			sSQL += " ORDER BY tdTours.TourDesc" + (sOrder != "" ? ", " + sOrder : "");
-			var oRs = Sys.Data.DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, Convert.ToInt32(sPageSize), sSQL);
-			return oRs;
+			return Sys.Data.DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, Convert.ToInt32(sPageSize), sSQL);
 		}
 
 		wfIRptInterface.clsRptFooter IRptInterface.goGetRptFooter(Sys.Data.ClientInfo oClientInfo, string sParams, ref string sRepeatParam)

@@ -64,8 +64,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 			string sWhere = msGetClause(oClientInfo, sParams);
 			string sOrder = msGetOrder(XmlFunctions.gsGetXMLText(sParams, "cboOrder"));
 			
-			Recordset rs = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, Convert.ToInt32(sPageCount), sFields, sTable, sWhere, "", sOrder);
-			return rs;
+			return DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, Convert.ToInt32(sPageCount), sFields, sTable, sWhere, "", sOrder);
 		}
 
 		clsRptFooter IRptInterface.goGetRptFooter(ClientInfo oClientInfo, string sParams, ref string sRepeatParam)

@@ -24,8 +24,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSupportLists
 
     string IRptInterface.gsGetRptInfoString(Sys.Data.ClientInfo oClientInfo, string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString)
     {
-      string sReturn = "";
-      return sReturn;
+      return "";
     }
 
     /// <summary>

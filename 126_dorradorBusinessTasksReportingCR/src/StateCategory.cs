@@ -39,8 +39,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSupportLists
 
     string IRptInterface.gsGetRptInfoString(Sys.Data.ClientInfo oClientInfo, string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString)
     {
-      string sReturn = "";
-      return sReturn;
+      return "";
     }
 
     /// <summary>
@@ -197,8 +196,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSupportLists
       sReport = XmlFunctions.gsGetXMLText(sParams, "REPORT", "");
       // The category number is read from the last character of the REPORT parameter. For example,
       // a report name ending in "3" selects Category3.
-      int lCategory = DataTypeFunctions.glCInt(StringFunctions.Right(sReport, 1));
-      return lCategory;
+      return DataTypeFunctions.glCInt(StringFunctions.Right(sReport, 1));
     }
   }
 }

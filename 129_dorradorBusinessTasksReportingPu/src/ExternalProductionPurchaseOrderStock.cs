@@ -46,8 +46,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             {
                 string sSQL = "SELECT SessionDesc FROM tdExternalProductionOrderSessions inner join tdStockSessions on tdExternalProductionOrderSessions.StockSessionID = tdStockSessions.SessionID WHERE StockSessionID=" + DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sParams, "RptGroupValue"));
                 Recordset oRs = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL);
-                string retVal = "$EntityStockSessions$" + oRs.get_Fields("SessionDesc").sValue;
-                return retVal;
+                return "$EntityStockSessions$" + oRs.get_Fields("SessionDesc").sValue;
             }
             return "";
         }

@@ -17,8 +17,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
 
         public string gsGetRptCaption(ClientInfo oClientInfo, string sParams)
         {
-            string functionReturnValue = Dictionary.gsTranslate(oClientInfo, "Offene Bestellungen");
-            return functionReturnValue;
+            return Dictionary.gsTranslate(oClientInfo, "Offene Bestellungen");
         }
 
         public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams,

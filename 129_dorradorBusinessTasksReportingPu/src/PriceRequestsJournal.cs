@@ -145,8 +145,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
                 // exists only then.
                 str = str + "txtProductNumberFromExt:POP.ProductNumber>='$1';txtProductNumberToExt:POP.ProductNumber<='$1';";
             }
-            string clauseFields = XmlFunctions.gsBuildClauseFromXML(str, sParams);
-            return clauseFields;
+            return XmlFunctions.gsBuildClauseFromXML(str, sParams);
         }
     }
 }

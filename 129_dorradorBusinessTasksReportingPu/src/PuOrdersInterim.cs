@@ -14,8 +14,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
     {
         public string gsGetRptCaption(ClientInfo oClientInfo, string sParams)
         {
-            string sCaption = Dictionary.gsTranslate(oClientInfo, "Einkaufsbelege in Bearbeitung");
-            return sCaption;
+            return Dictionary.gsTranslate(oClientInfo, "Einkaufsbelege in Bearbeitung");
         }
 
         public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)

@@ -126,8 +126,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
 
         public string gsGetRptCaption(ClientInfo oClientInfo, string sParams)
         {
-            string sCaption = Dictionary.gsTranslate(oClientInfo, "Manuell erledigte Belege");
-            return sCaption;
+            return Dictionary.gsTranslate(oClientInfo, "Manuell erledigte Belege");
         }
 
         public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)

@@ -75,8 +75,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
                          + " GROUP BY tdStatPurchaseDetail.SupplierGroup"
                          + " ORDER BY " + msGetOrder(sParams);
          
-            var oRecords = DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, lPageSize, sql);
-            return oRecords;
+            return DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, lPageSize, sql);
         }
 
         /// <summary>

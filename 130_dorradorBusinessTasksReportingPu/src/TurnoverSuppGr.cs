@@ -42,8 +42,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat {
       }
 
       public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString) {
-         string sClause = "";
-         return sClause;
+         return "";
       }
 
       public wfIRptInterface.clsRptHeader goGetRptHeader(ClientInfo oClientInfo, string sParams) {

@@ -139,8 +139,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 		// ###################################################################
 		public clsRptFooter goGetRptGroupFooter(ClientInfo oClientInfo, string sParams, object vntGroupValue)
 		{
-			clsRptFooter goGetRptGroupFooterRet = default;
-			return goGetRptGroupFooterRet;
+			return default;
 		}
 
 		// ##################################################################################

@@ -36,8 +36,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
         }
         public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
         {
-            string sRetVal = "";
-            return sRetVal;
+            return "";
         }
         public clsRptHeader goGetRptHeader(ClientInfo oClientInfo, string sParams)
         {

@@ -54,8 +54,7 @@ namespace dorrador.BusinessTasks.Reporting.Reminders
                 rs=DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL);
                 // The first row is read without an EOF check, so a batch ID with no row depends on
                 // how the recordset reacts to reading an empty result.
-                String ret = rs.get_Fields("BatchDesc").sValue;
-                return ret;
+                return rs.get_Fields("BatchDesc").sValue;
             }
             else
                 return "";

@@ -15,8 +15,7 @@ namespace dorrador.BusinessTasks.Reporting.Reminders
     {
         public string gsGetRptCaption(Sys.Data.ClientInfo oClientInfo, string sParams)
         {
-            string sCaption = Dictionary.gsTranslate(oClientInfo, "Mahnvorschlag");
-            return sCaption;
+            return Dictionary.gsTranslate(oClientInfo, "Mahnvorschlag");
         }
 
         public string gsGetRptInfoString(Sys.Data.ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)

@@ -19,8 +19,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
     string IRptInterface.gsGetRptCaption(ClientInfo oClientInfo, string sParams)
 		{
 			// Provisionsgruppenliste
-			string functionReturnValue = Dictionary.gsTranslate(oClientInfo, "Provisionsgruppenliste");
-			return functionReturnValue;
+			return Dictionary.gsTranslate(oClientInfo, "Provisionsgruppenliste");
 		}
 
     string IRptInterface.gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfInterface.wfEnumRptInfoStrings nInfoString)
@@ -76,8 +75,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
         sOrderBy = "tdCommissionGroups.CommissionGroupName";
       sSql += " ORDER BY " + sOrderBy;
 
-      Recordset rs = DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, Convert.ToInt32(sPageSize), sSql);
-      return rs;
+      return DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, Convert.ToInt32(sPageSize), sSql);
 		}
 		
     clsRptFooter IRptInterface.goGetRptFooter(ClientInfo oClientInfo, string sParams, ref string sRepeatParam)

@@ -18,8 +18,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
     string IRptInterface.gsGetRptCaption(ClientInfo oClientInfo, string sParams)
     {
       // Provisionsgruppensatzliste
-      string functionReturnValue = Dictionary.gsTranslate(oClientInfo, "Provisionsgruppensatzliste");
-      return functionReturnValue;
+      return Dictionary.gsTranslate(oClientInfo, "Provisionsgruppensatzliste");
     }
 
     string IRptInterface.gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfInterface.wfEnumRptInfoStrings nInfoString)
@@ -130,8 +129,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
 
 			sSql += " ORDER BY " + sOrderBy.TrimEnd(' ', ',');
 
-      Recordset rs = DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, Convert.ToInt32(sPageSize), sSql);
-      return rs;
+      return DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, Convert.ToInt32(sPageSize), sSql);
 		}
 		
     clsRptFooter IRptInterface.goGetRptFooter(ClientInfo oClientInfo, string sParams, ref string sRepeatParam)

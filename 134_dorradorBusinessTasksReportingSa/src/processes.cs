@@ -251,8 +251,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
         public clsRptFooter goGetRptFooter(ClientInfo oClientInfo, string sParams, ref string sRepeatParam)
         {
             // Gesamt-Summenfussleiste
-            clsRptFooter oFooter = null;
-            return oFooter;
+            return null;
         }
 
         public int glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)

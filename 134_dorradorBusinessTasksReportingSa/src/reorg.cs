@@ -19,8 +19,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesContracts
 
         public string gsGetRptCaption(ClientInfo oClientInfo, string sParams)
         {
-            string sRet = Dictionary.gsTranslate(oClientInfo, "Aktualisierungsprotokoll");
-            return sRet;
+            return Dictionary.gsTranslate(oClientInfo, "Aktualisierungsprotokoll");
         }
 
         public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)

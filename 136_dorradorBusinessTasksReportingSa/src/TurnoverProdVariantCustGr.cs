@@ -61,8 +61,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
                 + sCurrencyMultiplier + ") As SumRevenue"
                 + " FROM vwStatSalesVariants v1 LEFT JOIN tdCustomerGroups cg ON cg.CustomerGroupName=v1.CustomerGroup WHERE " + msGetClause(oClientInfo, sParams)
                 + " GROUP BY v1.CustomerGroup,cg.CustomerGroupDesc ORDER BY " + sOrder;
-            dorrador.Sys.Data.Recordset rs = dorrador.Sys.Data.DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, lPageSize, sSQL2);
-            return rs;
+            return dorrador.Sys.Data.DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, lPageSize, sSQL2);
         }
 
         public wfIRptInterface.clsRptFooter goGetRptFooter(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams, ref string sRepeatParam)

@@ -227,8 +227,7 @@ namespace dorrador.BusinessTasks.Reporting.StockInventory
 
         public string gsGetRptInfoString(clients oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
         {
-            string functionReturnValue = null;
-            return functionReturnValue;
+            return null;
         }
 
     }

@@ -314,8 +314,7 @@ namespace dorrador.BusinessTasks.Reporting.StockInventory
         // ===========================================================================================
         private bool mbManufacturerNumber(wfData.ClientInfo oClientInfo)
         {
-            bool oGetGeneralProperty = dorrador.Sys.Main.GeneralProperties.gbGetGeneralProperty(oClientInfo, "ReportsWithManufacturerNumber", false);
-            return oGetGeneralProperty;
+            return dorrador.Sys.Main.GeneralProperties.gbGetGeneralProperty(oClientInfo, "ReportsWithManufacturerNumber", false);
         }
         // ===========================================================================================
     }

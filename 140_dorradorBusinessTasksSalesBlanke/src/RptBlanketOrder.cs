@@ -84,8 +84,7 @@ namespace dorrador.BusinessTasks.Sales.BlanketOrders
             // framework product group.
             sGroupBy = " rptGroupValue, ISNULL(sop2.DeliveryDate,ISNULL(sop1.DeliveryDate,bopp.DeliveryDate))";
 
-            Recordset rs = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sFields, sTables, sClause, "", sGroupBy);
-            return rs;
+            return DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sFields, sTables, sClause, "", sGroupBy);
         }
         public clsRptFooter goGetRptFooter(ClientInfo oClientInfo, string sParams, ref string sRepeatParam)
         {
