@@ -200,8 +200,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.ShopAdd
             }
 
 
-            int lVariantID = StockVariant.glGetVariantID(oPortalInfo.oClientInfo, lProductID, sVarProps);
-            return lVariantID;
+            return StockVariant.glGetVariantID(oPortalInfo.oClientInfo, lProductID, sVarProps);
         }
         #endregion
 
@@ -238,8 +237,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.ShopAdd
             if (lVariantID <= 0) return string.Empty;
 
             // The price is formatted to 2 decimal places.
-            string Price = DataTypeFunctions.gsFormatNumber(ProductFunctions.gcGetProductPrice(oPortalInfo, lProductID, lVariantID), 2);
-            return Price;
+            return DataTypeFunctions.gsFormatNumber(ProductFunctions.gcGetProductPrice(oPortalInfo, lProductID, lVariantID), 2);
         }
         #endregion
 

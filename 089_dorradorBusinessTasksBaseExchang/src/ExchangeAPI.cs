@@ -79,8 +79,7 @@ namespace dorrador.BusinessTasks.Base.ExchangeConnector
                 ITraceListener oTraceListener = null;
                 if (GeneralProperties.gbGetGeneralProperty(oClientInfo, "LogExchangeAPI", false))
                     oTraceListener = new TextFileTraceListener();
-                ExchangeService UserService = Service.oConnectToService(oUserData, oTraceListener);
-                return UserService;
+                return Service.oConnectToService(oUserData, oTraceListener);
             }
             catch (Exception oException)
             {

@@ -1259,8 +1259,7 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
         
         public static string sGetBaseUnitFromComponentType(ClientInfo oClientInfo, ComponentPos oCompPos)
         {
-            string sRes = "";
-            return sRes;
+            return "";
         }
 
         /// <summary>

@@ -42,8 +42,7 @@ namespace dorrador.BusinessTasks.CRM.Sales
 			// The title is "<letter description> - <address matchcode>", cut to 100 characters.
 			string text3 = DataMethods.gsGetDBValue(oClientInfo, "LetterDesc", "tdStandardLetters", "LetterID=" + lDefaultDocID, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) + " - " + DataMethods.gsGetDBValue(oClientInfo, "Matchcode", "tdAddresses", "AddressID=" + lAddressID, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			text3 = dorrador.Sys.Data.Extensions.gsLeft(text3, 100);
-			int result = wordDocument.lSaveToDocument(0, true, text3);
-			return result;
+			return wordDocument.lSaveToDocument(0, true, text3);
 		}
 	}
 }

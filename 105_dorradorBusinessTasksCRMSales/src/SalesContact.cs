@@ -318,8 +318,7 @@ namespace dorrador.BusinessTasks.CRM.Sales
                 oReminder.oMember.set_Prop("PercentComplete", 0);
                 oReminder.oMember.set_Prop("TaskState", 0);
 
-                int lTaskID = oReminder.glSave(oClientInfo, false, false);
-                return lTaskID;
+                return oReminder.glSave(oClientInfo, false, false);
             }
             return 0;
         }

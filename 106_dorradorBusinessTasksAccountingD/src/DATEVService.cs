@@ -552,8 +552,7 @@ namespace dorrador.BusinessTasks.Accounting.DatevOnline
             try
             {
                 HttpWebRequest oRequest = (HttpWebRequest)System.Net.WebRequest.Create(_sApiServer + "certs");
-                string sResult = msGetResponse(ref lStatusCode, ref sMessage, oRequest);
-                return sResult;
+                return msGetResponse(ref lStatusCode, ref sMessage, oRequest);
             }
             catch (Exception ex)
             {
@@ -1265,8 +1264,7 @@ namespace dorrador.BusinessTasks.Accounting.DatevOnline
 
         private string msGetErrorMessage(Exception ex)
         {
-            string sMessage = "Der Aufruf der Schnittstelle war fehlerhaft. Fehler: " + ex.Message + ". Bitte versuchen Sie es später erneut.";
-            return sMessage;
+            return "Der Aufruf der Schnittstelle war fehlerhaft. Fehler: " + ex.Message + ". Bitte versuchen Sie es später erneut.";
         }
 
         private void mAddErrorMessage(Exception ex)

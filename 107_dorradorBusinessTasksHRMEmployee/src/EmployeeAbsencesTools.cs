@@ -146,8 +146,7 @@ namespace dorrador.BusinessTasks.HRMEmployeeAbsences
             // The command "EmployeeLeaveRequests;<id>" ties the task to the request it belongs to.
             oTask.oMember.set_Prop("TaskCommand", "EmployeeLeaveRequests;" + lEmployeeLeaveRequestsID.ToString());
              oTask.oMember.set_Prop("CreatorName", oClientInfo.oClientProperties.sCurrentUser);            
-            int lTaskToDoID = oTask.glSave(oClientInfo, false);
-            return lTaskToDoID;
+            return oTask.glSave(oClientInfo, false);
         }
 
         /// <summary>

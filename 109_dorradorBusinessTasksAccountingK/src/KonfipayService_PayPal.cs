@@ -78,8 +78,7 @@ namespace dorrador.BusinessTasks.Accounting.Konfipay {
                 lStatusCode = (int)oResponse.StatusCode;
 
                 using (StreamReader reader = new StreamReader(oResponse.GetResponseStream())) {
-                    JObject oJson = JObject.Parse(reader.ReadToEnd());
-                    return oJson;
+                    return JObject.Parse(reader.ReadToEnd());
                 }
             }
         }

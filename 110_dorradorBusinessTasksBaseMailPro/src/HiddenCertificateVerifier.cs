@@ -18,8 +18,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Imap
         {
             // Delegates entirely to the library's default verifier, so acceptance follows its
             // checks and this class adds no rules of its own.
-            var r = CertificateVerifier.Default.Verify(socket, commonName, certificateChain);
-            return r;
+            return CertificateVerifier.Default.Verify(socket, commonName, certificateChain);
         }
     }
 }

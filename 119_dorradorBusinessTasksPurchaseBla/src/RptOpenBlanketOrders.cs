@@ -178,8 +178,7 @@ namespace dorrador.BusinessTasks.Purchase.BlanketOrders
             {
                 int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
                 //Umrechnung in Anzahl Seiten
-                int lPages = (lRecCount - 1) / lPageSize + 1;
-                return lPages;
+                return (lRecCount - 1) / lPageSize + 1;
             }
             else
                 return 0;

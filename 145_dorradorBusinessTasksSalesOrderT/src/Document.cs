@@ -2524,8 +2524,7 @@ namespace dorrador.BusinessTasks.Sales.OrderTools.ZUGFeRD1
 				}
 			}
 
-			ZUGFeRDHelper.PaymentConditions oPaymentConditions = new ZUGFeRDHelper.PaymentConditions(oClientInfo, this.InvoiceDate, this.CrossIndustryDocumentType.SpecifiedSupplyChainTradeTransaction.ApplicableSupplyChainTradeSettlement.SpecifiedTradePaymentTerms, lDefaultPaymentCondition, sZugferdPaymentMeansCodeType);
-			return oPaymentConditions;
+			return new ZUGFeRDHelper.PaymentConditions(oClientInfo, this.InvoiceDate, this.CrossIndustryDocumentType.SpecifiedSupplyChainTradeTransaction.ApplicableSupplyChainTradeSettlement.SpecifiedTradePaymentTerms, lDefaultPaymentCondition, sZugferdPaymentMeansCodeType);
 		}
 		/// <summary>
 		/// Add a custom header note to the document

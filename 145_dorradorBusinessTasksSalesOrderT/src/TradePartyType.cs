@@ -138,8 +138,7 @@ namespace dorrador.BusinessTasks.Sales.OrderTools.ZUGFeRD1
                     oXmlSerializer.Serialize(oXmlTextWriter, this, oXmlSerializerNamespaces);
                     // The bytes are decoded as UTF-8 to match the writer's encoding; the writer
                     // emits a byte order mark, so the string can start with that character.
-                    string xmlizedString = System.Text.Encoding.UTF8.GetString(((MemoryStream)oXmlTextWriter.BaseStream).ToArray());
-                    return xmlizedString;
+                    return System.Text.Encoding.UTF8.GetString(((MemoryStream)oXmlTextWriter.BaseStream).ToArray());
                 }
             }
         }

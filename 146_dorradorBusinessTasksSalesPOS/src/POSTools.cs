@@ -419,8 +419,7 @@ namespace dorrador.BusinessTasks.Sales.POS
         public static int glGetEmployeeID(ClientInfo oClientInfo)
         {
             // Stored per client, so each user keeps their own selected employee.
-            int lEmployeeID = Sys.Data.ClientValues.glGetClientValue(oClientInfo, "POS_EmployeeID");
-            return lEmployeeID;
+            return Sys.Data.ClientValues.glGetClientValue(oClientInfo, "POS_EmployeeID");
         }
 
 

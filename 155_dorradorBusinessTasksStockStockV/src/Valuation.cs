@@ -1608,8 +1608,7 @@ namespace dorrador.BusinessTasks.Stock.StockValuation
                 sWhere = sWhere + " AND DivisionNr=" + lDivisionNr;
             else
                 sWhere += " AND DivisionNr=0";
-            decimal cValue = DataMethods.gcGetDBValue(oClientInfo, "ValuationPrice", "tdProductStockInfo", sWhere, 0.0m, PublicEnums.wfEnumDataSources.wfDataSourceData);
-            return cValue;
+            return DataMethods.gcGetDBValue(oClientInfo, "ValuationPrice", "tdProductStockInfo", sWhere, 0.0m, PublicEnums.wfEnumDataSources.wfDataSourceData);
         }
 
         /// <summary>

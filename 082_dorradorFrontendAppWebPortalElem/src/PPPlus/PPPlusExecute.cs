@@ -1006,8 +1006,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.PPPlus
             int lMailAddressID = 0;
             int lMailID = 0;
 
-            bool bSuccess = MailTools.gbSaveMail(oClientInfo, ref lMailAddressID, ref lMailID, sMailFrom, strTO, strCC, strBCC, sMailSubject, sbOut.sString, 0, true, "", "", "", "", sDocumentID);
-            return bSuccess;
+            return MailTools.gbSaveMail(oClientInfo, ref lMailAddressID, ref lMailID, sMailFrom, strTO, strCC, strBCC, sMailSubject, sbOut.sString, 0, true, "", "", "", "", sDocumentID);
         }
     }
 }

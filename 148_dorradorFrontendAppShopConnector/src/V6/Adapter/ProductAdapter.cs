@@ -1470,8 +1470,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6.Adapter
             if (bOutOfStock)
             {
                 // The stock is updated by product number, not by the shop ID read above.
-                bool result = resource.UpdateStock(oClientInfo, lShopID, productNumber, lAvailableStock);
-                return result;
+                return resource.UpdateStock(oClientInfo, lShopID, productNumber, lAvailableStock);
             }
             return true;
         }

@@ -2047,8 +2047,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
             // and the method returns true.
             if (!bDimensionWithoutStock)
             {
-                bool bResult = resource.UpdateStock(oClientInfo, lShopID, sShopProductID, iStock);
-                return bResult;
+                return resource.UpdateStock(oClientInfo, lShopID, sShopProductID, iStock);
             }
             return true;
         }
