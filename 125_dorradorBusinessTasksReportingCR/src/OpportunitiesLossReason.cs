@@ -78,13 +78,13 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 
         private void mGetUserInput(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams)
         {
-            string gsGetXmlText1 = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtDateFrom");
-            if (dorrador.Sys.Tools.DataTypeFunctions.gbDate((object)gsGetXmlText1))
-                this.mdtDateFrom = dorrador.Sys.Tools.DataTypeFunctions.gdtCDate((object)gsGetXmlText1);
-            string gsGetXmlText2 = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtDateTo");
-            if (!dorrador.Sys.Tools.DataTypeFunctions.gbDate((object)gsGetXmlText2))
+            string sDateFrom = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtDateFrom");
+            if (dorrador.Sys.Tools.DataTypeFunctions.gbDate((object)sDateFrom))
+                this.mdtDateFrom = dorrador.Sys.Tools.DataTypeFunctions.gdtCDate((object)sDateFrom);
+            string sDateTo = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtDateTo");
+            if (!dorrador.Sys.Tools.DataTypeFunctions.gbDate((object)sDateTo))
                 return;
-            this.mdtDateTo = dorrador.Sys.Tools.DataTypeFunctions.gdtCDate((object)gsGetXmlText2);
+            this.mdtDateTo = dorrador.Sys.Tools.DataTypeFunctions.gdtCDate((object)sDateTo);
         }
 
         private string msGetClause(dorrador.Sys.Data.ClientInfo oClientInfo)

@@ -116,33 +116,33 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
         private string msGetClause(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams)
         {
             string sClause = "";
-            string gsGetXmlText1 = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtLastDateFrom");
-            if (dorrador.Sys.Tools.DataTypeFunctions.gbDate((object)gsGetXmlText1))
+            string sLastDateFrom = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtLastDateFrom");
+            if (dorrador.Sys.Tools.DataTypeFunctions.gbDate((object)sLastDateFrom))
             {
-                DateTime dtCDate = dorrador.Sys.Tools.DataTypeFunctions.gdtCDate((object)gsGetXmlText1);
+                DateTime dtCDate = dorrador.Sys.Tools.DataTypeFunctions.gdtCDate((object)sLastDateFrom);
                 sClause = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause, "SC.ContactDate>=" + dorrador.Sys.Data.DataTools.gsDate2Sql((object)dtCDate));
             }
-            string gsGetXmlText2 = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtLastDateTo");
-            if (dorrador.Sys.Tools.DataTypeFunctions.gbDate((object)gsGetXmlText2))
+            string sLastDateTo = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtLastDateTo");
+            if (dorrador.Sys.Tools.DataTypeFunctions.gbDate((object)sLastDateTo))
             {
-                DateTime dtCDate = dorrador.Sys.Tools.DataTypeFunctions.gdtCDate((object)gsGetXmlText2);
+                DateTime dtCDate = dorrador.Sys.Tools.DataTypeFunctions.gdtCDate((object)sLastDateTo);
                 sClause = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause, "SC.ContactDate<=" + dorrador.Sys.Data.DataTools.gsDate2Sql((object)dtCDate));
             }
-            string gsGetXmlText3 = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtNextDateFrom");
-            if (dorrador.Sys.Tools.DataTypeFunctions.gbDate((object)gsGetXmlText3))
+            string sNextDateFrom = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtNextDateFrom");
+            if (dorrador.Sys.Tools.DataTypeFunctions.gbDate((object)sNextDateFrom))
             {
-                DateTime dtCDate = dorrador.Sys.Tools.DataTypeFunctions.gdtCDate((object)gsGetXmlText3);
+                DateTime dtCDate = dorrador.Sys.Tools.DataTypeFunctions.gdtCDate((object)sNextDateFrom);
                 sClause = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause, "V.NextVisitDate>=" + dorrador.Sys.Data.DataTools.gsDate2Sql((object)dtCDate));
             }
-            string gsGetXmlText4 = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtNextDateTo");
-            if (dorrador.Sys.Tools.DataTypeFunctions.gbDate((object)gsGetXmlText4))
+            string sNextDateTo = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtNextDateTo");
+            if (dorrador.Sys.Tools.DataTypeFunctions.gbDate((object)sNextDateTo))
             {
-                DateTime dtCDate = dorrador.Sys.Tools.DataTypeFunctions.gdtCDate((object)gsGetXmlText4);
+                DateTime dtCDate = dorrador.Sys.Tools.DataTypeFunctions.gdtCDate((object)sNextDateTo);
                 sClause = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause, "V.NextVisitDate<=" + dorrador.Sys.Data.DataTools.gsDate2Sql((object)dtCDate));
             }
-            int glCint = dorrador.Sys.Tools.DataTypeFunctions.glCInt((object)dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtRepresentativeID"));
-            if (glCint != 0)
-                sClause = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause, "SC.RepresentativeID = " + glCint.ToString());
+            int lRepresentativeID = dorrador.Sys.Tools.DataTypeFunctions.glCInt((object)dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtRepresentativeID"));
+            if (lRepresentativeID != 0)
+                sClause = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause, "SC.RepresentativeID = " + lRepresentativeID.ToString());
 
             if (sClause.bIsNotNullOrEmpty())
                 sClause += " AND SCT.IsVisit=-1 AND (VG.VisitIntervalID <> 0) ";

@@ -110,11 +110,11 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             string sClause6 = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause5, "SC.ContactType=" + dorrador.Sys.Data.DataTools.gsStr2Sql(sText6), sText6.bIsNotNullOrEmpty());
             string sText7 = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboContactResult", "");
             string sClause7 = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause6, "SC.ContactResult=" + dorrador.Sys.Data.DataTools.gsStr2Sql(sText7), sText7.bIsNotNullOrEmpty());
-            int glCint1 = dorrador.Sys.Tools.DataTypeFunctions.glCInt((object)dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtRepresentativeID"));
-            string sClause8 = glCint1 == 0 ? sClause7 : dorrador.Sys.Data.DataTools.gsClauseAnd(sClause7, "SC.RepresentativeID=" + glCint1.ToString());
-            int glCint2 = dorrador.Sys.Tools.DataTypeFunctions.glCInt((object)dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtProductID"));
-            if (glCint2 != 0)
-                sClause8 = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause8, "EXISTS ( SELECT ProductID FROM tdSalesContactProducts scp WHERE scp.SalesContactID=sc.ContactID AND scp.ProductID= " + glCint2.ToString() + ")");
+            int lRepresentativeID = dorrador.Sys.Tools.DataTypeFunctions.glCInt((object)dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtRepresentativeID"));
+            string sClause8 = lRepresentativeID == 0 ? sClause7 : dorrador.Sys.Data.DataTools.gsClauseAnd(sClause7, "SC.RepresentativeID=" + lRepresentativeID.ToString());
+            int lProductID = dorrador.Sys.Tools.DataTypeFunctions.glCInt((object)dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtProductID"));
+            if (lProductID != 0)
+                sClause8 = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause8, "EXISTS ( SELECT ProductID FROM tdSalesContactProducts scp WHERE scp.SalesContactID=sc.ContactID AND scp.ProductID= " + lProductID.ToString() + ")");
             string gsGetXmlText = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "chkIsPlanned");
             string sClause9 = gsGetXmlText.bIsNotNullOrEmpty() ? dorrador.Sys.Data.DataTools.gsClauseAnd(sClause8, "V.IsPlanned=-1") : dorrador.Sys.Data.DataTools.gsClauseAnd(sClause8, " (V.IsPlanned Is NULL OR V.IsPlanned=0) ");
             if (sClause9.bIsNotNullOrEmpty())
