@@ -39,12 +39,12 @@ namespace dorrador.BusinessTasks.Base.RestApi
                 else
                     sClause = sGetClause(oClientInfo, oConnectionConfig);
 
-                var vbPrüfen = "";
+                var sAttributeColumns = "";
 
                 // Attribute columns for entity 7000 with prefix "Chance_" are appended to the
                 // field list; they read from the avOpportunity alias joined below, so the alias
                 // and entity number must stay in step.
-                vbPrüfen = DataAccessMethods.gsGetAttributeColumns(oClientInfo, 7000, "Chance_", "avOpportunity");
+                sAttributeColumns = DataAccessMethods.gsGetAttributeColumns(oClientInfo, 7000, "Chance_", "avOpportunity");
                 // BewerteterAuftragswert weights the order sum by phase and rating percent. A
                 // missing phase counts as 100 and a missing rating as 0, so 10000 at phase 50 and
                 // rating 40 gives 0.5 * 0.4 * 10000 = 2000.
@@ -55,12 +55,12 @@ namespace dorrador.BusinessTasks.Base.RestApi
                                                      + @" sOppor.OrderSumInternal AS Auftragswert, sOppor.OrderID as FK_VerkaufBelegID,so.OrderNumber as Belegnummer, " + StringFunctions.vbCrLf()
                                                      + @" (ISNULL(sosp.PhaseRatingValue,100)/100) * (ISNULL(sor.RatingValue,0)/100) * ISNULL(sOppor.OrderSumInternal,0) AS BewerteterAuftragswert, " + StringFunctions.vbCrLf()
                                                      + @" sosp.PhaseDesc AS Vertriebsphase,sos.StateDesc AS Status, sor.RatingDesc + ' (' + CAST(ISNULL(sor.RatingValue,'') AS NVARCHAR(10)) + '%)' AS Chancenbewertung, " + StringFunctions.vbCrLf()
-                                                     + @" lr.LossReasonDesc AS Verlustgrund " + StringFunctions.vbCrLf() + vbPrüfen;
+                                                     + @" lr.LossReasonDesc AS Verlustgrund " + StringFunctions.vbCrLf() + sAttributeColumns;
 
                 // The rating join is INNER, so an opportunity whose rating has no row in
                 // tdSalesOpportunityRatings is left out of the feed; all other lookups are LEFT
                 // joins and only yield NULL columns.
-                var vbFeld2 = " tdSalesOpportunities sOppor WITH (NOLOCK) " + StringFunctions.vbCrLf()
+                var sTables = " tdSalesOpportunities sOppor WITH (NOLOCK) " + StringFunctions.vbCrLf()
                                   + @" LEFT JOIN tdAttributeValues avOpportunity WITH (NOLOCK)  ON sOppor.OpportunityID=avOpportunity.RecordID AND avOpportunity.EntityID=7000 " + StringFunctions.vbCrLf()
                                   + @" INNER JOIN tdSalesOpportunityRatings sor WITH (NOLOCK) ON sOppor.OpportunityRating = sor.RatingID " + StringFunctions.vbCrLf()
                                   + @" LEFT JOIN tdSalesOpportunityStates sos WITH (NOLOCK) ON sOppor.completed=sos.stateid " + StringFunctions.vbCrLf()
@@ -71,9 +71,9 @@ namespace dorrador.BusinessTasks.Base.RestApi
                 // Paging needs a stable order; OpportunityID is unique per opportunity, so pages
                 // neither overlap nor skip rows.
                 var sOrderClause = " sOppor.OpportunityID";
-                var vbFeld3 = DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(SQLFields, vbFeld2, sClause, "", sOrderClause, oQueryParams));
+                var rsData = DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(SQLFields, sTables, sClause, "", sOrderClause, oQueryParams));
 
-                return vbFeld3;
+                return rsData;
             }
             catch (Exception ex)
             {
@@ -90,35 +90,35 @@ namespace dorrador.BusinessTasks.Base.RestApi
         private string sGetClause(ClientInfo oClientInfo, DynamicObject oConnectionConfig)
         {
 
-            string vbPrüfen = "";
+            string sClause = "";
             if ((oConnectionConfig == null))
             {
-                vbPrüfen = "1=2";
+                sClause = "1=2";
             }
             else if (oConnectionConfig.get_bProp("Active", false) == true)
             {
                 // Mandanten einschränken
                 if (oConnectionConfig.get_lProp("DivisionID", 0) > 0)
-                    vbPrüfen = DataTools.gsClauseAnd(vbPrüfen, "(sOppor.DivisionNr=" + oConnectionConfig.get_lProp("DivisionID", 0) + ")");
+                    sClause = DataTools.gsClauseAnd(sClause, "(sOppor.DivisionNr=" + oConnectionConfig.get_lProp("DivisionID", 0) + ")");
 
                 // Value1 set restricts the feed to opportunities whose Completed is 0.
                 if (oConnectionConfig.get_bProp("Value1", false) == true)
                 {
-                    vbPrüfen = DataTools.gsClauseAnd(vbPrüfen, "sOppor.Completed=0");
+                    sClause = DataTools.gsClauseAnd(sClause, "sOppor.Completed=0");
                 }
                 var sNewClause = dorrador.Sys.Permissions.EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "SalesOpportunities", oConnectionConfig.get_sProp("Owner", ""));
                 // The permission clause is written against the table name and is rewritten to the
                 // sOppor alias used in the FROM part.
                 if (sNewClause.bIsNotNullOrEmpty())
-                    vbPrüfen = DataTools.gsClauseAnd(vbPrüfen, sNewClause.Replace("tdSalesOpportunities.", "sOppor."));
+                    sClause = DataTools.gsClauseAnd(sClause, sNewClause.Replace("tdSalesOpportunities.", "sOppor."));
 
             }
             else
             {
-                vbPrüfen = "1=2";
+                sClause = "1=2";
             }
 
-            return vbPrüfen;
+            return sClause;
         }
     }
 }

@@ -39,14 +39,14 @@ namespace dorrador.BusinessTasks.Base.RestApi
                     sClause = sGetClause(oClientInfo, oConnectionConfig);
                 var SQLFields = @" so.OrderID AS FK_BelegID " + StringFunctions.vbCrLf();
 
-                var vbFeld2 = " tdSalesOrders so WITH (NOLOCK) " + StringFunctions.vbCrLf()
+                var sTables = " tdSalesOrders so WITH (NOLOCK) " + StringFunctions.vbCrLf()
                                   + @" INNER JOIN tdSalesOrderTypes sot WITH (NOLOCK) ON so.OrderType=sot.OrderType ";
 
                 //Eindeutige Kombination aus fixen Werten
                 var sOrderClause = "so.OrderID";
-                var vbFeld3 = DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(SQLFields, vbFeld2, sClause, "", sOrderClause, oQueryParams));
+                var rsData = DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(SQLFields, sTables, sClause, "", sOrderClause, oQueryParams));
 
-                return vbFeld3;
+                return rsData;
             }
             catch (Exception ex)
             {
@@ -63,26 +63,26 @@ namespace dorrador.BusinessTasks.Base.RestApi
         private string sGetClause(ClientInfo oClientInfo, DynamicObject oConnectionConfig)
         {
 
-            string vbPrüfen = "";
+            string sClause = "";
             if ((oConnectionConfig == null))
             {
-                vbPrüfen = "1=2";
+                sClause = "1=2";
             }
             else if (oConnectionConfig.get_bProp("Active", false) == true)
             {
                 // Mandanten einschränken
                 if (oConnectionConfig.get_lProp("DivisionID", 0) > 0)
-                    vbPrüfen = DataTools.gsClauseAnd(vbPrüfen, "(so.DivisionNr=" + oConnectionConfig.get_lProp("DivisionID", 0) + ")");
+                    sClause = DataTools.gsClauseAnd(sClause, "(so.DivisionNr=" + oConnectionConfig.get_lProp("DivisionID", 0) + ")");
 
                 //Standardauftragseingang
-                vbPrüfen = DataTools.gsClauseAnd(vbPrüfen, "(sot.StateOutput&1 <> 0)");
+                sClause = DataTools.gsClauseAnd(sClause, "(sot.StateOutput&1 <> 0)");
             }
             else
             {
-                vbPrüfen = "1=2";
+                sClause = "1=2";
             }
 
-            return vbPrüfen;
+            return sClause;
         }
     }
 }

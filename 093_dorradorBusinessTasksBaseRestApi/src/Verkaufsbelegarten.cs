@@ -84,12 +84,12 @@ namespace dorrador.BusinessTasks.Base.RestApi
 
                 // No permission or active-flag filter applies here; the type list is the same for
                 // every caller whose config is present.
-                var vbFeld2 = " tdSalesOrderTypes WITH (NOLOCK)  ";
+                var sTables = " tdSalesOrderTypes WITH (NOLOCK)  ";
 
                 var sOrderClause = " OrderType ";
-                var vbFeld3 = DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(SQLFields, vbFeld2, sClause, "", sOrderClause, oQueryParams));
+                var rsData = DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(SQLFields, sTables, sClause, "", sOrderClause, oQueryParams));
 
-                return vbFeld3;
+                return rsData;
             }
             catch (Exception ex)
             {
@@ -101,18 +101,18 @@ namespace dorrador.BusinessTasks.Base.RestApi
         private string sGetClause(ClientInfo oClientInfo, DynamicObject oConnectionConfig)
         {
 
-            string vbPrüfen = "";
+            string sClause = "";
             // Only a missing config blocks the feed; the Active flag is not checked, and an empty
             // clause returns all types.
             if ((oConnectionConfig == null))
             {
-                vbPrüfen = "1=2";
+                sClause = "1=2";
             }
             else
             {
             }
 
-            return vbPrüfen;
+            return sClause;
         }
     }
 }

@@ -69,9 +69,9 @@ namespace dorrador.BusinessTasks.Base.RestApi
                     sClause = "1=2";
                 else
                     sClause = sGetClause(oClientInfo, oConnectionConfig);
-                var vbPrüfen3 = "";
+                var sAttributeColumns = "";
 
-                vbPrüfen3 = DataAccessMethods.gsGetAttributeColumns(oClientInfo, 3000, "Beleg_", "avOrder");
+                sAttributeColumns = DataAccessMethods.gsGetAttributeColumns(oClientInfo, 3000, "Beleg_", "avOrder");
 
                 // BelegsummeExklIntern and BelegsummeInklIntern start out in document currency and
                 // are converted to internal currency in the loop below; HiddenStateOutput carries
@@ -90,12 +90,12 @@ namespace dorrador.BusinessTasks.Base.RestApi
                              + @", sos.StateDesc AS ManuellerBelegstatus, sog.SalesOrderGroupDesc AS Beleggruppe, MainReferenceNumber AS Referenz, sosrc.SourceDesc AS Belegherkunft, so.ContactID AS FK_AnsprechspartnerID"
                              + @", so.ContactName AS ZuHaendenText, so.OrderSumCashDiscountable AS SkontierfaehigeSumme, so.DeliveryAddressID AS FK_LieferadresseID, so.WeightSum AS BeleggewichtKG,so.ReferenceSign AS IhrZeichen, so.orderdate AS BelegDatum, so.Referencepurchaseorderid AS FK_ReferenzEinkaufsbelegID,so.CollectiveInvoiceTypeOrder AS Sammelrechnungskreis, so.CentralTransactor as FK_ZentralreguliererID"
                              + @",so.CreationDate as Anlagedatum,so.CreationUser as FK_AnlagebenutzerKurz, so.ChangeDate as Aenderungsdatum,so.ChangeUser as FK_AenderungsbenutzerKurz, emp.EmployeeNumber as VerantwortlicherMitarbeiterNummer,emp.EmployeeID as FK_VerantwortlicherMitarbeiterID,aEmp.Matchcode as VerantwortlicherMitarbeiterKurzbez "
-                             + vbPrüfen3;
+                             + sAttributeColumns;
 
                 // Customer and address are INNER joins, so a document lacking either row is left
                 // out; they must stay joined because the permission clauses refer to the c and a
                 // aliases.
-                var vbFeld2 = " tdSalesOrders so  WITH (NOLOCK) INNER JOIN tdSalesOrderTypes sot WITH (NOLOCK) ON so.OrderType=sot.OrderType INNER JOIN tdCustomers c WITH (NOLOCK) ON so.CustomerID=c.CustomerID "
+                var sTables = " tdSalesOrders so  WITH (NOLOCK) INNER JOIN tdSalesOrderTypes sot WITH (NOLOCK) ON so.OrderType=sot.OrderType INNER JOIN tdCustomers c WITH (NOLOCK) ON so.CustomerID=c.CustomerID "
                                    + @" INNER JOIN tdAddresses a  WITH (NOLOCK) ON so.AddressID=a.AddressID "
                                    + @" LEFT JOIN tdSalesOrderStates sos  WITH (NOLOCK) ON so.ManualOrderState=sos.StateID "
                                    + @" LEFT JOIN tdSalesOrderGroups sog WITH (NOLOCK)  ON so.SalesOrderGroup=sog.SalesOrderGroupName "
@@ -112,7 +112,7 @@ namespace dorrador.BusinessTasks.Base.RestApi
                 // document; every row is compared with this single value.
                 var sCurr = Currencies.gsCurrUnitInternal(oClientInfo, oClientInfo.oClientProperties.lCurrentPeriod);
 
-                var rsData = DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(SQLFields, vbFeld2, sClause, "", sOrderClause, oQueryParams));
+                var rsData = DataMethods.grsGetDBRecordsetDirect(oClientInfo, gsCreatePagedSQL(SQLFields, sTables, sClause, "", sOrderClause, oQueryParams));
 
                 while (!rsData.EOF)
                 {
@@ -175,19 +175,19 @@ namespace dorrador.BusinessTasks.Base.RestApi
         private string sGetClause(ClientInfo oClientInfo, DynamicObject oConnectionConfig)
         {
 
-            string vbPrüfen = "";
+            string sClause = "";
             if ((oConnectionConfig == null))
             {
-                vbPrüfen = "1=2";
+                sClause = "1=2";
             }
             else if (oConnectionConfig.get_bProp("Active", false) == true)
             {
                 // Mandanten einschränken
                 if (oConnectionConfig.get_lProp("DivisionID", 0) > 0)
-                    vbPrüfen = DataTools.gsClauseAnd(vbPrüfen, "(so.DivisionNr=" + oConnectionConfig.get_lProp("DivisionID", 0) + ")");
+                    sClause = DataTools.gsClauseAnd(sClause, "(so.DivisionNr=" + oConnectionConfig.get_lProp("DivisionID", 0) + ")");
 
                 //Datum/Buchungsperiode 
-                vbPrüfen = DataTools.gsClauseAnd(vbPrüfen, DataAccessMethods.sGetPeriodClause(oClientInfo, oConnectionConfig.get_sProp("Value1", ""), "so.BookingPeriod", 0));
+                sClause = DataTools.gsClauseAnd(sClause, DataAccessMethods.sGetPeriodClause(oClientInfo, oConnectionConfig.get_sProp("Value1", ""), "so.BookingPeriod", 0));
 
                 //Berechtigungen / Zugriffsrechte
                 var sNewClause = dorrador.Sys.Permissions.EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "SalesOrders", oConnectionConfig.get_sProp("Owner", ""));
@@ -195,25 +195,25 @@ namespace dorrador.BusinessTasks.Base.RestApi
                 // FROM part; a clause left unrewritten would refer to a table the query does not
                 // name.
                 if (sNewClause.bIsNotNullOrEmpty())
-                    vbPrüfen = DataTools.gsClauseAnd(vbPrüfen, sNewClause.Replace("tdSalesOrders.", "so."));
+                    sClause = DataTools.gsClauseAnd(sClause, sNewClause.Replace("tdSalesOrders.", "so."));
 
                 //Berechtigungen / Zugriffsrechte
                 sNewClause = dorrador.Sys.Permissions.EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Customers", oConnectionConfig.get_sProp("Owner", ""));
                 if (sNewClause.bIsNotNullOrEmpty())
-                    vbPrüfen = DataTools.gsClauseAnd(vbPrüfen, sNewClause.Replace("tdCustomers.", "c."));
+                    sClause = DataTools.gsClauseAnd(sClause, sNewClause.Replace("tdCustomers.", "c."));
 
                 //Berechtigungen / Zugriffsrechte
                 sNewClause = dorrador.Sys.Permissions.EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Addresses", oConnectionConfig.get_sProp("Owner", ""));
                 if (sNewClause.bIsNotNullOrEmpty())
-                    vbPrüfen = DataTools.gsClauseAnd(vbPrüfen, sNewClause.Replace("tdAddresses.", "a."));
+                    sClause = DataTools.gsClauseAnd(sClause, sNewClause.Replace("tdAddresses.", "a."));
             }
             else
             {
-                vbPrüfen = "1=2";
+                sClause = "1=2";
             }
 
 
-            return vbPrüfen;
+            return sClause;
         }
     }
 }
