@@ -4,41 +4,41 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
     {
         string dorrador.BusinessTasks.Reporting.wfIRptInterface.IRptInterface.gsGetRptCaption(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams)
         {
-            string str;
-            string str2;
-            string str3;
-            string str4;
-            str = dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Kundenumsätze nach Gebieten");
-            str2 = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboPeriodFrom", "");
-            str3 = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboPeriodTo", "");
-            str4 = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0");
-            str += dorrador.Sys.Main.Period.gsGetPeriodsCaption(oClientInfo, dorrador.Sys.Tools.DataTypeFunctions.glCInt(str2), dorrador.Sys.Tools.DataTypeFunctions.glCInt(str3));
-            if (str4 != "0")
+            string sCaption;
+            string sPeriodFrom;
+            string sPeriodTo;
+            string sCompareValues;
+            sCaption = dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Kundenumsätze nach Gebieten");
+            sPeriodFrom = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboPeriodFrom", "");
+            sPeriodTo = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboPeriodTo", "");
+            sCompareValues = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0");
+            sCaption += dorrador.Sys.Main.Period.gsGetPeriodsCaption(oClientInfo, dorrador.Sys.Tools.DataTypeFunctions.glCInt(sPeriodFrom), dorrador.Sys.Tools.DataTypeFunctions.glCInt(sPeriodTo));
+            if (sCompareValues != "0")
             {
-                str2 = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboComparePeriodFrom", "");
-                str3 = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboComparePeriodTo", "");
-                str += "<BR>";
-                if (str4 == "1")
-                    str = (str + " ") + dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "im Vergleich zu Istwerten");
+                sPeriodFrom = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboComparePeriodFrom", "");
+                sPeriodTo = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboComparePeriodTo", "");
+                sCaption += "<BR>";
+                if (sCompareValues == "1")
+                    sCaption = (sCaption + " ") + dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "im Vergleich zu Istwerten");
                 else
-                    str = (str + " ") + dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "im Vergleich zu Planwerten");
-                str += dorrador.Sys.Main.Period.gsGetPeriodsCaption(oClientInfo, dorrador.Sys.Tools.DataTypeFunctions.glCInt(str2), dorrador.Sys.Tools.DataTypeFunctions.glCInt(str3));
+                    sCaption = (sCaption + " ") + dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "im Vergleich zu Planwerten");
+                sCaption += dorrador.Sys.Main.Period.gsGetPeriodsCaption(oClientInfo, dorrador.Sys.Tools.DataTypeFunctions.glCInt(sPeriodFrom), dorrador.Sys.Tools.DataTypeFunctions.glCInt(sPeriodTo));
             }
-            string str5 = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboCurrency", "");
-            string str6 = dorrador.Sys.Main.Currencies.gsCurrRateInfo(oClientInfo, oClientInfo.oClientProperties.lCurrentPeriod, str5);
-            str = str + " (" + dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "in") + " " + str5;
-            if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(str6))
-                str = (str + " - ") + dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Kurs") + ": " + str6;
-            return str + " )";
+            string sCurrency = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboCurrency", "");
+            string sCurrRateInfo = dorrador.Sys.Main.Currencies.gsCurrRateInfo(oClientInfo, oClientInfo.oClientProperties.lCurrentPeriod, sCurrency);
+            sCaption = sCaption + " (" + dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "in") + " " + sCurrency;
+            if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(sCurrRateInfo))
+                sCaption = (sCaption + " - ") + dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Kurs") + ": " + sCurrRateInfo;
+            return sCaption + " )";
         }
 
         string dorrador.BusinessTasks.Reporting.wfIRptInterface.IRptInterface.gsGetRptInfoString(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams, dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
         {
             if (nInfoString == dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
             {
-                string str;
-                str = dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "SalesDistrictDesc", "tdSalesDistricts", "SalesDistrictID=" + dorrador.Sys.Tools.DataTypeFunctions.glCInt(dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", "")).ToString());
-                return "$EntitySalesDistricts$" + str;
+                string sDistrictDesc;
+                sDistrictDesc = dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "SalesDistrictDesc", "tdSalesDistricts", "SalesDistrictID=" + dorrador.Sys.Tools.DataTypeFunctions.glCInt(dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", "")).ToString());
+                return "$EntitySalesDistricts$" + sDistrictDesc;
             }
 
             return "";
@@ -47,7 +47,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
         dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptHeader dorrador.BusinessTasks.Reporting.wfIRptInterface.IRptInterface.goGetRptHeader(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams)
         {
             dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumStyles nStyle = (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumStyles)0;
-            bool flag = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboCompareMode", "0") != "0";
+            bool bCompare = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboCompareMode", "0") != "0";
             dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptHeader clsRptHeader = new dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptHeader();
             if (!dorrador.Sys.Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", ""))
             {
@@ -85,16 +85,16 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 
                     clsRptHeader.gAddItem("70", "Menge", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", mnQuantityStyle(oClientInfo));
                     clsRptHeader.gAddItem("70", "Vergl.Menge", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", mnQuantityStyle(oClientInfo));
-                    if (flag)
+                    if (bCompare)
                         clsRptHeader.gAddItem("60", "%", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", mnQuantityStyle(oClientInfo));
                     clsRptHeader.gAddItem("70", "Umsatz", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", 0);
                     clsRptHeader.gAddItem("70", "Vergl.Umsatz", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", 0);
-                    if (flag)
+                    if (bCompare)
                         clsRptHeader.gAddItem("60", "%", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", 0);
 
                     clsRptHeader.gAddItem("70", "Roherlös", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", (int)nStyle);
                     clsRptHeader.gAddItem("70", "Vergl.Erlös", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", (int)nStyle);
-                    if (flag)
+                    if (bCompare)
                         clsRptHeader.gAddItem("60", "%", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", (int)nStyle);
                     break;
                 case "2":
@@ -111,16 +111,16 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 
                     clsRptHeader.gAddItem("70", "Menge", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", mnQuantityStyle(oClientInfo));
                     clsRptHeader.gAddItem("70", "Planmenge", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", mnQuantityStyle(oClientInfo));
-                    if (flag)
+                    if (bCompare)
                         clsRptHeader.gAddItem("60", "%", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", mnQuantityStyle(oClientInfo));
                     clsRptHeader.gAddItem("70", "Umsatz", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", 0);
                     clsRptHeader.gAddItem("70", "Planumsatz", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", 0);
-                    if (flag)
+                    if (bCompare)
                         clsRptHeader.gAddItem("60", "%", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", 0);
 
                     clsRptHeader.gAddItem("70", "Roherlös", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", (int)nStyle);
                     clsRptHeader.gAddItem("70", "Planerlös", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", (int)nStyle);
-                    if (flag)
+                    if (bCompare)
                         clsRptHeader.gAddItem("60", "%", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", (int)nStyle);
                     break;
             }
@@ -132,31 +132,31 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
         dorrador.Sys.Data.Recordset dorrador.BusinessTasks.Reporting.wfIRptInterface.IRptInterface.grsGetRptBody(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams, int lPage)
         {
             dorrador.Sys.Data.Recordset recordset;
-            int num;
-            string str;
-            string str2;
+            int lPageSize;
+            string sCompareValues;
+            string sCompareMode;
             string sSQL = "";
-            num = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
-            str = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0");
-            str2 = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboCompareMode", "0");
-            string str3;
-            string str4;
-            string str5;
-            str3 = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboOrder", "CustomerNumber");
-            if (!System.Text.RegularExpressions.Regex.IsMatch(str3 ?? "", "^[A-Za-z0-9_., ]+$"))
-                str3 = "CustomerNumber";
-            str4 = msGetCurrencyMultiplier(oClientInfo, sParams);
-            str5 = "cboPeriodFrom:s.SalesPeriod>=$1;cboPeriodTo:s.SalesPeriod<=$1;cboComparePeriodFrom:b.SalesPeriod>=$1;cboComparePeriodTo:b.SalesPeriod<=$1";
-            switch (str)
+            lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
+            sCompareValues = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0");
+            sCompareMode = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboCompareMode", "0");
+            string sOrder;
+            string sCurrencyMultiplier;
+            string sCoreClause;
+            sOrder = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboOrder", "CustomerNumber");
+            if (!System.Text.RegularExpressions.Regex.IsMatch(sOrder ?? "", "^[A-Za-z0-9_., ]+$"))
+                sOrder = "CustomerNumber";
+            sCurrencyMultiplier = msGetCurrencyMultiplier(oClientInfo, sParams);
+            sCoreClause = "cboPeriodFrom:s.SalesPeriod>=$1;cboPeriodTo:s.SalesPeriod<=$1;cboComparePeriodFrom:b.SalesPeriod>=$1;cboComparePeriodTo:b.SalesPeriod<=$1";
+            switch (sCompareValues)
             {
                 case "0":
                     if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "chkWithCustomers", "")))
                     {
-                        sSQL = "SELECT  tdSalesDistricts.SalesDistrictDesc,  SUM(Quantity) AS SumQuantity, CONVERT(Money,SUM(Turnover) " + str4 + ") AS SumTurnover, CONVERT(Money,SUM(Revenue) " + str4 + ") AS SumRevenue FROM tdStatSalesCustomers AS s, tdCustomers AS c, tdAddresses AS a, tdSalesDistricts WHERE (c.SalesDistrictID =tdSalesDistricts.SalesDistrictID) AND " + msGetClause(oClientInfo, sParams) + " GROUP BY c.SalesDistrictID, SalesDistrictDesc ORDER BY c.SalesDistrictID ";
+                        sSQL = "SELECT  tdSalesDistricts.SalesDistrictDesc,  SUM(Quantity) AS SumQuantity, CONVERT(Money,SUM(Turnover) " + sCurrencyMultiplier + ") AS SumTurnover, CONVERT(Money,SUM(Revenue) " + sCurrencyMultiplier + ") AS SumRevenue FROM tdStatSalesCustomers AS s, tdCustomers AS c, tdAddresses AS a, tdSalesDistricts WHERE (c.SalesDistrictID =tdSalesDistricts.SalesDistrictID) AND " + msGetClause(oClientInfo, sParams) + " GROUP BY c.SalesDistrictID, SalesDistrictDesc ORDER BY c.SalesDistrictID ";
                     }
                     else
                     {
-                        sSQL = "SELECT  c.SalesDistrictID AS rptGroupSalesDistrictID,  c.CustomerID AS EntityCustomers, c.CustomerNumber, a.Matchcode, a2.Matchcode,  SUM(Quantity) AS SumQuantity, CONVERT(Money,SUM(Turnover) " + str4 + ") AS SumTurnover, CONVERT(Money,SUM(Revenue) " + str4 + ") AS SumRevenue FROM tdStatSalesCustomers AS s,  tdCustomers AS c LEFT JOIN tdRepresentatives r ON c.Representative=r.RepresentativeID LEFT JOIN tdAddresses a2 ON r.AddressID=a2.AddressID,  tdAddresses AS a WHERE " + msGetClause(oClientInfo, sParams) + " GROUP BY c.SalesDistrictID, c.CustomerID, c.CustomerNumber, a.Matchcode, a2.Matchcode ORDER BY c.SalesDistrictID, " + str3;
+                        sSQL = "SELECT  c.SalesDistrictID AS rptGroupSalesDistrictID,  c.CustomerID AS EntityCustomers, c.CustomerNumber, a.Matchcode, a2.Matchcode,  SUM(Quantity) AS SumQuantity, CONVERT(Money,SUM(Turnover) " + sCurrencyMultiplier + ") AS SumTurnover, CONVERT(Money,SUM(Revenue) " + sCurrencyMultiplier + ") AS SumRevenue FROM tdStatSalesCustomers AS s,  tdCustomers AS c LEFT JOIN tdRepresentatives r ON c.Representative=r.RepresentativeID LEFT JOIN tdAddresses a2 ON r.AddressID=a2.AddressID,  tdAddresses AS a WHERE " + msGetClause(oClientInfo, sParams) + " GROUP BY c.SalesDistrictID, c.CustomerID, c.CustomerNumber, a.Matchcode, a2.Matchcode ORDER BY c.SalesDistrictID, " + sOrder;
                     }
 
                     break;
@@ -165,7 +165,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
                     if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "chkWithCustomers", "")))
                     {
                         sSQL = "SELECT tdSalesDistricts.SalesDistrictDesc,  SUM(s.Quantity) AS SumQuantity, SUM(b.Quantity) AS SumQuantityBudget,";
-                        switch (str2)
+                        switch (sCompareMode)
                         {
                             case "1":
                                 sSQL += " CASE SUM(b.Quantity) WHEN 0 THEN NULL ELSE (SUM(s.Quantity)*100)/SUM(b.Quantity) END AS CompQuantity,";
@@ -175,8 +175,8 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
                                 break;
                         }
 
-                        sSQL = sSQL + " CONVERT(Money, SUM(s.Turnover) " + str4 + ") AS SumTurnover, CONVERT(Money, SUM(b.Turnover) " + str4 + ") AS SumTurnoverBudget,";
-                        switch (str2)
+                        sSQL = sSQL + " CONVERT(Money, SUM(s.Turnover) " + sCurrencyMultiplier + ") AS SumTurnover, CONVERT(Money, SUM(b.Turnover) " + sCurrencyMultiplier + ") AS SumTurnoverBudget,";
+                        switch (sCompareMode)
                         {
                             case "1":
                                 sSQL += " CASE SUM(b.Turnover) WHEN 0 THEN NULL ELSE (SUM(s.Turnover)*100)/SUM(b.Turnover) END AS CompTurnover,";
@@ -186,8 +186,8 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
                                 break;
                         }
 
-                        sSQL = sSQL + " CONVERT(Money, SUM(s.Revenue) " + str4 + ") AS SumRevenue, CONVERT(Money, SUM(b.Revenue) " + str4 + ") AS SumRevenueBudget";
-                        switch (str2)
+                        sSQL = sSQL + " CONVERT(Money, SUM(s.Revenue) " + sCurrencyMultiplier + ") AS SumRevenue, CONVERT(Money, SUM(b.Revenue) " + sCurrencyMultiplier + ") AS SumRevenueBudget";
+                        switch (sCompareMode)
                         {
                             case "1":
                                 sSQL += ", CASE SUM(b.Revenue) WHEN 0 THEN NULL ELSE (SUM(s.Revenue)*100)/SUM(b.Revenue) END AS CompRevenue";
@@ -198,12 +198,12 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
                         }
 
                         sSQL += " FROM (tdAddresses AS a INNER JOIN tdCustomers as c ON a.AddressID=c.AddressID) INNER JOIN (tdStatSalesCustomers AS s FULL OUTER JOIN tdStatSalesCustomers AS b ON (s.CustomerID=b.CustomerID AND s.DivisionNr=b.DivisionNr AND s.SalesPeriod=b.SalesPeriod";
-                        sSQL = dorrador.Sys.Data.DataTools.gsClauseAnd(sSQL, dorrador.Sys.Xml.XmlFunctions.gsBuildClauseFromXML(str5, sParams)) + ")) ON c.CustomerID=ISNULL(s.CustomerID, b.CustomerID), tdSalesDistricts  WHERE (c.SalesDistrictID =tdSalesDistricts.SalesDistrictID) AND " + msGetClause(oClientInfo, sParams, bComparePeriods: true, bBody: true) + " GROUP BY c.SalesDistrictID, SalesDistrictDesc  ORDER BY c.SalesDistrictID ";
+                        sSQL = dorrador.Sys.Data.DataTools.gsClauseAnd(sSQL, dorrador.Sys.Xml.XmlFunctions.gsBuildClauseFromXML(sCoreClause, sParams)) + ")) ON c.CustomerID=ISNULL(s.CustomerID, b.CustomerID), tdSalesDistricts  WHERE (c.SalesDistrictID =tdSalesDistricts.SalesDistrictID) AND " + msGetClause(oClientInfo, sParams, bComparePeriods: true, bBody: true) + " GROUP BY c.SalesDistrictID, SalesDistrictDesc  ORDER BY c.SalesDistrictID ";
                     }
                     else
                     {
                         sSQL = "SELECT  c.SalesDistrictID AS rptGroupSalesDistrictID,  c.CustomerID AS EntityCustomers, c.CustomerNumber, a.Matchcode, a2.Matchcode,  SUM(s.Quantity) AS SumQuantity, SUM(b.Quantity) AS SumQuantityBudget,";
-                        switch (str2)
+                        switch (sCompareMode)
                         {
                             case "1":
                                 sSQL += " CASE SUM(b.Quantity) WHEN 0 THEN NULL ELSE (SUM(s.Quantity)*100)/SUM(b.Quantity) END AS CompQuantity,";
@@ -213,8 +213,8 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
                                 break;
                         }
 
-                        sSQL = sSQL + " CONVERT(Money, SUM(s.Turnover) " + str4 + ") AS SumTurnover, CONVERT(Money, SUM(b.Turnover) " + str4 + ") AS SumTurnoverBudget,";
-                        switch (str2)
+                        sSQL = sSQL + " CONVERT(Money, SUM(s.Turnover) " + sCurrencyMultiplier + ") AS SumTurnover, CONVERT(Money, SUM(b.Turnover) " + sCurrencyMultiplier + ") AS SumTurnoverBudget,";
+                        switch (sCompareMode)
                         {
                             case "1":
                                 sSQL += " CASE SUM(b.Turnover) WHEN 0 THEN NULL ELSE (SUM(s.Turnover)*100)/SUM(b.Turnover) END AS CompTurnover,";
@@ -224,8 +224,8 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
                                 break;
                         }
 
-                        sSQL = sSQL + " CONVERT(Money, SUM(s.Revenue) " + str4 + ") AS SumRevenue, CONVERT(Money, SUM(b.Revenue) " + str4 + ") AS SumRevenueBudget";
-                        switch (str2)
+                        sSQL = sSQL + " CONVERT(Money, SUM(s.Revenue) " + sCurrencyMultiplier + ") AS SumRevenue, CONVERT(Money, SUM(b.Revenue) " + sCurrencyMultiplier + ") AS SumRevenueBudget";
+                        switch (sCompareMode)
                         {
                             case "1":
                                 sSQL += ", CASE SUM(b.Revenue) WHEN 0 THEN NULL ELSE (SUM(s.Revenue)*100)/SUM(b.Revenue) END AS CompRevenue";
@@ -236,7 +236,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
                         }
 
                         sSQL += " FROM (tdAddresses AS a INNER JOIN tdCustomers as c ON a.AddressID=c.AddressID  LEFT JOIN tdRepresentatives r ON c.Representative=r.RepresentativeID LEFT JOIN tdAddresses a2 ON r.AddressID=a2.AddressID)  INNER JOIN (tdStatSalesCustomers AS s FULL OUTER JOIN tdStatSalesCustomers AS b ON (s.CustomerID=b.CustomerID AND s.DivisionNr=b.DivisionNr AND s.SalesPeriod=b.SalesPeriod";
-                        sSQL = dorrador.Sys.Data.DataTools.gsClauseAnd(sSQL, dorrador.Sys.Xml.XmlFunctions.gsBuildClauseFromXML(str5, sParams)) + ")) ON c.CustomerID=ISNULL(s.CustomerID, b.CustomerID) WHERE " + msGetClause(oClientInfo, sParams, bComparePeriods: true, bBody: true) + " GROUP BY c.SalesDistrictID, c.CustomerID, c.CustomerNumber, a.Matchcode, a2.Matchcode ORDER BY c.SalesDistrictID, " + str3;
+                        sSQL = dorrador.Sys.Data.DataTools.gsClauseAnd(sSQL, dorrador.Sys.Xml.XmlFunctions.gsBuildClauseFromXML(sCoreClause, sParams)) + ")) ON c.CustomerID=ISNULL(s.CustomerID, b.CustomerID) WHERE " + msGetClause(oClientInfo, sParams, bComparePeriods: true, bBody: true) + " GROUP BY c.SalesDistrictID, c.CustomerID, c.CustomerNumber, a.Matchcode, a2.Matchcode ORDER BY c.SalesDistrictID, " + sOrder;
                     }
 
                     break;
@@ -245,7 +245,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
                     break;
             }
 
-            if (str == "2")
+            if (sCompareValues == "2")
             {
                 sSQL = dorrador.Sys.Tools.StringFunctions.Replace(sSQL, "b.Quantity", "b.QuantityBudget");
                 sSQL = dorrador.Sys.Tools.StringFunctions.Replace(sSQL, "b.Turnover", "b.TurnoverBudget");
@@ -253,7 +253,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
                 sSQL = dorrador.Sys.Tools.StringFunctions.Replace(sSQL, "tdStatSalesCustomers AS b", "tdBudgetSalesCustomers AS b");
             }
 
-            recordset = dorrador.Sys.Data.DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, num, sSQL);
+            recordset = dorrador.Sys.Data.DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, lPageSize, sSQL);
             return recordset;
         }
 
@@ -262,23 +262,23 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptFooter clsRptFooter;
             dorrador.Sys.Data.Recordset recordset;
             dorrador.Sys.Data.Recordset recordset2 = null;
-            string str;
-            string str2;
+            string sCompareValues;
+            string sCompareMode;
             string sSQL = "";
-            str = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0");
-            str2 = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboCompareMode", "0");
-            string str3;
-            str3 = msGetCurrencyMultiplier(oClientInfo, sParams);
-            sSQL = "SELECT SUM(Quantity) AS SumQuantity, CONVERT(Money,SUM(Turnover) " + str3 + ") AS SumTurnover, CONVERT(Money,SUM(Revenue) " + str3 + ") AS SumRevenue FROM tdStatSalesCustomers AS s, tdCustomers AS c, tdAddresses AS a WHERE " + msGetClause(oClientInfo, sParams, bBody: false);
+            sCompareValues = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0");
+            sCompareMode = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboCompareMode", "0");
+            string sCurrencyMultiplier;
+            sCurrencyMultiplier = msGetCurrencyMultiplier(oClientInfo, sParams);
+            sSQL = "SELECT SUM(Quantity) AS SumQuantity, CONVERT(Money,SUM(Turnover) " + sCurrencyMultiplier + ") AS SumTurnover, CONVERT(Money,SUM(Revenue) " + sCurrencyMultiplier + ") AS SumRevenue FROM tdStatSalesCustomers AS s, tdCustomers AS c, tdAddresses AS a WHERE " + msGetClause(oClientInfo, sParams, bBody: false);
             recordset = dorrador.Sys.Data.DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL);
-            switch (str)
+            switch (sCompareValues)
             {
                 case "1":
-                    sSQL = "SELECT SUM(Quantity) AS SumQuantity, CONVERT(Money,SUM(Turnover) " + str3 + ") AS SumTurnover, CONVERT(Money,SUM(Revenue) " + str3 + ") AS SumRevenue FROM tdStatSalesCustomers AS s, tdCustomers AS c, tdAddresses AS a  WHERE " + msGetClause(oClientInfo, sParams, bComparePeriods: true, bBody: false);
+                    sSQL = "SELECT SUM(Quantity) AS SumQuantity, CONVERT(Money,SUM(Turnover) " + sCurrencyMultiplier + ") AS SumTurnover, CONVERT(Money,SUM(Revenue) " + sCurrencyMultiplier + ") AS SumRevenue FROM tdStatSalesCustomers AS s, tdCustomers AS c, tdAddresses AS a  WHERE " + msGetClause(oClientInfo, sParams, bComparePeriods: true, bBody: false);
                     recordset2 = dorrador.Sys.Data.DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL);
                     break;
                 case "2":
-                    sSQL = "SELECT SUM(QuantityBudget) AS SumQuantity, CONVERT(Money,SUM(TurnoverBudget) " + str3 + ") AS SumTurnover, CONVERT(Money,SUM(RevenueBudget) " + str3 + ") AS SumRevenue FROM tdBudgetSalesCustomers AS s, tdCustomers AS c, tdAddresses AS a WHERE " + msGetClause(oClientInfo, sParams, bComparePeriods: true, bBody: false);
+                    sSQL = "SELECT SUM(QuantityBudget) AS SumQuantity, CONVERT(Money,SUM(TurnoverBudget) " + sCurrencyMultiplier + ") AS SumTurnover, CONVERT(Money,SUM(RevenueBudget) " + sCurrencyMultiplier + ") AS SumRevenue FROM tdBudgetSalesCustomers AS s, tdCustomers AS c, tdAddresses AS a WHERE " + msGetClause(oClientInfo, sParams, bComparePeriods: true, bBody: false);
                     recordset2 = dorrador.Sys.Data.DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL);
                     break;
             }
@@ -298,33 +298,33 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             if (mbQuantity(oClientInfo))
             {
                 clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset.get_Fields("SumQuantity").cValue, "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
-                if (str != "0")
+                if (sCompareValues != "0")
                 {
                     decimal sCompare = recordset2.get_Fields("SumQuantity").cValue;
                     clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(sCompare, "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
-                    if (str2 != "0")
-                        clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(mcCompare(recordset.get_Fields("SumQuantity").cValue, ref sCompare, ref str2), "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
+                    if (sCompareMode != "0")
+                        clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(mcCompare(recordset.get_Fields("SumQuantity").cValue, ref sCompare, ref sCompareMode), "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
                 }
             }
 
             clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset.get_Fields("SumTurnover").cValue, "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
-            if (str != "0")
+            if (sCompareValues != "0")
             {
                 decimal sCompare2 = recordset2.get_Fields("SumTurnover").cValue;
                 clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset2.get_Fields("SumTurnover").cValue, "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
-                if (str2 != "0")
-                    clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(mcCompare(recordset.get_Fields("SumTurnover").cValue, ref sCompare2, ref str2), "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
+                if (sCompareMode != "0")
+                    clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(mcCompare(recordset.get_Fields("SumTurnover").cValue, ref sCompare2, ref sCompareMode), "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
             }
 
             if (dorrador.Sys.Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", ""))
             {
                 clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset.get_Fields("SumRevenue").cValue, "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
-                if (str != "0")
+                if (sCompareValues != "0")
                 {
                     decimal sCompare3 = recordset2.get_Fields("SumRevenue").cValue;
                     clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset2.get_Fields("SumRevenue").cValue, "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
-                    if (str2 != "0")
-                        clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(mcCompare(recordset.get_Fields("SumRevenue").cValue, ref sCompare3, ref str2), "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
+                    if (sCompareMode != "0")
+                        clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(mcCompare(recordset.get_Fields("SumRevenue").cValue, ref sCompare3, ref sCompareMode), "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
                 }
             }
 
@@ -333,13 +333,13 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 
         int dorrador.BusinessTasks.Reporting.wfIRptInterface.IRptInterface.glGetRptPageCount(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams, ref string sInfoText)
         {
-            int num;
+            int lPageSize;
             string sSQL = "";
-            string str;
-            num = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
-            str = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0");
+            string sCompareValues;
+            lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
+            sCompareValues = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0");
             string sCoreClause = "cboPeriodFrom:s.SalesPeriod>=$1;cboPeriodTo:s.SalesPeriod<=$1;cboComparePeriodFrom:b.SalesPeriod>=$1;cboComparePeriodTo:b.SalesPeriod<=$1";
-            switch (str)
+            switch (sCompareValues)
             {
                 case "0":
                     sSQL = "SELECT COUNT(DISTINCT c.CustomerID) FROM tdStatSalesCustomers AS s, tdCustomers AS c, tdAddresses AS a WHERE " + msGetClause(oClientInfo, sParams);
@@ -357,10 +357,10 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "chkWithCustomers", "")))
                 sSQL = dorrador.Sys.Tools.StringFunctions.Replace(sSQL, "COUNT(DISTINCT c.CustomerID)", "COUNT(DISTINCT c.SalesDistrictID)");
             dorrador.Sys.Data.Recordset recordset = dorrador.Sys.Data.DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL);
-            int num2 = System.Convert.ToInt32(recordset.get_Fields(0).Value);
+            int lRecords = System.Convert.ToInt32(recordset.get_Fields(0).Value);
             recordset.Close();
             recordset = null;
-            return num2 > 0 ? ((num2 - 1) / num) + 1 : 0;
+            return lRecords > 0 ? ((lRecords - 1) / lPageSize) + 1 : 0;
         }
 
         dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptFooter dorrador.BusinessTasks.Reporting.wfIRptInterface.IRptInterface.goGetRptGroupFooter(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams, object vntGroupValue)
@@ -368,24 +368,24 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptFooter clsRptFooter;
             dorrador.Sys.Data.Recordset recordset;
             dorrador.Sys.Data.Recordset recordset2 = null;
-            string str;
-            string str2;
+            string sCompareValues;
+            string sCompareMode;
             string sSQL = "";
-            str = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0");
-            str2 = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboCompareMode", "0");
-            string str3;
-            str3 = msGetCurrencyMultiplier(oClientInfo, sParams);
+            sCompareValues = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboCompareValues", "0");
+            sCompareMode = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboCompareMode", "0");
+            string sCurrencyMultiplier;
+            sCurrencyMultiplier = msGetCurrencyMultiplier(oClientInfo, sParams);
             string sGroupValue = System.Convert.ToString(vntGroupValue);
-            sSQL = "SELECT SUM(Quantity) AS SumQuantity, CONVERT(Money,SUM(Turnover) " + str3 + ") AS SumTurnover, CONVERT(Money,SUM(Revenue) " + str3 + ") AS SumRevenue FROM tdStatSalesCustomers AS s, tdCustomers AS c, tdAddresses AS a";
+            sSQL = "SELECT SUM(Quantity) AS SumQuantity, CONVERT(Money,SUM(Turnover) " + sCurrencyMultiplier + ") AS SumTurnover, CONVERT(Money,SUM(Revenue) " + sCurrencyMultiplier + ") AS SumRevenue FROM tdStatSalesCustomers AS s, tdCustomers AS c, tdAddresses AS a";
             if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(sGroupValue))
                 sSQL = (sSQL + " WHERE c.SalesDistrictID=") + dorrador.Sys.Tools.DataTypeFunctions.glCInt(sGroupValue).ToString() + " AND " + msGetClause(oClientInfo, sParams, bBody: false);
             else
                 sSQL = sSQL + " WHERE " + msGetClause(oClientInfo, sParams, bBody: false);
             recordset = dorrador.Sys.Data.DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL);
-            switch (str)
+            switch (sCompareValues)
             {
                 case "1":
-                    sSQL = "SELECT SUM(Quantity) AS SumQuantity, CONVERT(Money,SUM(Turnover) " + str3 + ") AS SumTurnover, CONVERT(Money,SUM(Revenue) " + str3 + ") AS SumRevenue FROM tdStatSalesCustomers AS s, tdCustomers AS c, tdAddresses AS a ";
+                    sSQL = "SELECT SUM(Quantity) AS SumQuantity, CONVERT(Money,SUM(Turnover) " + sCurrencyMultiplier + ") AS SumTurnover, CONVERT(Money,SUM(Revenue) " + sCurrencyMultiplier + ") AS SumRevenue FROM tdStatSalesCustomers AS s, tdCustomers AS c, tdAddresses AS a ";
                     if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(sGroupValue))
                         sSQL = (sSQL + " WHERE c.SalesDistrictID=") + dorrador.Sys.Tools.DataTypeFunctions.glCInt(sGroupValue).ToString() + " AND " + msGetClause(oClientInfo, sParams, bComparePeriods: true, bBody: false);
                     else
@@ -393,7 +393,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
                     recordset2 = dorrador.Sys.Data.DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL);
                     break;
                 case "2":
-                    sSQL = "SELECT SUM(QuantityBudget) AS SumQuantity, CONVERT(Money,SUM(TurnoverBudget) " + str3 + ") AS SumTurnover, CONVERT(Money,SUM(RevenueBudget) " + str3 + ") AS SumRevenue FROM tdBudgetSalesCustomers AS s, tdCustomers AS c, tdAddresses AS a";
+                    sSQL = "SELECT SUM(QuantityBudget) AS SumQuantity, CONVERT(Money,SUM(TurnoverBudget) " + sCurrencyMultiplier + ") AS SumTurnover, CONVERT(Money,SUM(RevenueBudget) " + sCurrencyMultiplier + ") AS SumRevenue FROM tdBudgetSalesCustomers AS s, tdCustomers AS c, tdAddresses AS a";
                     if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(sGroupValue))
                         sSQL = (sSQL + " WHERE c.SalesDistrictID=") + dorrador.Sys.Tools.DataTypeFunctions.glCInt(sGroupValue).ToString() + " AND " + msGetClause(oClientInfo, sParams, bComparePeriods: true, bBody: false);
                     else
@@ -409,33 +409,33 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             if (mbQuantity(oClientInfo))
             {
                 clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset.get_Fields("SumQuantity").cValue, "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
-                if (str != "0")
+                if (sCompareValues != "0")
                 {
                     decimal sCompare = recordset2.get_Fields("SumQuantity").cValue;
                     clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset2.get_Fields("SumQuantity").cValue, "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
-                    if (str2 != "0")
-                        clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(mcCompare(recordset.get_Fields("SumQuantity").cValue, ref sCompare, ref str2), "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
+                    if (sCompareMode != "0")
+                        clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(mcCompare(recordset.get_Fields("SumQuantity").cValue, ref sCompare, ref sCompareMode), "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
                 }
             }
 
             clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset.get_Fields("SumTurnover").cValue, "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
-            if (str != "0")
+            if (sCompareValues != "0")
             {
                 decimal sCompare2 = recordset2.get_Fields("SumTurnover").cValue;
                 clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset2.get_Fields("SumTurnover").cValue, "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
-                if (str2 != "0")
-                    clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(mcCompare(recordset.get_Fields("SumTurnover").cValue, ref sCompare2, ref str2), "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
+                if (sCompareMode != "0")
+                    clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(mcCompare(recordset.get_Fields("SumTurnover").cValue, ref sCompare2, ref sCompareMode), "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
             }
 
             if (dorrador.Sys.Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", ""))
             {
                 clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset.get_Fields("SumRevenue").cValue, "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
-                if (str != "0")
+                if (sCompareValues != "0")
                 {
                     decimal sCompare3 = recordset2.get_Fields("SumRevenue").cValue;
                     clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset2.get_Fields("SumRevenue").cValue, "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
-                    if (str2 != "0")
-                        clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(mcCompare(recordset.get_Fields("SumRevenue").cValue, ref sCompare3, ref str2), "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
+                    if (sCompareMode != "0")
+                        clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(mcCompare(recordset.get_Fields("SumRevenue").cValue, ref sCompare3, ref sCompareMode), "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
                 }
             }
 
