@@ -103,7 +103,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesCommissions
 
         public clsRptHeader goGetRptHeader(ClientInfo oClientInfo, string sParams)
         {
-            clsRptHeader obj = new clsRptHeader();
+            clsRptHeader oHeader = new clsRptHeader();
 
             switch (System.Convert.ToString(XmlFunctions.gsGetXMLText(sParams, "cboGrouping", "")))
             {
@@ -112,43 +112,43 @@ namespace dorrador.BusinessTasks.Reporting.SalesCommissions
                     // These customer and order columns appear only when grouping by
                     // representative. Their count has to match the blank cells in
                     // goGetRptGroupFooter.
-                    obj.gAddItem("60", "Belegnummer", wfIRptInterface.PublicEnums.wfEnumAligns.AlignLeft, "", 0);
-                    obj.gAddItem("40", "Datum", wfIRptInterface.PublicEnums.wfEnumAligns.AlignLeft, "", 0);
-                    obj.gAddItem("*", "Kurzbezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.AlignLeft, "", 0);
-                    obj.gAddItem("60", "Kundennr.", wfIRptInterface.PublicEnums.wfEnumAligns.AlignLeft, "", 512);
-                    obj.gAddItem("120", "Kunden-Name", wfIRptInterface.PublicEnums.wfEnumAligns.AlignLeft, "", 512);
-                    obj.gAddItem("120", "Straße", wfIRptInterface.PublicEnums.wfEnumAligns.AlignLeft, "", 512);
-                    obj.gAddItem("60", "Land", wfIRptInterface.PublicEnums.wfEnumAligns.AlignLeft, "", 512);
-                    obj.gAddItem("60", "PLZ", wfIRptInterface.PublicEnums.wfEnumAligns.AlignLeft, "", 512);
-                    obj.gAddItem("120", "Ort", wfIRptInterface.PublicEnums.wfEnumAligns.AlignLeft, "", 512);
-                    obj.gAddItem("100", "Belegherkunft", wfIRptInterface.PublicEnums.wfEnumAligns.AlignLeft, "", 512);
+                    oHeader.gAddItem("60", "Belegnummer", wfIRptInterface.PublicEnums.wfEnumAligns.AlignLeft, "", 0);
+                    oHeader.gAddItem("40", "Datum", wfIRptInterface.PublicEnums.wfEnumAligns.AlignLeft, "", 0);
+                    oHeader.gAddItem("*", "Kurzbezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.AlignLeft, "", 0);
+                    oHeader.gAddItem("60", "Kundennr.", wfIRptInterface.PublicEnums.wfEnumAligns.AlignLeft, "", 512);
+                    oHeader.gAddItem("120", "Kunden-Name", wfIRptInterface.PublicEnums.wfEnumAligns.AlignLeft, "", 512);
+                    oHeader.gAddItem("120", "Straße", wfIRptInterface.PublicEnums.wfEnumAligns.AlignLeft, "", 512);
+                    oHeader.gAddItem("60", "Land", wfIRptInterface.PublicEnums.wfEnumAligns.AlignLeft, "", 512);
+                    oHeader.gAddItem("60", "PLZ", wfIRptInterface.PublicEnums.wfEnumAligns.AlignLeft, "", 512);
+                    oHeader.gAddItem("120", "Ort", wfIRptInterface.PublicEnums.wfEnumAligns.AlignLeft, "", 512);
+                    oHeader.gAddItem("100", "Belegherkunft", wfIRptInterface.PublicEnums.wfEnumAligns.AlignLeft, "", 512);
                     break;
                 }
                 case "SalesOrder":
                 {
                     // Grouping by sales order adds only the representative column ahead of the
                     // common columns.
-                    obj.gAddItem("*", "Vertreter", wfIRptInterface.PublicEnums.wfEnumAligns.AlignLeft, "", 0);
+                    oHeader.gAddItem("*", "Vertreter", wfIRptInterface.PublicEnums.wfEnumAligns.AlignLeft, "", 0);
                     break;
                 }
             }
 
-            obj.gAddItem("60", "Artikelnr.", wfIRptInterface.PublicEnums.wfEnumAligns.AlignLeft, "", 0);
-            obj.gAddItem("150", "Artikelbez.", wfIRptInterface.PublicEnums.wfEnumAligns.AlignLeft, "", 0);
-            obj.gAddItem("60", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "", 512);
-            obj.gAddItem("40", "ME", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "", 512);
-            obj.gAddItem("50", "Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "", 0);
-            obj.gAddItem("40", "Bezahlt&nbsp;(%)", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "", 0);
-            obj.gAddItem("80", "Fälligkeit", wfIRptInterface.PublicEnums.wfEnumAligns.AlignLeft, "", 0);
-            obj.gAddItem("50", "Provision&nbsp;(gesamt)", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "", 0);
-            obj.gAddItem("50", "Provision&nbsp;(gezahlt)", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "", 0);
-            obj.gAddItem("50", "Provision&nbsp;(fällig)", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "", 0);
-            obj.gAddItem("40", "Faktor&nbsp;(%)", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "", 0);
-            obj.gAddItem("40", "zu&nbsp;zahlen", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "", 0);
-            obj.gAddItem("80", "Provisionsanteil&nbsp;(%)", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "", 512);
+            oHeader.gAddItem("60", "Artikelnr.", wfIRptInterface.PublicEnums.wfEnumAligns.AlignLeft, "", 0);
+            oHeader.gAddItem("150", "Artikelbez.", wfIRptInterface.PublicEnums.wfEnumAligns.AlignLeft, "", 0);
+            oHeader.gAddItem("60", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "", 512);
+            oHeader.gAddItem("40", "ME", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "", 512);
+            oHeader.gAddItem("50", "Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "", 0);
+            oHeader.gAddItem("40", "Bezahlt&nbsp;(%)", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "", 0);
+            oHeader.gAddItem("80", "Fälligkeit", wfIRptInterface.PublicEnums.wfEnumAligns.AlignLeft, "", 0);
+            oHeader.gAddItem("50", "Provision&nbsp;(gesamt)", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "", 0);
+            oHeader.gAddItem("50", "Provision&nbsp;(gezahlt)", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "", 0);
+            oHeader.gAddItem("50", "Provision&nbsp;(fällig)", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "", 0);
+            oHeader.gAddItem("40", "Faktor&nbsp;(%)", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "", 0);
+            oHeader.gAddItem("40", "zu&nbsp;zahlen", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "", 0);
+            oHeader.gAddItem("80", "Provisionsanteil&nbsp;(%)", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "", 512);
 
-            obj.gbTranslateDescriptions(oClientInfo, "", "*");
-            return obj;
+            oHeader.gbTranslateDescriptions(oClientInfo, "", "*");
+            return oHeader;
         }
 
         public Recordset grsGetRptBody(ClientInfo oClientInfo, string sParams, int lPage)
@@ -312,7 +312,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesCommissions
                         rsRec.MoveNext();
                     }
 
-                    clsRptFooter obj = new clsRptFooter();
+                    clsRptFooter oFooter = new clsRptFooter();
 
                     // The footer cells must line up with the header columns. Representative
                     // grouping adds 10 leading columns: 8 blanks here, then "Summe", then 1 more
@@ -321,25 +321,25 @@ namespace dorrador.BusinessTasks.Reporting.SalesCommissions
                     {
                         case "Representative":
                         {
-                            obj.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "");
-                            obj.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "");
-                            obj.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "");
-                            obj.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "");
-                            obj.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "");
-                            obj.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "");
-                            obj.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "");
-                            obj.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "");
+                            oFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "");
+                            oFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "");
+                            oFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "");
+                            oFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "");
+                            oFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "");
+                            oFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "");
+                            oFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "");
+                            oFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "");
                             break;
                         }
                     }
 
-                    obj.gAddItem("Summe", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "");
+                    oFooter.gAddItem("Summe", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "");
 
                     switch (sGroup)
                     {
                         case "Representative":
                         {
-                            obj.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "");
+                            oFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "");
                             break;
                         }
                     }
@@ -347,23 +347,23 @@ namespace dorrador.BusinessTasks.Reporting.SalesCommissions
                     // The four blanks cover article number, article description, quantity and
                     // unit. The cells after them follow the common header columns in the same
                     // order.
-                    obj.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "");
-                    obj.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "");
-                    obj.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "");
-                    obj.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "");
-                    obj.gAddItem(StringFunctions.Format(cTurnoverSum, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "");
-                    obj.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "");
-                    obj.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "");
-                    obj.gAddItem(StringFunctions.Format(cCommissionSum, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "");
+                    oFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "");
+                    oFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "");
+                    oFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "");
+                    oFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "");
+                    oFooter.gAddItem(StringFunctions.Format(cTurnoverSum, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "");
+                    oFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "");
+                    oFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "");
+                    oFooter.gAddItem(StringFunctions.Format(cCommissionSum, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "");
                     // PaymentSum is the already paid column and Payment is the still due column.
                     // The order here matches the header, with paid before due.
-                    obj.gAddItem(StringFunctions.Format(cPaymentSumSum, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "");
-    		        obj.gAddItem(StringFunctions.Format(cPaymentSum, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "");
-                    obj.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "");
-                    obj.gAddItem(StringFunctions.Format(cPaymentTotalSum, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "");
-                    obj.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "");
+                    oFooter.gAddItem(StringFunctions.Format(cPaymentSumSum, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "");
+    		        oFooter.gAddItem(StringFunctions.Format(cPaymentSum, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "");
+                    oFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "");
+                    oFooter.gAddItem(StringFunctions.Format(cPaymentTotalSum, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "");
+                    oFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.AlignRight, "");
 
-                    return obj;
+                    return oFooter;
                 }
             }
 
