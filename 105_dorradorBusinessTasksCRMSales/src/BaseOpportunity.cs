@@ -10,13 +10,13 @@ namespace dorrador.BusinessTasks.CRM.Sales
 	{
 		bool dorrador.BusinessTasks.Base.Updates.wfIBaseUpdate.IBaseUpdate.gbBaseUpdate(dorrador.Sys.Data.ClientInfo oClientInfo, dorrador.BusinessTasks.Base.Updates.wfIBaseUpdate.BaseUpdateInfo oUpdate)
 		{
-			string text;
+			string sMemoText;
 			// An update carries the record ID, but a newly inserted record only has sNewRecordID,
 			// so fall back to it.
-			int num = DataTypeFunctions.glCInt(oUpdate.sRecordID);
-			if (num == 0)
+			int lOpportunityID = DataTypeFunctions.glCInt(oUpdate.sRecordID);
+			if (lOpportunityID == 0)
 			{
-				num = DataTypeFunctions.glCInt(oUpdate.sNewRecordID);
+				lOpportunityID = DataTypeFunctions.glCInt(oUpdate.sNewRecordID);
 			}
 			dorrador.Sys.Xml.XmlDocument xmlDocument = new dorrador.Sys.Xml.XmlDocument();
 			xmlDocument.loadXML(oUpdate.sXmlNewValues);
@@ -30,27 +30,27 @@ namespace dorrador.BusinessTasks.CRM.Sales
 					// competitor 42.
 					if (StringFunctions.Left(xmlNode2.nodeName, 8) == "txtPrice")
 					{
-						int num2 = DataTypeFunctions.glCInt(StringFunctions.Mid(xmlNode2.nodeName, 10));
+						int lCompetitorID = DataTypeFunctions.glCInt(StringFunctions.Mid(xmlNode2.nodeName, 10));
 						string price = xmlNode2.text;
 						// The GetOrder and memo nodes share the same numeric suffix as the price
 						// node, so all three describe one competitor row.
-						dorrador.Sys.Xml.XmlNode xmlNode3 = xmlNode.selectSingleNode("//*/GetOrder_" + num2);
-						bool flag = DataTypeFunctions.gbCBool(xmlNode3.text);
-						xmlNode3 = xmlNode.selectSingleNode("//*/txtMemoText_" + num2);
-						text = xmlNode3.text;
+						dorrador.Sys.Xml.XmlNode xmlNode3 = xmlNode.selectSingleNode("//*/GetOrder_" + lCompetitorID);
+						bool bGetOrder = DataTypeFunctions.gbCBool(xmlNode3.text);
+						xmlNode3 = xmlNode.selectSingleNode("//*/txtMemoText_" + lCompetitorID);
+						sMemoText = xmlNode3.text;
 						// GetOrder is stored as 0 or the integer form of true, matching the -1
 						// convention used for flags elsewhere.
-						string text2 = "CompetitorPrice=" + DataTypeFunctions.Str(DataTypeFunctions.gcCCur(price));
-						text2 = text2 + ",GetOrder=" + DataTypeFunctions.glCInt(flag);
-						string where = "CompetitorID=" + num2 + " AND OpportunityID=" + num;
+						string sValues = "CompetitorPrice=" + DataTypeFunctions.Str(DataTypeFunctions.gcCCur(price));
+						sValues = sValues + ",GetOrder=" + DataTypeFunctions.glCInt(bGetOrder);
+						string where = "CompetitorID=" + lCompetitorID + " AND OpportunityID=" + lOpportunityID;
 						// A competitor of the competitor list that the opportunity does not list yet
 						// gets its row here, which the values below fill.
-						QueryParams oParams = new QueryParams("OpportunityID", num);
-						oParams.AddParam("CompetitorID", num2);
+						QueryParams oParams = new QueryParams("OpportunityID", lOpportunityID);
+						oParams.AddParam("CompetitorID", lCompetitorID);
 						dorrador.Sys.Data.DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tdOpportunityCompetitors (OpportunityID, CompetitorID) SELECT @OpportunityID, c.CompetitorID FROM tdCompetitors c " +
 							"WHERE c.CompetitorID=@CompetitorID AND NOT EXISTS (SELECT 1 FROM tdOpportunityCompetitors o WHERE o.OpportunityID=@OpportunityID AND o.CompetitorID=c.CompetitorID)", oParams);
-						dorrador.Sys.Data.DataMethods2.glDBUpdate(oClientInfo, "tdOpportunityCompetitors", text2, where);
-						dorrador.Sys.Data.DataMethods2.gbUpdateMemo(oClientInfo, "tdOpportunityCompetitors", "MemoText", text, where);
+						dorrador.Sys.Data.DataMethods2.glDBUpdate(oClientInfo, "tdOpportunityCompetitors", sValues, where);
+						dorrador.Sys.Data.DataMethods2.gbUpdateMemo(oClientInfo, "tdOpportunityCompetitors", "MemoText", sMemoText, where);
 					}
 				}
 			}
@@ -58,13 +58,13 @@ namespace dorrador.BusinessTasks.CRM.Sales
 			// one.
 			if (GeneralProperties.gbGetGeneralProperty(oClientInfo, "SalesOpportunitiesCompleteOrderOnOpp", false, 0, 0))
 			{
-				int num3 = DataMethods.glGetDBValue(oClientInfo, "Completed", "tdSalesOpportunities", "OpportunityID=" + num, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
-				if (num3 != 0)
+				int lCompleted = DataMethods.glGetDBValue(oClientInfo, "Completed", "tdSalesOpportunities", "OpportunityID=" + lOpportunityID, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+				if (lCompleted != 0)
 				{
-					int num4 = DataMethods.glGetDBValue(oClientInfo, "OrderID", "tdSalesOpportunities", "OpportunityID=" + num, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
-					if (num4 != 0)
+					int lOrderID = DataMethods.glGetDBValue(oClientInfo, "OrderID", "tdSalesOpportunities", "OpportunityID=" + lOpportunityID, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+					if (lOrderID != 0)
 					{
-						dorrador.Sys.Data.DataMethods2.glDBUpdate(oClientInfo, "tdSalesOrders", "OrderCompleted=-1", "OrderID=" + num4);
+						dorrador.Sys.Data.DataMethods2.glDBUpdate(oClientInfo, "tdSalesOrders", "OrderCompleted=-1", "OrderID=" + lOrderID);
 					}
 				}
 			}

@@ -16,30 +16,30 @@ namespace dorrador.BusinessTasks.CRM.Sales
 		{
 			if (GeneralProperties.gbGetGeneralProperty(oClientInfo, "CopyAddressAttributesToProject", false, 0, 0))
 			{
-				int num = DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(oUpdate.sXmlOrigValues, "//txtCustomerID", ""));
-				int num2 = DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(oUpdate.sXmlNewValues, "//txtCustomerID", ""));
+				int lOrigCustomerID = DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(oUpdate.sXmlOrigValues, "//txtCustomerID", ""));
+				int lCustomerID = DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(oUpdate.sXmlNewValues, "//txtCustomerID", ""));
 				// Runs only on a customer change, so re-saving with the same customer leaves
 				// manually edited project attributes alone.
-				if (num2 != num)
+				if (lCustomerID != lOrigCustomerID)
 				{
-					int num3 = DataMethods.glGetDBValue(oClientInfo, "AddressID", "tdCustomers", "CustomerID=" + num2, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
-					if (num3 != 0)
+					int lAddressID = DataMethods.glGetDBValue(oClientInfo, "AddressID", "tdCustomers", "CustomerID=" + lCustomerID, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+					if (lAddressID != 0)
 					{
 						Recordset recordset = DataMethods.grsGetDBRecordset(oClientInfo, "AttributeName", "tdAttributes", "AttributeName IN (SELECT at1.AttributeName FROM tdAttributeTargets at1 INNER JOIN tdAttributeTargets at2 ON at1.AttributeName=at2.AttributeName AND at1.AttributeEntity=1000 AND at2.AttributeEntity=6100)", "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 						while (!recordset.EOF)
 						{
-							string text = DataMethods.gsGetDBValue(oClientInfo, "Attr_" + recordset.get_Item("AttributeName").sValue, "tdAttributeValues", "EntityID=1000 AND RecordID=" + num3, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+							string sValue = DataMethods.gsGetDBValue(oClientInfo, "Attr_" + recordset.get_Item("AttributeName").sValue, "tdAttributeValues", "EntityID=1000 AND RecordID=" + lAddressID, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 							// The project's attribute row is created only when there is a value to
 							// write; the update below then writes the value, or an empty one that
 							// clears the attribute.
-							if (!string.IsNullOrEmpty(text))
+							if (!string.IsNullOrEmpty(sValue))
 							{
 								if (!DataMethods.gbDBExists(oClientInfo, "*", "tdAttributeValues", "EntityID=6100 AND RecordID=" + lProjectID, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
 								{
 									dorrador.Sys.Data.DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdAttributeValues(EntityID,RecordID)" + "VALUES(6100," + lProjectID + ")");
 								}
 							}
-							dorrador.Sys.Data.DataMethods2.glDBUpdate(oClientInfo, "tdAttributeValues", "Attr_" + recordset.get_Item("AttributeName").sValue + "=" + dorrador.Sys.Data.Extensions.gs2Sql(text), "EntityID=6100 AND RecordID=" + lProjectID);
+							dorrador.Sys.Data.DataMethods2.glDBUpdate(oClientInfo, "tdAttributeValues", "Attr_" + recordset.get_Item("AttributeName").sValue + "=" + dorrador.Sys.Data.Extensions.gs2Sql(sValue), "EntityID=6100 AND RecordID=" + lProjectID);
 							recordset.MoveNext();
 						}
 					}
@@ -56,21 +56,21 @@ namespace dorrador.BusinessTasks.CRM.Sales
 			if (GeneralProperties.gbGetGeneralProperty(oClientInfo, "Projects_CopyAttributes", false, 0, 0))
 			{
 				// A zero copy source means the project was not copied, so nothing is done.
-				int num = DataTypeFunctions.glCInt(oUpdate.sCopySourceID);
-				if (num != 0)
+				int lSourceProjectID = DataTypeFunctions.glCInt(oUpdate.sCopySourceID);
+				if (lSourceProjectID != 0)
 				{
 					Recordset recordset = DataMethods.grsGetDBRecordset(oClientInfo, "AttributeName", "tdAttributes", "AttributeName IN (SELECT AttributeName FROM tdAttributeTargets WHERE AttributeEntity=6100)", "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 					while (!recordset.EOF)
 					{
-						string text = DataMethods.gsGetDBValue(oClientInfo, "Attr_" + recordset.get_Item("AttributeName").sValue, "tdAttributeValues", "EntityID=6100 AND RecordID=" + num, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
-						if (!string.IsNullOrEmpty(text))
+						string sValue = DataMethods.gsGetDBValue(oClientInfo, "Attr_" + recordset.get_Item("AttributeName").sValue, "tdAttributeValues", "EntityID=6100 AND RecordID=" + lSourceProjectID, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+						if (!string.IsNullOrEmpty(sValue))
 						{
 							if (!DataMethods.gbDBExists(oClientInfo, "*", "tdAttributeValues", "EntityID=6100 AND RecordID=" + lProjectID, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
 							{
 								dorrador.Sys.Data.DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdAttributeValues(EntityID,RecordID)" + "VALUES(6100," + lProjectID + ")");
 							}
 						}
-						dorrador.Sys.Data.DataMethods2.glDBUpdate(oClientInfo, "tdAttributeValues", "Attr_" + recordset.get_Item("AttributeName").sValue + "=" + dorrador.Sys.Data.Extensions.gs2Sql(text), "EntityID=6100 AND RecordID=" + lProjectID);
+						dorrador.Sys.Data.DataMethods2.glDBUpdate(oClientInfo, "tdAttributeValues", "Attr_" + recordset.get_Item("AttributeName").sValue + "=" + dorrador.Sys.Data.Extensions.gs2Sql(sValue), "EntityID=6100 AND RecordID=" + lProjectID);
 						recordset.MoveNext();
 					}
 				}
@@ -85,10 +85,10 @@ namespace dorrador.BusinessTasks.CRM.Sales
 		{
 			if (GeneralProperties.gbGetGeneralProperty(oClientInfo, "Projects_CopyProjectOrderPos", false, 0, 0))
 			{
-				int num = DataTypeFunctions.glCInt(oUpdate.sCopySourceID);
-				if (num != 0)
+				int lSourceProjectID = DataTypeFunctions.glCInt(oUpdate.sCopySourceID);
+				if (lSourceProjectID != 0)
 				{
-					Recordset recordset = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProjectOrderPos", "ProjectID= " + num, "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+					Recordset recordset = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProjectOrderPos", "ProjectID= " + lSourceProjectID, "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 					while (!recordset.EOF)
 					{
 						DynamicObject dynamicObject = new DynamicObject();
@@ -100,11 +100,11 @@ namespace dorrador.BusinessTasks.CRM.Sales
 						dynamicObject.set_Prop("ProjectID", lProjectID);
 						dynamicObject.set_Prop("IsCalculated", 0);
 						dynamicObject.set_Prop("OrderID", 0);
-						string text = "";
-						string text2 = "";
-						DynamicObjectTools.gbBuildInsertExpression(oClientInfo, dynamicObject, recordset, "", ref text, ref text2);
-						string text3 = "INSERT INTO tdProjectOrderPos(" + text + ") VALUES (" + text2 + ")";
-						dorrador.Sys.Data.DataMethods2.glDBExecute(oClientInfo, text3);
+						string sColumns = "";
+						string sValues = "";
+						DynamicObjectTools.gbBuildInsertExpression(oClientInfo, dynamicObject, recordset, "", ref sColumns, ref sValues);
+						string sSql = "INSERT INTO tdProjectOrderPos(" + sColumns + ") VALUES (" + sValues + ")";
+						dorrador.Sys.Data.DataMethods2.glDBExecute(oClientInfo, sSql);
 						recordset.MoveNext();
 					}
 				}
@@ -117,61 +117,61 @@ namespace dorrador.BusinessTasks.CRM.Sales
 		/// </summary>
 		bool dorrador.BusinessTasks.Base.Updates.wfIBaseUpdate.IBaseUpdate.gbBaseUpdate(dorrador.Sys.Data.ClientInfo oClientInfo, dorrador.BusinessTasks.Base.Updates.wfIBaseUpdate.BaseUpdateInfo oUpdate)
 		{
-			int num2 = DataTypeFunctions.glCInt(oUpdate.sRecordID);
-			if (num2 == 0)
+			int lProjectID = DataTypeFunctions.glCInt(oUpdate.sRecordID);
+			if (lProjectID == 0)
 			{
-				num2 = DataTypeFunctions.glCInt(oUpdate.sNewRecordID);
+				lProjectID = DataTypeFunctions.glCInt(oUpdate.sNewRecordID);
 			}
-			this.mHandleProjectAttributes(oClientInfo, oUpdate, num2);
-			this.mCopyProjectAttributes(oClientInfo, oUpdate, num2);
-			this.mCopyProjectOrderPos(oClientInfo, oUpdate, num2);
-			bool isCompleted = DataMethods.gbGetDBValue(oClientInfo, "IsCompleted", "tdProjects", "ProjectID=" + num2, false, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+			this.mHandleProjectAttributes(oClientInfo, oUpdate, lProjectID);
+			this.mCopyProjectAttributes(oClientInfo, oUpdate, lProjectID);
+			this.mCopyProjectOrderPos(oClientInfo, oUpdate, lProjectID);
+			bool isCompleted = DataMethods.gbGetDBValue(oClientInfo, "IsCompleted", "tdProjects", "ProjectID=" + lProjectID, false, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			if (!isCompleted)
 			{
 				return true;
 			}
 			// This setting is the Completed value written to opportunities; zero means
 			// opportunities are left open.
-			int num3 = GeneralProperties.glGetGeneralProperty(oClientInfo, "SalesOpportunitiesCompleteOppsOnProject", null, 0, 0);
-			bool flag = GeneralProperties.gbGetGeneralProperty(oClientInfo, "SalesOpportunitiesCompleteOffersOnProject", false, 0, 0);
+			int lSetOppCompleted = GeneralProperties.glGetGeneralProperty(oClientInfo, "SalesOpportunitiesCompleteOppsOnProject", null, 0, 0);
+			bool bSetOfferCompleted = GeneralProperties.gbGetGeneralProperty(oClientInfo, "SalesOpportunitiesCompleteOffersOnProject", false, 0, 0);
 			DynamicObject dynamicObject = new DynamicObject();
-			dynamicObject.set_Prop("RecordID", num2);
+			dynamicObject.set_Prop("RecordID", lProjectID);
 			dynamicObject.set_Prop("ProjectCompleted", isCompleted);
-			dynamicObject.set_Prop("SetOppCompleted", num3);
-			dynamicObject.set_Prop("SetOfferCompleted", flag);
+			dynamicObject.set_Prop("SetOppCompleted", lSetOppCompleted);
+			dynamicObject.set_Prop("SetOfferCompleted", bSetOfferCompleted);
 			// Event handlers may change the completion values before they are applied; the values
 			// read back afterwards are the ones that take effect.
 			SysEvents.gbRaiseBeforeEventObject(oClientInfo, "CRMSalesProjectsUpdate", "HandleCompleted", "", dynamicObject);
 			isCompleted = dynamicObject.get_bProp("ProjectCompleted", false);
-			num3 = dynamicObject.get_lProp("SetOppCompleted", 0);
+			lSetOppCompleted = dynamicObject.get_lProp("SetOppCompleted", 0);
 			bool bProp = dynamicObject.get_bProp("SetOfferCompleted", false);
 			// Nothing is left to complete once the handlers have cleared the completed flag or both options.
-			if (!isCompleted || (num3 == 0 && !bProp))
+			if (!isCompleted || (lSetOppCompleted == 0 && !bProp))
 			{
 				return true;
 			}
-			if (num3 != 0)
+			if (lSetOppCompleted != 0)
 			{
-				string where = "ProjectID=" + num2 + " AND Completed=0";
-				dorrador.Sys.Data.DataMethods2.glDBUpdate(oClientInfo, "tdSalesOpportunities", "Completed=" + num3, where);
-				where = "Completed=0 AND ISNULL(ProjectID,0)=0 AND " + " EXISTS(SELECT * FROM tdSalesOrders WHERE tdSalesOrders.ProjectID=" + num2 + " AND tdSalesOpportunities.OrderID=tdSalesOrders.OrderID)";
-				dorrador.Sys.Data.DataMethods2.glDBUpdate(oClientInfo, "tdSalesOpportunities", "Completed=" + num3, where);
+				string where = "ProjectID=" + lProjectID + " AND Completed=0";
+				dorrador.Sys.Data.DataMethods2.glDBUpdate(oClientInfo, "tdSalesOpportunities", "Completed=" + lSetOppCompleted, where);
+				where = "Completed=0 AND ISNULL(ProjectID,0)=0 AND " + " EXISTS(SELECT * FROM tdSalesOrders WHERE tdSalesOrders.ProjectID=" + lProjectID + " AND tdSalesOpportunities.OrderID=tdSalesOrders.OrderID)";
+				dorrador.Sys.Data.DataMethods2.glDBUpdate(oClientInfo, "tdSalesOpportunities", "Completed=" + lSetOppCompleted, where);
 			}
 			if (bProp)
 			{
-				// num3 is reused here for the per-order opportunity setting, which replaces the
+				// lSetOppCompleted is reused here for the per-order opportunity setting, which replaces the
 				// project-level value.
-				num3 = GeneralProperties.glGetGeneralProperty(oClientInfo, "SalesOpportunitiesCompleteOppOnOrder", null, 0, 0);
+				lSetOppCompleted = GeneralProperties.glGetGeneralProperty(oClientInfo, "SalesOpportunitiesCompleteOppOnOrder", null, 0, 0);
 				// Only offer types that are neither state output nor planning operations are
 				// marked completed.
-				FastRecordset fastRecordset = DataMethods.gfrsGetFastRecordset(oClientInfo, "so.OrderID", "tdSalesOrders so  INNER JOIN tdSalesOrderTypes sot ON so.OrderType=sot.OrderType", "so.ProjectID=" + num2 + " AND sot.IsOffer=-1 AND " + "sot.StateOutput=0 AND sot.PlanningOperation=0", "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+				FastRecordset fastRecordset = DataMethods.gfrsGetFastRecordset(oClientInfo, "so.OrderID", "tdSalesOrders so  INNER JOIN tdSalesOrderTypes sot ON so.OrderType=sot.OrderType", "so.ProjectID=" + lProjectID + " AND sot.IsOffer=-1 AND " + "sot.StateOutput=0 AND sot.PlanningOperation=0", "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 				while (!fastRecordset.EOF)
 				{
 					dorrador.Sys.Data.DataMethods2.glDBUpdate(oClientInfo, "tdSalesOrders", "OrderCompleted=-1", "OrderID=" + fastRecordset[0].lValue);
-					if (num3 != 0)
+					if (lSetOppCompleted != 0)
 					{
 						string where2 = "OrderID=" + fastRecordset[0].lValue + " AND Completed=0";
-						dorrador.Sys.Data.DataMethods2.glDBUpdate(oClientInfo, "tdSalesOpportunities", "Completed=" + num3, where2);
+						dorrador.Sys.Data.DataMethods2.glDBUpdate(oClientInfo, "tdSalesOpportunities", "Completed=" + lSetOppCompleted, where2);
 					}
 					fastRecordset.MoveNext();
 				}

@@ -15,8 +15,8 @@ namespace dorrador.BusinessTasks.CRM.Sales
 		{
 			PurchaseOrder purchaseOrder = (PurchaseOrder)oParam;
 			// sParams must parse to true; otherwise no contact is logged.
-			bool flag = DataTypeFunctions.gbCBool(sParams);
-			if (!flag)
+			bool bActive = DataTypeFunctions.gbCBool(sParams);
+			if (!bActive)
 			{
 				return;
 			}
@@ -24,18 +24,18 @@ namespace dorrador.BusinessTasks.CRM.Sales
 			{
 				return;
 			}
-			int num2 = purchaseOrder.lOrderID;
-			string where = "AddressID=" + purchaseOrder.oMember.get_lProp("AddressID", 0) + " AND ReferenceType='PurchaseOrders' AND ReferenceID=" + num2;
+			int lOrderID = purchaseOrder.lOrderID;
+			string where = "AddressID=" + purchaseOrder.oMember.get_lProp("AddressID", 0) + " AND ReferenceType='PurchaseOrders' AND ReferenceID=" + lOrderID;
 			// The lowest matching contact ID is reused, so re-saving an order updates the same
 			// entry instead of adding duplicates.
-			int num3 = DataMethods.glGetDBValue(oClientInfo, "MIN(ContactID)", "tdSalesContacts", where, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+			int lContactID = DataMethods.glGetDBValue(oClientInfo, "MIN(ContactID)", "tdSalesContacts", where, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			SalesContact salesContact;
-			if (num3 != 0)
+			if (lContactID != 0)
 			{
 				salesContact = new SalesContact();
 				// If that contact cannot be loaded, a new one is started. It gets no address or
 				// reference, so a later save will not find it again.
-				if (!salesContact.gbLoad(oClientInfo, num3))
+				if (!salesContact.gbLoad(oClientInfo, lContactID))
 				{
 					salesContact.gbNew(oClientInfo);
 				}
@@ -53,29 +53,29 @@ namespace dorrador.BusinessTasks.CRM.Sales
 			salesContact.oMember.set_Prop("ContactPartner", purchaseOrder.oMember.get_lProp("ContactID", 0));
 			// A missing order date falls back to DateTime ticks 0.
 			salesContact.oMember.set_Prop("ContactDate", purchaseOrder.oMember.get_dtProp("OrderDate", new DateTime(0L)));
-			string text = purchaseOrder.oMember.get_sProp("UserName", "");
-			if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(text))
+			string sUserName = purchaseOrder.oMember.get_sProp("UserName", "");
+			if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(sUserName))
 			{
-				text = oClientInfo.oClientProperties.sCurrentUser;
+				sUserName = oClientInfo.oClientProperties.sCurrentUser;
 			}
-			salesContact.oMember.set_Prop("UserName", text);
+			salesContact.oMember.set_Prop("UserName", sUserName);
 			salesContact.oMember.set_Prop("ContactType", GeneralProperties.glGetGeneralProperty(oClientInfo, "CRMOrderContactType", null, 0, 0));
 			salesContact.oMember.set_Prop("ContactTopic", GeneralProperties.glGetGeneralProperty(oClientInfo, "CRMOrderContactTopic", null, 0, 0));
 			salesContact.oMember.set_Prop("ContactResult", GeneralProperties.glGetGeneralProperty(oClientInfo, "CRMOrderContactResult", null, 0, 0));
-			string text2 = GeneralProperties.gsGetGeneralProperty(oClientInfo, "CRMOrderContactText", null, 0, 0);
-			if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(text2))
+			string sContactText = GeneralProperties.gsGetGeneralProperty(oClientInfo, "CRMOrderContactText", null, 0, 0);
+			if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(sContactText))
 			{
 				// Default text "$2 $1" puts the order type description before the order number; $3
 				// adds the reference text.
-				text2 = "$2 $1";
+				sContactText = "$2 $1";
 			}
-			text2 = StringFunctions.Replace(text2, "$1", purchaseOrder.oMember.get_sProp("OrderNumber", ""), true);
-			text2 = StringFunctions.Replace(text2, "$2", purchaseOrder.oMember.get_sProp("OrderTypeDesc", ""), true);
-			text2 = StringFunctions.Replace(text2, "$3", purchaseOrder.oMember.get_sProp("ReferenceText", ""), true);
+			sContactText = StringFunctions.Replace(sContactText, "$1", purchaseOrder.oMember.get_sProp("OrderNumber", ""), true);
+			sContactText = StringFunctions.Replace(sContactText, "$2", purchaseOrder.oMember.get_sProp("OrderTypeDesc", ""), true);
+			sContactText = StringFunctions.Replace(sContactText, "$3", purchaseOrder.oMember.get_sProp("ReferenceText", ""), true);
 			// The short description keeps the first 100 characters; the full text goes into
 			// ContactDescText.
-			salesContact.oMember.set_Prop("ContactDesc", StringFunctions.Left(text2, 100));
-			salesContact.oMember.set_Prop("ContactDescText", text2);
+			salesContact.oMember.set_Prop("ContactDesc", StringFunctions.Left(sContactText, 100));
+			salesContact.oMember.set_Prop("ContactDescText", sContactText);
 			salesContact.oMember.set_Prop("ProjectID", purchaseOrder.oMember.get_lProp("ProjectID", 0));
 			// A failed save is swallowed so that logging the contact never breaks the order save.
 			try

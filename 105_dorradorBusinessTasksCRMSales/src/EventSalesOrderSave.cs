@@ -14,8 +14,8 @@ namespace dorrador.BusinessTasks.CRM.Sales
 		public void OnAfter(dorrador.Sys.Data.ClientInfo oClientInfo, string sPublisher, string sEventName, string sParams, object oParam, ref bool bError, ref string sMsg)
 		{
 			SalesOrder salesOrder = (SalesOrder)oParam;
-			bool flag = DataTypeFunctions.gbCBool(sParams);
-			if (!flag)
+			bool bActive = DataTypeFunctions.gbCBool(sParams);
+			if (!bActive)
 			{
 				return;
 			}
@@ -23,17 +23,17 @@ namespace dorrador.BusinessTasks.CRM.Sales
 			{
 				return;
 			}
-			int num2 = salesOrder.lOrderID;
-			string where = "AddressID=" + salesOrder.oMember.get_lProp("AddressID", 0) + " AND ReferenceType='SalesOrders' AND ReferenceID=" + num2;
+			int lOrderID = salesOrder.lOrderID;
+			string where = "AddressID=" + salesOrder.oMember.get_lProp("AddressID", 0) + " AND ReferenceType='SalesOrders' AND ReferenceID=" + lOrderID;
 			// The lowest matching contact ID is reused, so repeated saves update one entry.
-			int num3 = DataMethods.glGetDBValue(oClientInfo, "MIN(ContactID)", "tdSalesContacts", where, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+			int lContactID = DataMethods.glGetDBValue(oClientInfo, "MIN(ContactID)", "tdSalesContacts", where, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			SalesContact salesContact;
-			if (num3 != 0)
+			if (lContactID != 0)
 			{
 				salesContact = new SalesContact();
 				// A contact that fails to load is replaced by a new one without address or
 				// reference fields.
-				if (!salesContact.gbLoad(oClientInfo, num3))
+				if (!salesContact.gbLoad(oClientInfo, lContactID))
 				{
 					salesContact.gbNew(oClientInfo);
 				}
@@ -50,26 +50,26 @@ namespace dorrador.BusinessTasks.CRM.Sales
 			}
 			salesContact.oMember.set_Prop("ContactPartner", salesOrder.oMember.get_lProp("ContactID", 0));
 			salesContact.oMember.set_Prop("ContactDate", salesOrder.oMember.get_dtProp("OrderDate", new DateTime(0L)));
-			string text = salesOrder.oMember.get_sProp("UserName", "");
-			if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(text))
+			string sUserName = salesOrder.oMember.get_sProp("UserName", "");
+			if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(sUserName))
 			{
-				text = oClientInfo.oClientProperties.sCurrentUser;
+				sUserName = oClientInfo.oClientProperties.sCurrentUser;
 			}
-			salesContact.oMember.set_Prop("UserName", text);
+			salesContact.oMember.set_Prop("UserName", sUserName);
 			salesContact.oMember.set_Prop("ContactType", GeneralProperties.glGetGeneralProperty(oClientInfo, "CRMOrderContactType", null, 0, 0));
 			salesContact.oMember.set_Prop("ContactTopic", GeneralProperties.glGetGeneralProperty(oClientInfo, "CRMOrderContactTopic", null, 0, 0));
 			salesContact.oMember.set_Prop("ContactResult", GeneralProperties.glGetGeneralProperty(oClientInfo, "CRMOrderContactResult", null, 0, 0));
-			string text2 = GeneralProperties.gsGetGeneralProperty(oClientInfo, "CRMOrderContactText", null, 0, 0);
-			if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(text2))
+			string sContactText = GeneralProperties.gsGetGeneralProperty(oClientInfo, "CRMOrderContactText", null, 0, 0);
+			if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(sContactText))
 			{
 				// Default text "$2 $1" gives the order type description, then the order number.
-				text2 = "$2 $1";
+				sContactText = "$2 $1";
 			}
-			text2 = StringFunctions.Replace(text2, "$1", salesOrder.oMember.get_sProp("OrderNumber", ""), true);
-			text2 = StringFunctions.Replace(text2, "$2", salesOrder.oMember.get_sProp("OrderTypeDesc", ""), true);
-			text2 = StringFunctions.Replace(text2, "$3", salesOrder.oMember.get_sProp("ReferenceText", ""), true);
-			salesContact.oMember.set_Prop("ContactDesc", StringFunctions.Left(text2, 100));
-			salesContact.oMember.set_Prop("ContactDescText", text2);
+			sContactText = StringFunctions.Replace(sContactText, "$1", salesOrder.oMember.get_sProp("OrderNumber", ""), true);
+			sContactText = StringFunctions.Replace(sContactText, "$2", salesOrder.oMember.get_sProp("OrderTypeDesc", ""), true);
+			sContactText = StringFunctions.Replace(sContactText, "$3", salesOrder.oMember.get_sProp("ReferenceText", ""), true);
+			salesContact.oMember.set_Prop("ContactDesc", StringFunctions.Left(sContactText, 100));
+			salesContact.oMember.set_Prop("ContactDescText", sContactText);
 			salesContact.oMember.set_Prop("ProjectID", salesOrder.oMember.get_lProp("ProjectID", 0));
 			// Save errors are ignored so that the order save still succeeds.
 			try
