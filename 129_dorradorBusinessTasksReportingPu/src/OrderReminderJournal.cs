@@ -16,16 +16,16 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
         private bool mbWithProducts;
         public int glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
         {
-            int num;
+            int lCount;
             string clauseFields = "";
             // The product flag is only set here, so the page count must run before the header,
             // body and info calls, or they fall back to the document layout.
             this.mbWithProducts = XmlFunctions.gsGetXMLText(sParams, "chkWithProducts", "") == "-1";
-            num = DataMethods.glGetDBCount(oClientInfo, this.msGetTables(), this.msGetClause(oClientInfo, sParams), "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
-            int glGetPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
+            lCount = DataMethods.glGetDBCount(oClientInfo, this.msGetTables(), this.msGetClause(oClientInfo, sParams), "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+            int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             // Ceiling division, e.g. 45 rows at page size 20 gives (44 / 20) + 1 = 3 pages; a
             // count of 0 still yields 1 page.
-            return (((num - 1) / glGetPageSize) + 1);
+            return (((lCount - 1) / lPageSize) + 1);
         }
 
         public wfIRptInterface.clsRptFooter goGetRptFooter(ClientInfo oClientInfo, string sParams, ref string sRepeatParam)
@@ -92,42 +92,42 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
 
         public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
         {
-            string str;
+            string sInfo;
             Recordset recordset;
-            string str2 = XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", "");
-            if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(str2))
+            string sGroupValue = XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", "");
+            if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(sGroupValue))
             {
                 return "";
             }
             // The group value is converted to an integer before it goes into the clause, so text
             // in it does not reach the SQL.
-            recordset = DataMethods.grsGetDBRecordset(oClientInfo, "PO.OrderNumber, PO.BookingDate, S.SupplierNumber, A.Matchcode", this.msGetTables(), "PO.OrderID=" + DataTypeFunctions.glCInt(str2).ToString(), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+            recordset = DataMethods.grsGetDBRecordset(oClientInfo, "PO.OrderNumber, PO.BookingDate, S.SupplierNumber, A.Matchcode", this.msGetTables(), "PO.OrderID=" + DataTypeFunctions.glCInt(sGroupValue).ToString(), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (recordset.EOF)
             {
                 return "";
             }
             // The entity prefix is put in front of the text; an empty group value or an unknown
             // order returns an empty string instead.
-            str = recordset["OrderNumber"].sValue + ", " + recordset["BookingDate"].dtValue.ToString() + ", " + recordset["SupplierNumber"].sValue + " " + recordset["Matchcode"].sValue;
-            return ("$EntityPurchaseOrders$" + str);
+            sInfo = recordset["OrderNumber"].sValue + ", " + recordset["BookingDate"].dtValue.ToString() + ", " + recordset["SupplierNumber"].sValue + " " + recordset["Matchcode"].sValue;
+            return ("$EntityPurchaseOrders$" + sInfo);
         }
 
         private string msGetClause(ClientInfo oClientInfo, string sParams)
         {
-            string str2 = "";
+            string sClause = "";
             // Each entry maps a parameter to a condition; dates go through the $Date$ placeholder
             // and the creator is quoted as text.
             string s = "txtDateFrom:PO.BookingDate>=$Date$;txtDateTo:PO.BookingDate<=$Date$;txtCreator:PO.UserName='$1'";
-            str2 = XmlFunctions.gsBuildClauseFromXML(s, sParams);
+            sClause = XmlFunctions.gsBuildClauseFromXML(s, sParams);
             // Without the all-divisions option the list is limited to the user's own division.
             if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(XmlFunctions.gsGetXMLText(sParams, "chkAllDivisions", "")))
             {
-                str2 = dorrador.Sys.Data.Extensions.gsClauseAnd(str2, "PO.DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr.ToString());
+                sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, "PO.DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr.ToString());
             }
             // The order type condition is always added, so the parameters can only narrow the set
             // of reminded orders.
-            str2 = dorrador.Sys.Data.Extensions.gsClauseAnd(str2, "PO.OrderType=12");
-            return str2;
+            sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, "PO.OrderType=12");
+            return sClause;
         }
 
         private string msGetTables()
