@@ -21,28 +21,28 @@ namespace dorrador.BusinessTasks.CRM.Sales
 		/// </summary>
 		public static int glCreateDefaultLetterServer(dorrador.Sys.Data.ClientInfo oClientInfo, int lDefaultDocID, int lAddressID, int lContactPartnerID, string sEntityName, int lRecordID)
 		{
-			string text;
+			string sLetterPath;
 			string database = oClientInfo.oClientProperties.get_sCurrentDatabase(true);
-			text = DataMethods.gsGetDBValue(oClientInfo, "LetterPath", "tdStandardLetters", "LetterID=" + lDefaultDocID, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
-			if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(text))
+			sLetterPath = DataMethods.gsGetDBValue(oClientInfo, "LetterPath", "tdStandardLetters", "LetterID=" + lDefaultDocID, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+			if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(sLetterPath))
 			{
 				return 0;
 			}
-			text = oClientInfo.sDocPath + "\\" + database + "\\StandardLetters\\" + text;
+			sLetterPath = oClientInfo.sDocPath + "\\" + database + "\\StandardLetters\\" + sLetterPath;
 			dorrador.Sys.OpenXML.WordDocument wordDocument = new dorrador.Sys.OpenXML.WordDocument();
-			if (!wordDocument.bLoad(oClientInfo, text))
+			if (!wordDocument.bLoad(oClientInfo, sLetterPath))
 			{
 				return 0;
 			}
-			string text2 = wordDocument.sGetText();
+			string sText = wordDocument.sGetText();
 			// Placeholders are filled from the address, the contact partner and, when given, the
 			// entity record.
-			text2 = PlaceHolders.gsReplacePlaceholders(oClientInfo, lAddressID, lContactPartnerID, text2, true, sEntityName, lRecordID);
-			wordDocument.bSetText(text2);
+			sText = PlaceHolders.gsReplacePlaceholders(oClientInfo, lAddressID, lContactPartnerID, sText, true, sEntityName, lRecordID);
+			wordDocument.bSetText(sText);
 			// The title is "<letter description> - <address matchcode>", cut to 100 characters.
-			string text3 = DataMethods.gsGetDBValue(oClientInfo, "LetterDesc", "tdStandardLetters", "LetterID=" + lDefaultDocID, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) + " - " + DataMethods.gsGetDBValue(oClientInfo, "Matchcode", "tdAddresses", "AddressID=" + lAddressID, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
-			text3 = dorrador.Sys.Data.Extensions.gsLeft(text3, 100);
-			return wordDocument.lSaveToDocument(0, true, text3);
+			string sTitle = DataMethods.gsGetDBValue(oClientInfo, "LetterDesc", "tdStandardLetters", "LetterID=" + lDefaultDocID, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) + " - " + DataMethods.gsGetDBValue(oClientInfo, "Matchcode", "tdAddresses", "AddressID=" + lAddressID, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+			sTitle = dorrador.Sys.Data.Extensions.gsLeft(sTitle, 100);
+			return wordDocument.lSaveToDocument(0, true, sTitle);
 		}
 	}
 }
