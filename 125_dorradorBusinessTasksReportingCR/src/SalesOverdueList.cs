@@ -95,8 +95,8 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
           ref string sInfoText)
         {
             int pageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
-            string str1 = "SC.ContactID";
-            string str2 = " tdVisits V "
+            string sFields = "SC.ContactID";
+            string sTables = " tdVisits V "
                 + " INNER Join tdSalesContacts SC  "
                 + " INNER Join tdAddresses A ON SC.AddressID = A.AddressID  "
                 + " INNER Join tdSalesContactTypes SCT ON SC.ContactType = SCT.TypeID ON V.SalesContactID = SC.ContactID "
@@ -104,12 +104,12 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
                 + " INNER Join tdVisitGroups VG ON VI.VisitIntervalID = VG.VisitIntervalID ON A.VisitGroupID = VG.VisitGroupID  "
                 + " LEFT OUTER JOIN tdTours T  "
                 + " INNER Join tdSalesOrders SO ON T.TourID = SO.TourID ON A.AddressID = SO.AddressID";
-            string str3 = this.msGetClause(oClientInfo, sParams);
-            string str4 = " SC.ContactID, A.AddressNumber, A.Matchcode, A.Street, A.PostalCode, A.City, "
+            string sClause = this.msGetClause(oClientInfo, sParams);
+            string sGroup = " SC.ContactID, A.AddressNumber, A.Matchcode, A.Street, A.PostalCode, A.City, "
                 + "SC.ContactDesc, T.TourDesc, VI.IntervalDesc, SC.ContactDate, V.NextVisitDate ";
-            int num = dorrador.Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, str1, str2, str3, str4, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData).RecordCount;
-            if (num > 0)
-                return checked((num - 1) / pageSize + 1);
+            int lCount = dorrador.Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, sFields, sTables, sClause, sGroup, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData).RecordCount;
+            if (lCount > 0)
+                return checked((lCount - 1) / pageSize + 1);
             return 0;
         }
 

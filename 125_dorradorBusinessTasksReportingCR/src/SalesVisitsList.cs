@@ -44,7 +44,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 
         dorrador.Sys.Data.Recordset dorrador.BusinessTasks.Reporting.wfIRptInterface.IRptInterface.grsGetRptBody(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams, int lPage)
         {
-            string str1 = Convert.ToString(dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting));
+            string sPageSize = Convert.ToString(dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting));
             string sFields = "SC.ContactID AS EntityVisits, " +
                 "SC.ContactDate AS Datum," +
                 " SC.ContactDesc AS Beschreibung, " +
@@ -54,12 +54,12 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
                 " A.Matchcode AS Vertreter," +
                 " SCR.ResultDesc AS Ergebnis" +
                 ",adr.AddressID AS EntityAddresses, adr.Matchcode, c.ContactID AS EntityContacts, c.Matchcode ";
-            string str2 = sFields + this.sAttrFields;
-            string str3 = " tdSalesContacts AS SC LEFT JOIN tdSalesContactResults AS SCR ON SCR.ResultID = SC.ContactResult  INNER Join tdVisits V ON SC.ContactID = V.SalesContactID" + " LEFT OUTER JOIN tdSalesContactTopics SCTO ON SC.ContactTopic = SCTO.TopicID" + " LEFT OUTER JOIN tdAddresses A" + " RIGHT OUTER JOIN tdRepresentatives R ON A.AddressID = R.AddressID ON SC.RepresentativeID = R.RepresentativeID" + " LEFT OUTER JOIN tdSalesContactTypes SCTY ON SC.ContactType = SCTY.TypeID" + " LEFT JOIN tdAddresses adr ON adr.AddressID=sc.AddressID" + " LEFT JOIN tdContacts c ON c.ContactID=sc.ContactPartner " + this.sAttrTables;
+            string sSelectFields = sFields + this.sAttrFields;
+            string sTables = " tdSalesContacts AS SC LEFT JOIN tdSalesContactResults AS SCR ON SCR.ResultID = SC.ContactResult  INNER Join tdVisits V ON SC.ContactID = V.SalesContactID" + " LEFT OUTER JOIN tdSalesContactTopics SCTO ON SC.ContactTopic = SCTO.TopicID" + " LEFT OUTER JOIN tdAddresses A" + " RIGHT OUTER JOIN tdRepresentatives R ON A.AddressID = R.AddressID ON SC.RepresentativeID = R.RepresentativeID" + " LEFT OUTER JOIN tdSalesContactTypes SCTY ON SC.ContactType = SCTY.TypeID" + " LEFT JOIN tdAddresses adr ON adr.AddressID=sc.AddressID" + " LEFT JOIN tdContacts c ON c.ContactID=sc.ContactPartner " + this.sAttrTables;
             string sClause = this.msGetClause(oClientInfo, sParams, "");
-            string gsGetXmlText = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboOrder", "");
-            if (!System.Text.RegularExpressions.Regex.IsMatch(gsGetXmlText ?? "", @"^[\w\.\s,\[\]]*$")) gsGetXmlText = "";
-            return dorrador.Sys.Data.DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, Convert.ToInt32(str1), str2, str3, sClause, "", gsGetXmlText, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+            string sOrder = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboOrder", "");
+            if (!System.Text.RegularExpressions.Regex.IsMatch(sOrder ?? "", @"^[\w\.\s,\[\]]*$")) sOrder = "";
+            return dorrador.Sys.Data.DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, Convert.ToInt32(sPageSize), sSelectFields, sTables, sClause, "", sOrder, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
         }
 
         dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptFooter dorrador.BusinessTasks.Reporting.wfIRptInterface.IRptInterface.goGetRptFooter(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams, ref string sRepeatParam)
@@ -75,12 +75,12 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
         int dorrador.BusinessTasks.Reporting.wfIRptInterface.IRptInterface.glGetRptPageCount(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams, ref string sInfoText)
         {
             string sClause = this.msGetClause(oClientInfo, sParams, "");
-            string str = " tdSalesContacts AS SC LEFT JOIN tdSalesContactResults SCR ON SCR.ResultID = SC.ContactResult  INNER Join tdVisits V ON SC.ContactID = V.SalesContactID" + " LEFT OUTER JOIN tdSalesContactTopics SCTO ON SC.ContactTopic = SCTO.TopicID" + " LEFT OUTER JOIN tdAddresses A" + " RIGHT OUTER JOIN tdRepresentatives R ON A.AddressID = R.AddressID ON SC.RepresentativeID = R.RepresentativeID" + " LEFT OUTER JOIN tdSalesContactTypes SCTY ON SC.ContactType = SCTY.TypeID" + " LEFT JOIN tdAddresses adr ON adr.AddressID=sc.AddressID " + this.sAttrTables;
-            int glDbCount = dorrador.Sys.Data.DataMethods.glGetDBCount(oClientInfo, str, sClause, "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
-            if (glDbCount <= 0)
+            string sTables = " tdSalesContacts AS SC LEFT JOIN tdSalesContactResults SCR ON SCR.ResultID = SC.ContactResult  INNER Join tdVisits V ON SC.ContactID = V.SalesContactID" + " LEFT OUTER JOIN tdSalesContactTopics SCTO ON SC.ContactTopic = SCTO.TopicID" + " LEFT OUTER JOIN tdAddresses A" + " RIGHT OUTER JOIN tdRepresentatives R ON A.AddressID = R.AddressID ON SC.RepresentativeID = R.RepresentativeID" + " LEFT OUTER JOIN tdSalesContactTypes SCTY ON SC.ContactType = SCTY.TypeID" + " LEFT JOIN tdAddresses adr ON adr.AddressID=sc.AddressID " + this.sAttrTables;
+            int lCount = dorrador.Sys.Data.DataMethods.glGetDBCount(oClientInfo, sTables, sClause, "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+            if (lCount <= 0)
                 return 0;
             int pageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
-            return checked((glDbCount - 1) / pageSize + 1);
+            return checked((lCount - 1) / pageSize + 1);
         }
 
         private string msGetClause(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams, string sTable = "")
