@@ -15,9 +15,9 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
     {
         public string gsGetRptCaption(ClientInfo oClientInfo, string sParams)
         {
-            string str;
-            str = Dictionary.gsTranslate(oClientInfo, "Statusübersicht Einkaufsbelege", null);
-            return str;
+            string sCaption;
+            sCaption = Dictionary.gsTranslate(oClientInfo, "Statusübersicht Einkaufsbelege", null);
+            return sCaption;
         }
 
         public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
@@ -70,19 +70,19 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
 
         public int glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
         {
-            int num2;
-            int glGetPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
-            int num = DataMethods.glGetDBCount(oClientInfo, this.msGetTables(oClientInfo, sParams), this.msGetClause(oClientInfo, sParams), "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+            int lPages;
+            int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
+            int lCount = DataMethods.glGetDBCount(oClientInfo, this.msGetTables(oClientInfo, sParams), this.msGetClause(oClientInfo, sParams), "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             // Unlike the other reports, an empty result gives 0 pages instead of 1.
-            if (num > 0)
+            if (lCount > 0)
             {
-                num2 = ((num - 1) / glGetPageSize) + 1;
+                lPages = ((lCount - 1) / lPageSize) + 1;
             }
             else
             {
-                num2 = 0;
+                lPages = 0;
             }
-            return num2;
+            return lPages;
         }
 
         public wfIRptInterface.clsRptFooter goGetRptGroupFooter(ClientInfo oClientInfo, string sParams, object vntGroupValue)
@@ -109,16 +109,16 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             string orderNumberClause = "txtOrderNumberFromExt:OrderNumber>='$1';txtOrderNumberToExt:OrderNumber<='$1';";
             clauseFields = DataTools.gsClauseAnd(clauseFields, XmlFunctions.gsBuildClauseFromXML(orderNumberClause, sParams));
             string dateFrom = XmlFunctions.gsGetXMLText(sParams, "txtDateFrom", "");
-            string corresponding = XmlFunctions.gsGetXMLText(sParams, "txtDateTo", "");
+            string dateTo = XmlFunctions.gsGetXMLText(sParams, "txtDateTo", "");
             // Date bounds are applied only when the text parses as a date; anything else is
             // ignored instead of failing.
             if (DataTypeFunctions.gbDate(dateFrom))
             {
                 clauseFields = DataTools.gsClauseAnd(clauseFields, "po.BookingDate>=" + DataTools.gsDate2Sql(dateFrom));
             }
-            if (DataTypeFunctions.gbDate(corresponding))
+            if (DataTypeFunctions.gbDate(dateTo))
             {
-                clauseFields = DataTools.gsClauseAnd(clauseFields, "po.BookingDate<=" + DataTools.gsDate2Sql(corresponding));
+                clauseFields = DataTools.gsClauseAnd(clauseFields, "po.BookingDate<=" + DataTools.gsDate2Sql(dateTo));
             }
             str = XmlFunctions.gsGetXMLText(sParams, "cboOrderState", "");
             // -1 means all order states; any other value is converted to an integer before it is

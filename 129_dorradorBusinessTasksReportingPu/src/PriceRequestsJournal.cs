@@ -19,8 +19,8 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
         public int glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
         {
             string tables;
-            int num;
-            string clauseFields = "";
+            int count;
+            string clause = "";
             // Both flags are only set in the page count, so that call must come first for header,
             // body and info string to match.
             this.mbShowPositions = dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(XmlFunctions.gsGetXMLText(sParams, "chkPositions", ""));
@@ -32,12 +32,12 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             {
                 tables = tables + " INNER JOIN tdPurchaseOrderPos POP ON POP.OrderID=PO.OrderID ";
             }
-            clauseFields = this.msGetClause(oClientInfo, sParams);
-            int glGetPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
-            num = DataMethods.glGetDBCount(oClientInfo, tables, clauseFields, "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+            clause = this.msGetClause(oClientInfo, sParams);
+            int pageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
+            count = DataMethods.glGetDBCount(oClientInfo, tables, clause, "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             // Page count uses the configured page size while the body always fetches 15 rows, so
             // the two agree only when the setting is 15.
-            return (((num - 1) / glGetPageSize) + 1);
+            return (((count - 1) / pageSize) + 1);
         }
 
         public wfIRptInterface.clsRptFooter goGetRptFooter(ClientInfo oClientInfo, string sParams, ref string sRepeatParam)
@@ -75,38 +75,38 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
         public Recordset grsGetRptBody(ClientInfo oClientInfo, string sParams, int lPage)
         {
             Recordset recordset;
-            string str;
-            string clauseFields = "";
+            string tables;
+            string fields = "";
             string clause = "";
             // Newest documents come first; item lines are sorted by product number within each
             // document.
             string sortOrder = "PO.BookingDate desc, PO.OrderNumber, S.SupplierNumber";
-            str = "tdPurchaseOrders PO INNER JOIN tdPriceRequestJournal PRJ ON PRJ.OrderID=PO.OrderID INNER JOIN tdSuppliers S on S.SupplierID=PO.SupplierID  INNER JOIN tdAddresses A on A.AddressID=S.AddressID ";
+            tables = "tdPurchaseOrders PO INNER JOIN tdPriceRequestJournal PRJ ON PRJ.OrderID=PO.OrderID INNER JOIN tdSuppliers S on S.SupplierID=PO.SupplierID  INNER JOIN tdAddresses A on A.AddressID=S.AddressID ";
             if (this.mbShowPositions)
             {
                 sortOrder = sortOrder + ", POP.ProductNumber";
-                str = str + " INNER JOIN tdPurchaseOrderPos POP ON POP.OrderID=PO.OrderID ";
+                tables = tables + " INNER JOIN tdPurchaseOrderPos POP ON POP.OrderID=PO.OrderID ";
                 if (this.mbShowVariants)
                 {
                     // The variant joins are outer joins so item lines without a variant still
                     // appear, with an empty variant text.
-                    str = str + " LEFT OUTER JOIN tdPurchaseOrderPosVariants PosV ON PosV.OrderPosID=POP.OrderPosID  LEFT OUTER JOIN tdProductVariants PV ON PV.VariantID=PosV.VariantID ";
+                    tables = tables + " LEFT OUTER JOIN tdPurchaseOrderPosVariants PosV ON PosV.OrderPosID=POP.OrderPosID  LEFT OUTER JOIN tdProductVariants PV ON PV.VariantID=PosV.VariantID ";
                 }
                 // RptGroupOrd groups the lines by order; its value comes back as RptGroupValue for
                 // the group header text.
-                clauseFields = "PO.OrderID AS RptGroupOrd,POP.ProductID AS EntityProducts, POP.ProductNumber, POP.Name1, ";
+                fields = "PO.OrderID AS RptGroupOrd,POP.ProductID AS EntityProducts, POP.ProductNumber, POP.Name1, ";
                 if (this.mbShowVariants)
                 {
-                    clauseFields = clauseFields + "PV.VariantDesc, ";
+                    fields = fields + "PV.VariantDesc, ";
                 }
-                clauseFields = clauseFields + "POP.BaseQuantity, POP.BaseUnit";
+                fields = fields + "POP.BaseQuantity, POP.BaseUnit";
             }
             else
             {
-                clauseFields = "PO.BookingDate, PO.OrderID AS EntityPurchaseOrders, PO.OrderNumber, PO.SupplierID AS EntitySuppliers, PO.SupplierNumber, A.Matchcode";
+                fields = "PO.BookingDate, PO.OrderID AS EntityPurchaseOrders, PO.OrderNumber, PO.SupplierID AS EntitySuppliers, PO.SupplierNumber, A.Matchcode";
             }
             clause = this.msGetClause(oClientInfo, sParams);
-            recordset = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, 15, clauseFields, str, clause, "", sortOrder, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+            recordset = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, 15, fields, tables, clause, "", sortOrder, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             return recordset;
         }
 
@@ -117,23 +117,23 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
 
         public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
         {
-            string str = "";
+            string info = "";
             if (this.mbShowPositions)
             {
                 if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
                 {
-                    string str2;
+                    string groupValue;
                     Recordset recordset;
                     string tables = "tdPurchaseOrders PO  INNER JOIN tdSuppliers S ON S.SupplierID= PO.SupplierID  INNER JOIN tdAddresses A ON A.AddressID=S.AddressID";
-                    str2 = XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", "");
-                    recordset = DataMethods.grsGetDBRecordset(oClientInfo, "PO.BookingDate, PO.OrderNumber, S.SupplierNumber, A.Matchcode", tables, "PO.OrderID=" + DataTypeFunctions.glCInt(str2).ToString(), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+                    groupValue = XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", "");
+                    recordset = DataMethods.grsGetDBRecordset(oClientInfo, "PO.BookingDate, PO.OrderNumber, S.SupplierNumber, A.Matchcode", tables, "PO.OrderID=" + DataTypeFunctions.glCInt(groupValue).ToString(), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     // The fields are read by position, so the select list above must keep this
                     // order.
-                    str = "$EntityPurchaseOrders$" + recordset[0].sValue + " " + recordset[1].sValue + " - " + recordset[2].sValue + " " + recordset[3].sValue;
+                    info = "$EntityPurchaseOrders$" + recordset[0].sValue + " " + recordset[1].sValue + " - " + recordset[2].sValue + " " + recordset[3].sValue;
                 }
-                return str;
+                return info;
             }
-            return str;
+            return info;
         }
 
         private string msGetClause(ClientInfo oClientInfo, string sParams)
