@@ -210,7 +210,7 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting
                 {
                     if (blnHasCurrency)
                     {
-                        oRptFooter.gAddItem(sCurrCu.ToString(), wfIRptInterface.PublicEnums.wfEnumAligns.Right);
+                        oRptFooter.gAddItem(sCurrCu, wfIRptInterface.PublicEnums.wfEnumAligns.Right);
 
                         oRptFooter.gAddItem(Currencies.gsCurrFormat(oClientInfo, cSumDebitCur, sCurrCu, -1).ToString(), wfIRptInterface.PublicEnums.wfEnumAligns.Right);
                         oRptFooter.gAddItem(Currencies.gsCurrFormat(oClientInfo, cSumCreditCur, sCurrCu, -1).ToString(), wfIRptInterface.PublicEnums.wfEnumAligns.Right);
@@ -476,7 +476,7 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting
             if (blnCurrency)
             {
               if (blnHasCurrency) {
-                oRptFooter.gAddItem(sCurrCu.ToString(), wfIRptInterface.PublicEnums.wfEnumAligns.Right);
+                oRptFooter.gAddItem(sCurrCu, wfIRptInterface.PublicEnums.wfEnumAligns.Right);
                 oRptFooter.gAddItem(Currencies.gsCurrFormat(oClientInfo, cSumDebitCur, sCurrCu, -1).ToString(), wfIRptInterface.PublicEnums.wfEnumAligns.Right);
                 oRptFooter.gAddItem(Currencies.gsCurrFormat(oClientInfo, cSumCreditCur, sCurrCu, -1).ToString(), wfIRptInterface.PublicEnums.wfEnumAligns.Right);
                 oRptFooter.gAddItem(Currencies.gsCurrFormat(oClientInfo, cSumDebitCur - cSumCreditCur, sCurrCu, -1).ToString(), wfIRptInterface.PublicEnums.wfEnumAligns.Right);
