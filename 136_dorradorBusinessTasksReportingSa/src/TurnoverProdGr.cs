@@ -47,8 +47,8 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 			dynFunctionInfo.set_Prop("Params", (object)sParams);
 			dynFunctionInfo.set_Prop("InfoString", (object)"");
 			dynFunctionInfo.set_Prop("Type", (object)"");
-			string text = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "Report", "");
-			SysEvents.gbRaiseAfterEventObject(oClientInfo, "GetInfoString", text, "", (object)dynFunctionInfo);
+			string sReport = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "Report", "");
+			SysEvents.gbRaiseAfterEventObject(oClientInfo, "GetInfoString", sReport, "", (object)dynFunctionInfo);
 			return dynFunctionInfo.get_sProp("InfoString", "");
 		}
 
@@ -111,8 +111,8 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 			DynamicObject dynFunctionInfo = new DynamicObject();
 			dynFunctionInfo.set_Prop("Params", (object)sParams);
 			dynFunctionInfo.set_Prop("Header", (object)oHeader);
-			string text = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "Report", "");
-			SysEvents.gbRaiseAfterEventObject(oClientInfo, "GetReportHeader", text, "", (object)dynFunctionInfo);
+			string sReport = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "Report", "");
+			SysEvents.gbRaiseAfterEventObject(oClientInfo, "GetReportHeader", sReport, "", (object)dynFunctionInfo);
 			oHeader.gbTranslateDescriptions(oClientInfo, "", "*");
 			return oHeader;
 		}
@@ -195,14 +195,14 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 			DynamicObject dynFunctionInfo = new DynamicObject();
 			dynFunctionInfo.set_Prop("Params", (object)sParams);
 			dynFunctionInfo.set_Prop("Qry", (object)sQry);
-			string text = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "Report", "");
-			SysEvents.gbRaiseAfterEventObject(oClientInfo, "GetReportBody", text, "", (object)dynFunctionInfo);
+			string sReport = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "Report", "");
+			SysEvents.gbRaiseAfterEventObject(oClientInfo, "GetReportBody", sReport, "", (object)dynFunctionInfo);
 			sQry = dynFunctionInfo.get_sProp("Qry", "");
 
 			rs = DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, lPageSize, sQry);
 
 			dynFunctionInfo.set_Prop("rs", (object)rs);
-			SysEvents.gbRaiseAfterEventObject(oClientInfo, "GetReportBodyRs", text, "", (object)dynFunctionInfo);
+			SysEvents.gbRaiseAfterEventObject(oClientInfo, "GetReportBodyRs", sReport, "", (object)dynFunctionInfo);
 			return rs;
 		}
 
@@ -290,12 +290,12 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 				}
 			}
 
-			string text = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "Report", "");
+			string sReport = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "Report", "");
 			DynamicObject dynFunctionInfo = new DynamicObject();
 			dynFunctionInfo.set_Prop("Params", (object)sParams);
 			dynFunctionInfo.set_Prop("Footer", (object)oFooter);
 			dynFunctionInfo.set_Prop("Qry", (object)sQry);
-			SysEvents.gbRaiseAfterEventObject(oClientInfo, "GetReportFooter", text, "", (object)dynFunctionInfo);
+			SysEvents.gbRaiseAfterEventObject(oClientInfo, "GetReportFooter", sReport, "", (object)dynFunctionInfo);
 
 			return oFooter;
 		}
@@ -330,12 +330,12 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 		public wfIRptInterface.clsRptFooter goGetRptGroupFooter(ClientInfo oClientInfo, string sParams, object vntGroupValue)
 		{
 			wfIRptInterface.clsRptFooter oFooter = null;
-			string text = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "Report", "");
+			string sReport = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "Report", "");
 			DynamicObject dynFunctionInfo = new DynamicObject();
 			dynFunctionInfo.set_Prop("Params", (object)sParams);
 			dynFunctionInfo.set_Prop("Footer", (object)oFooter);
 			dynFunctionInfo.set_Prop("GroupValue", vntGroupValue);
-			SysEvents.gbRaiseAfterEventObject(oClientInfo, "GetReportGroupFooter", text, "", (object)dynFunctionInfo);
+			SysEvents.gbRaiseAfterEventObject(oClientInfo, "GetReportGroupFooter", sReport, "", (object)dynFunctionInfo);
 			oFooter = (wfIRptInterface.clsRptFooter)dynFunctionInfo.get_oProp("Footer", (object)null);
 			return oFooter;
 		}
@@ -412,8 +412,8 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 			DynamicObject dynFunctionInfo = new DynamicObject();
 			dynFunctionInfo.set_Prop("Params", (object)sParams);
 			dynFunctionInfo.set_Prop("Clause", (object)sClause);
-			string text = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "Report", "");
-			SysEvents.gbRaiseAfterEventObject(oClientInfo, "ReportClause", text, "", (object)dynFunctionInfo);
+			string sReport = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "Report", "");
+			SysEvents.gbRaiseAfterEventObject(oClientInfo, "ReportClause", sReport, "", (object)dynFunctionInfo);
 			sClause = dynFunctionInfo.get_sProp("Clause", "");
 			return sClause;
 		}

@@ -210,14 +210,14 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             if (XmlFunctions.gsGetXMLText(sParams, "chkHistoricGroups").bIsNotNullOrEmpty())
                 sQry = StringFunctions.Replace(sQry, "tdStatSalesProducts AS s", "tdStatSalesDetail AS s", true);
 
-            DynamicObject obj = new DynamicObject();
-            obj.set_Prop("Params", sParams); // Laufende Parameter
-            obj.set_Prop("Qry", sQry);
+            DynamicObject dynFunctionInfo = new DynamicObject();
+            dynFunctionInfo.set_Prop("Params", sParams); // Laufende Parameter
+            dynFunctionInfo.set_Prop("Qry", sQry);
 
             string sReport = XmlFunctions.gsGetXMLText(sParams, "Report");
-            SysEvents.gbRaiseAfterEventObject(oClientInfo, "GetReportBody", sReport, "", obj);
+            SysEvents.gbRaiseAfterEventObject(oClientInfo, "GetReportBody", sReport, "", dynFunctionInfo);
 
-            sQry = obj.get_sProp("Qry", "");
+            sQry = dynFunctionInfo.get_sProp("Qry", "");
             rsResult = dorrador.Sys.Data.DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, lPageSize, sQry);
 
             // SUM Quantity formatieren
@@ -261,8 +261,8 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
                 rsResult.MoveNext();
             }
 
-            obj.set_Prop("rs", rsResult);
-            SysEvents.gbRaiseAfterEventObject(oClientInfo, "GetReportBodyRs", sReport, "", obj);
+            dynFunctionInfo.set_Prop("rs", rsResult);
+            SysEvents.gbRaiseAfterEventObject(oClientInfo, "GetReportBodyRs", sReport, "", dynFunctionInfo);
 
             return rsResult;
         }
