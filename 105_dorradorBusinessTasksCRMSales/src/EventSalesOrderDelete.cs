@@ -30,10 +30,10 @@ namespace dorrador.BusinessTasks.CRM.Sales
 			Recordset recordset = DataMethods.grsGetDBRecordset(oClientInfo, "OpportunityID", "tdSalesOpportunities", "OrderID=" + salesOrder.lOrderID, "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			while (!recordset.EOF)
 			{
-				string text = "";
+				string sError = "";
 				// Deletes through the entity layer, one opportunity at a time; any error text it
 				// returns is ignored, and the order delete is not cancelled.
-				EntitiesT.gbDeleteEntity(oClientInfo, "SalesOpportunities", recordset.get_Item(0).lValue, ref text);
+				EntitiesT.gbDeleteEntity(oClientInfo, "SalesOpportunities", recordset.get_Item(0).lValue, ref sError);
 				recordset.MoveNext();
 			}
 		}

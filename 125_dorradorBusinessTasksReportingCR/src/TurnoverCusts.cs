@@ -444,39 +444,39 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 
         private string msGetClause(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams, bool bComparePeriods = false, bool bBody = true)
         {
-            string text;
+            string sWhere;
             string sCoreClause;
             string sClause;
             string sTemp;
-            text = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "FilterClause", "");
-            text = dorrador.Sys.Tools.StringFunctions.Replace(text, "tdCustomers.", "c.");
-            text = dorrador.Sys.Tools.StringFunctions.Replace(text, "tdAddresses.", "a.");
+            sWhere = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "FilterClause", "");
+            sWhere = dorrador.Sys.Tools.StringFunctions.Replace(sWhere, "tdCustomers.", "c.");
+            sWhere = dorrador.Sys.Tools.StringFunctions.Replace(sWhere, "tdAddresses.", "a.");
             sCoreClause = "txtCustomerFromExt:CustomerNumber>='$1';txtCustomerToExt:CustomerNumber<='$1'";
-            text = dorrador.Sys.Data.DataTools.gsClauseAnd(text, dorrador.Sys.Xml.XmlFunctions.gsBuildClauseFromXML(sCoreClause, sParams));
+            sWhere = dorrador.Sys.Data.DataTools.gsClauseAnd(sWhere, dorrador.Sys.Xml.XmlFunctions.gsBuildClauseFromXML(sCoreClause, sParams));
             sTemp = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboSalesDistrictID", "");
-            text = dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(sTemp) ? dorrador.Sys.Data.DataTools.gsClauseAnd(text, "c.SalesDistrictID=" + dorrador.Sys.Tools.DataTypeFunctions.glCInt(sTemp).ToString()) : dorrador.Sys.Data.DataTools.gsClauseAnd(text, "c.SalesDistrictID IS NOT NULL ");
+            sWhere = dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(sTemp) ? dorrador.Sys.Data.DataTools.gsClauseAnd(sWhere, "c.SalesDistrictID=" + dorrador.Sys.Tools.DataTypeFunctions.glCInt(sTemp).ToString()) : dorrador.Sys.Data.DataTools.gsClauseAnd(sWhere, "c.SalesDistrictID IS NOT NULL ");
             if (bComparePeriods & bBody)
             {
                 sCoreClause = "cboPeriodFrom:s.SalesPeriod>=$1;cboPeriodTo:s.SalesPeriod<=$1";
                 sClause = dorrador.Sys.Xml.XmlFunctions.gsBuildClauseFromXML(sCoreClause, sParams);
-                text = dorrador.Sys.Data.DataTools.gsClauseAnd(text, "((" + sClause + ") OR s.SalesPeriod IS NULL)", dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(sClause));
+                sWhere = dorrador.Sys.Data.DataTools.gsClauseAnd(sWhere, "((" + sClause + ") OR s.SalesPeriod IS NULL)", dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(sClause));
                 sCoreClause = "cboComparePeriodFrom:b.SalesPeriod>=$1;cboComparePeriodTo:b.SalesPeriod<=$1";
                 sClause = dorrador.Sys.Xml.XmlFunctions.gsBuildClauseFromXML(sCoreClause, sParams);
-                text = dorrador.Sys.Data.DataTools.gsClauseAnd(text, "((" + sClause + ") OR b.SalesPeriod IS NULL)", dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(sClause));
+                sWhere = dorrador.Sys.Data.DataTools.gsClauseAnd(sWhere, "((" + sClause + ") OR b.SalesPeriod IS NULL)", dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(sClause));
                 if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "chkAllDivisions", "")))
                 {
-                    text = dorrador.Sys.Data.DataTools.gsClauseAnd(text, "(s.DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr.ToString() + " OR s.DivisionNr IS NULL)");
-                    text = dorrador.Sys.Data.DataTools.gsClauseAnd(text, "(b.DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr.ToString() + " OR b.DivisionNr IS NULL)");
+                    sWhere = dorrador.Sys.Data.DataTools.gsClauseAnd(sWhere, "(s.DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr.ToString() + " OR s.DivisionNr IS NULL)");
+                    sWhere = dorrador.Sys.Data.DataTools.gsClauseAnd(sWhere, "(b.DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr.ToString() + " OR b.DivisionNr IS NULL)");
                 }
             }
             else
             {
-                text = dorrador.Sys.Data.DataTools.gsClauseAnd(text, "(s.CustomerID=c.CustomerID AND c.AddressID=a.AddressID)");
+                sWhere = dorrador.Sys.Data.DataTools.gsClauseAnd(sWhere, "(s.CustomerID=c.CustomerID AND c.AddressID=a.AddressID)");
                 sCoreClause = bComparePeriods ? "cboComparePeriodFrom:SalesPeriod>=$1;cboComparePeriodTo:SalesPeriod<=$1" : "cboPeriodFrom:SalesPeriod>=$1;cboPeriodTo:SalesPeriod<=$1";
-                text = dorrador.Sys.Data.DataTools.gsClauseAnd(text, dorrador.Sys.Xml.XmlFunctions.gsBuildClauseFromXML(sCoreClause, sParams));
+                sWhere = dorrador.Sys.Data.DataTools.gsClauseAnd(sWhere, dorrador.Sys.Xml.XmlFunctions.gsBuildClauseFromXML(sCoreClause, sParams));
                 if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "chkAllDivisions", "")))
                 {
-                    text = dorrador.Sys.Data.DataTools.gsClauseAnd(text, "s.DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr.ToString());
+                    sWhere = dorrador.Sys.Data.DataTools.gsClauseAnd(sWhere, "s.DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr.ToString());
                 }
             }
 
@@ -484,17 +484,17 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             sTemp = sTemp.Replace("tdCustomers.", "c.");
             if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(sTemp))
             {
-                text = dorrador.Sys.Data.DataTools.gsClauseAnd(text, sTemp);
+                sWhere = dorrador.Sys.Data.DataTools.gsClauseAnd(sWhere, sTemp);
             }
 
             sTemp = dorrador.Sys.Permissions.EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Addresses", "");
             sTemp = sTemp.Replace("tdAddresses.", "a.");
             if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(sTemp))
             {
-                text = dorrador.Sys.Data.DataTools.gsClauseAnd(text, sTemp);
+                sWhere = dorrador.Sys.Data.DataTools.gsClauseAnd(sWhere, sTemp);
             }
 
-            return text;
+            return sWhere;
         }
 
         private string msGetCurrencyMultiplier(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams)

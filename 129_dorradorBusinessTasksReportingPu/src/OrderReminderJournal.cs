@@ -66,22 +66,22 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
         public Recordset grsGetRptBody(ClientInfo oClientInfo, string sParams, int lPage)
         {
             Recordset recordset;
-            string str;
-            string clause;
-            string clauseFields = this.msGetClause(oClientInfo, sParams);
-            int glGetPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
+            string sFields;
+            string sTables;
+            string sClause = this.msGetClause(oClientInfo, sParams);
+            int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             if (this.mbWithProducts)
             {
                 // RptGroupOrderNr carries the order ID used to group item lines; it comes back as
                 // RptGroupValue in the info string call.
-                str = "P.ProductID AS EntityProducts, P.ProductNumber, P.Matchcode, P.Name1, POP.Quantity, POMP.State1-POMP.State2, POP.Unit, PO.OrderID as RptGroupOrderNr, POP.DeliveryDate";
+                sFields = "P.ProductID AS EntityProducts, P.ProductNumber, P.Matchcode, P.Name1, POP.Quantity, POMP.State1-POMP.State2, POP.Unit, PO.OrderID as RptGroupOrderNr, POP.DeliveryDate";
             }
             else
             {
-                str = " PO.OrderID As EntityPurchaseOrders, PO.OrderNumber, PO.Bookingdate, S.SupplierID AS EntitySuppliers, S.SupplierNumber, A.Matchcode, PO.DeliveryDate";
+                sFields = " PO.OrderID As EntityPurchaseOrders, PO.OrderNumber, PO.Bookingdate, S.SupplierID AS EntitySuppliers, S.SupplierNumber, A.Matchcode, PO.DeliveryDate";
             }
-            clause = this.msGetTables();
-            recordset = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, glGetPageSize, str, clause, clauseFields, "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+            sTables = this.msGetTables();
+            recordset = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sFields, sTables, sClause, "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             return recordset;
         }
 
@@ -132,18 +132,18 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
 
         private string msGetTables()
         {
-            string str;
+            string sTables;
             if (this.mbWithProducts)
             {
                 // The product join starts from the item lines, so an order without lines or
                 // without a matching main position does not appear.
-                str = "tdPurchaseOrderPos AS POP INNER JOIN tdPurchaseOrders PO ON PO.OrderID=POP.OrderID INNER JOIN tdProducts AS P ON P.ProductID=POP.ProductID INNER JOIN tdSuppliers S ON S.SupplierID=PO.SupplierID INNER JOIN tdAddresses A ON A.AddressID=S.AddressID INNER JOIN tdPurchaseOrderMainPos POMP ON POMP.MainPositionID=POP.MainPosId";
+                sTables = "tdPurchaseOrderPos AS POP INNER JOIN tdPurchaseOrders PO ON PO.OrderID=POP.OrderID INNER JOIN tdProducts AS P ON P.ProductID=POP.ProductID INNER JOIN tdSuppliers S ON S.SupplierID=PO.SupplierID INNER JOIN tdAddresses A ON A.AddressID=S.AddressID INNER JOIN tdPurchaseOrderMainPos POMP ON POMP.MainPositionID=POP.MainPosId";
             }
             else
             {
-                str = "tdPurchaseOrders AS PO INNER JOIN tdSuppliers S ON S.SupplierID=PO.SupplierID INNER JOIN tdAddresses A ON A.AddressID=S.AddressID ";
+                sTables = "tdPurchaseOrders AS PO INNER JOIN tdSuppliers S ON S.SupplierID=PO.SupplierID INNER JOIN tdAddresses A ON A.AddressID=S.AddressID ";
             }
-            return str;
+            return sTables;
         }
     }
 }
