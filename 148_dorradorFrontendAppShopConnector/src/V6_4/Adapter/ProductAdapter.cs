@@ -143,10 +143,10 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
             int lPriceType = DataMethods.glGetDBValue(oClientInfo, "PriceType", "tdPricelists", "PriceListID=" + lProductPriceListID.ToString(), 0,PublicEnums.wfEnumDataSources.wfDataSourceData);
             int lProductStockCalc = oShopConnectorProductProfile.oMember.get_lProp("ProductStockCalc", 0);
             bool bExportProductLangOnly = oShopConnectorProductProfile.oMember.get_bProp("ExportProductLangOnly", false);
-            int glNegativeProductStockConfig = oShopConnectorProductProfile.oMember.get_lProp("NegativeProductStockConfig", 0);
-            string gsNegativeProductStockAttribute = oShopConnectorProductProfile.oMember.get_sProp("NegativeProductStockAttribute", "");
-            int glNullProductStockConfig = oShopConnectorProductProfile.oMember.get_lProp("NullProductStockConfig", 0);
-            string gsNullProductStockAttribute = oShopConnectorProductProfile.oMember.get_sProp("NullProductStockAttribute", "");
+            int lNegativeProductStockConfig = oShopConnectorProductProfile.oMember.get_lProp("NegativeProductStockConfig", 0);
+            string sNegativeProductStockAttribute = oShopConnectorProductProfile.oMember.get_sProp("NegativeProductStockAttribute", "");
+            int lNullProductStockConfig = oShopConnectorProductProfile.oMember.get_lProp("NullProductStockConfig", 0);
+            string sNullProductStockAttribute = oShopConnectorProductProfile.oMember.get_sProp("NullProductStockAttribute", "");
             bool bUpdateBasicFieldsOnly = oShopConnectorProductProfile.oMember.get_bProp("UpdateBasicFieldsOnly", false);
             string sLanguage = string.Empty;
             // The profile language wins. Only an empty profile value falls back to the shop's
@@ -256,10 +256,10 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
                         lVariantID,
                         sProductStockWarehouse,
                         lProductStockCalc,
-                        glNegativeProductStockConfig,
-                        gsNegativeProductStockAttribute,
-                        glNullProductStockConfig,
-                        gsNullProductStockAttribute,
+                        lNegativeProductStockConfig,
+                        sNegativeProductStockAttribute,
+                        lNullProductStockConfig,
+                        sNullProductStockAttribute,
                         ref bDimensionWithoutStock,
                         lDivisionID
                         ));
@@ -407,18 +407,18 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
                 {
                     try
                     {
-                        int glDimensionID = oRecSet.get_Fields("DimensionID").lValue;
-                        string gsShopValueCode = Sys.Data.DataMethods.gsGetDBValue( oClientInfo, "ShopvalueCode", "tdSCDimensions", "ShopID=" + lShopID.ToString() + " and DimensionID=" + glDimensionID.ToString(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
-                        int glDimensionValueID = DataMethods.glGetDBValue(oClientInfo, "DimensionValueID", "tdDimensionCombinations where VariantID = " + lVariantID.ToString() + " and DimensionID= " + glDimensionID.ToString(), "", 0,PublicEnums.wfEnumDataSources.wfDataSourceData);
-                        string gsShopVal = DataMethods.gsGetDBValue(oClientInfo, "ShopValue", "tdSCDimensionValues", "ShopID=" + lShopID.ToString() + " and ShopDimensionID=" + glDimensionID.ToString() + " and DimensionValueID=" + glDimensionValueID.ToString(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+                        int lDimensionID = oRecSet.get_Fields("DimensionID").lValue;
+                        string sShopValueCode = Sys.Data.DataMethods.gsGetDBValue( oClientInfo, "ShopvalueCode", "tdSCDimensions", "ShopID=" + lShopID.ToString() + " and DimensionID=" + lDimensionID.ToString(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+                        int lDimensionValueID = DataMethods.glGetDBValue(oClientInfo, "DimensionValueID", "tdDimensionCombinations where VariantID = " + lVariantID.ToString() + " and DimensionID= " + lDimensionID.ToString(), "", 0,PublicEnums.wfEnumDataSources.wfDataSourceData);
+                        string sShopVal = DataMethods.gsGetDBValue(oClientInfo, "ShopValue", "tdSCDimensionValues", "ShopID=" + lShopID.ToString() + " and ShopDimensionID=" + lDimensionID.ToString() + " and DimensionValueID=" + lDimensionValueID.ToString(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                         // An empty shop value means the dimension value was never mapped to a shop
                         // option.
-                        if (gsShopVal.bIsNullOrEmpty())
+                        if (sShopVal.bIsNullOrEmpty())
                         {
-                            throw new Exception("Keinen Shop-Wert für die DimensionValueID '" + glDimensionValueID.ToString() + "' gefunden.");
+                            throw new Exception("Keinen Shop-Wert für die DimensionValueID '" + lDimensionValueID.ToString() + "' gefunden.");
                         }
-                        optionIds.Add(new IDOnly(gsShopVal));
+                        optionIds.Add(new IDOnly(sShopVal));
                     }
                     catch (Exception ex)
                     {
@@ -580,10 +580,10 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
                                     PublicEnums.wfEnumDataSources.wfDataSourceData);
             int lProductStockCalc = oShopConnectorProductProfile.oMember.get_lProp("ProductStockCalc", 0);
             bool bExportProductLangOnly = oShopConnectorProductProfile.oMember.get_bProp("ExportProductLangOnly", false);
-            int glNegativeProductStockConfig = oShopConnectorProductProfile.oMember.get_lProp("NegativeProductStockConfig", 0);
-            string gsNegativeProductStockAttribute = oShopConnectorProductProfile.oMember.get_sProp("NegativeProductStockAttribute", "");
-            int glNullProductStockConfig = oShopConnectorProductProfile.oMember.get_lProp("NullProductStockConfig", 0);
-            string gsNullProductStockAttribute = oShopConnectorProductProfile.oMember.get_sProp("NullProductStockAttribute", "");
+            int lNegativeProductStockConfig = oShopConnectorProductProfile.oMember.get_lProp("NegativeProductStockConfig", 0);
+            string sNegativeProductStockAttribute = oShopConnectorProductProfile.oMember.get_sProp("NegativeProductStockAttribute", "");
+            int lNullProductStockConfig = oShopConnectorProductProfile.oMember.get_lProp("NullProductStockConfig", 0);
+            string sNullProductStockAttribute = oShopConnectorProductProfile.oMember.get_sProp("NullProductStockAttribute", "");
 
 
             // The visibility for the sales channel is built from this id, so a product cannot be
@@ -973,10 +973,10 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
                             0,
                             sProductStockWarehouse,
                             lProductStockCalc,
-                            glNegativeProductStockConfig,
-                            gsNegativeProductStockAttribute,
-                            glNullProductStockConfig,
-                            gsNullProductStockAttribute,
+                            lNegativeProductStockConfig,
+                            sNegativeProductStockAttribute,
+                            lNullProductStockConfig,
+                            sNullProductStockAttribute,
                             ref bDimensionWithoutStock,
                             lDivisionID
                             );
@@ -1157,10 +1157,10 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
                             0,
                             sProductStockWarehouse,
                             lProductStockCalc,
-                            glNegativeProductStockConfig,
-                            gsNegativeProductStockAttribute,
-                            glNullProductStockConfig,
-                            gsNullProductStockAttribute,
+                            lNegativeProductStockConfig,
+                            sNegativeProductStockAttribute,
+                            lNullProductStockConfig,
+                            sNullProductStockAttribute,
                             ref bDimensionWithoutStock,
                             lDivisionID
                             );
@@ -1271,10 +1271,10 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
             // ------------
             // Master ----
             // -----------
-            string gsProductTables = dorrador.FrontendApp.ShopConnector.ShopConnectorTools.msGetProductTables();
-            string gsProductTableFields = dorrador.FrontendApp.ShopConnector.ShopConnectorTools.msGetProductTableFields();
+            string sProductTables = dorrador.FrontendApp.ShopConnector.ShopConnectorTools.msGetProductTables();
+            string sProductTableFields = dorrador.FrontendApp.ShopConnector.ShopConnectorTools.msGetProductTableFields();
 
-            string gsWhereClause;
+            string sWhereClause;
 
             string sVariantDesc = string.Empty;
 
@@ -1296,14 +1296,14 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
             }
 
             // Join on units           
-            gsProductTables += " LEFT JOIN tdProductUnits pu ON p.SalesUnit=pu.Unit AND p.ProductID = pu.ProductID";
-            gsProductTables += " LEFT JOIN tdUnits su ON p.SalesUnit=su.UnitName ";
-            gsProductTables += " LEFT JOIN tdUnits bu ON p.BaseUnit=bu.UnitName ";
+            sProductTables += " LEFT JOIN tdProductUnits pu ON p.SalesUnit=pu.Unit AND p.ProductID = pu.ProductID";
+            sProductTables += " LEFT JOIN tdUnits su ON p.SalesUnit=su.UnitName ";
+            sProductTables += " LEFT JOIN tdUnits bu ON p.BaseUnit=bu.UnitName ";
 
             // Add unit fields
-            gsProductTableFields += ", p.ProductWidth, p.ProductLength, p.ProductHeight, p.EANNumber ";
-            gsProductTableFields += ", wp.WebDescription, mf.ManufacturerKey, mf.ManufacturerName, mf.Homepage AS ManufacturerHomepage, p.ManufacturerNumber ";
-            gsProductTableFields += ", su.UnitName AS SalesUnitName, su.UnitDesc AS SalesUnitDesc, pu.UnitConversion, bu.UnitName AS BaseUnitName, bu.UnitDesc AS BaseUnitDesc";
+            sProductTableFields += ", p.ProductWidth, p.ProductLength, p.ProductHeight, p.EANNumber ";
+            sProductTableFields += ", wp.WebDescription, mf.ManufacturerKey, mf.ManufacturerName, mf.Homepage AS ManufacturerHomepage, p.ManufacturerNumber ";
+            sProductTableFields += ", su.UnitName AS SalesUnitName, su.UnitDesc AS SalesUnitDesc, pu.UnitConversion, bu.UnitName AS BaseUnitName, bu.UnitDesc AS BaseUnitDesc";
 
             // Wenn Variante: Name2 anhängen
             if (lVariantID > 0)
@@ -1321,8 +1321,8 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
             if (!ShopConnectorTools.mbProductDescLanguageEntryExist(oClientInfo, lProductID, sDefaultShopLanguage))
             {
                 // keine Übersetzungen vorhanden
-                gsWhereClause = DataTools.gsClauseAnd(string.Empty, "wp.ProductID=" + lProductID.ToString());
-                oRs = DataMethods.grsGetDBRecordset(oClientInfo, gsProductTableFields, gsProductTables, gsWhereClause, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                sWhereClause = DataTools.gsClauseAnd(string.Empty, "wp.ProductID=" + lProductID.ToString());
+                oRs = DataMethods.grsGetDBRecordset(oClientInfo, sProductTableFields, sProductTables, sWhereClause, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (oRs.EOF)
                     throw new Exception("Fehler beim Lesen der Produktdaten aus der Datenbank.");
 
@@ -1336,15 +1336,15 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
             {
                 // The inner join on tdProductDesc makes the query return no row for a language
                 // without a description row.
-                gsProductTables += " INNER JOIN tdProductDesc pd ON p.ProductID=pd.ProductID ";
-                gsProductTables += " LEFT JOIN tdWebShopProductDirectNames dn ON pd.ProductID = dn.ProductID AND pd.Language = dn.LanguageID";
-                gsProductTableFields += ", isNull(pd.Name1,p.Name1) as pdName1, pd.Name2 AS pdName2, pd.DescriptionText AS pdDescText ";
-                gsProductTableFields += ", dn.DirectCallName, dn.MetaDescription AS MetaDescription, dn.MetaKeywords AS MetaKeywords, dn.PageTitle AS MetaTitle";
+                sProductTables += " INNER JOIN tdProductDesc pd ON p.ProductID=pd.ProductID ";
+                sProductTables += " LEFT JOIN tdWebShopProductDirectNames dn ON pd.ProductID = dn.ProductID AND pd.Language = dn.LanguageID";
+                sProductTableFields += ", isNull(pd.Name1,p.Name1) as pdName1, pd.Name2 AS pdName2, pd.DescriptionText AS pdDescText ";
+                sProductTableFields += ", dn.DirectCallName, dn.MetaDescription AS MetaDescription, dn.MetaKeywords AS MetaKeywords, dn.PageTitle AS MetaTitle";
 
-                gsWhereClause = DataTools.gsClauseAnd(string.Empty, "wp.ProductID=" + lProductID.ToString());
-                gsWhereClause = DataTools.gsClauseAnd(gsWhereClause, "pd.Language=" + DataTools.gsStr2Sql(sDefaultShopLanguage));
+                sWhereClause = DataTools.gsClauseAnd(string.Empty, "wp.ProductID=" + lProductID.ToString());
+                sWhereClause = DataTools.gsClauseAnd(sWhereClause, "pd.Language=" + DataTools.gsStr2Sql(sDefaultShopLanguage));
 
-                oRs = DataMethods.grsGetDBRecordset(oClientInfo, gsProductTableFields, gsProductTables, gsWhereClause, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                oRs = DataMethods.grsGetDBRecordset(oClientInfo, sProductTableFields, sProductTables, sWhereClause, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (oRs.EOF)
                     throw new Exception("Fehler beim Lesen der Produktdaten aus der Datenbank.");
 
@@ -1361,10 +1361,10 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
                 {
                     try
                     {
-                        gsWhereClause = DataTools.gsClauseAnd(string.Empty, "wp.ProductID=" + lProductID.ToString());
-                        gsWhereClause = DataTools.gsClauseAnd(gsWhereClause, "pd.Language=" + DataTools.gsStr2Sql(oRs2.get_Item("LanguageID").sValue));
+                        sWhereClause = DataTools.gsClauseAnd(string.Empty, "wp.ProductID=" + lProductID.ToString());
+                        sWhereClause = DataTools.gsClauseAnd(sWhereClause, "pd.Language=" + DataTools.gsStr2Sql(oRs2.get_Item("LanguageID").sValue));
 
-                        Recordset recset = DataMethods.grsGetDBRecordset(oClientInfo, gsProductTableFields, gsProductTables, gsWhereClause, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                        Recordset recset = DataMethods.grsGetDBRecordset(oClientInfo, sProductTableFields, sProductTables, sWhereClause, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                         var t = new TranslationEntity();
 
                         t.Name = recset.get_Item("pdName1").sValue;
@@ -1593,13 +1593,13 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
         protected static string[] oGetProductCatalogArray(ClientInfo oClientInfo, int lShopID, int lProductID)
         {
             //Holen der ShopCatalogIDs, die dem Produkt zugewiesen sind
-            string gsCatalogTables = "tdSCCatalogs INNER JOIN tdProductCatalogProducts ON " +
+            string sCatalogTables = "tdSCCatalogs INNER JOIN tdProductCatalogProducts ON " +
                     " tdSCCatalogs.CatalogID=tdProductCatalogProducts.CatalogID ";
-            string gsProductTableFields = "tdSCCatalogs.ShopCatalogID, tdProductCatalogProducts.ProductSortOrder ";
-            string gsWhereClause = DataTools.gsClauseAnd(string.Empty, " tdProductCatalogProducts.ProductID=" + lProductID.ToString());
-            gsWhereClause = DataTools.gsClauseAnd(gsWhereClause, " tdSCCatalogs.ShopID=" + lShopID.ToString());
+            string sProductTableFields = "tdSCCatalogs.ShopCatalogID, tdProductCatalogProducts.ProductSortOrder ";
+            string sWhereClause = DataTools.gsClauseAnd(string.Empty, " tdProductCatalogProducts.ProductID=" + lProductID.ToString());
+            sWhereClause = DataTools.gsClauseAnd(sWhereClause, " tdSCCatalogs.ShopID=" + lShopID.ToString());
 
-            Recordset oRs = DataMethods.grsGetDBRecordset(oClientInfo, gsProductTableFields, gsCatalogTables, gsWhereClause, "", "",    PublicEnums.wfEnumDataSources.wfDataSourceData);
+            Recordset oRs = DataMethods.grsGetDBRecordset(oClientInfo, sProductTableFields, sCatalogTables, sWhereClause, "", "",    PublicEnums.wfEnumDataSources.wfDataSourceData);
             // The array length comes from RecordCount, and one shop catalog id is filled in per
             // row in read order.
             string[] gasCatalog = new string[oRs.RecordCount];
@@ -1637,32 +1637,32 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
             try
             {
                 List<MediaEntity> oMedia = null;
-                string gsWhereClause;
+                string sWhereClause;
 
-                string gsProductTableFields;
-                string gsProductTables;
+                string sProductTableFields;
+                string sProductTables;
 
                 // A variant uses its main pictures referenced by the variant id.
                 if (lVariantID > 0)
                 {
-                    gsProductTableFields = "doc.DocumentID, doc.DocumentType,doc.DocumentPath, doc.DocumentDesc, doc.DocumentTypeDesc ";
-                    gsProductTables = " tdDocuments AS doc  INNER JOIN tdDocumentReferences AS dr ON doc.DocumentID = dr.DocumentID ";
+                    sProductTableFields = "doc.DocumentID, doc.DocumentType,doc.DocumentPath, doc.DocumentDesc, doc.DocumentTypeDesc ";
+                    sProductTables = " tdDocuments AS doc  INNER JOIN tdDocumentReferences AS dr ON doc.DocumentID = dr.DocumentID ";
 
-                    gsWhereClause = DataTools.gsClauseAnd(string.Empty, "dr.ReferenceID=" + lVariantID.ToString());
-                    gsWhereClause = DataTools.gsClauseAnd(gsWhereClause, "dr.TypeID=38 AND (PrivateDocID = 0 or PrivateDocID is null or PrivateDocID = -1) and (dr.IsMainPicture = -1)");
+                    sWhereClause = DataTools.gsClauseAnd(string.Empty, "dr.ReferenceID=" + lVariantID.ToString());
+                    sWhereClause = DataTools.gsClauseAnd(sWhereClause, "dr.TypeID=38 AND (PrivateDocID = 0 or PrivateDocID is null or PrivateDocID = -1) and (dr.IsMainPicture = -1)");
                 }
                 else
                 {
                     // A product uses the web shop documents flagged as master or detail picture.
-                    gsProductTableFields = " pd.Master, pd.Detail,  doc.DocumentID, doc.DocumentType,doc.DocumentPath, doc.DocumentDesc, doc.DocumentTypeDesc ";
-                    gsProductTables = " tdDocuments doc  INNER JOIN tdWebShopProductDocuments pd ON doc.DocumentID = pd.DocumentID ";
+                    sProductTableFields = " pd.Master, pd.Detail,  doc.DocumentID, doc.DocumentType,doc.DocumentPath, doc.DocumentDesc, doc.DocumentTypeDesc ";
+                    sProductTables = " tdDocuments doc  INNER JOIN tdWebShopProductDocuments pd ON doc.DocumentID = pd.DocumentID ";
 
-                    gsWhereClause = DataTools.gsClauseAnd(string.Empty, "pd.ProductID=" + lProductID.ToString());
-                    gsWhereClause = DataTools.gsClauseAnd(gsWhereClause, "(PrivateDocID = 0 or PrivateDocID is null or PrivateDocID = -1) and (pd.Master = -1 or pd.Detail = -1)");
+                    sWhereClause = DataTools.gsClauseAnd(string.Empty, "pd.ProductID=" + lProductID.ToString());
+                    sWhereClause = DataTools.gsClauseAnd(sWhereClause, "(PrivateDocID = 0 or PrivateDocID is null or PrivateDocID = -1) and (pd.Master = -1 or pd.Detail = -1)");
                 }
                 
 
-                Recordset oRs = DataMethods.grsGetDBRecordset(oClientInfo, gsProductTableFields, gsProductTables, gsWhereClause, "", "doc.DocumentID",
+                Recordset oRs = DataMethods.grsGetDBRecordset(oClientInfo, sProductTableFields, sProductTables, sWhereClause, "", "doc.DocumentID",
                     PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 // If variant has no image get product image
@@ -1670,13 +1670,13 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
                 {
                     // Applies only to products (VariantID 0): without web shop documents, the main
                     // pictures referenced by the product id are used instead.
-                    gsProductTables = " tdDocuments doc  INNER JOIN tdDocumentReferences pd ON doc.DocumentID = pd.DocumentID ";
-                    gsProductTableFields = "doc.DocumentID, doc.DocumentType,doc.DocumentPath, doc.DocumentDesc, doc.DocumentTypeDesc ";
+                    sProductTables = " tdDocuments doc  INNER JOIN tdDocumentReferences pd ON doc.DocumentID = pd.DocumentID ";
+                    sProductTableFields = "doc.DocumentID, doc.DocumentType,doc.DocumentPath, doc.DocumentDesc, doc.DocumentTypeDesc ";
 
-                    gsWhereClause = DataTools.gsClauseAnd(string.Empty, "pd.ReferenceID=" + lProductID.ToString());
-                    gsWhereClause = DataTools.gsClauseAnd(gsWhereClause, "(PrivateDocID = 0 or PrivateDocID = -1 or PrivateDocID is null) and pd.IsMainPicture=-1");
+                    sWhereClause = DataTools.gsClauseAnd(string.Empty, "pd.ReferenceID=" + lProductID.ToString());
+                    sWhereClause = DataTools.gsClauseAnd(sWhereClause, "(PrivateDocID = 0 or PrivateDocID = -1 or PrivateDocID is null) and pd.IsMainPicture=-1");
 
-                    oRs = DataMethods.grsGetDBRecordset(oClientInfo, gsProductTableFields, gsProductTables, gsWhereClause, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                    oRs = DataMethods.grsGetDBRecordset(oClientInfo, sProductTableFields, sProductTables, sWhereClause, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 }
 
                 // An empty list signals "no pictures"; null is kept for failures.
@@ -1944,18 +1944,18 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
         /// </summary>
         protected decimal moGetBasePrice(ClientInfo oClientInfo, int lShopID, int lProductID, int lVariantID, int lPriceListID, int lPriceType)
         {
-            string gsTables = " tdPriceListProducts INNER JOIN tdPriceLists " +
+            string sTables = " tdPriceListProducts INNER JOIN tdPriceLists " +
                     " ON tdPriceListProducts.PriceListID=tdPriceLists.PriceListID ";
 
-            string gsFields = " Quantity, Price ";
+            string sFields = " Quantity, Price ";
 
-            string gsWhereClause = DataTools.gsClauseAnd(string.Empty, "tdPriceListProducts.ProductID=" + lProductID.ToString());
-            gsWhereClause = DataTools.gsClauseAnd(gsWhereClause, "tdPriceListProducts.PriceListID=" + lPriceListID.ToString());
-            gsWhereClause = DataTools.gsClauseAnd(gsWhereClause, "tdPriceListProducts.VariantID=" + lVariantID.ToString());
+            string sWhereClause = DataTools.gsClauseAnd(string.Empty, "tdPriceListProducts.ProductID=" + lProductID.ToString());
+            sWhereClause = DataTools.gsClauseAnd(sWhereClause, "tdPriceListProducts.PriceListID=" + lPriceListID.ToString());
+            sWhereClause = DataTools.gsClauseAnd(sWhereClause, "tdPriceListProducts.VariantID=" + lVariantID.ToString());
             // Tier rows have a quantity above 0 and are excluded here.
-            gsWhereClause = DataTools.gsClauseAnd(gsWhereClause, "tdPriceListProducts.Quantity=0");
+            sWhereClause = DataTools.gsClauseAnd(sWhereClause, "tdPriceListProducts.Quantity=0");
 
-            Recordset oRs = DataMethods.grsGetDBRecordset(oClientInfo, gsFields, gsTables, gsWhereClause, "", "Quantity",
+            Recordset oRs = DataMethods.grsGetDBRecordset(oClientInfo, sFields, sTables, sWhereClause, "", "Quantity",
                         PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (!oRs.EOF)
             {
@@ -2005,11 +2005,11 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
             }
             int lDivisionID = oShopConnectorConfig.oMember.get_lProp("DivisionID");
 
-            string gsSKU = string.Empty;
+            string sSKU = string.Empty;
             // VariantID 0 updates the main product's shop record.
             if (lVariantID == 0)
             {
-                gsSKU = DataMethods.gsGetDBValue(oClientInfo, "ProductNumber", "tdProducts", "ProductID=" + lProductID.ToString(), "",
+                sSKU = DataMethods.gsGetDBValue(oClientInfo, "ProductNumber", "tdProducts", "ProductID=" + lProductID.ToString(), "",
                         PublicEnums.wfEnumDataSources.wfDataSourceData);
                 sShopProductID = DataMethods.gsGetDBValue(oClientInfo, "ShopProductID", "tdSCProducts", "ProductID=" + lProductID.ToString() + " AND VariantID=0 AND ShopID=" + lShopID.ToString(), "",
                         PublicEnums.wfEnumDataSources.wfDataSourceData);
@@ -2018,11 +2018,11 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6_4.Adapter
             {
                 // This SKU is only used in the log line, e.g. product 12 and variant 3 give
                 // "12-3".
-                gsSKU = lProductID.ToString() + "-" + lVariantID.ToString();
+                sSKU = lProductID.ToString() + "-" + lVariantID.ToString();
                 sShopProductID = DataMethods.gsGetDBValue(oClientInfo, "ShopVariantID", "tdSCProducts", "ProductID=" + lProductID.ToString() + " AND VariantID=" + lVariantID.ToString() + " AND ShopID=" + lShopID.ToString(), "",
                         PublicEnums.wfEnumDataSources.wfDataSourceData);
             }
-            ShopConnectorGeneral.CreateLogEntry(oClientInfo, "Update SKU: " + gsSKU, null, lShopID, dorrador.Sys.Tools.wfEnumEventLogEntryTypes.Information);
+            ShopConnectorGeneral.CreateLogEntry(oClientInfo, "Update SKU: " + sSKU, null, lShopID, dorrador.Sys.Tools.wfEnumEventLogEntryTypes.Information);
 
             var oStock = ShopConnectorProduct.gcGetProductAvailableStock(
                 oClientInfo,
