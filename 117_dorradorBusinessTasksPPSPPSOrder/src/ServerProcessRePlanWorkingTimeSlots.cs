@@ -829,7 +829,7 @@ namespace dorrador.BusinessTasks.PPS.PPSOrderTools
 		/// </summary>
 		private decimal mcGetAvailableAmount(ClientInfo oclientinfo, PPSResource oPPSResource, DateTime dtStartDate, DateTime dtEndDate)
 		{
-			decimal mcGetAvailableAmount;
+			decimal cAvailableAmount;
 			int i;
 			int iWeek, inDays;
 			Recordset rsTimeSlots;
@@ -939,17 +939,17 @@ namespace dorrador.BusinessTasks.PPS.PPSOrderTools
 					if (iNumLoops > 10000)
 					{
 						oclientinfo.oErrors.bAdd(Dictionary.gsTranslate(oclientinfo, "Es konnte kein verfügbarer Zeitbereich bestimmt werden"));
-						mcGetAvailableAmount = 0.0M;
-						return mcGetAvailableAmount;
+						cAvailableAmount = 0.0M;
+						return cAvailableAmount;
 					}
 
 					rsTimeSlots.MoveNext();
 				}
 			}
 
-			mcGetAvailableAmount = DataTypeFunctions.gcCCur(dSeconds);
+			cAvailableAmount = DataTypeFunctions.gcCCur(dSeconds);
 
-			return mcGetAvailableAmount;
+			return cAvailableAmount;
 		}
 
 		#endregion

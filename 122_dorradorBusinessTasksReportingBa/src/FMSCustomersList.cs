@@ -14,14 +14,14 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 		/// <param name="sInfoText"> Info für Exportdatei</param>
 		public int glGetRptPageCount(Sys.Data.ClientInfo oClientInfo, string sParams, ref string sInfoText)
 		{	
-			int glCount = 0;			
+			int lCount = 0;			
 
 			//Anzahl der Datensätze abfragen
-			glCount = Sys.Data.DataMethods.glGetDBCount(oClientInfo, "tdCustomers INNER JOIN tdAddresses ON tdAddresses.AddressID = tdCustomers.AddressID ", msGetClause(oClientInfo, sParams), "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
-			if(glCount > 0)
+			lCount = Sys.Data.DataMethods.glGetDBCount(oClientInfo, "tdCustomers INNER JOIN tdAddresses ON tdAddresses.AddressID = tdCustomers.AddressID ", msGetClause(oClientInfo, sParams), "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+			if(lCount > 0)
 			{
-				int glPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
-				return ((glCount - 1) / glPageSize + 1);
+				int lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
+				return ((lCount - 1) / lPageSize + 1);
 			}
 			else
 				return 0;
@@ -75,7 +75,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 			string sClause = "";
 			string sOrder = "tdCustomers.CustomerNumber";
 			string sFields, sTables;
-			int glPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
+			int lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			sClause = msGetClause(oClientInfo, sParams);
 			sClause = Sys.Data.DataTools.gsClauseAnd(sClause, "tdTaxBusinessPartners.SalesTax=-1");
 			// Felder
@@ -96,7 +96,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 			"JOIN tdGroupAccounts ON tdGroupAccounts.GroupAccountName = tdCustomers.GroupAccount LEFT OUTER JOIN tdCostCenter ON "+
 			"tdCostCenter.CostCenterID=tdCustomers.CostCenter LEFT OUTER JOIN tdCostObjectives ON tdCostObjectives.CostObjectiveID="+
 			"tdCustomers.CostObjective ";
-			rsDataSource = Sys.Data.DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, glPageSize, sFields, sTables, sClause, "", sOrder, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+			rsDataSource = Sys.Data.DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sFields, sTables, sClause, "", sOrder, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			return rsDataSource;
 		}
 
@@ -154,9 +154,9 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 
 			sClause = Sys.Data.DataTools.gsClauseAnd(sClause, Sys.Xml.XmlFunctions.gsBuildClauseFromXML(strWhere, sParams));
 
-			int glShowInActive = Sys.Tools.DataTypeFunctions.glCInt(Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboShowInActive", ""));
+			int lShowInActive = Sys.Tools.DataTypeFunctions.glCInt(Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboShowInActive", ""));
 		
-			switch(glShowInActive)
+			switch(lShowInActive)
 			{
 				case 1:
 					sClause = sClause.gsClauseAnd("tdCustomers.InActive=0");

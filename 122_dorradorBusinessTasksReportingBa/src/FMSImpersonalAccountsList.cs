@@ -17,17 +17,17 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 		/// <param name="sInfoText"> Info für Exportdatei</param>
 		public int glGetRptPageCount(Sys.Data.ClientInfo oClientInfo, string sParams, ref string sInfoText)
 		{	
-			int glCount = 0;			
+			int lCount = 0;			
 
 			msWithCostsBudgetInfo = Sys.Xml.XmlFunctions.gsGetXMLText(sParams,"chkWithCostsBudgetInfo","");
 			msWithDATEVInfo = Sys.Xml.XmlFunctions.gsGetXMLText(sParams,"chkWithDATEVInfo","");
 
 			//Anzahl der Datensätze abfragen
-			glCount = dorrador.Sys.Data.DataMethods.glGetDBCount(oClientInfo, "tdImpersonalAccounts", msGetClause(oClientInfo, sParams), "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
-			if(glCount > 0)
+			lCount = dorrador.Sys.Data.DataMethods.glGetDBCount(oClientInfo, "tdImpersonalAccounts", msGetClause(oClientInfo, sParams), "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+			if(lCount > 0)
 			{
-				int glPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
-				return ((glCount - 1) / glPageSize + 1);
+				int lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
+				return ((lCount - 1) / lPageSize + 1);
 			}
 			else
 				return 0;
@@ -74,7 +74,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 			dorrador.Sys.Data.Recordset rsDataSource;
 			string sClause, sFields, sTables;
 			string sOrder = "tdImpersonalAccounts.AccountNumber, tdImpersonalAccounts.AccountID";
-			int glPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
+			int lPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 
 			sClause = msGetClause(oClientInfo, sParams);
 			sTables = "tdImpersonalAccounts ";
@@ -99,7 +99,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 			sFields += ", tdImpersonalAccounts.DATEVAccount, " +
 				"(SELECT 'x' FROM tdImpersonalAccounts D WHERE D.AccountID=tdImpersonalAccounts.AccountID AND D.DATEVAutomatic=-1 ) AS DATEVAuto ";
 			
-			rsDataSource = Sys.Data.DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, glPageSize, sFields, sTables, sClause, "", sOrder, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+			rsDataSource = Sys.Data.DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sFields, sTables, sClause, "", sOrder, Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 				
 
 			string[] Ret;
@@ -154,9 +154,9 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 
 			sClause = Sys.Data.DataTools.gsClauseAnd(sClause, Sys.Xml.XmlFunctions.gsBuildClauseFromXML(strWhere, sParams));
 
-			int glShowInActive = Sys.Tools.DataTypeFunctions.glCInt(Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboShowInActive", ""));
+			int lShowInActive = Sys.Tools.DataTypeFunctions.glCInt(Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboShowInActive", ""));
 		
-			switch(glShowInActive)
+			switch(lShowInActive)
 			{
 				case 1:
 					sClause = sClause.gsClauseAnd("tdImpersonalAccounts.InActive=0");

@@ -15,9 +15,9 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
         {
             this.mGetUserInput(oClientInfo, sParams);
             this.mlPageSize = dorrador.Sys.Main.Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
-            int glDbCount = dorrador.Sys.Data.DataMethods.glGetDBCount(oClientInfo, this.msGetTables(oClientInfo), "", "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
-            if (glDbCount > 0)
-                return checked((glDbCount - 1) / this.mlPageSize + 1);
+            int lCount = dorrador.Sys.Data.DataMethods.glGetDBCount(oClientInfo, this.msGetTables(oClientInfo), "", "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+            if (lCount > 0)
+                return checked((lCount - 1) / this.mlPageSize + 1);
             return 0;
         }
 

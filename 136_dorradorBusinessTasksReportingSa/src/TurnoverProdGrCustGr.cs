@@ -60,7 +60,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 
         public Recordset grsGetRptBody(ClientInfo oClientInfo, string sParams, int lPage)
         {
-            Recordset goBody;
+            Recordset rsBody;
             string sSqlQuery;
 
             int lPageSize=Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
@@ -79,15 +79,15 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
                      +msGetClause(oClientInfo, sParams)
                      +" GROUP BY tdStatSalesDetail.CustomerGroup ORDER BY "
                      +msGetOrder(sParams);
-            goBody=DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, lPageSize, sSqlQuery);
+            rsBody=DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, lPageSize, sSqlQuery);
 
-            return goBody;
+            return rsBody;
         }
 
         public clsRptFooter goGetRptFooter(ClientInfo oClientInfo,string sParams, ref string sRepeatParam)
         { 
-            clsRptFooter goFooter;
-            Recordset goTotals;
+            clsRptFooter oFooter;
+            Recordset rsTotals;
             string sSqlQuery;
 
             string sCurrencyMultiplier=msGetCurrencyMultiplier(oClientInfo, sParams);
@@ -99,16 +99,16 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
                       +"      tdStatSalesDetail.CustomerGroup=tdCustomerGroups.CustomerGroupName "
                       +" WHERE "
                       +msGetClause(oClientInfo, sParams);
-            goTotals=DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSqlQuery);
-            goFooter=new clsRptFooter();
-            goFooter.gAddItem("",wfIRptInterface.PublicEnums.wfEnumAligns.right,"");
-            goFooter.gAddItem(Dictionary.gsTranslate(oClientInfo,"Gesamt"),wfIRptInterface.PublicEnums.wfEnumAligns.right,"");
+            rsTotals=DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSqlQuery);
+            oFooter=new clsRptFooter();
+            oFooter.gAddItem("",wfIRptInterface.PublicEnums.wfEnumAligns.right,"");
+            oFooter.gAddItem(Dictionary.gsTranslate(oClientInfo,"Gesamt"),wfIRptInterface.PublicEnums.wfEnumAligns.right,"");
             if (mbQuantity(oClientInfo))
-                  goFooter.gAddItem(goTotals.get_Fields("SumQuantity").cValue.ToString("#,##0.00"),wfIRptInterface.PublicEnums.wfEnumAligns.right,"");
-            goFooter.gAddItem(goTotals.get_Fields("SumTurnover").cValue.ToString("#,##0.00"),wfIRptInterface.PublicEnums.wfEnumAligns.right,"");
+                  oFooter.gAddItem(rsTotals.get_Fields("SumQuantity").cValue.ToString("#,##0.00"),wfIRptInterface.PublicEnums.wfEnumAligns.right,"");
+            oFooter.gAddItem(rsTotals.get_Fields("SumTurnover").cValue.ToString("#,##0.00"),wfIRptInterface.PublicEnums.wfEnumAligns.right,"");
             if (Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue"))
-                  goFooter.gAddItem(goTotals.get_Fields("SumRevenue").cValue.ToString("#,##0.00"),wfIRptInterface.PublicEnums.wfEnumAligns.right,"");
-            return goFooter;
+                  oFooter.gAddItem(rsTotals.get_Fields("SumRevenue").cValue.ToString("#,##0.00"),wfIRptInterface.PublicEnums.wfEnumAligns.right,"");
+            return oFooter;
         }
 
         public int glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)

@@ -144,39 +144,39 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
       // die gesamtmenge = window function
 
 
-      string gsSumQuantityWindowFunction = "(SELECT Sum(v5.Quantity) FROM vwStatSalesVariants v5 LEFT JOIN tdProducts p ON p.ProductID=v5.PosProductID " +
+      string sSumQuantityWindowFunction = "(SELECT Sum(v5.Quantity) FROM vwStatSalesVariants v5 LEFT JOIN tdProducts p ON p.ProductID=v5.PosProductID " +
                                            "WHERE v5.PosProductID=v1.PosProductID AND v5.MainVariantID=v1.MainVariantID AND " + msGetClause(oClientInfo, sParams, false, "v5.", false) + ")";
 
-      string gsSumTurnoverWindowFunction = "(SELECT CONVERT(Money,Sum(v6.TurnOver) " + sCurrMult + ") FROM vwStatSalesVariants v6 LEFT JOIN tdProducts p ON p.ProductID=v6.PosProductID " +
+      string sSumTurnoverWindowFunction = "(SELECT CONVERT(Money,Sum(v6.TurnOver) " + sCurrMult + ") FROM vwStatSalesVariants v6 LEFT JOIN tdProducts p ON p.ProductID=v6.PosProductID " +
                                            "WHERE v6.PosProductID=v1.PosProductID AND v6.MainVariantID=v1.MainVariantID AND " + msGetClause(oClientInfo, sParams, false, "v6.", false) + ")";
 
-      string gsSumRevenueWindowFunction = "(SELECT CONVERT(Money,Sum(v7.Revenue) " + sCurrMult + ") FROM vwStatSalesVariants v7 LEFT JOIN tdProducts p ON p.ProductID=v7.PosProductID " +
+      string sSumRevenueWindowFunction = "(SELECT CONVERT(Money,Sum(v7.Revenue) " + sCurrMult + ") FROM vwStatSalesVariants v7 LEFT JOIN tdProducts p ON p.ProductID=v7.PosProductID " +
                                            "WHERE v7.PosProductID=v1.PosProductID AND v7.MainVariantID=v1.MainVariantID AND " + msGetClause(oClientInfo, sParams, false, "v7.", false) + ")";
 
 
       if (sOrder.StartsWith("Quantity"))
       {
-        sOrder = "SUM(" + gsSumQuantityWindowFunction + ") OVER(Partition by PosProductID) DESC," + sOrder;
+        sOrder = "SUM(" + sSumQuantityWindowFunction + ") OVER(Partition by PosProductID) DESC," + sOrder;
       }
       else
       {
         if (sOrder.StartsWith("Turnover"))
         {
-          sOrder = "SUM(" + gsSumTurnoverWindowFunction + ") OVER(Partition by PosProductID) DESC," + sOrder;
+          sOrder = "SUM(" + sSumTurnoverWindowFunction + ") OVER(Partition by PosProductID) DESC," + sOrder;
         }
         else
         {
           if (sOrder.StartsWith("Revenue"))
           {
-            sOrder = "SUM(" + gsSumRevenueWindowFunction + ") OVER(Partition by PosProductID) DESC," + sOrder;
+            sOrder = "SUM(" + sSumRevenueWindowFunction + ") OVER(Partition by PosProductID) DESC," + sOrder;
           }
         }
       }
 
 
 
-      string sSql = "SELECT PosProductID As rptGroupValue,VariantDesc," + gsSumQuantityWindowFunction + " AS Quantity,$QuantityCompare$p.BaseUnit,$QuantityCompare2$" +
-                    gsSumTurnoverWindowFunction + " AS Turnover,$TurnoverCompare$" + gsSumRevenueWindowFunction + " AS Revenue$RevenueCompare$ FROM vwStatSalesVariants v1 " +
+      string sSql = "SELECT PosProductID As rptGroupValue,VariantDesc," + sSumQuantityWindowFunction + " AS Quantity,$QuantityCompare$p.BaseUnit,$QuantityCompare2$" +
+                    sSumTurnoverWindowFunction + " AS Turnover,$TurnoverCompare$" + sSumRevenueWindowFunction + " AS Revenue$RevenueCompare$ FROM vwStatSalesVariants v1 " +
                     "LEFT JOIN tdProducts p ON p.ProductID=v1.PosProductID WHERE " + msGetClause(oClientInfo, sParams, true, "v1.", true) +
                     " GROUP BY v1.PosProductID,p.ProductNumber,p.Matchcode,v1.MainVariantID,v1.VariantDesc,p.BaseUnit ORDER BY " + sOrder;
 

@@ -303,7 +303,7 @@ namespace dorrador.Sys.Main
         }
         private static string msGetDefaultValue(ClientInfo oClientInfo, string sDefault)
         {
-            string gsGetDefaultValue;
+            string sDefaultValue;
 
             string sRes = "";
             // A handler of the before-event can supply any value. Only a non-empty result
@@ -311,8 +311,8 @@ namespace dorrador.Sys.Main
             SysEvents.gbRaiseBeforeEvent(oClientInfo, "Placeholders", "GetDefaultValue", sDefault, ref sRes);
             if (Extensions.bIsNotNullOrEmpty(sRes))
             {
-                gsGetDefaultValue = sRes;
-                return gsGetDefaultValue;
+                sDefaultValue = sRes;
+                return sDefaultValue;
             }
             else
             {
@@ -440,8 +440,8 @@ namespace dorrador.Sys.Main
                         }
                 }
             }
-            gsGetDefaultValue = sRes;
-            return gsGetDefaultValue;
+            sDefaultValue = sRes;
+            return sDefaultValue;
         }
 #pragma warning restore CS0168 // Die Variable ist deklariert, wird aber nie verwendet.
     }

@@ -69,14 +69,14 @@ namespace dorrador.BusinessTasks.Calculation.Calculation
 
 			// WHERE clause
 			string sFields = "tdProducts p ";
-			string gsClause = "p.InActive=0";
+			string sClause = "p.InActive=0";
 
 			string sExt = XmlFunctions.gsGetXMLSubNodeText(oRoot, "txtProductFromExt", "");
 			if(sExt.bIsNotNullOrEmpty())
-				gsClause = gsClause.gsClauseAnd("p.ProductNumber>=" + sExt.gsStr2Sql());
+				sClause = sClause.gsClauseAnd("p.ProductNumber>=" + sExt.gsStr2Sql());
 			sExt = XmlFunctions.gsGetXMLSubNodeText(oRoot, "txtProductToExt", "");
 			if (sExt.bIsNotNullOrEmpty())
-				gsClause = gsClause.gsClauseAnd("p.ProductNumber<=" + sExt.gsStr2Sql());
+				sClause = sClause.gsClauseAnd("p.ProductNumber<=" + sExt.gsStr2Sql());
 
 			string sClauseExt = "";
 			string sProductGroup = XmlFunctions.gsGetXMLText(sParams, "cboProductGroup", "");
@@ -96,18 +96,18 @@ namespace dorrador.BusinessTasks.Calculation.Calculation
 				}
 			}
 			if (sClauseExt.bIsNotNullOrEmpty())
-				gsClause = gsClause.gsClauseAnd(sClauseExt);
+				sClause = sClause.gsClauseAnd(sClauseExt);
 
 			sExt = XmlFunctions.gsGetXMLSubNodeText(oRoot, "cboCalculationScheme", "");
 			if (sExt.bIsNotNullOrEmpty())
-				gsClause = gsClause.gsClauseAnd("p.CalculationScheme=" + DataTypeFunctions.glCInt(sExt).ToString());
+				sClause = sClause.gsClauseAnd("p.CalculationScheme=" + DataTypeFunctions.glCInt(sExt).ToString());
 			
 			sClauseExt = "";
 			sProductGroup = XmlFunctions.gsGetXMLText(sParams, "txtManufacturer", "");
 			if (sProductGroup.bIsNotNullOrEmpty())
 			{
 				sClauseExt = "p.ManufacturerID=" + DataTypeFunctions.glCInt(sProductGroup).ToString();
-				gsClause = gsClause.gsClauseAnd(sClauseExt);
+				sClause = sClause.gsClauseAnd(sClauseExt);
 			}
 			
 
@@ -119,22 +119,22 @@ namespace dorrador.BusinessTasks.Calculation.Calculation
 				int lTest = DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLSubNodeText(oRoot, "txtPriceList", ""));
 				if (lTest != 0)
 				{
-					gsClause = gsClause.gsClauseAnd(" EXISTS(SELECT ProductID FROM tdPriceListProducts plp " +
+					sClause = sClause.gsClauseAnd(" EXISTS(SELECT ProductID FROM tdPriceListProducts plp " +
 						"WHERE plp.ProductID=p.ProductID AND plp.PriceListID=" + (lTest).ToString() + ")");
 				}
 			}
 
 			DynamicObject oParams = new DynamicObject();
 			oParams.set_Prop("Params", sParams);
-			oParams.set_Prop("Clause", gsClause);
+			oParams.set_Prop("Clause", sClause);
 			// Handlers of the GetClause event may replace the WHERE clause, and the clause they
 			// return is used as it stands.
 			SysEvents.gbRaiseAfterEventObject(oClientInfo, "ProductEKBatchCalc", "GetClause", "", oParams);
-			gsClause = oParams.get_sProp("Clause");
+			sClause = oParams.get_sProp("Clause");
 
 			FastString oItems = new FastString();
 			int lCount = 0;
-			FastRecordset oFastRecords = DataMethods.gfrsGetFastRecordset(oClientInfo, "p.ProductID", sFields, gsClause);
+			FastRecordset oFastRecords = DataMethods.gfrsGetFastRecordset(oClientInfo, "p.ProductID", sFields, sClause);
 			while (!oFastRecords.EOF)
 			{
 				// The item list holds product IDs separated by semicolons. It is empty when
@@ -203,8 +203,8 @@ namespace dorrador.BusinessTasks.Calculation.Calculation
 			// When product scheme precedence is set, the product's own scheme is used with its
 			// highest version. The dialog's scheme and version apply only if the product has no
 			// scheme.
-			bool gbUseProductScheme = DataTypeFunctions.gbCBool(XmlFunctions.gsGetXMLSubNodeText(oRoot, "chkProductSchemePrecedence", ""));
-			if (gbUseProductScheme)
+			bool bUseProductScheme = DataTypeFunctions.gbCBool(XmlFunctions.gsGetXMLSubNodeText(oRoot, "chkProductSchemePrecedence", ""));
+			if (bUseProductScheme)
 			{
 				lSchemaID = DataMethods.glGetDBValue(oClientInfo, "CalculationScheme", "tdProducts", "ProductID=" + lProductID.ToString());
 				if (lSchemaID != 0)
