@@ -43,31 +43,31 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 		}
 		wfIRptInterface.clsRptHeader wfIRptInterface.IRptInterface.goGetRptHeader(Sys.Data.ClientInfo oClientInfo, string sParams)
 		{
-			wfIRptInterface.clsRptHeader goGetRptHeader = new wfIRptInterface.clsRptHeader();
-            goGetRptHeader.gAddItem("100", "Artikelnummer", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", 512);
-			goGetRptHeader.gAddItem("40", "BME", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", 512);
-			goGetRptHeader.gAddItem("100", "Lieferantennummer", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", 0);
-			goGetRptHeader.gAddItem("*", "Kurzbezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", 0);
-			goGetRptHeader.gAddItem("100", "Bestellnummer", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", 0);
-			goGetRptHeader.gAddItem("80", "Preis", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", 1024);
-            goGetRptHeader.gAddItem("50", "Wkz", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", 0);
-			goGetRptHeader.gAddItem("50", "PE", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", 4);
-			goGetRptHeader.gAddItem("80", "Rabatt", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", 4);
-			goGetRptHeader.gAddItem("100", "Einstandspreis", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", 1024);
-            goGetRptHeader.gAddItem("100", "Lieferzeit", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", 0);
-			goGetRptHeader.gAddItem("100", "Mindestbestellmenge", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", 4);
-			goGetRptHeader.gAddItem("100", "WBZ Artikel", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", 512);
-			goGetRptHeader.gAddItem("100", "Hauptlieferant", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignCenter, "", 512);
-			goGetRptHeader.gAddItem("300", "Lieferanten-Langtext", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", 512);
-			goGetRptHeader.gAddItem("120", "Konditions-Datum", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", 512);
-            goGetRptHeader.gAddItem("180", "Lieferanten-Gebindemenge", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", 516);
-            goGetRptHeader.gAddItem("100", "Hersteller", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", 512);
-			goGetRptHeader.gbTranslateDescriptions(oClientInfo, "", "*");
-			return goGetRptHeader;
+			wfIRptInterface.clsRptHeader oHeader = new wfIRptInterface.clsRptHeader();
+            oHeader.gAddItem("100", "Artikelnummer", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", 512);
+			oHeader.gAddItem("40", "BME", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", 512);
+			oHeader.gAddItem("100", "Lieferantennummer", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", 0);
+			oHeader.gAddItem("*", "Kurzbezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", 0);
+			oHeader.gAddItem("100", "Bestellnummer", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", 0);
+			oHeader.gAddItem("80", "Preis", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", 1024);
+            oHeader.gAddItem("50", "Wkz", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", 0);
+			oHeader.gAddItem("50", "PE", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", 4);
+			oHeader.gAddItem("80", "Rabatt", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", 4);
+			oHeader.gAddItem("100", "Einstandspreis", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", 1024);
+            oHeader.gAddItem("100", "Lieferzeit", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", 0);
+			oHeader.gAddItem("100", "Mindestbestellmenge", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", 4);
+			oHeader.gAddItem("100", "WBZ Artikel", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", 512);
+			oHeader.gAddItem("100", "Hauptlieferant", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignCenter, "", 512);
+			oHeader.gAddItem("300", "Lieferanten-Langtext", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", 512);
+			oHeader.gAddItem("120", "Konditions-Datum", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", 512);
+            oHeader.gAddItem("180", "Lieferanten-Gebindemenge", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", 516);
+            oHeader.gAddItem("100", "Hersteller", wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", 512);
+			oHeader.gbTranslateDescriptions(oClientInfo, "", "*");
+			return oHeader;
 		}
 		Sys.Data.Recordset wfIRptInterface.IRptInterface.grsGetRptBody(Sys.Data.ClientInfo oClientInfo, string sParams, int lPage)
         {
-            Sys.Data.Recordset grsGetRptBody = default(Sys.Data.Recordset);
+            Sys.Data.Recordset rsBody = default(Sys.Data.Recordset);
             
             decimal cEinstandspreis = default(decimal);
             bool binverse_Einheitenumrechnung = false;
@@ -114,45 +114,45 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
                 sSQL = sSQL + sClause;
             }
 
-            grsGetRptBody = Sys.Data.DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, lLinesPerPage, sSQL);
+            rsBody = Sys.Data.DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, lLinesPerPage, sSQL);
 
 
-            while (!grsGetRptBody.EOF)
+            while (!rsBody.EOF)
             {
                 // Preis umrechnen
-                ProductUnits.ProductUnit.gbConvertToBaseUnit(oClientInfo, grsGetRptBody.get_Fields("MinQuantity").cValue, grsGetRptBody.get_Fields("HIDDENPurchaseUnit").sValue, grsGetRptBody.get_Fields("RptGroupValue").lValue, ref mindestbestellmengeInBasismengenEinheit);
-                ProductUnits.ProductUnit.gbGetUnitConversion(oClientInfo, grsGetRptBody.get_Fields("RptGroupValue").lValue, ref mengenUmrechnungsfaktor, ref binverse_Einheitenumrechnung, "");
+                ProductUnits.ProductUnit.gbConvertToBaseUnit(oClientInfo, rsBody.get_Fields("MinQuantity").cValue, rsBody.get_Fields("HIDDENPurchaseUnit").sValue, rsBody.get_Fields("RptGroupValue").lValue, ref mindestbestellmengeInBasismengenEinheit);
+                ProductUnits.ProductUnit.gbGetUnitConversion(oClientInfo, rsBody.get_Fields("RptGroupValue").lValue, ref mengenUmrechnungsfaktor, ref binverse_Einheitenumrechnung, "");
                 if (binverse_Einheitenumrechnung)
                 {
-                    cEinstandspreis = Convert.ToDecimal(grsGetRptBody.get_Fields("Price").cValue / mengenUmrechnungsfaktor);    // Einstandspreis in Basismengeneinheit
+                    cEinstandspreis = Convert.ToDecimal(rsBody.get_Fields("Price").cValue / mengenUmrechnungsfaktor);    // Einstandspreis in Basismengeneinheit
                 }
                 else
                 {
-                    cEinstandspreis = Convert.ToDecimal(grsGetRptBody.get_Fields("Price").cValue * mengenUmrechnungsfaktor);    // Einstandspreis in Basismengeneinheit
+                    cEinstandspreis = Convert.ToDecimal(rsBody.get_Fields("Price").cValue * mengenUmrechnungsfaktor);    // Einstandspreis in Basismengeneinheit
                 }
-                decimal PriceUnit2 = grsGetRptBody.get_Item("PriceUnit").cValue;
+                decimal PriceUnit2 = rsBody.get_Item("PriceUnit").cValue;
                 if (PriceUnit2 != 0 && PriceUnit2 != 1)
                 {
                     cEinstandspreis = cEinstandspreis / PriceUnit2;
                 }
-                cEinstandspreis = cEinstandspreis * (Convert.ToDecimal((100 - (grsGetRptBody.get_Fields("Discount").cValue)) / 100));
+                cEinstandspreis = cEinstandspreis * (Convert.ToDecimal((100 - (rsBody.get_Fields("Discount").cValue)) / 100));
                 
-                cEinstandspreis = Currencies.gcCurrConvert(oClientInfo, cEinstandspreis, oClientInfo.oClientProperties.dtBookingDate, grsGetRptBody.get_Fields("CurrUnit").sValue, 0.0d, "", 0.0d, false);
-                grsGetRptBody.get_Fields("CostPrice").Value = Tools.DataTypeFunctions.gsFormatNumber(cEinstandspreis, 4);
-                if (grsGetRptBody.get_Item("HiddenMainSupplier").lValue == grsGetRptBody.get_Item("EntitySuppliers").lValue)
+                cEinstandspreis = Currencies.gcCurrConvert(oClientInfo, cEinstandspreis, oClientInfo.oClientProperties.dtBookingDate, rsBody.get_Fields("CurrUnit").sValue, 0.0d, "", 0.0d, false);
+                rsBody.get_Fields("CostPrice").Value = Tools.DataTypeFunctions.gsFormatNumber(cEinstandspreis, 4);
+                if (rsBody.get_Item("HiddenMainSupplier").lValue == rsBody.get_Item("EntitySuppliers").lValue)
                 {
-                    grsGetRptBody.get_Item("IsMainSupplier").Value = "x";
+                    rsBody.get_Item("IsMainSupplier").Value = "x";
                 }
                 
-                grsGetRptBody.get_Item("Price").Value = Tools.DataTypeFunctions.gsFormatNumber(grsGetRptBody.get_Item("Price").cValue, grsGetRptBody.get_Item("HiddenPriceDecimals").lValue);
-                grsGetRptBody.MoveNext();
+                rsBody.get_Item("Price").Value = Tools.DataTypeFunctions.gsFormatNumber(rsBody.get_Item("Price").cValue, rsBody.get_Item("HiddenPriceDecimals").lValue);
+                rsBody.MoveNext();
             }
 
             if (glPriceReductionType != (int)wfEnumPriceReductionType.wfPriceReductionWithout)
             {
-                grsGetRptBody = mrsAdaptRecords(oClientInfo, sParams, grsGetRptBody);
+                rsBody = mrsAdaptRecords(oClientInfo, sParams, rsBody);
             }
-            return grsGetRptBody;
+            return rsBody;
 		}
 		wfIRptInterface.clsRptFooter wfIRptInterface.IRptInterface.goGetRptFooter(Sys.Data.ClientInfo oClientInfo, string sParams, ref string sRepeatParam)
 		{
@@ -195,19 +195,19 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 
         private string msGetClause(Sys.Data.ClientInfo oClientInfo, string sParams)
         {
-            string msGetClause = Xml.XmlFunctions.gsGetXMLText(sParams, "FilterClause", "");
+            string sClause = Xml.XmlFunctions.gsGetXMLText(sParams, "FilterClause", "");
             // Artikel-Von/Bis
             string sFilterClause = "txtProductFromExt:tdProducts.ProductNumber>='$1';" +
                 "txtProductToExt:tdProducts.ProductNumber<='$1';" +
                 "txtMatchcodeProductFrom:tdProducts.Matchcode>='$1';" +
                 "txtMatchcodeProductTo:tdProducts.Matchcode<='$1'";
-            msGetClause = Sys.Data.DataTools.gsClauseAnd(msGetClause, Xml.XmlFunctions.gsBuildClauseFromXML(sFilterClause, sParams));
+            sClause = Sys.Data.DataTools.gsClauseAnd(sClause, Xml.XmlFunctions.gsBuildClauseFromXML(sFilterClause, sParams));
             // Lieferant-Von/Bis
             sFilterClause = "txtSupplierFromExt:tdSuppliers.SupplierNumber>='$1';" +
                 "txtSupplierToExt:tdSuppliers.SupplierNumber<='$1';" +
                 "txtMatchcodeSupplierFrom:tdAddresses.Matchcode>='$1';" +
                 "txtMatchcodeSupplierTo:tdAddresses.Matchcode<='$1'";
-            msGetClause = Sys.Data.DataTools.gsClauseAnd(msGetClause, Xml.XmlFunctions.gsBuildClauseFromXML(sFilterClause, sParams));
+            sClause = Sys.Data.DataTools.gsClauseAnd(sClause, Xml.XmlFunctions.gsBuildClauseFromXML(sFilterClause, sParams));
             string sGroup;
             string sTree;
             // Artikel-Gruppe
@@ -218,18 +218,18 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
                 // Wenn nur "echte" Artikelgruppe gewünscht ist, muss die Artikelgruppe im Clause verbleiben
                 if (Sys.Data.Extensions.bIsNullOrEmpty(Xml.XmlFunctions.gsGetXMLText(sParams, "chkSubProductGroups", "")))
                 {
-                    msGetClause = Sys.Data.DataTools.gsClauseAnd(msGetClause, "ProductGroup=" + sGroup);
+                    sClause = Sys.Data.DataTools.gsClauseAnd(sClause, "ProductGroup=" + sGroup);
                 }
                 else
                 {
                     sTree = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + sGroup, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (Sys.Data.Extensions.bIsNotNullOrEmpty(sTree))
                     {
-                        msGetClause = Sys.Data.DataTools.gsClauseAnd(msGetClause, "ProductGroup IN (SELECT ProductGroupName FROM tdProductGroups WHERE ProductGroupTree LIKE " + Sys.Data.Extensions.gs2Sql(sTree + "%") + ")");
+                        sClause = Sys.Data.DataTools.gsClauseAnd(sClause, "ProductGroup IN (SELECT ProductGroupName FROM tdProductGroups WHERE ProductGroupTree LIKE " + Sys.Data.Extensions.gs2Sql(sTree + "%") + ")");
                     }
                     else
                     {
-                        msGetClause = Sys.Data.DataTools.gsClauseAnd(msGetClause, "ProductGroup=" + sGroup);
+                        sClause = Sys.Data.DataTools.gsClauseAnd(sClause, "ProductGroup=" + sGroup);
                     }
                 }
             }
@@ -241,18 +241,18 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
                 // Wenn nur "echte" Lieferantengruppe gewünscht ist, muss die Lieferantengruppe im Clause verbleiben
                 if (Sys.Data.Extensions.bIsNullOrEmpty(Xml.XmlFunctions.gsGetXMLText(sParams, "chkSubSupplierGroups", "")))
                 {
-                    msGetClause = Sys.Data.DataTools.gsClauseAnd(msGetClause, "SupplierGroup=" + sGroup);
+                    sClause = Sys.Data.DataTools.gsClauseAnd(sClause, "SupplierGroup=" + sGroup);
                 }
                 else
                 {
                     sTree = Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "SupplierGroupTree", "tdSupplierGroups", "SupplierGroupName=" + sGroup, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (Sys.Data.Extensions.bIsNotNullOrEmpty(sTree))
                     {
-                        msGetClause = Sys.Data.DataTools.gsClauseAnd(msGetClause, "SupplierGroup IN (SELECT SupplierGroupName FROM tdSupplierGroups WHERE SupplierGroupTree LIKE " + Sys.Data.Extensions.gs2Sql(sTree + "%") + ")");
+                        sClause = Sys.Data.DataTools.gsClauseAnd(sClause, "SupplierGroup IN (SELECT SupplierGroupName FROM tdSupplierGroups WHERE SupplierGroupTree LIKE " + Sys.Data.Extensions.gs2Sql(sTree + "%") + ")");
                     }
                     else
                     {
-                        msGetClause = Sys.Data.DataTools.gsClauseAnd(msGetClause, "SupplierGroup=" + sGroup);
+                        sClause = Sys.Data.DataTools.gsClauseAnd(sClause, "SupplierGroup=" + sGroup);
                     }
                 }
             }
@@ -260,32 +260,32 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
             int lVal = Tools.DataTypeFunctions.glCInt(Xml.XmlFunctions.gsGetXMLText(sParams, "cboInActiveProducts", ""));
             if (lVal < 1)
             {
-                msGetClause = Sys.Data.Extensions.gsClauseAnd(msGetClause, "tdProducts.InActive=" + lVal.ToString());
+                sClause = Sys.Data.Extensions.gsClauseAnd(sClause, "tdProducts.InActive=" + lVal.ToString());
             }
             // Inaktive Lieferanten
             lVal = Tools.DataTypeFunctions.glCInt(Xml.XmlFunctions.gsGetXMLText(sParams, "cboInActiveSuppliers", ""));
             if (lVal < 1)
             {
-                msGetClause = Sys.Data.Extensions.gsClauseAnd(msGetClause, "tdSuppliers.InActive=" + lVal.ToString());
+                sClause = Sys.Data.Extensions.gsClauseAnd(sClause, "tdSuppliers.InActive=" + lVal.ToString());
             }
 
             // Produkt-Berechtigung
             string sPermissionClause = Sys.Permissions.EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Products", "");
             if (Sys.Data.Extensions.bIsNotNullOrEmpty(sPermissionClause))
             {
-                msGetClause = Sys.Data.DataTools.gsClauseAnd(msGetClause, sPermissionClause);
+                sClause = Sys.Data.DataTools.gsClauseAnd(sClause, sPermissionClause);
             }
 
             //Supplier-Berechtigung(beschränkt auf Entity "Lieferanten", nicht auf "Kunden")
             sPermissionClause = Sys.Permissions.EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Suppliers", "");
             if (Sys.Data.Extensions.bIsNotNullOrEmpty(sPermissionClause))
             {
-                msGetClause = Sys.Data.DataTools.gsClauseAnd(msGetClause, sPermissionClause);
+                sClause = Sys.Data.DataTools.gsClauseAnd(sClause, sPermissionClause);
             }
 
 
 
-            return msGetClause;
+            return sClause;
         }
      
         //Preisstaffelung/Mengenrabatt

@@ -37,28 +37,28 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting
 
 		public clsRptHeader goGetRptHeader(ClientInfo oClientInfo, string sParams)
 		{
-			clsRptHeader goGetRptHeader = default(clsRptHeader);
+			clsRptHeader oHeader = default(clsRptHeader);
 			string sCurrUnit = Currencies.gsCurrUnitInternal(oClientInfo);
 			// The column set depends on the same flag as the body query. Header, body and group
 			// footer must all agree on the number of columns.
 			bool bUsePosCost = DataTypeFunctions.gbCBool(XmlFunctions.gsGetXMLText(sParams, "chkUsePosCostCenter"));
-			goGetRptHeader = new clsRptHeader();
-			goGetRptHeader.gAddItem("60", "Belegnr.", wfEnumAligns.galigns_Left);
-			goGetRptHeader.gAddItem("70", "Belegdatum", wfEnumAligns.galigns_Left);
-			goGetRptHeader.gAddItem("70", "Lieferant", wfEnumAligns.galigns_Left);
-			goGetRptHeader.gAddItem("*", "Kurzbez", wfEnumAligns.galigns_Left);
+			oHeader = new clsRptHeader();
+			oHeader.gAddItem("60", "Belegnr.", wfEnumAligns.galigns_Left);
+			oHeader.gAddItem("70", "Belegdatum", wfEnumAligns.galigns_Left);
+			oHeader.gAddItem("70", "Lieferant", wfEnumAligns.galigns_Left);
+			oHeader.gAddItem("*", "Kurzbez", wfEnumAligns.galigns_Left);
 			// In position mode only one turnover column is shown, because the positions are summed
 			// per document. Otherwise net and gross come from the document header.
 			if (bUsePosCost) {
-				goGetRptHeader.gAddItem("70", "Umsatz", wfEnumAligns.galigns_Right);
+				oHeader.gAddItem("70", "Umsatz", wfEnumAligns.galigns_Right);
 			} else {
-				goGetRptHeader.gAddItem("70", "Netto", wfEnumAligns.galigns_Right);
-				goGetRptHeader.gAddItem("70", "Brutto", wfEnumAligns.galigns_Right);
+				oHeader.gAddItem("70", "Netto", wfEnumAligns.galigns_Right);
+				oHeader.gAddItem("70", "Brutto", wfEnumAligns.galigns_Right);
 			}
-			goGetRptHeader.gAddItem("70", "Wkz", wfEnumAligns.galigns_Left);
-			goGetRptHeader.gAddItem("100", "Umsatz(" + sCurrUnit + ")", wfEnumAligns.galigns_Right);
-			goGetRptHeader.gbTranslateDescriptions(oClientInfo, "", "*");
-			return goGetRptHeader;
+			oHeader.gAddItem("70", "Wkz", wfEnumAligns.galigns_Left);
+			oHeader.gAddItem("100", "Umsatz(" + sCurrUnit + ")", wfEnumAligns.galigns_Right);
+			oHeader.gbTranslateDescriptions(oClientInfo, "", "*");
+			return oHeader;
 		}
 
 		/// <summary>
@@ -67,7 +67,7 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting
 		/// </summary>
 		public Recordset grsGetRptBody(ClientInfo oClientInfo, string sParams, int lPage)
 		{
-			Recordset grsGetRptBody = default(Recordset);
+			Recordset rsBody = default(Recordset);
 			int PageSize = 0;
 			string Tables = null;
 			string Clause = null;
@@ -89,16 +89,16 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting
 				// Grouping per document and effective cost center splits one document into several
 				// rows when its positions carry different cost centers.
 				Groups = "ISNULL(cc1.CostCenterID,cc2.CostCenterID),ISNULL(cc1.CostCenterNumber,cc2.CostCenterNumber)," + "s.SupplierID,s.SupplierNumber,a.Matchcode, po.OrderID, po.OrderNumber, po.OrderDate, po.CurrUnit ";
-				grsGetRptBody = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, PageSize, Select, Tables, Clause, Groups, Order);
+				rsBody = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, PageSize, Select, Tables, Clause, Groups, Order);
 			} else {
 				// Net is computed as gross minus tax. The internal turnover is summed from all
 				// positions of the document in a subquery, so no grouping is needed here.
 				Select = "cc.CostCenterID as rptGroupValue, po.OrderID as EntityPurchaseOrders, po.OrderNumber, po.OrderDate " + " ,s.SupplierID AS EntitySuppliers, s.SupplierNumber, a.Matchcode " + " ,(po.OrderSumGross-po.TaxSum) * SIGN(pot.Fincancials) * -1, po.OrderSumGross * SIGN(pot.Fincancials) * -1, po.CurrUnit " + " , (SELECT SUM(InternalTurnover) FROM tdPurchaseOrderPos pop WHERE po.OrderID=pop.OrderID)* SIGN(pot.Fincancials) * -1";
 				Order = "cc.CostCenterNumber, po.OrderNumber";
-				grsGetRptBody = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, PageSize, Select, Tables, Clause, "", Order);
+				rsBody = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, PageSize, Select, Tables, Clause, "", Order);
 			}
 
-			return grsGetRptBody;
+			return rsBody;
 		}
 
 		public clsRptFooter goGetRptFooter(ClientInfo oClientInfo, string sParams, ref string sRepeatParam)
@@ -151,7 +151,7 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting
 		/// </summary>
 		public clsRptFooter goGetRptGroupFooter(ClientInfo oClientInfo, string sParams, object vntGroupValue)
 		{
-			clsRptFooter goGetRptGroupFooter = new clsRptFooter();
+			clsRptFooter oGroupFooter = new clsRptFooter();
 			// glCInt converts the group value to an int before it goes into SQL.
 			int lGroupValue = DataTypeFunctions.glCInt(vntGroupValue);
 			decimal Turnover = 0;
@@ -176,33 +176,33 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting
 
 			// The empty cells line up "Summe" and the total under the header columns. An extra
 			// cell is added when the Netto and Brutto columns are both present.
-			goGetRptGroupFooter.gAddItem("", wfEnumAligns.galigns_Right);
-			goGetRptGroupFooter.gAddItem("", wfEnumAligns.galigns_Right);
-			goGetRptGroupFooter.gAddItem("", wfEnumAligns.galigns_Right);
-			goGetRptGroupFooter.gAddItem(Dictionary.gsTranslate(oClientInfo, "Summe"), wfEnumAligns.galigns_Right);
-			goGetRptGroupFooter.gAddItem("", wfEnumAligns.galigns_Right);
+			oGroupFooter.gAddItem("", wfEnumAligns.galigns_Right);
+			oGroupFooter.gAddItem("", wfEnumAligns.galigns_Right);
+			oGroupFooter.gAddItem("", wfEnumAligns.galigns_Right);
+			oGroupFooter.gAddItem(Dictionary.gsTranslate(oClientInfo, "Summe"), wfEnumAligns.galigns_Right);
+			oGroupFooter.gAddItem("", wfEnumAligns.galigns_Right);
 			if (!bUsePosCost) {
-				goGetRptGroupFooter.gAddItem("", wfEnumAligns.galigns_Right);
+				oGroupFooter.gAddItem("", wfEnumAligns.galigns_Right);
 			}
-			goGetRptGroupFooter.gAddItem("", wfEnumAligns.galigns_Right);
-			goGetRptGroupFooter.gAddItem(Currencies.gsCurrFormat(oClientInfo, Turnover, Currencies.gsCurrUnitInternal(oClientInfo)), wfEnumAligns.galigns_Right);
+			oGroupFooter.gAddItem("", wfEnumAligns.galigns_Right);
+			oGroupFooter.gAddItem(Currencies.gsCurrFormat(oClientInfo, Turnover, Currencies.gsCurrUnitInternal(oClientInfo)), wfEnumAligns.galigns_Right);
 
-			return goGetRptGroupFooter;
+			return oGroupFooter;
 		}
 
 		private string msGetTables(ClientInfo oClientInfo, string sParams)
 		{
-			string msGetTables = null;
+			string sTables = null;
 			bool bUsePosCost = DataTypeFunctions.gbCBool(XmlFunctions.gsGetXMLText(sParams, "chkUsePosCostCenter"));
 			// The cc1 and cc2 joins are LEFT joins so that a missing position cost center can fall
 			// back to the document's cost center.
 			if (bUsePosCost) {
-				msGetTables = "tdPurchaseOrders po " + " INNER JOIN tdPurchaseOrderPos pop ON pop.OrderID=po.OrderID " + " INNER JOIN tdPurchaseOrderTypes pot ON po.OrderType = pot.OrderType" + " INNER JOIN tdSuppliers s ON po.SupplierID=s.SupplierID " + " LEFT JOIN tdCostCenter cc1 ON pop.CostCenter=cc1.CostCenterID " + " LEFT JOIN tdCostCenter cc2 ON po.CostCenter=cc2.CostCenterID " + " INNER JOIN tdAddresses a ON s.AddressID=a.AddressID ";
+				sTables = "tdPurchaseOrders po " + " INNER JOIN tdPurchaseOrderPos pop ON pop.OrderID=po.OrderID " + " INNER JOIN tdPurchaseOrderTypes pot ON po.OrderType = pot.OrderType" + " INNER JOIN tdSuppliers s ON po.SupplierID=s.SupplierID " + " LEFT JOIN tdCostCenter cc1 ON pop.CostCenter=cc1.CostCenterID " + " LEFT JOIN tdCostCenter cc2 ON po.CostCenter=cc2.CostCenterID " + " INNER JOIN tdAddresses a ON s.AddressID=a.AddressID ";
 			} else {
 				// The INNER JOIN on cost center drops documents that have no cost center.
-				msGetTables = "tdPurchaseOrders po " + " INNER JOIN tdPurchaseOrderTypes pot ON po.OrderType = pot.OrderType" + " INNER JOIN tdSuppliers s ON po.SupplierID=s.SupplierID " + " INNER JOIN tdCostCenter cc ON po.CostCenter=cc.CostCenterID " + " INNER JOIN tdAddresses a ON s.AddressID=a.AddressID ";
+				sTables = "tdPurchaseOrders po " + " INNER JOIN tdPurchaseOrderTypes pot ON po.OrderType = pot.OrderType" + " INNER JOIN tdSuppliers s ON po.SupplierID=s.SupplierID " + " INNER JOIN tdCostCenter cc ON po.CostCenter=cc.CostCenterID " + " INNER JOIN tdAddresses a ON s.AddressID=a.AddressID ";
 			}
-			return msGetTables;
+			return sTables;
 		}
 
 		private string msGetClause(ClientInfo oClientInfo, string vParams)

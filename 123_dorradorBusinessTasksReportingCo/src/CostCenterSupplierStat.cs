@@ -40,21 +40,21 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting
 		/// </summary>
 		public clsRptHeader goGetRptHeader(ClientInfo oClientInfo, string sParams)
 		{
-			clsRptHeader goGetRptHeader = default(clsRptHeader);
+			clsRptHeader oHeader = default(clsRptHeader);
 			string sCurrUnit = Currencies.gsCurrUnitInternal(oClientInfo);
-			goGetRptHeader = new clsRptHeader();
-			goGetRptHeader.gAddItem("70", "Lieferant", wfEnumAligns.galigns_Left);
-			goGetRptHeader.gAddItem("*", "Kurzbez", wfEnumAligns.galigns_Left);
-			goGetRptHeader.gAddItem("100", "Umsatz(" + sCurrUnit + ")", wfEnumAligns.galigns_Right);
+			oHeader = new clsRptHeader();
+			oHeader.gAddItem("70", "Lieferant", wfEnumAligns.galigns_Left);
+			oHeader.gAddItem("*", "Kurzbez", wfEnumAligns.galigns_Left);
+			oHeader.gAddItem("100", "Umsatz(" + sCurrUnit + ")", wfEnumAligns.galigns_Right);
 
-			goGetRptHeader.gbTranslateDescriptions(oClientInfo, "", "*");
+			oHeader.gbTranslateDescriptions(oClientInfo, "", "*");
 
-			return goGetRptHeader;
+			return oHeader;
 		}
 
 		public Recordset grsGetRptBody(ClientInfo oClientInfo, string sParams, int lPage)
 		{
-			Recordset grsGetRptBody = default(Recordset);
+			Recordset rsBody = default(Recordset);
 			int PageSize = 0;
 			string Tables = null;
 			string Clause = null;
@@ -74,9 +74,9 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting
 			Groups = "ISNULL(cc1.CostCenterID,cc2.CostCenterID),ISNULL(cc1.CostCenterNumber,cc2.CostCenterNumber)," + "s.SupplierID,s.SupplierNumber,a.Matchcode";
 
 			PageSize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting);
-			grsGetRptBody = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, PageSize, Select, Tables, Clause, Groups, Order);
+			rsBody = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, PageSize, Select, Tables, Clause, Groups, Order);
 
-			return grsGetRptBody;
+			return rsBody;
 		}
 
 		public clsRptFooter goGetRptFooter(ClientInfo oClientInfo, string sParams, ref string sRepeatParam)
@@ -119,7 +119,7 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting
 
 		public clsRptFooter goGetRptGroupFooter(ClientInfo oClientInfo, string sParams, object vntGroupValue)
 		{
-			clsRptFooter goGetRptGroupFooter = new clsRptFooter();
+			clsRptFooter oGroupFooter = new clsRptFooter();
 			int lGroupValue = DataTypeFunctions.glCInt(vntGroupValue);
 			decimal Turnover = 0;
 			string Clause = null;
@@ -135,11 +135,11 @@ namespace dorrador.BusinessTasks.Reporting.CostAccounting
 
 			// The empty cell puts "Summe" under the Kurzbez column and the total under the
 			// turnover column.
-			goGetRptGroupFooter.gAddItem("", wfEnumAligns.galigns_Right);
-			goGetRptGroupFooter.gAddItem(Dictionary.gsTranslate(oClientInfo, "Summe"), wfEnumAligns.galigns_Right);
-			goGetRptGroupFooter.gAddItem(Currencies.gsCurrFormat(oClientInfo, Turnover, Currencies.gsCurrUnitInternal(oClientInfo)), wfEnumAligns.galigns_Right);
+			oGroupFooter.gAddItem("", wfEnumAligns.galigns_Right);
+			oGroupFooter.gAddItem(Dictionary.gsTranslate(oClientInfo, "Summe"), wfEnumAligns.galigns_Right);
+			oGroupFooter.gAddItem(Currencies.gsCurrFormat(oClientInfo, Turnover, Currencies.gsCurrUnitInternal(oClientInfo)), wfEnumAligns.galigns_Right);
 
-			return goGetRptGroupFooter;
+			return oGroupFooter;
 		}
 
 		private string msGetTables(ClientInfo oClientInfo, string sParams)

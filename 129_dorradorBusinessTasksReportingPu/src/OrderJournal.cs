@@ -14,13 +14,13 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
 	{
 		public string gsGetRptCaption(ClientInfo oClientInfo, string sParams)
 		{
-			string gsGetRptCaption;
-			gsGetRptCaption = Dictionary.gsTranslate(oClientInfo, "Bestelljournal");
-			return gsGetRptCaption;
+			string sCaption;
+			sCaption = Dictionary.gsTranslate(oClientInfo, "Bestelljournal");
+			return sCaption;
 		}
 		public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
 		{
-			string gsGetRptInfoString;
+			string sInfoString;
 			Recordset rsRs;
 			string sSql = "";
 			string sPom = "";
@@ -28,38 +28,38 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
 			{
 				sSql = "SELECT tdPurchaseOrders.BookingDate, " + "tdPurchaseOrders.OrderNumber, tdPurchaseOrders.SupplierNumber, " + "tdPurchaseOrders.Matchcode, tdProjects.ProjectNumber, tdPurchaseOrders.PriceType, " + "tdPurchaseOrders.ReferenceOrderNumber AS RefOrderNr " + "FROM tdPurchaseOrders LEFT JOIN tdProjects " + "ON (tdPurchaseOrders.ProjectID=tdProjects.ProjectID) " + "WHERE OrderID=" + DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", "")).ToString();
 				rsRs = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSql);
-				gsGetRptInfoString = "$EntityPurchaseOrders$";
+				sInfoString = "$EntityPurchaseOrders$";
 				if (rsRs.get_Item("RefOrderNr").sValue.bIsNotNullOrEmpty())
 				{
 					sPom = "; " + rsRs.get_Item("RefOrderNr").sValue;
 				}
-				gsGetRptInfoString = gsGetRptInfoString + rsRs.get_Fields("BookingDate").sValue + "; " + rsRs.get_Fields("OrderNumber").sValue + sPom + "; ";
-				gsGetRptInfoString = gsGetRptInfoString + rsRs.get_Fields("SupplierNumber").sValue + " - " + rsRs.get_Fields("Matchcode").sValue;
+				sInfoString = sInfoString + rsRs.get_Fields("BookingDate").sValue + "; " + rsRs.get_Fields("OrderNumber").sValue + sPom + "; ";
+				sInfoString = sInfoString + rsRs.get_Fields("SupplierNumber").sValue + " - " + rsRs.get_Fields("Matchcode").sValue;
 				if (! DataTypeFunctions.IsDBNull(rsRs.get_Fields("ProjectNumber").Value))
 				{
-					gsGetRptInfoString = gsGetRptInfoString + " (" + Dictionary.gsTranslate(oClientInfo, "ProjektNr.") + " " + rsRs.get_Fields("ProjectNumber").sValue + ")";
+					sInfoString = sInfoString + " (" + Dictionary.gsTranslate(oClientInfo, "ProjektNr.") + " " + rsRs.get_Fields("ProjectNumber").sValue + ")";
 				}
 				if (rsRs.get_Fields("PriceType").cValue == 0)
 				{
-					gsGetRptInfoString = gsGetRptInfoString + ", (" + Dictionary.gsTranslate(oClientInfo, "netto") + ")";
+					sInfoString = sInfoString + ", (" + Dictionary.gsTranslate(oClientInfo, "netto") + ")";
 				}
 				else
 				{
-					gsGetRptInfoString = gsGetRptInfoString + ", (" + Dictionary.gsTranslate(oClientInfo, "brutto") + ")";
+					sInfoString = sInfoString + ", (" + Dictionary.gsTranslate(oClientInfo, "brutto") + ")";
 				}
 			}
 			else
 			{
-				gsGetRptInfoString = "";
+				sInfoString = "";
 			}
-			return gsGetRptInfoString;
+			return sInfoString;
 		}
 		public clsRptHeader goGetRptHeader(ClientInfo oClientInfo, string sParams)
 		{
-			clsRptHeader goGetRptHeader;
+			clsRptHeader oHeader;
 			string sPom = "";
 			string sCurrUnitInternal = Currencies.gsCurrUnitInternal(oClientInfo, -1);
-			goGetRptHeader = new clsRptHeader();
+			oHeader = new clsRptHeader();
 			if (XmlFunctions.gsGetXMLText(sParams, "cboPrintMode", "") == "1")
 			{
 				sPom += "NoPos";
@@ -72,44 +72,44 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
 			switch (XmlFunctions.gsGetXMLText(sParams, "cboPrintMode", ""))
 			{
 				case "1":
-					 goGetRptHeader.gAddItem("50", "Belegnr.", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignLeft, "", 2);
-					goGetRptHeader.gAddItem("120", "Ihr Beleg", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0x200);
-					goGetRptHeader.gAddItem("120", "Betreff", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0x200);
-					goGetRptHeader.gAddItem("50", "Projektnr.", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
-					goGetRptHeader.gAddItem("50", "Datum", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
-					goGetRptHeader.gAddItem("50", "Lieferantennr.", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
-					goGetRptHeader.gAddItem("*", "Kurzbezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
-					goGetRptHeader.gAddItem("50", "Lieferdatum", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
-					goGetRptHeader.gAddItem("50", "Vertreternr.", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
-					goGetRptHeader.gAddItem("50", "Belegbetrag", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "", 0);
-					goGetRptHeader.gAddItem("30", "WKZ", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
-					goGetRptHeader.gAddItem("80", "Wert(" + sCurrUnitInternal + ")", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "", 0);
+					 oHeader.gAddItem("50", "Belegnr.", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignLeft, "", 2);
+					oHeader.gAddItem("120", "Ihr Beleg", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0x200);
+					oHeader.gAddItem("120", "Betreff", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0x200);
+					oHeader.gAddItem("50", "Projektnr.", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
+					oHeader.gAddItem("50", "Datum", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
+					oHeader.gAddItem("50", "Lieferantennr.", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
+					oHeader.gAddItem("*", "Kurzbezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
+					oHeader.gAddItem("50", "Lieferdatum", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
+					oHeader.gAddItem("50", "Vertreternr.", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
+					oHeader.gAddItem("50", "Belegbetrag", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "", 0);
+					oHeader.gAddItem("30", "WKZ", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
+					oHeader.gAddItem("80", "Wert(" + sCurrUnitInternal + ")", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "", 0);
 					break;
 				case "2":
-					 goGetRptHeader.gAddItem("50", "Artikelnr.", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
-					goGetRptHeader.gAddItem("*", "Bezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
-					goGetRptHeader.gAddItem("150", "Bezeichnung(Zusatz)", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
-					goGetRptHeader.gAddItem("150", "Artikelbezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0x200);
-					goGetRptHeader.gAddItem("150", "Artikelbez.(Zusatz)", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0x200);
-					goGetRptHeader.gAddItem("100", "Hst.-Nr.", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0x200);
-					goGetRptHeader.gAddItem("50", "Lieferdatum", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
-					goGetRptHeader.gAddItem("50", "Vertreternr.", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
-					goGetRptHeader.gAddItem("50", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "", 0);
-					goGetRptHeader.gAddItem("30", "ME", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
-					goGetRptHeader.gAddItem("50", "Einzelpreis", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "", 0);
-					goGetRptHeader.gAddItem("30", "PE", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "", 0);
-					goGetRptHeader.gAddItem("50", "Rabatt", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "", 0);
-					goGetRptHeader.gAddItem("50", "Gesamtpreis", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "", 0);
-					goGetRptHeader.gAddItem("30", "WKZ", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "", 0);
-					goGetRptHeader.gAddItem("80", "Wert(" + sCurrUnitInternal + ")", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "", 0);
+					 oHeader.gAddItem("50", "Artikelnr.", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
+					oHeader.gAddItem("*", "Bezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
+					oHeader.gAddItem("150", "Bezeichnung(Zusatz)", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
+					oHeader.gAddItem("150", "Artikelbezeichnung", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0x200);
+					oHeader.gAddItem("150", "Artikelbez.(Zusatz)", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0x200);
+					oHeader.gAddItem("100", "Hst.-Nr.", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0x200);
+					oHeader.gAddItem("50", "Lieferdatum", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
+					oHeader.gAddItem("50", "Vertreternr.", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
+					oHeader.gAddItem("50", "Menge", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "", 0);
+					oHeader.gAddItem("30", "ME", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignLeft, "", 0);
+					oHeader.gAddItem("50", "Einzelpreis", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "", 0);
+					oHeader.gAddItem("30", "PE", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "", 0);
+					oHeader.gAddItem("50", "Rabatt", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "", 0);
+					oHeader.gAddItem("50", "Gesamtpreis", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "", 0);
+					oHeader.gAddItem("30", "WKZ", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "", 0);
+					oHeader.gAddItem("80", "Wert(" + sCurrUnitInternal + ")", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "", 0);
 					break;
 			}
-			goGetRptHeader.gbTranslateDescriptions(oClientInfo, "", "*");
-			return goGetRptHeader;
+			oHeader.gbTranslateDescriptions(oClientInfo, "", "*");
+			return oHeader;
 		}
 		public Recordset grsGetRptBody(ClientInfo oClientInfo, string sParams, int lPage)
 		{
-			Recordset grsGetRptBody;
+			Recordset rsBody;
 			string sSql;
 			string sPom;
 			int PageSize;
@@ -160,24 +160,24 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
 					}
 				}
 			}
-			grsGetRptBody = DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, PageSize, sSql);
-			return grsGetRptBody;
+			rsBody = DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, PageSize, sSql);
+			return rsBody;
 		}
 		public clsRptFooter goGetRptFooter(ClientInfo oClientInfo, string sParams, ref string sRepeatParam)
 		{
-			clsRptFooter goGetRptFooter;
-			goGetRptFooter = moGetRptGroupFooter(oClientInfo, sParams, null);
-			return goGetRptFooter;
+			clsRptFooter oFooter;
+			oFooter = moGetRptGroupFooter(oClientInfo, sParams, null);
+			return oFooter;
 		}
 		public clsRptFooter goGetRptGroupFooter(ClientInfo oClientInfo, string sParams, object vntGroupValue)
 		{
-			clsRptFooter goGetRptGroupFooter;
-			goGetRptGroupFooter = moGetRptGroupFooter(oClientInfo, sParams, vntGroupValue);
-			return goGetRptGroupFooter;
+			clsRptFooter oGroupFooter;
+			oGroupFooter = moGetRptGroupFooter(oClientInfo, sParams, vntGroupValue);
+			return oGroupFooter;
 		}
 		private clsRptFooter moGetRptGroupFooter(ClientInfo oClientInfo, string sParams, object vntGroupValue)
 		{
-			clsRptFooter moGetRptGroupFooter;
+			clsRptFooter oGroupFooter;
 			Recordset rsPom;
 			string sSql;
 			string sOrderSum;
@@ -195,40 +195,40 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
 				sOrderSum = "Belegsumme";
 			}
 			rsPom = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSql);
-			moGetRptGroupFooter = new clsRptFooter();
-			moGetRptGroupFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
-			moGetRptGroupFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
-			moGetRptGroupFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
-			moGetRptGroupFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
-			moGetRptGroupFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
+			oGroupFooter = new clsRptFooter();
+			oGroupFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
+			oGroupFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
+			oGroupFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
+			oGroupFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
+			oGroupFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
 			if (XmlFunctions.gsGetXMLText(sParams, "cboPrintMode", "") == "1")
 			{
-				moGetRptGroupFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
-				moGetRptGroupFooter.gAddItem(Dictionary.gsTranslate(oClientInfo, sOrderSum), wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
-				moGetRptGroupFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
-				moGetRptGroupFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
-				moGetRptGroupFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
-				moGetRptGroupFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
+				oGroupFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
+				oGroupFooter.gAddItem(Dictionary.gsTranslate(oClientInfo, sOrderSum), wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
+				oGroupFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
+				oGroupFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
+				oGroupFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
+				oGroupFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
 			}
 			else
 			{
-				moGetRptGroupFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
-				moGetRptGroupFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
-				moGetRptGroupFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
-				moGetRptGroupFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
-				moGetRptGroupFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
-				moGetRptGroupFooter.gAddItem(Dictionary.gsTranslate(oClientInfo, sOrderSum), wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
-				moGetRptGroupFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
-				moGetRptGroupFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
-				moGetRptGroupFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
-				moGetRptGroupFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
+				oGroupFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
+				oGroupFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
+				oGroupFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
+				oGroupFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
+				oGroupFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
+				oGroupFooter.gAddItem(Dictionary.gsTranslate(oClientInfo, sOrderSum), wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
+				oGroupFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
+				oGroupFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
+				oGroupFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
+				oGroupFooter.gAddItem("", wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
 			}
-			moGetRptGroupFooter.gAddItem(StringFunctions.Format(rsPom.get_Fields("OrderSum").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
-			return moGetRptGroupFooter;
+			oGroupFooter.gAddItem(StringFunctions.Format(rsPom.get_Fields("OrderSum").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.wfeAlignRight, "");
+			return oGroupFooter;
 		}
 		public int glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
 		{
-			int glGetRptPageCount;
+			int lPageCount;
 			Recordset rsPom;
 			string sSql = "";
 			int Count;
@@ -246,99 +246,99 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
 			sSql += msGetClause(oClientInfo, sParams);
 			rsPom = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSql);
 			Count = DataTypeFunctions.glCInt(rsPom.get_Fields(0).Value);
-			glGetRptPageCount = 0;
+			lPageCount = 0;
 			if (Count > 0)
 			{
 				PageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
-				glGetRptPageCount = (Count - 1) / PageSize + 1;
+				lPageCount = (Count - 1) / PageSize + 1;
 			}
-			return glGetRptPageCount;
+			return lPageCount;
 		}
 		private string msGetTables()
 		{
-			string msGetTables;
-			msGetTables = "tdPurchaseOrders " + " INNER JOIN tdPurchaseOrderPos ON tdPurchaseOrders.OrderID=tdPurchaseOrderPos.OrderID " + " INNER JOIN tdPurchaseOrderTypes ON tdPurchaseOrders.OrderType=tdPurchaseOrderTypes.OrderType " + " LEFT JOIN tdProjects ON tdPurchaseOrders.ProjectID=tdProjects.ProjectID " + " LEFT JOIN tdRepresentatives ON tdPurchaseOrders.RepresentativeID=tdRepresentatives.RepresentativeID " + " LEFT JOIN tdProducts ON tdPurchaseOrderPos.ProductID = tdProducts.ProductID ";
-			return msGetTables;
+			string sTables;
+			sTables = "tdPurchaseOrders " + " INNER JOIN tdPurchaseOrderPos ON tdPurchaseOrders.OrderID=tdPurchaseOrderPos.OrderID " + " INNER JOIN tdPurchaseOrderTypes ON tdPurchaseOrders.OrderType=tdPurchaseOrderTypes.OrderType " + " LEFT JOIN tdProjects ON tdPurchaseOrders.ProjectID=tdProjects.ProjectID " + " LEFT JOIN tdRepresentatives ON tdPurchaseOrders.RepresentativeID=tdRepresentatives.RepresentativeID " + " LEFT JOIN tdProducts ON tdPurchaseOrderPos.ProductID = tdProducts.ProductID ";
+			return sTables;
 		}
 		private string msGetClause(ClientInfo oClientInfo, string sParams)
 		{
-			string msGetClause;
+			string sClause;
 			string sSql = "";
 			string sPom;
 			string sTmp;
-			msGetClause = " tdPurchaseOrderPos.BaseQuantity<>0";
-			msGetClause = msGetClause.gsClauseAnd("tdPurchaseOrderTypes.StateOutput IN (1,3,7)");
+			sClause = " tdPurchaseOrderPos.BaseQuantity<>0";
+			sClause = sClause.gsClauseAnd("tdPurchaseOrderTypes.StateOutput IN (1,3,7)");
 			sSql = "txtSupplierFromExt:tdPurchaseOrders.SupplierNumber>='$1';" + "txtSupplierToExt:tdPurchaseOrders.SupplierNumber<='$1'";
-			msGetClause = DataTools.gsClauseAnd(msGetClause, XmlFunctions.gsBuildClauseFromXML(sSql, sParams));
+			sClause = DataTools.gsClauseAnd(sClause, XmlFunctions.gsBuildClauseFromXML(sSql, sParams));
 			sPom = XmlFunctions.gsGetXMLText(sParams, "cboSupplierGroup", "");
 			if (sPom.bIsNotNullOrEmpty())
 			{
 				if (XmlFunctions.gsGetXMLText(sParams, "chkSupplierSubGroups", "").bIsNullOrEmpty())
 				{
-					msGetClause = DataTools.gsClauseAnd(msGetClause, "tdPurchaseOrders.SupplierGroup=" + sPom.gs2Sql());
+					sClause = DataTools.gsClauseAnd(sClause, "tdPurchaseOrders.SupplierGroup=" + sPom.gs2Sql());
 				}
 				else
 				{
 					sTmp = DataMethods.gsGetDBValue(oClientInfo, "SupplierGroupTree", "tdSupplierGroups", "SupplierGroupName=" + sPom.gs2Sql(), "", DataSources.wfDataSourceData);
 					if (sTmp.bIsNotNullOrEmpty())
 					{
-						msGetClause = DataTools.gsClauseAnd(msGetClause, "tdPurchaseOrders.SupplierGroup IN (" + "SELECT SupplierGroupName FROM tdSupplierGroups " + "WHERE SupplierGroupTree LIKE " + (sTmp + "%").gs2Sql() + ")");
+						sClause = DataTools.gsClauseAnd(sClause, "tdPurchaseOrders.SupplierGroup IN (" + "SELECT SupplierGroupName FROM tdSupplierGroups " + "WHERE SupplierGroupTree LIKE " + (sTmp + "%").gs2Sql() + ")");
 					}
 					else
 					{
-						msGetClause = DataTools.gsClauseAnd(msGetClause, "tdPurchaseOrders.SupplierGroup=" + sPom.gs2Sql());
+						sClause = DataTools.gsClauseAnd(sClause, "tdPurchaseOrders.SupplierGroup=" + sPom.gs2Sql());
 					}
 				}
 			}
 			if (XmlFunctions.gsGetXMLText(sParams, "cboPrintMode", "") == "2")
 			{
-				msGetClause += " AND (tdPurchaseOrderPos.PosType=1 OR tdPurchaseOrderPos.PosType=2)";
+				sClause += " AND (tdPurchaseOrderPos.PosType=1 OR tdPurchaseOrderPos.PosType=2)";
 				sSql = "txtProductFromExt:tdPurchaseOrderPos.ProductNumber>='$1';" + "txtProductToExt:tdPurchaseOrderPos.ProductNumber<='$1'";
-				msGetClause = DataTools.gsClauseAnd(msGetClause, XmlFunctions.gsBuildClauseFromXML(sSql, sParams));
+				sClause = DataTools.gsClauseAnd(sClause, XmlFunctions.gsBuildClauseFromXML(sSql, sParams));
 				sPom = XmlFunctions.gsGetXMLText(sParams, "cboProductGroup", "");
 				if (sPom.bIsNotNullOrEmpty())
 				{
 					if (XmlFunctions.gsGetXMLText(sParams, "chkProductSubGroups", "").bIsNullOrEmpty())
 					{
-						msGetClause = DataTools.gsClauseAnd(msGetClause, "tdPurchaseOrderPos.ProductGroup=" + sPom.gs2Sql());
+						sClause = DataTools.gsClauseAnd(sClause, "tdPurchaseOrderPos.ProductGroup=" + sPom.gs2Sql());
 					}
 					else
 					{
 						sTmp = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + sPom.gs2Sql(), "", DataSources.wfDataSourceData);
 						if (sTmp.bIsNotNullOrEmpty())
 						{
-							msGetClause = DataTools.gsClauseAnd(msGetClause, "tdPurchaseOrderPos.ProductGroup IN (" + "SELECT ProductGroupName FROM tdProductGroups " + "WHERE ProductGroupTree LIKE " + (sTmp + "%").gs2Sql() + ")");
+							sClause = DataTools.gsClauseAnd(sClause, "tdPurchaseOrderPos.ProductGroup IN (" + "SELECT ProductGroupName FROM tdProductGroups " + "WHERE ProductGroupTree LIKE " + (sTmp + "%").gs2Sql() + ")");
 						}
 						else
 						{
-							msGetClause = DataTools.gsClauseAnd(msGetClause, "tdPurchaseOrderPos.ProductGroup=" + sPom.gs2Sql());
+							sClause = DataTools.gsClauseAnd(sClause, "tdPurchaseOrderPos.ProductGroup=" + sPom.gs2Sql());
 						}
 					}
 				}
 			}
 			sTmp = XmlFunctions.gsGetXMLText(sParams, "txtBookingDateFrom", "");
 			sPom = XmlFunctions.gsGetXMLText(sParams, "txtBookingDateTo", "");
-			msGetClause = DataTools.gsClauseAnd(msGetClause, "tdPurchaseOrders.BookingDate>=" + DataTools.gsDate2Sql(sTmp), DataTypeFunctions.IsDate(sTmp));
-			msGetClause = DataTools.gsClauseAnd(msGetClause, "tdPurchaseOrders.BookingDate<=" + DataTools.gsDate2Sql(sPom), DataTypeFunctions.IsDate(sPom));
+			sClause = DataTools.gsClauseAnd(sClause, "tdPurchaseOrders.BookingDate>=" + DataTools.gsDate2Sql(sTmp), DataTypeFunctions.IsDate(sTmp));
+			sClause = DataTools.gsClauseAnd(sClause, "tdPurchaseOrders.BookingDate<=" + DataTools.gsDate2Sql(sPom), DataTypeFunctions.IsDate(sPom));
 			sSql = "txtProjectFromExt:tdProjects.ProjectNumber>='$1';" + "txtProjectToExt:tdProjects.ProjectNumber<='$1';" + "txtRepresentativeFromExt:tdRepresentatives.RepresentativeNumber>='$1';" + "txtRepresentativeToExt:tdRepresentatives.RepresentativeNumber<='$1'";
-			msGetClause = DataTools.gsClauseAnd(msGetClause, XmlFunctions.gsBuildClauseFromXML(sSql, sParams));
+			sClause = DataTools.gsClauseAnd(sClause, XmlFunctions.gsBuildClauseFromXML(sSql, sParams));
 			if (XmlFunctions.gsGetXMLText(sParams, "chkAllDivisions", "").bIsNullOrEmpty())
 			{
-				msGetClause = DataTools.gsClauseAnd(msGetClause, "tdPurchaseOrders.DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr.ToString());
+				sClause = DataTools.gsClauseAnd(sClause, "tdPurchaseOrders.DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr.ToString());
 			}
-			msGetClause = DataTools.gsClauseAnd(msGetClause, XmlFunctions.gsGetXMLText(sParams, "AttributeClause", ""));
+			sClause = DataTools.gsClauseAnd(sClause, XmlFunctions.gsGetXMLText(sParams, "AttributeClause", ""));
 			sPom = EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "PurchaseOrders", "");
 			if (sPom.bIsNotNullOrEmpty())
 			{
-				msGetClause = DataTools.gsClauseAnd(msGetClause, sPom);
+				sClause = DataTools.gsClauseAnd(sClause, sPom);
 			}
 			DynamicObject oDynParams = new DynamicObject();
 			oDynParams.set_Prop("Params", sParams);
-			oDynParams.set_Prop("Clause", msGetClause);
+			oDynParams.set_Prop("Clause", sClause);
 			sSql = XmlFunctions.gsGetXMLText(sParams, "Report", "");
 			SysEvents.gbRaiseAfterEventObject(oClientInfo, "ReportClause", sSql, "", oDynParams);
-			msGetClause = oDynParams.get_sProp("Clause", "");
-			return msGetClause;
+			sClause = oDynParams.get_sProp("Clause", "");
+			return sClause;
 		}
 	}
 }

@@ -75,7 +75,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 		/// </summary>
 		public wfIRptInterface.clsRptHeader goGetRptHeader(ClientInfo oClientInfo, string sParams) 
 		{
-			wfIRptInterface.clsRptHeader goGetRptHeaderRetVal;
+			wfIRptInterface.clsRptHeader oHeader;
 			wfIRptInterface.clsRptHeader clsHeader;
 			bool bPercent;
     		
@@ -113,8 +113,8 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 			}
 			clsHeader.gbTranslateDescriptions(oClientInfo, "", "*");
 
-			goGetRptHeaderRetVal = clsHeader;
-			return goGetRptHeaderRetVal;
+			oHeader = clsHeader;
+			return oHeader;
 		}
     
 		/// <summary>
@@ -122,7 +122,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 		/// </summary>
 		public Sys.Data.Recordset grsGetRptBody(ClientInfo oClientInfo, string sParams, int lPage) 
 		{
-			Sys.Data.Recordset grsGetRptBodyRetVal;
+			Sys.Data.Recordset rsBody;
 			Sys.Data.Recordset rs;	
 			Sys.Data.Recordset rs2;			
 			string sQuery;			
@@ -173,8 +173,8 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 				rs.MoveFirst();
 			}
 
-			grsGetRptBodyRetVal = rs;
-			return grsGetRptBodyRetVal;
+			rsBody = rs;
+			return rsBody;
 		}
 
 		/// <summary>
@@ -182,7 +182,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 		/// </summary>
 		public wfIRptInterface.clsRptFooter goGetRptFooter(ClientInfo oClientInfo, string sParams, ref string sRepeatParam) 
 		{
-			wfIRptInterface.clsRptFooter goGetRptFooterRetVal;
+			wfIRptInterface.clsRptFooter oFooter;
 			wfIRptInterface.clsRptFooter clsFooter;
 			Sys.Data.Recordset rs;
 			Sys.Data.Recordset rs2 = null;			
@@ -225,8 +225,8 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 				if (sCompareMode != "0") clsFooter.gAddItem(StringFunctions.Format(mcCompare(rs.get_Fields("SumTurnover").cValue, rs2.get_Fields("SumTurnover").cValue, sCompareMode), "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.eRight);
 			}
 
-			goGetRptFooterRetVal = clsFooter;
-			return goGetRptFooterRetVal;
+			oFooter = clsFooter;
+			return oFooter;
 		}
 
 		/// <summary>

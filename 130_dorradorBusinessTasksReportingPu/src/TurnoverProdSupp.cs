@@ -50,7 +50,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 		/// </summary>
 		public wfIRptInterface.clsRptHeader goGetRptHeader(ClientInfo oClientInfo, string sParams) 
 		{
-			wfIRptInterface.clsRptHeader goGetRptHeaderRetVal;
+			wfIRptInterface.clsRptHeader oHeader;
 			wfIRptInterface.clsRptHeader clsHeader;
     		
 			clsHeader = new wfIRptInterface.clsRptHeader();
@@ -61,8 +61,8 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 			clsHeader.gAddItem("100", "Umsatz", wfIRptInterface.PublicEnums.wfEnumAligns.eRight);
 			clsHeader.gbTranslateDescriptions(oClientInfo, "", "*");
 
-			goGetRptHeaderRetVal = clsHeader;
-			return goGetRptHeaderRetVal;
+			oHeader = clsHeader;
+			return oHeader;
 		}
     
 		/// <summary>
@@ -70,7 +70,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 		/// </summary>
 		public Sys.Data.Recordset grsGetRptBody(ClientInfo oClientInfo, string sParams, int lPage) 
 		{
-			Sys.Data.Recordset grsGetRptBodyRetVal;
+			Sys.Data.Recordset rsBody;
 			Sys.Data.Recordset rs;				
 			string sQuery;			
 			int lPageSize;
@@ -86,8 +86,8 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 			sQuery = sQuery + " GROUP BY tdStatPurchaseDetail.SupplierID ORDER BY " + sOrder;
 			
 			rs = DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, lPageSize, sQuery);	
-			grsGetRptBodyRetVal = rs;
-			return grsGetRptBodyRetVal;
+			rsBody = rs;
+			return rsBody;
 		}
 
 		/// <summary>
@@ -95,7 +95,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 		/// </summary>
 		public wfIRptInterface.clsRptFooter goGetRptFooter(ClientInfo oClientInfo, string sParams, ref string sRepeatParam) 
 		{
-			wfIRptInterface.clsRptFooter goGetRptFooterRetVal;
+			wfIRptInterface.clsRptFooter oFooter;
 			wfIRptInterface.clsRptFooter clsFooter;
 			Sys.Data.Recordset rs;
 			string sQuery;
@@ -115,8 +115,8 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 			clsFooter.gAddItem(StringFunctions.Format(rs.get_Fields("SumQuantity").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.eRight);
 			clsFooter.gAddItem(StringFunctions.Format(rs.get_Fields("SumTurnover").cValue, "#,##0.00"), wfIRptInterface.PublicEnums.wfEnumAligns.eRight);
 
-			goGetRptFooterRetVal = clsFooter;
-			return goGetRptFooterRetVal;
+			oFooter = clsFooter;
+			return oFooter;
 		}
 
 		/// <summary>

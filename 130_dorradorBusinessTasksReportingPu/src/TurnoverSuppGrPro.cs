@@ -43,9 +43,9 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 		// ################################################################################
 		public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
 		{
-			string gsGetRptInfoStringRet = default;
-			gsGetRptInfoStringRet = "";
-			return gsGetRptInfoStringRet;
+			string sInfoString = default;
+			sInfoString = "";
+			return sInfoString;
 		}
 
 		// #######################################################################################
@@ -69,7 +69,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 		// ###############################################################################
 		public Recordset grsGetRptBody(ClientInfo oClientInfo, string sParams, int lPage)
 		{
-			Recordset grsGetRptBodyRet = default;
+			Recordset rsBody = default;
 			Recordset oRs;
 			int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			string sSql = default;
@@ -85,8 +85,8 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 
 			oRs = DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, lPageSize, sSql);
 
-			grsGetRptBodyRet = oRs;
-			return grsGetRptBodyRet;
+			rsBody = oRs;
+			return rsBody;
 
 
 		}
@@ -118,7 +118,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 		// ############################################################################################
 		public int glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
 		{
-			int glGetRptPageCountRet = default;
+			int lPageCount = default;
 			int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
 			int lCount;
 
@@ -126,14 +126,14 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 
 			if (lCount > 0)
 			{
-				glGetRptPageCountRet = (lCount - 1) / lPageSize + 1;
+				lPageCount = (lCount - 1) / lPageSize + 1;
 			}
 			else
 			{
-				glGetRptPageCountRet = 0;
+				lPageCount = 0;
 			}
 
-			return glGetRptPageCountRet;
+			return lPageCount;
 		}
 
 		// ###################################################################
@@ -219,17 +219,17 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseStat
 		// #########################################################################################
 		private string msGetCurrencyMultiplier(ClientInfo oClientInfo, string sParams)
 		{
-			string msGetCurrencyMultiplierRet = default;
+			string sCurrencyMultiplier = default;
 			string sOrigCurrUnit;
 			string sInternalCurrUnit;
 			int lYear = oClientInfo.oClientProperties.lCurrentPeriod;
 			sOrigCurrUnit = XmlFunctions.gsGetXMLText(sParams, "cboCurrency");
 			sInternalCurrUnit = Currencies.gsCurrUnitInternal(oClientInfo, lYear);
 			if (sOrigCurrUnit == sInternalCurrUnit)
-			{				msGetCurrencyMultiplierRet = "";			}
+			{				sCurrencyMultiplier = "";			}
 			else
-			{				msGetCurrencyMultiplierRet = " * " + DataTypeFunctions.Str(Currencies.gdCurrConvertMultiplier(oClientInfo, lYear, sInternalCurrUnit, 0d, sOrigCurrUnit, 0d));			}
-			return msGetCurrencyMultiplierRet;
+			{				sCurrencyMultiplier = " * " + DataTypeFunctions.Str(Currencies.gdCurrConvertMultiplier(oClientInfo, lYear, sInternalCurrUnit, 0d, sOrigCurrUnit, 0d));			}
+			return sCurrencyMultiplier;
 		}
 		#endregion
 

@@ -26,7 +26,7 @@ namespace dorrador.BusinessTasks.Sales.POS
         /// </summary>
         public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, PublicEnums.wfEnumRptInfoStrings nInfoString)
         {
-            string gsGetRptInfoString = "";
+            string sInfoString = "";
 
             if (nInfoString == PublicEnums.wfEnumRptInfoStrings.wfenRIS_Header1)
             {
@@ -35,7 +35,7 @@ namespace dorrador.BusinessTasks.Sales.POS
                 // Index 1 exists only for groupings "2" and "3", and index 2 only for "3".
                 string[] sGroupValues = sRptGroupValue.Split(';');
 
-                gsGetRptInfoString = DataMethods.gsGetDBValue(oClientInfo, "PointOfSaleDesc", "tdPOSPointOfSales", 
+                sInfoString = DataMethods.gsGetDBValue(oClientInfo, "PointOfSaleDesc", "tdPOSPointOfSales", 
                     "PointOfSaleID=" + DataTypeFunctions.glCInt(sGroupValues[0]).ToString());
 
                 string sGroup = XmlFunctions.gsGetXMLText(sParams, "cboGroup");
@@ -46,18 +46,18 @@ namespace dorrador.BusinessTasks.Sales.POS
                         break;
                     case "2":
                         // Nach Kasse und Währung
-                        gsGetRptInfoString = gsGetRptInfoString + " (" + sGroupValues[1] + ")";
+                        sInfoString = sInfoString + " (" + sGroupValues[1] + ")";
                         break;
                     case "3":
                         // Nach Kasse, Währung und Zahlungsart
-                        gsGetRptInfoString = gsGetRptInfoString + " (" + sGroupValues[1] + ")";
-                        gsGetRptInfoString = gsGetRptInfoString + ": " + DataMethods.gsGetDBValue(oClientInfo, "ConditionDesc", "tdPaymentConditions",
+                        sInfoString = sInfoString + " (" + sGroupValues[1] + ")";
+                        sInfoString = sInfoString + ": " + DataMethods.gsGetDBValue(oClientInfo, "ConditionDesc", "tdPaymentConditions",
                             "ConditionID=" + DataTypeFunctions.glCInt(sGroupValues[2]).ToString());
                         break;
                 }
             }
 
-            return gsGetRptInfoString;
+            return sInfoString;
         }
 
         public clsRptHeader goGetRptHeader(ClientInfo oClientInfo, string sParams)
@@ -88,7 +88,7 @@ namespace dorrador.BusinessTasks.Sales.POS
 
         public Recordset grsGetRptBody(ClientInfo oClientInfo, string sParams, int lPage)
         {
-            Recordset grsGetRptBody;
+            Recordset rsBody;
 
             int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfenPS_DataGrid);
             string sOrder = "";
@@ -122,67 +122,67 @@ namespace dorrador.BusinessTasks.Sales.POS
             string sFilter = "";
             string sGroupBy = "";
 
-            grsGetRptBody = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sFields, sTables, sFilter, sGroupBy, sOrder);
+            rsBody = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sFields, sTables, sFilter, sGroupBy, sOrder);
 
             // Duplicate suppression compares only with the previous row. It works because sOrder
             // keeps rows of one record adjacent inside each register block.
             int lLastPOS = 0;
             int lLastOrderID = 0;
             string sLastEntity = "";
-            while (!grsGetRptBody.EOF)
+            while (!rsBody.EOF)
             {
                 // Only the register part of the group value is compared. A currency or condition
                 // change inside one register does not reset the duplicate check.
-                int lGroup = DataTypeFunctions.glCInt(grsGetRptBody.get_Fields("rptGroupValue").sValue.Split(';')[0]);
-                if (lLastPOS == lGroup && sLastEntity == grsGetRptBody.get_Fields("hiddenEntity").sValue)
+                int lGroup = DataTypeFunctions.glCInt(rsBody.get_Fields("rptGroupValue").sValue.Split(';')[0]);
+                if (lLastPOS == lGroup && sLastEntity == rsBody.get_Fields("hiddenEntity").sValue)
                 {
                     // Blank fields and numbers for double values in a group
-                    if (grsGetRptBody.get_Fields("hiddenEntity").sValue == "SalesOrders")
+                    if (rsBody.get_Fields("hiddenEntity").sValue == "SalesOrders")
                     {
                         // A repeated order row keeps its own payment amount, but Net, Tax and
                         // Gross are zeroed so column totals count the order only once.
-                        if (lLastOrderID == grsGetRptBody.get_Fields("hiddenRecordID").lValue)
+                        if (lLastOrderID == rsBody.get_Fields("hiddenRecordID").lValue)
                         {
                             // Sales orders
                             if (sGroup != "3")
                             {
-                                grsGetRptBody.get_Fields("ChangeDate").Value = "";
-                                grsGetRptBody.get_Fields("TypeDesc").Value = "";
-                                grsGetRptBody.get_Fields("OrderNumber").Value = "";
-                                grsGetRptBody.get_Fields("EmployeeName").Value = "";
+                                rsBody.get_Fields("ChangeDate").Value = "";
+                                rsBody.get_Fields("TypeDesc").Value = "";
+                                rsBody.get_Fields("OrderNumber").Value = "";
+                                rsBody.get_Fields("EmployeeName").Value = "";
                             }
-                            grsGetRptBody.get_Fields("Net").Value = 0;
-                            grsGetRptBody.get_Fields("TaxValue").Value = 0;
-                            grsGetRptBody.get_Fields("Gross").Value = 0;
+                            rsBody.get_Fields("Net").Value = 0;
+                            rsBody.get_Fields("TaxValue").Value = 0;
+                            rsBody.get_Fields("Gross").Value = 0;
                         }
                     }
-                    else if (grsGetRptBody.get_Fields("hiddenEntity").sValue == "OpenItemPayments")
+                    else if (rsBody.get_Fields("hiddenEntity").sValue == "OpenItemPayments")
                     {
-                        if (lLastOrderID == grsGetRptBody.get_Fields("hiddenRecordID").lValue)
+                        if (lLastOrderID == rsBody.get_Fields("hiddenRecordID").lValue)
                         {
                             // Open item payments
                             if (sGroup != "3")
                             {
-                                grsGetRptBody.get_Fields("ChangeDate").Value = "";
-                                grsGetRptBody.get_Fields("TypeDesc").Value = "";
-                                grsGetRptBody.get_Fields("OrderNumber").Value = "";
-                                grsGetRptBody.get_Fields("EmployeeName").Value = "";
+                                rsBody.get_Fields("ChangeDate").Value = "";
+                                rsBody.get_Fields("TypeDesc").Value = "";
+                                rsBody.get_Fields("OrderNumber").Value = "";
+                                rsBody.get_Fields("EmployeeName").Value = "";
                             }
                             // Only the cash discount repeats per open item, so only it is zeroed
                             // on later payments of the same item.
-                            grsGetRptBody.get_Fields("SumCashDiscount").Value = 0;
+                            rsBody.get_Fields("SumCashDiscount").Value = 0;
                         }
                     }
                 }
-                lLastOrderID = grsGetRptBody.get_Fields("hiddenRecordID").lValue;
-                sLastEntity = grsGetRptBody.get_Fields("hiddenEntity").sValue;
+                lLastOrderID = rsBody.get_Fields("hiddenRecordID").lValue;
+                sLastEntity = rsBody.get_Fields("hiddenEntity").sValue;
                 lLastPOS = lGroup;
-                grsGetRptBody.MoveNext();
+                rsBody.MoveNext();
             }
             // The recordset is returned positioned at its first row after the in-place edits.
-            grsGetRptBody.MoveFirst();
+            rsBody.MoveFirst();
 
-            return grsGetRptBody;
+            return rsBody;
         }
 
         public clsRptFooter goGetRptFooter(ClientInfo oClientInfo, string sParams, ref string sRepeatParam)

@@ -677,23 +677,23 @@ namespace dorrador.BusinessTasks.Stock.StockMain
         private string[] masFields(ClientInfo oClientInfo)
         {
             Recordset oRs;
-            string[] masFieldsRet;
+            string[] asFields;
             int i = 0;                                // Schlaufenzaehler
 
             // alle Felder aus der Datenbank holen
             oRs = DataMethods.grsGetDBRecordsetCache(oClientInfo, "*", "tdStockSessionPos", "1=0", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             // Array mit der richtigen größe dimensionieren
-            masFieldsRet = new string[oRs.Fields.Count() - 1 + 1];
+            asFields = new string[oRs.Fields.Count() - 1 + 1];
 
             // Feldnamen einlesen
             foreach (Field fld in oRs.Fields)
             {
-                masFieldsRet[i] = fld.Name;
+                asFields[i] = fld.Name;
                 i = i + 1;
             }
             oRs.Close();
-            return masFieldsRet;
+            return asFields;
         }
 
         private DataTypeFunctions.wfEnumDataTypes[] get_masTypes(ClientInfo oClientInfo)
@@ -704,23 +704,23 @@ namespace dorrador.BusinessTasks.Stock.StockMain
         private DataTypeFunctions.wfEnumDataTypes[] masTypes(ClientInfo oClientInfo)
         {
             Recordset oRs;
-            DataTypeFunctions.wfEnumDataTypes[] masTypesRet;
+            DataTypeFunctions.wfEnumDataTypes[] asTypes;
             int i = 0;                                // Schlaufenzaehler
 
             // alle Felder aus der Datenbank holen
             oRs = DataMethods.grsGetDBRecordsetCache(oClientInfo, "*", "tdStockSessionPos", "1=0", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             // Array mit der richtigen größe dimensionieren
-            masTypesRet = new DataTypeFunctions.wfEnumDataTypes[oRs.Fields.Count() - 1 + 1];
+            asTypes = new DataTypeFunctions.wfEnumDataTypes[oRs.Fields.Count() - 1 + 1];
 
             // Felddatentypen einlesen
             foreach (Field fld in oRs.Fields)
             {
-                masTypesRet[i] = fld.Type;
+                asTypes[i] = fld.Type;
                 i = i + 1;
             }
             oRs.Close();
-            return masTypesRet;
+            return asTypes;
         }
 
         /// <summary>

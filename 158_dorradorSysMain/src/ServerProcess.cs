@@ -229,7 +229,7 @@ namespace dorrador.Sys.Main
         /// </summary>
         private static IServerProcess moInitProcess(ClientInfo oClientInfo, string sProcessName, ref int lBatchSize)
         {
-            IServerProcess moInitProcess;
+            IServerProcess oProcess;
             Recordset rsProcess = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tsServerProcesses", "ProcessName=" + DataTools.gsStr2Sql(sProcessName), "", "", Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             if (rsProcess.EOF)
             {
@@ -238,7 +238,7 @@ namespace dorrador.Sys.Main
             }
             try
             {
-                moInitProcess = (IServerProcess)BasicFunctions.CreateObject(rsProcess["BusinessComponent"].sValue, rsProcess["BusinessTask"].sValue);
+                oProcess = (IServerProcess)BasicFunctions.CreateObject(rsProcess["BusinessComponent"].sValue, rsProcess["BusinessTask"].sValue);
             }
             catch (Exception eException)
             {
@@ -251,7 +251,7 @@ namespace dorrador.Sys.Main
             lBatchSize = ClientValues.glGetClientValue(oClientInfo, "ServerProcess_" + sProcessName + "_BatchSize");
             if (lBatchSize == 0)
                 lBatchSize = rsProcess["BatchSize"].lValue;
-            return moInitProcess;
+            return oProcess;
         }
 
     }

@@ -38,12 +38,12 @@ namespace dorrador.Sys.Main
         }
         public static object gvntGetSetting(ClientInfo oClientInfo, string sSetting, object vntDefault = null)
         {
-            object gvntGetSetting;
+            object vntSetting;
             string sCond;
 
             sCond = "Setting=" + DataTools.gsStr2Sql(sSetting);
-            gvntGetSetting = DataMethods.gvntGetDBValue(oClientInfo, "SettingValue", "tsSettings", sCond, vntDefault, Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
-            return gvntGetSetting;
+            vntSetting = DataMethods.gvntGetDBValue(oClientInfo, "SettingValue", "tsSettings", sCond, vntDefault, Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+            return vntSetting;
         }
         public static string gsGetSetting(ClientInfo oClientInfo, string sSetting, string sDefault = "")
         {
