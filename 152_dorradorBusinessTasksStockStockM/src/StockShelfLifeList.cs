@@ -223,7 +223,7 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
             string sSQL = "";
             string sPeriodFrom;
             string sPeriodTo;
-            string operate;
+            string sMonthClause;
             DateTime dtMin;
             DateTime dtPeriodFrom;
             DateTime dtPeriodTo;
@@ -411,19 +411,19 @@ namespace dorrador.BusinessTasks.Stock.StockMovement
                 {
                     if (bWithStockTransfer)
                     {
-                        operate = Extensions.gsClauseAnd(sTempClause, "ssp.MovementType NOT IN (10, 11, 12)");
+                        sMonthClause = Extensions.gsClauseAnd(sTempClause, "ssp.MovementType NOT IN (10, 11, 12)");
                     }
                     else
                     {
-                        operate = Extensions.gsClauseAnd(sTempClause, "ssp.MovementType NOT IN (2, 4, 6, 10, 11, 12, 20, 22)");
+                        sMonthClause = Extensions.gsClauseAnd(sTempClause, "ssp.MovementType NOT IN (2, 4, 6, 10, 11, 12, 20, 22)");
                     }
 
                     // Each pass restricts to the calendar month of dtOperate. That month advances
                     // by one each time.
-                    operate = Extensions.gsClauseAnd(operate, "YEAR(sjm.MovementDate) = " + dtOperate.Year.ToString());
-                    operate = Extensions.gsClauseAnd(operate, "MONTH(sjm.MovementDate) = " + dtOperate.Month.ToString());
+                    sMonthClause = Extensions.gsClauseAnd(sMonthClause, "YEAR(sjm.MovementDate) = " + dtOperate.Year.ToString());
+                    sMonthClause = Extensions.gsClauseAnd(sMonthClause, "MONTH(sjm.MovementDate) = " + dtOperate.Month.ToString());
 
-                    rsMonth = DataMethods.grsGetDBRecordset(oClientInfo, "SUM(sjw.QuantityAdded), SUM(sjw.QuantityRemoved)", sFrom, operate, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                    rsMonth = DataMethods.grsGetDBRecordset(oClientInfo, "SUM(sjw.QuantityAdded), SUM(sjw.QuantityRemoved)", sFrom, sMonthClause, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                     // Net change is additions minus removals. Removals are accumulated separately
                     // for the turnover figure.
                     dQuantity = rsMonth.get_Fields(0).cValue - rsMonth.get_Fields(1).cValue;
