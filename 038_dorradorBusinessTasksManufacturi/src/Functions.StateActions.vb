@@ -380,7 +380,7 @@ Partial Public Class Functions
                 ' call aims at cFinalQuantity.
                 cParentFinalQuantity = cFinalQuantity
 
-                'Nächsten Status ermitteln! (WF#401)
+                'Nächsten Status ermitteln!
                 'Wird hier gemacht, sonst wird immer die Last lStateID übergeben
                 lStateID = glGetProductionOrderNextStateID(oClientInfo, lProductionOrderID, lProductionOrderPosID, lStateID, False)
                 ' If the next state has the same StateIndex as the current one, the index is
@@ -745,7 +745,7 @@ Partial Public Class Functions
                 ' Later states aim at cFinalQuantity, as in the position variant.
                 cParentFinalQuantity = cFinalQuantity
 
-                'Nächsten Status ermitteln! (WF#401)
+                'Nächsten Status ermitteln!
                 'Wird hier gemacht, sonst wird immer die Last lStateID übergeben
                 lStateID = glGetProductionOrderNextStateID(oClientInfo, lProductionOrderID, 0, lStateID, False)
                 iStateIndexPlus = lStateIndex

@@ -238,7 +238,7 @@ namespace dorrador.FrontendApp.AspHelpTools
         /// <returns></returns>
         public static bool gbAssignTopicDocument(ClientInfo oClientInfo, int lTopicID, string sLanguageID, int lDocumentID, string sTopicDocName = "")
         {
-            //CVS-WEBA-20 : Prüfen, ob Dokument schon zugewiesen ist, soll nicht 2 mal zugewiesen sein
+            //Prüfen, ob Dokument schon zugewiesen ist, soll nicht 2 mal zugewiesen sein
             string tsFilter = "TopicID=" + lTopicID.ToString() + " AND LanguageID=" + DataTools.gsStr2Sql(sLanguageID) + " AND DocumentID=" + lDocumentID.ToString();
             if (DataMethods.gbDBExists(oClientInfo, "TopicDocID", "tdHelpTopicDocuments", tsFilter))
             {
@@ -602,7 +602,7 @@ namespace dorrador.FrontendApp.AspHelpTools
             return DocumentID;
         }
         /// <summary>
-        /// Translate all image and symbol placeholders with the weblink for the document CVS-WEBA-27
+        /// Translate all image and symbol placeholders with the weblink for the document
         /// </summary>
         /// <param name="oClientInfo"></param>
         /// <param name="lTopicID"></param>
@@ -614,7 +614,7 @@ namespace dorrador.FrontendApp.AspHelpTools
             int lDocumentID;
             string xLink;
             string xMyImg;
-            //New Placeholder CVS-WEBA-27 for symbols in the text
+            //New Placeholder for symbols in the text
             while (StringFunctions.InStr(-1, sVersionText, "$Symbol", false) > 0)
             {
                 sPlaceholder = msGetPlaceholderValue(ref sVersionText, "Symbol");
@@ -816,7 +816,7 @@ namespace dorrador.FrontendApp.AspHelpTools
             }
         }
         /// <summary>
-        /// Verwandelt die Links auf andere Topics in die echten HTML Code  -> CVS-WEBA-84
+        /// Verwandelt die Links auf andere Topics in die echten HTML Code
         /// Dieses wird für die Vorschau benötigt. Dort kann kein Klick ausgeführt werden.
         /// </summary>
         /// <param name="oClientInfo"></param>
@@ -950,7 +950,7 @@ namespace dorrador.FrontendApp.AspHelpTools
             }
         }
         /// <summary>
-        /// Markiert eine Textversion als aktuelle release Version CVS-WEBA-84
+        /// Markiert eine Textversion als aktuelle release Version
         /// </summary>
         /// <param name="oClientInfo"></param>
         /// <param name="lVersionID"></param>

@@ -1022,7 +1022,7 @@ namespace dorrador.FrontendApp.AspSalesTools
                     {
                         if (bAddChargeOnCombDim)
                         {
-                            // Ticket #2339 Merker ob von S bzw von S2 kommt
+                            // Merker ob von S bzw von S2 kommt
                             string sInitalS = msGetChargeText(oClientInfo, lVariantID, sLanguage, false);
                             sCustVariant = StockVariant.gsGetVariantDesc(oClientInfo, lVariantID, lProductID, sLanguage, true, true, sInitalS);
                             bFromS = true;

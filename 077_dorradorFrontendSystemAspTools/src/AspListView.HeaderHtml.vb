@@ -150,10 +150,10 @@ Partial Public Class AspListView
                         lColUI += 1
                     End If
 
-                    'Spalten-Id OWSJSO-95 (Löst auch OWSJSO-153 und 154)
+                    'Spalten-Id
                     sFastString.bAppend(" wfColID=""" & oCell.sID & """")
 
-                    'Spalten-Datentyp OWSJSO-154
+                    'Spalten-Datentyp
                     sFastString.bAppend(" wfColDataType=""" & CStr(oCell.lDataType) & """")
                     '' Spaltensetting-ID (ID, unter der die Spalteneinstellungen gespeichert sind).
 

@@ -279,7 +279,6 @@ Public Class FileUpload
 		sNewFileName = dorrador.Sys.Tools.StringFunctions.Replace(sNewFileName, ";", ",", True)
 		sNewFileName = dorrador.Sys.Tools.StringFunctions.Replace(sNewFileName, "%", "_", True)
 		sNewFileName = dorrador.Sys.Tools.StringFunctions.Replace(sNewFileName, ":", "_", True)
-		' Fix 18188
 		sNewFileName = dorrador.Sys.Tools.StringFunctions.Replace(sNewFileName, "ä", "ae", True)
 		sNewFileName = dorrador.Sys.Tools.StringFunctions.Replace(sNewFileName, "ü", "ue", True)
 		sNewFileName = dorrador.Sys.Tools.StringFunctions.Replace(sNewFileName, "ö", "oe", True)

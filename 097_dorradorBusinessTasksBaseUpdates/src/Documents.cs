@@ -104,7 +104,7 @@ namespace dorrador.BusinessTasks.Base.Updates.BaseData
                 lLastPrivateDocID = ClientValues.glGetClientValue(oClientInfo, "LastPrivateDocID", 0);
                 sLastDMSDocType = ClientValues.gsGetClientValue(oClientInfo, "LastDMSID", "");
                 sLastDMSDocumentID = ClientValues.gsGetClientValue(oClientInfo, "LastDMSDocumentID", "");
-                // CIM-26978: Zurücksetzungen zwischengespeicherten Wertes für neues Update!!
+                // Zurücksetzungen zwischengespeicherten Wertes für neues Update!!
                 ClientValues.gbClearClientValue(oClientInfo, "LastPrivateDocID");
                 ClientValues.gbClearClientValue(oClientInfo, "LastDMSID");
                 ClientValues.gbClearClientValue(oClientInfo, "LastDMSDocumentID");

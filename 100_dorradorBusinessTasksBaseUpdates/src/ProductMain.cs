@@ -301,7 +301,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Products
 					int lRecordID = DataTypeFunctions.glCInt(sqlText);
 					int lSourceRecordID = DataTypeFunctions.glCInt(xmlNode3.text);
 
-					//WebShop-#1274: Produktdokumente kopieren
+					//Produktdokumente kopieren
 					if (DataMethods.gbDBExists(oClientInfo, "1", "tdWebshopProducts", "ProductID=" + lSourceRecordID.ToString()))
 					{
 						// Web shop documents are copied one row at a time. ProductID is left out

@@ -239,7 +239,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
                                 sDocumentNr = StringFunctions.Left(sDocumentNr, 50);
 
                                 orsDB = DataMethods.grsGetDBRecordset(oClientInfo, "InitialDate,SumInvoiced,SumInvoicedInternal", "tdOpenItemsCredMain", "OpenItemID=" + lOpenItemID, "", "", wfEnumDataSources.wfDataSourceData);
-                                //OP-Betrag für Berechnung der überzähligen Kursdifferenz (Ticket #262010010510393)
+                                //OP-Betrag für Berechnung der überzähligen Kursdifferenz
                                 if (!orsDB.EOF)
                                 {
                                     dCurrRateSum = Currencies.gdCalcCurrRate(oClientInfo, oOpenItem.dtDocumentDate, sCurrUnitOriginal, orsDB.get_Item("SumInvoiced").cValue, orsDB.get_Item("SumInvoicedInternal").cValue);
@@ -280,7 +280,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
                     // one side matching is enough.
                     bCompleted = orsDB.get_Fields("SumInvoicedInternal").cValue == orsDB.get_Fields("SumPayedInternal").cValue || orsDB.get_Fields("SumInvoiced").cValue == orsDB.get_Fields("SumPayed").cValue + orsDB.get_Fields("SumCashDiscount").cValue;
 
-                    //Berechne den skontierfähigen Teil des OP (160578362) (#TCK:20121106 Ticket#2012110610000041 (A))
+                    //Berechne den skontierfähigen Teil des OP
                     int lHasSumCashDiscountable = 0;
                     decimal cSumInvoicedCashDiscountable = 0;
                     gGetSumCashDiscountable(oClientInfo, lOpenItemID, ref lHasSumCashDiscountable, ref cSumInvoicedCashDiscountable);
@@ -398,7 +398,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
                     {
                         bCompleted = orsDBTmp.get_Fields("SumInvoicedInternal").cValue == orsDBTmp.get_Fields("SumPayedInternal").cValue || orsDBTmp.get_Fields("SumInvoiced").cValue == orsDBTmp.get_Fields("SumPayed").cValue + orsDBTmp.get_Fields("SumCashDiscount").cValue;
 
-                        //Berechne den skontierfähigen Teil des OP (160578362) (#TCK:20121106 Ticket#2012110610000041 (A))
+                        //Berechne den skontierfähigen Teil des OP
                         int lHasSumCashDiscountable = 0;
                         decimal cSumInvoicedCashDiscountable = 0;
                         gGetSumCashDiscountable(oClientInfo, lOpenItemID, ref lHasSumCashDiscountable, ref cSumInvoicedCashDiscountable);
@@ -829,7 +829,7 @@ namespace dorrador.BusinessTasks.OpenItems.Accounting
                     sDocumentNr = StringFunctions.Left(sDocumentNr, 50);
 
                     orsDB = DataMethods.grsGetDBRecordset(oClientInfo, "InitialDate,SumInvoiced,SumInvoicedInternal", "tdOpenItemsCredMain", "OpenItemID=" + lOpenItemID, "", "", wfEnumDataSources.wfDataSourceData);
-                    //OP-Betrag für Berechnung der überzähligen Kursdifferenz (Ticket #262010010510393)
+                    //OP-Betrag für Berechnung der überzähligen Kursdifferenz
                     if (!orsDB.EOF)
                     {
                         // When nothing is invoiced yet no average rate exists, cInvoicedDiff stays

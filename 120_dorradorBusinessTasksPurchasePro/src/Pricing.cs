@@ -70,7 +70,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
                 sClause,
                 "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
-            // and #7985 ... der ewige Lieferant
+            // and ... der ewige Lieferant
 
             var oParams = new QueryParams();
             oParams.AddParam("ProductID", lProdID);
@@ -106,7 +106,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
             // once per recordset.
             oCol.Add(oPricePos, oPricePos.lProductID.ToString() + "_" + oPricePos.lSupplierID.ToString() + "_Main");
 
-            // #4423 Preisstaffeln
+            // Preisstaffeln
             Recordset rsDummy = DataMethods.grsGetDBRecordset(
                 oClientInfo,
                 "Quantity",
@@ -161,7 +161,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
                 rsDummy.MoveNext();
             }
 
-            // #5322 + #17841 Mengenrabatt auf Preisgruppe kann an Lieferanten vergeben werden
+            // Mengenrabatt auf Preisgruppe kann an Lieferanten vergeben werden
             if (rs["PriceGroup"].sValue.bIsNotNullOrEmpty())
             {
                 rsDummy = DataMethods.grsGetDBRecordset(
@@ -232,7 +232,6 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
             moPricePos.cQuantity = cQuantity;
             moPricePos.cPriceUnit = rs.get_Item("PriceUnit").cValue;
 
-            // ##23793
             bool bScaled = false;
             int lTypeID = 0;
             moPricePos.cPrice = PurchasePrices.gcGetProductPrice(oClientInfo, moPricePos.lSupplierID, moPricePos.lProductID,

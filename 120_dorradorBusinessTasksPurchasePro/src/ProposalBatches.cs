@@ -34,6 +34,6 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
         public PublicEnums.wfEnumPurchaseProposalAggregates lAggregate;
         public PublicEnums.wfEnumPurchaseProposalWeekdays lAggregateWeekday;
         public int lOrderType;
-        public bool bCombineVariants; // #10527
+        public bool bCombineVariants;
     }
 }

@@ -99,7 +99,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 
 
             sFields = "pp.*, ppb.BatchType, ppb.ReferenceID";
-            sOrder = "pp.SupplierID,ppb.BatchType, ppb.ReferenceID,pp.ProductID,DeliveryDate";  // #409566 und #408010
+            sOrder = "pp.SupplierID,ppb.BatchType, ppb.ReferenceID,pp.ProductID,DeliveryDate";
             if (lPurchaseOrderSortDispoCreation == 1)
             {
                 sOrder = "pp.SupplierID,ppb.BatchType, ppb.ReferenceID,p.ProductNumber,DeliveryDate";
@@ -213,7 +213,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
                 }
 
 
-                // P2 Variante von #79496 - beim Platform-Upgrade vergessen aufzunehmen
+                // P2 Variante - beim Platform-Upgrade vergessen aufzunehmen
                 // die Position kann aber trotzdem *nicht* mit andereen zusammengefasst werden 
                 if (rs.get_Item("BlanketOrderProductPosID").lValue != 0) bRefreshRecordset = true;
 
@@ -359,7 +359,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
                 if (lRefCount == 1)
                 {
                     int lProjectID = 0;
-                    // #93888 scl - Projekt aus Auftragsposition nur zuordnen wenn Menge 1:1 stimmt
+                    // scl - Projekt aus Auftragsposition nur zuordnen wenn Menge 1:1 stimmt
                     decimal cOrderedQuantity = gcGetDBValue(oClientInfo, "BaseQuantity", "tdSalesOrderPos", "OrderPosID=" + lOrderPosID, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (cOrderedQuantity == oLastPos.oMember.get_cProp("BaseQuantity"))
                     {
@@ -755,7 +755,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 
         private static bool mbAddPosition(ClientInfo oClientInfo, PurchaseOrder oOrder, PurchaseOrderPos oPos)
         {
-            // #157115: bei Verkauf werden Variantenpositionen gesplittet... 
+            // bei Verkauf werden Variantenpositionen gesplittet... 
             // die Gesamtmenge der Varianten ist die Menge auf der Hauptposition - deshalb müssen wir jetzt die Basismengen
             // zusammenrechnen - damit sdie Gesamtmenge stimmt.
             decimal cBaseQuantity = 0;
@@ -831,7 +831,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
                     sOrderUnit = oPos.oMember.get_sProp("Unit");
                     dorrador.BusinessTasks.Base.ProductUnits.ProductUnit.gbConvertUnitToUnit(oClientInfo, cBundleQuantity, sUnit, oPos.oMember.get_lProp("ProductID"), ref cBundleQuantity, "", sOrderUnit);
 
-                    // #103096: Es dürfen keine Nachkommastellen bei den Einheiten entstehen. Die Einheiten werden im Vorgang nicht gerundet.
+                    // Es dürfen keine Nachkommastellen bei den Einheiten entstehen. Die Einheiten werden im Vorgang nicht gerundet.
                     if (cBundleQuantity > 0)
                     {
                         lBundles = glCInt(Fix(cQuantity / cBundleQuantity));

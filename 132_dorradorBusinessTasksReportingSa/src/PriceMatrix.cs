@@ -79,7 +79,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
                 // match, only the first is used.
                 if (!rsInfoString.EOF)
                 {
-                    //GPF-10054 Text korrigiert
+                    //Text korrigiert
                     sBuf = rsInfoString.get_Item("PriceGroup").sValue + " - " +
                        rsInfoString.get_Item("PriceGroupDesc").sValue;
                     sInfoText = sBuf;
