@@ -207,7 +207,7 @@ Public Class mfListView
         For Each oItem In Items
             oItem.bRender(oClientInfo, osString)
             lCount += 1
-            If lCount > mlPageSize Then Exit For
+            If lCount >= mlPageSize Then Exit For
         Next
 
         osString.bAppend("</ul>")
