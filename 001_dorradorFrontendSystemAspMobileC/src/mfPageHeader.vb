@@ -62,7 +62,7 @@ Public Class mfPageHeader
         oWriter.Write("<link rel=""apple-touch-icon"" sizes=""144x144"" href=""" & sWebPageRoot & "/phone/icon/apple-icon-144x144.png"">")
         oWriter.Write("<link rel=""apple-touch-icon"" sizes=""152x152"" href=""" & sWebPageRoot & "/phone/icon/apple-icon-152x152.png"">")
         oWriter.Write("<link rel=""apple-touch-icon"" sizes=""180x180"" href=""" & sWebPageRoot & "/phone/icon/apple-icon-180x180.png"">")
-        oWriter.Write("<link rel=""icon"" type=""image/png"" sizes=""192x192"" href=""./icon/android-icon-192x192.png"">")
+        oWriter.Write("<link rel=""icon"" type=""image/png"" sizes=""192x192"" href=""" & sWebPageRoot & "/phone/icon/android-icon-192x192.png"">")
         oWriter.Write("<link rel=""icon"" type=""image/png"" sizes=""32x32"" href=""" & sWebPageRoot & "/phone/icon/favicon-32x32.png"">")
         oWriter.Write("<link rel=""icon"" type=""image/png"" sizes=""96x96"" href=""" & sWebPageRoot & "/phone/icon/favicon-96x96.png"">")
         oWriter.Write("<link rel=""icon"" type=""image/png"" sizes=""16x16"" href=""" & sWebPageRoot & "/phone/icon/favicon-16x16.png"">")
