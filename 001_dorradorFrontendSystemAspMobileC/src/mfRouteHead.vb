@@ -103,7 +103,6 @@ Public Class mfRouteHead
 
         oWriter.Write(sHeaderText)
         oWriter.Write("</h3>")
-        oWriter.Write("</a>")
         oWriter.Write("</div>")
         Me.DisposeControl()
     End Sub
