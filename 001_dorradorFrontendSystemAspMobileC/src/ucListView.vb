@@ -92,7 +92,7 @@ Public Class mfListViewItem
         End Get
         Set(value As String)
             If Not (lIndex < msSubTextAdd.Length) Then
-                ReDim Preserve msSubTextAdd(msSubTextAdd.Length + 10)
+                ReDim Preserve msSubTextAdd(lIndex + 10)
             End If
             msSubTextAdd(lIndex) = value
         End Set
@@ -190,7 +190,7 @@ Public Class mfListViewItem
 
 
         'Nun der Text
-        If sSubText = "" And sSubText2 = "" And sSubText3 = "" Then ' No SubText
+        If sSubText = "" And sSubText2 = "" And sSubText3 = "" And sSubText4 = "" And sSubText5 = "" And String.Concat(msSubTextAdd) = "" Then ' No SubText
 
             osString.bAppend(sItemText)
         Else ' With SubText
