@@ -89,8 +89,12 @@ Public Class BasicFunctions
         Return lValue.ToString("X")
     End Function
 
+    Private Shared ReadOnly moRandom As New Random()
+
     Public Shared Function Rnd() As Double
-        Return New Random().NextDouble()
+        SyncLock moRandom
+            Return moRandom.NextDouble()
+        End SyncLock
     End Function
 
     Public Shared Function HexVal(ByVal sValue As String) As Integer
@@ -134,22 +138,21 @@ Public Class BasicFunctions
         l = UBound(alValues)
 
         ReDim alOrg(l + 1)
+        Dim abUsed(l + 1) As Boolean
         For i = 0 To l
             alOrg(i) = alValues(i)
         Next i
 
         For i = l To 0 Step -1
-            s = 0
+            s = Integer.MinValue
             For j = 0 To l
-                If alOrg(j) <> 0 And alOrg(j) > s Then
+                If Not abUsed(j) And alOrg(j) >= s Then
                     s = alOrg(j)
                     lPos = j
                 End If
             Next j
             alValues(i) = s
-            If s <> 0 Then
-                alOrg(lPos) = 0
-            End If
+            abUsed(lPos) = True
         Next
         Return True
     End Function
@@ -206,7 +209,7 @@ Public Class BasicFunctions
 
         If lNumbers > 0 Then
             For i = 1 To lNumbers
-                sPassword &= glRandomNumber(1, 9)
+                sPassword &= glRandomNumber(1, 10)
             Next
         End If
 
@@ -380,25 +383,32 @@ Public Class BasicFunctions
             oRequest.ContentType = "application/x-www-form-urlencoded"
 
             oGetStream = oRequest.GetRequestStream()
-            Dim byteArray() As Byte = (New UnicodeEncoding()).GetBytes(sSendData)
-            oGetStream.Write(byteArray, 0, byteArray.Length)
-            oGetStream.Close()
+            Try
+                Dim byteArray() As Byte = (New UTF8Encoding()).GetBytes(sSendData)
+                oGetStream.Write(byteArray, 0, byteArray.Length)
+            Finally
+                oGetStream.Close()
+            End Try
         End If
 
         oResponse = oRequest.GetResponse()
-        oGetStream = oResponse.GetResponseStream()
+        Try
+            oGetStream = oResponse.GetResponseStream()
 
-        If sEncoding <> "" Then
-            enc = System.Text.Encoding.GetEncoding(sEncoding)
-            oStreamReader = New IO.StreamReader(oGetStream, enc)
-            oTextRead = CType(oStreamReader, IO.TextReader)
-        Else
-            oTextRead = CType(New IO.StreamReader(oGetStream), IO.TextReader)
-        End If
+            If sEncoding <> "" Then
+                enc = System.Text.Encoding.GetEncoding(sEncoding)
+                oStreamReader = New IO.StreamReader(oGetStream, enc)
+                oTextRead = CType(oStreamReader, IO.TextReader)
+            Else
+                oTextRead = CType(New IO.StreamReader(oGetStream), IO.TextReader)
+            End If
 
-        sFromUrl = oTextRead.ReadToEnd()
+            sFromUrl = oTextRead.ReadToEnd()
 
-        oGetStream.Close()
+            oGetStream.Close()
+        Finally
+            oResponse.Close()
+        End Try
 
         Return sFromUrl
     End Function
