@@ -136,7 +136,7 @@ Public Class DynamicObject
       If IsNull(vntValue) Then
         Return Nothing
       Else
-        dtValue = CDate(vntValue)
+        If gbDate(vntValue) OrElse gbTime(vntValue, True) Then dtValue = CDate(vntValue) Else dtValue = dtDefault
         ' Keeps only the time of day, placed on Date.MinValue. A value at 14:30 on any day becomes
         ' 14:30 on Date.MinValue, so only the time compares.
         Return Date.MinValue.Add(dtValue.TimeOfDay)
