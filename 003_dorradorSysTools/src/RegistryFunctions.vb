@@ -53,11 +53,11 @@ Public Class RegistryFunctions
     If oSubKey Is Nothing Then Return False
 
     oValue = oSubKey.GetValue(sName)
+    oSubKey.Close()
     If oValue Is Nothing = True Then Return False
 
     ' A stored string that is not numeric makes CInt throw.
     lValue = CInt(oValue)
-    oSubKey.Close()
     Return True
   End Function
 
@@ -106,11 +106,11 @@ Public Class RegistryFunctions
     If oSubKey Is Nothing Then Return False
 
     oValue = oSubKey.GetValue(sName)
+    oSubKey.Close()
     If oValue Is Nothing = True Then Return False
 
 
     sValue = CStr(oValue)
-    oSubKey.Close()
     Return True
 
   End Function
@@ -177,14 +177,16 @@ Public Class RegistryFunctions
 
     ' Full control, allow, with no inheritance flags, so the rule covers this key alone. An empty
     ' sUser, the default, makes the constructor throw.
-    oAccessRule = New RegistryAccessRule(sUser, RegistryRights.FullControl, AccessControlType.Allow)
+    Try
+      oAccessRule = New RegistryAccessRule(sUser, RegistryRights.FullControl, AccessControlType.Allow)
 
-    oRuleSecurity = oSubKey.GetAccessControl()
-    ' Merges with the rules already present instead of replacing them.
-    oRuleSecurity.AddAccessRule(oAccessRule)
-    oSubKey.SetAccessControl(oRuleSecurity)
-
-    oSubKey.Close()
+      oRuleSecurity = oSubKey.GetAccessControl()
+      ' Merges with the rules already present instead of replacing them.
+      oRuleSecurity.AddAccessRule(oAccessRule)
+      oSubKey.SetAccessControl(oRuleSecurity)
+    Finally
+      oSubKey.Close()
+    End Try
     Return True
 
   End Function
