@@ -252,6 +252,9 @@ Public Class StringFunctions
         sDelimiter = Replace(sDelimiter, "(", "\(")
         sDelimiter = Replace(sDelimiter, ")", "\)")
         sDelimiter = Replace(sDelimiter, "*", "\*")
+        sDelimiter = Replace(sDelimiter, "[", "\[")
+        sDelimiter = Replace(sDelimiter, "^", "\^")
+        sDelimiter = Replace(sDelimiter, "{", "\{")
 
         Return System.Text.RegularExpressions.Regex.Split(sVal, sDelimiter)
     End Function
@@ -267,6 +270,7 @@ Public Class StringFunctions
         If (sVal1 Is Nothing) Then
             If (sVal2 Is Nothing) Then Return 0
             If (sVal2 = "") Then Return 0
+            sVal1 = ""
         Else
             If (sVal2 = "") Then Return 1
             If (sVal2 Is Nothing) Then Return 1
@@ -276,7 +280,7 @@ Public Class StringFunctions
             sVal1 = sVal1.ToUpper
             sVal2 = sVal2.ToUpper
         End If
-        Return String.Compare(sVal1, sVal2, bBinaryMode)
+        Return String.Compare(sVal1, sVal2, Not bBinaryMode)
     End Function
 
 #End Region
@@ -513,7 +517,7 @@ Public Class StringFunctions
         For Each subStr As String In vecStringList
             Dim iIndex As Integer = subStr.IndexOf(cKeyValueSeperator)
             If iIndex > 0 Then
-                dictRet.Add(subStr.Substring(0, iIndex), subStr.Substring(iIndex + 1))
+                dictRet(subStr.Substring(0, iIndex)) = subStr.Substring(iIndex + 1)
             End If
         Next
 
@@ -587,7 +591,8 @@ Public Class StringFunctions
             If InStr(, sInput, "{") > 0 Then Return ""  'Html spieleiderei
             If InStr(, sInput, "}") > 0 Then Return ""  'Html spieleiderei
         Else
-            If InStr(, sInput, "<script>", False) > 0 Then Return ""
+            If InStr(, sInput, "<script", False) > 0 Then Return ""
+            If sInput IsNot Nothing AndAlso System.Text.RegularExpressions.Regex.IsMatch(sInput, "<[^>]*?[\s/]on\w+\s*=", RegexOptions.IgnoreCase) Then Return ""
         End If
 
         Return sInput
@@ -710,6 +715,12 @@ Public Class StringFunctions
             Loop
         Next
 
+        Dim sWithoutHandlers As String = System.Text.RegularExpressions.Regex.Replace(sHTML, "(?<=<[^<>]*)[\s/]+on\w+\s*=\s*(""[^""]*""|'[^']*'|[^\s>]*)", "", RegexOptions.IgnoreCase)
+        If sWithoutHandlers <> sHTML Then
+            sHTML = sWithoutHandlers
+            bReturnValue = True
+        End If
+
         Return bReturnValue
     End Function
 
@@ -777,10 +788,10 @@ Public Class StringFunctions
                 If iIndexOpenTag < 0 Then Exit Do
                 iIndexCloseTag = sHTMLToSearch.IndexOf(dictTagPairs(sTagKey), iIndexOpenTag + sTagKey.Length)
                 Dim iTagLenght As Integer = iIndexCloseTag - iIndexOpenTag
-                If iIndexCloseTag > -1 AndAlso iTagLenght > 0 AndAlso Not iIndexOpenTag + iTagLenght > sHTML.Length Then
+                If iIndexCloseTag > -1 AndAlso iTagLenght > 0 AndAlso Not iIndexOpenTag + iTagLenght > sHTMLToSearch.Length Then
                     Dim sTag As String
 
-                    sTag = sHTML.Substring(iIndexOpenTag, iTagLenght)  'Complete string from "<img" until ">"
+                    sTag = sHTMLToSearch.Substring(iIndexOpenTag, iTagLenght)  'Complete string from "<img" until ">"
 
                     Dim sTextLength As String = ""
 
