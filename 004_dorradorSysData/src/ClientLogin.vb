@@ -5,13 +5,13 @@ Public Class ClientLogin
 
     ''' <summary>
     ''' Registers a new session under a fresh ID. There are up to ten insert attempts, and each
-    ''' draws new IDs until one is absent from tsClients. The method always returns True, and the ID
-    ''' of the last attempt is used whether or not its insert succeeded.
+    ''' draws new IDs until one is absent from tsClients. The method returns False when no insert
+    ''' succeeds, and True once the session is registered.
     ''' </summary>
     Public Shared Function gbInitLogin(ByVal oClientInfo As ClientInfo) As Boolean
 
         Dim sClientID As String = "", sSQL As String
-        Dim bUnique As Boolean
+        Dim bUnique As Boolean, bInserted As Boolean
         'Get the next unique ClientID
         For lCount As Integer = 0 To 9
             bUnique = False
@@ -38,8 +38,10 @@ Public Class ClientLogin
                 ' A failed insert moves to the next attempt, which draws a new ID.
                 Continue For
             End Try
+            bInserted = True
             Exit For
         Next
+        If Not bInserted Then Return False
 
         'Clear temp data
         DataMethods2.glDBDelete(oClientInfo, "tsClientValues", "ClientID=" & DataTools.gsStr2Sql(sClientID), PublicEnums.wfEnumDataSources.wfDataSourceGlobal)
@@ -268,6 +270,7 @@ Public Class ClientLogin
         Else
             oClients = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "FirstAccess,LastAccess,ClientInfo", "tsClients WITH (NOLOCK)", "ClientID=@ClientID", oParams, "", "", PublicEnums.wfEnumDataSources.wfDataSourceGlobal)
             If oClients.EOF Then
+                oClients.Close()
                 Exit Function
             End If
             sClientInfo = oClients("ClientInfo").Value
@@ -304,7 +307,7 @@ Public Class ClientLogin
         ' EventLog_Logoff 2 logs every logoff, and -1 logs all but Shop users. Other values log
         ' nothing.
         If (lLogEventLog = 2) OrElse (lLogEventLog = -1 AndAlso sUser <> "Shop") Then
-            Dim sEvent As String = "LogOff " & oClientInfo.oClientProperties.sCurrentUser & StringFunctions.vbCrLf()
+            Dim sEvent As String = "LogOff " & sUser & StringFunctions.vbCrLf()
             oClientInfo.LogSysEvent(sEvent)
         End If
 
@@ -386,7 +389,11 @@ Public Class ClientLogin
                 If oEvents("EventType").lValue = 0 And oClientInfo.oClientProperties.sCurrentDatabase <> "" Then
                     Dim sSql As String = oEvents("BusinessTaskFullName").sValue
                     sSql = StringFunctions.Replace(sSql, "$1", DataTools.gsStr2Sql(sClientID), True)
-                    DataMethods2.glDBExecute(oClientInfo, sSql)
+                    Try
+                        ' A failing statement is ignored and the remaining actions still run.
+                        DataMethods2.glDBExecute(oClientInfo, sSql)
+                    Catch ex As System.Exception
+                    End Try
                 ElseIf oEvents("EventType").lValue = 2 Then
                     Dim oLogoffEvent As IClientLogoff
                     Try
