@@ -27,9 +27,10 @@ Public Class ClientValues
         Else
             sSql = "INSERT INTO tsClientValues(ClientID,ValueName,ClientValue) " & " VALUES (@ClientID,@ValueName,@NewValue)"
             Try
-                ' An insert failure is swallowed.
+                ' An insert failure makes the function return False.
                 Call DataMethods2.glDBExecutePQ(oClientInfo, sSql, oParams, PublicEnums.wfEnumDataSources.wfDataSourceGlobal, True)
             Catch
+                Return False
             End Try
         End If
         Return True
