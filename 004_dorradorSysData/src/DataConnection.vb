@@ -335,6 +335,10 @@ Public Class DataConnection
                     moTrans(iIndex) = Nothing
                 Catch
                 End Try
+                moTrans(iIndex) = Nothing
+                mbInTrans(iIndex) = False
+                mbTransFailed(iIndex) = False
+                mlTransCount(iIndex) = 0
             End If
             Try
                 If Not mcnn(iIndex) Is Nothing Then
