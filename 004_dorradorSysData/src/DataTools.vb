@@ -76,6 +76,7 @@ Public Class DataTools
                         sField = sKey
                     End If
                     ' This fixes the Problem with the MemoFieldEdit-Control-Names
+                    oElementDef = Nothing
                     If lDialogRow <> -1 Then
                         sRow = "_R" & lDialogRow
                         If Right(sField, Len(sRow)) = sRow Then
@@ -187,6 +188,7 @@ Public Class DataTools
                             sField = sKey
                         End If
                         ' This fixes the Problem with the MemoFieldEdit-Control-Names
+                        oElementDef = Nothing
                         If lDialogRow <> -1 Then
                             sRow = "_R" & lDialogRow
                             If Right(sField, Len(sRow)) = sRow Then
@@ -207,12 +209,12 @@ Public Class DataTools
                                 If bRequired Then
                                     Try
                                         sErrorMessage = oElementDef.selectSingleNode("MESSAGE").text
-                                        If sErrorMessage = "" Then
-                                            sErrorMessage = "Missing;" & sField
-                                        End If
-                                        Exit Function
                                     Catch
                                     End Try
+                                    If sErrorMessage = "" Then
+                                        sErrorMessage = "Missing;" & sField
+                                    End If
+                                    Exit Function
                                 End If
                                 Try
                                     lType = 0
@@ -231,12 +233,12 @@ Public Class DataTools
                                     If sValue2 = "" And bRequired Then
                                         Try
                                             sErrorMessage = oElementDef.selectSingleNode("MESSAGE").text
-                                            If sErrorMessage = "" Then
-                                                sErrorMessage = "Missing;" & sField
-                                            End If
-                                            Exit Function
                                         Catch
                                         End Try
+                                        If sErrorMessage = "" Then
+                                            sErrorMessage = "Missing;" & sField
+                                        End If
+                                        Exit Function
                                     End If
                                     Try
                                         lType = 0
@@ -1306,6 +1308,7 @@ PROC_ERR:
         Dim aTab As String
         Dim colTab As Collection, i As Integer
         Dim fldSrc As Field, fldTrg As Field
+        Dim exCopy As Exception = Nothing
 
         If sAppName <> "" Then
             sRegSysUser = sRegSysUser & "/" & sAppName
@@ -1316,6 +1319,7 @@ PROC_ERR:
         sSyspwd = StringFunctions.gsDecryptString(sSyspwd)
         cnnTarget = DBConnection.GetConnection("Data Source=" & sServerTarget & ";Initial Catalog=" & sDBTarget & ";User ID=" & sSysuser & ";Password=" & sSyspwd)
         cnnSource = DBConnection.GetConnection("Data Source=" & sServerSource & ";Initial Catalog=" & sDBSource & ";User ID=" & sSysuser & ";Password=" & sSyspwd)
+        On Error GoTo PROC_ERR
         cnnTarget.Open()
         cnnSource.Open()
         colTab = New Collection
@@ -1339,14 +1343,14 @@ PROC_ERR:
         For i = colTab.Count - 1 To 0 Step -1
             mExecute("DELETE FROM " & colTab.Item(i), cnnTarget)
         Next i
-        On Error GoTo 0
+        On Error GoTo PROC_ERR
         ' und jetzt die daten von einer DB in die andere kopieren
         For i = 0 To colTab.Count - 1
             rsDat = mrsOpenRecordset("SELECT * FROM " & colTab.Item(i), cnnSource)
             On Error Resume Next
             rsTrg = Nothing
             rsTrg = mrsOpenRecordset("SELECT * FROM " & colTab.Item(i) & " WHERE 1=2", cnnTarget)
-            On Error GoTo 0
+            On Error GoTo PROC_ERR
             If Not rsTrg Is Nothing Then
                 Do Until rsDat.EOF()
                     rsTrg.AddNew()
@@ -1354,7 +1358,7 @@ PROC_ERR:
                         fldTrg = Nothing
                         On Error Resume Next
                         fldTrg = rsTrg(fldSrc.Name)
-                        On Error GoTo 0
+                        On Error GoTo PROC_ERR
                         If fldTrg Is Nothing Then
                             ' fld-Name ist in Target nicht vorhanden
                             LogSysEvent("gbCopyDatabase: Unknown Field " & fldSrc.Name & " in Table " & CStr(colTab.Item(i)), "dorrador", wfEnumEventLogEntryTypes.Warning, 0)
@@ -1369,7 +1373,7 @@ PROC_ERR:
                     If LCase(aTab) = "tdgeneralproperties" Then
                         On Error Resume Next
                         mbInsertRS(aTab, rsTrg, cnnTarget)
-                        On Error GoTo 0
+                        On Error GoTo PROC_ERR
                     Else
                         mbInsertRS(aTab, rsTrg, cnnTarget)
                     End If
@@ -1381,6 +1385,18 @@ PROC_ERR:
         cnnTarget.Close()
         cnnSource.Close()
         Return True
+PROC_ERR:
+        exCopy = Err.GetException()
+        Resume PROC_CLEANUP
+PROC_CLEANUP:
+        On Error Resume Next
+        If Not rsTrg Is Nothing Then rsTrg.Close()
+        If Not rsDat Is Nothing Then rsDat.Close()
+        If Not rsTables Is Nothing Then rsTables.Close()
+        cnnTarget.Close()
+        cnnSource.Close()
+        On Error GoTo 0
+        Throw exCopy
 
     End Function
 
@@ -1699,7 +1715,7 @@ PROC_ERR:
 
         Do While Not rs.EOF
             If bNumeric Then
-                asSort(lCount) = Format(rs(lCol).lValue, "0000000000") & "   " & Format(lCount, "000000")
+                asSort(lCount) = Format(CLng(rs(lCol).lValue) - Integer.MinValue, "0000000000") & "   " & Format(lCount, "000000")
             ElseIf bDate Then
                 asSort(lCount) = Format(rs(lCol).dtValue, "yyyyMMdd HHmmss") & "   " & Format(lCount, "000000")
             Else
@@ -1761,7 +1777,7 @@ PROC_ERR:
             sKey = ""
             For lCol = 0 To lCols
                 If bNumeric And lCol = 0 Then
-                    sKey = sKey & Format(rs(asCols(lCol)).lValue, "0000000000")
+                    sKey = sKey & Format(CLng(rs(asCols(lCol)).lValue) - Integer.MinValue, "0000000000")
                 ElseIf bDate And lCol = 0 Then
                     sKey = sKey & Format(rs(asCols(lCol)).dtValue, "yyyyMMdd HHmmss")
                 Else
@@ -1869,7 +1885,7 @@ PROC_ERR:
                                             adValues(lFunction) = rsGroup(sSrcField).dValue
                                         End If
                                     Case "MIN"
-                                        If adValues(lFunction) = 0 Then
+                                        If lRecords = 1 Then
                                             adValues(lFunction) = 1.0E+100
                                         End If
                                         If rsGroup(sSrcField).dValue < adValues(lFunction) Then
@@ -2187,6 +2203,7 @@ PROC_ERR:
         Dim oField As Field
         Dim lRows As Integer
 
+        Try
         oWriter.Formatting = System.Xml.Formatting.Indented
         oWriter.WriteStartDocument()
         oWriter.WriteProcessingInstruction("mso-application", "progid=""Excel.Sheet""")
@@ -2201,7 +2218,7 @@ PROC_ERR:
         oWriter.WriteStartElement("DocumentProperties", "urn:schemas-microsoft-com:office:office")
         oWriter.WriteElementString("Author", Environment.UserName)
         oWriter.WriteElementString("LastAuthor", Environment.UserName)
-        oWriter.WriteElementString("Created", Date.Now.ToString("u") & "Z")
+        oWriter.WriteElementString("Created", Date.UtcNow.ToString("u"))
         oWriter.WriteElementString("Company", "Unknown")
         oWriter.WriteElementString("Version", "11.8122")
         oWriter.WriteEndElement()
@@ -2309,7 +2326,9 @@ PROC_ERR:
 
         oWriter.WriteEndElement()
         oWriter.Flush()
-        oWriter.Close()
+        Finally
+            oWriter.Close()
+        End Try
 
         Return True
 
