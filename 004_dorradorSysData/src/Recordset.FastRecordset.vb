@@ -183,7 +183,7 @@ Public Class FastRecordset
 
     ''' <summary>
     ''' The reader is always closed and disposed here, so callers must not use it afterwards. Any
-    ''' error ends loading without an exception and keeps the rows already added.
+    ''' error ends loading and is passed on to the caller.
     ''' </summary>
     Public Sub New(ByVal oDr As IDataReader)
         Try
@@ -209,6 +209,7 @@ Public Class FastRecordset
             Loop
         Catch
             ' db error
+            Throw
         Finally
             ' close data reader
             oDr.Close()
