@@ -50,7 +50,7 @@ Public Class Field
                     Case "System.Decimal"
                         ' remove scientific notation
                         sReturn = CDbl(Value)
-                        If InStr(-1, sReturn, "E", False) > 0 Then sReturn = CDec(Value)
+                        If InStr(1, sReturn, "E", False) > 0 Then sReturn = CDec(Value)
                         Return sReturn
                     ' These types have no implicit conversion to String, so ToString is used; for
                     ' a byte array it yields the type name.
