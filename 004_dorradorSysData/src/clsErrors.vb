@@ -157,7 +157,7 @@ bClear_Error:
         Y = mcolErrors.Count()
 
         For X = 0 To Y - 1
-            If lErrCount <> -1 And lFound > lErrCount Then
+            If lErrCount <> -1 And lFound >= lErrCount Then
                 Exit For
             End If
             Dim oErr As clsError = CType(mcolErrors(X), clsError)
