@@ -165,7 +165,7 @@ Public Class DynamicObjectTools
                             ' A changed memo value is left out of the expression when
                             ' bExcludeMemoFields is set. The caller finds its name in sMemoFields
                             ' and has to write it some other way.
-                            If bAddField And bExcludeMemoFields And oField.IsMemo Then
+                            If (bAddField Or Not bDBIDField) And bExcludeMemoFields And oField.IsMemo Then
                                 bAddField = False
                                 bDoCompareOnly = True
                             End If
