@@ -39,7 +39,7 @@ Public Class FormDocVideo
         sVideoType = sPath.Substring(sPath.LastIndexOf("."c))
 
         'we only want to display supported videos; the rest is ignored (invisible)
-        If sSupportedVideoFormats.Contains(sVideoType) = False Then
+        If Array.IndexOf(sSupportedVideoFormats.Split(" "c), sVideoType) < 0 Then
             Return True
         End If
 
