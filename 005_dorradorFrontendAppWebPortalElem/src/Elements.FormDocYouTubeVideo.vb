@@ -95,7 +95,7 @@ Public Class FormDocYouTubeVideo
                ' A Size such as "640x360" overrides Width and Height, giving width 640 and height
                ' 360.
                sWidth = sSize.Split("x"c)(0)
-               sHeight = sSize.Split("x"c)(1)
+               If sSize.Split("x"c).Length > 1 Then sHeight = sSize.Split("x"c)(1)
            End If
 
            'create Youtube-URL
