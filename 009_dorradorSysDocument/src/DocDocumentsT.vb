@@ -1010,8 +1010,8 @@ Public Class DocDocumentsT
 
             sSize = gsGetDBValue(oClientInfo, "SizeKb", "tdDocumentBinary", "DocumentID=" & lPrivateDocID, "", wfDataSourceDocuments)
 
-            If InStr(0, sSize, ".", False) > 0 Then
-                lSize = glCInt(Left(sSize, InStr(0, sSize, ".", False) - 1)) + 1
+            If InStr(1, sSize, ".", False) > 0 Then
+                lSize = glCInt(Left(sSize, InStr(1, sSize, ".", False) - 1)) + 1
             Else
                 lSize = glCInt(sSize)
             End If
@@ -1034,7 +1034,7 @@ Public Class DocDocumentsT
 
                 For Each OneFile In files
                     If OneFile.Name.ToLower = sFile.ToLower Then
-                        lSize = glCInt(OneFile.Length / 1024)
+                        lSize = glCInt(OneFile.Length \ 1024)
                         If (OneFile.Length Mod 1024) > 1 Then
                             lSize = lSize + 1
                         End If
