@@ -83,11 +83,14 @@ Public Class DocStorage
             DBConnection.GetConnection(sConnString, mlMaxPoolSize)
 
           cn.Open()
+          Try
 
           'We have to create the documents DB
           sQry = "CREATE DATABASE " & msQuoteName(msGetDataBaseName(oClientInfo))
           mExec(cn, sQry)
-          cn.Close()
+          Finally
+            cn.Close()
+          End Try
 
           ' Reconnects with the new database as the catalog, because CREATE USER and ALTER ROLE
           ' act on the current database.
@@ -97,6 +100,7 @@ Public Class DocStorage
           cn = DBConnection.GetConnection(sConnString, mlMaxPoolSize)
 
           cn.Open()
+          Try
 
           ' The user is mapped to a server login of the same name. If no such login exists, the
           ' statement fails and the error is rethrown.
@@ -114,7 +118,9 @@ Public Class DocStorage
           mExec(cn, sQry)
           sQry = "GRANT EXECUTE TO " & msQuoteName(sDBUser)
           mExec(cn, sQry)
-          cn.Close()
+          Finally
+            cn.Close()
+          End Try
         End If
 
         ' Runs through the wfDocuments data source, so that source must already resolve to the new
@@ -200,8 +206,11 @@ Public Class DocStorage
   Private Shared Sub mExec(cnn As IDbConnection, sQry As String)
     Dim cmd As IDbCommand
     cmd = Sys.DataConnection.DBConnection.GetCommand(sQry, cnn)
-    cmd.ExecuteScalar()
-    cmd.Dispose()
+    Try
+      cmd.ExecuteScalar()
+    Finally
+      cmd.Dispose()
+    End Try
 
   End Sub
 
@@ -321,10 +330,11 @@ Public Class DocStorage
 
     Dim sQry As String
     Dim lDocumentID As Int32 = 0
+    Dim lSource As Data.PublicEnums.wfEnumDataSources
+    Dim bInTrans As Boolean = False
 
     Try
 
-      Dim lSource As Data.PublicEnums.wfEnumDataSources
 
       Dim oPubParams As New DynamicObject
       oPubParams.Prop("Bin") = abyBin
@@ -353,6 +363,7 @@ Public Class DocStorage
       ' The transaction covers the insert and identity read. The binary is written by
       ' gbUpdateBinary after commit, outside the transaction.
       oClientInfo.oDataConn.gbBeginTrans(oClientInfo, lSource)
+      bInTrans = True
 
       If DataMethods2.glDBExecute(oClientInfo, sQry, lSource) = 1 Then
         Try
@@ -367,6 +378,7 @@ Public Class DocStorage
 
         If lDocumentID > 0 Then
           oClientInfo.oDataConn.gbCommitTrans(oClientInfo, lSource)
+          bInTrans = False
           DataMethods2.gbUpdateBinary(oClientInfo, "tdDocumentBinary", "DocumentData2", abyBin, "DocumentID =" & lDocumentID, lSource)
           Return lDocumentID
         End If
@@ -376,6 +388,7 @@ Public Class DocStorage
 
     Catch ex As Exception
       oClientInfo.LogSysEvent("Error in gbStoreBinary: " & ex.Message)
+      If bInTrans Then oClientInfo.oDataConn.gbRollbackTrans(oClientInfo, lSource)
       Throw ex
     End Try
 
