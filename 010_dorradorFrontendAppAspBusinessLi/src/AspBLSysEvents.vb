@@ -157,7 +157,7 @@ Public Class GetTransferProducts
     End Sub
 
     ''' <summary>
-    ''' Publisher and event name are not checked here, so this runs for every call it receives.
+    ''' Only the publisher "businesslink2" with the event "gettransferproducts" is handled.
     ''' The result is the product's rows for the customer, wrapped in &lt;Info&gt;.
     ''' </summary>
     Public Sub OnBefore(ByVal oClientInfo As Sys.Data.ClientInfo, _
@@ -178,6 +178,9 @@ Public Class GetTransferProducts
         Dim sCallerNumber As String
         Dim sResult As String
         Dim sSalesunit As String = ""
+
+        If LCase(sPublisher) <> "businesslink2" _
+            Or LCase(sEventName) <> "gettransferproducts" Then Exit Sub
 
         ' oParam must be a DynamicObject. CType throws for any other type.
         oProp = CType(oParam, DynamicObject)
@@ -433,7 +436,10 @@ Public Class SaveAddressMemo
         End With
 
         ' On success sMsg is left unchanged.
-        gbUpdateMemo(oClientInfo, "tdAddresses", "MemoText", sMemoText, sWhere)
+        If Not gbUpdateMemo(oClientInfo, "tdAddresses", "MemoText", sMemoText, sWhere) Then
+            sMsg = gsTranslate(oClientInfo, "Fehler beim Speichern des Memos")
+            bCancel = True
+        End If
 
     End Sub
 
