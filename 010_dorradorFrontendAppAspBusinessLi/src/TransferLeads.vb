@@ -90,7 +90,7 @@ Public Class TransferLeads
 
             sOrigin = "Address"
 
-            If mbSaveContactsData(oClientInfo, sXML, lLeadID, sOrigin) = False Then
+            If mbSaveContactsData(oClientInfo, sXML, lLeadID, sOrigin) = False OrElse mbSaveData = False Then
                 mbSaveData = False
             Else
                 mbSaveData = True
@@ -193,7 +193,8 @@ Public Class TransferLeads
 
             'build an SQL 
             'get the record from table tdDeliveryAddresses
-            sWhere = "AddressID=" & lPartnerAddressID & " AND DeliveryAddressID=" & lInternalAddressID & " AND LinkType=2"
+            lLinkType = mlGetLinkType(oClientInfo)
+            sWhere = "AddressID=" & lPartnerAddressID & " AND DeliveryAddressID=" & lInternalAddressID & " AND LinkType=" & lLinkType
             lCount = DataMethods.glGetDBCount(oClientInfo, "tdDeliveryAddresses", sWhere, "DeliveryAddressID")
 
             If lCount = 0 Then
@@ -397,6 +398,8 @@ Public Class TransferLeads
 
                             Catch oEx As Exception
                                 oClientInfo.LogSysEvent("TransferLeads.mbSaveAddressData.DoubleCheck:" & oEx.Message)
+                                sMsg = oEx.Message
+                                Return ""
                             End Try
 
                         End If
@@ -457,6 +460,8 @@ Public Class TransferLeads
 
         Catch oEx As Exception
             oClientInfo.LogSysEvent("TransferLeads.mbSaveAddressData Exception:" & oEx.Message)
+            sMsg = oEx.Message
+            Return ""
 
         End Try
 
@@ -516,7 +521,6 @@ Public Class TransferLeads
         Dim sInsertFields As String
         Dim sSQL As String
         Dim sError As String
-        Dim sTransferProtocoll As String
         Dim sProtocoll As String
         Dim oXML As XmlDocument
         Dim sContactID As String
@@ -673,9 +677,8 @@ Public Class TransferLeads
 
 
                         'append the contact to the transfer protocol of the lead
-                        sTransferProtocoll = DataMethods.gsGetDBValue(oClientInfo, "LeadTransferProtocoll", "tdLeads", "AddressID=" & lInternalAddressID)
                         sProtocoll = Dictionary.gsTranslate(oClientInfo, "AP:") & sMatchcode & " ->"
-                        sSQL = "LeadTransferProtocoll=" & DataTools.gsStr2Sql(sTransferProtocoll & sProtocoll)
+                        sSQL = "LeadTransferProtocoll=ISNULL(LeadTransferProtocoll,'') + " & DataTools.gsStr2Sql(sProtocoll)
                         DataMethods2.glDBUpdate(oClientInfo, "tdLeads", sSQL, "AddressID=" & lInternalAddressID)
                         'END - Protocol
 
@@ -964,6 +967,7 @@ Public Class TransferLeads
 
         Catch oEx As Exception
             oClientInfo.LogSysEvent("TransferLeads.mbSaveLeadData Exception:" & oEx.Message)
+            Return False
         End Try
 
         Return True
@@ -1021,6 +1025,7 @@ Public Class TransferLeads
         Catch oEx As Exception
             mbSaveLeadTransferProtocoll = False
             oClientInfo.LogSysEvent("Fehler bei Protokollierung: Err:" & oEx.Message)
+            Return False
         End Try
 
         Return True
@@ -1041,7 +1046,6 @@ Public Class TransferLeads
         '
         Dim sContactProfessionName As String
         Dim sContactProfessionDesc As String
-        Dim sLastValue As String
         Dim sSQL As String
         Dim sProtocoll As String
 
@@ -1058,17 +1062,9 @@ Public Class TransferLeads
             If Not DataMethods.gbDBExists(oClientInfo, "ContactProfessionName", " tdContactProfessions", _
                 "ContactProfessionName=" & DataTools.gsStr2Sql(sContactProfessions)) Then
 
-                sLastValue = DataMethods.gsGetDBValue(oClientInfo, "LeadTransferProtocoll", "tdLeads", _
-                           "AddressID=" & lInternalAddressID)
-
                 sProtocoll = Dictionary.gsTranslate(oClientInfo, "Akademischer Grad:") & sContactProfessionName & " , " & sContactProfessionDesc & "| "
 
-                If sLastValue <> "" Then
-                    sSQL = "LeadTransferProtocoll=" & DataTools.gsStr2Sql(sLastValue & sProtocoll)
-
-                Else
-                    sSQL = "LeadTransferProtocoll=" & DataTools.gsStr2Sql(sProtocoll)
-                End If
+                sSQL = "LeadTransferProtocoll=ISNULL(LeadTransferProtocoll,'') + " & DataTools.gsStr2Sql(sProtocoll)
 
                 DataMethods2.glDBUpdate(oClientInfo, "tdLeads", sSQL, "AddressID=" & lInternalAddressID)
 
@@ -1093,7 +1089,6 @@ Public Class TransferLeads
         Dim sContactDepartmentName As String
         Dim sContactDepartmentDesc As String
         Dim sSQL As String
-        Dim sLastValue As String
         Dim sProtocoll As String
 
 
@@ -1108,17 +1103,10 @@ Public Class TransferLeads
         If sContactDepartmentName <> "" Then
             If Not DataMethods.gbDBExists(oClientInfo, "ContactDepartmentName", "tdContactDepartments", "ContactDepartmentName=" & DataTools.gsStr2Sql(sContactDepartment)) Then
 
-                sLastValue = DataMethods.gsGetDBValue(oClientInfo, "LeadTransferProtocoll", "tdLeads", _
-                           "AddressID=" & lInternalAddressID)
-
                 sProtocoll = Dictionary.gsTranslate(oClientInfo, "Abteilung:") & sContactDepartmentName & " , " _
                             & sContactDepartmentDesc & "| "
 
-                If sLastValue <> "" Then
-                    sSQL = "LeadTransferProtocoll=" & DataTools.gsStr2Sql(sLastValue & sProtocoll)
-                Else
-                    sSQL = "LeadTransferProtocoll=" & DataTools.gsStr2Sql(sProtocoll)
-                End If
+                sSQL = "LeadTransferProtocoll=ISNULL(LeadTransferProtocoll,'') + " & DataTools.gsStr2Sql(sProtocoll)
 
                 DataMethods2.glDBUpdate(oClientInfo, "tdLeads", sSQL, "AddressID=" & lInternalAddressID)
             Else
@@ -1141,7 +1129,6 @@ Public Class TransferLeads
         Dim sContactPositionName As String
         Dim sContactPositionDesc As String
         Dim sSQL As String
-        Dim sLastValue As String
         Dim sProtocoll As String
 
         If sContactPosition = "" Then
@@ -1156,16 +1143,10 @@ Public Class TransferLeads
 
             If Not DataMethods.gbDBExists(oClientInfo, "ContactPositionName", "tdContactPositions", "ContactPositionName=" & DataTools.gsStr2Sql(sContactPosition)) Then
 
-                sLastValue = DataMethods.gsGetDBValue(oClientInfo, "LeadTransferProtocoll", "tdLeads", "AddressID=" & lInternalAddressID)
-
                 sProtocoll = Dictionary.gsTranslate(oClientInfo, "Position:") & sContactPositionName & " , " _
                             & sContactPositionDesc & "| "
 
-                If sLastValue <> "" Then
-                    sSQL = "LeadTransferProtocoll=" & DataTools.gsStr2Sql(sLastValue & sProtocoll)
-                Else
-                    sSQL = "LeadTransferProtocoll=" & DataTools.gsStr2Sql(sProtocoll)
-                End If
+                sSQL = "LeadTransferProtocoll=ISNULL(LeadTransferProtocoll,'') + " & DataTools.gsStr2Sql(sProtocoll)
 
                 DataMethods2.glDBUpdate(oClientInfo, "tdLeads", sSQL, "AddressID=" & lInternalAddressID)
 
@@ -1190,7 +1171,6 @@ Public Class TransferLeads
         Dim sContactTitleDesc As String
         Dim sProtocoll As String
         Dim sSQL As String
-        Dim sLastValue As String
 
         If sContactTitle = "" Then
             Return True
@@ -1203,16 +1183,9 @@ Public Class TransferLeads
         If sContactTitleName <> "" Then
             If Not DataMethods.gbDBExists(oClientInfo, "ContactTitleName", "tdContactTitles", "ContactTitleName=" & DataTools.gsStr2Sql(sContactTitle)) Then
 
-                sLastValue = DataMethods.gsGetDBValue(oClientInfo, "LeadTransferProtocoll", "tdLeads", _
-                           "AddressID=" & lInternalAddressID)
-
                 sProtocoll = Dictionary.gsTranslate(oClientInfo, "Titel:") & sContactTitleName & " , " & sContactTitleDesc & "| "
 
-                If sLastValue <> "" Then
-                    sSQL = "LeadTransferProtocoll=" & DataTools.gsStr2Sql(sLastValue & sProtocoll)
-                Else
-                    sSQL = "LeadTransferProtocoll=" & DataTools.gsStr2Sql(sProtocoll)
-                End If
+                sSQL = "LeadTransferProtocoll=ISNULL(LeadTransferProtocoll,'') + " & DataTools.gsStr2Sql(sProtocoll)
 
                 DataMethods2.glDBUpdate(oClientInfo, "tdLeads", sSQL, "AddressID=" & lInternalAddressID)
 
@@ -1233,7 +1206,6 @@ Public Class TransferLeads
         '   Called by:          mbSaveContactsData
         '   Writes Tables:      tdLeads, tdContacts
         '
-        Dim sLastValue As String
         Dim sProtocoll As String
         Dim sSQL As String
 
@@ -1247,14 +1219,9 @@ Public Class TransferLeads
         If sContactAddrTitle <> "" Then
             If Not DataMethods.gbDBExists(oClientInfo, "TitleID", "tdAddressTitles", "TitleID=" & DataTools.gsStr2Sql(sContactAddrTitle)) Then
 
-                sLastValue = DataMethods.gsGetDBValue(oClientInfo, "LeadTransferProtocoll", "tdLeads", "AddressID=" & lInternalAddressID)
                 sProtocoll = Dictionary.gsTranslate(oClientInfo, "Anrede:") & sContactAddrTitle & "| "
 
-                If sLastValue <> "" Then
-                    sSQL = "LeadTransferProtocoll=" & DataTools.gsStr2Sql(sLastValue & sProtocoll)
-                Else
-                    sSQL = "LeadTransferProtocoll=" & DataTools.gsStr2Sql(sProtocoll)
-                End If
+                sSQL = "LeadTransferProtocoll=ISNULL(LeadTransferProtocoll,'') + " & DataTools.gsStr2Sql(sProtocoll)
 
                 DataMethods2.glDBUpdate(oClientInfo, "tdLeads", sSQL, "AddressID=" & lInternalAddressID)
 
@@ -1279,7 +1246,6 @@ Public Class TransferLeads
         Dim sContactGroupDesc As String
         Dim sProtocoll As String
         Dim sSQL As String
-        Dim sLastValue As String
 
 
         If sContactGroup = "" Then
@@ -1293,16 +1259,10 @@ Public Class TransferLeads
         If sContactGroupName <> "" Then
             If Not DataMethods.gbDBExists(oClientInfo, "ContactGroupName", "tdContactGroups", "ContactGroupName=" & DataTools.gsStr2Sql(sContactGroup)) Then
 
-                sLastValue = DataMethods.gsGetDBValue(oClientInfo, "LeadTransferProtocoll", "tdLeads", "AddressID=" & lInternalAddressID)
-
                 sProtocoll = Dictionary.gsTranslate(oClientInfo, "Kontaktgruppe:") & sContactGroupName & " , " _
                             & sContactGroupDesc & "| "
 
-                If sLastValue <> "" Then
-                    sSQL = "LeadTransferProtocoll=" & DataTools.gsStr2Sql(sLastValue & sProtocoll)
-                Else
-                    sSQL = "LeadTransferProtocoll=" & DataTools.gsStr2Sql(sProtocoll)
-                End If
+                sSQL = "LeadTransferProtocoll=ISNULL(LeadTransferProtocoll,'') + " & DataTools.gsStr2Sql(sProtocoll)
 
                 DataMethods2.glDBUpdate(oClientInfo, "tdLeads", sSQL, "AddressID=" & lInternalAddressID)
             Else
@@ -1767,6 +1727,7 @@ Public Class TransferLeads
                                     oNodeAddressGroup, _
                                     sAddOrigin, _
                                     sMsg)
+                    If sMsg <> "OK" Then Return False
 
                     'update tdAddresses AddressID in SalesOpportunities
                     sSqlField = "AddressID=" & sAddressID
@@ -1775,7 +1736,7 @@ Public Class TransferLeads
 
                     'save the contacts of the opportunity address
                     If Not mbSaveContactsData(oClientInfo, sXML, sAddressID, sAddOrigin) Then
-                        mbSaveLeadOpportunity = False
+                        Return False
                     Else
                         mbSaveLeadOpportunity = True
                     End If
@@ -1874,6 +1835,7 @@ Public Class TransferLeads
                                     oNodeAddressGroup, _
                                     sAddOrigin, _
                                     sMsg)
+                    If sMsg <> "OK" Then Return False
 
                     'update tdAddresses AddressID in SalesOpportunities
                     sSqlField = "AddressID=" & sAddressID
@@ -1883,7 +1845,7 @@ Public Class TransferLeads
 
                     'save the contacts of the opportunity address
                     If Not mbSaveContactsData(oClientInfo, sXML, sAddressID, sAddOrigin) Then
-                        mbSaveLeadOpportunity = False
+                        Return False
                     Else
                         mbSaveLeadOpportunity = True
                     End If
@@ -1895,6 +1857,7 @@ Public Class TransferLeads
 
         Catch oEx As Exception
             oClientInfo.LogSysEvent("TransferLeads.mbSaveLeadOpportunity Exception:" & oEx.Message)
+            Return False
         End Try
 
         Return True
@@ -1930,6 +1893,7 @@ Public Class TransferLeads
         Dim sMsg As String
         Dim sCompetitors As String
         Dim sContactOrigin As String
+        Dim bContactsOK As Boolean = True
         Dim sSql As String = ""
         Dim sInsertValues As String = ""
 
@@ -1977,6 +1941,7 @@ Public Class TransferLeads
                     'InternalCompetitorAddressID = AddressID of the Address Element (tdAddresses)
                     sContactOrigin = "Competitor"
                     lInternalCompAddressID = mbSaveAddressData(oClientInfo, sXML, lCompetitorID, oNodeCompetitorAddress, oNodeCompetitorMarketing, oNodeCompetitorAddressGroup, sContactOrigin, sMsg)
+                    If sMsg <> "OK" Then Return False
 
 
                     '2) If the AddressID is new then create the Competitor (Create Relation to Address) 
@@ -2020,7 +1985,7 @@ Public Class TransferLeads
 
                     'save the Contacts 
                     If Not mbSaveContactsData(oClientInfo, sXML, lInternalCompAddressID, sContactOrigin) Then
-                        mbSaveLeadCompetitors = False
+                        bContactsOK = False
                     Else
                         mbSaveLeadCompetitors = True
                     End If
@@ -2061,7 +2026,7 @@ Public Class TransferLeads
             Next
 
         End If
-        Return True
+        Return bContactsOK
 
     End Function
 
