@@ -337,6 +337,7 @@ Public Class TransferProducts
 
         Dim sSql, sWhere, sSqlStatement, sPurchaseUnit, sSalesUnit, sBaseUnit, sPurchaseNumber, sPurchaseName1, sPurchaseName2 As String
         Dim cQuantity, cPrice, cPriceBest, cQuantityBest As Decimal
+        Dim bBestSet As Boolean
         Dim lID, lVariantID As Integer
         Dim oNode As wfSysXml.XmlNode
         Dim oNodePriceDef As wfSysXml.XmlNode
@@ -379,13 +380,13 @@ Public Class TransferProducts
                 sSqlStatement = wfSysTools.StringFunctions.Replace(sSqlStatement, "$5$", wfSysTools.DataTypeFunctions.Str(cPrice))
                 sSqlStatement = wfSysTools.StringFunctions.Replace(sSqlStatement, "$6$", lVariantID)
                 wfSysData.DataMethods2.glDBExecute(oClientInfo, sSqlStatement)
-                ' A row replaces the current pick when its quantity is 0 or when the pick's
-                ' quantity is larger. cQuantityBest starts at 0, so a positive quantity never
-                ' displaces it. Example: rows (0, 10.00) and (10, 9.00) give Price 10.00, and rows
-                ' (5, 8.00) and (10, 7.00) leave Price at 0.
-                If cQuantity = 0 Or cQuantityBest > cQuantity Then
+                ' A row replaces the current pick when there is none yet, when its quantity is 0
+                ' or when the pick's quantity is larger. Example: rows (0, 10.00) and (10, 9.00)
+                ' give Price 10.00, and rows (5, 8.00) and (10, 7.00) give Price 8.00.
+                If Not bBestSet Or cQuantity = 0 Or cQuantityBest > cQuantity Then
                     cQuantityBest = cQuantity
                     cPriceBest = cPrice
+                    bBestSet = True
                 End If
             Next
 
@@ -430,6 +431,7 @@ Public Class TransferProducts
 
         Dim sSql, sWhere, sSqlStatement, sPurchaseUnit, sSalesUnit, sBaseUnit, sPurchaseNumber, sPurchaseName1, sPurchaseName2 As String
         Dim cQuantity, cDiscount, cDiscountBest, cQuantityBest As Decimal
+        Dim bBestSet As Boolean
         Dim lID, lVariantID As Integer
         Dim oNode As wfSysXml.XmlNode
         Dim oNodePriceDef As wfSysXml.XmlNode
@@ -472,9 +474,10 @@ Public Class TransferProducts
                 sSqlStatement = wfSysTools.StringFunctions.Replace(sSqlStatement, "$6$", lVariantID)
                 wfSysData.DataMethods2.glDBExecute(oClientInfo, sSqlStatement)
                 ' Same pick as for prices. Rows (0, 3.00) and (50, 5.00) store Discount 3.00.
-                If cQuantity = 0 Or cQuantityBest > cQuantity Then
+                If Not bBestSet Or cQuantity = 0 Or cQuantityBest > cQuantity Then
                     cQuantityBest = cQuantity
                     cDiscountBest = cDiscount
+                    bBestSet = True
                 End If
             Next
 
