@@ -241,11 +241,11 @@ Public Class TransferProspects
 
         Catch ex As Exception
             oClientInfo.LogSysEvent("TransferProspects.mbImportProspect:" & ex.Message)
+            Return False
         End Try
 
-        ' Exceptions inside the Try are logged and not rethrown, so this still returns True
-        ' and OnBefore reports "OK". Only a failed XML load or an Exit Function (default
-        ' False) makes OnBefore report an error.
+        ' Exceptions inside the Try are logged and return False. A failed XML load, an
+        ' exception or an Exit Function (default False) makes OnBefore report an error.
         Return True
     End Function
     ''' <summary>
@@ -557,7 +557,7 @@ Public Class TransferProspects
     ''' </summary>
     Private Function mbSaveContactsData(ByVal oClientInfo As ClientInfo, ByVal sXML As String, ByVal lInternalAddressID As String) As Boolean
         Dim sContactID, sInternalContactID, sContactTitle, sContactGroup, sContactDepartments As String
-        Dim sContactPositions, sContactAddrTitles, sContactProfessions, sProtokoll As String
+        Dim sContactPositions, sContactAddrTitles, sContactProfessions As String
         Dim oNode As XmlNode = Nothing
         Dim lMainContact As Integer
         Dim lNewContactID As Integer
@@ -612,9 +612,8 @@ Public Class TransferProspects
                 sContactDepartments = oNodeContact.selectSingleNode("Department").text
                 sContactProfessions = oNodeContact.selectSingleNode("Profession").text
                 sContactAddrTitles = oNodeContact.selectSingleNode("AddrTitle").text
-                ' CInt throws on an empty or non-numeric MainContact. The exception reaches
-                ' the caller's Catch, and the remaining contacts are not processed.
-                lMainContact = CInt(oNodeContact.selectSingleNode("MainContact").text)
+                ' An empty MainContact is read as 0.
+                lMainContact = glCInt(oNodeContact.selectSingleNode("MainContact").text)
                 sMatchCode = oNodeContact.selectSingleNode("Matchcode").text
                 sFirstName = oNodeContact.selectSingleNode("FirstName").text
                 sLastName = oNodeContact.selectSingleNode("LastName").text
@@ -670,14 +669,13 @@ Public Class TransferProspects
                             oClientInfo.LogSysEvent("TransferProspects.SaveContacts: No contact created")
                         End If
 
-                        ' The text is read from one lead of the address but written to every
-                        ' lead of that address. This happens even when the INSERT above was
-                        ' skipped. For example, matchcode "ABC" appends "AP:ABC ->".
-                        sProtokoll = gsGetDBValue(oClientInfo, "LeadTransferProtocoll", "tdLeads", "AddressID=" & lInternalAddressID, "", enDS)
+                        ' The entry is appended to the own text of every lead of the address.
+                        ' This happens even when the INSERT above was skipped. For example,
+                        ' matchcode "ABC" appends "AP:ABC ->".
                         sLastTransferProtocolEntry = gsTranslate(oClientInfo, "AP:") & sMatchCode & " ->"
 
                         'update leads with contact MatchCode
-                        sSQL = "LeadTransferProtocoll=" & gsStr2Sql(sProtokoll & sLastTransferProtocolEntry)
+                        sSQL = "LeadTransferProtocoll=ISNULL(LeadTransferProtocoll,'') + " & gsStr2Sql(sLastTransferProtocolEntry)
                         glDBUpdate(oClientInfo, "tdLeads", sSQL, "AddressID=" & lInternalAddressID)
 
 
@@ -721,7 +719,7 @@ Public Class TransferProspects
     ''' accounts| " to the leads of the address.
     ''' </summary>
     Private Function mbCheckContactGroup(ByVal oClientInfo As ClientInfo, ByVal oNodeContactGroup As XmlNode, ByVal sContactGroup As String, ByVal lInternalAddressID As String, ByVal lInternalContactID As Integer) As Boolean
-        Dim sParams, sContactGroupName, sContactGroupDesc, sProtokoll, sLastTransferProtocolEntry As String
+        Dim sParams, sContactGroupName, sContactGroupDesc, sLastTransferProtocolEntry As String
 
         If sContactGroup = "" Then Return True
         sContactGroupName = oNodeContactGroup.selectSingleNode("ContactGroupName").text
@@ -730,14 +728,9 @@ Public Class TransferProspects
         If sContactGroupName <> "" Then
             If Not gbDBExists(oClientInfo, "ContactGroupName", "tdContactGroups", "ContactGroupName=" & gsStr2Sql(sContactGroup), enDS) Then
                 'update leads with group information
-                sProtokoll = gsGetDBValue(oClientInfo, "LeadTransferProtocoll", "tdLeads", "AddressID=" & lInternalAddressID, "", enDS)
                 sLastTransferProtocolEntry = gsTranslate(oClientInfo, "Kontaktgruppe:") & sContactGroupName & " , " & sContactGroupDesc & "| "
 
-                If sProtokoll <> "" Then
-                    sParams = "LeadTransferProtocoll=" & gsStr2Sql(sProtokoll & sLastTransferProtocolEntry)
-                Else
-                    sParams = "LeadTransferProtocoll=" & gsStr2Sql(sLastTransferProtocolEntry)
-                End If
+                sParams = "LeadTransferProtocoll=ISNULL(LeadTransferProtocoll,'') + " & gsStr2Sql(sLastTransferProtocolEntry)
                 glDBUpdate(oClientInfo, "tdLeads", sParams, "AddressID=" & lInternalAddressID)
             Else
                 sParams = "ContactGroup=" & gsStr2Sql(sContactGroupName)
@@ -751,7 +744,7 @@ Public Class TransferProspects
     End Function
 
     Private Function mbCheckContactTitle(ByVal oClientInfo As ClientInfo, ByVal oNodeContactTitle As XmlNode, ByVal sContactTitle As String, ByVal lInternalAddressID As String, ByVal lInternalContactID As Integer) As Boolean
-        Dim sParams, sContactTitleName, sContactTitleDesc, sProtokoll, sLastTransferProtocolEntry As String
+        Dim sParams, sContactTitleName, sContactTitleDesc, sLastTransferProtocolEntry As String
 
         If sContactTitle = "" Then Return True
 
@@ -762,13 +755,8 @@ Public Class TransferProspects
         If sContactTitleName <> "" Then
             If Not gbDBExists(oClientInfo, "ContactTitleName", "tdContactTitles", "ContactTitleName=" & gsStr2Sql(sContactTitle), enDS) Then
                 'update leads with ContactTitle information
-                sProtokoll = gsGetDBValue(oClientInfo, "LeadTransferProtocoll", "tdLeads", "AddressID=" & lInternalAddressID, "", enDS)
                 sLastTransferProtocolEntry = gsTranslate(oClientInfo, "Titel:") & sContactTitleName & " , " & sContactTitleDesc & "| "
-                If sProtokoll <> "" Then
-                    sParams = "LeadTransferProtocoll=" & gsStr2Sql(sProtokoll & sLastTransferProtocolEntry)
-                Else
-                    sParams = "LeadTransferProtocoll=" & gsStr2Sql(sLastTransferProtocolEntry)
-                End If
+                sParams = "LeadTransferProtocoll=ISNULL(LeadTransferProtocoll,'') + " & gsStr2Sql(sLastTransferProtocolEntry)
 
                 glDBUpdate(oClientInfo, "tdLeads", sParams, "AddressID=" & lInternalAddressID)
             Else
@@ -782,7 +770,7 @@ Public Class TransferProspects
 
 
     Private Function mbCheckContactAddrTitle(ByVal oClientInfo As ClientInfo, ByVal oNodeContactAddrTitle As XmlNode, ByVal sContactAddrTitle As String, ByVal lInternalAddressID As String, ByVal lInternalContactID As Integer) As Boolean
-        Dim sParams, sProtokoll, sLastTransferProtocolEntry As String
+        Dim sParams, sLastTransferProtocolEntry As String
 
         If sContactAddrTitle = "" Then Return True
 
@@ -794,13 +782,8 @@ Public Class TransferProspects
         If sContactAddrTitle <> "" Then
             If Not gbDBExists(oClientInfo, "TitleID", "tdAddressTitles", "TitleID=" & gsStr2Sql(sContactAddrTitle), enDS) Then
                 'update leads with ContactTitle information
-                sProtokoll = gsGetDBValue(oClientInfo, "LeadTransferProtocoll", "tdLeads", "AddressID=" & lInternalAddressID, "", enDS)
                 sLastTransferProtocolEntry = gsTranslate(oClientInfo, "Anrede:") & sContactAddrTitle & "| "
-                If sProtokoll <> "" Then
-                    sParams = "LeadTransferProtocoll=" & gsStr2Sql(sProtokoll & sLastTransferProtocolEntry)
-                Else
-                    sParams = "LeadTransferProtocoll=" & gsStr2Sql(sLastTransferProtocolEntry)
-                End If
+                sParams = "LeadTransferProtocoll=ISNULL(LeadTransferProtocoll,'') + " & gsStr2Sql(sLastTransferProtocolEntry)
 
                 glDBUpdate(oClientInfo, "tdLeads", sParams, "AddressID=" & lInternalAddressID)
             Else
@@ -816,7 +799,7 @@ Public Class TransferProspects
     ''' contact, and an unknown one is logged on the leads with the label "Akademischer Grad:".
     ''' </summary>
     Private Function mbCheckContactProfession(ByVal oClientInfo As ClientInfo, ByVal oNodeContactProfessions As XmlNode, ByVal sContactProfessions As String, ByVal lInternalAddressID As String, ByVal lInternalContactID As Integer) As Boolean
-        Dim sParams, sContactProfessionName, sContactProfessionDesc, sProtokoll, sLastTransferProtocolEntry As String
+        Dim sParams, sContactProfessionName, sContactProfessionDesc, sLastTransferProtocolEntry As String
 
         If sContactProfessions = "" Then Return True
 
@@ -827,13 +810,8 @@ Public Class TransferProspects
         If sContactProfessionName <> "" Then
             If Not gbDBExists(oClientInfo, "ContactProfessionName", " tdContactProfessions", "ContactProfessionName=" & gsStr2Sql(sContactProfessions), enDS) Then
                 'update leads with ContactProfession information
-                sProtokoll = gsGetDBValue(oClientInfo, "LeadTransferProtocoll", "tdLeads", "AddressID=" & lInternalAddressID, "", enDS)
                 sLastTransferProtocolEntry = gsTranslate(oClientInfo, "Akademischer Grad:") & sContactProfessionName & " , " & sContactProfessionDesc & "| "
-                If sProtokoll <> "" Then
-                    sParams = "LeadTransferProtocoll=" & gsStr2Sql(sProtokoll & sLastTransferProtocolEntry)
-                Else
-                    sParams = "LeadTransferProtocoll=" & gsStr2Sql(sLastTransferProtocolEntry)
-                End If
+                sParams = "LeadTransferProtocoll=ISNULL(LeadTransferProtocoll,'') + " & gsStr2Sql(sLastTransferProtocolEntry)
 
                 glDBUpdate(oClientInfo, "tdLeads", sParams, "AddressID=" & lInternalAddressID)
             Else
@@ -849,7 +827,7 @@ Public Class TransferProspects
     ''' one is logged on the leads.
     ''' </summary>
     Private Function mbCheckContactDepartment(ByVal oClientInfo As ClientInfo, ByVal oNodeContactDepartment As XmlNode, ByVal sContactDepartment As String, ByVal lInternalAddressID As String, ByVal lInternalContactID As Integer) As Boolean
-        Dim sParams, sContactDepartmentName, sContactDepartmentDesc, sProtokoll, sLastTransferProtocolEntry As String
+        Dim sParams, sContactDepartmentName, sContactDepartmentDesc, sLastTransferProtocolEntry As String
 
         If sContactDepartment = "" Then Return True
 
@@ -860,13 +838,8 @@ Public Class TransferProspects
         If sContactDepartmentName <> "" Then
             If Not gbDBExists(oClientInfo, "ContactDepartmentName", "tdContactDepartments", "ContactDepartmentName=" & gsStr2Sql(sContactDepartment), enDS) Then
                 'update leads with ContactDepartment information
-                sProtokoll = gsGetDBValue(oClientInfo, "LeadTransferProtocoll", "tdLeads", "AddressID=" & lInternalAddressID, "", enDS)
                 sLastTransferProtocolEntry = gsTranslate(oClientInfo, "Abteilung:") & sContactDepartmentName & " , " & sContactDepartmentDesc & "| "
-                If sProtokoll <> "" Then
-                    sParams = "LeadTransferProtocoll=" & gsStr2Sql(sProtokoll & sLastTransferProtocolEntry)
-                Else
-                    sParams = "LeadTransferProtocoll=" & gsStr2Sql(sLastTransferProtocolEntry)
-                End If
+                sParams = "LeadTransferProtocoll=ISNULL(LeadTransferProtocoll,'') + " & gsStr2Sql(sLastTransferProtocolEntry)
 
                 glDBUpdate(oClientInfo, "tdLeads", sParams, "AddressID=" & lInternalAddressID)
             Else
@@ -883,7 +856,7 @@ Public Class TransferProspects
     ''' one is logged on the leads.
     ''' </summary>
     Private Function mbCheckContactPosition(ByVal oClientInfo As ClientInfo, ByVal oNodeContactPosition As XmlNode, ByVal sContactPosition As String, ByVal lInternalAddressID As String, ByVal lInternalContactID As Integer) As Boolean
-        Dim sParams, sContactPositionName, sContactPositionDesc, sProtokoll, sLastTransferProtocolEntry As String
+        Dim sParams, sContactPositionName, sContactPositionDesc, sLastTransferProtocolEntry As String
 
         If sContactPosition = "" Then Return True
 
@@ -893,13 +866,8 @@ Public Class TransferProspects
         If sContactPositionName <> "" Then
             If Not gbDBExists(oClientInfo, "ContactPositionName", "tdContactPositions", "ContactPositionName=" & gsStr2Sql(sContactPosition), enDS) Then
                 'update leads with ContactPosition information
-                sProtokoll = gsGetDBValue(oClientInfo, "LeadTransferProtocoll", "tdLeads", "AddressID=" & lInternalAddressID, "", enDS)
                 sLastTransferProtocolEntry = gsTranslate(oClientInfo, "Position:") & sContactPositionName & " , " & sContactPositionDesc & "| "
-                If sProtokoll <> "" Then
-                    sParams = "LeadTransferProtocoll=" & gsStr2Sql(sProtokoll & sLastTransferProtocolEntry)
-                Else
-                    sParams = "LeadTransferProtocoll=" & gsStr2Sql(sLastTransferProtocolEntry)
-                End If
+                sParams = "LeadTransferProtocoll=ISNULL(LeadTransferProtocoll,'') + " & gsStr2Sql(sLastTransferProtocolEntry)
 
                 glDBUpdate(oClientInfo, "tdLeads", sParams, "AddressID=" & lInternalAddressID)
             Else
