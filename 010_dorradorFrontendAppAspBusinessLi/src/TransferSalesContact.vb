@@ -110,10 +110,9 @@ Private Function mbSaveData(ByVal oClientInfo As ClientInfo, ByVal sXML As Strin
 
     'ContactDaten auslesen
     On Error Resume Next
-    ' On Error Resume Next is in force for the rest of this function, so a missing element or
+    ' On Error Resume Next is in force while the contact data is read, so a missing element or
     ' text that does not convert is skipped and leaves the variable at 0, empty or the default
-    ' date. Later failing calls in this function are skipped the same way rather than thrown
-    ' to OnBefore.
+    ' date. Later failing calls in this function are thrown to OnBefore.
     lContactID = oDocNodeContactData.selectSingleNode("ContactID").text
     lAddressERPID = oDocNodeContactData.selectSingleNode("AddressID").text
     lExternAddressERPID = oDocNodeContactData.selectSingleNode("AddressERPID").text
@@ -125,6 +124,7 @@ Private Function mbSaveData(ByVal oClientInfo As ClientInfo, ByVal sXML As Strin
     ' written as the contact date.
     dContactDate = oDocNodeContactData.selectSingleNode("ContactDate").text
     sBemerkung = oDocNodeContactData.selectSingleNode("ContactDesc").text
+    On Error GoTo 0
 
     ' With a known caller partner, the partner's AddressERPID is taken directly as a local
     ' AddressID and lCheckContactID stays 0. The duplicate check against SalesContactERPID
@@ -326,10 +326,10 @@ Private Function mlSaveContactsData(ByVal oClientInfo As ClientInfo, ByVal sXML 
             sProfessions = oDocNodeContacts.selectSingleNode("Profession").text
             lMainContact = oDocNodeContacts.selectSingleNode("MainContact").text
 
-            ' This lookup is not limited to the address. If any contact already carries this
+            ' This lookup is limited to the address. If a contact there already carries this
             ' ERP ID, no contact is created, no group or title is applied, and 0 is returned,
             ' so the sales contact is stored with ContactPartner 0.
-            lERPContactID = DataMethods.glGetDBValue(oClientInfo, "ContactID", "tdContacts", "ContactERPID=" & lContactID)
+            lERPContactID = DataMethods.glGetDBValue(oClientInfo, "ContactID", "tdContacts", "AddressID=" & lInternalAddressID & " AND ContactERPID=" & lContactID)
             If lERPContactID = 0 Then
                 ' Matching by name only happens when a first name is given. Otherwise a new
                 ' contact is always inserted.
