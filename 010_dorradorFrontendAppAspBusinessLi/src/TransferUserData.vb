@@ -139,13 +139,14 @@ Public Class TransferUserData
         If gbDBExists(oClientInfo, "UserName", "tdHostingUsers", "UserName=" & gsStr2Sql(sUserID), Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceGlobal) Then
             ' The trailing digit is incremented and the new name checked again, so "meier1" taken
             ' gives "meier2", and "meier9" gives "meier10". A taken name that does not end in a
-            ' digit is returned unchanged.
+            ' digit gets "1" appended and is checked again.
             If IsNumeric(Right(sUserID, 1)) = True Then
                 iNewID = glCInt(Right(sUserID, 1)) + 1
                 Dim sNewUserName As String = Left(sUserID, Len(sUserID) - 1) & iNewID.ToString()
                 msCheckUserID = msCheckUserID(oClientInfo, sNewUserName)
                 Exit Function
             End If
+            msCheckUserID = msCheckUserID(oClientInfo, sUserID & "1")
         End If
     End Function
 
