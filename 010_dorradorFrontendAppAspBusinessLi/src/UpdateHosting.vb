@@ -101,8 +101,11 @@ Public Class UpdateHosting : Implements ISysEvents2
             lAddressID = glCInt(oNodeAddress.selectSingleNode("AddressID").text)
             lExternalContactID = glCInt(oNodeContact.selectSingleNode("ContactID").text)
             ' Contact and customer are looked up by their ERP IDs under the internal address found
-            ' through tdLeadBusinessLinks.
+            ' through tdLeadBusinessLinks, or else under the address of the internal lead.
             lInternalAddressID = glGetDBValue(oClientInfo, "InternalAddressID", "tdLeadBusinessLinks", "ExternalAddressID=" & gsStr2Sql(lExternalAddressID.ToString) & " AND ExternalLeadID=" & gsStr2Sql(lExternalLeadID.ToString) & " AND ExternalPartnerID=" & gsStr2Sql(lExternalPartnerID.ToString))
+            If lInternalAddressID = 0 Then
+                lInternalAddressID = glGetDBValue(oClientInfo, "AddressID", "tdLeads", "LeadID=" & lInternalLeadID)
+            End If
             lInternalContactID = glGetDBValue(oClientInfo, "ContactID", "tdContacts", "AddressID=" & lInternalAddressID & " AND ContactERPID=" & gsStr2Sql(lExternalContactID.ToString))
 
             oNodeGeneralProperties = oXML.documentElement.selectSingleNode("//DlgParams/tdGeneralProperties/RECORDSET")
@@ -417,12 +420,12 @@ Public Class UpdateHosting : Implements ISysEvents2
             sStringUpdate = Replace(sStringUpdate, "$" & lIndex & ",", "")
             sBankLastPart = Replace(sBankLastPart, "$" & lIndex, "NULL")
         Next lIndex
-        sStringUpdate = Replace(sStringUpdate, "$4", "")
+        sStringUpdate = Trim(Replace(sStringUpdate, "$4", "")).TrimEnd(","c)
 
-        ' If the customer already has bank rows, every one of them is updated. Otherwise one row
-        ' is inserted with the next BankDataID.
+        ' If the customer already has bank rows, every one of them is updated when the list is not
+        ' empty. Otherwise one row is inserted with the next BankDataID.
         If glGetDBCount(oClientInfo, "tdBankData", "CustomerID=" & lInternalCustomerID, "CustomerID") >= 1 Then
-            Call DataMethods2.glDBUpdate(oClientInfo, "tdBankData", sStringUpdate, "CustomerID=" & lInternalCustomerID)
+            If sStringUpdate <> "" Then Call DataMethods2.glDBUpdate(oClientInfo, "tdBankData", sStringUpdate, "CustomerID=" & lInternalCustomerID)
         Else
             lBankDataID = RecordID.glGetNextRecordID(oClientInfo, "tdBankData")
             sBankLastPart = Replace(sBankLastPart, "$0", lBankDataID)
@@ -461,6 +464,11 @@ Public Class UpdateHosting : Implements ISysEvents2
                     'Wert aus $xx entfernen
             End Select
         Next
+
+        Dim lIndex As Integer
+        For lIndex = 1 To 6
+            sUPDATE = Replace(sUPDATE, "$" & lIndex, gsStr2Sql(""))
+        Next lIndex
 
         DataMethods2.glDBUpdate(oClientInfo, "tdContacts", sUPDATE, "ContactID=" & lInternalContactID)
 
@@ -503,8 +511,8 @@ Public Class UpdateHosting : Implements ISysEvents2
         'Bisher gültigen Vertrag Kündigen
         lContractID = 0
         ' Exactly one matching contract must exist. With none or several, nothing is ended, the
-        ' case is only logged and lContractID stays 0. The filter does not look at Active, so
-        ' contracts ended earlier with the same description and type still count.
+        ' case is only logged and lContractID stays 0. Only active contracts are counted.
+        sWhere = gsClauseAnd(sWhere, "Active<>0")
         If glGetDBCount(oClientInfo, "tdSalesOrderContracts", sWhere) = 1 Then
             lContractID = glGetDBValue(oClientInfo, "ContractID", "tdSalesOrderContracts", sWhere)
 
@@ -538,6 +546,7 @@ Public Class UpdateHosting : Implements ISysEvents2
         ' The order is created first because its OrderNumber becomes the contract number and its
         ' ID becomes the contract's OrderID.
         lOrderID = mlCreateSalesOrder(oClientInfo, lCustomerID, oNodePackage, sContractNumber, bCreateSOContractOrders)
+        If lOrderID = 0 Then Return False
 
 
         ' A leading "WV" in any case is removed before the order number becomes the contract
@@ -640,6 +649,7 @@ Public Class UpdateHosting : Implements ISysEvents2
 
         'Transaktion starten
         oClientInfo.oDataConn.gbBeginTrans(oClientInfo)
+        Try
 
         'Settings differenzieren (DE, CH...)
         Dim lTaxation As Integer = Tax.glGetCustomerDeliveryTax(oClientInfo, lCustomerID, "DE")
@@ -670,6 +680,7 @@ Public Class UpdateHosting : Implements ISysEvents2
         End If
 
         If lUSER > 0 Then
+            bCreateContractOrders = True
             'Products holen
             sQUERY = "PackageID=" & lPackageID & " AND UserCount=5"
             lProductID = glGetDBValue(oClientInfo, "ProductID", "tdHostingProducts", sQUERY)
@@ -686,17 +697,21 @@ Public Class UpdateHosting : Implements ISysEvents2
             'Create Position
             oPos = New SalesOrderPos
             bOK = oPos.gbNew(oClientInfo, enPosType)
-            ' A failed position or product setup is only logged. The position still gets its
-            ' quantity and is added, and the transaction stays open.
+            ' A failed position or product setup is logged, the transaction is rolled back and 0
+            ' is returned.
             If bOK = False Then
                 sResult = "Fehler bei Positionsinitialisierung"
                 oClientInfo.LogSysEvent(sResult)
+                oClientInfo.oDataConn.gbRollbackTrans(oClientInfo)
+                Return 0
             End If
 
             bOK = SalesOrderPosMethods.gbSetProduct(oClientInfo, oSO, oPos, lProductID, True)
             If bOK = False Then
                 sResult = "Fehler beim Setzen des Artikels"
                 oClientInfo.LogSysEvent(sResult)
+                oClientInfo.oDataConn.gbRollbackTrans(oClientInfo)
+                Return 0
             End If
 
             'Einstellen der Menge
@@ -706,9 +721,7 @@ Public Class UpdateHosting : Implements ISysEvents2
             bOK = oSO.Positions.bAdd(oPos, -1)
         End If
 
-        ' Only the UserCount3, UserCount10 and UserCount1 blocks set bCreateContractOrders. An
-        ' order holding only UserCount5 positions therefore gets no tdSalesOrderContractOrders
-        ' row.
+        ' Every block with a count above zero sets bCreateContractOrders.
         If lTEAM > 0 Then
             bCreateContractOrders = True
             'Products holen
@@ -727,12 +740,16 @@ Public Class UpdateHosting : Implements ISysEvents2
             If bOK = False Then
                 sResult = "Fehler bei Positionsinitialisierung"
                 oClientInfo.LogSysEvent(sResult)
+                oClientInfo.oDataConn.gbRollbackTrans(oClientInfo)
+                Return 0
             End If
 
             bOK = SalesOrderPosMethods.gbSetProduct(oClientInfo, oSO, oPos, lProductID, True)
             If bOK = False Then
                 sResult = "Fehler beim Setzen des Artikels"
                 oClientInfo.LogSysEvent(sResult)
+                oClientInfo.oDataConn.gbRollbackTrans(oClientInfo)
+                Return 0
             End If
 
             'Einstellen der Menge
@@ -760,12 +777,16 @@ Public Class UpdateHosting : Implements ISysEvents2
             If bOK = False Then
                 sResult = "Fehler bei Positionsinitialisierung"
                 oClientInfo.LogSysEvent(sResult)
+                oClientInfo.oDataConn.gbRollbackTrans(oClientInfo)
+                Return 0
             End If
 
             bOK = SalesOrderPosMethods.gbSetProduct(oClientInfo, oSO, oPos, lProductID, True)
             If bOK = False Then
                 sResult = "Fehler beim Setzen des Artikels"
                 oClientInfo.LogSysEvent(sResult)
+                oClientInfo.oDataConn.gbRollbackTrans(oClientInfo)
+                Return 0
             End If
 
             'Einstellen der Menge
@@ -793,12 +814,16 @@ Public Class UpdateHosting : Implements ISysEvents2
             If bOK = False Then
                 sResult = "Fehler bei Positionsinitialisierung"
                 oClientInfo.LogSysEvent(sResult)
+                oClientInfo.oDataConn.gbRollbackTrans(oClientInfo)
+                Return 0
             End If
 
             bOK = SalesOrderPosMethods.gbSetProduct(oClientInfo, oSO, oPos, lProductID, True)
             If bOK = False Then
                 sResult = "Fehler beim Setzen des Artikels"
                 oClientInfo.LogSysEvent(sResult)
+                oClientInfo.oDataConn.gbRollbackTrans(oClientInfo)
+                Return 0
             End If
 
             'Einstellen der Menge
@@ -843,6 +868,10 @@ Public Class UpdateHosting : Implements ISysEvents2
         Else
             oClientInfo.oDataConn.gbCommitTrans(oClientInfo)
         End If
+        Catch ex As Exception
+            oClientInfo.oDataConn.gbRollbackTrans(oClientInfo)
+            Throw
+        End Try
         Return lResult
     End Function
 
