@@ -108,8 +108,8 @@ Public Class CMSSiteType
                         rsAttr = DataMethods.grsGetDBRecordset(oClientInfo, "tdAttributes.AttributeName,tdAttributes.AttributeDesc", _
                             "tdAttributeTargets inner join tdAttributes on tdAttributes.AttributeName = tdAttributeTargets.AttributeName ", "AttributeEntity=1000")
                         Do While rsAttr.EOF = False
-                            DesignAction.bAdd(oClientInfo, lSiteTypeID, rsRegel("ActionDesc").sValue & " " & rsAttr("AttributeDesc").sValue, _
-                                StringFunctions.Replace(rsRegel("ActionText").sValue, "@UserAttribute,1000@", rsAttr("AttributeName").sValue, True), -1)
+                            DesignAction.bDelete(oClientInfo, lSiteTypeID, _
+                                StringFunctions.Replace(rsRegel("ActionText").sValue, "@UserAttribute,1000@", rsAttr("AttributeName").sValue, True))
                             rsAttr.MoveNext()
                         Loop
                     Else
