@@ -142,8 +142,8 @@ Friend Class DesignAction
             End While
             rs.Close()
             ' Drops the trailing comma left by the loop, giving a list like (a,b) of gsStr2Sql
-            ' values.
-            sAllvGroups = Mid(sAllvGroups, 1, sAllvGroups.Length - 1)
+            ' values. With no groups the list is (NULL), which matches no description.
+            If sAllvGroups.Length > 0 Then sAllvGroups = Mid(sAllvGroups, 1, sAllvGroups.Length - 1) Else sAllvGroups = "NULL"
             sAllvGroups = "(" & sAllvGroups & ")"
 
             ' Because of the LEFT JOIN, an action whose group has no row in
