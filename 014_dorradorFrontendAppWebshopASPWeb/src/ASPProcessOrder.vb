@@ -65,6 +65,7 @@ Public Class ASPProcessOrder
 		Exit Function
 
 L0:
+		If Not oClientInfo Is Nothing Then oClientInfo.LogSysEvent("Shopfehler:" & Err.Description)
 		Return False
 	End Function
 
