@@ -265,7 +265,7 @@ Public Class ASPShopAction
             oItem.sPage = "1"
             sSearch = "<Search>"
             sSearch = sSearch & "<Param>"
-            sSearch = sSearch & oItem.sSearchProducts
+            sSearch = sSearch & System.Security.SecurityElement.Escape(oItem.sSearchProducts)
             sSearch = sSearch & "</Param>"
             sSearch = sSearch & "<Advanced>"
             sSearch = sSearch & glCInt(oItem.bSearchAdvanced)
@@ -290,7 +290,7 @@ Public Class ASPShopAction
             oItem.bIsSearchLinkList = True
         End If
         For Each oParam In oItem.colFormParameter
-            If InStr(0, oParam.sKey, "SearchDirect_", True) > 0 Then
+            If InStr(1, oParam.sKey, "SearchDirect_", True) > 0 Then
                 oParam = Nothing
                 oParam = oItem.colFormParameter(oItem.wfSearchPage)
                 If oParam Is Nothing Then
@@ -342,7 +342,7 @@ Public Class ASPShopAction
             oItem.lAction = ASPWebShopEnum.wfEnumShoppingCartActionRefresh.wfShoppingCartActionNone
             sSearch = "<Search>"
             sSearch = sSearch & "<Param>"
-            sSearch = sSearch & oItem.sSearchProducts
+            sSearch = sSearch & System.Security.SecurityElement.Escape(oItem.sSearchProducts)
             sSearch = sSearch & "</Param>"
             sSearch = sSearch & "<Advanced>"
             sSearch = sSearch & glCInt(oItem.bSearchAdvanced)
@@ -351,7 +351,7 @@ Public Class ASPShopAction
             sSearch = sSearch & glCInt(oItem.bSearchSubGroups)
             sSearch = sSearch & "</Sub>"
             sSearch = sSearch & "<SearchAdd>"
-            sSearch = sSearch & oItem.sSearchProductsAdd
+            sSearch = sSearch & System.Security.SecurityElement.Escape(oItem.sSearchProductsAdd)
             sSearch = sSearch & "</SearchAdd>"
             sSearch = sSearch & "</Search>"
             ' The search page result is stored under its own key and the plain search is cleared,
@@ -497,11 +497,11 @@ Public Class ASPShopAction
                     ' give " ( <red test> OR <blue test> ) ". A second field adds " AND ( ... ) ".
                     aSearch = Split(sSearchText, "$;$")
                     If Not sKey = "" Then
+                        bHasParam = False
                         For j = 0 To aSearch.Length - 1
                             sSearchText = aSearch(j)
                             sKey = sKeyTemp
-                            If sSearchText = "" Then Continue For
-                            bHasParam = j > 0
+                            If sSearchText = "" Or Left$(sKey, Len("Attribute_")) <> "Attribute_" Then Continue For
                             If bHasParam Then
                                 sTemp = sTemp & " OR "
                             Else
@@ -511,6 +511,7 @@ Public Class ASPShopAction
                                     sTemp = sTemp & " ( "
                                 End If
                             End If
+                            bHasParam = True
                             ' A posted check box value "on" is turned into "-1".
                             If sSearchText = "on" Then sSearchText = "-1"
                             If Left$(sKey, Len("Attribute_")) = "Attribute_" Then
@@ -521,7 +522,7 @@ Public Class ASPShopAction
                                 sTemp = sTemp & " EXISTS (Select * FROM tdAttributeValues as av WHERE  p.ProductID=av.RecordID and EntityID=2000 and Attr_" & sKey & " like " & gsStr2Sql("%" & sSearchText & "%") & ")"
                             End If
                         Next
-                        sTemp = sTemp & " ) "
+                        If bHasParam Then sTemp = sTemp & " ) "
                     End If
                 End If
                 If Left$(oParam.sKey, Len(oItem.wftxtSearchDirect)) = oItem.wftxtSearchDirect Then
@@ -531,11 +532,11 @@ Public Class ASPShopAction
                     sSearchText = oParam.sValue
                     aSearch = Split(sSearchText, "$;$")
                     If Not sKey = "" Then
+                        bHasParam = False
                         For j = 0 To aSearch.Length - 1
                             sKey = sKeyTemp
                             sSearchText = aSearch(j)
-                            If sSearchText = "" Then Continue For
-                            bHasParam = j > 0
+                            If sSearchText = "" Or Not (Left$(sKey, Len("Attribute_")) = "Attribute_" Or sKey = "ProductNumber" Or sKey = "ProductCatalogs" Or sKey = "Manufacturers") Then Continue For
                             If bHasParam Then
                                 sTemp = sTemp & " OR "
                             Else
@@ -545,6 +546,7 @@ Public Class ASPShopAction
                                     sTemp = sTemp & " ( "
                                 End If
                             End If
+                            bHasParam = True
                             If Left$(sKey, Len("Attribute_")) = "Attribute_" Then
                                 sKey = Mid$(sKey, Len("Attribute_") + 1)
                                 sKey = System.Text.RegularExpressions.Regex.Replace(sKey, "\W", "")
@@ -579,7 +581,7 @@ Public Class ASPShopAction
                                 End Select
                             End If
                         Next
-                        sTemp = sTemp & " ) "
+                        If bHasParam Then sTemp = sTemp & " ) "
                     End If
                 End If
                 If Left$(oParam.sKey, Len(oItem.wfcboSearchDirect)) = oItem.wfcboSearchDirect Then
@@ -589,11 +591,11 @@ Public Class ASPShopAction
                     sSearchText = oParam.sValue
                     aSearch = Split(sSearchText, "$;$")
                     If Not sKey = "" Then
+                        bHasParam = False
                         For j = 0 To aSearch.Length - 1
                             sKey = sKeyTemp
                             sSearchText = aSearch(j)
-                            If sSearchText = "" Then Continue For
-                            bHasParam = j > 0
+                            If sSearchText = "" Or Not (Left$(sKey, Len("Attribute_")) = "Attribute_" Or sKey = "ProductCatalogs" Or sKey = "Manufacturers") Then Continue For
                             If bHasParam Then
                                 sTemp = sTemp & " OR "
                             Else
@@ -603,6 +605,7 @@ Public Class ASPShopAction
                                     sTemp = sTemp & " ( "
                                 End If
                             End If
+                            bHasParam = True
                             ' is this an extended attribute?
                             If Left$(sKey, Len("Attribute_")) = "Attribute_" Then
                                 sKey = Mid$(sKey, Len("Attribute_") + 1)
@@ -620,7 +623,7 @@ Public Class ASPShopAction
                                 End Select
                             End If
                         Next
-                        sTemp = sTemp & " ) "
+                        If bHasParam Then sTemp = sTemp & " ) "
                     End If
                 End If
             End If
