@@ -465,8 +465,7 @@ Public Class ASPShopComponent
     Public Function gsWriteMessageText(ByVal oClientInfo As ClientInfo, ByVal lPropID As Integer, ByVal sPropText As String) As String
         Dim sbRet As New FastString
 
-        ' On any error this function returns Nothing and does not throw wfAppException as the
-        ' other builders do. Callers must handle a missing result.
+        ' On any error this function throws wfAppException as the other builders do.
         On Error GoTo ErrorGSWriteMessageText
 
         'First row
@@ -536,7 +535,7 @@ Public Class ASPShopComponent
 
 ErrorGSWriteMessageText:
 
-        Exit Function
+        Throw New wfAppException("Fehler gsWriteMessageText:" & Err.Description)
     End Function
 
 
