@@ -112,6 +112,7 @@ Partial Public Class ASPShopConfigInfo
       Me.bValidInfo = True
 
       ' gSetPropText chooses its property from lEntity, so mSetWebEntity has to run before it.
+      Me.lEntity = ASPWebShopEnum.wfEnumWebEntity.wfWebEntityNo
       mSetWebEntity(oShopItem)
       gSetPropText(oShopItem)
       gSetImage(oShopItem)
