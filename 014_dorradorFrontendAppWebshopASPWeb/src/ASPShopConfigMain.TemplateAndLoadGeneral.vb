@@ -100,6 +100,9 @@ Partial Public Class ASPShopConfigMain
                    ' dots are refused as well, since Windows trims those characters from folder
                    ' names.
                    Throw New wfAppException("Ungültiger Templatename: " + sTemplateName)
+               ElseIf System.IO.Directory.Exists("C:\" + sTemplateName) AndAlso Not System.IO.File.Exists("C:\" + sTemplateName + "\Template.xml") Then
+                   ' An existing folder may only be replaced if it already holds a template.
+                   Throw New wfAppException("Ungültiger Templatename: " + sTemplateName)
                End If
 
                ' The template is built fully in memory before this point, so a failure while
