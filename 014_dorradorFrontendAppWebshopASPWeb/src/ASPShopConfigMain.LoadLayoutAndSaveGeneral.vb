@@ -83,6 +83,9 @@ Partial Public Class ASPShopConfigMain
                 sImageInfos = dorrador.Sys.Tools.StringFunctions.Split(sImageInfo, ";")
                 sImage = sImageInfos(0)
                 sDesc = sImageInfos(1)
+            Else
+                sImage = ""
+                sDesc = ""
             End If
 
             oXMLLayoutNode = oXML.createElement("txtImage" & i)
@@ -103,6 +106,8 @@ Partial Public Class ASPShopConfigMain
                         sImageInfos = dorrador.Sys.Tools.StringFunctions.Split(sImageInfo, ";")
                         sImage = sImageInfos(0)
                         sDesc = sImageInfos(1)
+                    Else
+                        sImage = ""
                     End If
 
                     ' Only languages other than the internal one get their own image control,
@@ -217,7 +222,7 @@ Partial Public Class ASPShopConfigMain
             ' example, add-in "3" uses wfImageTypeAddIns + 3. Add-in names must therefore be
             ' numeric text, and the image type enum must keep room for every add-in number
             ' above that base.
-            sImageInfo = oShopItem.oImageRef.gsGetImageInfo(oShopItem, ASPWebShopEnum.wfEnumImageType.wfImageTypeAddIns + dorrador.Sys.Tools.DataTypeFunctions.glCInt(sAddIns(i)), True, sLang)
+            sImageInfo = oShopItem.oImageRef.gsGetImageInfo(oShopItem, ASPWebShopEnum.wfEnumImageType.wfImageTypeAddIns + dorrador.Sys.Tools.DataTypeFunctions.glCInt(sAddIns(i)), True, "")
             If sImageInfo <> "" Then
                 sImageInfos = dorrador.Sys.Tools.StringFunctions.Split(sImageInfo, ";")
                 sImage = sImageInfos(0)
@@ -361,7 +366,7 @@ Partial Public Class ASPShopConfigMain
                 If Not oXMLChildNode Is Nothing Then
                     sAddress = oXMLChildNode.text
                 End If
-                If dorrador.Sys.Tools.StringFunctions.UCase(dorrador.Sys.Tools.StringFunctions.Left(sAddress, 7)) <> dorrador.Sys.Tools.StringFunctions.UCase("http://") Then
+                If dorrador.Sys.Tools.StringFunctions.UCase(dorrador.Sys.Tools.StringFunctions.Left(sAddress, 7)) <> dorrador.Sys.Tools.StringFunctions.UCase("http://") AndAlso dorrador.Sys.Tools.StringFunctions.UCase(dorrador.Sys.Tools.StringFunctions.Left(sAddress, 8)) <> dorrador.Sys.Tools.StringFunctions.UCase("https://") Then
                     sAddress = "http://" & sAddress
                 End If
                 oXMLChildNode = Nothing
@@ -375,7 +380,7 @@ Partial Public Class ASPShopConfigMain
                     If Not oXMLChildNode Is Nothing Then
                         sAddress = oXMLChildNode.text
                     End If
-                    If dorrador.Sys.Tools.StringFunctions.UCase(dorrador.Sys.Tools.StringFunctions.Left(sAddress, 7)) <> dorrador.Sys.Tools.StringFunctions.UCase("http://") Then
+                    If dorrador.Sys.Tools.StringFunctions.UCase(dorrador.Sys.Tools.StringFunctions.Left(sAddress, 7)) <> dorrador.Sys.Tools.StringFunctions.UCase("http://") AndAlso dorrador.Sys.Tools.StringFunctions.UCase(dorrador.Sys.Tools.StringFunctions.Left(sAddress, 8)) <> dorrador.Sys.Tools.StringFunctions.UCase("https://") Then
                         sAddress = "http://" & sAddress
                     End If
                     oXMLChildNode = Nothing
@@ -391,7 +396,7 @@ Partial Public Class ASPShopConfigMain
                 If Not oXMLChildNode Is Nothing Then
                     sAddress = oXMLChildNode.text
                 End If
-                If dorrador.Sys.Tools.StringFunctions.UCase(dorrador.Sys.Tools.StringFunctions.Left(sAddress, 7)) <> dorrador.Sys.Tools.StringFunctions.UCase("http://") Then
+                If dorrador.Sys.Tools.StringFunctions.UCase(dorrador.Sys.Tools.StringFunctions.Left(sAddress, 7)) <> dorrador.Sys.Tools.StringFunctions.UCase("http://") AndAlso dorrador.Sys.Tools.StringFunctions.UCase(dorrador.Sys.Tools.StringFunctions.Left(sAddress, 8)) <> dorrador.Sys.Tools.StringFunctions.UCase("https://") Then
                     sAddress = "http://" & sAddress
                 End If
                 oXMLChildNode = Nothing
