@@ -151,6 +151,8 @@ Partial Public Class ASPShopConfigMain
                                     sTag = " Width=""" & lRowCount & "%"" COLSPAN=""1"" "
                                 Case gsCStr(ASPWebShopEnum.wfEnumWebEntityList.wfWebEntityListProductNumberDetail)
                                     sTag = " Width=""15%"" COLSPAN=""1"" "
+                                Case gsCStr(ASPWebShopEnum.wfEnumWebEntityList.wfWebEntityListPriceAlternate)
+                                    sTag = " Width=""25%"" COLSPAN=""1"" "
                             End Select
 
 
