@@ -286,7 +286,7 @@ Partial Public Class ASPShopConfigMain
             oShop.oClientInfo.LogSysEvent(ex.Message)
             ' oNode still holds the section last looked up. That is the one whose helper
             ' failed, unless mbSaveCache raised.
-            oShop.oClientInfo.LogSysEvent(oNode.xml)
+            If Not oNode Is Nothing Then oShop.oClientInfo.LogSysEvent(oNode.xml)
             Throw New dorrador.Sys.Tools.wfAppException("Fehler bei XML speichern:" & ex.Message)
         End Try
 
