@@ -228,7 +228,7 @@ Public Class ASPWebShopAddress
         sPayCondition = oItem.oProp.gsGetProperty(oItem, ASPWebShopEnum.wfEnumShopProperties.wfPaymentConditions, 0, False)
 
         If oItem.sModulation = oItem.wfModulationSMSShop Then
-            ReDim sStaticText(18)
+            ReDim sStaticText(19)
             sStaticText(0) = "Kundennummer"
             sStaticText(1) = ""
             sStaticText(2) = "Anrede"
@@ -248,6 +248,7 @@ Public Class ASPWebShopAddress
             sStaticText(16) = "Zusätzliche E-Mail-Adresse"
             sStaticText(17) = "Straße *"
             sStaticText(18) = "PLZ *, Ort *"
+            sStaticText(19) = "UStID *"
         Else
             ReDim sStaticText(19)
             sStaticText(0) = "Kundennummer"
@@ -701,7 +702,7 @@ Public Class ASPWebShopAddress
                             If bPayStep Then
                                 .bAppend(oItem.gsConvertInputValue2(oAttrib.sValue))
                             Else
-                                .bAppend("<INPUT Value=""" & oAttrib.sValue & """ Name=""Attrib_" & oAttrib.sKey & """ ID=""Attrib_" & oAttrib.sKey & """></INPUT>" & vbCrLf)
+                                .bAppend("<INPUT Value=""" & oItem.gsConvertInputValue(oAttrib.sValue) & """ Name=""Attrib_" & oAttrib.sKey & """ ID=""Attrib_" & oAttrib.sKey & """></INPUT>" & vbCrLf)
                             End If
                         Case ASPWebShopAttrib.wfEnumAttributeTypes.atBoolean
                             If bPayStep Then
@@ -747,7 +748,7 @@ Public Class ASPWebShopAddress
                 .bAppend("</TR>" & vbCrLf)
                 .bAppend("<TR>" & vbCrLf)
                 .bAppend("<TD colspan=""3"" Class=""" & oItem.wfStyleDetailShoppingCartProduct & """ width=""100%"">" & vbCrLf)
-                .bAppend("<TextArea cols=""40"" Rows=""5"" STYLE=""width:100%;"" Name=""txtMemo"" ID=""txtMemo"">" & oItem.oAddressInfo.sComment & "</TextArea>" & vbCrLf)
+                .bAppend("<TextArea cols=""40"" Rows=""5"" STYLE=""width:100%;"" Name=""txtMemo"" ID=""txtMemo"">" & oItem.gsConvertInputValue(oItem.oAddressInfo.sComment) & "</TextArea>" & vbCrLf)
                 .bAppend("</TD>" & vbCrLf)
                 .bAppend("</TR>" & vbCrLf)
                 ' ********************************************************************************
