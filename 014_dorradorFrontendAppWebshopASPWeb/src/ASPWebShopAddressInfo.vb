@@ -564,8 +564,8 @@ Public Class ASPWebShopAddressInfo
                 oItem.sCustomerCountry = Me.sCountry
                 rsAddress = grsGetDBRecordset(oItem.oClientInfo, "*", "tdAttributeValues", _
                                                 "EntityID=1000 AND RecordID=" & rsCustomer.Fields("AddressID").Value)
-                If Not rsCustomer.EOF Then
-                    For Each oField In rsCustomer.Fields
+                If Not rsAddress.EOF Then
+                    For Each oField In rsAddress.Fields
                         sFieldName = LCase(oField.Name)
                         If Left(sFieldName, 5) = "attr_" Then
                             sFieldName = Mid(sFieldName, 6)
