@@ -24,7 +24,7 @@ Public Class ASPWebShopConfig
 		sWebShopOnline = gsCStr(glGetDBValue(oItem.oClientInfo, "IsOnline", "tdWebShop", "WebShopID=" & oItem.lShopID, "1"))
 		If sWebShopOnline = "1" Then
 			sSQL = "insert into tdWebShop(WebShopID, IsOnline) Values($1,$2)"
-			sSQL = Replace(sSQL, "$1", "1")
+			sSQL = Replace(sSQL, "$1", gsCStr(oItem.lShopID))
 			' CShort(True) is -1, so online is stored as -1 and offline as 0.
 			sSQL = Replace(sSQL, "$2", gsCStr(CShort(bOnline)))
 			glDBExecute(oItem.oClientInfo, sSQL)
