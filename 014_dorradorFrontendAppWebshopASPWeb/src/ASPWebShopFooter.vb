@@ -74,10 +74,10 @@ Public Class ASPWebShopFooter
         Dim aDummy() As String = Split(aTmp(0), "$-1-$")
         sFooterBasket = Replace(aTmp(0), "$-1-$", ";", True)
         ' The item count is UBound + 1. For example "a$-1-$b" gives UBound 1, so 2 items. An
-        ' empty array maps to 0.
+        ' empty item list maps to 0.
         Dim lArticleNumber As Integer = UBound(aDummy)
 
-        If lArticleNumber = -1 Then
+        If lArticleNumber = -1 OrElse aTmp(0) = "" Then
             lArticleNumber = 0
         Else
             lArticleNumber = lArticleNumber + 1
