@@ -316,8 +316,8 @@ Public Class ASPWebShopLink
 
         Dim sOutput As String
         Dim sImagePath As String
-        ' The image is always looked up as the catalog-all-images type.
-        sImagePath = oItem.oImageRef.gsGetImagePath(oItem, ASPWebShopEnum.wfEnumImageType.wfImageTypeCatalogAllImages, False)
+        ' The image is looked up with the requested image type.
+        sImagePath = oItem.oImageRef.gsGetImagePath(oItem, lImageType, False)
 
         sOutput = "<A HREF=""" & oItem.wfWebshopFile() & "?ClientID=$1$&Shop=$2$&Type=$3$&Param=$4$&Group=$7$&Language=$8$" & oItem.wfCacheExternalLinkList & oItem.wfCacheExternalDetail & """><IMG SRC=""$5$"" ALT=""$6$"" BORDER=""0""></A>"
 
@@ -423,9 +423,9 @@ Public Class ASPWebShopLink
         ' The border setting is a shop property converted with glCInt.
         lBorder = Sys.Tools.DataTypeFunctions.glCInt(oItem.oProp.gsGetProperty(oItem, ASPWebShopEnum.wfEnumShopProperties.wfShopTableBorder, 0, False))
         If lBorder = True Then
-            sTableStyle = " BORDER=""0"" "
-        Else
             sTableStyle = " BORDER=""1"" "
+        Else
+            sTableStyle = " BORDER=""0"" "
         End If
 
         ' The attribute is returned with a blank on both sides so it can be placed directly inside
