@@ -95,13 +95,14 @@ Public Class ASPWebShopMemoRef
             ' MemoID 0 makes lSaveMemo create a new memo. The new ID is then linked to this shop,
             ' type and language at position 1.
             lItemID = ASPWebShopMemos.lSaveMemo(oItem, 0, sMemo)
+            If lItemID = 0 Then Return False
             'Verknüpfung eintragen 
             sToExecute = "Insert into tdWebShopMemoReference"
             sToExecute &= " (WebShopID,MemoType,MemoID,MemoPos,[Language])"
             sToExecute &= " VALUES(" & oItem.lShopID & "," & lMemoType & "," & lItemID & ",1,'" & Strings.Replace(sLanguage, "'", "''") & "')"
             Data.DataMethods2.glDBExecute(oItem.oClientInfo, sToExecute)
         End If
-        ' Both paths report True. The result of lSaveMemo is not checked here.
+        ' The update path reports True without checking the result of lSaveMemo.
         Return True
     End Function
 End Class
