@@ -63,7 +63,7 @@ Public Class ASPWebShopPayCondition
                     "tdCustomers inner join tdPaymentConditions on tdCustomers.PaymentConditions = tdPaymentConditions.ConditionID ", _
                     "CustomerID=" & glCInt(oItem.lCustomerID))
         If Not orst.EOF Then
-            If orst.fields("PaymentConditions").sValue <> "" And InStr(0, ";" & sRetVal & ";", ";" & orst.fields("PaymentConditions").sValue & ";") = 0 Then
+            If orst.fields("PaymentConditions").sValue <> "" And InStr(1, ";" & sRetVal & ";", ";" & orst.fields("PaymentConditions").sValue & ";") = 0 Then
                 If sRetVal <> "" Then
                     sRetVal &= ";"
                     sDescs &= ";"
