@@ -286,7 +286,7 @@ Public Class ASPWebShopPaymentInfo
             ' and if check number is empty, we do not check for a valid 
             ' check number
             If sCreditCardCheckNumber = "" Then
-                If oItem.oProp.gsGetProperty(oItem, ASPWebShopEnum.wfEnumShopProperties.CreditCardCheckNumberOptional, 0, False) = "-1" Then
+                If oItem.oProp.gsGetProperty(oItem, ASPWebShopEnum.wfEnumShopProperties.CreditCardCheckNumberOptional, 0, False) <> "-1" Then
                     gbValidateInput = False
                     sMsg = asMsg(13)
                     Exit Function
@@ -300,15 +300,15 @@ Public Class ASPWebShopPaymentInfo
                 Exit Function
 
             Else
-                If CShort(sCreditCardValidToMonth) > 0 And _
-                   CShort(sCreditCardValidToMonth) < 13 Then
+                If CDbl(sCreditCardValidToMonth) > 0 And _
+                   CDbl(sCreditCardValidToMonth) < 13 Then
                 Else
                     gbValidateInput = False
                     sMsg = asMsg(10)
                     Exit Function
                 End If
             End If
-            If Not IsNumeric(sCreditCardValidToYear) Then
+            If Not IsNumeric(sCreditCardValidToYear) OrElse CDbl(sCreditCardValidToYear) < 0 OrElse CDbl(sCreditCardValidToYear) >= Date.MaxValue.Year Then
                 gbValidateInput = False
                 sMsg = asMsg(10)
                 Exit Function
