@@ -1159,7 +1159,7 @@ Public Class ASPWebShopProductDetail
                 sScales(lScales) = curScale
             Else
                 If rs.Item("SalesPriceUnit").sValue <> "" And rs.Item("SalesPriceUnit").sValue <> rs.Item("SalesUnit").sValue Then
-                    Call ProductUnits.ProductUnit.gbConvertUnitToUnit(oItem.oClientInfo, gcCCur(sScales(lScales)), rs.Item("SalesPriceUnit").sValue, lProductID, curScale, , sUnitName)
+                    Call ProductUnits.ProductUnit.gbConvertUnitToUnit(oItem.oClientInfo, gcCCur(sScales(lScales)), rs.Item("SalesPriceUnit").sValue, lProductID, curScale, , rs.Item("SalesUnit").sValue)
                     sScales(lScales) = curScale
                 End If
             End If
@@ -1206,7 +1206,7 @@ Public Class ASPWebShopProductDetail
                     End If
 
                     If oItem.sCurrAlternate <> "" Then
-                        sPrice = Currencies.gsCurrFormat(oItem.oClientInfo, curPrice, oItem.sCurrAlternate, IIf(lDecimals > -1, lDecimals, oItem.lCurrDecimalsAlternate))
+                        sPrice = Currencies.gsCurrFormat(oItem.oClientInfo, curPrice, oItem.sCurr, IIf(lDecimals > -1, lDecimals, oItem.lCurrDecimals))
                     Else
                         sPrice = Currencies.gsCurrFormat(oItem.oClientInfo, curPrice, oItem.sCurr, IIf(lDecimals > -1, lDecimals, oItem.lCurrDecimals))
                     End If
