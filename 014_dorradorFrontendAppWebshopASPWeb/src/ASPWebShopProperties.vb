@@ -38,6 +38,7 @@ Catch
             psTmp = rs.Fields("ShopValue").sValue
             mcolValues.Add(psTmp, "ID" & lPropID)
             lValue2 = rs.Fields("ShopValue2").lValue
+            If mcolValueMemos.bItemExists("ID" & lPropID) Then mcolValueMemos.Remove("ID" & lPropID)
             mcolValueMemos.Add(lValue2, "ID" & lPropID)
         End If
 End Try
@@ -99,7 +100,7 @@ Dim lValue2 As Integer = 0
         ' key is ignored.
         mcolValues.Remove("ID" & lPropID)
   On Error GoTo 0
-  mcolValues.Add(sPropValue, "ID" & lPropID)
+  mcolValues.Add(Left(sPropValue, 255), "ID" & lPropID)
 
 gbSetProperty = True
 End Function
