@@ -320,7 +320,7 @@ Partial Public Class ASPWebShopShoppingCart
             End Select
             ' This flag is set only on the tier path. The country price path sets it from
             ' PriceType.
-            oItem.bShipmentNet = Not gbCBool(oItem.oProp.gsGetProperty(oItem, ASPWebShopEnum.wfEnumShopProperties.lClientShippingCostsNet))
+            oItem.bShipmentNet = gbCBool(oItem.oProp.gsGetProperty(oItem, ASPWebShopEnum.wfEnumShopProperties.lClientShippingCostsNet))
         End If
 
         Dim sCurrencyUnit As String = oItem.sCurr
