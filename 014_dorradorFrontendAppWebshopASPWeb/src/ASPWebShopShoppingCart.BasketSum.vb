@@ -149,7 +149,7 @@ Partial Public Class ASPWebShopShoppingCart
 																oItem.gsConvertInputValue(oItem.sShipmentType),
 																False)
 			Else
-				sDescr = gsGetDBValue(oItem.oClientInfo, "ShipmentCondName",
+				sDescr = gsGetDBValue(oItem.oClientInfo, "ShipmentCondDesc",
 									"tdShipmentConditions", "ShipmentCondName=" & DataTools.gsStr2Sql(oItem.sShipmentType),
 									"", wfEnumDataSources.wfDataSourceData)
 
@@ -241,9 +241,12 @@ Partial Public Class ASPWebShopShoppingCart
 		End If
 
 		' The base of 2 covers the sum row and the grand-total row. One row is added per tax
-		' entry, plus shipping and payment when shown. The value is the rowspan of the info
-		' cell on the left.
-		iNumbers = 2 + oItem.colTaxSums.Count
+		' entry with a non-zero price, plus shipping and payment when shown. The value is the
+		' rowspan of the info cell on the left.
+		iNumbers = 2
+		For Each oTax In oItem.colTaxSums
+			If oTax.cPrice <> 0 Then iNumbers += 1
+		Next
 
 		If csAdd <> "" Then
 			iNumbers += 1
@@ -287,7 +290,6 @@ Partial Public Class ASPWebShopShoppingCart
 		If sCBoxEditPaymentVal = "-1" Then
 			sHTML.bAppend("<TD Class=""" & oItem.wfStyleDetailShoppingCartSum & """ align=""right"" colspan=""" & 2 + iEditExists + iAttachmentExists & """ width=""30%"">" & sLineBreak)
 			sHTML.bAppend(sCBoxEditValue)
-			sHTML.bAppend("</TD>" & sLineBreak)
 			sHTML.bAppend("</TD>" & sLineBreak)
 			sHTML.bAppend("<TD Class=""" & oItem.wfStyleDetailShoppingCartSum & """ align=right width=""10%"">" & sLineBreak)
 			sHTML.bAppend("<NOBR>")
