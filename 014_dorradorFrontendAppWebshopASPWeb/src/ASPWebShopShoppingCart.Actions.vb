@@ -111,8 +111,8 @@ Partial Public Class ASPWebShopShoppingCart
             sAGBOK = asAGBOK(0)
             ' A "$2$" placeholder in the first part means the link is placed inline. Otherwise
             ' sAGBOK is cleared, so the layout below puts the link in a cell of its own.
-            If (InStr(0, sAGBOK, "$2$", True) > 0) Then
-                sAGBOK = Replace(sAGBOK, "$2$", msGetAGBLink(oItem), True)
+            If (InStr(1, sAGBOK, "$2$", True) > 0) Then
+                sAGBOK = Replace(sAGBOK, "$2$", msGetAGBLink(oItem))
             Else
                 sAGBOK = ""
             End If
@@ -161,8 +161,8 @@ Partial Public Class ASPWebShopShoppingCart
         ' Same rules as the AGB text above, applied to the WRR text and its link.
         Try
             sWRROK = asWRROK(0)
-            If (InStr(0, sWRROK, "$2$", True) > 0) Then
-                sWRROK = Replace(sWRROK, "$2$", msGetWRRLink(oItem), True)
+            If (InStr(1, sWRROK, "$2$", True) > 0) Then
+                sWRROK = Replace(sWRROK, "$2$", msGetWRRLink(oItem))
             Else
                 sWRROK = ""
             End If
