@@ -223,8 +223,13 @@ Partial Public Class ASPWebShopShoppingCart
                 End If
 
                 On Error Resume Next
+                sVariantID = ""
                 sKey = sBasketID & ChrW(59) & sVariantID
                 sMainVariantID = CType(oItem.colFormParameter.Item(oItem.wfProductMemo & sBasketID), ASPWebShopFormParam).sValue
+                dtDeliveryDate = #12:00:00 AM#
+                dtDeliveryDate = gdtCDate(CType(oItem.colFormParameter.Item(oItem.wfDeliveryDate & sBasketID), ASPWebShopFormParam).sValue)
+                sOrderField = ""
+                sOrderField = CType(oItem.colFormParameter.Item(oItem.wfOrderField & sBasketID), ASPWebShopFormParam).sValue
                 On Error GoTo 0
 
                 ' Here sID holds the quantities, one per variant, in the same order as the
@@ -359,6 +364,7 @@ Partial Public Class ASPWebShopShoppingCart
                 sMainVariantID = ""
                 sMainVariantID = CType(oItem.colFormParameter.Item(oItem.wfProductMemo & sBasketID), ASPWebShopFormParam).sValue
 
+                dtDeliveryDate = #12:00:00 AM#
                 dtDeliveryDate = gdtCDate(CType(oItem.colFormParameter.Item(oItem.wfDeliveryDate & sBasketID), ASPWebShopFormParam).sValue)
 
                 ' "<EMPTY>" stays as the order field when the request has no order field for
@@ -383,7 +389,7 @@ Partial Public Class ASPWebShopShoppingCart
                     End If
 
                     If dblQuantity < 0 Then
-                        dblQuantity = gcCCur(-1 * CDbl(oParam.sValue))
+                        dblQuantity = gcCCur(-1 * CDbl(sQuantity(lCount)))
                     End If
 
                     ' Resume Next lets a quantity without a matching variant entry go on with
