@@ -72,7 +72,9 @@ Public Class ASPWebShopStyles
 
         Loop
 
-        oFS.bAppend("}" & vbCrLf)
+        If Not sStyleName = "" Then
+            oFS.bAppend("}" & vbCrLf)
+        End If
 
         oFS.bAppend("</STYLE>" & vbCrLf)
 
