@@ -221,7 +221,7 @@ Public Class ASPWebShopTable
             If .sLanguage = "" Then
                 .sLanguage = oItem.sLanguageInternal
                 Try
-                    sLanguage = gsCStr(oItem.colLanguages(sLanguageActiveIntern))
+                    sLanguage = gsCStr(oItem.colLanguages(.sLanguage))
                     If sLanguage = "" Then
                         .sLanguage = gsGetDBValue(oClientInfo, "ShopLanguage", _
                                                   "tdWebShopLanguages", "", _
@@ -235,7 +235,7 @@ Public Class ASPWebShopTable
                                   "ShopLanguage=" & gsStr2Sql(.sLanguage), 2) Then
                     .sLanguage = oItem.sLanguageInternal
                     Try
-                        sLanguage = gsCStr(oItem.colLanguages(sLanguageActiveIntern))
+                        sLanguage = gsCStr(oItem.colLanguages(.sLanguage))
                         If sLanguage = "" Then
                             .sLanguage = gsGetDBValue(oClientInfo, "ShopLanguage", _
                                                       "tdWebShopLanguages", "", _
@@ -508,7 +508,7 @@ Public Class ASPWebShopTable
         sHTMLAll = sHTML.sString
 
         ' In HTMLALL den Text für HTMLHeaderCache (cmdAction = 601) auflösen.
-        If InStr(0, sHTMLAll, "$" & ASPWebShopEnum.wfEnumDetailPart.wfDetailPartHeader & "$") > 0 Then
+        If InStr(1, sHTMLAll, "$" & ASPWebShopEnum.wfEnumDetailPart.wfDetailPartHeader & "$") > 0 Then
             ' The cached header still holds the ClientID placeholder. The Condomi modulation
             ' also inserts an external site for "$Extern$".
             If Not oItem.sHTMLHeaderCache = "" Then
@@ -525,7 +525,7 @@ Public Class ASPWebShopTable
         End If
 
         ' In HTMLALL den Text für HTMLLinkListCache (cmdAction = 602) auflösen.
-        If InStr(0, sHTMLAll, "$" & ASPWebShopEnum.wfEnumDetailPart.wfDetailPartLinkList & "$") > 0 Then
+        If InStr(1, sHTMLAll, "$" & ASPWebShopEnum.wfEnumDetailPart.wfDetailPartLinkList & "$") > 0 Then
             sRes = ""
             If Not oItem.bDetailOnly And Not oItem.bNoLinkList Then
                 If Not oItem.sHTMLLinkListCache = "" Then
@@ -544,7 +544,7 @@ Public Class ASPWebShopTable
             sHTMLAll = Replace(sHTMLAll, "$" & ASPWebShopEnum.wfEnumDetailPart.wfDetailPartLinkList & "$", sRes)
         End If
 
-        If InStr(0, sHTMLAll, "$" & ASPWebShopEnum.wfEnumDetailPart.wfDetailPartAdd1Begin & "$") > 0 Then
+        If InStr(1, sHTMLAll, "$" & ASPWebShopEnum.wfEnumDetailPart.wfDetailPartAdd1Begin & "$") > 0 Then
             If Not oItem.bDetailOnly Then
                 ' The cache on oItem is rewritten before gsGetDetailCache reads it. Index 1
                 ' selects this part.
@@ -560,7 +560,7 @@ Public Class ASPWebShopTable
 
         'Detailinhalt f.HotJobs 2.Teil holen
 
-        If InStr(0, sHTMLAll, "$" & ASPWebShopEnum.wfEnumDetailPart.wfDetailPartAdd2Begin & "$") > 0 Then
+        If InStr(1, sHTMLAll, "$" & ASPWebShopEnum.wfEnumDetailPart.wfDetailPartAdd2Begin & "$") > 0 Then
             If Not oItem.bDetailOnly Then
                 ' Same as part 1, with index 2.
                 If Not oItem.sHTMLDetailAdditionalPart2Cache = "" Then
@@ -573,7 +573,7 @@ Public Class ASPWebShopTable
             sHTMLAll = Replace(sHTMLAll, "$" & ASPWebShopEnum.wfEnumDetailPart.wfDetailPartAdd2Begin & "$", sRes)
         End If
 
-        If InStr(0, sHTMLAll, "$" & ASPWebShopEnum.wfEnumDetailPart.wfDetailPartSearch & "$") > 0 Then
+        If InStr(1, sHTMLAll, "$" & ASPWebShopEnum.wfEnumDetailPart.wfDetailPartSearch & "$") > 0 Then
             If Not oItem.bDetailOnly Then
                 If Not oItem.sHTMLDetailAdditionalPart2Cache = "" Then
                     oItem.sHTMLDetailAdditionalPart2Cache = Replace(oItem.sHTMLDetailAdditionalPart2Cache, oItem.wfCacheClientID, oItem.oClientInfo.sClientID)
@@ -594,7 +594,7 @@ Public Class ASPWebShopTable
         ' With a detail cache, the output depends on the type: product list, product detail or
         ' hot topic list. Any other type tries gsGetDetail first and falls back to the product
         ' list. A non-zero external detail ID replaces all of this with the fetched page.
-        If InStr(0, sHTMLAll, "$" & ASPWebShopEnum.wfEnumDetailPart.wfDetailPartDetail & "$") > 0 Then
+        If InStr(1, sHTMLAll, "$" & ASPWebShopEnum.wfEnumDetailPart.wfDetailPartDetail & "$") > 0 Then
             If Not oItem.sHTMLDetailProductListCache = "" Then
                 If oItem.lExternalDetail <> 0 Then
                     sRes = msGetExternalSite(oItem, oItem.lExternalDetail, False)
@@ -1402,7 +1402,7 @@ Public Class ASPWebShopTable
         While Not rs.EOF
             sValue = rs.Fields("matchcode").sValue
             If sValue = "" Then
-                sValue = rs.Fields("matchcode").sValue
+                sValue = rs.Fields("name1").sValue
             End If
             sHTML.bAppend("<TR>")
             sHTML.bAppend("<TD>")
