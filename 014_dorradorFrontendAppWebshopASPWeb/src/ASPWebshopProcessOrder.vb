@@ -345,7 +345,7 @@ Public Class ASPWebShopProcessOrder
         oItem.oAddressInfo.gReadCustomer(oItem)
 
         sFrom = oItem.oAddressInfo.sEmail
-        sTo = sFrom
+        sTo = oItem.oProp.gsGetProperty(oItem, ASPWebShopEnum.wfEnumShopProperties.wfCEMail)
         On Error Resume Next
         sDefaultURL = gvntGetRegistryValue("Options", "WebRootName")
         sDefaultURL = sDefaultURL & "/Shop/" & ASPWebShopConfig.gsGetShopName(oItem)
@@ -382,7 +382,7 @@ Public Class ASPWebShopProcessOrder
         oItem.oAddressInfo.gReadCustomer(oItem)
 
         sFrom = oItem.oAddressInfo.sEmail
-        sTo = sFrom
+        sTo = oItem.oProp.gsGetProperty(oItem, ASPWebShopEnum.wfEnumShopProperties.wfCEMail)
         On Error Resume Next
 
         sBody = aText(2) & vbCrLf & vbCrLf
@@ -706,12 +706,14 @@ Public Class ASPWebShopProcessOrder
 
                     If Not oPos.gbNew(oItem.oClientInfo, dorrador.BusinessTasks.Sales.Orders.PublicEnums.wfEnumSalesPosTypes.wfSalesPosTypeManual) Then
                         msSetPositions = gsTranslateUserLanguage(oItem.oClientInfo, "Fehler beim Initialisieren der Versandposition: ", oItem.sLanguage)
+                        Exit Function
                     End If
 
                     sID = gsGetGeneralProperty(oItem.oClientInfo, "Sales_ManualPosProduct", -1)
                 Else
                     If Not oPos.gbNew(oItem.oClientInfo, dorrador.BusinessTasks.Sales.Orders.PublicEnums.wfEnumSalesPosTypes.wfSalesPosTypeProduct) Then
                         msSetPositions = gsTranslateUserLanguage(oItem.oClientInfo, "Fehler beim Initialisieren der Versandposition: ", oItem.sLanguage)
+                        Exit Function
                     End If
                     sID = gsCStr(lProductID)
                 End If
@@ -781,6 +783,7 @@ Public Class ASPWebShopProcessOrder
 
                     If Not oPos.gbNew(oItem.oClientInfo, dorrador.BusinessTasks.Sales.Orders.PublicEnums.wfEnumSalesPosTypes.wfSalesPosTypeManual) Then
                         msSetPositions = gsTranslateUserLanguage(oItem.oClientInfo, "Fehler beim Initialisieren der Zahlungsposition: ", oItem.sLanguage)
+                        Exit Function
                     End If
 
                     sID = gsGetGeneralProperty(oItem.oClientInfo, "Sales_ManualPosProduct", -1)
@@ -789,6 +792,7 @@ Public Class ASPWebShopProcessOrder
                     'setzen des Artikels aus tdPaymentConditions
                     If Not oPos.gbNew(oItem.oClientInfo, dorrador.BusinessTasks.Sales.Orders.PublicEnums.wfEnumSalesPosTypes.wfSalesPosTypeProduct) Then
                         msSetPositions = gsTranslateUserLanguage(oItem.oClientInfo, "Fehler beim Initialisieren der Zahlungsposition: ", oItem.sLanguage)
+                        Exit Function
                     End If
                     sID = gsCStr(lPaymentConditionProductID)
                 End If
@@ -1205,7 +1209,7 @@ Public Class ASPWebShopProcessOrder
 
         If Not bInsertedAlready Then
             If Not dorrador.BusinessTasks.ERPFrontend.MainMethods.gbInsertOrder(oItem.oClientInfo, lOrderID) Then
-                mbSendErrorTransferMail(oItem, rsTemp.Fields("Ordernumber").sValue, oItem.oClientInfo.oErrors.sErrText)
+                mbSendErrorTransferMail(oItem, gsGetDBValue(oItem.oClientInfo, "OrderNumber", "tdSalesOrders", "OrderID=" & lOrderID), oItem.oClientInfo.oErrors.sErrText)
             End If
         End If
 
