@@ -5739,9 +5739,9 @@ INSERT INTO tdWebShopEntityParams (WebShopID, WebEntity, Param, ShowCase) VALUES
 INSERT INTO tdWebShopProperties (WebShopID, ShopProperty, ShopValue) VALUES (14, 4000, 'Versand') ON CONFLICT DO NOTHING;
 INSERT INTO tdWebShopEntitySites (ShopID, WebEntity, SiteIDLinkList, SiteIDDetail) SELECT 14, 1000, 0, 3001401
   WHERE NOT EXISTS (SELECT 1 FROM tdWebShopEntitySites WHERE ShopID = 14 AND WebEntity = 1000);
--- The product list's entry (number of each product and its name as the link to its detail page, 212) as every shop's list reads it, from shop 1.
-INSERT INTO tdWebShopContent (WebShopID, Type, ColumnID, RowID, ContentID, Content, NewRow, NewColumn) SELECT 1, 5, c, 1, c, t, -1, -1
-  FROM (VALUES (1, '$201$'), (2, '$212$')) v(c, t) WHERE NOT EXISTS (SELECT 1 FROM tdWebShopContent WHERE WebShopID = 1 AND Type = 5);
+-- Shop 14's product list entry (number of each product and its name as the link to its detail page, 212).
+INSERT INTO tdWebShopContent (WebShopID, Type, ColumnID, RowID, ContentID, Content, NewRow, NewColumn) SELECT 14, 5, c, 1, c, t, -1, -1
+  FROM (VALUES (1, '$201$'), (2, '$212$')) v(c, t) WHERE NOT EXISTS (SELECT 1 FROM tdWebShopContent WHERE WebShopID = 14 AND Type = 5);
 -- The catalogs a shop customer may see when the shop shows logged-in customers their own catalogs
 -- only (property 367): customer 3001401 gets catalog 3001401 (product 1401), not 3001402 (3001411).
 CREATE TABLE IF NOT EXISTS tdWebshopCustomerProductCatalogs (CustomerID integer NOT NULL, CatalogID integer NOT NULL, PRIMARY KEY (CustomerID, CatalogID));

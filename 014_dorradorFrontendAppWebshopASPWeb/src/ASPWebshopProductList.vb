@@ -184,7 +184,7 @@ Public Class ASPWebShopProductList
                     Case 1
                         Dim lOrderTypeRelated As Integer = oItem.oProp.glGetProperty(oItem, ASPWebShopEnum.wfEnumShopProperties.wfShopPropertiesOrderTypeRelated)
                         sWhere = " AND p.Productid in  ( select top 10 ProductID from tdSalesOrderPos as sop inner join tdSalesOrders as so on sop.OrderID = so.OrderID " _
-                                 & " where ProductID! = " & lCrossSellingProduct & " And OrderType = " & lOrderTypeRelated _
+                                 & " where ProductID <> " & lCrossSellingProduct & " And OrderType = " & lOrderTypeRelated _
                                  & " and so.orderid in ( select distinct o.OrderID from tdSalesOrderPos as op inner join tdSalesOrders as o on op.OrderID = o.OrderID " _
                                  & " where ProductID = " & lCrossSellingProduct & " And OrderType = " & lOrderTypeRelated _
                                  & " ) group by ProductID order by count(so.orderid) desc )"
@@ -203,7 +203,7 @@ Public Class ASPWebShopProductList
             ' SecurityFilter
             If bUseSecureSearchFilter Then
                 If oItem.sSearchProducts = "" Then
-                    If bHotTopic = True Then
+                    If bHotTopic = True OrElse oItem.sCatalog = "" Then
                         sWhere &= " AND EXISTS (" &
                                     "Select *  " &
                                     "FROM tdWebshopCustomerProductCatalogs as wcpc " &
@@ -842,6 +842,7 @@ Public Class ASPWebShopProductList
                 sb.bAppend("<TR width=""100%"" " & oShopConfigInfo.sTagRow & ">")
                 bSWE = False
                 lCellID = 1
+                lLastRow = oShopConfigInfo.lRow
             Else
                 lLastRow = oShopConfigInfo.lRow
             End If
@@ -1290,7 +1291,7 @@ ByVal sPriceUnit As String, ByVal sUnit As String, ByVal sMatchcode As String, B
         Dim oRs As Sys.Data.Recordset
         Dim sSQL As String
 
-        sSQL = "SELECT * from tdWebshopContent where WebshopID=1 and Type=" & 5 & "Order by RowID,ColumnID,ContentID"
+        sSQL = "SELECT * from tdWebshopContent where WebshopID=" & oItem.lShopID & " and Type=" & 5 & "Order by RowID,ColumnID,ContentID"
         oRs = Sys.Data.DataMethods.grsGetDBRecordsetDirect(oItem.oClientInfo, sSQL)
         While Not oRs.EOF
             oCfgInfo = New ASPShopConfigInfo
