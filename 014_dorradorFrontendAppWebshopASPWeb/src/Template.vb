@@ -56,7 +56,7 @@ Public Class ASPShopTemplate
 
         Try
 
-            Dim asTMP() As String = StringFunctions.Split(sSource, "\")
+            Dim asTMP() As String = StringFunctions.Split(sSource.TrimEnd("\"c), "\")
             Dim sTemplate As String = asTMP(BasicFunctions.UBound(asTMP))
 
             Dim oSource As Folder
@@ -79,6 +79,7 @@ Public Class ASPShopTemplate
             Dim sFileName As String = ""
             If Not oFile Is Nothing Then sFileName = oFile.Name
             oShopItem.oClientInfo.LogSysEvent("Fehler bei Datei kopieren:" & sTarget & "\" & sFileName)
+            Throw
         End Try
 
     End Sub
