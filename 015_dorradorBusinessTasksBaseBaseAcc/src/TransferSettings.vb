@@ -114,6 +114,8 @@ Public Class TransferSettings
 
         Loop
 
+        oRS.Close()
+
         sRes = sRes & "</DlgParams>"
 
         gsGetSettings = sRes
