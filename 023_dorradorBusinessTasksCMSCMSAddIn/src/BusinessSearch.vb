@@ -285,7 +285,7 @@ Public Class BusinessSearch
 
                                 ' The clause markup is parsed again and its text decoded, so a
                                 ' stored "&amp;lt;" comes out as "<" in the SQL clause.
-                                If oXMLNode.selectSingleNode("SearchClause").xml.Length > 0 Then
+                                If Not oXMLNode.selectSingleNode("SearchClause") Is Nothing AndAlso oXMLNode.selectSingleNode("SearchClause").xml.Length > 0 Then
                                     oXMLParams = New XmlDocument
 
                                     'Die Where Bedingung als XML DOCUMEMT Dekodieren, 
@@ -372,7 +372,7 @@ Public Class BusinessSearch
                                 'Datenobjekt Type der Ausgewählten Datentype einlesen
                                 oTempParams.Prop("ContentTypeClassID") = oXMLNode.selectSingleNode("ContentTypeClassID").text
 
-                                If oXMLNode.selectSingleNode("SearchClause").xml.Length > 0 Then
+                                If Not oXMLNode.selectSingleNode("SearchClause") Is Nothing AndAlso oXMLNode.selectSingleNode("SearchClause").xml.Length > 0 Then
                                     oXMLParams = New XmlDocument
 
                                     'Die Where Bedingung als XML DOCUMEMT Dekodieren, 
@@ -848,6 +848,9 @@ Public Class BusinessSearch
 
                 'Die Clause aus den Einstellungen sichern
                 sSQLClause = DataTools.gsClauseAnd(sSQLClause, oDefinition.sProp("SearchClause", ""))
+                If String.IsNullOrEmpty(sSQLClause) Then
+                    sSQLClause = "1=1"
+                End If
 
                 'Soll content site übergreifend abgesucht werden?
                 bAllSites = oParams.bProp("AllSites", False)
@@ -879,7 +882,7 @@ Public Class BusinessSearch
                 If Not String.IsNullOrEmpty(sSiteGroupClause) Then
 
                     If Not String.IsNullOrEmpty(sSQLClause) Then
-                        sSearchFields = sSearchFields & " AND "
+                        sSearchFields = sSearchFields & " AND ("
                     End If
 
                     ' Restricts to contents linked to a site group that matches the page
@@ -899,7 +902,7 @@ Public Class BusinessSearch
                         If Not String.IsNullOrEmpty(sSiteGroupClause) Then
                             sSearchFields = sSearchFields & " OR "
                         Else
-                            sSearchFields = sSearchFields & " AND "
+                            sSearchFields = sSearchFields & " AND ("
                         End If
                     End If
 
@@ -909,6 +912,10 @@ Public Class BusinessSearch
                                     "INNER JOIN tdCMSSites ON tdCMSSites.SiteID=tdCMSSiteContents.SiteID " & _
                                     "WHERE " & sSiteClause & ")"
 
+                End If
+
+                If Not String.IsNullOrEmpty(sSiteGroupClause) OrElse Not String.IsNullOrEmpty(sSiteClause) Then
+                    sSearchFields = sSearchFields & ")"
                 End If
 
                 'Alle Contents abfragen
@@ -948,8 +955,10 @@ Public Class BusinessSearch
 
                             ' With AllSites the joined IDs are used as found. Permission still
                             ' zeros them through mbGetContentOrigin.
-                            lSiteGroupID = rs.Item("SiteGroupID").lValue
-                            lSiteID = rs.Item("SiteID").lValue
+                            If lSiteGroupID <> 0 Or lSiteID <> 0 Then
+                                lSiteGroupID = rs.Item("SiteGroupID").lValue
+                                lSiteID = rs.Item("SiteID").lValue
+                            End If
 
                         End If
 
@@ -1009,38 +1018,38 @@ Public Class BusinessSearch
 
                         End If
 
-                        'Suchresultate speichern
-                        If Not bAllSites Then
-
-                            'Recordset nach Pagename sortieren!
-                            rs.MoveFirst()
-
-
-                            'Suchresultate speichern
-                            If Not mbSaveTemporaryRecordSetValues(oInfo, _
-                                                                  oParams.lProp("SiteTypeID", 0), _
-                                                                  0, _
-                                                                  rs, _
-                                                                  sDescriptionField1, _
-                                                                  sDescriptionField2, _
-                                                                  lMaxCount, _
-                                                                  lMaxSearchCategory, _
-                                                                  sAction, _
-                                                                  oCategoryCount, _
-                                                                  lSiteGroupID, _
-                                                                  lSiteID) Then
-                                Return False
-                            End If
-
-                            'Recordset schliessen
-                            rs.Close()
-
-                        End If
-
                     End If
 
 
                 End While
+
+                'Suchresultate speichern
+                If Not bAllSites Then
+
+                    'Recordset nach Pagename sortieren!
+                    rs.MoveFirst()
+
+
+                    'Suchresultate speichern
+                    If Not mbSaveTemporaryRecordSetValues(oInfo, _
+                                                          oParams.lProp("SiteTypeID", 0), _
+                                                          0, _
+                                                          rs, _
+                                                          sDescriptionField1, _
+                                                          sDescriptionField2, _
+                                                          lMaxCount, _
+                                                          lMaxSearchCategory, _
+                                                          sAction, _
+                                                          oCategoryCount, _
+                                                          0, _
+                                                          0) Then
+                        Return False
+                    End If
+
+                    'Recordset schliessen
+                    rs.Close()
+
+                End If
 
                 'Wenn alle Seiten übergreifend abgesucht wurden, müssen die 
                 'Treffer separat als zu einer Zusammenfassung aller Seiten abgespeichert werden
@@ -1627,8 +1636,9 @@ Public Class BusinessSearch
             sDescription2 = sDescription2 + "..."
         End If
 
+        Dim sCategorySql As String = DataTools.gsStr2Sql(sCategory)
         If sCategory.Length = 0 Then
-            sCategory = "NULL"
+            sCategorySql = "NULL"
         End If
 
         'Neue Id holen
@@ -1646,7 +1656,7 @@ Public Class BusinessSearch
         Else
             sSQL = StringFunctions.Replace(sSQL, "$04", "NULL", True)
         End If
-        sSQL = StringFunctions.Replace(sSQL, "$05", DataTools.gsStr2Sql(sCategory), True)
+        sSQL = StringFunctions.Replace(sSQL, "$05", sCategorySql, True)
         sSQL = StringFunctions.Replace(sSQL, "$08", DataTools.gsStr2Sql(sUrl), True)
         sSQL = StringFunctions.Replace(sSQL, "$09", DataTools.gsDateTime2Sql(Date.Now), True)
 
