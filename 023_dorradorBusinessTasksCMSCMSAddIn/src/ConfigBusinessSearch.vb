@@ -30,12 +30,12 @@ Public Class ConfigBusinessSearch
 
 			If Not oXML.selectSingleNode("//*/Contents") Is Nothing Then
 				sNode = oXML.selectSingleNode("//*/Contents").xml
-				bResult = DataMethods2.gbUpdateMemo(oClientInfo, wfMySiteTypeTable, "Contents", sNode, "SiteTypeID=" & lSiteTypeID)
+				bResult = DataMethods2.gbUpdateMemo(oClientInfo, wfMySiteTypeTable, "Contents", sNode, "SiteTypeID=" & lSiteTypeID) And bResult
 			End If
 
 			If Not oXML.selectSingleNode("//*/Pages") Is Nothing Then
 				sNode = oXML.selectSingleNode("//*/Pages").xml
-				bResult = DataMethods2.gbUpdateMemo(oClientInfo, wfMySiteTypeTable, "Pages", sNode, "SiteTypeID=" & lSiteTypeID)
+				bResult = DataMethods2.gbUpdateMemo(oClientInfo, wfMySiteTypeTable, "Pages", sNode, "SiteTypeID=" & lSiteTypeID) And bResult
 			End If
 		End If
 
