@@ -158,9 +158,6 @@ Public Class ConfigDynamicForm
 
             oRec = oXML.selectSingleNode("//Param/Base")
 
-            ' The same delete-then-insert rule keeps a single row per SiteTypeID.
-            glDBDelete(oClientInfo, "tdCMSSiteTypeDynamicForms", "SiteTypeID=" & lSiteTypeID)
-
             'Damit beim Insert keine Feldnamen-Probleme auftreten, kann man die Werte alle von Hand zuweisen! Also "Manuell"!
 
             'Werte auslesen..
@@ -214,6 +211,9 @@ Public Class ConfigDynamicForm
             sSql = Replace(sSql, "$16$", lTargetSubmitSiteID2)
             sSql = Replace(sSql, "$17$", lTargetSubmitSiteGroupID2)
             sSql = Replace(sSql, "$18$", gsStr2Sql(sReadRecordField))
+
+            ' The same delete-then-insert rule keeps a single row per SiteTypeID.
+            glDBDelete(oClientInfo, "tdCMSSiteTypeDynamicForms", "SiteTypeID=" & lSiteTypeID)
             glDBExecute(oClientInfo, sSql)
 
             ' This runs after the insert because gbUpdateMemo needs the row to exist.
@@ -293,24 +293,24 @@ Public Class ConfigDynamicForm
             sReturn = "<Param>"
             sReturn = sReturn & "<SiteTypeID>" & lSiteTypeID & "</SiteTypeID>"
             sReturn = sReturn & "<Base>"
-            sReturn = sReturn & "<TableName>" & sTable & "</TableName>"
+            sReturn = sReturn & "<TableName>" & System.Security.SecurityElement.Escape(sTable) & "</TableName>"
             sReturn = sReturn & "<PKStatusID>" & lPKStatusID & "</PKStatusID>"
             sReturn = sReturn & "<PKFromRecordID>" & lPKFromRecordID & "</PKFromRecordID>"
-            sReturn = sReturn & "<PKField>" & sPKField & "</PKField>"
+            sReturn = sReturn & "<PKField>" & System.Security.SecurityElement.Escape(sPKField) & "</PKField>"
 
             sReturn = sReturn & "<TempStatusID>" & lTempStatusID & "</TempStatusID>"
             sReturn = sReturn & "<SaveAfterCheck>" & lSaveAfterCheck & "</SaveAfterCheck>"
             sReturn = sReturn & "<TargetSubmitSiteID>" & lTargetSubmitSiteID & "</TargetSubmitSiteID>"
             sReturn = sReturn & "<TargetSubmitSiteGroupID>" & lTargetSubmitSiteGroupID & "</TargetSubmitSiteGroupID>"
-            sReturn = sReturn & "<MailTarget>" & sMailTarget & "</MailTarget>"
-            sReturn = sReturn & "<MailSource>" & sMailSource & "</MailSource>"
-            sReturn = sReturn & "<MailSubject>" & sMailSubject & "</MailSubject>"
+            sReturn = sReturn & "<MailTarget>" & System.Security.SecurityElement.Escape(sMailTarget) & "</MailTarget>"
+            sReturn = sReturn & "<MailSource>" & System.Security.SecurityElement.Escape(sMailSource) & "</MailSource>"
+            sReturn = sReturn & "<MailSubject>" & System.Security.SecurityElement.Escape(sMailSubject) & "</MailSubject>"
             sReturn = sReturn & "<MailSiteID>" & lMailSiteID & "</MailSiteID>"
             sReturn = sReturn & "<MailSiteGroupID>" & lMailSiteGroupID & "</MailSiteGroupID>"
-            sReturn = sReturn & "<EventName>" & sEventName & "</EventName>"
+            sReturn = sReturn & "<EventName>" & System.Security.SecurityElement.Escape(sEventName) & "</EventName>"
             sReturn = sReturn & "<TargetSubmitSiteID2>" & lTargetSubmitSiteID2 & "</TargetSubmitSiteID2>"
             sReturn = sReturn & "<TargetSubmitSiteGroupID2>" & lTargetSubmitSiteGroupID2 & "</TargetSubmitSiteGroupID2>"
-            sReturn = sReturn & "<ReadRecordField>" & sReadRecordField & "</ReadRecordField>"
+            sReturn = sReturn & "<ReadRecordField>" & System.Security.SecurityElement.Escape(sReadRecordField) & "</ReadRecordField>"
             ' A stored fragment already carries its outer element. When it is empty, an empty
             ' element is written so that bUpdate still finds the node.
             If sFieldInfos = "" Then
