@@ -94,6 +94,10 @@ Public Class DynamicForm
                     End If
                 End If
             End If
+            If Not rsTemp Is Nothing Then
+                rsTemp.Close()
+                rsTemp = Nothing
+            End If
 
             ' Event-Funktion aufrufen
             If Not String.IsNullOrEmpty(sEventName) Then
@@ -116,7 +120,9 @@ Public Class DynamicForm
         Return True
 
 Err_Handler:
-
+        LogSysEvent("Fehler gbInitSiteType: " & Err.Description)
+        If Not rsTemp Is Nothing Then rsTemp.Close()
+        If Not rsConfig Is Nothing Then rsConfig.Close()
         Return False
 
     End Function
@@ -205,8 +211,7 @@ Err_Handler:
 
             lConfLayoutID = glGetDBValue(oInfo.oClientInfo, "SiteTypeID", "tdCMSLayouts", "LayoutID=" & lSiteTypeClassID, , wfEnumDataSources.wfDataSourceData)
             If bAfter = True Then
-                gbInitSiteType(oCMSInfo, lConfLayoutID)
-                Return True
+                Return gbInitSiteType(oCMSInfo, lConfLayoutID)
             End If
 
             'Layout-Änderung
@@ -315,6 +320,7 @@ Err_Handler:
                     Next
                     rsTemp.Close()
                 Else
+                    rsTemp.Close()
                     If Not String.IsNullOrEmpty(sTableName) Then
                         'Initial leer
                         rsTemp = grsGetDBRecordset(oInfo.oClientInfo, "*", sTableName, "0=1", , , wfEnumDataSources.wfDataSourceData)
@@ -465,8 +471,13 @@ Err_Handler:
                                             If Not String.IsNullOrEmpty(sErrText) Then
                                                 sErrText = gsTranslateUserLanguage(oInfo.oClientInfo, sErrText, oInfo.sLanguage, gsTranslationCategory(oInfo, ASPCMSInfo.wfEnumTranslationCategory.FieldInfo, lConfLayoutID & ":" & sContents(lFoundID)))
                                                 oFieldItem = New dorrador.Sys.Tools.DynamicObject
-                                                oFieldItem.Prop("Key") = sMandetoryOrder(lFoundID)
-                                                oFieldItem.Prop("Text") = sErrText
+                                                Try ' da wird evtl. KeyField nicht gefüllt!
+                                                    oFieldItem.Prop("Key") = sMandetoryOrder(lFoundID)
+                                                    oFieldItem.Prop("Text") = sErrText
+                                                Catch
+                                                    oFieldItem.Prop("Key") = lFoundID
+                                                    oFieldItem.Prop("Text") = sErrText
+                                                End Try
                                                 cItems.Add(oFieldItem)
                                             End If
                                         End If
@@ -514,7 +525,7 @@ Err_Handler:
                     oXml = New XmlDocument
                     If oXml.loadXML(sGlobalFields) = False Then
                         oInfo.oClientInfo.LogSysEvent(oXml.parseError.reason)
-                    End If
+                    Else
                     For Each oCurrentNode In oXml.documentElement.childNodes
                         If oCurrentNode.nodeName = "Item" Then
                             sValue1 = oCurrentNode.selectSingleNode("Field").text
@@ -533,6 +544,7 @@ Err_Handler:
                             End If
                         End If
                     Next
+                    End If
                 End If
 
                 If Not String.IsNullOrEmpty(sEventName) Then
@@ -689,6 +701,8 @@ Err_Handler:
         oField = CType(oRs.Fields(sPKField), Field)
         If oField Is Nothing Then
             sErrText = "Konfiguration falsch - PKField ungültig"
+            oRs.Close()
+            Return "1=2"
         End If
         'Textzugriff oder Numericzugriff
         Select Case oField.Type
