@@ -52,11 +52,13 @@ Public Class FunctionsCreateProspects
         ' One query runs per field. Each output string gets one ";" slot per field, and a
         ' field with no stored row leaves its slot empty.
         Dim aryFieldNames As String() = Split(sFieldNames, ";")
+        Dim bFirstField As Boolean = True
 
         For Each sField As String In aryFieldNames
+            rsRecordset.Close()
             rsRecordset = grsGetDBRecordset(oClientInfo, "Mandetory,FieldMessage,MinFieldLength,MandetoryOrder,MinFieldLengthMessage,FieldFormat", "tdCMSSiteTypeCreateProspectFields", "SiteTypeID=" & lSiteTypeID & " AND FieldName = " & gsStr2Sql(sField))
 
-            If sMandetory <> "" Then
+            If Not bFirstField Then
                 sMandetory = sMandetory & ";"
                 sMessages = sMessages & ";"
                 sMinFieldLength = sMinFieldLength & ";"
@@ -64,6 +66,7 @@ Public Class FunctionsCreateProspects
                 sMinFieldLengthMessage = sMinFieldLengthMessage & ";"
                 sFieldFormat = sFieldFormat & ";"
             End If
+            bFirstField = False
 
             If Not rsRecordset.EOF Then
                 sMandetory = sMandetory & rsRecordset.Item("Mandetory").lValue
@@ -188,6 +191,7 @@ Public Class FunctionsCreateProspects
             sFields = sFields & ";Attr_" & rsRecordset.Item("AttributeName").sValue
             rsRecordset.MoveNext()
         Loop
+        rsRecordset.Close()
 
         Return sFields
     End Function
@@ -295,8 +299,8 @@ Public Class FunctionsCreateProspects
 
         'now add not sorted in list
         For lIndex = 0 To aryFieldList.Length - 1
-            If InStr(-1, sSorted, aryFieldList(lIndex), True) = 0 Then
-                If InStr(-1, sMissed, aryFieldList(lIndex), True) = 0 Then
+            If InStr(0, ";" & sSorted & ";", ";" & aryFieldList(lIndex) & ";", True) = 0 Then
+                If InStr(0, ";" & sMissed & ";", ";" & aryFieldList(lIndex) & ";", True) = 0 Then
                     sMissed = sMissed & ";" & aryFieldList(lIndex)
                 End If
             End If
@@ -356,9 +360,9 @@ Public Class FunctionsCreateProspects
             rsCustomerTemplate.Fields("CustomerNumber").Value = sNewCustomerNumber
 
             'update fields
-            oNewCustomerValues.Prop("CustomerNumber") = sNewCustomerNumber
-
             If Not oNewCustomerValues Is Nothing Then
+                oNewCustomerValues.Prop("CustomerNumber") = sNewCustomerNumber
+
                 oNewCustomerValue = Nothing
                 For Each oNewCustomerValue In oNewCustomerValues
                     ' Values whose name is not a tdCustomers column are ignored.
