@@ -100,9 +100,9 @@ Public Class ConfigShoppingCartCreateOrder
 
                 Else
 
-                    ' Without a row there is no stored list, so an empty Listview element is
+                    ' Without a row there is no stored list, so an empty ListView element is
                     ' used. This keeps the editor from missing the node.
-                    sCartFields = "<Listview></Listview>"
+                    sCartFields = "<ListView></ListView>"
 
                 End If
 
@@ -136,9 +136,6 @@ Public Class ConfigShoppingCartCreateOrder
             ' that into a wfAppException.
             Dim lSiteTypeID As Integer = CInt(oXML.selectSingleNode("//SiteTypeID").text)
             Dim oItem As dorrador.Sys.Xml.XmlNode = oXML.selectSingleNode("//Param/Base")
-
-            'First delete the SiteTypeSettings
-            glDBDelete(oClientInfo, "tdCMSSiteTypeDynamicForms", "SiteTypeID=" & lSiteTypeID)
 
             Dim sTableName As String
             Dim lPKStatusID As Integer
@@ -209,6 +206,8 @@ Public Class ConfigShoppingCartCreateOrder
             sSqlCom = Replace(sSqlCom, "$16$", lTargetSubmitSiteID2, True)
             sSqlCom = Replace(sSqlCom, "$17$", lTargetSubmitSiteGroupID2, True)
             sSqlCom = Replace(sSqlCom, "$18$", gsStr2Sql(sReadRecordField), True)
+            'First delete the SiteTypeSettings
+            glDBDelete(oClientInfo, "tdCMSSiteTypeDynamicForms", "SiteTypeID=" & lSiteTypeID)
             ' The insert leaves both list columns to the memo updates below. Those updates
             ' need this row to exist.
             glDBExecute(oClientInfo, sSqlCom)
@@ -297,27 +296,27 @@ Public Class ConfigShoppingCartCreateOrder
 
             sReturn &= "<Base>"
 
-            sReturn &= "<TableName>" & sTableName & "</TableName>"
+            sReturn &= "<TableName>" & System.Security.SecurityElement.Escape(sTableName) & "</TableName>"
             sReturn &= "<PKStatusID>" & lPKStatusID & "</PKStatusID>"
             sReturn &= "<PKFromRecordID>" & lPKFromRecordID & "</PKFromRecordID>"
-            sReturn &= "<PKField>" & sPKField & "</PKField>"
+            sReturn &= "<PKField>" & System.Security.SecurityElement.Escape(sPKField) & "</PKField>"
             sReturn &= "<TempStatusID>" & lTempStatusID & "</TempStatusID>"
             sReturn &= "<SaveAfterCheck>" & lSaveAfterCheck & "</SaveAfterCheck>"
             sReturn &= "<TargetSubmitSiteID>" & lTargetSubmitSiteID & "</TargetSubmitSiteID>"
             sReturn &= "<TargetSubmitSiteGroupID>" & lTargetSubmitSiteGroupID & "</TargetSubmitSiteGroupID>"
 
-            sReturn &= "<MailTarget>" & sMailTarget & "</MailTarget>"
-            sReturn &= "<MailSource>" & sMailSource & "</MailSource>"
-            sReturn &= "<MailSubject>" & sMailSubject & "</MailSubject>"
+            sReturn &= "<MailTarget>" & System.Security.SecurityElement.Escape(sMailTarget) & "</MailTarget>"
+            sReturn &= "<MailSource>" & System.Security.SecurityElement.Escape(sMailSource) & "</MailSource>"
+            sReturn &= "<MailSubject>" & System.Security.SecurityElement.Escape(sMailSubject) & "</MailSubject>"
             sReturn &= "<MailSiteID>" & lMailSiteID & "</MailSiteID>"
             sReturn &= "<MailSiteGroupID>" & lMailSiteGroupID & "</MailSiteGroupID>"
 
-            sReturn &= "<EventName>" & sEventName & "</EventName>"
+            sReturn &= "<EventName>" & System.Security.SecurityElement.Escape(sEventName) & "</EventName>"
             sReturn &= "<TargetSubmitSiteID2>" & lTargetSubmitSiteID2 & "</TargetSubmitSiteID2>"
             sReturn &= "<TargetSubmitSiteGroupID2>" & lTargetSubmitSiteGroupID2 & "</TargetSubmitSiteGroupID2>"
 
 
-            sReturn &= "<ReadRecordField>" & sReadRecordField & "</ReadRecordField>"
+            sReturn &= "<ReadRecordField>" & System.Security.SecurityElement.Escape(sReadRecordField) & "</ReadRecordField>"
 
             ' FieldInfos holds a complete Listview element as saved by bUpdate. An empty
             ' column is replaced by an empty element so the node always exists.
