@@ -163,7 +163,7 @@ Public Class ShoppingCartAdd
                     Else
                         Try
                             oQuantityParam = CType(oInfo.colFormParameter("txtCartQuantityAdd"), dorraDor.FrontendApp.CMS.ASPCMS.ASPCMSParameter)
-                            bCurr = DataTypeFunctions.glCInt(oQuantityParam.sFirstValue)
+                            bCurr = DataTypeFunctions.gcCCur(oQuantityParam.sFirstValue)
                             If bCurr = 0 Then bCurr = 1
                         Catch ex As Exception
                             bCurr = 1
@@ -288,6 +288,8 @@ Public Class ShoppingCartAdd
 
                 lProductID = 0
                 lVariantID = 0
+                lCartID = 0
+                sUnit = ""
             Next
         Catch ex As Exception
 
@@ -335,6 +337,8 @@ Public Class ShoppingCartAdd
                     lVariantID = 0
                 End Try
 
+                lCartID = 0
+                sUnit = ""
                 mGetProductInfo(oInfo, lProductID, lVariantID, lCartID, sUnit)
 
                 If bCurr <> 0 Then
