@@ -547,10 +547,10 @@ Public Class CalenderPage : Implements ICMSContentTypeClass
                     ' Create real date of it
                     dtDate = New Date(lYearLastmonth, lMonthLastmonth, lDate)
 
-                    ' Unlike the current-month loop, the day status here is set to the bare
-                    ' day number instead of a full date. dtDate only rejects a day that does
+                    ' As in the current-month loop, the day status here is set to the full
+                    ' date. dtDate also rejects a day that does
                     ' not exist in the previous month.
-                    Call FrontendApp.CMS.ASPCMS.ASPCMSFunctions.gStatusLinkSet(oInfo, lDayStatusID, CStr(lDate))
+                    Call FrontendApp.CMS.ASPCMS.ASPCMSFunctions.gStatusLinkSet(oInfo, lDayStatusID, dtDate.ToString)
 
                     ' Make link to day
                     If lDetailDaySiteID <> 0 Or lDetailDaySiteGroupID <> 0 Then
