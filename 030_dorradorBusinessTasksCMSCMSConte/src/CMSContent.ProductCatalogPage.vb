@@ -65,8 +65,9 @@ Public Class ProductCatalogPage
       rsSourceData = grsGetDBRecordset(oCMSInfo.oClientInfo, "*", "tdCMSProductCatalogs", "ContentID=" & gsCStr(lContentID), "", "", wfEnumDataSources.wfDataSourceData)
       ' Loads the configuration properties from the content's tdCMSProductCatalogs row. Failure
       ' ends up in the wrapped exception below.
-      If gbInit(oConfig, rsSourceData) = False Then Throw New Exception()
+      Dim bConfigLoaded As Boolean = gbInit(oConfig, rsSourceData)
       rsSourceData.Close()
+      If bConfigLoaded = False Then Throw New Exception()
 
       oConfig.Prop("ContentID") = lContentID
       oConfig.Prop("DefaultImage") = sDefaultImage
