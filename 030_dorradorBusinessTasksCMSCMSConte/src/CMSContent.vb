@@ -502,10 +502,12 @@ Public Class EventPage
             ' A missing row or an empty event name renders nothing, and the event is not
             ' raised.
             If oRs.EOF Then
+                oRs.Close()
                 Return ""
             End If
 
             sEventName = oRs("EventName").sValue
+            oRs.Close()
             If sEventName = "" Then
                 'dann halt nichts
                 Return ""
@@ -513,9 +515,9 @@ Public Class EventPage
 
             ' Events return their HTML through the shared sTransferHTML. Its previous value is
             ' saved and restored on both success and failure, so the surrounding page keeps
-            ' it. It is not cleared first, so the event starts from whatever value is already
-            ' there.
+            ' it. It is cleared first, so the event starts from an empty value.
             sGlobalTransferHTML = oInfoASPCMS.sTransferHTML
+            oInfoASPCMS.sTransferHTML = ""
 
             ' A failed event is only logged, and the element then renders empty instead of
             ' aborting the page.
