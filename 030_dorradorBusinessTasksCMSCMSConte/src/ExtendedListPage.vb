@@ -323,7 +323,8 @@ Public Class ExtendedListPage
                     rs = oDataView.rsData
                 Catch
                     gsGetContent = ""
-                    Exit Function
+                    oInfoI.lCurrentSiteTypeID = lSaveSiteTypeID
+                    Throw
                 End Try
 
                 lShowColumn = lShowRecords
@@ -342,6 +343,7 @@ Public Class ExtendedListPage
                     ' as the cache miss. The key joins the absolute group with the current group,
                     ' so both settings get separate entries.
                     rs = mcolCacheData("ID" & lAbsoluteGroup & "_" & oInfoI.lGroupID)
+                    rs.MoveFirst()
                     lModeGroupID = mcolCacheModeGroupID("ID" & lAbsoluteGroup & "_" & oInfoI.lGroupID)
 
                 Catch
@@ -516,6 +518,7 @@ Public Class ExtendedListPage
                             ' Temp Status löschen
                             If lTargetStatus <> 0 Then
                                 oInfoI.oCMSInfos.gbRemoveProperty("temp_Status_" & lTargetStatus)
+                                oInfoI.oCMSInfos.gbRemoveProperty("temp_Status_" & lTargetStatus2)
                             Else
                                 oInfoI.oCMSInfos.gbRemoveProperty("temp_Status_" & lDetailStatus)
                             End If
@@ -643,7 +646,7 @@ Public Class ExtendedListPage
             ' from the rows counted during the loop, which only grow while paging is on.
             If lDataViewPageCount <> -1 Then lCount = lDataViewPageCount
 
-            If lCount = 0 Then
+            If lCount = 0 Or lShowRecords = -1 Then
                 oInfoI.oCMSInfos.Prop("List_Pages_" & lGlobalSiteTypeID) = 1
             Else
                 oInfoI.oCMSInfos.Prop("List_Pages_" & lGlobalSiteTypeID) = gcRound(CDec(lCount / lShowRecords), 0, wfEnumRoundMode.wfRoundModeUp)
@@ -869,9 +872,11 @@ Public Class ExtendedListPage
             lPos = InStr(lPos + 1, sLayout, "</TR>", CompareMethod.Text)
         Loop
         ' 5 is the length of "</TR>".
-        sTREnd = Mid(sLayout, lPos, 5)
-        sTemp = Mid(sLayout, lPos + 5)
-        sLayout = Left(sLayout, lPos - 1) & sTemp
+        If lPos > 0 Then
+            sTREnd = Mid(sLayout, lPos, 5)
+            sTemp = Mid(sLayout, lPos + 5)
+            sLayout = Left(sLayout, lPos - 1) & sTemp
+        End If
     End Sub
 
     ''' <summary>
