@@ -336,6 +336,7 @@ Public Class ListPage
                 ' key combines the absolute group and the page group, e.g. "ID0_12". The entry
                 ' lives as long as this ListPage instance.
                 rs = mcolCacheData("ID" & lAbsoluteGroupID & "_" & oInfoInt.lGroupID)
+                rs.MoveFirst()
                 lGroupsAlternateFormatID = mcolCacheModeGroupID("ID" & lAbsoluteGroupID & "_" & oInfoInt.lGroupID)
             Catch ex As Exception
                 If lAbsoluteGroupID <> 0 Then
@@ -518,6 +519,7 @@ Public Class ListPage
                         ' Without a target status, the key for lDetailStatus is the one removed.
                         If lTargetStatusID <> 0 Then
                             oInfoInt.oCMSInfos.gbRemoveProperty("temp_Status_" & lTargetStatusID)
+                            oInfoInt.oCMSInfos.gbRemoveProperty("temp_Status_" & lTargetStatus2ID)
                         Else
                             oInfoInt.oCMSInfos.gbRemoveProperty("temp_Status_" & lDetailStatus)
                         End If
@@ -639,7 +641,7 @@ Public Class ListPage
 
         If lRecCount <> -1 Then lRowCount = lRecCount
 
-        If lRowCount = 0 Then
+        If lRowCount = 0 Or lPageSize = -1 Then
             oInfoInt.oCMSInfos.Prop("List_Pages_" & lOriginalSiteTypeID) = 1
         Else
             ' Rounds up, e.g. 25 rows at 10 per page gives 3 pages.
@@ -852,10 +854,12 @@ Public Class ListPage
             lTRStart = InStr(lTRStart + 1, sLayout, "</TR>", True)
         Loop
 
-        sTREnd = Mid(sLayout, lTRStart, 5)
-        sTR = Mid(sLayout, lTRStart + 5)
+        If lTRStart > 0 Then
+            sTREnd = Mid(sLayout, lTRStart, 5)
+            sTR = Mid(sLayout, lTRStart + 5)
 
-        sLayout = Left(sLayout, lTRStart - 1) & sTR
+            sLayout = Left(sLayout, lTRStart - 1) & sTR
+        End If
 
     End Sub
 
