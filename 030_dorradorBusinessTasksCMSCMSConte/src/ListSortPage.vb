@@ -38,6 +38,7 @@ Public Class ListSortPage
 		' With no configuration row for this content, nothing is rendered and no script include is
 		' registered.
 		If oRs.EOF Then
+			oRs.Close()
 			Return String.Empty
 		End If
 
@@ -87,9 +88,10 @@ Public Class ListSortPage
 			End If
 		End If
 
-        ' A prefix match on the stored sort means this column is the active one. A stored
-        ' "tOrders.Date DESC" matches "tOrders.Date".
-        If Sys.Tools.StringFunctions.Left(oCMSInfo.oCMSInfos.sProp("SortList_" & oReplacements.sProp("LayoutID", ""), ""), sTable.Length) = sTable Then
+        ' A prefix match on the stored sort, ending at a space, comma or the end, means this
+        ' column is the active one. A stored "tOrders.Date DESC" matches "tOrders.Date".
+        Dim sSortedList As String = oCMSInfo.oCMSInfos.sProp("SortList_" & oReplacements.sProp("LayoutID", ""), "")
+        If Sys.Tools.StringFunctions.Left(sSortedList, sTable.Length) = sTable AndAlso (sSortedList.Length = sTable.Length OrElse sSortedList.Chars(sTable.Length) = " "c OrElse sSortedList.Chars(sTable.Length) = ","c) Then
             '#####################
             ' Sortiert
             If oReplacements.lProp("SortedFormatID", 0) <> 0 Then
