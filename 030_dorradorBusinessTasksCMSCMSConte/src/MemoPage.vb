@@ -24,7 +24,7 @@ Public Class MemoPage
 
 		' Objektvariablen
 		Dim oCMSInfo As FrontendApp.CMS.ASPCMS.ASPCMSInfo
-		Dim oContents As Sys.Data.Recordset
+		Dim oContents As Sys.Data.Recordset = Nothing
 
 		Dim sValue As String
         Dim sFormatID As String
@@ -203,6 +203,10 @@ Public Class MemoPage
 			' Any failure discards the partial markup and rethrows with the content ID in the
 			' message.
 			Throw New Sys.Tools.wfAppException("Fehler bei Content Memo (" & lContentID & "):" & oExcept.Message)
+		Finally
+			If oContents IsNot Nothing Then
+				oContents.Close()
+			End If
 		End Try
 
 
