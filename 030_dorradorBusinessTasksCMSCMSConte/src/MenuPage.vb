@@ -103,6 +103,7 @@ Public Class MenuPage
         Dim sTempResult As String
         Dim lSearchID As Integer
         Dim lTempTRID_Start As Integer
+        Dim bItemAppended As Boolean
         Try
             oPortalInfo = CType(oInfo, ASPCMSInfo)
             ' Original-Site festhalten
@@ -482,20 +483,23 @@ Public Class MenuPage
                         ' last one. At EOF the layout is always appended.
                         If Not oRS.EOF Then
                             ' vereinfacht: wenn Kennzahl anders, oder Entry war nicht OK -> Zeilenumbruch
-                            If lDBID <> oRS.Fields(sDBIndexField).lValue Then oFastStr.bAppend(sLayout)
+                            If lDBID <> oRS.Fields(sDBIndexField).lValue Then
+                                ' Delimiter ausgeben
+                                If bItemAppended Then oFastStr.bAppend(sDesignDelimiter)
+                                oFastStr.bAppend(sLayout)
+                                bItemAppended = True
+                            End If
 
                         Else    ' muss appended werden, damit RS.MoveNext nochmals ausgeführt wird
+                            If bItemAppended Then oFastStr.bAppend(sDesignDelimiter)
                             oFastStr.bAppend(sLayout)
+                            bItemAppended = True
                         End If
 
                     Else
                         oRS.MoveNext()
                     End If
 
-                    ' Delimiter ausgeben
-                    If Not oRS.EOF Then
-                        oFastStr.bAppend(sDesignDelimiter)
-                    End If
                 Loop
 
             End If  'If Not Rubrikebene
@@ -723,10 +727,12 @@ Public Class MenuPage
             idx = InStr(idx + 1, sLayout, "</TR>", True)
         End While
 
-        sTREnd = Mid(sLayout, idx, 5)
+        If idx > 0 Then
+            sTREnd = Mid(sLayout, idx, 5)
 
-        sTemp = Mid(sLayout, idx + 5)
-        sLayout = Left(sLayout, idx - 1) & sTemp
+            sTemp = Mid(sLayout, idx + 5)
+            sLayout = Left(sLayout, idx - 1) & sTemp
+        End If
 
         ' The start tag's format text is swapped only when the two formats differ.
         If sNewFormat <> sOldFormat Then sTRStart = Replace(sTRStart, sOldFormat, sNewFormat, True)
