@@ -32,12 +32,15 @@ Public Class ShoppingCartInfoPage
                                             "", _
                                             "", _
                                             PublicEnums.wfEnumDataSources.wfDataSourceData)
-            If Not oRSshoppingContent.EOF Then
-                If Not DynamicObjectTools.gbInit(oShoppingCart, oRSshoppingContent) Then
-                    Throw New System.Exception
+            Try
+                If Not oRSshoppingContent.EOF Then
+                    If Not DynamicObjectTools.gbInit(oShoppingCart, oRSshoppingContent) Then
+                        Throw New System.Exception
+                    End If
                 End If
+            Finally
                 oRSshoppingContent.Close()
-            End If
+            End Try
             'Default: Alle Contentgruppen
             If oShoppingCart.lProp("TargetGroupID") = 0 Then
                 oShoppingCart.Prop("TargetGroupID") = -1
