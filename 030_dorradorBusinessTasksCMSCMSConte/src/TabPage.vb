@@ -33,6 +33,7 @@ Public Class TabPage
                                 "", _
                                 wfEnumDataSources.wfDataSourceData)
         If Not DynamicObjectTools.gbInit(oTab, oRSTab) Then
+            oRSTab.Close()
             Throw New System.Exception
         End If
         oRSTab.Close()
@@ -99,7 +100,7 @@ Public Class TabPage
                         String.Empty, "PosID", wfEnumDataSources.wfDataSourceData)
 
         If oRSRegister.EOF Then
-            Return "<TR><TD>" & ASPCMSFunctions.gsTranslatePortal(oCMSInfo, "keine Tabregister", lContentID) & "</TD></TR></TABLE>"
+            Return sHTML.sString & "<TR><TD>" & ASPCMSFunctions.gsTranslatePortal(oCMSInfo, "keine Tabregister", lContentID) & "</TD></TR></TABLE></TD></TR></TABLE>"
         Else
             'keine Daten
             If lSelectedPosID = 0 Then
