@@ -67,6 +67,7 @@ Public Class TreeviewPage
 				lImageIDStatus = rs.Fields("IDStatus").lValue
 
 			End If
+			rs.Close()
 
 
 			' Nothing is rendered without a source, or for Groups without an entity name. This
@@ -247,6 +248,7 @@ Public Class TreeviewPage
 
 		rs = DataMethods.grsGetDBRecordset(oCMSInfo.oClientInfo, "*", "tsEntities", "EntityName=" & DataTools.gsStr2Sql(sEntity), "", "", wfEnumDataSources.wfDataSourceData)
 		If rs.EOF Then
+			rs.Close()
 			Return False
 		Else
 			msEntityTable = rs("DBTableName").sValue
