@@ -34,15 +34,17 @@ Public Class PayPal
                                             "", _
                                             wfEnumDataSources.wfDataSourceData)
         If oRs.EOF Then
+            oRs.Close()
             Return String.Empty
         End If
         If Not DynamicObjectTools.gbInit(oConfig, oRs) Then
+            oRs.Close()
             Throw New Exception
         End If
         oRs.Close()
         ' An empty CurrencyCode maps to EUR and "Dollar" maps to USD; any other code is used
-        ' as is. The mapped value drives conversion, while the currency_code field below
-        ' carries the configured value.
+        ' as is. The mapped value drives conversion and is also sent in the currency_code
+        ' field below.
         sTargetCurrUnit = oConfig.sProp("CurrencyCode", "")
         If String.IsNullOrEmpty(sTargetCurrUnit) Then
             sCurrUnit = "EUR"
@@ -74,7 +76,7 @@ Public Class PayPal
         oFastString.bAppend(msGetHiddenInputHTML("business", oConfig.sProp("BusinessEMail", "")))
 
         ' Currency
-        oFastString.bAppend(msGetHiddenInputHTML("currency_code", oConfig.sProp("CurrencyCode", "")))
+        oFastString.bAppend(msGetHiddenInputHTML("currency_code", sCurrUnit))
 
         ' Return
         Select Case True
