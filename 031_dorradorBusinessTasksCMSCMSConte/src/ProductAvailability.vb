@@ -41,9 +41,11 @@ Public Class ProductAvailability
                                             "", _
                                             wfEnumDataSources.wfDataSourceData)
         If oRs.EOF Then
+            oRs.Close()
             Return String.Empty
         End If
         If Not DynamicObjectTools.gbInit(oConfig, oRs) Then
+            oRs.Close()
             Throw New Exception
         End If
         oRs.Close()
@@ -202,6 +204,7 @@ Public Class ProductAvailability
                                                     "", "", wfEnumDataSources.wfDataSourceData)
         If oProduct.EOF() Then
             LogSysEvent("Artikel nicht verfügbar: " & lProductID, "dorrador", wfEnumEventLogEntryTypes.Warning, 0)
+            oProduct.Close()
             Return cResult
         End If
 
