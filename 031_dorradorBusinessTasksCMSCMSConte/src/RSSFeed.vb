@@ -114,7 +114,7 @@ Public Class RSSFeed : Implements wfICMSContentTypes.ICMSContentTypeClass
                     If Not (RSSItem.sDesc = "") Then
                         oTxt.bAppend("<tr>" & StringFunctions.vbCrLf())
                         oTxt.bAppend("<td " & sDescFormat & ">" & StringFunctions.vbCrLf())
-                        oTxt.bAppend(RSSItem.sDesc & StringFunctions.vbCrLf)
+                        oTxt.bAppend(Global.System.Web.HttpUtility.HtmlEncode(RSSItem.sDesc) & StringFunctions.vbCrLf)
                         oTxt.bAppend("</td>" & StringFunctions.vbCrLf)
                         oTxt.bAppend("</tr>" & StringFunctions.vbCrLf)
                     End If
@@ -140,7 +140,7 @@ Public Class RSSFeed : Implements wfICMSContentTypes.ICMSContentTypeClass
                 Else
                     sTxt = sDesign
                     sTxt = StringFunctions.Replace(sTxt, "$RSSItemTitle$", Global.System.Web.HttpUtility.HtmlEncode(RSSItem.sTitle), True)
-                    sTxt = StringFunctions.Replace(sTxt, "$RSSItemDesc$", RSSItem.sDesc, True)
+                    sTxt = StringFunctions.Replace(sTxt, "$RSSItemDesc$", Global.System.Web.HttpUtility.HtmlEncode(RSSItem.sDesc), True)
                     sTxt = StringFunctions.Replace(sTxt, "$RSSItemAlternativeDesc$", ASPCMSFunctions.gsTranslatePortal(oCMSInfo, sAlternativeText, lContentID, ASPCMSInfo.wfEnumTranslationCategory.wfText), True)
                     sTxtLink = "<a href=" & Chr(34) & sGetLinkHref(RSSItem.sLink) & Chr(34) & " target=" & Chr(34) & "_blank" & Chr(34) & " >"
                     If Not (sFontFormat = "") Then
@@ -155,7 +155,7 @@ Public Class RSSFeed : Implements wfICMSContentTypes.ICMSContentTypeClass
                     sTxtLink = sTxtLink & "</a>" & StringFunctions.vbCrLf()
 
                     sTxt = StringFunctions.Replace(sTxt, "$RSSItemLink$", StringFunctions.Replace(sTxtLink, "$01", Global.System.Web.HttpUtility.HtmlEncode(RSSItem.sLink), True), True)
-                    sTxt = StringFunctions.Replace(sTxt, "$RSSItemDescURL$", StringFunctions.Replace(sTxtLink, "$01", RSSItem.sDesc, True), True)
+                    sTxt = StringFunctions.Replace(sTxt, "$RSSItemDescURL$", StringFunctions.Replace(sTxtLink, "$01", Global.System.Web.HttpUtility.HtmlEncode(RSSItem.sDesc), True), True)
                     sTxt = StringFunctions.Replace(sTxt, "$RSSItemTitleURL$", StringFunctions.Replace(sTxtLink, "$01", Global.System.Web.HttpUtility.HtmlEncode(RSSItem.sTitle), True), True)
                     sTxt = StringFunctions.Replace(sTxt, "$RSSItemAlternativeDescURL$", StringFunctions.Replace(sTxtLink, "$01", ASPCMSFunctions.gsTranslatePortal(oCMSInfo, sAlternativeText, lContentID, ASPCMSInfo.wfEnumTranslationCategory.wfText), True), True)
 
