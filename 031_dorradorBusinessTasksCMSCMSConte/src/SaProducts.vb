@@ -116,7 +116,7 @@ Public Class GroupMenuPage
         Dim lStartPos As Integer
         Dim sTRDelete As String
 
-        lStartPos = InStr(0, sLayout, "<TR", True)
+        lStartPos = InStr(1, sLayout, "<TR", True)
         If lStartPos > 0 Then
             lStartPos = InStr(lStartPos, sLayout, ">", True)
             sTRStart = Left(sLayout, lStartPos)
@@ -124,7 +124,7 @@ Public Class GroupMenuPage
 
         sLayout = Mid(sLayout, lStartPos + 1)
 
-        lStartPos = InStr(0, sLayout, "</TR>", True)
+        lStartPos = InStr(1, sLayout, "</TR>", True)
 
         ' Advances to the last "</TR>", so only the outer closing tag is cut and the closing
         ' tags of inner rows stay in the layout.
@@ -133,10 +133,12 @@ Public Class GroupMenuPage
         Loop
 
         ' 5 is the length of "</TR>".
-        sTREnd = Mid(sLayout, lStartPos, 5)
-        sTRDelete = Mid(sLayout, lStartPos + 5)
+        If lStartPos > 0 Then
+            sTREnd = Mid(sLayout, lStartPos, 5)
+            sTRDelete = Mid(sLayout, lStartPos + 5)
 
-        sLayout = Left(sLayout, lStartPos - 1) & sTRDelete
+            sLayout = Left(sLayout, lStartPos - 1) & sTRDelete
+        End If
 
     End Sub
 
@@ -536,7 +538,7 @@ Public Class ImageListPage
                                                                  CStr(oDocListRS.Item("DocumentIDAdd").lValue), "", wfEnumDataSources.wfDataSourceData) & _
                                                                  """"
 
-                        oFastStr.bAppend("<A " & sLink & """" & sLinkAddProperty & ">")
+                        oFastStr.bAppend("<A " & sLink & sLinkAddProperty & ">")
                         oFastStr.bAppend("<IMG SRC=""")
                         oFastStr.bAppend(msGetPathPrefix(oCMSInfo) & oDocListRS.Item("DocumentPath").sValue)
                         oFastStr.bAppend("""" & " ALT=""")
@@ -576,7 +578,7 @@ Public Class ImageListPage
                 Dim iPageLoop As Integer
                 ' The page count rounds up. 12 documents at 3 × 2 give (12 - 1) \ 6 + 1 = 2
                 ' pages, 13 give 3, and 0 documents still give one page.
-                For iPageLoop = 1 To (iCountAll - 1) \ (iRows * iCols) + 1
+                For iPageLoop = 1 To If(iUBound > 0, (iCountAll - 1) \ iUBound + 1, 1)
                     ' The page number is set only while its link is built and is cleared right
                     ' after, so each link carries its own page.
                     ASPCMSFunctions.gStatusLinkSet(oCMSInfo, iStatusID, CStr(iPageLoop))
