@@ -109,7 +109,8 @@ Public Class ShoppingCart
     ''' <remarks></remarks>
     Public Function gbAddCart(ByVal oClientInfo As ClientInfo) As Boolean
         ' Clearing the client value first keeps the old session cart from being read back. Members
-        ' and Positions are not reset here, so positions already in memory remain.
+        ' and Positions are not reset here, so positions already in memory remain and a stored
+        ' position under the same key is not added again.
         Call ClientValues.gbClearClientValue(oClientInfo, "Portal_ShoppingCart")
         Return mbLoadShoppingCart(oClientInfo)
     End Function
@@ -389,7 +390,7 @@ Public Class ShoppingCart
                     ' Member names become element names, so they must be valid XML names.
                     ' mbLoadShoppingCart reads them back by node name.
                     oString.bAppend("<" & oMem.sName & ">")
-                    oString.bAppend(gsCStr(oMem.vntValue))
+                    oString.bAppend(System.Security.SecurityElement.Escape(gsCStr(oMem.vntValue)))
                     oString.bAppend("</" & oMem.sName & ">")
                 Next
             End If
@@ -425,7 +426,7 @@ Public Class ShoppingCart
 
         Dim cValuationPrice As Decimal = 0
         Dim cPrice As Decimal = 0
-        Dim lProductID As Int32
+        Dim lProductID As Int32 = -1
         Dim lCustomerID As Int32
         Dim lActiveShippingType As Int32
         Dim oPos As ShoppingCartPos
@@ -575,7 +576,7 @@ Public Class ShoppingCart
 
         Dim cValuationPrice As Decimal = 0
         Dim cPrice As Decimal = 0
-        Dim lProductID As Int32
+        Dim lProductID As Int32 = -1
         Dim lCustomerID As Int32
         Dim lActivePaymentType As Int32
         Dim oPos As ShoppingCartPos
@@ -848,7 +849,7 @@ Public Class ShoppingCart
                     While rsNew.EOF = False
                         oPos = New ShoppingCartPos
 
-                        If oPos.gbLoad(rsNew) Then
+                        If oPos.gbLoad(rsNew) AndAlso Not Positions.bItemExists(oPos.Members.lProp("ProductID", 0) & "_" & oPos.Members.lProp("VariantID", 0) & "_" & oPos.Members.lProp("CartID", 0)) Then
                             Positions.Add(oPos, _
                             oPos.Members.lProp("ProductID", 0) & "_" & _
                             oPos.Members.lProp("VariantID", 0) & "_" & _
