@@ -54,7 +54,7 @@ Public Class ShoppingCartPos
             Dim sBuf As New FastString
             For Each oProperty In Me.Members
                 sBuf.bAppend("<" & oProperty.sName & ">")
-                sBuf.bAppend(gsCStr(oProperty.vntValue))
+                sBuf.bAppend(System.Security.SecurityElement.Escape(gsCStr(oProperty.vntValue)))
                 sBuf.bAppend("</" & oProperty.sName & ">")
             Next
             Return "<Position>" & sBuf.sString & "</Position>"
