@@ -374,7 +374,7 @@ Public Class ExportSiteGroup
 
                 iCatID = DataMethods.glGetDBValue(oClientInfo, "CategoryID", "tdCMSBusinessSearchDefinitions", "DefinitionID=" & lDefinition, 0, wfEnumDataSources.wfDataSourceData)
                 If iCatID <> 0 Then
-                    If mcolSearchCategories.bItemExists(Sys.Tools.DataTypeFunctions.gsCStr(iCatID)) = False Then mcolSearchCategories.Add(iCatID, "", -1, -1)
+                    If mcolSearchCategories.bItemExists("ID" & iCatID) = False Then mcolSearchCategories.Add(iCatID, "ID" & iCatID, -1, -1)
                 End If
 
 
@@ -851,9 +851,11 @@ Public Class ExportSiteGroup
             If lLayoutID > 0 Then
                 otmp2 = DataMethods.grsGetDBRecordset(oClientInfo, "DesignerID", "tdCMSLayouts", "LayoutID=" & lLayoutID, "", "", wfEnumDataSources.wfDataSourceData)
                 Do Until otmp2.EOF
-                    oInfo.bAppend("<Print" & otmp2.Fields("DesignerID").lValue & ">")
-                    oInfo.bAppend(Section.gsSectionExport(oClientInfo, otmp2.Fields("DesignerID").lValue))
-                    oInfo.bAppend("</Print" & otmp2.Fields("DesignerID").lValue & ">")
+                    If otmp2.Fields("DesignerID").lValue > 0 Then
+                        oInfo.bAppend("<Print" & otmp2.Fields("DesignerID").lValue & ">")
+                        oInfo.bAppend(Section.gsSectionExport(oClientInfo, otmp2.Fields("DesignerID").lValue))
+                        oInfo.bAppend("</Print" & otmp2.Fields("DesignerID").lValue & ">")
+                    End If
                     otmp2.MoveNext()
                 Loop
             End If
