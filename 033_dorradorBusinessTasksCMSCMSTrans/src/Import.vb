@@ -130,11 +130,13 @@ Public Class Import
 					If Not gbSectionImport(oClientInfo, iDesignerID_New, oSectionDoc) Then
 						bExecute = False
 						oClientInfo.LogSysEvent("Fehler CMS Import - Design_alt:" & iDesignerID_Old & " Neu:" & iDesignerID_New)
+						rsSiteType.Close()
 						Exit Function
 					End If
 
 					glDBUpdate(oClientInfo, "tdCMSLayouts", "DesignerID=" & iDesignerID_New, "DesignerID=-" & iDesignerID_Old)
 				End If
+				rsSiteType.Close()
 			End If
 
 			If bInfoPrint Then
