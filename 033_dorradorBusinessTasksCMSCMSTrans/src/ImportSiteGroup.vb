@@ -327,6 +327,7 @@ Public Class ImportSiteGroup
 
                 End If
             Next
+            oRecordset.Close()
 
         Next
 
@@ -588,6 +589,7 @@ Public Class ImportSiteGroup
                                         ' The parent is found among the export's own site group
                                         ' records and translated through the first-pass mapping,
                                         ' so its new ID is known even if its record comes later.
+                                        lParent = 0
                                         For Each oNodeRecordloop0 In oNodeRecordloop.selectNodes("RECORD")
                                             If oNodeRecordloop0.selectSingleNode("SiteGroupTree").text = sParent Then
                                                 lLoopParentID = glCInt(oNodeRecordloop0.selectSingleNode("SiteGroupID").text)
@@ -660,7 +662,7 @@ Public Class ImportSiteGroup
                                 lSiteID = glCInt(oNodeRecord.selectSingleNode("SiteID").text)
                                 ' A SiteID of 0 produces no search engine entry.
                                 If lSiteID <> Nothing Then
-                                    sTargetID = msGetTransferID(oClientInfo, "SiteGroupID", lSiteID)
+                                    sTargetID = msGetTransferID(oClientInfo, "SiteID", lSiteID)
                                     sSearchEngineKey = DataMethods.gsGetDBValue(oClientInfo, "SearchEngineKey", "tdCMSSites", "SiteID=" & glCInt(sTargetID))
                                     sDirectSearchCategory = DataMethods.gsGetDBValue(oClientInfo, "DirectCategoryName", "tdCMSSiteGroups", "SiteGroupID=" & glCInt(sTargetID))
                                     If sSearchEngineKey <> "" Then
@@ -1040,7 +1042,7 @@ Public Class ImportSiteGroup
                                 ' With old 3 -> new 7 and old 7 -> new 9, a Status_7 written here
                                 ' would otherwise become 9. Every occurrence in the field is
                                 ' replaced at once.
-                                oNode0.text = Replace(oNode0.text, "$CMSInfo:Status_" & gsCStr(lStatus), "$CMSInfoTransfer:Status_" & sTransferID)
+                                oNode0.text = Replace(Replace(oNode0.text, "$CMSInfo:Status_" & gsCStr(lStatus) & ";", "$CMSInfoTransfer:Status_" & sTransferID & ";"), "$CMSInfo:Status_" & gsCStr(lStatus) & "$", "$CMSInfoTransfer:Status_" & sTransferID & "$")
                                 sHTML = oNode0.text
                             End If
 
@@ -1052,7 +1054,7 @@ Public Class ImportSiteGroup
 
                             If lStatus <> 0 Then
                                 sTransferID = msGetTransferID(oClientInfo, "StatusID", gsCStr(lStatus))
-                                oNode0.text = Replace(oNode0.text, "$CMSInfo:temp_Status_" & gsCStr(lStatus), "$CMSInfoTransfer:temp_Status_" & sTransferID)
+                                oNode0.text = Replace(Replace(oNode0.text, "$CMSInfo:temp_Status_" & gsCStr(lStatus) & ";", "$CMSInfoTransfer:temp_Status_" & sTransferID & ";"), "$CMSInfo:temp_Status_" & gsCStr(lStatus) & "$", "$CMSInfoTransfer:temp_Status_" & sTransferID & "$")
                                 sHTML = oNode0.text
                             End If
 
@@ -1068,7 +1070,7 @@ Public Class ImportSiteGroup
 
                                 If lStatus <> 0 Then
                                     sTransferID = msGetTransferID(oClientInfo, "StatusID", gsCStr(lStatus))
-                                    oNode0.text = Replace(oNode0.text, ";Status_" & gsCStr(lStatus), ";TransferStatus_" & sTransferID)
+                                    oNode0.text = Replace(Replace(oNode0.text, ";Status_" & gsCStr(lStatus) & ";", ";TransferStatus_" & sTransferID & ";"), ";Status_" & gsCStr(lStatus) & "$", ";TransferStatus_" & sTransferID & "$")
                                     sHTML = oNode0.text
                                 End If
 
@@ -1128,7 +1130,7 @@ Public Class ImportSiteGroup
 
                 If lStatus <> 0 Then
                     sTransferID = msGetTransferID(oClientInfo, "StatusID", gsCStr(lStatus))
-                    sHTML = Replace(sHTML, "$CMSInfo:Status_" & gsCStr(lStatus), "$CMSInfoTransfer:Status_" & sTransferID)
+                    sHTML = Replace(Replace(sHTML, "$CMSInfo:Status_" & gsCStr(lStatus) & ";", "$CMSInfoTransfer:Status_" & sTransferID & ";"), "$CMSInfo:Status_" & gsCStr(lStatus) & "$", "$CMSInfoTransfer:Status_" & sTransferID & "$")
                 End If
 
                 If Left(sStatusField, 12) = "temp_Status_" Then
@@ -1139,7 +1141,7 @@ Public Class ImportSiteGroup
 
                 If lStatus <> 0 Then
                     sTransferID = msGetTransferID(oClientInfo, "StatusID", gsCStr(lStatus))
-                    sHTML = Replace(sHTML, "$CMSInfo:temp_Status_" & gsCStr(lStatus), "$CMSInfoTransfer:temp_Status_" & sTransferID)
+                    sHTML = Replace(Replace(sHTML, "$CMSInfo:temp_Status_" & gsCStr(lStatus) & ";", "$CMSInfoTransfer:temp_Status_" & sTransferID & ";"), "$CMSInfo:temp_Status_" & gsCStr(lStatus) & "$", "$CMSInfoTransfer:temp_Status_" & sTransferID & "$")
 
                 End If
 
@@ -1153,7 +1155,7 @@ Public Class ImportSiteGroup
 
                     If lStatus <> 0 Then
                         sTransferID = msGetTransferID(oClientInfo, "StatusID", gsCStr(lStatus))
-                        sHTML = Replace(sHTML, ";Status_" & gsCStr(lStatus), ";TransferStatus_" & sTransferID)
+                        sHTML = Replace(Replace(sHTML, ";Status_" & gsCStr(lStatus) & ";", ";TransferStatus_" & sTransferID & ";"), ";Status_" & gsCStr(lStatus) & "$", ";TransferStatus_" & sTransferID & "$")
                     End If
 
                 Catch
@@ -1215,7 +1217,7 @@ Public Class ImportSiteGroup
                 Try
                     sLink = sFieldArray(0) & ";"
                     sLink = sLink & msGetTransferID(oClientInfo, "SiteGroupID", sFieldArray(1)) & ";"
-                    sLink = sLink & msGetTransferID(oClientInfo, "SitesID", sFieldArray(2)) & ";"
+                    sLink = sLink & msGetTransferID(oClientInfo, "SiteID", sFieldArray(2)) & ";"
                     sLink = sLink & msGetTransferID(oClientInfo, "FormatID", sFieldArray(3)) & ";"
 
                     sField = ""
@@ -1228,7 +1230,7 @@ Public Class ImportSiteGroup
                     sLink = sLink & sField & ";"
                     sLink = sLink & sFieldArray(5) & ";"
                     sLink = sLink & sFieldArray(6) & ";"
-                    sLink = sLink & msGetTransferID(oClientInfo, "LayoutsID", sFieldArray(7)) & ";"
+                    sLink = sLink & msGetTransferID(oClientInfo, "LayoutID", sFieldArray(7)) & ";"
                     sLink = sLink & sFieldArray(8)
                 Catch
                     ' Too few segments: the trailing ";" is dropped, so a five-segment link keeps
@@ -1278,7 +1280,7 @@ Public Class ImportSiteGroup
                     sLink = Replace(sLink, "$CMSFormatDateTransfer$", sFormat)
 
                     sLink = sLink & msGetTransferID(oClientInfo, "SiteGroupID", sFieldArray(1)) & ";"
-                    sLink = sLink & msGetTransferID(oClientInfo, "SitesID", sFieldArray(2)) & ";"
+                    sLink = sLink & msGetTransferID(oClientInfo, "SiteID", sFieldArray(2)) & ";"
                     sLink = sLink & msGetTransferID(oClientInfo, "FormatID", sFieldArray(3)) & ";"
 
                     sField = ""
@@ -1291,7 +1293,7 @@ Public Class ImportSiteGroup
                     sLink = sLink & sField & ";"
                     sLink = sLink & sFieldArray(5) & ";"
                     sLink = sLink & sFieldArray(6) & ";"
-                    sLink = sLink & msGetTransferID(oClientInfo, "LayoutsID", sFieldArray(7)) & ";"
+                    sLink = sLink & msGetTransferID(oClientInfo, "LayoutID", sFieldArray(7)) & ";"
                     sLink = sLink & sFieldArray(8)
                 Catch
                     sLink = Mid(sLink, 1, sLink.Length - 1)
@@ -1312,7 +1314,7 @@ Public Class ImportSiteGroup
     End Function
 
     ''' <summary>
-    ''' Maps the ID in "CMSSetStatus_&lt;id&gt;" markers, read up to the next "_". Only occurrences
+    ''' Maps the ID in "CMSSetStatus_&lt;id&gt;" markers, read up to the next "_" or "&lt;". Only occurrences
     ''' followed by "&lt;" or "_" are replaced, and an ID of 0 or non-numeric text is left alone.
     ''' The Transfer form no longer matches "CMSSetStatus_", so rewritten markers are not mapped
     ''' twice.
@@ -1332,7 +1334,10 @@ Public Class ImportSiteGroup
             lStartLink = InStr(lEndLink, sHTML, "CMSSetStatus_")
 
             If lStartLink > 0 Then
-                lEndLink = InStr(lStartLink + Len("CMSSetStatus_") - 1, sHTML, "_")
+                lEndLink = InStr(lStartLink + Len("CMSSetStatus_"), sHTML, "_")
+                lLen = InStr(lStartLink + Len("CMSSetStatus_"), sHTML, "<")
+                If lEndLink = 0 Or (lLen > 0 And lLen < lEndLink) Then lEndLink = lLen
+                If lEndLink = 0 Then lEndLink = Len(sHTML) + 1
                 lLen = lEndLink - lStartLink - Len("CMSSetStatus_")
 
                 If lLen > 0 Then
@@ -1621,13 +1626,13 @@ Public Class ImportSiteGroup
                 iCTypeID = glCInt(Mid(oProp.sName, 3))
                 ' Same two-step rewrite for "Design:<layoutID>" references, using the old/new
                 ' pairs collected in moLayouts during the first pass.
-                sSectionDesign = Replace(sSectionDesign, "Design:" & iCTypeID, "Design:Temp_" & iCTypeID)
+                sSectionDesign = System.Text.RegularExpressions.Regex.Replace(sSectionDesign, "Design:" & iCTypeID & "(?!\d)", "Design:Temp_" & iCTypeID)
             Next
 
             'Temp auf neue Layout IDs setzen
             For Each oProp In moLayouts
                 iCTypeID = glCInt(Mid(oProp.sName, 3))
-                sSectionDesign = Replace(sSectionDesign, "Design:Temp_" & iCTypeID, "Design:" & gsCStr(oProp.vntValue))
+                sSectionDesign = System.Text.RegularExpressions.Regex.Replace(sSectionDesign, "Design:Temp_" & iCTypeID & "(?!\d)", "Design:" & gsCStr(oProp.vntValue))
             Next
 
             sSectionDesign = msReplaceCMSSetStatusField(oClientInfo, sSectionDesign)
@@ -1649,14 +1654,14 @@ Public Class ImportSiteGroup
                     ' leave the field unchanged.
                     sFormat = Mid(oField.text, InStr(-1, oField.text, "<txtFormatID>") + 13, InStr(-1, oField.text, "</txtFormatID>") - (InStr(-1, oField.text, "<txtFormatID>") + 13))
                     If sFormat.Length > 0 Then
-                        ' Format IDs here go straight through gsGetMappingID, which creates a
-                        ' mapping if none exists.
-                        oField.text = Replace(oField.text, "<txtFormatID>" & sFormat & "</txtFormatID>", "<txtFormatID>" & gsGetMappingID(oClientInfo, "tdCMSFormats", "FormatID", sFormat, True) & "</txtFormatID>")
+                        ' Format IDs here go through the first pass's mapping, so formats kept
+                        ' under their own IDs stay; an unknown one gets a new mapping.
+                        oField.text = Replace(oField.text, "<txtFormatID>" & sFormat & "</txtFormatID>", "<txtFormatID>" & msGetMappingID(oClientInfo, mcolFormats, "tdCMSFormats", "FormatID", sFormat, True, True) & "</txtFormatID>")
 
                         Try
                             scid = Mid(oField.text, InStr(-1, oField.text, "<txtFormatIDExt>") + 16, InStr(-1, oField.text, "</txtFormatIDExt>") - (InStr(-1, oField.text, "<txtFormatIDExt>") + 16))
 
-                            sName = DataMethods.gsGetDBValue(oClientInfo, "FormatDesc", "tdCMSFormats", "FormatID=" & gsGetMappingID(oClientInfo, "tdCMSFormats", "FormatID", sFormat, True))
+                            sName = DataMethods.gsGetDBValue(oClientInfo, "FormatDesc", "tdCMSFormats", "FormatID=" & msGetMappingID(oClientInfo, mcolFormats, "tdCMSFormats", "FormatID", sFormat, True, True))
 
                             ' txtFormatIDExt receives the description of the mapped format in the
                             ' target database.
@@ -1770,7 +1775,7 @@ Public Class ImportSiteGroup
                             Try
                                 sClink = sFieldArray(0) & ";"
                                 sClink = sClink & msGetTransferID(oClientInfo, "SiteGroupID", sFieldArray(1)) & ";"
-                                sClink = sClink & msGetTransferID(oClientInfo, "SitesID", sFieldArray(2)) & ";"
+                                sClink = sClink & msGetTransferID(oClientInfo, "SiteID", sFieldArray(2)) & ";"
                                 sClink = sClink & msGetTransferID(oClientInfo, "FormatID", sFieldArray(3)) & ";"
 
                                 sTransferID = ""
@@ -1785,7 +1790,7 @@ Public Class ImportSiteGroup
                                 sClink = sClink & sTransferID & ";"
                                 sClink = sClink & sFieldArray(5) & ";"
                                 sClink = sClink & sFieldArray(6) & ";"
-                                sClink = sClink & msGetTransferID(oClientInfo, "LayoutsID", sFieldArray(7)) & ";"
+                                sClink = sClink & msGetTransferID(oClientInfo, "LayoutID", sFieldArray(7)) & ";"
                                 sClink = sClink & sFieldArray(8)
                             Catch
                                 'Zu wenig Elemente: letztes Trennzeichen entfernen
@@ -1815,7 +1820,7 @@ Public Class ImportSiteGroup
                             Try
                                 sClink = sFieldArray(0) & ";"
                                 sClink = sClink & msGetTransferID(oClientInfo, "SiteGroupID", sFieldArray(1)) & ";"
-                                sClink = sClink & msGetTransferID(oClientInfo, "SitesID", sFieldArray(2)) & ";"
+                                sClink = sClink & msGetTransferID(oClientInfo, "SiteID", sFieldArray(2)) & ";"
                                 sClink = sClink & msGetTransferID(oClientInfo, "FormatID", sFieldArray(3)) & ";"
 
                                 sTransferID = ""
@@ -1830,7 +1835,7 @@ Public Class ImportSiteGroup
                                 sClink = sClink & sTransferID & ";"
                                 sClink = sClink & sFieldArray(5) & ";"
                                 sClink = sClink & sFieldArray(6) & ";"
-                                sClink = sClink & msGetTransferID(oClientInfo, "LayoutsID", sFieldArray(7)) & ";"
+                                sClink = sClink & msGetTransferID(oClientInfo, "LayoutID", sFieldArray(7)) & ";"
                                 sClink = sClink & sFieldArray(8)
                             Catch
                                 'Zu wenig Elemente: letztes Trennzeichen entfernen
