@@ -402,6 +402,9 @@ NextSubTable:
                                 dorrador.Sys.Data.DataMethods2.glDBDelete(oClientInfo, sTempTable, sKeyField & "=" & dorrador.Sys.Data.DataTools.gsStr2Sql(sSubKeyValue) & sSubKey)
 
                                 If Not dorrador.Sys.Data.DataTools.gbInsertFromXML(oClientInfo, sTempTable, oXmlRecord.selectSingleNode("RECORDSET")) Then
+                                    oClientInfo.LogSysEvent("Fehler CMS Import - " & sTempTable & ":" & sSubKeyValue)
+                                    dorrador.Sys.Data.DataMethods2.glDBUpdate(oClientInfo, "tdCMSDataViews", "DataView=-DataView", "DataView<0")
+                                    GoTo myend
                                 End If
 
                             Else
@@ -530,8 +533,9 @@ myNext1:
                 lNewDataViewID = dorrador.Sys.Data.RecordID.glGetNextRecordID(oClientInfo, "tsUserDataViews")
 
                 If Not dorrador.Sys.DataViews.DataViewTools.gbImportDataView(oClientInfo, lNewDataViewID, oTableNode.xml) Then
-                    bExecute = True
+                    bExecute = False
                     oClientInfo.LogSysEvent("Fehler CMS Import - DataView_alt:" & lViewID & " Neu:" & lNewDataViewID)
+                    dorrador.Sys.Data.DataMethods2.glDBUpdate(oClientInfo, "tdCMSDataViews", "DataView=-DataView", "DataView<0")
                     GoTo myend
                 Else
                     ' Each rewritten reference is stored as the negated new view ID so that a
@@ -551,7 +555,11 @@ myNext1:
         Next
 
         'import images manually because they differ from content to content
-        mCopyImages(oClientInfo, sTemplate)
+        Dim sImageTemplatePath As String = dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "TemplatePath", "tsCMSContentTemplates", "TemplateName=" & dorrador.Sys.Data.DataTools.gsStr2Sql(sTemplate), String.Empty, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
+        If sImageTemplatePath = String.Empty Then
+            sImageTemplatePath = sTemplate
+        End If
+        mCopyImages(oClientInfo, sImageTemplatePath)
 
         ' Restores every negative DataView value in tdCMSDataViews, across the whole table.
         ' This must run after all DataView nodes are processed.
@@ -854,7 +862,7 @@ myend:
                                 sStatusID = msGetTransferID(oClientInfo, "StatusID", lStatusID)
                                 ' The node text changes length after the replace, so the
                                 ' scanned copy is refreshed from it.
-                                oNode2.text = dorrador.Sys.Tools.StringFunctions.Replace(oNode2.text, "$CMSInfo:" & "Status_" & lStatusID, "$CMSInfoTransfer:Status_" & sStatusID)
+                                oNode2.text = dorrador.Sys.Tools.StringFunctions.Replace(dorrador.Sys.Tools.StringFunctions.Replace(oNode2.text, "$CMSInfo:" & "Status_" & lStatusID & ";", "$CMSInfoTransfer:Status_" & sStatusID & ";"), "$CMSInfo:" & "Status_" & lStatusID & "$", "$CMSInfoTransfer:Status_" & sStatusID & "$")
                                 sTemplate = oNode2.text
                             End If
 
@@ -866,7 +874,7 @@ myend:
 
                             If lStatusID <> 0 Then
                                 sStatusID = msGetTransferID(oClientInfo, "StatusID", lStatusID)
-                                oNode2.text = dorrador.Sys.Tools.StringFunctions.Replace(oNode2.text, "$CMSInfo:" & "temp_Status_" & lStatusID, "$CMSInfoTransfer:temp_Status_" & sStatusID)
+                                oNode2.text = dorrador.Sys.Tools.StringFunctions.Replace(dorrador.Sys.Tools.StringFunctions.Replace(oNode2.text, "$CMSInfo:" & "temp_Status_" & lStatusID & ";", "$CMSInfoTransfer:temp_Status_" & sStatusID & ";"), "$CMSInfo:" & "temp_Status_" & lStatusID & "$", "$CMSInfoTransfer:temp_Status_" & sStatusID & "$")
                                 sTemplate = oNode2.text
                             End If
 
@@ -922,7 +930,7 @@ myend:
 
                 If lStatusID <> 0 Then
                     sStatusID = msGetTransferID(oClientInfo, "StatusID", lStatusID)
-                    sHTML = dorrador.Sys.Tools.StringFunctions.Replace(sHTML, "$CMSInfo:" & "Status_" & lStatusID, "$CMSInfoTransfer:Status_" & sStatusID)
+                    sHTML = dorrador.Sys.Tools.StringFunctions.Replace(dorrador.Sys.Tools.StringFunctions.Replace(sHTML, "$CMSInfo:" & "Status_" & lStatusID & ";", "$CMSInfoTransfer:Status_" & sStatusID & ";"), "$CMSInfo:" & "Status_" & lStatusID & "$", "$CMSInfoTransfer:Status_" & sStatusID & "$")
                 End If
 
                 If dorrador.Sys.Tools.StringFunctions.Left(sCMSInfoFieldname, 12) = "temp_Status_" Then
@@ -933,7 +941,7 @@ myend:
 
                 If lStatusID <> 0 Then
                     sStatusID = msGetTransferID(oClientInfo, "StatusID", lStatusID)
-                    sHTML = dorrador.Sys.Tools.StringFunctions.Replace(sHTML, "$CMSInfo:" & "temp_Status_" & lStatusID, "$CMSInfoTransfer:temp_Status_" & sStatusID)
+                    sHTML = dorrador.Sys.Tools.StringFunctions.Replace(dorrador.Sys.Tools.StringFunctions.Replace(sHTML, "$CMSInfo:" & "temp_Status_" & lStatusID & ";", "$CMSInfoTransfer:temp_Status_" & sStatusID & ";"), "$CMSInfo:" & "temp_Status_" & lStatusID & "$", "$CMSInfoTransfer:temp_Status_" & sStatusID & "$")
                 End If
 
 
@@ -1165,12 +1173,12 @@ myend:
             ' ID equal to another old one is not rewritten twice.
             For Each oDynProp In moLayouts
                 lContentTypeID = glCInt(dorrador.Sys.Tools.StringFunctions.Mid(oDynProp.sName, 3))
-                sTemp = dorrador.Sys.Tools.StringFunctions.Replace(sTemp, "Design:" & lContentTypeID, "Design:Temp_" & lContentTypeID)
+                sTemp = System.Text.RegularExpressions.Regex.Replace(sTemp, "Design:" & lContentTypeID & "(?!\d)", "Design:Temp_" & lContentTypeID)
             Next
 
             For Each oDynProp In moLayouts
                 lContentTypeID = glCInt(dorrador.Sys.Tools.StringFunctions.Mid(oDynProp.sName, 3))
-                sTemp = dorrador.Sys.Tools.StringFunctions.Replace(sTemp, "Design:Temp_" & lContentTypeID, "Design:" & gsCStr(oDynProp.vntValue))
+                sTemp = System.Text.RegularExpressions.Regex.Replace(sTemp, "Design:Temp_" & lContentTypeID & "(?!\d)", "Design:" & gsCStr(oDynProp.vntValue))
             Next
 
             ' Status references inside the design are remapped with the same two-step marker
@@ -1197,18 +1205,18 @@ myend:
 
                     If sFormatID.Length > 0 Then
 
-                        ' Goes straight to tdCMSTransferMapping and not through the format
-                        ' collection, so a format without a stored mapping gets a new ID here.
+                        ' Goes through the format collection, so a format kept under its own ID
+                        ' stays; one without any mapping gets a new ID here.
                         oRecord.text = dorrador.Sys.Tools.StringFunctions.Replace(oRecord.text, _
                                                                                    "<txtFormatID>" & sFormatID & "</txtFormatID>", _
-                                                                                   "<txtFormatID>" & gsGetMappingID(oClientInfo, "tdCMSFormats", "FormatID", sFormatID, True) & "</txtFormatID>")
+                                                                                   "<txtFormatID>" & msGetMappingID(oClientInfo, mcolFormats, "tdCMSFormats", "FormatID", sFormatID, True, True) & "</txtFormatID>")
 
                         Try
 
                             ' 16 is the length of "<txtFormatIDExt>". This element receives
                             ' the description of the mapped format.
                             sFormatIDExt = dorrador.Sys.Tools.StringFunctions.Mid(oRecord.text, dorrador.Sys.Tools.StringFunctions.InStr(-1, oRecord.text, "<txtFormatIDExt>", True) + 16, dorrador.Sys.Tools.StringFunctions.InStr(-1, oRecord.text, "</txtFormatIDExt>", True) - (dorrador.Sys.Tools.StringFunctions.InStr(-1, oRecord.text, "<txtFormatIDExt>", True) + 16))
-                            sFormatExt = dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "FormatDesc", "tdCMSFormats", "FormatID=" & gsGetMappingID(oClientInfo, "tdCMSFormats", "FormatID", sFormatID, True))
+                            sFormatExt = dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "FormatDesc", "tdCMSFormats", "FormatID=" & msGetMappingID(oClientInfo, mcolFormats, "tdCMSFormats", "FormatID", sFormatID, True, True))
 
                             oRecord.text = dorrador.Sys.Tools.StringFunctions.Replace(oRecord.text, _
                                                                                        "<txtFormatIDExt>" & sFormatIDExt & "</txtFormatIDExt>", _
