@@ -131,6 +131,8 @@ Public Class Workplace
 
                         Throw New Exception
                     End If
+
+                    rsTransferTemplates.Close()
                 End If
 
                 'ins Hierarchie eintragen 
@@ -148,7 +150,7 @@ Public Class Workplace
             End While
 
             rs.Close()
-            rsTransferTemplates.Close()
+            If rsTransferTemplates IsNot Nothing Then rsTransferTemplates.Close()
 
             'Standart Arbeitsplätze den Usern zuordnen
             iPageID = DataMethods.glGetDBValue(oClientInfo, "TargetSiteGroupID", "tdCMSTransferTemplates", _
