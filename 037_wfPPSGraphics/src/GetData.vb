@@ -82,18 +82,23 @@ Public Class GetData
 
         Dim request = TryCast(ar.AsyncState, HttpWebRequest)
 
-        ' Get the stream that is used to write the body
-        ' of the request  
-        Dim postStream = request.EndGetRequestStream(ar)
-        Dim writer = New StreamWriter(postStream)
-        ' Write the XML to the stream  
-        writer.Write(msTerms)
-        ' Closing flushes the writer and ends the body, which must happen before the response is
-        ' requested.
-        writer.Close()
+        Try
+            ' Get the stream that is used to write the body
+            ' of the request  
+            Dim postStream = request.EndGetRequestStream(ar)
+            Dim writer = New StreamWriter(postStream)
+            ' Write the XML to the stream  
+            writer.Write(msTerms)
+            ' Closing flushes the writer and ends the body, which must happen before the response is
+            ' requested.
+            writer.Close()
 
-        ' Start the asynchronous request for a response  
-        request.BeginGetResponse(New AsyncCallback(AddressOf ResponseCallback), request)
+            ' Start the asynchronous request for a response  
+            request.BeginGetResponse(New AsyncCallback(AddressOf ResponseCallback), request)
+        Catch ex As Exception
+            statusString = ex.Message
+            syncContext.Post(New SendOrPostCallback(AddressOf ExtractResponse), Nothing)
+        End Try
     End Sub
 
     Private Sub ResponseCallback(ByVal ar As IAsyncResult)
@@ -143,6 +148,8 @@ Public Class GetData
             Catch ex As Exception
                 ' The raw XML is appended so a parse failure can be diagnosed from the message.
                 RaiseEvent gEvtTranslateError(ex.Message & Chr(13) & Chr(10) & XML)
+            Finally
+                response.Close()
             End Try
         Else
             RaiseEvent gEvtTranslateError(statusString)
