@@ -28,6 +28,7 @@ Public Class wfInfo
             ' Replaced before parsing, so earlier parameters are dropped even if parsing fails.
             oParams = New DynamicObject
             Call DynamicObjectTools.gbInit(oParams, sParams)
+            Return True
         Catch ex As Exception
             ' Errors accumulate in sErrMessage, one per line.
             sErrMessage &= Chr(13) & Chr(10) & ex.Message
