@@ -119,7 +119,7 @@ Public Class wfShowPPSOrder
             oRectangle.SetValue(Canvas.TopProperty, CDbl(lTop - 5))
             oRectangle.Height = 30
 
-            ' TimeBlock tag parts: 0 type, 1 duration in minutes, 2 hour offset, 3 entry ID, 4
+            ' TimeBlock tag parts: 0 type, 1 duration in minutes, 2 minute offset, 3 entry ID, 4
             ' style suffix. Index 3 finds the matching row label.
             sEntry = Split(oRectangle.Tag.ToString, "$;$")
 
@@ -143,7 +143,7 @@ Public Class wfShowPPSOrder
                     'Hier wird das Hauptelement zu dieser Detailanzeige aufgerufen und unterstrichen
                     oText.TextDecorations = TextDecorations.Underline
 
-                    ' BlockText tag parts: 0 type, 1 hour offset, 2 entry ID, 3 style suffix.
+                    ' BlockText tag parts: 0 type, 1 minute offset, 2 entry ID, 3 style suffix.
                     oText = CType(canEntryDesc.FindName("txtEntryText" & sEntry(2)), TextBlock)
                     oText.TextDecorations = TextDecorations.Underline
                     oText.Foreground = moGetBrushEntryDesc(True, sEntry(3))
@@ -543,8 +543,8 @@ Public Class wfShowPPSOrder
         Dim oText As TextBlock
 
         'Zeit
-        lCntHours = DateDiff(DateInterval.Hour, mdtMinStart.Date, mdtMaxEndDate.Date.AddDays(+1)) / 60
-        ' The line count is the hour span divided by 60, but at least one line per 60 px of the
+        lCntHours = DateDiff(DateInterval.Hour, mdtMinStart.Date, mdtMaxEndDate.Date.AddDays(+1))
+        ' The line count is the hour span, but at least one line per 60 px of the
         ' entries area, so the grid fills the visible width. Example: a 1200 px wide area gives at
         ' least 20.
         If lCntHours < (canEntries.Width / 60) Then
@@ -685,10 +685,10 @@ Public Class wfShowPPSOrder
                         ' Rows are 30 px apart with a 15 px header for the time labels. A 20 px
                         ' bar leaves a 10 px gap between rows.
                         oRectangle.SetValue(Canvas.TopProperty, (lEntryGroupID * 30) + 15)
-                        oRectangle.SetValue(Canvas.LeftProperty, DateDiff(DateInterval.Hour, mdtMinStart.Date, dtStart) * lMinuteWidth)
+                        oRectangle.SetValue(Canvas.LeftProperty, DateDiff(DateInterval.Minute, mdtMinStart.Date, dtStart) * lMinuteWidth)
                         ' mChangeInfo splits this tag to resize the bar on zoom. The mouse
                         ' handlers read parts 3 and 4. Keep the part order in step with them.
-                        oRectangle.Tag = "TimeBlock$;$" & dDuration & "$;$" & DateDiff(DateInterval.Hour, mdtMinStart.Date, dtStart) & "$;$" & lEntryID & "$;$" & sFormat
+                        oRectangle.Tag = "TimeBlock$;$" & dDuration & "$;$" & DateDiff(DateInterval.Minute, mdtMinStart.Date, dtStart) & "$;$" & lEntryID & "$;$" & sFormat
                         oRectangle.Visibility = Windows.Visibility.Visible
                         AddHandler oRectangle.MouseEnter, AddressOf mHandlerOnMouseEnter
                         AddHandler oRectangle.MouseLeave, AddressOf mHandlerOnMouseLeave
@@ -703,9 +703,9 @@ Public Class wfShowPPSOrder
                         oTextBlock.Text = sText
                         oTextBlock.HorizontalAlignment = HorizontalAlignment.Center
                         oTextBlock.SetValue(Canvas.TopProperty, CDbl((lEntryGroupID * 30) + 2 + 15))
-                        oTextBlock.SetValue(Canvas.LeftProperty, CDbl(DateDiff(DateInterval.Hour, mdtMinStart.Date, dtStart) * lMinuteWidth + 5))
+                        oTextBlock.SetValue(Canvas.LeftProperty, CDbl(DateDiff(DateInterval.Minute, mdtMinStart.Date, dtStart) * lMinuteWidth + 5))
                         oTextBlock.IsHitTestVisible = True
-                        oTextBlock.Tag = "BlockText$;$" & DateDiff(DateInterval.Hour, mdtMinStart.Date, dtStart) & "$;$" & lEntryID & "$;$" & sFormat
+                        oTextBlock.Tag = "BlockText$;$" & DateDiff(DateInterval.Minute, mdtMinStart.Date, dtStart) & "$;$" & lEntryID & "$;$" & sFormat
                         AddHandler oTextBlock.MouseEnter, AddressOf mHandlerOnMouseEnter
                         AddHandler oTextBlock.MouseLeave, AddressOf mHandlerOnMouseLeave
                         AddHandler oTextBlock.MouseLeftButtonDown, AddressOf mHandlerOnMouseDown
@@ -861,8 +861,8 @@ Public Class wfShowPPSOrder
         If mdFactor = 1 Then
             ' At factor 1 the whole span is fitted to the visible width instead. The span runs
             ' from the first start day to the day after the last end day, so it is a whole number
-            ' of days. Example: two days is 48 hours, and an ActualWidth of 960 gives 20.
-            lMinuteWidth = canEntries.ActualWidth / DateDiff(DateInterval.Hour, mdtMinStart.Date, mdtMaxEndDate.Date.AddDays(+1))
+            ' of days. Example: two days is 2880 minutes, and an ActualWidth of 2880 gives 1.
+            lMinuteWidth = canEntries.ActualWidth / DateDiff(DateInterval.Minute, mdtMinStart.Date, mdtMaxEndDate.Date.AddDays(+1))
 
             'Schönheitsfehler beheben
             mdWidthEntrys = mdWidthEntrys - 20
@@ -967,7 +967,7 @@ Public Class wfShowPPSOrder
             dWidth = canMain.Width
 
             'Breite des Scroll
-            mdWidthEntrys = DateDiff(DateInterval.Hour, mdtMinStart.Date, mdtMaxEndDate.Date.AddDays(+1)) * lMinuteWidth
+            mdWidthEntrys = DateDiff(DateInterval.Minute, mdtMinStart.Date, mdtMaxEndDate.Date.AddDays(+1)) * lMinuteWidth
             'wenn Scroll < Fenster Breite, dann maximieren auf Fensterbreite
             If (mdWidthEntrys + mdWidthEntryDesc) < canMain.Width Then
                 ' A short span is stretched so the scroll area always fills the window width.
@@ -1080,16 +1080,19 @@ Public Class wfShowPPSOrder
             gShow()
 
         Catch ex As Exception
+            mShowCount += 1
             gShowError(ex.Message & vbNewLine & sXML)
         End Try
     End Sub
 
     Public Sub gShowError(ByVal sMessage As String)
         ' A failed request also counts down, so one failure does not hold up the drawing for good.
-        ' This handler does not call gShow itself.
+        ' It then calls gShow, which draws once no request is outstanding.
         mShowCount -= 1
 
         InfoText.Text &= vbNewLine & "Fehler Sub:" & sMessage
+
+        gShow()
     End Sub
 
     ''' <summary>
