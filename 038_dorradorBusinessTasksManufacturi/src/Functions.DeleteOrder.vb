@@ -57,9 +57,9 @@ Partial Public Class Functions
 
         cConfirmedQuantity = gcGetConfirmedStateQuantity(oClientInfo, lOrderPosTimeID)
 
-        ' The result is the time for the last-state quantity less the summed Quantity of all
+        ' The result is the time for the last-state quantity less the summed TimeValue of all
         ' confirmations for this position time.
-        gcGetTimePosQuantity = cConfirmedStateTime - cConfirmedQuantity
+        gcGetTimePosQuantity = cConfirmedStateTime - gcGetConfirmedStateTimeValue(oClientInfo, lOrderPosTimeID)
 
     End Function
 
@@ -207,6 +207,7 @@ Partial Public Class Functions
                 sCombinedOrders += "," & oRsPosStates.Fields("ProductionOrderID").sValue
                 oRsPosStates.MoveNext()
             Loop
+            oRsPosStates.Close()
 
             'Statuse
             oRsPosStates = grsGetDBRecordset(oClientInfo, "*", "tdProductionOrderPositions", "ProductionOrderID IN(" & sCombinedOrders & ")")
@@ -240,6 +241,7 @@ Partial Public Class Functions
                 oRsPosStates.MoveNext()
             Loop
             glDBDelete(oClientInfo, "tdProductionOrderHistoryPositions", "ProductionOrderID IN(" & sCombinedOrders & ")")
+            oRsPosStates.Close()
 
             gbDeleteProductionOrderStates = True
 
@@ -375,10 +377,12 @@ Partial Public Class Functions
                 'Positionen in Unteraufträge?
                 If bDeleteSubPO Then
                     If oRsPos.Fields("ReferenceProductionOrderID").lValue <> 0 Then
-                        ' Passing True deletes the whole chain of sub-orders. The result is
-                        ' not checked, so a failing sub-order leaves its text in the shared
-                        ' sWarning while the parent goes on.
-                        gbDeleteProductionOrder(oClientInfo, oRsPos.Fields("ReferenceProductionOrderID").lValue, True, sWarning)
+                        ' Passing True deletes the whole chain of sub-orders. A failing
+                        ' sub-order leaves its text in the shared sWarning and stops the parent.
+                        If Not gbDeleteProductionOrder(oClientInfo, oRsPos.Fields("ReferenceProductionOrderID").lValue, True, sWarning) Then
+                            oRsPos.Close()
+                            Return False
+                        End If
                     End If
                 End If
 
@@ -447,12 +451,11 @@ Partial Public Class Functions
             Loop
 
             ' This pass re-reads the same rows after their state records were deleted. A
-            ' proposal's positions and header go only when no state of another order with
-            ' another StateID still points at it.
+            ' proposal's positions and header go only when no state of another order
+            ' still points at it.
             oRsPos.MoveFirst()
             Do While Not oRsPos.EOF
                 If glGetDBCount(oClientInfo, "tdProductionProposalStates", "ProposalID=" & oRsPos.Fields("ProposalID").lValue & _
-                                                                " AND StateID<>" & oRsPos.Fields("StateID").lValue & _
                                                                 " AND ReferenceID NOT IN(" & sCombinedOrders & ")") = 0 Then
 
 
@@ -464,6 +467,7 @@ Partial Public Class Functions
 
                 oRsPos.MoveNext()
             Loop
+            oRsPos.Close()
 
 
             'Verkaufsauftragsgeschichte
@@ -473,6 +477,7 @@ Partial Public Class Functions
                 oRsPosStates.MoveNext()
             Loop
             glDBDelete(oClientInfo, "tdProductionOrderHistoryPositions", "ProductionOrderID IN(" & sCombinedOrders & ")")
+            oRsPosStates.Close()
 
             ' Sales order positions are unlinked only from this order's ID, not from the
             ' combined orders.
