@@ -102,10 +102,10 @@ Partial Public Class Functions
 			Do While Not rsSubPO.EOF()
 				' Sub orders are read recursively with bWithSubPO True, so every level below
 				' is appended as well. The quantity passed down is the referencing position's
-				' ComponentBaseQuantity times cQuantity. A base of 4 on an order for 10 gives
+				' ComponentBaseQuantity times cQuantity, or -1 when none was given. A base of 4 on an order for 10 gives
 				' 40, and a sub-order row with a base of 0.5 then shows 20.
 				gbCopyIntoRecordset(grsProductionOrderPositions(oClientInfo, rsSubPO.Fields("ReferenceProductionOrderID").lValue, _
-								lPosTypeID, True, rsSubPO.Fields("ComponentBaseQuantity").cValue * cQuantity), rsPO)
+								lPosTypeID, True, If(cQuantity = -1, -1, rsSubPO.Fields("ComponentBaseQuantity").cValue * cQuantity)), rsPO)
 				rsSubPO.MoveNext()
 			Loop
 			rsSubPO.Close()
@@ -476,9 +476,9 @@ Partial Public Class Functions
 
 			' Any matching order row makes the update count, whether or not it was finalized
 			' before. An unknown ID updates nothing and returns False with the plans
-			' untouched. EndDate takes the current time, while positions and allocations below
+			' untouched. EndDate, positions and allocations below all
 			' use dtFinalizeDate.
-			If glDBUpdate(oClientInfo, "tdProductionOrders", "IsFinalized=-1,EndDate=" & gsDateTime2Sql(Date.Now), _
+			If glDBUpdate(oClientInfo, "tdProductionOrders", "IsFinalized=-1,EndDate=" & gsDateTime2Sql(dtFinalizeDate), _
 							"ProductionOrderID=" & lProductionOrderID) > 0 Then
 
 				' Removes the header-level planning rows (OrderPosID=0, PlanningType 2) of
@@ -555,7 +555,7 @@ functionReturn:
 														 ByVal lProductionOrderPosID As Integer, _
 														 ByVal dtFinalizeDate As Date) As Boolean
 		Dim bRetVal As Boolean					'Der Erfolgsstauts
-		Dim rsPO As Recordset					'Das Recordset der Positionen
+		Dim rsPO As Recordset = Nothing			'Das Recordset der Positionen
 		Dim rsWPP As Recordset					'Das Recordset der Arbeitsfolgepositionen
 		Dim rsRAL As Recordset					'Das Recordset der Ressourcenallokationen
 		Dim objCal As Resources.Calendar		'Die Resource
@@ -664,6 +664,8 @@ functionReturn:
 			' not rethrown.
 			bRetVal = False
 			oClientInfo.LogSysEvent("Error in wfProductionOrders.Functions.gbFinalizeProductionOrderPositions ID:" & lProductionOrderPosID & e.Message)
+		Finally
+			If rsPO IsNot Nothing Then rsPO.Close()
 		End Try
 
 functionReturn:
@@ -873,6 +875,8 @@ functionReturn:
 					Else
 						lEmployeeID = 0
 					End If
+				Else
+					Continue For
 				End If
 
 				xnVal = xnItem.selectSingleNode("TimeActual")
@@ -901,6 +905,7 @@ functionReturn:
 				End If
 			End If
 		Next
+		Return True
 	End Function
 
 #End Region
