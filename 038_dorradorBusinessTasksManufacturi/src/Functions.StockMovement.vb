@@ -63,6 +63,8 @@ Partial Public Class Functions
                     lPosTimeID = oRecordset.fields("PosTimeID").lValue
                     cQuantity = oRecordset.fields("Quantity").cValue
                 Else
+                    lPosTimeID = 0
+                    cQuantity = 0
                 End If
 
                 oRecordset.Close()
@@ -130,9 +132,11 @@ Partial Public Class Functions
         If Not oRs.EOF Then
             '' Buchen wieder Ausgangsbuchen
             If FunctionsCosts.gbSetStateCostOrderPos(oClientInfo, oRs("ProductionOrderID").lValue, oRs("ProductionOrderPosID").lValue, False) = False Then
+                oRs.Close()
                 Return False
             End If
         End If
+        oRs.Close()
 
         gbUpdateWorkProcessConfirms = True
     End Function
@@ -303,6 +307,7 @@ Partial Public Class Functions
                 GoTo EndOfFunction
             End If
             oRecordset.Close()
+            oRecordset = Nothing
 
             oStockSession = New StockSession
             ' An order keeps a single stock session. A StockSessionID that is already stored
@@ -377,6 +382,7 @@ Partial Public Class Functions
             ' error log all use this converted value, not the caller's.
             cQuantity = cQuant
             oRecordset.Close()
+            oRecordset = Nothing
 
             oStockSessionPos = New StockSessionPos
             With oStockSessionPos.oProperties
@@ -473,6 +479,10 @@ EndOfFunction:
             ' Exceptions are logged with the order, position, quantity and movement type and
             ' are not rethrown. The caller only sees False.
             oClientInfo.LogSysEvent("Error in wfProductionOrders.Functions.gbStockMovement POID:" & lProductionOrderID & " - POPosID:" & lProductionOrderPosID & " Quantity:" & cQuantity & " MovementType:" & lStockMovementType & " - " & ex.Message)
+        Finally
+            If Not oRecordset Is Nothing Then
+                oRecordset.Close()
+            End If
         End Try
 
         Return bRet
