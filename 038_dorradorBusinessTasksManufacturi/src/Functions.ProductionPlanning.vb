@@ -112,6 +112,7 @@ Partial Public Class Functions
 
                 ' Bei Externer Position ausstieg 
                 If gbIsExternalProductionInformation(oClientInfo, rs.Fields("ExternalProduction").lValue) Then
+                    rs.Close()
                     Return True
                 End If
 
@@ -198,6 +199,7 @@ Partial Public Class Functions
                             End If
                             rsDel.MoveNext()
                         End While
+                        rsDel.Close()
 
                     End If
 
@@ -252,6 +254,7 @@ Partial Public Class Functions
                 ' An unknown state still returns a <PARAMS> wrapper, but it holds error text
                 ' instead of tags.
                 sString = "<PARAMS>" & "Error no StateID" & "</PARAMS>"
+                rs.Close()
                 Return sString
             Else
                 sString = "<PARAMS>"
@@ -332,6 +335,7 @@ Partial Public Class Functions
 
                 sString += "</PARAMS>"
 
+                rs.Close()
                 Return sString
             End If
 
@@ -388,6 +392,7 @@ Partial Public Class Functions
         Else
             lResult = 0
         End If
+        rs.Close()
 
 
         Return lResult
