@@ -242,6 +242,7 @@ Partial Public Class Functions
                             ' Für jeden Status eine Warenbewegung erstellen
                             '
                             Do Until rsStates.EOF
+                                cStateCalcPrice = 0
                                 'Icon wechselt beim letzten Status AllStatesForward
                                 lParentPosStateID = glSetProductionOrderPosState(oClientInfo, lProductionOrderID, lProductionOrderPosID, lStateID, rsStates.Fields("Quantity").cValue, cStateCalcPrice, rsStates.Fields("ProductionOrderPositionStateID").lValue, , lHeadCurrentStateID)
                                 ' Leaves the ID of the last booked position state in the
@@ -257,7 +258,7 @@ Partial Public Class Functions
 
                                             ' The price is only calculated while it is still
                                             ' zero, and only for component positions. It is the
-                                            ' unit stock movement price times the state
+                                            ' unit stock movement price times the row's
                                             ' quantity, for example 2.50 × 6 = 15.00. Other
                                             ' position types pass 0.
                                             If cStateCalcPrice = 0 Then
@@ -266,7 +267,7 @@ Partial Public Class Functions
 
                                                 'Komponente immer aktuellum Stueckzahlberechnen
                                                 If rs.Fields("ComponentPosTypeID").lValue = wfEnumComponentPosTypes.wfComponentPosComponent Then
-                                                    cStateCalcPrice = gcGetProductStockMovementPrice(oClientInfo, rs.Fields("ReferenceKeyID").lValue, rs.Fields("ReferenceKeyVariantID").lValue, lOrderDivisionNr) * (cStateQuantity)
+                                                    cStateCalcPrice = gcGetProductStockMovementPrice(oClientInfo, rs.Fields("ReferenceKeyID").lValue, rs.Fields("ReferenceKeyVariantID").lValue, lOrderDivisionNr) * rsStates.Fields("Quantity").cValue
                                                 End If
                                             End If
 
@@ -302,12 +303,12 @@ Partial Public Class Functions
                                             ' warehouse.
                                             Select Case sAction
                                                 Case "OUT"
-                                                    bRet = gbStockMovement(oClientInfo, lProductionOrderID, lProductionOrderPosID, wfEnumStockMovements.wfProduced, cStateQuantity, lOutWarehouseID, lOutWarehouseID, , cStateCalcPrice, lParentPosStateID)
+                                                    bRet = gbStockMovement(oClientInfo, lProductionOrderID, lProductionOrderPosID, wfEnumStockMovements.wfProduced, rsStates.Fields("Quantity").cValue, lOutWarehouseID, lOutWarehouseID, , cStateCalcPrice, lParentPosStateID)
                                                 Case "IN"
-                                                    bRet = gbStockMovement(oClientInfo, lProductionOrderID, lProductionOrderPosID, wfEnumStockMovements.wfPoduced2, cStateQuantity, lInWarehouseID, lInWarehouseID, , cStateCalcPrice, lParentPosStateID)
+                                                    bRet = gbStockMovement(oClientInfo, lProductionOrderID, lProductionOrderPosID, wfEnumStockMovements.wfPoduced2, rsStates.Fields("Quantity").cValue, lInWarehouseID, lInWarehouseID, , cStateCalcPrice, lParentPosStateID)
                                                 Case "MOVE"
                                                     'z.B. nach extern in Produktion bewegen
-                                                    bRet = gbStockMovement(oClientInfo, lProductionOrderID, lProductionOrderPosID, wfEnumStockMovements.wfPoduced3, cStateQuantity, lOutWarehouseID, lInWarehouseID, , cStateCalcPrice, lParentPosStateID)
+                                                    bRet = gbStockMovement(oClientInfo, lProductionOrderID, lProductionOrderPosID, wfEnumStockMovements.wfPoduced3, rsStates.Fields("Quantity").cValue, lOutWarehouseID, lInWarehouseID, , cStateCalcPrice, lParentPosStateID)
                                             End Select
 
                                             ' The first failed movement ends the run with the
@@ -333,7 +334,7 @@ Partial Public Class Functions
                                                 Dim cFinalizeTime As Decimal
 
                                                 'Zeit für den Finalisierungsobjekt (Rest der seit dem letzten Satus bis zu diesem Status) wird vom Restaufwand abgezogen!
-                                                cFinalizeQuantity = cStateQuantity
+                                                cFinalizeQuantity = rsStates.Fields("Quantity").cValue
                                                 cQuantityTotal = gcGetTimeTypeQuantity(oClientInfo, rsTimes.Fields("OrderPosTimeID").lValue, cFinalizeQuantity)
 
                                                 cFinalizeTime = gcGetTimeTypeTimeValue(oClientInfo, rsTimes.Fields("OrderPosTimeID").lValue, cFinalizeQuantity)
@@ -464,7 +465,7 @@ Partial Public Class Functions
                 If Not rs.EOF Then
                     ' The base quantity is the number of child units per parent unit. It
                     ' scales the parent's final quantity into child units.
-                    cChildBaseQuantity = rs.Fields("ComponentBaseQuantity").lValue
+                    cChildBaseQuantity = rs.Fields("ComponentBaseQuantity").cValue
                     'Höster Status dieser ParentPosition finden, der Endstatus des entsprechenden PosTypes
                     'Es wird angenommen das die ProdOrder Kopfmenge gilt! -Testen!!
 
