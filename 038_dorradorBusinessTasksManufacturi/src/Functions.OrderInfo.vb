@@ -112,6 +112,7 @@ Partial Public Class Functions
             ' The state rows go last, after the times and costs that belong to them. With lStateID
             ' given, only that state is removed.
             glDBDelete(oClientinfo, "tdProductionOrderPositionStates", "ProductionOrderPosID=" & lProductionOrderPosID & sAdditionalSQL)
+            Return True
         Catch ex As Exception
             oClientinfo.LogSysEvent("Error in wfProductionOrders.Functions.bDeleteProductionOrderPosStates PosID:" & lProductionOrderPosID & " - " & vbCrLf & ex.Message)
         End Try
@@ -299,11 +300,15 @@ Partial Public Class Functions
         ' This picks the state with the highest StateIndex reached by the order, not the highest
         ' StateID. It returns 0 when the order has no states.
         rsStates = grsGetDBRecordset(oClientInfo, "top 1 tdProductionOrderStates.StateID", "tdProductionOrderStates inner join tdProductionStates on tdProductionOrderStates.StateID = tdProductionStates.StateID", "ProductionOrderID=" & lOrderID, , "StateIndex desc", wfEnumDataSources.wfDataSourceData)
-        If Not rsStates.EOF Then
-            Return rsStates.Item("StateID").lValue
-        Else
-            Return 0
-        End If
+        Try
+            If Not rsStates.EOF Then
+                Return rsStates.Item("StateID").lValue
+            Else
+                Return 0
+            End If
+        Finally
+            rsStates.Close()
+        End Try
 
 
     End Function
@@ -438,7 +443,10 @@ Partial Public Class Functions
                                                            rsTracing.Fields("SourceProductionOrderPosID").lValue,
                                                            rsTracing.Fields("SourceVariantID").lValue,
                                                            rsTracing.Fields("SourceIdentGroup").lValue,
-                                                           colTracing, lLevel & ".") Then Return Nothing
+                                                           colTracing, lLevel & ".") Then
+                    rsTracing.Close()
+                    Return Nothing
+                End If
 
 
                 rsTracing.MoveNext()
@@ -451,6 +459,8 @@ Partial Public Class Functions
         Catch ex As Exception
             ' Errors return Nothing, while no matching references return an empty collection.
             ' Callers must tell the two apart.
+            If rsTracing IsNot Nothing Then rsTracing.Close()
+            oClientInfo.LogSysEvent("Error in wfProductionOrders.Functions.gcolGetPlainSerialChargeTracing:" & ex.Message)
             Return Nothing
         End Try
 
