@@ -76,7 +76,7 @@ Partial Public Class Functions
         Dim lLevel As Integer
         Dim oField As Sys.Data.Field
         Dim oProductionOrderMember As Sys.Tools.DynamicObject
-        Dim rsData As Sys.Data.Recordset
+        Dim rsData As Sys.Data.Recordset = Nothing
         Try
             rsData = grsGetDBRecordset(oClientInfo, "*", "tdProductionOrderSerialChargeReferences", _
                                               "TargetProductionOrderID=" & lTargetProductionOrderID _
@@ -169,6 +169,8 @@ Partial Public Class Functions
         Catch ex As Exception
             bGetPlainSerialChargeTracingMembers = False
             oClientInfo.LogSysEvent("Error in wfProductionOrders.Functions.bGetPlainSerialChargeTracingMembers TargetOrderID:" & lTargetProductionOrderID & " - TargetOrderPosID:" & lTargetProductionOrderPosID & " - " & ex.Message)
+        Finally
+            If rsData IsNot Nothing Then rsData.Close()
         End Try
 EndOfFunction:
 
@@ -197,7 +199,7 @@ EndOfFunction:
                                                            ByVal bSubOrderTwoEntries As Boolean, ByVal lStockProofType As Integer, _
                                                            ByVal dtStockProofDate As DateTime) As Sys.Tools.Collection
 
-        Dim colMembers As Sys.Tools.Collection, rsData As Sys.Data.Recordset
+        Dim colMembers As Sys.Tools.Collection, rsData As Sys.Data.Recordset = Nothing
 
         Try
             rsData = grsGetDBRecordset(oClientInfo, "*", "tdProductionOrders", "ProductionOrderID=" & lProductionOrderID)
@@ -224,6 +226,8 @@ EndOfFunction:
 
         Catch ex As Exception
             gcolGetPlainProductionOrderMembers = Nothing
+        Finally
+            If rsData IsNot Nothing Then rsData.Close()
         End Try
 
     End Function
@@ -373,7 +377,7 @@ EndOfFunction:
 
         Catch ex As Exception
             oClientInfo.LogSysEvent("Error in wfProductionOrders.Functions.bGetPlainProductionOrderMembersPos:" & ex.Message)
-            colMembers = New Sys.Tools.Collection
+            Throw
         End Try
 
     End Function
@@ -416,8 +420,8 @@ EndOfFunction:
                                                                ByVal colMembers As Sys.Tools.Collection, _
                                                                Optional ByVal sParentLevel As String = "1.") As Boolean
         Dim oProductionOrderMember As Sys.Tools.DynamicObject
-        Dim rsData As Sys.Data.Recordset
-        Dim rsDataSub As Sys.Data.Recordset
+        Dim rsData As Sys.Data.Recordset = Nothing
+        Dim rsDataSub As Sys.Data.Recordset = Nothing
         Dim oField As Sys.Data.Field
         Dim lLevel As Integer
 
@@ -437,6 +441,7 @@ EndOfFunction:
                 ' The recordset is closed before recursing, so each level keeps only its sub-order
                 ' list open.
                 rsData.Close()
+                rsData = Nothing
 
                 ' Heads carry the plain prefix. The main order is "1.", its sub-orders are "1.1.",
                 ' "1.2." and so on, and each is followed directly by its own sub-orders.
@@ -457,10 +462,14 @@ EndOfFunction:
                 End While
 
                 rsDataSub.Close()
+                rsDataSub = Nothing
             End If
 
         Catch ex As Exception
             oClientInfo.LogSysEvent("Error in wfProductionOrders.Functions.bGetPlanProductionOrderHeadMembers ID:" & lProductionOrderID & " - " & ex.Message)
+        Finally
+            If rsData IsNot Nothing Then rsData.Close()
+            If rsDataSub IsNot Nothing Then rsDataSub.Close()
         End Try
 
 
