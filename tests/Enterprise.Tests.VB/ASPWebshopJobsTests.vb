@@ -298,6 +298,19 @@ Public Class ASPWebshopJobsTests
         End Try
     End Sub
 
+    ' Setting a shop online that has no row in tdWebshop yet adds the row under that shop's own ID.
+    <Fact>
+    Public Sub SettingAShopWithoutRowOnlineAddsItsOwnRow()
+        Dim oClientInfo = goSession(sClient)
+        Try
+            Assert.True(ASPWebShopConfig.gbSetShopOnline(New ASPWebShopItem With {.oClientInfo = oClientInfo, .lShopID = 3001402}, True))
+            Assert.Equal(-1, DataMethods.glGetDBValue(oClientInfo, "IsOnline", "tdWebshop", "WebshopID=3001402"))
+        Finally
+            DataMethods2.glDBDelete(oClientInfo, "tdWebshop", "WebshopID=3001402")
+            DataMethods2.glDBExecute(oClientInfo, "UPDATE tdWebshop SET IsOnline=-1 WHERE WebshopID=14")
+        End Try
+    End Sub
+
     ' Where login is expected (property 17 = 2), every shop page but the public ones (AGB) is the
     ' login page until the customer logs in; a wrong password shows its message there.
     <Fact>
