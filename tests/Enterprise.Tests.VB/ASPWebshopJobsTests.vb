@@ -355,6 +355,27 @@ Public Class ASPWebshopJobsTests
         End Try
     End Sub
 
+    ' The card's check number may stay empty only where the shop makes it optional (property 302 = -1);
+    ' elsewhere the payment step asks for it.
+    <Fact>
+    Public Sub CardCheckNumberMayStayEmptyOnlyWhereTheShopMakesItOptional()
+        Dim oClientInfo = goSession(sClient)
+        ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
+        Try
+            msPage("Shop=14&Type=-2&Language=D", "cmdAdd=OK&ProductID1401=1&HIDDEN1401=Webshop+Lampe")
+            msPage("Shop=14&Type=-2&Language=D", "cmdPayment=OK&HIDDENCurrentAction=2&cboAddressTitel=Herr&txtName1=Max+Karte&txtStreet=Hauptstr.+1&txtPostalCode=10115&txtCity=Berlin&cboCountries=DE")
+            Dim sCard = "cmdFinal=OK&HIDDENCurrentAction=7&optPayment=3001401&cboCreditCard3001401=VISA30&txtCardCheckNumber3001401=&txtValidToMonth3001401=12&txtValidToYear3001401=30&txtCardNumber3001401=4111111111111111"
+            Assert.Contains("Es wurde keine Prüfziffer angegeben.", msPage("Shop=14&Type=-2&Language=D", sCard))
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdWebShopProperties (WebShopID, ShopProperty, ShopValue) VALUES (14, 302, '-1')")
+            Dim sFinal = msPage("Shop=14&Type=-2&Language=D", sCard)
+            Assert.DoesNotContain("Es wurde keine Prüfziffer angegeben.", sFinal)
+            Assert.Contains("4111111111111111", sFinal)
+        Finally
+            DataMethods2.glDBDelete(oClientInfo, "tdWebShopProperties", "WebShopID=14 AND ShopProperty=302")
+            ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
+        End Try
+    End Sub
+
     ' The feedback page (type 14) sends the visitor's text (cmdSendFeedback) by mail to the shop's
     ' feedback address (property 347); without one it reports that the message could not go.
     <Fact>
