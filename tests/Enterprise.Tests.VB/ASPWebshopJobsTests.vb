@@ -376,6 +376,24 @@ Public Class ASPWebshopJobsTests
         End Try
     End Sub
 
+    ' Where the cart shows each line's delivery date (property 341), a product added together with
+    ' one that posts its date keeps its own, empty date.
+    <Fact>
+    Public Sub AddedProductsKeepTheirOwnDeliveryDates()
+        Dim oClientInfo = goSession(sClient)
+        ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdWebShopProperties (WebShopID, ShopProperty, ShopValue) VALUES (14, 341, '-1')")
+        Try
+            Dim oStep = Text.RegularExpressions.Regex.Match(msPage("Shop=14&Type=1&Param=WS14&Group=WS14&Language=D"), "name=""HIDDENCurrentAction"" Value=""(-?\d+)""")
+            Dim sCart = msPage("Shop=14&Type=-2&Language=D", "HIDDENCurrentAction=" & oStep.Groups(1).Value & "&cmdAdd=OK&ProductID1401=1&HIDDEN1401=Webshop+Lampe&DeliveryDate1401=24.12.2030&ProductID3001411=1&HIDDEN3001411=Webshop+Schirm")
+            Assert.Contains("name=""DeliveryDate3001411"" Value="""" >", sCart)
+            Assert.DoesNotContain("name=""DeliveryDate1401"" Value="""" >", sCart)
+        Finally
+            DataMethods2.glDBDelete(oClientInfo, "tdWebShopProperties", "WebShopID=14 AND ShopProperty=341")
+            ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
+        End Try
+    End Sub
+
     ' The feedback page (type 14) sends the visitor's text (cmdSendFeedback) by mail to the shop's
     ' feedback address (property 347); without one it reports that the message could not go.
     <Fact>
