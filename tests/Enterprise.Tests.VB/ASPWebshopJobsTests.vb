@@ -394,6 +394,26 @@ Public Class ASPWebshopJobsTests
         End Try
     End Sub
 
+    ' Shipping costs from the shop's tiers (10 from a sum of 0 on) that the shop marks as net (property 67)
+    ' stay 10 in the net cart and add their tax (19 % by the manual position's product 1401): 12.50 + 10 + 4.28.
+    <Fact>
+    Public Sub NetTierShippingCostsGetTheirTax()
+        Dim oClientInfo = goSession(sClient)
+        ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdWebShopProperties (WebShopID, ShopProperty, ShopValue) VALUES (14, 5, '10'), (14, 14, '0'), (14, 67, '-1'), (14, 22037, 'Versandkosten')")
+        GeneralProperties.gbSetGeneralProperty(oClientInfo, "Sales_ManualPosProduct", 1401)
+        Try
+            Dim oStep = Text.RegularExpressions.Regex.Match(msPage("Shop=14&Type=1&Param=WS14&Group=WS14&Language=D"), "name=""HIDDENCurrentAction"" Value=""(-?\d+)""")
+            Dim sCart = msPage("Shop=14&Type=-2&Language=D", "HIDDENCurrentAction=" & oStep.Groups(1).Value & "&cmdAdd=OK&ProductID1401=1&HIDDEN1401=Webshop+Lampe")
+            Assert.Contains("4,28 EUR", sCart)
+            Assert.Contains("26,78 EUR", sCart)
+        Finally
+            DataMethods2.glDBDelete(oClientInfo, "tdWebShopProperties", "WebShopID=14 AND ShopProperty IN (5,14,67,22037)")
+            GeneralProperties.gbClearGeneralProperty(oClientInfo, "Sales_ManualPosProduct")
+            ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
+        End Try
+    End Sub
+
     ' The feedback page (type 14) sends the visitor's text (cmdSendFeedback) by mail to the shop's
     ' feedback address (property 347); without one it reports that the message could not go.
     <Fact>
