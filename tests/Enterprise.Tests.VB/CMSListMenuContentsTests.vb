@@ -51,6 +51,20 @@ Public Class CMSListMenuContentsTests
     End Sub
 
     <Fact>
+    Public Sub ListShowingAllRowsOffersOnePageInItsNavigation()
+        Dim oClientInfo = CMSTests.goCMSInfo().oClientInfo
+        ' ShowRecords 0: site type 30801 shows all its rows on one page.
+        DataMethods2.glDBExecute(oClientInfo, "UPDATE tdCMSLists SET ShowRecords=0 WHERE SiteTypeID=30801")
+        Try
+            Dim asParts = gsPage(30805, 1).Split("|"c)
+            Assert.Matches("<TD>Tasse</TD>.*<TD>Teller</TD>", asParts(0))
+            Assert.Contains("<OPTION  VALUE=""1"" SELECTED >1</OPTION>", asParts(1))
+        Finally
+            DataMethods2.glDBExecute(oClientInfo, "UPDATE tdCMSLists SET ShowRecords=1 WHERE SiteTypeID=30801")
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub MenuShowsTheVisibleSubgroupsAndSitesAndAGroupLinkOpensTheGroupsFirstSite()
         Dim sMenu = gsPage(30802, 30800).Split("|"c)(0)
         Assert.Matches("<TR><TD><A [^>]*SiteID=0&GroupID=30801"" >Tassen</A></TD></TR><TR><TD><A [^>]*GroupID=30802"" >Teller</A></TD></TR>" &
