@@ -65,6 +65,18 @@ Public Class CMSListMenuContentsTests
     End Sub
 
     <Fact>
+    Public Sub MenuPutsADelimiterLayoutWithoutTableRowBetweenItsGroups()
+        Dim oClientInfo = CMSTests.goCMSInfo().oClientInfo
+        DataMethods2.glDBExecute(oClientInfo, "UPDATE tdCMSMenu SET DelimiterLayoutID=30141 WHERE ContentID=30804")
+        Try
+            Dim sMenu = gsPage(30802, 30800).Split("|"c)(0)
+            Assert.Matches(">Tassen</A></TD></TR><P>Versand mit Post</P><TR><TD><A [^>]*GroupID=30802"" >Teller</A></TD></TR><TR><TD>- ", sMenu)
+        Finally
+            DataMethods2.glDBExecute(oClientInfo, "UPDATE tdCMSMenu SET DelimiterLayoutID=0 WHERE ContentID=30804")
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub MenuShowsTheVisibleSubgroupsAndSitesAndAGroupLinkOpensTheGroupsFirstSite()
         Dim sMenu = gsPage(30802, 30800).Split("|"c)(0)
         Assert.Matches("<TR><TD><A [^>]*SiteID=0&GroupID=30801"" >Tassen</A></TD></TR><TR><TD><A [^>]*GroupID=30802"" >Teller</A></TD></TR>" &
