@@ -84,6 +84,17 @@ Public Class CMSContentTypesTests
     End Sub
 
     <Fact>
+    Public Sub TabsWithoutVisibleRegistersSayItInsideTheirOwnTable()
+        Dim oInfo = CMSTests.goCMSInfo()
+        DataMethods2.glDBExecute(oInfo.oClientInfo, "UPDATE tdCMSTabRegisters SET IsHidden=-1 WHERE ContentID=30014")
+        Try
+            Assert.Matches("<TABLE [^>]*><TR><TD><TABLE [^>]*><TR><TD>keine Tabregister</TD></TR></TABLE></TD></TR></TABLE></FORM>$", ASPCMSMain.gsGetPage(oInfo, 30006, 1))
+        Finally
+            DataMethods2.glDBExecute(oInfo.oClientInfo, "UPDATE tdCMSTabRegisters SET IsHidden=0 WHERE ContentID=30014")
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub CatalogMenuLinksEachCatalogWithItsProductCount()
         Dim sHTML = ASPCMSMain.gsGetPage(CMSTests.goCMSInfo(), 30007, 1)
         Assert.Contains("SiteID=30003&GroupID=1&S_7=3000&S_8=""><FONT >Geschirr</A> (2)", sHTML)
