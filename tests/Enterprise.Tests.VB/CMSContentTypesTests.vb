@@ -67,6 +67,18 @@ Public Class CMSContentTypesTests
         Assert.Matches("<td\s*>Neue Tassen</td>.*<td\s*>Ab heute</td>.*href=""http://127.0.0.1/tassen"".*<td\s*>Teller &amp; Co</td>", sHTML)
     End Sub
 
+    ' The feed's description is text: its signs show as written, as the title's do.
+    <Fact>
+    Public Sub NewsFeedShowsTheDescriptionOfAnItemAsText()
+        Dim oInfo = CMSTests.goCMSInfo()
+        Dim sFile = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "cms30feeddesc.xml")
+        System.IO.File.WriteAllText(sFile, "<rss version=""2.0""><channel><title>Shop</title>" &
+            "<item><title>Becher</title><description>Unter 5 EUR: Tassen &amp; Becher</description></item></channel></rss>")
+        DataMethods2.glDBExecutePQ(oInfo.oClientInfo, "UPDATE tdCMSRSSFeeds SET RSSURL=@URL WHERE ContentID=30013", New QueryParams("URL", New Uri(sFile).AbsoluteUri))
+        Dim sHTML = ASPCMSMain.gsGetPage(oInfo, 30005, 1).Replace(vbCr, "").Replace(vbLf, "")
+        Assert.Matches("<td\s*>Unter 5 EUR: Tassen &amp; Becher</td>", sHTML)
+    End Sub
+
     <Fact>
     Public Sub TabsShowTheLayoutOfTheRegisterTheirLinkChose()
         Dim oInfo = CMSTests.goCMSInfo()
