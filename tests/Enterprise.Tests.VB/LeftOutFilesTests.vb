@@ -30,6 +30,19 @@ Public Class LeftOutFilesTests
                         oInfo.oClientInfo.sClientID & "&SiteID=0&GroupID=0"">", sHTML)
     End Sub
 
+    ' Without a configured currency the amounts go in euros, and the form names that currency.
+    <Fact>
+    Public Sub PayPalFormNamesTheCurrencyOfItsAmountsWithoutAConfiguredOne()
+        Dim oInfo = CMSTests.goCMSInfo()
+        ASPCMSFunctions.gbStatusSetValue(oInfo, 32, 6601)
+        DataMethods2.glDBExecute(oInfo.oClientInfo, "UPDATE tdCMSPayPal SET CurrencyCode='' WHERE ContentID=3101")
+        Try
+            Assert.Contains("<input type=""hidden"" name=""currency_code"" value=""EUR"">", goContent(oInfo, 3101).gsGetContent(oInfo, 3101))
+        Finally
+            DataMethods2.glDBExecute(oInfo.oClientInfo, "UPDATE tdCMSPayPal SET CurrencyCode='EUR' WHERE ContentID=3101")
+        End Try
+    End Sub
+
     ' The product comes from the link status the content names. Product 9711 has 3 in stock: below the sufficient 10, from the still-available 1 on.
     <Fact>
     Public Sub ProductAvailabilityShowsTheTextOfTheProductsStockState()
