@@ -33,4 +33,23 @@ Public Class CMSShoppingCartTests
         Assert.Equal(9470, DataMethods.glGetDBValue(oClientInfo, "CustomerID", "tdSalesOrders", "OrderID=" & lOrderID))
         Assert.Equal(3D, DataMethods.gcGetDBValue(oClientInfo, "Quantity", "tdSalesOrderPos", "OrderID=" & lOrderID & " AND ProductID=9471"))
     End Sub
+
+    ' A cart member and a position value holding an ampersand come back after the cart is saved.
+    <Fact>
+    Public Sub CartKeepsValuesWithAnAmpersandThroughSaveAndLoad()
+        Dim oClientInfo = CMSTests.goCMSInfo().oClientInfo
+        ClientValues.gbClearClientValue(oClientInfo, "Portal_ShoppingCart")
+        Try
+            Dim oCart As New dorrador.BusinessTasks.CMS.CMSShoppingCart.ShoppingCart
+            oCart.Members.Prop("Remark") = "Tassen & Becher"
+            oCart.oPosition(oClientInfo, 9471, 0).Members.Prop("Note") = "Rot & Blau"
+            Assert.True(oCart.gbSave(oClientInfo))
+            oCart = New dorrador.BusinessTasks.CMS.CMSShoppingCart.ShoppingCart
+            oCart.gbLoad(oClientInfo)
+            Assert.Equal("Tassen & Becher", oCart.Members.sProp("Remark", ""))
+            Assert.Equal("Rot & Blau", oCart.oPosition(oClientInfo, 9471, 0).Members.sProp("Note", ""))
+        Finally
+            ClientValues.gbClearClientValue(oClientInfo, "Portal_ShoppingCart")
+        End Try
+    End Sub
 End Class
