@@ -121,6 +121,18 @@ Public Class CMSListMenuContentsTests
         End Try
     End Sub
 
+    ' A separator layout without a row around it still indents the subgroups.
+    <Fact>
+    Public Sub GroupMenuTakesASeparatorLayoutWithoutARow()
+        Dim oClientInfo = CMSTests.goCMSInfo().oClientInfo
+        DataMethods2.glDBExecute(oClientInfo, "UPDATE tdCMSGroupMenu SET SeperatorLayoutID=30012 WHERE ContentID=30806")
+        Try
+            Assert.Contains(">Becher</A>", gsPage(30802, 30800, "S30806=30801").Split("|"c)(2))
+        Finally
+            DataMethods2.glDBExecute(oClientInfo, "UPDATE tdCMSGroupMenu SET SeperatorLayoutID=0 WHERE ContentID=30806")
+        End Try
+    End Sub
+
     <Fact>
     Public Sub ExtendedListImagesPageByPageMapLinkAndTheListOfTheGroupsSites()
         Dim asContents = gsPage(30803, 30800).Split("|"c)
