@@ -40,4 +40,35 @@ Public Class CMSTransferTests
         Assert.Equal(CStr(lNewSiteID), DataMethods.gsGetDBValue(oClientInfo, "TransferID", "tdCMSTransferMapping", "TableName='tdCMSSites' AND OrigID='331'"))
         Assert.Equal("332", DataMethods.gsGetDBValue(oClientInfo, "TransferID", "tdCMSTransferMapping", "TableName='tdCMSSiteGroups' AND OrigID='331'"))
     End Sub
+
+    ' A site with a search engine key gets its direct page under its new ID.
+    <Fact>
+    Public Sub ImportedSiteGetsItsDirectPageUnderItsNewID()
+        Dim oClientInfo = goSession("wf00000000-0000-0000-0000-000000000001")
+        oClientInfo.sAppPath = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "CMSTransferTests")
+        oClientInfo.sDocPath = System.IO.Path.Combine(oClientInfo.sAppPath, "Documents")
+        DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdCMSTransferMapping")
+        DataMethods2.glDBExecute(oClientInfo, "UPDATE tdCMSSiteGroups SET SiteGroupDesc='Ziel', SiteGroupTree='1.332.' WHERE SiteGroupID=332")
+        DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdCMSSites WHERE SiteDesc='Exportseite' AND SiteID<>331")
+        DataMethods2.glDBExecute(oClientInfo, "UPDATE tdCMSSites SET SearchEngineKey='exportseite' WHERE SiteID=331")
+        Dim asViewTables = {"tsUserDataViewClauses", "tsUserDataViewReferences", "tsUserDataViewTables", "tsUserDataViews"}
+        For Each sTable In asViewTables
+            DataMethods2.glDBExecute(oClientInfo, "DROP TABLE IF EXISTS tmpKept" & sTable)
+            DataMethods2.glDBExecute(oClientInfo, "CREATE TABLE tmpKept" & sTable & " AS SELECT * FROM " & sTable)
+        Next
+        Try
+            Assert.True(New ExportSiteGroup().bExecute(oClientInfo, 331, "Test331"), oClientInfo.oErrors.sErrText())
+            Assert.True(New ImportSiteGroup().bExecute(oClientInfo, 332, "Test331"), oClientInfo.oErrors.sErrText())
+            Dim lNewSiteID = DataMethods.glGetDBValue(oClientInfo, "SiteID", "tdCMSSites", "SiteDesc='Exportseite' AND SiteID<>331")
+            Assert.NotEqual(0, lNewSiteID)
+            Assert.Equal(lNewSiteID, DataMethods.glGetDBValue(oClientInfo, "SiteID", "tdCMSDirectPage", "PageName='exportseite'"))
+        Finally
+            For Each sTable In asViewTables
+                DataMethods2.glDBExecute(oClientInfo, "INSERT INTO " & sTable & " SELECT * FROM tmpKept" & sTable & " WHERE UserDataViewID NOT IN (SELECT UserDataViewID FROM tsUserDataViews)")
+                DataMethods2.glDBExecute(oClientInfo, "DROP TABLE tmpKept" & sTable)
+            Next
+            DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdCMSDirectPage WHERE PageName='exportseite'")
+            DataMethods2.glDBExecute(oClientInfo, "UPDATE tdCMSSites SET SearchEngineKey=NULL WHERE SiteDesc='Exportseite'")
+        End Try
+    End Sub
 End Class
