@@ -102,4 +102,31 @@ Public Class PPSGraphicsTests
         End Using
         SynchronizationContext.SetSynchronizationContext(oContext)
     End Sub
+
+    <Fact>
+    Public Sub DictionaryReportsAnUnreachableServerThroughItsErrorEvent()
+        ' A port that nothing listens on any more.
+        Dim oTcp As New Sockets.TcpListener(IPAddress.Loopback, 0)
+        oTcp.Start()
+        Dim sRoot As String = "http://127.0.0.1:" & CType(oTcp.LocalEndpoint, IPEndPoint).Port
+        oTcp.Stop()
+        Dim oInfo As New wfInfo With {.sClientID = "wf00000000-0000-0000-0000-000000000001", .sWebPageRoot = sRoot, .sDialogType = "PPSGraphicPPSOrders"}
+        Dim oContext = SynchronizationContext.Current
+        SynchronizationContext.SetSynchronizationContext(New SynchronizationContext())
+        Try
+            Dim sError As String = Nothing
+            Dim oDone As New ManualResetEventSlim()
+            Dim oDict As New Dictionary
+            AddHandler oDict.gEvtDictionaryCompleted, Sub(asTerms) oDone.Set()
+            AddHandler oDict.gEvtDictionaryError, Sub(s)
+                sError = s
+                oDone.Set()
+            End Sub
+            oDict.gTranslate(oInfo, {"Beginn"})
+            Assert.True(oDone.Wait(10000))
+            Assert.NotNull(sError)
+        Finally
+            SynchronizationContext.SetSynchronizationContext(oContext)
+        End Try
+    End Sub
 End Class
