@@ -115,4 +115,19 @@ Public Class ProductionOrdersTests
         Assert.Equal(2.5D, DataMethods.gcGetDBValue(oClientInfo, "CostValue", "tdProductionOrderCosts", sWhere))
     End Sub
 
+    ' A finalized order ends on the finalize date it is given, as its positions and allocations do.
+    <Fact>
+    Public Sub FinalizedOrderEndsOnTheFinalizeDate()
+        Dim oClientInfo = goSession(sClientID)
+        oClientInfo.sAppPath = gsAppPath()
+        Dim lOrderID = Functions.glCreateProductionOrder(oClientInfo, 0, 9381, 2D)
+        Try
+            Dim dtFinalize As New Date(2037, 5, 20, 10, 0, 0)
+            Assert.True(Functions.gbFinalizeProductionOrder(oClientInfo, lOrderID, dtFinalize))
+            Assert.Equal(dtFinalize, DataMethods.gdtGetDBValue(oClientInfo, "EndDate", "tdProductionOrders", "ProductionOrderID=" & lOrderID))
+        Finally
+            Functions.gbDeleteProductionOrder(oClientInfo, lOrderID)
+        End Try
+    End Sub
+
 End Class
