@@ -130,4 +130,29 @@ Public Class ProductionOrdersTests
         End Try
     End Sub
 
+    ' Deleting one of two orders that produced a proposal in the same state leaves the proposal to
+    ' the other order.
+    <Fact>
+    Public Sub DeletedOrderLeavesTheProposalThatAnotherOrderProducedInTheSameState()
+        Dim oClientInfo = goSession(sClientID)
+        oClientInfo.sAppPath = gsAppPath()
+        Dim lOrderID = Functions.glCreateProductionOrder(oClientInfo, 0, 9381, 2D)
+        Dim lOtherID = Functions.glCreateProductionOrder(oClientInfo, 0, 9381, 2D)
+        Try
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdProductionStates (StateID, StateDesc, StateIndex, IsOrderState, Produced) VALUES (938601, 'Produziert', 5, -1, -1)")
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdProductionProposals (ProposalID, ProductID, Quantity) VALUES (938601, 9382, 4)")
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdProductionProposalStates (ProposalID, StateID, Quantity, ReferenceID) VALUES " &
+                "(938601, 938601, 2, " & lOrderID & "), (938601, 938601, 2, " & lOtherID & ")")
+
+            Assert.True(Functions.gbDeleteProductionOrder(oClientInfo, lOrderID))
+            Assert.Equal(1, DataMethods.glGetDBCount(oClientInfo, "tdProductionProposals", "ProposalID=938601"))
+            Assert.Equal(1, DataMethods.glGetDBCount(oClientInfo, "tdProductionProposalStates", "ProposalID=938601"))
+        Finally
+            Functions.gbDeleteProductionOrder(oClientInfo, lOtherID)
+            DataMethods2.glDBDelete(oClientInfo, "tdProductionProposalStates", "ProposalID=938601")
+            DataMethods2.glDBDelete(oClientInfo, "tdProductionProposals", "ProposalID=938601")
+            DataMethods2.glDBDelete(oClientInfo, "tdProductionStates", "StateID=938601")
+        End Try
+    End Sub
+
 End Class
