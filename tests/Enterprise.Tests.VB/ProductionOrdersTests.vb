@@ -155,4 +155,39 @@ Public Class ProductionOrdersTests
         End Try
     End Sub
 
+    ' Without a quantity the positions of the sub-orders take theirs from their states too: of the
+    ' 6 pieces of material of 3 assemblies (2 sub-assemblies of 1 piece each), 4 are confirmed.
+    <Fact>
+    Public Sub PositionsOfSubOrdersWithoutAQuantityTakeTheirStateQuantity()
+        Dim oClientInfo = goSession(sClientID)
+        oClientInfo.sAppPath = gsAppPath()
+        Dim asClean = {"DELETE FROM tdComponentPos WHERE ComponentID IN (938602, 938603)", "DELETE FROM tdComponents WHERE ComponentID IN (938602, 938603)",
+            "DELETE FROM tdProducts WHERE ProductID IN (938602, 938603)"}
+        For Each sSql In asClean.Concat({
+            "INSERT INTO tdProducts (ProductID, ProductNumber, BaseUnit) VALUES (938602, 'P-938602', 'Stk'), (938603, 'P-938603', 'Stk')",
+            "INSERT INTO tdComponents (ComponentID, DescriptionText, ProductID, ComponentUnit, BaseUnit) VALUES (938602, 'Baugruppe 86', 938602, 'Stk', 'Stk'), (938603, 'Unterbaugruppe 86', 938603, 'Stk', 'Stk')",
+            "INSERT INTO tdComponentPos (ComponentPosID, ComponentID, ComponentPosTypeID, ReferenceKeyID, PosIndex, Quantity, ComponentPosUnit, BaseUnit, ReferenceIsFixed) VALUES " &
+                "(938602, 938602, 1, 938603, 1, 2, 'Stk', 'Stk', -1), (938603, 938603, 2, 9382, 1, 1, 'Stk', 'Stk', 0)"})
+            DataMethods2.glDBExecute(oClientInfo, sSql)
+        Next
+        Dim lOrderID = Functions.glCreateProductionOrder(oClientInfo, 0, 938602, 3D)
+        Try
+            Dim lSubID = DataMethods.glGetDBValue(oClientInfo, "ProductionOrderID", "tdProductionOrders", "MainProductionOrderID=" & lOrderID)
+            Dim lPosID = DataMethods.glGetDBValue(oClientInfo, "ProductionOrderPosID", "tdProductionOrderPositions", "ProductionOrderID=" & lSubID)
+            Dim lStartID = DataMethods.glGetDBValue(oClientInfo, "ProductionOrderPositionStateID", "tdProductionOrderPositionStates", "ProductionOrderPosID=" & lPosID)
+            Assert.True(Functions.glSetProductionOrderPosState(oClientInfo, lSubID, lPosID, 9385, 4D, 0D, lStartID) > 0, oClientInfo.oErrors.sErrText())
+
+            Dim rs = Functions.grsProductionOrderPositions(oClientInfo, lOrderID, dorrador.BusinessTasks.Manufacturing.Components.PublicEnums.wfEnumComponentPosTypes.wfComponentPosMaterial, True)
+            rs.MoveFirst()
+            Assert.False(rs.EOF)
+            Assert.Equal(lPosID, rs.Fields("ProductionOrderPosID").lValue)
+            Assert.Equal(4D, rs.Fields("CalcQuantity").cValue)
+        Finally
+            Functions.gbDeleteProductionOrder(oClientInfo, lOrderID, True, "")
+            For Each sSql In asClean
+                DataMethods2.glDBExecute(oClientInfo, sSql)
+            Next
+        End Try
+    End Sub
+
 End Class
