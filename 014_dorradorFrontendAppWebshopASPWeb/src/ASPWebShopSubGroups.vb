@@ -189,7 +189,7 @@ Public Class ASPWebShopSubGroups
         Dim sSQL As String
 
         col = New Collection
-        sSQL = "SELECT * from tdWebshopContent where WebshopID=1 and Type=" & ASPWebShopEnum.wfEnumShopPages.wfShopDetailsSubEntry
+        sSQL = "SELECT * from tdWebshopContent where WebshopID=" & oItem.lShopID & " and Type=" & ASPWebShopEnum.wfEnumShopPages.wfShopDetailsSubEntry
         rs = DataMethods.grsGetDBRecordsetDirect(oItem.oClientInfo, sSQL)
         Do While Not rs.EOF
 
