@@ -41,6 +41,7 @@ Public Class SysToolsTests
     <InlineData("a+b", "+")>
     <InlineData("a|b", "|")>
     <InlineData("a(b", "(")>
+    <InlineData("a[b", "[")>
     Public Sub SplitTakesRegexCharactersLiterally(sValue As String, sDelimiter As String)
         Assert.Equal({"a", "b"}, StringFunctions.Split(sValue, sDelimiter))
     End Sub
