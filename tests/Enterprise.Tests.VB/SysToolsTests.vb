@@ -182,6 +182,13 @@ Public Class SysToolsTests
         Assert.Equal({1, 2, 3}, alValues)
     End Sub
 
+    <Fact>
+    Public Sub IntegerArrayKeepsNegativeNumbers()
+        Dim alValues() As Integer = {3, -1, 2}
+        BasicFunctions.gbOrderIntegerArray(alValues)
+        Assert.Equal({-1, 2, 3}, alValues)
+    End Sub
+
     ' --- DynamicObject ---
 
     <Fact>
