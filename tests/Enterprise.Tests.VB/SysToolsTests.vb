@@ -223,6 +223,14 @@ Public Class SysToolsTests
         Assert.Throws(Of Exception)(Function() o.vntProp("missing"))
     End Sub
 
+    <Fact>
+    Public Sub DynamicObjectTimePropReadsTimesAndEmptyElements()
+        Dim o As New DynamicObject()
+        Assert.True(o.gbNew("<r><From>09:15</From><To></To></r>"))
+        Assert.Equal(New TimeSpan(9, 15, 0), o.dtTimeProp("From").TimeOfDay)
+        Assert.Equal(Date.MinValue, o.dtTimeProp("To"))
+    End Sub
+
     ' --- RegistryFunctions (Mono's registry store) ---
 
     <Fact>
