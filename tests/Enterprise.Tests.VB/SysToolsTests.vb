@@ -308,6 +308,24 @@ Public Class SysToolsTests
     End Sub
 
     <Fact>
+    Public Sub WebRequestPostsFormDataAsUtf8()
+        Dim sUrl As String = "http://127.0.0.1:" & mlFreePort() & "/"
+        Using oListener As New HttpListener()
+            oListener.Prefixes.Add(sUrl)
+            oListener.Start()
+            Dim sBody As String = ""
+            Dim oServer = Task.Run(Sub()
+                                       Dim oCtx = oListener.GetContext()
+                                       sBody = New IO.StreamReader(oCtx.Request.InputStream, Text.Encoding.UTF8).ReadToEnd()
+                                       oCtx.Response.Close()
+                                   End Sub)
+            BasicFunctions.gsWebRequest(sUrl, 5000, "a=1&b=x")
+            Assert.True(oServer.Wait(5000))
+            Assert.Equal("a=1&b=x", sBody)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub WebRequestTimesOutWhenNoAnswerComes()
         Dim sUrl As String = "http://127.0.0.1:" & mlFreePort() & "/"
         Using oListener As New HttpListener()
