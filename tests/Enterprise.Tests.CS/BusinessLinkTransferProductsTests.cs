@@ -52,6 +52,8 @@ public class BusinessLinkTransferProductsTests : IClassFixture<AspSystemTests.We
         Assert.Equal(100m, DataMethods.gcGetDBValue(oClientInfo, "UnitConversion", "tdProductUnits", "ProductID=" + lProductID + " AND Unit='Karton'"));
         Assert.Equal("Screw 31", DataMethods.gsGetDBValue(oClientInfo, "Name1", "tdProductDesc", "ProductID=" + lProductID + " AND Language='EN'"));
         Assert.Equal(2, DataMethods.glGetDBValue(oClientInfo, "COUNT(*)", "tdProductSupplierPrices", "SupplierID=3100001 AND ProductID=" + lProductID));
+        // Only tiers from quantity 1 up: the supplier link takes the lowest tier's price.
+        Assert.Equal(12m, DataMethods.gcGetDBValue(oClientInfo, "Price", "tdProductSuppliers", "SupplierID=3100001 AND ProductID=" + lProductID));
 
         // Again, with a changed name there: the same product is updated, its prices replaced.
         DataMethods2.glDBExecute(oClientInfo, "UPDATE tdProducts SET Name1='Schraube 31 verzinkt' WHERE ProductID=3100101");
