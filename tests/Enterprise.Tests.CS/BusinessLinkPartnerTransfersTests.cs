@@ -213,4 +213,21 @@ public class BusinessLinkPartnerTransfersTests : IClassFixture<AspSystemTests.We
         Assert.Equal("XY002", DataMethods.gsGetDBValue(oClientInfo, "UserInitials", "tdHostingUsers", "UserName='u4391x2'"));
         Assert.StartsWith("Fehler beim Weiterleiten der Benutzerdaten.Error - Fehler bei der Parameterübergabe", msCall("TransferUserData", "<DlgParams>"));
     }
+
+    // A taken user name that does not end in a digit gets "1" appended, so the same user again is a second user.
+    [Fact]
+    public void TransferUserDataNumbersATakenNameWithoutDigit()
+    {
+        var oClientInfo = goPartner();
+        string sUser = "<DlgParams><tsUsers><RECORD><UserName>u4391y</UserName><UserName1>Xaver</UserName1><UserName2>Yilmaz</UserName2><UserInitials/>" +
+            "<UserEMail>y@4391.example</UserEMail></RECORD></tsUsers><tsUserEditions><RECORD><UserInitials/><UserType>1</UserType><Edition>P</Edition></RECORD></tsUserEditions>" +
+            "<tdHosting><RECORD><Name1>Hosting 4391</Name1><UserName>u4391y</UserName><PackageID>2</PackageID></RECORD></tdHosting></DlgParams>";
+        DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdHostingUserEditions WHERE UserInitials LIKE 'XY%'");
+        DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdHostingUsers WHERE UserInitials LIKE 'XY%'");
+
+        Assert.Equal("OK", msCall("TransferUserData", sUser));
+        Assert.Equal("OK", msCall("TransferUserData", sUser));
+        Assert.Equal(1, mlCount(oClientInfo, "tdHostingUsers", "UserName='u4391y'"));
+        Assert.Equal(1, mlCount(oClientInfo, "tdHostingUsers", "UserName='u4391y1'"));
+    }
 }
