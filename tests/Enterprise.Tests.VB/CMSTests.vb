@@ -82,6 +82,24 @@ Public Class CMSTests
         Assert.True(rs.EOF)
     End Sub
 
+    ' A page item may leave out its SearchClause: the sites are searched as with an empty one.
+    <Fact>
+    Public Sub BusinessSearchTakesAPageItemWithoutSearchClause()
+        Dim oInfo = goCMSInfo()
+        oInfo.colFormParameter.Add(New ASPCMSParameter("FormSiteTypeClass29", {"3"}), "FormSiteTypeClass29")
+        oInfo.colFormParameter.Add(New ASPCMSParameter("DataView_AllFields", {"heit"}), "DataView_AllFields")
+        DataMethods2.glDBExecutePQ(oInfo.oClientInfo, "DELETE FROM tdCMSBusinessSearchResults WHERE ClientID=@ID AND SiteTypeID=4", New QueryParams("ID", oInfo.oClientInfo.sClientID))
+        DataMethods2.glDBExecute(oInfo.oClientInfo, "UPDATE tdCMSSiteTypeBusinessSearch SET Pages='<Pages><Item><Search>-1</Search><RecordType>Sites</RecordType><OrderIndex>1</OrderIndex></Item></Pages>' WHERE SiteTypeID=4")
+        Try
+            ASPCMSMain.gsGetPage(oInfo, 5, 1)
+        Finally
+            DataMethods2.glDBExecute(oInfo.oClientInfo, "UPDATE tdCMSSiteTypeBusinessSearch SET Pages='<Pages><Item><Search>-1</Search><RecordType>Sites</RecordType><OrderIndex>1</OrderIndex><SearchClause></SearchClause></Item></Pages>' WHERE SiteTypeID=4")
+        End Try
+        Dim rs = DataMethods.grsGetDBRecordsetPQ(oInfo.oClientInfo, "Description1", "tdCMSBusinessSearchResults", "ClientID=@ID AND SiteTypeID=4", New QueryParams("ID", oInfo.oClientInfo.sClientID))
+        Assert.False(rs.EOF)
+        Assert.Equal("Neu<b>heit</b>en", rs("Description1").sValue)
+    End Sub
+
     Private Shared Function goPostDynamicForm(ByVal sName As String) As ASPCMSInfo
         Dim oInfo = goCMSInfo()
         For Each asField In {({"FormSiteTypeClass19", "4"}), ({"cmdSaveRecord", "OK"}), ({"DynForm_Name", sName}), ({"DynForm_EMail", "anna@example.org"}), ({"DynForm_Message", "Bitte anrufen"})}
