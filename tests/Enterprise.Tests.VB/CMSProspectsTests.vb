@@ -33,4 +33,26 @@ Public Class CMSProspectsTests
         goRegister("Ohne Mail GmbH", "")
         Assert.Equal(lBefore, DataMethods.glGetDBCount(oClientInfo, "tdAddresses"))
     End Sub
+
+    ' A configured second street line (txtStreet2) leaves the street itself among the form's fields: it is stored.
+    <Fact>
+    Public Sub RegistrationWithASecondStreetFieldKeepsTheStreet()
+        Dim oClientInfo = goSession("wf00000000-0000-0000-0000-000000000001")
+        Dim sProspects = "DELETE FROM tdProspects WHERE AddressID IN (SELECT AddressID FROM tdAddresses WHERE Name1='Zwei Zeilen AG')"
+        DataMethods2.glDBExecute(oClientInfo, sProspects)
+        DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdAddresses WHERE Name1='Zwei Zeilen AG'")
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdCMSSiteTypeCreateProspectFields (SiteTypeID, FieldName) VALUES (28, 'txtStreet2')")
+        Try
+            Dim oInfo = CMSTests.goCMSInfo()
+            For Each asField In {({"FormSiteTypeClass4", "28"}), ({"cmdSaveProspect", "OK"}), ({"txtProspectName1", "Zwei Zeilen AG"}), ({"txtProspectEMail", "info@zweizeilen.example"}), ({"txtStreet", "Hauptstr. 1"})}
+                oInfo.colFormParameter.Add(New ASPCMSParameter(asField(0), {asField(1)}), asField(0))
+            Next
+            ASPCMSMain.gsGetPage(oInfo, 28, 1)
+            Assert.Equal("Hauptstr. 1", DataMethods.gsGetDBValue(oClientInfo, "Street", "tdAddresses", "Name1='Zwei Zeilen AG'"))
+        Finally
+            DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdCMSSiteTypeCreateProspectFields WHERE SiteTypeID=28 AND FieldName='txtStreet2'")
+            DataMethods2.glDBExecute(oClientInfo, sProspects)
+            DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdAddresses WHERE Name1='Zwei Zeilen AG'")
+        End Try
+    End Sub
 End Class
