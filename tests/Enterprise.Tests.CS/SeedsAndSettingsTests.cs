@@ -239,6 +239,49 @@ public class SeedsAndSettingsTests : IClassFixture<AspSystemTests.WebApp>
         }
     }
 
+    // A second change of a package of UserCount5 users only: the contract ended before does not keep
+    // the active one from ending, and the new contract is invoiced monthly.
+    [Fact]
+    public void SecondRaiseUserCountEndsTheActiveContractAndInvoicesTheNewOne()
+    {
+        var oClientInfo = goSession();
+        const string Customer = "CustomerID=50221";
+        void mClean() => Exec(oClientInfo, "DELETE FROM tdSalesOrderContractOrders WHERE ContractID IN (SELECT ContractID FROM tdSalesOrderContracts WHERE " + Customer + ")",
+            "DELETE FROM tdSalesOrderContracts WHERE " + Customer, "DELETE FROM tdSalesOrderPayments WHERE OrderID IN (SELECT OrderID FROM tdSalesOrders WHERE " + Customer + ")",
+            "DELETE FROM tdSalesOrderPos WHERE OrderID IN (SELECT OrderID FROM tdSalesOrders WHERE " + Customer + ")", "DELETE FROM tdSalesOrders WHERE " + Customer,
+            "DELETE FROM tdSalesContacts WHERE AddressID=50221", "DELETE FROM tdCustomers WHERE " + Customer, "DELETE FROM tdLeadBusinessLinks WHERE InternalPartnerID=50221",
+            "DELETE FROM tdBusinessLinkPasswords WHERE RecordID=50221", "DELETE FROM tdBusinessLinkAccess WHERE RecordID=50221", "DELETE FROM tdPartners WHERE PartnerID=50221", "DELETE FROM tdAddresses WHERE AddressID IN (50221, 50222)",
+            "DELETE FROM tdHostingProducts WHERE PackageID=50221");
+        mClean();
+        Exec(oClientInfo, "INSERT INTO tdAddresses (AddressID, AddressNumber, Name1) VALUES (50221, 'A50221', 'Hosting 52'), (50222, 'A50222', 'Partner 52')",
+            "INSERT INTO tdPartners (PartnerID, AddressID, PartnerNumber) VALUES (50221, 50222, 'P-50221')",
+            "INSERT INTO tdBusinessLinkPasswords (RecordID, EntityID, InPassword, Accept, OwnPermissions) VALUES (50221, 140, 'geheim31', -1, -1)",
+            "INSERT INTO tdBusinessLinkAccess (RecordID, EntityID, MethodName, PermissionName, Accept, Process) VALUES (50221, 140, 'UpdateHosting', '*', -1, -1)",
+            "INSERT INTO tdLeadBusinessLinks (InternalAddressID, ExternalAddressID, InternalLeadID, ExternalLeadID, InternalPartnerID, ExternalPartnerID) VALUES (50221, 50231, 0, 50232, 50221, 50221)",
+            "INSERT INTO tdCustomers (CustomerID, AddressID, CustomerNumber, CustomerERPID, PaymentConditions, CurrencyUnit, Taxation) VALUES (50221, 50221, 'K-50221', 50233, 9470, 'EUR', 1)",
+            "INSERT INTO tdSalesOrderContracts (ContractID, ContractNumber, ContractDesc, ContractTypeName, CustomerID, Active, StartDate) VALUES " +
+                "(50221, '50221', 'SaaS Global.ON! - Hosting 52', 'SaaS', 50221, 0, '2025-01-01'), (50222, '50222', 'SaaS Global.ON! - Hosting 52', 'SaaS', 50221, -1, '2026-01-01')",
+            "INSERT INTO tdHostingProducts (PackageID, UserCount, ProductID) VALUES (50221, 5, 9471)");
+        string sParams = "<DlgParams><Method><MethodName>RaiseUserCount</MethodName></Method><tdAddresses><RECORD><AddressID>50231</AddressID></RECORD></tdAddresses>" +
+            "<tdContacts><RECORD><ContactID>0</ContactID></RECORD></tdContacts><tdLeads><RECORD><LeadID>50232</LeadID></RECORD></tdLeads><tdLeadBusinessLinks><RECORD>" +
+            "<InternalAddressID>50231</InternalAddressID><InternalLeadID>50232</InternalLeadID><InternalPartnerID>50221</InternalPartnerID></RECORD></tdLeadBusinessLinks>" +
+            "<tdCustomers><RECORD><CustomerID>50233</CustomerID></RECORD></tdCustomers><tdHosting><RECORD><Name1>Hosting 52</Name1></RECORD></tdHosting><PackageData>" +
+            "<PackageID>50221</PackageID><PackageName>Global.ON!</PackageName><UserCount1>0</UserCount1><UserCount3>0</UserCount3><UserCount5>2</UserCount5>" +
+            "<UserCount10>0</UserCount10></PackageData><tdGeneralProperties><RECORDSET></RECORDSET></tdGeneralProperties></DlgParams>";
+        try
+        {
+            Assert.Equal("OK", BusinessLinkEntryTests.gsCall(moApp, "UpdateHosting", "P-50221", 140, sParams));
+            Assert.Equal(0, DataMethods.glGetDBValue(oClientInfo, "Active", "tdSalesOrderContracts", "ContractID=50222"));
+            int lNewContractID = DataMethods.glGetDBValue(oClientInfo, "ContractID", "tdSalesOrderContracts", Customer + " AND ContractID NOT IN (50221, 50222)");
+            Assert.NotEqual(0, lNewContractID);
+            Assert.Equal(1, mlCount(oClientInfo, "tdSalesOrderContractOrders", "ContractID=" + lNewContractID));
+        }
+        finally
+        {
+            mClean();
+        }
+    }
+
     // An order of the portal's order type 2 without a form of its own is archived with the form of
     // its type's print variant.
     [Fact]
