@@ -126,6 +126,22 @@ public class BusinessLinkPartnerTransfersTests : IClassFixture<AspSystemTests.We
         Assert.StartsWith("Error - Fehler beim Import von Interessent", msCall("TransferProspects", "<DlgParams>"));
     }
 
+    // A new contact at an address with several leads: each lead keeps its own transfer protocol.
+    [Fact]
+    public void TransferProspectsKeepsEachLeadsOwnProtocol()
+    {
+        var oClientInfo = goPartner();
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdAddresses (AddressID, AddressNumber, Name1, PostalCode) VALUES (4391005, 'A43915', 'Zeta 4391 AG', '43951')");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdLeads (LeadID, LeadNumber, AddressID, LeadTransferProtocoll) VALUES (4391901, 'L43911', 4391005, 'erster'), (4391902, 'L43912', 4391005, 'zweiter')");
+        string sProspect = "<DlgParams><RecordAddress><RECORD><AddressID>439551</AddressID><Name1>Zeta 4391 AG</Name1><PostalCode>43951</PostalCode></RECORD></RecordAddress>" +
+            "<RecordProspect><RECORD><ProspectID>439951</ProspectID><AddressID>439551</AddressID><ProspectGroup>Software</ProspectGroup><ProspectSource>Internet</ProspectSource></RECORD></RecordProspect>" +
+            "<RecordLead><RECORD><LeadID>439651</LeadID><LeadDesc>Zeta 4391</LeadDesc></RECORD></RecordLead>" + msLink(439551, 439651) + msContacts(439851, "Zora", "Zeh") + "</DlgParams>";
+
+        Assert.Equal("OK", msCall("TransferProspects", sProspect));
+        foreach (string s in new[] { "erster", "zweiter" })
+            Assert.Equal(1, mlCount(oClientInfo, "tdLeads", "AddressID=4391005 AND LeadTransferProtocoll LIKE '" + s + "%Zeh ->'"));
+    }
+
     // A contract for an address we have: customer, contract with the partner's IDs, its cancel rule
     // (under the column 142's cancel dates read), a sales order of the package's hosting products,
     // one lead (the second call finds it).
