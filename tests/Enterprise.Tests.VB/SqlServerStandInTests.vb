@@ -60,6 +60,15 @@ Public Class SqlServerStandInTests
     End Sub
 
     <Fact>
+    Public Sub DisposedConnectionEndsItsOpenTransaction()
+        Dim oClientInfo = goSession(sClientID)
+        oClientInfo.oDataConn.gbBeginTrans(oClientInfo, wfEnumDataSources.wfDataSourceGlobal)
+        oClientInfo.oDataConn.DisposeConnection(wfEnumDataSources.wfDataSourceGlobal)
+        Assert.False(oClientInfo.oDataConn.gbInTrans(oClientInfo, wfEnumDataSources.wfDataSourceGlobal))
+        Assert.False(oClientInfo.oDataConn.gbCommitTrans(oClientInfo, wfEnumDataSources.wfDataSourceGlobal))
+    End Sub
+
+    <Fact>
     Public Sub RecordIDsComeFromTheStoredProcedureInTurn()
         Dim oClientInfo = goSession(sClientID)
         Dim lFirst = RecordID.glGetNextRecordID(oClientInfo, "tsStandInTest", wfEnumDataSources.wfDataSourceGlobal)
