@@ -1,6 +1,7 @@
 Imports System.Data
 Imports Xunit
 Imports dorrador.Sys.Data
+Imports dorrador.Sys.Tools
 
 ' 004 dorrador.Sys.Data: the jobs that need no database.
 Public Class SysDataTests
@@ -30,6 +31,25 @@ Public Class SysDataTests
         Dim oID As QueryParam = oParams.oParams()(1)
         Assert.Equal("ID", oID.sName)
         Assert.Equal(7, oID.oValue)
+    End Sub
+
+    <Fact>
+    Public Sub ReOrderRsPutsNegativeNumbersBeforePositive()
+        For Each bByName As Boolean In {False, True}
+            Dim rs As New Recordset
+            rs.Fields.Add(New Field(rs, -1, "Nr", 4, DataTypeFunctions.wfEnumDataTypes.wfDataTypeInt), "Nr", -1, -1)
+            For Each lNr As Integer In {3, -1, -20, 0}
+                rs.AddNew()
+                rs(0).Value = lNr
+            Next
+            If bByName Then DataTools.gbReOrderRs(rs, "Nr", False) Else DataTools.gbReOrderRs(rs, 0)
+            Dim sOrder As String = ""
+            Do While Not rs.EOF
+                sOrder &= rs(0).sValue & ";"
+                rs.MoveNext()
+            Loop
+            Assert.Equal("-20;-1;0;3;", sOrder)
+        Next
     End Sub
 
 End Class
