@@ -52,4 +52,19 @@ Public Class SysDataTests
         Next
     End Sub
 
+    <Fact>
+    Public Sub ReGroupRsKeepsZeroAsMinimum()
+        Dim rs As New Recordset
+        rs.Fields.Add(New Field(rs, -1, "Grp", 10, DataTypeFunctions.wfEnumDataTypes.wfDataTypeString), "Grp", -1, -1)
+        rs.Fields.Add(New Field(rs, -1, "Qty", 4, DataTypeFunctions.wfEnumDataTypes.wfDataTypeInt), "Qty", -1, -1)
+        For Each lQty As Integer In {0, 5, 7}
+            rs.AddNew()
+            rs(0).Value = "A"
+            rs(1).Value = lQty
+        Next
+        DataTools.gbReGroupRs(rs, 0, "MIN(1)")
+        rs.MoveLast()
+        Assert.Equal(0.0, rs("MIN_Qty").dValue)
+    End Sub
+
 End Class
