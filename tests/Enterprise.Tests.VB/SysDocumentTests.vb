@@ -115,6 +115,23 @@ Public Class SysDocumentTests
         Assert.Equal("", DataMethods.gsGetDBValue(oClientInfo, "DocumentSizeKB", "tdDocuments", "DocumentID=" & lSecond))
     End Sub
 
+    <Fact>
+    Public Sub FileDocumentSizeRoundsUpToWholeKilobytes()
+        Dim oClientInfo = goSession(sAdmin)
+        oClientInfo.sDocPath = IO.Path.Combine(IO.Path.GetTempPath(), "doc" & Guid.NewGuid().ToString("N"))
+        Dim sFolder = IO.Path.Combine(oClientInfo.sDocPath, oClientInfo.oClientProperties.sCurrentDatabase(True))
+        IO.Directory.CreateDirectory(sFolder)
+        IO.File.WriteAllBytes(IO.Path.Combine(sFolder, "size.bin"), New Byte(1535) {})
+        Dim lDocID = DocDocumentsT.glAddDocument(oClientInfo, "size.bin", "Size", "application/octet-stream", 0, 0, 0)
+        Try
+            ' 1536 bytes are 1.5 KB, counted as 2.
+            Assert.Equal(2, DocDocumentsT.glGetDocumentSize(oClientInfo, lDocID))
+        Finally
+            DocDocumentsT.gbDeleteDocument(oClientInfo, lDocID)
+            IO.Directory.Delete(oClientInfo.sDocPath, True)
+        End Try
+    End Sub
+
     ' Runs the process named in tsServerProcesses from start to close, batch by batch.
     Private Shared Sub mRunUsageTypeProcess(oClientInfo As ClientInfo, sParams As String)
         Dim lCount As Integer, bEnd As Boolean, lItem As Integer
