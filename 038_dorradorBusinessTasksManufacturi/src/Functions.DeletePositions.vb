@@ -18,9 +18,9 @@ Partial Public Class Functions
             Select Case lDeleteTypeID
                 Case wfEnumComponentDeleteTypes.wfWithStructure
                     ' Three arguments resolve to the recursive overload with lParentID 0. That
-                    ' overload catches and logs its own errors, and its result is not used
-                    ' here.
-                    gbDeleteProductionOrderPos(oClientInfo, lProductionOrderID, lProductionOrderPosID)
+                    ' overload catches and logs its own errors, and a False result is passed
+                    ' on here.
+                    If Not gbDeleteProductionOrderPos(oClientInfo, lProductionOrderID, lProductionOrderPosID) Then Return False
                 Case wfEnumComponentDeleteTypes.wfOnlyPosition
                     Dim lindex As Integer
                     Dim lParentID As Integer
@@ -42,6 +42,7 @@ Partial Public Class Functions
                                                         , "ProductionOrderPosID=" & orsChildPos.Fields("ProductionOrderPosID").lValue)
                         orsChildPos.MoveNext()
                     Loop
+                    orsChildPos.Close()
                     'Daten der zu löschenden Position ermitteln
                     orsProductionOrderPos = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProductionOrderPositions", "ProductionOrderID=" & lProductionOrderID & " AND ProductionOrderPosID=" & lProductionOrderPosID, "", "", wfEnumDataSources.wfDataSourceData)
                     'Eigene Folgeauftragspositionen ebenfalls löschen
@@ -84,6 +85,7 @@ Partial Public Class Functions
                         Sys.Data.DataMethods2.glDBDelete(oClientInfo, "tdWorkPlanPositionTimes", "WorkPlanPosID=" & orsWorkPlanPositions.Fields("WorkPlanPosID").lValue)
                         orsWorkPlanPositions.MoveNext()
                     Loop
+                    orsWorkPlanPositions.Close()
                     'HistoryTables säubern
                     orsHistoryPositions = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "HistoryID", "tdProductionOrderHistoryPositions", "ProductionOrderPosID=" & lProductionOrderPosID, "HistoryID", "", wfEnumDataSources.wfDataSourceData)
                     Do While Not orsHistoryPositions.EOF
@@ -104,6 +106,7 @@ Partial Public Class Functions
                         Sys.Data.DataMethods2.glDBDelete(oClientInfo, "tdProductionOrderPositionStateTimes", "ProductionOrderPosStateID=" & orsResourcePlanning.Fields("ProductionOrderPositionStateID").lValue)
                         orsResourcePlanning.MoveNext()
                     Loop
+                    orsResourcePlanning.Close()
 
                     Sys.Data.DataMethods2.glDBDelete(oClientInfo, "tdProductionOrderPositionStates", "ProductionOrderPosID=" & lProductionOrderPosID)
                     Sys.Data.DataMethods2.glDBDelete(oClientInfo, "tdProductionOrderPositionCosts", "ProductionOrderPosID=" & lProductionOrderPosID)
@@ -147,8 +150,8 @@ Partial Public Class Functions
                 sSql = "SELECT * FROM tdProductionOrderPositions WHERE ProductionOrderID =" & lProductionOrderID & " AND ParentID=" & lParentID & " ORDER BY PosIndex"
             End If
             ' Each row first recurses with its own ID as parent, so descendants are removed
-            ' depth-first before the row itself. lProductionOrderPosID is passed down
-            ' unchanged, so the cleanups below target that same position at every level.
+            ' depth-first before the row itself. The row's own ID is also passed down as
+            ' position, so the cleanups below target that row at each level.
             orsProductionOrderPos = Sys.Data.DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSql)
             'Parent der zu löschenden Position ermitteln und speichern
             If Not orsProductionOrderPos.EOF Then lParentCurID = orsProductionOrderPos.Fields("ParentID").lValue
@@ -157,7 +160,7 @@ Partial Public Class Functions
                 'Eigene Folgeauftragspositionen ebenfalls löschen
                 If orsProductionOrderPos.Fields("ReferenceProductionOrderID").lValue <> 0 Then gbDeleteProductionOrder(oClientInfo, orsProductionOrderPos.Fields("ReferenceProductionOrderID").lValue)
                 'Evtl. untergeordnete Positionen löschen
-                gbDeleteProductionOrderPos(oClientInfo, lProductionOrderID, lProductionOrderPosID, orsProductionOrderPos.Fields("ProductionOrderPosID").lValue)
+                If Not gbDeleteProductionOrderPos(oClientInfo, lProductionOrderID, orsProductionOrderPos.Fields("ProductionOrderPosID").lValue, orsProductionOrderPos.Fields("ProductionOrderPosID").lValue) Then orsProductionOrderPos.Close() : Return False
                 'AtDOPS-Tabelle säubern
                 Call bDeleteProductionOrderPosStates(oClientInfo, orsProductionOrderPos.Fields("ProductionOrderPosID").lValue, 0)
                 'PrintStates-Tabelle säubern
@@ -165,11 +168,12 @@ Partial Public Class Functions
                 'DOP löschen
                 Sys.Data.DataMethods2.glDBDelete(oClientInfo, "tdProductionOrderPositions", "ProductionOrderPosID=" & orsProductionOrderPos.Fields("ProductionOrderPosID").lValue)
                 'Ressourcenplanungen löschen
-                Sys.Data.DataMethods2.glDBDelete(oClientInfo, "tdProductPlanning", "OrderPosID=" & lProductionOrderPosID & " AND PlanningType=2 AND MainPosID=" & lProductionOrderID)
+                Sys.Data.DataMethods2.glDBDelete(oClientInfo, "tdProductPlanning", "OrderPosID=" & orsProductionOrderPos.Fields("ProductionOrderPosID").lValue & " AND PlanningType=2 AND MainPosID=" & lProductionOrderID)
 
                 '### Ende der Abarbeitung einer Auftragsposition ###
                 orsProductionOrderPos.MoveNext()
             Loop
+            orsProductionOrderPos.Close()
             ' wenn die Hauptposition gelöscht wurde, dann die Positionsnummer neu
             ' setzen, sonst nicht.
             If lParentID = Nothing Then
@@ -187,6 +191,7 @@ Partial Public Class Functions
                     lindex = lindex + 1
                     orsChildPos.MoveNext()
                 Loop
+                orsChildPos.Close()
             End If
 
             'Arbeitspläne löschen
@@ -205,6 +210,7 @@ Partial Public Class Functions
                 Sys.Data.DataMethods2.glDBDelete(oClientInfo, "tdWorkPlanPositionTimes", "WorkPlanPosID=" & orsWorkPlanPositions.Fields("WorkPlanPosID").lValue)
                 orsWorkPlanPositions.MoveNext()
             Loop
+            orsWorkPlanPositions.Close()
             'HistoryTables säubern
             orsHistoryPositions = Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "HistoryID", "tdProductionOrderHistoryPositions", "ProductionOrderPosID=" & lProductionOrderPosID, "HistoryID", "", wfEnumDataSources.wfDataSourceData)
             ' A history entry is dropped only when no other position still links to it. The
@@ -216,6 +222,7 @@ Partial Public Class Functions
                 End If
                 orsHistoryPositions.MoveNext()
             Loop
+            orsHistoryPositions.Close()
             ' The link rows go last because the HistoryIDs checked above are selected from
             ' them.
             Sys.Data.DataMethods2.glDBDelete(oClientInfo, "tdProductionOrderHistoryPositions", "ProductionOrderPosID=" & lProductionOrderPosID)
