@@ -84,6 +84,7 @@ Partial Public Class Functions
       If Not oProductionOrderPositionTime.gbSave(oClientInfo, lProductionOrderPosID) Then
         gbCreateProductionOrderPositionTimes = False
         oClientInfo.LogSysEvent("Error wfProductionOrders.Functions.gbCreateProductionOrderPositionTimes:PosID=" & CStr(lProductionOrderPosID))
+        oRs.Close()
         Exit Function
       End If
       oRs.MoveNext()
@@ -145,17 +146,19 @@ Partial Public Class Functions
       If Not oProductionOrderPositionTime.gbSave(oClientInfo, lProductionOrderPosID) Then
         gbCreateProductionOrderPositionTimes = False
         oClientInfo.LogSysEvent("Error in wfProductionOrders.Functions.gbCreateProductionOrderPositionTimes ProductionOrderPosTime:PosID=" & CStr(lProductionOrderPosID))
+        oRs.Close()
         Exit Function
       End If
       oRs.MoveNext()
     End While
     oRs.Close()
+    gbCreateProductionOrderPositionTimes = True
 
   End Function
   ''' <summary>
   ''' Copies process and resource times into tdProductionOrderPositionSalesTimes as plain inserts,
   ''' with no time calculation. Rows are written only when lComponentPosID is not 0. Any exception
-  ''' ends the method without a message, and rows inserted before it remain.
+  ''' is logged and ends the method, and rows inserted before it remain.
   ''' </summary>
   Public Shared Function gbCreateProductionOrderPositionSalesTimes(ByVal oClientInfo As ClientInfo, ByVal lComponentPosID As Integer, ByVal lProductionOrderPosID As Integer) As Boolean
     Dim sSQL As String
@@ -181,12 +184,12 @@ Partial Public Class Functions
         sSQL = sSQL & CStr(oRs.Fields("WorkProcessTimeID").lValue) & ",0,0,0,"
         sSQL = sSQL & CStr(oRs.Fields("TimeTypeID").lValue) & ","
         sSQL = sSQL & Sys.Tools.DataTypeFunctions.Str(oRs.Fields("BaseTimeValue").cValue) & ","
-        sSQL = sSQL & CStr(oRs.Fields("BaseTimeUnit").lValue) & ","
-        sSQL = sSQL & CStr(oRs.Fields("TimeCalculation").lValue) & ","
+        sSQL = sSQL & "'" & Replace(oRs.Fields("BaseTimeUnit").sValue, "'", "''") & "',"
+        sSQL = sSQL & "'" & Replace(oRs.Fields("TimeCalculation").sValue, "'", "''") & "',"
         sSQL = sSQL & Sys.Tools.DataTypeFunctions.Str(oRs.Fields("TimeValue").cValue) & ","
-        sSQL = sSQL & CStr(oRs.Fields("TimeUnit").lValue) & ","
-        sSQL = sSQL & CStr(oRs.Fields("WagePerTime").lValue) & ","
-        sSQL = sSQL & CStr(oRs.Fields("WageTimeUnit").lValue) & ","
+        sSQL = sSQL & "'" & Replace(oRs.Fields("TimeUnit").sValue, "'", "''") & "',"
+        sSQL = sSQL & Sys.Tools.DataTypeFunctions.Str(oRs.Fields("WagePerTime").cValue) & ","
+        sSQL = sSQL & "'" & Replace(oRs.Fields("WageTimeUnit").sValue, "'", "''") & "',"
         sSQL = sSQL & CStr(oRs.Fields("CostTypeID").lValue) & ")"
         Call glDBExecute(oClientInfo, sSQL)
         oRs.MoveNext()
@@ -205,25 +208,27 @@ Partial Public Class Functions
         sSQL = sSQL & CStr(lRecID) & "," & CStr(lProductionOrderPosID) & ","
         ' -1 marks the row as a resource time. ResourceID and ResourceGroupID follow from the
         ' source row.
-        sSQL = sSQL & CStr(oRs.Fields("WorkProcessTimeID").lValue) & ",-1,"
+        sSQL = sSQL & CStr(oRs.Fields("WorkProcessResourceTimeID").lValue) & ",-1,"
         sSQL = sSQL & CStr(oRs.Fields("ResourceID").lValue) & ","
         sSQL = sSQL & CStr(oRs.Fields("ResourceGroupID").lValue) & ","
         sSQL = sSQL & CStr(oRs.Fields("TimeTypeID").lValue) & ","
         sSQL = sSQL & Sys.Tools.DataTypeFunctions.Str(oRs.Fields("BaseTimeValue").cValue) & ","
-        sSQL = sSQL & CStr(oRs.Fields("BaseTimeUnit").lValue) & ","
-        sSQL = sSQL & CStr(oRs.Fields("TimeCalculation").lValue) & ","
+        sSQL = sSQL & "'" & Replace(oRs.Fields("BaseTimeUnit").sValue, "'", "''") & "',"
+        sSQL = sSQL & "'" & Replace(oRs.Fields("TimeCalculation").sValue, "'", "''") & "',"
         sSQL = sSQL & Sys.Tools.DataTypeFunctions.Str(oRs.Fields("TimeValue").cValue) & ","
-        sSQL = sSQL & CStr(oRs.Fields("TimeUnit").lValue) & ","
-        sSQL = sSQL & CStr(oRs.Fields("WagePerTime").lValue) & ","
-        sSQL = sSQL & CStr(oRs.Fields("WageTimeUnit").lValue) & ","
+        sSQL = sSQL & "'" & Replace(oRs.Fields("TimeUnit").sValue, "'", "''") & "',"
+        sSQL = sSQL & Sys.Tools.DataTypeFunctions.Str(oRs.Fields("WagePerTime").cValue) & ","
+        sSQL = sSQL & "'" & Replace(oRs.Fields("WageTimeUnit").sValue, "'", "''") & "',"
         sSQL = sSQL & CStr(oRs.Fields("CostTypeID").lValue) & ")"
         Call glDBExecute(oClientInfo, sSQL)
         oRs.MoveNext()
       End While
       oRs.Close()
+      gbCreateProductionOrderPositionSalesTimes = True
 
     Catch ex As Exception
-
+      gbCreateProductionOrderPositionSalesTimes = False
+      oClientInfo.LogSysEvent("Error in wfProductionOrders.Functions.gbCreateProductionOrderPositionSalesTimes:PosID=" & CStr(lProductionOrderPosID) & " " & ex.Message)
 
     End Try
   End Function
@@ -260,6 +265,7 @@ Partial Public Class Functions
     If Not oRs.EOF Then
       gcGetProductStockMovementPrice = oRs.Fields("ValuationPrice").cValue
     End If
+    oRs.Close()
   End Function
 
 
@@ -275,6 +281,7 @@ Partial Public Class Functions
       ' A factor of 1 returns the value unchanged.
       If oRs.Fields("UnitFactor").lValue = 1 Then
         gcBaseTimeValue = cTimeValue
+        oRs.Close()
         Exit Function
       End If
       If oRs.Fields("IsDivide").bValue Then
@@ -302,6 +309,7 @@ Partial Public Class Functions
       ' A factor of 1 returns the value unchanged.
       If oRs.Fields("UnitFactor").lValue = 1 Then
         gcTimeValue = cBaseTimeValue
+        oRs.Close()
         Exit Function
       End If
       If oRs.Fields("IsDivide").bValue Then
