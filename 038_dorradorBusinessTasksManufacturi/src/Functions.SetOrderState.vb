@@ -43,6 +43,7 @@ Partial Public Class Functions
         Dim dtStartDate As Date
         Dim dtEndDate As Date
         Dim bNoQuantity As Boolean
+        Dim rsPostState As Recordset = Nothing
         ' A zero quantity changes nothing and reports success.
         If cQuantity = 0 Then
             gsSetProductionOrderState = "OK"
@@ -53,7 +54,7 @@ Partial Public Class Functions
             ' A finalized order is left unchanged and returns "OK", as its positions are.
             If Not gbGetDBValue(oClientInfo, "IsFinalized", "tdProductionOrders", "ProductionOrderID=" & lProductionOrderID, False) Then
 
-                Dim rsPostState As Recordset = grsGetProductionOrderStates(oClientInfo, lProductionOrderID, lParentStateID, lStateID, cQuantity, lParentPOPosStateID)
+                rsPostState = grsGetProductionOrderStates(oClientInfo, lProductionOrderID, lParentStateID, lStateID, cQuantity, lParentPOPosStateID)
 
                 While Not rsPostState.EOF
                     Dim lOldStateID As Integer = 0
@@ -322,6 +323,7 @@ Partial Public Class Functions
                     rsPostState.MoveNext()
                 End While
                 rsPostState.Close()
+                rsPostState = Nothing
                 gsSetProductionOrderState = "OK"
             Else
                 gsSetProductionOrderState = "OK"
@@ -329,6 +331,10 @@ Partial Public Class Functions
         Catch ex As Exception
             ' Exceptions are returned in the same "$!$" format as the other errors.
             gsSetProductionOrderState = ex.Message & "$!$" & lProductionOrderID & "$!$0"
+        Finally
+            If rsPostState IsNot Nothing Then
+                rsPostState.Close()
+            End If
         End Try
     End Function
 
@@ -382,12 +388,14 @@ Partial Public Class Functions
 
                         If sScrapVariantXML <> "" Then
                             Dim oVariantDoc As New XmlDocument
-                            ' If the XML does not load, variant 0 is used. Otherwise the first
-                            ' VariantID element anywhere in the document supplies the variant.
+                            ' If the XML does not load or holds no VariantID, variant 0 is used. Otherwise
+                            ' the first VariantID element anywhere in the document supplies the variant.
                             If oVariantDoc.loadXML(sScrapVariantXML) Then
 
                                 Dim oValueNode As XmlNode = oVariantDoc.selectSingleNode("//VariantID")
-                                lVariantID = glCInt(oValueNode.text)
+                                If oValueNode IsNot Nothing Then
+                                    lVariantID = glCInt(oValueNode.text)
+                                End If
                             End If
                         End If
                         lScrapWarehouseId = glGetMainWarehouseID(oClientInfo, lScrapProductID, lVariantID, wfEnumStockMovements.wfIN)
