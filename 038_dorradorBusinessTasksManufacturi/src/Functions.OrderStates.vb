@@ -357,13 +357,13 @@ Partial Public Class Functions
                     oDO.Prop("ProductionOrderPosID") = lProductionOrderPosID
                     oDO.Prop("Quantity") = cQuantity
                     oDO.Prop("CalcPrice") = cCostsResult
-                    ' Handlers may change CalcPrice. The stored value is the one after the event,
-                    ' while the returned value is the sum from before it. A refusing handler only
-                    ' adds an error, and the price is still stored.
+                    ' Handlers may change CalcPrice. The value after the event is both stored and
+                    ' returned. A refusing handler only adds an error, and the price is still stored.
                     If gbRaiseBeforeEventObject(oClientInfo, "ProductionOrder", "CalcProductionOrderPositionCosts", "", oDO, sMessage) = False Then
                         oClientInfo.oErrors.bAdd(0, sMessage, "", wfEnumErrorTypes.wfErrorTypeError, 0)
                     End If
 
+                    cCostsResult = oDO.cProp("CalcPrice", 0)
                     glDBUpdate(oClientInfo, "tdProductionOrderPositionStates", "CalcPrice=" & Str(oDO.cProp("CalcPrice", 0)), "ProductionOrderPositionStateID=" & lProductionOrderStateID)
                 Else 'Kopf
                     rsPos = grsGetDBRecordset(oClientInfo, "*", "tdProductionOrders", "ProductionOrderID=" & lProductionOrderID)
@@ -382,6 +382,7 @@ Partial Public Class Functions
                         oClientInfo.oErrors.bAdd(0, sMessage, "", wfEnumErrorTypes.wfErrorTypeError, 0)
                     End If
 
+                    cCostsResult = oDO.cProp("CalcPrice", 0)
                     ' lProductionOrderStateID is used as a header state ID here.
                     glDBUpdate(oClientInfo, "tdProductionOrderStates", "CalcPrice=" & Str(oDO.cProp("CalcPrice", 0)), "ProductionOrderStateID=" & lProductionOrderStateID)
                 End If
