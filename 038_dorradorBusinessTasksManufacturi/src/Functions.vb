@@ -13,10 +13,10 @@ Partial Public Class Functions
 		Dim sRetVal As String = ""
 		Dim cSubTotalQuantity As Decimal = 0
 		Dim bUseMaxLotSize As Boolean
-		' -1 means no maximum; a maximum larger than the quantity also gives a single order.
+		' -1 means no maximum; a maximum larger than the quantity, or of 0 or less, also gives a single order.
 		If cMaxLotSize <> -1D Then
 			bUseMaxLotSize = True
-			If cMaxLotSize > cQuantity Then bUseMaxLotSize = False
+			If cMaxLotSize > cQuantity OrElse cMaxLotSize <= 0D Then bUseMaxLotSize = False
 		Else
 			bUseMaxLotSize = False
 		End If
@@ -106,6 +106,8 @@ Partial Public Class Functions
 					End If
 				End If
 
+				rsProposal.Close()
+
 				' the variant needs to be stored at the production order level in order to do proper sorting
 				If lVariantID = 0 Then
 					oProductionOrder.oMember.Prop("VariantID") = glGetDBValue(oClientInfo, "VariantID", "tdProductionProposals", "ProposalID=" & lProductionProposalID, 0, wfEnumDataSources.wfDataSourceData)
@@ -172,6 +174,8 @@ Partial Public Class Functions
 						cQuantity += cScrapQuantity
 					End If
 				End If
+
+				rsProposal.Close()
 
 				If lVariantID = 0 Then
 					' Without a proposal, the default variant comes from the component instead
