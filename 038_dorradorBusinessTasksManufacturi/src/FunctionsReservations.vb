@@ -319,7 +319,7 @@ Public Class FunctionsReservations
                     ' That branch gives the same quantity.
                     If cMaxQuantity > oVariantInfoPos.cQuantity Then
                         oNewVariantInfoPos.cQuantity = oNewVariantInfoPos.cQuantity + oVariantInfoPos.cQuantity
-                        If oVariantInfoPos.cQuantity <> 0 And oNewVariantInfoPos.cQuantity <> 0 Then
+                        If oVariantInfoPos.sIdentGroupsComplete <> "" And oNewVariantInfoPos.sIdentGroupsComplete <> "" Then
                             oNewVariantInfoPos.sIdentGroupsComplete = oNewVariantInfoPos.sIdentGroupsComplete & ";"
                         End If
                         oNewVariantInfoPos.sIdentGroupsComplete = oNewVariantInfoPos.sIdentGroupsComplete & oVariantInfoPos.sIdentGroupsComplete
@@ -339,8 +339,8 @@ Public Class FunctionsReservations
 
                         ' Ident groups are taken from the front, one per unit. With cMaxQuantity 2
                         ' and "4;8;9", the part gains "4;8" and the rest keeps "9".
-                        For i = 0 To glCInt(cMaxQuantity) - 1
-                            If IdentGroupFilter.sString <> "" Then IdentGroupFilter.bAppend(";")
+                        For i = 0 To Math.Min(glCInt(cMaxQuantity), sIdentGroups.Length) - 1
+                            If IdentGroupFilter.sString <> "" And sIdentGroups(i) <> "" Then IdentGroupFilter.bAppend(";")
                             IdentGroupFilter.bAppend(sIdentGroups(i))
                         Next
 
@@ -388,8 +388,8 @@ Public Class FunctionsReservations
 
                     sIdentGroups = Split(oVariantInfoPos.sIdentGroupsComplete, ";")
 
-                    For i = 0 To glCInt(cMaxQuantity) - 1
-                        If IdentGroupFilter.sString <> "" Then IdentGroupFilter.bAppend(";")
+                    For i = 0 To Math.Min(glCInt(cMaxQuantity), sIdentGroups.Length) - 1
+                        If IdentGroupFilter.sString <> "" And sIdentGroups(i) <> "" Then IdentGroupFilter.bAppend(";")
                         IdentGroupFilter.bAppend(sIdentGroups(i))
                     Next
 
