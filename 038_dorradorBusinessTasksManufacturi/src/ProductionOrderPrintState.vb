@@ -93,7 +93,11 @@ Public Class ProductionOrderPrintState
 
         rs = grsGetDBRecordset(oClientInfo, "*", "tdProductionOrderPrintStates", "ProductionOrderPrintStateID=" & lProductionOrderPrintStateID, "", "")
         If rs.EOF = False Then
-            If gbInit(oMember, rs) = False Then Exit Function
+            If gbInit(oMember, rs) = False Then
+                rs.Close()
+                Exit Function
+            End If
+            gbLoad = True
         Else
             'Nicht gefunden...
         End If
@@ -207,9 +211,9 @@ Public Class ProductionOrderPrintStates
         ' Funktion fügt eine neue Position hinzu.
         If mcolPositions Is Nothing Then mcolPositions = New Collection
 
-        ' A negative lPos or one beyond Count appends at the end. Otherwise the entry is
+        ' An lPos below 1 or one beyond Count appends at the end. Otherwise the entry is
         ' inserted before the 1-based position lPos.
-        If lPos < 0 Or lPos > mcolPositions.Count Then
+        If lPos < 1 Or lPos > mcolPositions.Count Then
             mcolPositions.Add((oProductionOrderPrintState))
         Else
             mcolPositions.Add((oProductionOrderPrintState), , lPos)
