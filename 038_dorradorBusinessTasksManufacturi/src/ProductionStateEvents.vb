@@ -50,6 +50,8 @@ Public Class ProductionStateEvents
                 Else
                     Return False
                 End If
+            Else
+                .Close()
             End If
         End With
         ' Reached when no status record has this ID.
