@@ -114,7 +114,8 @@ Public Class ProductionOrderPosCharge
                                                 "OrderPosID=" & lProductionOrderPosID & " AND OrderID=" & lProductionOrderID, _
                                                 "", "", wfEnumDataSources.wfDataSourceData)
         If Not oRS.EOF Then
-            If Not DynamicObjectTools.gbInit(oMember, oRS) Then Exit Function
+            If Not DynamicObjectTools.gbInit(oMember, oRS) Then oRS.Close() : Exit Function
+            gbLoad = True
         End If
         oRS.Close()
 
@@ -159,6 +160,7 @@ Public Class ProductionOrderPosCharge
                                     ") VALUES(" & lProductionOrderPosChargeID & "," & lOrderID & "," & lOrderPosID & "," & sValues & ")"
                     lCount = DataMethods2.glDBExecute(oClientInfo, sSQL)
                     If lCount > 0 Then
+                        gbSave = True
                     Else
                         sError = "Fehler beim Speichern der Seriennummern bei der Produktionsauftragsposition:" & sSQL
                         oClientInfo.LogSysEvent(sError)
@@ -180,6 +182,7 @@ Public Class ProductionOrderPosCharge
 
                     lCount = DataMethods2.glDBUpdate(oClientInfo, "tdProductionOrderPosCharges", sUpdate, "OrderPosChargeID=" & lProductionOrderPosChargeID)
                     If lCount > 0 Then
+                        gbSave = True
                     Else
                         oClientInfo.LogSysEvent("Fehler beim Speichern der Seriennummern bei der Produktionsauftragsposition:" _
                                                     & "Update(" & sUpdate & "):" _
