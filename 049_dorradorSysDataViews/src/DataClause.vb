@@ -99,6 +99,7 @@ Public Class DataClause
         If Not oRs2.EOF Then
             sFieldClause = oRs2.Fields("FieldClause").sValue
         End If
+        oRs2.Close()
         bInitUserClause = True
 ' Early exits reach here with the result still False.
 bInitUserClause_Exit:
@@ -163,6 +164,7 @@ bInitUserClause_Exit:
                 lClauseType = oRs2.Fields("DialogType").lValue
                 sFieldClause = oRs2.Fields("FieldClause").sValue
             End If
+            oRs2.Close()
 
             ' DialogType picks the dialog nodes. 0 uses plain nodes, 1 uses nodes with an "Ext"
             ' suffix, and 2 and 3 use combo nodes keyed by the clause ID. 4 reads nothing, so both
@@ -247,6 +249,7 @@ bInitUserClause_Exit:
             End Try
 
             oRs.Close()
+            oRs = Nothing
 
             ' No UserAttributes mapping is done here. sClause maps attribute types itself.
             Me.lFieldType = glGetDBValue(oClientInfo,
@@ -258,6 +261,7 @@ bInitUserClause_Exit:
             bInitVarUserClause = True
         Catch exExc As Exception
             ' The XML is logged with the error, and the function returns False.
+            If Not oRs Is Nothing Then oRs.Close()
             oClientInfo.LogSysEvent(exExc, "bInitVarUserClause: " & vbCrLf & oXMLDoc.xml)
         End Try
     End Function
@@ -291,7 +295,7 @@ bInitUserClause_Exit:
                 Case 1 ' numeric (not more decimals)
                     lFieldType = 1 'numeric
                 Case 2 'numeric(with decimals allowed)
-                    lFieldType = 1 'numeric
+                    lFieldType = 2 'decimal
                 Case 3 'Date
                     lFieldType = 3 'date
                 Case 4 'Date and time
@@ -374,6 +378,7 @@ bInitUserClause_Exit:
                 sPrimaryKeyName = sTableName & "." & oRS.Item("PrimaryKeyName").sValue
                 lEntityID = oRS.Item("EntityID").lValue
             End If
+            oRS.Close()
 
             If lAttributeType = -1 Then
                 'not an attribute
@@ -436,6 +441,12 @@ bInitUserClause_Exit:
                 Case 3 'date
                     If sCompareValue = "$Date$" Then Me.sCompareValue = Date.Today().ToString
                     If gbDate(sCompareValue) Then sWhereValue = gsDate2Sql(sCompareValue)
+                Case 4 'datetime
+                    If sCompareValue = "$Date$" Then Me.sCompareValue = Date.Now().ToString
+                    If gbDate(sCompareValue) Then sWhereValue = gsDateTime2Sql(sCompareValue)
+                Case 5 'time
+                    If sCompareValue = "$Date$" Then Me.sCompareValue = Date.Now().ToString
+                    If gbDate(sCompareValue) Then sWhereValue = gsTime2Sql(gdtCDate(sCompareValue))
             End Select
 
             If sWhereValue = "" Then
@@ -503,6 +514,7 @@ bInitUserClause_Exit:
                 sPrimaryKeyName = sTableName & "." & oRS.Item("PrimaryKeyName").sValue
                 lEntityID = oRS.Item("EntityID").lValue
             End If
+            oRS.Close()
 
             If sFieldClause <> "" Then
                 If sCompareType = "SOUNDEX" Then
