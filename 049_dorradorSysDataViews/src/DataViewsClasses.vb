@@ -56,6 +56,7 @@ Public Class DataView
         Call bClear()
         rsDB = grsGetDBRecordset(oClientInfo, "*", "tsUserDataViews", "UserDataViewID=" & lUserDataView, "", "", wfEnumDataSources.wfDataSourceData)
         If rsDB.EOF Then
+            rsDB.Close()
             Call oClientInfo.LogSysEvent("Unkown UserDataView: " & lUserDataView)
             Exit Function
         End If
@@ -79,7 +80,10 @@ Public Class DataView
             Next
             If Not bExist Then
                 oDataViewTable = New DataViewTable
-                If Not oDataViewTable.bInit(oClientInfo, rsDB.Fields("DataViewName").sValue) Then Exit Function
+                If Not oDataViewTable.bInit(oClientInfo, rsDB.Fields("DataViewName").sValue) Then
+                    rsDB.Close()
+                    Exit Function
+                End If
                 Call DataViewTables.Add(oDataViewTable, rsDB.Fields("DataViewName").sValue, -1, -1)
             End If
             rsDB.MoveNext()
@@ -99,7 +103,10 @@ Public Class DataView
 
             If Not bExist Then
                 oReference = New DataViewReference
-                If Not oReference.bInit(oClientInfo, rsDB.Fields("DataViewName").sValue, rsDB.Fields("ReferenceViewName").sValue) Then Exit Function
+                If Not oReference.bInit(oClientInfo, rsDB.Fields("DataViewName").sValue, rsDB.Fields("ReferenceViewName").sValue) Then
+                    rsDB.Close()
+                    Exit Function
+                End If
                 oReference.lJoinType = rsDB.Fields("JoinType").lValue
                 ' The join type from the user row is set after bInit, because
                 ' DataViewReference.bInit always sets it to 0. The collection key is
