@@ -241,8 +241,8 @@ Public Class FMSTransfer
 
             For Each oPos In oCol
 
-                ' Both accounts must be numeric and non-zero. If not, the position fails and stays
-                ' unstamped.
+                ' Both accounts of every record must be numeric and non-zero. If not, the position
+                ' fails before any of its records is written and stays unstamped.
                 If Not DataTypeFunctions.IsNumeric(oPos.sAccount) Or Not DataTypeFunctions.IsNumeric(oPos.sAccount2) Then
 
                     oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Ungültige Buchungskonten."))
@@ -255,6 +255,10 @@ Public Class FMSTransfer
                     Return False
 
                 End If
+
+            Next oPos
+
+            For Each oPos In oCol
 
                 ' Kost2 and Belegfeld2 are only set when non-empty, so the set is reset for every
                 ' record.
