@@ -223,9 +223,9 @@ Public Class Workcenter
 
 		End Try
 
-		' Runs after both branches and after a caught exception, so the next update is diffed
-		' against the members as they stand now.
-		msXMLLoadValues = sXml()
+		' Runs only after a successful save, so the next update is diffed
+		' against the members as last saved.
+		If gbSave Then msXMLLoadValues = sXml()
 
 	End Function
 
