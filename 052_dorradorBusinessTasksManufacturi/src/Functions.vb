@@ -17,6 +17,7 @@ Public Class Functions
 
         While Not oRs.EOF
             ' One extra lookup per position to read the component description.
+            If sRes <> "" Then sRes &= vbCrLf
             sRes &= oRs.Fields("ComponentPosID").lValue & "$!$" & gsGetDBValue(oClientInfo, "DescriptionText", "tdComponents", "ComponentID=" & oRs.Fields("ComponentID").lValue)
             oRs.MoveNext()
 
