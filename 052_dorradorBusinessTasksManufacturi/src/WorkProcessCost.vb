@@ -96,6 +96,7 @@ Public Class WorkProcessCost
 		Dim sValues As String = ""
 		Dim sErrors As String = ""
 		Dim lCostID As Integer = oMember.lProp("WorkProcessCostID")
+		Dim bNew As Boolean = (lCostID = 0)
 		Try
 			' Generate Update or Insert SQL-String
 			Dim sTableXMLPath As String = oClientInfo.sAppPath & "\ie50\manufacturing\basedata\workprocesses\tableworkprocesscosts.xml"
@@ -117,6 +118,7 @@ Public Class WorkProcessCost
 					sErrors = gsGetUpdateErrorMessage(oClientInfo, "tdWorkProcessCosts", sErrors)
 					oClientInfo.oErrors.bAdd(sErrors)
 				End If
+				If Not gbSave Then oMember.Prop("WorkProcessCostID") = 0
 			Else
 				' The update sends only fields that differ from the baseline held in
 				' msXMLLoadValues.
@@ -127,6 +129,7 @@ Public Class WorkProcessCost
 						' a failure.
 						If glDBUpdate(oClientInfo, "tdWorkProcessCosts", sValues, "WorkProcessCostID=" & lCostID) > 0 Then
 							gbSave = True
+							msXMLLoadValues = sXml
 						Else
 							oClientInfo.LogSysEvent("Error saving WorkProcessCost:Update(" & sValues & "):Errors(" & sErrors & ")")
 							oClientInfo.oErrors.bAdd(0, "Error saving WorkProcessCost:Update(" & sValues & "):Errors(" & sErrors & ")", "", 1)
@@ -140,6 +143,7 @@ Public Class WorkProcessCost
 				End If
 			End If
 		Catch Exception As Exception
+			If bNew Then oMember.Prop("WorkProcessCostID") = 0
 			oClientInfo.LogSysEvent("Error saving WorkProcessCost:" & Exception.Message)
 			oClientInfo.oErrors.bAdd(0, "Error saving WorkProcessCost:" & Exception.Message, "", 1)
 		End Try
