@@ -169,6 +169,7 @@ Public Class WorkProcessExternalProduction
 				' that differ from the database.
 				Dim swXmlTosave As String = sXml
 				gbLoad(oClientInfo, Me.lWorkProcessID)
+				gbInitFromXML(oClientInfo, swXmlTosave)
 				If TableDefFunctions.gbBuildUpdateExpression(oClientInfo, msXMLLoadValues, swXmlTosave, sTableXMLPath, sValues, sErrors) Then
 					If sValues <> "" Then
 						' All rows with this WorkProcessID are updated.
