@@ -115,7 +115,10 @@ Public Class WorkProcessRes
 
         Do While oRs.EOF = False
             oSubTime = New WorkProcessResTime
-            If Sys.Data.DynamicObjectTools.gbInit(oSubTime.oMember, oRs) = False Then Exit Function
+            If Sys.Data.DynamicObjectTools.gbInit(oSubTime.oMember, oRs) = False Then
+                oRs.Close()
+                Exit Function
+            End If
             Me.WorkProcessResTimes.bAdd(oSubTime, -1)
             oRs.MoveNext()
         Loop
@@ -127,7 +130,10 @@ Public Class WorkProcessRes
 
         Do While oRs.EOF = False
             oSub = New WorkProcessResCost
-            If Sys.Data.DynamicObjectTools.gbInit(oSub.oMember, oRs) = False Then Exit Function
+            If Sys.Data.DynamicObjectTools.gbInit(oSub.oMember, oRs) = False Then
+                oRs.Close()
+                Exit Function
+            End If
             Me.WorkProcessResCosts.bAdd(oSub)
             oRs.MoveNext()
         Loop
@@ -218,6 +224,7 @@ Public Class WorkProcessRes
                 sSQL = "INSERT INTO tdWorkProcessResources(WorkProcessID,ResourceID,Quantity,ResourceGroupID) VALUES(" &
                         Me.lWorkProcessID & "," & Me.lResourceID & "," & oMember.lProp("Quantity", 0) & "," & lResourceGroupID & ")"
                 If Sys.Data.DataMethods2.glDBExecute(oClientInfo, sSQL) > 0 Then
+                    gbSave = True
                     ' Without children, a successful write returns True here and skips the refresh
                     ' of msXMLLoadValues at the end.
                     If bWithSubs = False Then
@@ -236,6 +243,7 @@ Public Class WorkProcessRes
                 If Sys.Data.DataMethods2.glDBUpdate(oClientInfo, "tdWorkProcessResources", _
                                         "Quantity=" & oMember.lProp("Quantity", 0), _
                                         "WorkProcessID=" & lWorkProcessID & " AND ResourceID=" & lResourceID & " AND ResourceGroupID=" & lResourceGroupID) > 0 Then
+                    gbSave = True
                     If bWithSubs = False Then
                         gbSave = True
                         Exit Function
@@ -250,15 +258,16 @@ Public Class WorkProcessRes
             ' WorkProcessID or ResourceID into them.
             If bWithSubs = True Then
                 For Each oSubTime In Me.WorkProcessResTimes
-                    oSubTime.gbSave(oClientInfo)
+                    If oSubTime.gbSave(oClientInfo) = False Then gbSave = False
                 Next
 
                 For Each oSub In Me.WorkProcessResCosts
-                    oSub.gbSave(oClientInfo)
+                    If oSub.gbSave(oClientInfo) = False Then gbSave = False
                 Next
             End If
 
         Catch ex As Exception
+            gbSave = False
             oClientInfo.LogSysEvent("Error saving WorkProcessRes:" & ex.Message)
             oClientInfo.oErrors.bAdd(0, "Error saving WorkProcessRes:" & ex.Message, "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0)
         End Try
