@@ -123,11 +123,13 @@ Public Class WorkProcessResTime
         Dim sErrorDescription As String = ""
         Dim lID As Integer
         Dim lUnitFactor As Integer
+        Dim bInsert As Boolean
 
         'get the database update path
         sDBFilePath = oClientInfo.sAppPath & "\ie50\manufacturing\basedata\workprocesses\tableworkprocessrestime.xml"
 
         lID = Me.lWorkProcessResourceTimeID()
+        bInsert = (lID = 0)
         ' basic values with standard database format
         oMember.Prop("BaseTimeUnit") = "s" 'Temp
 
@@ -191,8 +193,11 @@ Public Class WorkProcessResTime
             oClientInfo.LogSysEvent("Error saving WorkProcessResTime:" & ex.Message)
             oClientInfo.oErrors.bAdd(0, "Error saving WorkProcessResTime:" & ex.Message, "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0)
         End Try
-        ' Runs whether or not the save succeeded, so msXMLLoadValues then holds the generated
-        ' ID and BaseTimeValue.
+        If bInsert AndAlso Not gbSave Then
+            oMember.Prop("WorkProcessResourceTimeID") = 0
+        End If
+        ' Runs whether or not the save succeeded, so msXMLLoadValues then holds the BaseTimeValue
+        ' and, after a successful insert, the generated ID.
         msXMLLoadValues = sXml()
     End Function
 
