@@ -119,6 +119,7 @@ Public Class WorkProcessTime
         sDBFilePath = oClientInfo.sAppPath & "\ie50\manufacturing\basedata\workprocesses\tableworkprocesstimes.xml"
 
         lID = Me.lWorkProcessTimeID()
+        Dim bInsert As Boolean = (lID = 0)
         ' basic values with standard database format
         oMember.Prop("BaseTimeUnit") = "s" 'Temp
 
@@ -183,8 +184,11 @@ Public Class WorkProcessTime
             oClientInfo.LogSysEvent("Error saving WorkProcessTime:" & ex.Message)
             oClientInfo.oErrors.bAdd(0, "Error saving WorkProcessTime:" & ex.Message, "", Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0)
         End Try
-        ' Runs whether or not the save succeeded, so msXMLLoadValues then includes the
-        ' generated ID and BaseTimeValue.
+        If bInsert AndAlso Not gbSave Then
+            oMember.Prop("WorkProcessTimeID") = 0
+        End If
+        ' Runs whether or not the save succeeded, so msXMLLoadValues then includes
+        ' BaseTimeValue, and the generated ID when the insert succeeded.
         msXMLLoadValues = sXml()
     End Function
 
