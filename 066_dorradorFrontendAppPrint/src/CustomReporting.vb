@@ -101,7 +101,7 @@ Public Class CustomReporting
                         ' ReportDesc is changed only when its node exists. The insert path reads
                         ' it unconditionally.
                         If Not oXMLElement.selectSingleNode("//txtReportDesc") Is Nothing Then
-                            sSQL = Replace(sSQL, "#2#", "ReportDesc=" & gs2Sql(oXMLElement.selectSingleNode("//txtReportDesc").text), True)
+                            sSQL = Replace(sSQL, "#2#", "ReportDesc=" & gs2Sql(oXMLElement.selectSingleNode("//txtReportDesc").text) & ",", True)
                         Else
                             sSQL = Replace(sSQL, "#2#", "", True)
                         End If
@@ -172,6 +172,7 @@ Public Class CustomReporting
                     End If
                     lngRecordsets.MoveNext()
                 Loop
+                lngRecordsets.Close()
 
                 ' FormID is read from the report row again, so this must run before that row is
                 ' deleted below. The member loop also reads this form's settings, so it has to
@@ -251,6 +252,7 @@ Public Class CustomReporting
             ' A copy keeps the source's CreateMenu value, whereas glReportSave writes 0 on insert.
             sSQL = Replace(sSQL, "#8#", gsCStr(lngRecordsets.Fields("CreateMenu").lValue), True)
             sSQL = Replace(sSQL, "#9#", gs2Sql(oClientInfo.oClientProperties.sCurrentUser), True)
+            lngRecordsets.Close()
 
             glDBExecute(oClientInfo, sSQL)
 
@@ -310,7 +312,7 @@ Public Class CustomReporting
                                         & "." & gsGetDBValue(oClientInfo, "BusinessTask", "tsReportingPage", "ReportingName=" & gs2Sql(sReportingPage), , wfEnumDataSources.wfDataSourceData)
                     sReportClass = gsGetDBValue(oClientInfo, "BusinessTaskFullName", "tsReportingPage", "ReportingName=" & gs2Sql(sReportingPage), , wfEnumDataSources.wfDataSourceData) & SysOptions.sVersion _
                                         & "." & gsGetDBValue(oClientInfo, "BusinessTask", "tsReportingPage", "ReportingName=" & gs2Sql(sReportingPage), , wfEnumDataSources.wfDataSourceData)
-                    If sReportComponent = "" Then
+                    If gsGetDBValue(oClientInfo, "BusinessComponent", "tsReportingPage", "ReportingName=" & gs2Sql(sReportingPage), , wfEnumDataSources.wfDataSourceData) = "" Then
                         sReportComponent = "wfRptStandard"
                         sReportClass = "dorrador.BusinessTasks.Reporting.Standard.StdReport"
                     Else
