@@ -145,8 +145,8 @@ Partial Public Class DataFunctions
 
         ' Close Section Footer
         strTMP = strTMP & StringFunctions.vbCrLf() & StringFunctions.vbCrLf() & "<!--  ######## Footer Row ####### -->" & StringFunctions.vbCrLf() &
-                            "<TR id='PageFooter' height=*  " & BasicFunctions.IIf(sPreview = "True" And sDocLink = "", "BGColor='#cccccc'", "") & ">" & StringFunctions.vbCrLf() &
-                            "<TD " & BasicFunctions.IIf(sPreview = "True" And sDocLink = "", "BGColor='#cccccc'", "") &
+                            "<TR id='PageFooter' height=*  " & BasicFunctions.IIf(sPreview = "True" And (sDocLink = "" Or sDocLink = "''"), "BGColor='#cccccc'", "") & ">" & StringFunctions.vbCrLf() &
+                            "<TD " & BasicFunctions.IIf(sPreview = "True" And (sDocLink = "" Or sDocLink = "''"), "BGColor='#cccccc'", "") &
                             " style='width:100%;padding-left:" & msPadLeft & ";padding-right:" & msPadRight & ";padding-top:0;padding-bottom:0'>" & StringFunctions.vbCrLf() &
                             "<Table 1border height=100% width=100%  CELLSPACING='0' CELLPADDING='0'>" & StringFunctions.vbCrLf() &
                             "<TR><TD   1bgcolor=white align=center style='width:" & msThePageSectionWidth & ";'>" & msSectionFooter & "</TD></TR>" & StringFunctions.vbCrLf() &
@@ -154,7 +154,7 @@ Partial Public Class DataFunctions
                             "</TD></TR>" & StringFunctions.vbCrLf() &
                             "<!--  ######## End Footer ####### -->" & StringFunctions.vbCrLf()
 
-        strTMP = strTMP & StringFunctions.vbCrLf() & StringFunctions.vbCrLf() & "<TR id='BottomMargin' style='height:" & msPadBottom & "' " & BasicFunctions.IIf(sPreview = "True" And sDocLink = "", "BGColor='#cccccc'", "") & ">" & StringFunctions.vbCrLf() & _
+        strTMP = strTMP & StringFunctions.vbCrLf() & StringFunctions.vbCrLf() & "<TR id='BottomMargin' style='height:" & msPadBottom & "' " & BasicFunctions.IIf(sPreview = "True" And (sDocLink = "" Or sDocLink = "''"), "BGColor='#cccccc'", "") & ">" & StringFunctions.vbCrLf() & _
                                     "<TD>" & BasicFunctions.IIf(DataTypeFunctions.gcCCur(sPreview) > 0, "&nbsp;", "") & "</TD></TR>" & StringFunctions.vbCrLf()
 
         strTMP = strTMP & StringFunctions.vbCrLf() & "</TABLE>" & _
@@ -198,9 +198,9 @@ Partial Public Class DataFunctions
         ' The next page opens here. The next call closes these nested elements in reverse order:
         ' inner table, row cell, header table, main cell, then the main table after the footer
         ' rows.
-        strTMP = strTMP & "<TABLE " & sTableAttributes & "  " & BasicFunctions.IIf(sPreview = "True" And sDocLink = "", "BGColor='#cccccc'", "") &
+        strTMP = strTMP & "<TABLE " & sTableAttributes & "  " & BasicFunctions.IIf(sPreview = "True" And (sDocLink = "" Or sDocLink = "''"), "BGColor='#cccccc'", "") &
                             "style='" & BasicFunctions.IIf(mbForceIE6PB, "PAGE-BREAK-BEFORE: always;", "") & sTableStyle & "width:" & msWidth & ";height:" & msHeight &
-                            ";' CELLSPACING='0' CELLPADDING='0'   BACKGROUND=" & sDocLink & " style='background-Repeat:no-repeat;' >" & StringFunctions.vbCrLf()
+                            ";background-Repeat:no-repeat;' CELLSPACING='0' CELLPADDING='0'   BACKGROUND=" & sDocLink & " >" & StringFunctions.vbCrLf()
 
         strTMP = strTMP & "<TR style='height:10%'>" & StringFunctions.vbCrLf()
         strTMP = strTMP & "<TD style='width:100%;padding-left:" & msPadLeft & ";padding-right:" & msPadRight & ";padding-top:" & msPadTop & ";padding-bottom:0' >" & StringFunctions.vbCrLf()
