@@ -281,9 +281,9 @@ Partial Public Class DataFunctions
                             nPosImgEnd = InStr(nPosImg, sResault, ">", vbTextCompare)
                             If nPosImgEnd > 0 Then
                                 'skip search replace if getBarcode oder getTextImage flags are set
-                                If (InStr(1, Mid(sResault, 1, nPosImgEnd - nPosImg), "getBarcode", vbTextCompare) > 0 OrElse _
-                                    InStr(1, Mid(sResault, 1, nPosImgEnd - nPosImg), "noStyleHeightReplace", vbTextCompare) > 0) OrElse _
-                                InStr(1, Mid(sResault, 1, nPosImgEnd - nPosImg), "getTextImage", vbTextCompare) > 0 Then
+                                If (InStr(1, Mid(sResault, nPosImg, nPosImgEnd - nPosImg), "getBarcode", vbTextCompare) > 0 OrElse _
+                                    InStr(1, Mid(sResault, nPosImg, nPosImgEnd - nPosImg), "noStyleHeightReplace", vbTextCompare) > 0) OrElse _
+                                InStr(1, Mid(sResault, nPosImg, nPosImgEnd - nPosImg), "getTextImage", vbTextCompare) > 0 Then
                                 Else
                                     ' The height attribute is inserted right after the tag name.
                                     ' The +5 skips the five characters of "<IMG ".
@@ -663,7 +663,7 @@ Partial Public Class DataFunctions
                 nShowToDay = DataTypeFunctions.glCInt(Split(sShowTo, ".")(1))
 
                 'If the looking Year is the next one
-                If (nShowFromMonth + nShowFromDay) > (nShowToMonth + nShowToDay) Then
+                If (nShowFromMonth > nShowToMonth) OrElse (nShowFromMonth = nShowToMonth AndAlso nShowFromDay > nShowToDay) Then
 
                     dDateTillFuture = DataTypeFunctions.gdtCDate(sShowFrom & "." & sCurrYear)
                     dDateTillPast = DataTypeFunctions.gdtCDate(sShowTo & "." & DataTypeFunctions.gsCStr(DataTypeFunctions.glCInt(sCurrYear) + 1))
