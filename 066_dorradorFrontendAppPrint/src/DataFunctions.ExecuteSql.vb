@@ -43,21 +43,21 @@ Partial Public Class DataFunctions
         sSQL = Replace(sSQL, """", "'", True)
         sSQL = Replace(sSQL, "&nbsp;", " ", False)
         If Not SysOptions.bInhouse(Me.moClientInfo.sAppName) Then
-            If InStr(1, sSQL, "wfGlobal", vbTextCompare) > 0 Then
+            If InStr(1, sSQL, "wfGlobal", False) > 0 Then
                 mbDecodeSQL = False
             End If
         End If
 
         Dim sDBLess As String
         sDBLess = Replace(sSQL, moClientInfo.oClientProperties.sCurrentDatabase, "", True)
-        If InStr(1, sDBLess, "wfUser", vbTextCompare) > 0 Then
+        If InStr(1, sDBLess, "wfUser", False) > 0 Then
             mbDecodeSQL = False
         End If
         'avoid damaging DB CommandTexts in design
-        If InStr(1, sSQL, "DELETE ") > 0 Or InStr(1, sSQL, "INSERT ") > 0 Then
+        If InStr(1, sSQL, "DELETE ", False) > 0 Or InStr(1, sSQL, "INSERT ", False) > 0 Then
             mbDecodeSQL = False
         End If
-        If InStr(1, sSQL, " sys.databases") > 0 Or InStr(1, sSQL, "DROP ") > 0 Or InStr(1, sSQL, "TRUNCATE ") > 0 Then
+        If InStr(1, sSQL, " sys.databases", False) > 0 Or InStr(1, sSQL, "DROP ", False) > 0 Or InStr(1, sSQL, "TRUNCATE ", False) > 0 Then
             mbDecodeSQL = False
         End If
 
