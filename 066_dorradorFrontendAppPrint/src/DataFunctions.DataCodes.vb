@@ -246,7 +246,7 @@ Partial Public Class DataFunctions
                 If (oCurrOrderPos.lProp("PosDeleted") <> 0) Or (oCurrOrderPos.lProp("PosType") = 6) Then
                   ' Skips forward over positions flagged PosDeleted. The counter is never raised
                   ' past lOrderPosCount - 1.
-                  Do While (Not (oCurrOrderPos.lProp("PosDeleted") = 0 Or lOrderPosCounter = lOrderPosCount))
+                  Do While (Not (oCurrOrderPos.lProp("PosDeleted") = 0 Or lOrderPosCounter = lOrderPosCount - 1))
 
                     If lOrderPosCounter < (lOrderPosCount - 1) Then
                       lOrderPosCounter = lOrderPosCounter + 1
@@ -297,7 +297,7 @@ Partial Public Class DataFunctions
 
             Case "MOVEPREVIOUS" '=========================================================================================================================
 
-              If lOrderPosCounter < (lOrderPosCount - 1) Then
+              If lOrderPosCounter > 0 Then
                 lOrderPosCounter = lOrderPosCounter - 1
                 If lOrderDataType = wfEnOderDataType.Sales Then
                   oCurrOrderPos = oSalesOrder.Positions.oItem(lOrderPosCounter).oMember
@@ -1840,7 +1840,7 @@ Partial Public Class DataFunctions
               Dim sCurrMemberID As String, sCurrMemberDesc As String
               Dim dOldMaxOffsetHeight As Double
               dOldMaxOffsetHeight = mdCalculatedMaxOffsetHeight
-              ' The offset height is reset to 0 before and after the nested layout.
+              ' The offset height is reset to 0 before the nested layout and restored after it.
               mdCalculatedMaxOffsetHeight = 0
               lMemberTypeIDSave = mnMemberTypeID
               sCurrMemberID = msCurrMemberID
@@ -1855,7 +1855,7 @@ Partial Public Class DataFunctions
               ' values after the nested layout ran.
               mnMemberTypeID = lMemberTypeIDSave
               msCurrMemberID = sCurrMemberID
-              mdCalculatedMaxOffsetHeight = 0
+              mdCalculatedMaxOffsetHeight = dOldMaxOffsetHeight
 
             Case "INFOPAYMENT" '========================================================================================================================
               Dim sTempText As String
