@@ -41,6 +41,7 @@ Partial Public Class DataFunctions
 
                 moBodyRs.MovePrevious()
             Else
+                moBodyRs.MovePrevious()
                 sFValue = ""
             End If
 
