@@ -45,6 +45,8 @@ Partial Public Class DataFunctions
         For iPos = 1 To Len(sCustomerNumber)
             If IsNumeric(Mid(sCustomerNumber, iPos, 1)) Then sCN = sCN & Mid(sCustomerNumber, iPos, 1)
         Next
+        iCNSize = Len(sCN)
+        iBNSize = Len(sBN)
         Select Case iRNSize
                 Case 16
                     If sRNFormat <> "" Then
@@ -74,7 +76,7 @@ Partial Public Class DataFunctions
                         ' Pads on the left to 15 digits, so the check digit makes 16.
                         sRN = ToolFunctions.gsCharToString("0", 15 - Len(sRN)) & sRN
                     Else
-                        sRN = ToolFunctions.gsCharToString("0", 15 - iCNSize - iBNSize) & Right(sCustomerNumber, iCNSize) & Right(sOrderNumber, iBNSize)
+                        sRN = ToolFunctions.gsCharToString("0", 15 - iCNSize - iBNSize) & Right(sCN, iCNSize) & Right(sBN, iBNSize)
                     End If
                 Case 27
                     If sRNFormat <> "" Then
@@ -108,7 +110,7 @@ Partial Public Class DataFunctions
                         Next
                         sRN = ToolFunctions.gsCharToString("0", 26 - Len(sRN)) & sRN
                     Else
-                        sRN = ToolFunctions.gsCharToString("0", 15 - iCNSize - iBNSize) & Right(sCustomerNumber, iCNSize) & Right(sOrderNumber, iBNSize)
+                        sRN = ToolFunctions.gsCharToString("0", 15 - iCNSize - iBNSize) & Right(sCN, iCNSize) & Right(sBN, iBNSize)
                         sRN = ToolFunctions.gsCharToString("0", 12 - Len(sBESR_pc)) & sBESR_pc & sRN
                     End If
             End Select
