@@ -56,8 +56,7 @@ Partial Public Class DataFunctions
            Dim bInTable As Boolean
            Dim nListZoomFactor As Double
 
-           ' On an exception this value is returned unchanged. It is empty unless a branch set it
-           ' before the error.
+           ' On an exception the whole text is returned instead and nothing is carried over.
            msCheckTextPB = ""
            If InStr(1, sText, "222") > 0 Then
                sText = sText
@@ -103,6 +102,11 @@ Partial Public Class DataFunctions
 
                                lCurPos = Len(Left(sText, lTempLen))
 
+                               ' When no marker fits, the break goes before the text, so the
+                               ' whole text moves to the next page.
+                               If lTempLen = 0 Then
+                                   msCheckTextPB = "$FF$" & sText
+                               Else
                                ' "$FF$" marks the page break inside the returned text. Adding 4
                                ' skips the "<br>" it replaces. Example: "<br>" at 10 keeps
                                ' characters 1 to 9 and continues at 14.
@@ -137,6 +141,7 @@ Partial Public Class DataFunctions
                                    msCheckTextPB = Left(msCheckTextPB, lTempLen - 1) & IIf(mbDebug, "Rest-Höhe vorher:" & gsCStr(nFieldHeight) & "Höhe gesamt:" & gsCStr(nTextHeight) & "Höhe (Teilstück):" & gsCStr(nLastFieldHeight) & "Breite:" & gsCStr(nFieldWidth) & "FontHeight:" & gsCStr(nCharRowHeight) & "AvgCharsPerRow:" & gsCStr(mlGetCharacterPerRow(moClientInfo, sText, gcCCur(nFieldWidth), True, nCharWith)), "") & "$FF$" & Mid(msCheckTextPB, lTempLen + 4)
 
                                    mnCurrPageSize = nTextHeight - nFieldHeightRest - nTextHeight - 0 - 2 * mnCurrFooterHeight
+                               End If
                                End If
 
                            Case "HeaderFooterNew"
@@ -739,9 +744,10 @@ Partial Public Class DataFunctions
                End If
 
            Catch ex As Exception
-               ' Errors are only logged. msTempText may still hold the value set by an earlier
-               ' call.
+               ' Errors are logged, and the whole text is returned with nothing carried over.
                moClientInfo.LogSysEvent("Error in msCheckTextPB:" & StringFunctions.vbCrLf & ex.Message)
+               msCheckTextPB = sText
+               msTempText = ""
            End Try
 
        End Function
