@@ -36,11 +36,11 @@ Partial Public Class DataFunctions
         msXMLDecode = sValue
         If sValue <> "" Then
 
-            msXMLDecode = Replace(msXMLDecode, "&amp;", "&", False)
             msXMLDecode = Replace(msXMLDecode, "&lt;", "<", False)
             msXMLDecode = Replace(msXMLDecode, "&gt;", ">", False)
-            msXMLDecode = Replace(msXMLDecode, "&apos;", "\'", False)
+            msXMLDecode = Replace(msXMLDecode, "&apos;", "'", False)
             msXMLDecode = Replace(msXMLDecode, "&quot;", """", False)
+            msXMLDecode = Replace(msXMLDecode, "&amp;", "&", False)
         End If
 
     End Function
