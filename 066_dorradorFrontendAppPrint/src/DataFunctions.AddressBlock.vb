@@ -309,12 +309,13 @@ Partial Public Class DataFunctions
 
 #Region "XML functions"
 	Private Function msGetXmlNode(ByRef sNodeName As String) As String
-		Dim oXml As dorrador.Sys.Xml.XmlDocument = Nothing
+		Dim oXml As New dorrador.Sys.Xml.XmlDocument()
 		Dim oNode As dorrador.Sys.Xml.XmlNode
 		Dim sReturn As String
 		sReturn = ""
 		oXml.load(sOrderXML)
-		oNode = oXml.selectSingleNode("//SAName1")
+		oNode = oXml.selectSingleNode("//" & sNodeName)
+		If oNode IsNot Nothing Then sReturn = oNode.text
 
 		Return sReturn
 	End Function
