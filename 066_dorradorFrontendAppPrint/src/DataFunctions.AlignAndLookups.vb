@@ -222,7 +222,11 @@ Partial Public Class DataFunctions
 
             If sTableStyle <> "" Then
                 sTableStyleName = " Style=' PADDING:" & Replace(sTableStyle, ",", ".", True) & "cm;'"
-                sAlignText = sAlignText & " " & sTableStyleName & " "
+                If sBorderStyleName <> "" Then
+                    sAlignText = sAlignText.Replace(" Style=' ", " Style=' PADDING:" & Replace(sTableStyle, ",", ".", True) & "cm;")
+                Else
+                    sAlignText = sAlignText & " " & sTableStyleName & " "
+                End If
             End If
 
 
