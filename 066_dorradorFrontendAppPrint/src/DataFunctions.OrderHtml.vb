@@ -190,8 +190,6 @@ Partial Public Class DataFunctions
       If lZoom < 10 Or lZoom > 100 Then lZoom = 100
       If bPreview Then sIsPreview = "True"
 
-      sPageDisplayParams = gsGetDBValue(oClientInfo, "PageDisplayParams", "tdPrintForms", "FormID=" & lFormID)
-
       oFSReturn.bAppend("<html>")
       Select Case sCurrType
         Case "Report"
@@ -224,6 +222,7 @@ Partial Public Class DataFunctions
         sFormID = "1" 'Default
       End If
       oClientInfo.oSessionCache.gbSetValue("Print", "GetOrderHTML", "FormID", sFormID)
+      sPageDisplayParams = gsGetDBValue(oClientInfo, "PageDisplayParams", "tdPrintForms", "FormID=" & glCInt(sFormID))
 
       Dim sPageUnits1 As String
       Dim sPageContentWidth As String
