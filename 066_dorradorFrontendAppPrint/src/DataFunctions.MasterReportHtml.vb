@@ -193,6 +193,8 @@ Partial Public Class DataFunctions
                     End If
                 Loop
 
+                sSections = StringFunctions.Replace(sSections, "$ActReportPage$", DataTypeFunctions.gsCStr(lCalcLinesPerPage), True)
+
                 lCount = StringFunctions.Len(sSections)
                 j = 1
                 ' After each marker from the second on, the first two occurrences of "height" are
@@ -200,6 +202,7 @@ Partial Public Class DataFunctions
                 Do While Not j = 0
                     If lCount > (j + 50) Then
                         j = StringFunctions.InStr(j + 50, sSections, "<!--  ######## Open Main Table ####### -->", True)
+                        If j = 0 Then Exit Do
                         Dim iHTMLTagPos As Integer
                         iHTMLTagPos = StringFunctions.InStr(j, sSections, "height", False)
 
@@ -226,7 +229,7 @@ Partial Public Class DataFunctions
 
                     i = StringFunctions.InStr(1, sSections, "page-break-after:always;", True)
                     If i > 1 Then
-                        sSections = StringFunctions.Left(sSections, i - 1) & StringFunctions.Mid(sSections, i + 25)
+                        sSections = StringFunctions.Left(sSections, i - 1) & StringFunctions.Mid(sSections, i + 24)
                     End If
                 End If
 
