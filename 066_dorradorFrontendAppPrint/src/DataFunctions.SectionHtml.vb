@@ -187,7 +187,7 @@ Partial Public Class DataFunctions
                                         mnCurrPageSize = 0
                                         bAllowPB = False
                                         mbPageBreak = True
-                                        mbRepeatPosTableHeader = lPosNo < lOrderPosCount
+                                        mbRepeatPosTableHeader = lPosNo < lPosCountNoDel
                                         oHTML.bAppend(msGetPageBreak(oClientInfo, nMemberID, sFormID, sPreview, True))
                                         mnPageCounter = mnPageCounter + 1
                                     End If
@@ -332,6 +332,7 @@ Partial Public Class DataFunctions
                                             ' than 100 breaks after one position end the section
                                             ' early, with the table closed.
                                             If lPBCounter > 100 Then
+                                                rs.Close()
                                                 oHTML.bAppend("</TABLE>")
                                                 Return oHTML.sString
                                             End If
@@ -364,6 +365,7 @@ Partial Public Class DataFunctions
                         If lOrderPosCounter = lLastIndex Then Exit For
                     Next
                     mbPositionsRunning = False
+                    rs.Close()
 
                 Case 100
                     mbDisplayCarrier = False
@@ -420,6 +422,7 @@ Partial Public Class DataFunctions
                                 Next
                             End If
                     End Select
+                    rs.Close()
 
                 Case Else
                     Do While Not rs.EOF
