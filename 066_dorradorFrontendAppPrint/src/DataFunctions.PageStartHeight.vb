@@ -34,7 +34,7 @@ Partial Public Class DataFunctions
                 sMemberTypeView = "(4)"
             End If
 
-            sSql = "SELECT Sequence FROM tdPrintFormsSettings, tdPrintFormMembers, tdPrintFormsMemberTypes " &
+            sSql = "SELECT DISTINCT Sequence FROM tdPrintFormsSettings, tdPrintFormMembers, tdPrintFormsMemberTypes " &
         " WHERE FormID=" & glCInt(sFormID) &
         " AND tdPrintFormsSettings.MemberID=tdPrintFormMembers.MemberID " &
         " AND tdPrintFormMembers.MemberTypeID=tdPrintFormsMemberTypes.MemberTypeID " &
@@ -48,6 +48,7 @@ Partial Public Class DataFunctions
             " WHERE FormID=" & glCInt(sFormID) &
             " AND tdPrintFormsSettings.MemberID=tdPrintFormMembers.MemberID " &
             " AND tdPrintFormMembers.MemberTypeID=tdPrintFormsMemberTypes.MemberTypeID " &
+                " AND tdPrintFormsMemberTypes.MemberTypeID IN " & sMemberTypeView &
                 " AND tdPrintFormsSettings.Sequence = " & glCInt(sSequ) & " ORDER by Sequence"
 
                 oRs = grsGetDBRecordsetDirect(moClientInfo, sSql)
