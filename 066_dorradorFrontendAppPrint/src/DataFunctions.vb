@@ -329,16 +329,19 @@ Partial Public Class DataFunctions
                         If sParams = "" Then
                             bDisplay = True
                         Else
-                            ' The match must begin with the page number and continue only with
-                            ' text that converts to the same number. Example: with params "12",
-                            ' page 1 is found at position 1, but "12" converts to 12, so page 1 is
-                            ' not shown.
-                            Dim lPagePos As Integer = InStr(1, sParams, gsCStr(mnPageCounter), True)
-                            If lPagePos > 0 Then
-                                If glCInt(Mid(sParams, lPagePos)) = mnPageCounter Then
+                            ' Every occurrence of the page number is checked, and it must not be
+                            ' part of a longer number. Example: with params "12", page 1 is not
+                            ' shown; with "12,1" it is.
+                            Dim sPage As String = gsCStr(mnPageCounter)
+                            Dim lPagePos As Integer = InStr(1, sParams, sPage, True)
+                            Do While lPagePos > 0
+                                If (lPagePos = 1 OrElse Not (Mid(sParams, lPagePos - 1, 1) Like "#")) _
+                                        AndAlso Not (Mid(sParams, lPagePos + Len(sPage), 1) Like "#") Then
                                     bDisplay = True
+                                    Exit Do
                                 End If
-                            End If
+                                lPagePos = InStr(lPagePos + 1, sParams, sPage, True)
+                            Loop
                         End If
                     End If
                 End If
@@ -358,12 +361,12 @@ Partial Public Class DataFunctions
     Public Function gsGetSectionHTMLRs(ByVal oClientInfo As ClientInfo, ByVal nMemberId As Integer, ByVal sFormID As String, _
             ByVal sPreview As String) As String
 
+        Dim rsRows As Recordset = Nothing
         Try
             Dim oFastString As New FastString
             Dim sHTML As String = ""
 
             Dim lMemberTypeID As Integer
-            Dim rsRows As Recordset
             Dim sSQL As String
             Dim sWhere As String
             Dim lTempCount As Integer
@@ -604,6 +607,7 @@ Partial Public Class DataFunctions
                             moBodyRs.MoveNext()
                         End If
                     Loop
+                    rsRows.Close()
 
                 Case wfEnumReportMemberTypes.mtCustomTable
 
@@ -671,6 +675,12 @@ Partial Public Class DataFunctions
         Catch ex As Exception
             ' The error is logged with the method name and then passed on to the caller.
             oClientInfo.LogSysEvent("Error in gsGetSectionHTMLRs:" & vbCrLf & ex.Message)
+            If rsRows IsNot Nothing Then
+                Try
+                    rsRows.Close()
+                Catch
+                End Try
+            End If
             Throw ex
         End Try
     End Function
