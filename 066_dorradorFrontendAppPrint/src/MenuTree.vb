@@ -74,14 +74,17 @@ Public Class MenuTree
 				sSql = "SELECT * FROM tdCustomReports as t1 WHERE NOT Exists( SELECT * FROM tdCustomReportGroups WHERE CustomReportGroupID=t1.CustomReportGroup)  AND CreateMenu=-1  ORDER BY ReportDesc"
 				oRS = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSql)
 				Do While Not oRS.EOF
-					oNode = New FrontendSystem.AspTools.AspTreeViewNode("MIS_CustomReport_" & oRS.Item("ReportID").sValue, oRS.Item("ReportDesc").sValue, False, False)
-					sData = "System/CustomReporting/reportprintchoice.aspx?ReportID=" & oRS.Item("ReportID").sValue
-					' sData holds three parts joined by "$;$": page URL, task key and "0".
-					oNode.sData = sData & "$;$CustomReportPrintChoice_" & oRS.Item("ReportID").sValue & "$;$0"
-					oNode.sImage = oClientInfo.sWebPageRoot & "/images/tasks/task_main_1.gif"
-					aryNodes.Add(oNode)
+					If dorrador.Sys.Permissions.ItemApprovals.gbCheckItemPermission(oClientInfo, lEntNo, oRS.Item("ReportID").lValue, dorrador.Sys.Permissions.Permissions.wfEnumPermissions.wfPermissionReadOnly) Then
+						oNode = New FrontendSystem.AspTools.AspTreeViewNode("MIS_CustomReport_" & oRS.Item("ReportID").sValue, oRS.Item("ReportDesc").sValue, False, False)
+						sData = "System/CustomReporting/reportprintchoice.aspx?ReportID=" & oRS.Item("ReportID").sValue
+						' sData holds three parts joined by "$;$": page URL, task key and "0".
+						oNode.sData = sData & "$;$CustomReportPrintChoice_" & oRS.Item("ReportID").sValue & "$;$0"
+						oNode.sImage = oClientInfo.sWebPageRoot & "/images/tasks/task_main_1.gif"
+						aryNodes.Add(oNode)
+					End If
 					oRS.MoveNext()
 				Loop
+				oRS.Close()
 				sSql = "SELECT * FROM tdSmartReports as t1 WHERE NOT Exists( SELECT * FROM tdCustomReportGroups WHERE CustomReportGroupID=t1.ReportGroup)  AND ShowInMenu=-1  ORDER BY ReportDesc"
 				oRS = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSql)
 				Do While Not oRS.EOF
@@ -121,6 +124,7 @@ Public Class MenuTree
 					aryNodes.Add(oNode)
 					oRS.MoveNext()
 				Loop
+				oRS.Close()
 				sSql = "SELECT * FROM tdSmartReports WHERE ShowInMenu=-1 " & _
 						" AND ReportGroup=" & dorrador.Sys.Tools.DataTypeFunctions.glCInt(dorrador.Sys.Tools.StringFunctions.Split(sParentNodeID, "_")(2)) & _
 						" ORDER BY ReportDesc "
@@ -132,6 +136,7 @@ Public Class MenuTree
 					aryNodes.Add(oNode)
 					oRS.MoveNext()
 				Loop
+				oRS.Close()
 			End If
 		Catch ex As Exception
 			oClientInfo.LogSysEvent("error in sys.print.menutree.ISysEvents2_OnBefore:" & ex.Message)
