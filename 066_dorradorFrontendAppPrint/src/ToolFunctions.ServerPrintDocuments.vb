@@ -99,7 +99,7 @@ Partial Public Class ToolFunctions
                     ' Web mode stores a row in tsServerPrintWeb pointing at the existing
                     ' document instead of writing a file. The printer path is cut to 255
                     ' characters.
-                    If GeneralProperties.gsGetGeneralProperty(oClientInfo, "ServerPrintPath") = "web" Then
+                    If String.IsNullOrEmpty(sDirectory) OrElse LCase(GeneralProperties.gsGetGeneralProperty(oClientInfo, "ServerPrintPath")) = "web" Then
                         Dim sCurrentUser As String = oClientInfo.oClientProperties.sCurrentUser
                         Dim lDivisionNr As Integer = glGetServerPrintTransferDivisionNr(oClientInfo, lOrderType, lOrderID)
                         Dim lNewFileID As Integer = RecordID.glGetNextRecordID(oClientInfo, "tsServerPrintWeb")
@@ -121,7 +121,7 @@ Partial Public Class ToolFunctions
                     ' matches or every document is skipped.
                     sFiles &= sFileNameNew
                     ' One info file is written per attached document, in both modes.
-                    gsCreateServerPrintInfoFile(oClientInfo, sFileNameNew, 1, sPrinterPath, "", lDocumentID, 6)
+                    gsCreateServerPrintInfoFile(oClientInfo, sFileNameNew, 1, sPrinterPath, "", 6, lDocumentID)
                 End If
                 rs.MoveNext()
             End While
