@@ -92,6 +92,10 @@ Partial Public Class ToolFunctions
                 End If
             End If
 
+            If fsOrderHTML Is Nothing Then
+                Return False
+            End If
+
             'Versionen verwenden (nur bei privaten Dokumenten)
             bArchiveHasVersions = bOnlyPrivate AndAlso GeneralProperties.gbGetGeneralProperty(oClientInfo, "OrderArchiveUseVersions", False, 0, 0)
 
@@ -411,6 +415,10 @@ Partial Public Class ToolFunctions
 
         End If
 
+
+        If fsHTML Is Nothing Then
+            Return False
+        End If
 
         Dim oPDF As Sys.Print.PdfDocument.PDFDocument = goCreatePDFDocument(oClientInfo, lFormID, fsHTML.sString, 0D, 0D, False, iOrderType, lOrderID, lSmartReportID)
         Dim sFileName As String = ""
