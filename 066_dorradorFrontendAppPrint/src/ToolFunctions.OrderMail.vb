@@ -168,14 +168,14 @@ Partial Public Class ToolFunctions
             ' below.
             Dim lDocumentID As Integer = Sys.Data.RecordID.glGetNextRecordID(oClientInfo, "tdDocuments")
 
-            ' DocumentPath holds only the file name without the folder. The name is rebuilt with
-            ' the same space removal used for the file.
+            ' DocumentPath holds only the file name without the folder. The name is taken from
+            ' the file written above.
             sBuf = "INSERT tdDocuments (DocumentID, UserName,CreationDate,DocumentType,DocumentDesc,DivisionNR,DocumentPath) " &
                     "VALUES( " & lDocumentID & "," &
                     gsStr2Sql(oClientInfo.oClientProperties.sCurrentUser) & "," &
                     gsDate2Sql(oClientInfo.oClientProperties.dtBookingDate) &
                     ",1,'Order',0," &
-                    gsStr2Sql(Sys.Tools.StringFunctions.Replace(sOrderNumber, " ", "", True) & ".htm") &
+                    gsStr2Sql(System.IO.Path.GetFileName(sFile)) &
                     ")"
             Sys.Data.DataMethods2.glDBExecute(oClientInfo, sBuf)
 
