@@ -141,9 +141,9 @@ Partial Public Class ToolFunctions
     If sDocumentDesc = "" Then sDocumentDesc = sOrderNR
 
     sFileName = StringFunctions.Replace(sOrderNR, " ", "", True)
-    ' For PDFs the file name is the description as given, dots included. A dot there makes
-    ' glString2Document treat the name as already having an extension.
-    If bAsPDF Then sFileName = sDocumentDesc
+    ' For PDFs the file name is the description passed through gsReplaceDocFileNameChars, so it
+    ' contains no dot and glString2Document appends the extension.
+    If bAsPDF Then sFileName = gsReplaceDocFileNameChars(oClientInfo, sDocumentDesc)
 
     If bOnlyPDFContent Then
       Dim oPDF As PDFDocument = goCreatePDFDocument(oClientInfo, lFormID, fsDocument.sString, 0, 0, bNoBackgroundDoc, lOrderType, lOrderID, lSmartReportID)
@@ -295,7 +295,7 @@ Partial Public Class ToolFunctions
       lPrivateDocID = DocStorage.glStoreBinary(oClientInfo, abContent, "")
 
       ' VB "/" divides as floating point, so the size keeps fractions of a KB: 2560 bytes give
-      ' 2.5. Only the insert below writes DocumentSizeKB.
+      ' 2.5. Both the update and the insert below write DocumentSizeKB.
       Dim gcSize As Decimal = DataTypeFunctions.gcCCur(abContent.Length / 1024)
 
       ' The version is created before the row is updated, while the row still points at the
@@ -305,6 +305,7 @@ Partial Public Class ToolFunctions
         DocDocumentsT.glCreateDocumentVersion(oClientInfo, lDocID)
 
         sSQL = "PrivateDocID=" & lPrivateDocID & "," &
+               "DocumentSizeKB=" & gs2Sql(gcSize) & "," &
                "VersionDate=" & gs2Sql(Date.Now) & "," &
                "ChangeDate=" & gs2Sql(Date.Now) & "," &
                "ChangeUser=" & gs2Sql(oClientInfo.oClientProperties.sCurrentUser) & "," &
@@ -402,10 +403,10 @@ Partial Public Class ToolFunctions
 
       Dim iCount As Integer = 0
 
-      ' The base for numbering drops the last four characters, which is the length of ".pdf" or
-      ' ".htm". Example: ...\Order.htm gives ...\Order, then ...\Order_1.htm, ...\Order_2.htm
+      ' The base for numbering drops the appended extension (".pdf", ".htm" or none).
+      ' Example: ...\Order.htm gives ...\Order, then ...\Order_1.htm, ...\Order_2.htm
       ' until a free name is found.
-      Dim sTempFilePath As String = StringFunctions.Left(sDocFilePath, StringFunctions.Len(sDocFilePath) - 4)
+      Dim sTempFilePath As String = StringFunctions.Left(sDocFilePath, StringFunctions.Len(sDocFilePath) - StringFunctions.Len(sExtension))
       Dim sTempFileName As String = sFileName
 
       Do Until Not dorrador.Sys.FileObjects.FileSystem.FileExists(sDocFilePath)
@@ -542,8 +543,8 @@ Partial Public Class ToolFunctions
                   rsOut.AddNew()
                   rsOut("GroupID").Value = i
                   rsOut("GroupDesc").Value = oViewTable.sDataViewName
-                  i = i + 1
                 End If
+                i = i + 1
               Next
             End If
           Else
