@@ -94,7 +94,7 @@ Partial Public Class ToolFunctions
 
             sOutput = sLeft & IIf(sReturn = "", "", ";" & sReturn)
         Else
-            sOutput = Mid$(sText, 1, iPos1 - 1) & IIf(sOutput = "", "", ";") & sLeft
+            sOutput = IIf(sOutput = "", "", ";") & sLeft
         End If
 
         Return sOutput
@@ -137,6 +137,8 @@ Partial Public Class ToolFunctions
 
             If sLeft <> "$TRA$" And sLeft <> "$TRE$" Then
                 sOutput = sLeft & IIf(sReturn = "", "", ";" & sReturn)
+            Else
+                sOutput = sReturn
             End If
 
         Else
@@ -242,7 +244,7 @@ Partial Public Class ToolFunctions
         ' place), ActionInfoText and Edition. The result is Nothing for unhandled order types,
         ' for DataSourceType 0 or other unhandled values, and on any error.
         Dim rsTemp As Recordset
-        Dim rsMain As Recordset
+        Dim rsMain As Recordset = Nothing
         Dim rsOutput As Recordset
         Dim sFieldName As String
         Dim sBusinessTaskName As String
@@ -622,6 +624,7 @@ Partial Public Class ToolFunctions
             ' Errors are logged and swallowed, and the caller gets Nothing, whereas
             ' gsGetMemberDataCodes rethrows.
             oClientInfo.LogSysEvent("Error in grsGetDataSourceFieldNames:" + vbCrLf + ex.Message)
+            If rsMain IsNot Nothing Then rsMain.Close()
             grsGetDataSourceFieldNames = Nothing
         End Try
 
