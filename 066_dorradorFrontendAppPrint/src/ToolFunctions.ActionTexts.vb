@@ -93,9 +93,8 @@ Partial Public Class ToolFunctions
         Dim sBarcodeText As String
         Const cActionString As String = "$BARCODES$"
         Const cActionEndString As String = "$BARCODEE$"
-        ' sHoehe, sBreite and sStyleText are set only when a marker carries options, and they are
-        ' not cleared between markers. A later barcode without options therefore reuses the
-        ' earlier values.
+        ' sHoehe, sBreite and sStyleText are cleared for each marker and set only when that marker
+        ' carries options.
         Dim sHoehe As String = ""
         Dim sBreite As String = ""
 
@@ -123,6 +122,9 @@ Partial Public Class ToolFunctions
         l1 = InStr(1, sActionText, cActionString)
         Do While l1 > 0
             sActionReplaceText = ""
+            sStyleText = ""
+            sBreite = ""
+            sHoehe = ""
             l2 = InStr(1, sActionText, cActionEndString)
             If l2 > 0 Then
                 'get size
@@ -197,6 +199,8 @@ Partial Public Class ToolFunctions
                     ' read in one call.
                     Dim b64(CInt(oStream.Length) - 1) As Byte
                     oStream.Read(b64, 0, oStream.Length)
+                    oImage.Dispose()
+                    oStream.Dispose()
                     sBarcodeText = "data:image/png;base64," & Convert.ToBase64String(b64)
                     sActionReplaceText = "<IMG " & sStyleText & " SRC='" & sBarcodeText & "'>"
                     ' The text is cleared so the link branch below is skipped; the Excel check
@@ -205,7 +209,7 @@ Partial Public Class ToolFunctions
                 End If
 
                 If sBarcodeText <> "" Then
-                    sActionReplaceText = "<IMG " & sStyleText & " SRC='" & SysOptions.sWebRootName(bForceSSL, oClientInfo.sAppName) & "/ie50/system/printvariants/getBarcode.aspx?ClientID=" & oClientInfo.sClientID & "&Barcode=" & sBarcodeText & sBreite & sHoehe & sFileType & "'>"
+                    sActionReplaceText = "<IMG " & sStyleText & " SRC='" & SysOptions.sWebRootName(bForceSSL, oClientInfo.sAppName) & "/ie50/system/printvariants/getBarcode.aspx?ClientID=" & oClientInfo.sClientID & "&Barcode=" & gsEncodeStringURL(sBarcodeText) & sBreite & sHoehe & sFileType & "'>"
                 Else
                     If iFileFormat <> enDocumentFormat.dcfExcel Then
                         'Code ausblenden
@@ -249,14 +253,18 @@ Partial Public Class ToolFunctions
             l2 = InStr(1, sActionText, "|THEN|")
             l3 = InStr(1, sActionText, "|ELSE|")
             ' A second |IF| before the first |END| means one nested block. The outer block then
-            ' ends at the next |END|, and it takes the |ELSE| after the inner |END| when there is
-            ' one. Deeper nesting inside a branch is handled by the recursive calls below.
+            ' ends at the next |END|, and it takes an |ELSE| before the inner |IF|, or else the
+            ' |ELSE| after the inner |END| when there is one. Deeper nesting inside a branch is
+            ' handled by the recursive calls below.
             l5 = InStr(l1 + 2, sActionText, "|IF|")
             l4 = InStr(l1 + 2, sActionText, "|END|")
 
             If l5 > 0 AndAlso l5 < l4 Then
                 Dim l6 = InStr(l4 + 2, sActionText, "|ELSE|")
-                If l6 > 0 Then
+                If l3 > l5 Then
+                    l3 = 0
+                End If
+                If l6 > 0 AndAlso l3 = 0 Then
                     l3 = l6
                 End If
                 l4 = InStr(l4 + 2, sActionText, "|END|")
@@ -265,6 +273,10 @@ Partial Public Class ToolFunctions
             ' Without any |END| the text is returned unchanged, markers included.
             If l4 = 0 Then
                 Return sActionText
+            End If
+            ' An |ELSE| after the block's |END| belongs to a later block.
+            If l3 > l4 Then
+                l3 = 0
             End If
 
             sCheckText = Mid(sActionText, l1 + 4, l2 - (l1 + 4))
@@ -308,8 +320,8 @@ Partial Public Class ToolFunctions
                     lPos = InStr(1, sCheckText, ">", CompareMethod.Text)
                     If lPos > 0 Then
                         If Not (bEqualSign AndAlso InStr(1, sCheckText, ">=", CompareMethod.Text) <= 0) OrElse (InStr(1, sCheckText, "=>", CompareMethod.Text) > 0) Then
-                            vSplit = Split(sCheckText, ">")
-                            If DataTypeFunctions.gcCCur(DataTypeFunctions.Val(vSplit(0))) > DataTypeFunctions.gcCCur(DataTypeFunctions.Val(vSplit(1))) Then
+                            vSplit = Split(Replace(sCheckText, "=", ""), ">")
+                            If DataTypeFunctions.gcCCur(DataTypeFunctions.Val(vSplit(0))) > DataTypeFunctions.gcCCur(DataTypeFunctions.Val(vSplit(1))) OrElse (bEqualSign AndAlso DataTypeFunctions.gcCCur(DataTypeFunctions.Val(vSplit(0))) = DataTypeFunctions.gcCCur(DataTypeFunctions.Val(vSplit(1)))) Then
                                 bCheck = True
                             End If
                         End If
@@ -318,8 +330,8 @@ Partial Public Class ToolFunctions
                     lPos = InStr(1, sCheckText, "<", CompareMethod.Text)
                     If lPos > 0 Then
                         If Not (bEqualSign AndAlso InStr(1, sCheckText, "<=", CompareMethod.Text) <= 0) OrElse (InStr(1, sCheckText, "=<", CompareMethod.Text) > 0) Then
-                            vSplit = Split(sCheckText, "<")
-                            If DataTypeFunctions.gcCCur(DataTypeFunctions.Val(vSplit(0))) < DataTypeFunctions.gcCCur(DataTypeFunctions.Val(vSplit(1))) Then
+                            vSplit = Split(Replace(sCheckText, "=", ""), "<")
+                            If DataTypeFunctions.gcCCur(DataTypeFunctions.Val(vSplit(0))) < DataTypeFunctions.gcCCur(DataTypeFunctions.Val(vSplit(1))) OrElse (bEqualSign AndAlso DataTypeFunctions.gcCCur(DataTypeFunctions.Val(vSplit(0))) = DataTypeFunctions.gcCCur(DataTypeFunctions.Val(vSplit(1)))) Then
                                 bCheck = True
                             End If
                         End If
