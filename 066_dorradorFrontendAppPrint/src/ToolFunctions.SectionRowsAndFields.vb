@@ -56,6 +56,7 @@ Partial Public Class ToolFunctions
                 End If
                 oRecordset.MoveNext()
             End While
+            oRecordset.Close()
 
         Catch ex As Exception
             oClientInfo.LogSysEvent("Error in gbInsertSectionRow:" & StringFunctions.vbCrLf() & ex.Message)
@@ -399,7 +400,7 @@ Partial Public Class ToolFunctions
                 "MemberID=" & DataTypeFunctions.glCInt(sMemberID) & " AND " & _
                 "Row=" & DataTypeFunctions.glCInt(sRow) & " AND " & _
                 "Col>=" & DataTypeFunctions.glCInt(sCol) & " AND " & _
-                "Col<=" & DataTypeFunctions.gsCStr(DataTypeFunctions.glCInt(sCol) + lCount)
+                "Col<=" & DataTypeFunctions.gsCStr(DataTypeFunctions.glCInt(sCol) + lCount) & " ORDER BY Col"
             oRS = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL)
             While Not oRS.EOF
 
@@ -504,6 +505,7 @@ Partial Public Class ToolFunctions
         ' With no cell at sRow/sCol, nothing is changed and the result is False.
         If oRS.EOF Then
             gbInsertSectionField = False
+            oRS.Close()
         Else
             ' The later cells move right first so that column sCol+1 is free for the new cell.
             sSQL = "UPDATE tdPrintFormsMemberContent  SET COL=COL+1  WHERE " & _
