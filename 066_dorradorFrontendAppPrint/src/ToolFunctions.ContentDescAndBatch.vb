@@ -443,8 +443,12 @@ Partial Public Class ToolFunctions
                                     ' "style='PAE-BREAK-BEFORE" and "page-break-after" becomes
                                     ' "pae-break-after". Neither is a valid CSS property any more.
                                     ' Later occurrences are left as they are.
-                                    sServerPrintString.bAppend(Sys.Tools.StringFunctions.Left(sServerPrinttring_Temp, lPos + 8))
-                                    sServerPrintString.bAppend(Sys.Tools.StringFunctions.Mid(sServerPrinttring_Temp, lPos + 10))
+                                    If lPos > 0 Then
+                                        sServerPrintString.bAppend(Sys.Tools.StringFunctions.Left(sServerPrinttring_Temp, lPos + 8))
+                                        sServerPrintString.bAppend(Sys.Tools.StringFunctions.Mid(sServerPrinttring_Temp, lPos + 10))
+                                    Else
+                                        sServerPrintString.bAppend(sServerPrinttring_Temp)
+                                    End If
 
                                 End If
                                 sServerPrintPath = Sys.Tools.DataTypeFunctions.gsCStr(Sys.Main.GeneralProperties.gvntGetGeneralProperty(oClientInfo, "ServerPrintPath"))
