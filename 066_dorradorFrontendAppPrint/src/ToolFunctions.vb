@@ -192,8 +192,13 @@ As String
                     ' "ServerPrint123a.pdf", then "ServerPrint123aa.pdf".
                     While FileSystem.FileExists(sPath_without_extension)
                         Sleep(1)
+                        Dim sBefore As String = sPath_without_extension
                         sPath_without_extension = Replace(sPath_without_extension, ".pdf", "a.pdf", True)
                         sPath_without_extension = Replace(sPath_without_extension, ".xps", "a.xps", True)
+                        If sPath_without_extension = sBefore Then
+                            Dim sExt As String = System.IO.Path.GetExtension(sBefore)
+                            sPath_without_extension = Left(sBefore, Len(sBefore) - Len(sExt)) & "a" & sExt
+                        End If
                     End While
 
                     oPDF.bSaveToFile(sPath_without_extension)
@@ -203,7 +208,8 @@ As String
                     oPDF.bClear()
                     oPDF = Nothing
                 Catch ex As Exception
-
+                    oClientInfo.LogSysEvent("pdf create in gsCreateServerPrintFile:" & vbCrLf & ex.Message)
+                    Return ""
                 End Try
 
             End If
