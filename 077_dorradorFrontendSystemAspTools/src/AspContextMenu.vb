@@ -158,7 +158,7 @@ Public Class AspContextMenu
                 End Try
                 ' Labels sit inside a single-quoted script literal, so apostrophes must be
                 ' escaped.
-                asStrings2(i) = Replace(asStrings2(i), "'", "\'")
+                asStrings2(i) = Replace(gsTranslate(oClientInfo, asStrings2(i)), "'", "\'")
                 ' Handlers run in the popup's own document, so page functions and the popup
                 ' variable are reached through parent.
                 onC = ";parent.oPopup" & sMenuName & ".hide()"
@@ -194,7 +194,7 @@ Public Class AspContextMenu
                     FF.bAppend(" class=""clsContextMenuItem"" ")
                 End If
 
-                FF.bAppend(msContextMenuEvents() & sCode & " Value=""" & gsTranslate(oClientInfo, asStrings2(i)) & """><BR>' +  " & vbCrLf)
+                FF.bAppend(msContextMenuEvents() & sCode & " Value=""" & asStrings2(i) & """><BR>' +  " & vbCrLf)
                 FF.bAppend("    '</td></tr>' + " & vbCrLf)
                 lHeight = lHeight + 18
 
@@ -310,7 +310,7 @@ Public Class AspContextMenu
             Else
 
                 ' Translated at build time, so labels follow the session language.
-                sHeader = gsTranslate(oClientInfo, asDescription(i))
+                sHeader = Replace(gsTranslate(oClientInfo, asDescription(i)), "'", "\'")
                 Try
                     sKeyPress = asData(i)
                 Catch
