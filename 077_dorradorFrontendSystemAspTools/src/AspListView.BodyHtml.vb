@@ -698,7 +698,7 @@ Partial Public Class AspListView
                   sStyle = sStyle & "Color:" & oRow.sColor & ";"
                 End If
                 If moCols(iCol).sCtlHeight <> "" Then
-                  sStyle = sStyle & ";height:" + moCols(iCol).sCtlHeight
+                  sStyle = sStyle & ";height:" + moCols(iCol).sCtlHeight & ";"
                 End If
                 If oRow.sFontSize(iCol) <> "" Then
                   sStyle = sStyle & "font-size:" & oRow.sFontSize(iCol) & ";"
