@@ -425,8 +425,8 @@ Partial Public Class AspListView
 
         ' Headers are written line by line, with columns in the order given by glGetCol, and only
         ' visible columns whose lLine matches the current line.
+        bFirstCol = True
         For lCount = 0 To Me.moCols.lLineCount - 1
-            bFirstCol = True
             For lCol = 0 To Me.moCols.lCount - 1
                 oCol = Me.oCols(glGetCol(lCol))
 
