@@ -128,7 +128,7 @@ Public Class AspListViewRow
                             dtTime = gdtCDate(Value)
                             sValue = dtTime.ToShortDateString
                         Else
-                            sValue = Format(Value, sFormat)
+                            sValue = Format(gdtCDate(Value), sFormat)
                         End If
                     End If
                 Case wfEnumDataTypes.wfTypeDateTime
@@ -155,7 +155,7 @@ Public Class AspListViewRow
                                 End If
 
                             Else
-                                sValue = Format(Value, sFormat)
+                                sValue = Format(gdtCDate(Value), sFormat)
                             End If
                         End If
                     End If
@@ -168,7 +168,7 @@ Public Class AspListViewRow
                             dtTime = gdtTime(CStr(Value))
                             sValue = dtTime.ToShortTimeString
                         Else
-                            sValue = Format(Value, sFormat)
+                            sValue = Format(gdtTime(CStr(Value)), sFormat)
                         End If
                     End If
             End Select
