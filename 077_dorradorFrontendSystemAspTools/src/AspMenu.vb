@@ -226,6 +226,7 @@ Public Class AspMenu
             oMenuFS.bAppend("""" & " ")
         End If
         If Not bUIVersion60 Then oMenuFS.bAppend("onmouseover=""menuOver()"" onmouseout=""menuOut()"" onclick=""menuClick()"">" & vbCrLf)
+        If bUIVersion60 Then oMenuFS.bAppend(">" & vbCrLf)
 
         Dim iTitlePaddingLeft As Integer = 5
         oMenuFS.bAppend("<tr id=""menubar"">" & vbCrLf)
