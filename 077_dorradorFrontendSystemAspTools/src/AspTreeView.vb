@@ -150,7 +150,7 @@ Public Class AspTreeView
 
            osHTML.bAppend(" wfTreeDataPage=""" & sTreeDataPage & """ ")
            osHTML.bAppend(" wfUserData=""" & sUserData & """ ")
-           osHTML.bAppend(" wfTreeViewPrevSelectedNode=""" & Me.sSelectedNode(Me.Nodes) & """ ")
+           osHTML.bAppend(" wfTreeViewPrevSelectedNode=""" & sAttr(Me.sSelectedNode(Me.Nodes)) & """ ")
            bIsFireFox = (gbIsFireFox(moClientInfo) OrElse gbIsIENew(moClientInfo) OrElse gbIsEdge(moClientInfo) OrElse gbIsSafariNew(moClientInfo)) ' No names support
            If sStyles = "" AndAlso bIsFireFox Then sStyles = " style=""max-height:100%;"" "
            osHTML.bAppend(sStyles)
