@@ -118,7 +118,13 @@ Public Class AspTreeViewNodes
 
     Default Public ReadOnly Property oNode(ByVal sID As String) As AspTreeViewNode
         Get
-            oNode = mcolNodes.Item((sID))
+            Dim oItem As AspTreeViewNode
+            For Each oItem In mcolNodes
+                If oItem.sID = sID Then
+                    oNode = oItem
+                    Exit Property
+                End If
+            Next
         End Get
     End Property
 
