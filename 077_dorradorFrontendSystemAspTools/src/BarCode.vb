@@ -301,6 +301,7 @@ Public Class BarCode
 				oBitmap = New System.Drawing.Bitmap(lBarWidth * sBars.Length, lHeight)
 			Case wfEnumBarCodeTypes.wfEnumBarCodeEAN13
 				sBars = gsCodeEAN13(sCode, bCheckDigit)
+				If sBars.Length = 0 Then Throw New ArgumentException("Ungültiger EAN-13-Code", "sCode")
 				lBarWidth = CInt(Math.Floor(lWidth / 95))
 				oBitmap = New System.Drawing.Bitmap(lWidth, lHeight)
 		End Select
