@@ -151,7 +151,7 @@ Public Shared Function gsFrontendEventCb(ByVal oClientInfo As ClientInfo, ByVal 
     ' With no usable snippet the clause is dropped and only the result of raising the event is
     ' returned.
     If lItem > 0 Then
-        sRes = sCallback
+        sRes = sRes & sCallback
     End If
 
     Return sRes
