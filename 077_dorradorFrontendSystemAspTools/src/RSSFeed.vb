@@ -61,7 +61,7 @@ Public Class RSSFeed
         Next oNode
 
         For Each oNode In oNodeParent.childNodes
-            If oNode.nodeName = "item" Then
+            If oNode.nodeName = "item" AndAlso oNodeParent.nodeName = "channel" Then
                 oItem = New RSSFeedItem
                 For Each oNodeItem In oNode.childNodes
                     Select Case oNodeItem.nodeName
