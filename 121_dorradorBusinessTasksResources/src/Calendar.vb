@@ -74,6 +74,7 @@ Public Class Calendar
 
         'updates
         bUpdateDependencies()
+        Return True
 
     End Function
 
@@ -162,6 +163,7 @@ Public Class Calendar
 
         'updates
         bUpdateDependencies()
+        Return True
 
 
     End Function
@@ -284,7 +286,10 @@ Public Class Calendar
             sSql = "SELECT * FROM tsTasks WHERE TaskID=" & lTaskID.ToString
             rs = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSql)
             ' An unknown task returns 0 without creating anything.
-            If rs.EOF Then Exit Function
+            If rs.EOF Then
+                rs.Close()
+                Exit Function
+            End If
 
 
             'holen resourcetype fur MA
@@ -320,9 +325,15 @@ Public Class Calendar
             If rs.Fields("Taskdate").dtValue.Date <> rs.Fields("TaskDueDate").dtValue.Date Then
                 ' Multi-day tasks go through bTransferToAlloc; single-day tasks are placed
                 ' directly. A failed transfer returns 0 before the task is linked.
-                If Not oPlanning.bTransferToAlloc(oClientInfo, 0, -1, 0, False, False, False, True) Then Exit Function
+                If Not oPlanning.bTransferToAlloc(oClientInfo, 0, -1, 0, False, False, False, True) Then
+                    rs.Close()
+                    Exit Function
+                End If
             Else
-                If Not oPlanning.bTransferDirectToAlloc(oClientInfo, 0, -1, 0) Then Exit Function
+                If Not oPlanning.bTransferDirectToAlloc(oClientInfo, 0, -1, 0) Then
+                    rs.Close()
+                    Exit Function
+                End If
             End If
 
             ' The link is written only after a successful transfer. A task left unlinked makes
@@ -414,6 +425,8 @@ Public Class Calendar
 
             oClientInfo.LogSysEvent("Error in calendar.bUpdateTaskAllocation:" & lTaskID & StringFunctions.vbCrLf & ex.Message)
             Throw ex
+        Finally
+            If rs IsNot Nothing Then rs.Close()
         End Try
 
     End Function
