@@ -183,6 +183,7 @@ Partial Public Class Planning
 							sLog = ""
 							rs2.MoveNext()
 						Loop
+						rs2.Close()
 					Else
 						' Planned is set only when the end fits the allocation and no direction
 						' collision was found just above. Otherwise the Collusion state stays.
@@ -241,6 +242,7 @@ Partial Public Class Planning
 		Dim sSQL As String
 		Dim sUserInitials As String
 		Dim lState As Planning.wfEnumPlanningState
+		Dim sDescGiven As String = sDesc
 
 		' The result is True on every path that does not throw, including when there are no
 		' allocations.
@@ -252,7 +254,10 @@ Partial Public Class Planning
 			End If
 			rs = Me.grsGetPlanningAllocations(mlPlanningID, lPlanningAllocationID, True)
 			'--- nur wenn ein Planentry drinn steht, kann weitergemacht werden
-			If rs.EOF Then Exit Function
+			If rs.EOF Then
+				rs.Close()
+				Exit Function
+			End If
 			Do Until rs.EOF
 				sUserInitials = DataMethods.gsGetDBValue(Me.moClientInfo,
 														 "UserInitials",
@@ -282,9 +287,10 @@ Partial Public Class Planning
 						lState = rs.Item("State").lValue
 					End If
 
-					' sDesc is not reset inside the loop, so the text chosen for the first row
-					' that needs one is reused for every later row. State Planned has no case, so
+					' sDesc is reset to the caller's text for each row, so a status text chosen
+					' for one row is not reused for later rows. State Planned has no case, so
 					' its status text stays empty.
+					sDesc = sDescGiven
 					If sDesc = "" Or sDesc = Nothing Then
 						'noch eine Unterscheidung vornehmen, damit die Daten
 						'für den User leichter zu verstehen sind und davon abweichend sind
@@ -309,6 +315,7 @@ Partial Public Class Planning
 
 		Catch ex As Exception
 			Me.moClientInfo.LogSysEvent("Error in wfResources.Planning.bCreateUserAllocationReminderTasks:" & vbCrLf & ex.Message)
+			If rs IsNot Nothing Then rs.Close()
 			Throw ex
 		End Try
 
@@ -339,6 +346,7 @@ Partial Public Class Planning
 		Dim lAddressID As Integer
 		Dim sTo As String
 		Dim sDescription As String
+		Dim sDescGiven As String = sDesc
 
 		bCreateUserAgreementTasks = True
 		Try
@@ -351,7 +359,10 @@ Partial Public Class Planning
 			If lPlanningAllocationID > 0 Then Me.bRemoveFromAlloc(Me.moClientInfo, mlPlanningID, lPlanningAllocationID, 0)
 
 			'--- nur wenn ein Planentry drinn steht, kann weitergemacht werden
-			If rs.EOF Then Exit Function
+			If rs.EOF Then
+				rs.Close()
+				Exit Function
+			End If
 			Do Until rs.EOF
 				sUserInitials = DataMethods.gsGetDBValue(Me.moClientInfo,
 														 "UserInitials",
@@ -396,8 +407,9 @@ Partial Public Class Planning
 						lState = rs.Item("State").lValue
 					End If
 
-					' sDesc is filled at most once for all rows here as well. Draft asks for
+					' sDesc is filled for each row here as well. Draft asks for
 					' agreement instead of showing "Planentwurf".
+					sDesc = sDescGiven
 					If sDesc = "" Or sDesc = Nothing Then
 						'noch eine Unterscheidung vornehmen, damit die Daten
 						'für den User leichter zu verstehen sind und davon abweichend sind
@@ -411,7 +423,7 @@ Partial Public Class Planning
 						End Select
 					End If
 
-					sInsertSQL = Replace(sInsertSQL, "$1$", "" & sDesc & "", True)
+					sInsertSQL = Replace(sInsertSQL, "$1$", Replace("" & sDesc & "", "'", "''"), True)
 					Sys.Data.DataMethods2.glDBExecute(Me.moClientInfo, sInsertSQL)
 				End If
 				' The mail settings are read for every resource, including those that got no task.
@@ -436,6 +448,7 @@ Partial Public Class Planning
 							End If
 
 						End If
+						rsAddress.Close()
 
 					End If
 				End If
@@ -596,6 +609,7 @@ Partial Public Class Planning
 			End With
 			rs.MoveNext()
 		Loop
+		rs.Close()
 
 		Return dicPlaceholders
 
@@ -638,6 +652,7 @@ Partial Public Class Planning
 
 			End If
 		End With
+		rsData.Close()
 
 	End Sub
 
