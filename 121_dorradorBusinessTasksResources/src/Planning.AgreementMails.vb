@@ -50,6 +50,7 @@ Partial Public Class Planning
 				Next
 			End If
 		End With
+		rs.Close()
 
 		Return sTextTemplate
 
@@ -276,6 +277,7 @@ Partial Public Class Planning
 					End If
 
 				End If
+				rsContact.Close()
 
 			End If
 
@@ -426,7 +428,10 @@ Partial Public Class Planning
 
 
 			Dim rsAlloc As Recordset = grsGetDBRecordsetDirect(moClientInfo, sSQL)
-			If rsAlloc.EOF Then Return ""
+			If rsAlloc.EOF Then
+				rsAlloc.Close()
+				Return ""
+			End If
 
 			Dim sUserInitials As String
 			Dim sUserDesc As String
@@ -475,7 +480,10 @@ Partial Public Class Planning
 
 
 			Dim rsAlloc As Recordset = grsGetDBRecordsetDirect(moClientInfo, sSQL)
-			If rsAlloc.EOF Then Return ""
+			If rsAlloc.EOF Then
+				rsAlloc.Close()
+				Return ""
+			End If
 
 			Dim sGroupDesc As String
 			Do Until rsAlloc.EOF
@@ -512,6 +520,7 @@ Partial Public Class Planning
 		Dim lNewPlanID As Integer
 		Dim lAllocID As Integer
 		Dim sSQL As String = ""
+		Dim rsAlloc As Recordset = Nothing
 
 		'------------------------------
 		Try
@@ -526,7 +535,7 @@ Partial Public Class Planning
 			' Allocations are copied one insert at a time. A failure midway leaves the new
 			' plan holding only the rows inserted so far.
 			sSQL = " SELECT * FROM tdResourcePlanningAllocation WHERE PlanningID=" & mlPlanningID
-			Dim rsAlloc As Recordset = grsGetDBRecordsetDirect(moClientInfo, sSQL)
+			rsAlloc = grsGetDBRecordsetDirect(moClientInfo, sSQL)
 
 			Do Until rsAlloc.EOF
 				'Neue Allocation anlegen
@@ -545,11 +554,14 @@ Partial Public Class Planning
 				rsAlloc.MoveNext()
 
 			Loop
+			rsAlloc.Close()
+			rsAlloc = Nothing
 
 			Return lNewPlanID
 			'------------------------------
 		Catch ex As Exception
 			'------------------------------
+			If rsAlloc IsNot Nothing Then rsAlloc.Close()
 			moClientInfo.LogSysEvent("Error in wfResources.Planning.lCopyToNewPlan:" & vbCrLf & ex.Message)
 			'------------------------------
 			Throw ex
