@@ -45,8 +45,8 @@ Partial Public Class Planning
             sSql = "SELECT AllocFrom as FromTime, AllocTo as ToTime " & _
                  " FROM tdResourceAllocation " & _
                  " WHERE AllocationPlanID=" & mlPlanningID & _
-                 " and AllocFrom <= " & gsDate2Sql(dtCurrDate) & _
-                 " and AllocTo >= " & gsDateTime2Sql(dtCurrDate.AddDays(1).AddSeconds(-1)) & _
+                 " and AllocTo >= " & gsDate2Sql(dtCurrDate) & _
+                 " and AllocFrom <= " & gsDateTime2Sql(dtCurrDate.AddDays(1).AddSeconds(-1)) & _
                  " AND ResourceID=" & rsPlanningAllocation("ResourceID").sValue
             rs = grsGetDBRecordsetDirect(moClientInfo, sSql)
         Else
@@ -124,15 +124,15 @@ Partial Public Class Planning
                             lTimemodelTo = DateDiff("h", rs("FromTime").dtTimeValue, rs("ToTime").dtTimeValue)
                             lTimemodelFrom = DateDiff("n", rs("FromTime").dtTimeValue, rs("ToTime").dtTimeValue.AddHours(lTimemodelTo * -1))
                             k = DateDiff("s", rs("FromTime").dtTimeValue, rs("ToTime").dtTimeValue.AddHours(lTimemodelTo * -1).AddMinutes(lTimemodelFrom * -1))
-                            If lTimemodelFrom < 0 Then
-                                lTimemodelTo = lTimemodelTo - 1
-                                lTimemodelFrom = 60 + lTimemodelFrom
-                            End If
                             ' Example: 08:00:50 to 08:01:10 gives 0 h, 1 min, -40 s, corrected
                             ' to 0 h 0 min 20 s.
                             If k < 0 Then
                                 lTimemodelFrom = lTimemodelFrom - 1
                                 k = 60 + k
+                            End If
+                            If lTimemodelFrom < 0 Then
+                                lTimemodelTo = lTimemodelTo - 1
+                                lTimemodelFrom = 60 + lTimemodelFrom
                             End If
                         Catch ex As Exception
 
@@ -357,7 +357,7 @@ Partial Public Class Planning
             ' With several rows, the return value reflects the last row that set it.
             While Not obj.EOF
                 Dim sCriterium As String
-                sCriterium = "PlanningID=" & mlPlanningID & " AND IsGroup<>-1 " & IIf(lPlanningAllocationID <> -1, " AND PlanningAllocationID=" & lPlanningAllocationID, "")
+                sCriterium = "PlanningID=" & mlPlanningID & " AND IsGroup<>-1 " & " AND PlanningAllocationID=" & obj("PlanningAllocationID").sValue
                 Dim dtReturn As Date
                 Dim rs As Recordset
                 ' The modes are checked in order: a non-zero lSeconds shifts the start and
