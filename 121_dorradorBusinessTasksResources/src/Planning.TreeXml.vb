@@ -150,7 +150,7 @@ Partial Public Class Planning
 
         End If
 
-        sTemp &= oResource.sTreeNodeXML(False, mlPlanningID, rs("PlanningAllocationID").lValue, sButtons, bAppendButtons)
+        sTemp &= oResource.sTreeNodeXML(False, lPlanningID, rs("PlanningAllocationID").lValue, sButtons, bAppendButtons)
         lResourceID = rs("ResourceID").lValue
       End If
       rs.MoveNext()
