@@ -292,6 +292,7 @@ Partial Public Class Planning
                             glDBExecute(moClientInfo, sSql)
                             rs.MoveNext()
                         Loop
+                        rs.Close()
 
                 End Select
 
