@@ -83,8 +83,8 @@ Public Class ResourceCatalog
         Dim cTimeStillAvaiable As Decimal = 0
         cTimeStillAvaiable = cGetAvaiableTimeAtDate(oClientInfo, dtDateTime)
 
-        ' Any total that is not negative counts as available, including a total of exactly 0.
-        If cTimeStillAvaiable >= 0 Then
+        ' The day counts as available when the free total covers the requested amount.
+        If cTimeStillAvaiable >= lTimeAmount Then
             Return True
         Else
             Return False
