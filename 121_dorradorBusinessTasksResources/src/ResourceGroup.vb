@@ -295,7 +295,12 @@ Public Class ResourceGroup
       cUnitFactor = gcGetDBValue(oClientinfo, "UnitFactor", "tdResourceGroups rg INNER JOIN tdTimeUnits tu ON rg.CompTimeUnit=tu.UnitName", _
                                  "rg.ResourceGroupID=" & mlResourceGroupID)
 
-      cFullTime = cFullTime * cUnitFactor
+      If gbGetDBValue(oClientinfo, "IsDivide", "tdResourceGroups rg INNER JOIN tdTimeUnits tu ON rg.CompTimeUnit=tu.UnitName", _
+                      "rg.ResourceGroupID=" & mlResourceGroupID) Then
+        cFullTime = cFullTime / cUnitFactor
+      Else
+        cFullTime = cFullTime * cUnitFactor
+      End If
       ' Guards the division in the busy bar height when the group has no capacity.
       If cFullTime = 0 Then cFullTime = 1
 
@@ -311,10 +316,11 @@ Public Class ResourceGroup
           Case ToolFunctions.wfEnumViewInterval.day
             ' The first month's span covers only the days from the start date onwards. For
             ' example, starting on the 20th of a 31-day month gives COLSPAN=12. Later months
-            ' span all their days. Only the day interval emits month cells.
+            ' span all their days, except the last, which spans only up to the end date. Only
+            ' the day interval emits month cells.
             If lMonthBefore <> dtLoopDate.Month Then
               oMonth.bInit(oClientinfo, dtLoopDate.Month, dtLoopDate.Year)
-              oFastString.bAppend("<TD style='color:white;BACKGROUND-IMAGE: url(" & oClientinfo.sWebPageRoot & "/images/mgrad.gif);BACKGROUND-REPEAT: repeat-x'  id='tdDayDesc_" & dtLoopDate.ToString & "'  name='tdDayDesc_" & dtLoopDate.ToString & "'  COLSPAN=" & IIf(lMonthBefore = 0, oMonth.glDaysInMonth - dtLoopDate.Day + 1, oMonth.glDaysInMonth) & ">")
+              oFastString.bAppend("<TD style='color:white;BACKGROUND-IMAGE: url(" & oClientinfo.sWebPageRoot & "/images/mgrad.gif);BACKGROUND-REPEAT: repeat-x'  id='tdDayDesc_" & dtLoopDate.ToString & "'  name='tdDayDesc_" & dtLoopDate.ToString & "'  COLSPAN=" & (IIf(dtLoopDate.Year = dtEndDate.Year And dtLoopDate.Month = dtEndDate.Month, dtEndDate.Day, oMonth.glDaysInMonth) - dtLoopDate.Day + 1) & ">")
               oFastString.bAppend(gsGetMonthDesc(oClientinfo, 0, False, dtLoopDate))
               oFastString.bAppend("</TD>")
               lMonthBefore = dtLoopDate.Month
