@@ -15,6 +15,8 @@ Partial Public Class ToolFunctions
     Public Shared Function glAddPlanningAllocationFromGroup(oClientInfo As ClientInfo, lPlanningID As Int32, lPlanningAllocationID As Int32, Optional bChangeToCalculatedDates As Boolean = True) As Integer
         Dim dtFrom As Date
         Dim dtTo As Date
+        Dim dtOrigFrom As Date
+        Dim dtOrigTo As Date
         Dim lDoneAllocationID As Int32
         Dim lResourceID As Int32
         Dim oPlanning As New Planning
@@ -35,6 +37,8 @@ Partial Public Class ToolFunctions
                 ' group.
                 sPlanningAllocationDesc2 = gsGetDBValue(oClientInfo, "ResourceGroupDesc", "tdResourceGroups", "ResourceGroupID=" & rs.Item("ResourceID").sValue, "")
 
+                dtOrigFrom = rs.Item("FromTime").dtValue
+                dtOrigTo = rs.Item("ToTime").dtValue
                 ' Muss der Letzte oder nur eine Minute verfügbar sein ?
                 Select Case oPlanning.lDirection
                     Case Planning.wfEnumPlanningDirection.Backwards
@@ -53,7 +57,7 @@ Partial Public Class ToolFunctions
                         lDoneAllocationID = glAddPlanningAllocation(oClientInfo, lPlanningID, lResourceID, dtFrom, dtTo,
                                              gsTranslate(oClientInfo, "Scoring aus Gruppe: " & sPlanningAllocationDesc2), rs.Item("Amount").sValue, rs.Item("MaxUsage").sValue, False, lPlanningAllocationID)
                     Else
-                        lDoneAllocationID = glAddPlanningAllocation(oClientInfo, lPlanningID, lResourceID, rs.Item("FromTime").dtValue, rs.Item("ToTime").dtValue,
+                        lDoneAllocationID = glAddPlanningAllocation(oClientInfo, lPlanningID, lResourceID, dtOrigFrom, dtOrigTo,
                                              gsTranslate(oClientInfo, "Scoring aus Gruppe: " & sPlanningAllocationDesc2), rs.Item("Amount").sValue, rs.Item("MaxUsage").sValue, False, lPlanningAllocationID)
                     End If
                 Else
@@ -116,11 +120,11 @@ Partial Public Class ToolFunctions
         If Not gbDate(dtDateTime) Then Return ""
         ' Pads each part to two digits. For example, 9:05:03 gives "09:05:03". A value failing
         ' gbDate gives "".
-        Return IIf(Len(DatePart("h", dtDateTime)) = 1, "0", "") &
+        Return IIf(Len(CStr(DatePart("h", dtDateTime))) = 1, "0", "") &
             DatePart("h", dtDateTime) & ":" &
-            IIf(Len(DatePart("n", dtDateTime)) = 1, "0", "") &
+            IIf(Len(CStr(DatePart("n", dtDateTime))) = 1, "0", "") &
             DatePart("n", dtDateTime) & ":" &
-            IIf(Len(DatePart("s", dtDateTime)) = 1, "0", "") &
+            IIf(Len(CStr(DatePart("s", dtDateTime))) = 1, "0", "") &
             DatePart("s", dtDateTime)
     End Function
 
