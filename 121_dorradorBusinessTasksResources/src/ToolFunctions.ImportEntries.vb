@@ -59,6 +59,7 @@ Partial Public Class ToolFunctions
                     End If
                     oRs.MoveNext()
                 End While
+                oRs.Close()
                 gbUpdateUserTaskCategories = True
             Else
                 sCategories = Split(sCategoriesAll, ";")
@@ -74,6 +75,7 @@ Partial Public Class ToolFunctions
                         glDBExecute(oClientInfo, sSql)
                     End If
                 Next
+                gbUpdateUserTaskCategories = True
             End If
         Catch ex As Exception
             oClientInfo.LogSysEvent("Error in wfResources.Toolfunctions.gbUpdateUserTaskCategories:" & vbCrLf & ex.Message)
