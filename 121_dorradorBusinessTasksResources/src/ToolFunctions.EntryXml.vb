@@ -79,8 +79,8 @@ Partial Public Class ToolFunctions
                     sResult += "<wfTask>"
                     ' CreationTime is always today's date, not a stored value.
                     sResult += "<CreationTime>" & gsFormatDateTime(DateTime.Today, DateTime.Today) & "</CreationTime>"
-                    sResult += "<UserName>" & sUserInitials & "</UserName>"
-                    sResult += "<CreatorName>" & oRs.Fields("CreatorName").sValue & "</CreatorName>"
+                    sResult += "<UserName>" & System.Security.SecurityElement.Escape(sUserInitials) & "</UserName>"
+                    sResult += "<CreatorName>" & System.Security.SecurityElement.Escape(oRs.Fields("CreatorName").sValue) & "</CreatorName>"
                     sResult += "<StartDate>" & oRs.Fields("Taskdate").sValue & "</StartDate>"
                     sResult += "<EndDate>" & oRs.Fields("TaskDueDate").sValue & "</EndDate>"
                     sResult += "<DateCompleted></DateCompleted>"
@@ -99,7 +99,7 @@ Partial Public Class ToolFunctions
                     sResult += "<EntryID>" & oRs.Fields("OutlookEntryID").sValue & "</EntryID>"
                     ' 1 marks a task that came from resource planning.
                     sResult += "<OutlookTypeID>1</OutlookTypeID>"
-                    sResult += "<Category>" & oRs.Fields("Category").sValue & "</Category>"
+                    sResult += "<Category>" & System.Security.SecurityElement.Escape(oRs.Fields("Category").sValue) & "</Category>"
                     sResult += "<TaskID>" & oRs.Fields("TaskID").sValue & "</TaskID>"
                     sResult += "<IsPrivate>" & oRs.Fields("IsPrivate").sValue & "</IsPrivate>"
                     sResult += "</wfTask>"
@@ -135,8 +135,8 @@ Partial Public Class ToolFunctions
 
                 sResult += "<wfTask>"
                 sResult += "<CreationTime>" & gsFormatDateTime(DateTime.Today, DateTime.Today) & "</CreationTime>"
-                sResult += "<UserName>" & sUserInitials & "</UserName>"
-                sResult += "<CreatorName>" & oRs.Fields("CreatorName").sValue & "</CreatorName>"
+                sResult += "<UserName>" & System.Security.SecurityElement.Escape(sUserInitials) & "</UserName>"
+                sResult += "<CreatorName>" & System.Security.SecurityElement.Escape(oRs.Fields("CreatorName").sValue) & "</CreatorName>"
                 sResult += "<StartDate>" & oRs.Fields("Taskdate").sValue & "</StartDate>"
                 sResult += "<EndDate>" & oRs.Fields("TaskDueDate").sValue & "</EndDate>"
                 sResult += "<DateCompleted></DateCompleted>"
@@ -151,7 +151,7 @@ Partial Public Class ToolFunctions
                 sResult += "<EntryID>" & oRs.Fields("OutlookEntryID").sValue & "</EntryID>"
                 ' 0 marks a personal task.
                 sResult += "<OutlookTypeID>0</OutlookTypeID>"
-                sResult += "<Category>" & oRs.Fields("Category").sValue & "</Category>"
+                sResult += "<Category>" & System.Security.SecurityElement.Escape(oRs.Fields("Category").sValue) & "</Category>"
                 sResult += "<TaskID>" & oRs.Fields("TaskID").sValue & "</TaskID>"
                 sResult += "<IsPrivate>" & oRs.Fields("IsPrivate").sValue & "</IsPrivate>"
                 sResult += "</wfTask>"
