@@ -346,9 +346,9 @@ Partial Public Class ToolFunctions
 
                 rsTimeLine.MoveFirst()
 
-                While (Not rsTimeLine.EOF)
-                    ' Slots that lie wholly before dtFrom's time of day are removed, and the
-                    ' pass stops at the slot that contains that time.
+                While (Not rsTimeLine.EOF) AndAlso dtCalAlloc.Date = dtFrom.Date
+                    ' On the first day, slots that lie wholly before dtFrom's time of day are
+                    ' removed, and the pass stops at the slot that contains that time.
                     If (rsTimeLine("FromTime").dtValue <= gdtTime(dtFrom) And rsTimeLine("ToTime").dtValue >= gdtTime(dtFrom)) Then
                         Exit While
                     Else
@@ -384,7 +384,7 @@ Partial Public Class ToolFunctions
                         rsTimeLine.MoveFirst()
                         If (rsTimeLine.RecordCount <> 0) Then
                             rsTimeLine.MoveLast()
-                            If Not (rsTimeLine.EOF) Then
+                            If Not (rsTimeLine.EOF) AndAlso rsTimeLine("ToTime").dtTimeValue > gdtTime(dtTo) Then
                                 rsTimeLine("ToTime").Value = gdtTime(dtTo)
                             End If
                             If rsTimeLine("FromTime").dtValue = rsTimeLine("ToTime").dtValue Then
