@@ -26,6 +26,7 @@ Partial Public Class ToolFunctions
       sResult = sResult & rs.Item("ResourceMemberID").sValue & ";" & gsGetSubResources(oClientinfo, rs.Item("ResourceMemberID").lValue)
       rs.MoveNext()
     End While
+    rs.Close()
 
     Return sResult
   End Function
@@ -87,7 +88,6 @@ Partial Public Class ToolFunctions
         End If
 
       Else
-        rs.MoveNext()
 
       End If
       If Not rs.EOF Then
@@ -129,7 +129,6 @@ Partial Public Class ToolFunctions
           rs.Delete()
         End If
       Else
-        rs.MoveNext()
       End If
       If Not rs.EOF Then
         gGetCleanCalendarEntries(oClientInfo, rs)
@@ -153,7 +152,7 @@ Partial Public Class ToolFunctions
 
       End If
     End While
-    If Not rs.EOF Then rs.MoveFirst()
+    rs.MoveFirst()
 
     Return True
   End Function
@@ -171,8 +170,8 @@ Partial Public Class ToolFunctions
     Dim rs As Recordset
     Dim sSQL As String
     Dim lCounter As Integer
-    sSQL = " SELECT * from tdTimeModels, tdTimeModelEntries WHERE " & _
-           " tdTimeModels.TimeModelID=" & lTimeModelID & " AND tdTimeModels.TimeModelID=tdTimeModelEntries.TimeModelID "
+    sSQL = " SELECT * from tdTimeModels WHERE " & _
+           " tdTimeModels.TimeModelID=" & lTimeModelID
 
     rs = DataMethods.grsGetDBRecordsetDirect(oClientinfo, sSQL)
 
@@ -183,7 +182,7 @@ Partial Public Class ToolFunctions
     oFastString.bAppend("</TimeModelID>")
 
     oFastString.bAppend("<TimeModelDesc>")
-    oFastString.bAppend(rs.Item("TimeModelDesc").sValue)
+    oFastString.bAppend(Global.System.Security.SecurityElement.Escape(rs.Item("TimeModelDesc").sValue))
     oFastString.bAppend("</TimeModelDesc>")
 
     rs.Close()
@@ -199,12 +198,13 @@ Partial Public Class ToolFunctions
       For lCounter = 0 To rs.Fields.Count - 1
         fld = rs.Fields(lCounter)
         oFastString.bAppend("<" & fld.Name & ">")
-        oFastString.bAppend(DataTypeFunctions.gsCStr(fld.sValue))
+        oFastString.bAppend(Global.System.Security.SecurityElement.Escape(DataTypeFunctions.gsCStr(fld.sValue)))
         oFastString.bAppend("</" & fld.Name & ">")
       Next
       oFastString.bAppend("</TimeModelEntry>")
       rs.MoveNext()
     End While
+    rs.Close()
     oFastString.bAppend("</TimeModelEntries>")
 
     ' Only reasons referenced by this model's entries are exported.
@@ -219,12 +219,13 @@ Partial Public Class ToolFunctions
       For lCounter = 0 To rs.Fields.Count - 1
         fld = rs.Fields(lCounter)
         oFastString.bAppend("<" & fld.Name & ">")
-        oFastString.bAppend(DataTypeFunctions.gsCStr(fld.sValue))
+        oFastString.bAppend(Global.System.Security.SecurityElement.Escape(DataTypeFunctions.gsCStr(fld.sValue)))
         oFastString.bAppend("</" & fld.Name & ">")
       Next
       oFastString.bAppend("</TimeModelEntryReason>")
       rs.MoveNext()
     End While
+    rs.Close()
     oFastString.bAppend("</TimeModelEntryReasons>")
 
     oFastString.bAppend("</TimeModel>")
@@ -331,13 +332,16 @@ Partial Public Class ToolFunctions
                                                         " ) ORDER BY FromTime,ToTime ")
     While Not rsTimeEntries.EOF
       If rsTimeEntries.Item("FromTime").dtTimeValue <= DataTypeFunctions.gdtTime(dtDate) And DataTypeFunctions.gdtTime(dtDate) <= rsTimeEntries.Item("ToTime").dtTimeValue Then
+        rsTimeEntries.Close()
         Return True
       ElseIf Sys.Tools.DataTypeFunctions.gsCStr(rsTimeEntries.Item("FromTime").dtTimeValue) = "00:00:00" And Sys.Tools.DataTypeFunctions.gsCStr(rsTimeEntries.Item("ToTime").dtTimeValue) = "00:00:00" Then
+        rsTimeEntries.Close()
         Return True
       End If
       rsTimeEntries.MoveNext()
 
     End While
+    rsTimeEntries.Close()
     Return False
   End Function
 
@@ -353,6 +357,7 @@ Partial Public Class ToolFunctions
       rs = grsGetAvailablesOfDay(oClientInfo, lResourceID, dt, DataTypeFunctions.gsCStr(lUtilizationToCheck), bCkeckCalendar, True, -1, False)
       If rs.EOF Then
         ' Leaving without assigning a result returns False.
+        rs.Close()
         Exit Function
 
       End If
@@ -360,6 +365,7 @@ Partial Public Class ToolFunctions
       While Not rs.EOF
         If (rs.Item("FromTime").dtTimeValue <= DataTypeFunctions.gdtTime(dt)) And
             (DataTypeFunctions.gdtTime(dt) <= rs.Item("ToTime").dtTimeValue) Then
+          rs.Close()
           Return True
         End If
         rs.MoveNext()
@@ -382,8 +388,10 @@ Partial Public Class ToolFunctions
                                                           "ORDER BY FromTime,ToTime ")
       While Not rsTimeEntries.EOF
         If rsTimeEntries.Item("FromTime").dtTimeValue <= DataTypeFunctions.gdtTime(dt) And DataTypeFunctions.gdtTime(dt) <= rsTimeEntries.Item("ToTime").dtTimeValue Then
+          rsTimeEntries.Close()
           Return True
         ElseIf DataTypeFunctions.gsCStr(rsTimeEntries.Item("FromTime").dtTimeValue) = "00:00:00" And DataTypeFunctions.gsCStr(rsTimeEntries.Item("ToTime").dtTimeValue) = "00:00:00" Then
+          rsTimeEntries.Close()
           Return True
         End If
         rsTimeEntries.MoveNext()
@@ -400,12 +408,15 @@ Partial Public Class ToolFunctions
     Dim rs As Recordset
     rs = grsGetAvailablesOfDay(oClientInfo, lResourceID, dt, DataTypeFunctions.gsCStr(lUtilizationToCheck), bCkeckCalendar, True, -1, False)
     If rs.EOF Then
+      rs.Close()
       Exit Function
     End If
 
     While Not rs.EOF
       If bStart Then
-        Return rs.Item("FromTime").dtTimeValue
+        gdtGetAvailableBoundaryDate = rs.Item("FromTime").dtTimeValue
+        rs.Close()
+        Exit Function
       Else
         'Return last entry
         rs.MoveNext()
