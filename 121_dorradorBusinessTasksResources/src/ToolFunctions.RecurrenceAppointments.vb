@@ -68,8 +68,8 @@ Partial Public Class ToolFunctions
     End Function
 
     ''' <summary>
-    ''' True if any allocation row for this planning and resource overlaps the day, week or month
-    ''' that contains dtCurrDate.
+    ''' True if any allocation row for this planning and resource overlaps the day, week, month or
+    ''' year that contains dtCurrDate.
     ''' </summary>
     Public Shared Function bCheckResourceIsReserved(ByVal oClientinfo As ClientInfo, ByVal lPlanningID As Integer, ByVal dtCurrDate As Date, lResourceID As Integer, Optional lIntervall As wfEnumViewInterval = wfEnumViewInterval.day) As Boolean
 
@@ -91,16 +91,21 @@ Partial Public Class ToolFunctions
             Case wfEnumViewInterval.week
 
                 ' DayOfWeek counts from Sunday = 0, so the window starts on the Sunday before. For
-                ' a Wednesday (3) it goes back 3 days. The time of day of dtCurrDate is kept.
-                dtStarttime = dtCurrDate.AddDays(dtCurrDate.DayOfWeek * -1)
+                ' a Wednesday (3) it goes back 3 days. The time of day of dtCurrDate is dropped.
+                dtStarttime = dtCurrDate.Date.AddDays(dtCurrDate.DayOfWeek * -1)
                 dtEndTime = dtStarttime.AddDays(7)
 
             Case wfEnumViewInterval.month
 
-                ' The window runs from the first of the month to the last day at 00:00. For a
-                ' 30-day month that is day 1 to day 30.
+                ' The window runs from the first of the month to the first of the next month at
+                ' 00:00, so the whole last day is included.
                 dtStarttime = DateSerial(dtCurrDate.Year, dtCurrDate.Month, 1)
-                dtEndTime = DateSerial(dtCurrDate.Year, dtCurrDate.Month, Date.DaysInMonth(dtCurrDate.Year, dtCurrDate.Month))
+                dtEndTime = dtStarttime.AddMonths(1)
+
+            Case wfEnumViewInterval.year
+
+                dtStarttime = DateSerial(dtCurrDate.Year, 1, 1)
+                dtEndTime = dtStarttime.AddYears(1)
 
         End Select
 
@@ -441,6 +446,23 @@ Partial Public Class ToolFunctions
                     lSeriesMonthCount = lInterval
                     lSeriesMonthWeekID = lInstance
 
+                    Select Case lDayOfWeekMask
+                        Case wfDayOfWeekMask.wfMonday
+                            lSeriesMonthDayID = 1
+                        Case wfDayOfWeekMask.wfTuesday
+                            lSeriesMonthDayID = 2
+                        Case wfDayOfWeekMask.wfWednesday
+                            lSeriesMonthDayID = 3
+                        Case wfDayOfWeekMask.wfThursday
+                            lSeriesMonthDayID = 4
+                        Case wfDayOfWeekMask.wfFriday
+                            lSeriesMonthDayID = 5
+                        Case wfDayOfWeekMask.wfSaturday
+                            lSeriesMonthDayID = 6
+                        Case wfDayOfWeekMask.wfSunday
+                            lSeriesMonthDayID = 7
+                    End Select
+
                     lSeriesMonthMode = 2
 
                     ' Wöchentlich wiederkehrend
@@ -563,7 +585,7 @@ Partial Public Class ToolFunctions
                         lTaskCycleCount = lTaskCycleCount + 1
 
                     Case dorrador.FrontendSystem.Calendar.ToolFunctions.wfEnumCalendarItemTypes.wfapp_Week
-                        dtAppDate = dtAppDate.AddDays(7)
+                        dtAppDate = dtAppDate.AddDays(7 * lInterval)
                         lTaskCycleCount = lTaskCycleCount + lWeekDayCount
 
                     Case dorrador.FrontendSystem.Calendar.ToolFunctions.wfEnumCalendarItemTypes.wfApp_Month
