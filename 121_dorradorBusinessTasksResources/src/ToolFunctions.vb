@@ -285,6 +285,7 @@ Partial Public Class ToolFunctions
                 Else
                     lReasonID = 0
                 End If
+                rs.Close()
             End If
 
             ' lDay = -1 marks a date-based entry. When no date is given, today is used, so the
@@ -457,6 +458,7 @@ Partial Public Class ToolFunctions
         ' If the resource type's unit has no row in tdTimeUnits, no allocation is written and the
         ' function returns 0.
         If rs.EOF Then
+            rs.Close()
         Else
             ' IsDivide = -1 multiplies the amount by UnitFactor. Any other value divides by it,
             ' and a factor of 0 leaves the amount unchanged. With IsDivide 0 and factor 3600, an
