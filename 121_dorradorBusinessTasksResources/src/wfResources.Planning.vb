@@ -33,7 +33,7 @@ Partial Public Class Planning
         Dim lOldDirection As wfEnumPlanningDirection
         Dim sSQL As String = ""
         Dim sWhere As String = ""
-        Dim rs As dorrador.Sys.Data.Recordset
+        Dim rs As dorrador.Sys.Data.Recordset = Nothing
         Try
             ' The plan-level log is cleared first, so the log afterwards holds only messages
             ' from this run.
@@ -131,6 +131,8 @@ Partial Public Class Planning
             Call bAddLog(moClientInfo, gsTranslate(moClientInfo, "Letzte Optimierung") & ":" & moClientInfo.oClientProperties.dtBookingDate, -1, -1)
         Catch ex As Exception
             Call moClientInfo.LogSysEvent("Error in wfResources.Planning.bOptimizePlan:" & sSQL & vbCrLf & ex.Message)
+        Finally
+            If rs IsNot Nothing Then rs.Close()
         End Try
     End Function
 
@@ -215,6 +217,7 @@ Partial Public Class Planning
                         sValue = gsStr2Sql(Value)
                 End Select
             End If
+            rs.Close()
             sWhere = " PlanningID=" & mlPlanningID
             Call glDBUpdate(moClientInfo, "tdResourcePlannings", sName & "=" & sValue, sWhere)
         End Set
@@ -262,11 +265,12 @@ Partial Public Class Planning
         ' give 90.
         SQL = "SELECT SUM(MaxUsage) as UTILIZATION FROM tdResourcePlanningAllocation WHERE  PlanningID=" & mlPlanningID & " AND ResourceID=" & lResourceID & " AND FromTime <  " & gsDate2Sql(dtDate.AddDays(1)) & " AND ToTime >= " & gsDate2Sql(dtDate)
         rs = DataMethods.grsGetDBRecordsetDirect(moClientInfo, SQL)
-        ' With no overlapping rows SUM yields NULL and the function ends without a Return, so
+        ' With no overlapping rows SUM yields NULL and no value is assigned, so
         ' the result is 0.
         If Not IsDBNull(rs("UTILIZATION")) Then
-            Return rs("UTILIZATION").lValue
+            lGetResourceUtilization = rs("UTILIZATION").lValue
         End If
+        rs.Close()
     End Function
 
     Function dtGetPlanningDate(ByVal lPlanningAllocationID As Int32, ByVal dtTo As Date, _
@@ -354,6 +358,7 @@ Partial Public Class Planning
                         .MoveNext()
                     Loop
                 End With
+                rsTemp.Close()
             End If
 
             ' Every planned row is marked Allocated, whether or not it produced calendar
