@@ -82,6 +82,7 @@ Partial Public Class StockVariant
                                 oSourceNode = oNewXML.selectSingleNode("DlgParams")
 
                                 'alte Datensätze löschen
+                                If k <> 0 Then
                                 Select Case lType
                                     Case 1
                                         'Öffentliche Pricelists
@@ -100,6 +101,7 @@ Partial Public Class StockVariant
                                         glDBDelete(oClientInfo, "tdSupplierProjectProductDiscounts", "ProductID=" & lProductID & " AND SupplierProjectID=" & lAddID & " AND Quantity>0 AND VariantID=" & k)
 
                                 End Select
+                                End If
 
                                 For Each oXMLDetail In oSourceNode.childNodes
                                     j = j + 1
