@@ -176,7 +176,7 @@ Partial Public Class StockVariant
                     sReturnValue &= "<Matchcode>" & sMatchcode & "</Matchcode>"
                     oTempNode = oXML.selectSingleNode("//txtProductExt")
                     If Not oTempNode Is Nothing Then
-                        sReturnValue &= "<ProductNumber>" & oTempNode.text & "</ProductNumber>"
+                        sReturnValue &= "<ProductNumber>" & gsXMLEncode(oTempNode.text) & "</ProductNumber>"
                     End If
                     oTempNode = oXML.selectSingleNode("//txtQuantity")
                     If Not oTempNode Is Nothing Then
@@ -185,7 +185,7 @@ Partial Public Class StockVariant
                     End If
                     oTempNode = oXML.selectSingleNode("//txtUnit")
                     If Not oTempNode Is Nothing Then
-                        sReturnValue &= "<Unit>" & oTempNode.text & "</Unit>"
+                        sReturnValue &= "<Unit>" & gsXMLEncode(oTempNode.text) & "</Unit>"
                         Dim lUnitDecimals As Integer
                         ' A unit other than the base unit takes UnitDecimals from tdProductUnits;
                         ' the base unit takes BaseDecimals from tdProducts.
