@@ -26,11 +26,12 @@ Imports dorrador.Organization
 Partial Public Class StockVariant
 
     Public Shared Function gbCheckProductDimensionValueType(ByVal oClientInfo As ClientInfo, ByVal lProductID As Integer, ByVal lDimensionID As Integer, ByVal lValueTypeID As Integer, ByVal bChangeValues As Boolean) As Boolean
+        Dim oRs As Recordset = Nothing
         Try
             ' A value type of 0 counts as passing without any database query.
             If lValueTypeID <> 0 Then
                 'get product variant valuetype for this product
-                Dim oRs As Recordset = grsGetDBRecordset(oClientInfo, _
+                oRs = grsGetDBRecordset(oClientInfo, _
                                                             "ValueID,ValueDesc", _
                                                             "tdProductDimensions INNER JOIN tdDimensionValues ON tdProductDimensions.DimensionID = tdDimensionValues.DimensionID INNER JOIN " & _
                                                     " tdDimensionCombinations ON tdProductDimensions.DimensionID = tdDimensionCombinations.DimensionID AND " & _
@@ -49,6 +50,7 @@ Partial Public Class StockVariant
                     ' yields a non-empty part makes the check fail. Only values used by
                     ' non-expired variants of this product are checked.
                     If arrdesc(0) <> "" Then
+                        oRs.Close()
                         Return False
                     End If
                     oRs.MoveNext()
@@ -62,6 +64,7 @@ Partial Public Class StockVariant
 
         Catch ex As Exception
             oClientInfo.LogSysEvent("Error in wfStockVariants.StockVariant.gbCheckProductDimensionValueType:" & ex.Message)
+            If oRs IsNot Nothing Then oRs.Close()
             ' Any error is logged and treated as a failed check.
             Return False
         End Try
@@ -122,7 +125,7 @@ Partial Public Class StockVariant
                         ' Commas are added around both the list and the ID so that only whole
                         ' entries match. With a list of "2,12", ID 1 is searched as ",1," and
                         ' does not match ",12,".
-                        If InStr(0, "," & sWarehouses & ",", "," & lWarehouseID & ",", CompareMethod.Text) = 0 Then
+                        If InStr(1, "," & sWarehouses & ",", "," & lWarehouseID & ",", CompareMethod.Text) = 0 Then
                             Return 0
                         End If
                     End If
@@ -164,11 +167,11 @@ Partial Public Class StockVariant
         Dim sRet As String = sValue
 
         If sRet <> "" Then
-            sRet = Microsoft.VisualBasic.Strings.Replace(sRet, "&amp;", "&", CompareMethod.Text)
             sRet = Microsoft.VisualBasic.Strings.Replace(sRet, "&lt;", "<", CompareMethod.Text)
             sRet = Microsoft.VisualBasic.Strings.Replace(sRet, "&gt;", ">", CompareMethod.Text)
-            sRet = Microsoft.VisualBasic.Strings.Replace(sRet, "&apos;", "\'", CompareMethod.Text)
+            sRet = Microsoft.VisualBasic.Strings.Replace(sRet, "&apos;", "'", CompareMethod.Text)
             sRet = Microsoft.VisualBasic.Strings.Replace(sRet, "&quot;", """", CompareMethod.Text)
+            sRet = Microsoft.VisualBasic.Strings.Replace(sRet, "&amp;", "&", CompareMethod.Text)
         End If
 
         Return sRet
@@ -357,6 +360,11 @@ Public Class VariantInfo
             If oNode Is Nothing Then Return False
 
             Dim oSubNode As XmlNode = oNode.selectSingleNode("DividingExpected")
+            If Not oSubNode Is Nothing Then
+                oMember.Prop(oSubNode.nodeName) = oSubNode.text
+            End If
+
+            oSubNode = oNode.selectSingleNode("MainVariantID")
             If Not oSubNode Is Nothing Then
                 oMember.Prop(oSubNode.nodeName) = oSubNode.text
             End If
