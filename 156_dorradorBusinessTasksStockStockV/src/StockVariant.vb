@@ -436,12 +436,12 @@ Partial Public Class StockVariant
 
                         Case wfValueTypes.IntegerValue
 
-                            If Not IsNumeric(sValue) Then
+                            If Not IsNumeric(sValue) OrElse CDec(sValue) <> Decimal.Truncate(CDec(sValue)) Then
                                 bOK = False
                                 sMessage = gsTranslate(oClientInfo, "Wert ist keine Ganzzahl")
                             Else
-                                ' IsNumeric also accepts values with decimals, which CInt
-                                ' rounds to a whole number. For example "2.5" becomes 2. A
+                                ' Values with a fractional part are rejected above, so CInt
+                                ' does not round them. A
                                 ' value outside the Integer range throws, and the Catch logs
                                 ' and rethrows it.
                                 iValue = CInt(sValue)
@@ -552,9 +552,13 @@ Partial Public Class StockVariant
                        "DimensionID=" & lDimensionID & " AND ValueDesc= " & gsStr2Sql(sValue), _
                         0, wfEnumDataSources.wfDataSourceData)
 
-                ' A check-only call returns before any insert and before the expired test. The
+                ' A check-only call returns before any insert, after its own expired test. The
                 ' ValueID is 0 when the value does not exist yet.
                 If bCheckOnly Then
+                    If lValueID <> 0 AndAlso gbGetDBValue(oClientInfo, "IsExpired", "tdDimensionValues", "ValueID=" & lValueID, False, wfEnumDataSources.wfDataSourceData) Then
+                        sMessage = gsTranslate(oClientInfo, "Wert ist gesperrt")
+                        lValueID = 0
+                    End If
                     Return sMessage & ";" & lValueID & ";" & sValue
                 End If
 
