@@ -205,31 +205,31 @@ Partial Public Class StockVariant
                                                         Case 1
                                                             If glDBUpdate(oClientInfo, "tdPriceListProducts", "Price=" & Str(CDec(dPrice)),
                                                                  "ProductID=" & lProductID &
-                                                                       " AND PriceListID=" & lAddID & " AND Quantity=0" & " AND VariantID=" & lVariantID) <> 1 Then
+                                                                       " AND PriceListID=" & lAddID & " AND Quantity=" & Str(CDec(dQty)) & " AND VariantID=" & lVariantID) <> 1 Then
                                                                 oClientInfo.LogSysEvent("Error updating pricelists:" & lPriceID & "-ProductID:" & lProductID & "-VariantID:" & lVariantID)
                                                             End If
                                                         Case 2
                                                             If glDBUpdate(oClientInfo, "tdProductSupplierPrices", "Price=" & Str(CDec(dPrice)),
                                                                  "ProductID=" & lProductID &
-                                                                       " AND SupplierID=" & lAddID & " AND Quantity=0 AND VariantID=" & lVariantID) <> 1 Then
+                                                                       " AND SupplierID=" & lAddID & " AND Quantity=" & Str(CDec(dQty)) & " AND VariantID=" & lVariantID) <> 1 Then
                                                                 oClientInfo.LogSysEvent("Error updating supplierpricelists:" & lPriceID & "-ProductID:" & lProductID & "-VariantID:" & lVariantID)
                                                             End If
                                                         Case 3
                                                             If glDBUpdate(oClientInfo, "tdProductCustomerPrices", "Price=" & Str(CDec(dPrice)),
                                                                 "ProductID=" & lProductID &
-                                                                      " AND CustomerID=" & lAddID & " AND Quantity=0" & " AND VariantID=" & lVariantID) <> 1 Then
+                                                                      " AND CustomerID=" & lAddID & " AND Quantity=" & Str(CDec(dQty)) & " AND VariantID=" & lVariantID) <> 1 Then
                                                                 oClientInfo.LogSysEvent("Error updating customerpricelists:" & lPriceID & "-ProductID:" & lProductID & "-VariantID:" & lVariantID)
                                                             End If
                                                         Case 4
                                                             If glDBUpdate(oClientInfo, "tdProductProjectPrices", "Price=" & Str(CDec(dPrice)),
                                                                     "ProductID=" & lProductID &
-                                                                       " AND ProjectID=" & lAddID & " AND Quantity=0" & " AND VariantID=" & lVariantID) <> 1 Then
+                                                                       " AND ProjectID=" & lAddID & " AND Quantity=" & Str(CDec(dQty)) & " AND VariantID=" & lVariantID) <> 1 Then
                                                                 oClientInfo.LogSysEvent("Error updating projectpricelists:" & lPriceID & "-ProductID:" & lProductID & "-VariantID:" & lVariantID)
                                                             End If
                                                         Case 5
                                                             If glDBUpdate(oClientInfo, "tdSupplierProjectProductPrices", "Price=" & Str(CDec(dPrice)),
                                                                    "ProductID=" & lProductID &
-                                                                      " AND SupplierProjectID=" & lAddID & " AND Quantity=0" & " AND VariantID=" & lVariantID) <> 1 Then
+                                                                      " AND SupplierProjectID=" & lAddID & " AND Quantity=" & Str(CDec(dQty)) & " AND VariantID=" & lVariantID) <> 1 Then
                                                                 oClientInfo.LogSysEvent("Error updating supplierprojectpricelists:" & lPriceID & "-ProductID:" & lProductID & "-VariantID:" & lVariantID)
                                                             End If
                                                     End Select
@@ -293,31 +293,31 @@ Partial Public Class StockVariant
                                     lPriceID = RecordID.glGetNextRecordID(oClientInfo, "tdPriceListProducts")
                                     sdbInsert = "INSERT INTO tdPriceListProducts (PriceID,ProductID,PriceListID,Quantity,Price,VariantID) VALUES (" &
                                                    lPriceID & "," & lProductID & "," &
-                                                   lAddID & "," & Str(CDec(dQty)) & "," & Str(CDec(dPrice)) & "," &
+                                                   lAddID & ",0," & Str(CDec(dPrice)) & "," &
                                                           lVariantID & ")"
                                 Case 2
                                     lPriceID = RecordID.glGetNextRecordID(oClientInfo, "tdProductSupplierPrices")
                                     sdbInsert = "INSERT INTO tdProductSupplierPrices (PriceID,ProductID,SupplierID,Quantity,Price,VariantID) VALUES (" &
                                                    lPriceID & "," & lProductID & "," &
-                                                   lAddID & "," & Str(CDec(dQty)) & "," & Str(CDec(dPrice)) & "," &
+                                                   lAddID & ",0," & Str(CDec(dPrice)) & "," &
                                                           lVariantID & ")"
                                 Case 3
                                     lPriceID = RecordID.glGetNextRecordID(oClientInfo, "tdProductCustomerPrices")
                                     sdbInsert = "INSERT INTO tdProductCustomerPrices (PriceID,ProductID,CustomerID,Quantity,Price,VariantID) VALUES (" &
                                                    lPriceID & "," & lProductID & "," &
-                                                   lAddID & "," & Str(CDec(dQty)) & "," & Str(CDec(dPrice)) & "," &
+                                                   lAddID & ",0," & Str(CDec(dPrice)) & "," &
                                                           lVariantID & ")"
                                 Case 4
                                     lPriceID = RecordID.glGetNextRecordID(oClientInfo, "tdProductProjectPrices")
                                     sdbInsert = "INSERT INTO tdProductProjectPrices (PriceID,ProductID,ProjectID,Quantity,Price,VariantID) VALUES (" &
                                                   lPriceID & "," & lProductID & "," &
-                                                  lAddID & "," & Str(CDec(dQty)) & "," & Str(CDec(dPrice)) & "," &
+                                                  lAddID & ",0," & Str(CDec(dPrice)) & "," &
                                                          lVariantID & ")"
                                 Case 5
                                     lPriceID = RecordID.glGetNextRecordID(oClientInfo, "tdSupplierProjectProductPrices")
                                     sdbInsert = "INSERT INTO tdSupplierProjectProductPrices (PriceID,ProductID,SupplierProjectID,Quantity,Price,VariantID) VALUES (" &
                                                lPriceID & "," & lProductID & "," &
-                                               lAddID & "," & Str(CDec(dQty)) & "," & Str(CDec(dPrice)) & "," &
+                                               lAddID & ",0," & Str(CDec(dPrice)) & "," &
                                                       lVariantID & ")"
 
                             End Select
