@@ -395,6 +395,7 @@ Partial Public Class StockVariant
 
                     sVariantDesc = Left(sVariantDesc, 255)
                     glDBUpdate(oClientInfo, "tdProductVariants", "VariantDesc=" + gsStr2Sql(sVariantDesc) + ",VariantText=" + gsStr2Sql(sVariantText), "VariantID=" + CStr(rsTypes.Fields("VariantID").lValue))
+                    glSetVariantID = rsTypes.Fields("VariantID").lValue
                 Else
                     glSetVariantID = rsTypes.Fields("VariantID").lValue
                 End If
