@@ -119,8 +119,10 @@ Public Class ProductionOrderPositionTime
 
         If Not oRs.EOF Then
             If DynamicObjectTools.gbInit(oMember, oRs) = False Then
+                oRs.Close()
                 Exit Function
             End If
+            gbLoad = True
         End If
         oRs.Close()
         msXMLLoadValues = "<tdProductionOrderPositionTimes></tdProductionOrderPositionTimes>"
@@ -404,8 +406,10 @@ Public Class ProductionOrderPosSerial
 
         If Not oRs.EOF Then
             If DynamicObjectTools.gbInit(oMember, oRs) = False Then
+                oRs.Close()
                 Exit Function
             End If
+            gbLoad = True
         End If
         oRs.Close()
         msXMLLoadValues = "<tdProductionOrderPosSerialNumbers></tdProductionOrderPosSerialNumbers>"
@@ -450,7 +454,7 @@ Public Class ProductionOrderPosSerial
                            & sFields & ") VALUES(" & lOrderID & "," & lOrderPosID & "," & sValues & ")"
 
                     If glDBExecute(oClientInfo, sSql) > 0 Then
-
+                        gbSave = True
                     Else
                         ''Fehler:
                         oClientInfo.LogSysEvent("Fehler beim Speichern der Seriennummern bei der Produktionsauftragsposition:" & sSql)
@@ -475,6 +479,7 @@ Public Class ProductionOrderPosSerial
                     If glDBUpdate(oClientInfo, "tdProductionOrderPosSerialNumbers", sValues, _
                                         "OrderID=" & lOrderID & " AND OrderPosID=" & lProductionOrderPosID) > 0 Then
                         'Sichern erfolgreich ausgeführt.
+                        gbSave = True
                     Else
                         ''Fehler:
                         oClientInfo.LogSysEvent("Fehler beim Speichern der Seriennummern bei der Produktionsauftragsposition:Update(" _
