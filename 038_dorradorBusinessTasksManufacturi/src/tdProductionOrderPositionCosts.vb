@@ -125,7 +125,8 @@ Public Class ProductionOrderPositionCost
                                                 "OrderPosCostID=" & lProductionOrderPosCostID, _
                                                 "", "", wfEnumDataSources.wfDataSourceData)
         If Not oRS.EOF Then
-            If Not DynamicObjectTools.gbInit(oMember, oRS) Then Exit Function
+            If Not DynamicObjectTools.gbInit(oMember, oRS) Then oRS.Close() : Exit Function
+            gbLoad = True
         End If
         oRS.Close()
 
