@@ -190,4 +190,29 @@ Public Class ProductionOrdersTests
         End Try
     End Sub
 
+
+    ' Deleting a position with its structure also removes the planning and work-plan rows of the
+    ' position below it.
+    <Fact>
+    Public Sub PositionDeletedWithItsStructureTakesTheRowsOfItsChildren()
+        Dim oClientInfo = goSession(sClientID)
+        oClientInfo.sAppPath = gsAppPath()
+        Dim lOrderID = Functions.glCreateProductionOrder(oClientInfo, 0, 9381, 1D)
+        Dim lPosID = DataMethods.glGetDBValue(oClientInfo, "ProductionOrderPosID", "tdProductionOrderPositions", "ProductionOrderID=" & lOrderID)
+        Try
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdProductionOrderPositions (ProductionOrderPosID, ProductionOrderID, ParentID, PosIndex) VALUES (938701, " & lOrderID & ", " & lPosID & ", 1)")
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdProductPlanning (PlanningID, OrderPosID, PlanningType, MainPosID) VALUES (938701, 938701, 2, " & lOrderID & ")")
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdWorkPlanPositions (WorkPlanPosID, ProductionOrderPosID) VALUES (938701, 938701)")
+
+            Assert.True(Functions.gbDeleteProductionOrderPos(oClientInfo, lOrderID, lPosID, dorrador.BusinessTasks.Manufacturing.Components.PublicEnums.wfEnumComponentDeleteTypes.wfWithStructure))
+            Assert.Equal(0, DataMethods.glGetDBCount(oClientInfo, "tdProductionOrderPositions", "ProductionOrderPosID IN (938701, " & lPosID & ")"))
+            Assert.Equal(0, DataMethods.glGetDBCount(oClientInfo, "tdProductPlanning", "PlanningID=938701"))
+            Assert.Equal(0, DataMethods.glGetDBCount(oClientInfo, "tdWorkPlanPositions", "WorkPlanPosID=938701"))
+        Finally
+            Functions.gbDeleteProductionOrder(oClientInfo, lOrderID)
+            DataMethods2.glDBDelete(oClientInfo, "tdProductionOrderPositions", "ProductionOrderPosID=938701")
+            DataMethods2.glDBDelete(oClientInfo, "tdProductPlanning", "PlanningID=938701")
+            DataMethods2.glDBDelete(oClientInfo, "tdWorkPlanPositions", "WorkPlanPosID=938701")
+        End Try
+    End Sub
 End Class
