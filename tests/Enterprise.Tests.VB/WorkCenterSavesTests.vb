@@ -47,6 +47,28 @@ Public Class WorkCenterSavesTests
         DataMethods2.glDBDelete(oClientInfo, "tdWorkcenters", "WorkCenterNumber LIKE 'AP35-%'")
     End Sub
 
+    ' A save the database refuses (a group name longer than its column) keeps the other changes
+    ' for the next save.
+    <Fact>
+    Public Sub ChangesOfARefusedSaveAreWrittenByTheNextSave()
+        Dim oClientInfo = moSession()
+        DataMethods2.glDBDelete(oClientInfo, "tdResources", "ResourceID IN (SELECT ResourceID FROM tdWorkcenters WHERE WorkCenterNumber='AP35-3')")
+        DataMethods2.glDBDelete(oClientInfo, "tdWorkcenters", "WorkCenterNumber='AP35-3'")
+        Dim oWorkcenter As New Workcenter
+        Assert.True(oWorkcenter.gbNew(oClientInfo))
+        oWorkcenter.oMember.Prop("WorkCenterNumber") = "AP35-3"
+        Assert.True(oWorkcenter.gbSave(oClientInfo), oClientInfo.oErrors.sErrText())
+
+        oWorkcenter.oMember.Prop("Name2") = "Halle 3"
+        oWorkcenter.oMember.Prop("WorkCenterGroupName") = New String("G"c, 60)
+        Assert.False(oWorkcenter.gbSave(oClientInfo))
+        oWorkcenter.oMember.Prop("WorkCenterGroupName") = "Fräsen"
+        Assert.True(oWorkcenter.gbSave(oClientInfo), oClientInfo.oErrors.sErrText())
+        Assert.Equal("Halle 3", DataMethods.gsGetDBValue(oClientInfo, "Name2", "tdWorkcenters", "WorkcenterID=" & oWorkcenter.lWorkcenterID))
+        DataMethods2.glDBDelete(oClientInfo, "tdResources", "ResourceID IN (SELECT ResourceID FROM tdWorkcenters WHERE WorkCenterNumber='AP35-3')")
+        DataMethods2.glDBDelete(oClientInfo, "tdWorkcenters", "WorkCenterNumber='AP35-3'")
+    End Sub
+
     ' A copy names its source (a template none) and takes the source's costs and an external
     ' production row of its own.
     <Fact>
