@@ -116,6 +116,7 @@ Public Class WorkProcessResCost
         Dim sTempFile As String
 
         lID = oMember.lProp("WorkProcessResourceCostID", 0)
+        Dim bNew As Boolean = (lID = 0)
 
         Try
 
@@ -125,8 +126,8 @@ Public Class WorkProcessResCost
 
             If lID = 0 Then
                 ' The new ID is stored before the insert expression is built, so it becomes one of
-                ' the inserted fields. It stays set if the insert fails, and a later call then
-                ' takes the update path.
+                ' the inserted fields. It is reset to 0 if the insert fails, so a later call inserts
+                ' again.
                 lID = Sys.Data.RecordID.glGetNextRecordID(oClientInfo, "tdWorkProcessResourceCosts")
                 oMember.Prop("WorkProcessResourceCostID") = lID
                 If Sys.Main.TableDefFunctions.gbBuildInsertExpression(oClientInfo, Me.sXml, sTempFile, sFields, sValues, sErrors, False, -1) = True Then
@@ -141,6 +142,7 @@ Public Class WorkProcessResCost
                     sErrors = Base.Updates.wfIBaseUpdate.BaseUpdateData.gsGetUpdateErrorMessage(oClientInfo, _
                          "tdWorkProcessResourceCosts", sErrors)
                     oClientInfo.oErrors.bAdd(sErrors)
+                    oMember.Prop("WorkProcessResourceCostID") = 0
                     Exit Function
                 End If
             Else
@@ -173,6 +175,7 @@ Public Class WorkProcessResCost
 
         ' Reached after every insert or update attempt, including failed ones and caught
         ' exceptions, but not after an expression build error, which exits above.
+        If bNew AndAlso Not gbSave Then oMember.Prop("WorkProcessResourceCostID") = 0
         msXMLLoadValues = Me.sXml
 
     End Function
