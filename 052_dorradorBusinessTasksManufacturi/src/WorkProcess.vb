@@ -152,6 +152,7 @@ Public Class WorkProcess
                 Call Me.WorkProcessTimes.bAdd(oWorkProcessTime)
                 oRs.MoveNext()
             End While
+            oRs.Close()
 
             oRs = grsGetDBRecordset(oClientInfo, "*", "tdWorkProcessCosts", "WorkprocessID=" & lWorkprocessID)
 
@@ -161,6 +162,7 @@ Public Class WorkProcess
                 Call Me.WorkProcessCosts.bAdd(oWorkProcessCost)
                 oRs.MoveNext()
             End While
+            oRs.Close()
 
             If Not Me.WorkProcessExternalProduction.gbLoad(oClientInfo, lWorkprocessID) Then GoTo ExitSub
 
