@@ -139,4 +139,21 @@ Public Class ManufacturingPlanningAndSavesTests
         If Not bTypeBefore Then DataMethods2.glDBDelete(oClientInfo, "tdResourceTypes", "ResourceTypeID=" & lTypeID)
     End Sub
 
+    ' A cost whose value is mistyped ("abc") is refused; saved again with 18 it is inserted.
+    <Fact>
+    Public Sub WorkProcessCostRefusedOnceIsInsertedWhenSavedAgain()
+        Dim oClientInfo = moSession()
+        DataMethods2.glDBDelete(oClientInfo, "tdWorkProcessCosts", "WorkProcessID=49041")
+        Dim oCost As New WP.WorkProcessCost
+        oCost.gbNew(oClientInfo)
+        oCost.oMember.Prop("WorkProcessID") = 49041
+        oCost.oMember.Prop("CostTypeID") = 9381
+        oCost.oMember.Prop("CostValue") = "abc"
+        Assert.False(oCost.gbSave(oClientInfo))
+        oCost.oMember.Prop("CostValue") = 18
+        Assert.True(oCost.gbSave(oClientInfo), oClientInfo.oErrors.sErrText())
+        Assert.Equal(18D, DataMethods.gcGetDBValue(oClientInfo, "CostValue", "tdWorkProcessCosts", "WorkProcessID=49041"))
+        DataMethods2.glDBDelete(oClientInfo, "tdWorkProcessCosts", "WorkProcessID=49041")
+    End Sub
+
 End Class
