@@ -156,4 +156,16 @@ Public Class ManufacturingPlanningAndSavesTests
         DataMethods2.glDBDelete(oClientInfo, "tdWorkProcessCosts", "WorkProcessID=49041")
     End Sub
 
+    ' A work process resource saved with its (no) times and costs reports success.
+    <Fact>
+    Public Sub WorkProcessResourceSavedWithItsSubsReportsSuccess()
+        Dim oClientInfo = moSession()
+        DataMethods2.glDBDelete(oClientInfo, "tdWorkProcessResources", "WorkProcessID=49042")
+        Dim oRes As New WP.WorkProcessRes
+        oRes.oMember.Prop("Quantity") = 2
+        Assert.True(oRes.gbSave(oClientInfo, 49042, 49042, True), oClientInfo.oErrors.sErrText())
+        Assert.Equal(2D, DataMethods.gcGetDBValue(oClientInfo, "Quantity", "tdWorkProcessResources", "WorkProcessID=49042 AND ResourceID=49042"))
+        DataMethods2.glDBDelete(oClientInfo, "tdWorkProcessResources", "WorkProcessID=49042")
+    End Sub
+
 End Class
