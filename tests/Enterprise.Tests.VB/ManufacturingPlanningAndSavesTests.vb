@@ -168,4 +168,21 @@ Public Class ManufacturingPlanningAndSavesTests
         DataMethods2.glDBDelete(oClientInfo, "tdWorkProcessResources", "WorkProcessID=49042")
     End Sub
 
+    ' The external production saved with supplier 9662 and then with product 49043 keeps both.
+    <Fact>
+    Public Sub ExternalProductionSavedTwiceKeepsTheFirstChange()
+        Dim oClientInfo = moSession()
+        DataMethods2.glDBDelete(oClientInfo, "tdWorkProcessExternalProduction", "WorkProcessID=49043")
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdWorkProcessExternalProduction (WorkProcessID, ProductID, SupplierID) VALUES (49043, 0, 9661)")
+        Dim oExtProd As New WP.WorkProcessExternalProduction
+        Assert.True(oExtProd.gbLoad(oClientInfo, 49043))
+        oExtProd.oMember.Prop("SupplierID") = 9662
+        Assert.True(oExtProd.gbSave(oClientInfo, 49043), oClientInfo.oErrors.sErrText())
+        oExtProd.oMember.Prop("ProductID") = 49043
+        Assert.True(oExtProd.gbSave(oClientInfo, 49043), oClientInfo.oErrors.sErrText())
+        Assert.Equal(9662, DataMethods.glGetDBValue(oClientInfo, "SupplierID", "tdWorkProcessExternalProduction", "WorkProcessID=49043"))
+        Assert.Equal(49043, DataMethods.glGetDBValue(oClientInfo, "ProductID", "tdWorkProcessExternalProduction", "WorkProcessID=49043"))
+        DataMethods2.glDBDelete(oClientInfo, "tdWorkProcessExternalProduction", "WorkProcessID=49043")
+    End Sub
+
 End Class
