@@ -89,4 +89,17 @@ Public Class DataViewTests
         Assert.False(DataMethods.gbDBExists(oClientInfo, "UserDataViewID", "tsUserDataViews", "UserDataViewID=" & lCopy))
     End Sub
 
+    ' 049: a clause on a date and time field (type 4) compares the field instead of being dropped.
+    <Fact>
+    Public Sub DateTimeClauseComparesTheField()
+        Dim oClientInfo = goPrepare()
+        Dim oClause As New dorrador.Sys.DataViews.DataClause
+        oClause.sDataViewName = "DVTestProducts"
+        oClause.sFieldName = "CreationDate"
+        oClause.lFieldType = 4
+        oClause.lCompareType = 3
+        oClause.sCompareValue = "2024-01-02 10:00:00"
+        Assert.StartsWith("tdProducts.CreationDate >= ", oClause.sClause(oClientInfo))
+    End Sub
+
 End Class
