@@ -22,6 +22,23 @@ Public Class StockVariantsTests
     End Sub
 
     <Fact>
+    Public Sub BasePriceSavedAfterATierKeepsQuantityZero()
+        Dim oClientInfo = goSession(sClientID)
+        DataMethods2.glDBDelete(oClientInfo, "tdPriceListProducts", "PriceListID=95610")
+        Dim oXML As New dorrador.Sys.Xml.XmlDocument()
+        Assert.True(oXML.loadXML("<DlgParams><txtPriceList1-11_2-22>&lt;DlgParams&gt;&lt;txtQuantity1&gt;5&lt;/txtQuantity1&gt;" &
+                                 "&lt;txtPrice1&gt;8&lt;/txtPrice1&gt;&lt;/DlgParams&gt;</txtPriceList1-11_2-22>" &
+                                 "<txt1-11_2-22Price>10</txt1-11_2-22Price></DlgParams>"))
+        Try
+            Assert.True(StockVariant.gbSaveVariantPriceLists(oClientInfo, 9561, 95610, oXML, 1))
+            Assert.Equal(1, DataMethods.glGetDBCount(oClientInfo, "tdPriceListProducts", "PriceListID=95610 AND Quantity=5 AND Price=8"))
+            Assert.Equal(1, DataMethods.glGetDBCount(oClientInfo, "tdPriceListProducts", "PriceListID=95610 AND Quantity=0 AND Price=10"))
+        Finally
+            DataMethods2.glDBDelete(oClientInfo, "tdPriceListProducts", "PriceListID=95610")
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub UnknownCombinationHasNoVariant()
         Dim oClientInfo = goSession(sClientID)
         Assert.Equal(-1, StockVariant.glGetVariantID(oClientInfo, 9561, "1-12_2-21"))
