@@ -23,4 +23,35 @@ Public Class PrintTests
         Assert.Equal("%PDF", Encoding.ASCII.GetString(oPDF.oPDFStream(), 0, 4))
     End Sub
 
+    ' A position row with $MOVENEXT$ on an order whose last position is deleted: the print ends
+    ' and shows the live position.
+    <Fact>
+    Public Sub MoveNextOntoADeletedLastPositionEndsThePrint()
+        Dim oClientInfo = goSession(sClientID)
+        Dim sClean = "DELETE FROM tdPrintFormsMemberContent WHERE MemberID=6601902;DELETE FROM tdPrintFormsSettings WHERE FormID=6601902;" &
+            "DELETE FROM tdPrintFormMembers WHERE MemberID=6601902;DELETE FROM tdPrintForms WHERE FormID=6601902;" &
+            "DELETE FROM tdSalesOrderPos WHERE OrderID=6601902;DELETE FROM tdSalesOrders WHERE OrderID=6601902"
+        DataMethods2.glDBExecute(oClientInfo, sClean)
+        Try
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdSalesOrders (OrderID, OrderNumber, OrderType, CustomerID, Name1, OrderDate, CurrUnit, Language, OrderState) " &
+                "VALUES (6601902, 'AB-6601902', 2, 9470, 'Druckerei Beispiel', '2026-05-04', 'EUR', 'D', 1)")
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdSalesOrderPos (OrderPosID, OrderID, ProductID, Quantity, PosIndex, PosType, ProductNumber, Name1, Unit, Price, Turnover, TaxKey, PosDeleted) " &
+                "VALUES (66019021, 6601902, 9471, 2, 1, 1, 'P-9471', 'Druckwalze', 'Stk', 10, 20, 1, 0), (66019022, 6601902, 9471, 1, 2, 1, 'P-9471', 'Walze alt', 'Stk', 10, 10, 1, -1)")
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdPrintForms (FormID, FormDesc, PageSize, Margins, Params) VALUES (6601902, 'Paare', 'A4;21;29,7', '2;1,5;1;1;cm', '')")
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdPrintFormMembers (MemberID, MemberTypeID, MemberDesc) VALUES (6601902, 99, 'Positionen')")
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdPrintFormsSettings (FormID, MemberID, Sequence) VALUES (6601902, 6601902, 1)")
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdPrintFormsMemberContent (MemberID, Row, Col, ActionID, ActionText, Params) VALUES " &
+                "(6601902, 1, 1, 0, 'Bezeichnung', 'ColWidth:100;RowHeight:0,5;'), (6601902, 2, 1, 101, '$NAME1$$MOVENEXT$', 'ColWidth:100;RowHeight:0,5;')")
+
+            Dim sHTML As String = Nothing
+            Dim oThread As New Threading.Thread(Sub() sHTML = DataFunctions.gfsGetOrderHTML(oClientInfo, 6601902, 6601902, "Sales", False, 100, 0, 0, 0, 0).sString)
+            oThread.IsBackground = True
+            oThread.Start()
+            Assert.True(oThread.Join(TimeSpan.FromSeconds(60)), "print did not end")
+            Assert.Contains("Druckwalze", sHTML)
+        Finally
+            DataMethods2.glDBExecute(oClientInfo, sClean)
+        End Try
+    End Sub
+
 End Class
