@@ -54,4 +54,21 @@ Public Class PrintTests
         End Try
     End Sub
 
+    ' Saving an existing custom report writes the changed description.
+    <Fact>
+    Public Sub SavingAnExistingCustomReportChangesItsDescription()
+        Dim oClientInfo = goSession(sClientID)
+        DataMethods2.glDBDelete(oClientInfo, "tdCustomReports", "ReportID=6601903")
+        Try
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdCustomReports (ReportID, ReportDesc, DataSourceType, ReportingPage, FormID) VALUES (6601903, 'Alt', 1, 'Leadlists', 6601)")
+            Dim oXML As New dorrador.Sys.Xml.XmlDocument
+            oXML.loadXML("<Dlg><txtCurrReportID>6601903</txtCurrReportID><cboForm>6601</cboForm><txtReportDesc>Neu</txtReportDesc>" &
+                "<txtDataSourceType>1</txtDataSourceType><cboBusinessData>Leadlists</cboBusinessData><cboDataView></cboDataView></Dlg>")
+            Assert.Equal(6601903, CustomReporting.glReportSave(oClientInfo, oXML))
+            Assert.Equal("Neu", DataMethods.gsGetDBValue(oClientInfo, "ReportDesc", "tdCustomReports", "ReportID=6601903"))
+        Finally
+            DataMethods2.glDBDelete(oClientInfo, "tdCustomReports", "ReportID=6601903")
+        End Try
+    End Sub
+
 End Class
