@@ -71,4 +71,17 @@ Public Class PrintTests
         End Try
     End Sub
 
+    ' A section whose page list (tdPrintFormsSettings.PageDisplayParams) names its page among
+    ' others is printed on that page.
+    <Fact>
+    Public Sub SectionListedAmongOtherPagesIsPrinted()
+        Dim oClientInfo = goSession(sClientID)
+        dorrador.Sys.Data.DataMethods2.glDBUpdate(oClientInfo, "tdPrintFormsSettings", "PageDisplayParams='12;1'", "FormID=6601 AND MemberID=660101")
+        Try
+            Assert.Contains("AB-6601", DataFunctions.gfsGetOrderHTML(oClientInfo, 6601, 6601, "Sales", False, 100, 0, 0, 0, 0).sString)
+        Finally
+            dorrador.Sys.Data.DataMethods2.glDBUpdate(oClientInfo, "tdPrintFormsSettings", "PageDisplayParams=NULL", "FormID=6601 AND MemberID=660101")
+        End Try
+    End Sub
+
 End Class
