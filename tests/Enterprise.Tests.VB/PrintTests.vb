@@ -84,4 +84,16 @@ Public Class PrintTests
         End Try
     End Sub
 
+    ' A cell with a condition block and a later block with an ELSE: each block takes its own branch.
+    <Fact>
+    Public Sub ConditionBlockLeavesTheElseOfTheNextBlock()
+        Assert.Equal("A C", ToolFunctions.gsCheckConditions(goSession(sClientID), "|IF|1=1|THEN|A|END| |IF|1=2|THEN|B|ELSE|C|END|"))
+    End Sub
+
+    ' A greater-or-equal condition compares both numbers.
+    <Fact>
+    Public Sub GreaterOrEqualConditionComparesBothNumbers()
+        Assert.Equal("nein", ToolFunctions.gsCheckConditions(goSession(sClientID), "|IF|2>=3|THEN|ja|ELSE|nein|END|"))
+    End Sub
+
 End Class
