@@ -29,6 +29,21 @@ Public Class ResourcesTests
     End Sub
 
     <Fact>
+    Public Sub MovingAllAllocationsOfAPlanShiftsEachFromItsOwnStart()
+        Dim oClientInfo = goSession(sClientID)
+        Dim dtDay As New Date(2031, 3, 11)
+        Dim lPlanningID = ToolFunctions.glCreatePlanning(oClientInfo, "Verschieben", 0, -1, dtDay.AddHours(8), dtDay.AddHours(16))
+        Assert.Equal(1, ToolFunctions.glAddPlanningAllocation(oClientInfo, lPlanningID, 7, dtDay.AddHours(8), dtDay.AddHours(9)))
+        Assert.Equal(2, ToolFunctions.glAddPlanningAllocation(oClientInfo, lPlanningID, 7, dtDay.AddHours(10), dtDay.AddHours(11)))
+
+        Dim oPlanning As New Planning
+        Assert.True(oPlanning.bInit(oClientInfo, lPlanningID))
+        Assert.True(oPlanning.bMovePlanningAllocation(-1, 3600))
+        Assert.Equal(dtDay.AddHours(9), DataMethods.gdtGetDBValue(oClientInfo, "FromTime", "tdResourcePlanningAllocation", "PlanningID=" & lPlanningID & " AND PlanningAllocationID=1"))
+        Assert.Equal(dtDay.AddHours(11), DataMethods.gdtGetDBValue(oClientInfo, "FromTime", "tdResourcePlanningAllocation", "PlanningID=" & lPlanningID & " AND PlanningAllocationID=2"))
+    End Sub
+
+    <Fact>
     Public Sub WorkProcessUsageListsTheComponentPositions()
         Dim oClientInfo = goSession(sClientID)
         Assert.Equal("930101$!$Gehäuse", dorrador.BusinessTasks.Manufacturing.Workprocesses.Functions.msCheckWorkProcessUsage(oClientInfo, 9351))
