@@ -28,6 +28,35 @@ Public Class ResourcesTests
         Assert.Equal("Montage", DataMethods.gsGetDBValue(oClientInfo, "PlanningDesc", "tdResourcePlannings", "PlanningID=" & lPlanningID, ""))
     End Sub
 
+    Private Shared Sub mRemoveResources(oClientInfo As ClientInfo)
+        DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdResources WHERE ResourceID=12100001")
+        DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdResourceTypes WHERE ResourceTypeID=12100001")
+        DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdTimeModelEntries WHERE TimeModelID=12100001")
+        DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdTimeModels WHERE TimeModelID=12100001")
+    End Sub
+
+    <Fact>
+    Public Sub AvailableAmountOfAnIntervalCountsTheWorkingTimeOfItsLastDay()
+        Dim oClientInfo = goSession(sClientID)
+        mRemoveResources(oClientInfo)
+        Try
+            ' Working time 08:00-12:00 and 13:00-16:00 on every day, counted in seconds.
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdResourceTypes (ResourceTypeID, ResourceTypeDesc, Unit) VALUES (12100001, 'Monteur 121', 's')")
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdTimeModels (TimeModelID, TimeModelDesc) VALUES (12100001, 'Zwei Schichten 121')")
+            For lDay = 1 To 7
+                DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdTimeModelEntries (TimeModelEntryID, TimeModelID, IsDay, Available, FromTime, ToTime) VALUES (" &
+                    (12100000 + lDay) & ", 12100001, " & lDay & ", -1, '1899-12-30 08:00', '1899-12-30 12:00'), (" &
+                    (12100010 + lDay) & ", 12100001, " & lDay & ", -1, '1899-12-30 13:00', '1899-12-30 16:00')")
+            Next
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdResources (ResourceID, ResourceTypeID, TimeModelID, ResourceDesc) VALUES (12100001, 12100001, 12100001, 'Monteur 121')")
+            ' Tuesday 14:00 to Wednesday 18:00: 2 hours on Tuesday and all 7 hours of Wednesday.
+            Dim dtDay As New Date(2031, 3, 4)
+            Assert.Equal(9D * 3600, ToolFunctions.gdGetAvailableAmountInIntervall(oClientInfo, 12100001, dtDay.AddHours(14), dtDay.AddDays(1).AddHours(18)))
+        Finally
+            mRemoveResources(oClientInfo)
+        End Try
+    End Sub
+
     <Fact>
     Public Sub MovingAllAllocationsOfAPlanShiftsEachFromItsOwnStart()
         Dim oClientInfo = goSession(sClientID)
