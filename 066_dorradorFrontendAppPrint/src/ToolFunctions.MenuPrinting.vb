@@ -35,8 +35,8 @@ Partial Public Class ToolFunctions
 		Dim i As Integer
 		Dim bFound As Boolean
 
-		lPos1 = InStr(-1, sText1, "style=")
-		lPos2 = InStr(-1, sText2, "style=")
+		lPos1 = InStr(-1, sText1, "style=", False)
+		lPos2 = InStr(-1, sText2, "style=", False)
 		If lPos1 <= 0 Or lPos2 <= 0 Then
 			msAddStyleText = sText1 & sText2
 			Exit Function
@@ -65,7 +65,7 @@ Partial Public Class ToolFunctions
 
 		' Removes sText2's whole style attribute, delimiters included, and leaves a space in its
 		' place.
-		sText2 = Replace(sText2, "style=" & sDel & sNewStyle & sDel, " ")
+		sText2 = Replace(sText2, "style=" & sDel & sNewStyle & sDel, " ", False)
 
 		' Puts sText2's style in front of sText1's style, separated by ";". This assumes a
 		' one-character delimiter after "style=" in sText1. Example: <td style="a:1"> and <b
