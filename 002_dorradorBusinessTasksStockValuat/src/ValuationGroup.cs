@@ -114,10 +114,10 @@ namespace dorrador.BusinessTasks.Stock.Valuation.ValuationGroup
 				// da es evtl 1000 Idents geben kann, muss in 50er-Blöcken geteilt werden.
 				if (sIdents.bIsNotNullOrEmpty())
 				{
-					for (j = 0; j <= BasicFunctions.UBound((Array)sIdentsArray); j += wfMaxIdentsSQL)
+					for (j = 0; j <= BasicFunctions.UBound(sIdentsArray); j += wfMaxIdentsSQL)
 					{
 						sIdentString = "";
-						k = (BasicFunctions.IIf(((BasicFunctions.UBound((Array)sIdentsArray) > j + wfMaxIdentsSQL - 1)), j + wfMaxIdentsSQL - 1, BasicFunctions.UBound((Array)sIdentsArray)));
+						k = (BasicFunctions.IIf(((BasicFunctions.UBound(sIdentsArray) > j + wfMaxIdentsSQL - 1)), j + wfMaxIdentsSQL - 1, BasicFunctions.UBound(sIdentsArray)));
 						for (i = j; i <= k; i++)
 						{
 							if (sIdentString.bIsNotNullOrEmpty()) sIdentString += ",";
