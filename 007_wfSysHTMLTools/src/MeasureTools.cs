@@ -8,7 +8,7 @@ namespace wfSysHTMLTools {
         public static int glGetHeightInPix(string sHTML, int lWidthInPix) {
             // Convert.ToInt32 rounds the measured height to the nearest pixel, with halves going
             // to the even value.
-            return Convert.ToInt32(TheArtOfDev.HtmlRenderer.WPF.HtmlRender.Measure(sHTML, (double)lWidthInPix).Height);
+            return Convert.ToInt32(TheArtOfDev.HtmlRenderer.WPF.HtmlRender.Measure(sHTML, lWidthInPix).Height);
         }
 
         public static decimal gcGetHeighInMM(string sHTML, decimal lWidthInMM) {
