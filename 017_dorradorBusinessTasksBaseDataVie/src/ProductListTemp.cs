@@ -58,7 +58,7 @@ namespace dorrador.BusinessTasks.Base.DataView.DataViews
 			ProductLists oProductList = new ProductLists();
 			oProductList.gbLoad(oClientInfo, lProductListID, 0, lPortalSubID, lPortalSubType);
 
-			foreach (DynamicObjectProperty oMemberProperty in (System.Collections.IEnumerable)oProductList.oMember)
+			foreach (DynamicObjectProperty oMemberProperty in oProductList.oMember)
 			{
 				// Only members whose name starts with Position_ are list positions; each becomes
 				// one temp row with its ProductID as TempID.
