@@ -49,7 +49,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
         public wfEnumComponentState Status
         {
             get { return (wfEnumComponentState)DataTypeFunctions.glCInt(oDyn.get_oProp("Status", null)); }
-            set { oDyn.set_Prop("Status", (wfEnumComponentState)value); }
+            set { oDyn.set_Prop("Status", value); }
         }
 
 

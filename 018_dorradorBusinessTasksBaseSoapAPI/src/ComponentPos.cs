@@ -45,7 +45,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
         {
             get { return (wfEnumComponentPosType)DataTypeFunctions.glCInt(oDyn.get_oProp("ComponentPosType", null)); }
             // The cast to the same type has no effect; the enum value is stored as it is.
-            set { oDyn.set_Prop("ComponentPosType", (wfEnumComponentPosType)value); }
+            set { oDyn.set_Prop("ComponentPosType", value); }
         }
 
 

@@ -75,7 +75,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
         /// </summary>
         public DateTime PriceDate
         {
-            get { return (DateTime)oDyn.get_dtProp("PriceDate", DateTime.Parse("0001-01-01")); }
+            get { return oDyn.get_dtProp("PriceDate", DateTime.Parse("0001-01-01")); }
             set { oDyn.set_Prop("PriceDate", value); }
         }
 

@@ -53,7 +53,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
         /// </summary>
         public DateTime OrderDateFrom
         {
-            get { return (DateTime)oDyn.get_dtProp("OrderDateFrom", DateTime.Parse("0001-01-01")); }
+            get { return oDyn.get_dtProp("OrderDateFrom", DateTime.Parse("0001-01-01")); }
             set { oDyn.set_Prop("OrderDateFrom", value); }
         }
 
@@ -70,7 +70,7 @@ namespace dorrador.BusinessTasks.Base.SoapAPI.DataTypes
         /// </summary>
         public DateTime OrderDateTo
         {
-            get { return (DateTime)oDyn.get_dtProp("OrderDateTo", DateTime.Parse("0001-01-01")); }
+            get { return oDyn.get_dtProp("OrderDateTo", DateTime.Parse("0001-01-01")); }
             set { oDyn.set_Prop("OrderDateTo", value); }
         }
 
