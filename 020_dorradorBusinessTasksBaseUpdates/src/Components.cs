@@ -26,7 +26,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Components
                 if (oXmlDoc.loadXML(XmlFunctions.gsXmlConvertFromDialog(oUpdate.sXmlNewValues)))
                 {
                     // update values in XML
-                    var oXml = (XmlNode)oXmlDoc.selectSingleNode("//DlgParams");
+                    var oXml = oXmlDoc.selectSingleNode("//DlgParams");
                     if (oXml != null)
                     {
                         // Only the DlgParams node is passed on, so values outside it are ignored.
