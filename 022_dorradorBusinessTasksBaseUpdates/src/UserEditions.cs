@@ -68,7 +68,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Users
             const int    MIN_EDITION_DIGITS = 3;
             const int    EDITION_LENGTH = MIN_EDITION_DIGITS + 2;          // Kennung: 2 Buchstaben + 3 Ziffern
             // Edition tags are read from master page 3, with master page 2 as fallback.
-            var xmlSection = (XmlNode)(xmlNew.selectSingleNode(XPATH_MASTERPAGE3) ?? xmlNew.selectSingleNode(XPATH_MASTERPAGE2));  // Edt000-Tags must exist either in master page 3 or 2
+            var xmlSection = xmlNew.selectSingleNode(XPATH_MASTERPAGE3) ?? xmlNew.selectSingleNode(XPATH_MASTERPAGE2);  // Edt000-Tags must exist either in master page 3 or 2
             XmlNodeList xmlChildNodeList = xmlSection.childNodes();
 
             sGPNR = sRecordID;
