@@ -37,7 +37,7 @@ namespace dorrador.BusinessTasks.CRM.Devices
 
             // ISNULL(ProductID,0) in the query makes a missing product compare as 0, so devices
             // without a product share one number space.
-            Int32 lProdID=(Int32)XmlFunctions.glGetXMLTextValue(oUpdate.sXmlNewValues,"//txtProductID");
+            Int32 lProdID=XmlFunctions.glGetXMLTextValue(oUpdate.sXmlNewValues,"//txtProductID");
             String sDevNumber =XmlFunctions.gsGetXMLText(oUpdate.sXmlNewValues,"//txtDeviceNumber");
 
             if (sDevNumber.bIsNullOrEmpty())
@@ -88,8 +88,8 @@ namespace dorrador.BusinessTasks.CRM.Devices
 
             // Values come from the new XML, so a changed product or customer looks up the new
             // pair.
-            lProdID = (Int32)XmlFunctions.glGetXMLTextValue(oUpdate.sXmlNewValues, "//txtProductID");
-            lCustID = (Int32)XmlFunctions.glGetXMLTextValue(oUpdate.sXmlNewValues, "//txtCustomerID");
+            lProdID = XmlFunctions.glGetXMLTextValue(oUpdate.sXmlNewValues, "//txtProductID");
+            lCustID = XmlFunctions.glGetXMLTextValue(oUpdate.sXmlNewValues, "//txtCustomerID");
             // With no matching tdProductCustomers row the value is written as empty text into the
             // field.
             sCustomerProdFieldValue = global::System.Security.SecurityElement.Escape(DataMethods.gsGetDBValue(oClientInfo, ("DISTINCT " + sCustomerProdFieldName), "tdProductCustomers", "ProductID=" + lProdID.ToString() + " AND CustomerID=" + lCustID.ToString()));
