@@ -1200,7 +1200,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
                     {
                         lSyncMinutes = 30;
                     }
-                    if (dtSyncStart.AddMinutes((double)lSyncMinutes) <= DateTime.Now)
+                    if (dtSyncStart.AddMinutes(lSyncMinutes) <= DateTime.Now)
                     {
                         this.mUnlockFolder(oClientInfo, lMainFolderID);
                         return false;
