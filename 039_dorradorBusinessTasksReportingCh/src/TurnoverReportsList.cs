@@ -89,7 +89,7 @@ namespace dorrador.BusinessTasks.Reporting.ChiefInfo
 
 			// The cast to object makes this a plain reference check, so an overloaded == operator
 			// is not used.
-			if((object)oListView==null)
+			if(oListView==null)
 				return false;
 			oDynParams=goGetParams(oClientInfo, oListView);
 			lShowMode=oDynParams.get_lProp("cboShowMode", lShowModeCustomers);
