@@ -72,8 +72,8 @@ namespace dorrador.BusinessTasks.Reporting.HRM
             int currentYear = DateTime.Now.Year;
             int previousYear = currentYear - 1;
 
-            lGroup = (int)XmlFunctions.gsGetXMLText(sParams, "cboGroup").glCInt();
-            lOrder = (int)XmlFunctions.gsGetXMLText(sParams, "cboOrder").glCInt();
+            lGroup = XmlFunctions.gsGetXMLText(sParams, "cboGroup").glCInt();
+            lOrder = XmlFunctions.gsGetXMLText(sParams, "cboOrder").glCInt();
 
             // The RptGroupPlanning alias is selected only when grouping is on. The report engine
             // groups on it, and gsGetRptInfoString resolves its value.
