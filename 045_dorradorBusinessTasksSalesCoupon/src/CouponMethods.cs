@@ -71,7 +71,7 @@ namespace dorrador.BusinessTasks.Sales.Coupons
 
 			if (lCouponID == 0)
 			{
-				oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, (string) ("Kein Gutschein angegeben.")));
+				oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Kein Gutschein angegeben."));
 				return 0;
 			}
 
@@ -87,7 +87,7 @@ namespace dorrador.BusinessTasks.Sales.Coupons
 				// The mask is searched from 20 '#' down to 1, so the longest run wins; a shorter
 				// probe would match inside a longer run and leave stray '#' behind. After the loop
 				// lLen holds the matched run length, or 0 when the format has no '#'.
-				sMask = new String ((char) '#', lLen);
+				sMask = new String ('#', lLen);
 				if (StringFunctions.InStr(-1, sNumberFormat, sMask, true) > 0)
 				{
 					bExtNumbering = true;
@@ -101,7 +101,7 @@ namespace dorrador.BusinessTasks.Sales.Coupons
 				// a StartNumber of 10000 is rejected instead of widening the code.
 				if (lStartNumber > DataTypeFunctions.glCInt(new string('9', lLen)))
 				{
-					oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, (string) ("Die laufende Nummer überschreitet die Format-Angabe.")));
+					oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Die laufende Nummer überschreitet die Format-Angabe."));
 					return 0;
 				}
 
@@ -199,7 +199,7 @@ namespace dorrador.BusinessTasks.Sales.Coupons
 			}; 
 
 			//wenn keine mehr gefunden wurde -> Fehler
-			oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, (string) ("Es konnte keine neue eindeutige Nummer mit diesem Format erzeugt werden.")));
+			oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Es konnte keine neue eindeutige Nummer mit diesem Format erzeugt werden."));
 			// All 100 attempts gave codes that are already in use. The caller gets 0, the same
 			// value that marks every other failure here.
 			return 0;
