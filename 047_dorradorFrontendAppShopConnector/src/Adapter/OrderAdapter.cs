@@ -397,7 +397,7 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Adapter
             // Handlers may set Cancel to write the positions themselves; the order header stays
             // stored either way.
             Boolean boolResult = SysEvents.gbRaiseBeforeEventObject(oClientInfo, "ShopConnectorMagento", "InsertShopOrderPositions", "", oArgs);
-            bool bCancel = (bool)oArgs.get_bProp("Cancel", false);
+            bool bCancel = oArgs.get_bProp("Cancel", false);
 
             if (!bCancel)
             {

@@ -844,7 +844,7 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Adapter
             if (bUpdateMinimal == false)
             {
                 oProduct.CustomAttributes = new List<CustomAttribute>();
-                oProduct.Visibility = (long)lExportStandardVisibilityID;
+                oProduct.Visibility = lExportStandardVisibilityID;
 
                 // Zusatzprodukte vorbereiten aber noch nicht senden
                 if (bExportAdditionalProducts)
