@@ -21,7 +21,7 @@ public class DBConnection
     public static int GetDBVersion(string sConn)
     {
 		string wert="";
-        System.Data.IDbConnection skv = SqlServer.StandInConnection.Handles(sConn) ? new SqlServer.StandInConnection(sConn) : (System.Data.IDbConnection)new SqlConnection(sConn);
+        System.Data.IDbConnection skv = SqlServer.StandInConnection.Handles(sConn) ? new SqlServer.StandInConnection(sConn) : new SqlConnection(sConn);
 		bool offen = false;
 		int lVersion = 0;
 		bool bUseCache = false;
