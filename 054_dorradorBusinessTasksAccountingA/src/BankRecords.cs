@@ -1297,7 +1297,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
             if (tmparry1 != null) Array.Copy(tmparry1, vLineArray, Math.Min(lArrPos, tmparry1.Length));
             vLineArray[lArrPos - 1] = oPosition.sString;
 
-            return Sys.Tools.BasicFunctions.CopyArray(vLineArray) as string[];
+            return Sys.Tools.BasicFunctions.CopyArray(vLineArray);
         }
 
         /// <summary>
