@@ -220,7 +220,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
                     // Counts whole days, e.g. from the 1st to the 11th gives 10 times cValue.
                     long lDiff = Microsoft.VisualBasic.DateAndTime.DateDiff(Microsoft.VisualBasic.DateInterval.Day, dtDateFrom, dtDateTo, Microsoft.VisualBasic.FirstDayOfWeek.Monday, Microsoft.VisualBasic.FirstWeekOfYear.Jan1);
                     if (lDiff > 0)
-                        cTotal = (decimal)lDiff * cValue;
+                        cTotal = lDiff * cValue;
 
                     break;
 
@@ -229,7 +229,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
                     // distant start date.
                     long lDiffWoche = Microsoft.VisualBasic.DateAndTime.DateDiff(Microsoft.VisualBasic.DateInterval.Weekday, dtStartDate, dtDateFrom, Microsoft.VisualBasic.FirstDayOfWeek.Monday, Microsoft.VisualBasic.FirstWeekOfYear.Jan1);
                     if (lDiffWoche > 0)
-                        dtTemp = dtStartDate.AddDays((double)(lDiffWoche * 7));
+                        dtTemp = dtStartDate.AddDays(lDiffWoche * 7);
                     else
                         dtTemp = dtStartDate;
 

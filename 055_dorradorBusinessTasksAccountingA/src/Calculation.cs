@@ -150,7 +150,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
 				case 2:
 					DateInterval = DateInterval.Month;
 					StartDate = new DateTime(today.Year, today.Month, 1);
-					mdtEndDate = today.AddMonths((int)lIntervalCount);
+					mdtEndDate = today.AddMonths(lIntervalCount);
 					mdtEndDate = new DateTime(EndDate.Year, EndDate.Month, 1);
 					mdtEndDate = EndDate.AddMonths(1);
 					break;
