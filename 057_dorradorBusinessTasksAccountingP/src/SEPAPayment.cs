@@ -52,7 +52,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentSEPA
       SEPAPayments oSEPAPayments = new SEPAPayments(oClientInfo, lSEPAVersion);
       lSEPAVersion = oSEPAPayments.SEPAVersion;
 
-      int lBatchID = (int) oPaymentParams.get_lProp("BatchID", 0);
+      int lBatchID = oPaymentParams.get_lProp("BatchID", 0);
 
       string sOwnerIBAN = DataMethods.gsGetDBValue(oClientInfo, "IBAN", "tdBankAccounts", "BankAccountID=" + oPaymentParams.get_lProp("BankAccountID", 0), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
       if( SEPATools.gbCheckIBAN(sOwnerIBAN) == false )
@@ -96,7 +96,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentSEPA
 
       string sBankXSD = DataMethods.gsGetDBValue(oClientInfo, "BankXSD", "tdBankAccounts", "BankAccountID=" + oPaymentParams.get_lProp("BankAccountID", 0), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
-      DateTime dBookingDate = (DateTime) oPaymentParams.get_dtProp("BookingDate", new DateTime(0));
+      DateTime dBookingDate = oPaymentParams.get_dtProp("BookingDate", new DateTime(0));
       if( DataTypeFunctions.gbDate(dBookingDate) == false)
       {
         oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "SEPA: Ungültiges Buchungsdatum angegeben."));
@@ -111,7 +111,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentSEPA
       string sBatchNumber = DataMethods.gsGetDBValue(oClientInfo, "BatchNumber", "tdPaymentBatches", sWhere, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
       // Absender setzen
-      string sSender = SEPATools.getSenderName(oClientInfo, (int) oPaymentParams.get_lProp("BankAccountID", 0));
+      string sSender = SEPATools.getSenderName(oClientInfo, oPaymentParams.get_lProp("BankAccountID", 0));
       // The sender must be set before the validity check, which covers it.
       oSEPAPayments.setPaymentSender(sSender, sOwnerIBAN, sOwnerBIC);
       if (oSEPAPayments.isValid() == false)
@@ -157,7 +157,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentSEPA
 
       string sDescBaseData = DataMethods.gsGetDBValue(oClientInfo, "BaseDataValue", "tdDebitAdviceBaseData", "BaseDataName='PaymentDesc' AND DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
       DynamicObject oDynSumPos = null;
-      int lCombineOpenItems = (int) oPaymentParams.get_lProp("CombineOpenItems", 0);
+      int lCombineOpenItems = oPaymentParams.get_lProp("CombineOpenItems", 0);
 
       // Combining makes no sense for a single row, so a batch of 0 or 1 rows is exported as is.
       bool bCombineOpenItems = lCombineOpenItems == 0 ? false : (rsSource.RecordCount > 1);
