@@ -29,7 +29,7 @@ namespace dorrador.BusinessTasks.Accounting.Tools {
                 // If any linked entry lies in a closed period, the deletion is cancelled before any
                 // entry is deleted.
                 if (CashBookFunctions.gbCashBookClosed(oClientInfo, set["CashBookID"].lValue, set["BookingPeriod"].lValue)) {
-                    oDynParams.set_Prop("Exit", (object)-1);
+                    oDynParams.set_Prop("Exit", -1);
                     oClientInfo.oErrors.bAdd(Dictionary.gsTranslate(oClientInfo, "Das Kassenbuch für diese Periode wurde bereits abgeschlossen"));
                     return;
                 }
