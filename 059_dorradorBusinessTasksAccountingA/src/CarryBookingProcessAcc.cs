@@ -177,7 +177,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingYearClose
                 "YearEndPeriod=0  AND Period > " + lFiscalYear + "000 AND Period < " + lFiscalYear + "999 ORDER BY Period Desc");
             oParams.set_Prop("LastPeriod", lLastPeriod);
 
-            int lPeriod = DataTypeFunctions.glCInt(((int)(lFiscalYear + 1)).ToString() + "001");
+            int lPeriod = DataTypeFunctions.glCInt((lFiscalYear + 1).ToString() + "001");
             oParams.set_Prop("Period", lPeriod);
 
             System.DateTime dtBookingDate;
