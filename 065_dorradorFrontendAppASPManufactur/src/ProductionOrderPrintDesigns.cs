@@ -42,7 +42,7 @@ namespace dorrador.FrontendApp.ASPManufacturing
         {
             get
             {
-                return (int)oMember.get_lProp("ProductionOrderPrintID", 0);
+                return oMember.get_lProp("ProductionOrderPrintID", 0);
             }
         }
         public ProductionOrderPrintPositions PrintPositions

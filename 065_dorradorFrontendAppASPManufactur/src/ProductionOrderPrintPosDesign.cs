@@ -105,7 +105,7 @@ namespace dorrador.FrontendApp.ASPManufacturing
         {
             get
             {
-                return (int)oMember.get_lProp("ProductionOrderPrintID", 0);
+                return oMember.get_lProp("ProductionOrderPrintID", 0);
             }
         }
 
@@ -113,7 +113,7 @@ namespace dorrador.FrontendApp.ASPManufacturing
         {
             get
             {
-                return (int)oMember.get_lProp("ProductionOrderPrintPosID", 0);
+                return oMember.get_lProp("ProductionOrderPrintPosID", 0);
             }
         }
         #region gbSave
