@@ -280,8 +280,8 @@ namespace dorrador.BusinessTasks.Purchase.Orders
         {
             var aPos = new List<PurchaseOrderPos>();
             foreach (PurchaseOrderPos oPos in oOrder.Positions) aPos.Add(oPos);
-            Func<PurchaseOrderPos, object> fKey = p => bNumbers ? (object)DataTypeFunctions.gcCCur(p.oMember.get_vntProp(sProperty, 0))
-                : bDate ? (object)DataTypeFunctions.gdtCDate(p.oMember.get_vntProp(sProperty, null)) : p.oMember.get_sProp(sProperty, "");
+            Func<PurchaseOrderPos, object> fKey = p => bNumbers ? DataTypeFunctions.gcCCur(p.oMember.get_vntProp(sProperty, 0))
+                : bDate ? DataTypeFunctions.gdtCDate(p.oMember.get_vntProp(sProperty, null)) : p.oMember.get_sProp(sProperty, "");
             var aSorted = System.Linq.Enumerable.ToList(System.Linq.Enumerable.OrderBy(aPos, fKey));
             oOrder.Positions.bClear();
             foreach (var oPos in aSorted) oOrder.Positions.bAdd(oPos);
