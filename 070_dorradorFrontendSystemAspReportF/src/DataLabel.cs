@@ -128,7 +128,7 @@ namespace dorrador.FrontendSystem.AspReportFieldTypes
 			{
 				// Formatierung des Zahlenwertes
 				Recordset oFormatRs = new Recordset();
-				oFormatRs.AddField(new Field(oFormatRs, -1, sDataField, (int)(sValue.Length + 1), Sys.Tools.DataTypeFunctions.wfEnumDataTypes.wfText));
+				oFormatRs.AddField(new Field(oFormatRs, -1, sDataField, sValue.Length + 1, Sys.Tools.DataTypeFunctions.wfEnumDataTypes.wfText));
 				oFormatRs.AddNew();
 				oFormatRs[sDataField].Value = sValue;
 				sValue = AspReports.SmartReportTools.DataTools.gsFormatPlaceholderValue(oClientInfo, oFormatRs, sDataField + "," + iNumberFormat.ToString(), oSection);

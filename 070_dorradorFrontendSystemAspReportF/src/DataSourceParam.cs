@@ -35,7 +35,7 @@ namespace dorrador.FrontendSystem.AspReportFieldTypes
 			{
 				// Formatierung des Zahlenwertes
 				Recordset oFormatRs = new Recordset();
-				oFormatRs.AddField(new Field(oFormatRs, -1, sParamName, (int)(sValue.Length + 1), Sys.Tools.DataTypeFunctions.wfEnumDataTypes.wfText));
+				oFormatRs.AddField(new Field(oFormatRs, -1, sParamName, sValue.Length + 1, Sys.Tools.DataTypeFunctions.wfEnumDataTypes.wfText));
 				oFormatRs.AddNew();
 				oFormatRs[sParamName].Value = sValue;
 				sValue = AspReports.SmartReportTools.DataTools.gsFormatPlaceholderValue(oClientInfo, oFormatRs, sParamName + "," + iNumberFormat.ToString(), oSection);
