@@ -459,7 +459,7 @@ namespace dorrador.FrontendSystem.AspReports
             {
                 if (this.DatasourceType != wfReportDataSourceTypes.SQLDataSource)
                 {
-                    if (!dorrador.Sys.Data.DataMethods.gbDBExists((ClientInfo)this.moClientInfo, "1", "tdSmartReportWPDataSources", "IsAllowed = -1 AND DataSourceType=" + (short)this.DatasourceType + " AND DataSourceID=" + this.sDataSource.gs2Sql(), PublicEnums.wfEnumDataSources.wfDataSourceData))
+                    if (!dorrador.Sys.Data.DataMethods.gbDBExists(this.moClientInfo, "1", "tdSmartReportWPDataSources", "IsAllowed = -1 AND DataSourceType=" + (short)this.DatasourceType + " AND DataSourceID=" + this.sDataSource.gs2Sql(), PublicEnums.wfEnumDataSources.wfDataSourceData))
                         return null;
                 }
             }
