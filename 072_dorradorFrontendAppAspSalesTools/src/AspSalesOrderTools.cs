@@ -329,7 +329,7 @@ namespace dorrador.FrontendApp.AspSalesTools
 					break;
 				}
 
-				oOrderPos = (SalesOrderPos)oSalesOrder.Positions[lItemIndex];
+				oOrderPos = oSalesOrder.Positions[lItemIndex];
 				//inkl. gelöschter
 				if (oOrderPos.oMember.get_bProp("PosDeleted", false) || oOrderPos.oMember.get_bProp("IsAdditional", false))
 					lPageIndex++;

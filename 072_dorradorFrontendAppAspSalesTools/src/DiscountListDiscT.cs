@@ -228,7 +228,7 @@ namespace dorrador.FrontendApp.AspSalesTools
                     // Scale format is "quantity;discount" pairs joined by "#", e.g. "10;5#50;8"
                     // gives quantity 10 at 5 and quantity 50 at 8.
                     sDiscountScaleDummy = StringFunctions.Split(sDiscountScale, "#");
-                    for (lScale = 0; lScale <= BasicFunctions.UBound((Array)sDiscountScaleDummy); lScale++)
+                    for (lScale = 0; lScale <= BasicFunctions.UBound(sDiscountScaleDummy); lScale++)
                     {
                         sDummyArr = StringFunctions.Split(sDiscountScaleDummy[lScale], ";");
                         if (sDummyArr == null || sDummyArr.Length < 2) continue;

@@ -156,7 +156,7 @@ namespace dorrador.FrontendApp.AspSalesTools
                         {
 
                             sDiscountScaleDummy = StringFunctions.Split(sDiscountScale, "#");
-                            for (lLoop = 0; lLoop <= BasicFunctions.UBound((System.Array)sDiscountScaleDummy); lLoop++)
+                            for (lLoop = 0; lLoop <= BasicFunctions.UBound(sDiscountScaleDummy); lLoop++)
                             {
                                 sDummyArr = StringFunctions.Split(sDiscountScaleDummy[lLoop], ";");
                                 if (sDummyArr.Length < 2) continue;

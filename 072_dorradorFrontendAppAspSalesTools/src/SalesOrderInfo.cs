@@ -1596,7 +1596,7 @@ namespace dorrador.FrontendApp.AspSalesTools
                     // after that date is removed again. It is capped at the external stock that
                     // was added, so it can take back at most what was added. cDispo2 instead
                     // removes the whole external stock.
-                    cCons = (decimal)DataMethods.glGetDBValue(oClientInfo, "SUM(Quantity)", "tdProductPlanning",
+                    cCons = DataMethods.glGetDBValue(oClientInfo, "SUM(Quantity)", "tdProductPlanning",
                                 "PlanningType=5 AND ProductID=" + lProductID + " AND VariantID=" + lVariantID + " AND DeliveryDate>" + dtDeliveryDate.gs2Sql());
                     if (cCons > cExternalDispo)
                         cCons = cExternalDispo;
@@ -2712,7 +2712,7 @@ namespace dorrador.FrontendApp.AspSalesTools
 					// The quantity is rounded up to a whole number of packs. For example, quantity
 					// 7 with pack size 3 gives 2 × 3 = 6, which is below 7, so 9 and "BQ;9".
 					// Quantity 6 stays 6 and passes.
-					cCount = (decimal)DataTypeFunctions.glCInt(DataTypeFunctions.Fix(cQuantity / cQtyMin));
+					cCount = DataTypeFunctions.glCInt(DataTypeFunctions.Fix(cQuantity / cQtyMin));
 					cMin = cQtyMin * cCount;
 					if (cMin < cQuantity)
 						cMin += cQtyMin;
