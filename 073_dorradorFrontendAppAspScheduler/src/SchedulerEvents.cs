@@ -885,8 +885,8 @@ namespace dorrador.FrontendApp.AspScheduler
                     sTrafficLightDiv = "";
 
                     if (cReversePercent > 0) sTrafficLightDiv = sTrafficLightDiv + string.Format(msTrafficLightDiv, "LimeGreen", DataTypeFunctions.gcCCur(cReversePercent).gs2Sql(), lPixelTop);
-                    if (cMaxPercent > 0) sTrafficLightDiv = sTrafficLightDiv + string.Format(msTrafficLightDiv, "Gold", DataTypeFunctions.gcCCur(cMaxPercent).gs2Sql(), DataTypeFunctions.gcCCur((decimal)lPixelTop + cReversePercent).gs2Sql());
-                    if (cMinPercent > 0) sTrafficLightDiv = sTrafficLightDiv + string.Format(msTrafficLightDiv, "Tomato", DataTypeFunctions.gcCCur(cMinPercent).gs2Sql(), DataTypeFunctions.gcCCur((decimal)lPixelTop + cMaxPercent).gs2Sql());
+                    if (cMaxPercent > 0) sTrafficLightDiv = sTrafficLightDiv + string.Format(msTrafficLightDiv, "Gold", DataTypeFunctions.gcCCur(cMaxPercent).gs2Sql(), DataTypeFunctions.gcCCur(lPixelTop + cReversePercent).gs2Sql());
+                    if (cMinPercent > 0) sTrafficLightDiv = sTrafficLightDiv + string.Format(msTrafficLightDiv, "Tomato", DataTypeFunctions.gcCCur(cMinPercent).gs2Sql(), DataTypeFunctions.gcCCur(lPixelTop + cMaxPercent).gs2Sql());
 
                     sbHtml.Append(sTrafficLightDiv);
 
@@ -1184,8 +1184,8 @@ namespace dorrador.FrontendApp.AspScheduler
                     sTrafficLightDiv = "";
 
                     if (cReversePercent > 0) sTrafficLightDiv = sTrafficLightDiv + string.Format(msTrafficLightDiv, "LimeGreen", DataTypeFunctions.gcCCur(cReversePercent).gs2Sql(), lPixelTop);
-                    if (cMaxPercent > 0) sTrafficLightDiv = sTrafficLightDiv + string.Format(msTrafficLightDiv, "Gold", DataTypeFunctions.gcCCur(cMaxPercent).gs2Sql(), DataTypeFunctions.gcCCur((decimal)lPixelTop + cReversePercent).gs2Sql());
-                    if (cMinPercent > 0) sTrafficLightDiv = sTrafficLightDiv + string.Format(msTrafficLightDiv, "Tomato", DataTypeFunctions.gcCCur(cMinPercent).gs2Sql(), DataTypeFunctions.gcCCur((decimal)lPixelTop + cMaxPercent).gs2Sql());
+                    if (cMaxPercent > 0) sTrafficLightDiv = sTrafficLightDiv + string.Format(msTrafficLightDiv, "Gold", DataTypeFunctions.gcCCur(cMaxPercent).gs2Sql(), DataTypeFunctions.gcCCur(lPixelTop + cReversePercent).gs2Sql());
+                    if (cMinPercent > 0) sTrafficLightDiv = sTrafficLightDiv + string.Format(msTrafficLightDiv, "Tomato", DataTypeFunctions.gcCCur(cMinPercent).gs2Sql(), DataTypeFunctions.gcCCur(lPixelTop + cMaxPercent).gs2Sql());
 
                     sbHtml.Append(sTrafficLightDiv);
 

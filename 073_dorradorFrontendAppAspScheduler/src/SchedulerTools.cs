@@ -174,7 +174,7 @@ namespace dorrador.FrontendApp.AspScheduler
             // Each comma-separated id is forced through glCInt, so only integers reach the IN list
             // below. Example: "3, 7" becomes "3,7".
             sResourceID = string.Join(",", sResourceID.Split(',').Select(id => DataTypeFunctions.glCInt(id)));
-            List<string> lstResourceIDs = ((IEnumerable<string>)sResourceID.Split(',')).ToList<string>();
+            List<string> lstResourceIDs = sResourceID.Split(',').ToList<string>();
       bool bShowPlannings = DataMethods.gbGetDBValue(oClientInfo, "ShowInCalendar", "tsUserResourceAllocationEvents", "EventName='Plannings' AND UserType=0 AND UserName=" + dorrador.Sys.Data.Extensions.gs2Sql(oClientInfo.oClientProperties.sCurrentUser), false, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
       StringBuilder sbSQL = new StringBuilder();
       // There are three overlap cases: the allocation starts inside the range, ends inside it, or
@@ -622,7 +622,7 @@ namespace dorrador.FrontendApp.AspScheduler
         int lToMinutes = oAppointment.allocTo.Hour * 60 + oAppointment.allocTo.Minute;
         // Pixels per minute. Example: a 1200 px day gives about 0.833, so 09:30 (570 min) maps to
         // a top of 475 px.
-        double dPixelsPerMinute = (double) lDivHeight / 1440.0;
+        double dPixelsPerMinute = lDivHeight / 1440.0;
         // Sunday becomes 7 so that Monday..Sunday map to columns 1..7.
         if (oAppointment.allocFrom.DayOfWeek == DayOfWeek.Sunday)
           lWeekDay = 7;
@@ -630,8 +630,8 @@ namespace dorrador.FrontendApp.AspScheduler
           lWeekDay = DataTypeFunctions.glCInt(oAppointment.allocFrom.DayOfWeek);
         int lDayColumn = lWeekDay;
         oAppointment.weekDay = lDayColumn;
-        int lTop = DataTypeFunctions.glCInt(dPixelsPerMinute * (double) lFromMinutes);
-        int lBottom = DataTypeFunctions.glCInt((double) lToMinutes * dPixelsPerMinute);
+        int lTop = DataTypeFunctions.glCInt(dPixelsPerMinute * lFromMinutes);
+        int lBottom = DataTypeFunctions.glCInt(lToMinutes * dPixelsPerMinute);
         switch (sViewScale)
         {
           case "day":
@@ -664,14 +664,14 @@ namespace dorrador.FrontendApp.AspScheduler
             // lThreeHoursWidth / 3 is integer pixels per hour, plus a fractional part for the minutes.
             // Example: lThreeHoursWidth = 16 and a 10:30 start with hour offset 0 gives 10 * 5 + 30 * 16 /
             // 180 = about 53 px into the day column.
-            appointment2.left += DataTypeFunctions.glCInt((appointment2.allocFrom.Hour - lStartHour) * (lThreeHoursWidth / 3) + (double) appointment2.allocFrom.Minute * ((double) lThreeHoursWidth / 180.0));
+            appointment2.left += DataTypeFunctions.glCInt((appointment2.allocFrom.Hour - lStartHour) * (lThreeHoursWidth / 3) + appointment2.allocFrom.Minute * (lThreeHoursWidth / 180.0));
             break;
           case "planningDay":
             Appointment appointment5 = oAppointment;
             // The bar never starts left of the time column. Example: hours 8-17, width 1000 gives
             // lHourWidth = (1000 - 82) / 9 = 102. A 10:30 start is then 60 + 2 * 102 + 51 = 315, minus
             // 1 outside "msie".
-            appointment5.left = System.Math.Max(lTimeColumnWidth, lTimeColumnWidth + (appointment5.allocFrom.Hour - lStartHour) * lHourWidth + DataTypeFunctions.glCInt((double) appointment5.allocFrom.Minute * ((double) lHourWidth / 60.0))) - DataTypeFunctions.glCInt(BasicFunctions.IIf(sBrowserName == "msie", 2, 1));
+            appointment5.left = System.Math.Max(lTimeColumnWidth, lTimeColumnWidth + (appointment5.allocFrom.Hour - lStartHour) * lHourWidth + DataTypeFunctions.glCInt(appointment5.allocFrom.Minute * (lHourWidth / 60.0))) - DataTypeFunctions.glCInt(BasicFunctions.IIf(sBrowserName == "msie", 2, 1));
             break;
         }
         switch (sViewScale)
@@ -681,7 +681,7 @@ namespace dorrador.FrontendApp.AspScheduler
             appointment6.width -= 1;
             // The width follows the same scale as left, and is at least 2 px so short allocations
             // stay visible.
-            appointment6.width += DataTypeFunctions.glCInt((appointment6.allocTo.Hour - appointment6.allocFrom.Hour) * (lThreeHoursWidth / 3) + (double) (appointment6.allocTo.Minute - appointment6.allocFrom.Minute) * ((double) lThreeHoursWidth / 180.0));
+            appointment6.width += DataTypeFunctions.glCInt((appointment6.allocTo.Hour - appointment6.allocFrom.Hour) * (lThreeHoursWidth / 3) + (appointment6.allocTo.Minute - appointment6.allocFrom.Minute) * (lThreeHoursWidth / 180.0));
                         appointment6.width = System.Math.Max(appointment6.width, 2);
             appointment6.height = lResourceHeight;
             break;
@@ -689,10 +689,10 @@ namespace dorrador.FrontendApp.AspScheduler
             Appointment appointment7 = oAppointment;
                         // For a start before the visible hours, the start minutes are added back
                         // in. The hours before the window are subtracted in the next line.
-                        int lStartMinuteOffset = DataTypeFunctions.glCInt(BasicFunctions.IIf(appointment7.allocFrom.Hour < lStartHour, DataTypeFunctions.glCInt((double) appointment7.allocFrom.Minute * ((double) lHourWidth / 60.0)), 0));
+                        int lStartMinuteOffset = DataTypeFunctions.glCInt(BasicFunctions.IIf(appointment7.allocFrom.Hour < lStartHour, DataTypeFunctions.glCInt(appointment7.allocFrom.Minute * (lHourWidth / 60.0)), 0));
                         // The width is capped so the bar ends at the right edge of the visible
                         // hours.
-                        appointment7.width = Math.Min(lHourWidth * lHourSpan - appointment7.left + lTimeColumnWidth - 2, Math.Max(0, appointment7.allocTo.Hour - appointment7.allocFrom.Hour - Math.Max(0, lStartHour - appointment7.allocFrom.Hour)) * lHourWidth + DataTypeFunctions.glCInt((double) (appointment7.allocTo.Minute - appointment7.allocFrom.Minute) * ((double) lHourWidth / 60.0) + lStartMinuteOffset) - 1);
+                        appointment7.width = Math.Min(lHourWidth * lHourSpan - appointment7.left + lTimeColumnWidth - 2, Math.Max(0, appointment7.allocTo.Hour - appointment7.allocFrom.Hour - Math.Max(0, lStartHour - appointment7.allocFrom.Hour)) * lHourWidth + DataTypeFunctions.glCInt((appointment7.allocTo.Minute - appointment7.allocFrom.Minute) * (lHourWidth / 60.0) + lStartMinuteOffset) - 1);
             appointment7.width = Math.Max(appointment7.width, 2);
                         appointment7.height = lResourceHeight;
             break;
@@ -740,11 +740,11 @@ namespace dorrador.FrontendApp.AspScheduler
                 int lDayColumn = DataTypeFunctions.glCInt(lstAppointment.taskDate.DayOfWeek);
                 if (lstAppointment.taskDate.DayOfWeek == DayOfWeek.Sunday)
                     lDayColumn = 7;
-                double dPixelsPerMinute = (double)lDivHeight / 1440.0;
+                double dPixelsPerMinute = lDivHeight / 1440.0;
                 int lFromMinutes = lstAppointment.taskDate.Hour * 60 + lstAppointment.taskDate.Minute;
                 int lToMinutes = lstAppointment.taskDueDate.Hour * 60 + lstAppointment.taskDueDate.Minute;
-                int lTop = DataTypeFunctions.glCInt(dPixelsPerMinute * (double)lFromMinutes);
-                int lBottom = DataTypeFunctions.glCInt((double)lToMinutes * dPixelsPerMinute);
+                int lTop = DataTypeFunctions.glCInt(dPixelsPerMinute * lFromMinutes);
+                int lBottom = DataTypeFunctions.glCInt(lToMinutes * dPixelsPerMinute);
                 string sScale = sViewScale;
                 if (sScale == "day")
                 {
@@ -1108,7 +1108,7 @@ namespace dorrador.FrontendApp.AspScheduler
           }
           // Leaves a right margin of 15% minus 5 px, but at least 4 px. Example: width 100 gives
           // 90, and width 40 gives 36.
-          lWidth = lstAppointment.width - Math.Max(Convert.ToInt32(Math.Ceiling((double) lstAppointment.width * 0.15 - 5.0)), 4);
+          lWidth = lstAppointment.width - Math.Max(Convert.ToInt32(Math.Ceiling(lstAppointment.width * 0.15 - 5.0)), 4);
         }
         else
         {                    
@@ -1164,7 +1164,7 @@ namespace dorrador.FrontendApp.AspScheduler
         // visible hour and ends more than an hour after it. The scale is 1200 px per day. Example:
         // start hour 8 and an appointment from 6 gives (8 - 6 + 0.2) * 50 = 110 px.
         if (!sView.StartsWith("planning") && lStartHour > 3 && (lstAppointment.allocFrom.Hour < lStartHour && lstAppointment.allocTo.Hour > lStartHour + 1))
-          osHTML.bAppend(";padding-top:" + DataTypeFunctions.glCInt(((double) lStartHour - (double) lstAppointment.allocFrom.Hour + 0.2) * 60.0 * 1200.0 / 1440.0).ToString() + "px;");
+          osHTML.bAppend(";padding-top:" + DataTypeFunctions.glCInt((lStartHour - (double) lstAppointment.allocFrom.Hour + 0.2) * 60.0 * 1200.0 / 1440.0).ToString() + "px;");
         osHTML.bAppend("'");
         osHTML.bAppend(sMouseAttributes);
         osHTML.bAppend(sOnDblClick);
@@ -1214,7 +1214,7 @@ namespace dorrador.FrontendApp.AspScheduler
         // Handlers may replace osHTML through the event. The value read back is what gets stored,
         // so it must still be a FastString.
         SysEvents.gbRaiseBeforeEventObject(oClientInfo, "Scheduler", "AppointmentDivHTML", "", dynamicObject);
-        FastString osEventHTML = (FastString) dynamicObject.get_oProp("osHTML", (object) null);
+        FastString osEventHTML = (FastString) dynamicObject.get_oProp("osHTML", null);
         dicDivs.Add(lKey, osEventHTML.sString);
         ++lKey;
       }
@@ -1880,9 +1880,9 @@ namespace dorrador.FrontendApp.AspScheduler
           oWeekDay = (DayOfWeek) 7;
         DateTime dtDay;
         if (oDay.DayOfWeek == DayOfWeek.Sunday)
-          dtDay = oDay.AddDays((double) (((int) oDay.DayOfWeek - (int) oWeekDay + 7) * -1));
+          dtDay = oDay.AddDays(((int)oDay.DayOfWeek - (int)oWeekDay + 7) * -1);
         else
-          dtDay = oDay.AddDays((double) (((int) oDay.DayOfWeek - (int) oWeekDay) * -1));
+          dtDay = oDay.AddDays(((int)oDay.DayOfWeek - (int)oWeekDay) * -1);
         stringList.Add(DataTools.gsDateTime2Sql(dtDay.Date));
         List<string> source = stringList;
         DateTime dateTimeEnd = dtDay.Date.AddDays(1.0);
@@ -1914,7 +1914,7 @@ namespace dorrador.FrontendApp.AspScheduler
         {
             bool privatePermissions = false;
 
-            SchedulerPermissions schedulerPermissions = (SchedulerPermissions)null;
+            SchedulerPermissions schedulerPermissions = null;
             StringBuilder sbSQL = new StringBuilder();
             sbSQL.Append("SELECT DISTINCT ");
             sbSQL.Append("tsTasks.TaskID,AllocationID,CAST(tdResources.ResourceDesc as nvarchar(max)) AS ResourceDesc,tsTasks.AddressID,AllocationPlanID,");
@@ -2169,7 +2169,7 @@ namespace dorrador.FrontendApp.AspScheduler
             dynamicObject.set_Prop("osHTML", popupHTML);
             // Handlers may replace osHTML. The returned HTML is what they leave behind.
             SysEvents.gbRaiseBeforeEventObject(oClientInfo, "Scheduler", "AppointmentPopupHTML", "", dynamicObject);
-            FastString osPopupHTML = (FastString)dynamicObject.get_oProp("osHTML", (object)null);
+            FastString osPopupHTML = (FastString)dynamicObject.get_oProp("osHTML", null);
             return osPopupHTML.sString;
         }
 
@@ -2327,7 +2327,7 @@ namespace dorrador.FrontendApp.AspScheduler
       DateTime dtEnd = dicDays[41][0];
       dtEnd = dtEnd.AddDays(1.0);
       string sDayEnd = DataTools.gsDateTime2Sql(dtEnd.AddSeconds(-1.0));
-      string sResourceID = string.Join<int>(",", lstResourceIDs.Where<int>((Func<int, bool>) (id => id != 0)).ToArray<int>());
+      string sResourceID = string.Join<int>(",", lstResourceIDs.Where<int>(id => id != 0).ToArray<int>());
       return SchedulerTools.gGetResourceAllocations(oClientInfo, sDayStart, sDayEnd, sResourceID);
     }
 
@@ -2357,7 +2357,7 @@ namespace dorrador.FrontendApp.AspScheduler
       int upperBound = a.GetUpperBound(0);
       for (int index = 0; index <= upperBound; ++index)
       {
-        if (!a[index].Equals((object) b[index]))
+        if (!a[index].Equals(b[index]))
           return false;
       }
       return true;
