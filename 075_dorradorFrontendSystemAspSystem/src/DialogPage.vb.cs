@@ -339,10 +339,10 @@ public class DialogPage : System.Web.UI.Page
         CodePage                = 65001;
         Response.Charset        = "utf-8";
 
-        this.sClientID              = (string)Request.QueryString["ClientID"];
+        this.sClientID              = Request.QueryString["ClientID"];
         // Falls back to the form field so that postbacks without the query parameter still
         // authenticate.
-        if (sClientID.bIsNullOrEmpty()) this.sClientID = (string)Request.Form["ClientID"];
+        if (sClientID.bIsNullOrEmpty()) this.sClientID = Request.Form["ClientID"];
 
         string sWebPageRoot = wfSysTools.DataTypeFunctions.gsCStr(Application["WebPageRoot"]);
         string sErrorPage;
