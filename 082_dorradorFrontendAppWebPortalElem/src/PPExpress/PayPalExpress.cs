@@ -724,7 +724,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.PPExpress
                 // The info mail uses MailTemplateInfo with no recipient address. Its placeholders
                 // are filled from the order and address rows loaded above; if the order row is
                 // missing, they are filled with empty strings and zeros.
-                string sBody = MailTools.gsGetTemplateText(oClientInfo, oProps.get_lProp("MailTemplateInfo", 0), (EMailAddress)null, ref sSubject, ref sDocumentID);
+                string sBody = MailTools.gsGetTemplateText(oClientInfo, oProps.get_lProp("MailTemplateInfo", 0), null, ref sSubject, ref sDocumentID);
 
                 if (StringFunctions.InStr(-1, sBody, "$OrderPositions$", false) != 0)
                 {

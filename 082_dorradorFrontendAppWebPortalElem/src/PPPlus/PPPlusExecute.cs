@@ -323,7 +323,7 @@ namespace dorrador.FrontendApp.WebPortal.Elements.PPPlus
                     // The cast succeeds only for a PaymentsException that is also a
                     // ConnectionException. Any other exception type throws here, the empty catch
                     // swallows it, and the message text check below becomes the only timeout test.
-                    bTimeElapsed = ((PayPal.ConnectionException)(PayPal.PaymentsException)ex).WebExceptionStatus == System.Net.WebExceptionStatus.Timeout;
+                    bTimeElapsed = ((PayPal.PaymentsException)ex).WebExceptionStatus == System.Net.WebExceptionStatus.Timeout;
                 }
                 catch
                 {
