@@ -179,7 +179,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
                             sField = "KeywordMinCpc";
                             // Money values arrive in millionths of the currency unit; for example
                             // 1500000 becomes 1.5.
-                            sValue = DataTypeFunctions.Str(DataTypeFunctions.gcCCur((object)oNode.getAttribute(sGoogleField)) / 1000000);
+                            sValue = DataTypeFunctions.Str(DataTypeFunctions.gcCCur(oNode.getAttribute(sGoogleField)) / 1000000);
                             break;
                         
                         case "adwordsType":
@@ -201,27 +201,27 @@ namespace dorrador.BusinessTasks.Base.MailTools
                         
                         case "budget":
                             sField = "Budget";
-                            sValue = DataTypeFunctions.Str(DataTypeFunctions.gcCCur((object)oNode.getAttribute(sGoogleField)) / 1000000);
+                            sValue = DataTypeFunctions.Str(DataTypeFunctions.gcCCur(oNode.getAttribute(sGoogleField)) / 1000000);
                             break;
                         
                         case "maxCpc":
                             sField = "MaxCPC";
-                            sValue = DataTypeFunctions.Str(DataTypeFunctions.gcCCur((object)oNode.getAttribute(sGoogleField)) / 1000000);
+                            sValue = DataTypeFunctions.Str(DataTypeFunctions.gcCCur(oNode.getAttribute(sGoogleField)) / 1000000);
                             break;
                         
                         case "maxContentCpc":
                             sField = "MaxContentCPC";
-                            sValue = DataTypeFunctions.Str(DataTypeFunctions.gcCCur((object)oNode.getAttribute(sGoogleField)) / 1000000);
+                            sValue = DataTypeFunctions.Str(DataTypeFunctions.gcCCur(oNode.getAttribute(sGoogleField)) / 1000000);
                             break;
                         
                         case "topPosition":
                             sField = "TopPosition";
-                            sValue = DataTypeFunctions.gsCStr((object)DataTypeFunctions.glCInt((object)oNode.getAttribute(sGoogleField)));
+                            sValue = DataTypeFunctions.gsCStr(DataTypeFunctions.glCInt(oNode.getAttribute(sGoogleField)));
                             break;
                         
                         case "bottomPosition":
                             sField = "BottomPosition";
-                            sValue = DataTypeFunctions.gsCStr((object)DataTypeFunctions.glCInt((object)oNode.getAttribute(sGoogleField)));
+                            sValue = DataTypeFunctions.gsCStr(DataTypeFunctions.glCInt(oNode.getAttribute(sGoogleField)));
                             break;
                         
                         case "kwDestUrl":
@@ -295,12 +295,12 @@ namespace dorrador.BusinessTasks.Base.MailTools
                         
                         case "imps":
                             sField = "Impressions";
-                            sValue = DataTypeFunctions.Str(DataTypeFunctions.gcCCur((object)oNode.getAttribute(sGoogleField)));
+                            sValue = DataTypeFunctions.Str(DataTypeFunctions.gcCCur(oNode.getAttribute(sGoogleField)));
                             break;
 
                         case "clicks":
                             sField = "Clicks";
-                            sValue = DataTypeFunctions.Str(DataTypeFunctions.gcCCur((object)oNode.getAttribute(sGoogleField)));
+                            sValue = DataTypeFunctions.Str(DataTypeFunctions.gcCCur(oNode.getAttribute(sGoogleField)));
                             break;
                         
                         case "ctr":
@@ -312,12 +312,12 @@ namespace dorrador.BusinessTasks.Base.MailTools
                         
                         case "cpc":
                             sField = "CostPerClick";
-                            sValue = DataTypeFunctions.Str(DataTypeFunctions.gcCCur((object)oNode.getAttribute(sGoogleField)) / 1000000);
+                            sValue = DataTypeFunctions.Str(DataTypeFunctions.gcCCur(oNode.getAttribute(sGoogleField)) / 1000000);
                             break;
                         
                         case "cost":
                             sField = "SumCosts";
-                            sValue = DataTypeFunctions.Str(DataTypeFunctions.gcCCur((object)oNode.getAttribute(sGoogleField)) / 1000000);
+                            sValue = DataTypeFunctions.Str(DataTypeFunctions.gcCCur(oNode.getAttribute(sGoogleField)) / 1000000);
                             break;
                         
                         case "pos":

@@ -201,7 +201,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
 			sContent = StringFunctions.Replace(sContent, "$5$", DataTypeFunctions.gsCStr(DateTime.Now), true);
 
 			// The mail client class depends on the server-wide MailSendUseRebex property.
-			EmailClient oEmailClient = (DataMethods.gbGetDBValue(oClientInfo, "PropertyValue", "tdMailDefaultProperties", "PropertyName='MailSendUseRebex' AND UserID='ALL'", false, PublicEnums.wfEnumDataSources.wfDataSourceData) ? (EmailClient)new EmailClientRebex() : (EmailClient)new EmailClient());
+			EmailClient oEmailClient = (DataMethods.gbGetDBValue(oClientInfo, "PropertyValue", "tdMailDefaultProperties", "PropertyName='MailSendUseRebex' AND UserID='ALL'", false, PublicEnums.wfEnumDataSources.wfDataSourceData) ? new EmailClientRebex() : new EmailClient());
 
 			oEmailClient.sTo = oMail.oNotifyAddress.sEMail;
 			oEmailClient.sFrom = oAddress.sEMail;

@@ -482,7 +482,7 @@ namespace dorrador.BusinessTasks.Base.MailTools
              bDeliveryNotificationOnSuccess, bDeliveryNotificationDelay,
              lAnswerMode, lAnswerMailID,
              sMailType, sMailTypeParam, sUserName, bAsyncTransfer, bUpdateOnImapServer,
-             sFromAdd, (DynamicObject)null);
+             sFromAdd, null);
         }
 
         public static bool gbSaveMail(ClientInfo oClientInfo, ref int lMailID, ref int lFolderID, string sFrom, string sTo, string sCC, string sBCC,
