@@ -239,9 +239,9 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                 if (oUnit.get_Fields("UnitFactor").lValue == 1)
                     return cTimeValue;
                 else if (oUnit.get_Fields("IsDivide").bValue)
-                    return cTimeValue / (decimal)oUnit.get_Fields("UnitFactor").lValue;
+                    return cTimeValue / oUnit.get_Fields("UnitFactor").lValue;
                 else
-                    return cTimeValue * (decimal)oUnit.get_Fields("UnitFactor").lValue;
+                    return cTimeValue * oUnit.get_Fields("UnitFactor").lValue;
             }
             else
             {
@@ -268,9 +268,9 @@ namespace dorrador.BusinessTasks.Manufacturing.Components
                 if (oUnit.get_Fields("UnitFactor").lValue == 1)
                     return cCostValue;
                 else if (oUnit.get_Fields("IsDivide").bValue)
-                    return cCostValue * (decimal)oUnit.get_Fields("UnitFactor").lValue;
+                    return cCostValue * oUnit.get_Fields("UnitFactor").lValue;
                 else
-                    return cCostValue / (decimal)oUnit.get_Fields("UnitFactor").lValue;
+                    return cCostValue / oUnit.get_Fields("UnitFactor").lValue;
 
             }
             else
