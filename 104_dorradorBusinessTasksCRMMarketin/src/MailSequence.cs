@@ -137,8 +137,8 @@ namespace dorrador.BusinessTasks.CRM.Marketing
                     // holds only errors from this send.
                     lMailTemplateID = rs["MailTemplateID"].lValue;
 
-                    oEMailTo.lAddressID = (rs["Addressid"] as Field).lValue;
-                    oEMailTo.lContactID = (rs["ContactID"] as Field).lValue;
+                    oEMailTo.lAddressID = rs["Addressid"].lValue;
+                    oEMailTo.lContactID = rs["ContactID"].lValue;
                     oEMailTo.SetEMail(oclientinfo);
                     oEMailTo.SetEMailAlias(oclientinfo);
                     oMailBase.colTo.Add(oEMailTo);
@@ -149,20 +149,20 @@ namespace dorrador.BusinessTasks.CRM.Marketing
                     oMailBase.sSubject = sSubject;
 
                     //Die Informationen für den Kontakt holen
-                    bInsertContact = ((rs["CreateContact"] as Field).lValue == -1);
+                    bInsertContact = (rs["CreateContact"].lValue == -1);
                     // Contact fields are blanked when no contact is wanted, so the save call
                     // receives empty texts instead of the stored ones.
                     sContactDesc = ""; sContactResult = ""; sContactTopic = ""; sContactType = "";
                     if (bInsertContact)
                     {
-                        sContactDesc = (rs["ContactDesc"] as Field).sValue;
-                        sContactType = (rs["ContactType"] as Field).sValue;
-                        sContactTopic = (rs["ContactTopic"] as Field).sValue;
-                        sContactResult = (rs["ContactResult"] as Field).sValue;
+                        sContactDesc = rs["ContactDesc"].sValue;
+                        sContactType = rs["ContactType"].sValue;
+                        sContactTopic = rs["ContactTopic"].sValue;
+                        sContactResult = rs["ContactResult"].sValue;
                     }
 
                     //Und die Mail zusammenbauen und an den Versandverteiler senden
-                    sMailFrom=(rs["MailTemplateFrom"] as Field).sValue;
+                    sMailFrom=rs["MailTemplateFrom"].sValue;
                     // With no sender on the template, the global default sender property is used,
                     // and the alias is ignored.
                     if(sMailFrom.bIsNullOrEmpty())
@@ -172,7 +172,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
                     else
                     {
                         //Wenn ein Anzeigename hinterlegt ist, so bauen wir die Mailadresse im outlook - Format 
-                        string sNameFrom = (rs["MailTemplateFromAlias"] as Field).sValue;
+                        string sNameFrom = rs["MailTemplateFromAlias"].sValue;
                         // The alias is applied only when the sender does not already contain
                         // "$,$", so an address already in that form is kept as it is.
                         if (!String.IsNullOrEmpty(sNameFrom) && !sMailFrom.Contains("$,$"))
@@ -202,15 +202,15 @@ namespace dorrador.BusinessTasks.CRM.Marketing
                         sErrText = "";
 
                     // einen Datensatz löschen, sonst treten Probleme auf, wenn der gleiche Kontakt mehrfach in der Tabelle steht
-                    DataMethods2.glDBDelete(oclientinfo, "tdMailSequenceSendLog", "MailSequenceEntryID=" + (rs["MailSequenceEntryID"] as Field).lValue.ToString() + " and AddressID=" + (rs["AddressID"] as Field).lValue.ToString() + " and ContactID=" + (rs["ContactID"] as Field).lValue.ToString());
+                    DataMethods2.glDBDelete(oclientinfo, "tdMailSequenceSendLog", "MailSequenceEntryID=" + rs["MailSequenceEntryID"].lValue.ToString() + " and AddressID=" + rs["AddressID"].lValue.ToString() + " and ContactID=" + rs["ContactID"].lValue.ToString());
                     // den Protokolleintrag schreiben
                     string sSqlLog = "INSERT tdMailSequenceSendLog(MailSequenceEntryID,AddressID,ContactID,MailTemplateID,MailID) VALUES($1$,$2$,$3$,$4$,$5$)";
                     // The log row takes its IDs from the recordset, not from the parameters, so it
                     // matches the data the mail was built from.
-                    sSqlLog = StringFunctions.Replace(sSqlLog, "$1$", (rs["MailSequenceEntryID"] as Field).lValue, true);
-                    sSqlLog = StringFunctions.Replace(sSqlLog, "$2$", (rs["AddressID"] as Field).lValue, true);
-                    sSqlLog = StringFunctions.Replace(sSqlLog, "$3$", (rs["ContactID"] as Field).lValue, true);
-                    sSqlLog = StringFunctions.Replace(sSqlLog, "$4$", (rs["MailTemplateID"] as Field).lValue, true);
+                    sSqlLog = StringFunctions.Replace(sSqlLog, "$1$", rs["MailSequenceEntryID"].lValue, true);
+                    sSqlLog = StringFunctions.Replace(sSqlLog, "$2$", rs["AddressID"].lValue, true);
+                    sSqlLog = StringFunctions.Replace(sSqlLog, "$3$", rs["ContactID"].lValue, true);
+                    sSqlLog = StringFunctions.Replace(sSqlLog, "$4$", rs["MailTemplateID"].lValue, true);
                     sSqlLog = StringFunctions.Replace(sSqlLog, "$5$", lMailID, true);
                     try
                     {
@@ -219,7 +219,7 @@ namespace dorrador.BusinessTasks.CRM.Marketing
                         DataMethods2.glDBExecute(oclientinfo, sSqlLog);
                         // ggf noch den MemoText eintragen
                         if (sErrText.bIsNotNullOrEmpty())
-                           DataMethods2.gbUpdateMemo(oclientinfo, "tdMailSequenceSendLog", "ErrText", sErrText, "MailSequenceEntryID=" + (rs["MailSequenceEntryID"] as Field).lValue.ToString() + " and AddressID=" + (rs["AddressID"] as Field).lValue.ToString() + " and ContactID=" + (rs["ContactID"] as Field).lValue.ToString());
+                           DataMethods2.gbUpdateMemo(oclientinfo, "tdMailSequenceSendLog", "ErrText", sErrText, "MailSequenceEntryID=" + rs["MailSequenceEntryID"].lValue.ToString() + " and AddressID=" + rs["AddressID"].lValue.ToString() + " and ContactID=" + rs["ContactID"].lValue.ToString());
 
                     }
                     catch (Exception ex2)
