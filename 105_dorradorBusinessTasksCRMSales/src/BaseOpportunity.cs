@@ -23,7 +23,7 @@ namespace dorrador.BusinessTasks.CRM.Sales
 			dorrador.Sys.Xml.XmlNode xmlNode = xmlDocument.selectSingleNode("//*/txtXmlMasterPage3/DlgParams");
 			if (xmlNode != null)
 			{
-				foreach (dorrador.Sys.Xml.XmlNode xmlNode2 in (System.Collections.IEnumerable)xmlNode.childNodes())
+				foreach (dorrador.Sys.Xml.XmlNode xmlNode2 in xmlNode.childNodes())
 				{
 					// Child nodes named txtPrice_<n> carry one competitor's price; the competitor
 					// ID starts at position 10, after "txtPrice_". Example: "txtPrice_42" gives
