@@ -86,7 +86,7 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Imap
                 {
                     // The Rebex client is used only when the shared default property
                     // MailSendUseRebex for all users is set.
-                    EmailClient oEmail = DataMethods.gbGetDBValue(oClientInfo, "PropertyValue", "tdMailDefaultProperties", "PropertyName='MailSendUseRebex' AND UserID='ALL'") ? (EmailClient)new EmailClientRebex() : new EmailClient();
+                    EmailClient oEmail = DataMethods.gbGetDBValue(oClientInfo, "PropertyValue", "tdMailDefaultProperties", "PropertyName='MailSendUseRebex' AND UserID='ALL'") ? new EmailClientRebex() : new EmailClient();
                     oEmail.gbSetUpClient(oClientInfo, oDyn.get_sProp("User", ""));
                     // Sending is forced synchronous so the result below reflects the actual
                     // transfer.
