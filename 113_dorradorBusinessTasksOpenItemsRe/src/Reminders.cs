@@ -169,7 +169,7 @@ namespace dorrador.BusinessTasks.OpenItems.Reminders
                 // open batches.
                 sSql += " AND tdOpenItemsDebtMain.Completed=0 AND tdOpenItemsDebtMain.WaitState=0 AND tdOpenItemsDebtMain.OpenItemID NOT IN (SELECT OpenItemID FROM tdReminderSourcesPos)";
 
-                foreach (XmlNode xmlChild in (System.Collections.IEnumerable)oXML.documentElement.childNodes())
+                foreach (XmlNode xmlChild in oXML.documentElement.childNodes())
                 {
                     sNewValue = xmlChild.text;
 
@@ -1029,7 +1029,7 @@ namespace dorrador.BusinessTasks.OpenItems.Reminders
                         // credit offsets the interest on the invoiced part. The rate is a
                         // percentage on a 360-day year: 30 days on 1000 at 6 is 30*1000*6/36000 =
                         // 5, here negated to -5.
-                        cSumSub = (decimal)(-lDays) * cBaseSum * cInterestRate / 36000;
+                        cSumSub = -lDays * cBaseSum * cInterestRate / 36000;
                     }
                     else if (rsRS.get_Fields("Invoiced").cValue > 0)
                     {
@@ -1037,7 +1037,7 @@ namespace dorrador.BusinessTasks.OpenItems.Reminders
                         cBaseSum = rsRS.get_Fields("Invoiced").cValue;
                         // Invoiced amounts accrue interest from the item's due date, e.g. 20 days
                         // on 500 at 9 is 20*500*9/36000 = 2.5.
-                        cSumSub = (decimal)lDays * cBaseSum * cInterestRate / 36000;
+                        cSumSub = lDays * cBaseSum * cInterestRate / 36000;
                     }
                     else
                     {
@@ -1046,7 +1046,7 @@ namespace dorrador.BusinessTasks.OpenItems.Reminders
                         // negative interest.
                         lDays = mlInterestDays(rsRS.get_Fields("DocumentDate").dtValue, dtInterestDate);
                         cBaseSum = rsRS.get_Fields("Invoiced").cValue;
-                        cSumSub = (decimal)lDays * cBaseSum * cInterestRate / 36000;
+                        cSumSub = lDays * cBaseSum * cInterestRate / 36000;
                     }
 
                     // The parameters are re-added for each sub-item on the same QueryParams, which
