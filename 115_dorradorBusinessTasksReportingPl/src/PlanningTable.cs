@@ -838,7 +838,7 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
                 // minute, so a 35 px drag is about 100 minutes.
                 cDayWidth = DataTypeFunctions.gcCCur((decimal)lDayWidth / ((lWorkTimeEnd - lWorkTimeBegin) * 60));
 
-                lDistance = DataTypeFunctions.gcCCur((decimal)lMovingDistance / cDayWidth);
+                lDistance = DataTypeFunctions.gcCCur(lMovingDistance / cDayWidth);
 
                 dtNewStartDate = oBarParams.dtStartDate;
 
@@ -1343,7 +1343,7 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
                     int lWorkMinutes = (lWorkTimeEnd - lWorkTimeBegin) * 60;
                     TimeSpan tsTime = DateTime.Now - dtStartTimeWork;
 
-                    lLeft = DataTypeFunctions.glCInt((double)lWidth / (double)lWorkMinutes * tsTime.TotalMinutes);
+                    lLeft = DataTypeFunctions.glCInt(lWidth / (double)lWorkMinutes * tsTime.TotalMinutes);
                 }
 
                 ofs.bAppend("<div class=\"divTimeLineToday\" style=\"height:" + lMainContentHeight.ToString() + "px;left:" + (lPos + lLeft).ToString() + "px\">&nbsp;</div>");
@@ -1417,7 +1417,7 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
                     int lWorkMinutes = (lWorkTimeEnd - lWorkTimeBegin) * 60;
                     TimeSpan tsTime = DateTime.Now - dtStartTimeWork;
 
-                    lLeft = DataTypeFunctions.glCInt((double)lWidth / (double)lWorkMinutes * tsTime.TotalMinutes);
+                    lLeft = DataTypeFunctions.glCInt(lWidth / (double)lWorkMinutes * tsTime.TotalMinutes);
                 }
 
                 ofs.bAppend("<div class=\"divTimeLineToday\" style=\"height:" + lMainContentHeight.ToString() + "px;left:" + (lPos + lLeft).ToString() + "px\">&nbsp;</div>");
@@ -1502,7 +1502,7 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
                     int lWorkMinutes = (lWorkTimeEnd - lWorkTimeBegin) * 60;
                     TimeSpan tsTime = DateTime.Now - dtStartTimeWork;
 
-                    lLeft = DataTypeFunctions.glCInt((double)lWidth / (double)lWorkMinutes * tsTime.TotalMinutes);
+                    lLeft = DataTypeFunctions.glCInt(lWidth / (double)lWorkMinutes * tsTime.TotalMinutes);
                 }
 
                 ofs.bAppend("<div class=\"divTimeLineToday\" style=\"height:" + lMainContentHeight.ToString() + "px;left:" + (lPos + lLeft).ToString() + "px\">&nbsp;</div>");
@@ -1593,7 +1593,7 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
                     int lWorkMinutes = (lWorkTimeEnd - lWorkTimeBegin) * 60;
                     TimeSpan tsTime = DateTime.Now - dtStartTimeWork;
 
-                    lLeft = DataTypeFunctions.glCInt((double)lWidth / (double)lWorkMinutes * tsTime.TotalMinutes);
+                    lLeft = DataTypeFunctions.glCInt(lWidth / (double)lWorkMinutes * tsTime.TotalMinutes);
                 }
 
                 ofs.bAppend("<div class=\"divTimeLineToday\" style=\"height:" + lMainContentHeight.ToString() + "px;left:" + (lPos + lLeft).ToString() + "px\">&nbsp;</div>");
@@ -1659,7 +1659,7 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
                     int lWorkMinutes = (lWorkTimeEnd - lWorkTimeBegin) * 60;
                     TimeSpan tsTime = DateTime.Now - dtStartTimeWork;
 
-                    lLeft = DataTypeFunctions.glCInt((double)lWidth / (double)lWorkMinutes * tsTime.TotalMinutes);
+                    lLeft = DataTypeFunctions.glCInt(lWidth / (double)lWorkMinutes * tsTime.TotalMinutes);
                 }
 
                 ofs.bAppend("<div class=\"divTimeLineToday\" style=\"height:" + lMainContentHeight.ToString() + "px;left:" + (lPos + lLeft).ToString() + "px\">&nbsp;</div>");
@@ -1722,7 +1722,7 @@ namespace dorrador.BusinessTasks.Reporting.PlanningTable
                     int lWorkMinutes = (lWorkTimeEnd - lWorkTimeBegin) * 60;
                     TimeSpan tsTime = DateTime.Now - dtStartTimeWork;
 
-                    lLeft = DataTypeFunctions.glCInt((double)lWidth / (double)lWorkMinutes * tsTime.TotalMinutes);
+                    lLeft = DataTypeFunctions.glCInt(lWidth / (double)lWorkMinutes * tsTime.TotalMinutes);
                 }
 
                 ofs.bAppend("<div class=\"divTimeLineToday\" style=\"height:" + lMainContentHeight.ToString() + "px;left:" + (lPos + lLeft).ToString() + "px\">&nbsp;</div>");
