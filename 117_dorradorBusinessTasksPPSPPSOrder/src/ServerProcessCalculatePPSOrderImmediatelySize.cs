@@ -105,7 +105,7 @@ namespace dorrador.BusinessTasks.PPS.PPSOrderTools
 
             // The open quantity is State1 minus State3. Example: State1 = 100 and State3 = 30 cap
             // the result at 70.
-            decimal cQtyAvail = (decimal)(oPPSOrder.oStates.get_lProp("State1", 0) - oPPSOrder.oStates.get_lProp("State3", 0));
+            decimal cQtyAvail = oPPSOrder.oStates.get_lProp("State1", 0) - oPPSOrder.oStates.get_lProp("State3", 0);
 
             if (cQty > cQtyAvail)
             {

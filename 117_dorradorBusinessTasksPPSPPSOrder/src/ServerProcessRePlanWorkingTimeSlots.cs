@@ -638,7 +638,7 @@ namespace dorrador.BusinessTasks.PPS.PPSOrderTools
 																 "tsTempPPSPlanningResources tr LEFT JOIN tstempppsplanning p ON tr.ResourceID=p.ResourceID AND AllocFrom>=@AllocFrom AND AllocTo<@AllocTo",
 																 "tr.UserInitials=@UserInitials AND tr.ResourceID=@ResourceID AND tr.AllocationDate>=@AllocFrom AND tr.AllocationDate<@AllocTo GROUP BY tr.MaxAvailableSeconds", oParams, 0);
 					dtStartDate = rsPos3[1].dtValue;
-					dtEndDate = oPPSResource.gdtGetStartEndDate(oClientInfo, dtStartDate, (double)rsPos["Duration"].lValue);
+					dtEndDate = oPPSResource.gdtGetStartEndDate(oClientInfo, dtStartDate, rsPos["Duration"].lValue);
 
                     oParams.AddParamDateTime("StartDate", dtStartDate);
                     oParams.AddParamDateTime("EndDate", dtEndDate);
