@@ -119,9 +119,9 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 		// variants that have planned demand.
 		if(lPurchaseProposalType==3 || lPurchaseProposalType==4)
 			bExtra=true;
-		else if(0!=DataMethods.gcGetDBValue(oClientInfo,"StockNotification","tdProducts","ProductID="+lProductID.ToString(),(decimal) 0,wfEnumDataSources.wfDataSourceData))
+		else if(0!=DataMethods.gcGetDBValue(oClientInfo,"StockNotification","tdProducts","ProductID="+lProductID.ToString(),0,wfEnumDataSources.wfDataSourceData))
 			bExtra=true;
-		else if(0!=DataMethods.gcGetDBValue(oClientInfo,"StockNotification","tdProductStockNotifications","VariantID=0 AND ProductID="+lProductID.ToString(),(decimal) 0,wfEnumDataSources.wfDataSourceData))
+		else if(0!=DataMethods.gcGetDBValue(oClientInfo,"StockNotification","tdProductStockNotifications","VariantID=0 AND ProductID="+lProductID.ToString(),0,wfEnumDataSources.wfDataSourceData))
 			bExtra=true;
 		// Sub-variants that share stock with a main variant are skipped; their stock is handled
 		// through the main variant.
@@ -182,8 +182,8 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 		// A handler that sets DoPropose fully replaces the calculation for this variant.
 		if(oDynEvent.get_bProp("DoPropose",false))
 		{
-			decimal cQuantity=oDynEvent.get_cProp("Quantity",(decimal) 0);
-			if(cQuantity!=(decimal) 0)
+			decimal cQuantity=oDynEvent.get_cProp("Quantity", 0);
+			if(cQuantity!= 0)
 				lProposalID=mlAddProposalItem(oClientInfo,lBatchID,lProductID,cQuantity,oDynEvent.get_dtProp("DeliveryDate",new DateTime(0)),oDynEvent.get_lProp("SupplierID",0),lVariantID,ref oParams.lProducts,ref oParams.lComponents,bIsComponent);
 			return lProposalID!=0;
 		}
@@ -200,7 +200,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 		decimal cProposalFactor=rsProductInfo.get_Fields("ProposalFactor").cValue;
 		// A factor of 0 is read as 1 so the formulas are not zeroed. A ProposeDetails handler can
 		// still set it back to 0.
-		if(cProposalFactor==(decimal) 0)
+		if(cProposalFactor== 0)
 			cProposalFactor=1;
 		int lBaseDecimals=rsProductInfo.get_Fields("BaseDecimals").lValue;
 
@@ -213,7 +213,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 		if(SysEvents.gbRaiseBeforeEventObject(oClientInfo,"PurchaseProposals","ProposeDetails","",oDynEvent))
 		{
 			lProcurementTime=oDynEvent.get_lProp("ProcurementTime",0);
-			cProposalFactor=oDynEvent.get_cProp("ProposalFactor",(decimal) 0);
+			cProposalFactor=oDynEvent.get_cProp("ProposalFactor", 0);
 			lProposalType=oDynEvent.get_lProp("ProposalType",0);
 		}
 
@@ -227,14 +227,14 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 		bool bNoStockNotification=false;
 
 		// Meldebestände
-		decimal cStockNotification=(decimal) 0;
-		decimal cStockNotificationMax=(decimal) 0;
+		decimal cStockNotification= 0;
+		decimal cStockNotificationMax= 0;
 		if(lVariantID==0)
 		{
 			if(!oParams.bAllDivisions)
 			{
-				cStockNotification=DataMethods.gcGetDBValue(oClientInfo,"StockNotification","tdProductStockNotifications","ProductID="+lProductID.ToString()+" AND VariantID=0 AND DivisionNr="+lDivisionNr.ToString(),(decimal) 0,wfEnumDataSources.wfDataSourceData);
-				cStockNotificationMax=DataMethods.gcGetDBValue(oClientInfo,"StockNotificationMax","tdProductStockNotifications","ProductID="+lProductID.ToString()+" AND VariantID=0 AND DivisionNr="+lDivisionNr.ToString(),(decimal) 0,wfEnumDataSources.wfDataSourceData);
+				cStockNotification=DataMethods.gcGetDBValue(oClientInfo,"StockNotification","tdProductStockNotifications","ProductID="+lProductID.ToString()+" AND VariantID=0 AND DivisionNr="+lDivisionNr.ToString(),0,wfEnumDataSources.wfDataSourceData);
+				cStockNotificationMax=DataMethods.gcGetDBValue(oClientInfo,"StockNotificationMax","tdProductStockNotifications","ProductID="+lProductID.ToString()+" AND VariantID=0 AND DivisionNr="+lDivisionNr.ToString(),0,wfEnumDataSources.wfDataSourceData);
 				bNoStockNotification=DataMethods.gbGetDBValue(oClientInfo,"NoStockNotification","tdProductStockNotifications","ProductID="+lProductID.ToString()+" AND VariantID=0 AND DivisionNr="+lDivisionNr.ToString(),false,wfEnumDataSources.wfDataSourceData);
 			}
 		}
@@ -244,33 +244,33 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 				return false;
 			if(!oParams.bAllDivisions)
 			{
-				cStockNotification=DataMethods.gcGetDBValue(oClientInfo,"StockNotification","tdProductStockNotifications","ProductID="+lProductID.ToString()+" AND VariantID="+lVariantID.ToString()+" AND DivisionNr="+lDivisionNr.ToString(),(decimal) 0,wfEnumDataSources.wfDataSourceData);
-				cStockNotificationMax=DataMethods.gcGetDBValue(oClientInfo,"StockNotificationMax","tdProductStockNotifications","ProductID="+lProductID.ToString()+" AND VariantID="+lVariantID.ToString()+" AND DivisionNr="+lDivisionNr.ToString(),(decimal) 0,wfEnumDataSources.wfDataSourceData);
+				cStockNotification=DataMethods.gcGetDBValue(oClientInfo,"StockNotification","tdProductStockNotifications","ProductID="+lProductID.ToString()+" AND VariantID="+lVariantID.ToString()+" AND DivisionNr="+lDivisionNr.ToString(),0,wfEnumDataSources.wfDataSourceData);
+				cStockNotificationMax=DataMethods.gcGetDBValue(oClientInfo,"StockNotificationMax","tdProductStockNotifications","ProductID="+lProductID.ToString()+" AND VariantID="+lVariantID.ToString()+" AND DivisionNr="+lDivisionNr.ToString(),0,wfEnumDataSources.wfDataSourceData);
 				bNoStockNotification=DataMethods.gbGetDBValue(oClientInfo,"NoStockNotification","tdProductStockNotifications","ProductID="+lProductID.ToString()+" AND VariantID="+lVariantID.ToString()+" AND DivisionNr="+lDivisionNr.ToString(),false,wfEnumDataSources.wfDataSourceData);
 			}
 			// Fallback order for levels: division row, then variant row, then product row. A
 			// stored 0 always means "not set".
-			if(cStockNotification==(decimal) 0)
+			if(cStockNotification== 0)
 				cStockNotification=DataMethods.glGetDBValue(oClientInfo,"StockNotification","tdProductVariants","ProductID="+lProductID.ToString()+" AND VariantID="+lVariantID.ToString(),0,wfEnumDataSources.wfDataSourceData);
-			if(cStockNotificationMax==(decimal) 0)
+			if(cStockNotificationMax== 0)
 				cStockNotificationMax=DataMethods.glGetDBValue(oClientInfo,"StockNotificationMax","tdProductVariants","ProductID="+lProductID.ToString()+" AND VariantID="+lVariantID.ToString(),0,wfEnumDataSources.wfDataSourceData);
 		}
-		if(cStockNotification==(decimal) 0)
+		if(cStockNotification== 0)
 			cStockNotification=rsProductInfo.get_Fields("StockNotification").cValue;
-		if(cStockNotificationMax==(decimal) 0)
+		if(cStockNotificationMax== 0)
 			cStockNotificationMax=rsProductInfo.get_Fields("StockNotificationMax").cValue;
 		// A reorder level above a positive maximum raises the maximum, so the fill-up step never
 		// orders less than the trigger.
-		if(cStockNotificationMax>(decimal) 0 && cStockNotification>cStockNotificationMax)
+		if(cStockNotificationMax> 0 && cStockNotification>cStockNotificationMax)
 			cStockNotificationMax=cStockNotification;
 
 		// NoStockNotification clears only the reorder level, so a maximum level can still trigger
 		// an order.
 		if(bNoStockNotification)
-			cStockNotification=(decimal) 0;
+			cStockNotification= 0;
 		rsProductInfo.Close();
 
-		if(cStockNotification>(decimal) 0 || cStockNotificationMax>(decimal) 0)
+		if(cStockNotification> 0 || cStockNotificationMax> 0)
 		{
 			if(!GeneralProperties.gbGetGeneralProperty(oClientInfo,"AllowStockNotificationOnNonStockProducts",false,0,0))
 			{
@@ -278,13 +278,13 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 				bool bIsStock=DataTypeFunctions.gbCBool(sIsStock);
 				if(!bIsStock)
 				{
-					cStockNotification=(decimal) 0;
-					cStockNotificationMax=(decimal) 0;
+					cStockNotification= 0;
+					cStockNotificationMax= 0;
 				}
 			}
 		}
 
-		decimal cStock=DataMethods.gcGetDBValue(oClientInfo,"Stock","tdProductStockInfo","ProductID="+lProductID.ToString()+" AND VariantID="+lVariantID.ToString()+" AND DivisionNr="+lDivisionNr.ToString(),(decimal) 0,wfEnumDataSources.wfDataSourceData);
+		decimal cStock=DataMethods.gcGetDBValue(oClientInfo,"Stock","tdProductStockInfo","ProductID="+lProductID.ToString()+" AND VariantID="+lVariantID.ToString()+" AND DivisionNr="+lDivisionNr.ToString(),0,wfEnumDataSources.wfDataSourceData);
 		if(lVariantID!=0)
 		{
 			// A variant that is the main variant of others takes its stock across all warehouses,
@@ -300,7 +300,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 			if(lProposalType!=2)
 				return true;
 			lDefaultWarehouse=DataMethods.glGetDBValue(oClientInfo,"DefaultWarehouse","tdProjects","ProjectID="+oParams.lProjectID.ToString(),0,wfEnumDataSources.wfDataSourceData);
-			cStockNotification=(decimal) 0;
+			cStockNotification= 0;
 		}
 
 		if(lDefaultWarehouse!=0)
@@ -315,7 +315,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 			cStock+=cExternalDispo;
 			if(oParams.dtProposalTo!=DataTypeFunctions.dtNull)
 			{
-				decimal cExternalManual=(decimal) DataMethods.glGetDBValue(oClientInfo,"SUM(Quantity)","tdProductPlanning","PlanningType=5 AND ProductID="+lProductID.ToString()+" AND VariantID="+lVariantID.ToString()+" AND DeliveryDate>"+oParams.dtProposalTo.gs2Sql(),0,wfEnumDataSources.wfDataSourceData);
+				decimal cExternalManual=DataMethods.glGetDBValue(oClientInfo,"SUM(Quantity)","tdProductPlanning","PlanningType=5 AND ProductID="+lProductID.ToString()+" AND VariantID="+lVariantID.ToString()+" AND DeliveryDate>"+oParams.dtProposalTo.gs2Sql(),0,wfEnumDataSources.wfDataSourceData);
 				if(cExternalManual>cExternalDispo)
 					cExternalManual=cExternalDispo;
 				cStock-=cExternalManual;
@@ -328,10 +328,10 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 		oDynStock.set_Prop("BatchID",lBatchID);
 		oDynStock.set_Prop("Stock",cStock);
 		SysEvents.gbRaiseAfterEventObject(oClientInfo,"PurchaseProposals","CalcStock","",oDynStock);
-		cStock=oDynStock.get_cProp("Stock",(decimal) 0);
+		cStock=oDynStock.get_cProp("Stock", 0);
 
 		// Vorschlagsbedarf
-		decimal cProposed=(decimal) 0;
+		decimal cProposed= 0;
 		string sField;
 		string sFrom;
 		string sClause;
@@ -349,7 +349,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 			oDynEvent.set_Prop("ProposalType",lProposalType);
 			SysEvents.gbRaiseBeforeEventObject(oClientInfo,"PurchaseProposals","ProposeComponent","",oDynEvent);
 			if(oDynEvent.get_bProp("NoDefaultValues",false))
-				cProposed=oDynEvent.get_cProp("Proposed",(decimal) 0);
+				cProposed=oDynEvent.get_cProp("Proposed", 0);
 			else if(mbPPS(oClientInfo))
 			{
 				if(PPSOrderFunctions.gbGetUsePPSOrders(oClientInfo))
@@ -376,7 +376,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 					sFrom+=" INNER JOIN tdPurchaseProposalBatches PB ON PP.BatchID=PB.BatchID ";
 					sClause+=" AND PB.DivisionNr="+lDivisionNr.ToString();
 				}
-				cProposed=DataMethods.gcGetDBValue(oClientInfo,sField,sFrom,sClause,(decimal) 0,wfEnumDataSources.wfDataSourceData);
+				cProposed=DataMethods.gcGetDBValue(oClientInfo,sField,sFrom,sClause,0,wfEnumDataSources.wfDataSourceData);
 			}
 			else
 				cProposed=BasicProductionMethods.gcGetBaseQuantityOpen(oClientInfo,lProductID,lVariantID,lDivisionNr);
@@ -400,7 +400,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 				sFrom+=" INNER JOIN tdPurchaseProposalBatches PB ON PP.BatchID=PB.BatchID ";
 				sClause+=" AND PB.DivisionNr="+lDivisionNr.ToString();
 			}
-			cProposed=DataMethods.gcGetDBValue(oClientInfo,sField,sFrom,sClause,(decimal) 0,wfEnumDataSources.wfDataSourceData);
+			cProposed=DataMethods.gcGetDBValue(oClientInfo,sField,sFrom,sClause,0,wfEnumDataSources.wfDataSourceData);
 		}
 
 		// sClauseProj filters the planning rows for all later demand sums. Events can replace it.
@@ -434,12 +434,12 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 		if(SysEvents.gbRaiseAfterEventObject(oClientInfo,"PurchaseProposals","ProposeDetails","",oDynEvent))
 		{
 			lProcurementTime=oDynEvent.get_lProp("ProcurementTime",0);
-			cProposalFactor=oDynEvent.get_cProp("ProposalFactor",(decimal) 0);
+			cProposalFactor=oDynEvent.get_cProp("ProposalFactor", 0);
 			lProposalType=oDynEvent.get_lProp("ProposalType",0);
 			lDefaultWarehouse=oDynEvent.get_lProp("DefaultWarehouse",0);
-			cStock=oDynEvent.get_cProp("Stock",(decimal) 0);
-			cStockNotification=oDynEvent.get_cProp("StockNotification",(decimal) 0);
-			cStockNotificationMax=oDynEvent.get_cProp("StockNotificationMax",(decimal) 0);
+			cStock=oDynEvent.get_cProp("Stock", 0);
+			cStockNotification=oDynEvent.get_cProp("StockNotification", 0);
+			cStockNotificationMax=oDynEvent.get_cProp("StockNotificationMax", 0);
 			sClauseProj=oDynEvent.get_sProp("ClauseProj","");
 		}
 
@@ -463,11 +463,11 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 			DateTime dtDateTo=DataTypeFunctions.DateAdd("d",lProcurementTime,oClientInfo.oClientProperties.dtBookingDate);
 			if(oParams.dtProposalTo>dtDateTo)
 				dtDateTo=oParams.dtProposalTo;
-			decimal cBlanketPurchaseOrderConfirmed=-DataMethods.gcGetDBValue(oClientInfo,"SUM(Quantity)","tdProductPlanning",sClauseProj+" AND PlanningType=1  AND DeliveryDate<="+DataTools.gsDate2Sql(dtDateTo),(decimal) 0,wfEnumDataSources.wfDataSourceData);
+			decimal cBlanketPurchaseOrderConfirmed=-DataMethods.gcGetDBValue(oClientInfo,"SUM(Quantity)","tdProductPlanning",sClauseProj+" AND PlanningType=1  AND DeliveryDate<="+DataTools.gsDate2Sql(dtDateTo),0,wfEnumDataSources.wfDataSourceData);
 			// For resource lists this replaces the type 1 figure with planning type 6 rows; it
 			// does not add to it.
 			if(bIsComponent)
-				cBlanketPurchaseOrderConfirmed=-DataMethods.gcGetDBValue(oClientInfo,"SUM(Quantity)","tdProductPlanning",sClauseProj+" AND PlanningType=6  AND DeliveryDate<="+DataTools.gsDate2Sql(dtDateTo),(decimal) 0,wfEnumDataSources.wfDataSourceData);
+				cBlanketPurchaseOrderConfirmed=-DataMethods.gcGetDBValue(oClientInfo,"SUM(Quantity)","tdProductPlanning",sClauseProj+" AND PlanningType=6  AND DeliveryDate<="+DataTools.gsDate2Sql(dtDateTo),0,wfEnumDataSources.wfDataSourceData);
 
 			decimal cProposal;
 			// Method 1, the fallback, scales the shortfall, while methods 0 and 2 scale only the
@@ -482,11 +482,11 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 
 			cProposal=DataTypeFunctions.gcRound(cProposal,lBaseDecimals,DataTypeFunctions.wfEnumRoundMode.wfRoundUp);
 
-			if(cProposal>(decimal) 0)
+			if(cProposal> 0)
 			{
 				// Once a proposal is due, a maximum stock level replaces the reorder level so the
 				// order fills up to the maximum.
-				if(cStockNotificationMax>(decimal) 0)
+				if(cStockNotificationMax> 0)
 				{
 					if(lProposalFactorCalcMethod==0)
 						cProposal=cStockNotificationMax*cProposalFactor-cStock-cProposed-cBlanketPurchaseOrderConfirmed;
@@ -511,7 +511,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 
 			// Planning rows of every type are summed here, so this is a net quantity across demand
 			// and supply rows.
-			decimal cRelease=DataMethods.gcGetDBValue(oClientInfo,"SUM(Quantity)","tdProductPlanning",sClauseProj+" AND DeliveryDate<="+DataTools.gsDate2Sql(dtDate),(decimal) 0,wfEnumDataSources.wfDataSourceData);
+			decimal cRelease=DataMethods.gcGetDBValue(oClientInfo,"SUM(Quantity)","tdProductPlanning",sClauseProj+" AND DeliveryDate<="+DataTools.gsDate2Sql(dtDate),0,wfEnumDataSources.wfDataSourceData);
 
 			decimal cProposalSecure;
 			if(lProposalFactorCalcMethod==0)
@@ -527,7 +527,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 			// just after the horizon still triggers an order in time.
 			DateTime dtDateEnd=DataTypeFunctions.DateAdd("d",lProcurementTime+oParams.lSecureDays,oParams.dtProposalTo);
 
-			cRelease=DataMethods.gcGetDBValue(oClientInfo,"SUM(Quantity)","tdProductPlanning",sClauseProj+" AND DeliveryDate<="+DataTools.gsDate2Sql(dtDateEnd),(decimal) 0,wfEnumDataSources.wfDataSourceData);
+			cRelease=DataMethods.gcGetDBValue(oClientInfo,"SUM(Quantity)","tdProductPlanning",sClauseProj+" AND DeliveryDate<="+DataTools.gsDate2Sql(dtDateEnd),0,wfEnumDataSources.wfDataSourceData);
 
 			decimal cProposal;
 			if(lProposalFactorCalcMethod==0)
@@ -541,9 +541,9 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 
 			// Demand is short in both the secure window and the full horizon, so one proposal
 			// dated today covers the whole horizon.
-			if((cProposalSecure>(decimal) 0) && (cProposal>(decimal) 0))
+			if((cProposalSecure> 0) && (cProposal> 0))
 			{
-				if(cStockNotificationMax>(decimal) 0)
+				if(cStockNotificationMax> 0)
 				{
 					if(lProposalFactorCalcMethod==0)
 						cProposal=(cStockNotificationMax+cRelease)*cProposalFactor-cStock-cProposed;
@@ -559,7 +559,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 				if(lProposalID!=0)
 					bChanged=true;
 			}
-			else if(cProposal>(decimal) 0)
+			else if(cProposal> 0)
 			{
 				// Demand is short only later in the horizon. The code walks delivery days,
 				// accumulates demand onto the secure figure, and places one proposal lSecureDays
@@ -570,12 +570,12 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 					cProposalSecure+=rsRelease.get_Fields("SumQuantity").cValue*cProposalFactor;
 					cProposalSecure=DataTypeFunctions.gcRound(cProposalSecure,lBaseDecimals,DataTypeFunctions.wfEnumRoundMode.wfRoundUp);
 
-					if(cProposalSecure>(decimal) 0)
+					if(cProposalSecure> 0)
 					{
 						DateTime dtPropose=DataTypeFunctions.DateAdd("d",(-oParams.lSecureDays),rsRelease.get_Fields("DeliveryDate").dtValue);
 						// The maximum level recomputation uses cRelease for the whole horizon, not
 						// the running day total.
-						if(cStockNotificationMax>(decimal) 0)
+						if(cStockNotificationMax> 0)
 						{
 							if(lProposalFactorCalcMethod==0)
 								cProposal=(cStockNotificationMax+cRelease)*cProposalFactor-cStock-cProposed;
@@ -606,7 +606,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 		{
 			// Bedarfsartikel (Tagesplan)
 			DateTime dtDate=DataTypeFunctions.DateAdd("d",oParams.lSecureDays,oClientInfo.oClientProperties.dtBookingDate);
-			decimal cRelease=DataMethods.gcGetDBValue(oClientInfo,"SUM(Quantity)","tdProductPlanning",sClauseProj+" AND DeliveryDate<="+DataTools.gsDate2Sql(dtDate),(decimal) 0,wfEnumDataSources.wfDataSourceData);
+			decimal cRelease=DataMethods.gcGetDBValue(oClientInfo,"SUM(Quantity)","tdProductPlanning",sClauseProj+" AND DeliveryDate<="+DataTools.gsDate2Sql(dtDate),0,wfEnumDataSources.wfDataSourceData);
 
 			decimal cProposal;
 			if(lProposalFactorCalcMethod==0)
@@ -617,9 +617,9 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 				cProposal=(cStockNotification+cRelease-cStock)*cProposalFactor-cProposed;
 			cProposal=DataTypeFunctions.gcRound(cProposal,lBaseDecimals,DataTypeFunctions.wfEnumRoundMode.wfRoundUp);
 
-			if(cProposal>(decimal) 0)
+			if(cProposal> 0)
 			{
-				if(cStockNotificationMax>(decimal) 0)
+				if(cStockNotificationMax> 0)
 				{
 					if(lProposalFactorCalcMethod==0)
 						cProposal=(cStockNotificationMax+cRelease)*cProposalFactor-cStock-cProposed;
@@ -658,7 +658,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 				cProposal+=rsRelease.get_Fields("SumQuantity").cValue*cProposalFactor;
 				cProposal=DataTypeFunctions.gcRound(cProposal,lBaseDecimals,DataTypeFunctions.wfEnumRoundMode.wfRoundUp);
 
-				if(cProposal>(decimal) 0)
+				if(cProposal> 0)
 				{
 					DateTime dtPropose=DataTypeFunctions.DateAdd("d",(-oParams.lSecureDays),rsRelease.get_Fields("DeliveryDate").dtValue);
 					lProposalID=mlAddProposalItem(oClientInfo,lBatchID,lProductID,cProposal,dtPropose,lSupplierID,lVariantID,ref oParams.lProducts,ref oParams.lComponents,bIsComponent);
@@ -692,7 +692,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 			DateTime dtDate=DataTypeFunctions.DateAdd("d",lDays,oClientInfo.oClientProperties.dtBookingDate);
 			dtDate=DataTypeFunctions.DateAdd("d",oParams.lSecureDays,dtDate);
 			// A strict "<" is used because the first weekly bucket starts exactly at dtDate.
-			decimal cRelease=DataMethods.gcGetDBValue(oClientInfo,"SUM(Quantity)","tdProductPlanning",sClauseProj+" AND DeliveryDate<"+DataTools.gsDate2Sql(dtDate),(decimal) 0,wfEnumDataSources.wfDataSourceData);
+			decimal cRelease=DataMethods.gcGetDBValue(oClientInfo,"SUM(Quantity)","tdProductPlanning",sClauseProj+" AND DeliveryDate<"+DataTools.gsDate2Sql(dtDate),0,wfEnumDataSources.wfDataSourceData);
 
 			decimal cProposal;
 			if(lProposalFactorCalcMethod==0)
@@ -703,9 +703,9 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 				cProposal=(cStockNotification+cRelease-cStock)*cProposalFactor-cProposed;
 			cProposal=DataTypeFunctions.gcRound(cProposal,lBaseDecimals,DataTypeFunctions.wfEnumRoundMode.wfRoundUp);
 
-			if(cProposal>(decimal) 0)
+			if(cProposal> 0)
 			{
-				if(cStockNotificationMax>(decimal) 0)
+				if(cStockNotificationMax> 0)
 				{
 					if(lProposalFactorCalcMethod==0)
 						cProposal=(cStockNotificationMax+cRelease)*cProposalFactor-cStock-cProposed;
@@ -756,7 +756,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 			dtDateEnd=DataTypeFunctions.DateAdd("d",lProcurementTime+oParams.lSecureDays,dtDateEnd);
 			for(;dtDate<dtDateEnd;dtDate=DataTypeFunctions.DateAdd("d",7,dtDate))
 			{
-				decimal cWeekRelease=DataMethods.gcGetDBValue(oClientInfo,"SUM(Quantity)","tdProductPlanning",sClauseProj+" AND DeliveryDate>="+DataTools.gsDate2Sql(dtDate)+" AND DeliveryDate<"+DataTools.gsDate2Sql(DataTypeFunctions.DateAdd("d",7,dtDate)),(decimal) 0,wfEnumDataSources.wfDataSourceData);
+				decimal cWeekRelease=DataMethods.gcGetDBValue(oClientInfo,"SUM(Quantity)","tdProductPlanning",sClauseProj+" AND DeliveryDate>="+DataTools.gsDate2Sql(dtDate)+" AND DeliveryDate<"+DataTools.gsDate2Sql(DataTypeFunctions.DateAdd("d",7,dtDate)),0,wfEnumDataSources.wfDataSourceData);
 
 				cProposal+=cWeekRelease*cProposalFactor;
 				cProposal=DataTypeFunctions.gcRound(cProposal,lBaseDecimals,DataTypeFunctions.wfEnumRoundMode.wfRoundUp);
@@ -764,7 +764,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 				// Reset on each pass so references are attached to a proposal only in the week it
 				// was made; otherwise they are carried in sWhere.
 				lProposalID=0;
-				if(cProposal>(decimal) 0)
+				if(cProposal> 0)
 				{
 					DateTime dtPropose=DataTypeFunctions.DateAdd("d",(-oParams.lSecureDays),dtDate);
 					lProposalID=mlAddProposalItem(oClientInfo,lBatchID,lProductID,cProposal,dtPropose,lSupplierID,lVariantID,ref oParams.lProducts,ref oParams.lComponents,bIsComponent);
@@ -795,12 +795,12 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 				dtDate=oParams.dtProposalTo;
 			// The sign is flipped so confirmed blanket order quantities, stored as negative
 			// planning, reduce the proposal.
-			decimal cRelease=-DataMethods.gcGetDBValue(oClientInfo,"SUM(Quantity)","tdProductPlanning",sClauseProj+" AND PlanningType=1  AND DeliveryDate<="+DataTools.gsDate2Sql(dtDate),(decimal) 0,wfEnumDataSources.wfDataSourceData);
+			decimal cRelease=-DataMethods.gcGetDBValue(oClientInfo,"SUM(Quantity)","tdProductPlanning",sClauseProj+" AND PlanningType=1  AND DeliveryDate<="+DataTools.gsDate2Sql(dtDate),0,wfEnumDataSources.wfDataSourceData);
 			if(bIsComponent)
-				cRelease-=DataMethods.gcGetDBValue(oClientInfo,"SUM(Quantity)","tdProductPlanning",sClauseProj+" AND PlanningType=6 AND Quantity<0 AND DeliveryDate<="+DataTools.gsDate2Sql(dtDate),(decimal) 0,wfEnumDataSources.wfDataSourceData);
+				cRelease-=DataMethods.gcGetDBValue(oClientInfo,"SUM(Quantity)","tdProductPlanning",sClauseProj+" AND PlanningType=6 AND Quantity<0 AND DeliveryDate<="+DataTools.gsDate2Sql(dtDate),0,wfEnumDataSources.wfDataSourceData);
 
 			DateTime dtSecure=DataTypeFunctions.DateAdd("d",oParams.lSecureDays,dtDate);
-			decimal cReleaseMax=DataMethods.gcGetDBValue(oClientInfo,"SUM(Quantity)","tdProductPlanning",sClauseProj+" AND DeliveryDate<="+DataTools.gsDate2Sql(dtSecure),(decimal) 0,wfEnumDataSources.wfDataSourceData);
+			decimal cReleaseMax=DataMethods.gcGetDBValue(oClientInfo,"SUM(Quantity)","tdProductPlanning",sClauseProj+" AND DeliveryDate<="+DataTools.gsDate2Sql(dtSecure),0,wfEnumDataSources.wfDataSourceData);
 
 			decimal cUsage;
 			if(lProposalType==5)
@@ -814,7 +814,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 			if(cUsage<cReleaseMax)
 			{
 				cUsage=cReleaseMax;
-				cRelease=(decimal) 0;
+				cRelease= 0;
 			}
 
 			decimal cProposal;
@@ -826,7 +826,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 				cProposal=(cStockNotification+cUsage-cStock)*cProposalFactor-cProposed-cRelease;
 			cProposal=DataTypeFunctions.gcRound(cProposal,lBaseDecimals,DataTypeFunctions.wfEnumRoundMode.wfRoundUp);
 
-			if(cProposal>(decimal) 0)
+			if(cProposal> 0)
 			{
 				// Unlike the other branches, the maximum level applies only when it exceeds the
 				// computed proposal. The recomputation leaves out usage.
@@ -1011,7 +1011,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 	public static int mlAddProposalItem(ClientInfo oClientInfo, int lBatchID, int lProductID, decimal cQuantity, DateTime dtDeliveryDate, int lSupplierID, int lVariantID, ref int lProducts, ref int lComponents, bool bIsComponent)
 	{
 		int lProposalID;
-		decimal cProposalQuantity=DataMethods.gcGetDBValue(oClientInfo,"ProposalQuantity","tdProducts","ProductID="+lProductID.ToString(),(decimal) 0,wfEnumDataSources.wfDataSourceData);
+		decimal cProposalQuantity=DataMethods.gcGetDBValue(oClientInfo,"ProposalQuantity","tdProducts","ProductID="+lProductID.ToString(),0,wfEnumDataSources.wfDataSourceData);
 
 		DynamicObject oDynEvent=new DynamicObject();
 		oDynEvent.set_Prop("ProductID",lProductID);
@@ -1022,8 +1022,8 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 		oDynEvent.set_Prop("DeliveryDate",dtDeliveryDate);
 		if(SysEvents.gbRaiseAfterEventObject(oClientInfo,"PurchaseProposals","GetProposalQuantity","",oDynEvent))
 		{
-			cQuantity=oDynEvent.get_cProp("Quantity",(decimal) 0);
-			cProposalQuantity=oDynEvent.get_cProp("ProposalQuantity",(decimal) 0);
+			cQuantity=oDynEvent.get_cProp("Quantity", 0);
+			cProposalQuantity=oDynEvent.get_cProp("ProposalQuantity", 0);
 		}
 		if(cProposalQuantity>cQuantity)
 			cQuantity=cProposalQuantity;
@@ -1134,7 +1134,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 		}
 
 		int lPeriodCount=0;
-		decimal cSumQuantity=(decimal) 0;
+		decimal cSumQuantity= 0;
 		for(int lOffsetIndex=lHistoricMonths;lOffsetIndex>=1;lOffsetIndex+=-1)
 		{
 			lPeriodStart=Period.glDate2Period(oClientInfo,Period.gdtPeriod2Date(oClientInfo,lPeriodEnd,true).AddDays(-1));
@@ -1142,7 +1142,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 			if(lPeriodEnd==lPeriodStart)
 			{
 				if(lPeriodCount==0)
-					return (decimal) 0;
+					return 0;
 				else
 					return cSumQuantity/lPeriodCount;
 			}
@@ -1161,7 +1161,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 			}
 		}
 		if(lPeriodCount==0)
-			return (decimal) 0;
+			return 0;
 		cSumQuantity/=lPeriodCount;
 
 		// Jahre von Dispo-Periode
@@ -1197,14 +1197,14 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 				sWhere="m.ProductID="+lProductID.ToString()+" AND m.MovementDate>="+DataTools.gsDate2Sql(dtPeriodDate1)+" AND m.MovementDate<"+DataTools.gsDate2Sql(dtPeriodDate2)+" AND (sp.MovementType IN (1,13,18) OR (sp.MovementType=16 AND sp.ReferenceEntity='BasicProductionOrders'))";
 				if(lDivisionNr!=0)
 					sWhere=DataTools.gsClauseAnd(sWhere,"m.DivisionNr="+lDivisionNr.ToString());
-				cHistoricQuantity=DataMethods.gcGetDBValue(oClientInfo,"SUM(m.QuantityRemoved)","tdStockJournalMain m  INNER JOIN tdStockSessionPos sp on m.PosID=sp.PosID",sWhere,(decimal) 0,wfEnumDataSources.wfDataSourceData);
+				cHistoricQuantity=DataMethods.gcGetDBValue(oClientInfo,"SUM(m.QuantityRemoved)","tdStockJournalMain m  INNER JOIN tdStockSessionPos sp on m.PosID=sp.PosID",sWhere,0,wfEnumDataSources.wfDataSourceData);
 			}
 			else
 			{
 				sWhere="m.ProductID="+lProductID.ToString()+" AND m.MovementDate>="+DataTools.gsDate2Sql(dtPeriodDate1)+" AND m.MovementDate<"+DataTools.gsDate2Sql(dtPeriodDate2)+" AND w.VariantID="+lVariantID.ToString()+" AND (sp.MovementType IN (1,13,18) OR (sp.MovementType=16 AND sp.ReferenceEntity='BasicProductionOrders'))";
 				if(lDivisionNr!=0)
 					sWhere=DataTools.gsClauseAnd(sWhere,"m.DivisionNr="+lDivisionNr.ToString());
-				cHistoricQuantity=DataMethods.gcGetDBValue(oClientInfo,"SUM(w.QuantityRemoved)","tdStockJournalMain m  INNER JOIN tdStockJournalWarehouse w ON m.JournalMainID=w.JournalMainID  INNER JOIN tdStockSessionPos sp on m.PosID=sp.PosID",sWhere,(decimal) 0,wfEnumDataSources.wfDataSourceData);
+				cHistoricQuantity=DataMethods.gcGetDBValue(oClientInfo,"SUM(w.QuantityRemoved)","tdStockJournalMain m  INNER JOIN tdStockJournalWarehouse w ON m.JournalMainID=w.JournalMainID  INNER JOIN tdStockSessionPos sp on m.PosID=sp.PosID",sWhere,0,wfEnumDataSources.wfDataSourceData);
 			}
 		}
 		else
@@ -1214,14 +1214,14 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 				sWhere="SalesPeriod="+lPeriod.ToString()+" AND ProductID="+lProductID.ToString()+" AND (CombinationsMark=0 OR CombinationsMark=2)";
 				if(lDivisionNr!=0)
 					sWhere=DataTools.gsClauseAnd(sWhere,"DivisionNr="+lDivisionNr.ToString());
-				cHistoricQuantity=DataMethods.gcGetDBValue(oClientInfo,"SUM(Quantity)","tdStatSalesProducts",sWhere,(decimal) 0,wfEnumDataSources.wfDataSourceData);
+				cHistoricQuantity=DataMethods.gcGetDBValue(oClientInfo,"SUM(Quantity)","tdStatSalesProducts",sWhere,0,wfEnumDataSources.wfDataSourceData);
 			}
 			else
 			{
 				sWhere="s.SalesPeriod="+lPeriod.ToString()+" AND s.ProductID="+lProductID.ToString()+" AND (s.CombinationsMark=0 OR s.CombinationsMark=2) AND v.VariantID="+lVariantID.ToString();
 				if(lDivisionNr!=0)
 					sWhere=DataTools.gsClauseAnd(sWhere,"s.DivisionNr="+lDivisionNr.ToString());
-				cHistoricQuantity=DataMethods.gcGetDBValue(oClientInfo,"SUM(v.BaseQuantity)","tdStatSalesDetail s  inner join tdSalesOrderPosVariants v on s.OrderPosID=v.OrderPosID",sWhere,(decimal) 0,wfEnumDataSources.wfDataSourceData);
+				cHistoricQuantity=DataMethods.gcGetDBValue(oClientInfo,"SUM(v.BaseQuantity)","tdStatSalesDetail s  inner join tdSalesOrderPosVariants v on s.OrderPosID=v.OrderPosID",sWhere,0,wfEnumDataSources.wfDataSourceData);
 			}
 		}
 		return cHistoricQuantity;
@@ -1243,7 +1243,7 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 		SysEvents.gbRaiseBeforeEventObject(oClientInfo,"PurchaseProposals","GetTurnoverPlanningQuantity","",oDynEvent);
 		if(oDynEvent.get_bProp("Return",false))
 		{
-			return oDynEvent.get_cProp("Quantity",(decimal) 0);
+			return oDynEvent.get_cProp("Quantity", 0);
 		}
 
 		int lPeriodStart=oClientInfo.oClientProperties.lCurrentPeriod;
@@ -1257,13 +1257,13 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 		string sWhere="ProductID="+lProductID.ToString()+" AND SalesPeriod>="+lPeriodStart.ToString()+" AND SalesPeriod<="+lPeriodEnd.ToString();
 		if(lDivisionNr>0)
 			sWhere=sWhere.gsClauseAnd("DivisionNr="+lDivisionNr.ToString());
-		cQuantity=DataMethods.gcGetDBValue(oClientInfo,"SUM(QuantityBudget)","tdBudgetSalesProducts",sWhere,(decimal) 0,wfEnumDataSources.wfDataSourceData);
+		cQuantity=DataMethods.gcGetDBValue(oClientInfo,"SUM(QuantityBudget)","tdBudgetSalesProducts",sWhere,0,wfEnumDataSources.wfDataSourceData);
 
 		oDynEvent.set_Prop("PeriodStart",lPeriodStart);
 		oDynEvent.set_Prop("PeriodEnd",lPeriodEnd);
 		oDynEvent.set_Prop("Quantity",cQuantity);
 		SysEvents.gbRaiseAfterEventObject(oClientInfo,"PurchaseProposals","GetTurnoverPlanningQuantity","",oDynEvent);
-		cQuantity=oDynEvent.get_cProp("Quantity",(decimal) 0);
+		cQuantity=oDynEvent.get_cProp("Quantity", 0);
 
 		return cQuantity;
 	}
@@ -1275,15 +1275,15 @@ namespace dorrador.BusinessTasks.Purchase.Proposals
 			if(mbPPS(oClientInfo))
 			{
 				if(PPSOrderFunctions.gbGetUsePPSOrders(oClientInfo))
-					return DataMethods.gcGetDBValue(oClientInfo,"BaseQuantity","tdPPSProposals","PPSProposalID="+lProposalID.ToString(),(decimal) 0,wfEnumDataSources.wfDataSourceData);
+					return DataMethods.gcGetDBValue(oClientInfo,"BaseQuantity","tdPPSProposals","PPSProposalID="+lProposalID.ToString(),0,wfEnumDataSources.wfDataSourceData);
 				else
-					return DataMethods.gcGetDBValue(oClientInfo,"Quantity","tdProductionProposals","ProposalID="+lProposalID.ToString(),(decimal) 0,wfEnumDataSources.wfDataSourceData);
+					return DataMethods.gcGetDBValue(oClientInfo,"Quantity","tdProductionProposals","ProposalID="+lProposalID.ToString(),0,wfEnumDataSources.wfDataSourceData);
 			}
 			else
-				return DataMethods.gcGetDBValue(oClientInfo,"BaseQuantity","tdBasicProductionOrders","OrderID="+lProposalID.ToString(),(decimal) 0,wfEnumDataSources.wfDataSourceData);
+				return DataMethods.gcGetDBValue(oClientInfo,"BaseQuantity","tdBasicProductionOrders","OrderID="+lProposalID.ToString(),0,wfEnumDataSources.wfDataSourceData);
 		}
 		else
-			return DataMethods.gcGetDBValue(oClientInfo,"BaseQuantity","tdPurchaseProposals","ProposalID="+lProposalID.ToString(),(decimal) 0,wfEnumDataSources.wfDataSourceData);
+			return DataMethods.gcGetDBValue(oClientInfo,"BaseQuantity","tdPurchaseProposals","ProposalID="+lProposalID.ToString(),0,wfEnumDataSources.wfDataSourceData);
 	}
 
 	private static bool mbPPS(ClientInfo oClientInfo)
