@@ -30,7 +30,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 				//Kundenartikelliste nach Kunde gruppiert
 
 				Recordset rsRecords = DataMethods.grsGetDBRecordset(oClientInfo, "CustomerNumber,Matchcode", "tdCustomers INNER JOIN tdAddresses ON tdAddresses.AddressID = tdCustomers.AddressID", 
-					"CustomerID=" +  DataTypeFunctions.glCInt((object)XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", "")).ToString(), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+					"CustomerID=" +  DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", "")).ToString(), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 				if(!rsRecords.EOF)
 				{
@@ -224,7 +224,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 		
 		public bool mbNoGroups(ClientInfo oClientInfo, string sParams)
 		{
-			return DataTypeFunctions.gbCBool((object)XmlFunctions.gsGetXMLText(sParams, "chkNoGroups", ""));
+			return DataTypeFunctions.gbCBool(XmlFunctions.gsGetXMLText(sParams, "chkNoGroups", ""));
 		}
 
 		private string msTables(ClientInfo oClientInfo, string sParams)
@@ -294,12 +294,12 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 			}
 			
 			//activ
-			lValue = DataTypeFunctions.glCInt((object)XmlFunctions.gsGetXMLText(sParams, "cboActiveProducts", ""));
+			lValue = DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sParams, "cboActiveProducts", ""));
 			if(lValue < 1)
 				sClause = sClause.gsClauseAnd("tdProducts.InActive=" + lValue.ToString());
 
 			//activ
-			lValue = DataTypeFunctions.glCInt((object)XmlFunctions.gsGetXMLText(sParams, "cboActiveCustomers", ""));
+			lValue = DataTypeFunctions.glCInt(XmlFunctions.gsGetXMLText(sParams, "cboActiveCustomers", ""));
 			if(lValue < 1)
 				sClause = sClause.gsClauseAnd("tdCustomers.InActive=" + lValue.ToString());
 
