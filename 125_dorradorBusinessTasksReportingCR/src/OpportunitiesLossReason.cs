@@ -26,7 +26,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
           string sParams,
           ref string sRepeatParam)
         {
-            return (dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptFooter)null;
+            return null;
         }
 
         public dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptFooter goGetRptGroupFooter(
@@ -34,7 +34,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
           string sParams,
           object vntGroupValue)
         {
-            return (dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptFooter)null;
+            return null;
         }
 
         public dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptHeader goGetRptHeader(
@@ -59,9 +59,9 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
         public string gsGetRptCaption(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams)
         {
             string sText = dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, string.Format("Chancenverlust"));
-            if (dorrador.Sys.Tools.DataTypeFunctions.gbDate((object)this.mdtDateFrom))
+            if (dorrador.Sys.Tools.DataTypeFunctions.gbDate(this.mdtDateFrom))
                 sText = sText + " " + dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "von") + " " + this.mdtDateFrom.ToString();
-            if (dorrador.Sys.Tools.DataTypeFunctions.gbDate((object)this.mdtDateTo))
+            if (dorrador.Sys.Tools.DataTypeFunctions.gbDate(this.mdtDateTo))
                 sText = sText + " " + dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "bis") + " " + this.mdtDateTo.ToString();
             else
                 sText = sText + " " + dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "bis") + " " + DateTime.Now.Date.ToString();
@@ -80,20 +80,20 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
         {
             string sDateFrom = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtDateFrom");
             if (dorrador.Sys.Tools.DataTypeFunctions.gbDate((object)sDateFrom))
-                this.mdtDateFrom = dorrador.Sys.Tools.DataTypeFunctions.gdtCDate((object)sDateFrom);
+                this.mdtDateFrom = dorrador.Sys.Tools.DataTypeFunctions.gdtCDate(sDateFrom);
             string sDateTo = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtDateTo");
             if (!dorrador.Sys.Tools.DataTypeFunctions.gbDate((object)sDateTo))
                 return;
-            this.mdtDateTo = dorrador.Sys.Tools.DataTypeFunctions.gdtCDate((object)sDateTo);
+            this.mdtDateTo = dorrador.Sys.Tools.DataTypeFunctions.gdtCDate(sDateTo);
         }
 
         private string msGetClause(dorrador.Sys.Data.ClientInfo oClientInfo)
         {
             string sClause = "a.LossReason=tdLossReasons.LossReasonName";
-            if (dorrador.Sys.Tools.DataTypeFunctions.gbDate((object)this.mdtDateFrom))
-                sClause = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause, "a.OpportunityDate>=" + dorrador.Sys.Data.DataTools.gsDate2Sql((object)this.mdtDateFrom));
-            if (dorrador.Sys.Tools.DataTypeFunctions.gbDate((object)this.mdtDateTo))
-                sClause = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause, "a.OpportunityDate<" + dorrador.Sys.Data.DataTools.gsDate2Sql((object)this.mdtDateTo.AddDays(1.0)));
+            if (dorrador.Sys.Tools.DataTypeFunctions.gbDate(this.mdtDateFrom))
+                sClause = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause, "a.OpportunityDate>=" + dorrador.Sys.Data.DataTools.gsDate2Sql(this.mdtDateFrom));
+            if (dorrador.Sys.Tools.DataTypeFunctions.gbDate(this.mdtDateTo))
+                sClause = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause, "a.OpportunityDate<" + dorrador.Sys.Data.DataTools.gsDate2Sql(this.mdtDateTo.AddDays(1.0)));
             return sClause;
         }
 

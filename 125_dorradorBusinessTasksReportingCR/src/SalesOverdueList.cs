@@ -78,7 +78,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
           string sParams,
           ref string sRepeatParam)
         {
-            return (dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptFooter)null;
+            return null;
         }
 
         dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptFooter dorrador.BusinessTasks.Reporting.wfIRptInterface.IRptInterface.goGetRptGroupFooter(
@@ -86,7 +86,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
           string sParams,
           object vntGroupValue)
         {
-            return (dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptFooter)null;
+            return null;
         }
 
         int dorrador.BusinessTasks.Reporting.wfIRptInterface.IRptInterface.glGetRptPageCount(
@@ -119,28 +119,28 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             string sLastDateFrom = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtLastDateFrom");
             if (dorrador.Sys.Tools.DataTypeFunctions.gbDate((object)sLastDateFrom))
             {
-                DateTime dtCDate = dorrador.Sys.Tools.DataTypeFunctions.gdtCDate((object)sLastDateFrom);
-                sClause = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause, "SC.ContactDate>=" + dorrador.Sys.Data.DataTools.gsDate2Sql((object)dtCDate));
+                DateTime dtCDate = dorrador.Sys.Tools.DataTypeFunctions.gdtCDate(sLastDateFrom);
+                sClause = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause, "SC.ContactDate>=" + dorrador.Sys.Data.DataTools.gsDate2Sql(dtCDate));
             }
             string sLastDateTo = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtLastDateTo");
             if (dorrador.Sys.Tools.DataTypeFunctions.gbDate((object)sLastDateTo))
             {
-                DateTime dtCDate = dorrador.Sys.Tools.DataTypeFunctions.gdtCDate((object)sLastDateTo);
-                sClause = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause, "SC.ContactDate<=" + dorrador.Sys.Data.DataTools.gsDate2Sql((object)dtCDate));
+                DateTime dtCDate = dorrador.Sys.Tools.DataTypeFunctions.gdtCDate(sLastDateTo);
+                sClause = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause, "SC.ContactDate<=" + dorrador.Sys.Data.DataTools.gsDate2Sql(dtCDate));
             }
             string sNextDateFrom = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtNextDateFrom");
             if (dorrador.Sys.Tools.DataTypeFunctions.gbDate((object)sNextDateFrom))
             {
-                DateTime dtCDate = dorrador.Sys.Tools.DataTypeFunctions.gdtCDate((object)sNextDateFrom);
-                sClause = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause, "V.NextVisitDate>=" + dorrador.Sys.Data.DataTools.gsDate2Sql((object)dtCDate));
+                DateTime dtCDate = dorrador.Sys.Tools.DataTypeFunctions.gdtCDate(sNextDateFrom);
+                sClause = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause, "V.NextVisitDate>=" + dorrador.Sys.Data.DataTools.gsDate2Sql(dtCDate));
             }
             string sNextDateTo = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtNextDateTo");
             if (dorrador.Sys.Tools.DataTypeFunctions.gbDate((object)sNextDateTo))
             {
-                DateTime dtCDate = dorrador.Sys.Tools.DataTypeFunctions.gdtCDate((object)sNextDateTo);
-                sClause = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause, "V.NextVisitDate<=" + dorrador.Sys.Data.DataTools.gsDate2Sql((object)dtCDate));
+                DateTime dtCDate = dorrador.Sys.Tools.DataTypeFunctions.gdtCDate(sNextDateTo);
+                sClause = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause, "V.NextVisitDate<=" + dorrador.Sys.Data.DataTools.gsDate2Sql(dtCDate));
             }
-            int lRepresentativeID = dorrador.Sys.Tools.DataTypeFunctions.glCInt((object)dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtRepresentativeID"));
+            int lRepresentativeID = dorrador.Sys.Tools.DataTypeFunctions.glCInt(dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtRepresentativeID"));
             if (lRepresentativeID != 0)
                 sClause = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause, "SC.RepresentativeID = " + lRepresentativeID.ToString());
 

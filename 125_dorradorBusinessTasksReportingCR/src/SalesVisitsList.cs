@@ -64,12 +64,12 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 
         dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptFooter dorrador.BusinessTasks.Reporting.wfIRptInterface.IRptInterface.goGetRptFooter(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams, ref string sRepeatParam)
         {
-            return (dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptFooter)null;
+            return null;
         }
 
         dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptFooter dorrador.BusinessTasks.Reporting.wfIRptInterface.IRptInterface.goGetRptGroupFooter(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams, object vntGroupValue)
         {
-            return (dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptFooter)null;
+            return null;
         }
 
         int dorrador.BusinessTasks.Reporting.wfIRptInterface.IRptInterface.glGetRptPageCount(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams, ref string sInfoText)
@@ -89,14 +89,14 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             string value = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtDateFrom");
             if (dorrador.Sys.Tools.DataTypeFunctions.gbDate((object)value))
             {
-                DateTime dtCDate = dorrador.Sys.Tools.DataTypeFunctions.gdtCDate((object)value);
-                sClause1 = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause1, sTable + "SC.ContactDate>=" + dorrador.Sys.Data.DataTools.gsDate2Sql((object)dtCDate));
+                DateTime dtCDate = dorrador.Sys.Tools.DataTypeFunctions.gdtCDate(value);
+                sClause1 = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause1, sTable + "SC.ContactDate>=" + dorrador.Sys.Data.DataTools.gsDate2Sql(dtCDate));
             }
             string sText1 = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtDateTo");
             if (dorrador.Sys.Tools.DataTypeFunctions.gbDate((object)sText1))
             {
-                DateTime dtCDate = dorrador.Sys.Tools.DataTypeFunctions.gdtCDate((object)sText1);
-                sClause1 = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause1, sTable + "SC.ContactDate<=" + dorrador.Sys.Data.DataTools.gsDate2Sql((object)dtCDate));
+                DateTime dtCDate = dorrador.Sys.Tools.DataTypeFunctions.gdtCDate(sText1);
+                sClause1 = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause1, sTable + "SC.ContactDate<=" + dorrador.Sys.Data.DataTools.gsDate2Sql(dtCDate));
             }
             string sText2 = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtMatchcodeFrom", "");
             string sClause2 = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause1, "A.Matchcode>=" + dorrador.Sys.Data.DataTools.gsStr2Sql(sText2), sText2.bIsNotNullOrEmpty());
@@ -110,9 +110,9 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             string sClause6 = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause5, "SC.ContactType=" + dorrador.Sys.Data.DataTools.gsStr2Sql(sText6), sText6.bIsNotNullOrEmpty());
             string sText7 = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboContactResult", "");
             string sClause7 = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause6, "SC.ContactResult=" + dorrador.Sys.Data.DataTools.gsStr2Sql(sText7), sText7.bIsNotNullOrEmpty());
-            int lRepresentativeID = dorrador.Sys.Tools.DataTypeFunctions.glCInt((object)dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtRepresentativeID"));
+            int lRepresentativeID = dorrador.Sys.Tools.DataTypeFunctions.glCInt(dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtRepresentativeID"));
             string sClause8 = lRepresentativeID == 0 ? sClause7 : dorrador.Sys.Data.DataTools.gsClauseAnd(sClause7, "SC.RepresentativeID=" + lRepresentativeID.ToString());
-            int lProductID = dorrador.Sys.Tools.DataTypeFunctions.glCInt((object)dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtProductID"));
+            int lProductID = dorrador.Sys.Tools.DataTypeFunctions.glCInt(dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtProductID"));
             if (lProductID != 0)
                 sClause8 = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause8, "EXISTS ( SELECT ProductID FROM tdSalesContactProducts scp WHERE scp.SalesContactID=sc.ContactID AND scp.ProductID= " + lProductID.ToString() + ")");
             string gsGetXmlText = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "chkIsPlanned");

@@ -46,7 +46,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 
         dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptHeader dorrador.BusinessTasks.Reporting.wfIRptInterface.IRptInterface.goGetRptHeader(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams)
         {
-            dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumStyles nStyle = (dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumStyles)0;
+            dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumStyles nStyle = 0;
             bool bCompare = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboCompareMode", "0") != "0";
             dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptHeader clsRptHeader = new dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptHeader();
             if (!dorrador.Sys.Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", ""))
