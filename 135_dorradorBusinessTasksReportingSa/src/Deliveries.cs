@@ -13,7 +13,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesHistory {
       if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle) {
         string vntGroupValue = XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", "");
         val = Dictionary.gsTranslate(oClientInfo, "Kunde") + ": " + Entities.gsGetEntityDesc(oClientInfo, "Customers",
-          (object)vntGroupValue, Entities.PublicEnums.wfEnumEntityDescType.wfDescFull);
+          vntGroupValue, Entities.PublicEnums.wfEnumEntityDescType.wfDescFull);
       }
       return val;
     }
