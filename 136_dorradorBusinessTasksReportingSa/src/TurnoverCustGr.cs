@@ -436,7 +436,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
       catch
       {
       }
-      return (decimal)0;
+      return 0;
     }
 
     /// <summary>

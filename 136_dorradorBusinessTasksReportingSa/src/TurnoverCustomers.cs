@@ -532,7 +532,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 					if (ReportingTools.gbSettingShowCol(oClientInfo, "SalesTurnoverCustomers", "Roherlös %"))
 					{
 						if (oRecordset.get_Item("SumTurnover").cValue != 0)
-							oFooter.gAddItem(Format(oRecordset.get_Item("SumRevenue").cValue * (decimal)100 / oRecordset.get_Item("SumTurnover").cValue, "#,##0.00"), wfEnumAligns.wfcRptAlignRight);
+							oFooter.gAddItem(Format(oRecordset.get_Item("SumRevenue").cValue * 100 / oRecordset.get_Item("SumTurnover").cValue, "#,##0.00"), wfEnumAligns.wfcRptAlignRight);
 						else
 							oFooter.gAddItem("", wfEnumAligns.wfcRptAlignRight);
 					}
@@ -540,7 +540,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 					if (ReportingTools.gbSettingShowCol(oClientInfo, "SalesTurnoverCustomers", "Vergl.Erlös %"))
 					{
 						if (oRecordsetCompare.get_Item("SumTurnover").cValue != 0)
-							oFooter.gAddItem(Format(oRecordsetCompare.get_Item("SumRevenue").cValue * (decimal)100 / oRecordsetCompare.get_Item("SumTurnover").cValue, "#,##0.00"), wfEnumAligns.wfcRptAlignRight);
+							oFooter.gAddItem(Format(oRecordsetCompare.get_Item("SumRevenue").cValue * 100 / oRecordsetCompare.get_Item("SumTurnover").cValue, "#,##0.00"), wfEnumAligns.wfcRptAlignRight);
 						else
 							oFooter.gAddItem("", wfEnumAligns.wfcRptAlignRight);
 					}
@@ -550,7 +550,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 					if (ReportingTools.gbSettingShowCol(oClientInfo, "SalesTurnoverCustomers", "Roherlös %"))
 					{
 						if (oRecordset.get_Item("SumTurnover").cValue != 0)
-							oFooter.gAddItem(Format(oRecordset.get_Item("SumRevenue").cValue * (decimal)100 / oRecordset.get_Item("SumTurnover").cValue, "#,##0.00"), wfEnumAligns.wfcRptAlignRight);
+							oFooter.gAddItem(Format(oRecordset.get_Item("SumRevenue").cValue * 100 / oRecordset.get_Item("SumTurnover").cValue, "#,##0.00"), wfEnumAligns.wfcRptAlignRight);
 						else
 							oFooter.gAddItem("", wfEnumAligns.wfcRptAlignRight);
 					}

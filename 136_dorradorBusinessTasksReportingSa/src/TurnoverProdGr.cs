@@ -44,11 +44,11 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 		public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
 		{
 			DynamicObject dynFunctionInfo = new DynamicObject();
-			dynFunctionInfo.set_Prop("Params", (object)sParams);
-			dynFunctionInfo.set_Prop("InfoString", (object)"");
-			dynFunctionInfo.set_Prop("Type", (object)"");
+			dynFunctionInfo.set_Prop("Params", sParams);
+			dynFunctionInfo.set_Prop("InfoString", "");
+			dynFunctionInfo.set_Prop("Type", "");
 			string sReport = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "Report", "");
-			SysEvents.gbRaiseAfterEventObject(oClientInfo, "GetInfoString", sReport, "", (object)dynFunctionInfo);
+			SysEvents.gbRaiseAfterEventObject(oClientInfo, "GetInfoString", sReport, "", dynFunctionInfo);
 			return dynFunctionInfo.get_sProp("InfoString", "");
 		}
 
@@ -109,10 +109,10 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 					break;
 			}
 			DynamicObject dynFunctionInfo = new DynamicObject();
-			dynFunctionInfo.set_Prop("Params", (object)sParams);
-			dynFunctionInfo.set_Prop("Header", (object)oHeader);
+			dynFunctionInfo.set_Prop("Params", sParams);
+			dynFunctionInfo.set_Prop("Header", oHeader);
 			string sReport = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "Report", "");
-			SysEvents.gbRaiseAfterEventObject(oClientInfo, "GetReportHeader", sReport, "", (object)dynFunctionInfo);
+			SysEvents.gbRaiseAfterEventObject(oClientInfo, "GetReportHeader", sReport, "", dynFunctionInfo);
 			oHeader.gbTranslateDescriptions(oClientInfo, "", "*");
 			return oHeader;
 		}
@@ -193,16 +193,16 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 			};
 
 			DynamicObject dynFunctionInfo = new DynamicObject();
-			dynFunctionInfo.set_Prop("Params", (object)sParams);
-			dynFunctionInfo.set_Prop("Qry", (object)sQry);
+			dynFunctionInfo.set_Prop("Params", sParams);
+			dynFunctionInfo.set_Prop("Qry", sQry);
 			string sReport = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "Report", "");
-			SysEvents.gbRaiseAfterEventObject(oClientInfo, "GetReportBody", sReport, "", (object)dynFunctionInfo);
+			SysEvents.gbRaiseAfterEventObject(oClientInfo, "GetReportBody", sReport, "", dynFunctionInfo);
 			sQry = dynFunctionInfo.get_sProp("Qry", "");
 
 			rs = DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, lPageSize, sQry);
 
-			dynFunctionInfo.set_Prop("rs", (object)rs);
-			SysEvents.gbRaiseAfterEventObject(oClientInfo, "GetReportBodyRs", sReport, "", (object)dynFunctionInfo);
+			dynFunctionInfo.set_Prop("rs", rs);
+			SysEvents.gbRaiseAfterEventObject(oClientInfo, "GetReportBodyRs", sReport, "", dynFunctionInfo);
 			return rs;
 		}
 
@@ -292,10 +292,10 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 
 			string sReport = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "Report", "");
 			DynamicObject dynFunctionInfo = new DynamicObject();
-			dynFunctionInfo.set_Prop("Params", (object)sParams);
-			dynFunctionInfo.set_Prop("Footer", (object)oFooter);
-			dynFunctionInfo.set_Prop("Qry", (object)sQry);
-			SysEvents.gbRaiseAfterEventObject(oClientInfo, "GetReportFooter", sReport, "", (object)dynFunctionInfo);
+			dynFunctionInfo.set_Prop("Params", sParams);
+			dynFunctionInfo.set_Prop("Footer", oFooter);
+			dynFunctionInfo.set_Prop("Qry", sQry);
+			SysEvents.gbRaiseAfterEventObject(oClientInfo, "GetReportFooter", sReport, "", dynFunctionInfo);
 
 			return oFooter;
 		}
@@ -332,11 +332,11 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 			wfIRptInterface.clsRptFooter oFooter = null;
 			string sReport = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "Report", "");
 			DynamicObject dynFunctionInfo = new DynamicObject();
-			dynFunctionInfo.set_Prop("Params", (object)sParams);
-			dynFunctionInfo.set_Prop("Footer", (object)oFooter);
+			dynFunctionInfo.set_Prop("Params", sParams);
+			dynFunctionInfo.set_Prop("Footer", oFooter);
 			dynFunctionInfo.set_Prop("GroupValue", vntGroupValue);
-			SysEvents.gbRaiseAfterEventObject(oClientInfo, "GetReportGroupFooter", sReport, "", (object)dynFunctionInfo);
-			oFooter = (wfIRptInterface.clsRptFooter)dynFunctionInfo.get_oProp("Footer", (object)null);
+			SysEvents.gbRaiseAfterEventObject(oClientInfo, "GetReportGroupFooter", sReport, "", dynFunctionInfo);
+			oFooter = (wfIRptInterface.clsRptFooter)dynFunctionInfo.get_oProp("Footer", null);
 			return oFooter;
 		}
 
@@ -410,10 +410,10 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
 					sClause = DataTools.gsClauseAnd(sClause, "(CombinationsMark=0 OR CombinationsMark=2)");
 			}
 			DynamicObject dynFunctionInfo = new DynamicObject();
-			dynFunctionInfo.set_Prop("Params", (object)sParams);
-			dynFunctionInfo.set_Prop("Clause", (object)sClause);
+			dynFunctionInfo.set_Prop("Params", sParams);
+			dynFunctionInfo.set_Prop("Clause", sClause);
 			string sReport = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "Report", "");
-			SysEvents.gbRaiseAfterEventObject(oClientInfo, "ReportClause", sReport, "", (object)dynFunctionInfo);
+			SysEvents.gbRaiseAfterEventObject(oClientInfo, "ReportClause", sReport, "", dynFunctionInfo);
 			sClause = dynFunctionInfo.get_sProp("Clause", "");
 			return sClause;
 		}

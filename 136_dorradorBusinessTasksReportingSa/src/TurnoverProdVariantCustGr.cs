@@ -37,7 +37,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
         {
             wfIRptInterface.clsRptHeader oRptHeader = new wfIRptInterface.clsRptHeader();
             //permission check
-            wfIRptInterface.PublicEnums.wfEnumStyles lStyle = (wfIRptInterface.PublicEnums.wfEnumStyles)0;
+            wfIRptInterface.PublicEnums.wfEnumStyles lStyle = 0;
             if (!dorrador.Sys.Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", ""))
                 lStyle = wfIRptInterface.PublicEnums.wfEnumStyles.wfRptStyleStrikeThru;
             oRptHeader.gAddItem("100", "Kundengruppe", wfIRptInterface.PublicEnums.wfEnumAligns.wfRptAlignLeft);

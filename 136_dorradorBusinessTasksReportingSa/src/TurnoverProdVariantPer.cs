@@ -79,7 +79,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesStat
             // Style 8 is applied to every revenue column in the header when the user lacks the
             // SalesRevenue permission. The footer drops those cells instead, so the two must stay
             // in step with each other.
-            wfEnumStyles nStyle = (wfEnumStyles)0;
+            wfEnumStyles nStyle = 0;
             if (!dorrador.Sys.Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue"))
             {
                 nStyle = wfEnumStyles.wfStyleHidden;
