@@ -76,7 +76,7 @@ namespace dorrador.BusinessTasks.Reporting.StockInventory
             oParams.set_Prop("Params", sParams);
             oParams.set_Prop("Header", oClsRptHeader);
             string sReport = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "Report", "");
-            dorrador.Sys.Main.SysEvents.gbRaiseAfterEventObject(oClientInfo, "GetReportHeader", sReport, "", (object)oParams);
+            dorrador.Sys.Main.SysEvents.gbRaiseAfterEventObject(oClientInfo, "GetReportHeader", sReport, "", oParams);
 
             oClsRptHeader.gbTranslateDescriptions(oClientInfo);
 
@@ -181,7 +181,7 @@ namespace dorrador.BusinessTasks.Reporting.StockInventory
             oVars.set_Prop("Order", sOrder);
             // Event handlers may rewrite fields, tables, clause and order, so the values are read
             // back before querying.
-            dorrador.Sys.Main.SysEvents.gbRaiseAfterEventObject(oClientInfo, "GetReportBody", sReport, "", (object)oVars);
+            dorrador.Sys.Main.SysEvents.gbRaiseAfterEventObject(oClientInfo, "GetReportBody", sReport, "", oVars);
             sFields = oVars.get_sProp("Fields", "");
             sTables = oVars.get_sProp("Tables", "");
             sClause = oVars.get_sProp("Clause", "");
@@ -388,7 +388,7 @@ namespace dorrador.BusinessTasks.Reporting.StockInventory
             oVars.set_Prop("Clause", sClause);
             // Handlers may change the final clause, which then applies to both the body and the
             // page count.
-            dorrador.Sys.Main.SysEvents.gbRaiseAfterEventObject(oClientInfo, "ReportClause", dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "Report", ""), "", (object)oVars);
+            dorrador.Sys.Main.SysEvents.gbRaiseAfterEventObject(oClientInfo, "ReportClause", dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "Report", ""), "", oVars);
             sClause = oVars.get_sProp("Clause", "");
 
             return sClause;
