@@ -100,7 +100,7 @@ namespace dorrador.BusinessTasks.Sales.CollInvoices
 
             // A batch with a DeliveryDate counts as processed; its lines and header stay in place.
             DateTime dtDate = DataMethods.gdtGetDBValue(oClientInfo, "DeliveryDate", "tdCollectiveDeliveryBatches", "BatchID=" + lBatchID, new DateTime(), PublicEnums.wfEnumDataSources.wfDataSourceData);
-            if (DataTypeFunctions.gbDate((object)dtDate))
+            if (DataTypeFunctions.gbDate(dtDate))
             {
                 oClientInfo.oErrors.bAdd(0, Dictionary.gsTranslate(oClientInfo, "Dieser Stapel wurde bereits verarbeitet und kann daher nicht gelöscht werden."), "", PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return false;
@@ -249,9 +249,9 @@ namespace dorrador.BusinessTasks.Sales.CollInvoices
                     }
                 }
                 sSql = XmlFunctions.gsGetXMLSubNodeText(oNode, "txtDeliveryDateFrom", ""); // Liefertermin von
-                if (DataTypeFunctions.gbDate(sSql)) sContType = DataTools.gsClauseAnd(sContType, ("sop.DeliveryDate>=" + DataTools.gsDate2Sql((object)sSql)));
+                if (DataTypeFunctions.gbDate(sSql)) sContType = DataTools.gsClauseAnd(sContType, ("sop.DeliveryDate>=" + DataTools.gsDate2Sql(sSql)));
                 sSql = XmlFunctions.gsGetXMLSubNodeText(oNode, "txtDeliveryDateTo", ""); // Liefertermin bis
-                if (DataTypeFunctions.gbDate(sSql)) sContType = DataTools.gsClauseAnd(sContType, ("sop.DeliveryDate<=" + DataTools.gsDate2Sql((object)sSql)));
+                if (DataTypeFunctions.gbDate(sSql)) sContType = DataTools.gsClauseAnd(sContType, ("sop.DeliveryDate<=" + DataTools.gsDate2Sql(sSql)));
                 sSql = XmlFunctions.gsGetXMLSubNodeText(oNode, "cboShipmentCondition", ""); // Versandart
                 if (sSql.bIsNotNullOrEmpty()) sContType = DataTools.gsClauseAnd(sContType, ("so.ShipmentCondition=" + DataTools.gsStr2Sql(sSql)));
 
@@ -281,10 +281,10 @@ namespace dorrador.BusinessTasks.Sales.CollInvoices
                 // The line's requested date takes precedence, and the order's date is used when
                 // the line has none.
                 if (DataTypeFunctions.gbDate(sDeliveryRequestDateFrom))
-                    sContType = DataTools.gsClauseAnd(sContType, "isNull(sop.DeliveryRequestDate,so.DeliveryRequestDate)>=" + DataTools.gsDate2Sql((object)sDeliveryRequestDateFrom));
+                    sContType = DataTools.gsClauseAnd(sContType, "isNull(sop.DeliveryRequestDate,so.DeliveryRequestDate)>=" + DataTools.gsDate2Sql(sDeliveryRequestDateFrom));
                 sDeliveryRequestDateTo = XmlFunctions.gsGetXMLSubNodeText(oNode, "txtDeliveryRequestDateTo", ""); // Wunschliefertermin bis
                 if (DataTypeFunctions.gbDate(sDeliveryRequestDateTo))
-                    sContType = DataTools.gsClauseAnd(sContType, "isNull(sop.DeliveryRequestDate,so.DeliveryRequestDate)<=" + DataTools.gsDate2Sql((object)sDeliveryRequestDateTo));
+                    sContType = DataTools.gsClauseAnd(sContType, "isNull(sop.DeliveryRequestDate,so.DeliveryRequestDate)<=" + DataTools.gsDate2Sql(sDeliveryRequestDateTo));
             }
 
             bool bShowWarehouseStockWithoutDispos = dorrador.Sys.Main.GeneralProperties.glGetGeneralProperty(oClientInfo, "SalesShowStockWithoutLocked", 0, 0, 0) != 0;
@@ -502,7 +502,7 @@ namespace dorrador.BusinessTasks.Sales.CollInvoices
                             "OpenQuantity, StockQuantity, IncludePos, OpenCreditLimit) " +
                             "VALUES ( " + lOrderPosID + "," + lBatchID + "," + rsSalesOrderPos["CustomerID"].lValue + "," +
                             rsSalesOrderPos["OrderID"].lValue + "," + rsSalesOrderPos["OrderPosID"].lValue + "," + lProductID + "," + lVariantID + "," +
-                            DataTypeFunctions.Str(cBaseOpenQuantity) + "," + DataTypeFunctions.Str(cBaseDeliveredQuantity) + "," + DataTypeFunctions.Str(cOpenQuantity) + "," + DataTypeFunctions.Str(cStock) + "," + DataTypeFunctions.glCInt((object)bIncludePos) + "," +
+                            DataTypeFunctions.Str(cBaseOpenQuantity) + "," + DataTypeFunctions.Str(cBaseDeliveredQuantity) + "," + DataTypeFunctions.Str(cOpenQuantity) + "," + DataTypeFunctions.Str(cStock) + "," + DataTypeFunctions.glCInt(bIncludePos) + "," +
                             (cOpenCreditLimit - cAssignedLimit).gs2Sql() + ")";
 
                     DataMethods2.glDBExecute(oClientInfo, sSql);

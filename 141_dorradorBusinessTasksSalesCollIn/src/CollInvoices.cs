@@ -1025,7 +1025,7 @@ namespace dorrador.BusinessTasks.Sales.CollInvoices
             // source orders span more than one distinct project. Any other value keeps what the
             // order creation set.
             int nSetProjectIDIfEqual = GeneralProperties.glGetGeneralProperty(oClientInfo, 
-                    "ColDeliveryClearProject", (int?)null);
+                    "ColDeliveryClearProject", null);
             switch (nSetProjectIDIfEqual)
             {
                 case 2: // Leeren
