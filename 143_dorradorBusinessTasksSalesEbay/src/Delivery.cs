@@ -18,55 +18,55 @@ namespace  dorrador.BusinessTasks.Sales.Ebay
 			int lSiteID = ToolFunctions.glGetCurrentSiteId(oClientInfo);
 			Collection oDeliveries = new Collection();
 			Recordset oRecset1 = null;
-			Recordset oRecset = (Recordset) DataMethods.grsGetDBRecordset(oClientInfo, "esc.*,sc.ShipmentCondDesc", "tdebayShipmentConditions esc INNER JOIN tdShipmentConditions sc ON sc.ShipmentCondName=esc.ShipmentConditionName", "SiteID=" + lSiteID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+			Recordset oRecset = DataMethods.grsGetDBRecordset(oClientInfo, "esc.*,sc.ShipmentCondDesc", "tdebayShipmentConditions esc INNER JOIN tdShipmentConditions sc ON sc.ShipmentCondName=esc.ShipmentConditionName", "SiteID=" + lSiteID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 			while (!(oRecset.EOF))
 			{
 				ShipmentCondition oCond = new ShipmentCondition();
-				oCond.lShipmentConditionID = (int) oRecset.get_Item("ShipmentConditionID").lValue;
-				oCond.sShippingLocationName = (string) oRecset.get_Item("ShippingLocationName").sValue;
-				oCond.lShippingServiceID = (int) oRecset.get_Item("ShippingServiceID").lValue;
-				oCond.sShipmentConditionName = (string) oRecset.get_Item("ShipmentConditionName").sValue;
+				oCond.lShipmentConditionID = oRecset.get_Item("ShipmentConditionID").lValue;
+				oCond.sShippingLocationName = oRecset.get_Item("ShippingLocationName").sValue;
+				oCond.lShippingServiceID = oRecset.get_Item("ShippingServiceID").lValue;
+				oCond.sShipmentConditionName = oRecset.get_Item("ShipmentConditionName").sValue;
 				
 				// ServiceID is taken from the outer row, so this query runs once for every
 				// shipment condition.
-				oRecset1 = (Recordset) DataMethods.grsGetDBRecordsetCache(oClientInfo, "ServiceDesc,Expedited,International,ServiceName", "tdebayShippingServices", "SiteID=" + lSiteID.ToString() + " AND ServiceID=" + oRecset.get_Item("ShippingServiceID").sValue, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+				oRecset1 = DataMethods.grsGetDBRecordsetCache(oClientInfo, "ServiceDesc,Expedited,International,ServiceName", "tdebayShippingServices", "SiteID=" + lSiteID.ToString() + " AND ServiceID=" + oRecset.get_Item("ShippingServiceID").sValue, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 				if (!(oRecset1.EOF))
 				{
-					oCond.sShippingServiceName = (string) oRecset1.get_Item(3).sValue;
-					oCond.sShippingServiceDesc = (string) oRecset1.get_Item(0).sValue;
-					oCond.bShippingServiceExpedited = (bool) DataTypeFunctions.gbCBool(oRecset1.get_Item(1).lValue);
-					oCond.bShippingServiceInternational = (bool) DataTypeFunctions.gbCBool(oRecset1.get_Item(2).lValue);
+					oCond.sShippingServiceName = oRecset1.get_Item(3).sValue;
+					oCond.sShippingServiceDesc = oRecset1.get_Item(0).sValue;
+					oCond.bShippingServiceExpedited = DataTypeFunctions.gbCBool(oRecset1.get_Item(1).lValue);
+					oCond.bShippingServiceInternational = DataTypeFunctions.gbCBool(oRecset1.get_Item(2).lValue);
 				}
 				// Closed on every pass, because the variable is reused for the next condition.
 				oRecset1.Close();
 				
-				oCond.sShippingLocationDesc = (string) DataMethods.gsGetDBValueCache(oClientInfo, "LocationDesc", "tdebayShippingLocations", "SiteID=" + lSiteID.ToString() + " AND LocationName=" + DataTools.gsStr2Sql(oRecset.get_Item("ShippingLocationName").sValue), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+				oCond.sShippingLocationDesc = DataMethods.gsGetDBValueCache(oClientInfo, "LocationDesc", "tdebayShippingLocations", "SiteID=" + lSiteID.ToString() + " AND LocationName=" + DataTools.gsStr2Sql(oRecset.get_Item("ShippingLocationName").sValue), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 				
 				// Each condition gets its own price for this product, formatted as a string.
-				oCond.sPrice = (string) gsGetDeliveryCosts(oClientInfo, oRecset.get_Item("ShipmentConditionName").sValue, oRecset.get_Item("ShippingLocationName").sValue, lProductID, lVariantID);
+				oCond.sPrice = gsGetDeliveryCosts(oClientInfo, oRecset.get_Item("ShipmentConditionName").sValue, oRecset.get_Item("ShippingLocationName").sValue, lProductID, lVariantID);
 				
 				oDeliveries.Add(oCond, "");
 				oRecset.MoveNext();
 			}
 			oRecset.Close();
-			return (Collection) oDeliveries;
+			return oDeliveries;
 		}
 		
 		public static string gsGetDeliveryCosts(ClientInfo oClientInfo, string sShipmentConditionName, string sShippingLocationName, int lProductID, int lVariantID = 0)
 		{
-			decimal cSalesAmount = (decimal) 0;
-			decimal cPurchaseAmount = (decimal) 0;
+			decimal cSalesAmount = 0;
+			decimal cPurchaseAmount = 0;
 			string sValue = "0";
-			decimal cCalculationAmount = (decimal) 0;
+			decimal cCalculationAmount = 0;
 			
 			if (!string.IsNullOrEmpty(sShipmentConditionName))
 			{
 				if (!string.IsNullOrEmpty(sShippingLocationName))
 				{
-					string sCountryID = (string) DataMethods.gsGetDBValueCache(oClientInfo, "CountryID", "tdebayShipmentCountries", "ShippingLocationName=" + DataTools.gsStr2Sql(sShippingLocationName), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
-					string sCountryGroupName = (string) DataMethods.gsGetDBValueCache(oClientInfo, "CountryGroupName", "tdebayShipmentCountries", "ShippingLocationName=" + DataTools.gsStr2Sql(sShippingLocationName), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+					string sCountryID = DataMethods.gsGetDBValueCache(oClientInfo, "CountryID", "tdebayShipmentCountries", "ShippingLocationName=" + DataTools.gsStr2Sql(sShippingLocationName), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+					string sCountryGroupName = DataMethods.gsGetDBValueCache(oClientInfo, "CountryGroupName", "tdebayShipmentCountries", "ShippingLocationName=" + DataTools.gsStr2Sql(sShippingLocationName), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 					int lCalculationBase = 0;
-					decimal cProductWeight = (decimal) DataMethods.gcGetDBValue(oClientInfo, "ProductWeight", "tdProducts", "ProductID = " + lProductID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+					decimal cProductWeight = DataMethods.gcGetDBValue(oClientInfo, "ProductWeight", "tdProducts", "ProductID = " + lProductID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 					int lTmp = GeneralProperties.glGetGeneralProperty(oClientInfo, "ebayPriceCustomerID", 0, 0, 0);
 					int lPriceListID = DataMethods.glGetDBValue(oClientInfo, "PriceListID", "tdCustomers", "CustomerID = " + lTmp.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 					// Prices come from the list of the customer named in "ebayPriceCustomerID".
@@ -79,7 +79,7 @@ namespace  dorrador.BusinessTasks.Sales.Ebay
 					
 					// A product without a variant is stored with a NULL VariantID, which ISNULL
 					// maps to 0 so that the default lVariantID matches it.
-					decimal cSalesPrice = (decimal) DataMethods.gcGetDBValue(oClientInfo, "plp.Price", "tdPriceLists pl INNER JOIN tdPriceListProducts plp ON pl.PriceListID=plp.PriceListID", "pl.PriceListID= " + lPriceListID + " AND plp.ProductID=" + lProductID.ToString() + " AND ISNULL(plp.VariantID,0)=" + lVariantID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+					decimal cSalesPrice = DataMethods.gcGetDBValue(oClientInfo, "plp.Price", "tdPriceLists pl INNER JOIN tdPriceListProducts plp ON pl.PriceListID=plp.PriceListID", "pl.PriceListID= " + lPriceListID + " AND plp.ProductID=" + lProductID.ToString() + " AND ISNULL(plp.VariantID,0)=" + lVariantID.ToString(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 					
 					
 					lCalculationBase = DataMethods.glGetDBValue(oClientInfo, "CalculationBase", "tdShipmentConditions", "ShipmentCondName=" + DataTools.gsStr2Sql(sShipmentConditionName), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
@@ -107,10 +107,10 @@ namespace  dorrador.BusinessTasks.Sales.Ebay
 						// location with both a country and a group, the group prices decide.
 						mbGetShipmentCountryGroupPrices(oClientInfo, sShipmentConditionName, sCountryGroupName, -1, cCalculationAmount, ref cSalesAmount, ref cPurchaseAmount, lProductID, lVariantID);
 					}
-					sValue = (string) DataTypeFunctions.gsCStr(cSalesAmount);
+					sValue = DataTypeFunctions.gsCStr(cSalesAmount);
 					
-					string sInternalCurrency = (string) Currencies.gsCurrUnitInternal(oClientInfo, oClientInfo.oClientProperties.lCurrentPeriod);
-					string sEbayPrices = (string) DataMethods.gsGetDBValueCache(oClientInfo, "PropertyValue", "tdGeneralProperties", "PropertyName=" + DataTools.gsStr2Sql("ebayCurrency"), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+					string sInternalCurrency = Currencies.gsCurrUnitInternal(oClientInfo, oClientInfo.oClientProperties.lCurrentPeriod);
+					string sEbayPrices = DataMethods.gsGetDBValueCache(oClientInfo, "PropertyValue", "tdGeneralProperties", "PropertyName=" + DataTools.gsStr2Sql("ebayCurrency"), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 					
 					// Conversion happens only when an eBay currency is configured and differs from
 					// the internal one. Otherwise the amount stays in internal currency.
@@ -118,14 +118,14 @@ namespace  dorrador.BusinessTasks.Sales.Ebay
 					{
 						if (!(sInternalCurrency == sEbayPrices))
 						{
-							sValue = (string) DataTypeFunctions.gsCStr((decimal) Currencies.gcCurrConvert(oClientInfo, DataTypeFunctions.gcCCur(sValue), oClientInfo.oClientProperties.dtBookingDate, sInternalCurrency, 0, sEbayPrices, 0, true));
+							sValue = DataTypeFunctions.gsCStr(Currencies.gcCurrConvert(oClientInfo, DataTypeFunctions.gcCCur(sValue), oClientInfo.oClientProperties.dtBookingDate, sInternalCurrency, 0, sEbayPrices, 0, true));
 						}
 					}
 				}
 			}
 			// Always returns two decimals. When the condition or location is empty, the result is
 			// the formatted "0".
-			return (string) DataTypeFunctions.gsFormatNumber(sValue, 2);
+			return DataTypeFunctions.gsFormatNumber(sValue, 2);
 		}
 		
 		/// <summary>
@@ -134,17 +134,17 @@ namespace  dorrador.BusinessTasks.Sales.Ebay
 		/// </summary>
 		public static string gsGetDeliveryPurchaseCosts(ClientInfo oClientInfo, string sShipmentConditionName, string sShippingLocationName, int lProductID, int lVariantID = 0)
 		{
-			decimal cSalesAmount = (decimal) 0;
-			decimal cPurchaseAmount = (decimal) 0;
+			decimal cSalesAmount = 0;
+			decimal cPurchaseAmount = 0;
 			string sValue = "0";
-			decimal cCalculationAmount = (decimal) 0;
+			decimal cCalculationAmount = 0;
 			
 			if (!string.IsNullOrEmpty(sShipmentConditionName))
 			{
 				if (!string.IsNullOrEmpty(sShippingLocationName))
 				{
-					string sCountryID = (string) DataMethods.gsGetDBValueCache(oClientInfo, "CountryID", "tdebayShipmentCountries", "ShippingLocationName=" + DataTools.gsStr2Sql(sShippingLocationName), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
-					string sCountryGroupName = (string) DataMethods.gsGetDBValueCache(oClientInfo, "CountryGroupName", "tdebayShipmentCountries", "ShippingLocationName=" + DataTools.gsStr2Sql(sShippingLocationName), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+					string sCountryID = DataMethods.gsGetDBValueCache(oClientInfo, "CountryID", "tdebayShipmentCountries", "ShippingLocationName=" + DataTools.gsStr2Sql(sShippingLocationName), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+					string sCountryGroupName = DataMethods.gsGetDBValueCache(oClientInfo, "CountryGroupName", "tdebayShipmentCountries", "ShippingLocationName=" + DataTools.gsStr2Sql(sShippingLocationName), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 					int lCalculationBase = 0;
 					
 					if (!(string.IsNullOrEmpty(sCountryID)))
@@ -155,20 +155,20 @@ namespace  dorrador.BusinessTasks.Sales.Ebay
 					{
 						mbGetShipmentCountryGroupPrices(oClientInfo, sShipmentConditionName, sCountryGroupName, -1, cCalculationAmount, ref cSalesAmount, ref cPurchaseAmount, lProductID, lVariantID);
 					}
-					sValue = (string) DataTypeFunctions.gsCStr(cPurchaseAmount);
+					sValue = DataTypeFunctions.gsCStr(cPurchaseAmount);
 					
-					string sInternalCurrency = (string) Currencies.gsCurrUnitInternal(oClientInfo, oClientInfo.oClientProperties.lCurrentPeriod);
-					string sEbayPrices = (string) DataMethods.gsGetDBValueCache(oClientInfo, "PropertyValue", "tdGeneralProperties", "PropertyName=" + DataTools.gsStr2Sql("ebayCurrency"), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+					string sInternalCurrency = Currencies.gsCurrUnitInternal(oClientInfo, oClientInfo.oClientProperties.lCurrentPeriod);
+					string sEbayPrices = DataMethods.gsGetDBValueCache(oClientInfo, "PropertyValue", "tdGeneralProperties", "PropertyName=" + DataTools.gsStr2Sql("ebayCurrency"), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 					if (!string.IsNullOrEmpty(sEbayPrices))
 					{
 						if (!(sInternalCurrency == sEbayPrices))
 						{
-							sValue = (string) DataTypeFunctions.gsCStr((decimal) Currencies.gcCurrConvert(oClientInfo, DataTypeFunctions.gcCCur(sValue), oClientInfo.oClientProperties.dtBookingDate, sInternalCurrency, 0, sEbayPrices, 0, true));
+							sValue = DataTypeFunctions.gsCStr(Currencies.gcCurrConvert(oClientInfo, DataTypeFunctions.gcCCur(sValue), oClientInfo.oClientProperties.dtBookingDate, sInternalCurrency, 0, sEbayPrices, 0, true));
 						}
 					}
 				}
 			}
-			return (string) DataTypeFunctions.gsFormatNumber(sValue, 2);
+			return DataTypeFunctions.gsFormatNumber(sValue, 2);
 		}
 		
 		/// <summary>
@@ -180,23 +180,23 @@ namespace  dorrador.BusinessTasks.Sales.Ebay
 			
 			try
 			{
-				cPurchaseAmount = (decimal) 0;
-				cSalesAmount = (decimal) 0;
+				cPurchaseAmount = 0;
+				cSalesAmount = 0;
 				int lSiteID = GeneralProperties.glGetGeneralProperty(oClientInfo, "ebaySiteId", 0, 0, 0);
 				
 				Recordset oRecset = null;
 				int lPriceTypeAmount = 0;
-				decimal cConvertedAmount = (decimal) 0;
+				decimal cConvertedAmount = 0;
 				
 				int lCalculationBase = DataMethods.glGetDBValue(oClientInfo, "CalculationBase", "tdShipmentConditions", "ShipmentCondName=" + DataTools.gsStr2Sql(sShipmentCondName), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 				
-				oRecset = (Recordset) DataMethods.grsGetDBRecordset(oClientInfo, "sc.PriceType,sc.ExemptPriceType,sc.ExemptAmount,sp.Price,PurchaseAmount", "tdShipmentCountries sc LEFT JOIN tdShipmentCountryPrices sp ON sp.ShipmentCondName=sc.ShipmentCondName AND sp.CountryID=sc.CountryID", "sp.Quantity=0 AND sc.ShipmentCondName=" + DataTools.gsStr2Sql(sShipmentCondName) + " AND sc.CountryID=" + DataTools.gsStr2Sql(sCountryID), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+				oRecset = DataMethods.grsGetDBRecordset(oClientInfo, "sc.PriceType,sc.ExemptPriceType,sc.ExemptAmount,sp.Price,PurchaseAmount", "tdShipmentCountries sc LEFT JOIN tdShipmentCountryPrices sp ON sp.ShipmentCondName=sc.ShipmentCondName AND sp.CountryID=sc.CountryID", "sp.Quantity=0 AND sc.ShipmentCondName=" + DataTools.gsStr2Sql(sShipmentCondName) + " AND sc.CountryID=" + DataTools.gsStr2Sql(sCountryID), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 				
 				if (!(oRecset.EOF))
 				{
-					cSalesAmount = (decimal) oRecset.get_Item("Price").cValue;
-					cPurchaseAmount = (decimal) oRecset.get_Item("PurchaseAmount").cValue;
-					lPriceTypeAmount = (int) oRecset.get_Item("PriceType").lValue;
+					cSalesAmount = oRecset.get_Item("Price").cValue;
+					cPurchaseAmount = oRecset.get_Item("PurchaseAmount").cValue;
+					lPriceTypeAmount = oRecset.get_Item("PriceType").lValue;
 				}
 				oRecset.Close();
 				
@@ -214,11 +214,11 @@ namespace  dorrador.BusinessTasks.Sales.Ebay
 					throw new Exception("Werte konnte nicht konvertiert werden!");
 				}
 				
-				oRecset = (Recordset) DataMethods.grsGetDBRecordset(oClientInfo, "ScaleAmount,PurchaseAmount,SalesAmount", "tdShipmentCountryScalePrices", "ShipmentCondName=" + DataTools.gsStr2Sql(sShipmentCondName) + " AND CountryID=" + DataTools.gsStr2Sql(sCountryID), "", "ScaleAmount", PublicEnums.wfEnumDataSources.wfDataSourceData);
+				oRecset = DataMethods.grsGetDBRecordset(oClientInfo, "ScaleAmount,PurchaseAmount,SalesAmount", "tdShipmentCountryScalePrices", "ShipmentCondName=" + DataTools.gsStr2Sql(sShipmentCondName) + " AND CountryID=" + DataTools.gsStr2Sql(sCountryID), "", "ScaleAmount", PublicEnums.wfEnumDataSources.wfDataSourceData);
 				
 				while (!(oRecset.EOF))
 				{
-					cConvertedAmount = (decimal) oRecset.get_Fields("ScaleAmount").cValue;
+					cConvertedAmount = oRecset.get_Fields("ScaleAmount").cValue;
 					// Thresholds are taxed like the price only when the condition is price-based
 					// (base 0). A weight threshold (base 1) is compared as stored.
 					if (lCalculationBase == 0)
@@ -235,8 +235,8 @@ namespace  dorrador.BusinessTasks.Sales.Ebay
 					// first query stays.
 					if (cCalculationAmount >= cConvertedAmount)
 					{
-						cPurchaseAmount = (decimal) oRecset.get_Item("PurchaseAmount").cValue;
-						cSalesAmount = (decimal) oRecset.get_Item("SalesAmount").cValue;
+						cPurchaseAmount = oRecset.get_Item("PurchaseAmount").cValue;
+						cSalesAmount = oRecset.get_Item("SalesAmount").cValue;
 						oRecset.MoveNext();
 					}
 					else
@@ -266,19 +266,19 @@ namespace  dorrador.BusinessTasks.Sales.Ebay
 			{
 				// Both amounts are reset here. A country-group call made after the country call
 				// therefore replaces the country result whenever the location has a group.
-				cPurchaseAmount = (decimal) 0;
-				cSalesAmount = (decimal) 0;
+				cPurchaseAmount = 0;
+				cSalesAmount = 0;
 				int lPriceTypeAmount = 0;
-				decimal cConvertedAmount = (decimal) 0;
+				decimal cConvertedAmount = 0;
 				
 				int lCalculationBase = DataMethods.glGetDBValue(oClientInfo, "CalculationBase", "tdShipmentConditions", "ShipmentCondName=" + DataTools.gsStr2Sql(sShipmentCondName), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 				
-				Recordset oRecset = (Recordset) DataMethods.grsGetDBRecordset(oClientInfo, "ExemptPriceType,ExemptAmount,PurchaseAmount,SalesAmount,PriceType", "tdShipmentCountryGroups", "ShipmentCondName=" + DataTools.gsStr2Sql(sShipmentCondName) + " AND CountryGroupName=" + DataTools.gsStr2Sql(sCountryGroupName), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+				Recordset oRecset = DataMethods.grsGetDBRecordset(oClientInfo, "ExemptPriceType,ExemptAmount,PurchaseAmount,SalesAmount,PriceType", "tdShipmentCountryGroups", "ShipmentCondName=" + DataTools.gsStr2Sql(sShipmentCondName) + " AND CountryGroupName=" + DataTools.gsStr2Sql(sCountryGroupName), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 				if (!(oRecset.EOF))
 				{
-					cSalesAmount = (decimal) oRecset.get_Item("SalesAmount").cValue;
-					cPurchaseAmount = (decimal) oRecset.get_Item("PurchaseAmount").cValue;
-					lPriceTypeAmount = (int) oRecset.get_Item("PriceType").lValue;
+					cSalesAmount = oRecset.get_Item("SalesAmount").cValue;
+					cPurchaseAmount = oRecset.get_Item("PurchaseAmount").cValue;
+					lPriceTypeAmount = oRecset.get_Item("PriceType").lValue;
 				}
 				oRecset.Close();
 				
@@ -295,12 +295,12 @@ namespace  dorrador.BusinessTasks.Sales.Ebay
 				
 				
 				
-				oRecset = (Recordset) DataMethods.grsGetDBRecordset(oClientInfo, "ScaleAmount,PurchaseAmount,SalesAmount", "tdShipmentCountryGroupPrices", "ShipmentCondName=" + DataTools.gsStr2Sql(sShipmentCondName) + " AND CountryGroupName=" + DataTools.gsStr2Sql(sCountryGroupName), "", "ScaleAmount", PublicEnums.wfEnumDataSources.wfDataSourceData);
+				oRecset = DataMethods.grsGetDBRecordset(oClientInfo, "ScaleAmount,PurchaseAmount,SalesAmount", "tdShipmentCountryGroupPrices", "ShipmentCondName=" + DataTools.gsStr2Sql(sShipmentCondName) + " AND CountryGroupName=" + DataTools.gsStr2Sql(sCountryGroupName), "", "ScaleAmount", PublicEnums.wfEnumDataSources.wfDataSourceData);
 				
 				
 				while (!(oRecset.EOF))
 				{
-					cConvertedAmount = (decimal) oRecset.get_Fields("ScaleAmount").cValue;
+					cConvertedAmount = oRecset.get_Fields("ScaleAmount").cValue;
 					if (lCalculationBase == 0)
 					{
 						if (!(mbConvertAmount(oClientInfo, lProductID, "", cConvertedAmount, lPriceTypeAmount, lPriceType, ref cConvertedAmount)))
@@ -310,8 +310,8 @@ namespace  dorrador.BusinessTasks.Sales.Ebay
 					}
 					if (cCalculationAmount >= cConvertedAmount)
 					{
-						cPurchaseAmount = (decimal) oRecset.get_Item("PurchaseAmount").cValue;
-						cSalesAmount = (decimal) oRecset.get_Item("SalesAmount").cValue;
+						cPurchaseAmount = oRecset.get_Item("PurchaseAmount").cValue;
+						cSalesAmount = oRecset.get_Item("SalesAmount").cValue;
 						oRecset.MoveNext();
 					}
 					else
@@ -344,7 +344,7 @@ namespace  dorrador.BusinessTasks.Sales.Ebay
 				{
 					int lTaxGroup = Tax.glGetTaxGroup(oClientInfo, true, lProductID, lVariantID, sCountryID, -1);
 					int lTaxKey = Tax.glGetTaxKey(oClientInfo, lTaxGroup, sCountryID, DateTime.Today);
-					decimal cTaxValue = (decimal) Tax.gcGetTaxValue2(oClientInfo, lTaxKey, cAmount, lAmountPriceType == -1);
+					decimal cTaxValue = Tax.gcGetTaxValue2(oClientInfo, lTaxKey, cAmount, lAmountPriceType == -1);
 					
 					// A stored type of -1 has tax added. Any other type has it taken off. Example:
 					// 10.00 with a tax value of 1.90 becomes 11.90 when -1 and 8.10 otherwise.

@@ -75,7 +75,7 @@ namespace  dorrador.BusinessTasks.Sales.Ebay
 			if (oDisputeType.DisputeModifiedTimeSpecified == true) {mdtModifiedTime = oDisputeType.DisputeModifiedTime;}
 			if (!(oDisputeType.OtherPartyName == null)) {msOtherPartyName = oDisputeType.OtherPartyName;}
 			if (oDisputeType.DisputeExplanationSpecified == true) {moDisputeExplanation = (Items.wfDisputeExplanation) oDisputeType.DisputeExplanation;}
-			msDisputeID = (string) oDisputeType.DisputeID;
+			msDisputeID = oDisputeType.DisputeID;
 			if (oDisputeType.DisputeReasonSpecified == true) {moDisputeReason = (Items.wfDisputeReason) oDisputeType.DisputeReason;}
 			if (!string.IsNullOrEmpty(oDisputeType.TransactionID)) {msTransactionID = oDisputeType.TransactionID;}
 			if (oDisputeType.EscalationSpecified == true) {mbEscalation = oDisputeType.Escalation;}
@@ -165,9 +165,9 @@ namespace  dorrador.BusinessTasks.Sales.Ebay
 		/// </summary>
 		public bool gbInit(ClientInfo oClientInfo, XmlNode oNode)
 		{
-			mbEscalation = (bool) ToolFunctions.mbGetXmlText(oNode, "Escalation");
-			mdtCreatedTime = (DateTime) DataTypeFunctions.gdtCDate(ToolFunctions.msGetXmlText(oNode, "CreatedTime"));
-			mdtModifiedTime = (DateTime) DataTypeFunctions.gdtCDate(ToolFunctions.msGetXmlText(oNode, "ModifiedTime"));
+			mbEscalation = ToolFunctions.mbGetXmlText(oNode, "Escalation");
+			mdtCreatedTime = DataTypeFunctions.gdtCDate(ToolFunctions.msGetXmlText(oNode, "CreatedTime"));
+			mdtModifiedTime = DataTypeFunctions.gdtCDate(ToolFunctions.msGetXmlText(oNode, "ModifiedTime"));
 			moDisputeExplanation = (Items.wfDisputeExplanation) ToolFunctions.mlGetXmlText(oNode, "DisputeExplanation");
 			moDisputeReason = (Items.wfDisputeReason) ToolFunctions.mlGetXmlText(oNode, "DisputeReason");
 			moDisputeRecordType = (Items.wfDisputeRecordType) ToolFunctions.mlGetXmlText(oNode, "DisputeRecordType");
@@ -181,7 +181,7 @@ namespace  dorrador.BusinessTasks.Sales.Ebay
 			// A dispute without a Messages node or without children simply keeps an empty list.
 			if ((!(oMessages == null)) && (!(oMessages.childNodes() == null)))
 			{
-				foreach (XmlNode oChildnode in (System.Collections.IEnumerable) oMessages.childNodes())
+				foreach (XmlNode oChildnode in oMessages.childNodes())
 				{
 					DisputeMessage oMessage = new DisputeMessage();
 					oMessage.gbInit(oChildnode);
@@ -189,10 +189,10 @@ namespace  dorrador.BusinessTasks.Sales.Ebay
 				}
 			}
 			
-			msBuyerUserID = (string) ToolFunctions.msGetXmlText(oNode, "BuyerUserID");
-			msDisputeID = (string) ToolFunctions.msGetXmlText(oNode, "DisputeID");
-			msOtherPartyName = (string) ToolFunctions.msGetXmlText(oNode, "OtherPartyName");
-			msTransactionID = (string) ToolFunctions.msGetXmlText(oNode, "TransactionID");
+			msBuyerUserID = ToolFunctions.msGetXmlText(oNode, "BuyerUserID");
+			msDisputeID = ToolFunctions.msGetXmlText(oNode, "DisputeID");
+			msOtherPartyName = ToolFunctions.msGetXmlText(oNode, "OtherPartyName");
+			msTransactionID = ToolFunctions.msGetXmlText(oNode, "TransactionID");
 			
 			return true;
 		}

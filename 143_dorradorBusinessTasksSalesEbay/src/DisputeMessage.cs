@@ -26,11 +26,11 @@ namespace  dorrador.BusinessTasks.Sales.Ebay
 			get {
 				// Encoding happens before the line breaks are replaced, so the inserted <br> tags
 				// themselves stay unescaped.
-				string sTmp = (string) System.Net.WebUtility.HtmlEncode(msMessageText);
+				string sTmp = System.Net.WebUtility.HtmlEncode(msMessageText);
 				// CRLF is replaced before a lone LF. The other order would leave a stray CR in
 				// front of each <br>.
-				sTmp = (string) StringFunctions.Replace(sTmp, StringFunctions.vbCrLf(), "<br>", true);
-				sTmp = (string) StringFunctions.Replace(sTmp, StringFunctions.vbLf(), "<br>", true);
+				sTmp = StringFunctions.Replace(sTmp, StringFunctions.vbCrLf(), "<br>", true);
+				sTmp = StringFunctions.Replace(sTmp, StringFunctions.vbLf(), "<br>", true);
 				return sTmp;
 			}
 		}
@@ -48,8 +48,8 @@ namespace  dorrador.BusinessTasks.Sales.Ebay
 		public bool gbInitializeDisputeMessageType(ClientInfo oClientInfo, DisputeMessageType oDisputeMessageType)
 		{
 			if (oDisputeMessageType.MessageCreationTimeSpecified == true) {mdtCreationTime = oDisputeMessageType.MessageCreationTime;}
-			if (oDisputeMessageType.MessageIDSpecified == true) {mlMessageID = (int) oDisputeMessageType.MessageID;}
-			msMessageText = (string) oDisputeMessageType.MessageText;
+			if (oDisputeMessageType.MessageIDSpecified == true) {mlMessageID = oDisputeMessageType.MessageID;}
+			msMessageText = oDisputeMessageType.MessageText;
 			if (oDisputeMessageType.MessageSourceSpecified == true) {moMessageSource = (wfMessageSource) oDisputeMessageType.MessageSource;}
 			return true;
 		}
@@ -70,9 +70,9 @@ namespace  dorrador.BusinessTasks.Sales.Ebay
 		
 		public bool gbInit(XmlNode oNode)
 		{
-			mdtCreationTime = (DateTime) DataTypeFunctions.gdtCDate(ToolFunctions.msGetXmlText(oNode, "CreationTime"));
-			mlMessageID = (int) ToolFunctions.mlGetXmlText(oNode, "MessageID");
-			msMessageText = (string) ToolFunctions.msGetXmlText(oNode, "MessageText");
+			mdtCreationTime = DataTypeFunctions.gdtCDate(ToolFunctions.msGetXmlText(oNode, "CreationTime"));
+			mlMessageID = ToolFunctions.mlGetXmlText(oNode, "MessageID");
+			msMessageText = ToolFunctions.msGetXmlText(oNode, "MessageText");
 			// MessageSource is read back as an integer and cast to the enum, in the order Buyer,
 			// Seller, eBay.
 			moMessageSource = (wfMessageSource) DataTypeFunctions.glCInt(ToolFunctions.msGetXmlText(oNode, "MessageSource"));

@@ -1383,7 +1383,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                 oSubNode = oDoc.selectSingleNode("//*/Images");
                 if (oSubNode != null && oSubNode.childNodes() != null)
                 {
-                    foreach (Sys.Xml.XmlNode tmpForEach4Ele in (System.Collections.IEnumerable)oSubNode.childNodes())
+                    foreach (Sys.Xml.XmlNode tmpForEach4Ele in oSubNode.childNodes())
                     {
                         tmpForEach4 = tmpForEach4Ele;
                         Image oImage = new Image();
@@ -1398,7 +1398,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                 oSubNode = oDoc.selectSingleNode("//*/ShipmentConditions");
                 if (oSubNode != null && oSubNode.childNodes() != null)
                 {
-                    foreach (Sys.Xml.XmlNode tmpForEach4Ele in (System.Collections.IEnumerable)oSubNode.childNodes())
+                    foreach (Sys.Xml.XmlNode tmpForEach4Ele in oSubNode.childNodes())
                     {
                         tmpForEach4 = tmpForEach4Ele;
                         ShipmentCondition oShipmentCondition = new ShipmentCondition();
@@ -1419,7 +1419,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                 oSubNode = oDoc.selectSingleNode("//*/Fees");
                 if (oSubNode != null && oSubNode.childNodes() != null)
                 {
-                    foreach (Sys.Xml.XmlNode tmpForEach4Ele in (System.Collections.IEnumerable)oSubNode.childNodes())
+                    foreach (Sys.Xml.XmlNode tmpForEach4Ele in oSubNode.childNodes())
                     {
                         tmpForEach4 = tmpForEach4Ele;
                         Fee oFee = new Fee();
@@ -1439,7 +1439,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                 }
                 if (oSubNode != null && oSubNode.childNodes() != null)
                 {
-                    foreach (Sys.Xml.XmlNode tmpForEach4Ele in (System.Collections.IEnumerable)oSubNode.childNodes())
+                    foreach (Sys.Xml.XmlNode tmpForEach4Ele in oSubNode.childNodes())
                     {
                         tmpForEach4 = tmpForEach4Ele;
                         // Each NameValueList needs both Name and Value children; a missing one
@@ -1820,7 +1820,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                 return false;
             }
 
-            foreach (Sys.Xml.XmlNode xmlSpecific in (System.Collections.IEnumerable)oAttributeXml.selectSingleNode("//ItemSpecifics").childNodes())
+            foreach (Sys.Xml.XmlNode xmlSpecific in oAttributeXml.selectSingleNode("//ItemSpecifics").childNodes())
             {
                 try
                 {
@@ -1828,7 +1828,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                     bool gotValueFromNode = false;
                     sSpecific = xmlSpecific.selectSingleNode("name").text;
 
-                    foreach (Sys.Xml.XmlNode childNode in (System.Collections.IEnumerable)xmlSpecific.selectNodes("value"))
+                    foreach (Sys.Xml.XmlNode childNode in xmlSpecific.selectNodes("value"))
                     {
                         // Values are compared by their HTML names, because the dialog fields are
                         // named "cbo" followed by the HTML form of the specific's name.
@@ -2049,7 +2049,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                             {
                                 //Preis aus der VariantenverlaufsInfo nehmen.
                                 cPrice = (decimal)oVar.StartPrice.Value;
-                                cQuantity = (decimal)oVar.Quantity;
+                                cQuantity = oVar.Quantity;
                             }
                             else
                             {

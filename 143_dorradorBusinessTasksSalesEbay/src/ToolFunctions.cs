@@ -1456,7 +1456,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                 oQP.AddParamString("Matchcode", sMatchcode);
                 oQP.AddParamString("PostalCode", oAddress.sPostalCode);
                 oQP.AddParamString("City", oAddress.sCity);
-                oQP.AddParamString("Country", Enum.GetName(typeof(CountryCodeType), (object)oAddress.lCountry));
+                oQP.AddParamString("Country", Enum.GetName(typeof(CountryCodeType), oAddress.lCountry));
                 oQP.AddParamString("PhoneNr", oAddress.sPhoneNr);
                 oQP.AddParamDateTime("ChangeDate", DateTime.Now);
                 oQP.AddParamString("ChangeUser", oClientInfo.oClientProperties.sCurrentUser);
@@ -1595,7 +1595,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
 
                 sSql = sSql.Replace("$08", oAddress.sPostalCode.gsStr2Sql(), true);
                 sSql = sSql.Replace("$09", oAddress.sCity.gsStr2Sql(), true);
-                sSql = sSql.Replace("$10", Enum.GetName(typeof(CountryCodeType), (object)oAddress.lCountry).gsStr2Sql(), true);
+                sSql = sSql.Replace("$10", Enum.GetName(typeof(CountryCodeType), oAddress.lCountry).gsStr2Sql(), true);
                 sSql = sSql.Replace("$11", oAddress.sPhoneNr.gsStr2Sql(), true);
 
                 // An empty e-mail is stored as SQL NULL, not as an empty string.
@@ -1803,7 +1803,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                 // customer already has a default shipment address.
                 if (lDeliveryAddresseID > 0)
                     SalesOrderMethods.gbSetDeliveryAddress(oClientInfo, ref oOrder, oItem.oShippingAddress.sName.Left(49), oItem.oShippingAddress.sCompany.Left(49), oItem.oShippingAddress.sStreet,
-                                                           oItem.oShippingAddress.sStreet2, oItem.oShippingAddress.sPostalCode, oItem.oShippingAddress.sCity, Enum.GetName(typeof(CountryCodeType), (object)oItem.oShippingAddress.lCountry));
+                                                           oItem.oShippingAddress.sStreet2, oItem.oShippingAddress.sPostalCode, oItem.oShippingAddress.sCity, Enum.GetName(typeof(CountryCodeType), oItem.oShippingAddress.lCountry));
 
 
                 if (lPaymentConditionID != 0)
@@ -1811,7 +1811,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                     if (!SalesOrderMethods.gbSetPayment(oClientInfo, oOrder, lPaymentConditionID)) throw new Exception("Zahlungskondition konnte nicht gesetzt werden!");
                 }
 
-                oOrder.oMember.set_Prop("ReferenceOrderNumber", (object)sOrderNumberForOrder);
+                oOrder.oMember.set_Prop("ReferenceOrderNumber", sOrderNumberForOrder);
 
                 if (doFullAdressMemoText)
                 {
@@ -1822,8 +1822,8 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                     sAdressText = sAdressText + "Street2: " + oItem.oShippingAddress.sStreet2 + Environment.NewLine;
                     sAdressText = sAdressText + "PostalCode: " + oItem.oShippingAddress.sPostalCode + Environment.NewLine;
                     sAdressText = sAdressText + "City: " + oItem.oShippingAddress.sCity + Environment.NewLine;
-                    sAdressText = sAdressText + "Country: " + Enum.GetName(typeof(CountryCodeType), (object)oItem.oShippingAddress.lCountry);
-                    oOrder.oMember.set_Prop("MemoText", (object)sAdressText);
+                    sAdressText = sAdressText + "Country: " + Enum.GetName(typeof(CountryCodeType), oItem.oShippingAddress.lCountry);
+                    oOrder.oMember.set_Prop("MemoText", sAdressText);
                 }
             }
             else {
@@ -1833,8 +1833,8 @@ namespace dorrador.BusinessTasks.Sales.Ebay
 
             // ReferenceText is "ItemID-TransactionID", for example "1234-5678". It is set on every
             // call, so with a shared order the last item's value remains.
-            oOrder.oMember.set_Prop("ReferenceText", (object)(oItem.oItem.sItemID + "-" + oItem.sTransactionID));
-            oOrder.oMember.set_Prop("OrderSource", (object)sOrderSource);
+            oOrder.oMember.set_Prop("ReferenceText", oItem.oItem.sItemID + "-" + oItem.sTransactionID);
+            oOrder.oMember.set_Prop("OrderSource", sOrderSource);
 
             // Versandservice finden
             int lShipmentServiceId = DataMethods.glGetDBValue(oClientInfo, "ServiceID", "tdebayShippingServices", "SiteID=" + lSiteId + " AND ServiceName=" + oItem.sSelectedShippingService.gsStr2Sql(), 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
@@ -1847,7 +1847,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
 
             // Versandart finden
             string sShipmentCond = DataMethods.gsGetDBValue(oClientInfo, "ShipmentConditionName", "tdebayShipmentConditions", "SiteID=" + lSiteId + " AND ShippingServiceID=" + lShipmentServiceId, "", PublicEnums.wfEnumDataSources.wfDataSourceData);
-            oOrder.oMember.set_Prop("ShipmentCondition", (object)sShipmentCond);
+            oOrder.oMember.set_Prop("ShipmentCondition", sShipmentCond);
 
             // Position anfügen
             int lProductID = 0;
@@ -2178,8 +2178,8 @@ namespace dorrador.BusinessTasks.Sales.Ebay
 
             // When the ebayUseDorradorProductNames option is set, the names set from the product
             // are kept, and the marketplace title and subtitle are ignored.
-            if (!bUseDorradorProductNames && !string.IsNullOrEmpty(sName1)) oPos.oMember.set_Prop("Name1", (object)sName1);
-            if (!bUseDorradorProductNames && !string.IsNullOrEmpty(sName2)) oPos.oMember.set_Prop("Name2", (object)sName2);
+            if (!bUseDorradorProductNames && !string.IsNullOrEmpty(sName1)) oPos.oMember.set_Prop("Name1", sName1);
+            if (!bUseDorradorProductNames && !string.IsNullOrEmpty(sName2)) oPos.oMember.set_Prop("Name2", sName2);
             // Conversion uses the current period's rate. Prices already in the target currency are
             // left unchanged.
             if (sPriceCurr != sPriceTargetCurr) cPrice = Currencies.gcCurrConvert(oClientInfo, cPrice, oClientInfo.oClientProperties.dtBookingDate, sPriceCurr, 0, sPriceTargetCurr, 0);
@@ -2193,8 +2193,8 @@ namespace dorrador.BusinessTasks.Sales.Ebay
             ProductUnit.gbConvertToBaseUnit(oClientInfo, lQuantity, sUnit, lProductID, ref dQuantityTemp, ref sUnitTemp, ref cUnitConversionTemp, ref lQuantDecimalsTemp);
 
             oPos.oMember.set_Prop("ReservationPosID", lReservationPosID);            
-            oPos.oMember.set_Prop("Price", (object)cPrice);
-            oPos.oMember.set_Prop("Quantity", (object)lQuantity);
+            oPos.oMember.set_Prop("Price", cPrice);
+            oPos.oMember.set_Prop("Quantity", lQuantity);
             if (sUnit.bIsNotNullOrEmpty())
             {
                 oPos.oMember.set_Prop("Unit", sUnit);
@@ -2202,9 +2202,9 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                 oPos.oMember.set_Prop("UnitConversion", cUnitConversionTemp);
             }
 
-            if (!string.IsNullOrEmpty(sMemo)) oPos.oMember.set_Prop("Memo", (object)sMemo);
+            if (!string.IsNullOrEmpty(sMemo)) oPos.oMember.set_Prop("Memo", sMemo);
             // A zero purchase price leaves the valuation price at the value set by the product.
-            if (cPurchasePrice != 0) oPos.oMember.set_Prop("ValuationPrice", (object)cPurchasePrice);
+            if (cPurchasePrice != 0) oPos.oMember.set_Prop("ValuationPrice", cPurchasePrice);
             if (bItemIDReferenceNumber)
             {
                 oPos.oMember.set_Prop("ReferenceNumber", sItemID);
@@ -2285,7 +2285,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
 
                 oCriteria.set_Prop("PostalCode", oAddress.sPostalCode);
                 oCriteria.set_Prop("City", oAddress.sCity);
-                oCriteria.set_Prop("Country", Enum.GetName(typeof(CountryCodeType), (object)oAddress.lCountry));
+                oCriteria.set_Prop("Country", Enum.GetName(typeof(CountryCodeType), oAddress.lCountry));
                 oCriteria.set_Prop("PhoneNr", oAddress.sPhoneNr);
                 oCriteria.set_Prop("EMail", sEmail);
 
@@ -2309,12 +2309,12 @@ namespace dorrador.BusinessTasks.Sales.Ebay
 
                 int lNewAddressID = 0;
                 
-                lNewAddressID = mlCreateAddress(oClientInfo, oAddress, sEmail, sFirstName, sLastname, sVATID, Enum.GetName(typeof(CountryCodeType), (object)oAddress.lCountry));
+                lNewAddressID = mlCreateAddress(oClientInfo, oAddress, sEmail, sFirstName, sLastname, sVATID, Enum.GetName(typeof(CountryCodeType), oAddress.lCountry));
                 if (lNewAddressID == 0) return 0;
 
                 // The marketplace username falls back to the e-mail only when it is null, not when
                 // it is an empty string.
-                lCustomerID = mlCreateCustomerFromTemplate(oClientInfo, lNewAddressID, Enum.GetName(typeof(CountryCodeType), (object)oAddress.lCountry), sEbayUserName ?? sEmail, sVATID);
+                lCustomerID = mlCreateCustomerFromTemplate(oClientInfo, lNewAddressID, Enum.GetName(typeof(CountryCodeType), oAddress.lCountry), sEbayUserName ?? sEmail, sVATID);
                 return lCustomerID;
             }
             catch
