@@ -194,7 +194,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 								//Verkaufsmengen aus Sicherheitsgründen immer positiv:
 								oVar.oMember.set_Prop("BaseQuantity", DataTypeFunctions.Abs(oVar.oMember.get_cProp("BaseQuantity")));
 								oVar.oMember.set_Prop("Quantity", DataTypeFunctions.Abs(oVar.oMember.get_cProp("Quantity")));
-								cVarianzAnzahl = cVarianzAnzahl + (decimal)oVar.SerialNumbers.Count();
+								cVarianzAnzahl = cVarianzAnzahl + oVar.SerialNumbers.Count();
 							}
 
 							// Without a stock movement, serial numbers may be left out entirely
@@ -228,7 +228,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 				oSalesOrder.oMember.set_Prop("Message", oSalesOrder.oMember.get_sProp("Message") + Dictionary.gsTranslate(oClientInfo, "Unvollständige Seriennummnern:") + StringFunctions.vbCrLf() + sMessageSerialNumbers);
 				return false;
 			}
-			else if (DataTypeFunctions.Abs((decimal)oType.lWarehouseStock) == 2 && oSalesOrder.oMember.get_lProp("ConsignmentWarehouse") == 0)
+			else if (DataTypeFunctions.Abs(oType.lWarehouseStock) == 2 && oSalesOrder.oMember.get_lProp("ConsignmentWarehouse") == 0)
 			{
 				oSalesOrder.oMember.set_Prop("Message", oSalesOrder.oMember.get_sProp("Message") + Dictionary.gsTranslate(oClientInfo, "Kein Konsignationslager angegeben.") + StringFunctions.vbCrLf());
 				return false;

@@ -77,10 +77,10 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
                 if (oRS.EOF)
                 {
-                    oClientInfo.oErrors.bAdd((int)0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Fehler bei der Ermittlung des Kunden."), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
+                    oClientInfo.oErrors.bAdd(0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Fehler bei der Ermittlung des Kunden."), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                     return false;
                 }
-                int num = BasicFunctions.UBound((System.Array)sFields);
+                int num = BasicFunctions.UBound(sFields);
                 i = 0;
 
                 while (i <= num)
@@ -106,18 +106,18 @@ namespace dorrador.BusinessTasks.Sales.Orders
                     if (sC == "Matchcode")
                     {
                         sTmpMatchcode = oRS.get_Fields("Matchcode").sValue;
-                        if (!dorrador.Sys.Tools.DataTypeFunctions.IsDBNull((object)oRS.get_Fields("MatchcodeAdd").Value)) sTmpMatchcode = sTmpMatchcode + " - " + oRS.get_Fields("MatchcodeAdd").sValue;
+                        if (!dorrador.Sys.Tools.DataTypeFunctions.IsDBNull(oRS.get_Fields("MatchcodeAdd").Value)) sTmpMatchcode = sTmpMatchcode + " - " + oRS.get_Fields("MatchcodeAdd").sValue;
 
                         // Matchcode and its addition are joined and cut to 100 characters.
-                        oSalesOrder.oMember.set_Prop(sC, (object)dorrador.Sys.Tools.StringFunctions.Left(sTmpMatchcode, 100));
+                        oSalesOrder.oMember.set_Prop(sC, dorrador.Sys.Tools.StringFunctions.Left(sTmpMatchcode, 100));
                     }
                     else if (sC == "Representative")
                     {
 
-                        if (!dorrador.Sys.Tools.DataTypeFunctions.IsDBNull((object)oRS.get_Fields("Representative").Value))
+                        if (!dorrador.Sys.Tools.DataTypeFunctions.IsDBNull(oRS.get_Fields("Representative").Value))
                         {
-                            oSalesOrder.oMember.set_Prop("RepresentativeID", (object)oRS.get_Fields("Representative").lValue);
-                            oSalesOrder.oMember.set_Prop("RepresentativeGroup", (object)dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "RepresentativeGroup", "tdRepresentatives", ("RepresentativeID=" + oRS.get_Fields("Representative").lValue), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData));
+                            oSalesOrder.oMember.set_Prop("RepresentativeID", oRS.get_Fields("Representative").lValue);
+                            oSalesOrder.oMember.set_Prop("RepresentativeGroup", dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "RepresentativeGroup", "tdRepresentatives", ("RepresentativeID=" + oRS.get_Fields("Representative").lValue), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData));
                         }
                     }
                     else if (sC == "Division")
@@ -128,28 +128,28 @@ namespace dorrador.BusinessTasks.Sales.Orders
                             // in state 0.
                             if (oSalesOrder.oMember.get_lProp("OrderState", 0) == 0)
                             {
-                                oSalesOrder.oMember.set_Prop("DivisionNr", (object)oRS.get_Item("Division").lValue);
+                                oSalesOrder.oMember.set_Prop("DivisionNr", oRS.get_Item("Division").lValue);
                             }
                         }
                     }
                     else if (sC == "tdCustomers.AddressID")
                     {
-                        oSalesOrder.oMember.set_Prop("AddressID", (object)oRS.get_Fields("AddressID").lValue);
+                        oSalesOrder.oMember.set_Prop("AddressID", oRS.get_Fields("AddressID").lValue);
                     }
-                    else if (dorrador.Sys.Tools.DataTypeFunctions.IsDBNull((object)oRS.get_Fields(sFields[i]).Value))
+                    else if (dorrador.Sys.Tools.DataTypeFunctions.IsDBNull(oRS.get_Fields(sFields[i]).Value))
                     {
-                        oSalesOrder.oMember.set_Prop(sC, (object)"");
+                        oSalesOrder.oMember.set_Prop(sC, "");
                     }
                     else
                     {
-                        oSalesOrder.oMember.set_Prop(sC, (object)oRS.get_Fields(sFields[i]).Value);
+                        oSalesOrder.oMember.set_Prop(sC, oRS.get_Fields(sFields[i]).Value);
                     }
 
                     i++;
                 }
 
                 // A passed invoice-to customer overrides the one from master data.
-                if (lInvoiceTo > 0) oSalesOrder.oMember.set_Prop("InvoiceTo", (object)lInvoiceTo);
+                if (lInvoiceTo > 0) oSalesOrder.oMember.set_Prop("InvoiceTo", lInvoiceTo);
 
                 if (oRS.get_Item("IsPrivateAddress").bValue)
                 {
@@ -158,30 +158,30 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
                     SalesOrderTools.gGetPrivateAddressLines(oClientInfo, oRS.get_Item("Name1").sValue, oRS.get_Item("Name2").sValue, oRS.get_Item("AddrTitle").sValue, oRS.get_Item("AddrContactTitle").sValue, ref name1, ref name2);
 
-                    oSalesOrder.oMember.set_Prop("Name1", (object)name1);
-                    oSalesOrder.oMember.set_Prop("Name2", (object)name2);
+                    oSalesOrder.oMember.set_Prop("Name1", name1);
+                    oSalesOrder.oMember.set_Prop("Name2", name2);
                 }
 
                 if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(oSalesOrder.oMember.get_sProp("Language", "")))
-                    oSalesOrder.oMember.set_Prop("Language", (object)oClientInfo.oClientProperties.sCurrentLanguage);
+                    oSalesOrder.oMember.set_Prop("Language", oClientInfo.oClientProperties.sCurrentLanguage);
 
                 // With a P.O. box, the street address moves to the delivery address and the box
                 // address becomes the main one.
                 if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(oSalesOrder.oMember.get_sProp("POBox", "")))
                 {
-                    oSalesOrder.oMember.set_Prop("SAName1", (object)oSalesOrder.oMember.get_sProp("Name1", ""));
-                    oSalesOrder.oMember.set_Prop("SAName2", (object)oSalesOrder.oMember.get_sProp("Name2", ""));
-                    oSalesOrder.oMember.set_Prop("SAStreet", (object)oSalesOrder.oMember.get_sProp("Street", ""));
-                    oSalesOrder.oMember.set_Prop("SAStreet2", (object)oSalesOrder.oMember.get_sProp("Street2", ""));
-                    oSalesOrder.oMember.set_Prop("SAPostalCode", (object)oSalesOrder.oMember.get_sProp("PostalCode", ""));
-                    oSalesOrder.oMember.set_Prop("SACity", (object)oSalesOrder.oMember.get_sProp("City", ""));
-                    oSalesOrder.oMember.set_Prop("SACountry", (object)oSalesOrder.oMember.get_sProp("Country", ""));
-                    oSalesOrder.oMember.set_Prop("Street", (object)oSalesOrder.oMember.get_sProp("POBox", ""));
-                    oSalesOrder.oMember.set_Prop("Street2", (object)"");
+                    oSalesOrder.oMember.set_Prop("SAName1", oSalesOrder.oMember.get_sProp("Name1", ""));
+                    oSalesOrder.oMember.set_Prop("SAName2", oSalesOrder.oMember.get_sProp("Name2", ""));
+                    oSalesOrder.oMember.set_Prop("SAStreet", oSalesOrder.oMember.get_sProp("Street", ""));
+                    oSalesOrder.oMember.set_Prop("SAStreet2", oSalesOrder.oMember.get_sProp("Street2", ""));
+                    oSalesOrder.oMember.set_Prop("SAPostalCode", oSalesOrder.oMember.get_sProp("PostalCode", ""));
+                    oSalesOrder.oMember.set_Prop("SACity", oSalesOrder.oMember.get_sProp("City", ""));
+                    oSalesOrder.oMember.set_Prop("SACountry", oSalesOrder.oMember.get_sProp("Country", ""));
+                    oSalesOrder.oMember.set_Prop("Street", oSalesOrder.oMember.get_sProp("POBox", ""));
+                    oSalesOrder.oMember.set_Prop("Street2", "");
                     if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(oSalesOrder.oMember.get_sProp("POPostalCode", "")))
-                        oSalesOrder.oMember.set_Prop("PostalCode", (object)oSalesOrder.oMember.get_sProp("POPostalCode", ""));
+                        oSalesOrder.oMember.set_Prop("PostalCode", oSalesOrder.oMember.get_sProp("POPostalCode", ""));
                     if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(oSalesOrder.oMember.get_sProp("POCity", "")))
-                        oSalesOrder.oMember.set_Prop("City", (object)oSalesOrder.oMember.get_sProp("POCity", ""));
+                        oSalesOrder.oMember.set_Prop("City", oSalesOrder.oMember.get_sProp("POCity", ""));
                 }
 
                 // Delivery date and user are reset to the session values on every customer change.
@@ -209,7 +209,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
                     if (!oRS.EOF)
                     {
-                        foreach (Field item in oRS.Fields) oSalesOrder.oMember.set_Prop("SA" + item.Name, (object)dorrador.Sys.Tools.DataTypeFunctions.gsCStr(item.Value));
+                        foreach (Field item in oRS.Fields) oSalesOrder.oMember.set_Prop("SA" + item.Name, dorrador.Sys.Tools.DataTypeFunctions.gsCStr(item.Value));
 
                         if (oRS.get_Item("IsPrivateAddress").bValue)
                         {
@@ -218,8 +218,8 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
                             SalesOrderTools.gGetPrivateAddressLines(oClientInfo, oRS.get_Item("Name1").sValue, oRS.get_Item("Name2").sValue, oRS.get_Item("AddrTitle").sValue, oRS.get_Item("AddrContactTitle").sValue, ref name1, ref name2);
 
-                            oSalesOrder.oMember.set_Prop("SAName1", (object)name1);
-                            oSalesOrder.oMember.set_Prop("SAName2", (object)name2);
+                            oSalesOrder.oMember.set_Prop("SAName1", name1);
+                            oSalesOrder.oMember.set_Prop("SAName2", name2);
                         }
 
                         // Here the P.O. box is only used when the shipment address has no street
@@ -227,15 +227,15 @@ namespace dorrador.BusinessTasks.Sales.Orders
                         if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(oRS.get_Item("POBox").sValue) && dorrador.Sys.Data.Extensions.bIsNullOrEmpty(oRS.get_Item("Street").sValue) &&
                         dorrador.Sys.Data.Extensions.bIsNullOrEmpty(oRS.get_Item("Street2").sValue))
                         {
-                            oSalesOrder.oMember.set_Prop("SAStreet", (object)oRS.get_Item("POBox").sValue);
-                            if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(oRS.get_Item("POPostalCode").sValue)) oSalesOrder.oMember.set_Prop("SAPostalCode", (object)oRS.get_Item("POPostalCode").sValue);
-                            if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(oRS.get_Item("POCity").sValue)) oSalesOrder.oMember.set_Prop("SACity", (object)oRS.get_Item("POCity").sValue);
+                            oSalesOrder.oMember.set_Prop("SAStreet", oRS.get_Item("POBox").sValue);
+                            if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(oRS.get_Item("POPostalCode").sValue)) oSalesOrder.oMember.set_Prop("SAPostalCode", oRS.get_Item("POPostalCode").sValue);
+                            if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(oRS.get_Item("POCity").sValue)) oSalesOrder.oMember.set_Prop("SACity", oRS.get_Item("POCity").sValue);
                         }
 
                         string str = "";
-                        oSalesOrder.oMember.set_Prop("Taxation", (object)dorrador.Sys.Main.Tax.glGetCustomerDeliveryTax(oClientInfo, (int)lCustomerID, oSalesOrder.oMember.get_sProp("SACountry", ""), ref str));
-                        oSalesOrder.oMember.set_Prop("TaxEUCountry", (object)str);
-                        oSalesOrder.oMember.set_Prop("DeliveryAddressID", (object)lCustDefaultShipmentAddressID);
+                        oSalesOrder.oMember.set_Prop("Taxation", dorrador.Sys.Main.Tax.glGetCustomerDeliveryTax(oClientInfo, lCustomerID, oSalesOrder.oMember.get_sProp("SACountry", ""), ref str));
+                        oSalesOrder.oMember.set_Prop("TaxEUCountry", str);
+                        oSalesOrder.oMember.set_Prop("DeliveryAddressID", lCustDefaultShipmentAddressID);
                     }
                 }
 
@@ -248,7 +248,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
                     if (!oRS.EOF)
                     {
-                        foreach (Field oField in oRS.Fields) oSalesOrder.oMember.set_Prop("PA" + oField.Name, (object)dorrador.Sys.Tools.DataTypeFunctions.gsCStr(oField.Value));
+                        foreach (Field oField in oRS.Fields) oSalesOrder.oMember.set_Prop("PA" + oField.Name, dorrador.Sys.Tools.DataTypeFunctions.gsCStr(oField.Value));
 
                         if (oRS.get_Item("IsPrivateAddress").bValue)
                         {
@@ -257,18 +257,18 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
                             SalesOrderTools.gGetPrivateAddressLines(oClientInfo, oRS.get_Item("Name1").sValue, oRS.get_Item("Name2").sValue, oRS.get_Item("AddrTitle").sValue, oRS.get_Item("AddrContactTitle").sValue, ref sName1, ref sName2);
 
-                            oSalesOrder.oMember.set_Prop("PAName1", (object)sName1);
-                            oSalesOrder.oMember.set_Prop("PAName2", (object)sName2);
+                            oSalesOrder.oMember.set_Prop("PAName1", sName1);
+                            oSalesOrder.oMember.set_Prop("PAName2", sName2);
                         }
 
                         if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(oRS.get_Item("POBox").sValue))
                         {
-                            oSalesOrder.oMember.set_Prop("PAStreet", (object)oRS.get_Item("POBox").sValue);
-                            if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(oRS.get_Item("POPostalCode").sValue)) oSalesOrder.oMember.set_Prop("PAPostalCode", (object)oRS.get_Item("POPostalCode").sValue);
-                            if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(oRS.get_Item("POCity").sValue)) oSalesOrder.oMember.set_Prop("PACity", (object)oRS.get_Item("POCity").sValue);
+                            oSalesOrder.oMember.set_Prop("PAStreet", oRS.get_Item("POBox").sValue);
+                            if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(oRS.get_Item("POPostalCode").sValue)) oSalesOrder.oMember.set_Prop("PAPostalCode", oRS.get_Item("POPostalCode").sValue);
+                            if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(oRS.get_Item("POCity").sValue)) oSalesOrder.oMember.set_Prop("PACity", oRS.get_Item("POCity").sValue);
                         }
 
-                        oSalesOrder.oMember.set_Prop("PaymentAddressID", (object)lCustDefaultPaymentAddressID);
+                        oSalesOrder.oMember.set_Prop("PaymentAddressID", lCustDefaultPaymentAddressID);
                     }
                 }
 
@@ -278,14 +278,14 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 {
                     lCustDefaultPaymentAddressID = DataMethods.glGetDBValue(oClientInfo, "AddressID", "tdCustomers", ("CustomerID=" + oSalesOrder.oMember.get_lProp("InvoiceTo", 0)), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
-                    oSalesOrder.oMember.set_Prop("PaymentAddressID", (object)lCustDefaultPaymentAddressID);
+                    oSalesOrder.oMember.set_Prop("PaymentAddressID", lCustDefaultPaymentAddressID);
 
                     oRS = dorrador.Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "Name1,Name2,Street,Street2,Country,PostalCode,City,POBox,POPostalCode,POCity,IsPrivateAddress,AddrTitle,AddrContactTitle",
                     "tdAddresses", ("AddressID=" + lCustDefaultPaymentAddressID), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                     if (!oRS.EOF)
                     {
-                        foreach (Field oField in oRS.Fields) oSalesOrder.oMember.set_Prop("PA" + oField.Name, (object)dorrador.Sys.Tools.DataTypeFunctions.gsCStr(oField.Value));
+                        foreach (Field oField in oRS.Fields) oSalesOrder.oMember.set_Prop("PA" + oField.Name, dorrador.Sys.Tools.DataTypeFunctions.gsCStr(oField.Value));
 
                         if (oRS.get_Item("IsPrivateAddress").bValue)
                         {
@@ -294,15 +294,15 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
                             SalesOrderTools.gGetPrivateAddressLines(oClientInfo, oRS.get_Item("Name1").sValue, oRS.get_Item("Name2").sValue, oRS.get_Item("AddrTitle").sValue, oRS.get_Item("AddrContactTitle").sValue, ref sName1, ref sName2);
 
-                            oSalesOrder.oMember.set_Prop("PAName1", (object)sName1);
-                            oSalesOrder.oMember.set_Prop("PAName2", (object)sName2);
+                            oSalesOrder.oMember.set_Prop("PAName1", sName1);
+                            oSalesOrder.oMember.set_Prop("PAName2", sName2);
                         }
 
                         if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(oRS.get_Item("POBox").sValue))
                         {
-                            oSalesOrder.oMember.set_Prop("PAStreet", (object)oRS.get_Item("POBox").sValue);
-                            if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(oRS.get_Item("POPostalCode").sValue)) oSalesOrder.oMember.set_Prop("PAPostalCode", (object)oRS.get_Item("POPostalCode").sValue);
-                            if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(oRS.get_Item("POCity").sValue)) oSalesOrder.oMember.set_Prop("PACity", (object)oRS.get_Item("POCity").sValue);
+                            oSalesOrder.oMember.set_Prop("PAStreet", oRS.get_Item("POBox").sValue);
+                            if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(oRS.get_Item("POPostalCode").sValue)) oSalesOrder.oMember.set_Prop("PAPostalCode", oRS.get_Item("POPostalCode").sValue);
+                            if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(oRS.get_Item("POCity").sValue)) oSalesOrder.oMember.set_Prop("PACity", oRS.get_Item("POCity").sValue);
                         }
                     }
 
@@ -326,26 +326,26 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 if (!bFromProspect)
                 {
                     gbSetContact(oClientInfo, oSalesOrder, -1, false);
-                    oSalesOrder.oMember.set_Prop("IsProspect", (object)0);
+                    oSalesOrder.oMember.set_Prop("IsProspect", 0);
                 }
 
 
                 // bKeepPaymentConditions leaves existing payments untouched.
                 if (lPaymentCondition != 0 && !bKeepPaymentConditions)
-                    bResult = gbSetPayment(oClientInfo, oSalesOrder, (int)lPaymentCondition);
+                    bResult = gbSetPayment(oClientInfo, oSalesOrder, lPaymentCondition);
                 else
                     bResult = true;
 
 
-                if (oSalesOrder.oMember.get_lProp("CostCenter", 0) == 0) oSalesOrder.oMember.set_Prop("CostCenter", (object)dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "CostCenter",
+                if (oSalesOrder.oMember.get_lProp("CostCenter", 0) == 0) oSalesOrder.oMember.set_Prop("CostCenter", dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "CostCenter",
                 "tdDivisions", "DivisionID=" + sDivisionId, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData));
 
-                oSalesOrder.oMember.set_Prop("DeliveryCondition", (object)gsGetCustomerDeliveryCondition(oClientInfo, lCustomerID, sDivisionId));
+                oSalesOrder.oMember.set_Prop("DeliveryCondition", gsGetCustomerDeliveryCondition(oClientInfo, lCustomerID, sDivisionId));
 
-                oSalesOrder.oMember.set_Prop("ShipmentCondition", (object)gsGetCustomerShipmentCondition(oClientInfo, lCustomerID, sDivisionId));
+                oSalesOrder.oMember.set_Prop("ShipmentCondition", gsGetCustomerShipmentCondition(oClientInfo, lCustomerID, sDivisionId));
 
-                if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(oSalesOrder.oMember.get_sProp("OrderState", ""))) oSalesOrder.oMember.set_Prop("OrderState", (object)0);
-                oSalesOrder.oMember.set_Prop("ManualOrderState", (object)dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "StateID", "tdSalesOrderStates",
+                if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(oSalesOrder.oMember.get_sProp("OrderState", ""))) oSalesOrder.oMember.set_Prop("OrderState", 0);
+                oSalesOrder.oMember.set_Prop("ManualOrderState", dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "StateID", "tdSalesOrderStates",
                 "DefaultState<>0", 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData));
 
                 lActualState = SalesOrderType.glCustomerOrderState(oClientInfo, oSalesOrder.oMember.get_lProp("CustomerID", 0), oSalesOrder.oMember.get_lProp("OrderType", 0));
@@ -357,17 +357,17 @@ namespace dorrador.BusinessTasks.Sales.Orders
                     oSalesOrder.oMember.get_lProp("OrderType", 0)), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (lActualState != 0)
-                    oSalesOrder.oMember.set_Prop("ManualOrderState", (object)lActualState);
+                    oSalesOrder.oMember.set_Prop("ManualOrderState", lActualState);
 
                 if (oSalesOrder.oMember.get_lProp("ConsignmentWarehouse", 0) == 0)
-                    oSalesOrder.oMember.set_Prop("ConsignmentWarehouse", (object)dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "DefaultWarehouse", "tdSalesOrderTypes",
+                    oSalesOrder.oMember.set_Prop("ConsignmentWarehouse", dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "DefaultWarehouse", "tdSalesOrderTypes",
                     "OrderType=" + oSalesOrder.oMember.get_lProp("OrderType", 0), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData));
 
                 gbSetProjectID(oClientInfo, oSalesOrder, oSalesOrder.oMember.get_lProp("ProjectID", 0), true);
 
                 if (!dorrador.Sys.Main.SysEvents.gbRaiseAfterEventObject(oClientInfo, "SalesOrder", "SetCustomer", "", oSalesOrder, ref sErrorMessage))
                 {
-                    oClientInfo.oErrors.bAdd((int)0, sErrorMessage, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
+                    oClientInfo.oErrors.bAdd(0, sErrorMessage, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                     return false;
                 }
                 return bResult;
@@ -389,7 +389,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
         {
             try
             {
-                if (DataMethods.glGetDBValue(oClientInfo, "StateOutput", "tdSalesOrderTypes", "OrderType=" + (int)oSalesOrder.oMember.get_lProp("OrderType", 0), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) != 0)
+                if (DataMethods.glGetDBValue(oClientInfo, "StateOutput", "tdSalesOrderTypes", "OrderType=" + oSalesOrder.oMember.get_lProp("OrderType", 0), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) != 0)
                 {
                     return false;
                 }
@@ -407,12 +407,12 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 }
 
                 if (lCustID == 0) lCustID = dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "DivisionTemplateCustomer", "tdDivisions", "DivisionID=" +
-                (int)oClientInfo.oClientProperties.lDivisionNr, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+                oClientInfo.oClientProperties.lDivisionNr, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                 if (lCustID == 0)
                 {
                     int lAddressID = DataMethods.glGetDBValue(oClientInfo, "AddressID", "tdProspects", "ProspectID=" + lProspectID, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
-                    string sCountry = DataMethods.gsGetDBValue(oClientInfo, "Country", "tdAddresses", "AddressID=" + (int)lAddressID, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+                    string sCountry = DataMethods.gsGetDBValue(oClientInfo, "Country", "tdAddresses", "AddressID=" + lAddressID, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(sCountry))
                     {
                         lCustID = dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "DefaultCustomer", "tdCountries", "CountryID=" +
@@ -432,7 +432,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
                 // gbSetCustomer runs first so the prospect fields below win over the template's
                 // values.
-                if (!gbSetCustomer(oClientInfo, oSalesOrder, (int)lCustID, true))
+                if (!gbSetCustomer(oClientInfo, oSalesOrder, lCustID, true))
                 {
                     return false;
                 }
@@ -469,11 +469,11 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
                 if (oRS.EOF)
                 {
-                    oClientInfo.oErrors.bAdd((int)0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Fehler bei der Ermittlung des Interessenten."), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
+                    oClientInfo.oErrors.bAdd(0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Fehler bei der Ermittlung des Interessenten."), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                     return false;
                 }
 
-                int num = BasicFunctions.UBound((System.Array)sFields);
+                int num = BasicFunctions.UBound(sFields);
                 int i = 0;
                 while (i <= num)
                 {
@@ -481,24 +481,24 @@ namespace dorrador.BusinessTasks.Sales.Orders
                     if (sC == "Matchcode")
                     {
                         string sMatchCode = oRS.get_Fields("Matchcode").sValue;
-                        if (!dorrador.Sys.Tools.DataTypeFunctions.IsDBNull((object)oRS.get_Fields("MatchcodeAdd").Value)) sMatchCode = sMatchCode + " - " + oRS.get_Fields("MatchcodeAdd").sValue;
+                        if (!dorrador.Sys.Tools.DataTypeFunctions.IsDBNull(oRS.get_Fields("MatchcodeAdd").Value)) sMatchCode = sMatchCode + " - " + oRS.get_Fields("MatchcodeAdd").sValue;
 
-                        oSalesOrder.oMember.set_Prop(sC, (object)dorrador.Sys.Tools.StringFunctions.Left(sMatchCode, 100));
+                        oSalesOrder.oMember.set_Prop(sC, dorrador.Sys.Tools.StringFunctions.Left(sMatchCode, 100));
                     }
                     else if (sC == "tdProspects.AddressID")
-                        oSalesOrder.oMember.set_Prop("AddressID", (object)oRS.get_Fields("AddressID").lValue);
+                        oSalesOrder.oMember.set_Prop("AddressID", oRS.get_Fields("AddressID").lValue);
                     else if (sC == "Representative")
                     {
-                        if (!dorrador.Sys.Tools.DataTypeFunctions.IsDBNull((object)oRS.get_Fields("Representative").Value))
+                        if (!dorrador.Sys.Tools.DataTypeFunctions.IsDBNull(oRS.get_Fields("Representative").Value))
                         {
-                            oSalesOrder.oMember.set_Prop("RepresentativeID", (object)oRS.get_Fields("Representative").lValue);
-                            oSalesOrder.oMember.set_Prop("RepresentativeGroup", (object)dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "RepresentativeGroup", "tdRepresentatives", ("RepresentativeID=" + oRS.get_Fields("Representative").lValue), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData));
+                            oSalesOrder.oMember.set_Prop("RepresentativeID", oRS.get_Fields("Representative").lValue);
+                            oSalesOrder.oMember.set_Prop("RepresentativeGroup", dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "RepresentativeGroup", "tdRepresentatives", ("RepresentativeID=" + oRS.get_Fields("Representative").lValue), "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData));
                         }
                     }
                     else if (dorrador.Sys.Tools.DataTypeFunctions.IsDBNull(oRS.get_Fields(sFields[i]).Value))
-                        oSalesOrder.oMember.set_Prop(sC, (object)"");
+                        oSalesOrder.oMember.set_Prop(sC, "");
                     else
-                        oSalesOrder.oMember.set_Prop(sC, (object)oRS.get_Fields(sFields[i]).Value);
+                        oSalesOrder.oMember.set_Prop(sC, oRS.get_Fields(sFields[i]).Value);
                     i++;
                 }
 
@@ -509,8 +509,8 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
                     SalesOrderTools.gGetPrivateAddressLines(oClientInfo, oRS.get_Item("Name1").sValue, oRS.get_Item("Name2").sValue, oRS.get_Item("AddrTitle").sValue, oRS.get_Item("AddrContactTitle").sValue, ref sName1, ref sName2);
 
-                    oSalesOrder.oMember.set_Prop("Name1", (object)sName1);
-                    oSalesOrder.oMember.set_Prop("Name2", (object)sName2);
+                    oSalesOrder.oMember.set_Prop("Name1", sName1);
+                    oSalesOrder.oMember.set_Prop("Name2", sName2);
                 }
 
                 if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(oSalesOrder.oMember.get_sProp("Language", ""))) oSalesOrder.oMember.set_Prop("Language", oClientInfo.oClientProperties.sCurrentLanguage);
@@ -519,17 +519,17 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
                 if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(oSalesOrder.oMember.get_sProp("POBox", "")))
                 {
-                    oSalesOrder.oMember.set_Prop("SAName1", (object)oSalesOrder.oMember.get_sProp("Name1", ""));
-                    oSalesOrder.oMember.set_Prop("SAName2", (object)oSalesOrder.oMember.get_sProp("Name2", ""));
-                    oSalesOrder.oMember.set_Prop("SAStreet", (object)oSalesOrder.oMember.get_sProp("Street", ""));
-                    oSalesOrder.oMember.set_Prop("SAStreet2", (object)oSalesOrder.oMember.get_sProp("Street2", ""));
-                    oSalesOrder.oMember.set_Prop("SAPostalCode", (object)oSalesOrder.oMember.get_sProp("PostalCode", ""));
-                    oSalesOrder.oMember.set_Prop("SACity", (object)oSalesOrder.oMember.get_sProp("City", ""));
-                    oSalesOrder.oMember.set_Prop("SACountry", (object)oSalesOrder.oMember.get_sProp("Country", ""));
-                    oSalesOrder.oMember.set_Prop("Street", (object)oSalesOrder.oMember.get_sProp("POBox", ""));
-                    oSalesOrder.oMember.set_Prop("Street2", (object)"");
-                    if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(oSalesOrder.oMember.get_sProp("POPostalCode", ""))) oSalesOrder.oMember.set_Prop("PostalCode", (object)oSalesOrder.oMember.get_sProp("POPostalCode", ""));
-                    if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(oSalesOrder.oMember.get_sProp("POCity", ""))) oSalesOrder.oMember.set_Prop("City", (object)oSalesOrder.oMember.get_sProp("POCity", ""));
+                    oSalesOrder.oMember.set_Prop("SAName1", oSalesOrder.oMember.get_sProp("Name1", ""));
+                    oSalesOrder.oMember.set_Prop("SAName2", oSalesOrder.oMember.get_sProp("Name2", ""));
+                    oSalesOrder.oMember.set_Prop("SAStreet", oSalesOrder.oMember.get_sProp("Street", ""));
+                    oSalesOrder.oMember.set_Prop("SAStreet2", oSalesOrder.oMember.get_sProp("Street2", ""));
+                    oSalesOrder.oMember.set_Prop("SAPostalCode", oSalesOrder.oMember.get_sProp("PostalCode", ""));
+                    oSalesOrder.oMember.set_Prop("SACity", oSalesOrder.oMember.get_sProp("City", ""));
+                    oSalesOrder.oMember.set_Prop("SACountry", oSalesOrder.oMember.get_sProp("Country", ""));
+                    oSalesOrder.oMember.set_Prop("Street", oSalesOrder.oMember.get_sProp("POBox", ""));
+                    oSalesOrder.oMember.set_Prop("Street2", "");
+                    if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(oSalesOrder.oMember.get_sProp("POPostalCode", ""))) oSalesOrder.oMember.set_Prop("PostalCode", oSalesOrder.oMember.get_sProp("POPostalCode", ""));
+                    if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(oSalesOrder.oMember.get_sProp("POCity", ""))) oSalesOrder.oMember.set_Prop("City", oSalesOrder.oMember.get_sProp("POCity", ""));
 
                     oSalesOrder.oMember.set_Prop("ShowDeliveryAddress", -1);
                 }
@@ -575,7 +575,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 SalesOrderPayment oPayment = new SalesOrderPayment();
                 oPayment.gbSetPaymentCondition(oClientInfo, lPaymentCondition, lCustomerID);
 
-                oPayment.oMember.set_Prop("IsDefault", (object)(-1));
+                oPayment.oMember.set_Prop("IsDefault", -1);
 
                 oSalesOrder.Payments.bAdd(oPayment, -1);
 
@@ -659,12 +659,12 @@ namespace dorrador.BusinessTasks.Sales.Orders
             else
             {
                 sContactName = dorrador.Sys.Data.DataMethods.gsGetDBValue(oClientInfo, "ContactName", "tdContacts",
-                "ContactID=" + (int)lContactID, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+                "ContactID=" + lContactID, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             }
 
-            oSalesOrder.oMember.set_Prop("ContactID", (object)lContactID);
+            oSalesOrder.oMember.set_Prop("ContactID", lContactID);
 
-            oSalesOrder.oMember.set_Prop("ContactName", (object)sContactName);
+            oSalesOrder.oMember.set_Prop("ContactName", sContactName);
 
             gbReplacePlaceHolders(oClientInfo, oSalesOrder);
 
@@ -711,11 +711,11 @@ namespace dorrador.BusinessTasks.Sales.Orders
                         }
 
                     }
-                    oSalesOrder.oMember.set_Prop("Street", (object)strStreet);
-                    oSalesOrder.oMember.set_Prop("Street2", (object)strStreet2);
-                    oSalesOrder.oMember.set_Prop("PostalCode", (object)strPostalCode);
-                    oSalesOrder.oMember.set_Prop("Country", (object)strCountry);
-                    oSalesOrder.oMember.set_Prop("City", (object)strCity);
+                    oSalesOrder.oMember.set_Prop("Street", strStreet);
+                    oSalesOrder.oMember.set_Prop("Street2", strStreet2);
+                    oSalesOrder.oMember.set_Prop("PostalCode", strPostalCode);
+                    oSalesOrder.oMember.set_Prop("Country", strCountry);
+                    oSalesOrder.oMember.set_Prop("City", strCity);
 
 
                 }
@@ -725,11 +725,11 @@ namespace dorrador.BusinessTasks.Sales.Orders
         }
         public static bool gbReplacePlaceHolders(ClientInfo oClientInfo, SalesOrder oSalesOrder)
         {
-            oSalesOrder.oMember.set_Prop("HeaderText", (object)dorrador.Sys.Main.PlaceHolders.gsReplacePlaceholders(oClientInfo, (int)oSalesOrder.oMember.get_lProp("AddressID", 0),
-            (int)oSalesOrder.oMember.get_lProp("ContactID", 0), oSalesOrder.oMember.get_sProp("HeaderText", "")));
+            oSalesOrder.oMember.set_Prop("HeaderText", dorrador.Sys.Main.PlaceHolders.gsReplacePlaceholders(oClientInfo, oSalesOrder.oMember.get_lProp("AddressID", 0),
+            oSalesOrder.oMember.get_lProp("ContactID", 0), oSalesOrder.oMember.get_sProp("HeaderText", "")));
 
-            oSalesOrder.oMember.set_Prop("FooterText", (object)dorrador.Sys.Main.PlaceHolders.gsReplacePlaceholders(oClientInfo, (int)oSalesOrder.oMember.get_lProp("AddressID", 0),
-            (int)oSalesOrder.oMember.get_lProp("ContactID", 0), oSalesOrder.oMember.get_sProp("FooterText", "")));
+            oSalesOrder.oMember.set_Prop("FooterText", dorrador.Sys.Main.PlaceHolders.gsReplacePlaceholders(oClientInfo, oSalesOrder.oMember.get_lProp("AddressID", 0),
+            oSalesOrder.oMember.get_lProp("ContactID", 0), oSalesOrder.oMember.get_sProp("FooterText", "")));
 
             return true;
 
@@ -793,12 +793,12 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 // event can set an extra amount for this run.
                 foreach (SalesOrderPos oTemp in oSalesOrder.Positions)
                 {
-                    oTemp.oMember.set_Prop("RecalcAddPrice", (object)0);
+                    oTemp.oMember.set_Prop("RecalcAddPrice", 0);
                 }
 
                 if (!dorrador.Sys.Main.SysEvents.gbRaiseBeforeEventObject(oClientInfo, "SalesOrder", "Recalc", DataTypeFunctions.gsCStr(oSalesOrder.lOrderID), oSalesOrder, ref sErrorMessage))
                 {
-                    oClientInfo.oErrors.bAdd((int)0, sErrorMessage, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
+                    oClientInfo.oErrors.bAdd(0, sErrorMessage, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                     return false;
                 }
 
@@ -825,58 +825,58 @@ namespace dorrador.BusinessTasks.Sales.Orders
                     (int)PublicEnums.wfEnumSalesPosTypes.wfSalesPosTypeText || lActPosType == (int)PublicEnums.wfEnumSalesPosTypes.wfSalesPosTypeAlternative))
                     {
 
-                        if ((oPos.oMember.get_lProp("GetsDiscount", 0) == 0)) oPos.oMember.set_Prop("Discount", (object)0);
+                        if ((oPos.oMember.get_lProp("GetsDiscount", 0) == 0)) oPos.oMember.set_Prop("Discount", 0);
 
                         // Quantity is rounded to the position's own decimals and written back, so
                         // every later step sees the same value.
-                        cQuantity = DataTypeFunctions.gcRound(oPos.oMember.get_cProp("Quantity", (decimal)0), oPos.oMember.get_lProp("QuantityDecimals", 0), dorrador.Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundUp);
+                        cQuantity = DataTypeFunctions.gcRound(oPos.oMember.get_cProp("Quantity", 0), oPos.oMember.get_lProp("QuantityDecimals", 0), dorrador.Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundUp);
 
-                        oPos.oMember.set_Prop("Quantity", (object)cQuantity);
+                        oPos.oMember.set_Prop("Quantity", cQuantity);
 
-                        cTemp = oPos.oMember.get_cProp("UnitConversion", (decimal)0);
+                        cTemp = oPos.oMember.get_cProp("UnitConversion", 0);
 
                         // A conversion of 0 or 1 means the unit is already the base unit.
                         if (cTemp == 0 || cTemp == 1)
-                            oPos.oMember.set_Prop("BaseQuantity", (object)cQuantity);
+                            oPos.oMember.set_Prop("BaseQuantity", cQuantity);
                         else
-                            oPos.oMember.set_Prop("BaseQuantity", (object)(cQuantity * cTemp));
+                            oPos.oMember.set_Prop("BaseQuantity", cQuantity * cTemp);
 
                         if (oPos.oMember.get_lProp("HasVariants", 0) != 0)
                         {
                             foreach (SalesOrderPosVar oPosVar in oPos.Variants)
                             {
                                 if (cTemp == 0 || cTemp == 1)
-                                    oPosVar.oMember.set_Prop("BaseQuantity", (object)oPosVar.oMember.get_cProp("Quantity", (decimal)0));
+                                    oPosVar.oMember.set_Prop("BaseQuantity", oPosVar.oMember.get_cProp("Quantity", 0));
                                 else
-                                    oPosVar.oMember.set_Prop("BaseQuantity", (object)(oPosVar.oMember.get_cProp("Quantity", (decimal)0) * cTemp));
+                                    oPosVar.oMember.set_Prop("BaseQuantity", oPosVar.oMember.get_cProp("Quantity", 0) * cTemp);
                             }
                         }
 
                         if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(oPos.oMember.get_sProp("ConsumptionUnit", "")))
                         {
-                            cTemp = oPos.oMember.get_cProp("ConsumptionConversion", (decimal)0);
+                            cTemp = oPos.oMember.get_cProp("ConsumptionConversion", 0);
                             if (cTemp != 0)
                             {
                                 // Consumption quantity is rounded down, so it never goes above the
                                 // base quantity converted.
-                                cPosSum = oPos.oMember.get_cProp("BaseQuantity", (decimal)0) / cTemp;
-                                oPos.oMember.set_Prop("ConsumptionQuantity", (object)DataTypeFunctions.gcRound(cPosSum, oPos.oMember.get_lProp("ConsumptionDecimals", 0), dorrador.Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundDown));
+                                cPosSum = oPos.oMember.get_cProp("BaseQuantity", 0) / cTemp;
+                                oPos.oMember.set_Prop("ConsumptionQuantity", DataTypeFunctions.gcRound(cPosSum, oPos.oMember.get_lProp("ConsumptionDecimals", 0), dorrador.Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundDown));
                             }
                         }
 
-                        if (oPos.oMember.get_bProp("IsInternalPos", false)) oPos.oMember.set_Prop("Price", (object)0);
+                        if (oPos.oMember.get_bProp("IsInternalPos", false)) oPos.oMember.set_Prop("Price", 0);
 
-                        if (oPos.oMember.get_cProp("Price", (decimal)0) == 0) oPos.oMember.set_Prop("Price", (object)0);
+                        if (oPos.oMember.get_cProp("Price", 0) == 0) oPos.oMember.set_Prop("Price", 0);
 
-                        cPosSum = cQuantity * oPos.oMember.get_cProp("Price", (decimal)0);
+                        cPosSum = cQuantity * oPos.oMember.get_cProp("Price", 0);
 
-                        cPriceUnit = oPos.oMember.get_cProp("PriceUnit", (decimal)0);
+                        cPriceUnit = oPos.oMember.get_cProp("PriceUnit", 0);
                         // Price applies per PriceUnit; price 50 with PriceUnit 100 and quantity 20
                         // gives 20 * 50 / 100 = 10.
                         if (cPriceUnit != 0) cPosSum = cPosSum / cPriceUnit;
 
                         // A fixed position sum, when set, replaces the computed one.
-                        if (oPos.oMember.get_cProp("RecalcFixPriceS", (decimal)0) != 0) cPosSum = oPos.oMember.get_cProp("RecalcFixPriceS", (decimal)0);
+                        if (oPos.oMember.get_cProp("RecalcFixPriceS", 0) != 0) cPosSum = oPos.oMember.get_cProp("RecalcFixPriceS", 0);
 
                         // With this property set, the discount is worked out from the already
                         // rounded sum, and PriceS is reduced by the rounding gap, so PriceS +
@@ -884,38 +884,38 @@ namespace dorrador.BusinessTasks.Sales.Orders
                         if (OrderPosCurrRoundPriceDiscount)
                         {
                             cPosSum = Currencies.gcCurrRound(oClientInfo, cPosSum, sCurrency);
-                            oPos.oMember.set_Prop("PriceS", (object)(cPosSum + oPos.oMember.get_cProp("RecalcAddPrice", (decimal)0)));
+                            oPos.oMember.set_Prop("PriceS", cPosSum + oPos.oMember.get_cProp("RecalcAddPrice", 0));
 
-                            if (oPos.oMember.get_cProp("RecalcFixDiscount", (decimal)0) == 0)
-                                cDiscount = -cPosSum * oPos.oMember.get_cProp("Discount", (decimal)0) / 100;
+                            if (oPos.oMember.get_cProp("RecalcFixDiscount", 0) == 0)
+                                cDiscount = -cPosSum * oPos.oMember.get_cProp("Discount", 0) / 100;
                             else
-                                cDiscount = oPos.oMember.get_cProp("RecalcFixDiscount", (decimal)0);
+                                cDiscount = oPos.oMember.get_cProp("RecalcFixDiscount", 0);
 
                             decimal temp = Currencies.gcCurrRoundCash(oClientInfo, cDiscount, sCurrency);
-                            oPos.oMember.set_Prop("DiscountS", (object)temp);
+                            oPos.oMember.set_Prop("DiscountS", temp);
 
                             if (OrderPosCurrRoundPriceFlag2)
-                                oPos.oMember.set_Prop("PriceS", (object)(Currencies.gcCurrRound(oClientInfo, oPos.oMember.get_cProp("PriceS", (decimal)0) + cDiscount, sCurrency) - temp));
+                                oPos.oMember.set_Prop("PriceS", Currencies.gcCurrRound(oClientInfo, oPos.oMember.get_cProp("PriceS", 0) + cDiscount, sCurrency) - temp);
                             else
-                                oPos.oMember.set_Prop("PriceS", (object)(Currencies.gcCurrRoundCash(oClientInfo, oPos.oMember.get_cProp("PriceS", (decimal)0) + cDiscount,
-                                sCurrency) - temp));
+                                oPos.oMember.set_Prop("PriceS", Currencies.gcCurrRoundCash(oClientInfo, oPos.oMember.get_cProp("PriceS", 0) + cDiscount,
+                                sCurrency) - temp);
                         }
                         else
                         {
                             cPosSum = Currencies.gcCurrRoundCash(oClientInfo, cPosSum, sCurrency);
-                            oPos.oMember.set_Prop("PriceS", (object)(cPosSum + oPos.oMember.get_cProp("RecalcAddPrice", (decimal)0)));
+                            oPos.oMember.set_Prop("PriceS", cPosSum + oPos.oMember.get_cProp("RecalcAddPrice", 0));
 
-                            if (oPos.oMember.get_cProp("RecalcFixDiscount", (decimal)0) == 0)
-                                cDiscount = -cPosSum * oPos.oMember.get_cProp("Discount", (decimal)0) / 100;
+                            if (oPos.oMember.get_cProp("RecalcFixDiscount", 0) == 0)
+                                cDiscount = -cPosSum * oPos.oMember.get_cProp("Discount", 0) / 100;
                             else
-                                cDiscount = oPos.oMember.get_cProp("RecalcFixDiscount", (decimal)0);
+                                cDiscount = oPos.oMember.get_cProp("RecalcFixDiscount", 0);
 
                             if (OrderPosCurrRoundPriceFlag2)
                                 cDiscount = Currencies.gcCurrRound(oClientInfo, cDiscount, sCurrency);
                             else
                                 cDiscount = Currencies.gcCurrRoundCash(oClientInfo, cDiscount, sCurrency);
 
-                            oPos.oMember.set_Prop("DiscountS", (object)cDiscount);
+                            oPos.oMember.set_Prop("DiscountS", cDiscount);
                         }
 
                         if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(oPos.oMember.get_sProp("PriceBaseUnit", "")))     // Preise auf Basiseinheit umrechnen
@@ -925,7 +925,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                             if (oPos.oMember.get_sProp("Unit", "") != oPos.oMember.get_sProp("PriceBaseUnit", "") ||
                             cPriceUnit != 0 && cPriceUnit != 1)
                             {
-                                cTemp = oPos.oMember.get_cProp("UnitConversion", (decimal)0);
+                                cTemp = oPos.oMember.get_cProp("UnitConversion", 0);
                                 if (cTemp == 0)
                                     cTemp = 1;
 
@@ -934,28 +934,28 @@ namespace dorrador.BusinessTasks.Sales.Orders
                                 if (lTemp < 0) lTemp = 2;
 
                                 if (cPriceUnit != 0)
-                                    oPos.oMember.set_Prop("PriceBasePrice", (object)DataTypeFunctions.gcRound(oPos.oMember.get_cProp("Price", (decimal)0) * oPos.oMember.get_cProp("PriceBaseUnitConversion", (decimal)0)
+                                    oPos.oMember.set_Prop("PriceBasePrice", DataTypeFunctions.gcRound(oPos.oMember.get_cProp("Price", 0) * oPos.oMember.get_cProp("PriceBaseUnitConversion", 0)
                                     / (cPriceUnit * cTemp), lTemp, dorrador.Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundUp));
                                 else
-                                    oPos.oMember.set_Prop("PriceBasePrice", (object)DataTypeFunctions.gcRound(oPos.oMember.get_cProp("Price", (decimal)0) * oPos.oMember.get_cProp("PriceBaseUnitConversion", (decimal)0)
+                                    oPos.oMember.set_Prop("PriceBasePrice", DataTypeFunctions.gcRound(oPos.oMember.get_cProp("Price", 0) * oPos.oMember.get_cProp("PriceBaseUnitConversion", 0)
                                     / cTemp, lTemp, dorrador.Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundUp));
 
                             }
                             else
-                                oPos.oMember.set_Prop("PriceBasePrice", (object)0);
+                                oPos.oMember.set_Prop("PriceBasePrice", 0);
                         }
                         else
-                            oPos.oMember.set_Prop("PriceBasePrice", (object)0);
+                            oPos.oMember.set_Prop("PriceBasePrice", 0);
 
                         if (oPos.oMember.get_lProp("CombinationsMark", 0) == 1)
                         {
                             gbRecalcCombinationQuantity(oClientInfo, oPos);
-                            oPos.oMember.set_Prop("ValuationPrice", (object)mcRecalcCombinationValuation(oClientInfo, oPos, oPos.Combinations));
+                            oPos.oMember.set_Prop("ValuationPrice", mcRecalcCombinationValuation(oClientInfo, oPos, oPos.Combinations));
                             // With NoSalesCombMultKeepBase, ValuationPrice for such positions is
                             // kept per base unit, not as a total.
                             if (dorrador.Sys.Main.GeneralProperties.gbGetGeneralProperty(oClientInfo, "NoSalesCombMultKeepBase", false, 0, 0) &&
-                            oPos.oMember.get_bProp("Attribute_NoSalesCombMult", false) && oPos.oMember.get_cProp("BaseQuantity", (decimal)0) != 0)
-                                oPos.oMember.set_Prop("ValuationPrice", (object)(oPos.oMember.get_cProp("ValuationPrice", (decimal)0) / oPos.oMember.get_cProp("BaseQuantity", (decimal)0)));
+                            oPos.oMember.get_bProp("Attribute_NoSalesCombMult", false) && oPos.oMember.get_cProp("BaseQuantity", 0) != 0)
+                                oPos.oMember.set_Prop("ValuationPrice", oPos.oMember.get_cProp("ValuationPrice", 0) / oPos.oMember.get_cProp("BaseQuantity", 0));
                         }
                     }
                 }
@@ -973,7 +973,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                             lLevel += 1;
                         else if (lActPosType == (int)PublicEnums.wfEnumSalesPosTypes.wfSalesPosTypeDiscount)
                         {
-                            oPos.oMember.set_Prop("tmpSumLevel", (object)lLevel);
+                            oPos.oMember.set_Prop("tmpSumLevel", lLevel);
                             if (oPos.oMember.get_lProp("DiscountType", 0) == 0 && lLevel > 0)
                                 lLevel -= 1;
                         }
@@ -994,7 +994,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                             if (bDiscountPos && lCalculationType == (int)PublicEnums.wfEnumSalesDiscountCalcTypes.wfSalesDiscountCalcTypeHeaderSum &&
                             oPos.oMember.get_lProp("DiscountType", 0) == 0 && oPos.oMember.get_lProp("tmpSumLevel", 0) == 0)
                             {
-                                oPos.oMember.set_Prop("DiscountCalcType", (object)(int)PublicEnums.wfEnumSalesDiscountCalcTypes.wfSalesDiscountCalcTypePlusMinusPosSum);
+                                oPos.oMember.set_Prop("DiscountCalcType", (int)PublicEnums.wfEnumSalesDiscountCalcTypes.wfSalesDiscountCalcTypePlusMinusPosSum);
                             }
                             bDiscountPos = oPos.oMember.get_lProp("DiscountType", 0) == 0 && oPos.oMember.get_lProp("tmpSumLevel", 0) == 0;
                         }
@@ -1044,7 +1044,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                         }
                         else if (lActPosType == (int)PublicEnums.wfEnumSalesPosTypes.wfSalesPosTypeDiscount)
                         {
-                            cPercent = SalesOrdPos.oMember.get_cProp("Discount", (decimal)0);
+                            cPercent = SalesOrdPos.oMember.get_cProp("Discount", 0);
                             lCalculationType = SalesOrdPos.oMember.get_lProp("DiscountCalcType", 0);
 
                             if (SalesOrdPos.oMember.get_lProp("DiscountType", 0) == (int)PublicEnums.wfEnumSalesDiscountTypes.wfSalesDiscountTypeSurcharge)
@@ -1057,7 +1057,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                                     // that the shared formula (100 - x) later yields a multiplier
                                     // above 100.
                                     icChargeSubSum[lLevel] = -cPercent;
-                                    icDiscountSubSum[lLevel] = (decimal)0;
+                                    icDiscountSubSum[lLevel] = 0;
 
                                     // Plus/minus factors that were pending are folded into this
                                     // level; for example a pending header charge of 110 and a 5
@@ -1100,7 +1100,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                                 {
                                     lLevel = SalesOrdPos.oMember.get_lProp("tmpSumLevel", 0);
                                     icDiscountSubSum[lLevel] = cPercent;
-                                    icChargeSubSum[lLevel] = (decimal)0;
+                                    icChargeSubSum[lLevel] = 0;
 
                                     // Pending plus/minus discounts combine with this header-sum
                                     // discount; 10 percent pending (90) and 20 percent here give
@@ -1145,7 +1145,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                                 // * 90 / 100 * 80 / 100 = 72.
                                 for (int level = 0; level <= lLevel; level++) cMult = cMult * (100 - icDiscountSubSum[level]) / 100;
                             }
-                            SalesOrdPos.oMember.set_Prop("tmpSumDiscountMult", (object)cMult);
+                            SalesOrdPos.oMember.set_Prop("tmpSumDiscountMult", cMult);
                             // Plus/minus factors affect only the one position directly before
                             // them, so they are cleared once used.
                             cHeaderDiscount = 100;
@@ -1154,7 +1154,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                             cMult = cMult * cBatchCharge / 100;
 
                             for (int level = 0; level <= lLevel; level++) cMult = cMult * (100 - icChargeSubSum[level]) / 100;
-                            SalesOrdPos.oMember.set_Prop("tmpSumChargeMult", (object)cMult);
+                            SalesOrdPos.oMember.set_Prop("tmpSumChargeMult", cMult);
                             cHeaderCharge = 100;
                         }
                     }
@@ -1162,8 +1162,8 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
                 // sums of the discount positions
                 lLevel = 0;
-                icDiscountableSum[0] = (decimal)0;
-                icTotalSum[0] = (decimal)0;
+                icDiscountableSum[0] = 0;
+                icTotalSum[0] = 0;
                 oPriorPos = null;
                 cDiscountableSum = 0.0M;
                 cTotalSum = 0.0M;
@@ -1181,7 +1181,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                         }
 
                         lActPosType = oPos.oMember.get_lProp("PosType", 0);
-                        decimal cPosValue = oPos.oMember.get_cProp("PriceS", (decimal)0) + oPos.oMember.get_cProp("DiscountS", (decimal)0);
+                        decimal cPosValue = oPos.oMember.get_cProp("PriceS", 0) + oPos.oMember.get_cProp("DiscountS", 0);
 
                         if (lActPosType == (int)PublicEnums.wfEnumSalesPosTypes.wfSalesPosTypeProduct || lActPosType == (int)PublicEnums.wfEnumSalesPosTypes.wfSalesPosTypeText)
                         {
@@ -1215,41 +1215,41 @@ namespace dorrador.BusinessTasks.Sales.Orders
                             // header level it belongs to.
                             if (lCalculationType == (int)PublicEnums.wfEnumSalesDiscountCalcTypes.wfSalesDiscountCalcTypeOrderSum)
                             {
-                                oPos.oMember.set_Prop("Price", (object)cDiscountableSum);
-                                oPos.oMember.set_Prop("PriceS", (object)cTotalSum);
-                                if (bSurcharge) oPos.oMember.set_Prop("Price", (object)cTotalSum);
+                                oPos.oMember.set_Prop("Price", cDiscountableSum);
+                                oPos.oMember.set_Prop("PriceS", cTotalSum);
+                                if (bSurcharge) oPos.oMember.set_Prop("Price", cTotalSum);
                             }
                             else if (lCalculationType == (int)PublicEnums.wfEnumSalesDiscountCalcTypes.wfSalesDiscountCalcTypePlusMinusPosSum)
                             {
-                                oPos.oMember.set_Prop("Price", (object)0);
-                                oPos.oMember.set_Prop("PriceS", (object)0);
+                                oPos.oMember.set_Prop("Price", 0);
+                                oPos.oMember.set_Prop("PriceS", 0);
                                 // A plus/minus discount at the first position has no predecessor,
                                 // so its base stays 0 and it yields no amount.
                                 if (oPriorPos != null)
                                 {
-                                    cPrevPrice = (decimal)0;
+                                    cPrevPrice = 0;
                                     if (oPriorPos.oMember.get_lProp("PosType", 0) == (int)PublicEnums.wfEnumSalesPosTypes.wfSalesPosTypeDiscount)
-                                        cPrevPrice = oPriorPos.oMember.get_cProp("Price", (decimal)0) + oPriorPos.oMember.get_cProp("DiscountS", (decimal)0);
+                                        cPrevPrice = oPriorPos.oMember.get_cProp("Price", 0) + oPriorPos.oMember.get_cProp("DiscountS", 0);
                                     else if (oPriorPos.oMember.get_bProp("GetsDiscount", false))
-                                        cPrevPrice = oPriorPos.oMember.get_cProp("PriceS", (decimal)0) + oPriorPos.oMember.get_cProp("DiscountS", (decimal)0);
+                                        cPrevPrice = oPriorPos.oMember.get_cProp("PriceS", 0) + oPriorPos.oMember.get_cProp("DiscountS", 0);
 
-                                    if (bSurcharge) cPrevPrice = oPriorPos.oMember.get_cProp("PriceS", (decimal)0) + oPriorPos.oMember.get_cProp("DiscountS", (decimal)0);
+                                    if (bSurcharge) cPrevPrice = oPriorPos.oMember.get_cProp("PriceS", 0) + oPriorPos.oMember.get_cProp("DiscountS", 0);
 
-                                    oPos.oMember.set_Prop("Price", (object)cPrevPrice);
-                                    oPos.oMember.set_Prop("PriceS", (object)(oPriorPos.oMember.get_cProp("PriceS", (decimal)0) + oPriorPos.oMember.get_cProp("DiscountS", (decimal)0)));
+                                    oPos.oMember.set_Prop("Price", cPrevPrice);
+                                    oPos.oMember.set_Prop("PriceS", oPriorPos.oMember.get_cProp("PriceS", 0) + oPriorPos.oMember.get_cProp("DiscountS", 0));
                                 }
                             }
                             else if (lCalculationType == (int)PublicEnums.wfEnumSalesDiscountCalcTypes.wfSalesDiscountCalcTypePosSum)
                             {
-                                oPos.oMember.set_Prop("Price", (object)cBatchDiscountableSum);
-                                oPos.oMember.set_Prop("PriceS", (object)cBatchTotalSum);
-                                if (bSurcharge) oPos.oMember.set_Prop("Price", (object)cBatchTotalSum);
+                                oPos.oMember.set_Prop("Price", cBatchDiscountableSum);
+                                oPos.oMember.set_Prop("PriceS", cBatchTotalSum);
+                                if (bSurcharge) oPos.oMember.set_Prop("Price", cBatchTotalSum);
                             }
                             else
                             {
-                                oPos.oMember.set_Prop("Price", (object)icDiscountableSum[lLevel]);
-                                oPos.oMember.set_Prop("PriceS", (object)icTotalSum[lLevel]);
-                                if (bSurcharge) oPos.oMember.set_Prop("Price", (object)icTotalSum[lLevel]);
+                                oPos.oMember.set_Prop("Price", icDiscountableSum[lLevel]);
+                                oPos.oMember.set_Prop("PriceS", icTotalSum[lLevel]);
+                                if (bSurcharge) oPos.oMember.set_Prop("Price", icTotalSum[lLevel]);
                             }
 
                             dorrador.Sys.Tools.DynamicObject oParameter = new DynamicObject();
@@ -1259,13 +1259,13 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
                             // Discount is a percentage of the base. Price 200 at 10 gives -20; for
                             // a surcharge the sign is flipped to +20.
-                            cDiscount = -oPos.oMember.get_cProp("Price", (decimal)0) * oPos.oMember.get_cProp("Discount", (decimal)0) / 100;
+                            cDiscount = -oPos.oMember.get_cProp("Price", 0) * oPos.oMember.get_cProp("Discount", 0) / 100;
                             cDiscount = Currencies.gcCurrRoundCash(oClientInfo, cDiscount, sCurrency);
 
                             if (oPos.oMember.get_lProp("DiscountType", 0) == (int)PublicEnums.wfEnumSalesDiscountTypes.wfSalesDiscountTypeSurcharge)
                                 cDiscount = -cDiscount;
 
-                            oPos.oMember.set_Prop("DiscountS", (object)cDiscount);
+                            oPos.oMember.set_Prop("DiscountS", cDiscount);
 
                             for (int level = 0; level <= lLevel; level++)
                             {
@@ -1282,8 +1282,8 @@ namespace dorrador.BusinessTasks.Sales.Orders
                             // and the level steps back, the same way as in the earlier level pass.
                             if (oPos.oMember.get_lProp("DiscountType", 0) == 0)
                             {
-                                icDiscountableSum[lLevel] = (decimal)0;
-                                icTotalSum[lLevel] = (decimal)0;
+                                icDiscountableSum[lLevel] = 0;
+                                icTotalSum[lLevel] = 0;
                                 if (lLevel > 0) lLevel -= 1;
                             }
                         }
@@ -1293,22 +1293,22 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 }
 
                 // order sum
-                cOrderSum = (decimal)0;
+                cOrderSum = 0;
                 foreach (SalesOrderPos oPos in oSalesOrder.Positions)
                 {
                     if (oPos.oMember.get_lProp("PosDeleted", 0) == 0)
                     {
                         lActPosType = oPos.oMember.get_lProp("PosType", 0);
                         if (lActPosType == (int)PublicEnums.wfEnumSalesPosTypes.wfSalesPosTypeText || lActPosType == (int)PublicEnums.wfEnumSalesPosTypes.wfSalesPosTypeProduct)
-                            cOrderSum = cOrderSum + oPos.oMember.get_cProp("PriceS", (decimal)0) + oPos.oMember.get_cProp("DiscountS", (decimal)0);
+                            cOrderSum = cOrderSum + oPos.oMember.get_cProp("PriceS", 0) + oPos.oMember.get_cProp("DiscountS", 0);
                         else if (lActPosType == (int)PublicEnums.wfEnumSalesPosTypes.wfSalesPosTypeDiscount)
-                            cOrderSum += oPos.oMember.get_cProp("DiscountS", (decimal)0);
+                            cOrderSum += oPos.oMember.get_cProp("DiscountS", 0);
                     }
                 }
 
                 // The header discount is taken off once from the position total; 1000 at 2 percent
                 // gives 980.
-                oSalesOrder.oMember.set_Prop("OrderSum", (object)(cOrderSum - cOrderSum * oSalesOrder.oMember.get_cProp("Discount", (decimal)0) / 100));
+                oSalesOrder.oMember.set_Prop("OrderSum", cOrderSum - cOrderSum * oSalesOrder.oMember.get_cProp("Discount", 0) / 100);
 
                 // turnover and taxes
                 bDontRound = dorrador.Sys.Main.GeneralProperties.gbGetGeneralProperty(oClientInfo, "SalesTurnoverDontRound", false, 0, 0);
@@ -1317,7 +1317,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 oTaxes.bClear(oClientInfo);
 
                 bPriceType = oSalesOrder.oMember.get_bProp("PriceType", false);
-                cDiscount = (decimal)0;
+                cDiscount = 0;
 
                 // Positions are walked backwards for turnover; when turnovers are equal, the
                 // earliest position of the largest turnover becomes oMainTaxPos, the one that
@@ -1331,12 +1331,12 @@ namespace dorrador.BusinessTasks.Sales.Orders
                     {
                         if (lActPosType == (int)PublicEnums.wfEnumSalesPosTypes.wfSalesPosTypeProduct || lActPosType == (int)PublicEnums.wfEnumSalesPosTypes.wfSalesPosTypeText)
                         {
-                            cTurnover = oPos.oMember.get_cProp("PriceS", (decimal)0) + oPos.oMember.get_cProp("DiscountS", (decimal)0);
-                            cTurnover = cTurnover * oPos.oMember.get_cProp("tmpSumDiscountMult", (decimal)0) / 100;
-                            cTurnover = cTurnover * oPos.oMember.get_cProp("tmpSumChargeMult", (decimal)0) / 100;
+                            cTurnover = oPos.oMember.get_cProp("PriceS", 0) + oPos.oMember.get_cProp("DiscountS", 0);
+                            cTurnover = cTurnover * oPos.oMember.get_cProp("tmpSumDiscountMult", 0) / 100;
+                            cTurnover = cTurnover * oPos.oMember.get_cProp("tmpSumChargeMult", 0) / 100;
 
                             if (oPos.oMember.get_bProp("GetsDiscount", false))
-                                cTurnover = cTurnover * ((decimal)100 - oSalesOrder.oMember.get_cProp("Discount", (decimal)0)) / 100;
+                                cTurnover = cTurnover * (100 - oSalesOrder.oMember.get_cProp("Discount", 0)) / 100;
 
                             // The unrounded value is kept for gross pricing, so the tax base adds
                             // up before a single rounding per tax key.
@@ -1379,7 +1379,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                                 oTax = (SalesOrderTax)oTaxPara.get_oProp("Tax", null);
                                 oSalesOrder = (SalesOrder)oTaxPara.get_oProp("SalesOrder", null);
                                 oPos = (SalesOrderPos)oTaxPara.get_oProp("SalesOrderPos", null);
-                                cTurnover = oTaxPara.get_cProp("Turnover", (decimal)0);
+                                cTurnover = oTaxPara.get_cProp("Turnover", 0);
                             }
                             else
                             {
@@ -1391,22 +1391,22 @@ namespace dorrador.BusinessTasks.Sales.Orders
                                 if (bDontRound)
                                 {
                                     if (bPriceType) cTurnover -= Tax.gcGetTaxValue2(oClientInfo, lTaxKey, cTurnover, false);
-                                    oPos.oMember.set_Prop("tmpTaxValue", (object)Tax.gcGetTaxValue2(oClientInfo, lTaxKey, cTurnover, true));
+                                    oPos.oMember.set_Prop("tmpTaxValue", Tax.gcGetTaxValue2(oClientInfo, lTaxKey, cTurnover, true));
                                 }
                                 else
                                 {
                                     // For gross prices the tax share is removed from the turnover,
                                     // so the stored Turnover is always net.
                                     if (bPriceType) cTurnover -= DataTypeFunctions.gcRound(Tax.gcGetTaxValue2(oClientInfo, lTaxKey, cTurnover, false), 2, DataTypeFunctions.wfEnumRoundMode.wfRoundUp);
-                                    oPos.oMember.set_Prop("tmpTaxValue", (object)DataTypeFunctions.gcRound(Tax.gcGetTaxValue2(oClientInfo, lTaxKey, cTurnover, true), 2, DataTypeFunctions.wfEnumRoundMode.wfRoundNearest));
+                                    oPos.oMember.set_Prop("tmpTaxValue", DataTypeFunctions.gcRound(Tax.gcGetTaxValue2(oClientInfo, lTaxKey, cTurnover, true), 2, DataTypeFunctions.wfEnumRoundMode.wfRoundNearest));
                                 }
                             }
 
-                            oPos.oMember.set_Prop("Turnover", (object)cTurnover);
+                            oPos.oMember.set_Prop("Turnover", cTurnover);
 
                             if (oMainTaxPos == null)
                                 oMainTaxPos = oPos;
-                            else if (cTurnover > oMainTaxPos.oMember.get_cProp("Turnover", (decimal)0))
+                            else if (cTurnover > oMainTaxPos.oMember.get_cProp("Turnover", 0))
                                 oMainTaxPos = oPos;
 
                             cTotalTurnover += cTurnover;
@@ -1414,22 +1414,22 @@ namespace dorrador.BusinessTasks.Sales.Orders
                             cTurnover = Currencies.gcCurrConvert(oClientInfo, cTurnover, oSalesOrder.oMember.get_dtProp("BookingDate", default(DateTime)),
                             sCurrency, oSalesOrder.oMember.get_dProp("CurrRate", 0), "", 0, true);
 
-                            oPos.oMember.set_Prop("InternalTurnover", (object)cTurnover);
+                            oPos.oMember.set_Prop("InternalTurnover", cTurnover);
 
                             gbRecalcInternalRevenue(oClientInfo, oPos, oSalesOrderType);
                         }
                         else if (lActPosType == (int)PublicEnums.wfEnumSalesPosTypes.wfSalesPosTypeAlternative)
                         {
-                            oPos.oMember.set_Prop("InternalTurnover", (object)0);
-                            oPos.oMember.set_Prop("Turnover", (object)0);
-                            oPos.oMember.set_Prop("InternalRevenue", (object)0);
+                            oPos.oMember.set_Prop("InternalTurnover", 0);
+                            oPos.oMember.set_Prop("Turnover", 0);
+                            oPos.oMember.set_Prop("InternalRevenue", 0);
                         }
                     }
                 }
 
-                cOrderSum = oSalesOrder.oMember.get_cProp("OrderSum", (decimal)0);
+                cOrderSum = oSalesOrder.oMember.get_cProp("OrderSum", 0);
 
-                cTaxSum = (decimal)0;
+                cTaxSum = 0;
                 if (bPriceType)
                 {
                     SalesOrderTax oSalesOrderTax = null;
@@ -1458,8 +1458,8 @@ namespace dorrador.BusinessTasks.Sales.Orders
                         t.cTaxValue = dorrador.Sys.Main.Currencies.gcCurrRoundCash(oClientInfo, t.cTaxValue, sCurrency);
                         cTaxSum += t.cTaxValue;
                     }
-                    oSalesOrder.oMember.set_Prop("OrderSumGross", (object)cOrderSum);
-                    oSalesOrder.oMember.set_Prop("TaxSum", (object)cTaxSum);
+                    oSalesOrder.oMember.set_Prop("OrderSumGross", cOrderSum);
+                    oSalesOrder.oMember.set_Prop("TaxSum", cTaxSum);
 
                 }
 
@@ -1472,18 +1472,18 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
                     if (oMainTaxPos != null)
                     {
-                        cTurnover = oMainTaxPos.oMember.get_cProp("Turnover", (decimal)0) - cDifference;
-                        oMainTaxPos.oMember.set_Prop("Turnover", (object)cTurnover);
+                        cTurnover = oMainTaxPos.oMember.get_cProp("Turnover", 0) - cDifference;
+                        oMainTaxPos.oMember.set_Prop("Turnover", cTurnover);
 
                         cTurnover = Currencies.gcCurrConvert(oClientInfo, cTurnover, oSalesOrder.oMember.get_dtProp("BookingDate", default(DateTime)),
                         oSalesOrder.oMember.get_sProp("CurrUnit", ""), oSalesOrder.oMember.get_dProp("CurrRate", 0), "", 0, false);
-                        oMainTaxPos.oMember.set_Prop("InternalTurnover", (object)cTurnover);
+                        oMainTaxPos.oMember.set_Prop("InternalTurnover", cTurnover);
 
                         if (Math.Abs(oSalesOrderType.lRevenueStat) == (int)PublicEnums.wfEnumSalesOrderStatisticRevenueStats.wfSalesRevenueStatKeep)
-                            oMainTaxPos.oMember.set_Prop("InternalRevenue", (object)cTurnover);
+                            oMainTaxPos.oMember.set_Prop("InternalRevenue", cTurnover);
                         else
                         {
-                            decimal cFactor = oMainTaxPos.oMember.get_cProp("BaseQuantity", (decimal)0);
+                            decimal cFactor = oMainTaxPos.oMember.get_cProp("BaseQuantity", 0);
                             if (oMainTaxPos.oMember.get_lProp("CombinationsMark", 0) == 1)
                             {
                                 if (!dorrador.Sys.Main.GeneralProperties.gbGetGeneralProperty(oClientInfo, "NoSalesCombMultKeepBase", false, 0, 0))
@@ -1492,7 +1492,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                                     if (cFactor < 0 && oMainTaxPos.oMember.get_bProp("Attribute_NoSalesCombMult", false)) cFactor = -1;
                                 }
                             }
-                            oMainTaxPos.oMember.set_Prop("InternalRevenue", (object)(cTurnover - oMainTaxPos.oMember.get_cProp("ValuationPrice", (decimal)0) * cFactor));
+                            oMainTaxPos.oMember.set_Prop("InternalRevenue", cTurnover - oMainTaxPos.oMember.get_cProp("ValuationPrice", 0) * cFactor);
                         }
 
                         if (!bPriceType)
@@ -1519,8 +1519,8 @@ namespace dorrador.BusinessTasks.Sales.Orders
                         cOrderSum += oTax.cTaxValue;
                         cTaxSum += oTax.cTaxValue;
                     }
-                    oSalesOrder.oMember.set_Prop("OrderSumGross", (object)cOrderSum);
-                    oSalesOrder.oMember.set_Prop("TaxSum", (object)cTaxSum);
+                    oSalesOrder.oMember.set_Prop("OrderSumGross", cOrderSum);
+                    oSalesOrder.oMember.set_Prop("TaxSum", cTaxSum);
                 }
 
                 foreach (SalesOrderPos oPos in oSalesOrder.Positions)
@@ -1533,32 +1533,32 @@ namespace dorrador.BusinessTasks.Sales.Orders
                             // Turnover and tax of positions without cash discount are left out of
                             // the amount that cash discount applies to.
                             if (oPos.oMember.get_bProp("NotCashDiscountable", false))
-                                cOrderSum = cOrderSum - oPos.oMember.get_cProp("Turnover", (decimal)0) - oPos.oMember.get_cProp("tmpTaxValue", (decimal)0);
+                                cOrderSum = cOrderSum - oPos.oMember.get_cProp("Turnover", 0) - oPos.oMember.get_cProp("tmpTaxValue", 0);
                         }
                     }
                 }
 
-                oSalesOrder.oMember.set_Prop("OrderSumCashDiscountable", (object)cOrderSum);
+                oSalesOrder.oMember.set_Prop("OrderSumCashDiscountable", cOrderSum);
 
                 if (!dorrador.Sys.Main.SysEvents.gbRaiseBeforeEventObject(oClientInfo, "SalesOrder", "RecalcPayments", DataTypeFunctions.gsCStr(oSalesOrder.lOrderID), oSalesOrder, ref sErrorMessage))
                 {
-                    oClientInfo.oErrors.bAdd((int)0, sErrorMessage, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
+                    oClientInfo.oErrors.bAdd(0, sErrorMessage, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                     return false;
                 }
 
                 // A lone payment is always the default one and takes the whole remainder.
-                if (oSalesOrder.Payments.lCount() == 1) oSalesOrder.Payments[0].oMember.set_Prop("IsDefault", (object)true);
+                if (oSalesOrder.Payments.lCount() == 1) oSalesOrder.Payments[0].oMember.set_Prop("IsDefault", true);
 
-                cPaymentSum = (decimal)0;
+                cPaymentSum = 0;
                 bDefaultHit = false;
                 foreach (SalesOrderPayment payment in oSalesOrder.Payments)
                 {
                     // Only the first default payment counts; any later flagged payment is reset.
                     // The default payment gets gross sum minus all other payments; for 1000 gross
                     // and one fixed 300, that is 700.
-                    if (bDefaultHit) payment.oMember.set_Prop("IsDefault", (object)false);
+                    if (bDefaultHit) payment.oMember.set_Prop("IsDefault", false);
                     if (!payment.oMember.get_bProp("IsDefault", false))
-                        cPaymentSum += payment.oMember.get_cProp("PaymentSum", (decimal)0);
+                        cPaymentSum += payment.oMember.get_cProp("PaymentSum", 0);
                     else
                         bDefaultHit = true;
                 }
@@ -1570,23 +1570,23 @@ namespace dorrador.BusinessTasks.Sales.Orders
                     if (!payment.oMember.get_bProp("IsFixedDate", false) || !DataTypeFunctions.gbDate(payment.oMember.get_dtProp("ValutaDate", default(DateTime))))
                     {
                         if (DataTypeFunctions.gbDate(oSalesOrder.oMember.get_dtProp("ValutaDate", default(DateTime))))
-                            payment.oMember.set_Prop("ValutaDate", (object)oSalesOrder.oMember.get_dtProp("ValutaDate", default(DateTime)));
+                            payment.oMember.set_Prop("ValutaDate", oSalesOrder.oMember.get_dtProp("ValutaDate", default(DateTime)));
                         else
-                            payment.oMember.set_Prop("ValutaDate", (object)oSalesOrder.oMember.get_dtProp("OrderDate", default(DateTime)));
+                            payment.oMember.set_Prop("ValutaDate", oSalesOrder.oMember.get_dtProp("OrderDate", default(DateTime)));
                     }
                     if (dorrador.Sys.Main.PaymentConditions.gbDynamicValutaDate(oClientInfo, payment.oMember.get_lProp("PaymentCondition", 0)))
-                        payment.oMember.set_Prop("ValutaDate", (object)dorrador.Sys.Main.PaymentConditions.gdtGetValutaDate(oClientInfo, payment.oMember.get_lProp("PaymentCondition", 0),
+                        payment.oMember.set_Prop("ValutaDate", dorrador.Sys.Main.PaymentConditions.gdtGetValutaDate(oClientInfo, payment.oMember.get_lProp("PaymentCondition", 0),
                         payment.oMember.get_dtProp("ValutaDate", default(DateTime))));
 
                     if (payment.oMember.get_bProp("IsDefault", false))
-                        payment.oMember.set_Prop("PaymentSum", (object)(oSalesOrder.oMember.get_cProp("OrderSumGross", (decimal)0) - cPaymentSum));
+                        payment.oMember.set_Prop("PaymentSum", oSalesOrder.oMember.get_cProp("OrderSumGross", 0) - cPaymentSum);
                 }
 
                 foreach (SalesOrderPos oTempPos in oSalesOrder.Positions)
                 {
                     if (oTempPos.oMember.get_lProp("CombinationsMark", 0) == 1)
-                        mRecalcCombinationTurnover(oClientInfo, oTempPos, oTempPos.Combinations, oTempPos.oMember.get_cProp("InternalTurnover", (decimal)0), oTempPos.oMember.get_cProp("InternalRevenue", (decimal)0),
-                        oTempPos.oMember.get_cProp("Turnover", (decimal)0));
+                        mRecalcCombinationTurnover(oClientInfo, oTempPos, oTempPos.Combinations, oTempPos.oMember.get_cProp("InternalTurnover", 0), oTempPos.oMember.get_cProp("InternalRevenue", 0),
+                        oTempPos.oMember.get_cProp("Turnover", 0));
                 }
 
                 foreach (SalesOrderPos oPos in oSalesOrder.Positions)
@@ -1601,7 +1601,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 // last raise; a handler refusal stops the recalc with an error.
                 foreach (SalesOrderPos oPos in oSalesOrder.Positions)
                 {
-                    if (oPos.oMember.get_cProp("InternalTurnover", (decimal)0) != oPos.oMember.get_cProp("PrevInternalTurnover", (decimal)0))
+                    if (oPos.oMember.get_cProp("InternalTurnover", 0) != oPos.oMember.get_cProp("PrevInternalTurnover", 0))
                     {
                         Collection TurnoverChange = new Collection();
                         TurnoverChange.Add(oSalesOrder, "SalesOrder", -1, -1);
@@ -1609,16 +1609,16 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
                         if (!dorrador.Sys.Main.SysEvents.gbRaiseAfterEventObject(oClientInfo, "SalesOrderPos", "TurnoverChange", "", TurnoverChange, ref sErrorMessage))
                         {
-                            oClientInfo.oErrors.bAdd((int)0, sErrorMessage, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
+                            oClientInfo.oErrors.bAdd(0, sErrorMessage, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                             return false;
                         }
-                        oPos.oMember.set_Prop("PrevInternalTurnover", (object)oPos.oMember.get_cProp("InternalTurnover", (decimal)0));
+                        oPos.oMember.set_Prop("PrevInternalTurnover", oPos.oMember.get_cProp("InternalTurnover", 0));
                     }
                 }
 
                 if (!dorrador.Sys.Main.SysEvents.gbRaiseAfterEventObject(oClientInfo, "SalesOrder", "Recalc", DataTypeFunctions.gsCStr(oSalesOrder.lOrderID), oSalesOrder, ref sErrorMessage))
                 {
-                    oClientInfo.oErrors.bAdd((int)0, sErrorMessage, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
+                    oClientInfo.oErrors.bAdd(0, sErrorMessage, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                     return false;
                 }
 
@@ -1637,18 +1637,18 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
             decimal cEggTotalSum;
             decimal cOrderSumGross;
-            cOrderSumGross = oPos.oMember.get_cProp("InternalTurnover", (decimal)0);
+            cOrderSumGross = oPos.oMember.get_cProp("InternalTurnover", 0);
 
             if ((oPos.oMember.get_lProp("PositionFlags", 0) & (int)PublicEnums.wfEnumPositionFlags.wfPositionFlagValuatePriceEachUnit) != 0)
             {
-                cEggTotalSum = oPos.oMember.get_cProp("BaseQuantity", (decimal)0);
+                cEggTotalSum = oPos.oMember.get_cProp("BaseQuantity", 0);
                 if (cEggTotalSum == 0)
                 {
-                    oPos.oMember.set_Prop("ValuationPrice", (object)cOrderSumGross);
+                    oPos.oMember.set_Prop("ValuationPrice", cOrderSumGross);
                 }
                 else
                 {
-                    oPos.oMember.set_Prop("ValuationPrice", (object)(cOrderSumGross / cEggTotalSum));
+                    oPos.oMember.set_Prop("ValuationPrice", cOrderSumGross / cEggTotalSum);
                 }
             }
 
@@ -1656,14 +1656,14 @@ namespace dorrador.BusinessTasks.Sales.Orders
             // two places), unless the order type keeps the turnover as revenue.
             if (Math.Abs(oType.lRevenueStat) == (int)PublicEnums.wfEnumSalesOrderStatisticRevenueStats.wfSalesRevenueStatKeep)
             {
-                oPos.oMember.set_Prop("InternalRevenue", (object)cOrderSumGross);
+                oPos.oMember.set_Prop("InternalRevenue", cOrderSumGross);
             }
             else
             {
                 decimal cFactor;
                 if (oPos.oMember.get_lProp("CombinationsMark", 0) == 1)
                 {
-                    cFactor = oPos.oMember.get_cProp("BaseQuantity", (decimal)0);
+                    cFactor = oPos.oMember.get_cProp("BaseQuantity", 0);
                     if (!dorrador.Sys.Main.GeneralProperties.gbGetGeneralProperty(oClientInfo, "NoSalesCombMultKeepBase", false, 0, 0))
                     {
                         // With this attribute, combinations count one unit in the quantity's sign
@@ -1671,13 +1671,13 @@ namespace dorrador.BusinessTasks.Sales.Orders
                         if (cFactor > 0 && oPos.oMember.get_bProp("Attribute_NoSalesCombMult", false)) cFactor = 1;
                         if (cFactor < 0 && oPos.oMember.get_bProp("Attribute_NoSalesCombMult", false)) cFactor = -1;
                     }
-                    cEggTotalSum = DataTypeFunctions.gcRound(oPos.oMember.get_cProp("ValuationPrice", (decimal)0) * cFactor, 2, dorrador.Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundUp);
+                    cEggTotalSum = DataTypeFunctions.gcRound(oPos.oMember.get_cProp("ValuationPrice", 0) * cFactor, 2, dorrador.Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundUp);
                 }
                 else
                 {
-                    cEggTotalSum = DataTypeFunctions.gcRound(oPos.oMember.get_cProp("ValuationPrice", (decimal)0) * oPos.oMember.get_cProp("BaseQuantity", (decimal)0), 2, dorrador.Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundUp);
+                    cEggTotalSum = DataTypeFunctions.gcRound(oPos.oMember.get_cProp("ValuationPrice", 0) * oPos.oMember.get_cProp("BaseQuantity", 0), 2, dorrador.Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundUp);
                 }
-                oPos.oMember.set_Prop("InternalRevenue", (object)(cOrderSumGross - cEggTotalSum));
+                oPos.oMember.set_Prop("InternalRevenue", cOrderSumGross - cEggTotalSum);
             }
             return true;
 
@@ -1687,32 +1687,32 @@ namespace dorrador.BusinessTasks.Sales.Orders
         {
             decimal cEggTotalSum;
             decimal cOrderSumGross;
-            cOrderSumGross = oComb.oMember.get_cProp("InternalTurnover", (decimal)0);
+            cOrderSumGross = oComb.oMember.get_cProp("InternalTurnover", 0);
 
             // No revenue statistic
             if (Math.Abs(oType.lRevenueStat) == (int)PublicEnums.wfEnumSalesOrderStatisticRevenueStats.wfSalesRevenueStatKeep)
             {
-                oComb.oMember.set_Prop("InternalRevenue", (object)cOrderSumGross);
+                oComb.oMember.set_Prop("InternalRevenue", cOrderSumGross);
             }
             else
             {
                 decimal cFactor;
                 if (oComb.oMember.get_lProp("CombinationsMark", 0) == 1)
                 {
-                    cFactor = oComb.oMember.get_cProp("BaseQuantityS", (decimal)0);
+                    cFactor = oComb.oMember.get_cProp("BaseQuantityS", 0);
                     if (!dorrador.Sys.Main.GeneralProperties.gbGetGeneralProperty(oClientInfo, "NoSalesCombMultKeepBase", false, 0, 0))
                     {
                         if (cFactor > 0 && oPos.oMember.get_bProp("Attribute_NoSalesCombMult", false)) cFactor = 1;
                         if (cFactor < 0 && oPos.oMember.get_bProp("Attribute_NoSalesCombMult", false)) cFactor = -1;
                     }
-                    cEggTotalSum = DataTypeFunctions.gcRound(oComb.oMember.get_cProp("ValuationPrice", (decimal)0) * cFactor, 2, dorrador.Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundUp);
+                    cEggTotalSum = DataTypeFunctions.gcRound(oComb.oMember.get_cProp("ValuationPrice", 0) * cFactor, 2, dorrador.Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundUp);
                 }
                 else
                 {
-                    cEggTotalSum = DataTypeFunctions.gcRound(oComb.oMember.get_cProp("ValuationPrice", (decimal)0) * oComb.oMember.get_cProp("BaseQuantityS", (decimal)0), 2, dorrador.Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundUp);
+                    cEggTotalSum = DataTypeFunctions.gcRound(oComb.oMember.get_cProp("ValuationPrice", 0) * oComb.oMember.get_cProp("BaseQuantityS", 0), 2, dorrador.Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundUp);
                 }
 
-                oComb.oMember.set_Prop("InternalRevenue", (object)(cOrderSumGross - cEggTotalSum));
+                oComb.oMember.set_Prop("InternalRevenue", cOrderSumGross - cEggTotalSum);
             }
             return true;
 
@@ -1729,12 +1729,12 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
             string sOldCurrUnit = oSalesOrder.oMember.get_sProp("CurrUnit", "");
             double dOldCurrRate = oSalesOrder.oMember.get_dProp("CurrRate", 0);
-            oSalesOrder.oMember.set_Prop("CurrUnit", (object)sCurrUnit);
-            oSalesOrder.oMember.set_Prop("CurrRate", (object)dRate);
+            oSalesOrder.oMember.set_Prop("CurrUnit", sCurrUnit);
+            oSalesOrder.oMember.set_Prop("CurrRate", dRate);
 
             foreach (SalesOrderPos oPos in oSalesOrder.Positions)
             {
-                decimal temp = oPos.oMember.get_cProp("Price", (decimal)0);
+                decimal temp = oPos.oMember.get_cProp("Price", 0);
                 if (dOldCurrRate == 0 && dorrador.Sys.Main.Currencies.gbCurrUnitInternal(oClientInfo, m_lBookingPeriod, sOldCurrUnit) == false &&
                 dorrador.Sys.Main.Currencies.gbCurrUnitEMU(oClientInfo, m_lBookingPeriod, sOldCurrUnit) == false && dorrador.Sys.Main.Currencies.gdCurrRate(oClientInfo, m_dtBookingDate, sOldCurrUnit) == 0)
                 {
@@ -1743,7 +1743,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 }
                 else
                 {
-                    oPos.oMember.set_Prop("Price", (object)Currencies.gcCurrConvert(oClientInfo, temp, m_dtBookingDate, sOldCurrUnit, dOldCurrRate, sCurrUnit, dRate, true));
+                    oPos.oMember.set_Prop("Price", Currencies.gcCurrConvert(oClientInfo, temp, m_dtBookingDate, sOldCurrUnit, dOldCurrRate, sCurrUnit, dRate, true));
                 }
             }
             return true;
@@ -1751,8 +1751,8 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
         public static bool gbChangeTaxation(ClientInfo oClientInfo, SalesOrder oSalesOrder, int lTaxation, string sEUCountry)
         {
-            oSalesOrder.oMember.set_Prop("Taxation", (object)lTaxation);
-            oSalesOrder.oMember.set_Prop("TaxEUCountry", (object)sEUCountry);
+            oSalesOrder.oMember.set_Prop("Taxation", lTaxation);
+            oSalesOrder.oMember.set_Prop("TaxEUCountry", sEUCountry);
             foreach (SalesOrderPos oPos in oSalesOrder.Positions)
                 SalesOrderPosMethods.gbRefreshPosTax(oClientInfo, oSalesOrder, oPos);
             return true;
@@ -1772,11 +1772,11 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
             foreach (SalesOrderPos oPos in oSalesOrder.Positions)
             {
-                cTemp = oPos.oMember.get_cProp("Price", (decimal)0);
+                cTemp = oPos.oMember.get_cProp("Price", 0);
                 if (lPriceType == 0)
-                    cTemp = cTemp - Tax.gcGetTaxValue2(oClientInfo, (int)oPos.oMember.get_lProp("TaxKey", 0), cTemp, false);
+                    cTemp = cTemp - Tax.gcGetTaxValue2(oClientInfo, oPos.oMember.get_lProp("TaxKey", 0), cTemp, false);
                 else
-                    cTemp = cTemp + Tax.gcGetTaxValue2(oClientInfo, (int)oPos.oMember.get_lProp("TaxKey", 0), cTemp, true);
+                    cTemp = cTemp + Tax.gcGetTaxValue2(oClientInfo, oPos.oMember.get_lProp("TaxKey", 0), cTemp, true);
 
                 lTemp = oPos.oMember.get_lProp("PriceDecimals", 0);
                 if (lTemp < 0)
@@ -1787,22 +1787,22 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 {
                     cTemp = dorrador.Sys.Tools.DataTypeFunctions.gcRound(cTemp, lTemp, dorrador.Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundUp);
                 }
-                oPos.oMember.set_Prop("Price", (object)cTemp);
+                oPos.oMember.set_Prop("Price", cTemp);
             }
-            oSalesOrder.oMember.set_Prop("PriceType", (object)lPriceType);
+            oSalesOrder.oMember.set_Prop("PriceType", lPriceType);
             return true;
 
         }
 
         public static bool gbSetDeliveryAddress(ClientInfo oClientInfo, ref SalesOrder oSalesOrder, string sName1, string sName2, string sStreet, string sStreet2, string sPostalCode, string sCity, string sCountry)
         {
-            oSalesOrder.oMember.set_Prop("SAName1", (object)sName1);
-            oSalesOrder.oMember.set_Prop("SAName2", (object)sName2);
-            oSalesOrder.oMember.set_Prop("SAStreet", (object)sStreet);
-            oSalesOrder.oMember.set_Prop("SAStreet2", (object)sStreet2);
-            oSalesOrder.oMember.set_Prop("SAPostalCode", (object)sPostalCode);
-            oSalesOrder.oMember.set_Prop("SACity", (object)sCity);
-            oSalesOrder.oMember.set_Prop("SACountry", (object)sCountry);
+            oSalesOrder.oMember.set_Prop("SAName1", sName1);
+            oSalesOrder.oMember.set_Prop("SAName2", sName2);
+            oSalesOrder.oMember.set_Prop("SAStreet", sStreet);
+            oSalesOrder.oMember.set_Prop("SAStreet2", sStreet2);
+            oSalesOrder.oMember.set_Prop("SAPostalCode", sPostalCode);
+            oSalesOrder.oMember.set_Prop("SACity", sCity);
+            oSalesOrder.oMember.set_Prop("SACountry", sCountry);
             return true;
 
         }
@@ -1821,7 +1821,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
             if (lAddressID == 0)
             {
-                oSalesOrder.oMember.set_Prop("DeliveryAddressID", (object)lAddressID);
+                oSalesOrder.oMember.set_Prop("DeliveryAddressID", lAddressID);
                 return gbSetDeliveryAddress(oClientInfo, ref oSalesOrder, "", "", "", "", "", "", "");
 
             }
@@ -1842,7 +1842,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                     result = gbSetDeliveryAddress(oClientInfo, ref oSalesOrder, sName1, sName2, oRS.get_Fields("Street").sValue, oRS.get_Fields("Street2").sValue,
                     oRS.get_Fields("PostalCode").sValue, oRS.get_Fields("City").sValue, oRS.get_Fields("Country").sValue);
                     oRS.Close();
-                    oSalesOrder.oMember.set_Prop("DeliveryAddressID", (object)lAddressID);
+                    oSalesOrder.oMember.set_Prop("DeliveryAddressID", lAddressID);
                 }
                 else
                     result = false;
@@ -1853,13 +1853,13 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
         public static bool gbSetPaymentAddress(ClientInfo oClientInfo, ref SalesOrder oSalesOrder, string sName1, string sName2, string sStreet, string sStreet2, string sPostalCode, string sCity, string sCountry)
         {
-            oSalesOrder.oMember.set_Prop("PAName1", (object)sName1);
-            oSalesOrder.oMember.set_Prop("PAName2", (object)sName2);
-            oSalesOrder.oMember.set_Prop("PAStreet", (object)sStreet);
-            oSalesOrder.oMember.set_Prop("PAStreet2", (object)sStreet2);
-            oSalesOrder.oMember.set_Prop("PAPostalCode", (object)sPostalCode);
-            oSalesOrder.oMember.set_Prop("PACity", (object)sCity);
-            oSalesOrder.oMember.set_Prop("PACountry", (object)sCountry);
+            oSalesOrder.oMember.set_Prop("PAName1", sName1);
+            oSalesOrder.oMember.set_Prop("PAName2", sName2);
+            oSalesOrder.oMember.set_Prop("PAStreet", sStreet);
+            oSalesOrder.oMember.set_Prop("PAStreet2", sStreet2);
+            oSalesOrder.oMember.set_Prop("PAPostalCode", sPostalCode);
+            oSalesOrder.oMember.set_Prop("PACity", sCity);
+            oSalesOrder.oMember.set_Prop("PACountry", sCountry);
             return true;
 
         }
@@ -1874,7 +1874,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
             if (lAddressID == 0)
             {
-                oSalesOrder.oMember.set_Prop("PaymentAddressID", (object)lAddressID);
+                oSalesOrder.oMember.set_Prop("PaymentAddressID", lAddressID);
                 return gbSetPaymentAddress(oClientInfo, ref oSalesOrder, "", "", "", "", "", "", "");
             }
             else
@@ -1888,7 +1888,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                     result = gbSetPaymentAddress(oClientInfo, ref oSalesOrder, oRS.get_Fields("Name1").sValue, oRS.get_Fields("Name2").sValue, oRS.get_Fields("Street").sValue, oRS.get_Fields("Street2").sValue,
                     oRS.get_Fields("PostalCode").sValue, oRS.get_Fields("City").sValue, oRS.get_Fields("Country").sValue);
                     oRS.Close();
-                    oSalesOrder.oMember.set_Prop("PaymentAddressID", (object)lAddressID);
+                    oSalesOrder.oMember.set_Prop("PaymentAddressID", lAddressID);
                 }
                 else
                     result = false;
@@ -2003,7 +2003,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                         boolInc = parameter.get_bProp("IncNumber", false);
                     }
 
-                    oPos.oMember.set_Prop("PosNumber", (object)sPosNumber);
+                    oPos.oMember.set_Prop("PosNumber", sPosNumber);
 
                     if (lActPosType == (int)PublicEnums.wfEnumSalesPosTypes.wfSalesPosTypeHeader)
                     {
@@ -2049,12 +2049,12 @@ namespace dorrador.BusinessTasks.Sales.Orders
                         // Grouping odd/even: a separator gets an odd value alone, so the positions
                         // after it sort into the next even group.
                         groupnr++;
-                        oPos.oMember.set_Prop("tmpGroupValue", (object)groupnr);
+                        oPos.oMember.set_Prop("tmpGroupValue", groupnr);
                         groupnr++;
                     }
                     else
                     {
-                        oPos.oMember.set_Prop("tmpGroupValue", (object)groupnr);
+                        oPos.oMember.set_Prop("tmpGroupValue", groupnr);
                     }
                 }
 
@@ -2165,7 +2165,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
             oOrder = new SalesOrder();
             if (!oOrder.gbLoad(oClientInfo, lOrderID, true))
             {
-                oClientInfo.oErrors.bAdd((int)0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Fehler beim Laden des Urspungsbelegs."), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
+                oClientInfo.oErrors.bAdd(0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Fehler beim Laden des Urspungsbelegs."), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return 0;
             }
 
@@ -2184,7 +2184,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
             out_oPara.set_Prop("KeepCreditCard", bKeepCreditCard);
             if (!dorrador.Sys.Main.SysEvents.gbRaiseBeforeEventObject(oClientInfo, "SalesOrder", "Copy", "", out_oPara, ref sErrorMessage))
             {
-                oClientInfo.oErrors.bAdd((int)0, sErrorMessage, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
+                oClientInfo.oErrors.bAdd(0, sErrorMessage, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return 0;
             }
 
@@ -2202,18 +2202,18 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
             foreach (SalesOrderPos oPosNew in oOrder.Positions)
             {
-                oPosNew.oMember.set_Prop("MainPosID", (object)0);
-                oPosNew.oMember.set_Prop("ReferencePosID", (object)0);
-                oPosNew.oMember.set_Prop("PosCompleted", (object)0);
-                oPosNew.oMember.set_Prop("PosCompleted1", (object)0);
-                oPosNew.oMember.set_Prop("ReservationPosID", (object)0);
-                oPosNew.oMember.set_Prop("ProductionOrderID", (object)0);
-                oPosNew.oMember.set_Prop("PPSOrderCreated", (object)0);
-                oPosNew.oMember.set_Prop("PPSProposalCreated", (object)0);
+                oPosNew.oMember.set_Prop("MainPosID", 0);
+                oPosNew.oMember.set_Prop("ReferencePosID", 0);
+                oPosNew.oMember.set_Prop("PosCompleted", 0);
+                oPosNew.oMember.set_Prop("PosCompleted1", 0);
+                oPosNew.oMember.set_Prop("ReservationPosID", 0);
+                oPosNew.oMember.set_Prop("ProductionOrderID", 0);
+                oPosNew.oMember.set_Prop("PPSOrderCreated", 0);
+                oPosNew.oMember.set_Prop("PPSProposalCreated", 0);
             }
-            oOrder.oMember.set_Prop("ReferenceOrderID", (object)0);
-            oOrder.oMember.set_Prop("OrderCompleted", (object)0);
-            oOrder.oMember.set_Prop("OrderCompleted1", (object)0);
+            oOrder.oMember.set_Prop("ReferenceOrderID", 0);
+            oOrder.oMember.set_Prop("OrderCompleted", 0);
+            oOrder.oMember.set_Prop("OrderCompleted1", 0);
             Collection cSavedPayments = new Collection();
             sHeaderText = oOrder.oMember.get_sProp("HeaderText", "");
             sFooterText = oOrder.oMember.get_sProp("FooterText", "");
@@ -2247,29 +2247,29 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
             if (!oOrder.gbInitOrderType(oClientInfo, lOrderType))
             {
-                oClientInfo.oErrors.bAdd((int)0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Fehler beim Setzen der Belegart."), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
+                oClientInfo.oErrors.bAdd(0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Fehler beim Setzen der Belegart."), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
 
                 return 0;
             }
             // A different or missing customer drops the old delivery and payment addresses.
             if (lCustomer == 0 || !(lCustomer == oOrder.oMember.get_lProp("CustomerID", 0)))
             {
-                oOrder.oMember.set_Prop("SAName1", (object)"");
-                oOrder.oMember.set_Prop("SAName2", (object)"");
-                oOrder.oMember.set_Prop("SAStreet", (object)"");
-                oOrder.oMember.set_Prop("SAStreet2", (object)"");
-                oOrder.oMember.set_Prop("SAPostalCode", (object)"");
-                oOrder.oMember.set_Prop("SACity", (object)"");
-                oOrder.oMember.set_Prop("SACountry", (object)"");
-                oOrder.oMember.set_Prop("PAName1", (object)"");
-                oOrder.oMember.set_Prop("PAName2", (object)"");
-                oOrder.oMember.set_Prop("PAStreet", (object)"");
-                oOrder.oMember.set_Prop("PAStreet2", (object)"");
-                oOrder.oMember.set_Prop("PAPostalCode", (object)"");
-                oOrder.oMember.set_Prop("PACity", (object)"");
-                oOrder.oMember.set_Prop("PACountry", (object)"");
-                oOrder.oMember.set_Prop("DeliveryAddressID", (object)0);
-                oOrder.oMember.set_Prop("PaymentAddressID", (object)0);
+                oOrder.oMember.set_Prop("SAName1", "");
+                oOrder.oMember.set_Prop("SAName2", "");
+                oOrder.oMember.set_Prop("SAStreet", "");
+                oOrder.oMember.set_Prop("SAStreet2", "");
+                oOrder.oMember.set_Prop("SAPostalCode", "");
+                oOrder.oMember.set_Prop("SACity", "");
+                oOrder.oMember.set_Prop("SACountry", "");
+                oOrder.oMember.set_Prop("PAName1", "");
+                oOrder.oMember.set_Prop("PAName2", "");
+                oOrder.oMember.set_Prop("PAStreet", "");
+                oOrder.oMember.set_Prop("PAStreet2", "");
+                oOrder.oMember.set_Prop("PAPostalCode", "");
+                oOrder.oMember.set_Prop("PACity", "");
+                oOrder.oMember.set_Prop("PACountry", "");
+                oOrder.oMember.set_Prop("DeliveryAddressID", 0);
+                oOrder.oMember.set_Prop("PaymentAddressID", 0);
 
             }
             lState = oOrder.oMember.get_lProp("ManualOrderState", 0);
@@ -2278,30 +2278,30 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
             if (lCustomer != 0)
             {
-                oOrder.oMember.set_Prop("ProspectID", (object)0);
-                if (!gbSetCustomer(oClientInfo, oOrder, (int)lCustomer))
+                oOrder.oMember.set_Prop("ProspectID", 0);
+                if (!gbSetCustomer(oClientInfo, oOrder, lCustomer))
                 {
-                    oClientInfo.oErrors.bAdd((int)0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Fehler beim Setzen des Kunden."), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
+                    oClientInfo.oErrors.bAdd(0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Fehler beim Setzen des Kunden."), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                     return 0;
                 }
             }
             else if (lProspect != 0)
             {
-                if (!gbSetProspect(oClientInfo, oOrder, (int)lProspect))
+                if (!gbSetProspect(oClientInfo, oOrder, lProspect))
                 {
-                    oClientInfo.oErrors.bAdd((int)0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Fehler beim Setzen des Interessenten."), "",
+                    oClientInfo.oErrors.bAdd(0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Fehler beim Setzen des Interessenten."), "",
                     dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                     return 0;
                 }
             }
             else
             {
-                oClientInfo.oErrors.bAdd((int)0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Kein Empfänger angegeben."), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
+                oClientInfo.oErrors.bAdd(0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Kein Empfänger angegeben."), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return 0;
             }
 
             if (!dorrador.Sys.Main.GeneralProperties.gbGetGeneralProperty(oClientInfo, "OrderCopyResetManualOrderState", false, 0, 0))
-                oOrder.oMember.set_Prop("ManualOrderState", (object)lState);
+                oOrder.oMember.set_Prop("ManualOrderState", lState);
 
             if (lAddressID == oOrder.oMember.get_lProp("AddressID", 0) && dorrador.Sys.Main.GeneralProperties.gbGetGeneralProperty(oClientInfo, "SalesOrderCopy_KeepContactID", false, 0, 0))
                 gbSetContact(oClientInfo, oOrder, lContact, false);
@@ -2315,13 +2315,13 @@ namespace dorrador.BusinessTasks.Sales.Orders
             // Property setzen MUß nach gbSetCustomer aufgerufen werden!
             sOldCurrUnit = oOrder.oMember.get_sProp("CurrUnit", "");
             bOldPriceType = oOrder.oMember.get_bProp("PriceType", false);
-            oOrder.oMember.set_Prop("CurrUnit", (object)sPriceCurrUnit);
-            oOrder.oMember.set_Prop("PriceType", (object)dorrador.Sys.Tools.DataTypeFunctions.glCInt((object)bSourcePriceType));
+            oOrder.oMember.set_Prop("CurrUnit", sPriceCurrUnit);
+            oOrder.oMember.set_Prop("PriceType", dorrador.Sys.Tools.DataTypeFunctions.glCInt(bSourcePriceType));
 
             if (!bRefreshTexts)
             {
-                oOrder.oMember.set_Prop("HeaderText", (object)sHeaderText);
-                oOrder.oMember.set_Prop("FooterText", (object)sFooterText);
+                oOrder.oMember.set_Prop("HeaderText", sHeaderText);
+                oOrder.oMember.set_Prop("FooterText", sFooterText);
             }
             // To take on the new conditions, prices are converted to the customer's currency and
             // price type and then priced again.
@@ -2329,7 +2329,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
             {
                 // Konvertierung durchführen
                 gbChangeCurrency(oClientInfo, oOrder, sOldCurrUnit, 0);
-                gbChangePriceType(oClientInfo, oOrder, dorrador.Sys.Tools.DataTypeFunctions.glCInt((object)bOldPriceType));
+                gbChangePriceType(oClientInfo, oOrder, dorrador.Sys.Tools.DataTypeFunctions.glCInt(bOldPriceType));
 
                 // {Preisfindung}
                 DynamicObject oPara2 = new DynamicObject();
@@ -2354,17 +2354,17 @@ namespace dorrador.BusinessTasks.Sales.Orders
                     {
                         SalesOrderPayment oPayment = new SalesOrderPayment();
                         oPayment.gbSetPaymentCondition(oClientInfo, oSource.oMember.get_lProp("PaymentCondition", 0), oOrder.oMember.get_lProp("CustomerID", 0));
-                        oPayment.oMember.set_Prop("CollectionType", (object)oSource.oMember.get_sProp("CollectionType", ""));
-                        oPayment.oMember.set_Prop("CashDiscountPercent1", (object)oSource.oMember.get_cProp("CashDiscountPercent1", (decimal)0));
-                        oPayment.oMember.set_Prop("CashDiscountPercent2", (object)oSource.oMember.get_cProp("CashDiscountPercent2", (decimal)0));
-                        oPayment.oMember.set_Prop("CashDiscountDuration1", (object)oSource.oMember.get_lProp("CashDiscountDuration1", 0));
-                        oPayment.oMember.set_Prop("CashDiscountDuration2", (object)oSource.oMember.get_lProp("CashDiscountDuration2", 0));
-                        oPayment.oMember.set_Prop("PaymentTarget", (object)oSource.oMember.get_lProp("PaymentTarget", 0));
-                        oPayment.oMember.set_Prop("ValutaDate", (object)oSource.oMember.get_dtProp("ValutaDate", default(DateTime)));
-                        oPayment.oMember.set_Prop("IsDefault", (object)oSource.oMember.get_lProp("IsDefault", 0));
-                        oPayment.oMember.set_Prop("PaymentSum", (object)oSource.oMember.get_cProp("PaymentSum", (decimal)0));
-                        oPayment.oMember.set_Prop("IsFixedDate", (object)oSource.oMember.get_lProp("IsFixedDate", 0));
-                        oPayment.oMember.set_Prop("PaymentAccountID", (object)oSource.oMember.get_lProp("PaymentAccountID", 0));
+                        oPayment.oMember.set_Prop("CollectionType", oSource.oMember.get_sProp("CollectionType", ""));
+                        oPayment.oMember.set_Prop("CashDiscountPercent1", oSource.oMember.get_cProp("CashDiscountPercent1", 0));
+                        oPayment.oMember.set_Prop("CashDiscountPercent2", oSource.oMember.get_cProp("CashDiscountPercent2", 0));
+                        oPayment.oMember.set_Prop("CashDiscountDuration1", oSource.oMember.get_lProp("CashDiscountDuration1", 0));
+                        oPayment.oMember.set_Prop("CashDiscountDuration2", oSource.oMember.get_lProp("CashDiscountDuration2", 0));
+                        oPayment.oMember.set_Prop("PaymentTarget", oSource.oMember.get_lProp("PaymentTarget", 0));
+                        oPayment.oMember.set_Prop("ValutaDate", oSource.oMember.get_dtProp("ValutaDate", default(DateTime)));
+                        oPayment.oMember.set_Prop("IsDefault", oSource.oMember.get_lProp("IsDefault", 0));
+                        oPayment.oMember.set_Prop("PaymentSum", oSource.oMember.get_cProp("PaymentSum", 0));
+                        oPayment.oMember.set_Prop("IsFixedDate", oSource.oMember.get_lProp("IsFixedDate", 0));
+                        oPayment.oMember.set_Prop("PaymentAccountID", oSource.oMember.get_lProp("PaymentAccountID", 0));
 
                         oOrder.Payments.bAdd(oPayment, -1);
                     }
@@ -2389,12 +2389,12 @@ namespace dorrador.BusinessTasks.Sales.Orders
             }
 
             // Werte übernehmen
-            oOrder.oMember.set_Prop("OrderDate", (object)oClientInfo.oClientProperties.dtBookingDate);
-            oOrder.oMember.set_Prop("BookingDate", (object)oClientInfo.oClientProperties.dtBookingDate);
+            oOrder.oMember.set_Prop("OrderDate", oClientInfo.oClientProperties.dtBookingDate);
+            oOrder.oMember.set_Prop("BookingDate", oClientInfo.oClientProperties.dtBookingDate);
 
             if (bLast)
             {
-                oOrder.oMember.set_Prop("DeliveryDate", (object)oClientInfo.oClientProperties.dtBookingDate);
+                oOrder.oMember.set_Prop("DeliveryDate", oClientInfo.oClientProperties.dtBookingDate);
                 oOrder.oMember.gbRemoveProperty("DeliveryDateConfirmation");
                 oOrder.oMember.gbRemoveProperty("DeliveryRequestDate");
                 foreach (SalesOrderPos oPosCalc in oOrder.Positions)
@@ -2402,14 +2402,14 @@ namespace dorrador.BusinessTasks.Sales.Orders
                     SalesOrderPosMethods.gbSetDeliveryDate(oClientInfo, oOrder, oPosCalc, oClientInfo.oClientProperties.dtBookingDate);
                     oPosCalc.oMember.gbRemoveProperty("DeliveryDateConfirmationText");
                     oPosCalc.oMember.gbRemoveProperty("DeliveryRequestDate");
-                    oPosCalc.oMember.set_Prop("DeliveryDateConfirmed", (object)0);
+                    oPosCalc.oMember.set_Prop("DeliveryDateConfirmed", 0);
                 }
             }
 
-            oOrder.oMember.set_Prop("MainReferenceNumber", (object)"");
+            oOrder.oMember.set_Prop("MainReferenceNumber", "");
 
             if (dorrador.Sys.Main.GeneralProperties.gbGetGeneralProperty(oClientInfo, "SalesOrderCopy_NoMemoText", false, 0, 0))
-                oOrder.oMember.set_Prop("MemoText", (object)"");
+                oOrder.oMember.set_Prop("MemoText", "");
 
             // Mehrwertsteuer neu berechnen
             gbChangeTaxation(oClientInfo, oOrder, oOrder.oMember.get_lProp("Taxation", 0), oOrder.oMember.get_sProp("TaxEUCountry", ""));
@@ -2421,39 +2421,39 @@ namespace dorrador.BusinessTasks.Sales.Orders
                     if (SOrderPos.oMember.get_lProp("ProductID", 0) != 0)
                     {
                         cDiscount = default(decimal);
-                        cPrice = SOrderPos.oMember.get_cProp("Price", (decimal)0);
+                        cPrice = SOrderPos.oMember.get_cProp("Price", 0);
                         bQuantityReached = false;
 
-                        SOrderPos.oMember.set_Prop("GetsDiscount", (object)dorrador.Sys.Data.DataMethods.gcGetDBValue(oClientInfo, "GetsDiscount", "tdProducts",
-                        "ProductID=" + SOrderPos.oMember.get_lProp("ProductID", 0), (decimal)0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData));
+                        SOrderPos.oMember.set_Prop("GetsDiscount", dorrador.Sys.Data.DataMethods.gcGetDBValue(oClientInfo, "GetsDiscount", "tdProducts",
+                        "ProductID=" + SOrderPos.oMember.get_lProp("ProductID", 0), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData));
 
                         lListType = oOrder.oMember.get_lProp("DiscountList", 0);
                         sCustomerAssortment = oOrder.oMember.get_sProp("DiscountGroup", "");
 
                         if (lListType != 0)
                             cDiscount = SalesPrices.gcGetDiscountListProductDiscount(oClientInfo, lListType, lCustomer,
-                            SOrderPos.oMember.get_lProp("ProductID", 0), SOrderPos.oMember.get_cProp("Quantity", (decimal)0), oOrder.oMember.get_dtProp("BookingDate", default(DateTime)),
-                            ref bQuantityReached, oOrder.oMember.get_lProp("ProjectID", 0), oOrder.oMember.get_lProp("DivisionNr", 0), SOrderPos.oMember.get_sProp("Unit", ""), (int)lBookingPeriod);
+                            SOrderPos.oMember.get_lProp("ProductID", 0), SOrderPos.oMember.get_cProp("Quantity", 0), oOrder.oMember.get_dtProp("BookingDate", default(DateTime)),
+                            ref bQuantityReached, oOrder.oMember.get_lProp("ProjectID", 0), oOrder.oMember.get_lProp("DivisionNr", 0), SOrderPos.oMember.get_sProp("Unit", ""), lBookingPeriod);
                         else if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(sCustomerAssortment))
                             cDiscount = SalesPrices.gcGetDiscountGroupProductDiscount(oClientInfo, sCustomerAssortment, lCustomer,
-                            SOrderPos.oMember.get_lProp("ProductID", 0), SOrderPos.oMember.get_cProp("Quantity", (decimal)0), oOrder.oMember.get_dtProp("BookingDate", default(DateTime)),
-                            ref bQuantityReached, oOrder.oMember.get_lProp("ProjectID", 0), oOrder.oMember.get_lProp("DivisionNr", 0), SOrderPos.oMember.get_sProp("Unit", ""), (int)lBookingPeriod);
+                            SOrderPos.oMember.get_lProp("ProductID", 0), SOrderPos.oMember.get_cProp("Quantity", 0), oOrder.oMember.get_dtProp("BookingDate", default(DateTime)),
+                            ref bQuantityReached, oOrder.oMember.get_lProp("ProjectID", 0), oOrder.oMember.get_lProp("DivisionNr", 0), SOrderPos.oMember.get_sProp("Unit", ""), lBookingPeriod);
                         else
                             cDiscount = SalesPrices.gcGetProductDiscount(oClientInfo, lCustomer,
-                            SOrderPos.oMember.get_lProp("ProductID", 0), SOrderPos.oMember.get_cProp("Quantity", (decimal)0), oOrder.oMember.get_dtProp("BookingDate", default(DateTime)),
-                            ref bQuantityReached, oOrder.oMember.get_lProp("ProjectID", 0), oOrder.oMember.get_lProp("DivisionNr", 0), SOrderPos.oMember.get_sProp("Unit", ""), (int)lBookingPeriod);
+                            SOrderPos.oMember.get_lProp("ProductID", 0), SOrderPos.oMember.get_cProp("Quantity", 0), oOrder.oMember.get_dtProp("BookingDate", default(DateTime)),
+                            ref bQuantityReached, oOrder.oMember.get_lProp("ProjectID", 0), oOrder.oMember.get_lProp("DivisionNr", 0), SOrderPos.oMember.get_sProp("Unit", ""), lBookingPeriod);
 
                         // When no quantity tier is reached, the discount is folded into the price;
                         // 100 at 10 percent becomes price 90 with discount 0.
                         if (!(bQuantityReached))
                         {
-                            cPrice = cPrice * ((decimal)100 - cDiscount) / 100;
+                            cPrice = cPrice * (100 - cDiscount) / 100;
                             cPrice = Currencies.gcCurrRound(oClientInfo, cPrice, oOrder.oMember.get_sProp("CurrUnit", ""));
                             cDiscount = 0;
                         }
 
-                        SOrderPos.oMember.set_Prop("Price", (object)cPrice);
-                        SOrderPos.oMember.set_Prop("Discount", (object)cDiscount);
+                        SOrderPos.oMember.set_Prop("Price", cPrice);
+                        SOrderPos.oMember.set_Prop("Discount", cDiscount);
 
                         if (SOrderPos.oMember.get_lProp("CombinationsMark", 0) == 1)
                         {
@@ -2490,15 +2490,15 @@ namespace dorrador.BusinessTasks.Sales.Orders
                         // Fallback name, still passed through translation.
                         if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(sDiscountName)) sDiscountName = "Zwischensumme";
 
-                        SOrderPos.oMember.set_Prop("Name1", (object)dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, sDiscountName, sBranchLanguage));
+                        SOrderPos.oMember.set_Prop("Name1", dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, sDiscountName, sBranchLanguage));
                     }
                     else if (lPosType < (int)PublicEnums.wfEnumSalesPosTypes.wfSalesPosTypeTextOnly)
                     {
                         if (bProdForceReset)
                         {
-                            SOrderPos.oMember.set_Prop("Name1", (object)"");
-                            SOrderPos.oMember.set_Prop("Name2", (object)"");
-                            SOrderPos.oMember.set_Prop("PosText", (object)"");
+                            SOrderPos.oMember.set_Prop("Name1", "");
+                            SOrderPos.oMember.set_Prop("Name2", "");
+                            SOrderPos.oMember.set_Prop("PosText", "");
                         }
                         SalesOrderPosMethods.gbRefreshProductText(oClientInfo, oOrder, SOrderPos, sBranchLanguage);
                     }
@@ -2519,14 +2519,14 @@ namespace dorrador.BusinessTasks.Sales.Orders
             out_oPara.set_Prop("SalesOrder", oOrder);
             if (!dorrador.Sys.Main.SysEvents.gbRaiseBeforeEventObject(oClientInfo, "SalesOrder", "Copy_Save", "", out_oPara, ref sErrorMessage))
             {
-                oClientInfo.oErrors.bAdd((int)0, sErrorMessage, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
+                oClientInfo.oErrors.bAdd(0, sErrorMessage, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return 0;
             }
 
             lNewOrderID = SalesOrderMethodsT.glSaveSalesOrder(oClientInfo, oOrder, bSaveFinal);
 
             if (lNewOrderID == 0)
-                oClientInfo.oErrors.bAdd((int)0, oOrder.oMember.get_sProp("Message", ""), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
+                oClientInfo.oErrors.bAdd(0, oOrder.oMember.get_sProp("Message", ""), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
 
             if (lNewOrderID != 0 && dorrador.Sys.Main.GeneralProperties.gbGetGeneralProperty(oClientInfo, "SalesOrderCopy_Documents", false, 0, 0))
             {
@@ -2578,12 +2578,12 @@ namespace dorrador.BusinessTasks.Sales.Orders
             string sResult = "";
             if (lOrderID == 0)
             {
-                oClientInfo.oErrors.bAdd((int)0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Kein gültiger Beleg angegeben"), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
+                oClientInfo.oErrors.bAdd(0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Kein gültiger Beleg angegeben"), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return 0;
             }
             else if (SalesOrderInfo.gbGetOrderInfoReadOnly(oClientInfo, lOrderID, ref sResult))
             {
-                oClientInfo.oErrors.bAdd((int)0, sResult, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
+                oClientInfo.oErrors.bAdd(0, sResult, "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return 0;
             }
 
@@ -2601,7 +2601,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
             if (oRS.EOF)
             {
-                oClientInfo.oErrors.bAdd((int)0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Fehler beim Laden des Belegs"), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
+                oClientInfo.oErrors.bAdd(0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Fehler beim Laden des Belegs"), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return 0;
             }
 
@@ -2613,13 +2613,13 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
             if ((lCustomer == 0 && lProspect == 0) || (!bIsOffer && lCustomer == 0))
             {
-                oClientInfo.oErrors.bAdd((int)0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Kein gültiger Empfänger angegeben"), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
+                oClientInfo.oErrors.bAdd(0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Kein gültiger Empfänger angegeben"), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return 0;
             }
 
             if (!oClientInfo.oDataConn.gbBeginTrans(oClientInfo))
             {
-                oClientInfo.oErrors.bAdd((int)0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Fehler beim Öffnen der Transaktion"), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
+                oClientInfo.oErrors.bAdd(0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Fehler beim Öffnen der Transaktion"), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return 0;
             }
 
@@ -2634,7 +2634,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
             oOrder = new SalesOrder();
             if (!oOrder.gbLoad(oClientInfo, lNewOrderID, false))
             {
-                oClientInfo.oErrors.bAdd((int)0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Fehler beim Neu-Initialisieren des Belegs"), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
+                oClientInfo.oErrors.bAdd(0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Fehler beim Neu-Initialisieren des Belegs"), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 oClientInfo.oDataConn.gbRollbackTrans(oClientInfo);
                 return 0;
             }
@@ -2650,7 +2650,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
             if (SalesOrderMethodsT.glSaveSalesOrder(oClientInfo, oOrder, bSaveFinal) == 0)
             {
-                oClientInfo.oErrors.bAdd((int)0, oOrder.oMember.get_sProp("Message", ""), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
+                oClientInfo.oErrors.bAdd(0, oOrder.oMember.get_sProp("Message", ""), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 oClientInfo.oDataConn.gbRollbackTrans(oClientInfo);
                 return 0;
             }
@@ -2677,7 +2677,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
             else if (!oClientInfo.oDataConn.gbCommitTrans(oClientInfo))
             {
                 oClientInfo.oDataConn.gbRollbackTrans(oClientInfo);
-                oClientInfo.oErrors.bAdd((int)0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Fehler beim Abschließen der Transaktion"), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
+                oClientInfo.oErrors.bAdd(0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Fehler beim Abschließen der Transaktion"), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                 return 0;
             }
             return lNewOrderID;
@@ -2712,7 +2712,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                                 cShipmentValuation = default(decimal);
                                 if (SalesOrderTools.gbGetShipmentCosts(oClientInfo, oOrder, ref cShipmentPrice, ref cShipmentValuation, oPos))
                                 {
-                                    oPos.oMember.set_Prop("Price", (object)cShipmentPrice);
+                                    oPos.oMember.set_Prop("Price", cShipmentPrice);
                                 }
                             }
                             else
@@ -2720,7 +2720,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                                 SalesOrderPosMethods.gbRefreshProductPrice(oClientInfo, oOrder, oPos);
                             }
 
-                            oPos.oMember.set_Prop("PriceManual", (object)0);
+                            oPos.oMember.set_Prop("PriceManual", 0);
                         }
                     }
 
@@ -2735,7 +2735,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                             cShipmentValuation = default(decimal);
                             if (SalesOrderTools.gbGetShipmentCosts(oClientInfo, oOrder, ref cShipmentPrice, ref cShipmentValuation, oPos))
                             {
-                                oPos.oMember.set_Prop("ValuationPrice", (object)cShipmentValuation);
+                                oPos.oMember.set_Prop("ValuationPrice", cShipmentValuation);
                             }
                         }
                         else
@@ -2781,9 +2781,9 @@ namespace dorrador.BusinessTasks.Sales.Orders
             lProductType = dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "ProductType", "tdProducts", "ProductID=" + oPos.oMember.get_lProp("ProductID", 0),
             0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
-            oPos.oMember.set_Prop("ProductType", (object)lProductType);
+            oPos.oMember.set_Prop("ProductType", lProductType);
 
-            oPos.oMember.set_Prop("IsResourceList", (object)dorrador.Sys.Tools.DataTypeFunctions.glCInt((object)dorrador.Sys.Data.DataMethods.gsGetDBValueCache(oClientInfo,
+            oPos.oMember.set_Prop("IsResourceList", dorrador.Sys.Tools.DataTypeFunctions.glCInt(dorrador.Sys.Data.DataMethods.gsGetDBValueCache(oClientInfo,
             "IsResourceList", "tdProductTypes", "ProductTypeID=" + lProductType, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)));
 
             if (!dorrador.Sys.Permissions.Editions.gbCheckDBEditions(oClientInfo, "WWS2") && !dorrador.Sys.Permissions.Editions.gbCheckDBEditions(oClientInfo, "WWS4"))
@@ -2793,9 +2793,9 @@ namespace dorrador.BusinessTasks.Sales.Orders
             (int)PublicEnums.wfEnumSalesPosTypes.wfSalesPosTypeText)
             {
                 SalesOrderPosTools.gbGetProductVariantInfo(oClientInfo, oPos.oMember.get_lProp("ProductID", 0), ref bHasProductVariant, ref bHasMainVariant, ref bHasSerial);
-                oPos.oMember.set_Prop("HasVariants", (object)dorrador.Sys.Tools.DataTypeFunctions.glCInt((object)bHasProductVariant));
-                oPos.oMember.set_Prop("HasMainVariants", (object)dorrador.Sys.Tools.DataTypeFunctions.glCInt((object)bHasMainVariant));
-                oPos.oMember.set_Prop("HasSerialNumbers", (object)dorrador.Sys.Tools.DataTypeFunctions.glCInt((object)bHasSerial));
+                oPos.oMember.set_Prop("HasVariants", dorrador.Sys.Tools.DataTypeFunctions.glCInt(bHasProductVariant));
+                oPos.oMember.set_Prop("HasMainVariants", dorrador.Sys.Tools.DataTypeFunctions.glCInt(bHasMainVariant));
+                oPos.oMember.set_Prop("HasSerialNumbers", dorrador.Sys.Tools.DataTypeFunctions.glCInt(bHasSerial));
 
                 if (oPos.oMember.get_lProp("CombinationsMark", 0) == 1)
                     mbRefreshCombVariants(oClientInfo, oPos.Combinations);
@@ -2817,12 +2817,12 @@ namespace dorrador.BusinessTasks.Sales.Orders
                     (int)PublicEnums.wfEnumSalesPosTypes.wfSalesPosTypeText)
                     {
                         SalesOrderPosMethods.gbRecalcPosWeight(oClientInfo, oPos, oSalesOrder);
-                        cWeight += WeightUnits.gcConvertToKg(oClientInfo, oPos.oMember.get_cProp("WeightS", (decimal)0), oPos.oMember.get_sProp("WeightUnit", ""));
+                        cWeight += WeightUnits.gcConvertToKg(oClientInfo, oPos.oMember.get_cProp("WeightS", 0), oPos.oMember.get_sProp("WeightUnit", ""));
                     }
                 }
             }
 
-            oSalesOrder.oMember.set_Prop("WeightSum", (object)cWeight);
+            oSalesOrder.oMember.set_Prop("WeightSum", cWeight);
             return true;
 
         }
@@ -2881,12 +2881,12 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
             cUnDiscountableSum = default(decimal);
 
-            oSalesOrder.oMember.set_Prop("Message", (object)"");
+            oSalesOrder.oMember.set_Prop("Message", "");
 
             if (bPriceType)
-                cOrderSum = oSalesOrder.oMember.get_cProp("OrderSumGross", (decimal)0);
+                cOrderSum = oSalesOrder.oMember.get_cProp("OrderSumGross", 0);
             else
-                cOrderSum = oSalesOrder.oMember.get_cProp("OrderSumGross", (decimal)0) - oSalesOrder.oMember.get_cProp("TaxSum", (decimal)0);
+                cOrderSum = oSalesOrder.oMember.get_cProp("OrderSumGross", 0) - oSalesOrder.oMember.get_cProp("TaxSum", 0);
 
             cTargetSum = cOrderSum;
 
@@ -2901,33 +2901,33 @@ namespace dorrador.BusinessTasks.Sales.Orders
                         if (bPriceType)
                         {
                             if (oSalesOrder.oMember.get_bProp("PriceType", false))
-                                cUnDiscountableSum += oPos.oMember.get_cProp("PriceS", (decimal)0);
+                                cUnDiscountableSum += oPos.oMember.get_cProp("PriceS", 0);
                             else /* NETTO */
                             {
-                                cTemp = Tax.gcGetTaxValue2(oClientInfo, (int)oPos.oMember.get_lProp("TaxKey", 0), oPos.oMember.get_cProp("PriceS", (decimal)0), true);
+                                cTemp = Tax.gcGetTaxValue2(oClientInfo, oPos.oMember.get_lProp("TaxKey", 0), oPos.oMember.get_cProp("PriceS", 0), true);
 
                                 cTemp = DataTypeFunctions.gcRound(cTemp, 2, dorrador.Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundUp);
-                                cUnDiscountableSum += oPos.oMember.get_cProp("PriceS", (decimal)0) + cTemp;
+                                cUnDiscountableSum += oPos.oMember.get_cProp("PriceS", 0) + cTemp;
                             }
                         }
                         else
                         {
                             if (oSalesOrder.oMember.get_bProp("PriceType", false)) /* BRUTTO */
                             {
-                                cTemp = Tax.gcGetTaxValue2(oClientInfo, (int)oPos.oMember.get_lProp("TaxKey", 0), oPos.oMember.get_cProp("PriceS", (decimal)0), false);
+                                cTemp = Tax.gcGetTaxValue2(oClientInfo, oPos.oMember.get_lProp("TaxKey", 0), oPos.oMember.get_cProp("PriceS", 0), false);
 
                                 cTemp = DataTypeFunctions.gcRound(cTemp, 2, dorrador.Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundUp);
-                                cUnDiscountableSum += oPos.oMember.get_cProp("PriceS", (decimal)0) - cTemp;
+                                cUnDiscountableSum += oPos.oMember.get_cProp("PriceS", 0) - cTemp;
                             }
                             else /* NETTO */
-                                cUnDiscountableSum += oPos.oMember.get_cProp("PriceS", (decimal)0);
+                                cUnDiscountableSum += oPos.oMember.get_cProp("PriceS", 0);
                         }
                     }
                 }
 
                 if (cTargetPrice < cUnDiscountableSum)
                 {
-                    oSalesOrder.oMember.set_Prop("Message", (object)dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Die Summe der nicht rabattierfähigen Positionen ist größer als der gewünschte Zielpreis."));
+                    oSalesOrder.oMember.set_Prop("Message", dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Die Summe der nicht rabattierfähigen Positionen ist größer als der gewünschte Zielpreis."));
                     return false;
                 }
 
@@ -2942,24 +2942,24 @@ namespace dorrador.BusinessTasks.Sales.Orders
             if (cOrderSum == 0 || cTargetSum == 0)
             {
                 lQuantityCount = (from SalesOrderPos oPos in oSalesOrder.Positions
-                                  where mbPricePos(oPos, bDontChangeNoDiscoutablePos) && oPos.oMember.get_cProp("Quantity", (decimal)0) != 0
+                                  where mbPricePos(oPos, bDontChangeNoDiscoutablePos) && oPos.oMember.get_cProp("Quantity", 0) != 0
                                   select oPos).Count();
 
                 if (lQuantityCount == 0)
                 {
-                    oSalesOrder.oMember.set_Prop("Message", (object)dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Keine gültigen Positionen vorhanden."));
+                    oSalesOrder.oMember.set_Prop("Message", dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Keine gültigen Positionen vorhanden."));
                     return false;
                 }
 
-                cMaxQuantity = (cTargetPrice - cUnDiscountableSum) / (decimal)lQuantityCount;
+                cMaxQuantity = (cTargetPrice - cUnDiscountableSum) / lQuantityCount;
 
                 foreach (SalesOrderPos oPos in oSalesOrder.Positions)
                 {
-                    if (mbPricePos(oPos, bDontChangeNoDiscoutablePos) && oPos.oMember.get_cProp("Quantity", (decimal)0) != 0)
+                    if (mbPricePos(oPos, bDontChangeNoDiscoutablePos) && oPos.oMember.get_cProp("Quantity", 0) != 0)
                     {
-                        cPrice = cMaxQuantity / oPos.oMember.get_cProp("Quantity", (decimal)0);
-                        if (oPos.oMember.get_cProp("PriceUnit", (decimal)0) != 0)
-                            cPrice *= oPos.oMember.get_cProp("PriceUnit", (decimal)0);
+                        cPrice = cMaxQuantity / oPos.oMember.get_cProp("Quantity", 0);
+                        if (oPos.oMember.get_cProp("PriceUnit", 0) != 0)
+                            cPrice *= oPos.oMember.get_cProp("PriceUnit", 0);
 
                         lTemp = oPos.oMember.get_lProp("PriceDecimals", 0);
                         if (lTemp < 0)
@@ -2967,20 +2967,20 @@ namespace dorrador.BusinessTasks.Sales.Orders
                         else
                             cPrice = DataTypeFunctions.gcRound(cPrice, lTemp, dorrador.Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundUp);
 
-                        oPos.oMember.set_Prop("Price", (object)cPrice);
+                        oPos.oMember.set_Prop("Price", cPrice);
                         // Correction position: one with unit price unit and price over 1, the
                         // smallest quantity first, then the lowest discount, then the highest
                         // price.
-                        if ((oPos.oMember.get_cProp("PriceUnit", (decimal)0) == 0 || oPos.oMember.get_cProp("PriceUnit", (decimal)0) == 1) && cPrice > 1)
+                        if ((oPos.oMember.get_cProp("PriceUnit", 0) == 0 || oPos.oMember.get_cProp("PriceUnit", 0) == 1) && cPrice > 1)
                         {
                             if (oCalcPos == null) oCalcPos = oPos;
-                            else if (oCalcPos.oMember.get_cProp("Quantity", (decimal)0) > oPos.oMember.get_cProp("Quantity", (decimal)0)) oCalcPos = oPos;
-                            else if (oCalcPos.oMember.get_cProp("Quantity", (decimal)0) == oPos.oMember.get_cProp("Quantity", (decimal)0))
+                            else if (oCalcPos.oMember.get_cProp("Quantity", 0) > oPos.oMember.get_cProp("Quantity", 0)) oCalcPos = oPos;
+                            else if (oCalcPos.oMember.get_cProp("Quantity", 0) == oPos.oMember.get_cProp("Quantity", 0))
                             {
-                                if (oCalcPos.oMember.get_cProp("Discount", (decimal)0) > oPos.oMember.get_cProp("Discount", (decimal)0)) oCalcPos = oPos;
-                                else if (oCalcPos.oMember.get_cProp("Discount", (decimal)0) == oPos.oMember.get_cProp("Discount", (decimal)0))
+                                if (oCalcPos.oMember.get_cProp("Discount", 0) > oPos.oMember.get_cProp("Discount", 0)) oCalcPos = oPos;
+                                else if (oCalcPos.oMember.get_cProp("Discount", 0) == oPos.oMember.get_cProp("Discount", 0))
                                 {
-                                    if (oCalcPos.oMember.get_cProp("Price", (decimal)0) < oPos.oMember.get_cProp("Price", (decimal)0)) oCalcPos = oPos;
+                                    if (oCalcPos.oMember.get_cProp("Price", 0) < oPos.oMember.get_cProp("Price", 0)) oCalcPos = oPos;
                                 }
                             }
                         }
@@ -2995,26 +2995,26 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
                 foreach (SalesOrderPos oPos in oSalesOrder.Positions)
                 {
-                    if (mbPricePos(oPos, bDontChangeNoDiscoutablePos) && oPos.oMember.get_cProp("Quantity", (decimal)0) != 0)
+                    if (mbPricePos(oPos, bDontChangeNoDiscoutablePos) && oPos.oMember.get_cProp("Quantity", 0) != 0)
                     {
-                        cPrice = cFactor * oPos.oMember.get_cProp("Price", (decimal)0);
+                        cPrice = cFactor * oPos.oMember.get_cProp("Price", 0);
                         lTemp = oPos.oMember.get_lProp("PriceDecimals", 0);
                         if (lTemp < 0)
                             cPrice = Currencies.gcCurrRound(oClientInfo, cPrice, sPriceCurrUnit);
                         else
                             cPrice = DataTypeFunctions.gcRound(cPrice, lTemp, dorrador.Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundUp);
 
-                        oPos.oMember.set_Prop("Price", (object)cPrice);
-                        if ((oPos.oMember.get_cProp("PriceUnit", (decimal)0) == 0 || oPos.oMember.get_cProp("PriceUnit", (decimal)0) == 1) && cPrice > 1)
+                        oPos.oMember.set_Prop("Price", cPrice);
+                        if ((oPos.oMember.get_cProp("PriceUnit", 0) == 0 || oPos.oMember.get_cProp("PriceUnit", 0) == 1) && cPrice > 1)
                         {
                             if (oCalcPos == null) oCalcPos = oPos;
-                            else if (oCalcPos.oMember.get_cProp("Quantity", (decimal)0) > oPos.oMember.get_cProp("Quantity", (decimal)0)) oCalcPos = oPos;
-                            else if (oCalcPos.oMember.get_cProp("Quantity", (decimal)0) == oPos.oMember.get_cProp("Quantity", (decimal)0))
+                            else if (oCalcPos.oMember.get_cProp("Quantity", 0) > oPos.oMember.get_cProp("Quantity", 0)) oCalcPos = oPos;
+                            else if (oCalcPos.oMember.get_cProp("Quantity", 0) == oPos.oMember.get_cProp("Quantity", 0))
                             {
-                                if (oCalcPos.oMember.get_cProp("Discount", (decimal)0) > oPos.oMember.get_cProp("Discount", (decimal)0)) oCalcPos = oPos;
-                                else if (oCalcPos.oMember.get_cProp("Discount", (decimal)0) == oPos.oMember.get_cProp("Discount", (decimal)0))
+                                if (oCalcPos.oMember.get_cProp("Discount", 0) > oPos.oMember.get_cProp("Discount", 0)) oCalcPos = oPos;
+                                else if (oCalcPos.oMember.get_cProp("Discount", 0) == oPos.oMember.get_cProp("Discount", 0))
                                 {
-                                    if (oCalcPos.oMember.get_cProp("Price", (decimal)0) < oPos.oMember.get_cProp("Price", (decimal)0)) oCalcPos = oPos;
+                                    if (oCalcPos.oMember.get_cProp("Price", 0) < oPos.oMember.get_cProp("Price", 0)) oCalcPos = oPos;
                                 }
                             }
                         }
@@ -3026,9 +3026,9 @@ namespace dorrador.BusinessTasks.Sales.Orders
             {
                 gbRecalcOrder(oClientInfo, oSalesOrder);
                 if (bPriceType)
-                    cTemp = oSalesOrder.oMember.get_cProp("OrderSumGross", (decimal)0);
+                    cTemp = oSalesOrder.oMember.get_cProp("OrderSumGross", 0);
                 else
-                    cTemp = oSalesOrder.oMember.get_cProp("OrderSumGross", (decimal)0) - oSalesOrder.oMember.get_cProp("TaxSum", (decimal)0);
+                    cTemp = oSalesOrder.oMember.get_cProp("OrderSumGross", 0) - oSalesOrder.oMember.get_cProp("TaxSum", 0);
 
                 decimal cDif = cTemp - cTargetPrice;
 
@@ -3036,27 +3036,27 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 // price.
                 if (cDif != 0 && cDif < 1)
                 {
-                    cFactor = (new decimal(100) + oCalcPos.oMember.get_cProp("Discount", (decimal)0)) / new decimal(100);
-                    cPrice = oCalcPos.oMember.get_cProp("Price", (decimal)0) - cDif / oCalcPos.oMember.get_cProp("Quantity", (decimal)0) * cFactor;
+                    cFactor = (new decimal(100) + oCalcPos.oMember.get_cProp("Discount", 0)) / new decimal(100);
+                    cPrice = oCalcPos.oMember.get_cProp("Price", 0) - cDif / oCalcPos.oMember.get_cProp("Quantity", 0) * cFactor;
 
                     lTemp = oCalcPos.oMember.get_lProp("PriceDecimals", 0);
                     if (lTemp < 0)
                         cPrice = Currencies.gcCurrRound(oClientInfo, cPrice, sPriceCurrUnit);
                     else
                         cPrice = DataTypeFunctions.gcRound(cPrice, lTemp, dorrador.Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundUp);
-                    oCalcPos.oMember.set_Prop("Price", (object)cPrice);
+                    oCalcPos.oMember.set_Prop("Price", cPrice);
                 }
             }
 
             gbRecalcOrder(oClientInfo, oSalesOrder);
 
             if (bPriceType)
-                result = oSalesOrder.oMember.get_cProp("OrderSumGross", (decimal)0);
+                result = oSalesOrder.oMember.get_cProp("OrderSumGross", 0);
             else
-                result = oSalesOrder.oMember.get_cProp("OrderSumGross", (decimal)0) - oSalesOrder.oMember.get_cProp("TaxSum", (decimal)0);
+                result = oSalesOrder.oMember.get_cProp("OrderSumGross", 0) - oSalesOrder.oMember.get_cProp("TaxSum", 0);
 
             if (result != cTargetPrice)
-                oSalesOrder.oMember.set_Prop("Message", (object)dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Der gewünschte Zielpreis für diesen Beleg kann nicht genau errechnet werden, bitte korrigieren Sie die Werte ggf. manuell."));
+                oSalesOrder.oMember.set_Prop("Message", dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Der gewünschte Zielpreis für diesen Beleg kann nicht genau errechnet werden, bitte korrigieren Sie die Werte ggf. manuell."));
 
             DynamicObject oPara = new DynamicObject();
             oPara.set_Prop("Order", oSalesOrder);
@@ -3157,9 +3157,9 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 {
                     if (bForceReset)
                     {
-                        SOrderPos.oMember.set_Prop("Name1", (object)"");
-                        SOrderPos.oMember.set_Prop("Name2", (object)"");
-                        SOrderPos.oMember.set_Prop("PosText", (object)"");
+                        SOrderPos.oMember.set_Prop("Name1", "");
+                        SOrderPos.oMember.set_Prop("Name2", "");
+                        SOrderPos.oMember.set_Prop("PosText", "");
                     }
                     SalesOrderPosMethods.gbRefreshProductText(oClientInfo, oOrder, SOrderPos, sBranchLanguage);
                 }
@@ -3323,7 +3323,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
             oPara.set_Prop("colComb", colComb);
             oPara.set_Prop("Factor", cFactor);
             dorrador.Sys.Main.SysEvents.gbRaiseBeforeEventObject(oClientInfo, "SalesOrderMethods", "mbRecalcCombinationQuantity", "", oPara);
-            cFactor = oPara.get_cProp("Factor", (decimal)0);
+            cFactor = oPara.get_cProp("Factor", 0);
             bool bLines = oPara.get_bProp("UseLineEvents", false);
             decimal cQuantity;
 
@@ -3335,26 +3335,26 @@ namespace dorrador.BusinessTasks.Sales.Orders
                     oPara.set_Prop("Comb", oComb);
                     oPara.set_Prop("Factor", cFactor);
                     dorrador.Sys.Main.SysEvents.gbRaiseBeforeEventObject(oClientInfo, "SalesOrderMethods", "mbRecalcCombinationQuantityLine", "", oPara);
-                    cFactor = oPara.get_cProp("Factor", (decimal)0);
+                    cFactor = oPara.get_cProp("Factor", 0);
                 }
 
-                cQuantity = oComb.oMember.get_cProp("Quantity", (decimal)0);
-                decimal cTemp = oComb.oMember.get_cProp("UnitConversion", (decimal)0);
+                cQuantity = oComb.oMember.get_cProp("Quantity", 0);
+                decimal cTemp = oComb.oMember.get_cProp("UnitConversion", 0);
                 if (cTemp == 0 || cTemp == 1)
-                    oComb.oMember.set_Prop("BaseQuantity", (object)cQuantity);
+                    oComb.oMember.set_Prop("BaseQuantity", cQuantity);
                 else
-                    oComb.oMember.set_Prop("BaseQuantity", (object)(cQuantity * cTemp));
+                    oComb.oMember.set_Prop("BaseQuantity", cQuantity * cTemp);
 
-                oComb.oMember.set_Prop("QuantityFactor", (object)cFactor);
-                oComb.oMember.set_Prop("BaseQuantityS", (object)(oComb.oMember.get_cProp("BaseQuantity", (decimal)0) * cFactor));
+                oComb.oMember.set_Prop("QuantityFactor", cFactor);
+                oComb.oMember.set_Prop("BaseQuantityS", oComb.oMember.get_cProp("BaseQuantity", 0) * cFactor);
 
                 if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(oComb.oMember.get_sProp("ConsumptionUnit", "")))
                 {
-                    cTemp = oComb.oMember.get_cProp("ConsumptionConversion", (decimal)0);
+                    cTemp = oComb.oMember.get_cProp("ConsumptionConversion", 0);
                     if (cTemp != 0)
                     {
-                        cQuantity = oComb.oMember.get_cProp("BaseQuantityS", (decimal)0) / cTemp;
-                        oComb.oMember.set_Prop("ConsumptionQuantity", (object)DataTypeFunctions.gcRound(cQuantity, oComb.oMember.get_lProp("ConsumptionDecimals", 0), dorrador.Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundDown));
+                        cQuantity = oComb.oMember.get_cProp("BaseQuantityS", 0) / cTemp;
+                        oComb.oMember.set_Prop("ConsumptionQuantity", DataTypeFunctions.gcRound(cQuantity, oComb.oMember.get_lProp("ConsumptionDecimals", 0), dorrador.Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundDown));
                     }
                 }
 
@@ -3362,17 +3362,17 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 if (oComb.Variants.Count() == 1)
                 {
                     SalesOrderPosCombVar oTempComb = (SalesOrderPosCombVar)oComb.Variants[0];
-                    oTempComb.oMember.set_Prop("BaseQuantity", (object)oComb.oMember.get_cProp("BaseQuantityS", (decimal)0));
+                    oTempComb.oMember.set_Prop("BaseQuantity", oComb.oMember.get_cProp("BaseQuantityS", 0));
 
-                    cTemp = oComb.oMember.get_cProp("UnitConversion", (decimal)0);
+                    cTemp = oComb.oMember.get_cProp("UnitConversion", 0);
                     if (cTemp > 0)
-                        oTempComb.oMember.set_Prop("Quantity", (object)(oTempComb.oMember.get_cProp("BaseQuantity", (decimal)0) / cTemp));
+                        oTempComb.oMember.set_Prop("Quantity", oTempComb.oMember.get_cProp("BaseQuantity", 0) / cTemp);
                     else
-                        oTempComb.oMember.set_Prop("Quantity", (object)oTempComb.oMember.get_cProp("BaseQuantity", (decimal)0));
+                        oTempComb.oMember.set_Prop("Quantity", oTempComb.oMember.get_cProp("BaseQuantity", 0));
                 }
 
                 if (oComb.oMember.get_lProp("CombinationsMark", 0) == 1)
-                    mRecalcCombinationQuantity(oClientInfo, oPos, oComb.Combinations, oComb.oMember.get_cProp("BaseQuantityS", (decimal)0));
+                    mRecalcCombinationQuantity(oClientInfo, oPos, oComb.Combinations, oComb.oMember.get_cProp("BaseQuantityS", 0));
             }
 
         }
@@ -3390,11 +3390,11 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
             foreach (SalesOrderPosComb oComb in colComb)
             {
-                cFactor = oComb.oMember.get_cProp("BaseQuantity", (decimal)0);
+                cFactor = oComb.oMember.get_cProp("BaseQuantity", 0);
                 if (oComb.oMember.get_lProp("CombinationsMark", 0) == 1)
-                    oComb.oMember.set_Prop("ValuationPrice", (object)mcRecalcCombinationValuation(oClientInfo, oPos, oComb.Combinations));
+                    oComb.oMember.set_Prop("ValuationPrice", mcRecalcCombinationValuation(oClientInfo, oPos, oComb.Combinations));
 
-                cPrice = oComb.oMember.get_cProp("ValuationPrice", (decimal)0);
+                cPrice = oComb.oMember.get_cProp("ValuationPrice", 0);
                 cTemp = cPrice * cFactor;
                 cValuation += cTemp;
             }
@@ -3441,18 +3441,18 @@ namespace dorrador.BusinessTasks.Sales.Orders
             else
             {
                 oSellPrice = dorrador.Sys.Main.GeneralProperties.glGetGeneralProperty(oClientInfo, "Sales_CombinationTurnover", 0, 0, 0);
-                oClientInfo.oSessionCache.gbSetValue("Sales", "Combination", "Turnover", (object)oSellPrice);
+                oClientInfo.oSessionCache.gbSetValue("Sales", "Combination", "Turnover", oSellPrice);
 
                 oRevenuePrice = dorrador.Sys.Main.GeneralProperties.glGetGeneralProperty(oClientInfo, "Sales_CombinationRevenue", 0, 0, 0);
-                oClientInfo.oSessionCache.gbSetValue("Sales", "Combination", "Revenue", (object)oRevenuePrice);
+                oClientInfo.oSessionCache.gbSetValue("Sales", "Combination", "Revenue", oRevenuePrice);
             }
 
             foreach (SalesOrderPosComb comb in colComb)
             {
                 if (oSellPrice == 1)
-                    cValuation = comb.oMember.get_cProp("SalesPrice", (decimal)0) * comb.oMember.get_cProp("BaseQuantityS", (decimal)0);
+                    cValuation = comb.oMember.get_cProp("SalesPrice", 0) * comb.oMember.get_cProp("BaseQuantityS", 0);
                 else
-                    cValuation = comb.oMember.get_cProp("ValuationPrice", (decimal)0) * comb.oMember.get_cProp("BaseQuantityS", (decimal)0);
+                    cValuation = comb.oMember.get_cProp("ValuationPrice", 0) * comb.oMember.get_cProp("BaseQuantityS", 0);
 
                 cSumValuation += cValuation;
 
@@ -3462,24 +3462,24 @@ namespace dorrador.BusinessTasks.Sales.Orders
                     oPosWithHighestValuation = comb;
                 }
 
-                comb.oMember.set_Prop("tmpValuation", (object)cValuation);
+                comb.oMember.set_Prop("tmpValuation", cValuation);
             }
 
             foreach (SalesOrderPosComb comb in colComb)
             {
                 if (cSumValuation > 0)
                 {
-                    comb.oMember.set_Prop("InternalTurnover", (object)DataTypeFunctions.gcRound(cTurnover * (comb.oMember.get_cProp("tmpValuation", (decimal)0) / cSumValuation), 2, dorrador.Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundNearest));
-                    comb.oMember.set_Prop("ExternalTurnover", (object)DataTypeFunctions.gcRound(cExternalTurnover * (comb.oMember.get_cProp("tmpValuation", (decimal)0) / cSumValuation), 2, dorrador.Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundNearest));
+                    comb.oMember.set_Prop("InternalTurnover", DataTypeFunctions.gcRound(cTurnover * (comb.oMember.get_cProp("tmpValuation", 0) / cSumValuation), 2, dorrador.Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundNearest));
+                    comb.oMember.set_Prop("ExternalTurnover", DataTypeFunctions.gcRound(cExternalTurnover * (comb.oMember.get_cProp("tmpValuation", 0) / cSumValuation), 2, dorrador.Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundNearest));
                 }
                 else
                 {
-                    comb.oMember.set_Prop("InternalTurnover", (object)DataTypeFunctions.gcRound(cTurnover / colComb.Count(), 2, dorrador.Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundNearest));
-                    comb.oMember.set_Prop("ExternalTurnover", (object)DataTypeFunctions.gcRound(cExternalTurnover / colComb.Count(), 2, dorrador.Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundNearest));
+                    comb.oMember.set_Prop("InternalTurnover", DataTypeFunctions.gcRound(cTurnover / colComb.Count(), 2, dorrador.Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundNearest));
+                    comb.oMember.set_Prop("ExternalTurnover", DataTypeFunctions.gcRound(cExternalTurnover / colComb.Count(), 2, dorrador.Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundNearest));
                 }
 
-                cTotalIntTurnover += comb.oMember.get_cProp("InternalTurnover", (decimal)0);
-                cTotalExtTurnover += comb.oMember.get_cProp("ExternalTurnover", (decimal)0);
+                cTotalIntTurnover += comb.oMember.get_cProp("InternalTurnover", 0);
+                cTotalExtTurnover += comb.oMember.get_cProp("ExternalTurnover", 0);
 
             }
 
@@ -3491,15 +3491,15 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 {
                     cValuation = default(decimal);
                     if (oRevenuePrice == 1)
-                        cValuation = comb.oMember.get_cProp("SalesPrice", (decimal)0) * comb.oMember.get_cProp("BaseQuantityS", (decimal)0);
+                        cValuation = comb.oMember.get_cProp("SalesPrice", 0) * comb.oMember.get_cProp("BaseQuantityS", 0);
                     else if (oRevenuePrice == 2)
-                        cValuation = comb.oMember.get_cProp("ValuationPrice", (decimal)0) * comb.oMember.get_cProp("BaseQuantityS", (decimal)0);
+                        cValuation = comb.oMember.get_cProp("ValuationPrice", 0) * comb.oMember.get_cProp("BaseQuantityS", 0);
                     else if (oRevenuePrice == 3)
-                        cValuation = comb.oMember.get_cProp("SalesPrice", (decimal)0) * comb.oMember.get_cProp("BaseQuantityS", (decimal)0) - comb.oMember.get_cProp("ValuationPrice", (decimal)0)
-                        * comb.oMember.get_cProp("BaseQuantityS", (decimal)0);
+                        cValuation = comb.oMember.get_cProp("SalesPrice", 0) * comb.oMember.get_cProp("BaseQuantityS", 0) - comb.oMember.get_cProp("ValuationPrice", 0)
+                        * comb.oMember.get_cProp("BaseQuantityS", 0);
 
                     cSumValuation += cValuation;
-                    comb.oMember.set_Prop("tmpValuation", (object)cValuation);
+                    comb.oMember.set_Prop("tmpValuation", cValuation);
                 }
             }
 
@@ -3507,30 +3507,30 @@ namespace dorrador.BusinessTasks.Sales.Orders
             {
                 if (oRevenuePrice == 0)
                 {
-                    comb.oMember.set_Prop("InternalRevenue", (object)DataTypeFunctions.gcRound(comb.oMember.get_cProp("InternalTurnover", (decimal)0) - comb.oMember.get_cProp("ValuationPrice",
-                    (decimal)0) * comb.oMember.get_cProp("BaseQuantityS", (decimal)0), 2, dorrador.Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundNearest));
+                    comb.oMember.set_Prop("InternalRevenue", DataTypeFunctions.gcRound(comb.oMember.get_cProp("InternalTurnover", 0) - comb.oMember.get_cProp("ValuationPrice",
+                    0) * comb.oMember.get_cProp("BaseQuantityS", 0), 2, dorrador.Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundNearest));
                 }
                 else if (cSumValuation > 0)
-                    comb.oMember.set_Prop("InternalRevenue", (object)DataTypeFunctions.gcRound(cRevenue * (comb.oMember.get_cProp("tmpValuation", (decimal)0) / cSumValuation), 2, dorrador.Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundNearest));
+                    comb.oMember.set_Prop("InternalRevenue", DataTypeFunctions.gcRound(cRevenue * (comb.oMember.get_cProp("tmpValuation", 0) / cSumValuation), 2, dorrador.Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundNearest));
                 else
-                    comb.oMember.set_Prop("InternalRevenue", (object)DataTypeFunctions.gcRound(cRevenue / colComb.Count(), 2, dorrador.Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundNearest));
+                    comb.oMember.set_Prop("InternalRevenue", DataTypeFunctions.gcRound(cRevenue / colComb.Count(), 2, dorrador.Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundNearest));
 
-                cTotalSumRevenue += comb.oMember.get_cProp("InternalRevenue", (decimal)0);
+                cTotalSumRevenue += comb.oMember.get_cProp("InternalRevenue", 0);
             }
 
             if (oPosWithHighestValuation != null)
             {
-                oPosWithHighestValuation.oMember.set_Prop("InternalTurnover", (object)(oPosWithHighestValuation.oMember.get_cProp("InternalTurnover", (decimal)0) + cTurnover - cTotalIntTurnover));
-                oPosWithHighestValuation.oMember.set_Prop("InternalRevenue", (object)(oPosWithHighestValuation.oMember.get_cProp("InternalRevenue", (decimal)0) + cRevenue -
-                cTotalSumRevenue));
-                oPosWithHighestValuation.oMember.set_Prop("ExternalTurnover", (object)(oPosWithHighestValuation.oMember.get_cProp("ExternalTurnover", (decimal)0) + cExternalTurnover - cTotalExtTurnover));
+                oPosWithHighestValuation.oMember.set_Prop("InternalTurnover", oPosWithHighestValuation.oMember.get_cProp("InternalTurnover", 0) + cTurnover - cTotalIntTurnover);
+                oPosWithHighestValuation.oMember.set_Prop("InternalRevenue", oPosWithHighestValuation.oMember.get_cProp("InternalRevenue", 0) + cRevenue -
+                cTotalSumRevenue);
+                oPosWithHighestValuation.oMember.set_Prop("ExternalTurnover", oPosWithHighestValuation.oMember.get_cProp("ExternalTurnover", 0) + cExternalTurnover - cTotalExtTurnover);
             }
 
             foreach (SalesOrderPosComb comb in colComb)
             {
                 if (comb.oMember.get_lProp("CombinationsMark", 0) == 1)
-                    mRecalcCombinationTurnover(oClientInfo, oPos, comb.Combinations, comb.oMember.get_cProp("InternalTurnover", (decimal)0), comb.oMember.get_cProp("InternalRevenue", (decimal)0),
-                    comb.oMember.get_cProp("ExternalTurnover", (decimal)0));
+                    mRecalcCombinationTurnover(oClientInfo, oPos, comb.Combinations, comb.oMember.get_cProp("InternalTurnover", 0), comb.oMember.get_cProp("InternalRevenue", 0),
+                    comb.oMember.get_cProp("ExternalTurnover", 0));
             }
 
         }
@@ -3574,7 +3574,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                         sAttrName = "AttributeName=" + dorrador.Sys.Data.DataTools.gsStr2Sql(sName) + " AND AttributeEntity=" + lEntityID;
                         if (dorrador.Sys.Data.DataMethods.gbDBExists(oClientInfo, "AttributeName", "tdAttributeTargets", strAttrValue,
                         dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData) && dorrador.Sys.Data.DataMethods.gbDBExists(oClientInfo, "AttributeName", "tdAttributeTargets", sAttrName, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
-                            oSalesOrder.oMember.set_Prop("Attribute_" + sName, (object)oField.Value);
+                            oSalesOrder.oMember.set_Prop("Attribute_" + sName, oField.Value);
                     }
                 }
             }
@@ -3594,9 +3594,9 @@ namespace dorrador.BusinessTasks.Sales.Orders
             foreach (SalesOrderPosComb comb in oCol)
             {
                 SalesOrderPosTools.gbGetProductVariantInfo(oClientInfo, comb.oMember.get_lProp("ProductID", 0), ref bHasProductVariant, ref bHasMainVariant, ref bHasSerial);
-                comb.oMember.set_Prop("HasVariants", (object)dorrador.Sys.Tools.DataTypeFunctions.glCInt((object)bHasProductVariant));
-                comb.oMember.set_Prop("HasMainVariants", (object)dorrador.Sys.Tools.DataTypeFunctions.glCInt((object)bHasMainVariant));
-                comb.oMember.set_Prop("HasSerialNumbers", (object)dorrador.Sys.Tools.DataTypeFunctions.glCInt((object)bHasSerial));
+                comb.oMember.set_Prop("HasVariants", dorrador.Sys.Tools.DataTypeFunctions.glCInt(bHasProductVariant));
+                comb.oMember.set_Prop("HasMainVariants", dorrador.Sys.Tools.DataTypeFunctions.glCInt(bHasMainVariant));
+                comb.oMember.set_Prop("HasSerialNumbers", dorrador.Sys.Tools.DataTypeFunctions.glCInt(bHasSerial));
                 if (comb.oMember.get_lProp("CombinationsMark", 0) == 1)
                     mbRefreshCombVariants(oClientInfo, comb.Combinations);
             }
@@ -3624,7 +3624,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
             if (oPos.Combinations == null) return true;
 
 
-            decimal cFactor = oPos.oMember.get_cProp("BaseQuantity", (decimal)0);
+            decimal cFactor = oPos.oMember.get_cProp("BaseQuantity", 0);
 
             if (cFactor > 0 && oPos.oMember.get_bProp("Attribute_NoSalesCombMult", false)) cFactor = 1;
             if (cFactor < 0 && oPos.oMember.get_bProp("Attribute_NoSalesCombMult", false)) cFactor = -1;
@@ -3635,7 +3635,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
             if (dorrador.Sys.Main.SysEvents.gbRaiseBeforeEventObject(oClientInfo, "SalesOrderMethods", "RecalcCombinationQuantity", "", oPara))
             {
-                cFactor = oPara.get_cProp("QuantityFactor", (decimal)0);
+                cFactor = oPara.get_cProp("QuantityFactor", 0);
             }
 
             mRecalcCombinationQuantity(oClientInfo, oPos, oPos.Combinations, cFactor);
@@ -3670,7 +3670,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                         "", "p.ProductNumber DESC", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                         if (oRS.EOF)
                         {
-                            SOrderPos.oMember.set_Prop("NoMandatoryProducts", (object)true);
+                            SOrderPos.oMember.set_Prop("NoMandatoryProducts", true);
                         }
                         else
                         {
@@ -3705,13 +3705,13 @@ namespace dorrador.BusinessTasks.Sales.Orders
             int Count;
             bool bStart;
             DynamicObject oPara;
-            if (!bQuantityFixed) cQuantity *= oMainPos.oMember.get_cProp("Quantity", (decimal)0);
+            if (!bQuantityFixed) cQuantity *= oMainPos.oMember.get_cProp("Quantity", 0);
 
             int lOld = oMainPos.oMember.get_lProp("OrderPosID", 0);
             // The main position needs an ID now, so sub-positions can link to it before it is
             // saved.
             if (oMainPos.oMember.get_lProp("OrderPosID", 0) == 0)
-                oMainPos.oMember.set_Prop("OrderPosID", (object)dorrador.Sys.Data.RecordID.glGetNextRecordID(oClientInfo, "tdSalesOrderPos"));
+                oMainPos.oMember.set_Prop("OrderPosID", dorrador.Sys.Data.RecordID.glGetNextRecordID(oClientInfo, "tdSalesOrderPos"));
 
             if (lOld > 0)
             {
@@ -3719,8 +3719,8 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 {
                     if (lOld == SPos.oMember.get_lProp("LinkedRefPosID", 0) && lMandatoryProduct == SPos.oMember.get_lProp("ProductID", 0) && !SPos.oMember.get_bProp("PosDeleted", false))
                     {
-                        SPos.oMember.set_Prop("BaseQuantity", (object)cQuantity);
-                        SPos.oMember.set_Prop("Quantity", (object)cQuantity);
+                        SPos.oMember.set_Prop("BaseQuantity", cQuantity);
+                        SPos.oMember.set_Prop("Quantity", cQuantity);
 
                         /*Wenn es sich nicht um einen manuell geänderten Preis handelt, wird der Standardpreis ermittelt. */
                         if (!SPos.oMember.get_bProp("PriceManual", false))
@@ -3773,9 +3773,9 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
                     if (lMandatoryProduct == SPos.oMember.get_lProp("ProductID", 0) && !SPos.oMember.get_bProp("PosDeleted", false))
                     {
-                        SPos.oMember.set_Prop("BaseQuantity", (object)cQuantity);
-                        SPos.oMember.set_Prop("Quantity", (object)cQuantity);
-                        SPos.oMember.set_Prop("LinkedRefPosID", (object)lRefPosID);
+                        SPos.oMember.set_Prop("BaseQuantity", cQuantity);
+                        SPos.oMember.set_Prop("Quantity", cQuantity);
+                        SPos.oMember.set_Prop("LinkedRefPosID", lRefPosID);
 
                         /*Wenn es sich nicht um einen manuell geänderten Preis handelt, wird der Standardpreis ermittelt. */
                         if (!SPos.oMember.get_bProp("PriceManual", false))
@@ -3821,12 +3821,12 @@ namespace dorrador.BusinessTasks.Sales.Orders
             SalesOrderPos oPosNew = new SalesOrderPos();
             oPosNew.gbNew(oClientInfo, PublicEnums.wfEnumSalesPosTypes.wfSalesPosTypeProduct);
             SalesOrderPosMethods.gbSetProduct(oClientInfo, oSalesOrder, oPosNew, lMandatoryProduct, true);
-            oPosNew.oMember.set_Prop("BaseQuantity", (object)cQuantity);
-            oPosNew.oMember.set_Prop("Quantity", (object)cQuantity);
-            oPosNew.oMember.set_Prop("IsInternalPos", (object)bInternal);
-            oPosNew.oMember.set_Prop("PosNumber", (object)(oMainPos.oMember.get_sProp("PosNumber", "") + "." + Count));
-            oPosNew.oMember.set_Prop("PositionFlags", (object)(int)PublicEnums.wfEnumPositionFlags.wfPositionFlagShowAdditional);
-            oPosNew.oMember.set_Prop("LinkedRefPosID", (object)lRefPosID);
+            oPosNew.oMember.set_Prop("BaseQuantity", cQuantity);
+            oPosNew.oMember.set_Prop("Quantity", cQuantity);
+            oPosNew.oMember.set_Prop("IsInternalPos", bInternal);
+            oPosNew.oMember.set_Prop("PosNumber", oMainPos.oMember.get_sProp("PosNumber", "") + "." + Count);
+            oPosNew.oMember.set_Prop("PositionFlags", (int)PublicEnums.wfEnumPositionFlags.wfPositionFlagShowAdditional);
+            oPosNew.oMember.set_Prop("LinkedRefPosID", lRefPosID);
             if (!string.IsNullOrEmpty(sUnit)) SalesOrderPosMethods.gbSetProductUnit(oClientInfo, oSalesOrder, oPosNew, sUnit);
 
             oSalesOrder.Positions.bAdd(oPosNew, lPos);
@@ -3861,7 +3861,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                         int lCostCenter = dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "CostCenter", "tdCustomers", "CustomerID=" + oOrder.oMember.get_lProp("CustomerID", 0), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                         if (lCostCenter == 0) lCostCenter = dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "CostCenter", "tdDivisions", "DivisionID=" + oOrder.oMember.get_lProp("DivisionNr", 0),
                         0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
-                        oOrder.oMember.set_Prop("CostCenter", (object)lCostCenter);
+                        oOrder.oMember.set_Prop("CostCenter", lCostCenter);
                     }
 
                     if (lCostCenterProperty == 2 || lCostCenterProperty == 3)
@@ -3871,7 +3871,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                             if (oPos.oMember.get_lProp("ProductID", 0) != 0)
                             {
                                 int lCostCenter = dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "CostCenter", "tdProducts", "ProductID=" + oPos.oMember.get_lProp("ProductID", 0), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
-                                oPos.oMember.set_Prop("CostCenter", (object)lCostCenter);
+                                oPos.oMember.set_Prop("CostCenter", lCostCenter);
                             }
                         }
                     }
@@ -3884,7 +3884,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                     {
                         if (lCostCenterProperty == 1 || lCostCenterProperty == 3)
                         {
-                            oOrder.oMember.set_Prop("CostCenter", (object)lCostCenter);
+                            oOrder.oMember.set_Prop("CostCenter", lCostCenter);
                         }
 
                         if (lCostCenterProperty == 2 || lCostCenterProperty == 3)
@@ -3893,7 +3893,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                             {
                                 if (oPos.oMember.get_lProp("ProductID", 0) != 0)
                                 {
-                                    oPos.oMember.set_Prop("CostCenter", (object)lCostCenter);
+                                    oPos.oMember.set_Prop("CostCenter", lCostCenter);
                                 }
                             }
                         }
@@ -3911,7 +3911,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                     {
                         int lCostObjective = dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "CostObjective", "tdCustomers", "CustomerID=" + oOrder.oMember.get_lProp("CustomerID", 0),
                         0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
-                        oOrder.oMember.set_Prop("CostObjective", (object)lCostObjective);
+                        oOrder.oMember.set_Prop("CostObjective", lCostObjective);
                     }
 
                     if (lCostCenterProperty == 2 || lCostCenterProperty == 3)
@@ -3921,7 +3921,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                             if (oPos.oMember.get_lProp("ProductID", 0) != 0)
                             {
                                 int lCostObjective = dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "CostObjective", "tdProducts", "ProductID=" + oPos.oMember.get_lProp("ProductID", 0), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
-                                oPos.oMember.set_Prop("CostObjective", (object)lCostObjective);
+                                oPos.oMember.set_Prop("CostObjective", lCostObjective);
                             }
                         }
                     }
@@ -3933,7 +3933,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                     {
                         if (lCostCenterProperty == 1 || lCostCenterProperty == 3)
                         {
-                            oOrder.oMember.set_Prop("CostObjective", (object)lCostObjective);
+                            oOrder.oMember.set_Prop("CostObjective", lCostObjective);
                         }
 
                         if (lCostCenterProperty == 2 || lCostCenterProperty == 3)
@@ -3942,7 +3942,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                             {
                                 if (oPos.oMember.get_lProp("ProductID", 0) != 0)
                                 {
-                                    oPos.oMember.set_Prop("CostObjective", (object)lCostObjective);
+                                    oPos.oMember.set_Prop("CostObjective", lCostObjective);
                                 }
                             }
                         }
@@ -3950,7 +3950,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 }
             }
 
-            oOrder.oMember.set_Prop("ProjectID", (object)lProjectID);
+            oOrder.oMember.set_Prop("ProjectID", lProjectID);
             return true;
         }
 
@@ -3968,12 +3968,12 @@ namespace dorrador.BusinessTasks.Sales.Orders
                         SalesOrderPosMethods.gbReadPosNetWeight(oClientInfo, oPos);
 
                         SalesOrderPosMethods.gbRecalcPosNetWeight(oClientInfo, oPos);
-                        cWeight += WeightUnits.gcConvertToKg(oClientInfo, oPos.oMember.get_cProp("NetWeightS", (decimal)0), oPos.oMember.get_sProp("NetWeightUnit", ""));
+                        cWeight += WeightUnits.gcConvertToKg(oClientInfo, oPos.oMember.get_cProp("NetWeightS", 0), oPos.oMember.get_sProp("NetWeightUnit", ""));
                     }
                 }
             }
 
-            oSalesOrder.oMember.set_Prop("NetWeightSum", (object)cWeight);
+            oSalesOrder.oMember.set_Prop("NetWeightSum", cWeight);
             oSalesOrder.oMember.set_Prop("NetWeightSumCalc", -1);
 
             return true;

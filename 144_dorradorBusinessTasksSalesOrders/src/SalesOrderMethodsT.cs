@@ -65,7 +65,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                     }
                 }
                 // Objekt detaillierter schreiben lassen
-                oSalesOrder.oMember.set_Prop("mbSaveOnWarning", GeneralProperties.glGetGeneralProperty(oClientInfo, "Sales_SaveOnWarning", (int)0));
+                oSalesOrder.oMember.set_Prop("mbSaveOnWarning", GeneralProperties.glGetGeneralProperty(oClientInfo, "Sales_SaveOnWarning", 0));
                 SalesOrderType oOrderType = new SalesOrderType();
                 if (!oOrderType.gbInit(oClientInfo, oSalesOrder.oMember.get_lProp("OrderType", 0)))
                     return glSaveSalesOrderRet;
@@ -187,7 +187,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                     nID = nOrderID;
                 if (Extensions.bIsNullOrEmpty(oSalesOrder.oMember.get_sProp("Language", "")))
                     oSalesOrder.oMember.set_Prop("Language", oClientInfo.oClientProperties.sCurrentLanguage);
-                if (oClientInfo.oSessionCache.glGetValue("Sales", "Save", "SkipMandatoryProducts", (int)0) == (int)0)
+                if (oClientInfo.oSessionCache.glGetValue("Sales", "Save", "SkipMandatoryProducts", 0) == 0)
                     SalesOrderMethods.gbSetProductProductsMandatory(oClientInfo, oSalesOrder);
                 // SkipMandatoryProducts is a one-shot session flag. It is cleared whether or not
                 // it was set, so it only affects this one save.
@@ -368,7 +368,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                         {
                             if (oSalesOrder.oMember.get_lProp("ApprovalLevelID", 0) != 0)
                             {
-                                oSalesOrder.oMember.set_Prop("ApprovalLevelID", (int)0);
+                                oSalesOrder.oMember.set_Prop("ApprovalLevelID", 0);
                                 oStateLog = new OrderStateLog(oClientInfo);
                                 oStateLog.bInit(oSalesOrder);
                                 oStateLog.bWrite(PublicEnums.wfEnumOrderStateLogTypes.wfLogTypeActionChange);
@@ -536,12 +536,12 @@ namespace dorrador.BusinessTasks.Sales.Orders
                         if (nStateID == 0)
                             bReadyForFinancials = true;
                         else
-                            bReadyForFinancials = DataMethods.glGetDBValue(oClientInfo, "TransferAccounting", "tdSalesOrderStates", "StateID=" + nStateID, (int)0) != 0;
+                            bReadyForFinancials = DataMethods.glGetDBValue(oClientInfo, "TransferAccounting", "tdSalesOrderStates", "StateID=" + nStateID, 0) != 0;
                         if (bReadyForFinancials)
                         {
                             // The flag tells the booking whether the order had been final before
                             // (old state above 0).
-                            if (!SalesOrderFinancials.gbAddSalesOrderFinancials(oClientInfo, oSalesOrder, nOldState > (int)0, oOrderType))
+                            if (!SalesOrderFinancials.gbAddSalesOrderFinancials(oClientInfo, oSalesOrder, nOldState > 0, oOrderType))
                             {
                                 oClientInfo.oDataConn.gbRollbackTrans(oClientInfo);
                                 mRestoreOrderValues(oClientInfo, oSalesOrder);
@@ -612,7 +612,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 {
                     dorrador.BusinessTasks.Stock.StockMain.StockSession oStockSession = new dorrador.BusinessTasks.Stock.StockMain.StockSession();
                     DynamicObject oStockSessionXml = oStockSession.oProperties;
-                    oStockSessionXml.set_Prop("SessionID", (object)nStockSessionID);
+                    oStockSessionXml.set_Prop("SessionID", nStockSessionID);
                     oStockSessionXml.set_Prop("SetNegative", true);
                     oStockSessionXml.set_Prop("BatchProcess", true);
                     bool bStockError = true;
@@ -644,13 +644,13 @@ namespace dorrador.BusinessTasks.Sales.Orders
                     // Net is derived as gross minus tax, and both amounts are converted with the
                     // order's own rate. For example, a gross of 119 with 19 tax gives a net of 100
                     // before conversion.
-                    decimal cOrderSum = oSalesOrder.oMember.get_cProp("OrderSumGross", (decimal)0
-                        ) - oSalesOrder.oMember.get_cProp("TaxSum", (decimal)0);
-                    decimal cOrderSumGross = oSalesOrder.oMember.get_cProp("OrderSumGross", (decimal)0);
+                    decimal cOrderSum = oSalesOrder.oMember.get_cProp("OrderSumGross", 0
+                        ) - oSalesOrder.oMember.get_cProp("TaxSum", 0);
+                    decimal cOrderSumGross = oSalesOrder.oMember.get_cProp("OrderSumGross", 0);
                     cOrderSum = Currencies.gcCurrConvert(oClientInfo, cOrderSum, oSalesOrder.oMember.get_dtProp("BookingDate", new DateTime(0L)),
-                        oSalesOrder.oMember.get_sProp("CurrUnit", ""), oSalesOrder.oMember.get_dProp("CurrRate", (double)0), "", 0d, true);
+                        oSalesOrder.oMember.get_sProp("CurrUnit", ""), oSalesOrder.oMember.get_dProp("CurrRate", 0), "", 0d, true);
                     cOrderSumGross = Currencies.gcCurrConvert(oClientInfo, cOrderSumGross, oSalesOrder.oMember.get_dtProp("BookingDate", new DateTime(0L)),
-                        oSalesOrder.oMember.get_sProp("CurrUnit", ""), oSalesOrder.oMember.get_dProp("CurrRate", (double)0), "", 0d, true);
+                        oSalesOrder.oMember.get_sProp("CurrUnit", ""), oSalesOrder.oMember.get_dProp("CurrRate", 0), "", 0d, true);
                     oEventParams.set_Prop("EntityName", "SalesOrders");
                     oEventParams.set_Prop("RecordID", nID);
                     oEventParams.set_Prop("OrderTypeDesc", oSalesOrder.oMember.get_sProp("OrderTypeDesc", ""));

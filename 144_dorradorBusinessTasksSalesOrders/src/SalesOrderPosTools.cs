@@ -393,7 +393,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
         iUsePos = 1; 
         foreach (SalesOrderPos oItemPos in oSalesOrder.Positions)
         {
-          if ((object)oItemPos == (object)oFirstPos)
+          if (oItemPos == oFirstPos)
             break;
     
           iUsePos = iUsePos + 1; 
