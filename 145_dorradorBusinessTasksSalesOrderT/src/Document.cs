@@ -2393,7 +2393,7 @@ namespace dorrador.BusinessTasks.Sales.OrderTools.ZUGFeRD1
 				{
 				if(oSupplyChainTradeTransaction.ApplicableSupplyChainTradeSettlement.SpecifiedTradeSettlementPaymentMeans.Count > 0)
 					{
-					var oPaymentMeansCodeType = oSupplyChainTradeTransaction.ApplicableSupplyChainTradeSettlement.SpecifiedTradeSettlementPaymentMeans[0].TypeCode as ZUGFeRD1.PaymentMeansCodeType;
+					var oPaymentMeansCodeType = oSupplyChainTradeTransaction.ApplicableSupplyChainTradeSettlement.SpecifiedTradeSettlementPaymentMeans[0].TypeCode;
 					if(oPaymentMeansCodeType != null)
 						sZugferdPaymentMeansCodeType = oPaymentMeansCodeType.Value;
 					}
@@ -2518,7 +2518,7 @@ namespace dorrador.BusinessTasks.Sales.OrderTools.ZUGFeRD1
 			{
 				if (this.CrossIndustryDocumentType.SpecifiedSupplyChainTradeTransaction.ApplicableSupplyChainTradeSettlement.SpecifiedTradeSettlementPaymentMeans.Count > 0)
 				{
-					var oPaymentMeansCodeType = this.CrossIndustryDocumentType.SpecifiedSupplyChainTradeTransaction.ApplicableSupplyChainTradeSettlement.SpecifiedTradeSettlementPaymentMeans[0].TypeCode as ZUGFeRD1.PaymentMeansCodeType;
+					var oPaymentMeansCodeType = this.CrossIndustryDocumentType.SpecifiedSupplyChainTradeTransaction.ApplicableSupplyChainTradeSettlement.SpecifiedTradeSettlementPaymentMeans[0].TypeCode;
 					if (oPaymentMeansCodeType != null)
 						sZugferdPaymentMeansCodeType = oPaymentMeansCodeType.Value;
 				}

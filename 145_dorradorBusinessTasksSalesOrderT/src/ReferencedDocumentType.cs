@@ -59,7 +59,7 @@ namespace dorrador.BusinessTasks.Sales.OrderTools.ZUGFeRD1
         {
             // Enum value 0 means no type code; the TypeCode element then stays null and is not
             // written.
-            if ((int)wfCodeType != 0)
+            if (wfCodeType != 0)
             {
                 _typeCode = new DocumentCodeType();
                 // The enum member's name, not its number, becomes the code text.
