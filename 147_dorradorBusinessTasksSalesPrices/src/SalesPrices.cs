@@ -103,7 +103,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
                // The before-hook gets the found row and may replace the price. If the hook clears
                // the price, the lookup falls through to the next step.
                Sys.Main.SysEvents.gbRaiseBeforeEventObject(oClientInfo, "SalesPrices", "GetCustomerProductPrice", "", oObject);
-               cReturnPrice = oObject.get_cProp("Price", (decimal) 0);
+               cReturnPrice = oObject.get_cProp("Price", 0);
                
                // A price of 0 is treated as not found. This stays true even if the row exists.
                if (cReturnPrice != 0)
@@ -135,7 +135,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
             oObject.set_Prop("PriceID", oRecordset["PriceID"].lValue);
             oObject.set_Prop("Price", cReturnPrice);
             Sys.Main.SysEvents.gbRaiseBeforeEventObject(oClientInfo, "SalesPrices", "GetCustomerProductPrice", "", oObject);
-            cReturnPrice = oObject.get_cProp("Price", (decimal) 0);
+            cReturnPrice = oObject.get_cProp("Price", 0);
                   
             if (cReturnPrice != 0)
                {
@@ -164,7 +164,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
          Sys.Main.SysEvents.gbRaiseAfterEventObject(oClientInfo, "SalesPrices", "GetCustomerProductPrice", "", oObject2);
          // When nothing is found, only the hook can supply a price. Without a hook the method
          // returns 0.
-         return oObject2.get_cProp("Price", (decimal) 0);
+         return oObject2.get_cProp("Price", 0);
          }
 
       /// <summary>
@@ -582,7 +582,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
                // The after-hook may change both price and decimals. A hook that clears Price turns
                // the result into 0.
                Sys.Main.SysEvents.gbRaiseAfterEventObject(oClientInfo, "SalesPrices", "GetPriceListProductPrice", "", oObject);
-               cReturnPrice = oObject.get_cProp("Price", (decimal) 0);
+               cReturnPrice = oObject.get_cProp("Price", 0);
                // If the hook object does not return Decimals, lDecimals becomes 0 here.
                lDecimals = oObject.get_lProp("Decimals", 0);
 
@@ -927,7 +927,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
             // holds, which may be 0.
             if (Sys.Main.SysEvents.gbRaiseBeforeEventObject(oClientInfo, "SalesPrices", "GetProductPrice", "", oObject))
                {
-               cReturnPrice = oObject.get_cProp("Price", (decimal) 0);
+               cReturnPrice = oObject.get_cProp("Price", 0);
                if ((cReturnPrice != 0) ||
                    (oObject.get_bProp("DoCancel", false)))
                   {
@@ -963,7 +963,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
             // stops here with the hook's price, even if it is 0.
             if (Sys.Main.SysEvents.gbRaiseBeforeEventObject(oClientInfo, "SalesPrices", "GetProductPriceBeforePricelistPrice", "", oObject))
                {
-               cReturnPrice = oObject.get_cProp("Price", (decimal) 0);
+               cReturnPrice = oObject.get_cProp("Price", 0);
                if ((oObject.get_bProp("DoCancel", false)))
                   {
                   return cReturnPrice;
@@ -1510,7 +1510,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
             // search, and the extra customer discount is then not added.
             if (Sys.Main.SysEvents.gbRaiseBeforeEventObject(oClientInfo, "SalesPrices", "GetProductDiscount", "", oObject))
                {
-               cDiscount = oObject.get_cProp("Discount", (decimal) 0);
+               cDiscount = oObject.get_cProp("Discount", 0);
                if ((cDiscount != 0) ||
                    (oObject.get_bProp("DoCancel", false)))
                   {
@@ -1583,7 +1583,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
             if (sCustomerUnit.bIsNotNullOrEmpty())
                {
                bool bCustomerDirection = false;
-               decimal cCustomerConversion = (decimal)0;
+               decimal cCustomerConversion = 0;
                gbGetUnitConversion(oClientInfo, lProductID, sCustomerUnit, ref cCustomerConversion, ref bCustomerDirection);
                if ((bCustomerDirection == true) && (cCustomerConversion != 0))
                   cCustomerQuantity = cQuantity / cCustomerConversion;
@@ -1638,7 +1638,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
             oObject.set_Prop("Discount", cDiscount);
             if (Sys.Main.SysEvents.gbRaiseBeforeEventObject(oClientInfo, "SalesPrices", "GetCustomerProductGroupDiscount", "", oObject))
                {
-               cDiscount = oObject.get_cProp("Discount", (decimal) 0);
+               cDiscount = oObject.get_cProp("Discount", 0);
                if ((oObject.get_bProp("DoCancel", false)))
                   {
                   bExternal = oObject.get_bProp("External", false);
@@ -1665,7 +1665,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
                }
 
             sFilter = "CustomerID=" + lCustomerID.ToString();
-            cDiscount = DataMethods.gcGetDBValueCache(oClientInfo, "Discount", "tdCustomers", sFilter, (decimal) 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
+            cDiscount = DataMethods.gcGetDBValueCache(oClientInfo, "Discount", "tdCustomers", sFilter, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
             // A customer discount of 0 counts as none.
             if (cDiscount != 0)
                {
