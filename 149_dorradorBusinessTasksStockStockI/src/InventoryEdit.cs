@@ -320,7 +320,7 @@ namespace dorrador.BusinessTasks.Stock.StockInventory
 					if (lPosVariantID == 0)
 						lPosVariantID = DataMethods.glGetDBValue(oClientinfo, "PosVariantID", "tdInventoryPosVariant", "PosID=" + lPosID + " AND VariantID=" + lVariantID);
 					
-					for (lRow = 0; lRow <= BasicFunctions.UBound((Array)servals); lRow++)
+					for (lRow = 0; lRow <= BasicFunctions.UBound(servals); lRow++)
 					{
 						long lIdentGroup;
 						// Each entry must parse as an integer before it is placed into the SQL.
