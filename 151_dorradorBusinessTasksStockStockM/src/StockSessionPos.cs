@@ -1306,7 +1306,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
                         if (bHasSerialNumber)
                         {
                             // wenn Anzahl der gefundenen Gruppen <> Varianten-Menge dann Fehler
-                            if ((decimal)lGroupCount != cQuantity2)
+                            if (lGroupCount != cQuantity2)
                             {
                                 oClientInfo.oErrors.bAdd(10003, Dictionary.gsTranslate(oClientInfo, "Variantendefinition ist nicht korrekt"), Dictionary.gsTranslate(oClientInfo, "Lagerprüfung"), PublicEnums.wfEnumErrorTypes.wfErrorTypeError);
                                 return false;
