@@ -522,7 +522,7 @@ namespace dorrador.BusinessTasks.OpenItems.TransferAccounting.Asc
 						dateField = oSalesOrder.Payments[0].oMember.get_dtProp("ValutaDate", new DateTime(0L));
 						// The due date is the value date of the first payment plus its payment
 						// target in days.
-						dtDueDate = DataTypeFunctions.DateAdd("d", (double)oSalesOrder.Payments[0].oMember.get_lProp("PaymentTarget", 0), dateField);
+						dtDueDate = DataTypeFunctions.DateAdd("d", oSalesOrder.Payments[0].oMember.get_lProp("PaymentTarget", 0), dateField);
 						oPos.sDueDate = msFormatDate(dtDueDate, oTransfer.sAsciiDateFormat);
 					}
 
@@ -590,7 +590,7 @@ namespace dorrador.BusinessTasks.OpenItems.TransferAccounting.Asc
 					if (oSalesOrder.Payments.lCount() > 0)
 					{
 						dateField = oSalesOrder.Payments[0].oMember.get_dtProp("ValutaDate", new DateTime(0L));
-						dtDueDate = DataTypeFunctions.DateAdd("d", (double)oSalesOrder.Payments[0].oMember.get_lProp("PaymentTarget", 0), dateField);
+						dtDueDate = DataTypeFunctions.DateAdd("d", oSalesOrder.Payments[0].oMember.get_lProp("PaymentTarget", 0), dateField);
 						oPos.sDueDate = msFormatDate(dtDueDate, oTransfer.sAsciiDateFormat);
 					}
 					if (oTransfer.bAddPaymentCond)
@@ -765,7 +765,7 @@ namespace dorrador.BusinessTasks.OpenItems.TransferAccounting.Asc
 					if (oPurchaseOrder.Payments.lCount() > 0)
 					{
 						dateField = ((PurchaseOrderPayment)oPurchaseOrder.Payments[0]).oMember.get_dtProp("ValutaDate", new DateTime(0L));
-						oPos.sDueDate = msFormatDate(DataTypeFunctions.DateAdd("d", (double)((PurchaseOrderPayment)oPurchaseOrder.Payments[0]).oMember.get_lProp("PaymentTarget", 0), dateField), oTransfer.sAsciiDateFormat);
+						oPos.sDueDate = msFormatDate(DataTypeFunctions.DateAdd("d", ((PurchaseOrderPayment)oPurchaseOrder.Payments[0]).oMember.get_lProp("PaymentTarget", 0), dateField), oTransfer.sAsciiDateFormat);
 					}
 					colPos.Add(oPos, "", -1, -1);
 				}
