@@ -205,7 +205,7 @@ namespace SqlServer
                 {
                     if (!c.Parameters.TryGetValue(t.ParameterName, out var p) || !Open(p)) continue;
                     object zero = t.NpgsqlDbType == NpgsqlDbType.Smallint ? (short)0 : t.NpgsqlDbType == NpgsqlDbType.Integer ? 0 : t.NpgsqlDbType == NpgsqlDbType.Bigint ? 0L
-                        : t.NpgsqlDbType == NpgsqlDbType.Numeric ? 0m : t.NpgsqlDbType == NpgsqlDbType.Double ? 0d : t.NpgsqlDbType == NpgsqlDbType.Real ? (object)0f : null;
+                        : t.NpgsqlDbType == NpgsqlDbType.Numeric ? 0m : t.NpgsqlDbType == NpgsqlDbType.Double ? 0d : t.NpgsqlDbType == NpgsqlDbType.Real ? 0f : null;
                     if (p.Value is DBNull) p.NpgsqlDbType = t.NpgsqlDbType;
                     else if (zero != null) { p.NpgsqlDbType = t.NpgsqlDbType; p.Value = zero; }
                 }
