@@ -34,8 +34,7 @@ namespace dorrador.FrontendApp.AspScheduler
       if (lstResultStrings.Count > 0)
       {
         sResult = lstResultStrings[0].Replace(sDelimiter, sDelimiterReplaceString);
-        int num = lstResultStrings.Count - 1;
-        for (int index = 1; index <= num; ++index)
+        for (int index = 1; index <= lstResultStrings.Count - 1; ++index)
           sResult = sResult + sDelimiter + lstResultStrings[index].Replace(sDelimiter, sDelimiterReplaceString);
       }
       return sResult;
@@ -74,8 +73,8 @@ namespace dorrador.FrontendApp.AspScheduler
       DateTime oMaxDay)
     {
       List<Appointment> lstSplitAppointments = new List<Appointment>();
-      int num = lstAppointments.Count - 1;
-      for (int index = 0; index <= num; ++index)
+      int lLastIndex = lstAppointments.Count - 1;
+      for (int index = 0; index <= lLastIndex; ++index)
       {
         Appointment appointment = lstAppointments[index];
         // Only appointments of other users are split. The day check compares day-of-month numbers
@@ -117,26 +116,26 @@ namespace dorrador.FrontendApp.AspScheduler
         if ("month planning".IndexOf(sScale) == -1)
         {
           SchedulerTools.gAdjustAppointmentProps(lstSplitAppointments, sScale, lDivWidth, lDivHeight, sBrowserName);
-          for (int index1 = lstSplitAppointments.Count - 1; index1 >= 0; --index1)
+          for (int lSplitIndex = lstSplitAppointments.Count - 1; lSplitIndex >= 0; --lSplitIndex)
           {
-            if (lstSplitAppointments[index1].taskDate.Date < oMinDay.Date || lstSplitAppointments[index1].taskDate.Date > oMaxDay.Date)
-              lstSplitAppointments.RemoveAt(index1);
+            if (lstSplitAppointments[lSplitIndex].taskDate.Date < oMinDay.Date || lstSplitAppointments[lSplitIndex].taskDate.Date > oMaxDay.Date)
+              lstSplitAppointments.RemoveAt(lSplitIndex);
           }
         }
         // In the day view only the pieces whose day number equals oMaxDay survive, so one visible
         // day gets exactly one piece.
         if (sScale == "day")
         {
-          for (int index2 = lstSplitAppointments.Count - 1; index2 >= 0; --index2)
+          for (int lSplitIndex = lstSplitAppointments.Count - 1; lSplitIndex >= 0; --lSplitIndex)
           {
-            if (lstSplitAppointments[index2].taskDate.Day != oMaxDay.Day)
-              lstSplitAppointments.RemoveAt(index2);
+            if (lstSplitAppointments[lSplitIndex].taskDate.Day != oMaxDay.Day)
+              lstSplitAppointments.RemoveAt(lSplitIndex);
           }
         }
         lstAppointments.AddRange(lstSplitAppointments);
         lstAppointments.Remove(lstAppointments[index]);
         --index;
-        --num;
+        --lLastIndex;
       }
     }
 
@@ -147,11 +146,11 @@ namespace dorrador.FrontendApp.AspScheduler
     /// </summary>
     public static DateTime gGetLastMonday(int lYear, int lMonth)
     {
-      DateTime dateTime = lMonth >= 12 ? new DateTime(lYear + 1, 1, 1) : new DateTime(lYear, lMonth + 1, 1);
-      dateTime = dateTime.AddDays(-1.0);
-      while (dateTime.DayOfWeek != DayOfWeek.Monday)
-        dateTime = dateTime.AddDays(-1.0);
-      return dateTime;
+      DateTime dtDay = lMonth >= 12 ? new DateTime(lYear + 1, 1, 1) : new DateTime(lYear, lMonth + 1, 1);
+      dtDay = dtDay.AddDays(-1.0);
+      while (dtDay.DayOfWeek != DayOfWeek.Monday)
+        dtDay = dtDay.AddDays(-1.0);
+      return dtDay;
     }
 
     /// <summary>
@@ -335,11 +334,11 @@ namespace dorrador.FrontendApp.AspScheduler
     {
       DynamicObject result = new DynamicObject();
       QueryParams oParams = new QueryParams("UserName", oClientInfo.oClientProperties.sCurrentUser);
-      Recordset recordset = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "EventName,ShowInCalendar", "tsUserResourceAllocationEvents", "UserType=0 AND UserName=@UserName", oParams, "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
-      while (!recordset.EOF)
+      Recordset rsEvents = DataMethods.grsGetDBRecordsetPQ(oClientInfo, "EventName,ShowInCalendar", "tsUserResourceAllocationEvents", "UserType=0 AND UserName=@UserName", oParams, "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+      while (!rsEvents.EOF)
       {
-                result.set_Prop(recordset[0].sValue, recordset[1].lValue);
-        recordset.MoveNext();
+                result.set_Prop(rsEvents[0].sValue, rsEvents[1].lValue);
+        rsEvents.MoveNext();
       }
       // When no "Tasks" row exists, the value is derived from the NoTasksInCalendarDay preference
       // and inverted. An absent preference reads as false and so shows tasks.
@@ -368,10 +367,10 @@ namespace dorrador.FrontendApp.AspScheduler
       SysEvents.gbRaiseBeforeEventObject(oClientInfo, "AspSchedulerTools", "GetTasksByDate", "", oParams);
       // The clause read back here is what gets executed, not sDefaultClause.
       string sClause = oParams.get_sProp("Clause", "");
-      Recordset recordset = DataMethods.grsGetDBRecordsetDirect(oClientInfo, "SELECT * FROM tsTasks WHERE " + sClause);
-      oParams.set_Prop("rs", recordset);
+      Recordset rsTasks = DataMethods.grsGetDBRecordsetDirect(oClientInfo, "SELECT * FROM tsTasks WHERE " + sClause);
+      oParams.set_Prop("rs", rsTasks);
       SysEvents.gbRaiseAfterEventObject(oClientInfo, "AspSchedulerTools", "GetTasksByDate", "", oParams);
-      return recordset;
+      return rsTasks;
     }
 
     public static Recordset gGetCrmEventsByDate(
@@ -407,23 +406,23 @@ namespace dorrador.FrontendApp.AspScheduler
         sSQL += string.Format("SELECT tdContacts.LastName, tdContacts.FirstName, {0}.BirthDate FROM tdAddresses JOIN {0} ON tdAddresses.AddressID = {0}.AddressID WHERE (DATEADD(year, DATEDIFF(year, {0}.BirthDate, @StartDate), {0}.BirthDate) BETWEEN @StartDate AND @EndDate OR DATEADD(year, DATEDIFF(year,  {0}.BirthDate, @EndDate), {0}.BirthDate) BETWEEN @StartDate AND @EndDate) AND tdContacts.InActive = 0 ORDER BY CASE WHEN DATEADD(YEAR, DATEDIFF(YEAR,  {0}.BirthDate, @StartDate), {0}.BirthDate) BETWEEN @StartDate AND @EndDate THEN 1 ELSE 2 END, DATEPART(month, {0}.BirthDate), DATEPART(day, {0}.BirthDate)", sTable);
       else
         sSQL += string.Format("SELECT tdAddresses.Name2, tdAddresses.Name1, {0}.BirthDate FROM tdAddresses JOIN {0} ON tdAddresses.AddressID = {0}.AddressID WHERE (DATEADD(year, DATEDIFF(year, {0}.BirthDate, @StartDate), {0}.BirthDate) BETWEEN @StartDate AND @EndDate OR DATEADD(year, DATEDIFF(year,  {0}.BirthDate, @EndDate), {0}.BirthDate) BETWEEN @StartDate AND @EndDate) AND tdEmployees.IsDisabled = 0 ORDER BY CASE WHEN DATEADD(YEAR, DATEDIFF(YEAR,  {0}.BirthDate, @StartDate), {0}.BirthDate) BETWEEN @StartDate AND @EndDate THEN 1 ELSE 2 END, DATEPART(month, {0}.BirthDate), DATEPART(day, {0}.BirthDate)", sTable);
-      Recordset recordset = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL);
-      int Key = 0;
+      Recordset rsBirthdays = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL);
+      int lKey = 0;
       Dictionary<int, List<string>> dicBirthdays = new Dictionary<int, List<string>>();
       // Without the DSGVO_Birthday permission the result is always empty, even though the query
       // has already run.
       if (!Permissions.gbCheckTaskPermission(oClientInfo, "DSGVO_Birthday", ""))
                 return dicBirthdays;
-      while (!recordset.EOF)
+      while (!rsBirthdays.EOF)
       {
-        List<string> stringList = new List<string>();
-        stringList.Add(recordset["BirthDate"].dtValue.ToShortDateString());
+        List<string> lstBirthday = new List<string>();
+        lstBirthday.Add(rsBirthdays["BirthDate"].dtValue.ToShortDateString());
         // Contacts are labelled "FirstName LastName (ASP)" and employees "Name2 Name1 (MA)", with
         // the suffix translated.
-        stringList.Add(string.Format("{0} {1} ({2})", bContacts ? recordset["FirstName"].sValue : recordset["Name2"].sValue, bContacts ? recordset["LastName"].sValue : recordset["Name1"].sValue, bContacts ? Dictionary.gsTranslate(oClientInfo, "ASP") : Dictionary.gsTranslate(oClientInfo, "MA")));
-        dicBirthdays.Add(Key, stringList);
-        ++Key;
-        recordset.MoveNext();
+        lstBirthday.Add(string.Format("{0} {1} ({2})", bContacts ? rsBirthdays["FirstName"].sValue : rsBirthdays["Name2"].sValue, bContacts ? rsBirthdays["LastName"].sValue : rsBirthdays["Name1"].sValue, bContacts ? Dictionary.gsTranslate(oClientInfo, "ASP") : Dictionary.gsTranslate(oClientInfo, "MA")));
+        dicBirthdays.Add(lKey, lstBirthday);
+        ++lKey;
+        rsBirthdays.MoveNext();
       }
       return dicBirthdays;
     }
@@ -437,20 +436,20 @@ namespace dorrador.FrontendApp.AspScheduler
       Recordset rsCrmEvents,
       DateTime oDate)
     {
-      Recordset recordset = DataTools.grsCopyRecordset(rsCrmEvents);
-      recordset.MoveFirst();
-      while (!recordset.EOF)
+      Recordset rsCrmEventsForDay = DataTools.grsCopyRecordset(rsCrmEvents);
+      rsCrmEventsForDay.MoveFirst();
+      while (!rsCrmEventsForDay.EOF)
       {
         // Both ends are reduced to their date part through ToShortDateString, so the event's times
         // do not matter. oDate is compared with its time included, so it should be a midnight
         // value.
-        if (oDate >= DataTypeFunctions.gdtCDate(recordset["CRMEventDate"].dtValue.ToShortDateString()) && oDate <= DataTypeFunctions.gdtCDate(recordset["CRMEventDateTo"].dtValue.ToShortDateString()))
-          recordset.MoveNext();
+        if (oDate >= DataTypeFunctions.gdtCDate(rsCrmEventsForDay["CRMEventDate"].dtValue.ToShortDateString()) && oDate <= DataTypeFunctions.gdtCDate(rsCrmEventsForDay["CRMEventDateTo"].dtValue.ToShortDateString()))
+          rsCrmEventsForDay.MoveNext();
         else
-          recordset.Delete();
+          rsCrmEventsForDay.Delete();
       }
-      recordset.MoveFirst();
-      return recordset;
+      rsCrmEventsForDay.MoveFirst();
+      return rsCrmEventsForDay;
     }
 
     /// <summary>
@@ -546,21 +545,21 @@ namespace dorrador.FrontendApp.AspScheduler
       rs.MoveFirst();
       while (!rs.EOF)
       {
-        int num = 0;
-        foreach (KeyValuePair<int, List<DateTime>> keyValuePair in dicDaysInMonth)
+        int lDayIndex = 0;
+        foreach (KeyValuePair<int, List<DateTime>> kvpDay in dicDaysInMonth)
         {
-          if (keyValuePair.Value[0] >= DateTime.Parse(rs["CRMEventDate"].dtValue.ToShortDateString()) && keyValuePair.Value[0] <= DateTime.Parse(rs["CRMEventDateTo"].dtValue.ToShortDateString()))
+          if (kvpDay.Value[0] >= DateTime.Parse(rs["CRMEventDate"].dtValue.ToShortDateString()) && kvpDay.Value[0] <= DateTime.Parse(rs["CRMEventDateTo"].dtValue.ToShortDateString()))
           {
             Appointment appointment = new Appointment();
             appointment.taskID = rs["CRMEventID"].lValue;
             appointment.creatorName = rs["CRMEventManager"].sValue;
-            appointment.taskDate = DateTime.Parse(keyValuePair.Value[0].ToString());
+            appointment.taskDate = DateTime.Parse(kvpDay.Value[0].ToString());
             appointment.taskDescription = rs["CRMEventName"].sValue;
             appointment.isCrmEvent = true;
             appointment.location = rs["CRMEventCity"].sValue;
             appointmentList.Add(appointment);
           }
-          ++num;
+          ++lDayIndex;
         }
         rs.MoveNext();
       }
@@ -658,43 +657,43 @@ namespace dorrador.FrontendApp.AspScheduler
               oAppointment.top = lTop;
             break;
           case "planning":
-            Appointment appointment2 = oAppointment;
-            appointment2.left = lTimeColumnWidth - 1;
-            appointment2.left += System.Math.Max(lDayColumn - 1, 0) * lDayWidth;
+            Appointment oPlanningAppt = oAppointment;
+            oPlanningAppt.left = lTimeColumnWidth - 1;
+            oPlanningAppt.left += System.Math.Max(lDayColumn - 1, 0) * lDayWidth;
             // lThreeHoursWidth / 3 is integer pixels per hour, plus a fractional part for the minutes.
             // Example: lThreeHoursWidth = 16 and a 10:30 start with hour offset 0 gives 10 * 5 + 30 * 16 /
             // 180 = about 53 px into the day column.
-            appointment2.left += DataTypeFunctions.glCInt((appointment2.allocFrom.Hour - lStartHour) * (lThreeHoursWidth / 3) + appointment2.allocFrom.Minute * (lThreeHoursWidth / 180.0));
+            oPlanningAppt.left += DataTypeFunctions.glCInt((oPlanningAppt.allocFrom.Hour - lStartHour) * (lThreeHoursWidth / 3) + oPlanningAppt.allocFrom.Minute * (lThreeHoursWidth / 180.0));
             break;
           case "planningDay":
-            Appointment appointment5 = oAppointment;
+            Appointment oPlanningDayAppt = oAppointment;
             // The bar never starts left of the time column. Example: hours 8-17, width 1000 gives
             // lHourWidth = (1000 - 82) / 9 = 102. A 10:30 start is then 60 + 2 * 102 + 51 = 315, minus
             // 1 outside "msie".
-            appointment5.left = System.Math.Max(lTimeColumnWidth, lTimeColumnWidth + (appointment5.allocFrom.Hour - lStartHour) * lHourWidth + DataTypeFunctions.glCInt(appointment5.allocFrom.Minute * (lHourWidth / 60.0))) - DataTypeFunctions.glCInt(BasicFunctions.IIf(sBrowserName == "msie", 2, 1));
+            oPlanningDayAppt.left = System.Math.Max(lTimeColumnWidth, lTimeColumnWidth + (oPlanningDayAppt.allocFrom.Hour - lStartHour) * lHourWidth + DataTypeFunctions.glCInt(oPlanningDayAppt.allocFrom.Minute * (lHourWidth / 60.0))) - DataTypeFunctions.glCInt(BasicFunctions.IIf(sBrowserName == "msie", 2, 1));
             break;
         }
         switch (sViewScale)
         {
           case "planning":
-            Appointment appointment6 = oAppointment;
-            appointment6.width -= 1;
+            Appointment oPlanningAppt = oAppointment;
+            oPlanningAppt.width -= 1;
             // The width follows the same scale as left, and is at least 2 px so short allocations
             // stay visible.
-            appointment6.width += DataTypeFunctions.glCInt((appointment6.allocTo.Hour - appointment6.allocFrom.Hour) * (lThreeHoursWidth / 3) + (appointment6.allocTo.Minute - appointment6.allocFrom.Minute) * (lThreeHoursWidth / 180.0));
-                        appointment6.width = System.Math.Max(appointment6.width, 2);
-            appointment6.height = lResourceHeight;
+            oPlanningAppt.width += DataTypeFunctions.glCInt((oPlanningAppt.allocTo.Hour - oPlanningAppt.allocFrom.Hour) * (lThreeHoursWidth / 3) + (oPlanningAppt.allocTo.Minute - oPlanningAppt.allocFrom.Minute) * (lThreeHoursWidth / 180.0));
+                        oPlanningAppt.width = System.Math.Max(oPlanningAppt.width, 2);
+            oPlanningAppt.height = lResourceHeight;
             break;
           case "planningDay":
-            Appointment appointment7 = oAppointment;
+            Appointment oPlanningDayAppt = oAppointment;
                         // For a start before the visible hours, the start minutes are added back
                         // in. The hours before the window are subtracted in the next line.
-                        int lStartMinuteOffset = DataTypeFunctions.glCInt(BasicFunctions.IIf(appointment7.allocFrom.Hour < lStartHour, DataTypeFunctions.glCInt(appointment7.allocFrom.Minute * (lHourWidth / 60.0)), 0));
+                        int lStartMinuteOffset = DataTypeFunctions.glCInt(BasicFunctions.IIf(oPlanningDayAppt.allocFrom.Hour < lStartHour, DataTypeFunctions.glCInt(oPlanningDayAppt.allocFrom.Minute * (lHourWidth / 60.0)), 0));
                         // The width is capped so the bar ends at the right edge of the visible
                         // hours.
-                        appointment7.width = Math.Min(lHourWidth * lHourSpan - appointment7.left + lTimeColumnWidth - 2, Math.Max(0, appointment7.allocTo.Hour - appointment7.allocFrom.Hour - Math.Max(0, lStartHour - appointment7.allocFrom.Hour)) * lHourWidth + DataTypeFunctions.glCInt((appointment7.allocTo.Minute - appointment7.allocFrom.Minute) * (lHourWidth / 60.0) + lStartMinuteOffset) - 1);
-            appointment7.width = Math.Max(appointment7.width, 2);
-                        appointment7.height = lResourceHeight;
+                        oPlanningDayAppt.width = Math.Min(lHourWidth * lHourSpan - oPlanningDayAppt.left + lTimeColumnWidth - 2, Math.Max(0, oPlanningDayAppt.allocTo.Hour - oPlanningDayAppt.allocFrom.Hour - Math.Max(0, lStartHour - oPlanningDayAppt.allocFrom.Hour)) * lHourWidth + DataTypeFunctions.glCInt((oPlanningDayAppt.allocTo.Minute - oPlanningDayAppt.allocFrom.Minute) * (lHourWidth / 60.0) + lStartMinuteOffset) - 1);
+            oPlanningDayAppt.width = Math.Max(oPlanningDayAppt.width, 2);
+                        oPlanningDayAppt.height = lResourceHeight;
             break;
           default:
             // Height in the day and week views is the pixel difference between end and start
@@ -735,47 +734,47 @@ namespace dorrador.FrontendApp.AspScheduler
             int lTimeColumnWidth = 60;
             int lColumnWidth = 0;
             int lMsieTopOffset = 3;
-            foreach (Appointment lstAppointment in lstAppointments)
+            foreach (Appointment oAppointment in lstAppointments)
             {
-                int lDayColumn = DataTypeFunctions.glCInt(lstAppointment.taskDate.DayOfWeek);
-                if (lstAppointment.taskDate.DayOfWeek == DayOfWeek.Sunday)
+                int lDayColumn = DataTypeFunctions.glCInt(oAppointment.taskDate.DayOfWeek);
+                if (oAppointment.taskDate.DayOfWeek == DayOfWeek.Sunday)
                     lDayColumn = 7;
                 double dPixelsPerMinute = lDivHeight / 1440.0;
-                int lFromMinutes = lstAppointment.taskDate.Hour * 60 + lstAppointment.taskDate.Minute;
-                int lToMinutes = lstAppointment.taskDueDate.Hour * 60 + lstAppointment.taskDueDate.Minute;
+                int lFromMinutes = oAppointment.taskDate.Hour * 60 + oAppointment.taskDate.Minute;
+                int lToMinutes = oAppointment.taskDueDate.Hour * 60 + oAppointment.taskDueDate.Minute;
                 int lTop = DataTypeFunctions.glCInt(dPixelsPerMinute * lFromMinutes);
                 int lBottom = DataTypeFunctions.glCInt(lToMinutes * dPixelsPerMinute);
                 string sScale = sViewScale;
                 if (sScale == "day")
                 {
                     lColumnWidth = lDivWidth - lReserveWidth;
-                    lstAppointment.left = lTimeColumnWidth;
-                    lstAppointment.top = lTop;
+                    oAppointment.left = lTimeColumnWidth;
+                    oAppointment.top = lTop;
                 }
                 else if (sScale == "workWeek")
                 {
                     lColumnWidth = (lDivWidth - lReserveWidth - lTimeColumnWidth) / 5;
-                    lstAppointment.left = lTimeColumnWidth + (lColumnWidth + 1) * (lDayColumn - 1);
+                    oAppointment.left = lTimeColumnWidth + (lColumnWidth + 1) * (lDayColumn - 1);
                     if (sBrowserName == "msie")
                     {
-                        lstAppointment.top = lTop + lstAppointment.taskDate.Hour + lMsieTopOffset;
+                        oAppointment.top = lTop + oAppointment.taskDate.Hour + lMsieTopOffset;
                     }
                     else
-                        lstAppointment.top = lTop;
+                        oAppointment.top = lTop;
                 }
                 else if (sScale == "week")
                 {
                     lColumnWidth = (lDivWidth - lReserveWidth - lTimeColumnWidth) / 7;
-                    lstAppointment.left = lTimeColumnWidth + (lColumnWidth + 1) * (lDayColumn - 1);
+                    oAppointment.left = lTimeColumnWidth + (lColumnWidth + 1) * (lDayColumn - 1);
                     if (sBrowserName == "msie")
                     {
-                        lstAppointment.top = lTop + lstAppointment.taskDate.Hour + 1;
+                        oAppointment.top = lTop + oAppointment.taskDate.Hour + 1;
                     }
                     else
-                        lstAppointment.top = lTop;
+                        oAppointment.top = lTop;
                 }
-                lstAppointment.height = lBottom - lTop;
-                lstAppointment.width = lColumnWidth;
+                oAppointment.height = lBottom - lTop;
+                oAppointment.width = lColumnWidth;
             }
         }
 
@@ -798,50 +797,48 @@ namespace dorrador.FrontendApp.AspScheduler
 
                 HashSet<List<Appointment>> lstApptColliding = new HashSet<List<Appointment>>();
 
-                int num1 = DayAppointments.Count - 2;
-                for (int index1 = 0; index1 <= num1; ++index1)
+                for (int lFirst = 0; lFirst <= DayAppointments.Count - 2; ++lFirst)
                 {
-                    Appointment dayAppointment1 = DayAppointments[index1];
-                    int num2 = DayAppointments.Count - 1;
-                    for (int index2 = index1 + 1; index2 <= num2; ++index2)
+                    Appointment oFirstAppointment = DayAppointments[lFirst];
+                    for (int lSecond = lFirst + 1; lSecond <= DayAppointments.Count - 1; ++lSecond)
                     {
-                        Appointment dayAppointment2 = DayAppointments[index2];
+                        Appointment oSecondAppointment = DayAppointments[lSecond];
                         // Two appointments collide when one starts inside the other, ends inside
                         // the other, or encloses it. Back-to-back times (end equal to start) do
                         // not collide.
-                        if ((dayAppointment2.allocFrom >= dayAppointment1.allocFrom && dayAppointment2.allocFrom < dayAppointment1.allocTo || dayAppointment2.allocTo > dayAppointment1.allocFrom && dayAppointment2.allocTo <= dayAppointment1.allocTo || dayAppointment2.allocFrom <= dayAppointment1.allocFrom && dayAppointment2.allocTo >= dayAppointment1.allocTo))
+                        if ((oSecondAppointment.allocFrom >= oFirstAppointment.allocFrom && oSecondAppointment.allocFrom < oFirstAppointment.allocTo || oSecondAppointment.allocTo > oFirstAppointment.allocFrom && oSecondAppointment.allocTo <= oFirstAppointment.allocTo || oSecondAppointment.allocFrom <= oFirstAppointment.allocFrom && oSecondAppointment.allocTo >= oFirstAppointment.allocTo))
                         {
                             bool bNewGroup = true;
                             // An appointment joins the first group that already holds either
                             // partner, so chains of overlaps merge into one group.
                             foreach (List<Appointment> lstGroup in lstApptColliding)
                             {
-                                if (lstGroup.Contains(dayAppointment1))
+                                if (lstGroup.Contains(oFirstAppointment))
                                 {
                                     bNewGroup = false;
-                                    if (!lstGroup.Contains(dayAppointment2))
-                                        lstGroup.Add(dayAppointment2);
+                                    if (!lstGroup.Contains(oSecondAppointment))
+                                        lstGroup.Add(oSecondAppointment);
                                     break;
                                 }
-                                if (lstGroup.Contains(dayAppointment2))
+                                if (lstGroup.Contains(oSecondAppointment))
                                 {
                                     bNewGroup = false;
-                                    if (!lstGroup.Contains(dayAppointment1))
-                                        lstGroup.Add(dayAppointment1);
+                                    if (!lstGroup.Contains(oFirstAppointment))
+                                        lstGroup.Add(oFirstAppointment);
                                     break;
                                 }
                             }
                             if (bNewGroup)
                             {
                                 List<Appointment> lstOverlappedAppos = new List<Appointment>();
-                                lstOverlappedAppos.Add(dayAppointment1);
-                                lstOverlappedAppos.Add(dayAppointment2);
+                                lstOverlappedAppos.Add(oFirstAppointment);
+                                lstOverlappedAppos.Add(oSecondAppointment);
                                 lstApptColliding.Add(lstOverlappedAppos);
                             }
                             // The cross references record direct overlaps. The layout pass below
                             // uses them to tell which group members may share a column.
-                            dayAppointment1.CrossReferences.Add(dayAppointment2);
-                            dayAppointment2.CrossReferences.Add(dayAppointment1);
+                            oFirstAppointment.CrossReferences.Add(oSecondAppointment);
+                            oSecondAppointment.CrossReferences.Add(oFirstAppointment);
                         }
                     }
                 }
@@ -854,45 +851,43 @@ namespace dorrador.FrontendApp.AspScheduler
                 {
                     int iOverlapIndex = lstColliding.Count;
                     int iOrderIndex = 0;
-                    int num2 = lstColliding.Count - 2;
-                    Appointment dayAppointment1;
-                    for (int index1 = 0; index1 <= num2; ++index1)
+                    Appointment oLastAppointment;
+                    for (int lIndex = 0; lIndex <= lstColliding.Count - 2; ++lIndex)
                     {
-                        Appointment dayAppointment2 = lstColliding[index1];
-                        if (dayAppointment2.lOverlapped == 1)
+                        Appointment oAppointment = lstColliding[lIndex];
+                        if (oAppointment.lOverlapped == 1)
                         {
-                            dayAppointment2.lOverlapped = iOverlapIndex;
-                            dayAppointment2.lOrderIndex = iOrderIndex;
+                            oAppointment.lOverlapped = iOverlapIndex;
+                            oAppointment.lOrderIndex = iOrderIndex;
                             ++iOrderIndex;
-                            int num3 = lstColliding.Count - 1;
-                            for (int index2 = index1 + 1; index2 <= num3; ++index2)
+                            for (int lLater = lIndex + 1; lLater <= lstColliding.Count - 1; ++lLater)
                             {
-                                Appointment dayAppointment3 = lstColliding[index2];
-                                if (dayAppointment3.lOverlapped == 1)
+                                Appointment oLaterAppointment = lstColliding[lLater];
+                                if (oLaterAppointment.lOverlapped == 1)
                                 {
-                                    if (!dayAppointment2.CrossReferences.Contains(dayAppointment3))
+                                    if (!oAppointment.CrossReferences.Contains(oLaterAppointment))
                                     {
                                         --iOverlapIndex;
-                                        dayAppointment3.lOverlapped = iOverlapIndex;
-                                        dayAppointment3.lOrderIndex = dayAppointment2.lOrderIndex;
+                                        oLaterAppointment.lOverlapped = iOverlapIndex;
+                                        oLaterAppointment.lOrderIndex = oAppointment.lOrderIndex;
                                         break;
                                     }
                                 }
                             }
                         }
                     }
-                    dayAppointment1 = lstColliding[lstColliding.Count - 1];
-                    if (dayAppointment1.lOverlapped == 1)
+                    oLastAppointment = lstColliding[lstColliding.Count - 1];
+                    if (oLastAppointment.lOverlapped == 1)
                     {
-                        dayAppointment1.lOverlapped = iOverlapIndex;
-                        dayAppointment1.lOrderIndex = iOrderIndex;
+                        oLastAppointment.lOverlapped = iOverlapIndex;
+                        oLastAppointment.lOrderIndex = iOrderIndex;
                     }
                     // When columns were shared, every member gets the reduced column count so all
                     // widths match.
                     if (iOverlapIndex != lstColliding.Count)
                     {
-                        foreach (Appointment dayAppointment2 in lstColliding)
-                            dayAppointment2.lOverlapped = iOverlapIndex;
+                        foreach (Appointment oAppointment in lstColliding)
+                            oAppointment.lOverlapped = iOverlapIndex;
                     }
                 }
                 foreach (Appointment dayAppointment in DayAppointments)
@@ -934,45 +929,44 @@ namespace dorrador.FrontendApp.AspScheduler
             List<Appointment> lstAppoinments,
             int lDivWith_Main)
         {
-            List<HashSet<int>> intSetList = new List<HashSet<int>>();
+            List<HashSet<int>> lstMinuteSlots = new List<HashSet<int>>();
             for (int index = 1; index <= 1440; ++index)
             {
-                HashSet<int> intSet = new HashSet<int>();
-                intSetList.Add(intSet);
+                HashSet<int> hsSlot = new HashSet<int>();
+                lstMinuteSlots.Add(hsSlot);
             }
-            foreach (Appointment lstAppoinment in lstAppoinments)
+            foreach (Appointment oAppointment in lstAppoinments)
             {
-                int lLastSlot = lstAppoinment.top + lstAppoinment.height;
+                int lLastSlot = oAppointment.top + oAppointment.height;
                 // The range is inclusive, so an appointment also claims the slot at its end.
                 // Example: top 0 and height 60 mark slots 0 to 60.
-                for (int index = lstAppoinment.top; index <= lLastSlot; ++index)
-                    intSetList[index].Add(lstAppoinment.taskID);
+                for (int lMinute = oAppointment.top; lMinute <= lLastSlot; ++lMinute)
+                    lstMinuteSlots[lMinute].Add(oAppointment.taskID);
             }
-            foreach (Appointment lstAppoinment1 in lstAppoinments)
+            foreach (Appointment oAppointment in lstAppoinments)
             {
                 int lSlotCount = 1;
                 int lSlotPosition = 0;
-                int lLastSlot = lstAppoinment1.top + lstAppoinment1.height;
-                for (int index = lstAppoinment1.top; index <= lLastSlot; ++index)
+                int lLastSlot = oAppointment.top + oAppointment.height;
+                for (int lMinute = oAppointment.top; lMinute <= lLastSlot; ++lMinute)
                 {
                     // Only the busiest slot an appointment touches sets its width divisor and its
                     // position within that slot.
-                    if (intSetList[index].Contains(lstAppoinment1.taskID) && intSetList[index].Count > lSlotCount)
+                    if (lstMinuteSlots[lMinute].Contains(oAppointment.taskID) && lstMinuteSlots[lMinute].Count > lSlotCount)
                     {
-                        lSlotCount = intSetList[index].Count;
-                        lSlotPosition = intSetList[index].ToList<int>().IndexOf(lstAppoinment1.taskID);
-                        int num4 = intSetList[index].Count - 1;
-                        for (int index1 = 0; index1 <= num4; ++index1)
-                            lstAppoinment1.apptsInSlot.Add(DataTypeFunctions.gsCStr(intSetList[index].ToList<int>()[index1]));
+                        lSlotCount = lstMinuteSlots[lMinute].Count;
+                        lSlotPosition = lstMinuteSlots[lMinute].ToList<int>().IndexOf(oAppointment.taskID);
+                        for (int lEntry = 0; lEntry <= lstMinuteSlots[lMinute].Count - 1; ++lEntry)
+                            oAppointment.apptsInSlot.Add(DataTypeFunctions.gsCStr(lstMinuteSlots[lMinute].ToList<int>()[lEntry]));
                     }
                 }
-                lstAppoinment1.width = DataTypeFunctions.glCInt(lstAppoinment1.width / lSlotCount);
+                oAppointment.width = DataTypeFunctions.glCInt(oAppointment.width / lSlotCount);
                 if (lSlotPosition != 0)
                 {
-                    int lLeft = lstAppoinment1.left;
-                    int lShift = lstAppoinment1.width * lSlotPosition;
+                    int lLeft = oAppointment.left;
+                    int lShift = oAppointment.width * lSlotPosition;
                     int lNewLeft = lLeft + lShift;
-                    lstAppoinment1.left = lNewLeft;
+                    oAppointment.left = lNewLeft;
                 }
             }
         }
@@ -1052,21 +1046,21 @@ namespace dorrador.FrontendApp.AspScheduler
       int lPlanningStartHour = User.glGetUserPreference(oClientInfo, "CalendarPlanningViewStartHour", false, false, 8);
       int lPlanningEndHour = User.glGetUserPreference(oClientInfo, "CalendarPlanningViewEndHour", false, false, 17);
       bool bAllowMove = User.glGetUserPreference(oClientInfo, "CalendarAppointmentsAllowMoveStep", false, false, 30) != 0;
-      foreach (Appointment lstAppointment in lstAppointments)
+      foreach (Appointment oAppointment in lstAppointments)
       {
         // In planning views the bars beyond the overlap limit are hidden unless the user has
         // expanded that resource.
-        if (sView.StartsWith("planning") && lExpandedResourceID != lstAppointment.resourceID && lstAppointment.lOrderIndex > lMaxOverlaps - 1)
+        if (sView.StartsWith("planning") && lExpandedResourceID != oAppointment.resourceID && oAppointment.lOrderIndex > lMaxOverlaps - 1)
           continue;
         string sOnClick = string.Empty;
         string sOnDblClick = string.Empty;
         string sMouseAttributes = string.Empty;
         string sOpacityStyle = string.Empty;
-        if (lstAppointment.disablePopup)
+        if (oAppointment.disablePopup)
           sOpacityStyle = " opacity:0.5;filter:Alpha(opacity=50);";
-        if (lstAppointment.taskID != 0)
+        if (oAppointment.taskID != 0)
         {
-          SchedulerPermissions schedulerPermissions = new SchedulerPermissions(oClientInfo, lstAppointment.taskID);
+          SchedulerPermissions schedulerPermissions = new SchedulerPermissions(oClientInfo, oAppointment.taskID);
           SchedulerPermissions oPerm = schedulerPermissions;
           // Private appointments where the user is not an attendee get no double-click handler, so
           // they cannot be opened.
@@ -1074,16 +1068,16 @@ namespace dorrador.FrontendApp.AspScheduler
           if (bPrivateNotAttendee)
             sOnDblClick = "";
           else
-            sOnDblClick = " onDblclick='onAppointmentClick(" + lstAppointment.allocationID.ToString() + ", event)'";
+            sOnDblClick = " onDblclick='onAppointmentClick(" + oAppointment.allocationID.ToString() + ", event)'";
           if (User.glGetUserPreference(oClientInfo, "calApptPopup_Mouseover", false, false, 0) == -1)
-            sMouseAttributes = " onmouseover='mOnApptSingleClick(event," + lstAppointment.allocationID.ToString() + ")'";
+            sMouseAttributes = " onmouseover='mOnApptSingleClick(event," + oAppointment.allocationID.ToString() + ")'";
 
           // onclick for apptPopup
-          sOnClick = " onclick='mOnApptSingleClick(event," + lstAppointment.allocationID.ToString() + ")'";
+          sOnClick = " onclick='mOnApptSingleClick(event," + oAppointment.allocationID.ToString() + ")'";
 
           // Dragging is offered only for single-day appointments outside planning views, when
           // CalendarAppointmentsAllowMoveStep is not 0 and the user may update the task.
-          if (!lstAppointment.isMultiDay & bAllowMove && !sView.StartsWith("planning"))
+          if (!oAppointment.isMultiDay & bAllowMove && !sView.StartsWith("planning"))
           {
             if (oPerm.gbTaskPermissionUpdate())
               sMouseAttributes += " draggable='true' ondragstart='drag(event)'";
@@ -1091,110 +1085,110 @@ namespace dorrador.FrontendApp.AspScheduler
         }
         FastString osHTML = new FastString();
         lTopOffset = 0;
-        int lLeft = lstAppointment.left;
-        int lTop = lstAppointment.top;
-        int lWidth = lstAppointment.width;
-        int lHeight = lstAppointment.height;
+        int lLeft = oAppointment.left;
+        int lTop = oAppointment.top;
+        int lWidth = oAppointment.width;
+        int lHeight = oAppointment.height;
         if (!sView.StartsWith("planning"))
         {
           if (sView.ToLower().Contains("week") && sBrowserName == "msie")
           {
             // Narrows by the weekday index to absorb the per-column border offset under "msie".
             // The height also gains one pixel per hour spanned.
-            lLeft = lstAppointment.left + 1 - lstAppointment.weekDay;
+            lLeft = oAppointment.left + 1 - oAppointment.weekDay;
             if (sView == "workWeek")
               lTopOffset = -2;
-            lHeight = lstAppointment.height + lstAppointment.allocTo.Hour - lstAppointment.allocFrom.Hour;
+            lHeight = oAppointment.height + oAppointment.allocTo.Hour - oAppointment.allocFrom.Hour;
           }
           // Leaves a right margin of 15% minus 5 px, but at least 4 px. Example: width 100 gives
           // 90, and width 40 gives 36.
-          lWidth = lstAppointment.width - Math.Max(Convert.ToInt32(Math.Ceiling(lstAppointment.width * 0.15 - 5.0)), 4);
+          lWidth = oAppointment.width - Math.Max(Convert.ToInt32(Math.Ceiling(oAppointment.width * 0.15 - 5.0)), 4);
         }
         else
         {                    
           if (lstResourcIDs != null)
           {
-            lResourceIndex = lstResourcIDs.IndexOf(lstAppointment.resourceID);
+            lResourceIndex = lstResourcIDs.IndexOf(oAppointment.resourceID);
             // Each resource row is offset by its index in lstResourcIDs times the row height.
             // Under "msie" it is offset by one more pixel per row.
             lTopOffset = lResourceIndex * lResourceHeight + DataTypeFunctions.glCInt(BasicFunctions.IIf(sBrowserName == "msie", lResourceIndex, 0));
-            if (lstAppointment.isMultiDay && sView.EndsWith("Day"))
+            if (oAppointment.isMultiDay && sView.EndsWith("Day"))
               lTop -= DataTypeFunctions.glCInt(BasicFunctions.IIf(sBrowserName == "msie", lResourceIndex, 0));
           }
           lHeight -= DataTypeFunctions.glCInt(BasicFunctions.IIf(sBrowserName == "msie", -1, 0));
         }
         // Own appointments get z-index 4 and those of other resources 3, so the user's own bars
         // sit on top.
-        osHTML.bAppend(string.Format("<div taskID='{0}' id='{8}' class='Appointment' style='Top:{1}px;Left:{2}px;Height:{3}px;Width:{4}px;z-index:{7};{6}'{5}{9}>", lstAppointment.taskID, lTop + lTopOffset, lLeft, lHeight, lWidth, sOnClick, sOpacityStyle, lstAppointment.resourceID != lResourceID_currentUser ? '3' : '4', lstAppointment.allocationID, sMouseAttributes));
+        osHTML.bAppend(string.Format("<div taskID='{0}' id='{8}' class='Appointment' style='Top:{1}px;Left:{2}px;Height:{3}px;Width:{4}px;z-index:{7};{6}'{5}{9}>", oAppointment.taskID, lTop + lTopOffset, lLeft, lHeight, lWidth, sOnClick, sOpacityStyle, oAppointment.resourceID != lResourceID_currentUser ? '3' : '4', oAppointment.allocationID, sMouseAttributes));
         FastString osTitle = new FastString();
         // The tooltip text uses "&#10;" as a line break inside the title attribute.
-        osTitle.bAppend(System.Web.HttpUtility.HtmlEncode(lstAppointment.taskDescription) + sTitleBreak);
-        if (lstAppointment.isMultiDay)
+        osTitle.bAppend(System.Web.HttpUtility.HtmlEncode(oAppointment.taskDescription) + sTitleBreak);
+        if (oAppointment.isMultiDay)
         {
-          osTitle.bAppend(sText1 + (lstAppointment.isPrivate ? sText2 : "") + sTitleBreak);
+          osTitle.bAppend(sText1 + (oAppointment.isPrivate ? sText2 : "") + sTitleBreak);
           if (sView.StartsWith("planning"))
-            osTitle.bAppend(string.Format("{0} {1} - {2} {3}", lstAppointment.taskDate.ToString(sDayFormat), lstAppointment.taskTimeFrom, lstAppointment.multiDayapptEndDate.ToString(sDayFormat), lstAppointment.taskTimeTo));
+            osTitle.bAppend(string.Format("{0} {1} - {2} {3}", oAppointment.taskDate.ToString(sDayFormat), oAppointment.taskTimeFrom, oAppointment.multiDayapptEndDate.ToString(sDayFormat), oAppointment.taskTimeTo));
           else
           {
-            osTitle.bAppend(string.Format("{0} - {1}", lstAppointment.taskDate.ToString(sDayFormat), lstAppointment.taskTimeFrom) + sTitleBreak);
-            osTitle.bAppend(string.Format("{0} - {1}", lstAppointment.multiDayapptEndDate.ToString(sDayFormat), lstAppointment.taskTimeTo) + sTitleBreak);
+            osTitle.bAppend(string.Format("{0} - {1}", oAppointment.taskDate.ToString(sDayFormat), oAppointment.taskTimeFrom) + sTitleBreak);
+            osTitle.bAppend(string.Format("{0} - {1}", oAppointment.multiDayapptEndDate.ToString(sDayFormat), oAppointment.taskTimeTo) + sTitleBreak);
           }
         }
         else
         {
-          if (lstAppointment.isPrivate)
+          if (oAppointment.isPrivate)
             osTitle.bAppend(sText2 + sTitleBreak);
-          osTitle.bAppend(string.Format("{0} - {1}", lstAppointment.taskTimeFrom, lstAppointment.taskTimeTo) + sTitleBreak);
+          osTitle.bAppend(string.Format("{0} - {1}", oAppointment.taskTimeFrom, oAppointment.taskTimeTo) + sTitleBreak);
         }
         string sBorderStyle = "";
         if (sView == "planningDay")
         {
-          Appointment appointment = lstAppointment;
+          Appointment appointment = oAppointment;
           if (appointment.allocFrom.Hour < lPlanningStartHour)
             sBorderStyle += string.Format(sBorderFormat, "left", 5);
           if (appointment.allocTo.Hour > lPlanningEndHour || appointment.allocTo.Hour == lPlanningEndHour && appointment.allocTo.Minute > 0)
             sBorderStyle += string.Format(sBorderFormat, "right", 2);
         }
-        osHTML.bAppend(string.Format("<div taskID='{0}' id='{2}' class='Appointment_Content' {4} title='{3}' style='Height:{1}px;{5}", lstAppointment.taskID, lHeight, lstAppointment.allocationID, osTitle.sString, sOnClick, sBorderStyle));
-        if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(lstAppointment.appointmentTypeColor))
-          osHTML.bAppend(";background-color:" + lstAppointment.appointmentTypeColor);
-        if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(lstAppointment.appointmentCustomColor))
-          osHTML.bAppend(";border-color:" + lstAppointment.appointmentCustomColor);
+        osHTML.bAppend(string.Format("<div taskID='{0}' id='{2}' class='Appointment_Content' {4} title='{3}' style='Height:{1}px;{5}", oAppointment.taskID, lHeight, oAppointment.allocationID, osTitle.sString, sOnClick, sBorderStyle));
+        if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(oAppointment.appointmentTypeColor))
+          osHTML.bAppend(";background-color:" + oAppointment.appointmentTypeColor);
+        if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(oAppointment.appointmentCustomColor))
+          osHTML.bAppend(";border-color:" + oAppointment.appointmentCustomColor);
         // Pushes the text down into the visible area when the appointment starts before the first
         // visible hour and ends more than an hour after it. The scale is 1200 px per day. Example:
         // start hour 8 and an appointment from 6 gives (8 - 6 + 0.2) * 50 = 110 px.
-        if (!sView.StartsWith("planning") && lStartHour > 3 && (lstAppointment.allocFrom.Hour < lStartHour && lstAppointment.allocTo.Hour > lStartHour + 1))
-          osHTML.bAppend(";padding-top:" + DataTypeFunctions.glCInt((lStartHour - (double) lstAppointment.allocFrom.Hour + 0.2) * 60.0 * 1200.0 / 1440.0).ToString() + "px;");
+        if (!sView.StartsWith("planning") && lStartHour > 3 && (oAppointment.allocFrom.Hour < lStartHour && oAppointment.allocTo.Hour > lStartHour + 1))
+          osHTML.bAppend(";padding-top:" + DataTypeFunctions.glCInt((lStartHour - (double) oAppointment.allocFrom.Hour + 0.2) * 60.0 * 1200.0 / 1440.0).ToString() + "px;");
         osHTML.bAppend("'");
         osHTML.bAppend(sMouseAttributes);
         osHTML.bAppend(sOnDblClick);
         osHTML.bAppend(">");
-        osHTML.bAppend(string.Format("<div taskID='{0}'>", lstAppointment.taskID));
-        osHTML.bAppend(XmlFunctions.gsXMLEncode(lstAppointment.taskDescription));
+        osHTML.bAppend(string.Format("<div taskID='{0}'>", oAppointment.taskID));
+        osHTML.bAppend(XmlFunctions.gsXMLEncode(oAppointment.taskDescription));
         osHTML.bAppend("</div>");
-        osHTML.bAppend(string.Format("<div taskID='{0}' class='Appointment_Timespan'>", lstAppointment.taskID));
-        if (lstAppointment.isMultiDay)
+        osHTML.bAppend(string.Format("<div taskID='{0}' class='Appointment_Timespan'>", oAppointment.taskID));
+        if (oAppointment.isMultiDay)
         {
-          osHTML.bAppend(sText1 + (lstAppointment.isPrivate ? sText2 : "") + "<br>");
+          osHTML.bAppend(sText1 + (oAppointment.isPrivate ? sText2 : "") + "<br>");
           if (sView.StartsWith("planning"))
-            osHTML.bAppend(string.Format("{0} {1} - {2} {3}<br>", lstAppointment.taskDate.ToString(sDayFormat), lstAppointment.taskTimeFrom, lstAppointment.multiDayapptEndDate.ToString(sDayFormat), lstAppointment.taskTimeTo));
+            osHTML.bAppend(string.Format("{0} {1} - {2} {3}<br>", oAppointment.taskDate.ToString(sDayFormat), oAppointment.taskTimeFrom, oAppointment.multiDayapptEndDate.ToString(sDayFormat), oAppointment.taskTimeTo));
           else
           {
-            osHTML.bAppend(string.Format("{0} - {1}<br>", lstAppointment.taskDate.ToString(sDayFormat), lstAppointment.taskTimeFrom));
-            osHTML.bAppend(string.Format("{0} - {1}<br>", lstAppointment.multiDayapptEndDate.ToString(sDayFormat), lstAppointment.taskTimeTo));
+            osHTML.bAppend(string.Format("{0} - {1}<br>", oAppointment.taskDate.ToString(sDayFormat), oAppointment.taskTimeFrom));
+            osHTML.bAppend(string.Format("{0} - {1}<br>", oAppointment.multiDayapptEndDate.ToString(sDayFormat), oAppointment.taskTimeTo));
           }
         }
         else
         {
-          if (lstAppointment.isPrivate)
+          if (oAppointment.isPrivate)
             osHTML.bAppend(sText2 + "<br>");
-          osHTML.bAppend(string.Format("{0} - {1}", lstAppointment.taskTimeFrom, lstAppointment.taskTimeTo));
+          osHTML.bAppend(string.Format("{0} - {1}", oAppointment.taskTimeFrom, oAppointment.taskTimeTo));
         }
         osHTML.bAppend("</div>");
         if (User.glGetUserPreference(oClientInfo, "CalendarViewTaskText", false, false, 0) == -1)
         {
           osHTML.bAppend("<div style='position:absolute;bottom:0'>");
-          osHTML.bAppend(System.Web.HttpUtility.HtmlEncode(lstAppointment.taskText));
+          osHTML.bAppend(System.Web.HttpUtility.HtmlEncode(oAppointment.taskText));
           osHTML.bAppend("</div>");
         }
         osHTML.bAppend("</div>");
@@ -1203,18 +1197,18 @@ namespace dorrador.FrontendApp.AspScheduler
                 // than the overlap limit. It sits at that bar's bottom-right corner and is 20 px
                 // wide.
                 if (sView.StartsWith("planning") && 
-          lExpandedResourceID != lstAppointment.resourceID && 
-          (lstAppointment.lOverlapped > lMaxOverlaps && 
-          lstAppointment.lOrderIndex == lMaxOverlaps - 1))
-          osHTML.bAppend(string.Format(sMoreIconFormat, lLeft + lWidth - SchedulerTools.goGetPlanningViewMoreAppointmentsSize(oClientInfo).Width, lTop + lTopOffset + lHeight, 20, lstAppointment.resourceID));
-        DynamicObject dynamicObject = new DynamicObject();
-        dynamicObject.set_Prop("TaskID", lstAppointment.taskID);
-        dynamicObject.set_Prop("AllocationID", lstAppointment.allocationID);
-        dynamicObject.set_Prop("osHTML", osHTML);
+          lExpandedResourceID != oAppointment.resourceID && 
+          (oAppointment.lOverlapped > lMaxOverlaps && 
+          oAppointment.lOrderIndex == lMaxOverlaps - 1))
+          osHTML.bAppend(string.Format(sMoreIconFormat, lLeft + lWidth - SchedulerTools.goGetPlanningViewMoreAppointmentsSize(oClientInfo).Width, lTop + lTopOffset + lHeight, 20, oAppointment.resourceID));
+        DynamicObject oParams = new DynamicObject();
+        oParams.set_Prop("TaskID", oAppointment.taskID);
+        oParams.set_Prop("AllocationID", oAppointment.allocationID);
+        oParams.set_Prop("osHTML", osHTML);
         // Handlers may replace osHTML through the event. The value read back is what gets stored,
         // so it must still be a FastString.
-        SysEvents.gbRaiseBeforeEventObject(oClientInfo, "Scheduler", "AppointmentDivHTML", "", dynamicObject);
-        FastString osEventHTML = (FastString) dynamicObject.get_oProp("osHTML", null);
+        SysEvents.gbRaiseBeforeEventObject(oClientInfo, "Scheduler", "AppointmentDivHTML", "", oParams);
+        FastString osEventHTML = (FastString) oParams.get_oProp("osHTML", null);
         dicDivs.Add(lKey, osEventHTML.sString);
         ++lKey;
       }
@@ -1236,68 +1230,68 @@ namespace dorrador.FrontendApp.AspScheduler
       Dictionary<int, List<string>> dicContactBirthdays,
       string sTimeSpanUpperLimit)
     {
-      FastString fastString = new FastString();
+      FastString osHTML = new FastString();
       int lTaskID = 0;
       string sTaskOnClickEvent = "";
       string sTaskDuetime = "";
       int lTaskType = 0;
       string sImgSrc = "";
       string sImgPath = "";
-      string sVal;
-      string strAttachments;
+      string sTaskDesc;
+      string sTaskCommand;
       if (dicEmployeeBirthdays.Count > 0)
       {
                 sImgPath = "calBirthday.png";
                 sImgSrc = "<img src=\"" + oClientInfo.sWebPageRoot + "/images/button/" + sImgPath + "\" class=\"InfoBarIco\" >";
-                fastString.bAppend("<div id='infoBarCrmEvents'>");
-        foreach (KeyValuePair<int, List<string>> keyValuePair in dicEmployeeBirthdays)
+                osHTML.bAppend("<div id='infoBarCrmEvents'>");
+        foreach (KeyValuePair<int, List<string>> kvpBirthday in dicEmployeeBirthdays)
         {
           // Employee ids are built from the label without spaces. Contact ids use the birth date
           // instead.
-          fastString.bAppend(string.Format("<div id='infoBarBirthday_{0}' class='InfoBarTasks'>", System.Web.HttpUtility.HtmlEncode(keyValuePair.Value[1].Replace(" ", ""))));
-          fastString.bAppend(string.Format("<div id='taskIco_{0}' style=\"display:inline; margin-right:3px;\">", ""));
-          fastString.bAppend(sImgSrc);
-          fastString.bAppend("</div>");
-          fastString.bAppend(System.Web.HttpUtility.HtmlEncode(keyValuePair.Value[1]));
-          fastString.bAppend("</div>");
+          osHTML.bAppend(string.Format("<div id='infoBarBirthday_{0}' class='InfoBarTasks'>", System.Web.HttpUtility.HtmlEncode(kvpBirthday.Value[1].Replace(" ", ""))));
+          osHTML.bAppend(string.Format("<div id='taskIco_{0}' style=\"display:inline; margin-right:3px;\">", ""));
+          osHTML.bAppend(sImgSrc);
+          osHTML.bAppend("</div>");
+          osHTML.bAppend(System.Web.HttpUtility.HtmlEncode(kvpBirthday.Value[1]));
+          osHTML.bAppend("</div>");
         }
-        fastString.bAppend("</div>");
+        osHTML.bAppend("</div>");
       }
       if (dicContactBirthdays.Count > 0)
       {
                 sImgPath = "calBirthday.png";
                 sImgSrc = "<img src=\"" + oClientInfo.sWebPageRoot + "/images/button/" + sImgPath + "\" class=\"InfoBarIco\" >";
-                fastString.bAppend("<div id='infoBarCrmEvents'>");
-        foreach (KeyValuePair<int, List<string>> keyValuePair in dicContactBirthdays)
+                osHTML.bAppend("<div id='infoBarCrmEvents'>");
+        foreach (KeyValuePair<int, List<string>> kvpBirthday in dicContactBirthdays)
         {
-          fastString.bAppend(string.Format("<div id='infoBarBirthday_{0}' class='InfoBarTasks'>", System.Web.HttpUtility.HtmlEncode(keyValuePair.Value[0])));
-          fastString.bAppend(string.Format("<div id='taskIco_{0}' style=\"display:inline; margin-right:3px;\">", ""));
-          fastString.bAppend(sImgSrc);
-          fastString.bAppend("</div>");
-          fastString.bAppend(System.Web.HttpUtility.HtmlEncode(keyValuePair.Value[1]));
-          fastString.bAppend("</div>");
+          osHTML.bAppend(string.Format("<div id='infoBarBirthday_{0}' class='InfoBarTasks'>", System.Web.HttpUtility.HtmlEncode(kvpBirthday.Value[0])));
+          osHTML.bAppend(string.Format("<div id='taskIco_{0}' style=\"display:inline; margin-right:3px;\">", ""));
+          osHTML.bAppend(sImgSrc);
+          osHTML.bAppend("</div>");
+          osHTML.bAppend(System.Web.HttpUtility.HtmlEncode(kvpBirthday.Value[1]));
+          osHTML.bAppend("</div>");
         }
-        fastString.bAppend("</div>");
+        osHTML.bAppend("</div>");
       }
       if (rsCrmEvents.RecordCount > 0)
       {
                 sImgPath = "calCRMEvent.png";
                 sImgSrc = "<img src=\"" + oClientInfo.sWebPageRoot + "/images/button/" + sImgPath + "\" class=\"InfoBarIco\" >";
-                fastString.bAppend("<div id='infoBarCrmEvents'>");
+                osHTML.bAppend("<div id='infoBarCrmEvents'>");
         rsCrmEvents.MoveFirst();
         while (!rsCrmEvents.EOF)
         {
           string sDateFrom = rsCrmEvents["CRMEventDate"].dtValue.ToString("d/M");
           string sDateTo = rsCrmEvents["CRMEventDateTo"].dtValue.ToString("d/M");
-          fastString.bAppend(string.Format("<div id='infoBarCrmEvent_{0}' class='InfoBarTasks' onclick=\"gOpenEntityMethod('CRMEvents','Edit', {0});\">", rsCrmEvents["CRMEventID"].sValue));
-          fastString.bAppend(string.Format("<div id='taskIco_{0}' style=\"display:inline; margin-right:3px;\">", ""));
-          fastString.bAppend(sImgSrc);
-          fastString.bAppend("</div>");
-          fastString.bAppend(string.Format("{0}: {1} - {2}, {3}", System.Web.HttpUtility.HtmlEncode(rsCrmEvents["CRMEventName"].sValue), sDateFrom, sDateTo, System.Web.HttpUtility.HtmlEncode(rsCrmEvents["CRMEventCity"].sValue)));
-          fastString.bAppend("</div>");
+          osHTML.bAppend(string.Format("<div id='infoBarCrmEvent_{0}' class='InfoBarTasks' onclick=\"gOpenEntityMethod('CRMEvents','Edit', {0});\">", rsCrmEvents["CRMEventID"].sValue));
+          osHTML.bAppend(string.Format("<div id='taskIco_{0}' style=\"display:inline; margin-right:3px;\">", ""));
+          osHTML.bAppend(sImgSrc);
+          osHTML.bAppend("</div>");
+          osHTML.bAppend(string.Format("{0}: {1} - {2}, {3}", System.Web.HttpUtility.HtmlEncode(rsCrmEvents["CRMEventName"].sValue), sDateFrom, sDateTo, System.Web.HttpUtility.HtmlEncode(rsCrmEvents["CRMEventCity"].sValue)));
+          osHTML.bAppend("</div>");
           rsCrmEvents.MoveNext();
         }
-        fastString.bAppend("</div>");
+        osHTML.bAppend("</div>");
       }
       // Up to three tasks are listed in full. Four or more show two tasks plus a "+N" entry.
       // Example: five tasks show two and "+3 Aufgaben".
@@ -1308,13 +1302,13 @@ namespace dorrador.FrontendApp.AspScheduler
                 foreach (KeyValuePair<int, List<string>> task in dicTasks)
         {
           lTaskID = task.Key;
-          sVal = task.Value[0];
+          sTaskDesc = task.Value[0];
           sTaskDuetime = task.Value[2];
           sTaskOnClickEvent = "";
           lTaskType = DataTypeFunctions.glCInt(task.Value[3]);
-          strAttachments = task.Value[4];
-          sTaskOnClickEvent = SchedulerTools.msGetOnlickEventByTaskType(dicTasks, lTaskID, lTaskType, strAttachments);
-          fastString.bAppend(SchedulerTools.msBuildInfoBarDivTasks(lTaskID, sTaskOnClickEvent, sImgSrc, sTaskDuetime, sVal));
+          sTaskCommand = task.Value[4];
+          sTaskOnClickEvent = SchedulerTools.msGetOnlickEventByTaskType(dicTasks, lTaskID, lTaskType, sTaskCommand);
+          osHTML.bAppend(SchedulerTools.msBuildInfoBarDivTasks(lTaskID, sTaskOnClickEvent, sImgSrc, sTaskDuetime, sTaskDesc));
         }
       }
       else if (dicTasks.Count > 3)
@@ -1327,32 +1321,32 @@ namespace dorrador.FrontendApp.AspScheduler
           if (lListed > 1)
             break;
           lTaskID = task.Key;
-          sVal = task.Value[0];
+          sTaskDesc = task.Value[0];
           sTaskDuetime = task.Value[2];
           sTaskOnClickEvent = "";
           lTaskType = DataTypeFunctions.glCInt(task.Value[3]);
-          strAttachments = task.Value[4];
-          sTaskOnClickEvent = SchedulerTools.msGetOnlickEventByTaskType(dicTasks, lTaskID, lTaskType, strAttachments);
-          fastString.bAppend(SchedulerTools.msBuildInfoBarDivTasks(lTaskID, sTaskOnClickEvent, sImgSrc, sTaskDuetime, sVal));
+          sTaskCommand = task.Value[4];
+          sTaskOnClickEvent = SchedulerTools.msGetOnlickEventByTaskType(dicTasks, lTaskID, lTaskType, sTaskCommand);
+          osHTML.bAppend(SchedulerTools.msBuildInfoBarDivTasks(lTaskID, sTaskOnClickEvent, sImgSrc, sTaskDuetime, sTaskDesc));
           ++lListed;
         }
-        fastString.bAppend(string.Format("<div id='infoBarTask_{0}' class='InfoBarTasks' onclick='mOnTaskCountClick({0})'>", string.Format("\"{0}\"", sTimeSpanUpperLimit)));
-        fastString.bAppend(string.Format("<div id='taskIco_{0}' style=\"display:inline; margin-right:3px;\">", ""));
-        fastString.bAppend(sImgSrc);
-        fastString.bAppend("</div>");
-        fastString.bAppend(string.Format("+{0} {1}", dicTasks.Count - 2, Dictionary.gsTranslate(oClientInfo, "Aufgaben")));
-        fastString.bAppend("</div>");
+        osHTML.bAppend(string.Format("<div id='infoBarTask_{0}' class='InfoBarTasks' onclick='mOnTaskCountClick({0})'>", string.Format("\"{0}\"", sTimeSpanUpperLimit)));
+        osHTML.bAppend(string.Format("<div id='taskIco_{0}' style=\"display:inline; margin-right:3px;\">", ""));
+        osHTML.bAppend(sImgSrc);
+        osHTML.bAppend("</div>");
+        osHTML.bAppend(string.Format("+{0} {1}", dicTasks.Count - 2, Dictionary.gsTranslate(oClientInfo, "Aufgaben")));
+        osHTML.bAppend("</div>");
       }
             sImgPath = "calEvent.png";
             sImgSrc = "<img src=\"" + oClientInfo.sWebPageRoot + "/images/button/" + sImgPath + "\" class=\"InfoBarIco\" >";
             // With no events the event container is left out entirely.
             if (lstEvents.Count == 0)
-        return fastString.sString;
-      fastString.bAppend(string.Format("<div id='infoBarEvents' class='infoBarEvents'>", Array.Empty<object>()));
+        return osHTML.sString;
+      osHTML.bAppend(string.Format("<div id='infoBarEvents' class='infoBarEvents'>", Array.Empty<object>()));
       foreach (Appointment aEvent in lstEvents)
-        fastString.bAppend(SchedulerMonth.gBuildAppointmentDiv(oClientInfo, aEvent, sImgSrc, false, false));
-      fastString.bAppend("</div>");
-      return fastString.sString;
+        osHTML.bAppend(SchedulerMonth.gBuildAppointmentDiv(oClientInfo, aEvent, sImgSrc, false, false));
+      osHTML.bAppend("</div>");
+      return osHTML.sString;
     }
 
     /// <summary>
@@ -1376,12 +1370,11 @@ namespace dorrador.FrontendApp.AspScheduler
       Dictionary<int, List<string>> dicEmployeeBirthdaysForDay = new Dictionary<int, List<string>>();
       Dictionary<int, List<string>> dicContactBirthdaysForDay = new Dictionary<int, List<string>>();
       --lDivWith;
-      FastString fastString = new FastString();
-      fastString.bAppend("<div id='infoBarWeek' class='InfoBarWeek'>");
-      int num = lDayCount;
-            for (int index = 1; index <= num; ++index)
+      FastString osHTML = new FastString();
+      osHTML.bAppend("<div id='infoBarWeek' class='InfoBarWeek'>");
+            for (int lDay = 1; lDay <= lDayCount; ++lDay)
             {
-                switch (index)
+                switch (lDay)
                 {
                     case 1:
                         dicEmployeeBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicEmployeeBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Monday][4]));
@@ -1396,11 +1389,11 @@ namespace dorrador.FrontendApp.AspScheduler
                             rsTasksForWeek.MoveFirst();
                             dicMondayTasks = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Monday);
                         }
-                        fastString.bAppend(string.Format("<div id='infoBarWeekMonday' class='InfoBarWeekDay' style='width:{0}px'>", lDivWith));
+                        osHTML.bAppend(string.Format("<div id='infoBarWeekMonday' class='InfoBarWeekDay' style='width:{0}px'>", lDivWith));
                         // The first task's due date is passed as the upper limit for the "+N"
                         // link.
-                        fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicMondayTasks, lstMondayEvents, rsCrmEventsForDay, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicMondayTasks.Count != 0 ? dicMondayTasks[dicMondayTasks.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
-                        fastString.bAppend("</div>");
+                        osHTML.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicMondayTasks, lstMondayEvents, rsCrmEventsForDay, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicMondayTasks.Count != 0 ? dicMondayTasks[dicMondayTasks.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
+                        osHTML.bAppend("</div>");
                         break;
                     case 2:
                         dicEmployeeBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicEmployeeBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Tuesday][4]));
@@ -1413,9 +1406,9 @@ namespace dorrador.FrontendApp.AspScheduler
                             rsTasksForWeek.MoveFirst();
                             dicTuesdayTasks = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Tuesday);
                         }
-                        fastString.bAppend(string.Format("<div id='infoBarWeekTuesday' class='InfoBarWeekDay' style='width:{0}px'>", lDivWith));
-                        fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicTuesdayTasks, lstTuesdayEvents, rsCrmEventsForDay, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicTuesdayTasks.Count != 0 ? dicTuesdayTasks[dicTuesdayTasks.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
-                        fastString.bAppend("</div>");
+                        osHTML.bAppend(string.Format("<div id='infoBarWeekTuesday' class='InfoBarWeekDay' style='width:{0}px'>", lDivWith));
+                        osHTML.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicTuesdayTasks, lstTuesdayEvents, rsCrmEventsForDay, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicTuesdayTasks.Count != 0 ? dicTuesdayTasks[dicTuesdayTasks.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
+                        osHTML.bAppend("</div>");
                         break;
                     case 3:
                         dicEmployeeBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicEmployeeBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Wednesday][4]));
@@ -1428,9 +1421,9 @@ namespace dorrador.FrontendApp.AspScheduler
                             rsTasksForWeek.MoveFirst();
                             dicWednesdayTasks = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Wednesday);
                         }
-                        fastString.bAppend(string.Format("<div id='infoBarWeekWednesday' class='InfoBarWeekDay' style='width:{0}px'>", lDivWith));
-                        fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicWednesdayTasks, lstWednesdayEvents, rsCrmEventsForDay, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicWednesdayTasks.Count != 0 ? dicWednesdayTasks[dicWednesdayTasks.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
-                        fastString.bAppend("</div>");
+                        osHTML.bAppend(string.Format("<div id='infoBarWeekWednesday' class='InfoBarWeekDay' style='width:{0}px'>", lDivWith));
+                        osHTML.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicWednesdayTasks, lstWednesdayEvents, rsCrmEventsForDay, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicWednesdayTasks.Count != 0 ? dicWednesdayTasks[dicWednesdayTasks.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
+                        osHTML.bAppend("</div>");
                         break;
                     case 4:
                         dicEmployeeBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicEmployeeBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Thursday][4]));
@@ -1443,9 +1436,9 @@ namespace dorrador.FrontendApp.AspScheduler
                             rsTasksForWeek.MoveFirst();
                             dicThursdayTasks = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Thursday);
                         }
-                        fastString.bAppend(string.Format("<div id='infoBarWeekThursday' class='InfoBarWeekDay' style='width:{0}px'>", lDivWith));
-                        fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicThursdayTasks, lstThursdayEvents, rsCrmEventsForDay, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicThursdayTasks.Count != 0 ? dicThursdayTasks[dicThursdayTasks.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
-                        fastString.bAppend("</div>");
+                        osHTML.bAppend(string.Format("<div id='infoBarWeekThursday' class='InfoBarWeekDay' style='width:{0}px'>", lDivWith));
+                        osHTML.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicThursdayTasks, lstThursdayEvents, rsCrmEventsForDay, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicThursdayTasks.Count != 0 ? dicThursdayTasks[dicThursdayTasks.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
+                        osHTML.bAppend("</div>");
                         break;
                     case 5:
                         dicEmployeeBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicEmployeeBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Friday][4]));
@@ -1458,9 +1451,9 @@ namespace dorrador.FrontendApp.AspScheduler
                             rsTasksForWeek.MoveFirst();
                             dicFridayTasks = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Friday);
                         }
-                        fastString.bAppend(string.Format("<div id='infoBarWeekFriday' class='InfoBarWeekDay' style='width:{0}px'>", lDivWith));
-                        fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicFridayTasks, lstFridayEvents, rsCrmEventsForDay, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicFridayTasks.Count != 0 ? dicFridayTasks[dicFridayTasks.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
-                        fastString.bAppend("</div>");
+                        osHTML.bAppend(string.Format("<div id='infoBarWeekFriday' class='InfoBarWeekDay' style='width:{0}px'>", lDivWith));
+                        osHTML.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicFridayTasks, lstFridayEvents, rsCrmEventsForDay, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicFridayTasks.Count != 0 ? dicFridayTasks[dicFridayTasks.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
+                        osHTML.bAppend("</div>");
                         break;
                     case 6:
                         dicEmployeeBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicEmployeeBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Saturday][4]));
@@ -1473,9 +1466,9 @@ namespace dorrador.FrontendApp.AspScheduler
                             rsTasksForWeek.MoveFirst();
                             dicSaturdayTasks = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Saturday);
                         }
-                        fastString.bAppend(string.Format("<div id='infoBarWeekSaturday' class='InfoBarWeekDay' style='width:{0}px'>", lDivWith));
-                        fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicSaturdayTasks, lstSaturdayEvents, rsCrmEventsForDay, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicSaturdayTasks.Count != 0 ? dicSaturdayTasks[dicSaturdayTasks.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
-                        fastString.bAppend("</div>");
+                        osHTML.bAppend(string.Format("<div id='infoBarWeekSaturday' class='InfoBarWeekDay' style='width:{0}px'>", lDivWith));
+                        osHTML.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicSaturdayTasks, lstSaturdayEvents, rsCrmEventsForDay, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicSaturdayTasks.Count != 0 ? dicSaturdayTasks[dicSaturdayTasks.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
+                        osHTML.bAppend("</div>");
                         break;
                     case 7:
                         dicEmployeeBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicEmployeeBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Sunday][4]));
@@ -1488,14 +1481,14 @@ namespace dorrador.FrontendApp.AspScheduler
                             rsTasksForWeek.MoveFirst();
                             dicSundayTasks = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Sunday);
                         }
-                        fastString.bAppend(string.Format("<div id='infoBarWeekSunday' class='InfoBarWeekDay' style='width:{0}px'>", lDivWith));
-                        fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicSundayTasks, lstSundayEvents, rsCrmEventsForDay, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicSundayTasks.Count != 0 ? dicSundayTasks[dicSundayTasks.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
-                        fastString.bAppend("</div>");
+                        osHTML.bAppend(string.Format("<div id='infoBarWeekSunday' class='InfoBarWeekDay' style='width:{0}px'>", lDivWith));
+                        osHTML.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicSundayTasks, lstSundayEvents, rsCrmEventsForDay, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicSundayTasks.Count != 0 ? dicSundayTasks[dicSundayTasks.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
+                        osHTML.bAppend("</div>");
                         break;
                 }
       }
-      fastString.bAppend("</div>");
-      return fastString.sString;
+      osHTML.bAppend("</div>");
+      return osHTML.sString;
     }
 
     public static string gBuildInfoBarDivForWeekVeiwPrint(
@@ -1514,7 +1507,7 @@ namespace dorrador.FrontendApp.AspScheduler
       Dictionary<int, List<string>> dicEmployeeBirthdaysForDay = new Dictionary<int, List<string>>();
       Dictionary<int, List<string>> dicContactBirthdaysForDay = new Dictionary<int, List<string>>();
       --lDivWith;
-      FastString fastString = new FastString();
+      FastString osHTML = new FastString();
       // This first pass computes every day's data and then discards it. The output comes only from
       // the loop below.
       using (Dictionary<DayOfWeek, List<string>>.KeyCollection.Enumerator enumerator = dicWeekTimeSpan.Keys.GetEnumerator())
@@ -1525,19 +1518,18 @@ namespace dorrador.FrontendApp.AspScheduler
           dicEmployeeBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicEmployeeBirthdays, DateTime.Parse(dicWeekTimeSpan[oDayOfWeek][4]));
           dicContactBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicContactBirthdays, DateTime.Parse(dicWeekTimeSpan[oDayOfWeek][4]));
           rsCrmEventsForDay = SchedulerTools.gGetCrmEventsByDay(oClientInfo, rsCrmEvents, DateTime.Parse(dicWeekTimeSpan[oDayOfWeek][4]));
-          IEnumerable<Appointment> source = lstEvents.Where<Appointment>(a => a.weekDay == (int) oDayOfWeek);
+          IEnumerable<Appointment> oDayEvents = lstEvents.Where<Appointment>(a => a.weekDay == (int) oDayOfWeek);
           List<Appointment> lstAppointmentsForWeek = null;
-          if (source != null)
-            lstAppointmentsForWeek = source.ToList<Appointment>();
+          if (oDayEvents != null)
+            lstAppointmentsForWeek = oDayEvents.ToList<Appointment>();
           SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, oDayOfWeek);
         }
       }
-      int num1 = lDayCount;
             List<Appointment> lstDayEvents;
-      for (int index = 1; index <= num1; ++index)
+      for (int lDay = 1; lDay <= lDayCount; ++lDay)
       {
         Dictionary<int, List<string>> dicDayTasks;
-        switch (index)
+        switch (lDay)
         {
           case 1:
             dicEmployeeBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicEmployeeBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Monday][4]));
@@ -1550,9 +1542,9 @@ namespace dorrador.FrontendApp.AspScheduler
               rsTasksForWeek.MoveFirst();
               dicDayTasks = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Monday);
             }
-            fastString.bAppend(string.Format("<div id='infoBarWeekMonday' class='InfoBarWeekDay' style='width:{0}px'>", lDivWith));
-            fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicDayTasks, lstDayEvents, rsCrmEventsForDay, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicDayTasks.Count != 0 ? dicDayTasks[dicDayTasks.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
-            fastString.bAppend("</div>");
+            osHTML.bAppend(string.Format("<div id='infoBarWeekMonday' class='InfoBarWeekDay' style='width:{0}px'>", lDivWith));
+            osHTML.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicDayTasks, lstDayEvents, rsCrmEventsForDay, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicDayTasks.Count != 0 ? dicDayTasks[dicDayTasks.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
+            osHTML.bAppend("</div>");
             break;
           case 2:
             dicEmployeeBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicEmployeeBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Tuesday][4]));
@@ -1565,9 +1557,9 @@ namespace dorrador.FrontendApp.AspScheduler
               rsTasksForWeek.MoveFirst();
               dicDayTasks = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Tuesday);
             }
-            fastString.bAppend(string.Format("<div id='infoBarWeekTuesday' class='InfoBarWeekDay' style='width:{0}px'>", lDivWith));
-            fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicDayTasks, lstDayEvents, rsCrmEventsForDay, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicDayTasks.Count != 0 ? dicDayTasks[dicDayTasks.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
-            fastString.bAppend("</div>");
+            osHTML.bAppend(string.Format("<div id='infoBarWeekTuesday' class='InfoBarWeekDay' style='width:{0}px'>", lDivWith));
+            osHTML.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicDayTasks, lstDayEvents, rsCrmEventsForDay, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicDayTasks.Count != 0 ? dicDayTasks[dicDayTasks.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
+            osHTML.bAppend("</div>");
             break;
           case 3:
             dicEmployeeBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicEmployeeBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Wednesday][4]));
@@ -1580,9 +1572,9 @@ namespace dorrador.FrontendApp.AspScheduler
               rsTasksForWeek.MoveFirst();
               dicDayTasks = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Wednesday);
             }
-            fastString.bAppend(string.Format("<div id='infoBarWeekWednesday' class='InfoBarWeekDay' style='width:{0}px'>", lDivWith));
-            fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicDayTasks, lstDayEvents, rsCrmEventsForDay, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicDayTasks.Count != 0 ? dicDayTasks[dicDayTasks.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
-            fastString.bAppend("</div>");
+            osHTML.bAppend(string.Format("<div id='infoBarWeekWednesday' class='InfoBarWeekDay' style='width:{0}px'>", lDivWith));
+            osHTML.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicDayTasks, lstDayEvents, rsCrmEventsForDay, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicDayTasks.Count != 0 ? dicDayTasks[dicDayTasks.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
+            osHTML.bAppend("</div>");
             break;
           case 4:
             dicEmployeeBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicEmployeeBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Thursday][4]));
@@ -1595,9 +1587,9 @@ namespace dorrador.FrontendApp.AspScheduler
               rsTasksForWeek.MoveFirst();
               dicDayTasks = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Thursday);
             }
-            fastString.bAppend(string.Format("<div id='infoBarWeekThursday' class='InfoBarWeekDay' style='width:{0}px'>", lDivWith));
-            fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicDayTasks, lstDayEvents, rsCrmEventsForDay, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicDayTasks.Count != 0 ? dicDayTasks[dicDayTasks.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
-            fastString.bAppend("</div>");
+            osHTML.bAppend(string.Format("<div id='infoBarWeekThursday' class='InfoBarWeekDay' style='width:{0}px'>", lDivWith));
+            osHTML.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicDayTasks, lstDayEvents, rsCrmEventsForDay, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicDayTasks.Count != 0 ? dicDayTasks[dicDayTasks.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
+            osHTML.bAppend("</div>");
             break;
           case 5:
             dicEmployeeBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicEmployeeBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Friday][4]));
@@ -1610,9 +1602,9 @@ namespace dorrador.FrontendApp.AspScheduler
               rsTasksForWeek.MoveFirst();
               dicDayTasks = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Friday);
             }
-            fastString.bAppend(string.Format("<div id='infoBarWeekFriday' class='InfoBarWeekDay' style='width:{0}px'>", lDivWith));
-            fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicDayTasks, lstDayEvents, rsCrmEventsForDay, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicDayTasks.Count != 0 ? dicDayTasks[dicDayTasks.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
-            fastString.bAppend("</div>");
+            osHTML.bAppend(string.Format("<div id='infoBarWeekFriday' class='InfoBarWeekDay' style='width:{0}px'>", lDivWith));
+            osHTML.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicDayTasks, lstDayEvents, rsCrmEventsForDay, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicDayTasks.Count != 0 ? dicDayTasks[dicDayTasks.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
+            osHTML.bAppend("</div>");
             break;
           case 6:
             dicEmployeeBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicEmployeeBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Saturday][4]));
@@ -1625,9 +1617,9 @@ namespace dorrador.FrontendApp.AspScheduler
               rsTasksForWeek.MoveFirst();
               dicDayTasks = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Saturday);
             }
-            fastString.bAppend(string.Format("<div id='infoBarWeekSaturday' class='InfoBarWeekDay' style='width:{0}px'>", lDivWith));
-            fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicDayTasks, lstDayEvents, rsCrmEventsForDay, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicDayTasks.Count != 0 ? dicDayTasks[dicDayTasks.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
-            fastString.bAppend("</div>");
+            osHTML.bAppend(string.Format("<div id='infoBarWeekSaturday' class='InfoBarWeekDay' style='width:{0}px'>", lDivWith));
+            osHTML.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicDayTasks, lstDayEvents, rsCrmEventsForDay, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicDayTasks.Count != 0 ? dicDayTasks[dicDayTasks.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
+            osHTML.bAppend("</div>");
             break;
           case 7:
             dicEmployeeBirthdaysForDay = SchedulerTools.mGetBirthdaysByDay(dicEmployeeBirthdays, DateTime.Parse(dicWeekTimeSpan[DayOfWeek.Sunday][4]));
@@ -1640,15 +1632,15 @@ namespace dorrador.FrontendApp.AspScheduler
               rsTasksForWeek.MoveFirst();
               dicDayTasks = SchedulerTools.mGetDicOfTasksByRecordset(rsTasksForWeek, DayOfWeek.Sunday);
             }
-            fastString.bAppend(string.Format("<div id='infoBarWeekSunday' class='InfoBarWeekDay' style='width:{0}px'>", lDivWith));
-            fastString.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicDayTasks, lstDayEvents, rsCrmEventsForDay, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicDayTasks.Count != 0 ? dicDayTasks[dicDayTasks.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
-            fastString.bAppend("</div>");
+            osHTML.bAppend(string.Format("<div id='infoBarWeekSunday' class='InfoBarWeekDay' style='width:{0}px'>", lDivWith));
+            osHTML.bAppend(SchedulerTools.gBuildInfoBarDiv(oClientInfo, dicDayTasks, lstDayEvents, rsCrmEventsForDay, dicEmployeeBirthdaysForDay, dicContactBirthdaysForDay, dicDayTasks.Count != 0 ? dicDayTasks[dicDayTasks.First<KeyValuePair<int, List<string>>>().Key][1] : ""));
+            osHTML.bAppend("</div>");
             break;
         }
       }
-      fastString.bAppend("</div>");
-      string sString = fastString.sString;
-      return fastString.sString;
+      osHTML.bAppend("</div>");
+      string sString = osHTML.sString;
+      return osHTML.sString;
     }
 
     /// <summary>
@@ -1698,14 +1690,14 @@ namespace dorrador.FrontendApp.AspScheduler
       string sTaskDuetime,
       string sTaskDesc)
     {
-      FastString fastString = new FastString();
-      fastString.bAppend(string.Format("<div id='infoBarTask_{0}' class='InfoBarTasks' onclick={1}>", lTaskID, sTaskOnclickEvent));
-      fastString.bAppend(string.Format("<div id='taskIco_{0}' style=\"display:inline; margin-right:3px;\">", lTaskID));
-      fastString.bAppend(sImgSrc);
-      fastString.bAppend("</div>");
-      fastString.bAppend(string.Format("{0} - {1}", sTaskDuetime, System.Web.HttpUtility.HtmlEncode(sTaskDesc)));
-      fastString.bAppend("</div>");
-      return fastString.sString;
+      FastString osHTML = new FastString();
+      osHTML.bAppend(string.Format("<div id='infoBarTask_{0}' class='InfoBarTasks' onclick={1}>", lTaskID, sTaskOnclickEvent));
+      osHTML.bAppend(string.Format("<div id='taskIco_{0}' style=\"display:inline; margin-right:3px;\">", lTaskID));
+      osHTML.bAppend(sImgSrc);
+      osHTML.bAppend("</div>");
+      osHTML.bAppend(string.Format("{0} - {1}", sTaskDuetime, System.Web.HttpUtility.HtmlEncode(sTaskDesc)));
+      osHTML.bAppend("</div>");
+      return osHTML.sString;
     }
 
     /// <summary>
@@ -1721,13 +1713,13 @@ namespace dorrador.FrontendApp.AspScheduler
       {
         if (rsTasksForWeek["TaskDueDate"].dtValue.DayOfWeek == dDayOfWeek)
         {
-          List<string> stringList = new List<string>();
-          stringList.Add(rsTasksForWeek["TaskDesc"].sValue);
-          stringList.Add(rsTasksForWeek["TaskDueDate"].dtValue.ToShortDateString());
-          stringList.Add(rsTasksForWeek["TaskDueDate"].dtValue.ToShortTimeString());
-          stringList.Add(rsTasksForWeek["TaskType"].sValue);
-          stringList.Add(rsTasksForWeek["TaskCommand"].sValue);
-          dicTasks.Add(Convert.ToInt32(rsTasksForWeek["TaskID"].sValue), stringList);
+          List<string> lstTask = new List<string>();
+          lstTask.Add(rsTasksForWeek["TaskDesc"].sValue);
+          lstTask.Add(rsTasksForWeek["TaskDueDate"].dtValue.ToShortDateString());
+          lstTask.Add(rsTasksForWeek["TaskDueDate"].dtValue.ToShortTimeString());
+          lstTask.Add(rsTasksForWeek["TaskType"].sValue);
+          lstTask.Add(rsTasksForWeek["TaskCommand"].sValue);
+          dicTasks.Add(Convert.ToInt32(rsTasksForWeek["TaskID"].sValue), lstTask);
         }
         rsTasksForWeek.MoveNext();
       }
@@ -1748,13 +1740,13 @@ namespace dorrador.FrontendApp.AspScheduler
           // included.
           if (rsTasksForWeek["TaskDueDate"].dtValue == dtDay)
           {
-            List<string> stringList = new List<string>();
-            stringList.Add(rsTasksForWeek["TaskDesc"].sValue);
-            stringList.Add(rsTasksForWeek["TaskDueDate"].dtValue.ToShortDateString());
-            stringList.Add(rsTasksForWeek["TaskDueDate"].dtValue.ToShortTimeString());
-            stringList.Add(rsTasksForWeek["TaskType"].sValue);
-            stringList.Add(rsTasksForWeek["TaskCommand"].sValue);
-            dicTasks.Add(Convert.ToInt32(rsTasksForWeek["TaskID"].sValue), stringList);
+            List<string> lstTask = new List<string>();
+            lstTask.Add(rsTasksForWeek["TaskDesc"].sValue);
+            lstTask.Add(rsTasksForWeek["TaskDueDate"].dtValue.ToShortDateString());
+            lstTask.Add(rsTasksForWeek["TaskDueDate"].dtValue.ToShortTimeString());
+            lstTask.Add(rsTasksForWeek["TaskType"].sValue);
+            lstTask.Add(rsTasksForWeek["TaskCommand"].sValue);
+            dicTasks.Add(Convert.ToInt32(rsTasksForWeek["TaskID"].sValue), lstTask);
           }
           rsTasksForWeek.MoveNext();
         }
@@ -1772,11 +1764,11 @@ namespace dorrador.FrontendApp.AspScheduler
     {
       Dictionary<int, List<string>> dicBirthdaysForDay = new Dictionary<int, List<string>>();
       int lKey = 0;
-      foreach (KeyValuePair<int, List<string>> keyValuePair in dicBirthdays)
+      foreach (KeyValuePair<int, List<string>> kvpBirthday in dicBirthdays)
       {
-        if (DateTime.Parse(keyValuePair.Value[0]).Day == dDate.Day)
+        if (DateTime.Parse(kvpBirthday.Value[0]).Day == dDate.Day)
         {
-          dicBirthdaysForDay.Add(lKey, keyValuePair.Value);
+          dicBirthdaysForDay.Add(lKey, kvpBirthday.Value);
           ++lKey;
         }
       }
@@ -1788,14 +1780,14 @@ namespace dorrador.FrontendApp.AspScheduler
     /// </summary>
     public static List<string> gGetTimeSpanForToday(DateTime oDate)
     {
-      List<string> stringList = new List<string>();
-      stringList.Add(DataTools.gsDateTime2Sql(oDate.Date));
-      List<string> source = stringList;
-      DateTime dateTime = oDate.Date.AddDays(1.0);
-      string sDayEnd = DataTools.gsDateTime2Sql(dateTime.AddSeconds(-1.0));
-      source.Add(sDayEnd);
-      stringList.Add(oDate.ToLongDateString());
-      return stringList;
+      List<string> lstTimeSpan = new List<string>();
+      lstTimeSpan.Add(DataTools.gsDateTime2Sql(oDate.Date));
+      List<string> lstTimeSpanForEnd = lstTimeSpan;
+      DateTime dtNextDay = oDate.Date.AddDays(1.0);
+      string sDayEnd = DataTools.gsDateTime2Sql(dtNextDay.AddSeconds(-1.0));
+      lstTimeSpanForEnd.Add(sDayEnd);
+      lstTimeSpan.Add(oDate.ToLongDateString());
+      return lstTimeSpan;
     }
 
         /// <summary>
@@ -1872,7 +1864,7 @@ namespace dorrador.FrontendApp.AspScheduler
       Dictionary<DayOfWeek, List<string>> dicTimeSpan = new Dictionary<DayOfWeek, List<string>>();
       foreach (DayOfWeek oScaleDay in aScaleDays)
       {
-        List<string> stringList = new List<string>();
+        List<string> lstDaySpan = new List<string>();
         DayOfWeek oWeekDay = oScaleDay;
         // Sunday is counted as 7 so it falls at the end of the week. Example: from a Wednesday
         // (3), Monday is 2 days back and Sunday is 4 days ahead.
@@ -1883,21 +1875,21 @@ namespace dorrador.FrontendApp.AspScheduler
           dtDay = oDay.AddDays(((int)oDay.DayOfWeek - (int)oWeekDay + 7) * -1);
         else
           dtDay = oDay.AddDays(((int)oDay.DayOfWeek - (int)oWeekDay) * -1);
-        stringList.Add(DataTools.gsDateTime2Sql(dtDay.Date));
-        List<string> source = stringList;
-        DateTime dateTimeEnd = dtDay.Date.AddDays(1.0);
-        string sDayEnd = DataTools.gsDateTime2Sql(dateTimeEnd.AddSeconds(-1.0));
-        source.Add(sDayEnd);
+        lstDaySpan.Add(DataTools.gsDateTime2Sql(dtDay.Date));
+        List<string> lstDaySpanForEnd = lstDaySpan;
+        DateTime dtNextDay = dtDay.Date.AddDays(1.0);
+        string sDayEnd = DataTools.gsDateTime2Sql(dtNextDay.AddSeconds(-1.0));
+        lstDaySpanForEnd.Add(sDayEnd);
         if (oWeekDay == (DayOfWeek) 7)
           oWeekDay = DayOfWeek.Sunday;
-        stringList.Add(oCultureInfo.DateTimeFormat.GetDayName(oWeekDay));
+        lstDaySpan.Add(oCultureInfo.DateTimeFormat.GetDayName(oWeekDay));
         // The month name comes from oDay and not from each computed day, so all entries of a week
         // share it.
-        stringList.Add(oCultureInfo.DateTimeFormat.GetMonthName(oDay.Month));
-        List<string> stringList1 = stringList;
-        string shortDateString = dtDay.Date.ToShortDateString();
-        stringList1.Add(shortDateString);
-        dicTimeSpan.Add(oWeekDay, stringList);
+        lstDaySpan.Add(oCultureInfo.DateTimeFormat.GetMonthName(oDay.Month));
+        List<string> lstDaySpanForDate = lstDaySpan;
+        string sShortDate = dtDay.Date.ToShortDateString();
+        lstDaySpanForDate.Add(sShortDate);
+        dicTimeSpan.Add(oWeekDay, lstDaySpan);
       }
       return dicTimeSpan;
     }
@@ -1939,19 +1931,19 @@ namespace dorrador.FrontendApp.AspScheduler
                 sbSQL.Append("tsTasks.TaskID=");
                 sbSQL.Append(lTaskID);
             }
-            Recordset recordset = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sbSQL.ToString());
+            Recordset rsAppointment = DataMethods.grsGetDBRecordsetDirect(oClientInfo, sbSQL.ToString());
 
-            if (recordset.EOF)
+            if (rsAppointment.EOF)
                 return string.Empty;
             // DateDiff "d" counts midnight crossings, so "multi-day" here needs at least two.
             // Example: a task from Monday evening to Wednesday morning counts, one ending Tuesday
             // does not.
-            bool hasMultipleDays = DataTypeFunctions.DateDiff("d", recordset["TaskDate"].dtValue, recordset["TaskDueDate"].dtValue) > 1L;
+            bool hasMultipleDays = DataTypeFunctions.DateDiff("d", rsAppointment["TaskDate"].dtValue, rsAppointment["TaskDueDate"].dtValue) > 1L;
             string sPictureSrc = null;
-            int lVal = recordset["AddressID"].lValue;
-            if (lVal > 0)
+            int lAddressID = rsAppointment["AddressID"].lValue;
+            if (lAddressID > 0)
             {
-                int lPictureDocumentID = DataMethods.glGetDBValue(oClientInfo, "r.DocumentID", "tdDocumentReferences r", "r.IsMainPicture=-1 AND r.ReferenceID=" + lVal.ToString(), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+                int lPictureDocumentID = DataMethods.glGetDBValue(oClientInfo, "r.DocumentID", "tdDocumentReferences r", "r.IsMainPicture=-1 AND r.ReferenceID=" + lAddressID.ToString(), 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (lPictureDocumentID != 0)
                 {
                     string contentType = "";
@@ -1960,7 +1952,7 @@ namespace dorrador.FrontendApp.AspScheduler
             }
             if (string.IsNullOrEmpty(sPictureSrc))
                 sPictureSrc = "../../../images/button/profile_male_150.png";
-            int lPermTaskID = lTaskID > 0 ? lTaskID : recordset["TaskID"].lValue;
+            int lPermTaskID = lTaskID > 0 ? lTaskID : rsAppointment["TaskID"].lValue;
             if (lPermTaskID > 0)
             {
                 schedulerPermissions = new SchedulerPermissions(oClientInfo, lPermTaskID);
@@ -1971,7 +1963,7 @@ namespace dorrador.FrontendApp.AspScheduler
             }
             FastString popupHTML = new FastString();
 
-            popupHTML.bAppend(string.Format("<table id='apptPopup_{0}' class='apptPopupTable' height='100%' cellspacing='0' cellpadding='0' width='100%' " + DataTypeFunctions.gsCStr(BasicFunctions.IIf(privatePermissions, "", "onDblclick='onAppointmentClick({1})'")) + ">", lTaskID, recordset["AllocationID"].sValue));
+            popupHTML.bAppend(string.Format("<table id='apptPopup_{0}' class='apptPopupTable' height='100%' cellspacing='0' cellpadding='0' width='100%' " + DataTypeFunctions.gsCStr(BasicFunctions.IIf(privatePermissions, "", "onDblclick='onAppointmentClick({1})'")) + ">", lTaskID, rsAppointment["AllocationID"].sValue));
             popupHTML.bAppend("<tr id='tr00'>");
             if (User.glGetUserPreference(oClientInfo, "calApptPopup_Image", false, false, 0) != 0)
             {
@@ -1979,30 +1971,30 @@ namespace dorrador.FrontendApp.AspScheduler
             }
 
             popupHTML.bAppend(string.Format("<td id='apptPopupInfo_{0}'>", lTaskID));
-            popupHTML.bAppend(string.Format("<p>{0}</p>", privatePermissions ? schedulerPermissions.sPrivateAppointmentText : System.Web.HttpUtility.HtmlEncode(recordset["TaskDesc"].sValue)));
+            popupHTML.bAppend(string.Format("<p>{0}</p>", privatePermissions ? schedulerPermissions.sPrivateAppointmentText : System.Web.HttpUtility.HtmlEncode(rsAppointment["TaskDesc"].sValue)));
             if (User.glGetUserPreference(oClientInfo, "calApptPopup_AppointmentType", false, false, 0) == -1)
-                popupHTML.bAppend(string.Format("<p>{0}</p>", System.Web.HttpUtility.HtmlEncode(recordset["AppointmentTypeDesc"].sValue)));
+                popupHTML.bAppend(string.Format("<p>{0}</p>", System.Web.HttpUtility.HtmlEncode(rsAppointment["AppointmentTypeDesc"].sValue)));
             if (hasMultipleDays)
             {
                 popupHTML.bAppend(string.Format("<p>({0})</p>", Dictionary.gsTranslate(oClientInfo, "mehrtägig")));
                 if (User.glGetUserPreference(oClientInfo, "calApptPopup_StartTime", false, false, 0) != 0)
                 {
-                    popupHTML.bAppend(string.Format("<p id='apptPopupDate_{0}' class='ApptPopup_p'><b>{1}</b></p>", lTaskID, recordset["TaskDate"].dtValue.ToShortDateString()));
-                    popupHTML.bAppend(string.Format("<p id='apptPopupTime_{0}' class='ApptPopup_p'><b>{1} {2}</b></p>", lTaskID, recordset["TaskDate"].dtValue.ToShortTimeString(), Dictionary.gsTranslate(oClientInfo, "Uhr")));
+                    popupHTML.bAppend(string.Format("<p id='apptPopupDate_{0}' class='ApptPopup_p'><b>{1}</b></p>", lTaskID, rsAppointment["TaskDate"].dtValue.ToShortDateString()));
+                    popupHTML.bAppend(string.Format("<p id='apptPopupTime_{0}' class='ApptPopup_p'><b>{1} {2}</b></p>", lTaskID, rsAppointment["TaskDate"].dtValue.ToShortTimeString(), Dictionary.gsTranslate(oClientInfo, "Uhr")));
                 }
                 if (User.glGetUserPreference(oClientInfo, "calApptPopup_EndTime", false, false, 0) != 0)
                 {
                     popupHTML.bAppend("<p class='ApptPopup_p'>-</p>");
-                    popupHTML.bAppend(string.Format("<p id='apptPopupDate_{0}' class='ApptPopup_p'><b>{1}</b></p>", lTaskID, recordset["TaskDueDate"].dtValue.ToShortDateString()));
-                    popupHTML.bAppend(string.Format("<p id='apptPopupTime_{0}' class='ApptPopup_p'><b>{1} {2}</b></p>", lTaskID, recordset["TaskDueDate"].dtValue.ToShortTimeString(), Dictionary.gsTranslate(oClientInfo, "Uhr")));
+                    popupHTML.bAppend(string.Format("<p id='apptPopupDate_{0}' class='ApptPopup_p'><b>{1}</b></p>", lTaskID, rsAppointment["TaskDueDate"].dtValue.ToShortDateString()));
+                    popupHTML.bAppend(string.Format("<p id='apptPopupTime_{0}' class='ApptPopup_p'><b>{1} {2}</b></p>", lTaskID, rsAppointment["TaskDueDate"].dtValue.ToShortTimeString(), Dictionary.gsTranslate(oClientInfo, "Uhr")));
                 }
             }
             else if (User.glGetUserPreference(oClientInfo, "calApptPopup_StartTime", false, false, 0) != 0)
             {
-                popupHTML.bAppend(string.Format("<p id='apptPopupDate_{0}' class='ApptPopup_p'><b>{1}</b></p>", lTaskID, recordset["TaskDate"].dtValue.ToShortDateString()));
-                popupHTML.bAppend(string.Format("<p id='apptPopupTime_{0}' class='ApptPopup_p'><b>{1} - {2} {3}</b></p>", lTaskID, recordset["TaskDate"].dtValue.ToShortTimeString(), recordset["TaskDueDate"].dtValue.ToShortTimeString(), Dictionary.gsTranslate(oClientInfo, "Uhr")));
+                popupHTML.bAppend(string.Format("<p id='apptPopupDate_{0}' class='ApptPopup_p'><b>{1}</b></p>", lTaskID, rsAppointment["TaskDate"].dtValue.ToShortDateString()));
+                popupHTML.bAppend(string.Format("<p id='apptPopupTime_{0}' class='ApptPopup_p'><b>{1} - {2} {3}</b></p>", lTaskID, rsAppointment["TaskDate"].dtValue.ToShortTimeString(), rsAppointment["TaskDueDate"].dtValue.ToShortTimeString(), Dictionary.gsTranslate(oClientInfo, "Uhr")));
             }
-            if (User.glGetUserPreference(oClientInfo, "calApptPopup_CycleData", false, false, 0) == -1 && recordset["TaskCycle"].lValue != 0L)
+            if (User.glGetUserPreference(oClientInfo, "calApptPopup_CycleData", false, false, 0) == -1 && rsAppointment["TaskCycle"].lValue != 0L)
             {
                 // AbbreviatedDayNames is Sunday-first (index 0). The translated asDayNames is
                 // Monday-first, so ids 1 to 7 index it with - 1.
@@ -2018,77 +2010,77 @@ namespace dorrador.FrontendApp.AspScheduler
           Dictionary.gsTranslate(oClientInfo, "Sonntag")
                 };
                 popupHTML.bAppend(string.Format("<p>{0}<br>", Dictionary.gsTranslate(oClientInfo, "Serie:")));
-                if (recordset["TaskCycle"].lValue == 1L)
+                if (rsAppointment["TaskCycle"].lValue == 1L)
                 {
-                    string sDayUnit = recordset["SeriesDayMode"].lValue == 0L ? Dictionary.gsTranslate(oClientInfo, "Tage") : Dictionary.gsTranslate(oClientInfo, "Arbeitstage");
-                    popupHTML.bAppend(string.Format("{0} {1} {2}<br>", Dictionary.gsTranslate(oClientInfo, "Alle"), recordset["SeriesDayCount"].lValue, sDayUnit));
+                    string sDayUnit = rsAppointment["SeriesDayMode"].lValue == 0L ? Dictionary.gsTranslate(oClientInfo, "Tage") : Dictionary.gsTranslate(oClientInfo, "Arbeitstage");
+                    popupHTML.bAppend(string.Format("{0} {1} {2}<br>", Dictionary.gsTranslate(oClientInfo, "Alle"), rsAppointment["SeriesDayCount"].lValue, sDayUnit));
                 }
-                else if (recordset["TaskCycle"].lValue == 2L)
+                else if (rsAppointment["TaskCycle"].lValue == 2L)
                 {
-                    popupHTML.bAppend(string.Format("{0} {1} {2}<br>", Dictionary.gsTranslate(oClientInfo, "Alle"), recordset["SeriesWeekCount"].lValue, Dictionary.gsTranslate(oClientInfo, "Woche(n)")));
+                    popupHTML.bAppend(string.Format("{0} {1} {2}<br>", Dictionary.gsTranslate(oClientInfo, "Alle"), rsAppointment["SeriesWeekCount"].lValue, Dictionary.gsTranslate(oClientInfo, "Woche(n)")));
                     string sWeekDays = "";
-                    if (recordset["Monday"].lValue == -1L)
+                    if (rsAppointment["Monday"].lValue == -1L)
                         sWeekDays = sWeekDays + ", " + abbreviatedDayNames[1];
-                    if (recordset["Tuesday"].lValue == -1L)
+                    if (rsAppointment["Tuesday"].lValue == -1L)
                         sWeekDays = sWeekDays + ", " + abbreviatedDayNames[2];
-                    if (recordset["WednesDay"].lValue == -1L)
+                    if (rsAppointment["WednesDay"].lValue == -1L)
                         sWeekDays = sWeekDays + ", " + abbreviatedDayNames[3];
-                    if (recordset["Thursday"].lValue == -1L)
+                    if (rsAppointment["Thursday"].lValue == -1L)
                         sWeekDays = sWeekDays + ", " + abbreviatedDayNames[4];
-                    if (recordset["Friday"].lValue == -1L)
+                    if (rsAppointment["Friday"].lValue == -1L)
                         sWeekDays = sWeekDays + ", " + abbreviatedDayNames[5];
-                    if (recordset["Saturday"].lValue == -1L)
+                    if (rsAppointment["Saturday"].lValue == -1L)
                         sWeekDays = sWeekDays + ", " + abbreviatedDayNames[6];
-                    if (recordset["Sunday"].lValue == -1L)
+                    if (rsAppointment["Sunday"].lValue == -1L)
                         sWeekDays = sWeekDays + ", " + abbreviatedDayNames[0];
                     if (sWeekDays.StartsWith(", "))
                         sWeekDays = sWeekDays.Remove(0, 2);
                     popupHTML.bAppend(string.Format("{0}<br>", sWeekDays));
                 }
-                else if (recordset["TaskCycle"].lValue == 4L)
+                else if (rsAppointment["TaskCycle"].lValue == 4L)
                 {
-                    if (recordset["SeriesMonthMode"].lValue == 1L)
-                        popupHTML.bAppend(string.Format("{0} {1}. {2}<br>", Dictionary.gsTranslate(oClientInfo, "Am"), recordset["SeriesMonthDayCount"].lValue, Dictionary.gsTranslate(oClientInfo, "Tag des Monats,")));
-                    if (recordset["SeriesMonthMode"].lValue == 2L)
+                    if (rsAppointment["SeriesMonthMode"].lValue == 1L)
+                        popupHTML.bAppend(string.Format("{0} {1}. {2}<br>", Dictionary.gsTranslate(oClientInfo, "Am"), rsAppointment["SeriesMonthDayCount"].lValue, Dictionary.gsTranslate(oClientInfo, "Tag des Monats,")));
+                    if (rsAppointment["SeriesMonthMode"].lValue == 2L)
                         popupHTML.bAppend(string.Format("{0} {1}. {2} {3}<br>", new object[4]
                         {
                   Dictionary.gsTranslate(oClientInfo, "An jedem"),
-                  recordset["SeriesMonthWeekID"].lValue,
-                  asDayNames[recordset["SeriesMonthDayID"].lValue - 1],
+                  rsAppointment["SeriesMonthWeekID"].lValue,
+                  asDayNames[rsAppointment["SeriesMonthDayID"].lValue - 1],
                   Dictionary.gsTranslate(oClientInfo, "des Monats") + ","
                         }));
-                    popupHTML.bAppend(string.Format("{0} {1} {2}<br>", Dictionary.gsTranslate(oClientInfo, "alle"), recordset["SeriesMonthCount"].lValue, Dictionary.gsTranslate(oClientInfo, "Monate")));
+                    popupHTML.bAppend(string.Format("{0} {1} {2}<br>", Dictionary.gsTranslate(oClientInfo, "alle"), rsAppointment["SeriesMonthCount"].lValue, Dictionary.gsTranslate(oClientInfo, "Monate")));
                 }
-                else if (recordset["TaskCycle"].lValue == 6L)
+                else if (rsAppointment["TaskCycle"].lValue == 6L)
                 {
-                    if (recordset["SeriesYearMode"].lValue == 1L)
+                    if (rsAppointment["SeriesYearMode"].lValue == 1L)
                         popupHTML.bAppend(string.Format("{0} {1}. {2} {3}<br>", new object[4]
                         {
                   Dictionary.gsTranslate(oClientInfo, "Am"),
-                  recordset["SeriesYearDayCount"].lValue,
-                  new DateTime(2015, recordset["SeriesYearMonthID"].lValue, 1).ToString("MMMM", CultureInfo.CurrentCulture),
+                  rsAppointment["SeriesYearDayCount"].lValue,
+                  new DateTime(2015, rsAppointment["SeriesYearMonthID"].lValue, 1).ToString("MMMM", CultureInfo.CurrentCulture),
                   Dictionary.gsTranslate(oClientInfo, "des Jahres")
                         }));
-                    if (recordset["SeriesYearMode"].lValue == 2L)
+                    if (rsAppointment["SeriesYearMode"].lValue == 2L)
                         popupHTML.bAppend(string.Format("{0} {1}. {2} {3} {4}<br>", new object[5]
                         {
                   Dictionary.gsTranslate(oClientInfo, "An jedem"),
-                  recordset["SeriesYearWeekID"].lValue,
-                  asDayNames[recordset["SeriesYearDayID"].lValue - 1],
+                  rsAppointment["SeriesYearWeekID"].lValue,
+                  asDayNames[rsAppointment["SeriesYearDayID"].lValue - 1],
                   Dictionary.gsTranslate(oClientInfo, "im"),
-                  new DateTime(2015, recordset["SeriesYearMonthID"].lValue, 1).ToString("MMMM", CultureInfo.CurrentCulture)
+                  new DateTime(2015, rsAppointment["SeriesYearMonthID"].lValue, 1).ToString("MMMM", CultureInfo.CurrentCulture)
                         }));
                 }
-                popupHTML.bAppend(string.Format("{0} {1}</p>", Dictionary.gsTranslate(oClientInfo, "bis zum"), recordset["SeriesEndDate"].dtValue.ToShortDateString()));
+                popupHTML.bAppend(string.Format("{0} {1}</p>", Dictionary.gsTranslate(oClientInfo, "bis zum"), rsAppointment["SeriesEndDate"].dtValue.ToShortDateString()));
             }
-            if (User.glGetUserPreference(oClientInfo, "calApptPopup_ReminderTime", false, false, 0) == -1 && dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(recordset["ReminderDate"].sValue))
+            if (User.glGetUserPreference(oClientInfo, "calApptPopup_ReminderTime", false, false, 0) == -1 && dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(rsAppointment["ReminderDate"].sValue))
             {
                 popupHTML.bAppend(string.Format("<p id='apptPopupReminderDate_{0}' class='ApptPopup_p'>{1}</p>", lTaskID, Dictionary.gsTranslate(oClientInfo, "Erinnern ab:")));
-                popupHTML.bAppend(string.Format("<p id='apptPopupReminderDate_{0}' class='ApptPopup_p'>{1}</p>", lTaskID, recordset["ReminderDate"].dtValue.ToShortDateString()));
-                popupHTML.bAppend(string.Format("<p id='apptPopupReminderTime_{0}' class='ApptPopup_p'>{1} {2}</p>", lTaskID, recordset["ReminderDate"].dtValue.ToShortTimeString(), Dictionary.gsTranslate(oClientInfo, "Uhr")));
+                popupHTML.bAppend(string.Format("<p id='apptPopupReminderDate_{0}' class='ApptPopup_p'>{1}</p>", lTaskID, rsAppointment["ReminderDate"].dtValue.ToShortDateString()));
+                popupHTML.bAppend(string.Format("<p id='apptPopupReminderTime_{0}' class='ApptPopup_p'>{1} {2}</p>", lTaskID, rsAppointment["ReminderDate"].dtValue.ToShortTimeString(), Dictionary.gsTranslate(oClientInfo, "Uhr")));
             }
             if (User.glGetUserPreference(oClientInfo, "calApptPopup_Location", false, false, 0) != 0)
-                popupHTML.bAppend(string.Format("<p id='apptPopupLocation_{0}'>{1}</p>", lTaskID, privatePermissions ? schedulerPermissions.sPrivateAppointmentText : System.Web.HttpUtility.HtmlEncode(recordset["TaskLocation"].sValue)));
+                popupHTML.bAppend(string.Format("<p id='apptPopupLocation_{0}'>{1}</p>", lTaskID, privatePermissions ? schedulerPermissions.sPrivateAppointmentText : System.Web.HttpUtility.HtmlEncode(rsAppointment["TaskLocation"].sValue)));
 
             popupHTML.bAppend("</td>");
             popupHTML.bAppend("<td id='closeApptPopup' style='vertical-align: top;' class='CloseApptPopup' onclick='closeApptPopup(event)'>");
@@ -2098,7 +2090,7 @@ namespace dorrador.FrontendApp.AspScheduler
             string sIcons = string.Empty;
             if (User.glGetUserPreference(oClientInfo, "calApptPopup_Symbols", false, false, 0) != 0)
             {
-                switch (recordset["Importance"].lValue)
+                switch (rsAppointment["Importance"].lValue)
                 {
                     case 1:
                         sIcons = sIcons + "<img src=\"" + oClientInfo.sWebPageRoot + "/images/priority_arrow_down.gif\" class=\"InfoBarIco\">";
@@ -2107,9 +2099,9 @@ namespace dorrador.FrontendApp.AspScheduler
                         sIcons = sIcons + "<img src=\"" + oClientInfo.sWebPageRoot + "/images/exclamation_mark.gif\" class=\"InfoBarIco\">";
                         break;
                 }
-                if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(recordset["AllocationReminderDate"].sValue))
+                if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(rsAppointment["AllocationReminderDate"].sValue))
                     sIcons = sIcons + "<img src=\"" + oClientInfo.sWebPageRoot + "/images/remind.gif\" class=\"InfoBarIco\">";
-                if (recordset["IsPrivate"].lValue == -1L)
+                if (rsAppointment["IsPrivate"].lValue == -1L)
                     sIcons = sIcons + "<img src=\"" + oClientInfo.sWebPageRoot + "/images/isPrivate.gif\" class=\"InfoBarIco\">";
                 if (hasMultipleDays)
                     sIcons = sIcons + "<img src=\"" + oClientInfo.sWebPageRoot + "/images/clock.gif\" class=\"InfoBarIco\">";
@@ -2123,15 +2115,15 @@ namespace dorrador.FrontendApp.AspScheduler
                 {
                     // The participant list walks the remaining rows and adds a name only when
                     // ResourceDesc changes from the previous row.
-                    while (!recordset.EOF)
+                    while (!rsAppointment.EOF)
                     {
-                        if (sLastResource != recordset["ResourceDesc"].sValue)
+                        if (sLastResource != rsAppointment["ResourceDesc"].sValue)
                         {
                             ++lParticipantCount;
-                            sLastResource = recordset["ResourceDesc"].sValue;
+                            sLastResource = rsAppointment["ResourceDesc"].sValue;
                             sParticipants = sParticipants + string.Format("<li>{0}</li>", System.Web.HttpUtility.HtmlEncode(sLastResource));
                         }
-                        recordset.MoveNext();
+                        rsAppointment.MoveNext();
                     }
                 }
                 else
@@ -2163,13 +2155,13 @@ namespace dorrador.FrontendApp.AspScheduler
             popupHTML.bAppend(string.Format("</tr>", Array.Empty<object>()));
             popupHTML.bAppend(string.Format("</td>", Array.Empty<object>()));
             popupHTML.bAppend(string.Format("</table>", Array.Empty<object>()));
-            DynamicObject dynamicObject = new DynamicObject();
-            dynamicObject.set_Prop("TaskID", lTaskID);
-            dynamicObject.set_Prop("AllocationID", lAllocationID);
-            dynamicObject.set_Prop("osHTML", popupHTML);
+            DynamicObject oParams = new DynamicObject();
+            oParams.set_Prop("TaskID", lTaskID);
+            oParams.set_Prop("AllocationID", lAllocationID);
+            oParams.set_Prop("osHTML", popupHTML);
             // Handlers may replace osHTML. The returned HTML is what they leave behind.
-            SysEvents.gbRaiseBeforeEventObject(oClientInfo, "Scheduler", "AppointmentPopupHTML", "", dynamicObject);
-            FastString osPopupHTML = (FastString)dynamicObject.get_oProp("osHTML", null);
+            SysEvents.gbRaiseBeforeEventObject(oClientInfo, "Scheduler", "AppointmentPopupHTML", "", oParams);
+            FastString osPopupHTML = (FastString)oParams.get_oProp("osHTML", null);
             return osPopupHTML.sString;
         }
 
@@ -2218,29 +2210,29 @@ namespace dorrador.FrontendApp.AspScheduler
       Dictionary<DayOfWeek, List<string>> dicWeekTimeSpan,
       string sViewType = "")
     {
-      FastString fastString = new FastString();
+      FastString osHTML = new FastString();
             string sDayFormat = "ddd, d.MM";
       string sHighDayStyle = "";
       string calendarHighDayColorCode = gsGetCalendarHighDayColorCode(oClientInfo);
-      fastString.bAppend(string.Format("<div id='dayNameRow_{0}' style='left:{2}px;' class='DayNameRow'>", "1", lDivWidth, lAbsolutLeft));
-      foreach (DayOfWeek key in dicWeekTimeSpan.Keys)
+      osHTML.bAppend(string.Format("<div id='dayNameRow_{0}' style='left:{2}px;' class='DayNameRow'>", "1", lDivWidth, lAbsolutLeft));
+      foreach (DayOfWeek oDayOfWeek in dicWeekTimeSpan.Keys)
       {
-        string s = dicWeekTimeSpan[key][2];
+        string sDayName = dicWeekTimeSpan[oDayOfWeek][2];
         // Turns the SQL start literal into a parseable date by inserting dashes at positions 5 and
         // 8 and stripping quotes. The positions assume an opening quote followed by a four-digit
         // year, month and day.
-        string dateString = dicWeekTimeSpan[key][1].ToString().Insert(5, "-").Insert(8, "-").Replace("'", "");
-        string sDayText = DateTime.Parse(dateString).ToString(sDayFormat, oGetCultureInfo(oClientInfo));
-                if (!string.IsNullOrWhiteSpace(ToolFunctions.gsGetHighDay(oClientInfo, DataTypeFunctions.gdtCDate(DateTime.Parse(dateString).ToShortDateString()))))
+        string sDate = dicWeekTimeSpan[oDayOfWeek][1].ToString().Insert(5, "-").Insert(8, "-").Replace("'", "");
+        string sDayText = DateTime.Parse(sDate).ToString(sDayFormat, oGetCultureInfo(oClientInfo));
+                if (!string.IsNullOrWhiteSpace(ToolFunctions.gsGetHighDay(oClientInfo, DataTypeFunctions.gdtCDate(DateTime.Parse(sDate).ToShortDateString()))))
                     sHighDayStyle = "background-color: " + calendarHighDayColorCode + ";";
         else
           sHighDayStyle = "";
-        fastString.bAppend(string.Format("<div id='{0}' style='width: {1}px;" + sHighDayStyle + "' class='DayNameItem' onclick='onDaySlotClick(\"{2}\")' onmouseover='this.style.color={3}' onmouseout='this.style.color={4}'>", "DayNameItem_" + DateTime.Parse(dateString).ToShortDateString(), lDivWidth, DateTime.Parse(dateString).ToShortDateString(), "\"#a0d0ff\"", "\"\""));
+        osHTML.bAppend(string.Format("<div id='{0}' style='width: {1}px;" + sHighDayStyle + "' class='DayNameItem' onclick='onDaySlotClick(\"{2}\")' onmouseover='this.style.color={3}' onmouseout='this.style.color={4}'>", "DayNameItem_" + DateTime.Parse(sDate).ToShortDateString(), lDivWidth, DateTime.Parse(sDate).ToShortDateString(), "\"#a0d0ff\"", "\"\""));
         if (!(sViewType == "month"))
-          fastString.bAppend(string.Format("{0} {1}", sDayText, string.Format("{0}", ToolFunctions.gsGetHighDay(oClientInfo, DataTypeFunctions.gdtCDate(DateTime.Parse(dateString).ToShortDateString())))));
-        fastString.bAppend("</div>");
+          osHTML.bAppend(string.Format("{0} {1}", sDayText, string.Format("{0}", ToolFunctions.gsGetHighDay(oClientInfo, DataTypeFunctions.gdtCDate(DateTime.Parse(sDate).ToShortDateString())))));
+        osHTML.bAppend("</div>");
       }
-      return fastString.sString;
+      return osHTML.sString;
     }
 
     /// <summary>
@@ -2255,8 +2247,8 @@ namespace dorrador.FrontendApp.AspScheduler
       int lDayCount,
       string sViewType = "")
     {
-      FastString fastString = new FastString();
-      fastString.bAppend(string.Format("<div id='dayNameRow_{0}' style='left:{2}px;' class='DayNameRow'>", "1", lDivWidth, lAbsolutLeft));
+      FastString osHTML = new FastString();
+      osHTML.bAppend(string.Format("<div id='dayNameRow_{0}' style='left:{2}px;' class='DayNameRow'>", "1", lDivWidth, lAbsolutLeft));
       int lDayNumber;
       int lHour;
       int lHourStart = User.glGetUserPreference(oClientInfo, "CalendarPlanningViewStartHour", false, false, 8);
@@ -2270,15 +2262,15 @@ namespace dorrador.FrontendApp.AspScheduler
         lHour = lHourStart;
         while (lHour <= lLastHour)
         {
-          fastString.bAppend(string.Format("<div id='{0}' style='text-align: left; width: {1};' class='DayNameItem'>", "DayNameItem_" + lDayNumber.ToString(), BasicFunctions.IIf(lHour == lHourEnd, "auto", ((lDivWidth / lHours).ToString() + "px"))));
-          fastString.bAppend(lHour.ToString("00"));
-          fastString.bAppend("</div>");
+          osHTML.bAppend(string.Format("<div id='{0}' style='text-align: left; width: {1};' class='DayNameItem'>", "DayNameItem_" + lDayNumber.ToString(), BasicFunctions.IIf(lHour == lHourEnd, "auto", ((lDivWidth / lHours).ToString() + "px"))));
+          osHTML.bAppend(lHour.ToString("00"));
+          osHTML.bAppend("</div>");
           ++lHour;
         }
         ++lDayNumber;
       }
-      fastString.bAppend("</div>");
-      return fastString.sString;
+      osHTML.bAppend("</div>");
+      return osHTML.sString;
     }
 
         /// <summary>
@@ -2338,10 +2330,10 @@ namespace dorrador.FrontendApp.AspScheduler
 
     public static DateTime LastDayOfMonth(DateTime sourceDate)
     {
-      DateTime dateTime = new DateTime(sourceDate.Year, sourceDate.Month, 1);
+      DateTime dtFirstDay = new DateTime(sourceDate.Year, sourceDate.Month, 1);
       // Adding a month to day 1 and stepping back one day gives the last day whatever the month
       // length, including February in leap years.
-      return dateTime.AddMonths(1).AddDays(-1.0);
+      return dtFirstDay.AddMonths(1).AddDays(-1.0);
     }
 
     /// <summary>
@@ -2354,8 +2346,7 @@ namespace dorrador.FrontendApp.AspScheduler
         return true;
       if (a == null || b == null || a.Length != b.Length)
         return false;
-      int upperBound = a.GetUpperBound(0);
-      for (int index = 0; index <= upperBound; ++index)
+      for (int index = 0; index <= a.GetUpperBound(0); ++index)
       {
         if (!a[index].Equals(b[index]))
           return false;
@@ -2379,16 +2370,16 @@ namespace dorrador.FrontendApp.AspScheduler
     {
       List<int> lstResourceIDs = new List<int>();
       string sWhere = "Preference LIKE 'calCheckbox_%' AND PrefValue like '-1' AND UserName=" + dorrador.Sys.Data.Extensions.gs2Sql(oClientInfo.oClientProperties.sCurrentUser);
-      Recordset recordset = DataMethods.grsGetDBRecordset(oClientInfo, "Preference", "tsUserPreferences", sWhere, "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
-      while (!recordset.EOF)
+      Recordset rsPreferences = DataMethods.grsGetDBRecordset(oClientInfo, "Preference", "tsUserPreferences", sWhere, "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+      while (!rsPreferences.EOF)
       {
-        string sValue = recordset["Preference"].sValue;
+        string sPreference = rsPreferences["Preference"].sValue;
         // The id is the text after the first underscore. Text that is not a number yields whatever
         // glCInt makes of it.
-        int lID = DataTypeFunctions.glCInt(sValue.Substring(sValue.IndexOf("_") + 1));
+        int lID = DataTypeFunctions.glCInt(sPreference.Substring(sPreference.IndexOf("_") + 1));
         if (ItemApprovals.gbCheckItemPermission(oClientInfo, 9500, lID, Permissions.wfEnumPermissions.wfPermissionReadOnly, "", 0))
           lstResourceIDs.Add(lID);
-        recordset.MoveNext();
+        rsPreferences.MoveNext();
       }
       return lstResourceIDs;
     }
