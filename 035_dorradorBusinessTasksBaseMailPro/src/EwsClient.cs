@@ -85,8 +85,8 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
                 this.mLockFolder(oClientInfo, mainFolderId);
                 DynamicObject oSyncParams = new DynamicObject();
                 oSyncParams.set_Prop("TimerService", bTimerService);
-                object[] objArray = new object[] { info, lFolderID, oSyncParams };
-                ThreadPool.QueueUserWorkItem(new WaitCallback(this.mSyncFolderMails), objArray);
+                object[] oArgs = new object[] { info, lFolderID, oSyncParams };
+                ThreadPool.QueueUserWorkItem(new WaitCallback(this.mSyncFolderMails), oArgs);
             }
             catch (Exception exception)
             {
@@ -107,10 +107,10 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
             {
                 // The work item always receives an object[] built by the queuing method: client
                 // info, folder ID, then a DynamicObject holding the TimerService flag.
-                Array array = (Array)args;
-                oClientInfo = (ClientInfo)array.GetValue(0);
-                lFolderID = (int)array.GetValue(1);
-                DynamicObject oParams = (DynamicObject)array.GetValue(2);
+                Array oArgs = (Array)args;
+                oClientInfo = (ClientInfo)oArgs.GetValue(0);
+                lFolderID = (int)oArgs.GetValue(1);
+                DynamicObject oParams = (DynamicObject)oArgs.GetValue(2);
                 DynamicObject oFolderProperties = EwsDBFunctions.goLoadFolderProperties(oClientInfo, lFolderID);
                 bool bEntireMailbox = oFolderProperties.get_bProp("SynchronEntireMailbox", false);
                 bool bTimerService = (oParams != null) && oParams.get_bProp("TimerService", false);
@@ -134,18 +134,18 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
                     {
                         colFolders.Add(oFolderProperties);
                     }
-                    Recordset recordset = FolderFunctions.grsGetSubFolders(oClientInfo, lFolderID);
-                    if (recordset != null)
+                    Recordset rsSubFolders = FolderFunctions.grsGetSubFolders(oClientInfo, lFolderID);
+                    if (rsSubFolders != null)
                     {
-                        while (!recordset.EOF)
+                        while (!rsSubFolders.EOF)
                         {
                             // Synchronize is stored as -1 for true, so only subfolders flagged
                             // with -1 are added to the sync list.
-                            if (recordset.get_Item("Synchronize").lValue == -1)
+                            if (rsSubFolders.get_Item("Synchronize").lValue == -1)
                             {
-                                colFolders.Add(EwsDBFunctions.goLoadFolderProperties(oClientInfo, recordset.get_Fields("MailFolderID").lValue));
+                                colFolders.Add(EwsDBFunctions.goLoadFolderProperties(oClientInfo, rsSubFolders.get_Fields("MailFolderID").lValue));
                             }
-                            recordset.MoveNext();
+                            rsSubFolders.MoveNext();
                         }
                     }
                 }
@@ -228,10 +228,10 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
                     this.mUnlockFolder(oClientInfo, mainFolderId);
                 }
             }
-            catch (Exception exception2)
+            catch (Exception exception)
             {
-                oClientInfo.LogSysEvent(exception2.ToString(), wfEnumEventLogEntryTypes.Error);
-                oClientInfo.oErrors.bAdd(exception2.Message);
+                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.Error);
+                oClientInfo.oErrors.bAdd(exception.Message);
                 this.mUnlockFolder(oClientInfo, mainFolderId);
                 return false;
             }
@@ -261,8 +261,8 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
                     return true;
                 }
                 this.mLockFolder(oClientInfo, mainFolderId);
-                object[] objArray = new object[] { info, lFolderID, mainFolderId };
-                ThreadPool.QueueUserWorkItem(new WaitCallback(this.mRefreshFolderStructure), objArray);
+                object[] oArgs = new object[] { info, lFolderID, mainFolderId };
+                ThreadPool.QueueUserWorkItem(new WaitCallback(this.mRefreshFolderStructure), oArgs);
             }
             catch (Exception exception)
             {
@@ -281,9 +281,9 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
             int lFolderID = 0;
             try
             {
-                Array array = (Array)args;
-                oClientInfo = (ClientInfo)array.GetValue(0);
-                lFolderID = (int)array.GetValue(1);
+                Array oArgs = (Array)args;
+                oClientInfo = (ClientInfo)oArgs.GetValue(0);
+                lFolderID = (int)oArgs.GetValue(1);
                 DynamicObject oFolder = EwsDBFunctions.goLoadFolderProperties(oClientInfo, lFolderID);
                 handler = new EwsHandler(oClientInfo);
                 if (handler.gbLogin(oFolder))
@@ -512,8 +512,8 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
         {
             try
             {
-                object[] objArray = new object[] { oClientInfo, lFolderID, oFolders };
-                ThreadPool.QueueUserWorkItem(new WaitCallback(EwsClient.mManageFolders), objArray);
+                object[] oArgs = new object[] { oClientInfo, lFolderID, oFolders };
+                ThreadPool.QueueUserWorkItem(new WaitCallback(EwsClient.mManageFolders), oArgs);
             }
             catch (Exception exception)
             {
@@ -527,43 +527,43 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
         private static void mManageFolders(object args)
         {
             EwsHandler handler = null;
-            Array array = (Array)args;
-            ClientInfo info = (ClientInfo)array.GetValue(0);
-            int lFolderID = (int)array.GetValue(1);
-            Dictionary<string, bool> dictionary = (Dictionary<string, bool>)array.GetValue(2);
+            Array oArgs = (Array)args;
+            ClientInfo oClientInfo = (ClientInfo)oArgs.GetValue(0);
+            int lFolderID = (int)oArgs.GetValue(1);
+            Dictionary<string, bool> oFolders = (Dictionary<string, bool>)oArgs.GetValue(2);
             try
             {
-                DynamicObject oFolder = EwsDBFunctions.goLoadFolderProperties(info, lFolderID);
-                handler = new EwsHandler(info);
+                DynamicObject oFolder = EwsDBFunctions.goLoadFolderProperties(oClientInfo, lFolderID);
+                handler = new EwsHandler(oClientInfo);
                 if (handler.gbLogin(oFolder))
                 {
-                    foreach (string str in dictionary.Keys)
+                    foreach (string sFolderName in oFolders.Keys)
                     {
-                        if (handler.bFolderExists(str))
+                        if (handler.bFolderExists(sFolderName))
                         {
                             try
                             {
-                                if (dictionary[str])
+                                if (oFolders[sFolderName])
                                 {
-                                    handler.Subscribe(str);
+                                    handler.Subscribe(sFolderName);
                                 }
                                 else
                                 {
-                                    handler.Unsubscribe(str);
+                                    handler.Unsubscribe(sFolderName);
                                 }
                             }
                             catch (Exception exception)
                             {
-                                info.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.Error);
+                                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.Error);
                             }
                         }
                     }
                 }
             }
-            catch (Exception exception2)
+            catch (Exception exception)
             {
-                info.LogSysEvent(exception2.ToString(), wfEnumEventLogEntryTypes.Error);
-                info.oErrors.bAdd(exception2.Message);
+                oClientInfo.LogSysEvent(exception.ToString(), wfEnumEventLogEntryTypes.Error);
+                oClientInfo.oErrors.bAdd(exception.Message);
             }
             finally
             {
@@ -577,14 +577,14 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
         public static Dictionary<string, EwsFolderInfoProperties> goGetEwsFolderInfos(ClientInfo oClientInfo, int lBaseFolderID)
         {
             EwsHandler handler = null;
-            Dictionary<string, EwsFolderInfoProperties> dictionary = null;
+            Dictionary<string, EwsFolderInfoProperties> oFolderInfos = null;
             try
             {
                 DynamicObject oFolder = EwsDBFunctions.goLoadFolderProperties(oClientInfo, lBaseFolderID);
                 handler = new EwsHandler(oClientInfo);
                 if (handler.gbLogin(oFolder))
                 {
-                    dictionary = handler.GetFolderPropertiesList();
+                    oFolderInfos = handler.GetFolderPropertiesList();
                 }
             }
             catch (Exception exception)
@@ -596,11 +596,11 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
             {
                 handler?.gbLogout(true);
             }
-            if (dictionary == null)
+            if (oFolderInfos == null)
             {
                 return new Dictionary<string, EwsFolderInfoProperties>();
             }
-            return dictionary;
+            return oFolderInfos;
         }
 
         /// <summary>
@@ -647,12 +647,12 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
 
         private bool mbInsertFolder(object args)
         {
-            Array array = (Array)args;
-            ClientInfo oClientInfo = (ClientInfo)array.GetValue(0);
-            int lBaseFolderID = (int)array.GetValue(1);
-            int lInsertFolderID = (int)array.GetValue(2);
-            int lInsertMode = (int)array.GetValue(3);
-            DynamicObject oParams = (DynamicObject)array.GetValue(4);
+            Array oArgs = (Array)args;
+            ClientInfo oClientInfo = (ClientInfo)oArgs.GetValue(0);
+            int lBaseFolderID = (int)oArgs.GetValue(1);
+            int lInsertFolderID = (int)oArgs.GetValue(2);
+            int lInsertMode = (int)oArgs.GetValue(3);
+            DynamicObject oParams = (DynamicObject)oArgs.GetValue(4);
             return this.mbInsertFolder(oClientInfo, lBaseFolderID, lInsertFolderID, lInsertMode, oParams.get_sProp("MailFolderName", ""));
         }
 
@@ -811,21 +811,21 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
 
         private void mDeleteMail(object args)
         {
-            Array array = (Array)args;
-            ClientInfo oClientInfo = (ClientInfo)array.GetValue(0);
-            int lFolderID = (int)array.GetValue(1);
-            int lMailID = (int)array.GetValue(2);
-            DynamicObject oParams = (DynamicObject)array.GetValue(3);
+            Array oArgs = (Array)args;
+            ClientInfo oClientInfo = (ClientInfo)oArgs.GetValue(0);
+            int lFolderID = (int)oArgs.GetValue(1);
+            int lMailID = (int)oArgs.GetValue(2);
+            DynamicObject oParams = (DynamicObject)oArgs.GetValue(3);
             this.gbDeleteMail(oClientInfo, lFolderID, lMailID, oParams);
         }
 
         private void mDeleteMails(object args)
         {
-            Array array = (Array)args;
-            ClientInfo oClientInfo = (ClientInfo)array.GetValue(0);
-            int lFolderID = (int)array.GetValue(1);
-            string sMailIDs = (string)array.GetValue(2);
-            DynamicObject oParams = (DynamicObject)array.GetValue(3);
+            Array oArgs = (Array)args;
+            ClientInfo oClientInfo = (ClientInfo)oArgs.GetValue(0);
+            int lFolderID = (int)oArgs.GetValue(1);
+            string sMailIDs = (string)oArgs.GetValue(2);
+            DynamicObject oParams = (DynamicObject)oArgs.GetValue(3);
             this.gbDeleteMails(oClientInfo, lFolderID, sMailIDs, oParams);
         }
 
@@ -940,34 +940,34 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
 
         private void mMoveMail(object args)
         {
-            Array array = (Array)args;
-            ClientInfo oClientInfo = (ClientInfo)array.GetValue(0);
-            int lSourceFolderID = (int)array.GetValue(1);
-            int lDestinationFolderID = (int)array.GetValue(2);
-            int lMailID = (int)array.GetValue(3);
-            DynamicObject oParams = (DynamicObject)array.GetValue(4);
+            Array oArgs = (Array)args;
+            ClientInfo oClientInfo = (ClientInfo)oArgs.GetValue(0);
+            int lSourceFolderID = (int)oArgs.GetValue(1);
+            int lDestinationFolderID = (int)oArgs.GetValue(2);
+            int lMailID = (int)oArgs.GetValue(3);
+            DynamicObject oParams = (DynamicObject)oArgs.GetValue(4);
             this.gbMoveMail(oClientInfo, lSourceFolderID, lDestinationFolderID, lMailID, oParams);
         }
 
         private void mMoveMails(object args)
         {
-            Array array = (Array)args;
-            ClientInfo oClientInfo = (ClientInfo)array.GetValue(0);
-            int lSourceFolderID = (int)array.GetValue(1);
-            int lDestinationFolderID = (int)array.GetValue(2);
-            string sMailIDs = (string)array.GetValue(3);
-            DynamicObject oParams = (DynamicObject)array.GetValue(4);
+            Array oArgs = (Array)args;
+            ClientInfo oClientInfo = (ClientInfo)oArgs.GetValue(0);
+            int lSourceFolderID = (int)oArgs.GetValue(1);
+            int lDestinationFolderID = (int)oArgs.GetValue(2);
+            string sMailIDs = (string)oArgs.GetValue(3);
+            DynamicObject oParams = (DynamicObject)oArgs.GetValue(4);
             this.gbMoveMails(oClientInfo, lSourceFolderID, lDestinationFolderID, sMailIDs, oParams);
         }
 
         private void mCopyMails(object args)
         {
-            Array array = (Array)args;
-            ClientInfo oClientInfo = (ClientInfo)array.GetValue(0);
-            int lSourceFolderID = (int)array.GetValue(1);
-            int lDestinationFolderID = (int)array.GetValue(2);
-            string sMailIDs = (string)array.GetValue(3);
-            DynamicObject oParams = (DynamicObject)array.GetValue(4);
+            Array oArgs = (Array)args;
+            ClientInfo oClientInfo = (ClientInfo)oArgs.GetValue(0);
+            int lSourceFolderID = (int)oArgs.GetValue(1);
+            int lDestinationFolderID = (int)oArgs.GetValue(2);
+            string sMailIDs = (string)oArgs.GetValue(3);
+            DynamicObject oParams = (DynamicObject)oArgs.GetValue(4);
             this.gbCopyMails(oClientInfo, lSourceFolderID, lDestinationFolderID, sMailIDs, oParams);
         }
 
@@ -988,8 +988,8 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
                 {
                     return this.gbUploadMails(oClientInfo, lFolderID, sMailIDs, oParams);
                 }
-                object[] objArray = new object[] { info, lFolderID, sMailIDs, oParams };
-                ThreadPool.QueueUserWorkItem(new WaitCallback(this.mUploadMails), objArray);
+                object[] oArgs = new object[] { info, lFolderID, sMailIDs, oParams };
+                ThreadPool.QueueUserWorkItem(new WaitCallback(this.mUploadMails), oArgs);
             }
             catch (Exception exception)
             {
@@ -1015,8 +1015,8 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
                 }
                 else
                 {
-                    object[] objArray = new object[] { info, lFolderID, lMailID, oParams };
-                    ThreadPool.QueueUserWorkItem(new WaitCallback(this.mUploadMail), objArray);
+                    object[] oArgs = new object[] { info, lFolderID, lMailID, oParams };
+                    ThreadPool.QueueUserWorkItem(new WaitCallback(this.mUploadMail), oArgs);
                 }
             }
             catch (Exception exception)
@@ -1058,21 +1058,21 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
 
         private void mUploadMails(object args)
         {
-            Array array = (Array)args;
-            ClientInfo oClientInfo = (ClientInfo)array.GetValue(0);
-            int lFolderID = (int)array.GetValue(1);
-            string sMailIDs = (string)array.GetValue(2);
-            DynamicObject oParams = (DynamicObject)array.GetValue(3);
+            Array oArgs = (Array)args;
+            ClientInfo oClientInfo = (ClientInfo)oArgs.GetValue(0);
+            int lFolderID = (int)oArgs.GetValue(1);
+            string sMailIDs = (string)oArgs.GetValue(2);
+            DynamicObject oParams = (DynamicObject)oArgs.GetValue(3);
             this.gbUploadMails(oClientInfo, lFolderID, sMailIDs, oParams);
         }
 
         private void mUploadMail(object args)
         {
-            Array array = (Array)args;
-            ClientInfo oClientInfo = (ClientInfo)array.GetValue(0);
-            int lFolderID = (int)array.GetValue(1);
-            int lMailID = (int)array.GetValue(2);
-            DynamicObject oParams = (DynamicObject)array.GetValue(3);
+            Array oArgs = (Array)args;
+            ClientInfo oClientInfo = (ClientInfo)oArgs.GetValue(0);
+            int lFolderID = (int)oArgs.GetValue(1);
+            int lMailID = (int)oArgs.GetValue(2);
+            DynamicObject oParams = (DynamicObject)oArgs.GetValue(3);
             if (oParams == null)
             {
                 oParams = new DynamicObject();
@@ -1103,8 +1103,8 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
                 }
                 else
                 {
-                    object[] objArray = new object[] { info, lFolderID, sMailIDs };
-                    ThreadPool.QueueUserWorkItem(new WaitCallback(this.mUploadMailFlags), objArray);
+                    object[] oArgs = new object[] { info, lFolderID, sMailIDs };
+                    ThreadPool.QueueUserWorkItem(new WaitCallback(this.mUploadMailFlags), oArgs);
                 }
             }
             catch (Exception exception)
@@ -1122,10 +1122,10 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
             ClientInfo oClientInfo = null;
             try
             {
-                Array array = (Array)args;
-                oClientInfo = (ClientInfo)array.GetValue(0);
-                int lFolderID = (int)array.GetValue(1);
-                string sMailIDs = (string)array.GetValue(2);
+                Array oArgs = (Array)args;
+                oClientInfo = (ClientInfo)oArgs.GetValue(0);
+                int lFolderID = (int)oArgs.GetValue(1);
+                string sMailIDs = (string)oArgs.GetValue(2);
                 DynamicObject oFolder = EwsDBFunctions.goLoadFolderProperties(oClientInfo, lFolderID);
                 handler = new EwsHandler(oClientInfo);
                 if (handler.bTryLoginSelectFolder(oFolder, 3))
@@ -1223,8 +1223,8 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
                 {
                     return this.gbDeleteMail(oClientInfo, lFolderID, lMailID, oParams);
                 }
-                object[] objArray = new object[] { info, lFolderID, lMailID, oParams };
-                ThreadPool.QueueUserWorkItem(new WaitCallback(this.mDeleteMail), objArray);
+                object[] oArgs = new object[] { info, lFolderID, lMailID, oParams };
+                ThreadPool.QueueUserWorkItem(new WaitCallback(this.mDeleteMail), oArgs);
             }
             catch (Exception exception)
             {
@@ -1248,8 +1248,8 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
                 {
                     return this.gbDeleteMails(oClientInfo, lFolderID, sMailIDs, oParams);
                 }
-                object[] objArray = new object[] { info, lFolderID, sMailIDs, oParams };
-                ThreadPool.QueueUserWorkItem(new WaitCallback(this.mDeleteMails), objArray);
+                object[] oArgs = new object[] { info, lFolderID, sMailIDs, oParams };
+                ThreadPool.QueueUserWorkItem(new WaitCallback(this.mDeleteMails), oArgs);
             }
             catch (Exception exception)
             {
@@ -1275,8 +1275,8 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
                 }
                 else
                 {
-                    object[] objArray = new object[] { info, lSourceFolderID, lDestinationFolderID, lMailID, oParams };
-                    ThreadPool.QueueUserWorkItem(new WaitCallback(this.mMoveMail), objArray);
+                    object[] oArgs = new object[] { info, lSourceFolderID, lDestinationFolderID, lMailID, oParams };
+                    ThreadPool.QueueUserWorkItem(new WaitCallback(this.mMoveMail), oArgs);
                 }
             }
             catch (Exception exception)
@@ -1306,8 +1306,8 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
                     // The application path is copied again onto the reloaded session before
                     // queuing.
                     info.sAppPath = oClientInfo.sAppPath;
-                    object[] objArray = new object[] { info, lSourceFolderID, lDestinationFolderID, sMailIDs, oParams };
-                    ThreadPool.QueueUserWorkItem(new WaitCallback(this.mMoveMails), objArray);
+                    object[] oArgs = new object[] { info, lSourceFolderID, lDestinationFolderID, sMailIDs, oParams };
+                    ThreadPool.QueueUserWorkItem(new WaitCallback(this.mMoveMails), oArgs);
                 }
             }
             catch (Exception exception)
@@ -1335,8 +1335,8 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
                 else
                 {
                     info.sAppPath = oClientInfo.sAppPath;
-                    object[] objArray = new object[] { info, lSourceFolderID, lDestinationFolderID, sMailIDs, oParams };
-                    ThreadPool.QueueUserWorkItem(new WaitCallback(this.mCopyMails), objArray);
+                    object[] oArgs = new object[] { info, lSourceFolderID, lDestinationFolderID, sMailIDs, oParams };
+                    ThreadPool.QueueUserWorkItem(new WaitCallback(this.mCopyMails), oArgs);
                 }
             }
             catch (Exception exception)
@@ -1361,8 +1361,8 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
                 {
                     return this.gbUploadMail(oClientInfo, lFolderID, lMailID, oParams);
                 }
-                object[] objArray = new object[] { info, lFolderID, lMailID, oParams };
-                ThreadPool.QueueUserWorkItem(new WaitCallback(this.mUploadMail), objArray);
+                object[] oArgs = new object[] { info, lFolderID, lMailID, oParams };
+                ThreadPool.QueueUserWorkItem(new WaitCallback(this.mUploadMail), oArgs);
             }
             catch (Exception exception)
             {
@@ -1507,10 +1507,10 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
 
         private void mSendMessageAsync(object args)
         {
-            Array array = (Array)args;
-            ClientInfo oClientInfo = (ClientInfo)array.GetValue(0);
-            int lFolderID = (int)array.GetValue(1);
-            MailMessage oMailMessage = (MailMessage)array.GetValue(2);
+            Array oArgs = (Array)args;
+            ClientInfo oClientInfo = (ClientInfo)oArgs.GetValue(0);
+            int lFolderID = (int)oArgs.GetValue(1);
+            MailMessage oMailMessage = (MailMessage)oArgs.GetValue(2);
             EwsHandler handler = null;
             try
             {
@@ -1566,8 +1566,8 @@ namespace dorrador.BusinessTasks.Base.MailProvider.Ews
                 }
                 ClientInfo info = this.mGetClientInfo(oClientInfo);
                 info.sAppPath = oClientInfo.sAppPath;
-                object[] objArray = new object[] { info, lFolderID, oMailMessage };
-                ThreadPool.QueueUserWorkItem(new WaitCallback(this.mSendMessageAsync), objArray);
+                object[] oArgs = new object[] { info, lFolderID, oMailMessage };
+                ThreadPool.QueueUserWorkItem(new WaitCallback(this.mSendMessageAsync), oArgs);
             }
             catch (Exception exception)
             {
