@@ -753,7 +753,7 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Adapter
                 if (sProductAssignmentField.Equals("ProductNumber"))
                 {
                     string sMsg = string.Empty;
-                    Product oProduct1 = null;
+                    Product oShopProduct = null;
                     try
                     {
                         var myParams = new DynamicObject();
@@ -765,16 +765,16 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Adapter
 
                         if (bCancelGetProduct)
                         {
-                            oProduct1 = (Product)myParams.get_oProp("Product", null);
+                            oShopProduct = (Product)myParams.get_oProp("Product", null);
                         }
                         else
                         {
-                            oProduct1 = resource.GetOne(sSKU, ref sMsg);
+                            oShopProduct = resource.GetOne(sSKU, ref sMsg);
                         }
 
-                        if (oProduct1?.ExtensionAttributes != null)
+                        if (oShopProduct?.ExtensionAttributes != null)
                         {
-                            oCategories = oProduct1.ExtensionAttributes.CategoryLinks;
+                            oCategories = oShopProduct.ExtensionAttributes.CategoryLinks;
                         }
 
                     }
@@ -782,11 +782,11 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Adapter
                     {
                         ShopConnectorGeneral.CreateLogEntry(oClientInfo, "", ex, lShopID, Sys.Tools.wfEnumEventLogEntryTypes.Error);
                     }
-                    if ((oProduct1 != null) && (oProduct1.Id != null))
+                    if ((oShopProduct != null) && (oShopProduct.Id != null))
                     {
                         oSCProd.oMember.set_Prop("ProductID", lProductID);
                         oSCProd.oMember.set_Prop("ShopID", lShopID);
-                        oSCProd.oMember.set_Prop("ShopProductID", oProduct1.Id);
+                        oSCProd.oMember.set_Prop("ShopProductID", oShopProduct.Id);
                         oSCProd.oMember.set_Prop("SyncDate", DateTime.Now);
                         if (!oSCProd.bInsert(oClientInfo))
                             throw new Exception("Fehler beim Anlegen des Produkts in der Datenbank. SKU(" + sSKU + ")");
@@ -806,26 +806,26 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Adapter
                     {
                         lAssignmentFieldValue = DataMethods.glGetDBValue(oClientInfo, "ATTR_" + sProductAssignmentAttribute, "tdAttributeValues", "RecordID=" + lProductID.ToString() + " AND EntityID=2000");
 
-                        Product oProduct1 = null;
+                        Product oShopProduct = null;
                         try
                         {
                             // Here the attribute value is used as the shop's product ID, not as a
                             // SKU.
-                            oProduct1 = resource.GetOne(lAssignmentFieldValue);
-                            if (oProduct1.ExtensionAttributes != null)
+                            oShopProduct = resource.GetOne(lAssignmentFieldValue);
+                            if (oShopProduct.ExtensionAttributes != null)
                             {
-                                oCategories = oProduct1.ExtensionAttributes.CategoryLinks;
+                                oCategories = oShopProduct.ExtensionAttributes.CategoryLinks;
                             }
                         }
                         catch (Exception ex)
                         {
                             ShopConnectorGeneral.CreateLogEntry(oClientInfo, "", ex, lShopID, Sys.Tools.wfEnumEventLogEntryTypes.Error);
                         }
-                        if ((oProduct1 != null) && (oProduct1.Id != null))
+                        if ((oShopProduct != null) && (oShopProduct.Id != null))
                         {
                             oSCProd.oMember.set_Prop("ProductID", lProductID);
                             oSCProd.oMember.set_Prop("ShopID", lShopID);
-                            oSCProd.oMember.set_Prop("ShopProductID", oProduct1.Id);
+                            oSCProd.oMember.set_Prop("ShopProductID", oShopProduct.Id);
                             oSCProd.oMember.set_Prop("SyncDate", DateTime.Now);
 
                             if (!oSCProd.bInsert(oClientInfo))
@@ -1350,9 +1350,9 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Adapter
                         myParams.set_Prop("SKU", sSKU);
                         SysEvents.gbRaiseBeforeEventObject(oClientInfo, "ShopConnectorMagento", "GetProduct", "", myParams);
 
-                        var bCancel2 = myParams.get_bProp("Cancel", false);
+                        var bCancelGetProduct = myParams.get_bProp("Cancel", false);
 
-                        if (bCancel2)
+                        if (bCancelGetProduct)
                         {
                             oReturnProduct = (Product)myParams.get_oProp("Product", null);
                         }
@@ -1773,7 +1773,7 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Adapter
                                 break;
                             }
 
-                            var propName2 = parts.Last();
+                            var sSubPropName = parts.Last();
 
                             switch (parts[0])
                             {
@@ -1783,7 +1783,7 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Adapter
                                         // stock item is created on demand.
                                         if (oProduct.ExtensionAttributes.StockItem == null)
                                             oProduct.ExtensionAttributes.StockItem = new StockItem();
-                                        switch (propName2)
+                                        switch (sSubPropName)
                                         {
                                             case "Backorders":
                                                 oProduct.ExtensionAttributes.StockItem.Backorders = int.Parse(sValue);
@@ -1812,7 +1812,7 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Adapter
                                                 }
                                                 break;
                                             default:
-                                                oProduct.ExtensionAttributes.StockItem = (StockItem)MappingHelper.moMapValue(oProduct.ExtensionAttributes.StockItem, propName2, sValue, ref sErrors);
+                                                oProduct.ExtensionAttributes.StockItem = (StockItem)MappingHelper.moMapValue(oProduct.ExtensionAttributes.StockItem, sSubPropName, sValue, ref sErrors);
                                                 break;
                                         }
                                         break;
@@ -2072,7 +2072,7 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Adapter
 
             var rs = DataMethods.grsGetDBRecordset(oClientInfo, fields, tables, sClause, "", "wsprod.ProductID");
 
-            var list = new List<ProductLink>();
+            var links = new List<ProductLink>();
 
             while (!rs.EOF)
             {
@@ -2140,7 +2140,7 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Adapter
 
                 if (!bLastTry)
                 {
-                    list.Add(link);
+                    links.Add(link);
                     iLinksOK = iLinksOK + 1;
                 }
                 else
@@ -2149,7 +2149,7 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Adapter
                 }
                 rs.MoveNext();
             }
-            return list;
+            return links;
         }
 
         /// <summary>
@@ -2196,13 +2196,13 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Adapter
                 {
                     string sMainProductID = DataMethods.gsGetDBValue(oClientInfo, "ProductNumber", "tdProducts", "ProductID=" + Convert.ToInt32(sProductID).ToString());
 
-                    List<ProductLink> liste = new List<ProductLink>();
-                    liste = oGetProductLinks(oClientInfo, lShopID, Convert.ToInt32(sProductID), bUseOnlyUpsell);
-                    if (liste.Count > 0 && sMainProductID.Length > 0)
+                    List<ProductLink> links = new List<ProductLink>();
+                    links = oGetProductLinks(oClientInfo, lShopID, Convert.ToInt32(sProductID), bUseOnlyUpsell);
+                    if (links.Count > 0 && sMainProductID.Length > 0)
                     {
                         // The links are sent keyed by the main product's number, the same SKU the
                         // parent export uses.
-                        ProductResource.UpdateLinks(sMainProductID, liste);
+                        ProductResource.UpdateLinks(sMainProductID, links);
                         int iLinksOK;
                         iLinksOK = ClientValues.glGetClientValue(oClientInfo, "ShopConnectorProductExport_AdditionalProductsOK", 0);
                         ClientValues.gbSetClientValue(oClientInfo, "ShopConnectorProductExport_AdditionalProductsOK", iLinksOK + 1);
@@ -2317,7 +2317,7 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Adapter
                     stockInfo = (StockItem)oParams.get_oProp("StockItem", null);
                 else if (lStockExportProductProfileID > 0)
                 {
-                    List<string> sErrors1 = new List<string>();
+                    List<string> sErrors = new List<string>();
 
                     var product = new Product();
                     product.ExtensionAttributes = new ProductExtensionAttributes();
@@ -2329,23 +2329,23 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Adapter
                     myParams.set_Prop("ProductID", lProductID);
                     SysEvents.gbRaiseBeforeEventObject(oClientInfo, "ShopConnectorMagento", "ProductFieldAssignment", "", myParams);
 
-                    Dictionary<string, string> fields2 = (Dictionary<string, string>)myParams.get_oProp("Fields", null);
-                    if (fields2 == null)
+                    Dictionary<string, string> oFields = (Dictionary<string, string>)myParams.get_oProp("Fields", null);
+                    if (oFields == null)
                     {
-                        fields2 = ShopConnectorTools.goGetProductFieldMapping(oClientInfo, lProductID, lVariantID, lStockExportProductProfileID, false, false);
+                        oFields = ShopConnectorTools.goGetProductFieldMapping(oClientInfo, lProductID, lVariantID, lStockExportProductProfileID, false, false);
                     }
-                    sErrors1 = (List<string>)myParams.get_oProp("Errors", new List<string>());
+                    sErrors = (List<string>)myParams.get_oProp("Errors", new List<string>());
 
-                    product = applyProductFieldAssignments(oClientInfo, fields2, product, ref sErrors1);
+                    product = applyProductFieldAssignments(oClientInfo, oFields, product, ref sErrors);
                     stockInfo = product.ExtensionAttributes.StockItem;
 
-                    if (sErrors1.Count > 0)
+                    if (sErrors.Count > 0)
                     {
-                        foreach (string sError in sErrors1)
+                        foreach (string sError in sErrors)
                         {
                             ShopConnectorGeneral.CreateLogEntry(oClientInfo, sError, null, lShopID, Sys.Tools.wfEnumEventLogEntryTypes.Warning);
                         }
-                        sErrors1.Clear();
+                        sErrors.Clear();
                     }
                 }
                 else
