@@ -89,23 +89,23 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Adapter
                     oCatObj.set_Prop("Category", oCategory);
                     // Handlers may replace the category, for example to set its URL key. The
                     // replacement is used only when the event returns true.
-                    var result1 = SysEvents.gbRaiseBeforeEventObject(oClientInfo, "ShopConnectorMagento", "GetCategoryUrl", "",oCatObj);
-                    if (result1)
+                    var bUrlEventHandled = SysEvents.gbRaiseBeforeEventObject(oClientInfo, "ShopConnectorMagento", "GetCategoryUrl", "",oCatObj);
+                    if (bUrlEventHandled)
                     {
                         oCategory = (Category)oCatObj.get_oProp("Category", null);
                     }
 
-                    DynamicObject obj = new DynamicObject();
-                    obj.set_Prop("ShopID", lShopID);
-                    obj.set_Prop("Category", oCategory);
-                    SysEvents.gbRaiseBeforeEventObject(oClientInfo, "ShopConnectorMagento", "CreateCategory", "", obj);
+                    DynamicObject oParams = new DynamicObject();
+                    oParams.set_Prop("ShopID", lShopID);
+                    oParams.set_Prop("Category", oCategory);
+                    SysEvents.gbRaiseBeforeEventObject(oClientInfo, "ShopConnectorMagento", "CreateCategory", "", oParams);
 
                     // When a handler sets Cancel, nothing is sent to the shop and the handler's
                     // category is used as is. It must then carry an Id, or the check below throws.
-                    bool blnCancel = obj.get_bProp("Cancel", false);
+                    bool blnCancel = oParams.get_bProp("Cancel", false);
                     if (blnCancel)
                     {
-                        oCategory = (Category)obj.get_oProp("Category", null);
+                        oCategory = (Category)oParams.get_oProp("Category", null);
                     }
                     else
                     {
@@ -147,8 +147,8 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Adapter
                 DynamicObject oCatObj = new DynamicObject();
                 oCatObj.set_Prop("CatalogID", lCatalogID);
                 oCatObj.set_Prop("Category", oCategory);
-                var result1 = SysEvents.gbRaiseBeforeEventObject(oClientInfo, "ShopConnectorMagento", "GetCategoryUrl", "", oCatObj);
-                if (result1)
+                var bUrlEventHandled = SysEvents.gbRaiseBeforeEventObject(oClientInfo, "ShopConnectorMagento", "GetCategoryUrl", "", oCatObj);
+                if (bUrlEventHandled)
                 {
                     oCategory = (Category)oCatObj.get_oProp("Category", null);
                 }
@@ -167,16 +167,16 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Adapter
                 }
            
 
-                DynamicObject obj = new DynamicObject();
-                obj.set_Prop("ShopID", lShopID);
-                obj.set_Prop("ShopCatalogID", lShopCatalogID);
-                obj.set_Prop("Category", oCategory);
-                SysEvents.gbRaiseBeforeEventObject(oClientInfo, "ShopConnectorMagento", "UpdateCategory", "", obj);
+                DynamicObject oParams = new DynamicObject();
+                oParams.set_Prop("ShopID", lShopID);
+                oParams.set_Prop("ShopCatalogID", lShopCatalogID);
+                oParams.set_Prop("Category", oCategory);
+                SysEvents.gbRaiseBeforeEventObject(oClientInfo, "ShopConnectorMagento", "UpdateCategory", "", oParams);
 
-                bool blnCancel = obj.get_bProp("Cancel", false);
+                bool blnCancel = oParams.get_bProp("Cancel", false);
                 if (blnCancel)
                 {
-                   oCategory = (Category)obj.get_oProp("Category", null);
+                   oCategory = (Category)oParams.get_oProp("Category", null);
                 }
                 else
                 {
@@ -207,24 +207,24 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Adapter
                 // This picks the language flagged ShopDefaultLanguage = -1. Its text is already
                 // sent as the plain name, so it is left out of the store view loop.
                 string sDefaultLanguage = DataMethods.gsGetDBValue(oClientInfo, "LanguageID", "tdSCShopLanguages", "ShopID=" + lShopID.ToString() + " AND ShopDefaultLanguage = -1", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
-                Dictionary<string, string> dictionary = moGetLanguageShops(oClientInfo, lShopID, lShopCatalogID, sDefaultLanguage);
+                Dictionary<string, string> oStoreViewLanguages = moGetLanguageShops(oClientInfo, lShopID, lShopCatalogID, sDefaultLanguage);
                 // Each entry pairs a store view code (key) with a language (value). A language
                 // with no translation row returns null and is skipped.
-                foreach (KeyValuePair<string, string> pair in dictionary)
+                foreach (KeyValuePair<string, string> pair in oStoreViewLanguages)
                 {
                     Category oCategory = moGetCatalogTranslation(oClientInfo, lCatalogID, lShopID, pair.Value, pair.Key, lShopCatalogID);
                     if (oCategory != null)
                     {
-                        DynamicObject obj = new DynamicObject();
-                        obj.set_Prop("ShopID", lShopID);
-                        obj.set_Prop("ShopCatalogID", lShopCatalogID);
-                        obj.set_Prop("Category", oCategory);
-                        SysEvents.gbRaiseBeforeEventObject(oClientInfo, "ShopConnectorMagento", "UpdateCategory", "", obj);
+                        DynamicObject oParams = new DynamicObject();
+                        oParams.set_Prop("ShopID", lShopID);
+                        oParams.set_Prop("ShopCatalogID", lShopCatalogID);
+                        oParams.set_Prop("Category", oCategory);
+                        SysEvents.gbRaiseBeforeEventObject(oClientInfo, "ShopConnectorMagento", "UpdateCategory", "", oParams);
 
-                        bool blnCancel = obj.get_bProp("Cancel", false);
+                        bool blnCancel = oParams.get_bProp("Cancel", false);
                         if (blnCancel)
                         {
-                            oCategory = (Category)obj.get_oProp("Category", null);
+                            oCategory = (Category)oParams.get_oProp("Category", null);
                         }
                         else
                         {
@@ -307,14 +307,14 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Adapter
             sWhere = DataTools.gsClauseAnd(sWhere, " pp.ShopID = " + lShopID.ToString());
             sWhere = DataTools.gsClauseAnd(sWhere, " ppp.PropertyName= " + "StoreView".gs2Sql());
             Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, sFields, sFrom, sWhere, "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
-            Dictionary<string, string> dictionary = new Dictionary<string, string>();
+            Dictionary<string, string> oStoreViewLanguages = new Dictionary<string, string>();
             while (!rs.EOF)
             {
                 // When two profiles share a store view code, the last row read wins.
-                dictionary[rs.get_Item("PropertyValue").sValue] = rs.get_Item("LanguageID").sValue;
+                oStoreViewLanguages[rs.get_Item("PropertyValue").sValue] = rs.get_Item("LanguageID").sValue;
                 rs.MoveNext();
             }
-            return dictionary;
+            return oStoreViewLanguages;
         }
     }
 }
