@@ -29,12 +29,12 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Resource
         /// </summary>
         public Category Create(Category entity, string storeViewCode = "all")
         {
-            CategoryPostEntity testentity = new CategoryPostEntity();
-            testentity.Category = entity;
+            CategoryPostEntity postEntity = new CategoryPostEntity();
+            postEntity.Category = entity;
             // The category is posted to the collection path; the entity's Id is not part of it.
             RestSharp.RestRequest request = new RestSharp.RestRequest("V1/categories", RestSharp.Method.POST);
             request.AddHeader("Content-Type", "application/json; charset=utf-8");
-            request.AddParameter("text/json", JsonConvert.SerializeObject(testentity, Converter.Settings),ParameterType.RequestBody);
+            request.AddParameter("text/json", JsonConvert.SerializeObject(postEntity, Converter.Settings),ParameterType.RequestBody);
             
             IRestResponse response = restClient.Execute(request);
 
@@ -51,13 +51,13 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Resource
                 {
                     // JObject.Parse throws if the body is not a JSON object, so that exception
                     // replaces the one below.
-                    JObject obj = JObject.Parse(response.Content);
-                    if (obj["message"] != null)
+                    JObject joResponse = JObject.Parse(response.Content);
+                    if (joResponse["message"] != null)
                     {
-                        msg = (obj["message"].Value<string>());
-                        if (obj["parameters"] != null)
+                        msg = (joResponse["message"].Value<string>());
+                        if (joResponse["parameters"] != null)
                         {
-                            JArray pparameters = JArray.FromObject(obj["parameters"]);
+                            JArray pparameters = JArray.FromObject(joResponse["parameters"]);
                             // string.Replace returns a new string and the result is discarded
                             // here, so msg keeps its "%i" placeholders unchanged.
                             for (int i = 0; i < pparameters.Count<JToken>(); i++)
@@ -123,13 +123,13 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Resource
                 string msg = string.Empty;
                 if (response.ContentType.Equals("application/json; charset=utf-8"))
                 {
-                    JObject obj = JObject.Parse(response.Content);
-                    if (obj["message"] != null)
+                    JObject joResponse = JObject.Parse(response.Content);
+                    if (joResponse["message"] != null)
                     {
-                        msg = (obj["message"].Value<string>());
-                        if (obj["parameters"] != null)
+                        msg = (joResponse["message"].Value<string>());
+                        if (joResponse["parameters"] != null)
                         {
-                            JArray pparameters = JArray.FromObject(obj["parameters"]);
+                            JArray pparameters = JArray.FromObject(joResponse["parameters"]);
                             for (int i = 0; i < pparameters.Count<JToken>(); i++)
                                 msg.Replace("%i", pparameters[i].Value<string>());
                         }
@@ -171,13 +171,13 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Resource
                 string msg = string.Empty;
                 if (response.ContentType.Equals("application/json; charset=utf-8"))
                 {
-                    JObject obj = JObject.Parse(response.Content);
-                    if (obj["message"] != null)
+                    JObject joResponse = JObject.Parse(response.Content);
+                    if (joResponse["message"] != null)
                     {
-                        msg = (obj["message"].Value<string>());
-                        if (obj["parameters"] != null)
+                        msg = (joResponse["message"].Value<string>());
+                        if (joResponse["parameters"] != null)
                         {
-                            JArray pparameters = JArray.FromObject(obj["parameters"]);
+                            JArray pparameters = JArray.FromObject(joResponse["parameters"]);
                             for (int i = 0; i < pparameters.Count<JToken>(); i++)
                                 msg.Replace("%i", pparameters[i].Value<string>());
                         }
@@ -214,13 +214,13 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Resource
                 string msg = string.Empty;
                 if (response.ContentType.Equals("application/json; charset=utf-8"))
                 {
-                    JObject obj = JObject.Parse(response.Content);
-                    if (obj["message"] != null)
+                    JObject joResponse = JObject.Parse(response.Content);
+                    if (joResponse["message"] != null)
                     {
-                        msg = (obj["message"].Value<string>());
-                        if (obj["parameters"] != null)
+                        msg = (joResponse["message"].Value<string>());
+                        if (joResponse["parameters"] != null)
                         {
-                            JArray pparameters = JArray.FromObject(obj["parameters"]);
+                            JArray pparameters = JArray.FromObject(joResponse["parameters"]);
                             for (int i = 0; i < pparameters.Count<JToken>(); i++)
                                 msg.Replace("%i", pparameters[i].Value<string>());
                         }
@@ -251,11 +251,11 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Resource
             }
             
             // The id comes from the parameter and not from entity.Id, so the two may differ.
-            CategoryPostEntity testentity = new CategoryPostEntity();
-            testentity.Category = entity;
+            CategoryPostEntity postEntity = new CategoryPostEntity();
+            postEntity.Category = entity;
             RestSharp.RestRequest request = new RestSharp.RestRequest(resource, RestSharp.Method.PUT);
             request.AddHeader("Content-Type", "application/json; charset=utf-8");
-            request.AddParameter("text/json", JsonConvert.SerializeObject(testentity, Converter.Settings),ParameterType.RequestBody);
+            request.AddParameter("text/json", JsonConvert.SerializeObject(postEntity, Converter.Settings),ParameterType.RequestBody);
             
             IRestResponse response = restClient.Execute(request);
 
@@ -268,13 +268,13 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Resource
                 string msg = string.Empty;
                 if (response.ContentType.Equals("application/json; charset=utf-8"))
                 {
-                    JObject obj = JObject.Parse(response.Content);
-                    if (obj["message"] != null)
+                    JObject joResponse = JObject.Parse(response.Content);
+                    if (joResponse["message"] != null)
                     {
-                        msg = (obj["message"].Value<string>());
-                        if (obj["parameters"] != null)
+                        msg = (joResponse["message"].Value<string>());
+                        if (joResponse["parameters"] != null)
                         {
-                            JArray pparameters = JArray.FromObject(obj["parameters"]);
+                            JArray pparameters = JArray.FromObject(joResponse["parameters"]);
                             for (int i = 0; i < pparameters.Count<JToken>(); i++)
                                 msg.Replace("%i", pparameters[i].Value<string>());
                         }
