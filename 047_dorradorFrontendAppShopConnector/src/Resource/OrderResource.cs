@@ -153,10 +153,10 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Resource
                 string msg = string.Empty;
                 if (response.ContentType.Equals("application/json; charset=utf-8"))
                 {
-                    JObject obj = JObject.Parse(response.Content);
-                    if (obj["message"] != null)
+                    JObject joResponse = JObject.Parse(response.Content);
+                    if (joResponse["message"] != null)
                     {
-                        msg = (obj["message"].Value<string>());
+                        msg = (joResponse["message"].Value<string>());
                     }
                     else
                         msg = "Unbekannter Fehler in Resource bei Ship.";
@@ -191,10 +191,10 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Resource
                 string msg = string.Empty;
                 if (response.ContentType.Equals("application/json; charset=utf-8"))
                 {
-                    JObject obj = JObject.Parse(response.Content);
-                    if (obj["message"] != null)
+                    JObject joResponse = JObject.Parse(response.Content);
+                    if (joResponse["message"] != null)
                     {
-                        msg = (obj["message"].Value<string>());
+                        msg = (joResponse["message"].Value<string>());
                     }
                     else
                         msg = "Unbekannter Fehler in Resource bei Invoice.";
