@@ -2417,8 +2417,6 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Adapter
                     int iMainMatrixID = BusinessTasks.Sales.Prices.SalesPrices.glGetDiscountMatrix(oClientInfo, 0, oClientInfo.oClientProperties.dtBookingDate, sPriceGroupProduct, sPriceGroupCustomer);
                     string Clause = "Discount>0 and PriceGroupCustomer=" + sPriceGroupCustomer.gs2Sql() + " AND PriceGroupProduct=" + sPriceGroupProduct.gs2Sql() +
                      " AND MainMatrixID=" + iMainMatrixID.ToString();
-                    string sPriceGroupCustomer1 = sPriceGroupCustomer;
-                    string sPriceGroupProduct1 = sPriceGroupProduct;
 
                     Recordset rsMenge = DataMethods.grsGetDBRecordset(oClientInfo, "Discount,Quantity", "tdDiscountMatrix", Clause, "", "Quantity DESC");
                     while (!rsMenge.EOF)
