@@ -700,9 +700,9 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6.Adapter
             //attributes
             oFieldMapping = ShopConnectorTools.goGetProductFieldMapping(oClientInfo, lProductID, 0, lProductProfileID, false, false);
             oProduct = applyProductFieldAssignments(oClientInfo, oFieldMapping, oProduct, ref sExportWarnings);
-            foreach (string s in sExportWarnings)
+            foreach (string sWarning in sExportWarnings)
             {
-                ShopConnectorGeneral.CreateLogEntry(oClientInfo, s, null, lShopID, wfEnumEventLogEntryTypes.Warning);
+                ShopConnectorGeneral.CreateLogEntry(oClientInfo, sWarning, null, lShopID, wfEnumEventLogEntryTypes.Warning);
             }
 
             parameter = new DynamicObject();
@@ -770,13 +770,13 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6.Adapter
                     //sub-products
                     int stock = 0;
                     List<ProductEntity> exportedVariants = new();
-                    Recordset rec = DataMethods.grsGetDBRecordset(oClientInfo, "*", $"tdproductVariants ", $"ProductID = {lProductID} and IsExpired = 0 ", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                    Recordset rsVariants = DataMethods.grsGetDBRecordset(oClientInfo, "*", $"tdproductVariants ", $"ProductID = {lProductID} and IsExpired = 0 ", "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
-                    while (!rec.EOF)
+                    while (!rsVariants.EOF)
                     {
                         try
                         {
-                            var variantEntity = VariantExport(oClientInfo, oProduct, lProductProfileID, lProductID, rec.get_Item("VariantID").lValue);
+                            var variantEntity = VariantExport(oClientInfo, oProduct, lProductProfileID, lProductID, rsVariants.get_Item("VariantID").lValue);
                             // A variant skipped because updates are off comes back without an Id
                             // and is neither linked nor compared.
                             if (variantEntity.Id != null) exportedVariants.Add(variantEntity);
@@ -790,7 +790,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6.Adapter
                         }
                         finally
                         {
-                            rec.MoveNext();
+                            rsVariants.MoveNext();
                         }
                     }
 
@@ -1043,10 +1043,10 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6.Adapter
                             // Untermappings nicht unterstützt aktuell.
                             if (sKey.Contains('.'))
                             {
-                                string[] spl = sKey.Split('.');
+                                string[] asKeyParts = sKey.Split('.');
                                 // Dotted keys are rejected, and break also ends the loop, so all
                                 // mappings after the first dotted key are not applied.
-                                if (spl.Count() > 1)
+                                if (asKeyParts.Count() > 1)
                                 {
                                     sErrors.Add("Fehler beim Mapping von '" + sKey + "'. Keine Unterobjekte erlaubt.");
                                     break;
@@ -1227,8 +1227,8 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6.Adapter
             }
             catch (Exception e)
             {
-                string s = $"{Dictionary.gsTranslate(oClientInfo, "Fehler beim hinzufügen eines Artikelbildes")}: {e.Message}";
-                oClientInfo.LogSysEvent(s);
+                string sMessage = $"{Dictionary.gsTranslate(oClientInfo, "Fehler beim hinzufügen eines Artikelbildes")}: {e.Message}";
+                oClientInfo.LogSysEvent(sMessage);
                 return null;
             }
             return entities;
@@ -1272,26 +1272,26 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6.Adapter
                 sWhere = DataTools.gsClauseAnd(string.Empty, $"CatalogTree{(DataTools.gsStr2Sql(catalogTree) is null ? " IS NULL " : $" = {DataTools.gsStr2Sql(catalogTree)}")}");
             }
 
-            string sql_tables1 = " tdWebShopProducts wsprod INNER JOIN tdProductCatalogProducts catprod ON catprod.ProductID = wsprod.ProductID " +
+            string sTables = " tdWebShopProducts wsprod INNER JOIN tdProductCatalogProducts catprod ON catprod.ProductID = wsprod.ProductID " +
                                 " INNER JOIN tdProductCatalogs cat ON cat.CatalogID = catprod.CatalogID " +
                                 " INNER JOIN tdProductProducts pp ON wsprod.ProductID = pp.MainProductID AND RelationType IN (1,2) " +
                                  " AND SubProductID IN (SELECT ProductID FROM tdSCProducts)" +
                                 " INNER JOIN tdProducts p ON wsprod.ProductID = p.ProductID" +
                                 " INNER JOIN tdProducts p2 ON pp.SubProductID = p2.ProductID";
 
-            string sql_fields1 = " DISTINCT wsprod.ProductID, pp.MainProductID, pp.Quantity, pp.SubProductID, pp.RelationType, pp.Quantity, p.ProductNumber As MainProductNumber, p2.ProductNumber AS SubProductNumber";
+            string sFields = " DISTINCT wsprod.ProductID, pp.MainProductID, pp.Quantity, pp.SubProductID, pp.RelationType, pp.Quantity, p.ProductNumber As MainProductNumber, p2.ProductNumber AS SubProductNumber";
 
-            Recordset oQueryRecordset1 = DataMethods.grsGetDBRecordset(oClientInfo,
-                                                                        sql_fields1, sql_tables1, sWhere, "", "wsprod.ProductID",
+            Recordset rsLinkedProducts = DataMethods.grsGetDBRecordset(oClientInfo,
+                                                                        sFields, sTables, sWhere, "", "wsprod.ProductID",
                                                                         PublicEnums.wfEnumDataSources.wfDataSourceData);
 
-            while (!oQueryRecordset1.EOF)
+            while (!rsLinkedProducts.EOF)
             {
-                lMainShopProduct = oQueryRecordset1.get_Item("MainProductID").lValue;
-                lProductIDNumber = oQueryRecordset1.get_Item("SubProductID").lValue;
-                sProductNumberParent = oQueryRecordset1.get_Item("MainProductNumber").sValue;
-                sProductNumberChild = oQueryRecordset1.get_Item("SubProductNumber").sValue;
-                sQuantity = oQueryRecordset1.get_Item("Quantity").sValue;
+                lMainShopProduct = rsLinkedProducts.get_Item("MainProductID").lValue;
+                lProductIDNumber = rsLinkedProducts.get_Item("SubProductID").lValue;
+                sProductNumberParent = rsLinkedProducts.get_Item("MainProductNumber").sValue;
+                sProductNumberChild = rsLinkedProducts.get_Item("SubProductNumber").sValue;
+                sQuantity = rsLinkedProducts.get_Item("Quantity").sValue;
                 try
                 {
                     //Hauptartikel Pflichtfeld
@@ -1320,7 +1320,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6.Adapter
                     }
 
                     var oProduct = resource.GetCrossSellingProducts(oClientInfo, lShopID, sShopProductID);
-                    lRelationTypeSubMerch = oQueryRecordset1.get_Item("RelationType").lValue;
+                    lRelationTypeSubMerch = rsLinkedProducts.get_Item("RelationType").lValue;
                     string relationName = string.Empty;
                     // Relation types other than 1 or 2 leave the name empty, and the cross-selling
                     // group is then named "".
@@ -1375,7 +1375,7 @@ namespace dorrador.FrontendApp.ShopConnectorShopware.V6.Adapter
 
                 // lCounterOK counts every row processed, failed rows included.
                 lCounterOK += 1;
-                oQueryRecordset1.MoveNext();
+                rsLinkedProducts.MoveNext();
             }
 
             ClientValues.gbSetClientValue(oClientInfo, "ShopConnectorProductExport_AdditionalProductsOK", lCounterOK);
