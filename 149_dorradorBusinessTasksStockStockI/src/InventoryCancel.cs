@@ -20,14 +20,14 @@ namespace dorrador.BusinessTasks.Stock.StockInventory
                 XmlNode oNodeInventoryID;
                 int lInventoryId;
 
-                string[] str = { "Sie haben keine Inventur gewählt" };
-                Dictionary.gbTranslateArray(oClientinfo, ref str);
+                string[] asMessages = { "Sie haben keine Inventur gewählt" };
+                Dictionary.gbTranslateArray(oClientinfo, ref asMessages);
 
                 oNodeInventoryID = oXML.selectSingleNode("//cboInventoriesOpen");
                 // An empty selection returns the translated message without opening a transaction.
                 if (oNodeInventoryID.text.bIsNullOrEmpty())
                 {
-                    return str[0];
+                    return asMessages[0];
                 }
 
                 lInventoryId = DataTypeFunctions.glCInt(oNodeInventoryID.text);
@@ -49,14 +49,14 @@ namespace dorrador.BusinessTasks.Stock.StockInventory
 
                 // The messages are translated together, so the indexes used below must keep this
                 // order.
-                string[] str = { "Sie haben keine Inventur gewählt" , "Die gewählte Inventur konnte nicht abgebrochen werden..", "Die Inventur wurde schon angefangen zu verarbeiten und kann nicht mehr abgebrochen werden." };
-                Dictionary.gbTranslateArray(oClientinfo, ref str);
+                string[] asMessages = { "Sie haben keine Inventur gewählt" , "Die gewählte Inventur konnte nicht abgebrochen werden..", "Die Inventur wurde schon angefangen zu verarbeiten und kann nicht mehr abgebrochen werden." };
+                Dictionary.gbTranslateArray(oClientinfo, ref asMessages);
 
                 // Zero is treated as no selection, which also covers form text that glCInt turns
                 // into zero.
                 if(lInventoryID == 0)
                 {
-                    return str[0];
+                    return asMessages[0];
                 }
 
                 oClientinfo.oDataConn.gbBeginTrans(oClientinfo);
@@ -68,7 +68,7 @@ namespace dorrador.BusinessTasks.Stock.StockInventory
                     if(lSessionID != 0)
                     {
                         oClientinfo.oDataConn.gbRollbackTrans(oClientinfo);
-                        return str[2];
+                        return asMessages[2];
                     }
 
                 }
@@ -78,7 +78,7 @@ namespace dorrador.BusinessTasks.Stock.StockInventory
                     // and the cancel is refused.
                     oClientinfo.LogSysEvent("Inventursession konnte nicht bei der Inventur nicht abgefragt werden. Fehler:" + e.Message);
                     oClientinfo.oDataConn.gbRollbackTrans(oClientinfo);
-                    return str[1];
+                    return asMessages[1];
                 }
 
                 // The stock lock is released inside the same transaction, so a later failed delete
