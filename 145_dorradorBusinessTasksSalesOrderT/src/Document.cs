@@ -508,9 +508,9 @@ namespace dorrador.BusinessTasks.Sales.OrderTools.ZUGFeRD1
 		private void mAddHeaderExchangedDocument(DynamicObject oMember)
 			{
 			// Without an order date, the booking date is used as the issue date.
-			DateTime dt = oMember.get_dtProp("OrderDate", new DateTime(0));
-			if(dt == DateTime.MinValue)
-				dt = oMember.get_dtProp("BookingDate", new DateTime(0));
+			DateTime dtIssueDate = oMember.get_dtProp("OrderDate", new DateTime(0));
+			if(dtIssueDate == DateTime.MinValue)
+				dtIssueDate = oMember.get_dtProp("BookingDate", new DateTime(0));
 			ExchangedDocumentType oHeaderExchangedDocument = this.CrossIndustryDocumentType.HeaderExchangedDocument;
 			oHeaderExchangedDocument.ID.Value = oMember.get_sProp("OrderNumber", "");
 			oHeaderExchangedDocument.Name.Add(new TextType(oMember.get_sProp("OrderTypeDesc", "")));
@@ -523,7 +523,7 @@ namespace dorrador.BusinessTasks.Sales.OrderTools.ZUGFeRD1
 				{
 				oHeaderExchangedDocument.TypeCode.Value = "380";
 				}
-			oHeaderExchangedDocument.IssueDateTime.Item.SetDate(dt);
+			oHeaderExchangedDocument.IssueDateTime.Item.SetDate(dtIssueDate);
 			oHeaderExchangedDocument.LanguageID.Add(new IDType(ZUGFeRDHelper.sGetZUGFeRDLanguage(oMember.get_sProp("Language", ""))));
 			if(dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(oMember.get_sProp("HeaderText", "")))
 				{
@@ -607,7 +607,7 @@ namespace dorrador.BusinessTasks.Sales.OrderTools.ZUGFeRD1
 		/// <param name="oMember"></param>
 		private static void mAddReferencedDocuments(ClientInfo oClientInfo, SupplyChainTradeDeliveryType oSupplyChainTradeDelivery, SupplyChainTradeAgreementType oSupplyChainTradeAgreement, DynamicObject oMember)
 		{
-			Recordset r = ZUGFeRDHelper.getParentReferenceOrders(oClientInfo, oMember.get_lProp("OrderID", 0), ZUGFeRDEnums.wfOrderType.Sales);
+			Recordset rsParentOrders = ZUGFeRDHelper.getParentReferenceOrders(oClientInfo, oMember.get_lProp("OrderID", 0), ZUGFeRDEnums.wfOrderType.Sales);
 			bool blFirstDeliveryNote = true;
 			DateTime dtReferenceDate = oMember.get_dtProp("ReferenceDate", new DateTime(0));
 			String sReferenceOrderNumber = oMember.get_sProp("ReferenceOrderNumber", "");
@@ -638,13 +638,13 @@ namespace dorrador.BusinessTasks.Sales.OrderTools.ZUGFeRD1
 			// Parent orders without a date are skipped. Type 2 is a buyer order and 4 a contract.
 			// For type 3, the first one becomes the delivery note and the others additional
 			// references. Other types are added only if they map to a code.
-			while(!r.EOF)
+			while(!rsParentOrders.EOF)
 				{
-				DateTime dtOrderDate = r["OrderDate"].dtValue;
+				DateTime dtOrderDate = rsParentOrders["OrderDate"].dtValue;
 				if(dtOrderDate > DateTime.MinValue)
 					{
-					int lOrderType = r["OrderType"].lValue;
-					string sOrderNumber = r["OrderNumber"].sValue;
+					int lOrderType = rsParentOrders["OrderType"].lValue;
+					string sOrderNumber = rsParentOrders["OrderNumber"].sValue;
 					switch(lOrderType)
 						{
 						case 2:oSupplyChainTradeAgreement.BuyerOrderReferencedDocument.Add(new ReferencedDocumentType(sOrderNumber, dtOrderDate, ZUGFeRDEnums.wfReferencedDocumentTypeCode.AAA));
@@ -665,7 +665,7 @@ namespace dorrador.BusinessTasks.Sales.OrderTools.ZUGFeRD1
 							break;
 						}
 					}
-				r.MoveNext();
+				rsParentOrders.MoveNext();
 				}
 			if(string.IsNullOrEmpty(oSupplyChainTradeDelivery.DeliveryNoteReferencedDocument.IssueDateTime))
 				oSupplyChainTradeDelivery.DeliveryNoteReferencedDocument = null;
@@ -1839,7 +1839,7 @@ namespace dorrador.BusinessTasks.Sales.OrderTools.ZUGFeRD1
 			{
 			PurchaseOrder oOrder = null;
 			oOrder = PurchaseOrderMethods2.goCreatePurchaseOrder(oClientInfo, lOrderType, "", lSupplier, false);
-			int blChanged = DataMethods.glGetDBValue(oClientInfo, "Fincancials", "tdPurchaseOrderTypes", "OrderType=" + lOrderType.ToString(), 0);
+			int lFincancials = DataMethods.glGetDBValue(oClientInfo, "Fincancials", "tdPurchaseOrderTypes", "OrderType=" + lOrderType.ToString(), 0);
 			int lErrorCount = 0;
 			List<string> lstErrPositions = new List<string>();
 			ExchangedDocumentType oDoc = CrossIndustryDocumentType.HeaderExchangedDocument;
@@ -1981,16 +1981,16 @@ namespace dorrador.BusinessTasks.Sales.OrderTools.ZUGFeRD1
 				lPosCount++;
 
 				ZUGFeRDImport.mSetMainPosProperty(oClientInfo, ZUGFeRDEnums.wfOrderType.Purchase, oPos.oMember, lReferenceOrderID, lProductID);
-				string S = oSupplyChainTradeLineItem.AssociatedDocumentLineDocument.sGetTotalContent();
-				oPos.oMember.set_Prop("PosText", S);
+				string sPosText = oSupplyChainTradeLineItem.AssociatedDocumentLineDocument.sGetTotalContent();
+				oPos.oMember.set_Prop("PosText", sPosText);
 				if(lPosType == 4)
 				{
 					oPos.oMember.set_Prop("PosNumber", string.Empty);
 					// Text positions whose content is at most 50 characters and contains no '<'
 					// become the position name. Longer or markup-like text stays in PosText.
-					if (S.Length <= 50 && !S.Contains("<"))
+					if (sPosText.Length <= 50 && !sPosText.Contains("<"))
 					{
-						oPos.oMember.set_Prop("Name1", S);
+						oPos.oMember.set_Prop("Name1", sPosText);
 						oPos.oMember.set_Prop("PosText", string.Empty);
 					}
 				}
@@ -2006,9 +2006,9 @@ namespace dorrador.BusinessTasks.Sales.OrderTools.ZUGFeRD1
 							oPos.oMember.set_Prop("Unit", sUnitCode);
 						}
 					decimal cQuantity = oSupplyChainTradeLineItem.SpecifiedSupplyChainTradeDelivery.BilledQuantity.Value;
-					// blChanged holds the purchase order type's Fincancials value. A value > 0
+					// lFincancials holds the purchase order type's Fincancials value. A value > 0
 					// negates the imported quantity, mirroring the negation done on export.
-					if(blChanged > 0) cQuantity = -cQuantity;
+					if(lFincancials > 0) cQuantity = -cQuantity;
 					decimal cPrice = oSupplyChainTradeLineItem.SpecifiedSupplyChainTradeAgreement.GetGrossTradePrice();
 					decimal cPriceWithDiscountS = oSupplyChainTradeLineItem.SpecifiedSupplyChainTradeAgreement.GetNetTradePrice();
 					decimal cActualAmount = oSupplyChainTradeLineItem.SpecifiedSupplyChainTradeSettlement.SpecifiedTradeSettlementMonetarySummation.GetLineTotalAmount();
