@@ -42,7 +42,7 @@ namespace dorrador.BusinessTasks.Sales.Ebay
 		/// </summary>
 		public static string gsGetAttributeHTML(ClientInfo oClientInfo, string sCategoryID, bool bReturnPolicy, DynamicObject oValues)
 		{
-			string functionReturnValue = string.Empty;
+			string sResult = string.Empty;
 			int[] alCatgegoryCSIds = null;
 			string sCategoryCS = msGetAttributesCS(oClientInfo, sCategoryID, ref alCatgegoryCSIds, bReturnPolicy);
 			// With no attribute set IDs there is nothing to render, so the stylesheet is never
@@ -102,8 +102,8 @@ namespace dorrador.BusinessTasks.Sales.Ebay
 				return string.Empty;
 			}
 
-			functionReturnValue = xslTrans.transform(xDoc);
-			return functionReturnValue;
+			sResult = xslTrans.transform(xDoc);
+			return sResult;
 		}
 
 		public static string gsGetAttributeHTML(ClientInfo oClientInfo, string sCategoryID, bool bReturnPolicy)
@@ -137,18 +137,18 @@ namespace dorrador.BusinessTasks.Sales.Ebay
 			fsResult.bAppend("<ItemSpecifics>");
 			if ((aspects is object))
 			{
-				foreach (TaxonomyService.Aspect _aspect in aspects.Aspects)
+				foreach (TaxonomyService.Aspect oAspect in aspects.Aspects)
 				{
                     // Aspects without an AspectUsage value are skipped entirely.
-                    if (_aspect.AspectConstraint.AspectUsage is object)
+                    if (oAspect.AspectConstraint.AspectUsage is object)
                     {
                         fsResult.bAppend("<NameValueList>");
                         fsResult.bAppend("<name>");
                         // Only "&" is escaped, because the text is appended as raw XML.
-                        fsResult.bAppend(StringFunctions.Replace(_aspect.LocalizedAspectName, "&", "&amp;", true));
+                        fsResult.bAppend(StringFunctions.Replace(oAspect.LocalizedAspectName, "&", "&amp;", true));
                         fsResult.bAppend("</name>");
                         fsResult.bAppend("<required>");
-                        if (_aspect.AspectConstraint.AspectRequired == true)
+                        if (oAspect.AspectConstraint.AspectRequired == true)
                         {
                             // A required aspect is marked with "*", and an optional one gets an
                             // empty required element.
@@ -156,9 +156,9 @@ namespace dorrador.BusinessTasks.Sales.Ebay
                         }
 
                         fsResult.bAppend("</required>");
-                        if (_aspect.AspectValues is object)
+                        if (oAspect.AspectValues is object)
                         {
-                            foreach (TaxonomyService.AspectValue value in _aspect.AspectValues)
+                            foreach (TaxonomyService.AspectValue value in oAspect.AspectValues)
                             {
                                 fsResult.bAppend("<value>");
                                 fsResult.bAppend(StringFunctions.Replace(value.LocalizedValue, "&", "&amp;", true));
