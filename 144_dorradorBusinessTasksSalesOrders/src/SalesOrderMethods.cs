@@ -80,10 +80,10 @@ namespace dorrador.BusinessTasks.Sales.Orders
                     oClientInfo.oErrors.bAdd(0, dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Fehler bei der Ermittlung des Kunden."), "", dorrador.Sys.Data.PublicEnums.wfEnumErrorTypes.wfErrorTypeError, 0);
                     return false;
                 }
-                int num = BasicFunctions.UBound(sFields);
+                int lUpper = BasicFunctions.UBound(sFields);
                 i = 0;
 
-                while (i <= num)
+                while (i <= lUpper)
                 {
 
                     // These customer columns are stored under other names on the order.
@@ -232,9 +232,9 @@ namespace dorrador.BusinessTasks.Sales.Orders
                             if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(oRS.get_Item("POCity").sValue)) oSalesOrder.oMember.set_Prop("SACity", oRS.get_Item("POCity").sValue);
                         }
 
-                        string str = "";
-                        oSalesOrder.oMember.set_Prop("Taxation", dorrador.Sys.Main.Tax.glGetCustomerDeliveryTax(oClientInfo, lCustomerID, oSalesOrder.oMember.get_sProp("SACountry", ""), ref str));
-                        oSalesOrder.oMember.set_Prop("TaxEUCountry", str);
+                        string sTaxEUCountry = "";
+                        oSalesOrder.oMember.set_Prop("Taxation", dorrador.Sys.Main.Tax.glGetCustomerDeliveryTax(oClientInfo, lCustomerID, oSalesOrder.oMember.get_sProp("SACountry", ""), ref sTaxEUCountry));
+                        oSalesOrder.oMember.set_Prop("TaxEUCountry", sTaxEUCountry);
                         oSalesOrder.oMember.set_Prop("DeliveryAddressID", lCustDefaultShipmentAddressID);
                     }
                 }
@@ -473,9 +473,9 @@ namespace dorrador.BusinessTasks.Sales.Orders
                     return false;
                 }
 
-                int num = BasicFunctions.UBound(sFields);
+                int lUpper = BasicFunctions.UBound(sFields);
                 int i = 0;
-                while (i <= num)
+                while (i <= lUpper)
                 {
                     string sC = sFields[i];
                     if (sC == "Matchcode")
@@ -607,8 +607,8 @@ namespace dorrador.BusinessTasks.Sales.Orders
         public static bool gbSetContact(ClientInfo oClientInfo, SalesOrder oSalesOrder, int lContactID, bool bTransfer = false)
         {
             string sContactName;
-            string whereClause;
-            string whereClause2;
+            string sClause;
+            string sContactClause;
             bool bDeleteContact;
             bool bTransferContact;
             bool clearContactOnTransfer;
@@ -618,17 +618,17 @@ namespace dorrador.BusinessTasks.Sales.Orders
             if (lContactID == -1)
             {
 
-                whereClause = "AddressID=" + oSalesOrder.oMember.get_lProp("AddressID", 0) + " AND TypeID=0 AND OrderTypeID=" + oSalesOrder.oMember.get_lProp("OrderType", 0);
+                sClause = "AddressID=" + oSalesOrder.oMember.get_lProp("AddressID", 0) + " AND TypeID=0 AND OrderTypeID=" + oSalesOrder.oMember.get_lProp("OrderType", 0);
 
-                whereClause2 = "otc.AddressID=" + oSalesOrder.oMember.get_lProp("AddressID", 0) + " AND otc.TypeID=0 AND c.InActive=0 AND otc.OrderTypeID=" + oSalesOrder.oMember.get_lProp("OrderType", 0);
+                sContactClause = "otc.AddressID=" + oSalesOrder.oMember.get_lProp("AddressID", 0) + " AND otc.TypeID=0 AND c.InActive=0 AND otc.OrderTypeID=" + oSalesOrder.oMember.get_lProp("OrderType", 0);
 
                 lContactID = dorrador.Sys.Data.DataMethods.glGetDBValue(oClientInfo, "c.ContactID", "tdOrderTypeContacts otc INNER JOIN tdContacts c ON otc.ContactID=c.ContactID",
-                whereClause2, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+                sContactClause, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                 if (bTransfer)
                 {
                     if (lContactID == 0)
                     {
-                        bDeleteContact = dorrador.Sys.Data.DataMethods.gbGetDBValue(oClientInfo, "DeleteContact", "tdOrderTypeContacts", whereClause, false, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+                        bDeleteContact = dorrador.Sys.Data.DataMethods.gbGetDBValue(oClientInfo, "DeleteContact", "tdOrderTypeContacts", sClause, false, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                         clearContactOnTransfer = dorrador.Sys.Main.GeneralProperties.gbGetGeneralProperty(oClientInfo, "Sales_ClearTransferContact", false, 0, 0);
                         if (!bDeleteContact && !clearContactOnTransfer)
                         {
@@ -638,7 +638,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                     }
                     else
                     {
-                        bTransferContact = dorrador.Sys.Data.DataMethods.gbGetDBValue(oClientInfo, "TransferContact", "tdOrderTypeContacts", whereClause, false, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+                        bTransferContact = dorrador.Sys.Data.DataMethods.gbGetDBValue(oClientInfo, "TransferContact", "tdOrderTypeContacts", sClause, false, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                         if (bTransferContact)
                         {
                             gbReplacePlaceHolders(oClientInfo, oSalesOrder);
@@ -677,18 +677,18 @@ namespace dorrador.BusinessTasks.Sales.Orders
                     string strCountry = "";
                     string strPostalCode = "";
                     string strCity = "";
-                    Recordset Rs;
+                    Recordset rsContact;
 
-                    Rs = dorrador.Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "CompanyStreet,CompanyCountry,CompanyPostalCode,CompanyCity",
+                    rsContact = dorrador.Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "CompanyStreet,CompanyCountry,CompanyPostalCode,CompanyCity",
                                                                              "tdContacts", ("ContactID=" + lContactID), "", "",
                                                                               dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
-                    if (!Rs.EOF)
+                    if (!rsContact.EOF)
                     {
-                        strStreet = Rs.get_Item(0).sValue;
-                        strCountry = Rs.get_Item(1).sValue;
-                        strPostalCode = Rs.get_Item(2).sValue;
-                        strCity = Rs.get_Item(3).sValue;
+                        strStreet = rsContact.get_Item(0).sValue;
+                        strCountry = rsContact.get_Item(1).sValue;
+                        strPostalCode = rsContact.get_Item(2).sValue;
+                        strCity = rsContact.get_Item(3).sValue;
                     }
 
                     // The contact's company address is used only when it has street or city;
@@ -696,18 +696,18 @@ namespace dorrador.BusinessTasks.Sales.Orders
                     if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(strStreet)
                         && dorrador.Sys.Data.Extensions.bIsNullOrEmpty(strCity))
                     {
-                        Rs = dorrador.Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "Street,Country,PostalCode,City,Street2",
+                        rsContact = dorrador.Sys.Data.DataMethods.grsGetDBRecordset(oClientInfo, "Street,Country,PostalCode,City,Street2",
                                                                                "tdAddresses", "AddressID=" + oSalesOrder.oMember.get_lProp("AddressID", 0), "", "",
                                                                                 dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 
-                        if (!Rs.EOF)
+                        if (!rsContact.EOF)
                         {
-                            strStreet = Rs.get_Item(0).sValue;
-                            strCountry = Rs.get_Item(1).sValue;
-                            strPostalCode = Rs.get_Item(2).sValue;
-                            strCity = Rs.get_Item(3).sValue;
-                            strStreet2 = Rs.get_Item(4).sValue;
+                            strStreet = rsContact.get_Item(0).sValue;
+                            strCountry = rsContact.get_Item(1).sValue;
+                            strPostalCode = rsContact.get_Item(2).sValue;
+                            strCity = rsContact.get_Item(3).sValue;
+                            strStreet2 = rsContact.get_Item(4).sValue;
                         }
 
                     }
@@ -767,7 +767,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
             int lCalculationType;
             int lLevel;
             int lPosCount;
-            int lTemp;
+            int lPriceDecimals;
             int i;
 
             bool bPriceType;
@@ -891,14 +891,14 @@ namespace dorrador.BusinessTasks.Sales.Orders
                             else
                                 cDiscount = oPos.oMember.get_cProp("RecalcFixDiscount", 0);
 
-                            decimal temp = Currencies.gcCurrRoundCash(oClientInfo, cDiscount, sCurrency);
-                            oPos.oMember.set_Prop("DiscountS", temp);
+                            decimal cDiscountS = Currencies.gcCurrRoundCash(oClientInfo, cDiscount, sCurrency);
+                            oPos.oMember.set_Prop("DiscountS", cDiscountS);
 
                             if (OrderPosCurrRoundPriceFlag2)
-                                oPos.oMember.set_Prop("PriceS", Currencies.gcCurrRound(oClientInfo, oPos.oMember.get_cProp("PriceS", 0) + cDiscount, sCurrency) - temp);
+                                oPos.oMember.set_Prop("PriceS", Currencies.gcCurrRound(oClientInfo, oPos.oMember.get_cProp("PriceS", 0) + cDiscount, sCurrency) - cDiscountS);
                             else
                                 oPos.oMember.set_Prop("PriceS", Currencies.gcCurrRoundCash(oClientInfo, oPos.oMember.get_cProp("PriceS", 0) + cDiscount,
-                                sCurrency) - temp);
+                                sCurrency) - cDiscountS);
                         }
                         else
                         {
@@ -929,16 +929,16 @@ namespace dorrador.BusinessTasks.Sales.Orders
                                 if (cTemp == 0)
                                     cTemp = 1;
 
-                                lTemp = oPos.oMember.get_lProp("PriceDecimals", 0);
+                                lPriceDecimals = oPos.oMember.get_lProp("PriceDecimals", 0);
                                 // A negative decimals setting falls back to two places here.
-                                if (lTemp < 0) lTemp = 2;
+                                if (lPriceDecimals < 0) lPriceDecimals = 2;
 
                                 if (cPriceUnit != 0)
                                     oPos.oMember.set_Prop("PriceBasePrice", DataTypeFunctions.gcRound(oPos.oMember.get_cProp("Price", 0) * oPos.oMember.get_cProp("PriceBaseUnitConversion", 0)
-                                    / (cPriceUnit * cTemp), lTemp, dorrador.Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundUp));
+                                    / (cPriceUnit * cTemp), lPriceDecimals, dorrador.Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundUp));
                                 else
                                     oPos.oMember.set_Prop("PriceBasePrice", DataTypeFunctions.gcRound(oPos.oMember.get_cProp("Price", 0) * oPos.oMember.get_cProp("PriceBaseUnitConversion", 0)
-                                    / cTemp, lTemp, dorrador.Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundUp));
+                                    / cTemp, lPriceDecimals, dorrador.Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundUp));
 
                             }
                             else
@@ -1434,16 +1434,16 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 {
                     SalesOrderTax oSalesOrderTax = null;
                     decimal cTaxBaseSum = 0.0M;
-                    decimal bsMinValue = new decimal(-999999999);
+                    decimal cMinValue = new decimal(-999999999);
 
-                    foreach (SalesOrderTax t in oSalesOrder.Taxes)
+                    foreach (SalesOrderTax oTax in oSalesOrder.Taxes)
                     {
-                        t.cTaxBase = DataTypeFunctions.gcRound(t.cTaxBase, 2, dorrador.Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundUp);
+                        oTax.cTaxBase = DataTypeFunctions.gcRound(oTax.cTaxBase, 2, dorrador.Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundUp);
                         // Every base is above the minimum, so this ends on the last tax entry,
                         // which then takes the gap to OrderSum.
-                        if (t.cTaxBase > bsMinValue)
-                            oSalesOrderTax = t;
-                        cTaxBaseSum += t.cTaxBase;
+                        if (oTax.cTaxBase > cMinValue)
+                            oSalesOrderTax = oTax;
+                        cTaxBaseSum += oTax.cTaxBase;
                     }
                     // For gross prices the order sum is leading, so rounding gaps go into one tax
                     // base; for example bases 50.01 and 49.98 against an order sum of 100.00 add
@@ -1451,12 +1451,12 @@ namespace dorrador.BusinessTasks.Sales.Orders
                     if (cTaxBaseSum != cOrderSum && oSalesOrderTax != null)
                         oSalesOrderTax.cTaxBase += cOrderSum - cTaxBaseSum;
 
-                    foreach (SalesOrderTax t in oSalesOrder.Taxes)
+                    foreach (SalesOrderTax oTax in oSalesOrder.Taxes)
                     {
-                        t.cTaxRate = Tax.gcGetTaxRate2(oClientInfo, t.lTaxKey);
-                        t.cTaxValue = Tax.gcGetTaxValue2(oClientInfo, t.lTaxKey, t.cTaxBase, false);
-                        t.cTaxValue = dorrador.Sys.Main.Currencies.gcCurrRoundCash(oClientInfo, t.cTaxValue, sCurrency);
-                        cTaxSum += t.cTaxValue;
+                        oTax.cTaxRate = Tax.gcGetTaxRate2(oClientInfo, oTax.lTaxKey);
+                        oTax.cTaxValue = Tax.gcGetTaxValue2(oClientInfo, oTax.lTaxKey, oTax.cTaxBase, false);
+                        oTax.cTaxValue = dorrador.Sys.Main.Currencies.gcCurrRoundCash(oClientInfo, oTax.cTaxValue, sCurrency);
+                        cTaxSum += oTax.cTaxValue;
                     }
                     oSalesOrder.oMember.set_Prop("OrderSumGross", cOrderSum);
                     oSalesOrder.oMember.set_Prop("TaxSum", cTaxSum);
@@ -1734,16 +1734,16 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
             foreach (SalesOrderPos oPos in oSalesOrder.Positions)
             {
-                decimal temp = oPos.oMember.get_cProp("Price", 0);
+                decimal cOldPrice = oPos.oMember.get_cProp("Price", 0);
                 if (dOldCurrRate == 0 && dorrador.Sys.Main.Currencies.gbCurrUnitInternal(oClientInfo, m_lBookingPeriod, sOldCurrUnit) == false &&
                 dorrador.Sys.Main.Currencies.gbCurrUnitEMU(oClientInfo, m_lBookingPeriod, sOldCurrUnit) == false && dorrador.Sys.Main.Currencies.gdCurrRate(oClientInfo, m_dtBookingDate, sOldCurrUnit) == 0)
                 {
-                    if (temp == 0)
+                    if (cOldPrice == 0)
                         SalesOrderPosMethods.gbRefreshProductPrice(oClientInfo, oSalesOrder, oPos);
                 }
                 else
                 {
-                    oPos.oMember.set_Prop("Price", Currencies.gcCurrConvert(oClientInfo, temp, m_dtBookingDate, sOldCurrUnit, dOldCurrRate, sCurrUnit, dRate, true));
+                    oPos.oMember.set_Prop("Price", Currencies.gcCurrConvert(oClientInfo, cOldPrice, m_dtBookingDate, sOldCurrUnit, dOldCurrRate, sCurrUnit, dRate, true));
                 }
             }
             return true;
@@ -1766,28 +1766,28 @@ namespace dorrador.BusinessTasks.Sales.Orders
         public static bool gbChangePriceType(ClientInfo oClientInfo, SalesOrder oSalesOrder, int lPriceType)
         {
             if (lPriceType == oSalesOrder.oMember.get_lProp("PriceType", 0)) return true;
-            decimal cTemp;
-            int lTemp;
+            decimal cPrice;
+            int lPriceDecimals;
             string sPriceCurrUnit = oSalesOrder.oMember.get_sProp("CurrUnit", "");
 
             foreach (SalesOrderPos oPos in oSalesOrder.Positions)
             {
-                cTemp = oPos.oMember.get_cProp("Price", 0);
+                cPrice = oPos.oMember.get_cProp("Price", 0);
                 if (lPriceType == 0)
-                    cTemp = cTemp - Tax.gcGetTaxValue2(oClientInfo, oPos.oMember.get_lProp("TaxKey", 0), cTemp, false);
+                    cPrice = cPrice - Tax.gcGetTaxValue2(oClientInfo, oPos.oMember.get_lProp("TaxKey", 0), cPrice, false);
                 else
-                    cTemp = cTemp + Tax.gcGetTaxValue2(oClientInfo, oPos.oMember.get_lProp("TaxKey", 0), cTemp, true);
+                    cPrice = cPrice + Tax.gcGetTaxValue2(oClientInfo, oPos.oMember.get_lProp("TaxKey", 0), cPrice, true);
 
-                lTemp = oPos.oMember.get_lProp("PriceDecimals", 0);
-                if (lTemp < 0)
+                lPriceDecimals = oPos.oMember.get_lProp("PriceDecimals", 0);
+                if (lPriceDecimals < 0)
                 {
-                    cTemp = dorrador.Sys.Main.Currencies.gcCurrRound(oClientInfo, cTemp, sPriceCurrUnit);
+                    cPrice = dorrador.Sys.Main.Currencies.gcCurrRound(oClientInfo, cPrice, sPriceCurrUnit);
                 }
                 else
                 {
-                    cTemp = dorrador.Sys.Tools.DataTypeFunctions.gcRound(cTemp, lTemp, dorrador.Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundUp);
+                    cPrice = dorrador.Sys.Tools.DataTypeFunctions.gcRound(cPrice, lPriceDecimals, dorrador.Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundUp);
                 }
-                oPos.oMember.set_Prop("Price", cTemp);
+                oPos.oMember.set_Prop("Price", cPrice);
             }
             oSalesOrder.oMember.set_Prop("PriceType", lPriceType);
             return true;
@@ -2038,63 +2038,63 @@ namespace dorrador.BusinessTasks.Sales.Orders
         {
             try
             {
-                Collection newCol = new Collection();
+                Collection colSorted = new Collection();
 
-                int groupnr = 0;
+                int lGroupNr = 0;
                 foreach (SalesOrderPos oPos in oSalesOrder.Positions)
                 {
-                    int ftype = oPos.oMember.get_lProp("PosType", 0);
-                    if (ftype == (int)PublicEnums.wfEnumSalesPosTypes.wfSalesPosTypeHeader || ftype == (int)PublicEnums.wfEnumSalesPosTypes.wfSalesPosTypeDiscount)
+                    int lPosType = oPos.oMember.get_lProp("PosType", 0);
+                    if (lPosType == (int)PublicEnums.wfEnumSalesPosTypes.wfSalesPosTypeHeader || lPosType == (int)PublicEnums.wfEnumSalesPosTypes.wfSalesPosTypeDiscount)
                     {
                         // Grouping odd/even: a separator gets an odd value alone, so the positions
                         // after it sort into the next even group.
-                        groupnr++;
-                        oPos.oMember.set_Prop("tmpGroupValue", groupnr);
-                        groupnr++;
+                        lGroupNr++;
+                        oPos.oMember.set_Prop("tmpGroupValue", lGroupNr);
+                        lGroupNr++;
                     }
                     else
                     {
-                        oPos.oMember.set_Prop("tmpGroupValue", groupnr);
+                        oPos.oMember.set_Prop("tmpGroupValue", lGroupNr);
                     }
                 }
 
-                int sLen = oSalesOrder.Positions.lCount() - 1;
+                int lLastIndex = oSalesOrder.Positions.lCount() - 1;
 
-                while (sLen >= 0)
+                while (lLastIndex >= 0)
                 {
 
-                    int minItem = 0;
-                    SalesOrderPos oPos = oSalesOrder.Positions[minItem];
+                    int lMinIndex = 0;
+                    SalesOrderPos oPos = oSalesOrder.Positions[lMinIndex];
 
-                    object o = oPos.oMember.get_vntProp(sProperty, null);
-                    int x = oPos.oMember.get_lProp("tmpGroupValue", 0);
+                    object oMinValue = oPos.oMember.get_vntProp(sProperty, null);
+                    int lMinGroup = oPos.oMember.get_lProp("tmpGroupValue", 0);
 
-                    if (DataTypeFunctions.IsDBNull(o)) o = "";
-                    if (bNumbers) o = DataTypeFunctions.gcCCur(o);
-                    if (bDate) o = DataTypeFunctions.gdtCDate(o);
+                    if (DataTypeFunctions.IsDBNull(oMinValue)) oMinValue = "";
+                    if (bNumbers) oMinValue = DataTypeFunctions.gcCCur(oMinValue);
+                    if (bDate) oMinValue = DataTypeFunctions.gdtCDate(oMinValue);
 
-                    for (int i = 1; i <= sLen; i++)
+                    for (int i = 1; i <= lLastIndex; i++)
                     {
                         SalesOrderPos oIPos = oSalesOrder.Positions[i];
-                        object p = oIPos.oMember.get_vntProp(sProperty, null);
-                        if (DataTypeFunctions.IsDBNull(p)) p = "";
-                        if (bNumbers) p = DataTypeFunctions.gcCCur(p);
-                        if (bDate) p = DataTypeFunctions.gdtCDate(p);
-                        if ((DataTypeFunctions.glCompareValues(p, o) < 0 && oIPos.oMember.get_lProp("tmpGroupValue", 0) == x) || (oIPos.oMember.get_lProp("tmpGroupValue", 0) < x))
+                        object oValue = oIPos.oMember.get_vntProp(sProperty, null);
+                        if (DataTypeFunctions.IsDBNull(oValue)) oValue = "";
+                        if (bNumbers) oValue = DataTypeFunctions.gcCCur(oValue);
+                        if (bDate) oValue = DataTypeFunctions.gdtCDate(oValue);
+                        if ((DataTypeFunctions.glCompareValues(oValue, oMinValue) < 0 && oIPos.oMember.get_lProp("tmpGroupValue", 0) == lMinGroup) || (oIPos.oMember.get_lProp("tmpGroupValue", 0) < lMinGroup))
                         {
                             oPos = oIPos;
-                            o = p;
-                            x = oIPos.oMember.get_lProp("tmpGroupValue", 0);
-                            minItem = i;
+                            oMinValue = oValue;
+                            lMinGroup = oIPos.oMember.get_lProp("tmpGroupValue", 0);
+                            lMinIndex = i;
                         }
                     }
 
-                    sLen -= 1;
-                    oSalesOrder.Positions.bRemove(minItem);
-                    newCol.Add(oPos, "", -1, -1);
+                    lLastIndex -= 1;
+                    oSalesOrder.Positions.bRemove(lMinIndex);
+                    colSorted.Add(oPos, "", -1, -1);
                 }
 
-                foreach (SalesOrderPos p in newCol) oSalesOrder.Positions.bAdd(p, -1);
+                foreach (SalesOrderPos oSortedPos in colSorted) oSalesOrder.Positions.bAdd(oSortedPos, -1);
 
                 return true;
             }
@@ -2877,7 +2877,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
             decimal cMaxQuantity;
             decimal cTemp;
             int lQuantityCount;
-            int lTemp;
+            int lPriceDecimals;
 
             cUnDiscountableSum = default(decimal);
 
@@ -2961,11 +2961,11 @@ namespace dorrador.BusinessTasks.Sales.Orders
                         if (oPos.oMember.get_cProp("PriceUnit", 0) != 0)
                             cPrice *= oPos.oMember.get_cProp("PriceUnit", 0);
 
-                        lTemp = oPos.oMember.get_lProp("PriceDecimals", 0);
-                        if (lTemp < 0)
+                        lPriceDecimals = oPos.oMember.get_lProp("PriceDecimals", 0);
+                        if (lPriceDecimals < 0)
                             cPrice = Currencies.gcCurrRound(oClientInfo, cPrice, sPriceCurrUnit);
                         else
-                            cPrice = DataTypeFunctions.gcRound(cPrice, lTemp, dorrador.Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundUp);
+                            cPrice = DataTypeFunctions.gcRound(cPrice, lPriceDecimals, dorrador.Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundUp);
 
                         oPos.oMember.set_Prop("Price", cPrice);
                         // Correction position: one with unit price unit and price over 1, the
@@ -2998,11 +2998,11 @@ namespace dorrador.BusinessTasks.Sales.Orders
                     if (mbPricePos(oPos, bDontChangeNoDiscoutablePos) && oPos.oMember.get_cProp("Quantity", 0) != 0)
                     {
                         cPrice = cFactor * oPos.oMember.get_cProp("Price", 0);
-                        lTemp = oPos.oMember.get_lProp("PriceDecimals", 0);
-                        if (lTemp < 0)
+                        lPriceDecimals = oPos.oMember.get_lProp("PriceDecimals", 0);
+                        if (lPriceDecimals < 0)
                             cPrice = Currencies.gcCurrRound(oClientInfo, cPrice, sPriceCurrUnit);
                         else
-                            cPrice = DataTypeFunctions.gcRound(cPrice, lTemp, dorrador.Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundUp);
+                            cPrice = DataTypeFunctions.gcRound(cPrice, lPriceDecimals, dorrador.Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundUp);
 
                         oPos.oMember.set_Prop("Price", cPrice);
                         if ((oPos.oMember.get_cProp("PriceUnit", 0) == 0 || oPos.oMember.get_cProp("PriceUnit", 0) == 1) && cPrice > 1)
@@ -3039,11 +3039,11 @@ namespace dorrador.BusinessTasks.Sales.Orders
                     cFactor = (new decimal(100) + oCalcPos.oMember.get_cProp("Discount", 0)) / new decimal(100);
                     cPrice = oCalcPos.oMember.get_cProp("Price", 0) - cDif / oCalcPos.oMember.get_cProp("Quantity", 0) * cFactor;
 
-                    lTemp = oCalcPos.oMember.get_lProp("PriceDecimals", 0);
-                    if (lTemp < 0)
+                    lPriceDecimals = oCalcPos.oMember.get_lProp("PriceDecimals", 0);
+                    if (lPriceDecimals < 0)
                         cPrice = Currencies.gcCurrRound(oClientInfo, cPrice, sPriceCurrUnit);
                     else
-                        cPrice = DataTypeFunctions.gcRound(cPrice, lTemp, dorrador.Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundUp);
+                        cPrice = DataTypeFunctions.gcRound(cPrice, lPriceDecimals, dorrador.Sys.Tools.DataTypeFunctions.wfEnumRoundMode.wfRoundUp);
                     oCalcPos.oMember.set_Prop("Price", cPrice);
                 }
             }
@@ -3383,7 +3383,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
         /// </summary>
         private static decimal mcRecalcCombinationValuation(ClientInfo oClientInfo, SalesOrderPos oPos, Collection colComb)
         {
-            decimal cTemp;
+            decimal cCombValuation;
             decimal cValuation;
             cValuation = default(decimal);
             decimal cFactor, cPrice;
@@ -3395,8 +3395,8 @@ namespace dorrador.BusinessTasks.Sales.Orders
                     oComb.oMember.set_Prop("ValuationPrice", mcRecalcCombinationValuation(oClientInfo, oPos, oComb.Combinations));
 
                 cPrice = oComb.oMember.get_cProp("ValuationPrice", 0);
-                cTemp = cPrice * cFactor;
-                cValuation += cTemp;
+                cCombValuation = cPrice * cFactor;
+                cValuation += cCombValuation;
             }
 
             return cValuation;
@@ -3422,10 +3422,10 @@ namespace dorrador.BusinessTasks.Sales.Orders
             int oRevenuePrice;
 
             SalesOrderPosComb oPosWithHighestValuation = null;
-            decimal bsMinValue;
+            decimal cHighestValuation;
 
             cSumValuation = default(decimal);
-            bsMinValue = default(decimal);
+            cHighestValuation = default(decimal);
             cTotalIntTurnover = default(decimal);
             cTotalSumRevenue = default(decimal);
             cTotalExtTurnover = default(decimal);
@@ -3456,9 +3456,9 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
                 cSumValuation += cValuation;
 
-                if (cValuation >= bsMinValue)
+                if (cValuation >= cHighestValuation)
                 {
-                    bsMinValue = cValuation;
+                    cHighestValuation = cValuation;
                     oPosWithHighestValuation = comb;
                 }
 
@@ -3702,22 +3702,22 @@ namespace dorrador.BusinessTasks.Sales.Orders
         {
             int lPos;
             int lRefPosID;
-            int Count;
+            int lSubCount;
             bool bStart;
             DynamicObject oPara;
             if (!bQuantityFixed) cQuantity *= oMainPos.oMember.get_cProp("Quantity", 0);
 
-            int lOld = oMainPos.oMember.get_lProp("OrderPosID", 0);
+            int lOldOrderPosID = oMainPos.oMember.get_lProp("OrderPosID", 0);
             // The main position needs an ID now, so sub-positions can link to it before it is
             // saved.
             if (oMainPos.oMember.get_lProp("OrderPosID", 0) == 0)
                 oMainPos.oMember.set_Prop("OrderPosID", dorrador.Sys.Data.RecordID.glGetNextRecordID(oClientInfo, "tdSalesOrderPos"));
 
-            if (lOld > 0)
+            if (lOldOrderPosID > 0)
             {
                 foreach (SalesOrderPos SPos in oSalesOrder.Positions)
                 {
-                    if (lOld == SPos.oMember.get_lProp("LinkedRefPosID", 0) && lMandatoryProduct == SPos.oMember.get_lProp("ProductID", 0) && !SPos.oMember.get_bProp("PosDeleted", false))
+                    if (lOldOrderPosID == SPos.oMember.get_lProp("LinkedRefPosID", 0) && lMandatoryProduct == SPos.oMember.get_lProp("ProductID", 0) && !SPos.oMember.get_bProp("PosDeleted", false))
                     {
                         SPos.oMember.set_Prop("BaseQuantity", cQuantity);
                         SPos.oMember.set_Prop("Quantity", cQuantity);
@@ -3756,7 +3756,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                 oRS.MoveNext();
             }
 
-            Count = oColSubs.Count;
+            lSubCount = oColSubs.Count;
 
             bStart = false;
             // lPos counts positions up to the main one, so the new position goes directly after
@@ -3799,7 +3799,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
             }
 
             bStart = false;
-            // Count drops for each sub-product already following the main position; this sets the
+            // lSubCount drops for each sub-product already following the main position; this sets the
             // suffix of the new position's number.
             foreach (SalesOrderPos SPos in oSalesOrder.Positions)
             {
@@ -3814,7 +3814,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
 
                     if (!oColSubs.Contains(SPos.oMember.get_lProp("ProductID", 0))) break;
 
-                    Count--;
+                    lSubCount--;
                 }
             }
 
@@ -3824,7 +3824,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
             oPosNew.oMember.set_Prop("BaseQuantity", cQuantity);
             oPosNew.oMember.set_Prop("Quantity", cQuantity);
             oPosNew.oMember.set_Prop("IsInternalPos", bInternal);
-            oPosNew.oMember.set_Prop("PosNumber", oMainPos.oMember.get_sProp("PosNumber", "") + "." + Count);
+            oPosNew.oMember.set_Prop("PosNumber", oMainPos.oMember.get_sProp("PosNumber", "") + "." + lSubCount);
             oPosNew.oMember.set_Prop("PositionFlags", (int)PublicEnums.wfEnumPositionFlags.wfPositionFlagShowAdditional);
             oPosNew.oMember.set_Prop("LinkedRefPosID", lRefPosID);
             if (!string.IsNullOrEmpty(sUnit)) SalesOrderPosMethods.gbSetProductUnit(oClientInfo, oSalesOrder, oPosNew, sUnit);
