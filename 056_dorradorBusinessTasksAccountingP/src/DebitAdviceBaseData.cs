@@ -41,13 +41,13 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
         {
             if (lAddressID == 0 && lContactID == 0)
                 return string.Empty;
-            string str = null;
+            string sContactEMail = null;
             if (lContactID == 0)
                 lContactID = DebitAdviceBaseData.lGetContactID(oClientInfo, lAddressID);
             if (lContactID != 0)
-                str = DataMethods.gsGetDBValue(oClientInfo, "EMail", "tdContacts", "ContactID=" + lContactID.ToString(), "");
+                sContactEMail = DataMethods.gsGetDBValue(oClientInfo, "EMail", "tdContacts", "ContactID=" + lContactID.ToString(), "");
             // An empty contact e-mail also falls back to the address, not only a missing contact.
-            return !string.IsNullOrEmpty(str) ? str : DebitAdviceBaseData.msGetEMail(oClientInfo, lAddressID, lFieldOption);
+            return !string.IsNullOrEmpty(sContactEMail) ? sContactEMail : DebitAdviceBaseData.msGetEMail(oClientInfo, lAddressID, lFieldOption);
         }
 
         internal static string msGetEMail(ClientInfo oClientInfo, int lAddressID, int lFieldOption)
@@ -99,11 +99,11 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
 
         public static int lOutputType(ClientInfo oClientInfo)
         {
-            int num = DataTypeFunctions.glCInt(DebitAdviceBaseData.msGetBaseData(oClientInfo, "OutputType"));
+            int lType = DataTypeFunctions.glCInt(DebitAdviceBaseData.msGetBaseData(oClientInfo, "OutputType"));
             // A missing or non-positive setting falls back to output type 2.
-            if (num < 1)
-                num = 2;
-            return num;
+            if (lType < 1)
+                lType = 2;
+            return lType;
         }
 
         /// <summary>
