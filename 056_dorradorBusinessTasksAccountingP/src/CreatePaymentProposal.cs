@@ -46,28 +46,28 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
                 lBatchID = RecordID.glGetNextRecordID(oClientInfo, "tdPaymentBatches");
                 string sBatchNumber = BaseNumberFormat.gsFormatBaseNumberNew(oClientInfo, "*", "PaymentBatches");
 
-                PublicEnums.wfEnumBatchStates sBatchState = PublicEnums.wfEnumBatchStates.Created;
+                PublicEnums.wfEnumBatchStates oBatchState = PublicEnums.wfEnumBatchStates.Created;
                 string sBatchDesc = User.gsGetUserDesc(oClientInfo);
                 sBatchDesc = sBatchDesc + " / " + DateTime.Now.ToShortDateString();
                 if (oProposalParams.sCurrUnit.Length > 0)
                     sBatchDesc = sBatchDesc + " / " + oProposalParams.sCurrUnit;
 
-                DynamicObject result = new DynamicObject();
-                result.set_Prop("BatchID", lBatchID);
-                result.set_Prop("BatchDesc", sBatchDesc);
-                result.set_Prop("BatchNumber", sBatchNumber);
-                result.set_Prop("BankAccountID", oProposalParams.lBankAccountID);
-                result.set_Prop("DivisionNumber", oClientInfo.oClientProperties.lDivisionNr);
-                result.set_Prop("CreationDate", DateTime.Now);
-                result.set_Prop("CreationUser", oClientInfo.oClientProperties.sCurrentUser);
-                result.set_Prop("BatchState", DataTypeFunctions.glCInt(sBatchState));
-                result.set_Prop("BookingDate", oProposalParams.dtBookingDate);
-                result.set_Prop("DueDate", oProposalParams.dtDueDate);
-                result.set_Prop("ProposalParams", sParams);
+                DynamicObject oBatch = new DynamicObject();
+                oBatch.set_Prop("BatchID", lBatchID);
+                oBatch.set_Prop("BatchDesc", sBatchDesc);
+                oBatch.set_Prop("BatchNumber", sBatchNumber);
+                oBatch.set_Prop("BankAccountID", oProposalParams.lBankAccountID);
+                oBatch.set_Prop("DivisionNumber", oClientInfo.oClientProperties.lDivisionNr);
+                oBatch.set_Prop("CreationDate", DateTime.Now);
+                oBatch.set_Prop("CreationUser", oClientInfo.oClientProperties.sCurrentUser);
+                oBatch.set_Prop("BatchState", DataTypeFunctions.glCInt(oBatchState));
+                oBatch.set_Prop("BookingDate", oProposalParams.dtBookingDate);
+                oBatch.set_Prop("DueDate", oProposalParams.dtDueDate);
+                oBatch.set_Prop("ProposalParams", sParams);
 
                 // The batch id is kept as a client value so the later steps find it; 0 marks a
                 // failed insert and makes close report an error.
-                if (PaymentProposalTools.bInsertDynamicObject(oClientInfo, result, "tdPaymentBatches"))
+                if (PaymentProposalTools.bInsertDynamicObject(oClientInfo, oBatch, "tdPaymentBatches"))
                     ClientValues.gbSetClientValue(oClientInfo, "CreatedPaymentProposalBatchID", lBatchID);
                 else
                     ClientValues.gbSetClientValue(oClientInfo, "CreatedPaymentProposalBatchID", 0);
@@ -248,9 +248,9 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
 
             // Amounts already processed in batches (ProcessFlag=2) replace the paid sum when they
             // are higher, so payments under way are not proposed again.
-            var result = DataMethods.gcGetDBValue(oClientInfo, "SUM(PaymentAmount)", "tdPaymentBatchPos", "ProcessFlag=2 AND OpenItemID=" + lOpenItemID.ToString(), 0);
-            if (result != 0 && result > cAmount)
-                cAmount = result;
+            var cProcessedAmount = DataMethods.gcGetDBValue(oClientInfo, "SUM(PaymentAmount)", "tdPaymentBatchPos", "ProcessFlag=2 AND OpenItemID=" + lOpenItemID.ToString(), 0);
+            if (cProcessedAmount != 0 && cProcessedAmount > cAmount)
+                cAmount = cProcessedAmount;
 
             // Open amount = invoiced - paid - discount already taken; a fully settled item adds no
             // position.
@@ -321,12 +321,12 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
             cToPayAmount = cToPayAmount - cCashDiscountAmount;
 
             // Betrag in die Kurswährung umrechnen
-            decimal m_cConvertet = Currencies.gcCurrConvert(oClientInfo, cToPayAmount, DateTime.Today, sCurrUnit, 0, "");
-            decimal m_cConvertetCashDiscount = Currencies.gcCurrConvert(oClientInfo, cCashDiscountAmount, DateTime.Today, sCurrUnit, 0, "");
+            decimal cConvertedAmount = Currencies.gcCurrConvert(oClientInfo, cToPayAmount, DateTime.Today, sCurrUnit, 0, "");
+            decimal cConvertedCashDiscount = Currencies.gcCurrConvert(oClientInfo, cCashDiscountAmount, DateTime.Today, sCurrUnit, 0, "");
 
             int lPosID = PaymentProposalTools.glAddOP(oClientInfo, lBatchID, lOpenItemID, 0,
                     orsItem["SupplierID"].lValue, oProposalParams.sAdviceDesc, oProposalParams.sBookingText, "",
-                    cToPayAmount, cCashDiscountAmount, m_cConvertet, m_cConvertetCashDiscount, sCurrUnit, 0, 0);
+                    cToPayAmount, cCashDiscountAmount, cConvertedAmount, cConvertedCashDiscount, sCurrUnit, 0, 0);
 
             if (lPosID != 0)
             {
@@ -344,7 +344,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
                             lAct = 0;
                         else
                         {
-                            cLimit -= m_cConvertet;
+                            cLimit -= cConvertedAmount;
                             if (cLimit < 0)
                                 lAct = 0;
                             else
