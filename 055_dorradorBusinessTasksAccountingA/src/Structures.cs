@@ -412,13 +412,13 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
 					decimal grossTotal = rs[2].cValue;
 					decimal totalinvoiced = rs[0].cValue;
 					decimal taxSum = rs[1].cValue;
-					decimal current = totalinvoiced - taxSum;
+					decimal netInvoiced = totalinvoiced - taxSum;
 					// Example: gross order 119, tax 19, open amount 119 gives 119 * 100 / 119 =
 					// 100. With a zero order total the open amount is added unscaled, avoiding a
 					// division by zero.
 					if (grossTotal != 0 && totalinvoiced != 0)
 					{
-						value += ((grossTotal*current)/totalinvoiced);
+						value += ((grossTotal*netInvoiced)/totalinvoiced);
 					}
 					else
 					{
