@@ -167,14 +167,14 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
 
 			// A saved LiquidFunds setting takes priority. Only when it is empty is the value
 			// summed from the favourite account balances.
-			string val = InfoViewTools.gsGetInfoViewSetting(oClientInfo, "LiquidityInfo", "LiquidFunds");
-			if (string.IsNullOrEmpty(val))
+			string sLiquidFunds = InfoViewTools.gsGetInfoViewSetting(oClientInfo, "LiquidityInfo", "LiquidFunds");
+			if (string.IsNullOrEmpty(sLiquidFunds))
 			{
 				LiquidFunds = gcGetAccountBalance(oClientInfo, bAllDivisions);
 			}
 			else
 			{
-				LiquidFunds = DataTypeFunctions.gcCCur(val);
+				LiquidFunds = DataTypeFunctions.gcCCur(sLiquidFunds);
 			}
 		}
 
@@ -219,10 +219,10 @@ namespace dorrador.BusinessTasks.Accounting.AccountingLiquidity
 				return -1;
 
 			DateTime dateFrom = DateTime.MinValue;
-			string val = InfoViewTools.gsGetInfoViewSetting(oClientInfo, "LiquidityInfo", "DateFrom");
-			if (!string.IsNullOrEmpty(val))
+			string sDateFrom = InfoViewTools.gsGetInfoViewSetting(oClientInfo, "LiquidityInfo", "DateFrom");
+			if (!string.IsNullOrEmpty(sDateFrom))
 			{
-				if (DateTime.TryParse(val, out dateFrom))
+				if (DateTime.TryParse(sDateFrom, out dateFrom))
 				{
 					if (dateFrom > oParams.FirstDate)
 					{
