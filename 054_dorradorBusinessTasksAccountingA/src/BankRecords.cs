@@ -1275,10 +1275,10 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                         // The array grows by one per field. This runs only for separators outside
                         // quotes.
                         lArrPos++;
-                        string[] tmparry;
-                        tmparry = vLineArray;
+                        string[] vPrevLineArray;
+                        vPrevLineArray = vLineArray;
                         vLineArray = new string[lArrPos];
-                        if (tmparry != null) Array.Copy(tmparry, vLineArray, Math.Min(lArrPos, tmparry.Length));
+                        if (vPrevLineArray != null) Array.Copy(vPrevLineArray, vLineArray, Math.Min(lArrPos, vPrevLineArray.Length));
                         vLineArray[lArrPos - 1] = oPosition.sString;
                         oPosition = new FastString();
                     }
@@ -1291,10 +1291,10 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
 
             // The last field has no separator after it and is added here.
             lArrPos++;
-            string[] tmparry1;
-            tmparry1 = vLineArray;
+            string[] vLineArrayBeforeLast;
+            vLineArrayBeforeLast = vLineArray;
             vLineArray = new string[lArrPos];
-            if (tmparry1 != null) Array.Copy(tmparry1, vLineArray, Math.Min(lArrPos, tmparry1.Length));
+            if (vLineArrayBeforeLast != null) Array.Copy(vLineArrayBeforeLast, vLineArray, Math.Min(lArrPos, vLineArrayBeforeLast.Length));
             vLineArray[lArrPos - 1] = oPosition.sString;
 
             return Sys.Tools.BasicFunctions.CopyArray(vLineArray);
@@ -1368,16 +1368,16 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                         break;
                     case "BookingDate":
                     case "ValutaDate":
-                        string text = rsData.get_sProp(sFieldName);
+                        string sDate = rsData.get_sProp(sFieldName);
                         // A date that the general parser cannot read is retried as yyyyMMdd or
                         // ddMMyy. If that fails too, the value is DateTime.MinValue.
-                        DateTime dt = DataTypeFunctions.gdtCDate(text);
-                        if (dt == DateTime.MinValue)
+                        DateTime dtDate = DataTypeFunctions.gdtCDate(sDate);
+                        if (dtDate == DateTime.MinValue)
                         {
                             string[] formats = { "yyyyMMdd", "ddMMyy" };
-                            DateTime.TryParseExact(text, formats, CultureInfo.InvariantCulture, DateTimeStyles.None, out dt);
+                            DateTime.TryParseExact(sDate, formats, CultureInfo.InvariantCulture, DateTimeStyles.None, out dtDate);
                         }
-                        rsData.set_Prop(sFieldName, dt);
+                        rsData.set_Prop(sFieldName, dtDate);
                         break;
                     case "ValueDebit":
                     case "ValueCredit":
@@ -1424,7 +1424,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                 // Without a RefText column, RefText1 to RefText14 are concatenated with no
                 // separator.
                 StringBuilder oSb = new StringBuilder();
-                for (int x = 1; x <= 14; x++) oSb.Append(rsData.get_sProp("RefText" + x));
+                for (int lRefTextNr = 1; lRefTextNr <= 14; lRefTextNr++) oSb.Append(rsData.get_sProp("RefText" + lRefTextNr));
                 rsData.set_Prop("RefText", oSb.ToString());
             }
 
@@ -2724,7 +2724,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
             if (bNoOpenItemsOtherDivisions) sCondition = sCondition + " AND DivisionNr=" + lDivisionNr;
 
             // mehrere Nummern semikolonsepariert
-            List<int> sbOpenItems = new List<int>();
+            List<int> alOpenItemIDs = new List<int>();
             foreach (string sValue in StringFunctions.Split(sOpenItemNumbers, ";"))
             {
                 string sOpenItem = sValue.Trim();
@@ -2739,10 +2739,10 @@ namespace dorrador.BusinessTasks.Accounting.AccountingImport
                         lFind = DataMethods.glGetDBValue(oClientinfo, "OpenItemID", sTable, "OpenItemNr like " + (sPrefix + sOpenItem).gs2Sql() + sCondition, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
                     }
 
-                    if (lFind > 0) sbOpenItems.Add(lFind);
+                    if (lFind > 0) alOpenItemIDs.Add(lFind);
                 }
             }
-            return string.Join(",", sbOpenItems);
+            return string.Join(",", alOpenItemIDs);
         }
 
         public static bool gbClearScannedInformation(ClientInfo oClientinfo, int lBankRecordID)
