@@ -336,10 +336,10 @@ namespace dorrador.BusinessTasks.Accounting.DatevOnline
                     filter += " and client_number eq " + lClientNumber.ToString();
                 }
 
-                HttpWebRequest oRequest1 = mGetApiRequest(msGetApiUriString("clients", filter, 2), "GET");
+                HttpWebRequest oRequest = mGetApiRequest(msGetApiUriString("clients", filter, 2), "GET");
 
                 int lStatusCode = 0;
-                string sResult = msGetResponse(ref lStatusCode, ref sMessage, oRequest1);
+                string sResult = msGetResponse(ref lStatusCode, ref sMessage, oRequest);
 
                 if (lStatusCode == 200)
                 {
@@ -1053,13 +1053,13 @@ namespace dorrador.BusinessTasks.Accounting.DatevOnline
 
         private static string EncodeBase64URL(byte[] arg)
         {
-            string s = Convert.ToBase64String(arg);
+            string sBase64 = Convert.ToBase64String(arg);
             // Base64url per RFC 7636: the padding is dropped and '+' and '/' are replaced. For
             // example, 32 random bytes give a 43-character verifier.
-            s = s.Split('=')[0]; // Remove any trailing '='s
-            s = s.Replace('+', '-'); // 62nd char of encoding
-            s = s.Replace('/', '_'); // 63rd char of encoding
-            return s;
+            sBase64 = sBase64.Split('=')[0]; // Remove any trailing '='s
+            sBase64 = sBase64.Replace('+', '-'); // 62nd char of encoding
+            sBase64 = sBase64.Replace('/', '_'); // 63rd char of encoding
+            return sBase64;
         }
 
         public static string MakeCodeChallenge(string codeVerifier)
