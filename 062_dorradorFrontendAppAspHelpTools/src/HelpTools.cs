@@ -1900,9 +1900,9 @@ namespace dorrador.FrontendApp.AspHelpTools
         /// <param name="ofsTree"></param>
         private static void mBuildTopicTree(ref List<TreeData> oLIstItems, int lTopicParent, ref FastString ofsTree)
         {
-            var oChildren = from list in oLIstItems
-                            where list.lTopicParentID == lTopicParent
-                            select list;
+            var oChildren = from oItem in oLIstItems
+                            where oItem.lTopicParentID == lTopicParent
+                            select oItem;
 
             foreach (TreeData oTemp in oChildren)
             {
