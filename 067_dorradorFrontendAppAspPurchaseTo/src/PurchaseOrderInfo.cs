@@ -670,12 +670,12 @@ namespace dorrador.FrontendApp.AspPurchaseTools
 					}
 					if(sNum.bIsNotNullOrEmpty())
 					{
-						var text = GeneralProperties.gsGetGeneralProperty(oClientInfo, "PurchasePrint_PurchaseNumberText");
+						var sNumberLabel = GeneralProperties.gsGetGeneralProperty(oClientInfo, "PurchasePrint_PurchaseNumberText");
 						// When the PurchasePrint_PurchaseNumberText property is not set, the
 						// default label is used before translation.
-						if (text.bIsNullOrEmpty()) text = "Bestellnummer";
+						if (sNumberLabel.bIsNullOrEmpty()) sNumberLabel = "Bestellnummer";
 						sResult.bAppend("<TD class=\"clsComb\" valign=\"bottom\" align=\"right\"><nobr>" +
-							Dictionary.gsTranslateUserLanguage(oClientInfo, text, sLang) + ": " + sNum + "</nobr></TD>");
+							Dictionary.gsTranslateUserLanguage(oClientInfo, sNumberLabel, sLang) + ": " + sNum + "</nobr></TD>");
 						bPurchaseNumDisplayed = true;
 					}
 					sResult.bAppend("</TR>");
