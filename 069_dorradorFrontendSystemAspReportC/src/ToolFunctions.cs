@@ -52,11 +52,11 @@ namespace dorrador.FrontendSystem.AspReportCustomFields
 			// and contact title.
 			if (rs["IsPrivateAddress"].bValue)
 			{
-				string lSetAddrLine1 = "";
-				string lSetAddrLine2 = "";
-				SalesOrderTools.gGetPrivateAddressLines(oClientInfo, rs["Name1"].sValue, rs["Name2"].sValue, rs["AddrTitle"].sValue, rs["AddrContactTitle"].sValue, ref lSetAddrLine1, ref lSetAddrLine2);
-				sName1Address = lSetAddrLine1;
-				sName2Address = lSetAddrLine2;
+				string sAddrLine1 = "";
+				string sAddrLine2 = "";
+				SalesOrderTools.gGetPrivateAddressLines(oClientInfo, rs["Name1"].sValue, rs["Name2"].sValue, rs["AddrTitle"].sValue, rs["AddrContactTitle"].sValue, ref sAddrLine1, ref sAddrLine2);
+				sName1Address = sAddrLine1;
+				sName2Address = sAddrLine2;
 			}
 			oAddressBlock.bAppend($"<div>{WebUtility.HtmlEncode(sName1Address)}</div>");
 			if (sName2Address.bIsNotNullOrEmpty()) 
