@@ -526,27 +526,27 @@ namespace dorrador.FrontendSystem.AspReports
             if (!sFieldHTML.Contains("<"))
                 return sFieldHTML;
             //hier geht man davon aus, dass das Feld in einem div steht
-            var index = sFieldHTML.IndexOf('>');
+            var lDivTagEnd = sFieldHTML.IndexOf('>');
 
             // This assumes the HTML is a single outer element that ends with "</div>". The text
             // between the first '>' and the last "</div>" is returned.
-            return sFieldHTML.Substring(index + 1, sFieldHTML.LastIndexOf("</div>") - index - 1);
+            return sFieldHTML.Substring(lDivTagEnd + 1, sFieldHTML.LastIndexOf("</div>") - lDivTagEnd - 1);
         }
         
         internal void mReplaceTop(ref string sHTML, decimal cNewTopInMM)
         {
             if (sHTML.bIsNullOrEmpty())
                 return;
-            int index = sHTML.IndexOf("top:");
+            int lTopStart = sHTML.IndexOf("top:");
             // The search starts after index 0, so a match at position 0 is ignored. Only the first
             // "top:" up to its ';' is replaced.
-            if (index > 0)
+            if (lTopStart > 0)
             {
                 //ermittle index wo classen-angabe endet
-                int index2 = sHTML.IndexOf(";", index);
-                if (index2 > index)
+                int lTopEnd = sHTML.IndexOf(";", lTopStart);
+                if (lTopEnd > lTopStart)
                 {
-                    sHTML = sHTML.Remove(index, index2 + 1 - index).Insert(index, "top: " + cNewTopInMM.gsToCm() + ";");
+                    sHTML = sHTML.Remove(lTopStart, lTopEnd + 1 - lTopStart).Insert(lTopStart, "top: " + cNewTopInMM.gsToCm() + ";");
                 }
             }
         }
@@ -555,20 +555,20 @@ namespace dorrador.FrontendSystem.AspReports
         {
             if (sHTML.bIsNullOrEmpty())
                 return;
-            var index = sHTML.IndexOf("x-height:");
+            var lHeightStart = sHTML.IndexOf("x-height:");
             // The x-height placeholder written by sPositionStyle is replaced. Without bForceHeight
             // it becomes expectedHeight, which is not a real CSS height, so the browser still lays
             // out freely.
-            if (!(index > 0))
+            if (!(lHeightStart > 0))
                 return;
             //ermittle index wo classen-angabe endet
-            var index2 = sHTML.IndexOf(";", index);
+            var lHeightEnd = sHTML.IndexOf(";", lHeightStart);
             // The ';' is kept, so the inserted value is followed by the original terminator.
-            sHTML = sHTML.Remove(index, index2 - index);
+            sHTML = sHTML.Remove(lHeightStart, lHeightEnd - lHeightStart);
             string sAttribute = "height:";
             if (!bForceHeight)
                 sAttribute = "expectedHeight:";
-            sHTML = sHTML.Insert(index, sAttribute + cNewHeightInMM.gsToCm());
+            sHTML = sHTML.Insert(lHeightStart, sAttribute + cNewHeightInMM.gsToCm());
         }
 
         internal string msGetFieldDivTag(string sFieldHTML)
