@@ -141,16 +141,16 @@ namespace dorrador.FrontendApp.WebPortal.Elements.ShopAdd
 
             while (!rs.EOF)
             {
-                string data = rs[0].sValue;
-                string value = Dictionary.gsTranslateUserLanguage(moPortalInfo.oClientInfo, rs[1].sValue, moPortalInfo.sLanguage);
+                string sCondName = rs[0].sValue;
+                string sCondDesc = Dictionary.gsTranslateUserLanguage(moPortalInfo.oClientInfo, rs[1].sValue, moPortalInfo.sLanguage);
 
-                osHTML.bAppend("   <option value=\"" + data + "\"");
-                if (data == sShipmentCondition)
+                osHTML.bAppend("   <option value=\"" + sCondName + "\"");
+                if (sCondName == sShipmentCondition)
                 {
                     osHTML.bAppend(" selected  ");
                     match = true;
                 }
-                osHTML.bAppend(" >" + value + "</option>" + StringFunctions.vbCrLf());
+                osHTML.bAppend(" >" + sCondDesc + "</option>" + StringFunctions.vbCrLf());
 
                 rs.MoveNext();
             }
