@@ -36,9 +36,9 @@ namespace dorrador.BusinessTasks.Base.Updates.Products
 			bool bResult;
 			XmlDocument xmlDocNew;
 			XmlDocument xmlDocOrig;
-			XmlNode xmlNode;
-			XmlNode xmlNode2;
-			XmlNode xmlNode3;
+			XmlNode xmlRevenueBaseNew;
+			XmlNode xmlRevenueBaseOrig;
+			XmlNode xmlOrigProductID;
 
 			//Testen, ob die EAN-Kontrolle bei vorhandenen Artikeln aktiv ist
 			bool bEANCheck = GeneralProperties.gbGetGeneralProperty(oClientInfo, "CheckEAN", false);
@@ -281,25 +281,25 @@ namespace dorrador.BusinessTasks.Base.Updates.Products
 			}
 			else
 			{
-				xmlNode = xmlDocNew.selectSingleNode("//cboRevenueBase");
-				xmlNode2 = xmlDocOrig.selectSingleNode("//cboRevenueBase");
+				xmlRevenueBaseNew = xmlDocNew.selectSingleNode("//cboRevenueBase");
+				xmlRevenueBaseOrig = xmlDocOrig.selectSingleNode("//cboRevenueBase");
 				// A change of revenue base makes the form reload, because valuation fields depend
 				// on it.
-				if (xmlNode != null && xmlNode2 != null)
+				if (xmlRevenueBaseNew != null && xmlRevenueBaseOrig != null)
 				{
-					if (xmlNode.text != xmlNode2.text)
+					if (xmlRevenueBaseNew.text != xmlRevenueBaseOrig.text)
 						oUpdate.bReload = true;
 				}
 
 				// Artikel kopieren
 
-				xmlNode3 = xmlDocNew.selectSingleNode("//txtOrigProductID");
+				xmlOrigProductID = xmlDocNew.selectSingleNode("//txtOrigProductID");
 				// The presence of txtOrigProductID is what marks a save as a product copy. From
 				// here on, lRecordID is the target and lSourceRecordID is the source.
-				if (xmlNode3 != null)
+				if (xmlOrigProductID != null)
                 {
 					int lRecordID = DataTypeFunctions.glCInt(sqlText);
-					int lSourceRecordID = DataTypeFunctions.glCInt(xmlNode3.text);
+					int lSourceRecordID = DataTypeFunctions.glCInt(xmlOrigProductID.text);
 
 					//Produktdokumente kopieren
 					if (DataMethods.gbDBExists(oClientInfo, "1", "tdWebshopProducts", "ProductID=" + lSourceRecordID.ToString()))
