@@ -20,7 +20,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Sales
             // PCI 16743
             string sStatement;
             XmlDocument xmlData;
-            XmlNode xmlNode;
+            XmlNode xmlLinkedContractID;
             int lNextID;
             Recordset rsRecords;
             int lNewRecordID;
@@ -36,11 +36,11 @@ namespace dorrador.BusinessTasks.Base.Updates.Sales
 
             // PCI 21268 Ein Vertrag darf sich nicht mit sich selbst verknoeofen duerfen, 
             //           denn das fuehrt zu einem Fehler bei der Ermittlung von Planzeilen, bzw. in eine Endlosschleife.
-            xmlNode = xmlData.documentElement.selectSingleNode("txtLinkedContractID");
-            if (xmlNode != null)
+            xmlLinkedContractID = xmlData.documentElement.selectSingleNode("txtLinkedContractID");
+            if (xmlLinkedContractID != null)
             {
                 string sLinkedContractID;
-                sLinkedContractID = xmlNode.text;
+                sLinkedContractID = xmlLinkedContractID.text;
                 // Compared as strings, so the node text must match the record ID exactly, e.g.
                 // "12" does not equal " 12".
                 if (sLinkedContractID == oUpdate.sRecordID)
