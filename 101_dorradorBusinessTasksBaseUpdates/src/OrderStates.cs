@@ -16,7 +16,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Sales
         public bool gbBaseUpdate(ClientInfo oClientInfo, dorrador.BusinessTasks.Base.Updates.wfIBaseUpdate.BaseUpdateInfo oUpdate)
         {
             XmlDocument xmlData;
-            XmlNode xmlNode;
+            XmlNode xmlRoot;
             string sMessage;
             int lStateID;
             string saStatement;
@@ -45,12 +45,12 @@ namespace dorrador.BusinessTasks.Base.Updates.Sales
                 bTransform = true;
             }
 
-            xmlNode = xmlData.documentElement;
+            xmlRoot = xmlData.documentElement;
             try
             {
                 // A missing description node leaves sStateDesc empty, which is then rejected
                 // below.
-                sStateDesc = xmlNode.selectSingleNode("txtStateDesc").text;
+                sStateDesc = xmlRoot.selectSingleNode("txtStateDesc").text;
             }
             catch
             {
@@ -58,17 +58,17 @@ namespace dorrador.BusinessTasks.Base.Updates.Sales
 
             // A checkbox counts as set when its node is present; set flags are stored as -1, unset
             // as 0.
-            if (xmlNode.selectSingleNode("chkTransferAccounting") != null)
+            if (xmlRoot.selectSingleNode("chkTransferAccounting") != null)
                 lTransferAccounting = -1;
 
-            if (xmlNode.selectSingleNode("chkDefaultState") != null)
+            if (xmlRoot.selectSingleNode("chkDefaultState") != null)
                 lDefaultState = -1;
 
-            if (xmlNode.selectSingleNode("chkTransformLock") != null)
+            if (xmlRoot.selectSingleNode("chkTransformLock") != null)
                 lTransformState = -1;
 
             // PCI 23612
-            if (xmlNode.selectSingleNode("chkProductPlanningLock") != null)
+            if (xmlRoot.selectSingleNode("chkProductPlanningLock") != null)
                 lProductPlanningState = -1;
 
             if (sStateDesc.bIsNullOrEmpty())
