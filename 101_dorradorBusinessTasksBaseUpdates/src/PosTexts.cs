@@ -17,7 +17,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Sales
         public bool gbBaseUpdate(ClientInfo oClientInfo, dorrador.BusinessTasks.Base.Updates.wfIBaseUpdate.BaseUpdateInfo oUpdate)
         {
             XmlDocument xmlDataTexts;
-            XmlNode xmlNode;
+            XmlNode xmlDlgParams;
             string sMessage;
             string sRecordID;
             string sTextDesc = "";
@@ -33,16 +33,16 @@ namespace dorrador.BusinessTasks.Base.Updates.Sales
             }
 
             //XmlMasterPage holen
-            xmlNode = xmlDataTexts.documentElement;
+            xmlDlgParams = xmlDataTexts.documentElement;
             // The fields sit under txtXmlMasterPage1/DlgParams; if either node is missing the
             // following lookups fail.
-            xmlNode = xmlNode.selectSingleNode("txtXmlMasterPage1");
-            xmlNode = xmlNode.selectSingleNode("DlgParams");
+            xmlDlgParams = xmlDlgParams.selectSingleNode("txtXmlMasterPage1");
+            xmlDlgParams = xmlDlgParams.selectSingleNode("DlgParams");
 
             try
             {
                 //Textbezeichnung
-                sTextDesc = xmlNode.selectSingleNode("txtTextDesc").text;
+                sTextDesc = xmlDlgParams.selectSingleNode("txtTextDesc").text;
             }
             catch
             {
@@ -50,7 +50,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Sales
             try
             {
                 //Textgruppe
-                sTextGroup = xmlNode.selectSingleNode("cboTextGroup").text;
+                sTextGroup = xmlDlgParams.selectSingleNode("cboTextGroup").text;
             }
             catch
             {
@@ -66,7 +66,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Sales
 
             // The text content is taken from a child node of type 4 (CDATA); if several exist the
             // last one wins.
-            foreach (XmlNode xmlNodeText in xmlNode.childNodes())
+            foreach (XmlNode xmlNodeText in xmlDlgParams.childNodes())
             {
                 if (Convert.ToDouble(xmlNodeText.nodeType) == 4)
                     //Text
