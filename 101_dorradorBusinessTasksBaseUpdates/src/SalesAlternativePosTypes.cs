@@ -14,7 +14,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Sales
         public bool gbBaseUpdate(ClientInfo oClientInfo, dorrador.BusinessTasks.Base.Updates.wfIBaseUpdate.BaseUpdateInfo oUpdate)
         {
             XmlDocument xmlData;
-            XmlNode xmlNode;
+            XmlNode xmlRoot;
             int lDefaultType = 0;
 
             xmlData = new XmlDocument();
@@ -24,8 +24,8 @@ namespace dorrador.BusinessTasks.Base.Updates.Sales
                 return false;
             }
 
-            xmlNode = xmlData.documentElement;
-            if (xmlNode.selectSingleNode("chkDefaultType") != null)
+            xmlRoot = xmlData.documentElement;
+            if (xmlRoot.selectSingleNode("chkDefaultType") != null)
                 lDefaultType = -1;
 
             if (lDefaultType != 0)
