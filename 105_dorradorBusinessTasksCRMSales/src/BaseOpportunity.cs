@@ -20,24 +20,24 @@ namespace dorrador.BusinessTasks.CRM.Sales
 			}
 			dorrador.Sys.Xml.XmlDocument xmlDocument = new dorrador.Sys.Xml.XmlDocument();
 			xmlDocument.loadXML(oUpdate.sXmlNewValues);
-			dorrador.Sys.Xml.XmlNode xmlNode = xmlDocument.selectSingleNode("//*/txtXmlMasterPage3/DlgParams");
-			if (xmlNode != null)
+			dorrador.Sys.Xml.XmlNode xmlDlgParams = xmlDocument.selectSingleNode("//*/txtXmlMasterPage3/DlgParams");
+			if (xmlDlgParams != null)
 			{
-				foreach (dorrador.Sys.Xml.XmlNode xmlNode2 in xmlNode.childNodes())
+				foreach (dorrador.Sys.Xml.XmlNode xmlChild in xmlDlgParams.childNodes())
 				{
 					// Child nodes named txtPrice_<n> carry one competitor's price; the competitor
 					// ID starts at position 10, after "txtPrice_". Example: "txtPrice_42" gives
 					// competitor 42.
-					if (StringFunctions.Left(xmlNode2.nodeName, 8) == "txtPrice")
+					if (StringFunctions.Left(xmlChild.nodeName, 8) == "txtPrice")
 					{
-						int lCompetitorID = DataTypeFunctions.glCInt(StringFunctions.Mid(xmlNode2.nodeName, 10));
-						string price = xmlNode2.text;
+						int lCompetitorID = DataTypeFunctions.glCInt(StringFunctions.Mid(xmlChild.nodeName, 10));
+						string price = xmlChild.text;
 						// The GetOrder and memo nodes share the same numeric suffix as the price
 						// node, so all three describe one competitor row.
-						dorrador.Sys.Xml.XmlNode xmlNode3 = xmlNode.selectSingleNode("//*/GetOrder_" + lCompetitorID);
-						bool bGetOrder = DataTypeFunctions.gbCBool(xmlNode3.text);
-						xmlNode3 = xmlNode.selectSingleNode("//*/txtMemoText_" + lCompetitorID);
-						sMemoText = xmlNode3.text;
+						dorrador.Sys.Xml.XmlNode xmlCompetitorField = xmlDlgParams.selectSingleNode("//*/GetOrder_" + lCompetitorID);
+						bool bGetOrder = DataTypeFunctions.gbCBool(xmlCompetitorField.text);
+						xmlCompetitorField = xmlDlgParams.selectSingleNode("//*/txtMemoText_" + lCompetitorID);
+						sMemoText = xmlCompetitorField.text;
 						// GetOrder is stored as 0 or the integer form of true, matching the -1
 						// convention used for flags elsewhere.
 						string sValues = "CompetitorPrice=" + DataTypeFunctions.Str(DataTypeFunctions.gcCCur(price));
