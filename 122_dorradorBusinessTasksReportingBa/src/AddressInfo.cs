@@ -137,9 +137,9 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 			}
 			sSQL = DataTools.gsClauseAnd(sSQL, XmlFunctions.gsGetXMLText(sParams, "FilterClause"));
 
-			string str = XmlFunctions.gsGetXMLText(sParams, "AttributeClause");
-			str = StringFunctions.Replace(str, "tdAddresses.","a.",false);
-			sSQL = DataTools.gsClauseAnd(sSQL, str);
+			string sAttributeClause = XmlFunctions.gsGetXMLText(sParams, "AttributeClause");
+			sAttributeClause = StringFunctions.Replace(sAttributeClause, "tdAddresses.","a.",false);
+			sSQL = DataTools.gsClauseAnd(sSQL, sAttributeClause);
 
             sClause = "txtMatchcodeFrom:Matchcode>='$1';txtMatchcodeTo:Matchcode<='$1';txtCountry:Country='$1';txtPostalCodeFrom:PostalCode>='$1';txtPostalCodeTo:PostalCode<='$1';cboAddressGroups:AddressGroup='$1'";
             sSQL = DataTools.gsClauseAnd(sSQL, XmlFunctions.gsBuildClauseFromXML(sClause, sParams));
