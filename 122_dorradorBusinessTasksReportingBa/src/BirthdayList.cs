@@ -84,11 +84,11 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 				osQry.bAppend(sClause);
 			}
 
-			string sDateToCompare, str;
-			str = XmlFunctions.gsGetXMLText(sParams, "txtBirthDateTo");
-			str = DataTools.gsDate2Sql(str);
+			string sDateToCompare, sBirthDateTo;
+			sBirthDateTo = XmlFunctions.gsGetXMLText(sParams, "txtBirthDateTo");
+			sBirthDateTo = DataTools.gsDate2Sql(sBirthDateTo);
 			
-			sDateToCompare = @"DATEADD(yy,datediff(month,tdContacts.BirthDate," + str + ")/12,tdContacts.BirthDate)";
+			sDateToCompare = @"DATEADD(yy,datediff(month,tdContacts.BirthDate," + sBirthDateTo + ")/12,tdContacts.BirthDate)";
 			osQry.bAppend(@" ORDER BY  " + sDateToCompare + ", LastName, FirstName");
 
 			return DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, lPageSize, osQry.sString);
