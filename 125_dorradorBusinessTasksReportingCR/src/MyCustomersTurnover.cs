@@ -199,7 +199,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
       int lPageSize;
       string fields, tables, where, groupby;
       Recordset rs;
-      int result;
+      int lCustomerCount;
 
       // Returns 0 pages for users without a representative, as the restriction c.Representative=0
       // would match no customer.
@@ -227,12 +227,12 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
       where = msGetClause(oClientInfo, sParams);
       groupby = "c.CustomerID";
       rs = DataMethods.grsGetDBRecordset(oClientInfo, fields, tables, where, groupby, "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
-      result = rs.RecordCount;
+      lCustomerCount = rs.RecordCount;
       rs.Close();
 
       // Rounds up; 45 customers with a page size of 20 give (44 / 20) + 1 = 3 pages.
-      if (result > 0)
-        return (result - 1) / lPageSize + 1;
+      if (lCustomerCount > 0)
+        return (lCustomerCount - 1) / lPageSize + 1;
       else
         return 0;
     }
@@ -287,51 +287,51 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
       controls = "txtCustomerFromExt:c.CustomerNumber>='$1';txtCustomerToExt:c.CustomerNumber<='$1'";
       clause = DataTools.gsClauseAnd(clause, XmlFunctions.gsBuildClauseFromXML(controls, sParams));
 
-      string tmp;
-      tmp = "";
+      string subClause;
+      subClause = "";
       string customerGroup = XmlFunctions.gsGetXMLText(sParams, "cboCustomerGroup", "");
       if (customerGroup.bIsNotNullOrEmpty() == true)
       {
         // An empty subgroup flag filters by the exact group; otherwise all groups whose tree path
         // starts with the chosen group's path are included.
         if (XmlFunctions.gsGetXMLText(sParams, "chkSubGroups", "").bIsNullOrEmpty() == true)
-          tmp = "c.CustomerGroup=" + customerGroup.gs2Sql();
+          subClause = "c.CustomerGroup=" + customerGroup.gs2Sql();
         else
         {
           string sTree = DataMethods.gsGetDBValue(oClientInfo, "CustomerGroupTree", "tdCustomerGroups", "CustomerGroupName=" + customerGroup.gs2Sql(), "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
           if (sTree.bIsNotNullOrEmpty())
-            tmp = "c.CustomerGroup IN (SELECT CustomerGroupName FROM tdCustomerGroups WHERE CustomerGroupTree LIKE " + (sTree + "%").gs2Sql() + ")";
+            subClause = "c.CustomerGroup IN (SELECT CustomerGroupName FROM tdCustomerGroups WHERE CustomerGroupTree LIKE " + (sTree + "%").gs2Sql() + ")";
           else
-            tmp = "c.CustomerGroup=" + customerGroup.gs2Sql();
+            subClause = "c.CustomerGroup=" + customerGroup.gs2Sql();
         }
-        if (tmp.bIsNotNullOrEmpty() == true)
-          clause = clause.gsClauseAnd(tmp);
+        if (subClause.bIsNotNullOrEmpty() == true)
+          clause = clause.gsClauseAnd(subClause);
       }
 
       // Without a chosen period the statistics rows are not limited by period.
       controls = "cboPeriodFrom:s.SalesPeriod>=$1;cboPeriodTo:s.SalesPeriod<=$1";
-      tmp = XmlFunctions.gsBuildClauseFromXML(controls, sParams);
-      if (tmp.bIsNotNullOrEmpty() == true)
-        clause = clause.gsClauseAnd(tmp);
+      subClause = XmlFunctions.gsBuildClauseFromXML(controls, sParams);
+      if (subClause.bIsNotNullOrEmpty() == true)
+        clause = clause.gsClauseAnd(subClause);
 
       //DivisionNr
       clause = DataTools.gsClauseAnd(clause, "s.DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr.ToString());
 
-      tmp = EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Customers", "");
+      subClause = EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Customers", "");
 
-      if (tmp.bIsNotNullOrEmpty() == true)
+      if (subClause.bIsNotNullOrEmpty() == true)
       {
         // The permission clause is written against full table names and has to use the aliases of
         // msGetTables.
-        tmp = StringFunctions.Replace(tmp, "tdCustomers.", "c.", false);
-        clause = DataTools.gsClauseAnd(clause, tmp);
+        subClause = StringFunctions.Replace(subClause, "tdCustomers.", "c.", false);
+        clause = DataTools.gsClauseAnd(clause, subClause);
       }
-      tmp = EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Addresses", "");
+      subClause = EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Addresses", "");
 
-      if (tmp.bIsNotNullOrEmpty() == true)
+      if (subClause.bIsNotNullOrEmpty() == true)
       {
-        tmp = StringFunctions.Replace(tmp, "tdAddresses.", "a.", false);
-        clause = DataTools.gsClauseAnd(clause, tmp);
+        subClause = StringFunctions.Replace(subClause, "tdAddresses.", "a.", false);
+        clause = DataTools.gsClauseAnd(clause, subClause);
       }
       // Ereignis AfterEvent ReportClause
       var oTmp = new DynamicObject();
