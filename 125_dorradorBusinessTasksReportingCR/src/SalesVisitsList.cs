@@ -27,19 +27,19 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
           dorrador.Sys.Data.ClientInfo oClientInfo,
           string sParams)
         {
-            dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptHeader clsRptHeader = new dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptHeader();
-            clsRptHeader.gAddItem("70", "Datum", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlLeft);
-            clsRptHeader.gAddItem("100", "Beschreibung", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlLeft);
-            clsRptHeader.gAddItem("100", "Thema", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlLeft);
-            clsRptHeader.gAddItem("200", "Text", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlLeft);
-            clsRptHeader.gAddItem("100", "Kontaktart", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlLeft);
-            clsRptHeader.gAddItem("100", "Vertreter", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlLeft);
-            clsRptHeader.gAddItem("100", "Ergebnis", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlLeft);
-            clsRptHeader.gAddItem("100", "Adresse", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlLeft, "", 512);
-            clsRptHeader.gAddItem("100", "Ansprechpartner", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlLeft, "", 512);
-            dorrador.BusinessTasks.Reporting.wfIRptInterface.ReportingTools.gAddAttributeColumns(oClientInfo, 1000, clsRptHeader, true, "adr.AddressID", ref this.sAttrFields, ref this.sAttrTables);
-            clsRptHeader.gbTranslateDescriptions(oClientInfo, "", "*");
-            return clsRptHeader;
+            dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptHeader oRptHeader = new dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptHeader();
+            oRptHeader.gAddItem("70", "Datum", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlLeft);
+            oRptHeader.gAddItem("100", "Beschreibung", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlLeft);
+            oRptHeader.gAddItem("100", "Thema", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlLeft);
+            oRptHeader.gAddItem("200", "Text", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlLeft);
+            oRptHeader.gAddItem("100", "Kontaktart", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlLeft);
+            oRptHeader.gAddItem("100", "Vertreter", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlLeft);
+            oRptHeader.gAddItem("100", "Ergebnis", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlLeft);
+            oRptHeader.gAddItem("100", "Adresse", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlLeft, "", 512);
+            oRptHeader.gAddItem("100", "Ansprechpartner", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlLeft, "", 512);
+            dorrador.BusinessTasks.Reporting.wfIRptInterface.ReportingTools.gAddAttributeColumns(oClientInfo, 1000, oRptHeader, true, "adr.AddressID", ref this.sAttrFields, ref this.sAttrTables);
+            oRptHeader.gbTranslateDescriptions(oClientInfo, "", "*");
+            return oRptHeader;
         }
 
         dorrador.Sys.Data.Recordset dorrador.BusinessTasks.Reporting.wfIRptInterface.IRptInterface.grsGetRptBody(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams, int lPage)
@@ -86,71 +86,71 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
         private string msGetClause(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams, string sTable = "")
         {
             string sClause1 = "";
-            string value = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtDateFrom");
-            if (dorrador.Sys.Tools.DataTypeFunctions.gbDate((object)value))
+            string sDateFrom = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtDateFrom");
+            if (dorrador.Sys.Tools.DataTypeFunctions.gbDate((object)sDateFrom))
             {
-                DateTime dtCDate = dorrador.Sys.Tools.DataTypeFunctions.gdtCDate(value);
-                sClause1 = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause1, sTable + "SC.ContactDate>=" + dorrador.Sys.Data.DataTools.gsDate2Sql(dtCDate));
+                DateTime dtDateFrom = dorrador.Sys.Tools.DataTypeFunctions.gdtCDate(sDateFrom);
+                sClause1 = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause1, sTable + "SC.ContactDate>=" + dorrador.Sys.Data.DataTools.gsDate2Sql(dtDateFrom));
             }
-            string sText1 = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtDateTo");
-            if (dorrador.Sys.Tools.DataTypeFunctions.gbDate((object)sText1))
+            string sDateTo = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtDateTo");
+            if (dorrador.Sys.Tools.DataTypeFunctions.gbDate((object)sDateTo))
             {
-                DateTime dtCDate = dorrador.Sys.Tools.DataTypeFunctions.gdtCDate(sText1);
-                sClause1 = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause1, sTable + "SC.ContactDate<=" + dorrador.Sys.Data.DataTools.gsDate2Sql(dtCDate));
+                DateTime dtDateTo = dorrador.Sys.Tools.DataTypeFunctions.gdtCDate(sDateTo);
+                sClause1 = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause1, sTable + "SC.ContactDate<=" + dorrador.Sys.Data.DataTools.gsDate2Sql(dtDateTo));
             }
-            string sText2 = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtMatchcodeFrom", "");
-            string sClause2 = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause1, "A.Matchcode>=" + dorrador.Sys.Data.DataTools.gsStr2Sql(sText2), sText2.bIsNotNullOrEmpty());
-            string sText3 = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtMatchcodeTo", "");
-            string sClause3 = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause2, "A.Matchcode<=" + dorrador.Sys.Data.DataTools.gsStr2Sql(sText3), sText3.bIsNotNullOrEmpty());
-            string sText4 = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtVisitGroupID", "");
-            string sClause4 = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause3, "adr.VisitGroupID=" + dorrador.Sys.Data.DataTools.gsStr2Sql(sText4), sText4.bIsNotNullOrEmpty());
-            string sText5 = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboContactTopic", "");
-            string sClause5 = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause4, "SC.ContactTopic=" + dorrador.Sys.Data.DataTools.gsStr2Sql(sText5), sText5.bIsNotNullOrEmpty());
-            string sText6 = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboContactType", "");
-            string sClause6 = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause5, "SC.ContactType=" + dorrador.Sys.Data.DataTools.gsStr2Sql(sText6), sText6.bIsNotNullOrEmpty());
-            string sText7 = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboContactResult", "");
-            string sClause7 = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause6, "SC.ContactResult=" + dorrador.Sys.Data.DataTools.gsStr2Sql(sText7), sText7.bIsNotNullOrEmpty());
+            string sMatchcodeFrom = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtMatchcodeFrom", "");
+            string sClause2 = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause1, "A.Matchcode>=" + dorrador.Sys.Data.DataTools.gsStr2Sql(sMatchcodeFrom), sMatchcodeFrom.bIsNotNullOrEmpty());
+            string sMatchcodeTo = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtMatchcodeTo", "");
+            string sClause3 = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause2, "A.Matchcode<=" + dorrador.Sys.Data.DataTools.gsStr2Sql(sMatchcodeTo), sMatchcodeTo.bIsNotNullOrEmpty());
+            string sVisitGroupID = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtVisitGroupID", "");
+            string sClause4 = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause3, "adr.VisitGroupID=" + dorrador.Sys.Data.DataTools.gsStr2Sql(sVisitGroupID), sVisitGroupID.bIsNotNullOrEmpty());
+            string sContactTopic = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboContactTopic", "");
+            string sClause5 = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause4, "SC.ContactTopic=" + dorrador.Sys.Data.DataTools.gsStr2Sql(sContactTopic), sContactTopic.bIsNotNullOrEmpty());
+            string sContactType = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboContactType", "");
+            string sClause6 = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause5, "SC.ContactType=" + dorrador.Sys.Data.DataTools.gsStr2Sql(sContactType), sContactType.bIsNotNullOrEmpty());
+            string sContactResult = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboContactResult", "");
+            string sClause7 = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause6, "SC.ContactResult=" + dorrador.Sys.Data.DataTools.gsStr2Sql(sContactResult), sContactResult.bIsNotNullOrEmpty());
             int lRepresentativeID = dorrador.Sys.Tools.DataTypeFunctions.glCInt(dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtRepresentativeID"));
             string sClause8 = lRepresentativeID == 0 ? sClause7 : dorrador.Sys.Data.DataTools.gsClauseAnd(sClause7, "SC.RepresentativeID=" + lRepresentativeID.ToString());
             int lProductID = dorrador.Sys.Tools.DataTypeFunctions.glCInt(dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "txtProductID"));
             if (lProductID != 0)
                 sClause8 = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause8, "EXISTS ( SELECT ProductID FROM tdSalesContactProducts scp WHERE scp.SalesContactID=sc.ContactID AND scp.ProductID= " + lProductID.ToString() + ")");
-            string gsGetXmlText = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "chkIsPlanned");
-            string sClause9 = gsGetXmlText.bIsNotNullOrEmpty() ? dorrador.Sys.Data.DataTools.gsClauseAnd(sClause8, "V.IsPlanned=-1") : dorrador.Sys.Data.DataTools.gsClauseAnd(sClause8, " (V.IsPlanned Is NULL OR V.IsPlanned=0) ");
+            string sIsPlanned = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "chkIsPlanned");
+            string sClause9 = sIsPlanned.bIsNotNullOrEmpty() ? dorrador.Sys.Data.DataTools.gsClauseAnd(sClause8, "V.IsPlanned=-1") : dorrador.Sys.Data.DataTools.gsClauseAnd(sClause8, " (V.IsPlanned Is NULL OR V.IsPlanned=0) ");
             if (sClause9.bIsNotNullOrEmpty())
                 sClause9 += " AND SCTY.IsVisit=-1 ";
             else
                 sClause9 += " SCTY.IsVisit=-1 ";
-            string sTo = dorrador.Sys.Tools.StringFunctions.Replace(
+            string sAttributeClause = dorrador.Sys.Tools.StringFunctions.Replace(
             dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "AttributeClause", ""),
                 "tdAddresses.",
                 "adr.",
                 true);
 
-            string sClause10 = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause9, sTo);
-            string entityPermissionClause1 = dorrador.Sys.Permissions.EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Addresses");
-            if (entityPermissionClause1.bIsNotNullOrEmpty())
+            string sClause10 = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause9, sAttributeClause);
+            string sAddressPermission = dorrador.Sys.Permissions.EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Addresses");
+            if (sAddressPermission.bIsNotNullOrEmpty())
             {
-                string entityPermissionClause2 = dorrador.Sys.Tools.StringFunctions.Replace(entityPermissionClause1, "tdAddresses.", "adr.", true);
-                sClause10 = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause10, entityPermissionClause2);
+                string sPermissionClause = dorrador.Sys.Tools.StringFunctions.Replace(sAddressPermission, "tdAddresses.", "adr.", true);
+                sClause10 = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause10, sPermissionClause);
             }
-            string entityPermissionClause3 = dorrador.Sys.Permissions.EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Representatives");
-            if (entityPermissionClause3.bIsNotNullOrEmpty())
+            string sRepresentativePermission = dorrador.Sys.Permissions.EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Representatives");
+            if (sRepresentativePermission.bIsNotNullOrEmpty())
             {
-                string entityPermissionClause2 = dorrador.Sys.Tools.StringFunctions.Replace(entityPermissionClause3, "tdRepresentatives.", "R.", true);
-                sClause10 = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause10, entityPermissionClause2);
+                string sPermissionClause = dorrador.Sys.Tools.StringFunctions.Replace(sRepresentativePermission, "tdRepresentatives.", "R.", true);
+                sClause10 = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause10, sPermissionClause);
             }
-            string entityPermissionClause4 = dorrador.Sys.Permissions.EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "SalesContacts");
-            if (entityPermissionClause4.bIsNotNullOrEmpty())
+            string sSalesContactPermission = dorrador.Sys.Permissions.EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "SalesContacts");
+            if (sSalesContactPermission.bIsNotNullOrEmpty())
             {
-                string entityPermissionClause2 = dorrador.Sys.Tools.StringFunctions.Replace(entityPermissionClause4, "tdSalesContacts.", "sc.", true);
-                sClause10 = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause10, entityPermissionClause2);
+                string sPermissionClause = dorrador.Sys.Tools.StringFunctions.Replace(sSalesContactPermission, "tdSalesContacts.", "sc.", true);
+                sClause10 = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause10, sPermissionClause);
             }
-            string entityPermissionClause5 = dorrador.Sys.Permissions.EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Visits");
-            if (entityPermissionClause5.bIsNotNullOrEmpty())
+            string sVisitPermission = dorrador.Sys.Permissions.EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Visits");
+            if (sVisitPermission.bIsNotNullOrEmpty())
             {
-                string entityPermissionClause2 = dorrador.Sys.Tools.StringFunctions.Replace(entityPermissionClause5, "vwVisits.", "sc.", true);
-                sClause10 = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause10, entityPermissionClause2);
+                string sPermissionClause = dorrador.Sys.Tools.StringFunctions.Replace(sVisitPermission, "vwVisits.", "sc.", true);
+                sClause10 = dorrador.Sys.Data.DataTools.gsClauseAnd(sClause10, sPermissionClause);
             }
             return sClause10;
         }
