@@ -56,10 +56,10 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             // State texts are translated per request and quoted with gsStr2Sql, since they are
             // inserted into the SQL as literals.
-            string clauseFields = " po.OrderID AS EntityPurchaseOrders, po.OrderNumber, po.BookingDate,  pos.StateDesc,  CASE po.OrderState WHEN 0 THEN " + DataTools.gsStr2Sql(Dictionary.gsTranslate(oClientInfo, "neu", null)) + "                    WHEN 1 THEN " + DataTools.gsStr2Sql(Dictionary.gsTranslate(oClientInfo, "verarbeitet", null)) + "                    WHEN 2 THEN " + DataTools.gsStr2Sql(Dictionary.gsTranslate(oClientInfo, "geändert", null)) + "                    WHEN 3 THEN " + DataTools.gsStr2Sql(Dictionary.gsTranslate(oClientInfo, "gedruckt", null)) + "                    ELSE ''  END,   CASE ta.TransferStatus WHEN 0 THEN " + DataTools.gsStr2Sql(Dictionary.gsTranslate(oClientInfo, "bereit", null)) + "                    WHEN 1 THEN " + DataTools.gsStr2Sql(Dictionary.gsTranslate(oClientInfo, "verarbeitet", null)) + "                    WHEN 2 THEN " + DataTools.gsStr2Sql(Dictionary.gsTranslate(oClientInfo, "fehlerhaft", null)) + "                    ELSE " + DataTools.gsStr2Sql(Dictionary.gsTranslate(oClientInfo, "offen", null)) + " END,   tabi.TransferDate, tabi.ErrorMessage, tab.BatchDesc,  po.Matchcode, po.ReferenceText, po.OrderSumGross, po.OrderSumGross - po.TaxSum, po.TaxSum, po.OrderSum, po.CurrUnit";
-            string clause = this.msGetTables(oClientInfo, sParams);
+            string fields = " po.OrderID AS EntityPurchaseOrders, po.OrderNumber, po.BookingDate,  pos.StateDesc,  CASE po.OrderState WHEN 0 THEN " + DataTools.gsStr2Sql(Dictionary.gsTranslate(oClientInfo, "neu", null)) + "                    WHEN 1 THEN " + DataTools.gsStr2Sql(Dictionary.gsTranslate(oClientInfo, "verarbeitet", null)) + "                    WHEN 2 THEN " + DataTools.gsStr2Sql(Dictionary.gsTranslate(oClientInfo, "geändert", null)) + "                    WHEN 3 THEN " + DataTools.gsStr2Sql(Dictionary.gsTranslate(oClientInfo, "gedruckt", null)) + "                    ELSE ''  END,   CASE ta.TransferStatus WHEN 0 THEN " + DataTools.gsStr2Sql(Dictionary.gsTranslate(oClientInfo, "bereit", null)) + "                    WHEN 1 THEN " + DataTools.gsStr2Sql(Dictionary.gsTranslate(oClientInfo, "verarbeitet", null)) + "                    WHEN 2 THEN " + DataTools.gsStr2Sql(Dictionary.gsTranslate(oClientInfo, "fehlerhaft", null)) + "                    ELSE " + DataTools.gsStr2Sql(Dictionary.gsTranslate(oClientInfo, "offen", null)) + " END,   tabi.TransferDate, tabi.ErrorMessage, tab.BatchDesc,  po.Matchcode, po.ReferenceText, po.OrderSumGross, po.OrderSumGross - po.TaxSum, po.TaxSum, po.OrderSum, po.CurrUnit";
+            string tables = this.msGetTables(oClientInfo, sParams);
             // Rows are sorted by document number so paging stays stable between pages.
-            recordset = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, clauseFields, clause, this.msGetClause(oClientInfo, sParams), "", "po.OrderNumber", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+            recordset = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, fields, tables, this.msGetClause(oClientInfo, sParams), "", "po.OrderNumber", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             return recordset;
         }
 
@@ -92,65 +92,65 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
 
         private string msGetTables(ClientInfo oClientInfo, string sParams)
         {
-            string clause;
+            string tables;
             // The transfer join is a LEFT JOIN so documents never transferred still appear; only
             // transfer rows with item type 2 match purchase documents.
-            clause = " tdPurchaseOrders po  INNER JOIN tdPurchaseOrderTypes pot ON po.OrderType=pot.OrderType LEFT JOIN  (tdTransferAccounting ta LEFT JOIN tdTransferAccountingBatchItems tabi  ON ta.TransferID=tabi.TransferID AND ta.TransferStatus=tabi.Transferstatus) ON po.OrderID=ta.ItemID AND ta.ItemType=2 LEFT JOIN tdPurchaseOrderStates pos  ON po.ManualOrderState=pos.StateID  LEFT JOIN tdTransferAccountingBatches tab ON tabi.BatchID=tab.BatchID ";
-            return clause;
+            tables = " tdPurchaseOrders po  INNER JOIN tdPurchaseOrderTypes pot ON po.OrderType=pot.OrderType LEFT JOIN  (tdTransferAccounting ta LEFT JOIN tdTransferAccountingBatchItems tabi  ON ta.TransferID=tabi.TransferID AND ta.TransferStatus=tabi.Transferstatus) ON po.OrderID=ta.ItemID AND ta.ItemType=2 LEFT JOIN tdPurchaseOrderStates pos  ON po.ManualOrderState=pos.StateID  LEFT JOIN tdTransferAccountingBatches tab ON tabi.BatchID=tab.BatchID ";
+            return tables;
         }
 
         private string msGetClause(ClientInfo oClientInfo, string sParams)
         {
-            string str;
-            string clauseFields = "";
+            string selectedState;
+            string clause = "";
             // Only order types whose type row has a nonzero Fincancials flag are listed; the
             // column name is used as it is spelled in the schema.
-            clauseFields = DataTools.gsClauseAnd(clauseFields, "Fincancials<>0");
+            clause = DataTools.gsClauseAnd(clause, "Fincancials<>0");
             string orderNumberClause = "txtOrderNumberFromExt:OrderNumber>='$1';txtOrderNumberToExt:OrderNumber<='$1';";
-            clauseFields = DataTools.gsClauseAnd(clauseFields, XmlFunctions.gsBuildClauseFromXML(orderNumberClause, sParams));
+            clause = DataTools.gsClauseAnd(clause, XmlFunctions.gsBuildClauseFromXML(orderNumberClause, sParams));
             string dateFrom = XmlFunctions.gsGetXMLText(sParams, "txtDateFrom", "");
             string dateTo = XmlFunctions.gsGetXMLText(sParams, "txtDateTo", "");
             // Date bounds are applied only when the text parses as a date; anything else is
             // ignored instead of failing.
             if (DataTypeFunctions.gbDate(dateFrom))
             {
-                clauseFields = DataTools.gsClauseAnd(clauseFields, "po.BookingDate>=" + DataTools.gsDate2Sql(dateFrom));
+                clause = DataTools.gsClauseAnd(clause, "po.BookingDate>=" + DataTools.gsDate2Sql(dateFrom));
             }
             if (DataTypeFunctions.gbDate(dateTo))
             {
-                clauseFields = DataTools.gsClauseAnd(clauseFields, "po.BookingDate<=" + DataTools.gsDate2Sql(dateTo));
+                clause = DataTools.gsClauseAnd(clause, "po.BookingDate<=" + DataTools.gsDate2Sql(dateTo));
             }
-            str = XmlFunctions.gsGetXMLText(sParams, "cboOrderState", "");
+            selectedState = XmlFunctions.gsGetXMLText(sParams, "cboOrderState", "");
             // -1 means all order states; any other value is converted to an integer before it is
             // added.
-            if (str != "-1")
+            if (selectedState != "-1")
             {
-                clauseFields = DataTools.gsClauseAnd(clauseFields, "OrderState=" + DataTypeFunctions.glCInt(str).ToString());
+                clause = DataTools.gsClauseAnd(clause, "OrderState=" + DataTypeFunctions.glCInt(selectedState).ToString());
             }
-            str = XmlFunctions.gsGetXMLText(sParams, "cboManualOrderState", "");
-            if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(str))
+            selectedState = XmlFunctions.gsGetXMLText(sParams, "cboManualOrderState", "");
+            if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(selectedState))
             {
-                clauseFields = DataTools.gsClauseAnd(clauseFields, "ManualOrderState=" + DataTypeFunctions.glCInt(str).ToString());
+                clause = DataTools.gsClauseAnd(clause, "ManualOrderState=" + DataTypeFunctions.glCInt(selectedState).ToString());
             }
-            str = XmlFunctions.gsGetXMLText(sParams, "cboAccountingState", "");
-            if (str != "-1")
+            selectedState = XmlFunctions.gsGetXMLText(sParams, "cboAccountingState", "");
+            if (selectedState != "-1")
             {
                 // -2 selects documents with no transfer row at all, which the LEFT JOIN leaves as
                 // NULL.
-                if (str == "-2")
+                if (selectedState == "-2")
                 {
-                    clauseFields = DataTools.gsClauseAnd(clauseFields, "ta.TransferStatus IS NULL");
+                    clause = DataTools.gsClauseAnd(clause, "ta.TransferStatus IS NULL");
                 }
                 else
                 {
-                    clauseFields = DataTools.gsClauseAnd(clauseFields, "ta.TransferStatus=" + DataTypeFunctions.glCInt(str).ToString());
+                    clause = DataTools.gsClauseAnd(clause, "ta.TransferStatus=" + DataTypeFunctions.glCInt(selectedState).ToString());
                 }
             }
             if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(XmlFunctions.gsGetXMLText(sParams, "chkAllDivisions", "")))
             {
-                clauseFields = DataTools.gsClauseAnd(clauseFields, "po.DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr.ToString());
+                clause = DataTools.gsClauseAnd(clause, "po.DivisionNr=" + oClientInfo.oClientProperties.lDivisionNr.ToString());
             }
-            return clauseFields;
+            return clause;
         }
     }
 }
