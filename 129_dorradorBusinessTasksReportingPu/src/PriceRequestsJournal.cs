@@ -138,14 +138,14 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
 
         private string msGetClause(ClientInfo oClientInfo, string sParams)
         {
-            string str = "txtPriceRequestTemplate:PRJ.RequestID=$1;txtDateFrom:PO.BookingDate>=$Date$;txtDateTo:PO.BookingDate<=$Date$;txtSupplierNumberFromExt:S.SupplierNumber>='$1';txtSupplierNumberToExt:S.SupplierNumber<='$1';";
+            string controls = "txtPriceRequestTemplate:PRJ.RequestID=$1;txtDateFrom:PO.BookingDate>=$Date$;txtDateTo:PO.BookingDate<=$Date$;txtSupplierNumberFromExt:S.SupplierNumber>='$1';txtSupplierNumberToExt:S.SupplierNumber<='$1';";
             if (this.mbShowPositions)
             {
                 // Product number ranges are only added when item lines are joined, since POP
                 // exists only then.
-                str = str + "txtProductNumberFromExt:POP.ProductNumber>='$1';txtProductNumberToExt:POP.ProductNumber<='$1';";
+                controls = controls + "txtProductNumberFromExt:POP.ProductNumber>='$1';txtProductNumberToExt:POP.ProductNumber<='$1';";
             }
-            return XmlFunctions.gsBuildClauseFromXML(str, sParams);
+            return XmlFunctions.gsBuildClauseFromXML(controls, sParams);
         }
     }
 }
