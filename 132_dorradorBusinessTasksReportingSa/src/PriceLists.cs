@@ -133,16 +133,16 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
       RptHeader.gAddItem("120", "BME", wfEnumAligns.wfAlignLeft, "",(int)wfEnumStyles.wfStyleHidden);
       RptHeader.gAddItem("70", "Preis", wfEnumAligns.wfAlignRight, "");
       RptHeader.gAddItem("40", "Währung", wfEnumAligns.wfAlignLeft, "");
-      clsRptHeaderItem item;
-      item = RptHeader.goAddItem("90", "Mittlerer EK", wfEnumAligns.wfAlignRight, "", (int)wfEnumStyles.wfStyleHidden);
-      item.sNumberFormat = "#0.0000";
+      clsRptHeaderItem oHeaderItem;
+      oHeaderItem = RptHeader.goAddItem("90", "Mittlerer EK", wfEnumAligns.wfAlignRight, "", (int)wfEnumStyles.wfStyleHidden);
+      oHeaderItem.sNumberFormat = "#0.0000";
       RptHeader.gAddItem("90", "Durch. Bestand", wfEnumAligns.wfAlignRight, "", (int)wfEnumStyles.wfStyleHidden);
-      item = RptHeader.goAddItem("90", "Letzer EK", wfEnumAligns.wfAlignRight, "", (int)wfEnumStyles.wfStyleHidden);
-      item.sNumberFormat = "#0.0000";
-      item = RptHeader.goAddItem("90", "Kalk. EK", wfEnumAligns.wfAlignRight, "", (int)wfEnumStyles.wfStyleHidden);
-      item.sNumberFormat = "#0.0000";
-      item = RptHeader.goAddItem("90", "Kalk. EK2", wfEnumAligns.wfAlignRight, "", (int)wfEnumStyles.wfStyleHidden);
-      item.sNumberFormat = "#0.0000";
+      oHeaderItem = RptHeader.goAddItem("90", "Letzer EK", wfEnumAligns.wfAlignRight, "", (int)wfEnumStyles.wfStyleHidden);
+      oHeaderItem.sNumberFormat = "#0.0000";
+      oHeaderItem = RptHeader.goAddItem("90", "Kalk. EK", wfEnumAligns.wfAlignRight, "", (int)wfEnumStyles.wfStyleHidden);
+      oHeaderItem.sNumberFormat = "#0.0000";
+      oHeaderItem = RptHeader.goAddItem("90", "Kalk. EK2", wfEnumAligns.wfAlignRight, "", (int)wfEnumStyles.wfStyleHidden);
+      oHeaderItem.sNumberFormat = "#0.0000";
       RptHeader.gAddItem("75", "Preiseinheit", wfEnumAligns.wfAlignRight, "", (int)wfEnumStyles.wfStyleHidden);
       RptHeader.gAddItem("100", "Preis(Netto EW)", wfEnumAligns.wfAlignRight, "", (int)wfEnumStyles.wfStyleHidden);
       RptHeader.gAddItem("75", "Int.Wert", wfEnumAligns.wfAlignRight, "", (int)wfEnumStyles.wfStyleHidden);
@@ -466,10 +466,10 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
           sClause = DataTools.gsClauseAnd(sClause, "pl.PriceListID = " + DataTypeFunctions.glCInt(sPriceList).ToString());
       }
 
-      string cboPriceListType;
-      cboPriceListType = XmlFunctions.gsGetXMLText(sParams, "cboPriceListType");
-      if (System.String.IsNullOrEmpty(cboPriceListType) == false)
-        sClause = DataTools.gsClauseAnd(sClause, "pl.PriceListType = " + DataTypeFunctions.glCInt(cboPriceListType).ToString());
+      string sPriceListType;
+      sPriceListType = XmlFunctions.gsGetXMLText(sParams, "cboPriceListType");
+      if (System.String.IsNullOrEmpty(sPriceListType) == false)
+        sClause = DataTools.gsClauseAnd(sClause, "pl.PriceListType = " + DataTypeFunctions.glCInt(sPriceListType).ToString());
 
       string sFrom;
       sFrom = XmlFunctions.gsGetXMLText(sParams, "txtProductFromExt");
@@ -481,19 +481,19 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
       if (System.String.IsNullOrEmpty(sTo) == false)
         sClause = DataTools.gsClauseAnd(sClause, "p.ProductNumber <= " + DataTools.gsStr2Sql(sTo));
 
-      string cboProductGroup;
-      cboProductGroup = XmlFunctions.gsGetXMLText(sParams, "cboProductGroup");
-      if (System.String.IsNullOrEmpty(cboProductGroup) == false)
+      string sProductGroup;
+      sProductGroup = XmlFunctions.gsGetXMLText(sParams, "cboProductGroup");
+      if (System.String.IsNullOrEmpty(sProductGroup) == false)
       {
         if (System.String.IsNullOrEmpty(XmlFunctions.gsGetXMLText(sParams, "chkSubGroups")))
-          sClause = DataTools.gsClauseAnd(sClause, "p.ProductGroup=" + cboProductGroup.gs2Sql());
+          sClause = DataTools.gsClauseAnd(sClause, "p.ProductGroup=" + sProductGroup.gs2Sql());
         else
         {
-          string cProductGroupTree = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + cboProductGroup.gs2Sql(), "", wfEnumDataSources.wfDataSourceData);
-          if (System.String.IsNullOrEmpty(cProductGroupTree) == false)
-            sClause = DataTools.gsClauseAnd(sClause, "p.ProductGroup IN (SELECT ProductGroupName FROM tdProductGroups WHERE ProductGroupTree LIKE " + (cProductGroupTree+"%").gs2Sql()+ ")");
+          string sProductGroupTree = DataMethods.gsGetDBValue(oClientInfo, "ProductGroupTree", "tdProductGroups", "ProductGroupName=" + sProductGroup.gs2Sql(), "", wfEnumDataSources.wfDataSourceData);
+          if (System.String.IsNullOrEmpty(sProductGroupTree) == false)
+            sClause = DataTools.gsClauseAnd(sClause, "p.ProductGroup IN (SELECT ProductGroupName FROM tdProductGroups WHERE ProductGroupTree LIKE " + (sProductGroupTree+"%").gs2Sql()+ ")");
           else
-            sClause = DataTools.gsClauseAnd(sClause, "p.ProductGroup=" + cboProductGroup.gs2Sql());
+            sClause = DataTools.gsClauseAnd(sClause, "p.ProductGroup=" + sProductGroup.gs2Sql());
         }
       }
 
