@@ -216,18 +216,18 @@ namespace dorrador.BusinessTasks.Reporting.SalesBasics
                 sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, "pl.CurrUnit = " + sCurrency.gs2Sql());
 
             // If the form has no checkbox value, it defaults to "0", which means not filtered.
-            var chkValid = gbCBool(gsGetXMLText(sParams, "chkValidPrices", "0"));
-            if (chkValid)
+            var bValidOnly = gbCBool(gsGetXMLText(sParams, "chkValidPrices", "0"));
+            if (bValidOnly)
             {
                 // Null dates count as open-ended. A list passes when today falls within the bounds
                 // that are set. The column names have no alias, so they resolve against the single
                 // table in the query.
-                string str = "((ValidFrom is null  and ValidTo is null)" +
+                string sValidClause = "((ValidFrom is null  and ValidTo is null)" +
                    "or (ValidFrom is null   and ValidTo >= $1)" +
                    "or (ValidFrom <= $1 and ValidTo is null)" +
                    "or (ValidFrom <= $1 and ValidTo >= $1))";
-                str = Replace(str, "$1", DateTime.Today.gsDate2Sql());
-                sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, str);
+                sValidClause = Replace(sValidClause, "$1", DateTime.Today.gsDate2Sql());
+                sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, sValidClause);
 
                 // Inactive lists are left out only when the validity filter is on.
                 sClause = dorrador.Sys.Data.Extensions.gsClauseAnd(sClause, "Inactive=0");
