@@ -62,16 +62,16 @@ namespace dorrador.BusinessTasks.Reporting.SalesHistory
 			oRptHeader.gAddItem("100", "Beleggruppe", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.Left, "", 0);
 			oRptHeader.gAddItem("50", "Menge", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", 0);
 			oRptHeader.gAddItem("50", "Einheit", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.Left);
-			dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptHeaderItem item = oRptHeader.goAddItem("50", "Einzelpreis", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", 0);
-			item.sNumberFormat = "#,##0.00##";
+			dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptHeaderItem oHeaderItem = oRptHeader.goAddItem("50", "Einzelpreis", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", 0);
+			oHeaderItem.sNumberFormat = "#,##0.00##";
 			oRptHeader.gAddItem("30", "Wkz", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.Left);
-			item = oRptHeader.goAddItem("20", "PE", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", 0);
-			item.sNumberFormat = "#,##0.####";
-			item = oRptHeader.goAddItem("20", "Preis", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", 0);
-			item.sNumberFormat = "#,##0.00##";
+			oHeaderItem = oRptHeader.goAddItem("20", "PE", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", 0);
+			oHeaderItem.sNumberFormat = "#,##0.####";
+			oHeaderItem = oRptHeader.goAddItem("20", "Preis", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", 0);
+			oHeaderItem.sNumberFormat = "#,##0.00##";
 			oRptHeader.gAddItem("50", "Rabatt", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", 0);
-			item = oRptHeader.goAddItem("100", "VK (in " + dorrador.Sys.Main.Currencies.gsCurrUnitInternal(oClientInfo, oClientInfo.oClientProperties.lCurrentPeriod) + ")", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", 0);
-			item.sNumberFormat = "#,##0.00##";
+			oHeaderItem = oRptHeader.goAddItem("100", "VK (in " + dorrador.Sys.Main.Currencies.gsCurrUnitInternal(oClientInfo, oClientInfo.oClientProperties.lCurrentPeriod) + ")", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", 0);
+			oHeaderItem.sNumberFormat = "#,##0.00##";
 			msColDescEK = "EK (in " + dorrador.Sys.Main.Currencies.gsCurrUnitInternal(oClientInfo, oClientInfo.oClientProperties.lCurrentPeriod) + ")";
 			oRptHeader.gAddItem("100", msColDescEK, dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.Right, "", (int)wfStyleIntern);
 
