@@ -501,7 +501,7 @@ Partial Public Class ASPShopConfigMain
            Dim oRs As Recordset
            Dim sXML As String = oXML.xml
 
-           oRs = DataMethods.grsGetDBRecordset(oShopItem.oClientInfo, "*", "tdWebshopContent", "WebShopID=" & CStr(oShopItem.lShopID), "", "", CType(2, PublicEnums.wfEnumDataSources))
+           oRs = DataMethods.grsGetDBRecordset(oShopItem.oClientInfo, "*", "tdWebshopContent", "WebShopID=" & CStr(oShopItem.lShopID), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData)
            ' Every occurrence of the placeholder in the serialized document is replaced,
            ' including any inside texts exported earlier. The inserted text must keep the
            ' document well-formed, or reloading it fails and the whole save is reported as an
