@@ -25,10 +25,10 @@ namespace dorrador.BusinessTasks.CRM.Sales
 					int lAddressID = DataMethods.glGetDBValue(oClientInfo, "AddressID", "tdCustomers", "CustomerID=" + lCustomerID, 0, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 					if (lAddressID != 0)
 					{
-						Recordset recordset = DataMethods.grsGetDBRecordset(oClientInfo, "AttributeName", "tdAttributes", "AttributeName IN (SELECT at1.AttributeName FROM tdAttributeTargets at1 INNER JOIN tdAttributeTargets at2 ON at1.AttributeName=at2.AttributeName AND at1.AttributeEntity=1000 AND at2.AttributeEntity=6100)", "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
-						while (!recordset.EOF)
+						Recordset rsAttributes = DataMethods.grsGetDBRecordset(oClientInfo, "AttributeName", "tdAttributes", "AttributeName IN (SELECT at1.AttributeName FROM tdAttributeTargets at1 INNER JOIN tdAttributeTargets at2 ON at1.AttributeName=at2.AttributeName AND at1.AttributeEntity=1000 AND at2.AttributeEntity=6100)", "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+						while (!rsAttributes.EOF)
 						{
-							string sValue = DataMethods.gsGetDBValue(oClientInfo, "Attr_" + recordset.get_Item("AttributeName").sValue, "tdAttributeValues", "EntityID=1000 AND RecordID=" + lAddressID, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+							string sValue = DataMethods.gsGetDBValue(oClientInfo, "Attr_" + rsAttributes.get_Item("AttributeName").sValue, "tdAttributeValues", "EntityID=1000 AND RecordID=" + lAddressID, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 							// The project's attribute row is created only when there is a value to
 							// write; the update below then writes the value, or an empty one that
 							// clears the attribute.
@@ -39,8 +39,8 @@ namespace dorrador.BusinessTasks.CRM.Sales
 									dorrador.Sys.Data.DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdAttributeValues(EntityID,RecordID)" + "VALUES(6100," + lProjectID + ")");
 								}
 							}
-							dorrador.Sys.Data.DataMethods2.glDBUpdate(oClientInfo, "tdAttributeValues", "Attr_" + recordset.get_Item("AttributeName").sValue + "=" + dorrador.Sys.Data.Extensions.gs2Sql(sValue), "EntityID=6100 AND RecordID=" + lProjectID);
-							recordset.MoveNext();
+							dorrador.Sys.Data.DataMethods2.glDBUpdate(oClientInfo, "tdAttributeValues", "Attr_" + rsAttributes.get_Item("AttributeName").sValue + "=" + dorrador.Sys.Data.Extensions.gs2Sql(sValue), "EntityID=6100 AND RecordID=" + lProjectID);
+							rsAttributes.MoveNext();
 						}
 					}
 				}
@@ -59,10 +59,10 @@ namespace dorrador.BusinessTasks.CRM.Sales
 				int lSourceProjectID = DataTypeFunctions.glCInt(oUpdate.sCopySourceID);
 				if (lSourceProjectID != 0)
 				{
-					Recordset recordset = DataMethods.grsGetDBRecordset(oClientInfo, "AttributeName", "tdAttributes", "AttributeName IN (SELECT AttributeName FROM tdAttributeTargets WHERE AttributeEntity=6100)", "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
-					while (!recordset.EOF)
+					Recordset rsAttributes = DataMethods.grsGetDBRecordset(oClientInfo, "AttributeName", "tdAttributes", "AttributeName IN (SELECT AttributeName FROM tdAttributeTargets WHERE AttributeEntity=6100)", "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+					while (!rsAttributes.EOF)
 					{
-						string sValue = DataMethods.gsGetDBValue(oClientInfo, "Attr_" + recordset.get_Item("AttributeName").sValue, "tdAttributeValues", "EntityID=6100 AND RecordID=" + lSourceProjectID, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+						string sValue = DataMethods.gsGetDBValue(oClientInfo, "Attr_" + rsAttributes.get_Item("AttributeName").sValue, "tdAttributeValues", "EntityID=6100 AND RecordID=" + lSourceProjectID, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 						if (!string.IsNullOrEmpty(sValue))
 						{
 							if (!DataMethods.gbDBExists(oClientInfo, "*", "tdAttributeValues", "EntityID=6100 AND RecordID=" + lProjectID, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
@@ -70,8 +70,8 @@ namespace dorrador.BusinessTasks.CRM.Sales
 								dorrador.Sys.Data.DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdAttributeValues(EntityID,RecordID)" + "VALUES(6100," + lProjectID + ")");
 							}
 						}
-						dorrador.Sys.Data.DataMethods2.glDBUpdate(oClientInfo, "tdAttributeValues", "Attr_" + recordset.get_Item("AttributeName").sValue + "=" + dorrador.Sys.Data.Extensions.gs2Sql(sValue), "EntityID=6100 AND RecordID=" + lProjectID);
-						recordset.MoveNext();
+						dorrador.Sys.Data.DataMethods2.glDBUpdate(oClientInfo, "tdAttributeValues", "Attr_" + rsAttributes.get_Item("AttributeName").sValue + "=" + dorrador.Sys.Data.Extensions.gs2Sql(sValue), "EntityID=6100 AND RecordID=" + lProjectID);
+						rsAttributes.MoveNext();
 					}
 				}
 			}
@@ -88,24 +88,24 @@ namespace dorrador.BusinessTasks.CRM.Sales
 				int lSourceProjectID = DataTypeFunctions.glCInt(oUpdate.sCopySourceID);
 				if (lSourceProjectID != 0)
 				{
-					Recordset recordset = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProjectOrderPos", "ProjectID= " + lSourceProjectID, "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
-					while (!recordset.EOF)
+					Recordset rsOrderPos = DataMethods.grsGetDBRecordset(oClientInfo, "*", "tdProjectOrderPos", "ProjectID= " + lSourceProjectID, "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+					while (!rsOrderPos.EOF)
 					{
-						DynamicObject dynamicObject = new DynamicObject();
-						DynamicObjectTools.gbInit(dynamicObject, recordset);
+						DynamicObject oOrderPos = new DynamicObject();
+						DynamicObjectTools.gbInit(oOrderPos, rsOrderPos);
 						// Each copy gets a fresh position ID and is reset to uncalculated and
 						// unlinked to any order, so it does not point at the source project's
 						// orders.
-						dynamicObject.set_Prop("ProjectOrderPosID", RecordID.glGetNextRecordID(oClientInfo, "tdProjectOrderPos"));
-						dynamicObject.set_Prop("ProjectID", lProjectID);
-						dynamicObject.set_Prop("IsCalculated", 0);
-						dynamicObject.set_Prop("OrderID", 0);
+						oOrderPos.set_Prop("ProjectOrderPosID", RecordID.glGetNextRecordID(oClientInfo, "tdProjectOrderPos"));
+						oOrderPos.set_Prop("ProjectID", lProjectID);
+						oOrderPos.set_Prop("IsCalculated", 0);
+						oOrderPos.set_Prop("OrderID", 0);
 						string sColumns = "";
 						string sValues = "";
-						DynamicObjectTools.gbBuildInsertExpression(oClientInfo, dynamicObject, recordset, "", ref sColumns, ref sValues);
+						DynamicObjectTools.gbBuildInsertExpression(oClientInfo, oOrderPos, rsOrderPos, "", ref sColumns, ref sValues);
 						string sSql = "INSERT INTO tdProjectOrderPos(" + sColumns + ") VALUES (" + sValues + ")";
 						dorrador.Sys.Data.DataMethods2.glDBExecute(oClientInfo, sSql);
-						recordset.MoveNext();
+						rsOrderPos.MoveNext();
 					}
 				}
 			}
@@ -134,19 +134,19 @@ namespace dorrador.BusinessTasks.CRM.Sales
 			// opportunities are left open.
 			int lSetOppCompleted = GeneralProperties.glGetGeneralProperty(oClientInfo, "SalesOpportunitiesCompleteOppsOnProject", null, 0, 0);
 			bool bSetOfferCompleted = GeneralProperties.gbGetGeneralProperty(oClientInfo, "SalesOpportunitiesCompleteOffersOnProject", false, 0, 0);
-			DynamicObject dynamicObject = new DynamicObject();
-			dynamicObject.set_Prop("RecordID", lProjectID);
-			dynamicObject.set_Prop("ProjectCompleted", isCompleted);
-			dynamicObject.set_Prop("SetOppCompleted", lSetOppCompleted);
-			dynamicObject.set_Prop("SetOfferCompleted", bSetOfferCompleted);
+			DynamicObject oParams = new DynamicObject();
+			oParams.set_Prop("RecordID", lProjectID);
+			oParams.set_Prop("ProjectCompleted", isCompleted);
+			oParams.set_Prop("SetOppCompleted", lSetOppCompleted);
+			oParams.set_Prop("SetOfferCompleted", bSetOfferCompleted);
 			// Event handlers may change the completion values before they are applied; the values
 			// read back afterwards are the ones that take effect.
-			SysEvents.gbRaiseBeforeEventObject(oClientInfo, "CRMSalesProjectsUpdate", "HandleCompleted", "", dynamicObject);
-			isCompleted = dynamicObject.get_bProp("ProjectCompleted", false);
-			lSetOppCompleted = dynamicObject.get_lProp("SetOppCompleted", 0);
-			bool bProp = dynamicObject.get_bProp("SetOfferCompleted", false);
+			SysEvents.gbRaiseBeforeEventObject(oClientInfo, "CRMSalesProjectsUpdate", "HandleCompleted", "", oParams);
+			isCompleted = oParams.get_bProp("ProjectCompleted", false);
+			lSetOppCompleted = oParams.get_lProp("SetOppCompleted", 0);
+			bool bCompleteOffers = oParams.get_bProp("SetOfferCompleted", false);
 			// Nothing is left to complete once the handlers have cleared the completed flag or both options.
-			if (!isCompleted || (lSetOppCompleted == 0 && !bProp))
+			if (!isCompleted || (lSetOppCompleted == 0 && !bCompleteOffers))
 			{
 				return true;
 			}
@@ -157,23 +157,23 @@ namespace dorrador.BusinessTasks.CRM.Sales
 				where = "Completed=0 AND ISNULL(ProjectID,0)=0 AND " + " EXISTS(SELECT * FROM tdSalesOrders WHERE tdSalesOrders.ProjectID=" + lProjectID + " AND tdSalesOpportunities.OrderID=tdSalesOrders.OrderID)";
 				dorrador.Sys.Data.DataMethods2.glDBUpdate(oClientInfo, "tdSalesOpportunities", "Completed=" + lSetOppCompleted, where);
 			}
-			if (bProp)
+			if (bCompleteOffers)
 			{
 				// lSetOppCompleted is reused here for the per-order opportunity setting, which replaces the
 				// project-level value.
 				lSetOppCompleted = GeneralProperties.glGetGeneralProperty(oClientInfo, "SalesOpportunitiesCompleteOppOnOrder", null, 0, 0);
 				// Only offer types that are neither state output nor planning operations are
 				// marked completed.
-				FastRecordset fastRecordset = DataMethods.gfrsGetFastRecordset(oClientInfo, "so.OrderID", "tdSalesOrders so  INNER JOIN tdSalesOrderTypes sot ON so.OrderType=sot.OrderType", "so.ProjectID=" + lProjectID + " AND sot.IsOffer=-1 AND " + "sot.StateOutput=0 AND sot.PlanningOperation=0", "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
-				while (!fastRecordset.EOF)
+				FastRecordset frsOffers = DataMethods.gfrsGetFastRecordset(oClientInfo, "so.OrderID", "tdSalesOrders so  INNER JOIN tdSalesOrderTypes sot ON so.OrderType=sot.OrderType", "so.ProjectID=" + lProjectID + " AND sot.IsOffer=-1 AND " + "sot.StateOutput=0 AND sot.PlanningOperation=0", "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+				while (!frsOffers.EOF)
 				{
-					dorrador.Sys.Data.DataMethods2.glDBUpdate(oClientInfo, "tdSalesOrders", "OrderCompleted=-1", "OrderID=" + fastRecordset[0].lValue);
+					dorrador.Sys.Data.DataMethods2.glDBUpdate(oClientInfo, "tdSalesOrders", "OrderCompleted=-1", "OrderID=" + frsOffers[0].lValue);
 					if (lSetOppCompleted != 0)
 					{
-						string where2 = "OrderID=" + fastRecordset[0].lValue + " AND Completed=0";
-						dorrador.Sys.Data.DataMethods2.glDBUpdate(oClientInfo, "tdSalesOpportunities", "Completed=" + lSetOppCompleted, where2);
+						string whereOrder = "OrderID=" + frsOffers[0].lValue + " AND Completed=0";
+						dorrador.Sys.Data.DataMethods2.glDBUpdate(oClientInfo, "tdSalesOpportunities", "Completed=" + lSetOppCompleted, whereOrder);
 					}
-					fastRecordset.MoveNext();
+					frsOffers.MoveNext();
 				}
 			}
 			return true;
