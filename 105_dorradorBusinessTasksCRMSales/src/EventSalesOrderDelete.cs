@@ -27,14 +27,14 @@ namespace dorrador.BusinessTasks.CRM.Sales
 			{
 				return;
 			}
-			Recordset recordset = DataMethods.grsGetDBRecordset(oClientInfo, "OpportunityID", "tdSalesOpportunities", "OrderID=" + salesOrder.lOrderID, "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
-			while (!recordset.EOF)
+			Recordset rsOpportunities = DataMethods.grsGetDBRecordset(oClientInfo, "OpportunityID", "tdSalesOpportunities", "OrderID=" + salesOrder.lOrderID, "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+			while (!rsOpportunities.EOF)
 			{
 				string sError = "";
 				// Deletes through the entity layer, one opportunity at a time; any error text it
 				// returns is ignored, and the order delete is not cancelled.
-				EntitiesT.gbDeleteEntity(oClientInfo, "SalesOpportunities", recordset.get_Item(0).lValue, ref sError);
-				recordset.MoveNext();
+				EntitiesT.gbDeleteEntity(oClientInfo, "SalesOpportunities", rsOpportunities.get_Item(0).lValue, ref sError);
+				rsOpportunities.MoveNext();
 			}
 		}
 
