@@ -48,7 +48,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
         {
             dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumStyles nStyle = 0;
             bool bCompare = dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "cboCompareMode", "0") != "0";
-            dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptHeader clsRptHeader = new dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptHeader();
+            dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptHeader oHeader = new dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptHeader();
             if (!dorrador.Sys.Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", ""))
             {
                 nStyle = dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumStyles.wfStyleHidden;
@@ -58,80 +58,80 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
                 case "0":
                     if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "chkWithCustomers", "")))
                     {
-                        clsRptHeader.gAddItem("*", "Gebiet");
+                        oHeader.gAddItem("*", "Gebiet");
                     }
                     else
                     {
-                        clsRptHeader.gAddItem("100", "Kundennummer");
-                        clsRptHeader.gAddItem("*", "Kurzbezeichnung");
-                        clsRptHeader.gAddItem("200", "Kundenvertreter", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", 512);
+                        oHeader.gAddItem("100", "Kundennummer");
+                        oHeader.gAddItem("*", "Kurzbezeichnung");
+                        oHeader.gAddItem("200", "Kundenvertreter", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", 512);
                     }
 
-                    clsRptHeader.gAddItem("100", "Menge", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", mnQuantityStyle(oClientInfo));
-                    clsRptHeader.gAddItem("100", "Umsatz", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", 0);
-                    clsRptHeader.gAddItem("100", "Roherlös", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", (int)nStyle);
+                    oHeader.gAddItem("100", "Menge", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", mnQuantityStyle(oClientInfo));
+                    oHeader.gAddItem("100", "Umsatz", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", 0);
+                    oHeader.gAddItem("100", "Roherlös", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", (int)nStyle);
                     break;
                 case "1":
                     if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "chkWithCustomers", "")))
                     {
-                        clsRptHeader.gAddItem("*", "Gebiet");
+                        oHeader.gAddItem("*", "Gebiet");
                     }
                     else
                     {
-                        clsRptHeader.gAddItem("70", "KundenNr");
-                        clsRptHeader.gAddItem("*", "Kurzbezeichnung");
-                        clsRptHeader.gAddItem("200", "Kundenvertreter", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", 512);
+                        oHeader.gAddItem("70", "KundenNr");
+                        oHeader.gAddItem("*", "Kurzbezeichnung");
+                        oHeader.gAddItem("200", "Kundenvertreter", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", 512);
                     }
 
-                    clsRptHeader.gAddItem("70", "Menge", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", mnQuantityStyle(oClientInfo));
-                    clsRptHeader.gAddItem("70", "Vergl.Menge", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", mnQuantityStyle(oClientInfo));
+                    oHeader.gAddItem("70", "Menge", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", mnQuantityStyle(oClientInfo));
+                    oHeader.gAddItem("70", "Vergl.Menge", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", mnQuantityStyle(oClientInfo));
                     if (bCompare)
-                        clsRptHeader.gAddItem("60", "%", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", mnQuantityStyle(oClientInfo));
-                    clsRptHeader.gAddItem("70", "Umsatz", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", 0);
-                    clsRptHeader.gAddItem("70", "Vergl.Umsatz", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", 0);
+                        oHeader.gAddItem("60", "%", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", mnQuantityStyle(oClientInfo));
+                    oHeader.gAddItem("70", "Umsatz", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", 0);
+                    oHeader.gAddItem("70", "Vergl.Umsatz", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", 0);
                     if (bCompare)
-                        clsRptHeader.gAddItem("60", "%", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", 0);
+                        oHeader.gAddItem("60", "%", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", 0);
 
-                    clsRptHeader.gAddItem("70", "Roherlös", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", (int)nStyle);
-                    clsRptHeader.gAddItem("70", "Vergl.Erlös", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", (int)nStyle);
+                    oHeader.gAddItem("70", "Roherlös", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", (int)nStyle);
+                    oHeader.gAddItem("70", "Vergl.Erlös", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", (int)nStyle);
                     if (bCompare)
-                        clsRptHeader.gAddItem("60", "%", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", (int)nStyle);
+                        oHeader.gAddItem("60", "%", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", (int)nStyle);
                     break;
                 case "2":
                     if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "chkWithCustomers", "")))
                     {
-                        clsRptHeader.gAddItem("*", "Gebiet");
+                        oHeader.gAddItem("*", "Gebiet");
                     }
                     else
                     {
-                        clsRptHeader.gAddItem("70", "KundenNr");
-                        clsRptHeader.gAddItem("*", "Kurzbezeichnung");
-                        clsRptHeader.gAddItem("200", "Kundenvertreter", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", 512);
+                        oHeader.gAddItem("70", "KundenNr");
+                        oHeader.gAddItem("*", "Kurzbezeichnung");
+                        oHeader.gAddItem("200", "Kundenvertreter", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignLeft, "", 512);
                     }
 
-                    clsRptHeader.gAddItem("70", "Menge", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", mnQuantityStyle(oClientInfo));
-                    clsRptHeader.gAddItem("70", "Planmenge", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", mnQuantityStyle(oClientInfo));
+                    oHeader.gAddItem("70", "Menge", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", mnQuantityStyle(oClientInfo));
+                    oHeader.gAddItem("70", "Planmenge", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", mnQuantityStyle(oClientInfo));
                     if (bCompare)
-                        clsRptHeader.gAddItem("60", "%", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", mnQuantityStyle(oClientInfo));
-                    clsRptHeader.gAddItem("70", "Umsatz", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", 0);
-                    clsRptHeader.gAddItem("70", "Planumsatz", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", 0);
+                        oHeader.gAddItem("60", "%", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", mnQuantityStyle(oClientInfo));
+                    oHeader.gAddItem("70", "Umsatz", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", 0);
+                    oHeader.gAddItem("70", "Planumsatz", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", 0);
                     if (bCompare)
-                        clsRptHeader.gAddItem("60", "%", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", 0);
+                        oHeader.gAddItem("60", "%", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", 0);
 
-                    clsRptHeader.gAddItem("70", "Roherlös", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", (int)nStyle);
-                    clsRptHeader.gAddItem("70", "Planerlös", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", (int)nStyle);
+                    oHeader.gAddItem("70", "Roherlös", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", (int)nStyle);
+                    oHeader.gAddItem("70", "Planerlös", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", (int)nStyle);
                     if (bCompare)
-                        clsRptHeader.gAddItem("60", "%", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", (int)nStyle);
+                        oHeader.gAddItem("60", "%", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight, "", (int)nStyle);
                     break;
             }
 
-            clsRptHeader.gbTranslateDescriptions(oClientInfo);
-            return clsRptHeader;
+            oHeader.gbTranslateDescriptions(oClientInfo);
+            return oHeader;
         }
 
         dorrador.Sys.Data.Recordset dorrador.BusinessTasks.Reporting.wfIRptInterface.IRptInterface.grsGetRptBody(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams, int lPage)
         {
-            dorrador.Sys.Data.Recordset recordset;
+            dorrador.Sys.Data.Recordset rsBody;
             int lPageSize;
             string sCompareValues;
             string sCompareMode;
@@ -253,15 +253,15 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
                 sSQL = dorrador.Sys.Tools.StringFunctions.Replace(sSQL, "tdStatSalesCustomers AS b", "tdBudgetSalesCustomers AS b");
             }
 
-            recordset = dorrador.Sys.Data.DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, lPageSize, sSQL);
-            return recordset;
+            rsBody = dorrador.Sys.Data.DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, lPageSize, sSQL);
+            return rsBody;
         }
 
         dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptFooter dorrador.BusinessTasks.Reporting.wfIRptInterface.IRptInterface.goGetRptFooter(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams, ref string sRepeatParam)
         {
-            dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptFooter clsRptFooter;
-            dorrador.Sys.Data.Recordset recordset;
-            dorrador.Sys.Data.Recordset recordset2 = null;
+            dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptFooter oFooter;
+            dorrador.Sys.Data.Recordset rsSums;
+            dorrador.Sys.Data.Recordset rsCompareSums = null;
             string sCompareValues;
             string sCompareMode;
             string sSQL = "";
@@ -270,65 +270,65 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             string sCurrencyMultiplier;
             sCurrencyMultiplier = msGetCurrencyMultiplier(oClientInfo, sParams);
             sSQL = "SELECT SUM(Quantity) AS SumQuantity, CONVERT(Money,SUM(Turnover) " + sCurrencyMultiplier + ") AS SumTurnover, CONVERT(Money,SUM(Revenue) " + sCurrencyMultiplier + ") AS SumRevenue FROM tdStatSalesCustomers AS s, tdCustomers AS c, tdAddresses AS a WHERE " + msGetClause(oClientInfo, sParams, bBody: false);
-            recordset = dorrador.Sys.Data.DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL);
+            rsSums = dorrador.Sys.Data.DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL);
             switch (sCompareValues)
             {
                 case "1":
                     sSQL = "SELECT SUM(Quantity) AS SumQuantity, CONVERT(Money,SUM(Turnover) " + sCurrencyMultiplier + ") AS SumTurnover, CONVERT(Money,SUM(Revenue) " + sCurrencyMultiplier + ") AS SumRevenue FROM tdStatSalesCustomers AS s, tdCustomers AS c, tdAddresses AS a  WHERE " + msGetClause(oClientInfo, sParams, bComparePeriods: true, bBody: false);
-                    recordset2 = dorrador.Sys.Data.DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL);
+                    rsCompareSums = dorrador.Sys.Data.DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL);
                     break;
                 case "2":
                     sSQL = "SELECT SUM(QuantityBudget) AS SumQuantity, CONVERT(Money,SUM(TurnoverBudget) " + sCurrencyMultiplier + ") AS SumTurnover, CONVERT(Money,SUM(RevenueBudget) " + sCurrencyMultiplier + ") AS SumRevenue FROM tdBudgetSalesCustomers AS s, tdCustomers AS c, tdAddresses AS a WHERE " + msGetClause(oClientInfo, sParams, bComparePeriods: true, bBody: false);
-                    recordset2 = dorrador.Sys.Data.DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL);
+                    rsCompareSums = dorrador.Sys.Data.DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL);
                     break;
             }
 
-            clsRptFooter = new dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptFooter();
+            oFooter = new dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptFooter();
             if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "chkWithCustomers", "")))
             {
-                clsRptFooter.gAddItem("", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
+                oFooter.gAddItem("", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
             }
 
-            clsRptFooter.gAddItem(dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Gesamt"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
+            oFooter.gAddItem(dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Gesamt"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
             if (dorrador.Sys.Data.Extensions.bIsNotNullOrEmpty(dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "chkWithCustomers", "")))
             {
-                clsRptFooter.gAddItem("", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
+                oFooter.gAddItem("", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
             }
 
             if (mbQuantity(oClientInfo))
             {
-                clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset.get_Fields("SumQuantity").cValue, "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
+                oFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(rsSums.get_Fields("SumQuantity").cValue, "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
                 if (sCompareValues != "0")
                 {
-                    decimal sCompare = recordset2.get_Fields("SumQuantity").cValue;
-                    clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(sCompare, "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
+                    decimal cCompareQuantity = rsCompareSums.get_Fields("SumQuantity").cValue;
+                    oFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(cCompareQuantity, "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
                     if (sCompareMode != "0")
-                        clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(mcCompare(recordset.get_Fields("SumQuantity").cValue, ref sCompare, ref sCompareMode), "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
+                        oFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(mcCompare(rsSums.get_Fields("SumQuantity").cValue, ref cCompareQuantity, ref sCompareMode), "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
                 }
             }
 
-            clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset.get_Fields("SumTurnover").cValue, "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
+            oFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(rsSums.get_Fields("SumTurnover").cValue, "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
             if (sCompareValues != "0")
             {
-                decimal sCompare2 = recordset2.get_Fields("SumTurnover").cValue;
-                clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset2.get_Fields("SumTurnover").cValue, "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
+                decimal cCompareTurnover = rsCompareSums.get_Fields("SumTurnover").cValue;
+                oFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(rsCompareSums.get_Fields("SumTurnover").cValue, "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
                 if (sCompareMode != "0")
-                    clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(mcCompare(recordset.get_Fields("SumTurnover").cValue, ref sCompare2, ref sCompareMode), "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
+                    oFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(mcCompare(rsSums.get_Fields("SumTurnover").cValue, ref cCompareTurnover, ref sCompareMode), "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
             }
 
             if (dorrador.Sys.Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", ""))
             {
-                clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset.get_Fields("SumRevenue").cValue, "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
+                oFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(rsSums.get_Fields("SumRevenue").cValue, "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
                 if (sCompareValues != "0")
                 {
-                    decimal sCompare3 = recordset2.get_Fields("SumRevenue").cValue;
-                    clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset2.get_Fields("SumRevenue").cValue, "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
+                    decimal cCompareRevenue = rsCompareSums.get_Fields("SumRevenue").cValue;
+                    oFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(rsCompareSums.get_Fields("SumRevenue").cValue, "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
                     if (sCompareMode != "0")
-                        clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(mcCompare(recordset.get_Fields("SumRevenue").cValue, ref sCompare3, ref sCompareMode), "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
+                        oFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(mcCompare(rsSums.get_Fields("SumRevenue").cValue, ref cCompareRevenue, ref sCompareMode), "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
                 }
             }
 
-            return clsRptFooter;
+            return oFooter;
         }
 
         int dorrador.BusinessTasks.Reporting.wfIRptInterface.IRptInterface.glGetRptPageCount(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams, ref string sInfoText)
@@ -356,18 +356,18 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
 
             if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(dorrador.Sys.Xml.XmlFunctions.gsGetXMLText(sParams, "chkWithCustomers", "")))
                 sSQL = dorrador.Sys.Tools.StringFunctions.Replace(sSQL, "COUNT(DISTINCT c.CustomerID)", "COUNT(DISTINCT c.SalesDistrictID)");
-            dorrador.Sys.Data.Recordset recordset = dorrador.Sys.Data.DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL);
-            int lRecords = System.Convert.ToInt32(recordset.get_Fields(0).Value);
-            recordset.Close();
-            recordset = null;
+            dorrador.Sys.Data.Recordset rsCount = dorrador.Sys.Data.DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL);
+            int lRecords = System.Convert.ToInt32(rsCount.get_Fields(0).Value);
+            rsCount.Close();
+            rsCount = null;
             return lRecords > 0 ? ((lRecords - 1) / lPageSize) + 1 : 0;
         }
 
         dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptFooter dorrador.BusinessTasks.Reporting.wfIRptInterface.IRptInterface.goGetRptGroupFooter(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams, object vntGroupValue)
         {
-            dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptFooter clsRptFooter;
-            dorrador.Sys.Data.Recordset recordset;
-            dorrador.Sys.Data.Recordset recordset2 = null;
+            dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptFooter oFooter;
+            dorrador.Sys.Data.Recordset rsSums;
+            dorrador.Sys.Data.Recordset rsCompareSums = null;
             string sCompareValues;
             string sCompareMode;
             string sSQL = "";
@@ -381,7 +381,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
                 sSQL = (sSQL + " WHERE c.SalesDistrictID=") + dorrador.Sys.Tools.DataTypeFunctions.glCInt(sGroupValue).ToString() + " AND " + msGetClause(oClientInfo, sParams, bBody: false);
             else
                 sSQL = sSQL + " WHERE " + msGetClause(oClientInfo, sParams, bBody: false);
-            recordset = dorrador.Sys.Data.DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL);
+            rsSums = dorrador.Sys.Data.DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL);
             switch (sCompareValues)
             {
                 case "1":
@@ -390,7 +390,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
                         sSQL = (sSQL + " WHERE c.SalesDistrictID=") + dorrador.Sys.Tools.DataTypeFunctions.glCInt(sGroupValue).ToString() + " AND " + msGetClause(oClientInfo, sParams, bComparePeriods: true, bBody: false);
                     else
                         sSQL = sSQL + " WHERE " + msGetClause(oClientInfo, sParams, bComparePeriods: true, bBody: false);
-                    recordset2 = dorrador.Sys.Data.DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL);
+                    rsCompareSums = dorrador.Sys.Data.DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL);
                     break;
                 case "2":
                     sSQL = "SELECT SUM(QuantityBudget) AS SumQuantity, CONVERT(Money,SUM(TurnoverBudget) " + sCurrencyMultiplier + ") AS SumTurnover, CONVERT(Money,SUM(RevenueBudget) " + sCurrencyMultiplier + ") AS SumRevenue FROM tdBudgetSalesCustomers AS s, tdCustomers AS c, tdAddresses AS a";
@@ -398,48 +398,48 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
                         sSQL = (sSQL + " WHERE c.SalesDistrictID=") + dorrador.Sys.Tools.DataTypeFunctions.glCInt(sGroupValue).ToString() + " AND " + msGetClause(oClientInfo, sParams, bComparePeriods: true, bBody: false);
                     else
                         sSQL = sSQL + " WHERE " + msGetClause(oClientInfo, sParams, bComparePeriods: true, bBody: false);
-                    recordset2 = dorrador.Sys.Data.DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL);
+                    rsCompareSums = dorrador.Sys.Data.DataMethods.grsGetDBRecordsetDirect(oClientInfo, sSQL);
                     break;
             }
 
-            clsRptFooter = new dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptFooter();
-            clsRptFooter.gAddItem("", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
-            clsRptFooter.gAddItem(dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Gebietssumme"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
-            clsRptFooter.gAddItem("", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
+            oFooter = new dorrador.BusinessTasks.Reporting.wfIRptInterface.clsRptFooter();
+            oFooter.gAddItem("", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
+            oFooter.gAddItem(dorrador.Sys.Main.Dictionary.gsTranslate(oClientInfo, "Gebietssumme"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
+            oFooter.gAddItem("", dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
             if (mbQuantity(oClientInfo))
             {
-                clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset.get_Fields("SumQuantity").cValue, "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
+                oFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(rsSums.get_Fields("SumQuantity").cValue, "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
                 if (sCompareValues != "0")
                 {
-                    decimal sCompare = recordset2.get_Fields("SumQuantity").cValue;
-                    clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset2.get_Fields("SumQuantity").cValue, "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
+                    decimal cCompareQuantity = rsCompareSums.get_Fields("SumQuantity").cValue;
+                    oFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(rsCompareSums.get_Fields("SumQuantity").cValue, "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
                     if (sCompareMode != "0")
-                        clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(mcCompare(recordset.get_Fields("SumQuantity").cValue, ref sCompare, ref sCompareMode), "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
+                        oFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(mcCompare(rsSums.get_Fields("SumQuantity").cValue, ref cCompareQuantity, ref sCompareMode), "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
                 }
             }
 
-            clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset.get_Fields("SumTurnover").cValue, "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
+            oFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(rsSums.get_Fields("SumTurnover").cValue, "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
             if (sCompareValues != "0")
             {
-                decimal sCompare2 = recordset2.get_Fields("SumTurnover").cValue;
-                clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset2.get_Fields("SumTurnover").cValue, "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
+                decimal cCompareTurnover = rsCompareSums.get_Fields("SumTurnover").cValue;
+                oFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(rsCompareSums.get_Fields("SumTurnover").cValue, "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
                 if (sCompareMode != "0")
-                    clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(mcCompare(recordset.get_Fields("SumTurnover").cValue, ref sCompare2, ref sCompareMode), "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
+                    oFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(mcCompare(rsSums.get_Fields("SumTurnover").cValue, ref cCompareTurnover, ref sCompareMode), "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
             }
 
             if (dorrador.Sys.Permissions.Permissions.gbCheckTaskPermission(oClientInfo, "SalesRevenue", ""))
             {
-                clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset.get_Fields("SumRevenue").cValue, "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
+                oFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(rsSums.get_Fields("SumRevenue").cValue, "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
                 if (sCompareValues != "0")
                 {
-                    decimal sCompare3 = recordset2.get_Fields("SumRevenue").cValue;
-                    clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(recordset2.get_Fields("SumRevenue").cValue, "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
+                    decimal cCompareRevenue = rsCompareSums.get_Fields("SumRevenue").cValue;
+                    oFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(rsCompareSums.get_Fields("SumRevenue").cValue, "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
                     if (sCompareMode != "0")
-                        clsRptFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(mcCompare(recordset.get_Fields("SumRevenue").cValue, ref sCompare3, ref sCompareMode), "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
+                        oFooter.gAddItem(dorrador.Sys.Tools.StringFunctions.Format(mcCompare(rsSums.get_Fields("SumRevenue").cValue, ref cCompareRevenue, ref sCompareMode), "#,##0.00"), dorrador.BusinessTasks.Reporting.wfIRptInterface.PublicEnums.wfEnumAligns.wfAlignRight);
                 }
             }
 
-            return clsRptFooter;
+            return oFooter;
         }
 
         private string msGetClause(dorrador.Sys.Data.ClientInfo oClientInfo, string sParams, bool bComparePeriods = false, bool bBody = true)
