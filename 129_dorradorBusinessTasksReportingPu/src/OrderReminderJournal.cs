@@ -17,7 +17,6 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
         public int glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
         {
             int lCount;
-            string clauseFields = "";
             // The product flag is only set here, so the page count must run before the header,
             // body and info calls, or they fall back to the document layout.
             this.mbWithProducts = XmlFunctions.gsGetXMLText(sParams, "chkWithProducts", "") == "-1";
@@ -65,7 +64,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
 
         public Recordset grsGetRptBody(ClientInfo oClientInfo, string sParams, int lPage)
         {
-            Recordset recordset;
+            Recordset rsBody;
             string sFields;
             string sTables;
             string sClause = this.msGetClause(oClientInfo, sParams);
@@ -81,8 +80,8 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
                 sFields = " PO.OrderID As EntityPurchaseOrders, PO.OrderNumber, PO.Bookingdate, S.SupplierID AS EntitySuppliers, S.SupplierNumber, A.Matchcode, PO.DeliveryDate";
             }
             sTables = this.msGetTables();
-            recordset = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sFields, sTables, sClause, "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
-            return recordset;
+            rsBody = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, sFields, sTables, sClause, "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+            return rsBody;
         }
 
         public string gsGetRptCaption(ClientInfo oClientInfo, string sParams)
@@ -93,7 +92,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
         public string gsGetRptInfoString(ClientInfo oClientInfo, string sParams, wfIRptInterface.PublicEnums.wfEnumRptInfoStrings nInfoString)
         {
             string sInfo;
-            Recordset recordset;
+            Recordset rsOrder;
             string sGroupValue = XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", "");
             if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(sGroupValue))
             {
@@ -101,14 +100,14 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             }
             // The group value is converted to an integer before it goes into the clause, so text
             // in it does not reach the SQL.
-            recordset = DataMethods.grsGetDBRecordset(oClientInfo, "PO.OrderNumber, PO.BookingDate, S.SupplierNumber, A.Matchcode", this.msGetTables(), "PO.OrderID=" + DataTypeFunctions.glCInt(sGroupValue).ToString(), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
-            if (recordset.EOF)
+            rsOrder = DataMethods.grsGetDBRecordset(oClientInfo, "PO.OrderNumber, PO.BookingDate, S.SupplierNumber, A.Matchcode", this.msGetTables(), "PO.OrderID=" + DataTypeFunctions.glCInt(sGroupValue).ToString(), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+            if (rsOrder.EOF)
             {
                 return "";
             }
             // The entity prefix is put in front of the text; an empty group value or an unknown
             // order returns an empty string instead.
-            sInfo = recordset["OrderNumber"].sValue + ", " + recordset["BookingDate"].dtValue.ToString() + ", " + recordset["SupplierNumber"].sValue + " " + recordset["Matchcode"].sValue;
+            sInfo = rsOrder["OrderNumber"].sValue + ", " + rsOrder["BookingDate"].dtValue.ToString() + ", " + rsOrder["SupplierNumber"].sValue + " " + rsOrder["Matchcode"].sValue;
             return ("$EntityPurchaseOrders$" + sInfo);
         }
 
@@ -117,8 +116,8 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             string sClause = "";
             // Each entry maps a parameter to a condition; dates go through the $Date$ placeholder
             // and the creator is quoted as text.
-            string s = "txtDateFrom:PO.BookingDate>=$Date$;txtDateTo:PO.BookingDate<=$Date$;txtCreator:PO.UserName='$1'";
-            sClause = XmlFunctions.gsBuildClauseFromXML(s, sParams);
+            string sCoreClause = "txtDateFrom:PO.BookingDate>=$Date$;txtDateTo:PO.BookingDate<=$Date$;txtCreator:PO.UserName='$1'";
+            sClause = XmlFunctions.gsBuildClauseFromXML(sCoreClause, sParams);
             // Without the all-divisions option the list is limited to the user's own division.
             if (dorrador.Sys.Data.Extensions.bIsNullOrEmpty(XmlFunctions.gsGetXMLText(sParams, "chkAllDivisions", "")))
             {
