@@ -52,15 +52,15 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
 
         public Recordset grsGetRptBody(ClientInfo oClientInfo, string sParams, int lPage)
         {
-            Recordset recordset;
+            Recordset rsBody;
             int lPageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             // State texts are translated per request and quoted with gsStr2Sql, since they are
             // inserted into the SQL as literals.
             string fields = " po.OrderID AS EntityPurchaseOrders, po.OrderNumber, po.BookingDate,  pos.StateDesc,  CASE po.OrderState WHEN 0 THEN " + DataTools.gsStr2Sql(Dictionary.gsTranslate(oClientInfo, "neu", null)) + "                    WHEN 1 THEN " + DataTools.gsStr2Sql(Dictionary.gsTranslate(oClientInfo, "verarbeitet", null)) + "                    WHEN 2 THEN " + DataTools.gsStr2Sql(Dictionary.gsTranslate(oClientInfo, "geändert", null)) + "                    WHEN 3 THEN " + DataTools.gsStr2Sql(Dictionary.gsTranslate(oClientInfo, "gedruckt", null)) + "                    ELSE ''  END,   CASE ta.TransferStatus WHEN 0 THEN " + DataTools.gsStr2Sql(Dictionary.gsTranslate(oClientInfo, "bereit", null)) + "                    WHEN 1 THEN " + DataTools.gsStr2Sql(Dictionary.gsTranslate(oClientInfo, "verarbeitet", null)) + "                    WHEN 2 THEN " + DataTools.gsStr2Sql(Dictionary.gsTranslate(oClientInfo, "fehlerhaft", null)) + "                    ELSE " + DataTools.gsStr2Sql(Dictionary.gsTranslate(oClientInfo, "offen", null)) + " END,   tabi.TransferDate, tabi.ErrorMessage, tab.BatchDesc,  po.Matchcode, po.ReferenceText, po.OrderSumGross, po.OrderSumGross - po.TaxSum, po.TaxSum, po.OrderSum, po.CurrUnit";
             string tables = this.msGetTables(oClientInfo, sParams);
             // Rows are sorted by document number so paging stays stable between pages.
-            recordset = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, fields, tables, this.msGetClause(oClientInfo, sParams), "", "po.OrderNumber", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
-            return recordset;
+            rsBody = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, fields, tables, this.msGetClause(oClientInfo, sParams), "", "po.OrderNumber", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+            return rsBody;
         }
 
         public wfIRptInterface.clsRptFooter goGetRptFooter(ClientInfo oClientInfo, string sParams, ref string sRepeatParam)
