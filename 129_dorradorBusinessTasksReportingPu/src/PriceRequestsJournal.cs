@@ -74,7 +74,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
 
         public Recordset grsGetRptBody(ClientInfo oClientInfo, string sParams, int lPage)
         {
-            Recordset recordset;
+            Recordset rsBody;
             string tables;
             string fields = "";
             string clause = "";
@@ -106,8 +106,8 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
                 fields = "PO.BookingDate, PO.OrderID AS EntityPurchaseOrders, PO.OrderNumber, PO.SupplierID AS EntitySuppliers, PO.SupplierNumber, A.Matchcode";
             }
             clause = this.msGetClause(oClientInfo, sParams);
-            recordset = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, 15, fields, tables, clause, "", sortOrder, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
-            return recordset;
+            rsBody = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, 15, fields, tables, clause, "", sortOrder, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+            return rsBody;
         }
 
         public string gsGetRptCaption(ClientInfo oClientInfo, string sParams)
@@ -123,13 +123,13 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
                 if (nInfoString == wfIRptInterface.PublicEnums.wfEnumRptInfoStrings.wfRptInfoGroupTitle)
                 {
                     string groupValue;
-                    Recordset recordset;
+                    Recordset rsOrder;
                     string tables = "tdPurchaseOrders PO  INNER JOIN tdSuppliers S ON S.SupplierID= PO.SupplierID  INNER JOIN tdAddresses A ON A.AddressID=S.AddressID";
                     groupValue = XmlFunctions.gsGetXMLText(sParams, "RptGroupValue", "");
-                    recordset = DataMethods.grsGetDBRecordset(oClientInfo, "PO.BookingDate, PO.OrderNumber, S.SupplierNumber, A.Matchcode", tables, "PO.OrderID=" + DataTypeFunctions.glCInt(groupValue).ToString(), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+                    rsOrder = DataMethods.grsGetDBRecordset(oClientInfo, "PO.BookingDate, PO.OrderNumber, S.SupplierNumber, A.Matchcode", tables, "PO.OrderID=" + DataTypeFunctions.glCInt(groupValue).ToString(), "", "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
                     // The fields are read by position, so the select list above must keep this
                     // order.
-                    info = "$EntityPurchaseOrders$" + recordset[0].sValue + " " + recordset[1].sValue + " - " + recordset[2].sValue + " " + recordset[3].sValue;
+                    info = "$EntityPurchaseOrders$" + rsOrder[0].sValue + " " + rsOrder[1].sValue + " - " + rsOrder[2].sValue + " " + rsOrder[3].sValue;
                 }
                 return info;
             }
