@@ -72,7 +72,7 @@ namespace dorrador.BusinessTasks.Reporting.SalesHistory
 
         public Recordset grsGetRptBody(ClientInfo oClientInfo, String sParams, int lPage)
         {
-            Recordset recordset;
+            Recordset rsBody;
             var pagesize = Settings.glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting);
             var sOrderBy = XmlFunctions.gsGetXMLText(sParams, "cboOrder", "h.SalesDate");
             if (sOrderBy == null || !Regex.IsMatch(sOrderBy, @"^[\w.,\s]+$"))
@@ -93,15 +93,15 @@ namespace dorrador.BusinessTasks.Reporting.SalesHistory
                       " WHERE " + msGetClause(oClientInfo, sParams) + " ORDER BY " +
                       sOrderBy;
 
-            recordset = DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, pagesize, sql);
+            rsBody = DataMethods.grsGetDBRecordsetPageDirect(oClientInfo, lPage, pagesize, sql);
 
-            while (!recordset.EOF)
+            while (!rsBody.EOF)
             {
-                recordset.get_Item("TypeDesc").Value =
-                    Dictionary.gsTranslate(oClientInfo, recordset.get_Item("TypeDesc").sValue);
-                recordset.MoveNext();
+                rsBody.get_Item("TypeDesc").Value =
+                    Dictionary.gsTranslate(oClientInfo, rsBody.get_Item("TypeDesc").sValue);
+                rsBody.MoveNext();
             }
-            return recordset;
+            return rsBody;
         }
 
         public clsRptFooter goGetRptFooter(ClientInfo oClientInfo, String sParams, ref String sRepeatParam)
@@ -196,12 +196,12 @@ namespace dorrador.BusinessTasks.Reporting.SalesHistory
                 sqlStatement = " 1=1 ";
 
             // Clause durch Daten von simple Events anpassen
-            var sData = new DynamicObject();
-            sData.set_Prop("Params", sParams);
-            sData.set_Prop("Clause", sqlStatement);
+            var oEventObject = new DynamicObject();
+            oEventObject.set_Prop("Params", sParams);
+            oEventObject.set_Prop("Clause", sqlStatement);
             var strReport = XmlFunctions.gsGetXMLText(sParams, "Report");
-            SysEvents.gbRaiseAfterEventObject(oClientInfo, "ReportClause", strReport, "", sData);
-            sqlStatement = sData.get_sProp("Clause");
+            SysEvents.gbRaiseAfterEventObject(oClientInfo, "ReportClause", strReport, "", oEventObject);
+            sqlStatement = oEventObject.get_sProp("Clause");
 
             return (sqlStatement);
         }
