@@ -101,19 +101,19 @@ namespace dorrador.BusinessTasks.Base.Updates.Accounting
         /// </summary>
         private void mbCopyTaxCodes(Sys.Data.ClientInfo oClientInfo, int lNewTemplateID, int lSourceTemplateID)
         {
-            Sys.Tools.FastString fastString = new Sys.Tools.FastString();
+            Sys.Tools.FastString osSQL = new Sys.Tools.FastString();
            
-                fastString.bAppend("INSERT INTO tdBookingImportTaxCodes (Code,Description,TaxKey,DivisionNr,BookingTemplateID)");
-                fastString.bAppend(" SELECT Code,Description,TaxKey,DivisionNr,");
-                fastString.bAppend(lNewTemplateID);
-                fastString.bAppend(" as BookingTemplateID");
-                fastString.bAppend(" FROM tdBookingImportTaxCodes WHERE BookingTemplateID=");
-                fastString.bAppend(lSourceTemplateID);
+                osSQL.bAppend("INSERT INTO tdBookingImportTaxCodes (Code,Description,TaxKey,DivisionNr,BookingTemplateID)");
+                osSQL.bAppend(" SELECT Code,Description,TaxKey,DivisionNr,");
+                osSQL.bAppend(lNewTemplateID);
+                osSQL.bAppend(" as BookingTemplateID");
+                osSQL.bAppend(" FROM tdBookingImportTaxCodes WHERE BookingTemplateID=");
+                osSQL.bAppend(lSourceTemplateID);
 
             try
             {
                 if(!Sys.Data.DataMethods.gbDBExists(oClientInfo, "1", "tdBookingImportTaxCodes", "BookingTemplateID=" + lNewTemplateID.ToString(), Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData))
-                Sys.Data.DataMethods2.glDBExecute(oClientInfo, fastString.sString);
+                Sys.Data.DataMethods2.glDBExecute(oClientInfo, osSQL.sString);
             }
             catch (Exception ex)
             {
@@ -133,29 +133,29 @@ namespace dorrador.BusinessTasks.Base.Updates.Accounting
             string sPrimaryKey;
             string sCondition;
             string sSQLStr;
-            dorrador.Sys.Tools.FastString fastString = new Sys.Tools.FastString();
+            dorrador.Sys.Tools.FastString osSQLFormat = new Sys.Tools.FastString();
             sPrimaryKey = "TemplatePosID";
             sTableName = "tdImportTemplateFields";
             sCondition = "TemplateID=" + lSourceTemplateID.ToString();
 
-            fastString.bAppend("INSERT INTO ");
-            fastString.bAppend(sTableName);
-            fastString.bAppend(" (FieldName,OrderIndex,TemplateID,TemplatePosID) ");
-            fastString.bAppend("SELECT FieldName,OrderIndex,");
-            fastString.bAppend(lNewTemplateID);
-            fastString.bAppend(",");
-            fastString.bAppend("{0}");
-            fastString.bAppend(" FROM tdImportTemplateFields f WHERE f.TemplatePosID=");
+            osSQLFormat.bAppend("INSERT INTO ");
+            osSQLFormat.bAppend(sTableName);
+            osSQLFormat.bAppend(" (FieldName,OrderIndex,TemplateID,TemplatePosID) ");
+            osSQLFormat.bAppend("SELECT FieldName,OrderIndex,");
+            osSQLFormat.bAppend(lNewTemplateID);
+            osSQLFormat.bAppend(",");
+            osSQLFormat.bAppend("{0}");
+            osSQLFormat.bAppend(" FROM tdImportTemplateFields f WHERE f.TemplatePosID=");
 
-            Sys.Data.FastRecordset fastRS = Sys.Data.DataMethods.gfrsGetFastRecordset(oClientInfo, sPrimaryKey, sTableName, sCondition, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
-            while (!fastRS.EOF)
+            Sys.Data.FastRecordset frsFields = Sys.Data.DataMethods.gfrsGetFastRecordset(oClientInfo, sPrimaryKey, sTableName, sCondition, "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+            while (!frsFields.EOF)
             {
-                int rsID = Sys.Data.RecordID.glGetNextRecordID(oClientInfo, sTableName);
+                int lNewPosID = Sys.Data.RecordID.glGetNextRecordID(oClientInfo, sTableName);
                 // string.Format would fail if the fixed text ever held other braces; it holds only
                 // {0}.
-                sSQLStr = string.Format(fastString.sString, rsID);
-                Sys.Data.DataMethods2.glDBExecute(oClientInfo, sSQLStr + fastRS[0].lValue);
-                fastRS.MoveNext();
+                sSQLStr = string.Format(osSQLFormat.sString, lNewPosID);
+                Sys.Data.DataMethods2.glDBExecute(oClientInfo, sSQLStr + frsFields[0].lValue);
+                frsFields.MoveNext();
             }
             return true;
         }
