@@ -97,16 +97,16 @@ namespace dorrador.BusinessTasks.Base.Updates.Accounting
         /// </summary>
         private bool mbCopyLiquiditySchemaPos(dorrador.Sys.Data.ClientInfo oClientInfo, int lNewSchemaID, int lSourceSchemaID)
         {         
-            dorrador.Sys.Tools.FastString fastString = new Sys.Tools.FastString();
-              fastString.bAppend("INSERT INTO tdLiquiditySchemaPos");
-              fastString.bAppend(" (PosID,MethodID,PaymentCondition,SchemaID,PosTypeID,CalcFormula,PosIndex,PosDescription,PosValue,ChangeSign,ShowPosNumber,Bold,Italic,Underline,BottomLine,TopLine,ShowPos,Color,ColorNegativeValues)");
-              fastString.bAppend(" SELECT PosID,MethodID,PaymentCondition,");
-              fastString.bAppend(lNewSchemaID);
-              fastString.bAppend(",PosTypeID,CalcFormula,PosIndex,PosDescription,PosValue,ChangeSign,ShowPosNumber,Bold,Italic,Underline,BottomLine,TopLine,ShowPos,Color,ColorNegativeValues");
-              fastString.bAppend(" FROM tdLiquiditySchemaPos p WHERE p.SchemaID=");
-              fastString.bAppend(lSourceSchemaID);
+            dorrador.Sys.Tools.FastString osSQL = new Sys.Tools.FastString();
+              osSQL.bAppend("INSERT INTO tdLiquiditySchemaPos");
+              osSQL.bAppend(" (PosID,MethodID,PaymentCondition,SchemaID,PosTypeID,CalcFormula,PosIndex,PosDescription,PosValue,ChangeSign,ShowPosNumber,Bold,Italic,Underline,BottomLine,TopLine,ShowPos,Color,ColorNegativeValues)");
+              osSQL.bAppend(" SELECT PosID,MethodID,PaymentCondition,");
+              osSQL.bAppend(lNewSchemaID);
+              osSQL.bAppend(",PosTypeID,CalcFormula,PosIndex,PosDescription,PosValue,ChangeSign,ShowPosNumber,Bold,Italic,Underline,BottomLine,TopLine,ShowPos,Color,ColorNegativeValues");
+              osSQL.bAppend(" FROM tdLiquiditySchemaPos p WHERE p.SchemaID=");
+              osSQL.bAppend(lSourceSchemaID);
 
-            return Sys.Data.DataMethods2.glDBExecute(oClientInfo, fastString.sString)>0;
+            return Sys.Data.DataMethods2.glDBExecute(oClientInfo, osSQL.sString)>0;
         }
 
         /// <summary>
@@ -115,13 +115,13 @@ namespace dorrador.BusinessTasks.Base.Updates.Accounting
         /// </summary>
         private bool mbCopyLiquidityManualValues(dorrador.Sys.Data.ClientInfo oClientInfo, int lNewSchemaID, int lSourceSchemaID)
         {
-            dorrador.Sys.Tools.FastString fastString = new Sys.Tools.FastString();
-                fastString.bAppend("INSERT INTO tdLiquidityManualValues (SchemaID,PosID,Value,Date,Description) SELECT ");
-                fastString.bAppend(lNewSchemaID);
-                fastString.bAppend(",PosID,Value,Date,Description FROM tdLiquidityManualValues mv WHERE mv.SchemaID=");
-                fastString.bAppend(lSourceSchemaID);
+            dorrador.Sys.Tools.FastString osSQL = new Sys.Tools.FastString();
+                osSQL.bAppend("INSERT INTO tdLiquidityManualValues (SchemaID,PosID,Value,Date,Description) SELECT ");
+                osSQL.bAppend(lNewSchemaID);
+                osSQL.bAppend(",PosID,Value,Date,Description FROM tdLiquidityManualValues mv WHERE mv.SchemaID=");
+                osSQL.bAppend(lSourceSchemaID);
             
-            return Sys.Data.DataMethods2.glDBExecute(oClientInfo, fastString.sString) > 0;
+            return Sys.Data.DataMethods2.glDBExecute(oClientInfo, osSQL.sString) > 0;
         }
     }
 }
