@@ -10,9 +10,9 @@ namespace dorrador.BusinessTasks.Base.Updates.BaseData
 
         public bool gbBaseUpdate(ClientInfo oClientInfo, dorrador.BusinessTasks.Base.Updates.wfIBaseUpdate.BaseUpdateInfo oUpdate)
         {
-            XmlDocument xmlDocument = new XmlDocument();
-            xmlDocument.loadXML(oUpdate.sXmlNewValues);
-            XmlNode xmlWebshopdefault = xmlDocument.selectSingleNode("//*/chkWebshopdefault");
+            XmlDocument xmlNew = new XmlDocument();
+            xmlNew.loadXML(oUpdate.sXmlNewValues);
+            XmlNode xmlWebshopdefault = xmlNew.selectSingleNode("//*/chkWebshopdefault");
 
             // On insert the record ID is empty and the new ID names the saved country, which keeps
             // it out of the reset.
