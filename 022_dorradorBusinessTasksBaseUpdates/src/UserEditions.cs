@@ -82,13 +82,13 @@ namespace dorrador.BusinessTasks.Base.Updates.Users
             bool bUserEditionsExists =
                 DataMethods.gbDBExists(oClientInfo, "UserName", "tsUserEditions", "UserName=" + Extensions.gs2Sql(sGPNR), PublicEnums.wfEnumDataSources.wfDataSourceData);
 
-            foreach (XmlNode xmlNode in xmlChildNodeList)
+            foreach (XmlNode xmlEdition in xmlChildNodeList)
             {
                 // Tag names look like "Edt" + three-digit edition + bit value; "Edt0104" means bit
                 // 4 of edition 010.
-                if (StringFunctions.Left(xmlNode.nodeName, 3) == UPD_NAME_PREFIX)
+                if (StringFunctions.Left(xmlEdition.nodeName, 3) == UPD_NAME_PREFIX)
                 {
-                    sEditionKz = StringFunctions.Mid(xmlNode.nodeName, 4);
+                    sEditionKz = StringFunctions.Mid(xmlEdition.nodeName, 4);
 
                     // Tags of one edition must follow each other; when the edition changes, the
                     // total for the previous one is flushed as e.g. "0105".
@@ -103,7 +103,7 @@ namespace dorrador.BusinessTasks.Base.Updates.Users
 
                     // Only ticked boxes, whose text is "-1", add their bit value; a tag with no
                     // suffix just starts an edition with 0.
-                    if (StringFunctions.Len(sEditionKz) > MIN_EDITION_DIGITS && xmlNode.text == "-1")
+                    if (StringFunctions.Len(sEditionKz) > MIN_EDITION_DIGITS && xmlEdition.text == "-1")
                         nEditionBits += DataTypeFunctions.glCInt(StringFunctions.Mid(sEditionKz, MIN_EDITION_DIGITS + 1));
                 }
             }
