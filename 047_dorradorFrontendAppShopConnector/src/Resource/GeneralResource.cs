@@ -45,14 +45,14 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3.Resource
                 string msg = string.Empty;
                 if ("application/json; charset=utf-8".Equals(response.ContentType))
                 {
-                    Newtonsoft.Json.Linq.JObject obj = Newtonsoft.Json.Linq.JObject.Parse(response.Content);
-                    if (obj["message"] != null)
+                    Newtonsoft.Json.Linq.JObject joResponse = Newtonsoft.Json.Linq.JObject.Parse(response.Content);
+                    if (joResponse["message"] != null)
                     {
-                        msg = (obj["message"].Value<string>());
+                        msg = (joResponse["message"].Value<string>());
                         // Unlike the category resource, this fills in only the single %fieldName
                         // placeholder, and keeps the result.
-                        if (obj["fieldName"] != null)
-                            msg = msg.Replace("%fieldName", obj["fieldName"].Value<string>());
+                        if (joResponse["fieldName"] != null)
+                            msg = msg.Replace("%fieldName", joResponse["fieldName"].Value<string>());
                     }
                     else
                         msg = "Unbekannter Fehler in ExecuteRequest.";
