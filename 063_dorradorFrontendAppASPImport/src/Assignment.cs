@@ -114,7 +114,7 @@ namespace dorrador.FrontendApp.ASPImport
 
         private string msShowCondition(ref ClientInfo oClientInfo, ref XmlDocument oXML, ref XmlDocument oXMLAssignConfig)
         {
-            XmlNode xmlNode;
+            XmlNode oTypeNode;
             StringBuilder sbScript = new StringBuilder();
             string sCtlName = "";
             string sCtlName2 = "";
@@ -143,10 +143,10 @@ namespace dorrador.FrontendApp.ASPImport
             {
                 sCtlName = "cbo_" + oXMLNode.selectSingleNode("wfDB/wfDBTable").text + "." + oXMLNode.selectSingleNode("wfDB/wfDBField").text;
                 sDesc = Dictionary.gsTranslate(oClientInfo, oXMLNode.selectSingleNode("wfFieldDescription").text);
-                xmlNode = oXMLNode.selectSingleNode("wfType");
-                if (xmlNode != null)
+                oTypeNode = oXMLNode.selectSingleNode("wfType");
+                if (oTypeNode != null)
                 {
-                    switch (xmlNode.text)
+                    switch (oTypeNode.text)
                     {
                         case "Combo":
                             sCtlName2 = sCtlName + "Combo";
@@ -724,12 +724,12 @@ namespace dorrador.FrontendApp.ASPImport
                         //Bisher gespeicherte Werte holen
                         string sKey = null;
                         StringBuilder sCnv = null;
-                        Dictionary<string, string> dict = null;
+                        Dictionary<string, string> oAssignments = null;
                         if (!string.IsNullOrEmpty(sCurrentMenu))
                         {
                             sKey = sMenuID + sCurrentMenu;
                             sCnv = new StringBuilder();
-                            dict = moGetAssignments(ref oClientInfo, sKey);
+                            oAssignments = moGetAssignments(ref oClientInfo, sKey);
                             sCnv.Append("<Call><Params><DlgParams>");
                         }
 
@@ -743,7 +743,7 @@ namespace dorrador.FrontendApp.ASPImport
 
                             if (!string.IsNullOrEmpty(sCurrentMenu))
                             {
-                                if (!dict.TryGetValue(sConstValue, out sCurrentValue))
+                                if (!oAssignments.TryGetValue(sConstValue, out sCurrentValue))
                                 {
                                     sCurrentValue = sValue;
                                 }
@@ -885,7 +885,7 @@ namespace dorrador.FrontendApp.ASPImport
         private Dictionary<string, string> moGetAssignments(ref ClientInfo oClientInfo, string sKey)
         {
             //1. Daten laden
-            var sortedList = new Dictionary<string, string>();
+            var oAssignments = new Dictionary<string, string>();
             string sCnv = ClientValues.gsGetClientValue(oClientInfo, sKey, "");
             XmlDocument oCnv = new XmlDocument();
             if (oCnv.loadXML(sCnv))
@@ -902,15 +902,15 @@ namespace dorrador.FrontendApp.ASPImport
                             XmlNode oCnvField = oCnv.selectSingleNode("//Call/Params/DlgParams/" + sCnvFieldName);
                             if (oCnvField != null)
                             {
-                                if (!sortedList.ContainsKey(oCnvChild.text))
-                                    sortedList.Add(oCnvChild.text, oCnvField.text);    //Ziel          //Quelle
+                                if (!oAssignments.ContainsKey(oCnvChild.text))
+                                    oAssignments.Add(oCnvChild.text, oCnvField.text);    //Ziel          //Quelle
                             }
                         }
                     }
                 }
             }
 
-            return sortedList;
+            return oAssignments;
         }
 
         private Collection mcolLoadValues(ref ClientInfo oClientInfo, ref string sMenuID, ref int nField)
