@@ -146,4 +146,18 @@ Public Class CMSListMenuContentsTests
         ' Without a data view the list shows the group's sites that the menu shows.
         Assert.Matches("^<TABLE [^>]*><TR><TD><A [^>]*SiteID=30802&GroupID=0"" >Geschirr</A></TD></TR><TR><TD><A [^>]*SiteID=30803&GroupID=0"" >Angebote</A></TD></TR></TABLE></DIV></FORM>$", asContents(3))
     End Sub
+
+    ' The map link's address is encoded for its URL, and the name shown as text.
+    <Fact>
+    Public Sub MapLinkEncodesTheSignsOfItsAddress()
+        Dim oClientInfo = CMSTests.goCMSInfo().oClientInfo
+        DataMethods2.glDBExecute(oClientInfo, "UPDATE tdCMSLinkRoutes SET Name='Lager Nord & Co' WHERE ContentID=30809")
+        Try
+            Dim sMapLink = gsPage(30803, 30800).Split("|"c)(2)
+            Assert.Contains("&name0=Lager%20Nord%20%26%20Co&lid=", sMapLink)
+            Assert.Contains(">Lager Nord &amp; Co</a>", sMapLink)
+        Finally
+            DataMethods2.glDBExecute(oClientInfo, "UPDATE tdCMSLinkRoutes SET Name='Lager Nord' WHERE ContentID=30809")
+        End Try
+    End Sub
 End Class
