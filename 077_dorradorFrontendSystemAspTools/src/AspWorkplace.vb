@@ -952,7 +952,7 @@ Public Class AspWorkplace
                 oHeaderHTML.bReplace("$01", rsPages.Fields("PageName").sValue)
                 oHeaderHTML.bReplace("$02", sHeaderClass)
                 oHeaderHTML.bReplace("$03", sClass)
-                oHeaderHTML.bReplace("$04", gsTranslate(oClientInfo, rsPages.Fields("PageDesc").sValue))
+                oHeaderHTML.bReplace("$04", gsEncodeStringHTML(gsTranslate(oClientInfo, rsPages.Fields("PageDesc").sValue)))
                 rsPages.MoveNext()
             Loop
             rsPages.MoveFirst()

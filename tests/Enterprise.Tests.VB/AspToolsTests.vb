@@ -163,6 +163,20 @@ Public Class AspToolsTests
         Assert.Contains("/CMS/CMS.aspx?ClientID=" & sEmployee & "&SiteID=0&GroupID=7&IsWorkplace=-1", sHTML)
     End Sub
 
+    ' A page's description is text: its signs show as written.
+    <Fact>
+    Public Sub WorkplaceHeaderShowsThePageDescriptionAsText()
+        Dim oClientInfo = goSession(sEmployee)
+        AspWorkplace.gbDeleteWorkplacePage(oClientInfo, "AspToolsTestTextPage")
+        Assert.True(AspWorkplace.gbAddWorkplacePage(oClientInfo, "AspToolsTestTextPage", "Lager & Versand", 7, True, 0, ""))
+        Assert.True(AspWorkplace.gbAddWorkplacePageUserGroup(oClientInfo, "WO001", "AspToolsTestTextPage", 1, 0))
+        Try
+            Assert.Contains("<nobr>Lager &amp; Versand</nobr>", AspWorkplace.sGetHTML(New ASPCMSInfo With {.oClientInfo = oClientInfo}))
+        Finally
+            AspWorkplace.gbDeleteWorkplacePage(oClientInfo, "AspToolsTestTextPage")
+        End Try
+    End Sub
+
     <Fact>
     Public Sub MainMenuTellsOfNewTasksOncePerSession()
         Dim oClientInfo = goSession(sAdmin)
