@@ -94,7 +94,9 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
                 sSQL = sSQL + " WHERE " + sClause;
             // Order-Klausel
             sOrder = XmlFunctions.gsGetXMLText(sParams, "cboOrder");
-            if (!System.Text.RegularExpressions.Regex.IsMatch(sOrder ?? "", @"^[\w\.\s,\[\]]*$")) sOrder = "";
+            // nur die Spalten des Berichts als Sortierung zulassen
+            if (Array.FindIndex(new[] { "c.CustomerNumber", "ac.Matchcode", "ac.Name1", "ac.Name2", "ac.Street", "ac.PostalCode", "ac.City", "ac.PhoneNr", "ac.EMail", "ac.AddrTitle", "ac.FormOfAddress", "ac.ContactName" },
+                s => s.Equals(sOrder, StringComparison.OrdinalIgnoreCase)) < 0) sOrder = "";
             sClause = " ORDER BY RptGroupValue" + BasicFunctions.IIf((sOrder).bIsNotNullOrEmpty(), ", " + sOrder, "");
             if ((sClause).bIsNotNullOrEmpty())
                 sSQL += sClause;

@@ -271,6 +271,8 @@ public class ReportRowsBaseListsTests : IDisposable
         Assert.Equal(new[] { "K-h1-1", "K-h1-2" }, gasColumn(rs, "CustomerNumber"));
         Assert.Equal(new[] { "Aberg", "Bstadt" }, gasColumn(rs, "City"));
         Assert.Equal("FormOfAddress|ContactName", rs.get_Fields(12).Name + "|" + rs.get_Fields(13).Name); // under "Briefanrede" and "Z.Hd.-Text"
+        rs = mrsRun(oCI, "RepCustList", "<cboOrder>Kundennummer</cboOrder><txtRepresentativeFromExt>V-h1</txtRepresentativeFromExt><txtRepresentativeToExt>V-h1-9</txtRepresentativeToExt>");
+        Assert.Equal(2, gasColumn(rs, "CustomerNumber").Length); // a sort field that is no column of the report is left out
 
         rs = mrsRun(oCI, "EUVATSuppliersCheck", "<txtSupplierFromExt>S-h1</txtSupplierFromExt><txtSupplierToExt>S-h1-9</txtSupplierToExt>");
         Assert.Equal(new[] { "AT26100001" }, gasColumn(rs, "EUVATNumber"));
