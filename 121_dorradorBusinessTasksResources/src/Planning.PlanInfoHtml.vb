@@ -242,18 +242,18 @@ Partial Public Class Planning
 					Dim iGroupByProject As Integer = If(iFirstPlanID = lTmpPlanningID OrElse sAddPlanIDs = "", 0, 1)
 					If iGroupByProject Then
 						o.bAppend("<td valign='top'><nobr>")
-						o.bAppend(gsGetDBValue(oClientinfo,
-												"PlanningDesc", "tdResourcePlannings", "PlanningID=" & lTmpPlanningID, "", wfEnumDataSources.wfDataSourceData))
+						o.bAppend(gsEncodeStringHTML(gsGetDBValue(oClientinfo,
+												"PlanningDesc", "tdResourcePlannings", "PlanningID=" & lTmpPlanningID, "", wfEnumDataSources.wfDataSourceData)))
 						o.bAppend("</nobr></td></tr>")
 
 						o.bAppend("<tr><td><nobr>")
-						o.bAppend(gsGetDBValue(oClientinfo,
-												"ResourceDesc", "tdResources", "ResourceID=" & lTmpResourceID, "", wfEnumDataSources.wfDataSourceData))
+						o.bAppend(gsEncodeStringHTML(gsGetDBValue(oClientinfo,
+												"ResourceDesc", "tdResources", "ResourceID=" & lTmpResourceID, "", wfEnumDataSources.wfDataSourceData)))
 					Else
 						'doppelte Anzeige bei zwei Plänen mit derselben Ressource eliminiert
 						o.bAppend("<td><nobr>")
-						o.bAppend(gsGetDBValue(oClientinfo,
-												"ResourceDesc", "tdResources", "ResourceID=" & lTmpResourceID, "", wfEnumDataSources.wfDataSourceData))
+						o.bAppend(gsEncodeStringHTML(gsGetDBValue(oClientinfo,
+												"ResourceDesc", "tdResources", "ResourceID=" & lTmpResourceID, "", wfEnumDataSources.wfDataSourceData)))
 					End If
 					o.bAppend("</nobr></TD>")
 
@@ -483,18 +483,18 @@ Partial Public Class Planning
 					Dim iGroupByProject As Integer = If(sCurrPLanID = orsPlannings.Fields("PlanningID").lValue OrElse sAddPlanIDs = "", 0, 1)
 					If iGroupByProject Then
 						o.bAppend("<td valign=top><nobr>")
-						o.bAppend(gsGetDBValue(oClientinfo,
-												"PlanningDesc", "tdResourcePlannings", "PlanningID=" & orsPlannings.Fields("PlanningID").sValue, "", wfEnumDataSources.wfDataSourceData))
+						o.bAppend(gsEncodeStringHTML(gsGetDBValue(oClientinfo,
+												"PlanningDesc", "tdResourcePlannings", "PlanningID=" & orsPlannings.Fields("PlanningID").sValue, "", wfEnumDataSources.wfDataSourceData)))
 						o.bAppend("</nobr></td></tr>")
 
 						o.bAppend("<tr><td><nobr>")
-						o.bAppend(gsGetDBValue(oClientinfo,
-											"ResourceDesc", "tdResources", "ResourceID=" & orsPlannings.Item("ResourceID").sValue, "", wfEnumDataSources.wfDataSourceData))
+						o.bAppend(gsEncodeStringHTML(gsGetDBValue(oClientinfo,
+											"ResourceDesc", "tdResources", "ResourceID=" & orsPlannings.Item("ResourceID").sValue, "", wfEnumDataSources.wfDataSourceData)))
 					Else
 						'doppelte Anzeige bei zwei Plänen mit derselben Ressource eliminiert
 						o.bAppend("<td><nobr>")
-						o.bAppend(gsGetDBValue(oClientinfo,
-											"ResourceDesc", "tdResources", "ResourceID=" & orsPlannings.Item("ResourceID").sValue, "", wfEnumDataSources.wfDataSourceData))
+						o.bAppend(gsEncodeStringHTML(gsGetDBValue(oClientinfo,
+											"ResourceDesc", "tdResources", "ResourceID=" & orsPlannings.Item("ResourceID").sValue, "", wfEnumDataSources.wfDataSourceData)))
 					End If
 					o.bAppend("</nobr></TD>")
 					o.bAppend("<TD align=right>")

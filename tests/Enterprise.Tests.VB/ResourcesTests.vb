@@ -28,6 +28,19 @@ Public Class ResourcesTests
         Assert.Equal("Montage", DataMethods.gsGetDBValue(oClientInfo, "PlanningDesc", "tdResourcePlannings", "PlanningID=" & lPlanningID, ""))
     End Sub
 
+    ' The plan's description is text: its signs show as written in the plan's info column.
+    <Fact>
+    Public Sub PlanInfoShowsThePlanDescriptionAsText()
+        Dim oClientInfo = goSession(sClientID)
+        Dim dtDay As New Date(2031, 3, 11)
+        Dim lPlanningID = ToolFunctions.glCreatePlanning(oClientInfo, "Montage & Service", 0, -1, dtDay.AddHours(8), dtDay.AddHours(16))
+        Assert.Equal(1, ToolFunctions.glAddPlanningAllocation(oClientInfo, lPlanningID, 7, dtDay.AddHours(8), dtDay.AddHours(10)))
+
+        Dim oPlanning As New Planning
+        Assert.True(oPlanning.bInit(oClientInfo, lPlanningID))
+        Assert.Contains("<nobr>Montage &amp; Service</nobr>", oPlanning.sPlanInfoHTML(oClientInfo, False, "", dtDay, dtDay, ToolFunctions.wfEnumViewInterval.day, CStr(lPlanningID)))
+    End Sub
+
     Private Shared Sub mRemoveResources(oClientInfo As ClientInfo)
         DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdResources WHERE ResourceID=12100001")
         DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdResourceTypes WHERE ResourceTypeID=12100001")
