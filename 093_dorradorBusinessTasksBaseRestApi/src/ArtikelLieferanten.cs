@@ -74,9 +74,15 @@ namespace dorrador.BusinessTasks.Base.RestApi
 			{
 
 				// The feed needs an active connection and a non-empty owner; otherwise no rows are
-				// returned. Beyond that there is no division or permission filter.
+				// returned. Only the products of the connection's division and the owner's record
+				// permissions are served.
 				if (oConnectionConfig.get_bProp("Active", false) == true && oConnectionConfig.get_sProp("Owner", "").Length > 0)
 				{
+					string sProductClause = "";
+					if (oConnectionConfig.get_lProp("DivisionID", 0) > 0) sProductClause = DataTools.gsClauseAnd(sProductClause, "(Division IS NULL OR Division=0 OR Division=" + oConnectionConfig.get_lProp("DivisionID").ToString() + ")");
+					string sEntityPermissionClause = EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Products", oConnectionConfig.get_sProp("Owner", ""));
+					if (sEntityPermissionClause.bIsNotNullOrEmpty()) sProductClause = DataTools.gsClauseAnd(sProductClause, sEntityPermissionClause);
+					if (sProductClause.Length > 0) sClause = "ps.ProductID IN (SELECT ProductID FROM tdProducts WITH (NOLOCK) WHERE " + sProductClause + ")";
 				}
 				else sClause = "1=2";
 			}
