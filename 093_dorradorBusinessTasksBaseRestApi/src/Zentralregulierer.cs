@@ -42,12 +42,18 @@ namespace dorrador.BusinessTasks.Base.RestApi
         private string sGetClause(ClientInfo oClientInfo, DynamicObject oConnectionConfig)
         {
             string sClause = "";
-            // Only a missing configuration blocks rows; there is no active-flag or permission
-            // check, so any existing configuration returns every regulator.
+            // A missing or inactive configuration blocks rows; an active one returns the regulators
+            // whose customer the owner's record permissions allow.
             if (oConnectionConfig == null) sClause = "1=2";
             else
             {
-                
+                if (oConnectionConfig.get_bProp("Active", false))
+                {
+                    string sPermissionClause = EntityPermissions.gsGetEntityPermissionClause(oClientInfo, "Customers", oConnectionConfig.get_sProp("Owner"));
+                    if (sPermissionClause.bIsNotNullOrEmpty()) sClause = DataTools.gsClauseAnd(sClause, "TransactorCustomerID IN (SELECT CustomerID FROM tdCustomers WITH (NOLOCK) WHERE " + sPermissionClause + ")");
+                }
+                else
+                    sClause = "1=2";
             }
 
             return sClause;

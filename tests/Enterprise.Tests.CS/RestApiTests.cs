@@ -71,6 +71,33 @@ public class RestApiTests : IClassFixture<AspSystemTests.WebApp>
         finally { DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdSmartReportSQLDataSource WHERE SourceName='RAIntern'"); }
     }
 
+    // The central regulators (Zentralregulierer) are served only while the connection's Customers
+    // setting is active, and only those whose customer the owner's record permissions allow.
+    [Fact]
+    public void RegulatorsAreServedOnlyForAnActiveSettingAndPermittedCustomers()
+    {
+        var oClientInfo = goSession();
+        string[] asCleanUp = { "DELETE FROM tdCentralTransactors WHERE TransactorID IN (9301,9302)", "DELETE FROM tdAPIConnectionSettings WHERE APIConnectionID=9301 AND DataTypeDesc='Customers'",
+            "DELETE FROM tdCustomers WHERE CustomerID IN (9301,9302)", "DELETE FROM tsSecBaseData WHERE PropertyName='UseEntityPermissions'",
+            "DELETE FROM tsSecRecordPermissions WHERE EntityID=1100 AND FieldName='CustomerGroup'", "DELETE FROM tsSecRecordDenyPermissionItems WHERE EntityID=1100 AND FieldName='CustomerGroup'" };
+        foreach (string s in asCleanUp) DataMethods2.glDBExecute(oClientInfo, s);
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdCustomers (CustomerID, CustomerNumber, CustomerGroup) VALUES (9301, 'K-9301', 'OFFEN93'), (9302, 'K-9302', 'GESPERRT93')");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdCentralTransactors (TransactorID, TransactorCustomerID, TransactorName) VALUES (9301, 9301, 'Zentrale 93'), (9302, 9302, 'Gesperrt 93')");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdAPIConnectionSettings (APIConnectionID,DataTypeDesc,Active) VALUES (9301,'Customers',0)");
+        try
+        {
+            Assert.Empty(goGet("Zentralregulierer", "geheim")["value"]);
+            DataMethods2.glDBExecute(oClientInfo, "UPDATE tdAPIConnectionSettings SET Active=-1 WHERE APIConnectionID=9301 AND DataTypeDesc='Customers'");
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tsSecBaseData (PropertyName, PropertyValue) VALUES ('UseEntityPermissions', '-1')");
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tsSecRecordPermissions (EntityID, FieldName, UserName, UserType, CheckPermissions, CheckDenyPermissions) VALUES (1100, 'CustomerGroup', 'ADM', 0, 0, -1)");
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tsSecRecordDenyPermissionItems (EntityID, FieldName, UserName, UserType, FieldValue) VALUES (1100, 'CustomerGroup', 'ADM', 0, 'GESPERRT93')");
+            JToken oRows = goGet("Zentralregulierer", "geheim")["value"];
+            Assert.Contains(oRows, o => (string)o["Zentralregulierer"] == "Zentrale 93");
+            Assert.DoesNotContain(oRows, o => (string)o["Zentralregulierer"] == "Gesperrt 93");
+        }
+        finally { foreach (string s in asCleanUp) DataMethods2.glDBExecute(oClientInfo, s); }
+    }
+
     [Fact]
     public void WrongPasswordsLockTheLoginForAWhile()
     {
