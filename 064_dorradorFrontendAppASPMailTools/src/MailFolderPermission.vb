@@ -23,7 +23,7 @@ Public Class MailFolderPermission
             lMailFolderID = mlGetMailFolderID(oClientInfo, lMailID)
         End If
 
-        If gbCheckItemPermission(oClientInfo, 9800, glCInt(lMailFolderID), wfEnumPermissions.wfPermissionReadOnly, oClientInfo.oClientProperties.sCurrentUser, 0, True, False) = False Then
+        If gbCheckItemPermission(oClientInfo, 9800, glCInt(lMailFolderID), wfEnumPermissions.wfPermissionAllowed, oClientInfo.oClientProperties.sCurrentUser, 0, True, False) = False Then
             Return gsTranslate(oClientInfo, "Sie haben keine ausreichenden Berechtigungen.")
         Else
             Return "OK"

@@ -37,4 +37,16 @@ Public Class MailFolderPermissionTests
         Assert.NotEqual("OK", MailFolderPermission.gsCheckDeletePermission(oClientInfo, 9802, 0))
     End Sub
 
+    <Fact>
+    Public Sub ReadApprovalOnAnotherUsersFolderDoesNotAllowTheDelete()
+        Dim oClientInfo = goSession(sClientID)
+        mFolder(oClientInfo, 9803, "ADM")
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tsSecItemApprovals(ItemID,EntityID,UserName,UserType,Permission) VALUES (9803,9800,'EMP',0,3)")
+
+        Assert.Equal("OK", MailFolderPermission.gsCheckFolderPermission(oClientInfo, 9803, 0))
+        Assert.NotEqual("OK", MailFolderPermission.gsCheckDeletePermission(oClientInfo, 9803, 0))
+        DataMethods2.glDBUpdate(oClientInfo, "tsSecItemApprovals", "Permission=1", "EntityID=9800 AND ItemID=9803")
+        Assert.Equal("OK", MailFolderPermission.gsCheckDeletePermission(oClientInfo, 9803, 0))
+    End Sub
+
 End Class
