@@ -269,8 +269,8 @@ namespace dorrador.FrontendApp.AspScheduler
 
 	    
 	/// <summary>
-	/// True only if every attendee's calendar grants the access; with no attendees the counts are
-	/// both 0, so it returns true.
+	/// True only if every attendee's calendar grants the access; false with no attendees, so the
+	/// creator or user calendar decides.
 	/// </summary>
 	private bool gbTaskPermissionAllAttendees(ClientInfo oClientInfo, Permissions.wfEnumPermissions sAccess = Permissions.wfEnumPermissions.wfPermissionReadOnly)
 	    {
@@ -278,7 +278,7 @@ namespace dorrador.FrontendApp.AspScheduler
 	    foreach (int lResourceID in oAttendeeResourceIDs) {
 		if (ItemApprovals.gbCheckItemPermission(moClientInfo, mlResourceEntityID, lResourceID, sAccess)) lPermissionsCount++;
 	    }
-	    return oAttendeeResourceIDs.Count == lPermissionsCount;
+	    return oAttendeeResourceIDs.Count > 0 && oAttendeeResourceIDs.Count == lPermissionsCount;
 	    }
 
 

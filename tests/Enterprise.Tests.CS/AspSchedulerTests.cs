@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Text.RegularExpressions;
 using dorrador.FrontendApp.AspScheduler;
+using dorrador.Sys.Data;
 using Xunit;
 
 // 073 AspScheduler: the web calendar's view builders.
@@ -30,6 +31,32 @@ public class AspSchedulerTests
         Assert.Equal(6, lstAppointments.Count);
         for (int lAllocationID = 1; lAllocationID <= 3; lAllocationID++)
             Assert.Equal(2, lstAppointments.FindAll(a => a.allocationID == lAllocationID).Count);
+    }
+
+    // A non-private appointment of ADM without attendees: a user with the general update right
+    // but no right on ADM's calendar may not change it; with the right on that calendar he may.
+    [Fact]
+    public void AppointmentWithoutAttendeesNeedsTheRightOnTheCreatorsCalendar()
+    {
+        var oClientInfo = TestSession.goSession();
+        var oEmployee = TestSession.goSession("wf00000000-0000-0000-0000-000000000009");
+        string[] asCleanUp = { "DELETE FROM tsSecItemApprovals WHERE EntityID=9500 AND ItemID=7301", "DELETE FROM tsTasks WHERE TaskID=7301",
+            "DELETE FROM tdResourcePlanningAllocation WHERE PlanningID=7301", "DELETE FROM tdResources WHERE ResourceID=7301" };
+        foreach (string s in asCleanUp) DataMethods2.glDBExecute(oClientInfo, s);
+        try
+        {
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdResources (ResourceID, UserInitials, ResourceDesc) VALUES (7301, 'ADM', 'Kalender 73')");
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tsTasks (TaskID, TaskDesc, CreatorName, UserName, IsPrivate, ResourcePlanningID) VALUES (7301, 'Termin 73', 'ADM', 'ADM', 0, 7301)");
+
+            Assert.True(SchedulerPermissions.gbTaskPermissionUpdate(oEmployee));
+            Assert.False(new SchedulerPermissions(oEmployee, 7301).gbTaskPermissionUpdate());
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tsSecItemApprovals (ItemID, EntityID, UserName, UserType, Permission) VALUES (7301, 9500, 'EMP', 0, 1)");
+            Assert.True(new SchedulerPermissions(oEmployee, 7301).gbTaskPermissionUpdate());
+        }
+        finally
+        {
+            foreach (string s in asCleanUp) DataMethods2.glDBExecute(oClientInfo, s);
+        }
     }
 
     static Appointment goAppointment(int lAllocationID, int lDay)
