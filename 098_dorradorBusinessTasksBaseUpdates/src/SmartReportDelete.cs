@@ -20,7 +20,7 @@ namespace dorrador.BusinessTasks.Base.Updates.General
             if (lReportID == 0)
                 return;
 
-            if (!Permissions.gbCheckPermission(oClientInfo, lReportID, Permissions.SmartReportPermissions.Read))
+            if (!Permissions.gbCheckPermission(oClientInfo, lReportID, Permissions.SmartReportPermissions.ewfSmartReportEdit))
             {
                 sMsg = Dictionary.gsTranslate(oClientInfo, "Sie haben nicht die Berechtigung diesen Bericht zu löschen.");
                 bError = true;
