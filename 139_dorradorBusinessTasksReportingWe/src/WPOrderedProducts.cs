@@ -80,8 +80,9 @@ namespace dorrador.BusinessTasks.Reporting.WebPortal
             lPageSize = glGetPageSize(oClientInfo, wfEnumPageSize.wfPageSizeReporting);
             sClause = msGetClause(oClientInfo, sParams);
             sOrderBy = gsGetXMLText(sParams, "cboOrder", "");
-            if (!System.Text.RegularExpressions.Regex.IsMatch(sOrderBy ?? "", @"^[\w\.\s,\[\]]*$")) sOrderBy = "";
             sFields = "tdSalesOrderPos.ProductID, tdSalesOrderPos.ProductNumber, tdSalesOrderPos.Name1, tdSalesOrderPos.BaseUnit";
+            // only a column of the report's grouping sorts it
+            if (!Array.Exists(sFields.Split(','), sField => sField.Trim().Equals(sOrderBy, StringComparison.OrdinalIgnoreCase))) sOrderBy = "";
             rs = grsGetDBRecordsetPage(oClientInfo, lPage, lPageSize, "tdSalesOrderPos.ProductID AS EntityProducts, tdSalesOrderPos.ProductNumber, tdSalesOrderPos.Name1, SUM(tdSalesOrderPos.Quantity), tdSalesOrderPos.BaseUnit, SUM(tdSalesOrderPos.InternalTurnover), SUM(tdSalesOrderPos.InternalRevenue)", msFrom, sClause, sFields, sOrderBy, nDataSource: wfEnumDataSources.wfDataSourceData);
             return rs;
         }

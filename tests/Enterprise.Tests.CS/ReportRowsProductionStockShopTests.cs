@@ -139,6 +139,9 @@ public class ReportRowsProductionStockShopTests
         Assert.Equal(new[] { "P-26f1", "P-26f2" }, gasColumn(rs, "ProductNumber"));
         Assert.Equal(new[] { "3", "1" }, masColumn(rs, 3));
         Assert.Equal(new[] { "130", "20" }, masColumn(rs, 5));
+        // A sort field that is not one of the report's columns (a heading) leaves the products unsorted.
+        Assert.Equal(new[] { "P-26f1", "P-26f2" }, gasColumn(mrsRun(oClientInfo, "WPOrderedProducts", "<chkAllDivisions>-1</chkAllDivisions><txtDateFrom>01.03.2037</txtDateFrom>" +
+            "<txtDateTo>31.03.2037</txtDateTo><cboOrder>Menge</cboOrder>"), "ProductNumber").OrderBy(s => s));
 
         // Ratings of March 2037: P-26f1 rated 4 and 2, P-26f2 rated 5 (and 1 in April).
         DataMethods2.glDBDelete(oClientInfo, "tdRatings", "RatingID BETWEEN 26600001 AND 26600004");
