@@ -15,6 +15,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
         private string msAttributesTablePart;
         private string msAttributesFieldsPart2;
         private string msAttributesTablePart2;
+        private static readonly string[] masOrderFields = { "tdAddresses.AddressID", "tdAddresses.Matchcode", "tdSalesContacts.ContactID", "tdSalesContacts.ContactDesc", "tdSalesContacts.ContactDate", "tdSalesContactTypes.TypeDesc", "tdSalesContactTopics.TopicDesc", "tdSalesContactResults.ResultDesc", "tsDatabaseUsers.UserName", "tdAddressGroups.AddressGroupDesc", "tdRepresentatives.RepresentativeNumber", "tdAdrRep.Matchcode", "tdContacts.Matchcode", "tdContacts.PhoneNr", "tdAddresses.AddressNumber", "tdSalesContacts.SalesProject", "tdCRMSalesProjects.ProjectNumber", "tdCRMSalesProjects.ProjectDesc", "tdSalesContacts.ProjectID", "tdProjects.ProjectNumber", "tdProjects.Matchcode", "tdAddresses.EMail", "tdContacts.EMail", "du.UserName", "tdSalesContacts.CreationDate" };
 
         string IRptInterface.gsGetRptCaption(Sys.Data.ClientInfo oClientInfo, string sParams)
         {
@@ -160,7 +161,8 @@ namespace dorrador.BusinessTasks.Reporting.CRMSalesLists
             sSql += msAttributesTablePart2;
 
             sOrder = XmlFunctions.gsGetXMLText(sParams, "cboOrder", "");
-            if (!System.Text.RegularExpressions.Regex.IsMatch(sOrder ?? "", @"^[\w\.\s,\[\]]*$")) sOrder = "";
+            // only a column of the report's grouping (GROUP BY below) sorts it
+            if (!Array.Exists(masOrderFields, sField => sField.Equals(sOrder, StringComparison.OrdinalIgnoreCase))) sOrder = "";
 
             sClause = msGetClause(oClientInfo, sParams);
             if (sClause.bIsNotNullOrEmpty())

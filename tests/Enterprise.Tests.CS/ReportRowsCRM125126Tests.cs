@@ -176,6 +176,9 @@ public class ReportRowsCRM125126Tests
             Assert.Equal("A-12531|Angebot besprochen|Frau Meier|0431-1;A-12531|Nachgefasst||;A-12532|Erstbesuch||;A-12532|Vorfuehrung||;", msRows(rs, "AddressNumber", "ContactDesc", "ContactPartnerMatchcode", "ContactPartnerPhoneNr"));
             Assert.Equal(new[] { "Telefonat", "Telefonat", "Besuch", "Besuch" }, gasColumn(rs, "TypeDesc"));
             Assert.Equal(new[] { "", "", "V-12541", "V-12541" }, gasColumn(rs, "RepresentativeNumber"));
+            // A sort field that is not one of the report's columns (a heading) leaves the contacts unsorted.
+            Assert.Equal(new[] { "Angebot besprochen", "Erstbesuch", "Nachgefasst", "Vorfuehrung" },
+                gasColumn(ReportRowsTests.mrsRun(oClientInfo, "ContactsList", sAddresses + "<cboOrder>Datum</cboOrder>"), "ContactDesc").OrderBy(s => s));
             rs = ReportRowsTests.mrsRun(oClientInfo, "ContactsAddressList", "<txtAddressIDExt>A-12531</txtAddressIDExt><cboOrder>tdSalesContacts.ContactDate</cboOrder>");
             Assert.Equal("Angebot besprochen|Frau Meier|Administrator|Interesse;Nachgefasst||Administrator|Interesse;", msRows(rs, 2, 3, 4, 7));
             // Without contacts: A-12533 at all, A-12531 and A-12533 in the days after June 1st.
