@@ -77,11 +77,21 @@ Public Class ASPWebShopAddress
         Dim lDoubleCheck As Integer
         Dim oParam As ASPWebShopFormParam
         Dim rsData As Recordset
+        Dim oStored As New XmlDocument
+        Dim oStoredNode As XmlNode
 
         oItem.oAddressInfo = New ASPWebShopAddressInfo
 
         oParam = oItem.colFormParameter.Item("txtDoubleCheckID")
         lDoubleCheck = DataTypeFunctions.glCInt(oParam.sValue)
+        ' Only the customer that the address check found may be loaded: gbValidateInput keeps his ID
+        ' as DoubleCheckID in the stored address.
+        oStored.loadXML(ClientValues.gsGetClientValue(oItem.oClientInfo, oItem.wfClientValueAddress))
+        oStoredNode = oStored.selectSingleNode("//" & oItem.wfClientValueAddressDoubleCheckID)
+        If lDoubleCheck <= 0 OrElse oStoredNode Is Nothing OrElse oStoredNode.text <> CStr(lDoubleCheck) Then
+            gsGetDouble = ""
+            Exit Function
+        End If
 
         rsData = DataMethods.grsGetDBRecordset(oItem.oClientInfo, "CustomerNumber,PostalCode", _
                                                "tdAddresses inner join tdCustomers on tdAddresses.AddressID = tdCustomers.AddressID", _

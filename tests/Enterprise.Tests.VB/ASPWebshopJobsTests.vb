@@ -561,6 +561,23 @@ Public Class ASPWebshopJobsTests
         End Try
     End Sub
 
+    ' The address check found customer K-30-1401 (Anna Shop) for the visitor's new address and keeps
+    ' him in the stored address (DoubleCheckID), whose "get double" button (cmdGetDouble) posts his ID
+    ' in txtDoubleCheckID: that ID loads his address, the ID of another customer (K-30-1402, Bert
+    ' Shop) loads none.
+    <Fact>
+    Public Sub GetDoubleLoadsOnlyTheCustomerTheAddressCheckFound()
+        Dim oClientInfo = goSession(sClient)
+        ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
+        Try
+            ClientValues.gbSetClientValue(oClientInfo, "WebShopAddress", "<Address><DoubleCheckID>3001401</DoubleCheckID></Address>")
+            Assert.DoesNotContain("Bert Shop", msPage("Shop=14&Type=-2&Language=D", "HIDDENCurrentAction=2&txtDoubleCheckID=3001402&cmdGetDouble=OK"))
+            Assert.Contains("Anna Shop", msPage("Shop=14&Type=-2&Language=D", "HIDDENCurrentAction=2&txtDoubleCheckID=3001401&cmdGetDouble=OK"))
+        Finally
+            ClientValues.gbClearClientValue(oClientInfo, "WebShop%")
+        End Try
+    End Sub
+
     ' The seeded customer 12211, made a shop customer with a password, logs in and orders: the
     ' address step shows his stored address (street, postal code, country), which it takes on to the
     ' delivery address step, and the thanks page names his order and the shop (WebShopName); the order is priced from his price list
