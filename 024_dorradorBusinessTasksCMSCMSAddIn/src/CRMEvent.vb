@@ -81,6 +81,9 @@ Public Class CRMEvent
             End If
         End If
 
+        ' Nur Ansprechpartner der eigenen Adresse des Besuchers
+        Dim lAccountAddressID As Integer = lAddressID
+
         ' EventID übernehmen
         If oInfo.colFormParameter.bItemExists("txtEventID") Then lEventID = DataTypeFunctions.glCInt(CType(oInfo.colFormParameter("txtEventID"), ASPCMSParameter).sFirstValue)
 
@@ -111,9 +114,9 @@ Public Class CRMEvent
                 For Each parameter As ASPCMSParameter In oInfo.colFormParameter
                     If StringFunctions.Left(parameter.sKey, StringFunctions.Len("chkContact")) = "chkContact" Then
                         lAccountSubID = DataTypeFunctions.glCInt(StringFunctions.Mid(parameter.sKey, 11))
-                        lAddressID = DataMethods.glGetDBValue(oInfo.oClientInfo, "AddressID", "tdContacts", "ContactID=" & lAccountSubID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData)
+                        lAddressID = DataMethods.glGetDBValue(oInfo.oClientInfo, "AddressID", "tdContacts", "ContactID=" & lAccountSubID & " AND AddressID=" & lAccountAddressID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData)
 
-                        If lAccountSubID <> 0 Then
+                        If lAccountSubID <> 0 And lAddressID <> 0 Then
                             If gbAddCRMEventParticipant(oInfo, lSiteTypeID, lAddressID, lAccountSubID, lEventID) = False Then
                                 Return False
                             End If
@@ -146,9 +149,9 @@ Public Class CRMEvent
                 For Each parameter As ASPCMSParameter In oInfo.colFormParameter
                     If StringFunctions.Left(parameter.sKey, StringFunctions.Len("chkContact")) = "chkContact" Then
                         lAccountSubID = DataTypeFunctions.glCInt(StringFunctions.Mid(parameter.sKey, 11))
-                        lAddressID = DataMethods.glGetDBValue(oInfo.oClientInfo, "AddressID", "tdContacts", "ContactID=" & lAccountSubID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData)
+                        lAddressID = DataMethods.glGetDBValue(oInfo.oClientInfo, "AddressID", "tdContacts", "ContactID=" & lAccountSubID & " AND AddressID=" & lAccountAddressID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData)
 
-                        If lAccountSubID <> 0 Then
+                        If lAccountSubID <> 0 And lAddressID <> 0 Then
                             If gbRemoveCRMEventParticipant(oInfo, lSiteTypeID, lAddressID, lAccountSubID, lEventID) = False Then
                                 Return False
                             End If

@@ -43,6 +43,27 @@ Public Class CMSTests
     End Sub
 
     <Fact>
+    Public Sub CRMEventAddInSignsUpOnlyTheContactsOfTheVisitorsOwnAddress()
+        Dim oInfo = goCMSInfo()
+        DataMethods2.glDBExecute(oInfo.oClientInfo, "DELETE FROM tdCRMEventParticipants")
+        DataMethods2.glDBExecute(oInfo.oClientInfo, "DELETE FROM tdContacts WHERE ContactID IN (1240101, 1240201)")
+        DataMethods2.glDBExecute(oInfo.oClientInfo, "INSERT INTO tdContacts (ContactID, AddressID) VALUES (1240101, 12401), (1240201, 12402)")
+        Try
+            oInfo.oCMSInfos.Prop("AccountType") = 1000
+            oInfo.oCMSInfos.Prop("AccountID") = 12401
+            For Each asField In {({"cmdAddCRMEvent", "Anmelden"}), ({"FormSiteTypeClass32", "2"}), ({"txtEventID", "1"}), ({"chkContact1240101", "on"}), ({"chkContact1240201", "on"})}
+                oInfo.colFormParameter.Add(New ASPCMSParameter(asField(0), {asField(1)}), asField(0))
+            Next
+            ASPCMSMain.gsGetPage(oInfo, 3, 1)
+            Assert.Equal(1, DataMethods.glGetDBCount(oInfo.oClientInfo, "tdCRMEventParticipants", "CRMEventID=1 AND CRMAddressID=12401 AND CRMContactID=1240101"))
+            ' A contact of another address is not the visitor's to sign up.
+            Assert.Equal(0, DataMethods.glGetDBCount(oInfo.oClientInfo, "tdCRMEventParticipants", "CRMContactID=1240201"))
+        Finally
+            DataMethods2.glDBExecute(oInfo.oClientInfo, "DELETE FROM tdContacts WHERE ContactID IN (1240101, 1240201)")
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub NewsletterAddInSubscribesAndUnsubscribesTheVisitor()
         Dim oInfo = goCMSInfo()
         DataMethods2.glDBExecute(oInfo.oClientInfo, "DELETE FROM tdNewsletterReceivers")
