@@ -114,7 +114,7 @@ Public Class CRMEvent
                 For Each parameter As ASPCMSParameter In oInfo.colFormParameter
                     If StringFunctions.Left(parameter.sKey, StringFunctions.Len("chkContact")) = "chkContact" Then
                         lAccountSubID = DataTypeFunctions.glCInt(StringFunctions.Mid(parameter.sKey, 11))
-                        lAddressID = DataMethods.glGetDBValue(oInfo.oClientInfo, "AddressID", "tdContacts", "ContactID=" & lAccountSubID & " AND AddressID=" & lAccountAddressID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData)
+                        lAddressID = DataMethods.glGetDBValuePQ(oInfo.oClientInfo, "AddressID", "tdContacts", "ContactID=" & lAccountSubID & " AND AddressID=@AddressID", New QueryParams("AddressID", lAccountAddressID), 0, PublicEnums.wfEnumDataSources.wfDataSourceData)
 
                         If lAccountSubID <> 0 And lAddressID <> 0 Then
                             If gbAddCRMEventParticipant(oInfo, lSiteTypeID, lAddressID, lAccountSubID, lEventID) = False Then
@@ -149,7 +149,7 @@ Public Class CRMEvent
                 For Each parameter As ASPCMSParameter In oInfo.colFormParameter
                     If StringFunctions.Left(parameter.sKey, StringFunctions.Len("chkContact")) = "chkContact" Then
                         lAccountSubID = DataTypeFunctions.glCInt(StringFunctions.Mid(parameter.sKey, 11))
-                        lAddressID = DataMethods.glGetDBValue(oInfo.oClientInfo, "AddressID", "tdContacts", "ContactID=" & lAccountSubID & " AND AddressID=" & lAccountAddressID, 0, PublicEnums.wfEnumDataSources.wfDataSourceData)
+                        lAddressID = DataMethods.glGetDBValuePQ(oInfo.oClientInfo, "AddressID", "tdContacts", "ContactID=" & lAccountSubID & " AND AddressID=@AddressID", New QueryParams("AddressID", lAccountAddressID), 0, PublicEnums.wfEnumDataSources.wfDataSourceData)
 
                         If lAccountSubID <> 0 And lAddressID <> 0 Then
                             If gbRemoveCRMEventParticipant(oInfo, lSiteTypeID, lAddressID, lAccountSubID, lEventID) = False Then

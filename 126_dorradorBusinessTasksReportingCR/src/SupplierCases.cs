@@ -13,6 +13,7 @@ namespace dorrador.BusinessTasks.Reporting.CRMSupportLists
 
     public class SupplierCases : Reporting.wfIRptInterface.IRptInterface
     {
+        private static readonly string[] masOrderFields = { "CaseID", "CaseNumber", "sc.AddressID", "a.AddressNumber", "a.Matchcode", "p.ProductID", "p.ProductNumber", "sc.CreationDate", "sc.ChangeDate", "CasePriority", "ExpectedCost", "CaseDesc" };
 
         string Reporting.wfIRptInterface.IRptInterface.gsGetRptCaption(ClientInfo oClientInfo, string sParams)
         {
@@ -72,7 +73,8 @@ namespace dorrador.BusinessTasks.Reporting.CRMSupportLists
             sSql = "SELECT s.SupplierID as rptGroupValue, CaseID as EntitySupportCases, CaseNumber,  " + "sc.AddressID as EntityAddresses, a.AddressNumber, a.Matchcode,  " + "p.ProductID as EntityProducts, p.ProductNumber,  " + "sc.CreationDate, sc.ChangeDate, " + "convert(nvarchar(20),' ') AS Priority,  " + "CasePriority as hiddenCasePriority,  " + "convert(nvarchar(255),' ') AS Category,  " + "(SELECT CategoryDesc" + " FROM tdSupportCategories sc1" + " WHERE CategoryType=1 AND sc1.CategoryID=Category1) AS hiddenCategory1,  " + "(SELECT CategoryDesc" + " FROM tdSupportCategories sc2" + " WHERE CategoryType=2 AND sc2.CategoryID=Category2) AS hiddenCategory2,  " + "(SELECT CategoryDesc" + " FROM tdSupportCategories sc3" + " WHERE CategoryType=3 AND sc3.CategoryID=Category3) AS hiddenCategory3,  " + "ExpectedCost,CaseDesc,  " + "convert(ntext,' ') AS CaseText," + "SupportQuestion AS hiddenSupportQuestion," + "SupportReply AS hiddenSupportReply " + "FROM tdSupportCases sc " + "LEFT JOIN tdAddresses a ON sc.AddressID=a.AddressID " + "LEFT JOIN tdSuppliers s ON sc.SupplierID=s.SupplierID " + "LEFT JOIN tdProducts p ON sc.ProductID=p.ProductID";
             sClause = msGetClause(oClientInfo, sParams);
             sOrder = XmlFunctions.gsGetXMLText(sParams, "cboOrder");
-            if (sOrder.bIsNotNullOrEmpty() && !Regex.IsMatch(sOrder, @"^[\w\s.,\[\]]*$"))
+            // only a column of the report sorts it
+            if (sOrder.bIsNotNullOrEmpty() && !Array.Exists(masOrderFields, sField => sField.Equals(sOrder, StringComparison.OrdinalIgnoreCase)))
                 sOrder = "";
             if (sOrder.bIsNullOrEmpty())
                 sOrder = "s.SupplierNumber";

@@ -191,6 +191,8 @@ public class ReportRowsTests
         rs = mrsRun(oClientInfo, "SupplierCases", "<cboOrder>CaseNumber</cboOrder>");
         Assert.Equal(new[] { "SC-26121", "SC-26122" }, gasColumn(rs, "CaseNumber"));
         Assert.Equal(new[] { "2600001", "2600001" }, gasColumn(rs, "rptGroupValue"));
+        // a sort field that is not a column of the report is dropped
+        Assert.Equal(new[] { "SC-26121", "SC-26122" }, gasColumn(mrsRun(oClientInfo, "SupplierCases", "<cboOrder>Fallnummer</cboOrder>"), "CaseNumber"));
     }
 
     // 128 purchase history of a supplier: its orders (gross sum, internal value) and the products
