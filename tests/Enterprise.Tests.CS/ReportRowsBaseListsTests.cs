@@ -231,7 +231,10 @@ public class ReportRowsBaseListsTests : IDisposable
         const string sMan = "<txtManufacturerFrom>26100001</txtManufacturerFrom><txtManufacturerTo>26100002</txtManufacturerTo>";
         Assert.Equal(new[] { "Hersteller h1 A", "Hersteller h1 B" }, gasColumn(mrsRun(oCI, "ManufacturersList", sMan), "ManufacturerName"));
         rs = mrsRun(oCI, "ManufacturersList", "<chkProducts>-1</chkProducts>" + sMan);
-        Assert.Equal(new[] { "P-h1-2", "P-h1-3", "" }, gasColumn(rs, "ProductNumber"));
+        // the report sorts by manufacturer only: A's two products come in either order, then B without products
+        string[] asProducts = gasColumn(rs, "ProductNumber");
+        Array.Sort(asProducts, 0, 2, StringComparer.Ordinal);
+        Assert.Equal(new[] { "P-h1-2", "P-h1-3", "" }, asProducts);
     }
 
     // 122 FMS lists: customers with sales tax (K-h1-2's tax kind has none) and suppliers without,
