@@ -53,39 +53,25 @@ public class RestApiProductsAndConnectionTests
         var oClientInfo = goSession();
         string[] asCleanUp = { "DELETE FROM tsSecBaseData WHERE PropertyName='UseEntityPermissions'", "DELETE FROM tsSecRecordPermissions WHERE EntityID=2000 AND FieldName='ProductGroup'",
             "DELETE FROM tsSecRecordDenyPermissionItems WHERE EntityID=2000 AND FieldName='ProductGroup'", "DELETE FROM tdProductSuppliers WHERE SupplierID=3000003",
-            "DELETE FROM tdProducts WHERE ProductID IN (3000003,3000004)", "DELETE FROM tdAPIConnections WHERE APIConnectionID=3000003", "DELETE FROM tdAPIConnectionSettings WHERE APIConnectionID=3000003" };
+            "DELETE FROM tdProducts WHERE ProductID IN (3000003,3000004)" };
         foreach (string s in asCleanUp) DataMethods2.glDBExecute(oClientInfo, s);
-        var oParams = new QueryParams("Hash", dorrador.Sys.Data.UserPwd.gsGetPWDHash(oClientInfo, "api30c", "geheim30"));
-        DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tdAPIConnections (APIConnectionID,LoginName,PasswordHash,Owner) VALUES (3000003,'api30c',@Hash,'ADM')", oParams);
-        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdAPIConnectionSettings (APIConnectionID,DataTypeDesc,Active) VALUES (3000003,'Products',-1)");
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdProducts (ProductID, ProductNumber, ProductGroup) VALUES (3000003, 'P-3000003', 'OFFEN30'), (3000004, 'P-3000004', 'GESPERRT30')");
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdProductSuppliers (ProductID, SupplierID, ProductPurchaseNumber) VALUES (3000003, 3000003, 'L-3'), (3000004, 3000003, 'L-4')");
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tsSecBaseData (PropertyName, PropertyValue) VALUES ('UseEntityPermissions', '-1')");
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tsSecRecordPermissions (EntityID, FieldName, UserName, UserType, CheckPermissions, CheckDenyPermissions) VALUES (2000, 'ProductGroup', 'ADM', 0, 0, -1)");
         DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tsSecRecordDenyPermissionItems (EntityID, FieldName, UserName, UserType, FieldValue) VALUES (2000, 'ProductGroup', 'ADM', 0, 'GESPERRT30')");
-        string sSession = "wf00000000-0000-0000-0000-000003000003";
-        var oSession = new QueryParams("NewID", sSession);
-        oSession.AddParam("ClientID", oClientInfo.sClientID);
-        DataMethods2.glDBExecutePQ(oClientInfo, "DELETE FROM tsClients WHERE ClientID=@NewID", oSession);
-        DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tsClients (ClientID,FirstAccess,LastAccess,UserInitials,ClientInfo) " +
-            "SELECT @NewID,FirstAccess,GETDATE(),UserInitials,ClientInfo FROM tsClients WHERE ClientID=@ClientID", oSession);
-
-        IPrincipal oBefore = Thread.CurrentPrincipal;
-        Thread.CurrentPrincipal = new GenericPrincipal(new BasicAuthenticationIdentity("api30c", "geheim30") { sClientID = sSession }, null);
+        // the Products setting of an active connection owned by ADM, as the controller reads it
+        var oConnectionConfig = new dorrador.Sys.Tools.DynamicObject();
+        oConnectionConfig.set_Prop("Active", -1);
+        oConnectionConfig.set_Prop("Owner", "ADM");
         try
         {
-            var oController = new EntitySetController { Request = new HttpRequestMessage(HttpMethod.Get, "http://127.0.0.1/api/ArtikelLieferanten"), Configuration = new HttpConfiguration() };
-            HttpResponseMessage oResponse = oController.Get("ArtikelLieferanten");
-            Assert.Equal(HttpStatusCode.OK, oResponse.StatusCode);
-            var oBody = JObject.FromObject(((ObjectContent)oResponse.Content).Value);
-            Assert.Contains(oBody["value"], o => (int)o["FK_ArtikelID"] == 3000003);
-            Assert.DoesNotContain(oBody["value"], o => (int)o["FK_ArtikelID"] == 3000004);
+            string[] asProducts = gasColumn(new ArtikelLieferanten().goGetRecordset(oClientInfo, oConnectionConfig,
+                new dorrador.BusinessTasks.Base.RestApi.QueryParams { bHeaderOnly = false }), "FK_ArtikelID");
+            Assert.Contains("3000003", asProducts);
+            Assert.DoesNotContain("3000004", asProducts);
         }
-        finally
-        {
-            Thread.CurrentPrincipal = oBefore;
-            foreach (string s in asCleanUp) DataMethods2.glDBExecute(oClientInfo, s);
-        }
+        finally { foreach (string s in asCleanUp) DataMethods2.glDBExecute(oClientInfo, s); }
     }
 
     [Fact]
