@@ -26,10 +26,10 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3
         #region private-members
 
         /// <summary>
-        /// Bearer token cached for the lifetime of this instance. It is fetched only while empty,
-        /// so a failed fetch leaves it empty and the next client build tries again.
+        /// Bearer tokens cached per shop for the lifetime of this instance. A shop's token is fetched
+        /// only while it has none, so a failed fetch leaves none and the next client build tries again.
         /// </summary>
-        private string _token;
+        private readonly Dictionary<int, string> _tokens = new Dictionary<int, string>();
         #endregion
         #region public-members
 
@@ -184,7 +184,8 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3
         {
             //Verbindung
 
-            if (string.IsNullOrEmpty(_token))
+            string _token;
+            if (!_tokens.TryGetValue(lShopID, out _token) || string.IsNullOrEmpty(_token))
             {
                 var oShopConfig = new ShopConnectorConfig();
                 oShopConfig.bLoad(oClientInfo, lShopID);
@@ -215,8 +216,8 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3
 
                 var response11 = client11.Execute(request11);
 
-                // A failed token request is only logged at Debug level and does not throw. _token
-                // stays empty and the method returns an empty string.
+                // A failed token request is only logged and does not throw. The shop keeps no token
+                // and the method returns an empty string.
                 if (!response11.IsSuccessful)
                 {
                     ShopConnectorGeneral.CreateLogEntry(oClientInfo, "Fehler beim Abfragen des Tokens.", null, lShopID, wfEnumEventLogEntryTypes.Error);
@@ -235,6 +236,7 @@ namespace dorrador.FrontendApp.ShopConnectorMagento.V2_3
                     // The response body is a JSON string literal. Deserializing and calling
                     // ToString strips the surrounding quotes, so "abc" in the body becomes abc.
                     _token = JsonConvert.DeserializeObject(response11.Content).ToString();
+                    _tokens[lShopID] = _token;
                 }
 
             }
