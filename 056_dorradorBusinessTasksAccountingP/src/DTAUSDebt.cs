@@ -101,7 +101,7 @@ namespace dorrador.BusinessTasks.Accounting.PaymentProposal
 			// above.
 			dtToday = DateTime.Today;
 		
-			sBatchNumber = DataMethods.gsGetDBValue(oClientInfo, "BatchNumber", "tdPaymentBatches", "BatchID="+lBatchID, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData); 	
+			sBatchNumber = DataMethods.gsGetDBValue(oClientInfo, "BatchNumber", "tdPaymentDebtBatches", "BatchID="+lBatchID, "", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData); 	
 			// Padded to 10 for its own width; later stripped and shortened to become the file
 			// name.
 			sBatchNumber = StringFunctions.Left(sBatchNumber+"         ", 10);

@@ -514,6 +514,8 @@ public class ReportRowsHRMCostCRMTests
             Assert.Contains("Anzahl C Sätze: 1<br>", sSheet);
             Assert.Contains("Summe EUR: 50,00<br>", sSheet);
             Assert.Contains("Kontrollsumme Bankleitzahlen: 12030000<br>", sSheet);
+            // The file is named after the credit batch, not the supplier batch of the same ID.
+            Assert.Equal("GS26h3D.txt", DataMethods.gsGetDBValue(oClientInfo, "OutputFileName", "tdPaymentDebtBatches", "BatchID=2630082"));
             Assert.True(dorrador.Sys.Main.SysEvents.gbRaiseBeforeEventObject(oClientInfo, "PaymentDebtProposal", "ProcessProposalBatch", "", moBatchParams(2630081, 2), ref sErr), oClientInfo.oErrors.sErrText());
             sSheet = msRunCoverSheet(oClientInfo, "SEPAPaymentReportDebt", 2630081);
             Assert.Contains("Name der Diskette: GS26h3<br>", sSheet);
