@@ -250,21 +250,22 @@ namespace dorrador.BusinessTasks.Accounting.Tools
             // Konten zuordnen
             oSessionPos.oMember.set_Prop("CreditAccountType", Main.wfEnumAccountTypes.wfAccountTypePrivate);
             oSessionPos.oMember.set_Prop("DebitAccountType", Main.wfEnumAccountTypes.wfAccountTypePrivate);
-            // BookingDirection 1 is a payout and every other value is a receipt. The same
-            // distinction decides the side of the cost allocation below.
+            // BookingDirection 1 is a receipt (the cash account is debited, as in the cash book
+            // balance) and every other value is a payout. The same distinction decides the side
+            // of the cost allocation below.
             if (oRstCashBookPos["BookingDirection"].lValue == 1)
             {
-                // Kassabuchung = Auszahlung
-                // Soll=Gegenkonto 
-                // Haben=Kasse
+                // Kassabuchung = Einzahlung
+                // Soll=Kasse
+                // Haben=Gegenkonto 
                 oSessionPos.oMember.set_Prop("DebitAccount", lCashAccountID);
                 oSessionPos.oMember.set_Prop("CreditAccount", lContraAccountID);
             }
             else
             {
-                // Kassabuchung = Einzahlung
-                // Soll=Kasse
-                // Haben=Gegenkonto 
+                // Kassabuchung = Auszahlung
+                // Soll=Gegenkonto 
+                // Haben=Kasse
                 oSessionPos.oMember.set_Prop("DebitAccount", lContraAccountID);
                 oSessionPos.oMember.set_Prop("CreditAccount", lCashAccountID);
             }
