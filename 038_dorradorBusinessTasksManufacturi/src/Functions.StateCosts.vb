@@ -37,9 +37,10 @@ Partial Public Class Functions
                 sSql = "INSERT INTO tdProductionOrderPositionStateCosts(POPosStateCostID,ProductionOrderPosStateID, CostTypeID, CostValue, ResourceID, IsResourceCost) VALUES("
                 sSql = sSql & RecordID.glGetNextRecordID(oClientInfo, "tdProductionOrderPositionStateCosts") & "," & lProductionOrderPosStateID & "," & rs.Fields("CostTypeID").lValue & ","
                 ' Each cost row gets the same share as the total, e.g. CostValue 120 with state
-                ' quantity 40 and cQuantity 10 gives 30. Str always writes a period as the decimal
-                ' separator, so the SQL text does not depend on the culture.
-                sSql = sSql & Str((rs.Fields("CostValue").cValue / cPositionStateQty) * cQuantity) & ","
+                ' quantity 40 and cQuantity 10 gives 30, and 0 when the state quantity is 0. Str
+                ' always writes a period as the decimal separator, so the SQL text does not depend
+                ' on the culture.
+                sSql = sSql & Str(If(cPositionStateQty <> 0, (rs.Fields("CostValue").cValue / cPositionStateQty) * cQuantity, 0D)) & ","
                 sSql = sSql & rs.Fields("ResourceID").lValue & "," & rs.Fields("IsResourceCost").lValue & ")"
 
                 ' Zero affected rows counts as failure. The catch below logs it and passes it on
