@@ -27,6 +27,8 @@ Partial Public Class Functions
             Dim rsProposal As Recordset
             Dim lProductID As Int32
             Try
+                ' True unless a save, a lower level or the plan costs fail below.
+                gbCreateProductionPos = True
                 ' The history ID is read from the session cache, and a new history is created only
                 ' when none is cached.
                 lProductOrderID = oClientInfo.oSessionCache.glGetValue("ProductionOrders", "Functions", "HistoryID", 0)
@@ -126,13 +128,14 @@ Partial Public Class Functions
                         ' the position that was already created.
                         If Not oProductionOrderPos.gbSave(oClientInfo, lDestProductionOrderID, lNewParentID, False, False) Then
                             'log error
+                            gbCreateProductionPos = False
                             oClientInfo.oErrors.bAdd(0, "Error creating Sub ProductionOrderID", "", 1, 0)
                         End If
                     Else
                         ' Only non-sub-component rows recurse into the same bill of materials,
                         ' with children placed under the position just saved. Quantity is scaled
                         ' per level: order quantity 10 and 2 per unit gives the children 20.
-                        Call gbCreateProductionPos(oClientInfo, lSrcComponentID, lDestProductionOrderID, lDestPosID, cQuantity * cUnitQuantity, lProductionProposalID, rs.Fields("ComponentPosID").lValue, lProductOrderPosID, bSetNoStates, , lParentStateID, bIsDateSimulation)
+                        If Not gbCreateProductionPos(oClientInfo, lSrcComponentID, lDestProductionOrderID, lDestPosID, cQuantity * cUnitQuantity, lProductionProposalID, rs.Fields("ComponentPosID").lValue, lProductOrderPosID, bSetNoStates, , lParentStateID, bIsDateSimulation) Then gbCreateProductionPos = False
                     End If
 
                     '*** Set State Start to Position
@@ -472,6 +475,7 @@ Partial Public Class Functions
                 rs.MoveNext()
             End While
             rs.Close()
+            gbCreateProductionOrderPositionCosts = True
 
         End Function
 #End Region

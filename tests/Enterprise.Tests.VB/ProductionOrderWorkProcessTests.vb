@@ -147,6 +147,23 @@ Public Class ProductionOrderWorkProcessTests
         Assert.Equal(2D, DataMethods.gcGetDBValue(oClientInfo, "Quantity", "tdProductionOrderStates", "ProductionOrderID=" & lOrderID & " AND StateID=26600002"))
     End Sub
 
+    ' Positions, times and costs made from the bill report success; a position costed before
+    ' its next state has a quantity gets a share of 0 instead of failing.
+    <Fact>
+    Public Sub PositionsTimesAndCostsReportSuccessAndCostNothingWithoutANextStateQuantity()
+        Dim oClientInfo = moSession()
+        mCreateBill(oClientInfo)
+        Dim lOrderID = Functions.glCreateProductionOrder(oClientInfo, 0, 4190001, 3D, 0, 0, True)
+        Assert.True(Functions.gbCreateProductionPos(oClientInfo, 4190001, lOrderID, 0, 3D))
+        Dim lPosID = DataMethods.glGetDBValue(oClientInfo, "MAX(ProductionOrderPosID)", "tdProductionOrderPositions", "ProductionOrderID=" & lOrderID & " AND ComponentPosTypeID=3")
+        Assert.True(Functions.gbCreateProductionOrderPositionTimes(oClientInfo, 4190003, lPosID, 3D))
+        Assert.True(Functions.gbCreateProductionOrderPositionCosts(oClientInfo, 4190003, lPosID, 3D))
+        Dim lStartID = DataMethods.glGetDBValue(oClientInfo, "ProductionOrderPositionStateID", "tdProductionOrderPositionStates", "ProductionOrderPosID=" & lPosID)
+        Assert.Equal(0D, Functions.gcGetProductionOrderCosts(oClientInfo, lOrderID, lPosID, 4190124, lStartID, 3D))
+        Assert.Equal(0D, DataMethods.gcGetDBValue(oClientInfo, "SUM(CostValue)", "tdProductionOrderPositionStateCosts", "ProductionOrderPosStateID=" & lStartID, -1D))
+        mExecute(oClientInfo, "DELETE FROM tdProductionStates WHERE " & sStates)
+    End Sub
+
     ' 052's copy of a work process takes its times (the base time reckoned from value and unit),
     ' resource times and resource costs.
     <Fact>
