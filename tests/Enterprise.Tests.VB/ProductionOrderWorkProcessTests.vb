@@ -147,8 +147,8 @@ Public Class ProductionOrderWorkProcessTests
         Assert.Equal(2D, DataMethods.gcGetDBValue(oClientInfo, "Quantity", "tdProductionOrderStates", "ProductionOrderID=" & lOrderID & " AND StateID=26600002"))
     End Sub
 
-    ' Positions, times and costs made from the bill report success; a position costed before
-    ' its next state has a quantity gets a share of 0 instead of failing.
+    ' Positions, times, costs and a confirmed time made from the bill report success; a position
+    ' costed before its next state has a quantity gets a share of 0 instead of failing.
     <Fact>
     Public Sub PositionsTimesAndCostsReportSuccessAndCostNothingWithoutANextStateQuantity()
         Dim oClientInfo = moSession()
@@ -161,6 +161,10 @@ Public Class ProductionOrderWorkProcessTests
         Dim lStartID = DataMethods.glGetDBValue(oClientInfo, "ProductionOrderPositionStateID", "tdProductionOrderPositionStates", "ProductionOrderPosID=" & lPosID)
         Assert.Equal(0D, Functions.gcGetProductionOrderCosts(oClientInfo, lOrderID, lPosID, 4190124, lStartID, 3D))
         Assert.Equal(0D, DataMethods.gcGetDBValue(oClientInfo, "SUM(CostValue)", "tdProductionOrderPositionStateCosts", "ProductionOrderPosStateID=" & lStartID, -1D))
+        Dim oXml As New dorrador.Sys.Xml.XmlDocument, lTimeID = DataMethods.glGetDBValue(oClientInfo, "MAX(OrderPosTimeID)", "tdProductionOrderPositionTimes", "ProductionOrderPosID=" & lPosID)
+        oXml.loadXML("<Items><Item><ID>0;" & lTimeID & "</ID><TimeActual>2</TimeActual><Quantity>3</Quantity><TimeUnits>min</TimeUnits></Item></Items>")
+        Assert.True(Functions.gbSetWorkProcessConfirms(oClientInfo, lStartID, oXml))
+        Assert.Equal(120D, DataMethods.gcGetDBValue(oClientInfo, "TimeValue", "tdProductionOrderPositionStateTimes", "PosTimeID=" & lTimeID))
         mExecute(oClientInfo, "DELETE FROM tdProductionStates WHERE " & sStates)
     End Sub
 
