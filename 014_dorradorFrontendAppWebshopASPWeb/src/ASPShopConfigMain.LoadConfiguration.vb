@@ -272,7 +272,7 @@ Partial Public Class ASPShopConfigMain
 
         ''Contact Topic
         oNode = oXML.createElement("cboContactTopic")
-        oNode.text = oShopItem.oProp.gsGetProperty(oShopItem, ASPWebShopEnum.wfEnumShopProperties.ShopContactType)
+        oNode.text = oShopItem.oProp.gsGetProperty(oShopItem, ASPWebShopEnum.wfEnumShopProperties.wfShopPropertiesCreateContactTopic)
         oDlgParamsNode.appendChild(oNode)
 
         oNode = Nothing

@@ -85,4 +85,16 @@ Public Class ASPWebshopTests
                "txtStreet", "Hauptstr. 1", "txtPostalCode", "10115", "txtCity", "Berlin", "cboCountries", "DE")
         Assert.Equal("Das Feld 'Name' muss ausgefüllt werden.", oItem.oAddressInfo.sMsg)
     End Sub
+
+    ' The configuration dialog shows the shop's contact topic (property 65), not its contact type (64).
+    <Fact>
+    Public Sub ConfigurationShowsTheShopsContactTopic()
+        Dim oClientInfo = goSession("wf00000000-0000-0000-0000-000000000001")
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdWebShopProperties (WebShopID, ShopProperty, ShopValue) VALUES (14, 64, '5'), (14, 65, '7')")
+        Try
+            Assert.Contains("<cboContactTopic>7</cboContactTopic>", New ASPShopConfigMain().gsXMLLoadConfiguration(oClientInfo, 14, "Configuration"))
+        Finally
+            DataMethods2.glDBDelete(oClientInfo, "tdWebShopProperties", "WebShopID=14 AND ShopProperty IN (64,65)")
+        End Try
+    End Sub
 End Class
