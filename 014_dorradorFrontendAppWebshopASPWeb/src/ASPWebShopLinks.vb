@@ -841,16 +841,15 @@ Public Class ASPWebShopLinks
 #Region "private"
 
   ''' <summary>
-  ''' Vertical list with one link per shop language. It always reads the languages of shop 1,
-  ''' whatever oItem.lShopID is.
+  ''' Vertical list with one link per language of the shop oItem.lShopID.
   ''' </summary>
   Public Shared Function msGetLanguages(ByVal oItem As ASPWebShopItem, ByVal lEntityType As wfEnumEntityType, ByVal sInfoTD As String) As String
     Dim oFS As New FastString
     Dim rs As Recordset
 
     oFS.bAppend("<TABLE BORDER=""" & oItem.sDebugBorder & """ CELLSPACING=""1"" CELLPADDING=""0"" >")
-    rs = grsGetDBRecordset(oItem.oClientInfo, "LanguageInternalID,LanguageID",
-                           "tdWebshopLanguages as wsl, tdUserlanguages as us", "Webshopid=1 and wsl.ShopLanguage = us.LanguageID", , , wfEnumDataSources.wfDataSourceData)
+    rs = grsGetDBRecordsetPQ(oItem.oClientInfo, "LanguageInternalID,LanguageID",
+                           "tdWebshopLanguages as wsl, tdUserlanguages as us", "Webshopid=@ShopID and wsl.ShopLanguage = us.LanguageID", New QueryParams("ShopID", oItem.lShopID), , , wfEnumDataSources.wfDataSourceData)
     Do Until rs.EOF
       oFS.bAppend("<TR " & sInfoTD & "><TD class=""" & oItem.wfStyleLinkList & """>")
       ' Image and text per language are found by offsetting the cache types with
@@ -868,8 +867,8 @@ Public Class ASPWebShopLinks
     Dim rs As Recordset
 
     oFS.bAppend("<TABLE BORDER=""" & oItem.sDebugBorder & """ CELLSPACING=""1"" CELLPADDING=""0"" >")
-    rs = grsGetDBRecordset(oItem.oClientInfo, "LanguageInternalID,LanguageID",
-                           "tdWebshopLanguages as wsl, tdUserlanguages as us", "Webshopid=1 and wsl.ShopLanguage = us.LanguageID", , , wfEnumDataSources.wfDataSourceData)
+    rs = grsGetDBRecordsetPQ(oItem.oClientInfo, "LanguageInternalID,LanguageID",
+                           "tdWebshopLanguages as wsl, tdUserlanguages as us", "Webshopid=@ShopID and wsl.ShopLanguage = us.LanguageID", New QueryParams("ShopID", oItem.lShopID), , , wfEnumDataSources.wfDataSourceData)
     oFS.bAppend("<TR " & sInfoTD & ">")
     Do Until rs.EOF
       oFS.bAppend("<TD class=""" & oItem.wfStyleLinkList & """>")

@@ -97,4 +97,20 @@ Public Class ASPWebshopTests
             DataMethods2.glDBDelete(oClientInfo, "tdWebShopProperties", "WebShopID=14 AND ShopProperty IN (64,65)")
         End Try
     End Sub
+
+    ' The language list of shop 14 links its own languages, not those of shop 1.
+    <Fact>
+    Public Sub LanguageListShowsTheShopsOwnLanguages()
+        Dim oItem As New ASPWebShopItem With {.oClientInfo = goSession("wf00000000-0000-0000-0000-000000000001"), .lShopID = 14, .sLanguage = "D"}
+        DataMethods2.glDBExecute(oItem.oClientInfo, "INSERT INTO tdUserLanguages (LanguageID, LanguageInternalID) VALUES ('XA', 7), ('XB', 8)")
+        DataMethods2.glDBExecute(oItem.oClientInfo, "INSERT INTO tdWebshopLanguages (WebShopID, ShopLanguage) VALUES (14, 'XA'), (1, 'XB')")
+        Try
+            Dim sList = ASPWebShopLinks.msGetLanguages(oItem, ASPWebShopEnum.wfEnumEntityType.wfEntityTypeLinkList, "") & ASPWebShopLinks.msGetLanguagesHorizontal(oItem, ASPWebShopEnum.wfEnumEntityType.wfEntityTypeLinkList, "")
+            Assert.Contains("Language=XA", sList)
+            Assert.DoesNotContain("Language=XB", sList)
+        Finally
+            DataMethods2.glDBExecute(oItem.oClientInfo, "DELETE FROM tdWebshopLanguages WHERE ShopLanguage IN ('XA','XB')")
+            DataMethods2.glDBExecute(oItem.oClientInfo, "DELETE FROM tdUserLanguages WHERE LanguageID IN ('XA','XB')")
+        End Try
+    End Sub
 End Class
