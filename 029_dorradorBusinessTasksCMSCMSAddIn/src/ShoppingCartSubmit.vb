@@ -158,6 +158,7 @@ Implements wfICMSAddin.ICMSAddinInit
         ' From here the sum properties hold formatted text, and the Curr lines below read them
         ' back through cProp. Only the complete sum is cash-rounded before formatting; the other
         ' sums are formatted unrounded.
+        sCurrencyUnit = gsGetDBValue(oInfo.oClientInfo, "CurrencyUnit", "tdCustomers", "CustomerID=" & lCustomerID)
         oInfo.oCMSInfos.Prop("ShoppingCart_SumComplete") = gsCurrFormat(oInfo.oClientInfo, gcCurrRoundCash(oInfo.oClientInfo, oInfo.oCMSInfos.cProp("ShoppingCart_SumComplete"), sCurrencyUnit), sCurrencyUnit, -1)
         oInfo.oCMSInfos.Prop("ShoppingCart_SumPositions") = gsCurrFormat(oInfo.oClientInfo, oInfo.oCMSInfos.cProp("ShoppingCart_SumPositions"), sCurrencyUnit, -1)
         oInfo.oCMSInfos.Prop("ShoppingCart_SumPosAdd") = gsCurrFormat(oInfo.oClientInfo, oInfo.oCMSInfos.cProp("ShoppingCart_SumPosAdd"), sCurrencyUnit, -1)
@@ -165,7 +166,6 @@ Implements wfICMSAddin.ICMSAddinInit
         oInfo.oCMSInfos.Prop("ShoppingCart_ShipmentConditionPrice") = gsCurrFormat(oInfo.oClientInfo, oInfo.oCMSInfos.cProp("ShoppingCart_ShipmentConditionPrice"), sCurrencyUnit, -1)
         oInfo.oCMSInfos.Prop("ShoppingCart_PaymentTypePrice") = gsCurrFormat(oInfo.oClientInfo, oInfo.oCMSInfos.cProp("ShoppingCart_PaymentTypePrice"), sCurrencyUnit, -1)
         '------------------------------------------------------------------------------
-        sCurrencyUnit = gsGetDBValue(oInfo.oClientInfo, "CurrencyUnit", "tdCustomers", "CustomerID=" & lCustomerID)
         ' Single quotes are doubled so the currency unit stays inside the SQL string literal.
         sCurrSign = gsGetDBValue(oInfo.oClientInfo, "CurrSign", "tdCurrencies", "CurrUnit='" & Replace(sCurrencyUnit, "'", "''") & "'")
 

@@ -53,4 +53,23 @@ Public Class CMSCartOrderTests
         Assert.Equal(291, oInfo.lSiteID)
         ClientValues.gbClearClientValue(oInfo.oClientInfo, "Portal_ShoppingCart")
     End Sub
+
+    ' The cart page's sums of a customer (the template 1401, in EUR) are rounded and formatted in his currency,
+    ' not in the internal one (here X30, without decimals).
+    <Fact>
+    Public Sub CartSumsAreFormattedInTheCustomersCurrency()
+        Dim oInfo = CMSTests.goCMSInfo()
+        DataMethods2.glDBExecute(oInfo.oClientInfo, "INSERT INTO tdCurrencies (CurrUnit, CurrDecimals) VALUES ('X30', 0)")
+        dorrador.Sys.Main.GeneralProperties.gbSetGeneralProperty(oInfo.oClientInfo, "InternalCurrUnit", "X30")
+        Try
+            ClientValues.gbClearClientValue(oInfo.oClientInfo, "Portal_ShoppingCart")
+            mPost(oInfo, 29, "FormSiteTypeClass17", "29", "cmdShoppingCartAdd", "OK", "txtCartQuantityAdd3000001_0", "3")
+            mPost(oInfo, 292, "FormSiteTypeClass18", "292", "cmdSubmitCart", "OK")
+            Assert.Matches("^13[.,]50$", oInfo.oCMSInfos.sProp("ShoppingCart_SumPositions", ""))
+        Finally
+            dorrador.Sys.Main.GeneralProperties.gbClearGeneralProperty(oInfo.oClientInfo, "InternalCurrUnit")
+            DataMethods2.glDBExecute(oInfo.oClientInfo, "DELETE FROM tdCurrencies WHERE CurrUnit='X30'")
+            ClientValues.gbClearClientValue(oInfo.oClientInfo, "Portal_ShoppingCart")
+        End Try
+    End Sub
 End Class
