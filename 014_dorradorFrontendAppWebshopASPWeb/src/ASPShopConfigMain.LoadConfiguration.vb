@@ -249,9 +249,9 @@ Partial Public Class ASPShopConfigMain
 
         oNode = Nothing
 
-        ''Pdf via Email
+        ''Mail with link
         oNode = oXML.createElement("chkMailWithLink")
-        oNode.text = oShopItem.oProp.gsGetProperty(oShopItem, ASPWebShopEnum.wfEnumShopProperties.pdfViaEmail)
+        oNode.text = oShopItem.oProp.gsGetProperty(oShopItem, ASPWebShopEnum.wfEnumShopProperties.wfShopPropertiesMailWithLink)
         oDlgParamsNode.appendChild(oNode)
 
         oNode = Nothing
@@ -491,7 +491,7 @@ Partial Public Class ASPShopConfigMain
 
         ''Metatags
         oNode = oXML.createElement("chkUseMetaTags")
-        oNode.text = oShopItem.oProp.gsGetProperty(oShopItem, ASPWebShopEnum.wfEnumShopProperties.ShopMetaTags)
+        oNode.text = oShopItem.oProp.gsGetProperty(oShopItem, ASPWebShopEnum.wfEnumShopProperties.wfShopPropertiesShowSearchEngine)
         oDlgParamsNode.appendChild(oNode)
 
         oNode = oXML.createElement("chkUseRoutingPath")

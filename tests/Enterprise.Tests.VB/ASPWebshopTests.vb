@@ -98,6 +98,19 @@ Public Class ASPWebshopTests
         End Try
     End Sub
 
+    ' The dialog shows the mail link (55) and meta tag (62, seeded -1) settings that its save writes and the shop reads.
+    <Fact>
+    Public Sub ConfigurationShowsTheMailLinkAndMetaTagSettings()
+        Dim oClientInfo = goSession("wf00000000-0000-0000-0000-000000000001")
+        DataMethods2.glDBExecute(oClientInfo, "UPDATE tdWebShopProperties SET ShopValue='-1' WHERE WebShopID=14 AND ShopProperty=55")
+        Try
+            Assert.Contains("<chkMailWithLink>-1</chkMailWithLink>", New ASPShopConfigMain().gsXMLLoadConfiguration(oClientInfo, 14, "Configuration"))
+            Assert.Contains("<chkUseMetaTags>-1</chkUseMetaTags>", New ASPShopConfigMain().gsXMLLoadConfiguration(oClientInfo, 14, "Metatags"))
+        Finally
+            DataMethods2.glDBExecute(oClientInfo, "UPDATE tdWebShopProperties SET ShopValue='0' WHERE WebShopID=14 AND ShopProperty=55")
+        End Try
+    End Sub
+
     ' The language list of shop 14 links its own languages, not those of shop 1.
     <Fact>
     Public Sub LanguageListShowsTheShopsOwnLanguages()
