@@ -249,9 +249,9 @@ Partial Public Class ASPShopConfigMain
 
         oNode = Nothing
 
-        ''Mail with link
+        ''Pdf via Email
         oNode = oXML.createElement("chkMailWithLink")
-        oNode.text = oShopItem.oProp.gsGetProperty(oShopItem, ASPWebShopEnum.wfEnumShopProperties.wfShopPropertiesMailWithLink)
+        oNode.text = oShopItem.oProp.gsGetProperty(oShopItem, ASPWebShopEnum.wfEnumShopProperties.pdfViaEmail)
         oDlgParamsNode.appendChild(oNode)
 
         oNode = Nothing
@@ -491,7 +491,7 @@ Partial Public Class ASPShopConfigMain
 
         ''Metatags
         oNode = oXML.createElement("chkUseMetaTags")
-        oNode.text = oShopItem.oProp.gsGetProperty(oShopItem, ASPWebShopEnum.wfEnumShopProperties.wfShopPropertiesShowSearchEngine)
+        oNode.text = oShopItem.oProp.gsGetProperty(oShopItem, ASPWebShopEnum.wfEnumShopProperties.ShopMetaTags)
         oDlgParamsNode.appendChild(oNode)
 
         oNode = oXML.createElement("chkUseRoutingPath")

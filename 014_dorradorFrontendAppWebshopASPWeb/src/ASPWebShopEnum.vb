@@ -762,8 +762,8 @@ Public Class ASPWebShopEnum
         CreditCardCheckNumberOptional = 302
         OrderHistoryAllowEdit = 303
         PurOrdHistoryDeliverAddressQuery = 304
-        ShopMetaTags = 305
-        pdfViaEmail = 306
+        ShopMetaTags = wfShopPropertiesShowSearchEngine
+        pdfViaEmail = wfShopPropertiesMailWithLink
         wfAddressChangeToOrder = 307
         wfAffilinetNr = 308
         wfCEMail = wfShopPropertiesEMailShopOwner
