@@ -171,7 +171,7 @@ Public Class Breadcrumbs
     ''' <summary>
     ''' Moves the layout's opening &lt;TR...&gt; tag and its last &lt;/TR&gt; into sTRStart and
     ''' sTREnd, leaving only the inner cells in sLayout. Callers that pass literals discard the
-    ''' extracted tags.
+    ''' extracted tags. A tag the layout lacks leaves its argument unchanged.
     ''' </summary>
     Private Shared Sub mGetTRInfo(ByRef sLayout As String, ByRef sTRStart As String, ByRef sTREnd As String)
         Dim lPos As Integer
@@ -188,9 +188,11 @@ Public Class Breadcrumbs
         While InStr(lPos + 1, sLayout, "</TR>", True) > 0
             lPos = InStr(lPos + 1, sLayout, "</TR>", True)
         End While
-        sTREnd = Mid(sLayout, lPos, 5)
-        sTemp = Mid(sLayout, lPos + 5)
-        sLayout = Left(sLayout, lPos - 1) & sTemp
+        If lPos > 0 Then
+            sTREnd = Mid(sLayout, lPos, 5)
+            sTemp = Mid(sLayout, lPos + 5)
+            sLayout = Left(sLayout, lPos - 1) & sTemp
+        End If
     End Sub
 
 End Class

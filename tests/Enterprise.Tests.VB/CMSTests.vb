@@ -28,6 +28,24 @@ Public Class CMSTests
         Assert.Matches("^<FORM [^>]*><TABLE .*<TR>\s*<TD><A [^>]*GroupID=1[^>]*>Start</A></TD><TD>&gt;</TD><TD><A [^>]*GroupID=2[^>]*>Produkte</A></TD><TD>&gt;</TD><TD><A [^>]*SiteID=2&GroupID=2[^>]*>Neuheiten</A></TD>\s*</TR>\s*</TABLE></FORM>$", sHTML.Replace(vbCr, "").Replace(vbLf, ""))
     End Sub
 
+    ' A delimiter layout gives the delimiter cell, with or without a row around it (a layout without
+    ' </TR> failed the whole content).
+    <Fact>
+    Public Sub BreadcrumbsTakeTheDelimiterOfTheirDelimiterLayout()
+        Dim oInfo = goCMSInfo()
+        For Each sDesign In {"<TR><TD>/</TD></TR>", "<TD>/</TD>"}
+            DataMethods2.glDBExecute(oInfo.oClientInfo, "DELETE FROM tdCMSLayouts WHERE LayoutID=3101")
+            DataMethods2.glDBExecute(oInfo.oClientInfo, "INSERT INTO tdCMSLayouts (LayoutID, LayoutName, Design) VALUES (3101, 'Trenner', '" & sDesign & "')")
+            DataMethods2.glDBExecute(oInfo.oClientInfo, "UPDATE tdCMSBreadCrumbs SET DelimiterLayoutID=3101 WHERE ContentID=3")
+            Try
+                Assert.Matches("Start</A></TD><TD>/</TD><TD><A [^>]*>Produkte</A></TD><TD>/</TD><TD><A ", ASPCMSMain.gsGetPage(goCMSInfo(), 2, 2))
+            Finally
+                DataMethods2.glDBExecute(oInfo.oClientInfo, "UPDATE tdCMSBreadCrumbs SET DelimiterLayoutID=0 WHERE ContentID=3")
+                DataMethods2.glDBExecute(oInfo.oClientInfo, "DELETE FROM tdCMSLayouts WHERE LayoutID=3101")
+            End Try
+        Next
+    End Sub
+
     <Fact>
     Public Sub CRMEventAddInOfTheSiteTypeSignsTheVisitorUpAndGoesOnToItsTargetSite()
         Dim oInfo = goCMSInfo()
