@@ -708,13 +708,11 @@ L0:
 
                                 oCheck.Close()
 
+                                lContactID = Sys.Data.DataMethods.glGetDBValue(oInfo.oClientInfo, "ContactID", "tdContacts", "AddressID=" & gsCStr(lCreateProspect_AddressID) & " AND FirstName=" & gsStr2Sql(sCreateProspect_FirstName) & " AND LastName=" & gsStr2Sql(sCreateProspect_LastName), 0, wfEnumDataSources.wfDataSourceData)
                                 Dim oRSContact As Sys.Data.Recordset = Sys.Data.DataMethods.grsGetDBRecordset(oInfo.oClientInfo, "FirstName,LastName", "tdContacts", "ContactID=" & gsCStr(lContactID), "", "", wfEnumDataSources.wfDataSourceData)
                                 If Not oRSContact.EOF Then
                                     sCreateProspect_FirstName = oRSContact.Fields("FirstName").sValue
                                     sCreateProspect_LastName = oRSContact.Fields("LastName").sValue
-                                Else
-                                    sCreateProspect_FirstName = String.Empty
-                                    sCreateProspect_LastName = String.Empty
                                 End If
                                 oRSContact.Close()
 
@@ -730,7 +728,6 @@ L0:
                                                     , lCreateProspect_ContactType, lCreateProspect_ContactTopic, sCreateProspect_ContactDesc _
                                                     , lCreateProspect_ContactResult, sCreateProspect_ContactText, sCreateProspect_ContactMemo)
 
-                                lContactID = Sys.Data.DataMethods.glGetDBValue(oInfo.oClientInfo, "ContactID", "tdContacts", "AddressID=" & gsCStr(lCreateProspect_AddressID) & " AND FirstName=" & gsStr2Sql(sCreateProspect_FirstName) & " AND LastName=" & gsStr2Sql(sCreateProspect_LastName), 0, wfEnumDataSources.wfDataSourceData)
                                 oInfo.oCMSInfos.Prop("AddressDouble") = 0
 
                             Else

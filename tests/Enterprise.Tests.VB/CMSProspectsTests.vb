@@ -34,6 +34,30 @@ Public Class CMSProspectsTests
         Assert.Equal(lBefore, DataMethods.glGetDBCount(oClientInfo, "tdAddresses"))
     End Sub
 
+    ' The visitor takes over the stored address that the double check found (cmdUseDouble): his
+    ' name becomes a contact of that address.
+    <Fact>
+    Public Sub VisitorTakingOverTheDoubleAddressBecomesItsContact()
+        Dim oClientInfo = goSession("wf00000000-0000-0000-0000-000000000001")
+        Dim asCleanUp = {"DELETE FROM tdContacts WHERE AddressID=2801", "DELETE FROM tdProspects WHERE AddressID=2801", "DELETE FROM tdAddresses WHERE AddressID=2801",
+            "DELETE FROM tdGeneralProperties WHERE PropertyName='DoubleCheckPortalProspects'", "DELETE FROM tdCMSSiteTypeCreateProspectFields WHERE SiteTypeID=28 AND FieldName IN ('txtFirstName', 'txtLastName')"}
+        For Each sSQL In asCleanUp.Concat({"INSERT INTO tdAddresses (AddressID, Name1) VALUES (2801, 'Doppel Web AG')", "INSERT INTO tdGeneralProperties (PropertyName, PropertyValue) VALUES ('DoubleCheckPortalProspects', '-1')",
+            "INSERT INTO tdCMSSiteTypeCreateProspectFields (SiteTypeID, FieldName) VALUES (28, 'txtFirstName'), (28, 'txtLastName')"})
+            DataMethods2.glDBExecute(oClientInfo, sSQL)
+        Next
+        Try
+            Dim oInfo = CMSTests.goCMSInfo()
+            oInfo.oCMSInfos.Prop("AddressDouble") = 2801
+            For Each asField In {({"FormSiteTypeClass4", "28"}), ({"cmdUseDouble", "OK"}), ({"txtProspectName1", "Doppel Web AG"}), ({"txtProspectEMail", "info@doppel.example"}), ({"txtFirstName", "Eva"}), ({"txtLastName", "Doppel"})}
+                oInfo.colFormParameter.Add(New ASPCMSParameter(asField(0), {asField(1)}), asField(0))
+            Next
+            ASPCMSMain.gsGetPage(oInfo, 28, 1)
+            Assert.True(DataMethods.gbDBExists(oClientInfo, "ContactID", "tdContacts", "AddressID=2801 AND FirstName='Eva' AND LastName='Doppel'"))
+        Finally
+            For Each sSQL In asCleanUp : DataMethods2.glDBExecute(oClientInfo, sSQL) : Next
+        End Try
+    End Sub
+
     ' A configured second street line (txtStreet2) leaves the street itself among the form's fields: it is stored.
     <Fact>
     Public Sub RegistrationWithASecondStreetFieldKeepsTheStreet()
