@@ -680,7 +680,7 @@ L0:
 
                                 lCreateProspect_AddressID = glCInt(Split(sDoubleChecknames, ";")(0))
                                 Dim oCheck As Sys.Data.Recordset = Sys.Data.DataMethods.grsGetDBRecordset(oInfo.oClientInfo, "Name1,Name2,PhoneNr,EMail,Street,Street2,PostalCode,City,Homepage,MemoText,Country,FaxNr,AddressNumber,ProspectID,ProspectNumber,CustomerID,CustomerNumber,tdAddresses.AddrTitle,MarketingAttribute", _
-                                                                                                          "tdAddresses LEFT JOIN tdProspects ON tdProspects.AddressID=tdAddresses.AddressID LEFT JOIN tdCustomers ON tdCustomers.CustomerID=tdAddresses.AddressID", _
+                                                                                                          "tdAddresses LEFT JOIN tdProspects ON tdProspects.AddressID=tdAddresses.AddressID LEFT JOIN tdCustomers ON tdCustomers.AddressID=tdAddresses.AddressID", _
                                                                                                           "tdAddresses.AddressID=" & lCreateProspect_AddressID, "", "", wfEnumDataSources.wfDataSourceData)
 
 
