@@ -140,6 +140,7 @@ Public Class FunctionsCosts
         ' quantity, cost per unit gives base quantity times parent quantity. If several flags are
         ' set, the last matching one wins. Example: base 2 and parent 10 give 1, 10 or 20.
         Do While Not rsCostTypes.EOF
+            cQuantityCost = 0
             If rsCostTypes("IsFixedAll").bValue Then cQuantityCost = 1
             If rsCostTypes("isFixedperprocess").bValue Then cQuantityCost = cParentQuantity
             If rsCostTypes("isCostperUnit").bValue Then cQuantityCost = cQuantity * cParentQuantity
@@ -155,6 +156,7 @@ Public Class FunctionsCosts
             ' The default's value comes from the valuation price or main-supplier price, not from
             ' a stored CostValue.
             cCostTypeValue = gcGetDefaultProductValue(oClientInfo, rsCostTypes, lProductID, cQuantity)
+            cQuantityCost = 0
             If rsCostTypes("IsFixedAll").bValue Then cQuantityCost = 1
             If rsCostTypes("isFixedperprocess").bValue Then cQuantityCost = cParentQuantity
             If rsCostTypes("isCostperUnit").bValue Then cQuantityCost = cQuantity * cParentQuantity

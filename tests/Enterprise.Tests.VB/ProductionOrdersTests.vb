@@ -215,4 +215,20 @@ Public Class ProductionOrdersTests
             DataMethods2.glDBDelete(oClientInfo, "tdWorkPlanPositions", "WorkPlanPosID=938701")
         End Try
     End Sub
+
+    ' A cost type of the material without a quantity rule gets quantity 0, not the 30 of the type before it.
+    <Fact>
+    Public Sub PlanCostTypeWithoutAQuantityRuleGetsNoQuantity()
+        Dim oClientInfo = goSession(sClientID)
+        oClientInfo.sAppPath = gsAppPath()
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdProductCostTypes (ProductID, CostTypeID, CostValue) VALUES (9382, 26600001, 4)")
+        Dim lOrderID = Functions.glCreateProductionOrder(oClientInfo, 0, 9381, 10D)
+        Try
+            Assert.True(FunctionsCosts.gbSetPlanCostOrder(oClientInfo, lOrderID, 10D))
+            Assert.Equal(0D, DataMethods.gcGetDBValue(oClientInfo, "Quantity", "tdProductionOrderCosts", "ProductionOrderID=" & lOrderID & " AND CostTypeID=26600001"))
+        Finally
+            Functions.gbDeleteProductionOrder(oClientInfo, lOrderID)
+            DataMethods2.glDBDelete(oClientInfo, "tdProductCostTypes", "ProductID=9382 AND CostTypeID=26600001")
+        End Try
+    End Sub
 End Class
