@@ -241,8 +241,8 @@ Public Class ProductionOrderEvents
                                 End If
                             End If
                         Else
-                            glDBUpdate(oClientInfo, "tdProductionOrders", "SalesOrderPosID=" & oOrderPos.oMember.lProp("OrderPosID"), "ProductionOrderID=" & lProductionOrderID)
                             If oOrderPos.oMember.lProp("ProductionOrderID") <> 0 Then
+                                glDBUpdate(oClientInfo, "tdProductionOrders", "SalesOrderPosID=" & oOrderPos.oMember.lProp("OrderPosID"), "ProductionOrderID=" & oOrderPos.oMember.lProp("ProductionOrderID"))
                                 ' -1 is the Boolean true value stored for the simulation flag.
                                 glDBUpdate(oClientInfo, "tdProductionOrders", "IsDateSimulation=-1", "ProductionOrderID IN(" & msGetSubOrders(oClientInfo, oOrderPos.oMember.lProp("ProductionOrderID")) & ")")
                             End If

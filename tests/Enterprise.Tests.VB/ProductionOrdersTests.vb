@@ -231,4 +231,25 @@ Public Class ProductionOrdersTests
             DataMethods2.glDBDelete(oClientInfo, "tdProductCostTypes", "ProductID=9382 AND CostTypeID=26600001")
         End Try
     End Sub
+
+    ' Saving a date assignment (order type 4) links the position's production order and marks it simulated.
+    <Fact>
+    Public Sub DateAssignmentLinksThePositionsProductionOrder()
+        Dim oClientInfo = goSession(sClientID)
+        oClientInfo.sAppPath = gsAppPath()
+        Dim lOrderID = Functions.glCreateProductionOrder(oClientInfo, 0, 9381, 1D)
+        Try
+            Dim oOrder As New dorrador.BusinessTasks.Sales.Orders.SalesOrder, oPos As New dorrador.BusinessTasks.Sales.Orders.SalesOrderPos
+            oOrder.oMember.Prop("OrderType") = 4
+            oPos.oMember.Prop("OrderPosID") = 938902
+            oPos.oMember.Prop("ProductionOrderID") = lOrderID
+            oOrder.Positions.bAdd(oPos)
+            Dim bError As Boolean, sMsg As String = ""
+            Call New ProductionOrderEvents().OnAfter(oClientInfo, "SalesOrder", "Save", "1", oOrder, bError, sMsg)
+            Assert.Equal(938902, DataMethods.glGetDBValue(oClientInfo, "SalesOrderPosID", "tdProductionOrders", "ProductionOrderID=" & lOrderID))
+            Assert.Equal(-1, DataMethods.glGetDBValue(oClientInfo, "IsDateSimulation", "tdProductionOrders", "ProductionOrderID=" & lOrderID))
+        Finally
+            Functions.gbDeleteProductionOrder(oClientInfo, lOrderID)
+        End Try
+    End Sub
 End Class
