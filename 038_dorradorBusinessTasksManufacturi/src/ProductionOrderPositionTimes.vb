@@ -477,7 +477,9 @@ Public Class ProductionOrderPosSerial
                     sValues = sValues & "OrderPosID=" & lOrderPosID
 
                     If glDBUpdate(oClientInfo, "tdProductionOrderPosSerialNumbers", sValues, _
-                                        "OrderID=" & lOrderID & " AND OrderPosID=" & lProductionOrderPosID) > 0 Then
+                                        "OrderID=" & lOrderID & " AND OrderPosID=" & lProductionOrderPosID & _
+                                        " AND VariantID=" & oMember.lProp("VariantID", 0) & _
+                                        " AND IdentGroup=" & oMember.lProp("IdentGroup", 0)) > 0 Then
                         'Sichern erfolgreich ausgeführt.
                         gbSave = True
                     Else

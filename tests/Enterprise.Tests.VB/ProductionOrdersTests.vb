@@ -252,4 +252,22 @@ Public Class ProductionOrdersTests
             Functions.gbDeleteProductionOrder(oClientInfo, lOrderID)
         End Try
     End Sub
+
+    ' Saving the serial entry of ident group 5 leaves the position's entry of ident group 3 alone.
+    <Fact>
+    Public Sub SavedSerialEntryLeavesTheOtherIdentGroupsOfThePosition()
+        Dim oClientInfo = goSession(sClientID)
+        oClientInfo.sAppPath = gsAppPath()
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdProductionOrderPosSerialNumbers (OrderID, OrderPosID, IdentGroup) VALUES (938903, 938903, 3), (938903, 938903, 5)")
+        Try
+            Dim oSerial As New ProductionOrderPosSerial
+            oSerial.gbNew(oClientInfo)
+            oSerial.oMember.Prop("VariantID") = 0
+            oSerial.oMember.Prop("IdentGroup") = 5
+            Assert.True(oSerial.gbSave(oClientInfo, 938903, 938903), oClientInfo.oErrors.sErrText())
+            Assert.Equal(1, DataMethods.glGetDBCount(oClientInfo, "tdProductionOrderPosSerialNumbers", "OrderID=938903 AND IdentGroup=3"))
+        Finally
+            DataMethods2.glDBDelete(oClientInfo, "tdProductionOrderPosSerialNumbers", "OrderID=938903")
+        End Try
+    End Sub
 End Class
