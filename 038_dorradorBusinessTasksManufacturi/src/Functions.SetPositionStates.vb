@@ -179,7 +179,7 @@ Partial Public Class Functions
                                 lSubParentStateID = glGetDBValue(oClientInfo, "StateID", "tdProductionStates", "ParentStateID=" & lSubHeadStateID2 & " AND PosTYpeID=" & rsPosList.Fields("ComponentPosTypeID").lValue, 0, wfEnumDataSources.wfDataSourceData)
                                 cSubPosQuantity = gcGetDBValue(oClientInfo, "SUM(Quantity)", "tdProductionOrderPositionStates", "StateID=" & lSubParentStateID & " AND ProductionOrderPosID=" & lSubPosID, 0D, wfEnumDataSources.wfDataSourceData)
                             Else
-                                cSubPosQuantity = gcGetDBValue(oClientInfo, "SUM(Quantity)", "tdProductionOrderPositionStates", "StateID=" & lStateID & " AND ProductionOrderPosID=" & lOrderPosID, 0D, wfEnumDataSources.wfDataSourceData)
+                                cSubPosQuantity = gcGetDBValue(oClientInfo, "SUM(Quantity)", "tdProductionOrderPositionStates", "StateID=" & lSubHeadStateID & " AND ProductionOrderPosID=" & lPosID, 0D, wfEnumDataSources.wfDataSourceData)
                             End If
 
                             Dim cHQuantity As Decimal

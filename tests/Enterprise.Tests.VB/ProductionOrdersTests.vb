@@ -270,4 +270,38 @@ Public Class ProductionOrdersTests
             DataMethods2.glDBDelete(oClientInfo, "tdProductionOrderPosSerialNumbers", "OrderID=938903")
         End Try
     End Sub
+
+    ' Position A (2 per piece) has the sub-assembly position B (2 per A, own order S). Booking 2 and
+    ' then 1 of A in state X passes 4 and then 2 more to S.
+    <Fact>
+    Public Sub PositionBookedTwicePassesItsChildsShareToTheSubOrder()
+        Dim oClientInfo = goSession(sClientID)
+        oClientInfo.sAppPath = gsAppPath()
+        Dim asClean = {"DELETE FROM tdComponentPos WHERE ComponentID IN (939001, 939002)", "DELETE FROM tdComponents WHERE ComponentID IN (939001, 939002)",
+            "DELETE FROM tdProducts WHERE ProductID IN (939001, 939002)", "DELETE FROM tdProductionStates WHERE StateID BETWEEN 939001 AND 939004"}
+        For Each sSql In asClean.Concat({
+            "INSERT INTO tdProducts (ProductID, ProductNumber, BaseUnit) VALUES (939001, 'P-939001', 'Stk'), (939002, 'P-939002', 'Stk')",
+            "INSERT INTO tdComponents (ComponentID, DescriptionText, ProductID, ComponentUnit, BaseUnit) VALUES (939001, 'Baugruppe 90', 939001, 'Stk', 'Stk'), (939002, 'Unterbaugruppe 90', 939002, 'Stk', 'Stk')",
+            "INSERT INTO tdComponentPos (ComponentPosID, ComponentID, ParentID, ComponentPosTypeID, ReferenceKeyID, PosIndex, Quantity, ComponentPosUnit, BaseUnit, ReferenceIsFixed) VALUES " &
+                "(939001, 939001, 0, 2, 9382, 1, 2, 'Stk', 'Stk', 0), (939002, 939001, 939001, 1, 939002, 1, 2, 'Stk', 'Stk', -1), (939003, 939002, 0, 2, 9382, 1, 1, 'Stk', 'Stk', 0)",
+            "INSERT INTO tdProductionStates (StateID, StateDesc, StateIndex, PosTypeID, ParentStateID, IsOrderState, IsPosState, IsStart) VALUES " &
+                "(939001, 'Gerichtet 90', 7, 0, 0, -1, 0, 0), (939002, 'Material gerichtet 90', 7, 2, 939001, 0, -1, 0), (939003, 'Baugruppe gerichtet 90', 7, 1, 939001, 0, -1, 0), (939004, 'Baugruppe angelegt 90', 1, 1, 9381, 0, -1, -1)"})
+            DataMethods2.glDBExecute(oClientInfo, sSql)
+        Next
+        Dim lOrderID = Functions.glCreateProductionOrder(oClientInfo, 0, 939001, 3D)
+        Try
+            Dim lSubID = DataMethods.glGetDBValue(oClientInfo, "ProductionOrderID", "tdProductionOrders", "MainProductionOrderID=" & lOrderID)
+            Dim lPosID = DataMethods.glGetDBValue(oClientInfo, "ProductionOrderPosID", "tdProductionOrderPositions", "ProductionOrderID=" & lOrderID & " AND ParentID=0")
+            For Each cQuantity In {2D, 1D}
+                Dim sResult = Functions.gsSetProductionPosStates(oClientInfo, lPosID, cQuantity, 939002, 0D, lOrderID, True, False, True)
+                Assert.True(sResult = "OK", sResult)
+            Next
+            Assert.Equal(6D, DataMethods.gcGetDBValue(oClientInfo, "SUM(Quantity)", "tdProductionOrderStates", "ProductionOrderID=" & lSubID & " AND StateID=939001"))
+        Finally
+            Functions.gbDeleteProductionOrder(oClientInfo, lOrderID, True, "")
+            For Each sSql In asClean
+                DataMethods2.glDBExecute(oClientInfo, sSql)
+            Next
+        End Try
+    End Sub
 End Class
