@@ -401,7 +401,7 @@ Public Class FunctionsCosts
         ' gbDeleteStateCostInformationPos remove them on the next run.
         rsCostTypes = DataMethods.grsGetDBRecordset(oClientInfo, "tdProductionOrderCosts.*", "tdProductionOrderCosts  left join tdCalculationCostTypeDefaults on  tdCalculationCostTypeDefaults.CostTypeID = tdProductionOrderCosts.CostTypeID", "ProductionOrderPosID = " & lProductionOrderPosID & " and ProductionOrderPosStateID = 0 and (UseProductionPos=0 or  UseProductionPos is null)", "", "", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
         Do While Not rsCostTypes.EOF
-            If Not gbInsertCostInformation(oClientInfo, wfEnumCostRecordType.wfProduct, lProductionOrderID, lProductionOrderPosID, 1, rsCostTypes("CostTypeID").lValue, rsCostTypes("CostValue").cValue, rsCostTypes("Quantity").lValue, 0, 1, 0) Then Return False
+            If Not gbInsertCostInformation(oClientInfo, wfEnumCostRecordType.wfProduct, lProductionOrderID, lProductionOrderPosID, 1, rsCostTypes("CostTypeID").lValue, rsCostTypes("CostValue").cValue, rsCostTypes("Quantity").cValue, 0, 1, 0) Then Return False
             rsCostTypes.MoveNext()
         Loop
         Return True

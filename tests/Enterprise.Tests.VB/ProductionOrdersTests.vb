@@ -304,4 +304,17 @@ Public Class ProductionOrdersTests
             Next
         End Try
     End Sub
+
+    ' A plan cost of 2.5 pieces is carried over to the actual costs as 2.5 pieces.
+    <Fact>
+    Public Sub PlanCostIsCarriedOverWithItsFractionalQuantity()
+        Dim oClientInfo = goSession(sClientID)
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdProductionOrderCosts (ProductionCostID, RecordTypeID, ProductionOrderID, ProductionOrderPosID, CostTypeID, CostValue, Quantity) VALUES (939101, 1, 939101, 939101, 26600001, 4, 2.5)")
+        Try
+            Assert.True(FunctionsCosts.gbInsertStateCostInformationMaterial(oClientInfo, 939101, 939101, 5, 9382, 1D, 1D, False))
+            Assert.Equal(2.5D, DataMethods.gcGetDBValue(oClientInfo, "Quantity", "tdProductionOrderCosts", "ProductionOrderID=939101 AND ProductionOrderPosStateID=1"))
+        Finally
+            DataMethods2.glDBDelete(oClientInfo, "tdProductionOrderCosts", "ProductionOrderID=939101")
+        End Try
+    End Sub
 End Class
