@@ -153,13 +153,13 @@ Public Class ProductionOrderPositionTime
         'Die Zeit mit dem Faktor multiplizieren
         If glGetDBValue(oClientInfo, "IsDivide", "tdTimeUnits", _
                    "UnitName='" & Replace(oMember.sProp("TimeUnit", ""), "'", "''") & "'", 0, wfEnumDataSources.wfDataSourceData) = True Then
-            ' With IsDivide set, the time is divided by the factor. VB "/" gives a Double, so
-            ' TimeValue 90 with factor 60 gives 1.5.
-            oMember.Prop("BaseTimeValue") = oMember.lProp("TimeValue", 0) / lUnitFactor
+            ' With IsDivide set, the time is divided by the factor, so TimeValue 90 with
+            ' factor 60 gives 1.5.
+            oMember.Prop("BaseTimeValue") = oMember.cProp("TimeValue", 0) / lUnitFactor
         Else
             ' Otherwise the time is multiplied, e.g. TimeValue 2 with factor 60 gives
             ' BaseTimeValue 120.
-            oMember.Prop("BaseTimeValue") = oMember.lProp("TimeValue", 0) * lUnitFactor
+            oMember.Prop("BaseTimeValue") = oMember.cProp("TimeValue", 0) * lUnitFactor
         End If
 
         ' The two tdTimeUnits lookups above run outside this Try, so their exceptions reach

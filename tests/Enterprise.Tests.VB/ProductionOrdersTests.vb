@@ -317,4 +317,23 @@ Public Class ProductionOrdersTests
             DataMethods2.glDBDelete(oClientInfo, "tdProductionOrderCosts", "ProductionOrderID=939101")
         End Try
     End Sub
+
+    ' A time of 1.5 hours is saved as 5400 seconds.
+    <Fact>
+    Public Sub PositionTimeOfOneAndAHalfHoursIsSavedIn5400Seconds()
+        Dim oClientInfo = goSession(sClientID)
+        oClientInfo.sAppPath = gsAppPath()
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdTimeUnits (UnitName, UnitFactor, IsDivide) VALUES ('Std93', 3600, 0)")
+        Try
+            Dim oTime As New ProductionOrderPositionTime
+            oTime.gbNew(oClientInfo)
+            oTime.oMember.Prop("TimeValue") = 1.5D
+            oTime.oMember.Prop("TimeUnit") = "Std93"
+            Assert.True(oTime.gbSave(oClientInfo, 939301), oClientInfo.oErrors.sErrText())
+            Assert.Equal(5400D, DataMethods.gcGetDBValue(oClientInfo, "BaseTimeValue", "tdProductionOrderPositionTimes", "ProductionOrderPosID=939301"))
+        Finally
+            DataMethods2.glDBDelete(oClientInfo, "tdProductionOrderPositionTimes", "ProductionOrderPosID=939301")
+            DataMethods2.glDBDelete(oClientInfo, "tdTimeUnits", "UnitName='Std93'")
+        End Try
+    End Sub
 End Class
