@@ -263,9 +263,14 @@ Public Class ClientInfo
     ''' checks the setting 'ErrorLogDB'; lType 3 checks 'ErrorLogDB3'. A missing setting or 0
     ''' means nothing is written.
     ''' </summary>
+    <ThreadStatic> Private Shared mbInLogEventDB As Boolean
+
     Friend Sub mLogEventDB(ByVal sMessage As String, ByVal lType As Integer, ByVal oQP As QueryParams)
         Dim lLogID As Integer
         Dim sSql As String
+        ' A query of the log that fails is logged through here again: that one is not written.
+        If mbInLogEventDB Then Exit Sub
+        mbInLogEventDB = True
         Try
             Dim lEnabled As Integer
             If lType > 0 Then
@@ -311,6 +316,8 @@ Public Class ClientInfo
             Call oSessionCache.gbSetValue("ClientSession", "ErrorLog", "LastLogID", lLogID)
 
         Catch
+        Finally
+            mbInLogEventDB = False
         End Try
     End Sub
 

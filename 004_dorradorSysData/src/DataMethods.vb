@@ -1623,14 +1623,22 @@ Public Class DataMethods
     End Function
 #End Region
 #Region "Exception and log definitions/Error 500"
+    ' Set while the setting is read below: a failure of that lookup comes back here and must not read it again.
+    <ThreadStatic> Private Shared mbReadingShowDatabaseErrors As Boolean
+
     Public Shared Sub gThrowDBException(ByVal oClientInfo As ClientInfo, ByVal ex As System.Exception)
         Dim bThrowException As Boolean = False
         Dim sMessage As String
-        Try
-            Dim lSPsetting As Integer = DataMethods.glGetDBValue(oClientInfo, "SettingValue", "tsSettings", "Setting='ShowDatabaseErrors'", 0, PublicEnums.wfEnumDataSources.wfDataSourceGlobal)
-            If lSPsetting <> 0 Then bThrowException = True
-        Catch ex2 As Exception
-        End Try
+        If Not mbReadingShowDatabaseErrors Then
+            mbReadingShowDatabaseErrors = True
+            Try
+                Dim lSPsetting As Integer = DataMethods.glGetDBValue(oClientInfo, "SettingValue", "tsSettings", "Setting='ShowDatabaseErrors'", 0, PublicEnums.wfEnumDataSources.wfDataSourceGlobal)
+                If lSPsetting <> 0 Then bThrowException = True
+            Catch ex2 As Exception
+            Finally
+                mbReadingShowDatabaseErrors = False
+            End Try
+        End If
 
         If bThrowException Then
             Throw ex

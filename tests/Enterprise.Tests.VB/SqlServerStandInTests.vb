@@ -68,6 +68,20 @@ Public Class SqlServerStandInTests
         Assert.False(oClientInfo.oDataConn.gbCommitTrans(oClientInfo, wfEnumDataSources.wfDataSourceGlobal))
     End Sub
 
+    ' A reader left open keeps the global connection busy: the query, the error log's and the
+    ' error setting's lookups fail alike, and the query's error is thrown once.
+    <Fact>
+    Public Sub QueryErrorIsThrownWhenTheErrorSettingCannotBeRead()
+        Dim oClientInfo = goSession(sClientID)
+        oClientInfo.oDataConn.gbBeginTrans(oClientInfo, wfEnumDataSources.wfDataSourceGlobal)
+        Dim cmd = DBConnection.GetCommand("SELECT 1", oClientInfo.oDataConn(oClientInfo, wfEnumDataSources.wfDataSourceGlobal))
+        cmd.Transaction = oClientInfo.oDataConn.oTrn(oClientInfo, wfEnumDataSources.wfDataSourceGlobal)
+        Using oReader = cmd.ExecuteReader()
+            Assert.ThrowsAny(Of Exception)(Sub() DataMethods.glGetDBValue(oClientInfo, "1", "", "", 0, wfEnumDataSources.wfDataSourceGlobal))
+        End Using
+        Assert.True(oClientInfo.oDataConn.gbRollbackTrans(oClientInfo, wfEnumDataSources.wfDataSourceGlobal))
+    End Sub
+
     <Fact>
     Public Sub RecordIDsComeFromTheStoredProcedureInTurn()
         Dim oClientInfo = goSession(sClientID)
