@@ -99,9 +99,9 @@ namespace dorraDor.FrontendSystem.Permission
                     sSql = Replace(sSql, "$3$", sUserIni.gs2Sql(), bBinaryMode: true);
                     sSql = Replace(sSql, "$4$", sType.glCInt(), bBinaryMode: true);
                     if (DataMethods2.glDBExecute(oClientInfo, sSql, wfEnumDataSources.wfDataSourceData) > 0)
-                        return -1;  //failed to add new user group permissions
-                    else
                         return 0; // new user group permission sucessfully added
+                    else
+                        return -1;  //failed to add new user group permissions
                 }
             }
             catch (Exception e)
@@ -210,9 +210,9 @@ namespace dorraDor.FrontendSystem.Permission
                     sSql = Replace(sSql, "$5$", "0",bBinaryMode: true);
                     
                     if (DataMethods2.glDBExecute(oClientInfo, sSql, wfEnumDataSources.wfDataSourceData) > 0)
-                        return -1;  //failed to add new user group permissions
-                    else
                         return 0; // new user group permission sucessfully added
+                    else
+                        return -1;  //failed to add new user group permissions
                 }
             }
             catch (Exception e)

@@ -67,7 +67,7 @@ public class PermissionAdminTests
 
         var oXml = new dorrador.Sys.Xml.XmlDocument();
         oXml.loadXML("<Call><Params><DlgParams><cboUser>WO001</cboUser><PermissionName>WorkPlace_T8</PermissionName><cboDivision>0</cboDivision></DlgParams></Params></Call>");
-        DataPermissions.gnAddTaskPermUser(oAdmin, oXml);
+        Assert.Equal(0, DataPermissions.gnAddTaskPermUser(oAdmin, oXml));
         Assert.Equal(3, DataMethods.glGetDBValue(oAdmin, "COUNT(*)", "tsSecTaskPermissionUsers", "UserName='WO001' AND UserType=-1 AND UserRight=0 AND PermissionName LIKE 'WorkPlace_T8%'"));
         // Granting it again leaves no second row.
         Assert.Equal(1, DataPermissions.gnAddTaskPermUser(oAdmin, oXml));
@@ -84,5 +84,18 @@ public class PermissionAdminTests
 
         Assert.True(DataPermissions.gbDelTaskPermUser(oAdmin, "WO001", "WorkPlace_T8", "0"));
         Assert.Equal(1, DataMethods.glGetDBValue(oAdmin, "COUNT(*)", "tsSecTaskPermissionUsers", "UserName='WO001' AND PermissionName LIKE 'WorkPlace_T8%'"));
+    }
+
+    // A data right granted anew reports 0 (added), granted again 1 (there already).
+    [Fact]
+    public void DataRightGrantedAnewReportsItAdded()
+    {
+        ClientInfo oAdmin = goSession();
+        DataMethods2.glDBExecute(oAdmin, "DELETE FROM tsSecDataPermissionUsers WHERE PermissionName='DataTest8'");
+        var oXml = new dorrador.Sys.Xml.XmlDocument();
+        oXml.loadXML("<Call><Params><DlgParams><cboUser>EMP</cboUser><PermissionName>DataTest8</PermissionName><cboDivision>0</cboDivision></DlgParams></Params></Call>");
+        Assert.Equal(0, DataPermissions.gnAddDataPermUser(oAdmin, oXml));
+        Assert.Equal(1, DataPermissions.gnAddDataPermUser(oAdmin, oXml));
+        DataMethods2.glDBExecute(oAdmin, "DELETE FROM tsSecDataPermissionUsers WHERE PermissionName='DataTest8'");
     }
 }
