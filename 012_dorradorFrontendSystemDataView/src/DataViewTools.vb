@@ -856,9 +856,9 @@ Public Class DataViewTools
       DataMethods2.glDBExecute(oClientInfo, sSQL, Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
       sSQL = "DELETE tsUserDataViewReferences" & _
-           " WHERE DataViewName='" & sTableName & "'" & _
-           " OR ReferenceViewName='" & sTableName & "'"
-      DataMethods2.glDBExecute(oClientInfo, sSQL, Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
+           " WHERE UserDataViewID=@UserDataViewID AND (DataViewName='" & sTableName & "'" & _
+           " OR ReferenceViewName='" & sTableName & "')"
+      DataMethods2.glDBExecutePQ(oClientInfo, sSQL, New QueryParams("UserDataViewID", lUserDataViewID), Data.PublicEnums.wfEnumDataSources.wfDataSourceData)
 
       sSQL = "DELETE tsDataViewFieldsUsage WHERE DataViewName='" & sTableName & "'"
       DataMethods2.glDBExecute(oClientInfo, sSQL, Data.PublicEnums.wfEnumDataSources.wfDataSourceData)

@@ -89,6 +89,16 @@ Public Class DataViewTests
         Assert.False(DataMethods.gbDBExists(oClientInfo, "UserDataViewID", "tsUserDataViews", "UserDataViewID=" & lCopy))
     End Sub
 
+    ' 012: a table taken out of a copy takes the copy's join with it and leaves the original's.
+    <Fact>
+    Public Sub TableRemovedFromOneViewKeepsTheOtherViewsJoin()
+        Dim oClientInfo = goPrepare()
+        Dim lCopy = DesignerTools.glCopyUserDataView(oClientInfo, 9301, "DVTest copy")
+        DesignerTools.gbDelUserDataViewTable(oClientInfo, lCopy, "DVTestGroups")
+        Assert.False(DataMethods.gbDBExists(oClientInfo, "UserDataViewID", "tsUserDataViewReferences", "UserDataViewID=" & lCopy))
+        Assert.True(DataMethods.gbDBExists(oClientInfo, "UserDataViewID", "tsUserDataViewReferences", "UserDataViewID=9301"))
+    End Sub
+
     ' 049: a clause on a date and time field (type 4) compares the field instead of being dropped.
     <Fact>
     Public Sub DateTimeClauseComparesTheField()
