@@ -258,13 +258,13 @@ Public Class ClientInfo
     End Sub
 
 
+    <ThreadStatic> Private Shared mbInLogEventDB As Boolean
+
     ''' <summary>
     ''' Never raises to the caller, because the outer Catch swallows every failure. lType 0
     ''' checks the setting 'ErrorLogDB'; lType 3 checks 'ErrorLogDB3'. A missing setting or 0
     ''' means nothing is written.
     ''' </summary>
-    <ThreadStatic> Private Shared mbInLogEventDB As Boolean
-
     Friend Sub mLogEventDB(ByVal sMessage As String, ByVal lType As Integer, ByVal oQP As QueryParams)
         Dim lLogID As Integer
         Dim sSql As String

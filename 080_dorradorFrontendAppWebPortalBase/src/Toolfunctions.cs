@@ -59,7 +59,8 @@ namespace dorrador.FrontendApp.WebPortal.Base
 
         /// <summary>
         /// The address under which the portal serves a document, with its file extension; empty
-        /// when the document does not exist.
+        /// when the document does not exist. It is absolute when asked for, and always for a portal
+        /// with absolute links, whose callers pass bSSL as the portal's SSL and bFullyQualified false.
         /// </summary>
         public static string gsGetDocumentPortalPath(PortalInfo oPortalInfo, bool bSSL, int lDocumentID, [Optional] bool allowMainPageAccess,
             [Optional, DefaultParameterValue("")] string sFileName, [Optional] ref string fileExtension,
@@ -70,7 +71,7 @@ namespace dorrador.FrontendApp.WebPortal.Base
             if (string.IsNullOrEmpty(sPath)) return "";
             fileExtension = Path.GetExtension(sPath.Replace('\\', '/'));
             if (string.IsNullOrEmpty(sFileName)) sFileName = lDocumentID.ToString() + fileExtension;
-            return msGetPortalRoot(oPortalInfo, bSSL, bFullyQualified) + "/documents/" + lDocumentID.ToString() + "/" + sFileName;
+            return msGetPortalRoot(oPortalInfo, bSSL, bFullyQualified || oPortalInfo.bUseAbsoluteLinks) + "/documents/" + lDocumentID.ToString() + "/" + sFileName;
         }
 
         /// <summary>A document's alternative text in the portal's language, else (when forced) its description.</summary>

@@ -40,6 +40,25 @@ public class WebPortalTests : IClassFixture<AspSystemTests.WebApp>
     }
 
     [Fact]
+    public void PortalWithAbsoluteLinksDrawsTheDocumentsFullAddress()
+    {
+        var oClientInfo = goSession();
+        DataMethods2.glDBExecute(oClientInfo, "UPDATE tdWPPortals SET UseAbsoluteLinks=-1 WHERE PortalID=1");
+        try
+        {
+            var oPage = new WPPage();
+            Assert.True(oPage.bInit(goPortal(oClientInfo, "DocumentID=8001"), 1));
+            var osHTML = new FastString();
+            Assert.True(oPage.bDrawElement(osHTML, 1));
+            Assert.StartsWith("<img src=\"http://127.0.0.1/", osHTML.sString);
+        }
+        finally
+        {
+            DataMethods2.glDBExecute(oClientInfo, "UPDATE tdWPPortals SET UseAbsoluteLinks=0 WHERE PortalID=1");
+        }
+    }
+
+    [Fact]
     public void ElementOutsideTheVisitorsPermissionGroupsIsNotDrawn()
     {
         var oClientInfo = goSession();
