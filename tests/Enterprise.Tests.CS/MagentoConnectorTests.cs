@@ -68,14 +68,20 @@ public class MagentoConnectorTests
     {
         var oClientInfo = goSession();
         using (var oShop = new MagentoServer.MagentoServer())
-        using (var oShop2 = new MagentoServer.MagentoServer { Token = "token-948" })
+        using (var oShop2 = new MagentoServer.MagentoServer { Token = "token-946" })
         {
             DataMethods2.glDBExecutePQ(oClientInfo, "UPDATE tdSCShops SET APIURL=@URL WHERE ShopID=947", new QueryParams("URL", oShop.BaseUrl));
-            DataMethods2.glDBExecutePQ(oClientInfo, "DELETE FROM tdSCShops WHERE ShopID=@ShopID", new QueryParams("ShopID", 948));
-            DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tdSCShops (ShopID, APIURL, APIUserName, APIPassword) VALUES (948, @URL, 'admin', 'admin')", new QueryParams("URL", oShop2.BaseUrl));
-            var oConnector = new Magento();
-            Assert.Equal("OK", oConnector.gsCheckConnection(oClientInfo, 947));
-            Assert.Equal("OK", oConnector.gsCheckConnection(oClientInfo, 948));
+            DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tdSCShops (ShopID, APIURL, APIUserName, APIPassword) VALUES (946, @URL, 'admin', 'admin')", new QueryParams("URL", oShop2.BaseUrl));
+            try
+            {
+                var oConnector = new Magento();
+                Assert.Equal("OK", oConnector.gsCheckConnection(oClientInfo, 947));
+                Assert.Equal("OK", oConnector.gsCheckConnection(oClientInfo, 946));
+            }
+            finally
+            {
+                DataMethods2.glDBExecutePQ(oClientInfo, "DELETE FROM tdSCShops WHERE ShopID=@ShopID", new QueryParams("ShopID", 946));
+            }
         }
     }
 }
