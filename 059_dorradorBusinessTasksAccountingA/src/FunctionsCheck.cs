@@ -388,8 +388,9 @@ namespace dorrador.BusinessTasks.Accounting.AccountingYearClose
 			string sMsgt;
 			int lYearCloseIDt = DataMethods.glGetDBValue(oclientinfo, "YearCloseID", "tdYearsClosed", "YearNumber=" + lFiscalYear, 0, PublicEnums.wfEnumDataSources.wfDataSourceData);
 
-			// This only tests that a CheckBookings requirement row exists; its IsChecked value is
-			// not read. If the year has no tdYearsClosed row, the id is 0 and no row matches.
+			// A missing CheckBookings row is written unchecked with the message; the year passes
+			// only once the carry run has ticked it (IsChecked). If the year has no tdYearsClosed
+			// row, the id is 0 and no row matches.
 			if (!DataMethods.gbDBExists(oclientinfo, "YearCloseID", "tdYearsClosedRequirements", "RequirementKey='CheckBookings' and YearCloseID=" + lYearCloseIDt, PublicEnums.wfEnumDataSources.wfDataSourceData))
 			{
 				sMsgt = Dictionary.gsTranslate(oclientinfo, "Saldovortragsbuchungen aus dem Geschäftsjahr $1$ wurden noch nicht erstellt");
@@ -405,7 +406,7 @@ namespace dorrador.BusinessTasks.Accounting.AccountingYearClose
 				return false;
 			}
 
-			return true;
+			return DataMethods.gbGetDBValue(oclientinfo, "IsChecked", "tdYearsClosedRequirements", "RequirementKey='CheckBookings' and YearCloseID=" + lYearCloseIDt, false, PublicEnums.wfEnumDataSources.wfDataSourceData);
 		}
 
 

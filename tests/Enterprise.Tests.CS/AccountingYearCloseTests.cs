@@ -67,4 +67,40 @@ public class AccountingYearCloseTests
         Assert.Contains("Saldovortragskonto", oClientInfo.oErrors.sErrText());
         Assert.Contains("Verlustvortrag", oClientInfo.oErrors.sErrText());
     }
+
+    // Year 2010 (one closed period, a balance of empty positions, both prints ticked) lacks only
+    // its opening-balance bookings: the first check writes that requirement unchecked, and a
+    // second check still refuses the year until the carry run ticks it.
+    [Fact]
+    public void YearWithoutItsOpeningBookingsStaysRefusedOnTheSecondCheck()
+    {
+        ClientInfo oClientInfo = goSession();
+        int lDivision = oClientInfo.oClientProperties.lDivisionNr;
+        string[] asCleanup = {
+            "DELETE FROM tdYearsClosedRequirements WHERE YearCloseID IN (SELECT YearCloseID FROM tdYearsClosed WHERE YearNumber=2010)",
+            "DELETE FROM tdYearsClosed WHERE YearNumber=2010", "DELETE FROM tdPeriods WHERE Period BETWEEN 2010001 AND 2010012",
+            "DELETE FROM tsTempBalanceResult WHERE BalanceID=5910", "DELETE FROM tdBalancePositions WHERE BalanceID=5910", "DELETE FROM tdBalances WHERE BalanceID=5910" };
+        foreach (string sSql in asCleanup) DataMethods2.glDBExecute(oClientInfo, sSql);
+        try
+        {
+            foreach (string sSql in new[] {
+                "INSERT INTO tdPeriods (Period, StartDate, EndDate, PeriodClosed) VALUES (2010001, '2010-01-01', '2010-01-31', -1)",
+                "INSERT INTO tdBalances (BalanceID, BalanceDesc, BalanceType) VALUES (5910, 'Bilanz 2010', 1)",
+                "INSERT INTO tdBalancePositions (BalancePosID, BalanceID, PositionTree, PosIndex) VALUES (591001, 5910, '0001.0001.', 1), (591002, 5910, '0001.0002.', 2)" })
+                DataMethods2.glDBExecute(oClientInfo, sSql);
+            GeneralProperties.gbSetGeneralProperty(oClientInfo, "AccountingYearClose_CheckBalance", 5910, lDivision);
+            Assert.True(FunctionsCheck.gbSetCheckMessage(oClientInfo, 2010, "CheckJournals", "", true));
+            Assert.True(FunctionsCheck.gbSetCheckMessage(oClientInfo, 2010, "CheckAccounts", "", true));
+
+            Assert.False(FunctionsCheck.gbFiscalYearValidToClose(oClientInfo, 2010));
+            Assert.False(FunctionsCheck.gbFiscalYearValidToClose(oClientInfo, 2010));
+            Assert.True(FunctionsCheck.gbSetCheckMessage(oClientInfo, 2010, "CheckBookings", "", true));
+            Assert.True(FunctionsCheck.gbFiscalYearValidToClose(oClientInfo, 2010), oClientInfo.oErrors.sErrText());
+        }
+        finally
+        {
+            GeneralProperties.gbClearGeneralProperty(oClientInfo, "AccountingYearClose_CheckBalance", lDivision);
+            foreach (string sSql in asCleanup) DataMethods2.glDBExecute(oClientInfo, sSql);
+        }
+    }
 }
