@@ -14,7 +14,9 @@ namespace dorrador.FrontendApp.ASPImport
         public  static string  gsGetTemplateList(ClientInfo oClientInfo,string sImportType)
         {
             string sRet = string.Empty;
-            // Names are filtered by import type and sorted by TemplateName.
+            // Names are filtered by import type and sorted by TemplateName; "Product" is the
+            // type "Products", as gbSaveTemplate stores it.
+            if (sImportType == "Product") sImportType = "Products";
             Recordset rs = DataMethods.grsGetDBRecordset(oClientInfo, "TemplateName", "tdBaseImportTemplates", "ImportType=" + sImportType.gs2Sql(), "", "TemplateName", PublicEnums.wfEnumDataSources.wfDataSourceData);
 
             while (!rs.EOF)
@@ -269,7 +271,9 @@ namespace dorrador.FrontendApp.ASPImport
         
             XmlDocument oDocument = new XmlDocument();
             oDocument.loadXML(sLoad);
-            // sImportType must match the root written at save time, "Addresses" or "Products".
+            // sImportType must match the root written at save time, "Addresses" or "Products";
+            // "Product" is mapped to "Products" as gbSaveTemplate does.
+            if (sImportType == "Product") sImportType = "Products";
             XmlNode oNode = oDocument.selectSingleNode("//"+sImportType);
 
             foreach (XmlNode oTempNode in oNode.childNodes())

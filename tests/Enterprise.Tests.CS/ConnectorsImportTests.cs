@@ -185,4 +185,26 @@ public class ConnectorsImportTests
         Assert.Equal("Second name", DataMethods.gsGetDBValue(oClientInfo, "Name1", "tdProducts", "ProductNumber='IMP-063-3'"));
         Assert.Equal(oImport.mlImportID, DataMethods.glGetDBValue(oClientInfo, "FromImportUpdated", "tdProducts", "ProductNumber='IMP-063-3'"));
     }
+
+    // The product dialogs' type "Product" is stored as "Products": its templates are listed and
+    // loaded under that type, the dialog settings into the "Products..." client values.
+    [Fact]
+    public void ProductTemplateIsListedAndLoadedUnderTheTypeProduct()
+    {
+        var oClientInfo = goSession();
+        DataMethods2.glDBDelete(oClientInfo, "tdBaseImportTemplates", "TemplateName='TPL063P'");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdBaseImportTemplates (TemplateID,ImportType,TemplateName,TemplateData) VALUES (97064,'Products','TPL063P'," +
+            DataTools.gsStr2Sql("<Products><ProductCatalog><Call><Params><DlgParams><cboCatalog>63</cboCatalog></DlgParams></Params></Call></ProductCatalog></Products>") + ")");
+        try
+        {
+            Assert.Contains(";TPL063P;", dorrador.FrontendApp.ASPImport.ImportTemplate.gsGetTemplateList(oClientInfo, "Product") + ";");
+            Assert.True(dorrador.FrontendApp.ASPImport.ImportTemplate.gbLoadTemplate(oClientInfo, "Product", "TPL063P"));
+            Assert.Contains("<cboCatalog>63</cboCatalog>", ClientValues.gsGetClientValue(oClientInfo, "ProductsProductCatalog", ""));
+        }
+        finally
+        {
+            DataMethods2.glDBDelete(oClientInfo, "tdBaseImportTemplates", "TemplateName='TPL063P'");
+            ClientValues.gbClearClientValue(oClientInfo, "ProductsProductCatalog");
+        }
+    }
 }
