@@ -187,15 +187,15 @@ namespace dorrador.FrontendApp.AspUserCombo.AspUserComboGeneral
 
                 try
                 {
-                    // sProgressTask is always empty here, so this LIKE pattern is '%%'; any lookup
-                    // error is swallowed and the description stays empty.
-                    sDescription = DataMethods.gsGetDBValue(oClientInfo, "ItemDescription", "tsMenuTree", " ItemID LIKE '%" + sProgressTask + "%'", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                    // sProgressTask is always empty here, so no menu item matches and no prefix is
+                    // added; any lookup error is swallowed and the description stays empty.
+                    sDescription = DataMethods.gsGetDBValue(oClientInfo, "ItemDescription", "tsMenuTree", " ItemID = " + Extensions.gs2Sql(sProgressTask), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 }
                 catch (Exception)
                 {
                 }
                 // A "-" separator is added only when the first lookup returned text.
-                sDescription +=(sDescription.bIsNotNullOrEmpty()?"-":"")+ DataMethods.gsGetDBValue(oClientInfo, "ItemDescription", "tsMenuTree", " ItemID LIKE " + Extensions.gs2Sql("%" + StringFunctions.Replace(sTaskName, "WorkPlace_", "", true) + "%"), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                sDescription +=(sDescription.bIsNotNullOrEmpty()?"-":"")+ DataMethods.gsGetDBValue(oClientInfo, "ItemDescription", "tsMenuTree", " ItemID = " + Extensions.gs2Sql(StringFunctions.Replace(sTaskName, "WorkPlace_", "", true)), "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                 sDescription = Dictionary.gsTranslate(oClientInfo, "Arbeitsplatz:") + sDescription;
 
                 return sDescription;

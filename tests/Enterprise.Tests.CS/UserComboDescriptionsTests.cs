@@ -32,6 +32,29 @@ public class UserComboDescriptionsTests
         }
     }
 
+    // A workplace task right is described by its own menu item alone: neither another menu row
+    // nor its child item (whose ID holds the parent's) stands in or in front.
+    [Fact]
+    public void TaskPermissionComboDescribesAWorkplaceRightByItsOwnMenuItem()
+    {
+        var oClientInfo = goSession();
+        DataMethods2.glDBDelete(oClientInfo, "tsSecTaskPermissions", "PermissionName='WorkPlace_G4M62'");
+        DataMethods2.glDBDelete(oClientInfo, "tsMenuTree", "ItemID IN ('G4M62', 'G4M62_Kind')");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tsMenuTree (ItemID, ItemParent, ItemIndex, ItemDescription) VALUES ('G4M62_Kind', 'G4M62', 1, 'Kind 62'), ('G4M62', NULL, 1, 'Oben 62')");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tsSecTaskPermissions (PermissionName, PermissionTree, PermissionDesc) VALUES ('WorkPlace_G4M62', '<neu>', 'WorkPlace_G4M62')");
+        try
+        {
+            string sDescriptions = "", sValues = "";
+            Assert.True(AspCombo.gbGetUserComboValues(oClientInfo, "TaskPermissions", "", ref sDescriptions, ref sValues));
+            Assert.Equal("Arbeitsplatz:Oben 62", sDescriptions.Split(';')[Array.IndexOf(sValues.Split(';'), "WorkPlace_G4M62")]);
+        }
+        finally
+        {
+            DataMethods2.glDBDelete(oClientInfo, "tsSecTaskPermissions", "PermissionName='WorkPlace_G4M62'");
+            DataMethods2.glDBDelete(oClientInfo, "tsMenuTree", "ItemID IN ('G4M62', 'G4M62_Kind')");
+        }
+    }
+
     [Fact]
     public void EbayCurrencyComboOffersTheDescribedCurrenciesOfTheSite()
     {
