@@ -111,7 +111,8 @@ Partial Public Class DataFunctions
                         sRN = ToolFunctions.gsCharToString("0", 26 - Len(sRN)) & sRN
                     Else
                         sRN = ToolFunctions.gsCharToString("0", 15 - iCNSize - iBNSize) & Right(sCN, iCNSize) & Right(sBN, iBNSize)
-                        sRN = ToolFunctions.gsCharToString("0", 12 - Len(sBESR_pc)) & sBESR_pc & sRN
+                        ' The bank number is padded to 11, so with the 15 digits the check digit makes 27.
+                        sRN = ToolFunctions.gsCharToString("0", 11 - Len(sBESR_pc)) & sBESR_pc & sRN
                     End If
             End Select
 

@@ -54,6 +54,33 @@ Public Class PrintTests
         End Try
     End Sub
 
+    ' RefNumberSize 27 without a RefNrFormat: the reference number has 26 digits and its check
+    ' digit, as with a format.
+    <Fact>
+    Public Sub ReferenceNumberOfSize27WithoutFormatHas27Digits()
+        Dim oClientInfo = goSession(sClientID)
+        Dim sClean = "DELETE FROM tdPrintFormsMemberContent WHERE MemberID=6601904;DELETE FROM tdPrintFormsSettings WHERE FormID=6601904;" &
+            "DELETE FROM tdPrintFormMembers WHERE MemberID=6601904;DELETE FROM tdPrintForms WHERE FormID=6601904;" &
+            "DELETE FROM tdGeneralProperties WHERE PropertyName IN ('RefNumberSize', 'RefNrFormat')"
+        DataMethods2.glDBExecute(oClientInfo, sClean)
+        Try
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdGeneralProperties (PropertyName, DivisionNr, FiscalYear, PropertyValue) VALUES ('RefNumberSize', 0, 0, '27'), ('RefNrFormat', 0, 0, '')")
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdPrintForms (FormID, FormDesc, PageSize, Margins, Params) VALUES (6601904, 'ESR', 'A4;21;29,7', '2;1,5;1;1;cm', '')")
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdPrintFormMembers (MemberID, MemberTypeID, MemberDesc) VALUES (6601904, 4, 'Kopf')")
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdPrintFormsSettings (FormID, MemberID, Sequence) VALUES (6601904, 6601904, 1)")
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdPrintFormsMemberContent (MemberID, Row, Col, ActionID, ActionText, Params) VALUES " &
+                "(6601904, 1, 1, 101, 'REF$CUSTOMREFERENCENUMBERNOTRIM$END', 'ColWidth:100;RowHeight:1;')")
+
+            Dim sHTML = DataFunctions.gfsGetOrderHTML(oClientInfo, 6601, 6601904, "Sales", False, 100, 0, 0, 0, 0).sString
+            Dim oMatch = Text.RegularExpressions.Regex.Match(sHTML, "REF([0-9 ]+)END")
+            Assert.True(oMatch.Success, sHTML)
+            Assert.Matches("^0+6601[0-9]$", oMatch.Groups(1).Value.Replace(" ", ""))
+            Assert.Equal(27, oMatch.Groups(1).Value.Replace(" ", "").Length)
+        Finally
+            DataMethods2.glDBExecute(oClientInfo, sClean)
+        End Try
+    End Sub
+
     ' Saving an existing custom report writes the changed description.
     <Fact>
     Public Sub SavingAnExistingCustomReportChangesItsDescription()
