@@ -40,7 +40,7 @@ Public Class PrintOutput
 
     End Function
 
-    Public Function bAdd(ByVal lID As Integer, Optional ByVal lPos As Integer = -1) As Boolean
+    Public Function bAdd(ByVal oClientinfo As ClientInfo, ByVal lID As Integer, Optional ByVal lPos As Integer = -1) As Boolean
         Dim oPrint As Print
 
         oPrint = New Print
@@ -48,9 +48,9 @@ Public Class PrintOutput
         ' With lID of zero or less, the Print is added without gbNew being called.
         If lID > 0 Then
 
-            ' moClientinfo is only assigned in fsHTML, so it holds whatever client info was
-            ' last used there.
-            oPrint.gbNew(moClientinfo, lID, 0, DataFunctions.wfDesignModeEnum.Report)
+            ' The caller's client info, as in bLoadReport: moClientinfo is only assigned in
+            ' fsHTML, so it is empty or stale before the output is printed.
+            oPrint.gbNew(oClientinfo, lID, 0, DataFunctions.wfDesignModeEnum.Report)
 
         End If
 
@@ -146,7 +146,7 @@ Public Class PrintOutput
         Dim fs As FastString
 
         fs = New FastString
-        ' Stored here because bAdd by ID and mbSetReportParams use moClientinfo.
+        ' Stored here because mbSetReportParams uses moClientinfo.
         moClientinfo = oClientinfo
 
         fs.bAppend(DataFunctions.gfsGetMasterReportHTML(moClientinfo, Me, False, 100).sString)

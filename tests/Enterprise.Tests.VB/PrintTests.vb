@@ -98,6 +98,21 @@ Public Class PrintTests
         End Try
     End Sub
 
+    ' A report added by its ID to a new print output takes its form from the custom report.
+    <Fact>
+    Public Sub ReportAddedByIdToANewPrintOutputTakesItsForm()
+        Dim oClientInfo = goSession(sClientID)
+        DataMethods2.glDBDelete(oClientInfo, "tdCustomReports", "ReportID=6601904")
+        Try
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdCustomReports (ReportID, ReportDesc, DataSourceType, ReportingPage, FormID) VALUES (6601904, 'Bericht', 1, 'Leadlists', 6601)")
+            Dim oOutput As New PrintOutput
+            Assert.True(oOutput.bAdd(oClientInfo, 6601904))
+            Assert.Equal(6601, CType(oOutput.oItem(0), Print).lFormID)
+        Finally
+            DataMethods2.glDBDelete(oClientInfo, "tdCustomReports", "ReportID=6601904")
+        End Try
+    End Sub
+
     ' A section whose page list (tdPrintFormsSettings.PageDisplayParams) names its page among
     ' others is printed on that page.
     <Fact>
