@@ -95,9 +95,9 @@ namespace dorrador.BusinessTasks.Base.ExchangeConnector
                             }
                         }
 
-                        // Birthday has to be loaded explicitly; the sync call above only returned
-                        // ids.
-                        PropertySet oPropertySetNew = new PropertySet(BasePropertySet.IdOnly, ContactSchema.Birthday);
+                        // The sync call above only returned ids, so the contact's properties the
+                        // save reads are loaded here, Birthday explicitly.
+                        PropertySet oPropertySetNew = new PropertySet(BasePropertySet.FirstClassProperties, ContactSchema.Birthday);
 
                         // For these Exchange versions the body is not requested as text; for all
                         // others TextBody is added to the properties loaded.
