@@ -329,10 +329,10 @@ namespace dorrador.BusinessTasks.Accounting.DatevOnline
             try
             {
                 var filter = "/clients";
-                // Without both numbers, "/clients" is appended and the full list is fetched.
+                // With both numbers the filter follows "/clients"; without them the full list is fetched.
                 if (lConsultantNumber != 0 && lClientNumber != 0)
                 {
-                    filter = "?filter=" + "consultant_number eq " + lConsultantNumber.ToString();
+                    filter += "?filter=" + "consultant_number eq " + lConsultantNumber.ToString();
                     filter += " and client_number eq " + lClientNumber.ToString();
                 }
 

@@ -40,6 +40,8 @@ public class DatevOnlineTests
 
                 Client oClient = oService.GetClientData();
                 Assert.Equal("455148-1", oClient.Id);
+                // The list asked for by both numbers holds that client alone.
+                Assert.Equal("455148-2", Assert.Single(oService.GetClients(455148, 2)).Id);
 
                 string sJobId = oService.CreateJobId(oClient.Id, wfImportType.accountsPayableLedgerImport, new DateTime(2026, 3, 15));
                 byte[] abXml = Encoding.UTF8.GetBytes("<archive><content><document guid=\"1\"/></content></archive>");
