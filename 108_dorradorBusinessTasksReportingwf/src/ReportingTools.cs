@@ -363,12 +363,12 @@ namespace dorrador.BusinessTasks.Reporting.wfIRptInterface
 			// The LEFT JOIN keeps rows that have no attribute values. It is added even when no
 			// attributes were found.
 			sTables = sTables + " LEFT JOIN tdAttributeValues AS" + sTableAlias + "  ON " + sJoinField + "=" + sTableAlias + ".RecordID AND " + sTableAlias + ".EntityID = " + lEntityID.ToString();
-			// sFields is overwritten instead of appended to; the caller must add the returned text
-			// after its own field list.
+			// The attribute fields are appended to sFields and sGroupByFields, as the join to
+			// sTables.
 			sExpressions.bAppend(" ");
 			sGroupByExpressions.bAppend(" ");
-			sFields = sExpressions.sString;
-			sGroupByFields = sGroupByExpressions.sString;
+			sFields = sFields + sExpressions.sString;
+			sGroupByFields = sGroupByFields + sGroupByExpressions.sString;
 		}
 		
 		#endregion

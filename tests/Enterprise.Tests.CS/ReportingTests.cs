@@ -27,4 +27,17 @@ public class ReportingTests
         Assert.Equal(125m, ReportingTools.gcCompare(150m, 120m, true));
         Assert.Equal(0m, ReportingTools.gcCompare(150m, 0m, false));
     }
+
+    // The attribute columns follow the fields (and group fields) the report passes, as their join
+    // follows its tables.
+    [Fact]
+    public void AttributeColumnsAreAddedToTheReportsFields()
+    {
+        var oClientInfo = goSession();
+        string sFields = "a.AddressID", sTables = "tdAddresses a", sGroupFields = "a.AddressID";
+        ReportingTools.gAddAttributeColumns(oClientInfo, 1000, new clsRptHeader(), true, "a.AddressID", ref sFields, ref sTables, ref sGroupFields);
+        Assert.StartsWith("a.AddressID", sFields);
+        Assert.StartsWith("a.AddressID", sGroupFields);
+        Assert.StartsWith("tdAddresses a LEFT JOIN", sTables);
+    }
 }
