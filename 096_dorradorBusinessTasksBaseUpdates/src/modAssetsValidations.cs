@@ -346,9 +346,8 @@ if (rsAccrualVariant["AccrualType"].lValue != rsOrigAccrualVariant["AccrualType"
 			}
 			else
 			{
-				// This write happens inside a validation and before the save itself, so the change
-				// date is stored even if a later check or the save fails; moving it changes the
-				// once-only rule.
+				// This write happens inside a validation and before the save itself; the save's
+				// plug-ins share one transaction, so a later refusal or a failing save undoes it.
 				dorrador.Sys.Data.DataMethods2.glDBUpdate(oClientInfo, "tdAssets", "AccrualVariantChangeDate=" + dorrador.Sys.Data.DataTools.gsDate2Sql(oClientInfo.oClientProperties.dtBookingDate), "AssetID=" + lRecordID);
 				return true;
 			}
