@@ -104,7 +104,7 @@ namespace dorrador.BusinessTasks.PPS.PPSOrderTools
                     sWhereItemList = DataTools.gsClauseAnd(sWhereItemList, "EXISTS(SELECT * FROM tdProducts p INNER JOIN tdProductGroups pg ON p.ProductGroup=pg.ProductGroupName WHERE p.ProductID=c.ProductID AND LEFT(ISNULL(ProductGroupTree,'')," + sProductGroupTree.Length.ToString()+ ")=" + sProductGroupTree.gs2Sql() + ")");
                 }
                 else
-                    sWhereItemList = DataTools.gsClauseAnd(sWhereItemList, "EXISTS(SELECT * FROM tdProducts WHERE ProductGroup=" + sProductGroup.gs2Sql() + ")");
+                    sWhereItemList = DataTools.gsClauseAnd(sWhereItemList, "EXISTS(SELECT * FROM tdProducts WHERE ProductGroup=" + sProductGroup.gs2Sql() + " AND ProductID=c.ProductID)");
             }
             if (lSalesOrderID > 0)
             {
@@ -214,7 +214,7 @@ namespace dorrador.BusinessTasks.PPS.PPSOrderTools
                     sWhereItemList = DataTools.gsClauseAnd(sWhereItemList, "EXISTS(SELECT * FROM tdProducts p INNER JOIN tdProductGroups pg ON p.ProductGroup=pg.ProductGroupName WHERE p.ProductID=c.ProductID AND LEFT(ISNULL(ProductGroupTree,'')," + sProductGroupTree.Length.ToString() + ")=" + sProductGroupTree.gs2Sql() + ")");
                 }
                 else
-                    sWhereItemList = DataTools.gsClauseAnd(sWhereItemList, "EXISTS(SELECT * FROM tdProducts WHERE ProductGroup=" + sProductGroup.gs2Sql() + ")");
+                    sWhereItemList = DataTools.gsClauseAnd(sWhereItemList, "EXISTS(SELECT * FROM tdProducts WHERE ProductGroup=" + sProductGroup.gs2Sql() + " AND ProductID=c.ProductID)");
             }
             if (lSalesOrderID > 0)
             {

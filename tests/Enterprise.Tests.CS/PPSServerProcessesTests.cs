@@ -211,4 +211,31 @@ public class PPSServerProcessesTests
             Exec(oClientInfo, asStock);
         }
     }
+
+    // The component update's list with a product group and no sub-groups holds only the bills
+    // whose own product is of that group.
+    [Fact]
+    public void ComponentUpdateListsOnlyTheBillsOfTheProductGroup()
+    {
+        var oClientInfo = goSession();
+        string[] asCleanUp = { "DELETE FROM tdComponents WHERE ComponentID BETWEEN 3611401 AND 3611402", "DELETE FROM tdProducts WHERE ProductID BETWEEN 3611401 AND 3611402",
+            "DELETE FROM tsClientValues WHERE ClientID='" + ClientID + "' AND ValueName LIKE 'Wizard_ComponentUpdateDatas_%'" };
+        Exec(oClientInfo, asCleanUp);
+        try
+        {
+            Exec(oClientInfo, "INSERT INTO tdProducts (ProductID, ProductNumber, Name1, BaseUnit, ProductGroup) VALUES (3611401, 'P-36-G1', 'Pumpe 36', 'Stk', 'Gruppe 36a'), " +
+                    "(3611402, 'P-36-G2', 'Ventil 36', 'Stk', 'Gruppe 36b')",
+                "INSERT INTO tdComponents (ComponentID, DescriptionText, ComponentNumber, ProductID, VariantID, VersionID, Status) VALUES " +
+                    "(3611401, 'Pumpe 36', 'S-36-G1', 3611401, 0, 0, 0), (3611402, 'Ventil 36', 'S-36-G2', 3611402, 0, 0, 0)");
+            ClientValues.gbSetClientValue(oClientInfo, "Wizard_ComponentUpdateDatas_StartPage",
+                "<DlgParams><txtProductGroup>Gruppe 36a</txtProductGroup><chkDevelopVersion>-1</chkDevelopVersion></DlgParams>");
+            string sItemList = "";
+            Assert.True(new dorrador.BusinessTasks.PPS.PPSOrderTools.ServerProcessComponentUpdate().bGetItemList(oClientInfo, "", ref sItemList));
+            Assert.Equal("3611401", sItemList);
+        }
+        finally
+        {
+            Exec(oClientInfo, asCleanUp);
+        }
+    }
 }
