@@ -2551,6 +2551,8 @@ CREATE TABLE IF NOT EXISTS tdResourcePlanningAllocation (PlanningID integer, Pla
   MaxUsage integer NOT NULL DEFAULT 100, IsGroup smallint NOT NULL DEFAULT 0, GroupMasterID integer NOT NULL DEFAULT 0,
   ResourceMasterID integer NOT NULL DEFAULT 0, State integer NOT NULL DEFAULT 0, Priority integer, AllocationReminderDate timestamp,
   PRIMARY KEY (PlanningID, PlanningAllocationID));
+-- The most of an allocation's amount that its transfer to the calendar books on one day (0: no limit).
+ALTER TABLE tdResourcePlanningAllocation ADD COLUMN IF NOT EXISTS AmountPerDay numeric(19,8) NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS tdComponents (ComponentID integer PRIMARY KEY, DescriptionText varchar(255), DrawingNumber varchar(100),
   CreationDate timestamp, ChangeDate timestamp, ChangeReason varchar(255), ComponentNumber varchar(50));
 ALTER TABLE tdComponentPos ADD COLUMN IF NOT EXISTS ComponentID integer NOT NULL DEFAULT 0;

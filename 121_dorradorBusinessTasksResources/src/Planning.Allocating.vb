@@ -53,7 +53,7 @@ Partial Public Class Planning
 			' the inserts below replace them rather than add to them. This call passes no
 			' allocation ID, so it sends no attendee mail. It resets the state to Planned, and
 			' the loop then sets Allocated again per allocation.
-			If lPlanningAllocationID = -1 Then bRemoveFromAlloc(oClientInfo)   'remove previous allocations
+			If lPlanningAllocationID = -1 Then bRemoveFromAlloc(oClientInfo, lPlanningID, , lCalendarID)   'remove previous allocations
 
 			While Not oPlanningAllocationRecordset.EOF()
 				' A null priority is set to 0 so the INSERT below writes a number into
@@ -141,7 +141,7 @@ Partial Public Class Planning
                ' This copies the first and last booked times back onto the planning allocation
                ' rows.
                If bUpdatePlanningAllocations Then
-                   Call bUpdatePlanningAllocationsFromCalendar(oClientInfo)
+                   Call bUpdatePlanningAllocationsFromCalendar(oClientInfo, lPlanningID, , lCalendarID)
                End If
 
                Return True

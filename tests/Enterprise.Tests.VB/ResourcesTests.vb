@@ -85,6 +85,36 @@ Public Class ResourcesTests
         Assert.Equal(dtDay.AddHours(11), DataMethods.gdtGetDBValue(oClientInfo, "FromTime", "tdResourcePlanningAllocation", "PlanningID=" & lPlanningID & " AND PlanningAllocationID=2"))
     End Sub
 
+    ' A full rebuild of another plan's bookings than the one the planning was loaded with deletes
+    ' that plan's old bookings first, so a second rebuild leaves one booking, not two.
+    <Fact>
+    Public Sub RebuildingTheBookingsOfAPlanReplacesItsOldBookings()
+        Dim oClientInfo = goSession(sClientID)
+        mRemoveResources(oClientInfo)
+        Dim dtDay As New Date(2031, 3, 4)
+        Dim lPlanningID = ToolFunctions.glCreatePlanning(oClientInfo, "Laden 121", 0, -1, dtDay.AddHours(8), dtDay.AddHours(16))
+        Dim lOtherPlanningID = ToolFunctions.glCreatePlanning(oClientInfo, "Umbau 121", 0, -1, dtDay.AddHours(8), dtDay.AddHours(16))
+        Try
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdResourceTypes (ResourceTypeID, ResourceTypeDesc, Unit) VALUES (12100001, 'Monteur 121', 's')")
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdTimeModels (TimeModelID, TimeModelDesc) VALUES (12100001, 'Tagschicht 121')")
+            For lDay = 1 To 7
+                DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdTimeModelEntries (TimeModelEntryID, TimeModelID, IsDay, Available, FromTime, ToTime) VALUES (" &
+                    (12100000 + lDay) & ", 12100001, " & lDay & ", -1, '1899-12-30 08:00', '1899-12-30 16:00')")
+            Next
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdResources (ResourceID, ResourceTypeID, TimeModelID, ResourceDesc) VALUES (12100001, 12100001, 12100001, 'Monteur 121')")
+            Assert.Equal(1, ToolFunctions.glAddPlanningAllocation(oClientInfo, lOtherPlanningID, 12100001, dtDay.AddHours(8), dtDay.AddHours(10), "", "7200"))
+
+            Dim oPlanning As New Planning
+            Assert.True(oPlanning.bInit(oClientInfo, lPlanningID))
+            Assert.True(oPlanning.bTransferToAlloc(oClientInfo, lOtherPlanningID, -1, 0, False, False, False))
+            Assert.True(oPlanning.bTransferToAlloc(oClientInfo, lOtherPlanningID, -1, 0, False, False, False))
+            Assert.Equal(1, DataMethods.glGetDBCount(oClientInfo, "tdResourceAllocation", "AllocationPlanID=" & lOtherPlanningID))
+        Finally
+            DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdResourceAllocation WHERE AllocationPlanID IN (" & lPlanningID & "," & lOtherPlanningID & ")")
+            mRemoveResources(oClientInfo)
+        End Try
+    End Sub
+
     <Fact>
     Public Sub WorkProcessUsageListsTheComponentPositions()
         Dim oClientInfo = goSession(sClientID)
