@@ -541,16 +541,24 @@ Partial Public Class Planning
 				'Neue Allocation anlegen
 				lAllocID = ToolFunctions.glGetNextPlanningAllocationID(moClientInfo, lNewPlanID)
 
+				' The values go as parameters, so an amount with decimals is sent as a number whatever
+				' the culture writes as its separator.
 				sSQL = "INSERT INTO tdResourcePlanningAllocation (PlanningAllocationID,PlanningID,ResourceID,FromTime,ToTime,PlanningAllocationDesc,Amount, MaxUsage,IsGroup, GroupMasterID, ResourceMasterID) " & _
-						" VALUES ( " & lAllocID & "," & lNewPlanID & "," & rsAlloc.Item("ResourceID").sValue & "," & gsDateTime2Sql(rsAlloc.Item("FromTime").dtValue) & "," & _
-									gsDateTime2Sql(rsAlloc.Item("ToTime").dtValue) & "," & _
-									gsStr2Sql(Left(rsAlloc.Item("PlanningAllocationDesc").sValue, 50)) & ", " & rsAlloc.Item("Amount").sValue & ", " & rsAlloc.Item("MaxUsage").sValue & "," & _
-									rsAlloc.Item("IsGroup").sValue & "," & _
-									rsAlloc.Item("GroupMasterID").sValue & "," & _
-									rsAlloc.Item("ResourceMasterID").sValue & _
-									")"
+						" VALUES (@PlanningAllocationID,@PlanningID,@ResourceID,@FromTime,@ToTime,@PlanningAllocationDesc,@Amount,@MaxUsage,@IsGroup,@GroupMasterID,@ResourceMasterID)"
+				Dim oParams As New QueryParams()
+				oParams.AddParamInt("PlanningAllocationID", lAllocID)
+				oParams.AddParamInt("PlanningID", lNewPlanID)
+				oParams.AddParamInt("ResourceID", rsAlloc.Item("ResourceID").lValue)
+				oParams.AddParamDateTime("FromTime", rsAlloc.Item("FromTime").dtValue)
+				oParams.AddParamDateTime("ToTime", rsAlloc.Item("ToTime").dtValue)
+				oParams.AddParamString("PlanningAllocationDesc", Left(rsAlloc.Item("PlanningAllocationDesc").sValue, 50))
+				oParams.AddParamCurr("Amount", rsAlloc.Item("Amount").cValue)
+				oParams.AddParamInt("MaxUsage", rsAlloc.Item("MaxUsage").lValue)
+				oParams.AddParamInt("IsGroup", rsAlloc.Item("IsGroup").lValue)
+				oParams.AddParamInt("GroupMasterID", rsAlloc.Item("GroupMasterID").lValue)
+				oParams.AddParamInt("ResourceMasterID", rsAlloc.Item("ResourceMasterID").lValue)
 
-				glDBExecute(moClientInfo, sSQL)
+				glDBExecutePQ(moClientInfo, sSQL, oParams)
 				rsAlloc.MoveNext()
 
 			Loop

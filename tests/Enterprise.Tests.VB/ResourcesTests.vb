@@ -115,6 +115,20 @@ Public Class ResourcesTests
         End Try
     End Sub
 
+    ' A copied plan keeps its allocations, an amount with decimals as well.
+    <Fact>
+    Public Sub CopyingAPlanKeepsAnAmountWithDecimals()
+        Dim oClientInfo = goSession(sClientID)
+        Dim dtDay As New Date(2031, 3, 18)
+        Dim lPlanningID = ToolFunctions.glCreatePlanning(oClientInfo, "Vorlage 121", 0, -1, dtDay.AddHours(8), dtDay.AddHours(16))
+        Assert.Equal(1, ToolFunctions.glAddPlanningAllocation(oClientInfo, lPlanningID, 7, dtDay.AddHours(8), dtDay.AddHours(10), "", "1.5"))
+
+        Dim oPlanning As New Planning
+        Assert.True(oPlanning.bInit(oClientInfo, lPlanningID))
+        Dim lCopyID = oPlanning.lCopyToNewPlan("Kopie 121")
+        Assert.Equal(1.5D, DataMethods.gcGetDBValue(oClientInfo, "Amount", "tdResourcePlanningAllocation", "PlanningID=" & lCopyID & " AND ResourceID=7"))
+    End Sub
+
     <Fact>
     Public Sub WorkProcessUsageListsTheComponentPositions()
         Dim oClientInfo = goSession(sClientID)
