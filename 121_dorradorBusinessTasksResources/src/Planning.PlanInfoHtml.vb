@@ -186,14 +186,14 @@ Partial Public Class Planning
 
 			dtStartDate = dtStartDateTrace
 
-			' With extra plan IDs, the rows of all those plans are read ordered by PlanningID.
-			' Otherwise only this plan is read, ordered by ResourceID. Rows with IsGroup = -1
+			' With extra plan IDs, the rows of all those plans are read ordered by PlanningID and
+			' ResourceID. Otherwise only this plan is read, ordered by ResourceID. Rows with IsGroup = -1
 			' are left out in both cases.
 			If sAddPlanIDs <> "" Then
 				sSQL = "SELECT * " _
 					  & "FROM tdResourcePlanningAllocation " _
 					  & "WHERE PlanningID IN(" & msSafeIDList(sAddPlanIDs) & ") AND IsGroup<>-1 " _
-					  & "ORDER BY PlanningID"
+					  & "ORDER BY PlanningID, ResourceID"
 			Else
 				sSQL = "SELECT * " _
 					  & "FROM tdResourcePlanningAllocation JOIN tdResourcePlannings " _
@@ -206,8 +206,8 @@ Partial Public Class Planning
 
 			oResource = New Resource
 
-			' Only consecutive records with the same ResourceID are merged into one row, so
-			' the query order decides which records count as repeats.
+			' Only consecutive records with the same ResourceID and PlanningID are merged into
+			' one row, so the query order decides which records count as repeats.
 			lLastResourceID = 0
 			' Starts at 0 so the first resource row in multi-plan mode shows its plan name,
 			' unless that PlanningID is 0.
@@ -215,7 +215,7 @@ Partial Public Class Planning
 
 			While Not orsPlannings.EOF
 				lTmpResourceID = orsPlannings.Item("ResourceID").lValue
-				If lTmpResourceID <> lLastResourceID Then
+				If lTmpResourceID <> lLastResourceID OrElse orsPlannings.Item("PlanningID").lValue <> lTmpPlanningID Then
 					lTmpPlanningID = orsPlannings.Item("PlanningID").lValue
 					oResource.bInit(oClientinfo, lTmpResourceID)
 

@@ -129,6 +129,27 @@ Public Class ResourcesTests
         Assert.Equal(1.5D, DataMethods.gcGetDBValue(oClientInfo, "Amount", "tdResourcePlanningAllocation", "PlanningID=" & lCopyID & " AND ResourceID=7"))
     End Sub
 
+    ' The short board of several plans has one row per resource and plan: a resource with two
+    ' allocations in a plan gets one row, and the same resource in the next plan a row of its own.
+    <Fact>
+    Public Sub ShortBoardOfSeveralPlansHasOneRowPerResourceAndPlan()
+        Dim oClientInfo = goSession(sClientID)
+        Dim dtDay As New Date(2031, 3, 25)
+        Dim lPlanningID = ToolFunctions.glCreatePlanning(oClientInfo, "Montage 121a", 0, -1, dtDay.AddHours(8), dtDay.AddHours(16))
+        Dim lNextPlanningID = ToolFunctions.glCreatePlanning(oClientInfo, "Montage 121b", 0, -1, dtDay.AddHours(8), dtDay.AddHours(16))
+        Assert.Equal(1, ToolFunctions.glAddPlanningAllocation(oClientInfo, lPlanningID, 7, dtDay.AddHours(8), dtDay.AddHours(9)))
+        Assert.Equal(2, ToolFunctions.glAddPlanningAllocation(oClientInfo, lPlanningID, 8, dtDay.AddHours(9), dtDay.AddHours(10)))
+        Assert.Equal(3, ToolFunctions.glAddPlanningAllocation(oClientInfo, lPlanningID, 7, dtDay.AddHours(10), dtDay.AddHours(11)))
+        Assert.Equal(1, ToolFunctions.glAddPlanningAllocation(oClientInfo, lNextPlanningID, 7, dtDay.AddHours(8), dtDay.AddHours(9)))
+
+        Dim oPlanning As New Planning
+        Assert.True(oPlanning.bInit(oClientInfo, lPlanningID))
+        Dim sHTML = oPlanning.sPlanCompleteHTML(oClientInfo, True, "", dtDay, dtDay, ToolFunctions.wfEnumViewInterval.day, lPlanningID & "," & lNextPlanningID)
+        Dim sRow = "mOnResourcePlanClick(7," & lPlanningID & ")"
+        Assert.Equal(1, (sHTML.Length - sHTML.Replace(sRow, "").Length) \ sRow.Length)
+        Assert.Contains("mOnResourcePlanClick(7," & lNextPlanningID & ")", sHTML)
+    End Sub
+
     <Fact>
     Public Sub WorkProcessUsageListsTheComponentPositions()
         Dim oClientInfo = goSession(sClientID)
