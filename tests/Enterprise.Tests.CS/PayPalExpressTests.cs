@@ -72,6 +72,8 @@ public class PayPalExpressTests : IClassFixture<AspSystemTests.WebApp>
             "(3100002, " + lCartID + ", 9471, 'Schraube', 3, 9.99, 29.97, 'Stk')");
         using (var oServer = new PayPalServer.PayPalServer())
         {
+            // Also where an earlier server on the same port left its connection point with the old limit.
+            System.Net.ServicePointManager.FindServicePoint(new System.Uri(oServer.BaseUrl)).ConnectionLimit = 12;
             DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tsUserPreferences WHERE Preference='BasePayPal_URL'");
             DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tsUserPreferences (Preference, UserName, PrefValue) VALUES ('BasePayPal_URL', '*', '" + oServer.BaseUrl + "')");
             foreach (string s in new[] { "ORD-31A;" + lCartID, "ORD-31B;" + (lCartID + 1) })
