@@ -11,6 +11,8 @@ public class ShopStartTests
     public void StartBuildsTheCachesOfAShopThatHasNone()
     {
         DataMethods2.glDBExecute(goSession(), "UPDATE tdWebshopLanguages SET HTMLHeaderCache=NULL, HTMLLinkListCache=NULL WHERE WebShopID=14");
+        // The shop visitor's session is refreshed too, so that a slow run does not meet the licence check's timeout.
+        goSession("wf00000000-0000-0000-0000-000000003014");
         using (var oApp = new AspSystemTests.WebApp())
         {
             string sPage = oApp.sRequest("Shop/Shop.aspx?ClientID=wf00000000-0000-0000-0000-000000003014&Shop=14&Type=0&Language=D");
