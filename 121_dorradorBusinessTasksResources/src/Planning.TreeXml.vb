@@ -112,14 +112,14 @@ Partial Public Class Planning
           ' Reserve is disabled once the allocation is Allocated, and release is disabled
           ' otherwise, so exactly one of the two is enabled.
           sButtons &= "<td>" &
-            "<BUTTON style='height:19px' id='cmdAllocate' name='cmdAllocate' " & IIf(lGetState(-1, rs("PlanningAllocationID").lValue) = wfEnumPlanningState.Allocated, " DISABLED ", "") &
+            "<BUTTON style='height:19px' id='cmdAllocate' name='cmdAllocate' " & IIf(lGetState(lPlanningID, rs("PlanningAllocationID").lValue) = wfEnumPlanningState.Allocated, " DISABLED ", "") &
             " onclick='mAllocateEntry(" & rs("PlanningAllocationID").lValue & ")'><FONT size=1>" &
             gsTranslate(oClientInfo, "Reservieren") &
             "</FONT></BUTTON>" &
             "</td>"
 
           sButtons &= "<td>" &
-            "<BUTTON style='height:19px' id='cmdAllocate' name='cmdAllocate' " & IIf(lGetState(-1, rs("PlanningAllocationID").lValue) <> wfEnumPlanningState.Allocated, " DISABLED ", "") &
+            "<BUTTON style='height:19px' id='cmdAllocate' name='cmdAllocate' " & IIf(lGetState(lPlanningID, rs("PlanningAllocationID").lValue) <> wfEnumPlanningState.Allocated, " DISABLED ", "") &
             " onclick='mDeAllocateEntry(" & rs("PlanningAllocationID").lValue & ")'><FONT size=1>" &
             gsTranslate(oClientInfo, "Austragen ") &
             "</FONT></BUTTON>" &
@@ -136,7 +136,7 @@ Partial Public Class Planning
           sButtons &= "<td>"
           ' Only Allocated, Collusion and Planned get a marker. Any other state leaves the cell
           ' empty.
-          Select Case lGetState(-1, rs("PlanningAllocationID").lValue)
+          Select Case lGetState(lPlanningID, rs("PlanningAllocationID").lValue)
             Case wfEnumPlanningState.Allocated
               sButtons &= "<IMG  SRC='" & oClientInfo.sWebPageRoot & "/images/button_done.gif'></img>"
             Case wfEnumPlanningState.Collusion

@@ -150,6 +150,31 @@ Public Class ResourcesTests
         Assert.Contains("mOnResourcePlanClick(7," & lNextPlanningID & ")", sHTML)
     End Sub
 
+    ' The tree of another plan than the one the planning was loaded with shows that plan's
+    ' allocation and its state.
+    <Fact>
+    Public Sub TreeOfAnotherPlanShowsItsAllocationAndState()
+        Dim oClientInfo = goSession(sClientID)
+        mRemoveResources(oClientInfo)
+        Dim dtDay As New Date(2031, 4, 1)
+        Dim lPlanningID = ToolFunctions.glCreatePlanning(oClientInfo, "Baum 121a", 0, -1, dtDay.AddHours(8), dtDay.AddHours(16))
+        Dim lOtherPlanningID = ToolFunctions.glCreatePlanning(oClientInfo, "Baum 121b", 0, -1, dtDay.AddHours(8), dtDay.AddHours(16))
+        Try
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdResources (ResourceID, ResourceDesc) VALUES (12100001, 'Monteur 121')")
+            Assert.Equal(1, ToolFunctions.glAddPlanningAllocation(oClientInfo, lPlanningID, 12100001, dtDay.AddHours(8), dtDay.AddHours(9)))
+            Assert.Equal(1, ToolFunctions.glAddPlanningAllocation(oClientInfo, lOtherPlanningID, 12100001, dtDay.AddHours(13), dtDay.AddHours(14)))
+            DataMethods2.glDBExecute(oClientInfo, "UPDATE tdResourcePlanningAllocation SET State=1 WHERE PlanningID=" & lOtherPlanningID)
+
+            Dim oPlanning As New Planning
+            Assert.True(oPlanning.bInit(oClientInfo, lPlanningID))
+            Dim sXML = oPlanning.sGetTreeXML(oClientInfo, lOtherPlanningID)
+            Assert.Contains("13:00:00", sXML)
+            Assert.Contains("button_done.gif", sXML)
+        Finally
+            mRemoveResources(oClientInfo)
+        End Try
+    End Sub
+
     <Fact>
     Public Sub WorkProcessUsageListsTheComponentPositions()
         Dim oClientInfo = goSession(sClientID)
