@@ -1583,7 +1583,7 @@ Public Class Resource
                 oStr.bAppend("</TD>")
                 oStr.bAppend("<TD vAlign='bottom' height=100% >")
 
-                If lWorkTime > lFreeTime Then
+                If lWorkTime2 > lFreeTime Then
                     sbackgr = "background-color:red"
                     If bIsIE Then
                         sbackgr = "border-left:1px solid #660000;border-right:1px solid #FF0066;filter:progid:DXImageTransform.Microsoft.Gradient(GradientType=1, StartColorStr=""gray"", EndColorStr=""silver"")"

@@ -46,6 +46,7 @@ Public Class ResourcesTests
         DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdResourceTypes WHERE ResourceTypeID=12100001")
         DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdTimeModelEntries WHERE TimeModelID=12100001")
         DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdTimeModels WHERE TimeModelID=12100001")
+        DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdResourceAllocation WHERE ResourceID=12100001")
     End Sub
 
     <Fact>
@@ -170,6 +171,31 @@ Public Class ResourcesTests
             Dim sXML = oPlanning.sGetTreeXML(oClientInfo, lOtherPlanningID)
             Assert.Contains("13:00:00", sXML)
             Assert.Contains("button_done.gif", sXML)
+        Finally
+            mRemoveResources(oClientInfo)
+        End Try
+    End Sub
+
+    ' The bar of the other plans' time is measured against the capacity: 10 hours of other
+    ' plans on an 8-hour day are overbooked (79 - 2 pixels), whatever this plan books.
+    <Fact>
+    Public Sub OtherPlansBarIsOverbookedByItsOwnTime()
+        Dim oClientInfo = goSession(sClientID)
+        mRemoveResources(oClientInfo)
+        Try
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdResourceTypes (ResourceTypeID, ResourceTypeDesc, Unit) VALUES (12100001, 'Monteur 121', 's')")
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdTimeModels (TimeModelID, TimeModelDesc) VALUES (12100001, 'Tagschicht 121')")
+            For lDay = 1 To 7
+                DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdTimeModelEntries (TimeModelEntryID, TimeModelID, IsDay, Available, FromTime, ToTime) VALUES (" &
+                    (12100000 + lDay) & ", 12100001, " & lDay & ", -1, '1899-12-30 08:00', '1899-12-30 16:00')")
+            Next
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdResources (ResourceID, ResourceTypeID, TimeModelID, ResourceDesc) VALUES (12100001, 12100001, 12100001, 'Monteur 121')")
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdResourceAllocation (AllocationID, AllocationPlanID, ResourceID, AllocFrom, AllocTo, AllocAmount) VALUES " &
+                "(12100001, 12100001, 12100001, '2031-04-01 08:00', '2031-04-01 10:00', 7200), (12100002, 12100002, 12100001, '2031-04-01 08:00', '2031-04-01 16:00', 36000)")
+
+            Dim oResource As New Resource
+            Assert.True(oResource.bInit(oClientInfo, 12100001))
+            Assert.Contains("height:77px'>10,0</DIV>", oResource.gsGetResourceHTML(oClientInfo, New Date(2031, 4, 1), 80, 12100001))
         Finally
             mRemoveResources(oClientInfo)
         End Try
