@@ -158,10 +158,11 @@ Public Class TimeModel
 
                         ElseIf rsUnavailables("FromTime").dtValue < rsAvailables("FromTime").dtValue _
                                 And rsUnavailables("ToTime").dtValue > rsAvailables("ToTime").dtValue Then
-                            ' The available period is fully covered, so it is dropped. The
-                            ' unavailable entries are scanned again from the start, and
-                            ' bChanged is cleared so none is skipped.
-                            rsAvailables.Delete()
+                            ' The available period is fully covered, so it is dropped and the
+                            ' next available entry takes its place. The unavailable entries are
+                            ' scanned again from the start, and bChanged is cleared so none is
+                            ' skipped.
+                            rsAvailables.DeletePos()
                             rsUnavailables.MoveFirst()
                             bChanged = False
 

@@ -201,6 +201,23 @@ Public Class ResourcesTests
         End Try
     End Sub
 
+    ' An unavailable entry that covers a whole available entry removes it: 08-12, 13-14 and
+    ' 15-17 less 12:30-14:30 leave 6 hours.
+    <Fact>
+    Public Sub CoveredAvailableEntryLeavesTheDay()
+        Dim oClientInfo = goSession(sClientID)
+        mRemoveResources(oClientInfo)
+        Try
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdTimeModels (TimeModelID, TimeModelDesc) VALUES (12100001, 'Pause 121')")
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdTimeModelEntries (TimeModelEntryID, TimeModelID, IsDay, Available, FromTime, ToTime) VALUES " &
+                "(12100001, 12100001, 2, -1, '1899-12-30 08:00', '1899-12-30 12:00'), (12100002, 12100001, 2, -1, '1899-12-30 13:00', '1899-12-30 14:00'), " &
+                "(12100003, 12100001, 2, -1, '1899-12-30 15:00', '1899-12-30 17:00'), (12100004, 12100001, 2, 0, '1899-12-30 12:30', '1899-12-30 14:30')")
+            Assert.Equal(6D, TimeModel.gdGetAvailablesOfTimeModel(oClientInfo, 12100001))
+        Finally
+            mRemoveResources(oClientInfo)
+        End Try
+    End Sub
+
     <Fact>
     Public Sub WorkProcessUsageListsTheComponentPositions()
         Dim oClientInfo = goSession(sClientID)
