@@ -124,7 +124,7 @@ Partial Public Class ToolFunctions
         ' This makes sure a row exists, so the UPDATE below has something to change.
         If Not DataMethods.gbDBExists(oClientInfo, "ResourceMemberID", "tdResourceMembers", sWhere) Then
             'Add if not exists 
-            gbAddResMember(oClientInfo, lResourceID, lResourceMemberID, sAmount, sUtilization)
+            gbAddResMember(oClientInfo, lResourceID, lResourceMemberID, 0, sMemberShipDesc, sAmount, sUtilization)
         End If
 
 

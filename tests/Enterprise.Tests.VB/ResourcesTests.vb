@@ -46,6 +46,7 @@ Public Class ResourcesTests
         DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdResourceTypes WHERE ResourceTypeID=12100001")
         DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdTimeModelEntries WHERE TimeModelID=12100001")
         DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdTimeModels WHERE TimeModelID=12100001")
+        DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdResourceMembers WHERE ResourceID=12100001")
         DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdResourceAllocation WHERE ResourceID=12100001")
     End Sub
 
@@ -213,6 +214,20 @@ Public Class ResourcesTests
                 "(12100001, 12100001, 2, -1, '1899-12-30 08:00', '1899-12-30 12:00'), (12100002, 12100001, 2, -1, '1899-12-30 13:00', '1899-12-30 14:00'), " &
                 "(12100003, 12100001, 2, -1, '1899-12-30 15:00', '1899-12-30 17:00'), (12100004, 12100001, 2, 0, '1899-12-30 12:30', '1899-12-30 14:30')")
             Assert.Equal(6D, TimeModel.gdGetAvailablesOfTimeModel(oClientInfo, 12100001))
+        Finally
+            mRemoveResources(oClientInfo)
+        End Try
+    End Sub
+
+    ' A member that does not exist yet is added with the default member type and keeps the
+    ' description, amount and utilization given.
+    <Fact>
+    Public Sub UpdatingANewResourceMemberAddsItWithTheDefaultType()
+        Dim oClientInfo = goSession(sClientID)
+        mRemoveResources(oClientInfo)
+        Try
+            Assert.True(ToolFunctions.gbUpdateResMember(oClientInfo, 12100001, 7, "Helfer", "3", "50"))
+            Assert.Equal(0, DataMethods.glGetDBValue(oClientInfo, "MemberType", "tdResourceMembers", "ResourceID=12100001 AND ResourceMemberID=7"))
         Finally
             mRemoveResources(oClientInfo)
         End Try
