@@ -17,7 +17,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
 			int lCount = 0;			
 
 			//Anzahl der Datensätze abfragen
-			lCount = Sys.Data.DataMethods.glGetDBCount(oClientInfo, "tdCustomers INNER JOIN tdAddresses ON tdAddresses.AddressID = tdCustomers.AddressID ", msGetClause(oClientInfo, sParams), "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+			lCount = Sys.Data.DataMethods.glGetDBCount(oClientInfo, "tdCustomers INNER JOIN tdAddresses ON tdAddresses.AddressID = tdCustomers.AddressID INNER JOIN tdCustomerGroups ON tdCustomerGroups.CustomerGroupName = tdCustomers.CustomerGroup INNER JOIN tdTaxBusinessPartners ON tdTaxBusinessPartners.TaxID = tdCustomers.Taxation ", Sys.Data.DataTools.gsClauseAnd(msGetClause(oClientInfo, sParams), "tdTaxBusinessPartners.SalesTax=-1"), "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 			if(lCount > 0)
 			{
 				int lPageSize = Sys.Main.Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);

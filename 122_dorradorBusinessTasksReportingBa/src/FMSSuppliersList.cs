@@ -14,7 +14,7 @@ namespace dorrador.BusinessTasks.Reporting.BaseLists
     {
         public int glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
         {
-            var lRecordCount = DataMethods.glGetDBCount(oClientInfo, "tdSuppliers Sup INNER JOIN tdAddresses Adr ON Adr.AddressID=Sup.AddressID ", msGetClause(oClientInfo, sParams));
+            var lRecordCount = DataMethods.glGetDBCount(oClientInfo, "tdSuppliers Sup INNER JOIN tdAddresses Adr ON Adr.AddressID=Sup.AddressID INNER JOIN tdSupplierGroups SupGrp ON SupGrp.SupplierGroupName=Sup.SupplierGroup INNER JOIN tdTaxBusinessPartners TBP ON TBP.TaxID = Sup.Taxation ", DataTools.gsClauseAnd(msGetClause(oClientInfo, sParams), "TBP.SalesTax=0"));
             if (lRecordCount > 0)
             {
                 var lPageSize = Settings.glGetPageSize(oClientInfo, Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);

@@ -282,6 +282,13 @@ public class ReportRowsBaseListsTests : IDisposable
         Assert.Equal(new[] { "stimmt überein" }, gasColumn(rs, "EUVATResultName"));
         Assert.Equal(new[] { "stimmt nicht überein" }, gasColumn(rs, "EUVATResultCity"));
         Assert.Equal(new[] { "Ungültig h1" }, gasColumn(rs, "Description"));
+
+        // the pages count only the rows listed: K-h1-2 (no sales tax) and S-h1-3 (with it) are left out
+        string sInfo = "";
+        oCI.oSessionCache.gbSetValue("System", "MainSettings", "ReportPageSize", 1);
+        Assert.Equal(1, goReport(oCI, "FMSCustomersList").glGetRptPageCount(oCI, "<DlgParams><txtCustomerNoFromExt>K-h1</txtCustomerNoFromExt><txtCustomerNoToExt>K-h1-9</txtCustomerNoToExt></DlgParams>", ref sInfo));
+        Exec(oCI, "INSERT INTO tdSuppliers (SupplierID, SupplierNumber, AddressID, SupplierGroup, Taxation) VALUES (26100003, 'S-h1-3', 26100002, 'L26', 26100001)");
+        Assert.Equal(0, goReport(oCI, "FMSSuppliersList").glGetRptPageCount(oCI, "<DlgParams><txtSuppliersFromExt>S-h1-3</txtSuppliersFromExt><txtSuppliersToExt>S-h1-3</txtSuppliersToExt></DlgParams>", ref sInfo));
     }
 
     // 122 projects: open and completed ones (by state), the orders of a project (a union the
