@@ -219,6 +219,10 @@ public class ReportRowsHRMCostCRMTests
             Assert.Equal(new[] { "L-26h3-A", "L-26h3-B" }, gasColumn(rs, "Leadnummer"));
             Assert.Equal(new[] { "2", "1" }, gasColumn(rs, "Anzahl_Mitbewerber"));
             Assert.Equal(new[] { "Neu", "In Arbeit" }, gasColumn(rs, "Status"));
+            // the lead list's pages count lead A once, not once per competitor (three leads at one a page)
+            string sInfo = "";
+            oClientInfo.oSessionCache.gbSetValue("System", "MainSettings", "ReportPageSize", 1);
+            Assert.Equal(3, goReport(oClientInfo, "Leadlists").glGetRptPageCount(oClientInfo, "<DlgParams>" + s2031 + "</DlgParams>", ref sInfo));
 
             const string sDue = "<txtNextDueDateFrom>01.01.2026</txtNextDueDateFrom><txtNextDueDateTo>31.12.2031</txtNextDueDateTo><cboOrder>L.LeadNumber</cboOrder>";
             rs = mrsRun(oClientInfo, "DueDateList", sDue);

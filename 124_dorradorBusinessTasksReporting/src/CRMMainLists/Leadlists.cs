@@ -130,9 +130,9 @@ int wfInterface.IRptInterface.glGetRptPageCount(wfData.ClientInfo oClientInfo, s
 
                             sSQLClause = msGetClause(oClientInfo, sParams);
                             // Must match the joins in grsGetRptBody so that the filters on LC and
-                            // LT resolve here too. This count runs without the GROUP BY.
+                            // LT resolve here too. It counts each lead once, as the GROUP BY there does.
                             sSQLTables = "  tdLeads L INNER JOIN " + " tdAddresses A ON L.AddressID = A.AddressID LEFT OUTER JOIN " + " tdCompetitors C INNER JOIN " + " tdLeadCompetitors LC ON C.CompetitorID = LC.CompetitorID INNER JOIN " + " tdAddresses A_3 ON C.AddressID = A_3.AddressID ON L.LeadID = LC.LeadID LEFT OUTER JOIN " + " tdRepresentatives R INNER JOIN " + " tdAddresses A_2 ON R.AddressID = A_2.AddressID ON L.RepresentativeID = R.RepresentativeID LEFT OUTER JOIN " + " tdPartners P INNER JOIN " + " tdLeadTransfers LT ON P.PartnerID = LT.PartnerID INNER JOIN " + " tdAddresses A_1 ON P.AddressID = A_1.AddressID ON L.LeadID = LT.LeadID AND L.TransferDate = LT.TransferDate LEFT OUTER JOIN " + " tdSalesOpportunities SO ON L.OpportunityID = SO.OpportunityID LEFT OUTER JOIN " + " tdLeadStates LST ON L.LeadState = LST.StateID LEFT OUTER JOIN " + " tdLeadSources LS ON L.LeadSource = LS.SourceID ";
-                            lRecordCount = dorrador.Sys.Data.DataMethods.glGetDBCount(oClientInfo, sSQLTables, sSQLClause, "*", wfData.PublicEnums.wfEnumDataSources.wfDataSourceData);
+                            lRecordCount = dorrador.Sys.Data.DataMethods.glGetDBCount(oClientInfo, sSQLTables, sSQLClause, "DISTINCT L.LeadID", wfData.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
                             if (lRecordCount > 0)
                             {
