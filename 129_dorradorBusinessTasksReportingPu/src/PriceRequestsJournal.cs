@@ -35,8 +35,6 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
             clause = this.msGetClause(oClientInfo, sParams);
             int pageSize = Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting);
             count = DataMethods.glGetDBCount(oClientInfo, tables, clause, "*", dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
-            // Page count uses the configured page size while the body always fetches 15 rows, so
-            // the two agree only when the setting is 15.
             return (((count - 1) / pageSize) + 1);
         }
 
@@ -106,7 +104,7 @@ namespace dorrador.BusinessTasks.Reporting.PurchaseOrders
                 fields = "PO.BookingDate, PO.OrderID AS EntityPurchaseOrders, PO.OrderNumber, PO.SupplierID AS EntitySuppliers, PO.SupplierNumber, A.Matchcode";
             }
             clause = this.msGetClause(oClientInfo, sParams);
-            rsBody = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, 15, fields, tables, clause, "", sortOrder, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+            rsBody = DataMethods.grsGetDBRecordsetPage(oClientInfo, lPage, Settings.glGetPageSize(oClientInfo, dorrador.Sys.Main.PublicEnums.wfEnumPageSize.wfPageSizeReporting), fields, tables, clause, "", sortOrder, dorrador.Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
             return rsBody;
         }
 

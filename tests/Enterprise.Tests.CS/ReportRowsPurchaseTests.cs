@@ -389,6 +389,14 @@ public class ReportRowsPurchaseTests
             rs = mrsRun(oClientInfo, "PriceRequestsJournal", sDates + "<chkPositions>-1</chkPositions>");
             Assert.Equal(new[] { "P-26401" }, gasColumn(rs, "ProductNumber"));
             Assert.Equal(new[] { "2" }, gasColumn(rs, "BaseQuantity"));
+            // a request for O1 at a page size of one line: its second line is the second page
+            DataMethods2.glDBExecute(oClientInfo, "UPDATE tdPriceRequestJournal SET OrderID=2604051 WHERE RequestID=2604091");
+            var oRpt = goReport(oClientInfo, "PriceRequestsJournal");
+            string sInfo = "", sPos = "<DlgParams>" + sDates + "<chkPositions>-1</chkPositions></DlgParams>";
+            oClientInfo.oSessionCache.gbSetValue("System", "MainSettings", "ReportPageSize", 1);
+            Assert.Equal(2, oRpt.glGetRptPageCount(oClientInfo, sPos, ref sInfo));
+            oClientInfo.oSessionCache.gbSetValue("System", "MainSettings", "ReportPageSize", 1);
+            Assert.Equal(new[] { "P-26402" }, gasColumn(oRpt.grsGetRptBody(oClientInfo, sPos, 2), "ProductNumber"));
         }
         finally { mDelete(oClientInfo); }
     }
