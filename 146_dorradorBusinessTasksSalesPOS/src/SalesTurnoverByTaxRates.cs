@@ -118,7 +118,7 @@ namespace dorrador.BusinessTasks.Sales.POS
 
 		public int glGetRptPageCount(ClientInfo oClientInfo, string sParams, ref string sInfoText)
 		{
-			int lRecordCount = DataMethods.glGetDBCount(oClientInfo, msGetTables(oClientInfo, sParams), msGetClause(oClientInfo, sParams), "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
+			int lRecordCount = DataMethods.glGetDBCount(oClientInfo, "(SELECT so.CurrUnit FROM " + msGetTables(oClientInfo, sParams) + " WHERE " + msGetClause(oClientInfo, sParams) + " GROUP BY so.CurrUnit, sotx.TaxKey, sotx.TaxRate) AS SubQuery", "", "*", Sys.Data.PublicEnums.wfEnumDataSources.wfDataSourceData);
 
 			if (lRecordCount > 0)
 			{

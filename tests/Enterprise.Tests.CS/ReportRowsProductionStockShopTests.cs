@@ -179,6 +179,10 @@ public class ReportRowsProductionStockShopTests
         Assert.Equal(new[] { "150", "10" }, gasColumn(rs, "TaxBaseOrder"));
         Assert.Equal(new[] { "178,5", "10,7" }, gasColumn(rs, "SumGrossOrder"));
         Assert.Equal(new[] { "160,00", "29,20", "189,20" }, masGroupFooter(oClientInfo, "POSSalesTurnoverByTaxRates", sClose, "EUR", 1));
+        // its pages count the rows per tax rate (two), not the receipts' tax lines (three)
+        string sInfo = "";
+        oClientInfo.oSessionCache.gbSetValue("System", "MainSettings", "ReportPageSize", 1);
+        Assert.Equal(2, goReport(oClientInfo, "POSSalesTurnoverByTaxRates").glGetRptPageCount(oClientInfo, "<DlgParams>" + sClose + "</DlgParams>", ref sInfo));
 
         rs = mrsRun(oClientInfo, "POSPayingInOut", "<txtDateFrom>01.06.2037</txtDateFrom><txtDateTo>02.06.2037</txtDateTo><txtPointOfSaleID>9460</txtPointOfSaleID>");
         Assert.Equal(new[] { "50", "-20" }, gasColumn(rs, "Amount"));
