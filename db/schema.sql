@@ -3639,6 +3639,9 @@ ALTER TABLE tdProductCustomers ADD COLUMN IF NOT EXISTS CustSalesMinQuantity num
 INSERT INTO tdProductGroups (ProductGroupName, ProductGroupTree, ProductGroupDesc) VALUES ('Waren', 'Waren', 'Waren') ON CONFLICT DO NOTHING;
 UPDATE tdProducts SET ProductGroup = 'Waren', Name1 = 'Artikel 9471', ProductType = 1 WHERE ProductID = 9471;
 ALTER TABLE tdProductTypes ADD COLUMN IF NOT EXISTS IsCombination smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS IsResourceList smallint NOT NULL DEFAULT 0;
+-- A set part's place, base quantity, variant and hiding, which an order position's parts take (SalesOrderPosMethods).
+ALTER TABLE tdProductCombinations ADD COLUMN IF NOT EXISTS PosIndex integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS BaseQuantity numeric(19,4) NOT NULL DEFAULT 0,
+  ADD COLUMN IF NOT EXISTS VariantID integer NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS HideCombinationPart smallint NOT NULL DEFAULT 0;
 INSERT INTO tdProductTypes (ProductTypeID, ProductTypeDesc, IsStock) VALUES (1, 'Lagerartikel', -1) ON CONFLICT DO NOTHING;
 ALTER TABLE tdDocumentReferences ADD COLUMN IF NOT EXISTS IsMainPicture smallint NOT NULL DEFAULT 0, ADD COLUMN IF NOT EXISTS AddToSalesOrder smallint NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS tsDocumentReferenceTypes (TypeID integer PRIMARY KEY, EntityName varchar(100));

@@ -1775,7 +1775,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                     sInternalLang = Main.GeneralProperties.gsGetGeneralProperty(oClientInfo, "InternalLanguage", "D", 0, 0);
                     if (sOrderLang == sInternalLang)
                     {
-                        rsHlp = DataMethods.grsGetDBRecordset(oClientInfo, "Name1,Name2", "tdProducts", "ProductID=" + lProductID.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                        rsHlp = DataMethods.grsGetDBRecordset(oClientInfo, "Name1,Name2", "tdProducts", "ProductID=" + rsSub.get_Fields("SubProductID").lValue.ToString(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                         if (!DataTypeFunctions.IsDBNull(rsHlp.get_Fields("Name1").Value))
                             oSalesPosComb.oMember.set_Prop("Name1", rsHlp.get_Fields("Name1").sValue);
                         if (!DataTypeFunctions.IsDBNull(rsHlp.get_Fields("Name2").Value))
@@ -1784,7 +1784,7 @@ namespace dorrador.BusinessTasks.Sales.Orders
                     }
                     else
                     {
-                        rsHlp = DataMethods.grsGetDBRecordset(oClientInfo, "Name1,Name2", "tdProductDesc", "ProductID=" + lProductID.ToString() + " AND Language=" + sOrderLang.gs2Sql(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
+                        rsHlp = DataMethods.grsGetDBRecordset(oClientInfo, "Name1,Name2", "tdProductDesc", "ProductID=" + rsSub.get_Fields("SubProductID").lValue.ToString() + " AND Language=" + sOrderLang.gs2Sql(), "", "", PublicEnums.wfEnumDataSources.wfDataSourceData);
                         if (!rsHlp.EOF)
                         {
                             if (!DataTypeFunctions.IsDBNull(rsHlp.get_Fields("Name1").Value))

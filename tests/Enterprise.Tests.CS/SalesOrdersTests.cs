@@ -157,4 +157,21 @@ public class SalesOrdersTests
         DataMethods2.glDBExecute(oClientInfo, sClean);
         Assert.Equal(1m, cStock);
     }
+
+    [Fact]
+    public void CombinationPartsTakeTheirOwnNames()
+    {
+        var oClientInfo = goSession();
+        // A set of two parts, built for an order in the internal language D.
+        string sClean = "DELETE FROM tdProductCombinations WHERE MainProductID=1440011;DELETE FROM tdProducts WHERE ProductID IN (1440011,1440012,1440013);DELETE FROM tdSalesOrders WHERE OrderID=1440011";
+        DataMethods2.glDBExecute(oClientInfo, sClean);
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdProducts (ProductID, ProductNumber, Name1, BaseUnit, ProductType) VALUES " +
+            "(1440011, 'P-1440011', 'Set', 'Stk', 1), (1440012, 'P-1440012', 'Teil A', 'Stk', 1), (1440013, 'P-1440013', 'Teil B', 'Stk', 1);" +
+            "INSERT INTO tdProductCombinations (MainProductID, SubProductID, PosIndex, Quantity, BaseQuantity, Unit) VALUES (1440011, 1440012, 1, 1, 1, 'Stk'), (1440011, 1440013, 2, 1, 1, 'Stk');" +
+            "INSERT INTO tdSalesOrders (OrderID, Language) VALUES (1440011, 'D')");
+        var oComb = new SalesOrderPosComb();
+        Assert.True(SalesOrderPosMethods.gbSetSalesOrderPosComb(oClientInfo, 1440011, 0, oComb.Combinations, 1440011, 1, -1, true));
+        DataMethods2.glDBExecute(oClientInfo, sClean);
+        Assert.Equal(new[] { "Teil A", "Teil B" }, System.Linq.Enumerable.Select(System.Linq.Enumerable.Cast<SalesOrderPosComb>(oComb.Combinations), c => c.oMember.get_sProp("Name1", "")));
+    }
 }
