@@ -2924,7 +2924,7 @@ namespace dorrador.BusinessTasks.Sales.Prices
          /// <summary>
          /// Nein
          /// </summary>
-         No = 3
+         No = 4
          }
       #endregion
       }

@@ -31,4 +31,16 @@ public class SalesTests
         Assert.Equal(11.9m, SalesPrices.gcGetProductPrice(oClientInfo, 9470, 9471, 5, "EUR", true, System.DateTime.Today, 1, ref lDecimals));
         Assert.Equal(2, lDecimals);
     }
+
+    [Fact]
+    public void DiscountOfACustomerWhoseDisplayIsNoIsNotExternal()
+    {
+        var oClientInfo = goSession();
+        DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdCustomers WHERE CustomerID=1470087;" +
+            "INSERT INTO tdCustomers (CustomerID, ShowDiscounts) VALUES (1470087, " + (int)SalesPrices.wfEnumShowDiscountMethod.No + ")");
+        bool bExternal = true;
+        SalesPrices.gcGetProductDiscount(oClientInfo, 1470087, 9471, 1, System.DateTime.Today, ref bExternal, 0, 0);
+        DataMethods2.glDBExecute(oClientInfo, "DELETE FROM tdCustomers WHERE CustomerID=1470087");
+        Assert.False(bExternal);
+    }
 }
