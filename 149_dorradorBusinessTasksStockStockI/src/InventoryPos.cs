@@ -285,10 +285,6 @@ namespace dorrador.BusinessTasks.Stock.StockInventory
                     mcPriceOpen = oRst.get_Fields("PriceOpen").cValue;
                     lPosID = oRst.get_Fields("PosID").lValue;
 
-                    // Uses lPosID, lProductID and the counted quantity set just above, so it must
-                    // stay after those assignments.
-                    msVariantInfo = gsGetVariantXml(oClientInfo, false, false);
-
                     //read additional infos from Product table, because info is not in view
                     Recordset oRstProd;
                     oRstProd = grsGetDBRecordset(oClientInfo, "Matchcode,BaseUnit,Warehouse,ProductNumber,StockUnit,IsStock, "+ 
@@ -310,6 +306,9 @@ namespace dorrador.BusinessTasks.Stock.StockInventory
                     mbHasVariants = gbCBool(IIf(oRstProd.get_Fields("HasVariants").lValue > 0, -1, 0));
                     mbHasSerials = gbCBool(IIf(oRstProd.get_Fields("HasSerialNumbers").lValue > 0, -1, 0));
                     oRstProd.Close();
+                    // Uses lPosID, lProductID, the counted quantity and the variant flags set above,
+                    // so it must stay after those assignments.
+                    msVariantInfo = gsGetVariantXml(oClientInfo, false, false);
                     //Charges
                     mbHasCharges = gbDBExists(oClientInfo, "ProductID", "tdProductDimensions pd INNER JOIN tdDimensions d ON pd.DimensionID=d.DimensionID INNER JOIN tdDimensionTypes dt ON d.DimensionType=dt.DimensionTypeID", "ProductID=" + oRst.get_Fields("ProductID").lValue.ToString() + " AND dt.IsCharge=-1");                    
                     bReturn = true;

@@ -73,6 +73,27 @@ public class SalesOrdersTests
     }
 
     [Fact]
+    public void InventoryLineOfAProductWithVariantsIsLoadedWithItsVariantInfo()
+    {
+        var oClientInfo = goSession();
+        int lInventoryID = 94900 + RecordID.glGetNextRecordID(oClientInfo, "tdInventory");
+        DataMethods2.glDBExecutePQ(oClientInfo, "INSERT INTO tdProducts (ProductID, ProductNumber, BaseUnit) VALUES (@ID, 'P-INV-' || @ID, 'Stk'); " +
+            "INSERT INTO tdProductDimensions (ProductID, DimensionID) VALUES (@ID, 1); INSERT INTO tdInventory (InventoryID, InventoryDesc) VALUES (@ID, 'Test'); " +
+            "INSERT INTO tdInventoryPos (PosID, InventoryID, InventoryPosID, ProductID, WarehouseID, Unit) VALUES (@ID, @ID, 1, @ID, 9521, 'Stk')", new QueryParams("ID", lInventoryID));
+        try
+        {
+            var oPos = new dorrador.BusinessTasks.Stock.StockInventory.InventoryPos();
+            Assert.True(oPos.gbLoad(oClientInfo, lInventoryID, 1));
+            Assert.Contains("<ProductID>" + lInventoryID + "</ProductID>", oPos.sVariantInfo);
+        }
+        finally
+        {
+            DataMethods2.glDBExecutePQ(oClientInfo, "DELETE FROM tdInventoryPos WHERE PosID=@ID; DELETE FROM tdInventory WHERE InventoryID=@ID; " +
+                "DELETE FROM tdProductDimensions WHERE ProductID=@ID; DELETE FROM tdProducts WHERE ProductID=@ID", new QueryParams("ID", lInventoryID));
+        }
+    }
+
+    [Fact]
     public void CouponNumberIsCheckedRedeemedOnceAndReset()
     {
         var oClientInfo = goSession();
