@@ -38,8 +38,7 @@ namespace dorrador.BusinessTasks.Stock.StockReservation
         // count.
         sVariantClause="(tdProductVariants.MainVariantID="+lMainVariantID.ToString()+" OR tdStockReservationAssignStocks.VariantID="+lMainVariantID.ToString()+")";
       }
-      // The sum is read as an integer, so fractional removed quantities are dropped.
-      return DataMethods.glGetDBValue(oClientInfo,"sum(tdStockReservationAssignStocks.QuantityRemoved)",
+      return DataMethods.gcGetDBValue(oClientInfo,"sum(tdStockReservationAssignStocks.QuantityRemoved)",
         "tdStockReservationPosAssignments LEFT JOIN tdStockReservationAssignStocks on tdStockReservationAssignStocks.ReservationPosAssignID = tdStockReservationPosAssignments.ReservationPosAssignID left join " +
         " tdProductVariants on tdProductVariants.VariantID = tdStockReservationAssignStocks.VariantID",
         "ReservationPosID="+oMember.get_lProp("ReservationPosID",0).ToString()+

@@ -130,4 +130,28 @@ public class ReservationRemovalsTests : IClassFixture<AspSystemTests.WebApp>
             Exec(oClientInfo, asCleanUp);
         }
     }
+
+    // A variant of which half a unit was already taken from stock counts as delivered and is not
+    // deleted.
+    [Fact]
+    public void VariantWithHalfAUnitRemovedIsNotDeleted()
+    {
+        var oClientInfo = goSession();
+        string[] asCleanUp = { "DELETE FROM tdStockReservationAssignStocks WHERE ReservationPosAssignID=56010",
+            "DELETE FROM tdStockReservationPosAssignments WHERE ReservationPosAssignID=56010" };
+        Exec(oClientInfo, asCleanUp);
+        Exec(oClientInfo, "INSERT INTO tdStockReservationPosAssignments (ReservationPosAssignID, ReservationPosID) VALUES (56010, 56010)",
+            "INSERT INTO tdStockReservationAssignStocks (ReservationPosAssignID, VariantID, QuantityRemoved) VALUES (56010, 56010, 0.5)");
+        var oVariant = new ReservationPosVariant();
+        oVariant.oMember.set_Prop("ReservationPosID", 56010);
+        oVariant.oMember.set_Prop("MainVariantID", 56010);
+        try
+        {
+            Assert.False(oVariant.bDelete(oClientInfo));
+        }
+        finally
+        {
+            Exec(oClientInfo, asCleanUp);
+        }
+    }
 }
