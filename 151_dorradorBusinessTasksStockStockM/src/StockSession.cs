@@ -208,7 +208,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
                 // last, after the other columns.
                 if (lSessionID == 0)
                 {
-                    lSessionID = glGetNextRecordID(oClientInfo, "tdStockSession");
+                    lSessionID = glGetNextRecordID(oClientInfo, "tdStockSessions");
                     if (bIsNotNullOrEmpty(sSql))
                     {
                         sSql += ",";

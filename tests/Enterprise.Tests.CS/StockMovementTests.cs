@@ -259,6 +259,19 @@ public class StockMovementTests
         Assert.StartsWith("2 ", ClientValues.gsGetClientValue(oClientInfo, "ProcessStockSessionMsg", ""));
     }
 
+    // 151's session save: a new session takes its ID from the counter of its table tdStockSessions.
+    [Fact]
+    public void ANewStockSessionTakesItsIDFromTheCounterOfTheSessionsTable()
+    {
+        var oClientInfo = goSession();
+        var oSession = new dorrador.BusinessTasks.Stock.StockMain.StockSession();
+        oSession.oProperties.set_Prop("SessionDesc", "Sitzung 9531");
+        Assert.True(oSession.bSave(oClientInfo));
+        int lSessionID = oSession.oProperties.get_lProp("SessionID", 0);
+        DataMethods2.glDBDelete(oClientInfo, "tdStockSessions", "SessionID=" + lSessionID);
+        Assert.Equal(lSessionID, DataMethods.glGetDBValue(oClientInfo, "MaxRecordID", "tsRecordIDs", "TableName='tdStockSessions'"));
+    }
+
     // 149's close: refused while a position is uncounted; once counted, the server process books
     // the count into the inventory's stock session and marks the inventory closed.
     [Fact]
