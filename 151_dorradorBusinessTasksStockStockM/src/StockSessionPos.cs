@@ -878,6 +878,7 @@ namespace dorrador.BusinessTasks.Stock.StockMain
                     sClause = "ProductID=" + moProperties.get_lProp("ProductID").ToString() + " AND DivisionNr=" + lVariantID.ToString()
                                 + " AND VariantID=0";
                     moProperties.set_Prop("TargetWarehouseID", DataMethods.glGetDBValue(oClientInfo, "MainWarehouse", "tdProductStockInfo", sClause, 0, PublicEnums.wfEnumDataSources.wfDataSourceData));
+                    lTargetWarehouse = moProperties.get_lProp("TargetWarehouseID");
                     if (moProperties.get_lProp("TargetWarehouseID") == 0)
                     {
                         sText = Dictionary.gsTranslate(oClientInfo, "Bei dem Artikel $1 wurde kein Hauptlager hinterlegt.");

@@ -272,6 +272,36 @@ public class StockMovementTests
         Assert.Equal(lSessionID, DataMethods.glGetDBValue(oClientInfo, "MaxRecordID", "tsRecordIDs", "TableName='tdStockSessions'"));
     }
 
+    // 151's check of a position posted again without a target warehouse: the main warehouse filled
+    // in is checked, so one whose type holds no stock is refused.
+    [Fact]
+    public void APositionWithoutTargetIsCheckedAgainstTheMainWarehouseFilledIn()
+    {
+        var oClientInfo = goPrepare(9522);
+        string[] asCleanUp = { "DELETE FROM tdStockSessionPos WHERE PosID=95321", "DELETE FROM tdWarehouseDivisions WHERE WarehouseID=95320",
+            "DELETE FROM tdWarehouses WHERE WarehouseID=95320", "DELETE FROM tdWarehouseTypes WHERE WarehouseTypeID=95320" };
+        foreach (string sSql in asCleanUp) DataMethods2.glDBExecute(oClientInfo, sSql);
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdWarehouseTypes (WarehouseTypeID, WarehouseTypeDesc, HasStocks) VALUES (95320, 'Ohne Bestand', 0)");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdWarehouses (WarehouseID, WarehouseDesc, MainParentID, WarehouseType) VALUES (95320, 'L-95320', 0, 95320)");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdWarehouseDivisions (WarehouseID, DivisionID) VALUES (95320, " + oClientInfo.oClientProperties.lDivisionNr + ")");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdProductStockInfo (ProductID, MainWarehouse) VALUES (9522, 95320)");
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdStockSessionPos (PosID, SessionID, PosState, MovementType, ProductID, Quantity, Unit, MovementDate) VALUES (95321, 9532, 2, 1, 9522, 2, 'Stk', CURRENT_DATE)");
+
+        var oPos = new dorrador.BusinessTasks.Stock.StockMain.StockSessionPos();
+        oPos.oProperties.set_Prop("PosID", 95321);
+        oPos.oProperties.set_Prop("MovementType", 1);
+        oPos.oProperties.set_Prop("ProductID", 9522);
+        oPos.oProperties.set_Prop("Quantity", 2m);
+        oPos.oProperties.set_Prop("Unit", "Stk");
+        oPos.oProperties.set_Prop("MovementDate", DateTime.Today);
+        bool bSaved = oPos.bSavePositionDirect(oClientInfo, 9532, dorrador.BusinessTasks.Stock.StockMovement.PublicEnums.wfEnumStockProcessModes.wfpmMove);
+        bool bRefused = gbHasError(oClientInfo, 10011);
+        goPrepare(9522);
+        foreach (string sSql in asCleanUp) DataMethods2.glDBExecute(oClientInfo, sSql);
+        Assert.False(bSaved);
+        Assert.True(bRefused);
+    }
+
     // 149's close: refused while a position is uncounted; once counted, the server process books
     // the count into the inventory's stock session and marks the inventory closed.
     [Fact]
