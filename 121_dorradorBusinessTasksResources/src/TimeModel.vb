@@ -129,16 +129,11 @@ Public Class TimeModel
                         And rsUnavailables("ToTime").dtValue <= rsAvailables("ToTime").dtValue Then
                         ' The unavailable period lies inside the available one, so the
                         ' available one is split. For 08:00-17:00 minus 12:00-13:00,
-                        ' 08:00-12:00 goes to the result. The record is then replaced by
-                        ' 13:00-17:00 and stays in rsAvailables, where it is checked against
-                        ' the next unavailable entries.
+                        ' 08:00-12:00 goes to the result. The record is then changed to
+                        ' 13:00-17:00 in its place in rsAvailables, where it is checked against
+                        ' the next unavailable entries and the available entries after it follow.
                         mAddRecord(rsAvailables, rsAvailableTemp)
                         rsAvailableTemp("ToTime").Value = rsUnavailables("FromTime").dtValue
-                        ' rsUnavailableTemp only holds the copy across the Delete so it can be
-                        ' added back.
-                        mAddRecord(rsAvailables, rsUnavailableTemp)
-                        rsAvailables.Delete()
-                        mAddRecord(rsUnavailableTemp, rsAvailables)
                         rsAvailables("FromTime").Value = rsUnavailables("ToTime").dtValue
 
                     Else

@@ -203,7 +203,8 @@ Public Class ResourcesTests
     End Sub
 
     ' An unavailable entry that covers a whole available entry removes it: 08-12, 13-14 and
-    ' 15-17 less 12:30-14:30 leave 6 hours.
+    ' 15-17 less 12:30-14:30 leave 6 hours. One inside the first entry splits it and keeps
+    ' the entries after it: the same day less 10-11 leaves 6 hours too.
     <Fact>
     Public Sub CoveredAvailableEntryLeavesTheDay()
         Dim oClientInfo = goSession(sClientID)
@@ -212,8 +213,10 @@ Public Class ResourcesTests
             DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdTimeModels (TimeModelID, TimeModelDesc) VALUES (12100001, 'Pause 121')")
             DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdTimeModelEntries (TimeModelEntryID, TimeModelID, IsDay, Available, FromTime, ToTime) VALUES " &
                 "(12100001, 12100001, 2, -1, '1899-12-30 08:00', '1899-12-30 12:00'), (12100002, 12100001, 2, -1, '1899-12-30 13:00', '1899-12-30 14:00'), " &
-                "(12100003, 12100001, 2, -1, '1899-12-30 15:00', '1899-12-30 17:00'), (12100004, 12100001, 2, 0, '1899-12-30 12:30', '1899-12-30 14:30')")
-            Assert.Equal(6D, TimeModel.gdGetAvailablesOfTimeModel(oClientInfo, 12100001))
+                "(12100003, 12100001, 2, -1, '1899-12-30 15:00', '1899-12-30 17:00'), (12100004, 12100001, 2, 0, '1899-12-30 12:30', '1899-12-30 14:30'), " &
+                "(12100005, 12100001, 3, -1, '1899-12-30 08:00', '1899-12-30 12:00'), (12100006, 12100001, 3, -1, '1899-12-30 13:00', '1899-12-30 14:00'), " &
+                "(12100007, 12100001, 3, -1, '1899-12-30 15:00', '1899-12-30 17:00'), (12100008, 12100001, 3, 0, '1899-12-30 10:00', '1899-12-30 11:00')")
+            Assert.Equal(12D, TimeModel.gdGetAvailablesOfTimeModel(oClientInfo, 12100001))
         Finally
             mRemoveResources(oClientInfo)
         End Try
