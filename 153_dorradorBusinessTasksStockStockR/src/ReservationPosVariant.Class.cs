@@ -171,7 +171,7 @@ namespace dorrador.BusinessTasks.Stock.StockReservation
       sWhere=DataTools.gsClauseAnd(sWhere,"MainVariantID=" +oMember.get_lProp("MainVariantID",0).ToString());
       // A zero quantity deletes the variant row instead of storing it, so stored rows always have
       // a nonzero quantity.
-      if (oMember.get_lProp("BaseQuantity",0)!=0){
+      if (oMember.get_cProp("BaseQuantity",0)!=0){
         rs=DataMethods.grsGetDBRecordset(oClientInfo,"*","tdStockReservationPositionVariants",sWhere,"","",PublicEnums.wfEnumDataSources.wfDataSourceData);
         // A missing row is inserted instead of updated; bInsert's result is not passed on.
         if (rs.EOF){
@@ -202,7 +202,7 @@ namespace dorrador.BusinessTasks.Stock.StockReservation
       }
 
       // A zero quantity is treated as success with nothing written, matching bSave's rule.
-      if (oMember.get_lProp("BaseQuantity",0)==0)
+      if (oMember.get_cProp("BaseQuantity",0)==0)
         return true;
       rs=DataMethods.grsGetDBRecordset(oClientInfo,"*","tdStockReservationPositionVariants","1=2","","",PublicEnums.wfEnumDataSources.wfDataSourceData);
       DynamicObjectTools.gbBuildInsertExpression(oClientInfo,oMember,rs,"",ref sTable,ref sValues);

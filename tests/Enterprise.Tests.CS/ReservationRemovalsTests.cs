@@ -154,4 +154,24 @@ public class ReservationRemovalsTests : IClassFixture<AspSystemTests.WebApp>
             Exec(oClientInfo, asCleanUp);
         }
     }
+
+    // A variant reserved with half a unit is stored, not taken for a zero quantity and deleted.
+    [Fact]
+    public void VariantReservedWithHalfAUnitIsStored()
+    {
+        var oClientInfo = goSession();
+        var oVariant = new ReservationPosVariant();
+        oVariant.oMember.set_Prop("ReservationPosID", 56011);
+        oVariant.oMember.set_Prop("MainVariantID", 56011);
+        oVariant.oMember.set_Prop("BaseQuantity", 0.5m);
+        try
+        {
+            Assert.True(oVariant.bSave(oClientInfo));
+            Assert.Equal(0.5m, DataMethods.gcGetDBValue(oClientInfo, "BaseQuantity", "tdStockReservationPositionVariants", "ReservationPosID=56011"));
+        }
+        finally
+        {
+            Exec(oClientInfo, "DELETE FROM tdStockReservationPositionVariants WHERE ReservationPosID=56011");
+        }
+    }
 }
