@@ -87,6 +87,17 @@ Public Class ResourcesTests
         Assert.Equal(dtDay.AddHours(11), DataMethods.gdtGetDBValue(oClientInfo, "FromTime", "tdResourcePlanningAllocation", "PlanningID=" & lPlanningID & " AND PlanningAllocationID=2"))
     End Sub
 
+    ' Resource 12100001 of type 12100001 works 08:00-16:00 on every day (time model 12100001).
+    Private Shared Sub mAddDayShiftResource(oClientInfo As ClientInfo)
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdResourceTypes (ResourceTypeID, ResourceTypeDesc, Unit) VALUES (12100001, 'Monteur 121', 's')")
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdTimeModels (TimeModelID, TimeModelDesc) VALUES (12100001, 'Tagschicht 121')")
+        For lDay = 1 To 7
+            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdTimeModelEntries (TimeModelEntryID, TimeModelID, IsDay, Available, FromTime, ToTime) VALUES (" &
+                (12100000 + lDay) & ", 12100001, " & lDay & ", -1, '1899-12-30 08:00', '1899-12-30 16:00')")
+        Next
+        DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdResources (ResourceID, ResourceTypeID, TimeModelID, ResourceDesc) VALUES (12100001, 12100001, 12100001, 'Monteur 121')")
+    End Sub
+
     ' A full rebuild of another plan's bookings than the one the planning was loaded with deletes
     ' that plan's old bookings first, so a second rebuild leaves one booking, not two.
     <Fact>
@@ -97,13 +108,7 @@ Public Class ResourcesTests
         Dim lPlanningID = ToolFunctions.glCreatePlanning(oClientInfo, "Laden 121", 0, -1, dtDay.AddHours(8), dtDay.AddHours(16))
         Dim lOtherPlanningID = ToolFunctions.glCreatePlanning(oClientInfo, "Umbau 121", 0, -1, dtDay.AddHours(8), dtDay.AddHours(16))
         Try
-            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdResourceTypes (ResourceTypeID, ResourceTypeDesc, Unit) VALUES (12100001, 'Monteur 121', 's')")
-            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdTimeModels (TimeModelID, TimeModelDesc) VALUES (12100001, 'Tagschicht 121')")
-            For lDay = 1 To 7
-                DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdTimeModelEntries (TimeModelEntryID, TimeModelID, IsDay, Available, FromTime, ToTime) VALUES (" &
-                    (12100000 + lDay) & ", 12100001, " & lDay & ", -1, '1899-12-30 08:00', '1899-12-30 16:00')")
-            Next
-            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdResources (ResourceID, ResourceTypeID, TimeModelID, ResourceDesc) VALUES (12100001, 12100001, 12100001, 'Monteur 121')")
+            mAddDayShiftResource(oClientInfo)
             Assert.Equal(1, ToolFunctions.glAddPlanningAllocation(oClientInfo, lOtherPlanningID, 12100001, dtDay.AddHours(8), dtDay.AddHours(10), "", "7200"))
 
             Dim oPlanning As New Planning
@@ -184,13 +189,7 @@ Public Class ResourcesTests
         Dim oClientInfo = goSession(sClientID)
         mRemoveResources(oClientInfo)
         Try
-            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdResourceTypes (ResourceTypeID, ResourceTypeDesc, Unit) VALUES (12100001, 'Monteur 121', 's')")
-            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdTimeModels (TimeModelID, TimeModelDesc) VALUES (12100001, 'Tagschicht 121')")
-            For lDay = 1 To 7
-                DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdTimeModelEntries (TimeModelEntryID, TimeModelID, IsDay, Available, FromTime, ToTime) VALUES (" &
-                    (12100000 + lDay) & ", 12100001, " & lDay & ", -1, '1899-12-30 08:00', '1899-12-30 16:00')")
-            Next
-            DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdResources (ResourceID, ResourceTypeID, TimeModelID, ResourceDesc) VALUES (12100001, 12100001, 12100001, 'Monteur 121')")
+            mAddDayShiftResource(oClientInfo)
             DataMethods2.glDBExecute(oClientInfo, "INSERT INTO tdResourceAllocation (AllocationID, AllocationPlanID, ResourceID, AllocFrom, AllocTo, AllocAmount) VALUES " &
                 "(12100001, 12100001, 12100001, '2031-04-01 08:00', '2031-04-01 10:00', 7200), (12100002, 12100002, 12100001, '2031-04-01 08:00', '2031-04-01 16:00', 36000)")
 
